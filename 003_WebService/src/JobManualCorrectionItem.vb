@@ -1,0 +1,58 @@
+Imports System.Runtime.Serialization
+Imports Newtonsoft.Json
+
+''' <summary>
+''' Job item used to make a correction
+''' </summary>
+<DataContract>
+Public Structure JobManualCorrectionItem
+
+  ''' <summary>
+  ''' Gets or sets codeID
+  ''' </summary>
+  <DataMember>
+  Public Property CodeID As Integer
+
+  ''' <summary>
+  ''' Gets or sets job code
+  ''' </summary>
+  <DataMember>
+  Public Property JobCode As String
+
+  ''' <summary>
+  ''' Gets or sets product code
+  ''' </summary>
+  <DataMember>
+  Public Property ProductCode As String
+
+  ''' <summary>
+  ''' Gets or sets lot number
+  ''' </summary>
+  <DataMember>
+  Public Property LotNumber As String
+
+  ''' <summary>
+  ''' Gets or sets quantity
+  ''' </summary>
+  <DataMember>
+  Public Property Quantity As Decimal
+
+  ''' <summary>
+  ''' Gets or sets site
+  ''' </summary>
+  <DataMember>
+  Public Property Site As String
+
+  ''' <summary>
+  ''' Gets or sets warehouse
+  ''' </summary>
+  <DataMember>
+  Public Property Warehouse As String
+
+  ''' <summary>
+  ''' Gets or sets operation type
+  ''' </summary>
+  <DataMember>
+  Public Property OperationType As OperationType
+
+End Structure

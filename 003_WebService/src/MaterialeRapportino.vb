@@ -1,0 +1,13 @@
+''' <summary>
+''' Dim fields in a Structure are public; it has no DataContract attributes.
+''' </summary>
+Public Structure MaterialeRapportino
+    Dim Chiave As Integer
+    Dim ChiaveRapportino As Integer
+    Dim MaterialeInserito As String
+    Dim QtaInserita As Decimal
+    Dim UMInserita As String
+    Dim Prodotto As String
+    Dim Qta As Decimal
+    Dim UM As String
+End Structure

@@ -1,0 +1,5 @@
+Partial Public Class PegasoMobile
+    Implements TelnoVanWS.PegasoMobile.IPegasoMobile, TelnoVanWS.ComplaintPortal.ICommercialComplaintsAPI,
+               TelnoVanWS.ActivityReport.IActivityReport, TelnoVanWS.HumanResources.IHumanResourcesAPI
+
+End Class

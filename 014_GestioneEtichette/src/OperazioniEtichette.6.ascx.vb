@@ -1,0 +1,316 @@
+Imports System.Data.Odbc
+Imports System.Collections.Specialized
+Imports TelnoVan
+Imports WebWindow
+Imports System.Web.UI.WebControls
+Imports System.Web.UI.HtmlControls
+Imports PWReport
+Imports GestioneOrdiniProduzione
+Imports POGestioneEtichette
+Imports ControlliGrafici
+Imports System.Web.UI
+
+
+Partial Class OperazioniEtichette
+    Inherits System.Web.UI.UserControl
+
+#Region "Etichette"
+
+#Region "Etichette Per Riga Documento"
+
+    Private Sub GeneraWindowEtichettePerRigaDocumento_Tabella_Intestazione(ByRef DBData As OdbcConnection, ByRef Window As WebWindow.WebWindow, ByVal CodiceProdotto As String, ByVal Quantita As Decimal, ByVal TipiEtichettaUsati As String, ByVal HashEtichette As SortedList)
+        Try
+            Dim Tabella As New Table
+            Tabella.CssClass = "WhiteTable"
+            Tabella.Width = Unit.Percentage(100)
+            Tabella.CellPadding = 3
+            Tabella.CellSpacing = 3
+
+            Dim Riga As TableRow
+            Dim Cella As TableCell
+
+            Riga = New TableRow
+            Cella = New TableCell
+            Cella.RowSpan = 4
+            Cella.Width = Unit.Pixel(80)
+
+            Dim Icona As HtmlGenericControl
+            Icona = New HtmlGenericControl("DIV")
+            Icona.Attributes.Add("Class", "IconDiv Barcode")
+            Cella.Controls.Add(Icona)
+
+            Riga.Cells.Add(Cella)
+
+            Cella = New TableCell
+            Cella.ColumnSpan = 2
+            Cella.CssClass = "BlueCell"
+            If Language.ContainsKey("gestioneetichetteperrigadocumento") Then
+                Cella.Text = Language("gestioneetichetteperrigadocumento")
+            Else
+                Cella.Text = "gestioneetichetteperrigadocumento"
+            End If
+            Riga.Cells.Add(Cella)
+
+            Tabella.Rows.Add(Riga)
+
+            '############################################################################################
+
+            Riga = New TableRow
+            Cella = New TableCell
+            Cella.ColumnSpan = 2
+            Cella.CssClass = "BlueCell"
+            If CodiceProdotto <> "" Then
+                Cella.Text = Language("prodotto") & " " & CodiceProdotto & " - " & Utility.GetCodeValue(DBData, "an_prod", CodiceProdotto, "CODICE", "DESCRIZIONE", True, Nothing, "", -1)
+            End If
+            Riga.Cells.Add(Cella)
+
+            Tabella.Rows.Add(Riga)
+
+            '############################################################################################
+
+            Riga = New TableRow
+            Cella = New TableCell
+            Cella.ColumnSpan = 2
+            Cella.CssClass = "BlueCell"
+            Cella.Text = Language("quantita") & " " & Decimal.Parse(Quantita).ToString("N")
+
+            Riga.Cells.Add(Cella)
+
+            Tabella.Rows.Add(Riga)
+
+            '############################################################################################
+
+            Riga = New TableRow
+            Cella = New TableCell
+            Cella.CssClass = "BlueCell"
+            Cella.Width = Unit.Pixel(180)
+            Cella.Text = Language("nuovaetichetta")
+            Riga.Cells.Add(Cella)
+
+            If Request("sololettura") <> "true" Then
+                Cella = New TableCell
+                Cella.HorizontalAlign = HorizontalAlign.Right
+
+                '###################################################################
+                Dim DropDownTipo As DropDownList
+                DropDownTipo = New DropDownList
+                DropDownTipo.Width = Unit.Percentage(80)
+                DropDownTipo.ID = "DropTipoEtichetta"
+
+                Dim ListTipi As New StringCollection
+                For Each Tipo As String In TipiEtichettaUsati.Split(",")
+                    If Tipo <> "" Then
+                        ListTipi.Add(Tipo)
+                    End If
+                Next
+
+                For Each Etichetta In HashEtichette
+                    Dim Item As ListItem
+                    Item = New ListItem(Etichetta.value, Etichetta.key)
+                    DropDownTipo.Items.Add(Item)
+                Next
+
+                Cella.Controls.Add(DropDownTipo)
+                '###################################################################
+
+                Dim InputButton As HtmlInputButton
+                InputButton = New HtmlInputButton
+                InputButton.Attributes.Add("class", "ButtonAdd")
+
+                Dim Url As String
+                Url = "app=" & Request("app")
+                Url &= "&page=" & Request("page")
+                Url &= "&azione=" & Request("azione")
+                Url &= "&azione2=aggiungitab"
+                Url &= "&tabattuale='+ $('" & Me.ClientID & "_" & "DropTipoEtichetta" & "').value +'"
+
+                GeneraUrl_EtichettePerRigaDocumento(Url, False, True)
+
+                InputButton.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)")
+
+                Cella.Controls.Add(InputButton)
+
+                Riga.Cells.Add(Cella)
+            Else
+                Cella = New TableCell
+                Riga.Cells.Add(Cella)
+            End If
+
+            Tabella.Rows.Add(Riga)
+
+            '############################################################################################
+
+            Window.Controls.Add(Tabella)
+
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+        End Try
+    End Sub
+
+    Private Sub GeneraWindowEtichettePerRigaDocumento_ToolBar(ByRef Window As WebWindow.WebWindow)
+        Try
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "ToolEtichette", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Sempre)
+
+
+            If (Request("modalita") = "normale" OrElse Request("modalita") = "") Then
+
+                Dim Url As String
+                Url = "app=" & Request("app")
+                Url &= "&page=" & Request("page")
+                Url &= "&azione=" & Request("azione")
+                Url &= "&modalita=stampa"
+
+                GeneraUrl_EtichettePerRigaDocumento(Url, True, False)
+
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("passaastampa"), KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+
+            ElseIf Request("modalita") = "stampa" Then
+                Dim Url As String
+                Url = "app=" & Request("app")
+                Url &= "&page=" & Request("page")
+                Url &= "&azione=" & Request("azione")
+                Url &= "&modalita=normale"
+
+                GeneraUrl_EtichettePerRigaDocumento(Url, True, False)
+
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonDesktop", Language("passaanormale"), KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+
+                Url = "app=" & Request("app")
+                Url &= "&page=" & Request("page")
+                Url &= "&azione=" & Request("azione")
+                Url &= "&azione2=stampatutto"
+
+                GeneraUrl_EtichettePerRigaDocumento(Url, True, True)
+
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("stampatutto"), KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+
+
+                Url = "app=" & Request("app")
+                Url &= "&page=" & Request("page")
+                Url &= "&azione=" & Request("azione")
+                Url &= "&azione2=stampaselezionati"
+                Url &= "&etichette='+ encodeURIComponent(CheckedDataToString('" & Request("container2") & "','chiavietichette')) + '"
+
+                GeneraUrl_EtichettePerRigaDocumento(Url, True, True)
+
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("stampaselezionati"), KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+            End If
+
+
+            Window.Controls.Add(ToolBar)
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+        End Try
+    End Sub
+
+    Private Sub GeneraUrl_EtichettePerRigaDocumento(ByRef Url As String, ByVal UsaTab As Boolean, ByVal UsaModalita As Boolean)
+        Try
+            Url &= "&container1=" & Request("container1")
+            Url &= "&container2=" & Request("container2")
+            Url &= "&container3=" & Request("container3")
+            Url &= "&tiporigariferimento=" & Request("tiporigariferimento")
+            Url &= "&rigariferimento=" & Request("rigariferimento")
+            Url &= "&testatariferimento=" & Request("testatariferimento")
+            Url &= "&sololettura=" & Request("sololettura")
+            Url &= "&nonricaricapagina=" & Request("nonricaricapagina")
+
+            If UsaTab Then
+                If Request("tabattuale") <> "" Then
+                    Url &= "&tabattuale=" & Request("tabattuale")
+                Else
+                    Url &= "&tabattuale=" & "0"
+                End If
+            End If
+
+            If UsaModalita Then
+                Url &= "&modalita=" & Request("modalita")
+            End If
+
+            Select Case Request("tiporigariferimento")
+
+                Case TelnoVan.TelnoVan.TipoRigaDocumento.DDT
+
+                    Url &= "&chiaveddt=" & Request("chiaveddt")
+                    Url &= "&tab=" & Request("tab")
+                    Url &= "&actualpage=" & Request("actualpage")
+                    Url &= "&totalpage=" & Request("totalpage")
+                    Url &= "&orddettaglio=" & Request("orddettaglio")
+                    Url &= "&ordverso=" & Request("ordverso")
+                    Url &= "&findnumeroddt=" & Request("findnumeroddt")
+                    Url &= "&findcausale=" & Request("findcausale")
+                    Url &= "&findintestatario=" & Request("findintestatario")
+                    Url &= "&findclientefatturazione=" & Request("findclientefatturazione")
+                    Url &= "&finddatacreazioneinizio=" & Request("finddatacreazioneinizio")
+                    Url &= "&finddatacreazionefine=" & Request("finddatacreazionefine")
+                    Url &= "&finddataconsegnainizio=" & Request("finddataconsegnainizio")
+                    Url &= "&finddataconsegnafine=" & Request("finddataconsegnafine")
+                    Url &= "&findinviomail=" & Request("findinviomail")
+                    Url &= "&findfatturazione=" & Request("findfatturazione")
+
+                Case TelnoVan.TelnoVan.TipoRigaDocumento.FATTURA
+
+                    Url &= "&chiaveddt=" & Request("chiaveddt")
+                    Url &= "&tab=" & Request("tab")
+                    Url &= "&actualpage=" & Request("actualpage")
+                    Url &= "&totalpage=" & Request("totalpage")
+                    Url &= "&orddettaglio=" & Request("orddettaglio")
+                    Url &= "&ordverso=" & Request("ordverso")
+                    Url &= "&findnumeroddt=" & Request("findnumeroddt")
+                    Url &= "&findcausale=" & Request("findcausale")
+                    Url &= "&findintestatario=" & Request("findintestatario")
+                    Url &= "&findclientefatturazione=" & Request("findclientefatturazione")
+                    Url &= "&finddatacreazioneinizio=" & Request("finddatacreazioneinizio")
+                    Url &= "&finddatacreazionefine=" & Request("finddatacreazionefine")
+                    Url &= "&finddataconsegnainizio=" & Request("finddataconsegnainizio")
+                    Url &= "&finddataconsegnafine=" & Request("finddataconsegnafine")
+                    Url &= "&findinviomail=" & Request("findinviomail")
+                    Url &= "&findfatturazione=" & Request("findfatturazione")
+
+                Case TelnoVan.TelnoVan.TipoRigaDocumento.NOTACREDITO
+
+                    Url &= "&chiavefattura=" & Request("chiavefattura")
+                    Url &= "&tab=" & Request("tab")
+                    Url &= "&actualpage=" & Request("actualpage")
+                    Url &= "&totalpage=" & Request("totalpage")
+                    Url &= "&orddettaglio=" & Request("orddettaglio")
+                    Url &= "&ordverso=" & Request("ordverso")
+                    Url &= "&findnumeroddt=" & Request("findnumeroddt")
+                    Url &= "&findcausale=" & Request("findcausale")
+                    Url &= "&findintestatario=" & Request("findintestatario")
+                    Url &= "&findclientefatturazione=" & Request("findclientefatturazione")
+                    Url &= "&finddatacreazioneinizio=" & Request("finddatacreazioneinizio")
+                    Url &= "&finddatacreazionefine=" & Request("finddatacreazionefine")
+                    Url &= "&finddataconsegnainizio=" & Request("finddataconsegnainizio")
+                    Url &= "&finddataconsegnafine=" & Request("finddataconsegnafine")
+                    Url &= "&findinviomail=" & Request("findinviomail")
+                    Url &= "&findstatopagamento=" & Request("findstatopagamento")
+                    Url &= "&findesitopagamento=" & Request("findesitopagamento")
+
+                Case TelnoVan.TelnoVan.TipoRigaDocumento.ORDINE
+
+                    Url &= "&chiaveordine=" & Request("chiaveordine")
+                    Url &= "&tab=" & Request("tab")
+
+                Case TelnoVan.TelnoVan.TipoRigaDocumento.PRODUZIONE
+
+                    Url &= "&chiaveallestimento=" & Request("chiaveallestimento")
+                Case TelnoVan.TelnoVan.TipoRigaDocumento.MOVIMENTO
+
+
+                    Url &= "&chiavemovimento=" & Request("chiavemovimento")
+                    Url &= "&cercamagazzino=" & Request("cercamagazzino")
+                    Url &= "&cercaprodotto=" & Request("cercaprodotto")
+
+            End Select
+
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+        End Try
+
+    End Sub
+
+#End Region
+
+#End Region
+
+End Class

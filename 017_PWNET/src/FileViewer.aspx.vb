@@ -1,0 +1,103 @@
+Imports Microsoft.VisualBasic
+Imports System
+Imports System.Collections.Generic
+Imports System.IO
+Imports System.Web
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+Imports System.Web.UI.HtmlControls
+Imports TelnoVan
+Imports System.Xml
+Imports System.Xml.Serialization
+Imports System.Xml.Xsl
+
+Imports WebWindow
+
+
+Public Class FileViewer
+    Inherits System.Web.UI.Page
+
+    Private Utility As TelnoVan.TelnoVan
+    Private Language As Dictionary(Of String, String)
+
+    Private Sub Page_Init(sender As Object, e As EventArgs) Handles Me.Init
+        Me.ID = "FileViewer"
+    End Sub
+
+    Protected Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
+
+        Utility = New TelnoVan.TelnoVan(Session("PWLOGIN"))
+
+        Try
+
+           
+            Language = Utility.GetDictionary(Session("PWLOGIN").Lingua, Server.MapPath("Dictionary"), "application")
+
+            If Session("PWLOGIN") Is Nothing Then
+                Throw New Exception("er_login")
+            End If
+
+            Dim nomefile As String = Utility.DecryptData(Request("file"))
+            Dim soloNome As String = nomefile.Replace("/", "\").Substring(nomefile.Replace("/", "\").LastIndexOf("\"))
+            If soloNome.StartsWith("\") Then
+                soloNome = soloNome.Remove(0, 1)
+            End If
+            Dim Mime As String = Request("mime")
+            Dim ContentType As String = String.Concat(Request("contenttype"), "")
+            If ContentType.Trim = "" Then
+                ContentType = "Application"
+            End If
+            Response.ContentType = ContentType + "/" + Mime.Split(":")(0)
+
+            Select Case Mime
+                Case "download"
+                    Response.AddHeader("Content-Disposition", "attachment;filename=" & soloNome)
+                Case "xml:pa"
+                    Dim OutFileName As String = ""
+                    Dim xslt As New XslCompiledTransform()
+                    Dim StylePath As String = Server.MapPath("FogliDiStile") + "\" + "AssoSoftware.xsl"
+                    OutFileName = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.login, "GENERIC", "", "", 0, "") + soloNome.Replace(".xml", "_AS.html")
+                    If File.Exists(StylePath) Then
+                        xslt.Load(StylePath)
+                        xslt.Transform(nomefile, OutFileName)
+                    End If
+                    xslt = Nothing
+                    nomefile = OutFileName
+                    Response.AddHeader("Content-Disposition", "inline;filename=" & soloNome.Replace(".xml", "_AS.html"))
+                    Response.ContentType = "text/html"
+                Case "xml:pr"
+                    Dim OutFileName As String = ""
+
+                    Dim xslt As New XslCompiledTransform()
+                    Dim StylePath As String = Server.MapPath("FogliDiStile") + "\" + "AssoSoftware.xsl"
+
+                    OutFileName = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.login, "GENERIC", "", "", 0, "") + soloNome.Replace(".xml", "_AS.html")
+
+                    If File.Exists(StylePath) Then
+                        xslt.Load(StylePath)
+                        xslt.Transform(nomefile, OutFileName)
+                    End If
+                    xslt = Nothing
+
+                    nomefile = OutFileName
+                    Response.AddHeader("Content-Disposition", "inline;filename=" & soloNome.Replace(".xml", "_AS.html"))
+                    Response.ContentType = "text/html"
+
+                Case Else
+                    Response.AddHeader("Content-Disposition", "inline;filename=" & soloNome)
+            End Select
+
+            Response.Clear()
+
+            Response.WriteFile(nomefile)
+
+            Response.End()
+
+        Catch ex As Exception
+            Utility.LogRecord(ex, "FileViewer")
+        End Try
+
+    End Sub
+
+ 
+End Class
