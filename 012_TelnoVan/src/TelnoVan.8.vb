@@ -35,28 +35,28 @@ Partial Public Class TelnoVan
         Case MatchType.OnlyNumbers
           ' Strips ASCII letters, ASCII punctuation and spaces; signs and separators go too, so
           ' "-3.5" becomes "35". Accented letters, tabs and other characters pass.
-          strRet = Text.RegularExpressions.Regex.Replace(Value, "[a-zA-Z]|[!""\#$%&'()*+,\-./:;<=>?@\[\\\]^_‘{|}~]", "")
+          strRet = System.Text.RegularExpressions.Regex.Replace(Value, "[a-zA-Z]|[!""\#$%&'()*+,\-./:;<=>?@\[\\\]^_‘{|}~]", "")
           strRet = strRet.Replace(" ", "")
         Case MatchType.EMail
           ' Returns the first address-like substring, or "" when none is found; surrounding text
           ' is discarded.
-          Dim r As New Text.RegularExpressions.Regex("[A-Za-z0-9+-_.]+@[A-Za-z0-9+-_.]+\.[A-Za-z]{1,}")
+          Dim r As New System.Text.RegularExpressions.Regex("[A-Za-z0-9+-_.]+@[A-Za-z0-9+-_.]+\.[A-Za-z]{1,}")
           strRet = r.Match(Value).Value
         Case MatchType.Number
           ' "\d*" can match the empty string at position 0, and Match returns the first match, so
           ' only digits at the very start count: "12a" gives "12", "a12" gives "0".
-          Dim r As New Text.RegularExpressions.Regex("\d*")
+          Dim r As New System.Text.RegularExpressions.Regex("\d*")
           strRet = r.Match(Value).Value
           If strRet.Trim = "" Then strRet = "0"
         Case MatchType.DecimalComma
           ' "\d+" needs at least one digit, so the first number anywhere in the text is found:
           ' "tot 3,25 eur" gives "3,25", "abc" gives "0". DecimalDot below works the same with a
           ' dot.
-          Dim r As New Text.RegularExpressions.Regex("\d*[,]?\d+")
+          Dim r As New System.Text.RegularExpressions.Regex("\d*[,]?\d+")
           strRet = r.Match(Value).Value
           If strRet.Trim = "" Then strRet = "0"
         Case MatchType.DecimalDot
-          Dim r As New Text.RegularExpressions.Regex("\d*[.]?\d+")
+          Dim r As New System.Text.RegularExpressions.Regex("\d*[.]?\d+")
           strRet = r.Match(Value).Value
           If strRet.Trim = "" Then strRet = "0"
         Case MatchType.SQL, MatchType.SQLServer, MatchType.Oracle, MatchType.AS400
@@ -181,7 +181,7 @@ Partial Public Class TelnoVan
           ' Whitelist: .NET "\w" includes Unicode letters and digits, so accented letters survive,
           ' and "\s" keeps line breaks and tabs. Symbols not listed, such as "<", "%", "#", "/",
           ' "+", "=" and the double quote, are removed.
-          strRet = Text.RegularExpressions.Regex.Replace(Value, "[^\w\s\d\.\°\!\$\£\&\(\)\?\[\]\{\}\;\,\:\.\-\@\'\€]", "")
+          strRet = System.Text.RegularExpressions.Regex.Replace(Value, "[^\w\s\d\.\°\!\$\£\&\(\)\?\[\]\{\}\;\,\:\.\-\@\'\€]", "")
         Case MatchType.Xml, MatchType.FattEle
           strRet = Value
           ' Line breaks become spaces, then accented Latin letters fold to plain ASCII and "ß" to

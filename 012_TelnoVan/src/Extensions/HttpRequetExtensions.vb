@@ -7,7 +7,7 @@ Public Module HttpRequetExtensions
   <Extension()>
   Public Function PWDictLanguage(value As HttpRequest, Optional [Default] As String = "en", Optional Limit() As String = Nothing) As String
     ' Static, so the culture list is built once and then shared by every call.
-    Static Cultures() As Globalization.CultureInfo = Globalization.CultureInfo.GetCultures(Globalization.CultureTypes.AllCultures)
+    Static Cultures() As System.Globalization.CultureInfo = System.Globalization.CultureInfo.GetCultures(System.Globalization.CultureTypes.AllCultures)
 
     If value.UserLanguages Is Nothing Then Return [Default]
     ' Picks the first browser language whose name exactly matches a known culture, ignoring case.
@@ -15,7 +15,7 @@ Public Module HttpRequetExtensions
     ' must be lower case.
     Dim language As String = value.UserLanguages.FirstOrDefault(
       Function(L)
-        Dim culture As Globalization.CultureInfo = Cultures.FirstOrDefault(Function(C) String.Equals(C.Name, L, StringComparison.CurrentCultureIgnoreCase))
+        Dim culture As System.Globalization.CultureInfo = Cultures.FirstOrDefault(Function(C) String.Equals(C.Name, L, StringComparison.CurrentCultureIgnoreCase))
         If culture Is Nothing Then Return False
         If Limit Is Nothing Then Return True
         Return Limit.Contains(culture.TwoLetterISOLanguageName.ToLower)
@@ -24,7 +24,7 @@ Public Module HttpRequetExtensions
     ' With no match, Default is used. Default must itself be a valid culture name, or the
     ' CultureInfo constructor throws.
     If language.IsEmpty Then language = [Default]
-    Return New Globalization.CultureInfo(language).TwoLetterISOLanguageName.ToLower
+    Return New System.Globalization.CultureInfo(language).TwoLetterISOLanguageName.ToLower
 
   End Function
 

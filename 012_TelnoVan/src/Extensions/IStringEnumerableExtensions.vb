@@ -13,7 +13,7 @@ Public Module IStringEnumerableExtensions
   Public Function ToSqList(Value As IEnumerable(Of String), Login As StrutturaLogin) As String
     ' Each string goes through ValidateSQL for the login's database type, or MySQL when Login is
     ' Nothing. The results are quoted and comma-joined, so {"a","b"} gives 'a','b'.
-    Return "'" & String.Join("','", Value.Select(Function(S) TelnoVan.ValidateSQL(S, If(Login Is Nothing, DBType.MySQL, Login.DBType)))) & "'"
+    Return "'" & String.Join("','", Value.Select(Function(S) TelnoVan.ValidateSQL(S, If(Login Is Nothing, TelnoVan.DBType.MySQL, Login.DBType)))) & "'"
   End Function
 
   <Extension()>
