@@ -4,8 +4,6 @@ Imports TelnoVan.TelnoVan
 
 Partial Public Class FunzioniListini
 
-    Private Login As StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
     Sub New(ByVal LoginValue As StrutturaLogin)
         Login = LoginValue
         Utility = New TelnoVan.TelnoVan(Login)

@@ -15,8 +15,6 @@ Partial Public Class FunzioniTicket
     Public Const P_PAggSpedCommessa As String = "CODICECONFSPEDCOMMESSA"
     Public Const MaxLivelli As Integer = 7   ' numero massimo di livelli
 
-    Private Login As StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
     Public ReadOnly UsaDittaNuovo As Boolean
     ''' <summary>
     ''' Shared by all instances and keyed by company code, or by "" when UsaDittaNuovo is False.

@@ -1,8 +1,6 @@
 Imports System.Data.Odbc
 Imports TelnoVan.TelnoVan
 Partial Public Class FunzioniOrdiniContoLavoro
-    Dim Login As TelnoVan.TelnoVan.StrutturaLogin
-    Dim Utility As TelnoVan.TelnoVan
 
     ''' <summary>
     ''' Stores the work-program keys on one order row in its own transaction. It returns False,

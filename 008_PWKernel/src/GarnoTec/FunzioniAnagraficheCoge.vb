@@ -2,10 +2,8 @@ Option Explicit On
 Imports PWKernel
 Imports System.Data.Odbc
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniAnagraficheCoge
-    Dim Login As TelnoVan.TelnoVan.StrutturaLogin
-    Dim Utility As TelnoVan.TelnoVan
 
     ''' <summary>
     ''' Returns one summed balance per ratio code, or Nothing after logging if anything fails. Codes

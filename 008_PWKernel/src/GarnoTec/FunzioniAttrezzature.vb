@@ -1,11 +1,9 @@
 Imports PWKernel
 Imports System.Data.Odbc
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniAttrezzature
 
-  Private Login As TelnoVan.TelnoVan.StrutturaLogin
-  Private Utility As TelnoVan.TelnoVan
 
 #Region "Piano controllo manutenzione Attrezzatura predefinito"
 

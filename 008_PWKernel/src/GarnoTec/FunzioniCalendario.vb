@@ -1,6 +1,6 @@
 Imports PWKernel
 Imports System.Data.SqlClient
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniCalendario
 
 

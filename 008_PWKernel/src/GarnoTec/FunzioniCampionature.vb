@@ -5,10 +5,8 @@ Imports System.Data.Odbc
 Imports System.Math
 Imports System.Collections.Specialized
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniCampionature
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
 
 
 #Region "DATI GENERALI OPPORTUNITA'"

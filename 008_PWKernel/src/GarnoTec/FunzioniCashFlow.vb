@@ -12,12 +12,10 @@ Imports PWEnergia
 Imports Siberix.ReportWriter
 
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 
 Partial Public Class FunzioniCashflow
 
-    Private Login As StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
 #Region "Funzioni"
 
     ''' <summary>

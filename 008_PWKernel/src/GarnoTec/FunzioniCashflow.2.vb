@@ -7,7 +7,7 @@ Imports System.Web.HttpUtility
 Imports Ionic.Zip
 Imports GarnoTec.FunzioniCashflow
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniCashflow
 
 #Region "Cashflow: Elaborazioni contabili - Esclusione record cashflow"

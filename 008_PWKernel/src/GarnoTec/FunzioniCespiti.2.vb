@@ -6,7 +6,7 @@ Imports TelnoVan.FunzioniDB
 
 Imports System.Web
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniCespiti
 
     Public Function RecuperaCostoFattura(ByRef DBdata As OdbcConnection, ByVal ChiaveCostoFattura As Integer, ByVal UsaDitta As Boolean) As CostoFattura

@@ -3,7 +3,7 @@ Imports System.Web
 Imports GarnoTec.FunzioniCommenti
 Imports TelnoVan.TelnoVan
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniCespiti
 
 #Region "struct"
@@ -12,8 +12,6 @@ Partial Public Class FunzioniCespiti
     '*** 						STRUCT							***
     '******************************************************
 
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
 
 #End Region
 

@@ -1,6 +1,6 @@
 Imports PWKernel
 Imports System.Text.RegularExpressions
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniContabilita
 
 #Region " Conti"

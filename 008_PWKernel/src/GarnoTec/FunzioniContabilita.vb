@@ -2,11 +2,9 @@ Imports PWKernel
 Imports System.IO
 Imports System.Text
 Imports TelnoVan.TelnoVan
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniContabilita
 
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
     Private FunzioniAnagrafiche As FunzioniAnagrafiche
 
     ''' <summary>

@@ -5,7 +5,7 @@ Imports System.Collections.Specialized
 Imports System.Globalization
 Imports System.Web.UI.WebControls
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniControlloQualita
 
     Public Function ModificaAnalisiCapitolatoControllo(ByRef DBdata As OdbcConnection,

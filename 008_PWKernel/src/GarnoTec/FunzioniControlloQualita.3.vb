@@ -3,7 +3,7 @@ Imports System.Data.Odbc
 Imports System.Data.SqlTypes
 Imports System.IO
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniControlloQualita
 
 #Region "RapportiNonConformita"

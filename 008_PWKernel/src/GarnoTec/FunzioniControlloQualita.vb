@@ -8,10 +8,8 @@ Imports FileManager.FileManager
 Imports System.Web
 
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniControlloQualita
-  Private Login As TelnoVan.TelnoVan.StrutturaLogin
-  Private Utility As TelnoVan.TelnoVan
 
   ''' <summary>
   ''' Maps a destination type to the short code stored in TIPODESTINAZIONE. The same table appears

@@ -6,7 +6,7 @@ Imports TelnoVan
 Imports PWPasswordManager.PWPasswordManager
 Imports GarnoTec.FunzioniAnagrafiche
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniDDTFornitore
 
     ''' <summary>

@@ -8,11 +8,9 @@ Imports OfficeOpenXml
 Imports OfficeOpenXml.Style
 Imports System.Drawing
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniDDTFornitore
 
-    Dim Login As TelnoVan.TelnoVan.StrutturaLogin
-    Dim Utility As TelnoVan.TelnoVan
 
 #Region " DDT In Transito "
 

@@ -4,11 +4,9 @@ Imports System.Data.Odbc
 Imports TelnoVan.TelnoVan.StrutturaLogin
 Imports TelnoVan.TelnoVan
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniDDTVendita
 
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
 
 
     Private Function InserisciFasciaOrariaRitiro_Dati(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, _

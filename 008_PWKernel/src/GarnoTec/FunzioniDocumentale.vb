@@ -24,11 +24,9 @@ Imports System.Text.RegularExpressions
 
 #Region "Namespace"
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniDocumentale
 
-	Private Login As TelnoVan.TelnoVan.StrutturaLogin
-	Private Utility As TelnoVan.TelnoVan
 
 #Region "Archiviazione Sostitutiva"
 	Public Function CheckDocumentoInArchiviazioneSostitutiva(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal CodiceDocumento As Integer) As TelnoVan.TelnoVan.stResult

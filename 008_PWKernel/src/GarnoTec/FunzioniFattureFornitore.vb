@@ -1,8 +1,6 @@
 Imports PWKernel
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniFattureFornitore
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
 
 #Region "Raggruppa Fatture"
     ''' <param name="CodiciEle">Codici Fornitori</param>

@@ -5,14 +5,12 @@ Imports TelnoVan.TelnoVan
 Imports ConvalidateSerialKey
 Imports GarnoTec.FunzioniCommenti
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniFattureProforma
     '*******************************************************************
     ' Classe per la gestione delle funzioni della Fattura Proforma
     '*******************************************************************
 
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
 
     ''' <summary>
     ''' Opens its own connection, uses no transaction and closes the connection in every case. On

@@ -3,7 +3,7 @@ Imports System.Data.Odbc
 Imports TelnoVan
 
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniFattureVendita
 
 #Region "Dichiarazioni"

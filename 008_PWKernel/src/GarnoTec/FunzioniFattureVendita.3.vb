@@ -7,7 +7,7 @@ Imports System.IO
 Imports GarnoTec.FunzioniCommenti
 Imports GarnoTec.FunzioniVendita
 Imports GarnoTec.FunzioniDocumentoBase
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniFattureVendita
     ''' <summary>
     ''' Turns a comma list into one "?" per non-empty key. For example, "12, 7,,3" adds three

@@ -1,7 +1,7 @@
 Imports PWKernel
 Imports System.Data.Odbc
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniFattureVendita
 
 

@@ -2,14 +2,12 @@ Imports PWKernel
 Imports System.Data.Odbc
 Imports TelnoVan.TelnoVan
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniFattureVendita
     ''' <summary>
     ''' Login supplies the session ID, the user, the company code and the connection string for
     ''' every query in this class.
     ''' </summary>
-    Private Login As StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
 
     ''' <summary>
     ''' Inserts one draft invoice line into dt_fatven_tran inside the caller's connection and

@@ -1,11 +1,9 @@
 Imports PWKernel
 Imports System.Data.Odbc
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniGestioneAccessiHR
 
-    Dim Login As TelnoVan.TelnoVan.StrutturaLogin
-    Dim Utility As TelnoVan.TelnoVan
 
     Public Function ModificaAnagraficaOspite(ByRef DBdata As OdbcConnection, ByVal Codice As String _
                                              , ByVal Nome As String, ByVal Cognome As String, ByVal Azienda As String, ByVal Note As String _

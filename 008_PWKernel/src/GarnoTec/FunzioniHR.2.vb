@@ -5,7 +5,7 @@ Imports PWKernel
 Imports Siberix.ReportWriter
 Imports OfficeOpenXml
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniHR
 
     ''' <summary>

@@ -5,7 +5,7 @@ Imports TelnoVan.TelnoVan
 Imports TelnoVan.TelnoVan.stResult
 Imports System.Math
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
     Partial Public Class FunzioniHR
 
         ''' <summary>

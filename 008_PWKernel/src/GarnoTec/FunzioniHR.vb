@@ -3,11 +3,9 @@ Imports System.Data.Odbc
 Imports TelnoVan
 Imports TelnoVan.Extensions
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniHR
 
-    Dim Login As TelnoVan.TelnoVan.StrutturaLogin
-    Dim Utility As TelnoVan.TelnoVan
 
 #Region "Dipendenti"
 

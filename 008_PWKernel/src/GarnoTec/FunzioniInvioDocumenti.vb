@@ -3,11 +3,9 @@ Imports System.Data.Odbc
 Imports TelnoVan.TelnoVan
 Imports System.Data.Common
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniInvioDocumenti
 
-    Private Utility As TelnoVan.TelnoVan
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
 
 #Region "Gestione Mail Under Processing (Documenti)"
 

@@ -4,11 +4,9 @@ Imports System.Data.Odbc
 Imports TelnoVan.TelnoVan
 Imports GarnoTec
 Imports System.Linq
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniLegami
 
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
 
     ''' <summary>
     ''' Rebuilds every link of the order in dt_legamipass. All lookups run first and outside the

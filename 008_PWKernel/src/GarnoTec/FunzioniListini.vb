@@ -2,11 +2,9 @@ Imports PWKernel
 Imports System.Data.Odbc
 Imports System.Collections.Specialized
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniListini
 
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
 
 #Region " Funzioni note di riga "
 

@@ -1,15 +1,13 @@
 Imports PWKernel
 Imports TelnoVan.TelnoVan
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
     Partial Public Class FunzioniLogistica
 
         ''' <summary>
         ''' Login supplies the connection string, the company code used in every query and the user
         ''' written to the error log.
         ''' </summary>
-        Private Login As StrutturaLogin
-        Private Utility As TelnoVan.TelnoVan
 
 #Region "Lista Richiami"
         ''' <summary>

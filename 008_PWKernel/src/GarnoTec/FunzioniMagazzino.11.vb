@@ -9,7 +9,7 @@ Imports Siberix.ReportWriter
 Imports OfficeOpenXml
 Imports System.Drawing
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 
     Partial Public Class FunzioniMagazzino
 

@@ -1,7 +1,7 @@
 Imports PWKernel
 Imports System.Data.Odbc
 Imports TelnoVan
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniMagazzino
 
 #Region "Scomposizione Giacenze"

@@ -2,7 +2,7 @@ Imports PWKernel
 Imports System.IO
 Imports System.Data.Odbc
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniMagazzino
 
 #Region "Eliminazione movimento di magazzino"

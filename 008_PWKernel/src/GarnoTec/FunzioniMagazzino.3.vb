@@ -5,7 +5,7 @@ Imports TelnoVan.Extensions
 Imports System.IO
 Imports System.Web
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniMagazzino
 
 #Region "Inventari"

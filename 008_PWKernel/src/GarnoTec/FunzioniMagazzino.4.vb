@@ -1,6 +1,6 @@
 Imports PWKernel
 Imports TelnoVan
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 
 Partial Public Class FunzioniMagazzino
     ''' <summary>

@@ -5,7 +5,7 @@ Imports TelnoVan
 Imports Ionic.Zip
 Imports System.IO
 Imports System.Web.UI.WebControls
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
     Partial Public Class FunzioniMagazzino
 
 #Region "Inseriemnto Dati Lotto"

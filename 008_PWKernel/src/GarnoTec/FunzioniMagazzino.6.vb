@@ -3,7 +3,7 @@ Imports System.Data.OleDb
 Imports System.Data.Odbc
 Imports TelnoVan.TelnoVan
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
     Partial Public Class FunzioniMagazzino
 
 #Region " Dichiarazione classi & strutture & enumerazioni & costanti & variabili "

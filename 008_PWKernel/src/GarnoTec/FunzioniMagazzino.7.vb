@@ -4,7 +4,7 @@ Imports TelnoVan.TelnoVan
 
 Imports System.Data.SqlClient
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniMagazzino
 
 

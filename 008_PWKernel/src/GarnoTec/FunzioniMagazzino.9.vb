@@ -2,7 +2,7 @@ Imports PWKernel
 Imports System.Data.Odbc
 Imports TelnoVan.TelnoVan
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 
     Partial Public Class FunzioniMagazzino
 

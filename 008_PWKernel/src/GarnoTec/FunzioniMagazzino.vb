@@ -9,7 +9,7 @@ Imports System.Collections.Generic
 Imports TelnoVan.TelnoVan
 Imports GarnoTec.CommonFunctions
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
     Partial Public Class FunzioniMagazzino
 
         ''' <summary>
@@ -17,8 +17,6 @@ Namespace Global.GarnoTec
         ''' Login and Utility must be set before any method runs. If the logging call inside a Catch
         ''' throws, that exception is not caught.
         ''' </summary>
-        Private Login As TelnoVan.TelnoVan.StrutturaLogin
-        Private Utility As TelnoVan.TelnoVan
 
         ''' <summary>
         ''' Riempie una collezione di movimenti di magazzino data la causale e il codice della commessa

@@ -1,7 +1,7 @@
 Imports PWKernel
 Imports TelnoVan.GestioneFilesDirectory
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniMigrazioniDati
 
     Private Structure ELRELIN_StrutturaNazione

@@ -3,7 +3,7 @@ Imports System.Data.Odbc
 Imports System.Math
 Imports System.Web
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniOrdiniContoLavoro
 
 #Region " Ordine conto lavoro"

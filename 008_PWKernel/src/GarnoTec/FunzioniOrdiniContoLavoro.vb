@@ -4,7 +4,7 @@ Imports GarnoTec.FunzioniCommesseProduzione
 Imports System.Security.Cryptography
 Imports Ionic.Zip
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniOrdiniContoLavoro
 
 #Region "PARTE DEGLI IMBALLI DELLE RIGHE ORDINI CONTO LAVORO"

@@ -6,7 +6,7 @@ Imports System.Data.Odbc
 Imports TelnoVan.TelnoVan
 Imports System.Globalization
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniOrdiniProduzione
 
     ''' <summary>

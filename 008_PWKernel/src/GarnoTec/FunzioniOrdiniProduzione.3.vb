@@ -5,7 +5,7 @@ Imports TelnoVan.Constants
 Imports System.IO
 Imports FileManager
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniOrdiniProduzione
 
 #Region "Pausa Rilevazione Ore"

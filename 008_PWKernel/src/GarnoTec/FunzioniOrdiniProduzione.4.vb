@@ -3,7 +3,7 @@ Imports System.Data.Odbc
 Imports TelnoVan.TelnoVan
 Imports System.Math
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniOrdiniProduzione
 
 #Region "Seriali rilevazione"

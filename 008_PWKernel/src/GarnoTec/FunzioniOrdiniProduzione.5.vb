@@ -7,7 +7,7 @@ Imports OfficeOpenXml
 Imports OfficeOpenXml.Style
 
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniOrdiniProduzione
 
     Public Function InserisciVersamentoManualeProduzione(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ListaParametri As Dictionary(Of String, String), ByVal KOrdine As Integer, ByVal CodiceProdotto As String, ByVal CodiceImpianto As String, ByVal LineaProduzione As String, ByVal DataOraInizioOrigine As Date, ByVal DataOraFineOrigine As Date, ByVal QuantitaTotDaDistribuire As Decimal, ByVal QuantitaTotScartiDaDistribuire As Decimal, ByVal QuantitaTotControllatiDaDistribuire As Decimal, ByVal ListaPauseOrigine As ArrayList, ByVal NumeroDipendenti As Decimal, ByVal Dipendenti As String, ByVal NumeroMacchine As Decimal, ByVal DifettiOrigineDaInserire As ArrayList, ByRef ErroriConfermaVersamenti As String, ByVal Peso As Decimal) As Boolean

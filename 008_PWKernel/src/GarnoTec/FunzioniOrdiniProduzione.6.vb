@@ -1,7 +1,7 @@
 Imports PWKernel
 Imports System.Data.Odbc
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
     Partial Public Class FunzioniOrdiniProduzione
         ''' <summary>
         ''' Builds a command with every value bound as VarChar. Pass the open transaction whenever

@@ -3,12 +3,10 @@ Imports System.Data.Odbc
 Imports TelnoVan.TelnoVan
 
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
     Partial Public Class FunzioniOrdiniProduzione
 
 #Region "Variabili"
-        Dim Login As StrutturaLogin
-        Dim Utility As TelnoVan.TelnoVan
 #End Region
 #Region "Gestione Programma Produzione"
 

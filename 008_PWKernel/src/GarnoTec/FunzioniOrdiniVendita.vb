@@ -5,15 +5,13 @@ Imports System.Data.OleDb
 Imports System.Xml.Serialization
 Imports GarnoTec
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniOrdiniVendita
     ''' <summary>
     ''' Every query in this class scopes rows by Login.Azienda, opens its own connections from
     ''' Login.DBAziendaString and logs failures under Login.Utente. Every public method returns
     ''' Nothing after logging an error.
     ''' </summary>
-    Dim Login As TelnoVan.TelnoVan.StrutturaLogin
-    Dim Utility As TelnoVan.TelnoVan
 
     Function RecuperaRigheOrdineVenditeInTransito(ByRef DBdata As OdbcConnection,
                                                   ByRef DBdataTran As OdbcTransaction,

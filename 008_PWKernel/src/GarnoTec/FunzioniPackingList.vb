@@ -16,7 +16,7 @@ Imports GarnoTec.SQLManager
 Imports GarnoTec.FunzioniCommenti
 Imports GarnoTec
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniPackingList
 
 #Region "Varie"
@@ -25,8 +25,6 @@ Partial Public Class FunzioniPackingList
     ''' Login supplies two things: the connection string for every connection opened here, and the
     ''' user name written with each logged error.
     ''' </summary>
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
 
 #End Region
 

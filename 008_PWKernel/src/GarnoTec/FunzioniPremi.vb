@@ -11,11 +11,9 @@ Imports System.Data.Common
 Imports System.Linq
 Imports System.Web
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniPremi
 
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
 
 
 #Region "Funzioni generiche"

@@ -4,10 +4,8 @@ Imports System.Data.SqlClient
 Imports TelnoVan.Extensions
 Imports GarnoTec.FunzioniGenerali
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniProdotti
-  Private Login As TelnoVan.TelnoVan.StrutturaLogin
-  Private Utility As TelnoVan.TelnoVan
 
 #Region "Approvvigionamento prodotti"
 

@@ -1,10 +1,8 @@
 Imports PWKernel
 Imports System.Data.Odbc
 Imports System.Web
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniReclami
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
 
 #Region "Reclami"
 #Region "Costi"

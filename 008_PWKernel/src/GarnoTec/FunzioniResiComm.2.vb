@@ -1,7 +1,7 @@
 Imports PWKernel
 Imports System.Data.Odbc
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 ''' <summary>
 ''' Funzioni di gestione comuni a tutti gli ambienti per la gestione dei Resi Commerciali
 ''' </summary>

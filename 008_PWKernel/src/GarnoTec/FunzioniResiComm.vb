@@ -4,15 +4,13 @@ Imports System.Collections.Specialized
 Imports System.Data.Odbc
 Imports TelnoVan.TelnoVan
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniResiComm
 
     ''' <summary>
     ''' Login supplies the connection string, the user written to PWUTENTE and the user passed to
     ''' the error log. Utility performs the deletes, flag updates and logging for every method.
     ''' </summary>
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
 
 #Region "--Modifica-Elimina--"
 

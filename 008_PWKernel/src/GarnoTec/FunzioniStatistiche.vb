@@ -2,12 +2,10 @@ Imports PWKernel
 Imports System.Data.Odbc
 
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniStatistiche
 
 #Region "Proprieta"
-    Dim Login As TelnoVan.TelnoVan.StrutturaLogin
-    Dim Utility As TelnoVan.TelnoVan
 #End Region
 
 #Region "Metodi"

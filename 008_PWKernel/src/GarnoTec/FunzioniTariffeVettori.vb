@@ -4,11 +4,9 @@ Imports TelnoVan.TelnoVan
 Imports System.Web
 Imports System.Runtime.Serialization.Formatters.Binary
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniTariffeVettori
 
-    Dim Login As StrutturaLogin
-    Dim Utility As TelnoVan.TelnoVan
 
 #Region "Scaglioni"
 

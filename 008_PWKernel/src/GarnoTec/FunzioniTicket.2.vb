@@ -9,7 +9,7 @@ Imports Ionic.Zip
 Imports GarnoTec
 
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 
 Partial Public Class FunzioniTicket
     ''' <summary>

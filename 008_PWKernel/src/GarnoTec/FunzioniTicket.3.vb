@@ -4,7 +4,7 @@ Imports TelnoVan.TelnoVan
 Imports System.Data.Odbc
 Imports GarnoTec
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniTicket
 
     'Operazioni con le Dipendenze

@@ -7,10 +7,8 @@ Imports System.IO
 Imports System.Xml.Serialization
 Imports Ionic.Zip
 
-Namespace Global.GarnoTec
+Namespace Global.PWKernel
 Partial Public Class FunzioniTicket
-    Private Login As TelnoVan.TelnoVan.StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
     ''' <summary>
     ''' A ReadOnly field can be set only in a constructor or initializer, so company scoping is
     ''' fixed for the lifetime of this object.
