@@ -46,6 +46,9 @@ Public Class ConfirmWindow : Inherits System.Web.UI.Control
         [Error]
         Wait
         Question
+        Icona_Informazione = Information
+        Icona_Attenzione = Warning
+        Icona_Errore = [Error]
     End Enum
     ''' <summary>
     ''' Icon che dovra essere visualizzata

@@ -420,19 +420,19 @@ Public Class PWWindow
                         Dim messaggio As InfoWindow = Nothing
                         If tipo = "informazioni" Then
                             messaggio = New InfoWindow(Login, "WindowInformazioni")
-                            messaggio.Icon = WebWindow.InfoWindow.IconType.Information
+                            messaggio.Icon = Global.WebWindow.InfoWindow.IconType.Information
                             messaggio.Title = If(Not Language.ContainsKey("informazioni"), "informazioni", Language("informazioni"))
                         ElseIf tipo = "attenzione" Then
                             messaggio = New InfoWindow(Login, "WindowAttenzione")
-                            messaggio.Icon = WebWindow.InfoWindow.IconType.Warning
+                            messaggio.Icon = Global.WebWindow.InfoWindow.IconType.Warning
                             messaggio.Title = If(Not Language.ContainsKey("attenzione"), "attenzione", Language("attenzione"))
                         ElseIf tipo = "errore" Then
                             messaggio = New InfoWindow(Login, "WindowErrore")
-                            messaggio.Icon = WebWindow.InfoWindow.IconType.Error
+                            messaggio.Icon = Global.WebWindow.InfoWindow.IconType.Error
                             messaggio.Title = If(Not Language.ContainsKey("errore"), "errore", Language("errore"))
                         ElseIf tipo = "blk_bloccato" Then
                             messaggio = New InfoWindow(Login, "WindowBlk")
-                            messaggio.Icon = WebWindow.InfoWindow.IconType.Warning
+                            messaggio.Icon = Global.WebWindow.InfoWindow.IconType.Warning
                             messaggio.Title = If(Not Language.ContainsKey("blk_bloccato"), "blk_bloccato", Language("blk_bloccato"))
                         End If
 

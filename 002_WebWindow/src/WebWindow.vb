@@ -22,6 +22,13 @@ Public Class InfoWindow
         Wait
         Question
         Pegaso
+        Icona_Informazione = Information
+        Icona_Attenzione = Warning
+        Icona_Errore = [Error]
+        Informazioni = Information
+        Attenzione = Warning
+        Attention = Warning
+        Errore = [Error]
     End Enum
     Dim TitleText As String
     Dim ChiusuraScript As String

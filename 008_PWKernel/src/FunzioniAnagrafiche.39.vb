@@ -5,12 +5,6 @@ Partial Public Class FunzioniAnagrafiche
 
 #Region "Tipo Commessa"
 
-    <Serializable()> _
-    Structure TipoCommessa
-        Dim Codice As String
-        Dim Descrizione As String
-
-    End Structure
 
     Public Function RecuperaTipoCommessa(ByRef DBData As OdbcConnection, ByVal Codice As String) As TipoCommessa
         Try

@@ -460,12 +460,6 @@ Partial Public Class FunzioniAnagrafiche
         Dim GestScadColl As Boolean
         Dim Confidenziale As Boolean
     End Structure
-    Public Structure BlkbancaCigCup
-        Dim Codice As Integer
-        Dim Cig As String
-        Dim Cup As String
-        Dim CodBancaAz As String
-    End Structure
     ''' <summary>
     ''' Nessuno is 0, the value an unassigned field of this type holds.
     ''' </summary>

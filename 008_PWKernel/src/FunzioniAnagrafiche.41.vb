@@ -46,6 +46,7 @@ Partial Public Class FunzioniAnagrafiche
         Public CodiceEdi As String
     End Structure
 
+    <Serializable()>
     Public Structure TipoCommessa
         Public Codice As String
         Public Descrizione As String
@@ -55,18 +56,6 @@ Partial Public Class FunzioniAnagrafiche
         Public GeneraImpegni As GeneraImpegniCommessa
     End Structure
 
-    Public Structure TipoProdottoCommessa
-        Public Codice As String
-        Public Descrizione As String
-        Public Famiglia As String
-        Public ClasseMerceologica As String
-        Public Gruppo As String
-        Public Sottogruppo As String
-        Public Livello As FunzioniProdotti.LivelloProdotto
-        Public TipoProdotto As String
-        Public Tipologia As String
-        Public UM As String
-    End Structure
 
 
     Public Structure StatoImpianto

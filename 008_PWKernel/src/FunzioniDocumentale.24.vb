@@ -426,57 +426,6 @@ Partial Public Class FunzioniDocumentale
     Partial Public Class FiltriRicercaDocumenti
 
         ''' <summary>
-        ''' With EmitDefaultValue False, a member holding Nothing is left out when the object is
-        ''' serialized as a data contract. Every filter the constructor cleared to Nothing is
-        ''' therefore absent from the output rather than sent as an empty value. All members are
-        ''' strings, including dates and amounts, so the serialized form carries the request text
-        ''' unchanged.
-        ''' </summary>
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public AppOrig As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DestinatarioInvio As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataInvioDa As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataInvioA As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public TipoDoc As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public NumeroDoc As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public Referenza As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DescrizioneDoc As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataRegistrazioneDa As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataRegistrazioneA As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataDocumentoDa As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataDocumentoA As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public EleIntestatario As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public NumeroProto As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public ClieFatt As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public Agente As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public Capozona As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public Consorzio As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public Associazione As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public Prodotto As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataProtocolloDa As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataProtocolloA As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public ValValutaDa As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public ValValutaA As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public AnnoFiscale As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public IdSdI As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public Ragione As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public Nome As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public Cognome As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public CodiceFiscale As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public PartitaIVA As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public NumPrimoProtocollo As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public NumUltimoProtocollo As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public ProtocolloDa As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public ProtocolloA As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataChiusuraDa As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataChiusuraA As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataPrimoProtocolloDa As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataPrimoProtocolloA As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataUltimoProtocolloDa As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataUltimoProtocolloA As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataAvvisoScadDa As String
-        <System.Runtime.Serialization.DataMember(EmitDefaultValue:=False)> Public DataAvvisoScadA As String
-
-        ''' <summary>
         ''' Builds the filter from request fields looked up by name. Every parameter is only a key,
         ''' so a page whose inputs use other names can pass its own keys and leave the rest as they
         ''' are. Each field ends up holding either the request text or Nothing, never an empty

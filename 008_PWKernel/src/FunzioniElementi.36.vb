@@ -3,7 +3,7 @@ Imports System.Data.Odbc
 Partial Public Class FunzioniElementi
 
     'I dipendenti li trovo su enti_dipen
-    Public Function PrelevaAnagraficaElementiDipendenti(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Codice As String,
+    Public Overloads Function PrelevaAnagraficaElementiDipendenti(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Codice As String,
                                                         ByVal FiltroTipoEleCausaleMaga As FunzioniMagazzino.TipologiaElemento) As AnagraficaElementi
         Try
             Dim RsDati As Odbc.OdbcDataAdapter

@@ -10,7 +10,7 @@ Partial Public Class FunzioniHR
     ''' current company. A bound is applied only when Utility.IsDate accepts it, so the default 0
     ''' leaves that side of the range open.
     ''' </summary>
-    Public Function RecuperaPresenzaCalendario(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, Optional ByVal DataInizio As Integer = 0, Optional ByVal DataFine As Integer = 0) As Boolean
+    Public Overloads Function RecuperaPresenzaCalendario(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, Optional ByVal DataInizio As Integer = 0, Optional ByVal DataFine As Integer = 0) As Boolean
         Try
             ' Rows with a NULL or empty DITTA count for every company. Only rows with a NULL or
             ' empty STATO are treated as active.

@@ -307,12 +307,6 @@ Partial Public Class FunzioniHR
         End Try
     End Function
 
-    Private Sub AggiungiParametroTesto(Comando As OdbcCommand, Valore As String)
-        ' Nothing is bound as an empty string, so no parameter is ever null. The "?" name is
-        ' ignored, and the order of the calls must match the placeholders.
-        Comando.Parameters.AddWithValue("?", If(Valore, ""))
-    End Sub
-
 #End Region
 
 #Region "Get"

@@ -602,24 +602,6 @@ Partial Public Class FunzioniHR
         Public DataCertificazione As Date
     End Structure
 
-    Public Structure OffertaCorso
-        Public Inuse As Boolean
-        Public UserInuse As String
-        Public PrgInuse As String
-        Public PWData As Date
-        Public PWUtente As String
-        Public PWProgramma As String
-        Public Stato As String
-        Public Ditta As String
-        Public Chiave As Integer
-        Public ChiaveAnagrafica As Integer
-        Public EnteErogatore As Integer
-        Public ModalitaErogazione As String
-        Public ModalitaFinanziamento As String
-        Public DataFineOfferta As Integer
-        Public Valutazione As String
-    End Structure
-
     Public Structure AvvisoAnagraficaCorso
         Public Inuse As Boolean
         Public UserInuse As String

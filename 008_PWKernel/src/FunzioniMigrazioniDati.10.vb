@@ -21,7 +21,7 @@ Partial Public Class FunzioniMigrazioniDati
     ''' DBDataTran. It returns True on success or when there is nothing to do, and False after
     ''' logging any error. DBDataRead is only handed on to the reference helpers.
     ''' </summary>
-    Public Function Torravex_ImportProdottoASPW(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByRef DBDataRead As OdbcConnection, ByRef DBAS400 As OdbcConnection, ByVal ChiaveTask As Integer, ByVal CodiceTask As String, ByVal Prodotto As String, ByVal AnnullaProd As Boolean, ByVal ImportCodiciAltProd As Boolean, ByVal FormatoDecimali As Globalization.NumberFormatInfo, Optional ByRef ListaProdAnalizzati As Specialized.StringCollection = Nothing) As Boolean
+    Public Function Torravex_ImportProdottoASPW(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByRef DBDataRead As OdbcConnection, ByRef DBAS400 As OdbcConnection, ByVal ChiaveTask As Integer, ByVal CodiceTask As String, ByVal Prodotto As String, ByVal AnnullaProd As Boolean, ByVal ImportCodiciAltProd As Boolean, ByVal FormatoDecimali As System.Globalization.NumberFormatInfo, Optional ByRef ListaProdAnalizzati As Specialized.StringCollection = Nothing) As Boolean
 
         Try
 

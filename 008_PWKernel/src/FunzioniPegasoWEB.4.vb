@@ -11,7 +11,7 @@ Imports TelnoVan.Extensions
 Imports PWKernel.FunzioniPegasoWeb.FunzioniTrasferimento
 
 Imports PWKernel.FunzioniDB
-Imports FunzioniWS
+Imports PWKernel.FunzioniWS
 
 Partial Public Class FunzioniPegasoWeb
 #Region "Recupero Password"

@@ -790,6 +790,11 @@ Partial Public Class FunzioniPegasoWeb
 		NoLicense = 1
 		NoAuthorized = 2
 		maxAllowedConnections = 3
+		' names 017 uses; NonValido: Login.ascx refuses the session (max sessions)
+		valid = IsValid
+		InvalidEXPDate = NoLicense
+		InvalidMaxUserNumber = maxAllowedConnections
+		NonValido = maxAllowedConnections
 	End Enum
 
 	Public Enum tipoConfCodici As Integer

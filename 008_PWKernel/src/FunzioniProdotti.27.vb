@@ -8,7 +8,7 @@ Partial Public Class FunzioniProdotti
     ''' shared by every company, so they match as well. The query runs on the caller's connection
     ''' and transaction.
     ''' </summary>
-    Function RecuperaParametriControlloQualitaDaCodiceProdotto(ByRef DBdata As Data.Odbc.OdbcConnection, ByRef DBdataTran As Data.Odbc.OdbcTransaction, ByVal CodiceProdotto As String) As FunzioniProdotti.ParametriControlloQualita
+    Overloads Function RecuperaParametriControlloQualitaDaCodiceProdotto(ByRef DBdata As Data.Odbc.OdbcConnection, ByRef DBdataTran As Data.Odbc.OdbcTransaction, ByVal CodiceProdotto As String) As FunzioniProdotti.ParametriControlloQualita
         ' funzione che riempie la struttura dei parametri di controllo qualita' del prodotto
 
         Dim MiaEnumeratore As IEnumerator(Of DataRow)

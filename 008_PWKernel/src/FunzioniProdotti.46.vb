@@ -377,17 +377,6 @@ Partial Public Class FunzioniProdotti
     End Class
 
 
-    Public Structure CalcoloConsumi
-        Dim Chiave As Integer
-        Dim Magazzino As String
-        Dim Prodotto As String
-        Dim DataCalcolo As Decimal
-        Dim DataInizioCalcolo As Decimal
-        Dim Qta As Decimal
-        Dim QtaNoOrdEscl As Decimal
-        Dim ConsumoSett As Decimal
-        Dim ConsumoSettNoOrdEscl As Decimal
-    End Structure
 
     Public Structure Adr
         Dim Codice As String

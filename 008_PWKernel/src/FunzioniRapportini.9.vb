@@ -272,23 +272,6 @@ Partial Public Class FunzioniRapportini
 		End Property
 	End Structure
 
-	Public Structure ConfRapportiniProject
-		Property Cliente As String
-		Property Operatore As String
-		Property Argomento As String
-		Property Tipologia As String
-	End Structure
-
-	Public Structure AllegatoRapportino
-		Public Chiave As Integer
-		Public ChiaveRapportino As Integer
-		Public CodiceDocumento As Integer
-		Public Descrizione As String
-		Public TipoDocumento As String
-		Public UtenteCreazione As String
-		Public DataCreazione As Date
-	End Structure
-
 	''' <summary>
 	''' Flags values combine with Or. Nessuna (0) means no action is allowed.
 	''' </summary>

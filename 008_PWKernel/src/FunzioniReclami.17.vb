@@ -522,7 +522,7 @@ Partial Public Class FunzioniReclami
     ''' <summary>
     ''' Recupera tutti gli esiti
     ''' </summary>
-    Public Function RecuperaListaEsitiReclami() As Dictionary(Of Integer, EsitoReclamo)
+    Public Overloads Function RecuperaListaEsitiReclami() As Dictionary(Of Integer, EsitoReclamo)
         Dim DBdata As New Odbc.OdbcConnection
 
         Try

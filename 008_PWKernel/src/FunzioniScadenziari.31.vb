@@ -307,11 +307,6 @@ Partial Public Class FunzioniScadenziari
     End Structure
 
 
-    Public Enum TipoScadenziario
-        Fornitori
-        Clienti
-    End Enum
-
     Public Enum StatoAntBon
         Nessuno = 0
         Pagato

@@ -7,12 +7,6 @@ Partial Public Class FunzioniTicket
     Private Login As StrutturaLogin
     Private Utility As TelnoVan.TelnoVan
 
-    ''' <summary>
-    ''' When set, queries also filter by company (DITTA) and accept rows whose company is null or
-    ''' empty.
-    ''' </summary>
-    Public ReadOnly UsaDittaNuovo As Boolean
-
 #Region "Generiche"
 
     Public Function RipristinaTicketInSchedulazione(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, Chiave As Integer) As Boolean

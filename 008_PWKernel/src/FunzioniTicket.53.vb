@@ -337,7 +337,7 @@ Partial Public Class FunzioniTicket
         ''' <summary>Campo che identifica l'utente su cui ricadono le ore</summary>
         ''' <remarks>Nel caso dei commenti: CustomData.Autore</remarks>
         Public CampoUtente As String
-        Public TipoElemento As FunzioniSelnovanWeb.TipoEleCollegato
+        Public TipoElemento As FunzioniPegasoWeb.TipoEleCollegato
         ''' <summary>Data di inizio dell'attività (il formato della stringa deve essere nella forma Tabella.Colonna[.Formato] in cui [.Formato] è opzionale e fa riferimento al formato previsto per i campi data (secondo la sintassi .net) Se manca il formato allora viene utilizzato quello standard : "dd/MM/yyyy hh:mm"</summary>
         ''' <remarks>Per il calcolo delle ore sull'archivio commenti la data di inizio è rappresentata del campo: CustomData.Attivita."Data inizio dell'attività"</remarks>
         Public CampoDataInizio As String

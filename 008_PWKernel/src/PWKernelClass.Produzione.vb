@@ -1,3 +1,4 @@
+Imports OdbcClient = System.Data.Odbc
 Imports PWKernel.FunzioniTabelle.TabellaCausaliMovimento
 Imports PWKernel.FunzioniAnagrafiche.TabellaAnagraficaTerzista
 Imports PWKernel.FunzioniTabelle.TabellaUnitaMisura

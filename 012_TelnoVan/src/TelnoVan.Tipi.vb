@@ -104,6 +104,14 @@ Partial Public Class TelnoVan
 		Public Forzato As Boolean
 	End Structure
 
+	''' <summary>One result line of a background job (dt job monitor rows: CHIAVE, CHIAVEJOB, TIPO, CODICE, PARAMETRI, LIVELLO).</summary>
+	Public Class jobResultInfo
+		Public Chiave, ChiaveJob As Integer
+		Public Tipo As jobResultType
+		Public Codice, Parametri As String
+		Public Livello As jobResultLevel
+	End Class
+
 	Public Const FILTRO_DATA_ANNO As String = "FILTRO_DATA_ANNO"
 
 	Public Enum MatchType
@@ -2042,18 +2050,19 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum jobsState
-		inCorso = 0
-		Locked = 1
+		inAttesa = 0
+		inCorso = 1
 		Completato = 2
 		Errore = 3
-		NonTrovato = 4
-		InElaborazione = 5
-		InCoda = 6
-		InErrore = 7
-		SemaforoOccupato = 8
-		nondefinito = 9
-		startStopLettura = 10
-		FineLavoro = 11
+		Locked = 4
+		NonTrovato = 5
+		nondefinito = 6
+		startStopLettura = 7
+		InElaborazione = inCorso
+		InCoda = inAttesa
+		InErrore = Errore
+		SemaforoOccupato = Locked
+		FineLavoro = Completato
 	End Enum
 
 	Public Enum OrigineBlocco

@@ -10,7 +10,7 @@ Imports System.Xml
 Public Class ExcelMaker
 
 
-    Private Utility As TelnoVan.TelnoVan
+    Private Utility As New TelnoVan.TelnoVan
     ''' <summary>
     ''' Sheet name to an ArrayList of rows. Each row is an ArrayList of cell values.
     ''' </summary>
@@ -51,6 +51,9 @@ Public Class ExcelMaker
     Public Enum ValoreOrientamento
         Verticale = 0
         Orizzontale = 1
+        Horizontal = Orizzontale
+        Landscape = Orizzontale
+        L = Orizzontale
     End Enum
 
     ''' <summary>

@@ -60,7 +60,7 @@ Public Class DatePicker
                 SelectedDate = Nothing
             Else
                 ' A fresh DateTimeFormatInfo keeps the parse independent of the thread culture.
-                SelectedDate = DateTime.ParseExact(StringOfSelectedDate, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
+                SelectedDate = DateTime.ParseExact(StringOfSelectedDate, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo)
             End If
 
             ClassicCalendar()

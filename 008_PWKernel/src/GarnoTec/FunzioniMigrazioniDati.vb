@@ -4,15 +4,6 @@ Imports TelnoVan.GestioneFilesDirectory
 Namespace Global.PWKernel
 Partial Public Class FunzioniMigrazioniDati
 
-    Private Structure ELRELIN_StrutturaNazione
-
-        Public Codice As String
-        Public AliasN As String
-        Public Continente As String
-        Public AreaGeo As String
-
-    End Structure
-
     Private Structure JALNENEX_StrutturaNazione
 
         Public Codice As String

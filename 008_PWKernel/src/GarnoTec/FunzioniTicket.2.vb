@@ -12,12 +12,6 @@ Imports GarnoTec
 Namespace Global.PWKernel
 
 Partial Public Class FunzioniTicket
-    ''' <summary>
-    ''' Table name passed to FunzioniParametriAggiuntivi whenever the configuration of a ticket
-    ''' field is looked up.
-    ''' </summary>
-    Public Const NomeTabPAGenerici = "dt_ticket_pa"
-
 
     ''' <summary>
     ''' Builds only the WITH clause; the caller appends the final SELECT from NomeTabellaOut. It

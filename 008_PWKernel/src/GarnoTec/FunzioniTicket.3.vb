@@ -9,8 +9,6 @@ Partial Public Class FunzioniTicket
 
     'Operazioni con le Dipendenze
 
-    Public Const CodContatoreTicket As String = "TICKET"
-
     ''' <summary>
     ''' Reads the row at Current, so the caller must already have called MoveNext and got True. Any
     ''' failure is logged and Nothing is returned instead of being thrown.

@@ -9,12 +9,6 @@ Imports Ionic.Zip
 
 Namespace Global.PWKernel
 Partial Public Class FunzioniTicket
-    ''' <summary>
-    ''' A ReadOnly field can be set only in a constructor or initializer, so company scoping is
-    ''' fixed for the lifetime of this object.
-    ''' </summary>
-    Public ReadOnly UsaDittaNuovo As Boolean
-
 #Region " Funzioni Tipologie "
 
     ''' <summary>
