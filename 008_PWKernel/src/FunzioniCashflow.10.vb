@@ -225,24 +225,6 @@ Partial Public Class FunzioniCashflow
 
 #Region "Importa Cashflow"
 
-    ''' <summary>
-    ''' Struttura per la tabella DocApertoBudget
-    ''' </summary>
-    ''' <remarks></remarks>
-    Private Structure DocApertoBudget
-        Dim Chiave As Integer
-        Dim ChiaveBudget As Integer
-        Dim Origine As OrigineDocAperto
-        Dim Anno As Integer
-        Dim Data As Integer
-        Dim ChiaveDoc As Integer
-        Dim NumeroDoc As String
-        Dim DataDoc As Integer
-        Dim CentroDiCosto As String
-        Dim VoceDiCosto As String
-        Dim Elemento As String
-        Dim Valore As Decimal
-    End Structure
     Private Function RiempiStrutturaDocApertoBudget(ByVal RigheDati As IEnumerator(Of DataRow)) As DocApertoBudget
         Try
             Dim dato As New DocApertoBudget With { _
@@ -450,23 +432,6 @@ Partial Public Class FunzioniCashflow
 #End Region
 
 #Region "Docapertibudget"
-
-    Public Structure DocApertiRaggrBudget
-        Dim ChiaveBudget As Integer
-        Dim Origine As OrigineDocAperto
-        Dim Valore01 As Decimal
-        Dim Valore02 As Decimal
-        Dim Valore03 As Decimal
-        Dim Valore04 As Decimal
-        Dim Valore05 As Decimal
-        Dim Valore06 As Decimal
-        Dim Valore07 As Decimal
-        Dim Valore08 As Decimal
-        Dim Valore09 As Decimal
-        Dim Valore10 As Decimal
-        Dim Valore11 As Decimal
-        Dim Valore12 As Decimal
-    End Structure
 
     Private Function RiempiStrutturaDocApertiRaggrBudget(ByVal RigheDati As IEnumerator(Of DataRow)) As DocApertiRaggrBudget
         Try

@@ -227,7 +227,7 @@ Partial Public Class FunzioniContabilita
             DBWrite.Open()
             If SoftwareCont = SoftwareContabilita.GALDANEX_WinLine Then
                 DBDest = New Odbc.OdbcConnection
-                DBDest.ConnectionString = "Driver={SQL Server};Server=10.0.0.5,1433\MSSQL;Database=HTPDATA;Uid=sa;Pwd=<password>;"
+                DBDest.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("GALDANEX_WinLineDB")
 
             ElseIf SoftwareCont = SoftwareContabilita.PegasoWeb Then
                 'non serve aprire alcuna connessione
@@ -262,7 +262,7 @@ Partial Public Class FunzioniContabilita
         Try
             If SoftwareCont = SoftwareContabilita.GALDANEX_WinLine Then
                 DBDest = New Odbc.OdbcConnection
-                DBDest.ConnectionString = "Driver={SQL Server};Server=10.0.0.5,1433\MSSQL;Database=HTPDATA;Uid=sa;Pwd=<password>;"
+                DBDest.ConnectionString = System.Configuration.ConfigurationManager.AppSettings("GALDANEX_WinLineDB")
             ElseIf SoftwareCont = SoftwareContabilita.Evtebex_MIRONO Then
                 DBDest = New Odbc.OdbcConnection
                 DBDest.ConnectionString = Login.DBAziendaString

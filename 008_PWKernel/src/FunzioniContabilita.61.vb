@@ -72,25 +72,6 @@ Partial Public Class FunzioniContabilita
 #Region "Configurazioni registrazione automatica"
 
     ''' <summary>
-    ''' One rule from pw_confregauto: the filters that select source entries, the debit and credit
-    ''' accounts, how the amount is taken, the period, the posting side, and the description of the
-    ''' generated entry.
-    ''' </summary>
-    Public Structure ConfRegAuto
-        Public Chiave As Integer
-        Public FitrCausCont As String
-        Public FiltrControPart As String
-        Public FiltrSezReg As SezRegistrazione
-        Public ContoDare As String
-        Public ContoAvere As String
-        Public TipoImporto As TipoImporto
-        Public PeriodoRegAuto As PeriodoRegAuto
-        Public SezReg As SezRegistrazione
-        Public DescMov As String
-        Public DataUltimaEsecuz As Date
-    End Structure
-
-    ''' <summary>
     ''' Expects an enumerator already advanced with MoveNext onto a row of pw_confregauto. A DBNull
     ''' in any column other than DATAULTIMAESEC fails the conversion and the error is logged.
     ''' </summary>

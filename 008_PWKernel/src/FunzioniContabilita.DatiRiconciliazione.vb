@@ -287,13 +287,4 @@ Partial Public Class FunzioniContabilita
         Return String.Join(",", Elenco.Split(","c).Select(Function(Valore) Integer.Parse(Valore.Trim, System.Globalization.CultureInfo.InvariantCulture).ToString(System.Globalization.CultureInfo.InvariantCulture)))
     End Function
 
-    Private Shared Function NomeColonna(ByVal Nome As String) As String
-        ' Letters, digits, underscore and dot are allowed, so a qualified name like T.DATA passes.
-        ' Char.IsLetterOrDigit also accepts non-Latin letters.
-        If String.IsNullOrEmpty(Nome) OrElse Not Nome.All(Function(c) Char.IsLetterOrDigit(c) OrElse c = "_"c OrElse c = "."c) Then
-            Throw New ArgumentException("ColonnaData")
-        End If
-        Return Nome
-    End Function
-
 End Class

@@ -476,18 +476,6 @@ Partial Public Class FunzioniContabilita
         End Try
     End Function
 
-    ''' <summary>
-    ''' Turns "1, 02" into "1,2". Any entry that is not an integer, including an empty one from
-    ''' "1,,2", throws FormatException, which the calling method catches.
-    ''' </summary>
-    Private Shared Function ElencoSezReg(ByVal SezReg As String) As String
-        Dim Sezioni As New List(Of String)
-        For Each Voce As String In SezReg.Split(","c)
-            Sezioni.Add(Int32.Parse(Voce.Trim).ToString)
-        Next
-        Return String.Join(",", Sezioni)
-    End Function
-
     Private Shared Function NomeColonna(ByVal Nome As String) As String
         Dim Valore As String = If(Nome, "").Trim
         ' Blank names and names with any other character are rejected, because the name is

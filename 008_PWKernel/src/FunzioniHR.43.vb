@@ -394,7 +394,7 @@ Partial Public Class FunzioniHR
 
             ' Only the first employee linked to the approving user is used. An empty list
             ' leaves CodiceUtente blank, while Nothing is an error.
-            Dim objUtentiElemento As ArrayList = objFunzioniPegasoWeb.RecuperaElementiLegatiAUtente(DBSys, DBSysTran, Login.Azienda, UtenteApprovazione, FunzioniPegasoWeb.TipoEleCollegato.Dipendente)
+            Dim objUtentiElemento As ArrayList = objFunzioniSelnovanWeb.RecuperaElementiLegatiAUtente(DBSys, DBSysTran, Login.Azienda, UtenteApprovazione, FunzioniPegasoWeb.TipoEleCollegato.Dipendente)
             If objUtentiElemento Is Nothing Then Throw New Exception("er_RecuperaElementiLegatiAUtente_" & UtenteApprovazione)
             Dim CodiceUtente As String = ""
             If objUtentiElemento.Count > 0 Then
@@ -437,7 +437,7 @@ Partial Public Class FunzioniHR
                         ContinuaApprovazione = True
                     Else
                         'Il primo responsabile calcolato non è il 2° responsabile quindi predispone la proposta al PRIMO RESPONSABILE che non è nemmeno l'utente di login
-                        Dim objUtenteDipenResp As ArrayList = objFunzioniPegasoWeb.RecuperaUtenteDaElementoCollegato(DBSys, DBSysTran, (RespDip & "").Trim, FunzioniPegasoWeb.TipoEleCollegato.Dipendente)
+                        Dim objUtenteDipenResp As ArrayList = objFunzioniSelnovanWeb.RecuperaUtenteDaElementoCollegato(DBSys, DBSysTran, (RespDip & "").Trim, FunzioniPegasoWeb.TipoEleCollegato.Dipendente)
                         If objUtenteDipenResp Is Nothing Then Throw New Exception("er_RecuperaUtenteDaElementoCollegato_Dipendente_" & (RespDip & "").Trim)
                         ' If no user is linked to the next manager, ResponsabilePwUser stays
                         ' empty. Only a Nothing list is an error.

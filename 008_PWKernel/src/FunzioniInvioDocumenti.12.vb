@@ -40,23 +40,6 @@ Partial Public Class FunzioniInvioDocumenti
     End Structure
 
     ''' <summary>
-    ''' Struttura contenente tutti i campi della tabella dt_bartoliniddt_row
-    ''' </summary>
-    ''' <remarks></remarks>
-    Structure RigaBorderoLibera
-        Dim Inuse As Boolean
-        Dim PWUtente As String                                                  'RSANCIFAR-46
-        Dim Chiave As Integer                                                   'RSANCIFAR-46
-        Dim NumeroDDT As String
-        Dim DataDDT As String
-        Dim Cliente As String
-        Dim Indirizzo As String
-        Dim Colli As Decimal
-        Dim PesoLordo As Decimal
-        Dim Volume As Decimal
-    End Structure
-
-    ''' <summary>
     ''' USO8C14 - Struttura contenente tutti i campi della tabella dt_documentiinviatode
     ''' </summary>
     ''' <remarks></remarks>

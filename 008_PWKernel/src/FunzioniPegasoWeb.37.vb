@@ -379,6 +379,10 @@ Partial Public Class FunzioniPegasoWeb
 		Inviata = 2
 		Riassunto = 3
 		InviatoRiassunto = 4
+		' names callers in 003/008/017 use
+		Si = DaInviare
+		Forzato = DaInviare
+		NonInviata = NonInviare
 	End Enum
 
 	Public Structure StrutturaAccesso
@@ -581,6 +585,7 @@ Partial Public Class FunzioniPegasoWeb
 	Public Enum TipoNotifica As Integer
 		Generica = 0
 		Prj_Alert = 1
+		Standard = Generica
 	End Enum
 
 	Public Enum TipoProdotto As Integer

@@ -417,21 +417,6 @@ Partial Public Class FunzioniScadenziari
         End Try
     End Function
 
-    ''' <summary>
-    ''' ODBC binds "?" markers by position, not by name, so the values are added in marker order and
-    ''' must be the first parameters on the command; "5, 7" adds 5 and 7 and returns "?,?".
-    ''' </summary>
-    Private Function AggiungiParametriElenco(Cmd As OdbcCommand, ElencoScadenze As String) As String
-        Dim Segnaposti As New System.Collections.Generic.List(Of String)
-        For Each Valore As String In (ElencoScadenze & "").Split(","c)
-            Segnaposti.Add("?")
-            ' An empty list or a non-integer entry throws here, so both checks return False for
-            ' it.
-            Cmd.Parameters.AddWithValue("@Scadenza" & Segnaposti.Count, Integer.Parse(Valore.Trim, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture))
-        Next
-        Return String.Join(",", Segnaposti)
-    End Function
-
     Public Function PrelevaScadenzeFattura(ChiaveFattura As String, TipoScadenziario As TipoScadenziario) As ArrayList
         Dim DBdata As New OdbcConnection
         Try

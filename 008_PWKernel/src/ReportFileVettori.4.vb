@@ -585,7 +585,7 @@ Partial Public Class ReportFileVettori
 			'Aggiungo il container al report
 			Dim container As Siberix.Report.IContainer = Section.AddContainer("ContainerDati")
 			'Aggiungo le informazioni
-			GeneraContainerPDFBordero_LORRENIX(container, ListaBolle, Note, RigheLibere)
+			GeneraContainerPDFBordero_LOMB(container, ListaBolle, Note, RigheLibere)
 		Catch ex As Exception
 			Utility.LogRecord(ex, Login.Utente)
 		End Try

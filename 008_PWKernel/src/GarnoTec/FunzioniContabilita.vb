@@ -5,8 +5,6 @@ Imports TelnoVan.TelnoVan
 Namespace Global.PWKernel
 Partial Public Class FunzioniContabilita
 
-    Private FunzioniAnagrafiche As FunzioniAnagrafiche
-
     ''' <summary>
     ''' This posts one supplier invoice in order: the supplier row, one row per
     ''' account/cost-centre/VAT code with its cost-centre row, then the due dates. It neither

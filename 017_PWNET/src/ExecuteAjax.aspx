@@ -1,0 +1,2 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="PWNET.ExecuteAjax" %>
+<form id="AjaxForm" runat="server"></form>

@@ -1,0 +1,1 @@
+<%@ Application Language="C#" Inherits="PWNET.Global_asax" %>

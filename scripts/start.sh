@@ -1,0 +1,52 @@
+#!/usr/bin/env bash
+# Starts the program: MariaDB with schema and seed, then the PWNET site under fastcgi-mono-server4 behind nginx,
+# both on 127.0.0.1. The site is laid from the repo into $PWNET_ROOT/PWNET (ROOTPATH of web.config).
+# Env: PWNET_PORT (8080), PWNET_ROOT (/srv/pwnet), PWNET_CONFIG (Release).
+set -euo pipefail
+cd "$(dirname "$0")/.."
+PORT="${PWNET_PORT:-8080}"; ROOT="${PWNET_ROOT:-/srv/pwnet}"; CONFIG="${PWNET_CONFIG:-Release}"; SITE="$ROOT/PWNET"
+export MONO_IOMAP=all DEBIAN_FRONTEND=noninteractive
+need=""
+for p in mono-complete mariadb-server unixodbc odbc-mariadb nginx-light mono-fastcgi-server4 fonts-dejavu-core; do
+  dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
+done
+[ -z "$need" ] || { apt-get update -q && apt-get install -y -q $need; } >/tmp/pwnet-start-apt.log 2>&1
+bash scripts/db-start.sh
+[ "${PWNET_NOBUILD:-}" = 1 ] || dotnet build PWNET.sln -c "$CONFIG" -nologo -v q -clp:ErrorsOnly
+
+# the site folder: markup and web.config of 017, the other parts' markup under their own folders, every built dll in bin/
+mkdir -p "$SITE/bin" "$ROOT/Storage" "$SITE/Temp" "$SITE/Images" "$SITE/MessaggiIstantanei" "$ROOT/LOG"
+(cd 017_PWNET/src && find . -type f ! -name '*.vb' ! -name '*.vbproj' ! -path './bin/*' ! -path './obj/*' -exec cp --parents {} "$SITE/" \;)
+for part in 0*/src; do
+  [ "$part" = 017_PWNET/src ] && continue
+  for f in $(cd "$part" && find . -type f \( -name '*.aspx' -o -name '*.ascx' -o -name '*.svc' \) ! -path './bin/*' ! -path './obj/*'); do
+    mkdir -p "$SITE/$(dirname "$f")"; cp "$part/$f" "$SITE/$f"
+  done
+  [ -d "$part/Applications" ] && cp -r "$part/Applications" "$SITE/"
+  cp -u "$part"/bin/"$CONFIG"/*.dll "$SITE/bin/" 2>/dev/null || true
+done
+cp -u stubs/*/bin/"$CONFIG"/*.dll "$SITE/bin/" 2>/dev/null || true
+
+# fastcgi-mono-server4 serves the ASP.NET application; nginx passes every request to it
+pkill -f "fastcgi-mono-server4.*$SITE" 2>/dev/null || true
+nohup fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:9000 /printlog=False >"$ROOT/LOG/fastcgi.log" 2>&1 &
+cat >/etc/nginx/sites-enabled/pwnet <<EOF
+server {
+  listen 127.0.0.1:$PORT;
+  root $SITE;
+  location / {
+    index HomePage.aspx;
+    fastcgi_pass 127.0.0.1:9000;
+    include /etc/nginx/fastcgi_params;
+    fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+    fastcgi_param PATH_INFO "";
+    fastcgi_index HomePage.aspx;
+  }
+}
+EOF
+rm -f /etc/nginx/sites-enabled/default
+if pgrep -x nginx >/dev/null; then nginx -s reload; else nginx; fi
+for i in $(seq 1 60); do
+  curl -s -o /dev/null "http://127.0.0.1:$PORT/HomePage.aspx" && break; sleep 2
+done
+echo "PWNET up: http://127.0.0.1:$PORT/HomePage.aspx"
