@@ -7,16 +7,6 @@ Partial Public Class FunzioniAllestimentiVendita
 
 #Region "Strutture Dati"
 
-    Public Structure AllVenInCodaRicezione
-        Dim JSON As String
-        Dim DataRic As DateTime
-        Dim ChiaveAll As Integer
-        Dim ChiaveDDT As Integer
-        Dim Etichette As Boolean
-        Dim ChiaveFattura As Integer
-        Dim MailDDT As Integer
-        Dim MailFAT As Integer
-    End Structure
 
     ''' <summary>
     ''' The members take 0, 1 and 2 in declaration order, which matches the codes noted on
@@ -251,13 +241,6 @@ Partial Public Class FunzioniAllestimentiVendita
         Dim VaTot As Decimal
         Dim VaTotVa As Decimal
 
-    End Structure
-    Public Structure AllVenInCoda
-        Dim ChiaveAll As Integer
-        Dim NumInvii As Integer
-        Dim DataIns As Integer
-        Dim DataPresa As Integer
-        Dim Inviato As Boolean
     End Structure
     Public Structure AllVenInCodaListe
         Dim ChiaveAll As Integer

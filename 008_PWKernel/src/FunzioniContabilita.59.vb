@@ -64,7 +64,7 @@ Partial Public Class FunzioniContabilita
             WherePKLock.Add("CHIAVE=" & ChiaveRiepilogo)
             ' When IsDBRecordLock reports the record as already locked, no new lock is taken and
             ' the method still returns True.
-            Dim K As TelnoVan.TelnoVan.InfoLock = Utility.IsDBRecordLock(DBdata, DBdataTran, WherePKLock, "dt_calc_conai", True)
+            Dim K As TelnoVan.TelnoVan.RecordLock = Utility.IsDBRecordLock(DBdata, DBdataTran, WherePKLock, "dt_calc_conai", True)
             If K.isLock = False Then
                 If Utility.DBRecordLock(DBdata, DBdataTran, "dt_calc_conai", WherePKLock, True, "SessionID", "GestioneFattureVendita", True) = False Then Throw New Exception("er_BloccaRecord")
             End If

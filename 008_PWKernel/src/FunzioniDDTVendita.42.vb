@@ -550,13 +550,6 @@ Partial Public Class FunzioniDDTVendita
         Dim DataArch As Integer
     End Structure
 
-    Public Structure AllegatoDDT
-        Dim Chiave As Integer
-        Dim ChiaveDDT As Integer
-        Dim CodiceDocumento As Integer
-        Dim Descrizione As String
-        Dim TipoDocumento As String
-    End Structure
 
     ''' <summary>
     ''' Holds one pickup slot string per weekday for a note. No format is enforced by this type.

@@ -387,7 +387,7 @@ Partial Public Class FunzioniElementi
             Dim WhereClause As New System.Collections.Specialized.StringCollection
             WhereClause.Add("CODICE='" & Utility.ValidateString(CodiceElemento & "", TelnoVan.TelnoVan.MatchType.isNot) & "'")
             WhereClause.Add("TIPO='" & Utility.ValidateString(TipoElemento & "", TelnoVan.TelnoVan.MatchType.isNot) & "'")
-            Dim LockRecord As TelnoVan.TelnoVan.LockRecord = Utility.IsDBRecordLock(DBdata, DBdataTran, WhereClause, "an_enti", True)
+            Dim LockRecord As TelnoVan.TelnoVan.RecordLock = Utility.IsDBRecordLock(DBdata, DBdataTran, WhereClause, "an_enti", True)
             If Not LockRecord.isLock Then
                 If Not Utility.DBRecordLock(DBdata, DBdataTran, "an_enti", WhereClause, True, "SessionID", "GestioneElementi", True) Then Throw New Exception("er_BloccaRecord")
             End If

@@ -500,13 +500,13 @@ Partial Public Class FunzioniHR
             Sql &= " AND ("
             ' Company-wide leave always applies. Team and employee leave apply only when SQUADRA
             ' or DIPENDENTE matches the given value.
-            Sql &= " (APPLICAZIONE = " & FerieApplicazione.Aziendale & ")"
-            Sql &= " OR (APPLICAZIONE = " & FerieApplicazione.PerSquadra & " AND SQUADRA = '" & Utility.ValidateString(If(Squadra, "").Trim, CType(4, MatchType)) & "')"
-            Sql &= " OR (APPLICAZIONE = " & FerieApplicazione.PerDipendete & " AND DIPENDENTE = '" & Utility.ValidateString(If(Dipendente, "").Trim, CType(4, MatchType)) & "')"
+            Sql &= " (APPLICAZIONE = " & ApplicazioneFerie.Aziendale & ")"
+            Sql &= " OR (APPLICAZIONE = " & ApplicazioneFerie.Squadra & " AND SQUADRA = '" & Utility.ValidateString(If(Squadra, "").Trim, CType(4, MatchType)) & "')"
+            Sql &= " OR (APPLICAZIONE = " & ApplicazioneFerie.Dipendente & " AND DIPENDENTE = '" & Utility.ValidateString(If(Dipendente, "").Trim, CType(4, MatchType)) & "')"
             Sql &= ")"
             ' Without soloFerieApprovate, leave is included whatever its approval state.
             If soloFerieApprovate Then
-                Sql &= " AND APPROVAZIONE = " & FerieApprovazione.Approvato
+                Sql &= " AND APPROVAZIONE = " & Approvazione.Approvata
             End If
 
             If DBDataTran Is Nothing Then

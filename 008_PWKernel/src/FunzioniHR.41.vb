@@ -272,7 +272,7 @@ Partial Public Class FunzioniHR
             ' returned.
             Dim StrSQL As String = "SELECT * FROM dt_giustif_rich WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" & Login.Azienda & "') AND (STATO IS NULL OR STATO = '')"
             StrSQL += " AND DIPENDENTE = '" & Utility.ValidateString((If(Dipendente, "")).Trim(), MatchType.Literal) & "'"
-            StrSQL += " AND STATOAPPROVAZIONE = " & CInt(StatoApprovazioneRichiesta.Approvato)
+            StrSQL += " AND STATOAPPROVAZIONE = " & CInt(Approvazione.Approvata)
             ' A request covers the day when its start date is on or before the day and its end
             ' date is on or after it, comparing dates only.
             StrSQL += " AND " & Utility.SQL_DateTimeToDate("DATAINIZIO") & " <= '" & DataElab.ToString("yyyy-MM-dd") & "' "
@@ -364,9 +364,9 @@ Partial Public Class FunzioniHR
             ' With RecuperaAncheRifiutate, rejected requests are returned alongside approved ones,
             ' in the same per-day lists.
             If RecuperaAncheRifiutate Then
-                StrSQL &= " AND STATOAPPROVAZIONE IN (" & CInt(StatoApprovazioneRichiesta.Approvato) & "," & CInt(StatoApprovazioneRichiesta.Rifiutato) & ")"
+                StrSQL &= " AND STATOAPPROVAZIONE IN (" & CInt(Approvazione.Approvata) & "," & CInt(Approvazione.NonApprovata) & ")"
             Else
-                StrSQL &= " AND STATOAPPROVAZIONE = " & CInt(StatoApprovazioneRichiesta.Approvato)
+                StrSQL &= " AND STATOAPPROVAZIONE = " & CInt(Approvazione.Approvata)
             End If
 
             ' The four branches cover a request that spans the window start, spans the window end,
@@ -477,7 +477,7 @@ Partial Public Class FunzioniHR
             StrSQL &= " AND DIPENDENTE = '" & Utility.ValidateString((If(Dipendente, "")).Trim(), MatchType.Literal) & "'"
             ' Every approval state except Rifiutato is counted, so requests still awaiting a
             ' decision also block a new one.
-            StrSQL &= " AND STATOAPPROVAZIONE <> " & CInt(StatoApprovazioneRichiesta.Rifiutato)
+            StrSQL &= " AND STATOAPPROVAZIONE <> " & CInt(Approvazione.NonApprovata)
             ' A positive ChiaveRichiesta leaves that request out of the count, so re-checking an
             ' existing request does not match itself. The default 0 excludes nothing.
             If ChiaveRichiesta > 0 Then StrSQL &= " AND CHIAVE <> " & ChiaveRichiesta

@@ -251,7 +251,7 @@ Partial Public Class FunzioniHR
             KeySent.Add("CHIAVE=" & ChiaveEnte)
 
             ' The key is passed as a ready-made "CHIAVE=n" condition on an_hr_corsi_enti.
-            Dim IsLock As TelnoVan.TelnoVan.strutturaLock = Utility.IsDBRecordLock(DBdata, DBdataTran, KeySent, "an_hr_corsi_enti", True)
+            Dim IsLock As TelnoVan.TelnoVan.RecordLock = Utility.IsDBRecordLock(DBdata, DBdataTran, KeySent, "an_hr_corsi_enti", True)
 
             ' When the record already shows as locked, no new lock is taken and the method still
             ' returns True.

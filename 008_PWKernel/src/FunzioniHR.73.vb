@@ -974,6 +974,7 @@ Partial Public Class FunzioniHR
         SoloTurno
         SoloPausa
         NoTurno
+        Nessuno = TurnoPausa
     End Enum
 
     Public Enum TipoCalcOre
@@ -1003,6 +1004,7 @@ Partial Public Class FunzioniHR
         Uscita
         InizioPausa
         FinePausa
+        Ordinario = Nessuno
     End Enum
 
     ''' <summary>
@@ -1036,6 +1038,7 @@ Partial Public Class FunzioniHR
         Nessuno = 0
         Settimanale = 1
         Mensile = 2
+        NoAlternanza = Nessuno
     End Enum
 
     Public Enum OrigineTimbratura
@@ -1080,6 +1083,8 @@ Partial Public Class FunzioniHR
         NonCompletato = 0
         Completato = 1
         InCorso = 2
+        Fallito = 3
+        Riservato = -3
     End Enum
 
     ''' <summary>
@@ -1137,6 +1142,7 @@ Partial Public Class FunzioniHR
         Alert_Ore = 0
         SoloAlert = 1
         SoloOre = 2
+        No = 3
     End Enum
 
     Public Enum ModalitaReportOreRilevate
@@ -1190,6 +1196,7 @@ Partial Public Class FunzioniHR
         InAftPause
         OutBefPause
         OutAftPause
+        NessunaTolleranza = Nessuno
     End Enum
 
     ''' <summary>
@@ -1208,6 +1215,13 @@ Partial Public Class FunzioniHR
         Maggiorazione
         ConfigRegoleArr
         RichiestePermessi
+        Assenze = 10
+        CartellinoNormale = 11
+        PartiMancanti = 12
+        SospesoCumulativo = 13
+        FerieNelMese = 14
+        ResidoInizialeFerie = 15
+        ResidoInizialeRol = 16
     End Enum
 
     ''' <summary>

@@ -124,7 +124,7 @@ Partial Public Class FunzioniHR
                 ' also skipped when DtFinePausa holds Date.MaxValue, which is the "no break end"
                 ' value.
                 If TrovatoOutBefPause = False AndAlso DtFinePausa.DataOra < Date.MaxValue Then
-                    If Eff.TipoInizio = TipoOrario.Effettivo AndAlso Eff.TipoTurnoI = TipoTurnoID.Ordinario AndAlso Eff.TipoCalcI = TipoCalcPres.Entrata Then
+                    If Eff.TipoInizio = TipoOrario.Effettivo AndAlso Eff.TipoTurnoI = TipoTurno.Ordinario AndAlso Eff.TipoCalcI = TipoCalcPres.Entrata Then
                         'ho trovato una entrata a fine pausa
                         DtFinePausa = New DateTimeAvviso(If(Eff.InizioTrim <> Nothing, Eff.InizioTrim, Eff.Inizio), Eff.AvvisoTollernza)
                         If DaRicalcolo = True Then

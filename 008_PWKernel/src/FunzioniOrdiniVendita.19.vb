@@ -20,7 +20,7 @@ Partial Public Class FunzioniOrdiniVendita
     ''' Any failure, including a missing line (key &lt;= 0), is logged and the function falls
     ''' off the end, returning the Decimal default 0.
     ''' </summary>
-    Public Function CalcolaPrezzoScontatoRigaOrdine(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveRigaOrdine As Integer) As Decimal
+    Public Overloads Function CalcolaPrezzoScontatoRigaOrdine(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveRigaOrdine As Integer) As Decimal
         Dim RigaOrdine As RigaOrdine = Nothing
         Try
             RigaOrdine = Me.RecuperaRigaOrdineVendita(DBdata, DBdataTran, ChiaveRigaOrdine, False, FunzioniCommenti.ModalitaRestituzioneNota.Html)
@@ -33,7 +33,7 @@ Partial Public Class FunzioniOrdiniVendita
         End Try
     End Function
 
-    Public Function CalcolaPrezzoScontatoRigaOrdine(ByVal RigaOrdine As RigaOrdine) As Decimal
+    Public Overloads Function CalcolaPrezzoScontatoRigaOrdine(ByVal RigaOrdine As RigaOrdine) As Decimal
         Try
             ' Discounts apply to PrezzoVendita, not Prezzo.
             Return CalcolaPrezzoScontatoRigaOrdine(RigaOrdine.PrezzoVendita, RigaOrdine.Sconto1, _
@@ -45,7 +45,7 @@ Partial Public Class FunzioniOrdiniVendita
         End Try
 
     End Function
-    Public Function CalcolaPrezzoScontatoRigaOrdine(ByVal Prezzo As Decimal, ByVal Sconto1 As Decimal, _
+    Public Overloads Function CalcolaPrezzoScontatoRigaOrdine(ByVal Prezzo As Decimal, ByVal Sconto1 As Decimal, _
      ByVal Sconto2 As Decimal, ByVal Sconto3 As Decimal, ByVal Sconto4 As Decimal, ByVal Sconto5 As Decimal, _
      ByVal Sconto6 As Decimal, ByVal Sconto7 As Decimal, ByVal Sconto8 As Decimal, ByVal Sconto9 As Decimal, ByVal omaggio As Boolean) As Decimal
         Try

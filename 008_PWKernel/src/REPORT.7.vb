@@ -9,7 +9,7 @@ Partial Public Class Report
 
 
 #Region "modelli proposti da Torravex"
-    Public Function Torravex_Footer_V(ByRef Section As ISection) As IFooter
+    Public Function Torravex_Footer_V(ByRef Section As ISection) As Section.IFooter
         Try
 
             Dim Funzioni As New FunzioniElementi(Login)
@@ -64,7 +64,7 @@ Partial Public Class Report
     Public Function GALDANEX_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, _
                                     ByVal Titolo1 As String, ByVal Titolo2 As String, _
                                     ByVal Sottotitolo1 As String, ByVal Sottotitolo2 As String, _
-                                    ByVal StampaCertificato As Boolean) As IHeader
+                                    ByVal StampaCertificato As Boolean) As Section.IHeader
 
         Try
 
@@ -188,7 +188,7 @@ Partial Public Class Report
 
 
     End Function
-    Public Function GALDANEX_Header_V(ByRef Section As ISection, ByRef DBSys As OdbcConnection) As IHeader
+    Public Function GALDANEX_Header_V(ByRef Section As ISection, ByRef DBSys As OdbcConnection) As Section.IHeader
         Try
 
             Dim NormalBold As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 8, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
@@ -265,7 +265,7 @@ Partial Public Class Report
             Return Nothing
         End Try
     End Function
-    Public Function Footer_O_MRP(ByRef DBSys As OdbcConnection, ByRef Section As ISection, ByVal Titolo As String) As IFooter
+    Public Function Footer_O_MRP(ByRef DBSys As OdbcConnection, ByRef Section As ISection, ByVal Titolo As String) As Section.IFooter
         Try
             'inizializzo footer
             Dim Footer As IFooter = Section.AddFooter()
@@ -372,7 +372,7 @@ Partial Public Class Report
 #End Region
 
 #Region "modelli Evtebex"
-    Public Function Evtebex_Header_O(ByRef Section As ISection, ByVal Titolo As String, ByVal SottoTitolo As String) As IHeader
+    Public Function Evtebex_Header_O(ByRef Section As ISection, ByVal Titolo As String, ByVal SottoTitolo As String) As Section.IHeader
         Try
             Dim _TitoloReport As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 14, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim _Sottotitolo As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 10, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
@@ -419,7 +419,7 @@ Partial Public Class Report
             Return Nothing
         End Try
     End Function
-    Public Function Evtebex_Header_V(ByRef Section As ISection, ByRef DBSys As OdbcConnection, ByVal TitoloReport As String, ByVal SottoTitolo As String) As IHeader
+    Public Function Evtebex_Header_V(ByRef Section As ISection, ByRef DBSys As OdbcConnection, ByVal TitoloReport As String, ByVal SottoTitolo As String) As Section.IHeader
         Try
             Dim _TitoloReport As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 12, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim _Sottotitolo As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 10), Siberix.Graphics.Brushes.Black)
@@ -465,7 +465,7 @@ Partial Public Class Report
     End Function
     Public Function Evtebex_Footer_V(ByRef DBSys As OdbcConnection, ByRef Section As ISection, ByRef Page As Siberix.Report.Section.PageNumbering, _
                                         ByVal CodLingua As String, _
-                                        Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As IFooter
+                                        Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As Section.IFooter
         Try
             'carattere testatina 
             Dim PicoHeader As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Verdana", 6), Siberix.Graphics.Brushes.Black)
@@ -551,7 +551,7 @@ Partial Public Class Report
     ''' </summary>
     Public Function Evtebex_Footer_O(ByRef DBSys As OdbcConnection, ByRef Section As ISection, ByRef Page As Siberix.Report.Section.PageNumbering, _
                                      ByVal CodLingua As String, _
-                                     Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As IFooter
+                                     Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As Section.IFooter
         Try
             'carattere testatina 
             Dim PicoHeader As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Verdana", 6), Siberix.Graphics.Brushes.Black)

@@ -154,7 +154,7 @@ Partial Public Class Report
     ''' details in two columns at x=460 and x=670. Returns Nothing on any error, including a company
     ''' with no header data.
     ''' </summary>
-    Public Function Contabilita_Header_O(ByRef Section As ISection, ByRef DBSys As OdbcConnection, ByVal Titolo As String, ByVal SottoTitolo As String) As IHeader
+    Public Function Contabilita_Header_O(ByRef Section As ISection, ByRef DBSys As OdbcConnection, ByVal Titolo As String, ByVal SottoTitolo As String) As Section.IHeader
         Try
             Dim StyleTitolo As New Style(New Font("Arial", 11, FontStyle.Bold), Brushes.Black)
             Dim StyleSotto As New Style(New Font("Arial", 8, FontStyle.Bold), Brushes.Black)
@@ -265,7 +265,7 @@ Partial Public Class Report
     ''' Builds a repeating footer with an optional caption row, a print-date row and page numbering
     ''' attached to the Section. Returns Nothing on error.
     ''' </summary>
-    Public Function Contabilita_Footer_O(ByRef DBSys As OdbcConnection, ByRef Section As ISection, ByRef Page As PageNumbering, ByVal CodLingua As String, ByVal NascondiDataStampa As Boolean, Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As IFooter
+    Public Function Contabilita_Footer_O(ByRef DBSys As OdbcConnection, ByRef Section As ISection, ByRef Page As PageNumbering, ByVal CodLingua As String, ByVal NascondiDataStampa As Boolean, Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As Section.IFooter
         Try
             Dim StyleData As New Style(New Font("Verdana", 6), Brushes.Black)
             Dim StylePagina As New Style(New Font("Verdana", 8), Brushes.Black)

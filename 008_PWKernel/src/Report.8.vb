@@ -25,7 +25,7 @@ Partial Public Class Report
                                     ByRef Page As PageNumbering, _
                                     ByVal CodLingua As String, _
                                     Optional ByVal Dicitura As String = "", _
-                                    Optional ByVal AnnoDefinitiva As Integer = 0) As IFooter
+                                    Optional ByVal AnnoDefinitiva As Integer = 0) As Section.IFooter
 
         Dim Footer As IFooter
         Dim Image As Siberix.Report.IImage
@@ -137,7 +137,7 @@ Partial Public Class Report
     ''' Builds a repeating header with HEADER.png, the report title and the subtitle. It returns
     ''' Nothing after logging on failure.
     ''' </summary>
-    Public Function EvtebexDesignHub_Header_V(ByRef Section As ISection, ByRef DBSys As OdbcConnection, ByVal TitoloReport As String, ByVal SottoTitolo As String) As IHeader
+    Public Function EvtebexDesignHub_Header_V(ByRef Section As ISection, ByRef DBSys As OdbcConnection, ByVal TitoloReport As String, ByVal SottoTitolo As String) As Section.IHeader
 
         Dim Header As IHeader
         Dim Text As Siberix.Report.Text.IText
@@ -199,7 +199,7 @@ Partial Public Class Report
                                     ByRef Page As PageNumbering, _
                                     ByVal CodLingua As String, _
                                     Optional ByVal Dicitura As String = "", _
-                                    Optional ByVal AnnoDefinitiva As Integer = 0) As IFooter
+                                    Optional ByVal AnnoDefinitiva As Integer = 0) As Section.IFooter
 
         Dim Footer As IFooter
         Dim Image As Siberix.Report.IImage
@@ -299,7 +299,7 @@ Partial Public Class Report
                                     ByRef Page As PageNumbering, _
                                     ByVal CodLingua As String, _
                                     Optional ByVal Dicitura As String = "", _
-                                    Optional ByVal AnnoDefinitiva As Integer = 0) As IFooter
+                                    Optional ByVal AnnoDefinitiva As Integer = 0) As Section.IFooter
 
         Dim Footer As IFooter
         Dim Image As Siberix.Report.IImage
@@ -392,7 +392,7 @@ Partial Public Class Report
     ''' Builds a repeating header with HEADER_O.png and an optional title and subtitle. It needs no
     ''' connection because no company data is read.
     ''' </summary>
-    Public Function EvtebexDesignHub_Header_O(ByRef Section As ISection, ByVal Titolo As String, ByVal SottoTitolo As String) As IHeader
+    Public Function EvtebexDesignHub_Header_O(ByRef Section As ISection, ByVal Titolo As String, ByVal SottoTitolo As String) As Section.IHeader
         Dim Header As IHeader
         Dim StyleTitolo As Siberix.Report.Text.Style
         Dim StyleSottoTitolo As Siberix.Report.Text.Style
@@ -447,7 +447,7 @@ Partial Public Class Report
     ''' block to its right at x 370.
     ''' </summary>
     Public Function Selrerex_Header_V(ByRef Section As ISection, ByRef DBSys As OdbcConnection, _
-                                     ByVal Titolo1 As String) As IHeader
+                                     ByVal Titolo1 As String) As Section.IHeader
         Dim Header As IHeader
         Dim StyleTitolo As New Siberix.Report.Text.Style(New Font("Arial", 9, Siberix.Graphics.FontStyle.Bold), Brushes.DarkBlue)
         Dim StyleSottoTitolo As New Siberix.Report.Text.Style(New Font("Arial", 8), Brushes.DarkBlue)
@@ -518,7 +518,7 @@ Partial Public Class Report
     ''' </summary>
     Public Function Selrerex_Header_V_SX(ByRef Section As ISection, ByRef DBSys As OdbcConnection, _
                                      ByVal Titolo1 As String, _
-                                     Optional ByVal SpacingTopAggiuntivo As Integer = 0) As IHeader
+                                     Optional ByVal SpacingTopAggiuntivo As Integer = 0) As Section.IHeader
         Dim Header As IHeader
         Dim StyleTitolo As New Siberix.Report.Text.Style(New Font("Arial", 9, Siberix.Graphics.FontStyle.Bold), Brushes.DarkBlue)
         Dim StyleSottoTitolo As New Siberix.Report.Text.Style(New Font("Arial", 8), Brushes.DarkBlue)
@@ -588,7 +588,7 @@ Partial Public Class Report
     ''' </summary>
     Public Function Selrerex_Header_V_SX_NEW(ByRef Section As ISection, ByRef DBSys As OdbcConnection, _
                                      ByVal Titolo1 As String, _
-                                     Optional ByVal SpacingTopAggiuntivo As Integer = 0) As IHeader
+                                     Optional ByVal SpacingTopAggiuntivo As Integer = 0) As Section.IHeader
         Dim Header As IHeader
         Dim StyleTitolo As New Siberix.Report.Text.Style(New Font("Arial", 9, Siberix.Graphics.FontStyle.Bold), Brushes.DarkBlue)
         Dim StyleSottoTitolo As New Siberix.Report.Text.Style(New Font("Arial", 8), Brushes.DarkBlue)
@@ -656,7 +656,7 @@ Partial Public Class Report
     ''' Builds a repeating header with the logo at the top left and two company-data columns at x
     ''' 350 and x 470. Titolo1 and Sottotitolo1 are not drawn.
     ''' </summary>
-    Public Function Selrerex_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, ByVal Sottotitolo1 As String) As IHeader
+    Public Function Selrerex_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, ByVal Sottotitolo1 As String) As Section.IHeader
         Dim Header As IHeader
         Dim StyleTitolo As New Siberix.Report.Text.Style(New Font("Arial", 16, Siberix.Graphics.FontStyle.Bold), Brushes.Black)
         Dim SyleSottoTitolo1 As New Siberix.Report.Text.Style(New Font("Arial", 8), Brushes.Black)
@@ -730,7 +730,7 @@ Partial Public Class Report
     ''' 80 high rather than Nothing.
     ''' </summary>
     Public Function DaltaNia_Header_V(ByRef Section As ISection, ByRef DBSys As OdbcConnection, _
-                                     ByVal Titolo1 As String) As IHeader
+                                     ByVal Titolo1 As String) As Section.IHeader
         Dim Header As IHeader
         Dim StyleTitolo As New Siberix.Report.Text.Style(New Font("Arial", 8, Siberix.Graphics.FontStyle.Bold), Brushes.Black)
         Dim StyleSottoTitolo As New Siberix.Report.Text.Style(New Font("Arial", 8), Brushes.Black)

@@ -15,7 +15,7 @@ Partial Public Class Report
     ''' <param name="Section">Elemento di tipo <see cref="Report.ISection"/></param>
     ''' <param name="DBSys">Connessione al DB di sistema</param>
     Public Function EvtebexEurope_Header_V(ByRef Section As ISection, ByRef DBSys As Odbc.OdbcConnection, _
-                                           ByVal TitoloReport As String, ByVal SottoTitolo As String) As IHeader
+                                           ByVal TitoloReport As String, ByVal SottoTitolo As String) As Section.IHeader
         ' Builds the repeating header with the HEADER.png logo, checks that the company header of
         ' Login.Azienda can be read, then adds the title and subtitle.
         Try
@@ -82,7 +82,7 @@ Partial Public Class Report
     ''' <param name="Dicitura">Dicitura da inserire nella sezione Footer</param>
     ''' <param name="AnnoDefinitiva">Anno della definitiva (Usato per stampe provvisorie). Viene utilizzato per far vedere quante sono le pagine totali del report.</param>
     Public Function EvtebexEurope_Footer_V(ByRef DBSys As Odbc.OdbcConnection, ByRef Section As ISection, ByRef Page As Siberix.Report.Section.PageNumbering, _
-                                           ByVal CodLingua As String, Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As IFooter
+                                           ByVal CodLingua As String, Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As Section.IFooter
         ' Adds a repeating footer with the FOOTER.png image and an optional note, then installs
         ' page numbering on the section. It returns Nothing after logging if any step throws.
         Try
@@ -178,7 +178,7 @@ Partial Public Class Report
     ''' </summary>
     ''' <param name="Section">Elemento di tipo <see cref="Report.ISection"/></param>
     Public Function EvtebexEurope_Footer_O(ByRef DBSys As Odbc.OdbcConnection, ByRef Section As ISection, ByRef Page As Siberix.Report.Section.PageNumbering, _
-                                           ByVal CodLingua As String, Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As IFooter
+                                           ByVal CodLingua As String, Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As Section.IFooter
         ' Same layout, note and numbering rules as EvtebexEurope_Footer_V.
         Try
             Dim StyTesto As New Text.Style(New Graphics.Font("Verdana", 6), Graphics.Brushes.Black)
@@ -257,7 +257,7 @@ Partial Public Class Report
     ''' Builds the header with the HEADER_O.png logo and optional title and subtitle. Unlike the _V
     ''' header, it reads no company data, so it needs no database connection.
     ''' </summary>
-    Public Function EvtebexEurope_Header_O(ByRef Section As ISection, ByVal Titolo As String, ByVal SottoTitolo As String) As IHeader
+    Public Function EvtebexEurope_Header_O(ByRef Section As ISection, ByVal Titolo As String, ByVal SottoTitolo As String) As Section.IHeader
         Try
             Dim StyTitolo As New Text.Style(New Graphics.Font("Arial", 14, Graphics.FontStyle.Bold), Graphics.Brushes.Black)
             Dim StySottotitolo As New Text.Style(New Graphics.Font("Arial", 10, Graphics.FontStyle.Bold), Graphics.Brushes.Black)
@@ -317,7 +317,7 @@ Partial Public Class Report
     ''' <param name="Section">Elemento di tipo <see cref="Report.ISection"/></param>
     ''' <param name="DBSys">Connessione al DB di sistema</param>
     Public Function EvtebexInflatables_Header_V(ByRef Section As ISection, ByRef DBSys As Odbc.OdbcConnection, _
-                                           ByVal TitoloReport As String, ByVal SottoTitolo As String) As IHeader
+                                           ByVal TitoloReport As String, ByVal SottoTitolo As String) As Section.IHeader
         ' Same steps and layout as EvtebexEurope_Header_V, including the company check between
         ' the logo and the texts.
         Try
@@ -375,7 +375,7 @@ Partial Public Class Report
     ''' <param name="Dicitura">Dicitura da inserire nella sezione Footer</param>
     ''' <param name="AnnoDefinitiva">Anno della definitiva (Usato per stampe provvisorie). Viene utilizzato per far vedere quante sono le pagine totali del report.</param>
     Public Function EvtebexInflatables_Footer_V(ByRef DBSys As Odbc.OdbcConnection, ByRef Section As ISection, ByRef Page As Siberix.Report.Section.PageNumbering, _
-                                           ByVal CodLingua As String, Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As IFooter
+                                           ByVal CodLingua As String, Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As Section.IFooter
         ' Same footer layout, note position and page-numbering rules as the Evtebex Europe
         ' footers.
         Try
@@ -457,7 +457,7 @@ Partial Public Class Report
     ''' Metodo che crea la struttura dello sviluppo dell'intestazione per del portale fornitori per la EVTEBEX_INFLATABLES
     ''' </summary>
     ''' <param name="Section">Elemento di tipo <see cref="Report.ISection"/></param>
-    Public Function EvtebexInflatables_Header_O(ByRef Section As ISection, ByVal Titolo As String, ByVal SottoTitolo As String) As IHeader
+    Public Function EvtebexInflatables_Header_O(ByRef Section As ISection, ByVal Titolo As String, ByVal SottoTitolo As String) As Section.IHeader
         ' Same logo box as EvtebexEurope_Header_O: x 270 to 822, with title and subtitle at x 30.
         Try
             Dim StyTitolo As New Text.Style(New Graphics.Font("Arial", 14, Graphics.FontStyle.Bold), Graphics.Brushes.Black)
@@ -513,7 +513,7 @@ Partial Public Class Report
     ''' <param name="Dicitura">Dicitura da inserire nella sezione Footer</param>
     ''' <param name="AnnoDefinitiva">Anno della definitiva (Usato per stampe provvisorie). Viene utilizzato per far vedere quante sono le pagine totali del report.</param>
     Public Function EvtebexInflatables_Footer_O(ByRef DBSys As Odbc.OdbcConnection, ByRef Section As ISection, ByRef Page As Siberix.Report.Section.PageNumbering, _
-                                           ByVal CodLingua As String, Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As IFooter
+                                           ByVal CodLingua As String, Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As Section.IFooter
         ' Identical in layout and numbering to EvtebexInflatables_Footer_V.
         Try
             Dim StyTesto As New Text.Style(New Graphics.Font("Verdana", 6), Graphics.Brushes.Black)
@@ -594,7 +594,7 @@ Partial Public Class Report
     ''' </summary>
     ''' <param name="Section">Elemento di tipo <see cref="Report.ISection"/></param>
     ''' <param name="DBSys">Connessione al DB di sistema</param>
-    Public Function EvtebexService_Header_V(ByRef Section As ISection, ByRef DBSys As Odbc.OdbcConnection) As IHeader
+    Public Function EvtebexService_Header_V(ByRef Section As ISection, ByRef DBSys As Odbc.OdbcConnection) As Section.IHeader
         ' This header carries only the logo and the company check; it takes no title or subtitle.
         Try
             Dim StyTestoNomeAzienda As New Text.Style(New Graphics.Font("Arial", 8, Graphics.FontStyle.Bold), Graphics.Brushes.Black)
@@ -641,7 +641,7 @@ Partial Public Class Report
     ''' <param name="Dicitura">Dicitura da inserire nella sezione Footer</param>
     ''' <param name="AnnoDefinitiva">Anno della definitiva (Usato per stampe provvisorie). Viene utilizzato per far vedere quante sono le pagine totali del report.</param>
     Public Function EvtebexService_Footer_V(ByRef DBSys As Odbc.OdbcConnection, ByRef Section As ISection, ByRef Page As Siberix.Report.Section.PageNumbering, _
-                                           ByVal CodLingua As String, Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As IFooter
+                                           ByVal CodLingua As String, Optional ByVal Dicitura As String = "", Optional ByVal AnnoDefinitiva As Integer = 0) As Section.IFooter
         ' Unlike the other footers, this one checks the company header of Login.Azienda before
         ' adding anything beyond the empty footer.
         Try
@@ -730,7 +730,7 @@ Partial Public Class Report
     ''' Metodo che crea la struttura dello sviluppo dell'intestazione per del portale fornitori per la EVTEBEX_SERVICE
     ''' </summary>
     ''' <param name="Section">Elemento di tipo <see cref="Report.ISection"/></param>
-    Public Function EvtebexService_Header_O(ByRef Section As ISection, ByVal Titolo As String, ByVal SottoTitolo As String) As IHeader
+    Public Function EvtebexService_Header_O(ByRef Section As ISection, ByVal Titolo As String, ByVal SottoTitolo As String) As Section.IHeader
         ' Builds the header with the HEADER_O.png logo and optional title and subtitle, with no
         ' database access.
         Try

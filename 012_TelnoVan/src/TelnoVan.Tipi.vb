@@ -90,14 +90,14 @@ Partial Public Class TelnoVan
 
 	Public Structure AgomentAppList
 		Public codArgo, descArgo, classe As String
-		Public listApplist As List(Of ModuloApplicazione)
+		Public listApplist As ArrayList
 	End Structure
 
-	Public Structure RichiestaResetPassword
+	Public Class RichiestaResetPassword
 		Public Utente, Token, Mail, Provenienza As String
 		Public DataScadenza, DataInserimento As Date
 		Public Sequenza As Integer
-	End Structure
+	End Class
 
 	''' <summary>Forced profit values of a document row (forwarded unchanged to the profit computation).</summary>
 	Public Structure ProfittiForzati
@@ -171,7 +171,7 @@ Partial Public Class TelnoVan
 		NormalText = SQL
 		NotNumber = SQL
 		Stretta = SQL
-		StrictMatch = SQL
+		StrictMatch = JavaScript
 		Intero = SQL
 		NoSpace = SQL
 		SimpleText = SQL
@@ -263,7 +263,7 @@ Partial Public Class TelnoVan
 		Upper = SQL
 		STRING_NORMAL = SQL
 		ConvertNumber = SQL
-		Strong = SQL
+		Strong = JavaScript
 		Specific = SQL
 		NoMatch = SQL
 		Complete = SQL
@@ -309,13 +309,13 @@ Partial Public Class TelnoVan
 		VALORECHIAVESTRINGA = SQL
 		TextBoxMemo = SQL
 		EqualTo = SQL
-		Folder = fileName
+		Folder = SQL
 		FixedLen = SQL
 		NoSpecialString = SQL
 		Start = SQL
 		NullType = SQL
 		StartString = SQL
-		[Decimal] = SQL
+		[Decimal] = DecimalComma
 		EqualMatch = SQL
 		EsattoMaxima = SQL
 		NoSimboli = SQL
@@ -327,8 +327,8 @@ Partial Public Class TelnoVan
 		ForSQL = SQL
 		CodeOrDescriptCode = SQL
 		LetterNumberDash = SQL
-		Url = SQL
-		Guid = SQL
+		Url = JavaScript
+		Guid = JavaScript
 		RicercaNumerica = SQL
 		Strict = SQL
 		SqlInjection = SQL
@@ -350,7 +350,7 @@ Partial Public Class TelnoVan
 		CampoGenerico = SQL
 		ForLooking = SQL
 		NoSimbols = SQL
-		KeepHTML = SQL
+		KeepHTML = Nota_DataBaseToCella
 		LettereNumeriSpazio = SQL
 		ToSql = SQL
 		ALFANUM_NULL = SQL
@@ -369,7 +369,7 @@ Partial Public Class TelnoVan
 		JollyStart = SQL
 		SoloNumeriELetterE_ = SQL
 		ArticoloCodice = SQL
-		Html = SQL
+		Html = Nota_DataBaseToCella
 		AlfaNumericaEspansa = SQL
 		EsattaConApiciSingoli = SQL
 		MenoPercento = SQL
@@ -387,7 +387,7 @@ Partial Public Class TelnoVan
 		Any = SQL
 		StrictWithSingleQuote = SQL
 		ALFANUMERICO_SPACE = SQL
-		HtmlStreep = SQL
+		HtmlStreep = Nota_DatabaseToReport
 		[Nothing] = SQL
 		NoChar = SQL
 		Qt = SQL
@@ -425,12 +425,12 @@ Partial Public Class TelnoVan
 		mtString = SQL
 		BothLike = SQL
 		Sicuro = SQL
-		Numerico = SQL
+		Numerico = Number
 		StrongString = SQL
 		JsValue = JavaScript
 		Description = SQL
 		LIKE_ = SQL
-		Integers = SQL
+		Integers = JavaScript
 		EqualString = SQL
 		Semplice = SQL
 		DirectMatch = SQL
@@ -443,7 +443,7 @@ Partial Public Class TelnoVan
 		VarcharLike = SQL
 		AllCharsWithoutApexes = SQL
 		StessoValore = SQL
-		CodiceFile = fileName
+		CodiceFile = SQL
 		Righe = SQL
 		MatchPerfect = SQL
 		NoDouble = SQL
@@ -457,7 +457,7 @@ Partial Public Class TelnoVan
 		NoChange = SQL
 		NoWildcards = SQL
 		STR_Sql_Compatibile = SQL
-		DateEng = [Date]
+		DateEng = SQL
 		UserCode = SQL
 		OnlyString = SQL
 		AlphabeticOnly = SQL
@@ -483,9 +483,9 @@ Partial Public Class TelnoVan
 		NoEspCharOk = SQL
 		DBcorpo = SQL
 		Device = SQL
-		NomeCognome = SQL
-		Var_DB = SQL
-		ANonNullo = SQL
+		NomeCognome = JavaScript
+		Var_DB = JavaScript
+		ANonNullo = JavaScript
 		ValidCharacters = SQL
 		CascadeMenu = SQL
 		Spazio = SQL
@@ -500,7 +500,7 @@ Partial Public Class TelnoVan
 		AlphaNumericExt = SQL
 		String_AlfaNumerico = SQL
 		GenericMemo = SQL
-		FileSystemName = SQL
+		FileSystemName = fileName
 		Beginning = SQL
 		Lettera = SQL
 		AlfaNumericoNoSpace = SQL
@@ -541,20 +541,20 @@ Partial Public Class TelnoVan
 		AlphaNumericCustom = SQL
 		EsattoConMinuscoleMaiuscolo = SQL
 		Escaping = SQL
-		NoHtml = SQL
+		NoHtml = JavaScript
 		EscapeString = SQL
 		NUMERIC_ = SQL
 		WhiteSpace = SQL
-		NazioneCap = SQL
+		NazioneCap = JavaScript
 		Primitive = SQL
 		NotSqlInjection = SQL
 		MemoString = SQL
 		No = SQL
-		FileSystemCompatible = SQL
+		FileSystemCompatible = fileName
 		NumericString = SQL
 		char_name = SQL
 		DBQueryString = SQL
-		AtributoFileCorretto = SQL
+		AtributoFileCorretto = fileName
 		RTFText = SQL
 		STRING_DB_CODETYPE = SQL
 		Strip_injection = SQL
@@ -568,10 +568,10 @@ Partial Public Class TelnoVan
 		WithoutQuoteAndSpecialChars = SQL
 		LettereNumeriSpaziPunteggiatura = SQL
 		PWCode = SQL
-		HtmlToText = SQL
-		RemoveQuotedHTML = SQL
+		HtmlToText = Nota_DataBaseToTextBox
+		RemoveQuotedHTML = Nota_DataBaseToCella
 		RemoveHtml = SQL
-		FileSystem = SQL
+		FileSystem = fileName
 		Alfanumerici_Spazio = SQL
 		MassiveSearch = SQL
 		AllowWildcardMatching = SQL
@@ -583,13 +583,13 @@ Partial Public Class TelnoVan
 		TestoMultiLinea = SQL
 		ElencoDiCodici = SQL
 		BoundValue = SQL
-		FileNameValidation = SQL
+		FileNameValidation = fileName
 		ComunSubject = SQL
 		FromStartOfString = SQL
 		NoSqlPar = SQL
 		SqlMemo = SQL
 		normal = SQL
-		FileName_64 = SQL
+		FileName_64 = fileName
 		SystemObject = SQL
 		FullText = SQL
 		Both = SQL
@@ -598,13 +598,13 @@ Partial Public Class TelnoVan
 		RimuoviApiciPtoVirgola = SQL
 		DoppieVirgolette = SQL
 		Numbers_StringNull = SQL
-		FileInv = SQL
+		FileInv = fileName
 		StringadiTesto = SQL
 		EsattoCase_Insensitive = SQL
 		barra = SQL
 		NoApex = SQL
 		UsaAlmenoReplaceCaratteriSpeciali = SQL
-		DaConvertireInStringaPerHTMLinClient = SQL
+		DaConvertireInStringaPerHTMLinClient = Nota_DataBaseToCella
 		CaratteriAlfanumerici = SQL
 		Costante1 = SQL
 		Data = SQL
@@ -626,7 +626,7 @@ Partial Public Class TelnoVan
 		NoSQLi = SQL
 		UrlWebSite = SQL
 		Generic_SQL_Text = SQL
-		Filename_Number_Period_Literal = SQL
+		Filename_Number_Period_Literal = fileName
 		Nome = SQL
 		NotSpace = SQL
 		StringaEsatta = SQL
@@ -641,13 +641,13 @@ Partial Public Class TelnoVan
 		SoloAlfanumericiSpazio = SQL
 		DescrizioneRiga = SQL
 		Md5 = SQL
-		WordFilename = SQL
-		Extended = SQL
+		WordFilename = fileName
+		Extended = JavaScript
 		Search = SQL
-		NoQuotes = SQL
+		NoQuotes = JavaScript
 		Documento = SQL
 		AlfaNumericoSenzaSpazi = SQL
-		NoHTMLNoQuote = SQL
+		NoHTMLNoQuote = JavaScript
 		al_Generic = SQL
 		[Long] = SQL
 		SoloLettereENumeri = SQL
@@ -656,12 +656,12 @@ Partial Public Class TelnoVan
 		UnoOalfanumerico = SQL
 		Tutti = SQL
 		Numerici = SQL
-		DirectString = SQL
+		DirectString = JavaScript
 		OnlyNumber = SQL
 		VisibleChar = SQL
 		DigitSenzaZeroNonObbl_2 = SQL
 		AsciiExtended = SQL
-		NomeFileRegEx = SQL
+		NomeFileRegEx = fileName
 	End Enum
 
 	Public Enum TipoRigaCicloAttivo
@@ -1695,35 +1695,20 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum TipologiaCampo
-		CampoTextAreaMultiriga = 0
 		Numero = 1
-		CampoBoolean = 2
-		CampoStringa = 3
-		CampoIntero = 4
-		CampoDecimale = 5
-		CampoPopUpRicerca = 6
-		CampoMultiPopUpRicerca = 7
 		CampoPkBindinkey = 8
-		CampoData = 9
-		CampoList = 10
 		[Boolean] = 11
 		Data = 12
 		Numerico = 13
-		Logico = 14
 		Stringa = 15
-		Decimale = 16
 		DropDownList = 17
-		PopMulti = 18
-		PopMix = 19
 		Importo = 20
 		NumericoDecimale = 21
 		CheckBox = 22
 		URL = 23
 		ElencoTabella = 24
-		Testo = 25
 		Lista = 26
 		Numeric = 27
-		Intero = 28
 		Numerico2 = 29
 		ComboBox = 30
 		Valuta = 31
@@ -1733,8 +1718,6 @@ Partial Public Class TelnoVan
 		CodFiscale = 35
 		PartitaIVA = 36
 		Autonumber = 37
-		Booleano = 38
-		Memo = 39
 		OLE = 40
 		OleWEB = 41
 		Ora = 42
@@ -1755,6 +1738,23 @@ Partial Public Class TelnoVan
 		ValMulti = 57
 		CodMulti = 58
 		CampoMulti = 59
+		CampoTextAreaMultiriga = StrMultiLine
+		CampoBoolean = [Boolean]
+		CampoStringa = Stringa
+		CampoIntero = [Integer]
+		CampoDecimale = [Decimal]
+		CampoPopUpRicerca = RicercaSingola
+		CampoMultiPopUpRicerca = RicercaMultipla
+		CampoData = Data
+		CampoList = SceltaMultipla
+		Logico = [Boolean]
+		Booleano = [Boolean]
+		Decimale = [Decimal]
+		Intero = [Integer]
+		Testo = Stringa
+		PopMulti = RicercaMultipla
+		PopMix = RicercaMixed
+		Memo = StrMultiLine
 	End Enum
 
 	Public Enum StatoApprovazioneDoc

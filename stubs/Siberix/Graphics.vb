@@ -17,6 +17,30 @@ Namespace Siberix.Graphics
         Public Property Name As String
         Public Property Size As Double
         Public Property Style As FontStyle
+        Public Property Bold As Boolean
+            Get
+                Return (Style And FontStyle.Bold) <> 0
+            End Get
+            Set(value As Boolean)
+                Style = If(value, Style Or FontStyle.Bold, Style And Not FontStyle.Bold)
+            End Set
+        End Property
+        Public Property Italic As Boolean
+            Get
+                Return (Style And FontStyle.Italic) <> 0
+            End Get
+            Set(value As Boolean)
+                Style = If(value, Style Or FontStyle.Italic, Style And Not FontStyle.Italic)
+            End Set
+        End Property
+        Public Property Underline As Boolean
+            Get
+                Return (Style And FontStyle.Underline) <> 0
+            End Get
+            Set(value As Boolean)
+                Style = If(value, Style Or FontStyle.Underline, Style And Not FontStyle.Underline)
+            End Set
+        End Property
         Public Sub New(name As String, size As Double, Optional style As FontStyle = FontStyle.Regular)
             Me.Name = name : Me.Size = size : Me.Style = style
         End Sub
@@ -55,6 +79,7 @@ Namespace Siberix.Graphics
     Public Class TextureBrush
         Inherits Brush
         Public Property Image As Image
+        Public Property ScaleX As Double = 1
         Public Sub New(image As Image)
             Me.Image = image
         End Sub

@@ -125,6 +125,7 @@ Namespace Siberix.Report
 
         Private Function LayoutText(t As Text.IText, x As Double, width As Double) As List(Of Line)
             Dim res As New List(Of Line), cur As New Line
+            If t.Width IsNot Nothing Then width = Math.Min(width, t.Width.Resolve(width))
             For Each c In t.Contents
                 Dim st = If(c.Value, t.Style), f = GetFont(st), b = GetBrush(st)
                 Dim paras = If(c.Key, "").Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Split(CChar(vbLf))
@@ -175,7 +176,7 @@ Namespace Siberix.Report
             Dim w = Math.Min(If(t.Width Is Nothing, width, t.Width.Resolve(width)), width)
             x += t.Spacings.Left : w -= t.Spacings.Left + t.Spacings.Right
             If t.Spacings.Top > 0 Then res.Add(New Line With {.Height = t.Spacings.Top})
-            For Each r In t.Header.Rows.Concat(t.Rows).Concat(t.Footer.Rows)
+            For Each r In {DirectCast(t.Header, Table.IRow)}.Concat(t.Rows).Concat({t.Footer})
                 res.AddRange(LayoutRow(r, x, w))
             Next
             If t.Spacings.Bottom > 0 Then res.Add(New Line With {.Height = t.Spacings.Bottom})

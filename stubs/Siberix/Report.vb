@@ -160,8 +160,25 @@ Namespace Siberix.Report
         Public Sub New()
         End Sub
         Public Sub New(pen As Graphics.Pen)
-            Top = New Border(pen) : Bottom = Top : Left = Top : Right = Top
+            All = New Border(pen)
         End Sub
+        Public WriteOnly Property All As Border
+            Set(value As Border)
+                Top = value : Bottom = value : Left = value : Right = value
+            End Set
+        End Property
+        ''' <summary>The left and right edges.</summary>
+        Public WriteOnly Property Vertical As Border
+            Set(value As Border)
+                Left = value : Right = value
+            End Set
+        End Property
+        ''' <summary>The top and bottom edges.</summary>
+        Public WriteOnly Property Horizontal As Border
+            Set(value As Border)
+                Top = value : Bottom = value
+            End Set
+        End Property
     End Class
 
     ''' <summary>Spacings and paddings of a block, in points.</summary>
@@ -175,11 +192,27 @@ Namespace Siberix.Report
                 Top = value : Bottom = value : Left = value : Right = value
             End Set
         End Property
+        Public Property Vertical As Double
+            Get
+                Return Top
+            End Get
+            Set(value As Double)
+                Top = value : Bottom = value
+            End Set
+        End Property
+        Public Property Horizontal As Double
+            Get
+                Return Left
+            End Get
+            Set(value As Double)
+                Left = value : Right = value
+            End Set
+        End Property
     End Class
 
     Public Class Background
         Public Property Brush As Graphics.Brush
-        Public Sub New(brush As Graphics.Brush)
+        Public Sub New(Optional brush As Graphics.Brush = Nothing)
             Me.Brush = brush
         End Sub
     End Class
@@ -211,6 +244,7 @@ Namespace Siberix.Report
 
     Public Class IGroup
         Inherits IContainer
+        Public Property Height As HeightValue
         Public Function AddStretcher() As IStretcher
             Return Add(New IStretcher, Double.NaN, Double.NaN)
         End Function
@@ -231,6 +265,9 @@ Namespace Siberix.Report
 
     Public Class Report
         Friend ReadOnly Sections As New List(Of Section.ISection)
+        ''' <summary>For callers that, importing Siberix.Report, write Report.Alignment.X and Report.TextAlignment.X.</summary>
+        Public Shared ReadOnly Property Alignment As Alignment
+        Public Shared ReadOnly Property TextAlignment As New TextAlignment
         Public Function AddSection() As Section.ISection
             Dim s As New Section.ISection
             Sections.Add(s)
@@ -299,6 +336,7 @@ Namespace Siberix.Report.Table
     Public Class ITable
         Friend ReadOnly Rows As New List(Of IRow)
         Public Property Width As WidthValue
+        Public Property Height As HeightValue
         Public Property Borders As New Borders
         Public Property Spacings As New Insets
         Public Property Paddings As New Insets
@@ -306,6 +344,7 @@ Namespace Siberix.Report.Table
         Public Property Stretch As Boolean
         Public ReadOnly Property Header As New IHeader
         Public ReadOnly Property Footer As New IFooter
+        Public ReadOnly Property Divider As New IDivider
         Public Function AddRow() As IRow
             Dim r As New IRow
             Rows.Add(r)
@@ -313,26 +352,29 @@ Namespace Siberix.Report.Table
         End Function
     End Class
 
-    ''' <summary>Rows that stand before the table's own rows.</summary>
-    Public Class IHeader
-        Friend ReadOnly Rows As New List(Of IRow)
-        Public Property Repeat As Boolean
-        Public Function AddRow() As IRow
-            Dim r As New IRow
-            Rows.Add(r)
-            Return r
-        End Function
-    End Class
+    ''' <summary>The table's header and footer rows stand in a module: where Siberix.Report.Section is imported too, a bare
+    ''' IHeader/IFooter then means the section's, as the callers use them; Siberix.Report.Table.IHeader still names these.</summary>
+    Public Module TableRows
+        Public Class IHeader
+            Inherits IRow
+            Public Property Repeat As Boolean
+        End Class
+        Public Class IFooter
+            Inherits IHeader
+        End Class
+    End Module
 
-    ''' <summary>Rows that stand after the table's own rows.</summary>
-    Public Class IFooter
-        Inherits IHeader
+    ''' <summary>The row a table shows where it breaks across pages; the simple flow leaves it out.</summary>
+    Public Class IDivider
+        Inherits IRow
+        Public Property Inner As Boolean
     End Class
 
     Public Class IRow
         Friend ReadOnly Cells As New List(Of ICell)
         Public Property Height As HeightValue
         Public Property KeepSolid As Boolean
+        Public Property Spacings As New Insets
         Public Function AddCell() As ICell
             Dim c As New ICell
             Cells.Add(c)
@@ -347,11 +389,8 @@ Namespace Siberix.Report.Table
         Public Property Alignment As New TextAlignment
         Public Property Borders As New Borders
         Public Property Paddings As New Insets
-        Public Property Background As Graphics.Brush
-    End Class
-
-    Public Class IDivider
-        Inherits IRow
+        Public Property Spacings As New Insets
+        Public Property Background As New Background
     End Class
 
 End Namespace
@@ -370,6 +409,11 @@ Namespace Siberix.Report.Text
         Friend ReadOnly Contents As New List(Of KeyValuePair(Of String, Style))
         Public Property Style As Style
         Public Property Alignment As New TextAlignment
+        Public Property Width As WidthValue
+        Public Property Spacings As New Insets
+        Public Property Paddings As New Insets
+        Public Property Borders As New Borders
+        Public Property KeepSolid As Boolean
         Public Sub AddContent(content As String, Optional style As Style = Nothing)
             Contents.Add(New KeyValuePair(Of String, Style)(content, style))
         End Sub

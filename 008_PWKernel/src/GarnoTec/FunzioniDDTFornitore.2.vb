@@ -4,7 +4,7 @@ Imports TelnoVan.TelnoVan
 Imports Siberix.ReportWriter.RTFWriter
 Imports TelnoVan
 Imports PWPasswordManager.PWPasswordManager
-Imports GarnoTec.FunzioniAnagrafiche
+Imports PWKernel.FunzioniAnagrafiche
 
 Namespace Global.PWKernel
 Partial Public Class FunzioniDDTFornitore

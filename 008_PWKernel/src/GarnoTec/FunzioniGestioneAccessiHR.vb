@@ -531,7 +531,7 @@ Partial Public Class FunzioniGestioneAccessiHR
 
             Where.Add("CODICE='" & Utility.ValidateString(Codice, TelnoVan.TelnoVan.MatchType.TestoNormale) & "'")
 
-            Dim LockStatus As TelnoVan.TelnoVan.StrutturaLockStatus = Utility.IsDBRecordLock(DBdata, DBdataTran, Where, "dt_accessi_osp", True)
+            Dim LockStatus As TelnoVan.TelnoVan.RecordLock = Utility.IsDBRecordLock(DBdata, DBdataTran, Where, "dt_accessi_osp", True)
             If LockStatus.isLock = False Then
                 If Utility.DBRecordLock(DBdata, DBdataTran, "dt_accessi_osp", Where, True, "SessionID", "GestioneAccessiHR", True) = False Then Throw New Exception("er_BloccaRecord")
             End If

@@ -13,7 +13,7 @@ Imports Siberix_ReportWriter.Output
 
 Imports GarnoTec.FileManager
 Imports GarnoTec.SQLManager
-Imports GarnoTec.FunzioniCommenti
+Imports PWKernel.FunzioniCommenti
 Imports GarnoTec
 
 Namespace Global.PWKernel

@@ -1,0 +1,189 @@
+Partial Public Class FunzioniFattureVendita
+
+    Public Structure TestataFatturaVendita
+        Public Chiave, DataFattura, IndirizzoClieFatt, DataCreazione, IndirizzoClieSped, DataConsegna, EsenzioneIva, ContattoRifFatturazione, ContattoRiFSpedizione, ContattoRifIntestatario, IndirizzoIntestatario, DataDecorrenzaPag, DataCompetenza, DataDDTRiferimento, Anno, DataFattDaEmettere As Integer
+        Public NumeroFattura, IntestatarioOriginale, ClienteFatturazione, RifClieSped, Valuta, UserCreazione, Causale, ModalitaPagamento, AspettoEsterioreDeiBeni1, AspettoEsterioreDeiBeni2, ModalitaConsegna, ModalitaSpedizione, Vettore, Vettore2, RiferimentiFatture, ContoCliente, RegistroIVA, BancaAppoggio, OrigineMerce, BancaCliente, PIVACodFisc, Origine, NumeroDDTRiferimento, MotivazioneDoc, IdSdi, CodContatore, FornitoreAutofattura, RifFattEle, StrChiaviOrdine As String
+        Public Stampato, AllineamentoScadenze, SentContabilita, PreFattura, InviatoFlussoEDI, BolloVirtuale, EseguitoSuddCoan, FattDaEmettere As Boolean
+        Public Inviato As FunzioniDocumentale.StatoInvioDocumento
+        Public PesoDerivato, PesoNetto, PesoLordo, Colli, Pallet, PesoPallet, Totale, TotaleAcconti, TotaleImposte, Cambio, TotaleValAzienda, TotaleImpSplit, ScontoPagamento, vaScontoPag, TotaleOmaggi, ImportoBollo, TotRitenuta, TotEsenzione As Decimal
+        Public AvanzamentoPagamento As StatoPagamentoFattura
+        Public EsitoPagamento As EsitoPagamentoFattura
+        Public tipoScontoPag As FunzioniModalitaPagamento.tipoScontoPag
+        Public StatoFattElettronica As StatoFatturazioneElettronica
+        Public RaggruppaRighe As RaggrupaRighe
+        ' Order keys stored comma-separated in CHIAVIORDINE.
+        Public ReadOnly Property ListaOrdini As List(Of Integer)
+            Get
+                Return (From s In If(StrChiaviOrdine, "").Split(","c) Where Integer.TryParse(s.Trim, Nothing) Select Integer.Parse(s.Trim)).ToList
+            End Get
+        End Property
+    End Structure
+
+    Public Structure RigaFattura
+        Public Chiave, ChiaveFattura, DataFattura, DataRiferimenti, ChiaveOrdine, ChiaveRigaOrdine, ChiaveDDT, ChiaveRigaDDT, DataConsegnaRichiesta, DataCreazione, Promozione, Coupon, Ordinamento, kkit As Integer
+        Public NumeroFattura, TipoProdotto, CodiceIntestatario, ClienteFatturazione, ClienteSpedizione, Valuta, CausaleVendita, Magazzino, Prodotto, DescrizioneProdotto, UnitaMisura, Riferimenti, CodiceIva, Capozona, Agente, Negozio, DistintaBase, ContoProdotto, TariffaDoganale, Consorzio, Associazione, AreaManager, CentroDiCosto, VoceDiCosto, MegaCons, Commessa, CodRitenuta, UMVendita, MadeIn, MegaAssociazione As String
+        Public TipoRiga As TipoRigaCicloAttivo
+        Public Quantita, Prezzo, Sconto1, Sconto2, Sconto3, Sconto4, Sconto5, Sconto6, Sconto7, Sconto8, Sconto9, ScontoNC, Peso, Colli, ProvvigioneCapozona, ProvvigioneAgente, ProvvigioneNegozio, Cambio, PrezzoValAzienda, VaTot, VaTotVa, VaScontoPag, VaScontoPagVa, QuantitaVendita, PrezzoVendita, PrezzoVenVa, ProporzionaValoreSuFatt As Decimal
+        Public Omaggio, EsenteConai As Boolean
+        Public ListaNote As ArrayList
+        Public OriPrefEu As FunzioniProdotti.OriginePreferenziale
+    End Structure
+
+    Public Structure RigaFatturaInTransito
+        Public Chiave, DataRiferimenti, ChiaveOrdine, ChiaveRigaOrdine, ChiaveDDT, ChiaveRigaDDT, DataConsegnaRichiesta, DataCreazione, Promozione, Coupon, Kkit As Integer
+        Public TipoProdotto, CodiceIntestatario, ClienteFatturazione, ClienteSpedizione, IndirizzoAlternativo, Valuta, CausaleVendita, Magazzino, Prodotto, DescrizioneProdotto, UnitaMisura, Riferimenti, CodiceIva, Capozona, Agente, Negozio, DistintaBase, CentroDiCosto, VoceDiCosto, ContoStandard, Commessa, UMVendita, MadeIn As String
+        Public TipoRiga As TipoRigaCicloAttivo
+        Public Quantita, Prezzo, Sconto1, Sconto2, Sconto3, Sconto4, Sconto5, Sconto6, Sconto7, Sconto8, Sconto9, ScontoNC, Peso, Colli, ProvvigioneCapozona, ProvvigioneAgente, ProvvigioneNegozio, QuantitaVendita, PrezzoVendita, ProporzionaValoreSuFatt As Decimal
+        Public Omaggio As Boolean
+        Public ListaNote As ArrayList
+        Public OriPrefEu As FunzioniProdotti.OriginePreferenziale
+    End Structure
+
+    Public Structure ImballoRigaFattura
+        Public Chiave, ChiaveRigaFattura, ChiaveFattura, ChiaveImballo, MultiploArrotondamento, ChiaveMovimentoCollegato As Integer
+        Public CodiceGruppoImballi, CodiceComponente, Magazzino, UM As String
+        Public QuantitaImballi, CapacitaImballo, QuantitaAssegnata As Decimal
+        Public ScaricoComponente As FunzioniAnagrafiche.ModalitaScaricoComponenteGruppoImballi
+        Public TipoComponente As FunzioniAnagrafiche.TipoComponenteGruppoImballi
+    End Structure
+
+    Public Structure ImballoRigaFatturaInTransito
+        Public Chiave, ChiaveRigaFattura, ChiaveImballo, MultiploArrotondamento, ChiaveMovScaricoOrigine As Integer
+        Public CodiceGruppoImballi, CodiceComponente, Magazzino, UM As String
+        Public QuantitaImballi, CapacitaImballo, QuantitaAssegnata As Decimal
+        Public ScaricoComponente As FunzioniAnagrafiche.ModalitaScaricoComponenteGruppoImballi
+        Public TipoComponente As FunzioniAnagrafiche.TipoComponenteGruppoImballi
+    End Structure
+
+    Public Structure ScadenzaFatturaVendita
+        Public Chiave, ChiaveFattura, DataScadenza, Ordine As Integer
+        Public Tipopagamento, TipoRata, Nota, Segno, CodModPag As String
+        Public Importo As Decimal
+    End Structure
+
+    Public Structure ReferenzaRiga
+        Public Chiave, ChiaveFattura, ChiaveRigaFattura As Integer
+        Public CodiceReferenza, DescrizioneReferenza, Etichette, DescrizioneAggiuntiva As String
+    End Structure
+
+    Public Structure AccontoFattura
+        Public Chiave, ChiaveFattura, Data, ChiaveFatturaAcconto As Integer
+        Public Valore As Decimal
+        Public Pagamento As String
+    End Structure
+
+    Public Structure CoGeFattura
+        Public Chiave, KFattura As Integer
+        Public ContoClie, Contropartita, CodIva, ContoIva As String
+        Public Importo, Imposta, ImportoVa, ImpostaVA As Decimal
+        Public Omaggio, StornoAcc As Boolean
+    End Structure
+
+    Public Structure CoGeImposteFat
+        Public Chiave, KFattura As Integer
+        Public CodIva, ContoIva As String
+        Public Importo, Imposta, ImportoVa, ImpostaVA As Decimal
+        Public StornoAcc As Boolean
+    End Structure
+
+    Public Structure RateoRiscontoFatVen
+        Public Chiave, KFatt, DataIniComp, DataFineComp As Integer
+        Public Tipo As FunzioniContabilita.TipoRateoRisconto
+        Public Conto, Valuta, Descrizione As String
+        Public Cambio, Importo, ImportoVA As Decimal
+        Public UsaAnalitica As Boolean
+    End Structure
+
+    Public Structure EsenzioneConaiFTVE
+        Public Chiave, ChiaveFattura, ChiaveRigaFattura As Integer
+        Public Cliente, ClasseConai, CodiceVoceSpesa As String
+        Public PercEsenzione, PesoConai, ValoreNetto, ValoreTotale, ValoreTotaleValuta, Cambio As Decimal
+    End Structure
+
+    Public Structure TariffaDoganaleFtve
+        Public Chiave, ChiaveFattura As Integer
+        Public CodiceTariffa, Valuta, MadeIn As String
+        Public Qta, PesoNetto, PesoLordo, ValoreMerc, ValoreAgg, VaTot, Cambio, ValoreMercVA, ValoreAggVa, VaTotVA As Decimal
+    End Structure
+
+    ' One row of dt_fattele_state.
+    Public Structure StatoFattElettronica
+        Public Chiave, ChiaveFatt, KDoc, KDocNotifica, Seqnum As Integer
+        Public TipoDoc As TipoFattura
+        Public NomeDocumento, UrlDocumento, TimeErrore, Token, ErrorCode, TimeNotifica, TokenNotifica, StatoNotifica, IdSdi, NomeNotifica, DataOraRic, DataOraCons, MessageId, Note, DataInvio As String
+        Public Caricato As Boolean
+        Public HttpStatus As Net.HttpStatusCode
+    End Structure
+
+    Public Enum PosizioneRiga
+        Transito = 0
+        Testata = 1
+    End Enum
+
+    Public Enum StatoPagamentoFattura
+        NonGestita
+        EmessaScadenza
+        NonGestito = NonGestita
+        NonPagato = NonGestita
+    End Enum
+
+    Public Enum EsitoPagamentoFattura
+        SenzaEsito
+        EsitoParziale
+        EsitoCompletato
+        ConEsito = EsitoCompletato
+        Pagato = EsitoCompletato
+        OK = EsitoCompletato
+        InZucca
+        NoPresaInCaricoDocumentoFirmato
+        NoPresaInCaricoFileAllegato
+    End Enum
+
+    Public Enum RaggrupaRighe
+        NonSelezionato = -1
+        NonRaggruppare = 0
+        Raggruppa = 1
+        RaggruppaTutteLeRighe = 2
+        SeStessoProdotto = 3
+        ModelloParametrico = 4
+        Nessuno = NonRaggruppare
+        NessunoRaggruppaggio = NonRaggruppare
+        Si = Raggruppa
+    End Enum
+
+    Public Enum StatoFatturazioneElettronica
+        Nessuno = 0
+        DaInviare
+        NonInviata
+        NondaInviare
+        NonInviabile
+        NonGestita
+        Esclusa
+        InCoda
+        InTransitoVersoSdi
+        Inviato
+        InviatoSdi
+        InviatoTransitato
+        InviatoConfermata
+        Confermata
+        Verificato
+        Scartata
+        Rifiutata
+        Anomalia
+        InErrore
+        ErroreIdentificativo
+        DocumentoNonConsegnato
+        AnnullamentoDocumento
+        DaFatturaInt
+        CONSERVATO
+        CONSERVAZIONE_ERRORE
+        CONSERVAZIONE_IN_ATTESA_DI_CONFERMA
+        COMMESSA_ANNULLO_CONSERVAZIONE
+        Nessuna = Nessuno
+        NonDefinita = Nessuno
+        VUOTO = Nessuno
+        Non_Inviata = NonInviata
+        Rifiutato = Rifiutata
+    End Enum
+
+End Class
