@@ -581,6 +581,22 @@ Partial Public Class FunzioniElementi
 		RecuperaTutti = -1
 		RecuperaPrimo = 2
 		RecuperaDefault = 3
+		NoRecupero = NonRecuperare : NessunIndirizzo = NonRecuperare : Nessuna = NonRecuperare : Nessuno = NonRecuperare : NessunoIndirizzo = NonRecuperare : NessunoSolo = NonRecuperare
+		NoIndirizzi = NonRecuperare : NoRecuperaIndirizzo = NonRecuperare : None = NonRecuperare : LeggiSenzaIndirizzi = NonRecuperare : AnagraficaSenzaIndirizzi = NonRecuperare : RecuperaNoIndirizzo = NonRecuperare
+		Vuoto = NonRecuperare : mri_Nessuno = NonRecuperare : NON_GESTIRE_DESTINAZIONE_MERCE = NonRecuperare
+		Tutti = RecuperaTutti : TuttiBusiness = RecuperaTutti : TuttiEccetto = RecuperaTutti : TuttiGliIndirizzi = RecuperaTutti : LeggiTuttiIndirizzi = RecuperaTutti : TotaleCompleto = RecuperaTutti
+		tuttiIPrincipali = RecuperaTutti : AnagraficaConIndirizziLegali = RecuperaTutti : Predefiniti = RecuperaTutti : SoloPrincipali = RecuperaTutti
+		PrimoIndirizzo = RecuperaPrimo : PrimoIndirizzoAvanzato = RecuperaPrimo : PrimoIndirizzoTrovato = RecuperaPrimo : PrimoAttivoSenzaScelta = RecuperaPrimo : PrimaSpedizioneDelGruppo = RecuperaPrimo : IndirizzoPrimaSede = RecuperaPrimo
+		Qualsiasi = RecuperaPrimo
+		[Default] = RecuperaDefault : IndirizzoDiDefault = RecuperaDefault : IndirizzoPredefinito = RecuperaDefault : Predefinita = RecuperaDefault : Predefinito = RecuperaDefault : Predefinitoperelemento = RecuperaDefault
+		PredefinitoVendita = RecuperaDefault : RecuperoIndirizzoDefault = RecuperaDefault : RecuperoIndirizzoPredefinito = RecuperaDefault : SoloPredefinito = RecuperaDefault : Standard = RecuperaDefault : IndirizzoPrincipale = RecuperaDefault
+		RecuperaIndirizzoPrincipale = RecuperaDefault : MostraPrincipale = RecuperaDefault : SoloPrincipale = RecuperaDefault : SoloIndirizzoPrincipale = RecuperaDefault : SedePrincipale = RecuperaDefault : principale = RecuperaDefault
+		Primario = RecuperaDefault : MioIndirizzo = RecuperaDefault : Sede = RecuperaDefault : SedeLegale = RecuperaDefault : SoloSedeLegale = RecuperaDefault : PrendiSedeLegale = RecuperaDefault
+		indirizzolegale = RecuperaDefault : IndirizzoLegaleFatturazione = RecuperaDefault : Fatturazione = RecuperaDefault : IndirizzoFatturazione = RecuperaDefault : SedeFatturazione = RecuperaDefault : SoloPrimarioFatturazione = RecuperaDefault
+		FatturaElettronica = RecuperaDefault : Intestatario = RecuperaDefault : Spedizione = RecuperaDefault : IndirizzoSpedizione = RecuperaDefault : Indirizzoaspedizione = RecuperaDefault : LeggiIndirizzoSpedizione = RecuperaDefault
+		RedirectIndirizzoSpedizione = RecuperaDefault : Destinazione = RecuperaDefault : indirizzoArrivo = RecuperaDefault : UnSoloIndirizzoDiSpedizioneEDiFatturazione = RecuperaDefault : UnoSpecifico = RecuperaDefault : Terzo = RecuperaDefault
+		TipoOrdine = RecuperaDefault : PerRagioneSociale = RecuperaDefault : CollocatoreAziende = RecuperaDefault : AnagraficaCollegata = RecuperaDefault : IndirizzoElementoLegame = RecuperaDefault : RecuperaIndirizzoPrefPag = RecuperaDefault
+		PRN = RecuperaDefault
 	End Enum
 
 	Enum TipoLiquidazioniProvv

@@ -669,6 +669,9 @@ Partial Public Class FunzioniAnagrafiche
         Dim Ordine As Integer
         Dim KRilev As Integer
         Dim PlayManuale As Boolean
+        Enum EnStatoProd
+            Ready = 0 : Running = 1 : [End] = 2
+        End Enum
     End Structure
 
     Public Structure CaricoLinea

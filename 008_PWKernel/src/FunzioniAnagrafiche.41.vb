@@ -204,6 +204,7 @@ Partial Public Class FunzioniAnagrafiche
         Nessuno = 0
         Acquisto = 1
         Vendita = 2
+        DDTForn = Acquisto
     End Enum
 
     ''' <summary>
@@ -378,6 +379,8 @@ Partial Public Class FunzioniAnagrafiche
         InAttesa = 0
         InProduzione = 1
         Terminato = 2
+        Inserito = 0 : DaProdurre = 0 : DaProcessare = 0 : NonAttivo = 0 : Aperto = 1 : Avviato = 1 : Eseguito = 1
+        Chiuso = 2 : Completato = 2 : Produzione_terminata = 2
     End Enum
 
     Public Enum TipoOperazione

@@ -258,6 +258,7 @@ Partial Public Class FunzioniCampagnePromozionali
     DDTVen = 6              ' Ddt Vendita
     FatVenTran = 7          ' Fattura Vendita Transitorio
     FatVen = 8              ' Fattura Vendita
+      FatturaVenditaDettaglio = FatVen
   End Enum
 
   Public Structure AllegatoCampagna
@@ -290,6 +291,7 @@ Partial Public Class FunzioniCampagnePromozionali
     Sostituisci
     Aggiungi
     SostituisciPosizione
+      AggiungiAgliSconti = Aggiungi : SostituisciSconti = Sostituisci
   End Enum
 
 End Class

@@ -277,7 +277,7 @@ Partial Public Class FunzioniCampagnePromozionali
             End While
             Dim MyArray As New ArrayList
             For Each ChiaveCampagna As Integer In MyArrayCampagneCoinvolte
-                Dim MyCampagna As RegolaCampagnaPromozionale = RecuperaCampagnaPromozionale(DBdata, ChiaveCampagna, True)
+                Dim MyCampagna As CampagnaPromozionale = RecuperaCampagnaPromozionale(DBdata, ChiaveCampagna, True)
                 MyArray.Add(MyCampagna)
             Next
             MyReadr.Close()

@@ -6,6 +6,11 @@ Public Class FunzioniCommenti
         Tutte = 0
         Normali = 1
         Commerciali = 2
+        Attive = Tutte : Fattura = Tutte : Generica = Normali : Inizio = Tutte : Intestazione = Tutte : Nessuno = Tutte
+        Note = Tutte : NoteCommerciali = Commerciali : NoteDivise = Tutte : NoteFattura = Tutte : NoteFatturaProforma = Tutte : NoteInFattura = Tutte
+        NoteInterne = Normali : NoteMovimento = Tutte : NoteTestata = Tutte : SOLOUNIVOCHE = Tutte : Secondarie = Normali : SoloDaFatturare = Tutte
+        SoloNoteTestata = Tutte : SoloStampa = Tutte : SoloTestata = Tutte : TestataDocumento = Tutte : TestataFattura = Tutte : TutteIlmenoLette = Tutte
+        TutteLeNote = Tutte : Utente = Normali
     End Enum
     Public Enum TipoNota
         Utente = 1
@@ -20,10 +25,38 @@ Public Class FunzioniCommenti
         Referenza = 10
         CONAI = 11
         BolloVirtuale = 12
+        BancaAzienda = 13 : bano_nota_tariffa_doganale = TariffaDoganale : Certificazione = 14 : [Check] = 15 : Commento = 16 : CommercialeFatturaFornitore = Commerciale
+        Costante = 17 : Fattura = 18 : FunzioneNonRipetibile = 19 : Interna = 20 : Istruzioni_Impegni_Graziella = 21 : LuogoUtilizzo = 22
+        Nota_riferimenti_ddt_ftvend = 23 : NotaAllestimento = 24 : NotaApprovvigionamento = 25 : NotaCommerciale = Commerciale : NotaCommesse = 26 : NotaCommista = 27
+        NotaFattura = 28 : NotaInterna = 29 : NotaLibera = 30 : NotaNonPrevista = 31 : NotaOperatore = Commerciale : NotaPartitario = 32
+        NotaSpedizione = 33 : NotaStampaTermini = 34 : NotaTestaFattura = 35 : NotaUtente = Utente : Note = 36 : NoteCondizioniFattura = 37
+        NoteTestataProforma = 38 : Progressiva = 39 : rago = 40 : Remark = 41 : Rifeimento_tecnico = 42 : Riferimento_ordine = 43
+        RigaCarta = 44 : RigaCarta_Rif = 45 : RigaParlante = 46 : RigaPartitario = 47 : RiportaDDT = 48 : SchedaTecnica = 49
+        SOTTOCORPO = 50 : STAMPADISTINTAPRELIEVOORDINIPRODUZIONE = 51
     End Enum
     Public Enum ModalitaRestituzioneNota
         Html = 0
         TextBox = 1
+        Nessuna = 2 : AggiornaTotaleRiga = TextBox : AllaFine = TextBox : Any = TextBox : ArrayListNote = TextBox : AsArray = TextBox
+        CODICI = TextBox : COMPLETA = TextBox : COMPLETO = TextBox : CodiceCommento = TextBox : Codice_Testo = TextBox : CollassataStringaContenutoNota = TextBox
+        Comproprieta = TextBox : ConRicerca = TextBox : Contenitore = TextBox : ConvertiANota = TextBox : CostruisceRigaConTestoLibero0252 = TextBox : CreaNota = TextBox
+        DaFatturaNonStampaNeiDocumenti = TextBox : DataTable = TextBox : DatiTestNoteForm = TextBox : ElencoClassi = TextBox : Entita = TextBox : FacsiqualeVioVariabili = TextBox
+        Formattata = Html : ImportaGliArticoli = TextBox : InLingua = TextBox : L = TextBox : Lista = TextBox : Matrice = TextBox
+        ModalitaA = TextBox : NODEFAULT = Nessuna : NONE = Nessuna : NON_TRADURRE = TextBox : NecessitaLeggenda = TextBox : NessunaModifica = Nessuna
+        NessunaNota = Nessuna : NessuncaModifica = Nessuna : Nessuno = Nessuna : No = Nessuna : NoNote = Nessuna : NonDefinita = Nessuna
+        Normale = TextBox : NotaAsHTML = Html : NotaCompleta = TextBox : NotaConCodice = TextBox : NotaCorrente = TextBox : NotaEDatiEstesi = TextBox
+        NotaGenerica = TextBox : NotaHtmlDaLingua = Html : NotaOriginale = TextBox : NotaTestoDaLingua = TextBox : Note = TextBox : NoteComplete = TextBox
+        NoteInterneEPubbliche = TextBox : Oggetto = TextBox : OnlyText = TextBox : Originale = TextBox : PWNet = TextBox : Persistente = TextBox
+        PiuRecente = TextBox : Raw = TextBox : RichText = Html : RtfFromClob = TextBox : Sanitizzata = TextBox : Sconosciuta = Nessuna
+        Semplice = TextBox : SenzaRicerca = TextBox : SingolaSenzaVerificaCautelativa = TextBox : SoloDati = TextBox : SoloDescrizioneNota = TextBox : SoloLeRiportabiliSuFattura = TextBox
+        SoloNota = TextBox : SoloNotaEsterna = TextBox : SoloNote = TextBox : SoloPostNote = TextBox : SoloPresentiDB = TextBox : SoloPrimaNota = TextBox
+        SoloTesto = TextBox : SoloTestoBase = TextBox : SoloTestoConverti = TextBox : Standard = TextBox : Stringa = TextBox : StringaNote = TextBox
+        TESTO = TextBox : Testata = TextBox : TestoAsJson = TextBox : TestoCompleto = TextBox : TestoCriptato = TextBox : TestoOriginale = TextBox
+        TestoSemplice = TextBox : TipoCommento = TextBox : Tutte = TextBox : Tutti = TextBox : Tutto = TextBox : UnaRigaPerOgniCampo = TextBox
+        UnaRigaPerOgniNota = TextBox : UsaCampi = TextBox : VAUOTA = Nessuna : Visualizzazione = TextBox : mrn_Nessuna = Nessuna : soloindice = TextBox
+    End Enum
+    Public Enum StatoNota
+        Aperta = 0
     End Enum
 
     '--- SRUCTURES
@@ -34,6 +67,14 @@ Public Class FunzioniCommenti
         Public Chiave As String
         Public CampiCodice As Hashtable
         Public pa As String
+        Public Property Nota As String
+            Get
+                Return pa
+            End Get
+            Set(value As String)
+                pa = value
+            End Set
+        End Property
     End Structure
 
     '--- GLOBAL VARIABLES

@@ -64,7 +64,7 @@ Partial Public Class FunzioniCommessa
 
             'Calcolo acquisti (acquisti in quantità secondo la competenza, acquisti in valore secondo il prezzo)
             stm = "SELECT * FROM dt_ordacq_rows WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND " & _
-                  "TIPORIGA IN ('" & TelnoVan.TipoRigaOrdine.Prodotto & "','" & TelnoVan.TipoRigaOrdine.ProdottoGestioneScarichiAResiduo & "')"
+                  "TIPORIGA IN ('" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto & "','" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.ProdottoGestioneScarichiAResiduo & "')"
             ' ODBC binds '?' markers by position, not by name. Parameters must therefore be added
             ' in the order the markers appear: DITTA first, then CODICECOMMESSA.
             If CommessaSel <> "" Then stm &= " AND CODICECOMMESSA=?"
@@ -163,7 +163,7 @@ Partial Public Class FunzioniCommessa
                 'PARTE QUANTITATIVA EVASIONE
                 If QuantitaEvasaOV > 0 Then
                     'Prendo le fatture di acquisto collegate
-                    stm = "SELECT * FROM dt_fatfor_rows WHERE TIPORIGA IN ('" & TelnoVan.TipoRigaOrdine.Prodotto & "','" & TelnoVan.TipoRigaOrdine.ProdottoGestioneScarichiAResiduo & "') AND CHIAVERIGAORDINE=" & Chiave
+                    stm = "SELECT * FROM dt_fatfor_rows WHERE TIPORIGA IN ('" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto & "','" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.ProdottoGestioneScarichiAResiduo & "') AND CHIAVERIGAORDINE=" & Chiave
                     stm &= " AND TIPOORDINE='A'"
                     If FiltroDataInzio <> Nothing Then stm &= " AND DATACOMPETENZARIGA >=" & FiltroDataInzio
                     If FiltroDataFine <> Nothing Then stm &= " AND DATACOMPETENZARIGA <=" & FiltroDataFine
@@ -270,7 +270,7 @@ Partial Public Class FunzioniCommessa
                     Dim tempArrayCompForRic As New ArrayList
                     For Each dr As DataRow In dati.Rows
                         'Se esiste una fattura ad esso collegata lo considero gia' evaso 
-                        stm = "SELECT COUNT(CHIAVE) FROM dt_fatfor_rows WHERE TIPORIGA IN ('" & TelnoVan.TipoRigaOrdine.Prodotto & "','" & TelnoVan.TipoRigaOrdine.ProdottoGestioneScarichiAResiduo & "') AND CHIAVERIGADDT=" & dr("CHIAVE")
+                        stm = "SELECT COUNT(CHIAVE) FROM dt_fatfor_rows WHERE TIPORIGA IN ('" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto & "','" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.ProdottoGestioneScarichiAResiduo & "') AND CHIAVERIGADDT=" & dr("CHIAVE")
                         If FiltroDataInzio <> Nothing Then stm &= " AND DATACOMPETENZARIGA >=" & FiltroDataInzio
                         If FiltroDataFine <> Nothing Then stm &= " AND DATACOMPETENZARIGA <=" & FiltroDataFine
                         Dim cmdFatt As New Odbc.OdbcCommand(stm, dbDataRead)
@@ -399,7 +399,7 @@ Partial Public Class FunzioniCommessa
 
             'Calcolo acquisti in conto visione
             stm = "SELECT * FROM dt_ordacq_rows WHERE  (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND " & _
-                  "TIPORIGA IN ('" & TelnoVan.TipoRigaOrdine.ContoVisione & "','" & TelnoVan.TipoRigaOrdine.RientroDaContoVisione & "')"
+                  "TIPORIGA IN ('" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.ContoVisione & "','" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.RientroDaContoVisione & "')"
             ' On view orders CODICECOMMESSA can hold a comma-separated list of jobs. The LIKE
             ' finds any row whose text contains the selection, and the loops below keep only exact
             ' matches.
@@ -452,7 +452,7 @@ Partial Public Class FunzioniCommessa
                 'Caso conto visione, lo evado completamente solo se GIA' CONSEGNATO
                 If AvanzamentoFatturazione = "C" Then
                     'Prendo le fatture collegate allo stesso ordine
-                    stm = "SELECT * FROM dt_fatfor_rows WHERE TIPORIGA IN ('" & TelnoVan.TipoRigaOrdine.ContoVisione & "','" & TelnoVan.TipoRigaOrdine.RientroDaContoVisione & "') AND CHIAVERIGAORDINE=" & chiaveOrdine
+                    stm = "SELECT * FROM dt_fatfor_rows WHERE TIPORIGA IN ('" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.ContoVisione & "','" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.RientroDaContoVisione & "') AND CHIAVERIGAORDINE=" & chiaveOrdine
                     stm &= " AND TIPOORDINE='A'"
                     If FiltroDataInzio <> Nothing Then stm &= " AND DATACOMPETENZARIGA >=" & FiltroDataInzio
                     If FiltroDataFine <> Nothing Then stm &= " AND DATACOMPETENZARIGA <=" & FiltroDataFine
@@ -509,7 +509,7 @@ Partial Public Class FunzioniCommessa
 
             'Calcolo costi diretti di lavorazioni esterne legati ad ordini di conto lavoro
             stm = "SELECT * FROM dt_ordter_rows WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND " & _
-                  "TIPORIGA IN ('" & TelnoVan.TipoRigaOrdine.Prodotto & "','" & TelnoVan.TipoRigaOrdine.ProdottoGestioneScarichiAResiduo & "')"
+                  "TIPORIGA IN ('" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto & "','" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.ProdottoGestioneScarichiAResiduo & "')"
             If CommessaSel <> "" Then stm &= " AND CODICECOMMESSA=?"
             'se c'è solo la query sulla data di emissione, significa che alla data di emissione c'era ancora tutto mentre se ho anche quella sulla data di fattura è importante che quella riga effettivamente presente in fattura
             '(tiene conto delle date di fatturazione passate per parametro e della evadibilita
@@ -602,7 +602,7 @@ Partial Public Class FunzioniCommessa
                 'PARTE QUANTITATIVA EVASIONE
                 If QuantitaEvasaOC > 0 Then
                     'Prendo le fatture di conto lavoro collegate
-                    stm = "SELECT * FROM dt_fatfor_rows WHERE TIPORIGA IN ('" & TelnoVan.TipoRigaOrdine.Prodotto & "','" & TelnoVan.TipoRigaOrdine.ProdottoGestioneScarichiAResiduo & "') AND CHIAVERIGAORDINE=" & chiaveOrdine
+                    stm = "SELECT * FROM dt_fatfor_rows WHERE TIPORIGA IN ('" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto & "','" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.ProdottoGestioneScarichiAResiduo & "') AND CHIAVERIGAORDINE=" & chiaveOrdine
                     stm &= " AND TIPOORDINE='C'"
                     If FiltroDataInzio <> Nothing Then stm &= " AND DATACOMPETENZARIGA >=" & FiltroDataInzio
                     If FiltroDataFine <> Nothing Then stm &= " AND DATACOMPETENZARIGA <=" & FiltroDataFine
@@ -688,7 +688,7 @@ Partial Public Class FunzioniCommessa
                     Dim tempArrayCompForRic As New ArrayList
                     For Each dr As DataRow In dati.Rows
                         'Se esiste una fattura ad esso collegata lo considero gia' evaso 
-                        stm = "SELECT COUNT(CHIAVE) FROM dt_fatfor_rows WHERE TIPORIGA IN ('" & TelnoVan.TipoRigaOrdine.Prodotto & "','" & TelnoVan.TipoRigaOrdine.ProdottoGestioneScarichiAResiduo & "') AND CHIAVERIGADDT=" & dr("CHIAVE")
+                        stm = "SELECT COUNT(CHIAVE) FROM dt_fatfor_rows WHERE TIPORIGA IN ('" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto & "','" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.ProdottoGestioneScarichiAResiduo & "') AND CHIAVERIGADDT=" & dr("CHIAVE")
                         If FiltroDataInzio <> Nothing Then stm &= " AND DATACOMPETENZARIGA >=" & FiltroDataInzio
                         If FiltroDataFine <> Nothing Then stm &= " AND DATACOMPETENZARIGA <=" & FiltroDataFine
                         Dim cmdFatt As New Odbc.OdbcCommand(stm, dbDataRead)
@@ -793,7 +793,7 @@ Partial Public Class FunzioniCommessa
 
             'Calcolo costi di conto visione legati ad ordini di conto lavoro
             stm = "SELECT * FROM dt_ordter_rows WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND " & _
-                  "TIPORIGA IN ('" & TelnoVan.TipoRigaOrdine.ContoVisione & "','" & TelnoVan.TipoRigaOrdine.RientroDaContoVisione & "')"
+                  "TIPORIGA IN ('" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.ContoVisione & "','" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.RientroDaContoVisione & "')"
             ' As for purchase view orders, the LIKE is broad and the loops below keep only exact
             ' job matches.
             If CommessaSel <> "" Then stm &= " AND CODICECOMMESSA LIKE ?"
@@ -844,7 +844,7 @@ Partial Public Class FunzioniCommessa
                 'Caso conto visione, lo evado completamente solo se GIA' CONSEGNATO
                 If AvanzamentoFatturazione = "C" Then
                     'Prendo le fatture collegate allo stesso ordine
-                    stm = "SELECT * FROM dt_fatfor_rows WHERE TIPORIGA IN ('" & TelnoVan.TipoRigaOrdine.ContoVisione & "','" & TelnoVan.TipoRigaOrdine.RientroDaContoVisione & "') AND CHIAVERIGAORDINE=" & chiaveOrdine
+                    stm = "SELECT * FROM dt_fatfor_rows WHERE TIPORIGA IN ('" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.ContoVisione & "','" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.RientroDaContoVisione & "') AND CHIAVERIGAORDINE=" & chiaveOrdine
                     stm &= " AND TIPOORDINE='C'"
                     If FiltroDataInzio <> Nothing Then stm &= " AND DATACOMPETENZARIGA >=" & FiltroDataInzio
                     If FiltroDataFine <> Nothing Then stm &= " AND DATACOMPETENZARIGA <=" & FiltroDataFine
@@ -897,7 +897,7 @@ Partial Public Class FunzioniCommessa
 
             'Fatture fornitore non collegate ad un ordine: l'importo e' considerato a costo
             stm = "SELECT * FROM dt_fatfor_rows WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND " & _
-                  "TIPORIGA IN ('" & TelnoVan.TipoRigaOrdine.ContoVisione & "','" & TelnoVan.TipoRigaOrdine.RientroDaContoVisione & "') AND CHIAVERIGAORDINE=0"
+                  "TIPORIGA IN ('" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.ContoVisione & "','" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.RientroDaContoVisione & "') AND CHIAVERIGAORDINE=0"
             ' The job column may hold a list, so LIKE is broad and the loop keeps only exact
             ' matches.
             If CommessaSel <> "" Then stm &= " AND CODICECOMMESSA LIKE ?"

@@ -941,6 +941,8 @@ Partial Public Class FunzioniContabilita
         Nessuno = -1
         Positivo = 0
         Negativo = 1
+        Dare = Positivo
+        Avere = Negativo
     End Enum
 
     ''' <summary>

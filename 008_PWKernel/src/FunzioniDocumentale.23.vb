@@ -291,6 +291,8 @@ Partial Public Class FunzioniDocumentale
 
     <Runtime.Serialization.DataContract()>
     Partial Public Class FiltriRicercaDocumenti
+        Public Sub New()
+        End Sub
         <Runtime.Serialization.DataMember(EmitDefaultValue:=False)>
         Public AppOrig As String
         <Runtime.Serialization.DataMember(EmitDefaultValue:=False)>

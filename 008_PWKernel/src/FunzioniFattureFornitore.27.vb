@@ -54,13 +54,13 @@ Partial Public Class FunzioniFattureFornitore
             End If
 
             'Aggiorna l'avanzamento di fatturazione della riga ordine.
-            If RigaOrigine.ChiaveRigaOrdine > 0 AndAlso RigaOrigine.TipoOrdine = TelnoVan.TipoOrdine.OrdineAcquisto Then
+            If RigaOrigine.ChiaveRigaOrdine > 0 AndAlso RigaOrigine.TipoOrdine = TelnoVan.TelnoVan.TipoOrdine.OrdineAcquisto Then
                 Dim OrdineAcquisto As New FunzioniOrdiniAcquisto(Login)
                 If Not OrdineAcquisto.aggAvanzFattRigaOrdAcq(DBdata, DBdataTran, RigaOrigine.ChiaveRigaOrdine, AggiornaAvanzamentoTestataOrdine) Then
                     Throw New Exception("er_aggAvanzFattRigaOrdAcq")
                 End If
 
-            ElseIf RigaOrigine.ChiaveRigaOrdine > 0 AndAlso RigaOrigine.TipoOrdine = TelnoVan.TipoOrdine.OrdineContoLavoro Then
+            ElseIf RigaOrigine.ChiaveRigaOrdine > 0 AndAlso RigaOrigine.TipoOrdine = TelnoVan.TelnoVan.TipoOrdine.OrdineContoLavoro Then
                 Dim ContoLavoro As New FunzioniOrdiniContoLavoro(Login)
                 If Not ContoLavoro.aggAvanzFattRigaOrdTer(DBdata, DBdataTran, RigaOrigine.ChiaveRigaOrdine, AggiornaAvanzamentoTestataOrdine) Then
                     Throw New Exception("er_aggAvanzFattRigaOrdTer")
@@ -93,11 +93,11 @@ Partial Public Class FunzioniFattureFornitore
             Else
                 If RigaOrigine.ChiaveDDT > 0 AndAlso RigaOrigine.ChiaveRigaDDT > 0 Then
                     'Riga figlia di bolla, recupero le richieste di questa rigra DDT.
-                    LKRora = Richieste.RecuperaRichiestaRigaOrdineLegameDaChiaveRigaDDT(DBdata, DBdataTran, RigaOrigine.ChiaveRigaDDT, RigaOrigine.ChiaveDDT, TelnoVan.TipoDDT.DDTFornitore)
+                    LKRora = Richieste.RecuperaRichiestaRigaOrdineLegameDaChiaveRigaDDT(DBdata, DBdataTran, RigaOrigine.ChiaveRigaDDT, RigaOrigine.ChiaveDDT, TelnoVan.TelnoVan.TipoDDT.DDTFornitore)
                     If LKRora Is Nothing Then Throw New Exception("er_RecuperaRichiestaRigaOrdineLegameDaChiaveRigaDDT_" & RigaOrigine.ChiaveRigaDDT)
                 Else
                     'Non è ne figlia di ordine ne figlia di DDT quindi è una riga libera.
-                    LKRora = Richieste.RecuperaRichiestaRigaOrdineLegameDaChiaveRigaFattura(DBdata, DBdataTran, RigaOrigine.Chiave, RigaOrigine.ChiaveFattura, TelnoVan.TipoFattura.FatturaFornitore)
+                    LKRora = Richieste.RecuperaRichiestaRigaOrdineLegameDaChiaveRigaFattura(DBdata, DBdataTran, RigaOrigine.Chiave, RigaOrigine.ChiaveFattura, TelnoVan.TelnoVan.TipoFattura.FatturaFornitore)
                     If LKRora Is Nothing Then Throw New Exception("er_RecuperaRichiestaRigaOrdineLegameDaChiaveRigaFattura_" & RigaOrigine.Chiave)
                 End If
             End If
@@ -142,7 +142,7 @@ Partial Public Class FunzioniFattureFornitore
                             Throw New Exception("er_AggiornaAvanzamentoFatturazioneRigaDDTFornitore")
                         End If
                         'Se la richiesta è di DDT allora aggiorno la bollatezza dell'ultimo documento della proprietà SERIALE_ULT_DOC della richiesta
-                        If RichiestaRigaOrdineLegame.TipoOrdine = TelnoVan.TipoOrdine.RigaLibera AndAlso RichiestaRigaOrdineLegame.TipoDDT = TelnoVan.TipoDDT.RigaLibera Then
+                        If RichiestaRigaOrdineLegame.TipoOrdine = TelnoVan.TelnoVan.TipoOrdine.RigaLibera AndAlso RichiestaRigaOrdineLegame.TipoDDT = TelnoVan.TelnoVan.TipoDDT.RigaLibera Then
                             ' This is reached only for links made from a free row, with neither
                             ' order nor DDT behind them. Such links also undo delivery progress,
                             ' refresh the job order detail and have their link removed here. Links
@@ -206,9 +206,9 @@ Partial Public Class FunzioniFattureFornitore
                 ' TipoCosto stays at its default value when the order type is neither purchase nor
                 ' subcontracting.
                 Dim TipoCosto As FunzioniCespiti.TipoCosto
-                If RigaOrigine.TipoOrdine = TelnoVan.TipoOrdine.OrdineAcquisto Then
+                If RigaOrigine.TipoOrdine = TelnoVan.TelnoVan.TipoOrdine.OrdineAcquisto Then
                     TipoCosto = FunzioniCespiti.TipoCosto.Acquisto
-                ElseIf RigaOrigine.TipoOrdine = TelnoVan.TipoOrdine.OrdineContoLavoro Then
+                ElseIf RigaOrigine.TipoOrdine = TelnoVan.TelnoVan.TipoOrdine.OrdineContoLavoro Then
                     TipoCosto = FunzioniCespiti.TipoCosto.ContoLavoro
                 End If
 
@@ -285,7 +285,7 @@ Partial Public Class FunzioniFattureFornitore
                 Next
 
                 'invio notifica
-                If RigaOrigine.TipoOrdine = TelnoVan.TipoOrdine.OrdineAcquisto Then
+                If RigaOrigine.TipoOrdine = TelnoVan.TelnoVan.TipoOrdine.OrdineAcquisto Then
 
                     'controllo se è legata ad un ticket per inviare la notifica
                     Dim OrdineF As New FunzioniOrdiniAcquisto(Login)
@@ -298,7 +298,7 @@ Partial Public Class FunzioniFattureFornitore
 
                     ' Ticket activities are logged only for order rows of type Testo or VaiA.
                     ' Other row types stop after the cost changes.
-                    If Riga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.Testo OrElse Riga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.VaiA Then
+                    If Riga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Testo OrElse Riga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.VaiA Then
                         Dim ListaAttivitaOrdine As ArrayList = CespitiX.RecuperaListaAttivitaOrdineDaChiaveOrdine(DBdata, DBdataTran, FunzioniCespiti.TipoCosto.Acquisto, Riga.ChiaveOrdine, , UsaDitta)
                         For Each AttivitaOrdine As FunzioniCespiti.AttivitaOrdine In ListaAttivitaOrdine
 
@@ -386,7 +386,7 @@ Partial Public Class FunzioniFattureFornitore
 
                     End If
 
-                ElseIf RigaOrigine.TipoOrdine = TelnoVan.TipoOrdine.OrdineContoLavoro Then
+                ElseIf RigaOrigine.TipoOrdine = TelnoVan.TelnoVan.TipoOrdine.OrdineContoLavoro Then
 
                     'controllo se è legata ad un ticket per inviare la notifica
                     Dim OrdineF As New FunzioniOrdiniContoLavoro(Login)
@@ -398,7 +398,7 @@ Partial Public Class FunzioniFattureFornitore
                     Dim Riga As FunzioniOrdiniContoLavoro.RigaOrdineContoLavoro = OrdineF.RecuperaRigaOrdineContoLavoro(DBdata, DBdataTran, RigaOrigine.ChiaveRigaOrdine, False, False, ModalitaRestituzioneNota.Html)
                     If Riga.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaOrdineContoLavoro_" & RigaOrigine.ChiaveRigaOrdine)
 
-                    If Riga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.Testo OrElse Riga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.VaiA Then
+                    If Riga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Testo OrElse Riga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.VaiA Then
                         Dim ListaAttivitaOrdine As ArrayList = CespitiX.RecuperaListaAttivitaOrdineDaChiaveOrdine(DBdata, DBdataTran, FunzioniCespiti.TipoCosto.ContoLavoro, Riga.ChiaveOrdine, , UsaDitta)
                         For Each AttivitaOrdine As FunzioniCespiti.AttivitaOrdine In ListaAttivitaOrdine
 

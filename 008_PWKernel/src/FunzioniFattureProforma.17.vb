@@ -140,7 +140,7 @@ Partial Public Class FunzioniFattureProforma
 
             ' Recupero informazioni imballo-gruppo imballi cui inserire un componente
             Dim ImballoRigaFattura As New ImballoRigaFattura
-            Dim ListaComponentiImballo As ArrayList = FunzioniFattureProforma.RecuperaListaComponentiImballoRigaFattura(DBdata, DBdataTran, ChiaveGruppoImballi)
+            Dim ListaComponentiImballo As ArrayList = Me.RecuperaListaComponentiImballoRigaFattura(DBdata, DBdataTran, ChiaveGruppoImballi)
             For Each TmpComponenteImballo As ImballoRigaFattura In ListaComponentiImballo
                 ' Takes the first row with an empty component code, which is the group row. The
                 ' component inherits its row, invoice, ChiaveImballo and group code.
@@ -152,13 +152,13 @@ Partial Public Class FunzioniFattureProforma
             If ImballoRigaFattura.Chiave <= 0 Then Throw New Exception("er_ComponenteGruppoImb")
 
             ' Recupero informazioni riga fattura salvata
-            Dim RigaFatturaProforma As RigaFatturaProforma = FunzioniFattureProforma.RecuperaRigaFatturaProforma(DBdata, DBdataTran, ImballoRigaFattura.ChiaveRigaFattura, False, ModalitaRestituzioneNota.Html)
+            Dim RigaFatturaProforma As RigaFatturaProforma = Me.RecuperaRigaFatturaProforma(DBdata, DBdataTran, ImballoRigaFattura.ChiaveRigaFattura, False, ModalitaRestituzioneNota.Html)
             If RigaFatturaProforma.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaFatturaProforma_" & ImballoRigaFattura.ChiaveRigaFattura)
 
             ' Capacity is derived backwards from the group's assigned quantity: 100 assigned over
             ' 4 components gives 25. A zero quantity throws and the method returns -1.
             Dim CapacitaComponente As Decimal = ImballoRigaFattura.QuantitaAssegnata / QuantitaComponenteImb
-            Chiave = FunzioniFattureProforma.InserisciImballoRigaFattura(dbDataRead, DBdata, DBdataTran, ImballoRigaFattura.ChiaveRigaFattura, ImballoRigaFattura.ChiaveFattura, _
+            Chiave = Me.InserisciImballoRigaFattura(dbDataRead, DBdata, DBdataTran, ImballoRigaFattura.ChiaveRigaFattura, ImballoRigaFattura.ChiaveFattura, _
                                                                          ImballoRigaFattura.ChiaveImballo, ImballoRigaFattura.CodiceGruppoImballi, CodiceComponente, QuantitaComponenteImb, _
                                                                          CapacitaComponente, ImballoRigaFattura.QuantitaAssegnata, _
                                                                          ScaricoComponente, 1, TipoComponente, _
@@ -365,23 +365,23 @@ Partial Public Class FunzioniFattureProforma
             Dim ImballoGruppoImballi As New ImballoRigaFattura
 
             ' Si cancellano tutti i componenti e si ricrea l'imballo
-            Dim ListaComponentiImballo As ArrayList = FunzioniFattureProforma.RecuperaListaComponentiImballoRigaFattura(DBdata, DBdataTran, ChiaveGruppoImballi)
+            Dim ListaComponentiImballo As ArrayList = Me.RecuperaListaComponentiImballoRigaFattura(DBdata, DBdataTran, ChiaveGruppoImballi)
             For Each TmpComponenteImballo As ImballoRigaFattura In ListaComponentiImballo
                 ' The group row is captured before it is deleted, so its codes and keys are still
                 ' available for the rebuild. There is no Exit For because every row in the list
                 ' must be deleted.
                 If ImballoGruppoImballi.Chiave <= 0 AndAlso (TmpComponenteImballo.CodiceComponente & "").Trim = "" Then ImballoGruppoImballi = TmpComponenteImballo
 
-                If Not FunzioniFattureProforma.EliminaComponenteImballoRigaFattura(DBdata, DBdataTran, TmpComponenteImballo.Chiave) Then Throw New Exception("er_EliminaComponenteImballoRigaFattura")
+                If Not Me.EliminaComponenteImballoRigaFattura(DBdata, DBdataTran, TmpComponenteImballo.Chiave) Then Throw New Exception("er_EliminaComponenteImballoRigaFattura")
             Next
 
             ' Recupero informazioni riga fattura salvata
-            Dim RigaFatturaProforma As RigaFatturaProforma = FunzioniFattureProforma.RecuperaRigaFatturaProforma(DBdata, DBdataTran, ImballoGruppoImballi.ChiaveRigaFattura, False, ModalitaRestituzioneNota.Html)
+            Dim RigaFatturaProforma As RigaFatturaProforma = Me.RecuperaRigaFatturaProforma(DBdata, DBdataTran, ImballoGruppoImballi.ChiaveRigaFattura, False, ModalitaRestituzioneNota.Html)
             ' If no group row was found, ChiaveRigaFattura is 0, the lookup fails here and nothing
             ' is reinserted.
             If RigaFatturaProforma.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaFatturaVendita_" & ImballoGruppoImballi.ChiaveRigaFattura)
 
-            If Not FunzioniFattureProforma.InserisciGruppoImballiRigaFattura(dbDataRead, DBdata, DBdataTran, ImballoGruppoImballi.ChiaveRigaFattura, ImballoGruppoImballi.ChiaveFattura, _
+            If Not Me.InserisciGruppoImballiRigaFattura(dbDataRead, DBdata, DBdataTran, ImballoGruppoImballi.ChiaveRigaFattura, ImballoGruppoImballi.ChiaveFattura, _
                                                              ImballoGruppoImballi.CodiceGruppoImballi, QuantitaAssegnata, ForzaQuantitaGruppoImballi, _
                                                              RigaFatturaProforma.NumeroFattura, RigaFatturaProforma.DataFattura, RigaFatturaProforma.CodiceIntestatario, _
                                                              AggiornaRigaFattura, AggiornaFattura) Then Throw New Exception("er_InserisciGruppoImballiRigaFattura")
@@ -422,12 +422,12 @@ Partial Public Class FunzioniFattureProforma
         Try
             Dim FunzioniMagazzino As New FunzioniMagazzino(Login)
 
-            Dim ComponenteImballo As ImballoRigaFattura = FunzioniFattureProforma.RecuperaComponenteImballoRigaFattura(DBdata, DBdataTran, ChiaveComponenteImballo)
+            Dim ComponenteImballo As ImballoRigaFattura = Me.RecuperaComponenteImballoRigaFattura(DBdata, DBdataTran, ChiaveComponenteImballo)
             ' A missing component comes back with ChiaveImballo 0, which stops here.
             If ComponenteImballo.ChiaveImballo <= 0 Then Throw New Exception("er_RecuperaComponenteImballoRigaFattura")
 
             Dim ImballoGruppoImballi As New ImballoRigaFattura
-            Dim ListaComponentiImballo As ArrayList = FunzioniFattureProforma.RecuperaListaComponentiImballoRigaFattura(DBdata, DBdataTran, ComponenteImballo.ChiaveImballo)
+            Dim ListaComponentiImballo As ArrayList = Me.RecuperaListaComponentiImballoRigaFattura(DBdata, DBdataTran, ComponenteImballo.ChiaveImballo)
             For Each TmpComponenteImballo As ImballoRigaFattura In ListaComponentiImballo
                 If ImballoGruppoImballi.Chiave <= 0 AndAlso (TmpComponenteImballo.CodiceComponente & "").Trim = "" Then
                     ImballoGruppoImballi = TmpComponenteImballo

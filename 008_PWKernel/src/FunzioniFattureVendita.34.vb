@@ -73,7 +73,7 @@ Partial Public Class FunzioniFattureVendita
         For Each ObjRiga In ListaRighe
             Dim ObjDatiRiga As RigaFattura = CType(ObjRiga, RigaFattura)
             'Le righe di testo non appaiono nel tracciato della fattura elettronica
-            If ObjDatiRiga.TipoRiga <> TelnoVan.TipoRigaCicloAttivo.Testo Then
+            If ObjDatiRiga.TipoRiga <> TelnoVan.TelnoVan.TipoRigaCicloAttivo.Testo Then
                 ' Discounts are summed per VAT code for every non-text row, free-of-charge rows
                 ' included. Each row is rounded to two decimals, half away from zero, before it is
                 ' added. So 1.005 plus 1.005 sums to 2.02, not 2.01.
@@ -99,10 +99,10 @@ Partial Public Class FunzioniFattureVendita
                     ' expense-item rows get a TipoCessionePrestazione, and only when the expense
                     ' item defines one.
                     Writer.WriteStartElement("TipoCessionePrestazione")
-                    Writer.WriteRaw(Utility.ValidateString("AB", TelnoVan.MatchType.NoSpecial)) ' AB Sconto in Fattura, AC Premio
+                    Writer.WriteRaw(Utility.ValidateString("AB", TelnoVan.TelnoVan.MatchType.NoSpecial)) ' AB Sconto in Fattura, AC Premio
                     Writer.WriteEndElement()
                 Else
-                    If ObjDatiRiga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.VoceDiSpesa Then
+                    If ObjDatiRiga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.VoceDiSpesa Then
                         If HashVociDiSpesa.ContainsKey((ObjDatiRiga.Prodotto & "").Trim) Then
                             objVsp = HashVociDiSpesa.Item((ObjDatiRiga.Prodotto & "").Trim)
                         Else
@@ -119,14 +119,14 @@ Partial Public Class FunzioniFattureVendita
                         End If
                         If (objVsp.TipoCessione & "").Trim <> "" Then
                             Writer.WriteStartElement("TipoCessionePrestazione")
-                            Writer.WriteRaw(Utility.ValidateString((objVsp.TipoCessione & "").Trim, TelnoVan.MatchType.NoSpecial)) ' AB Sconto in Fattura, AC Premio
+                            Writer.WriteRaw(Utility.ValidateString((objVsp.TipoCessione & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial)) ' AB Sconto in Fattura, AC Premio
                             Writer.WriteEndElement()
                         End If
                     End If
                 End If
 
                 'Riferimento Ordine Acquisto Cliente TAG IdOrdineAcquisto e Codice Commessa
-                If ObjDatiRiga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.Variabile OrElse ObjDatiRiga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.VoceDiSpesa Then
+                If ObjDatiRiga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Variabile OrElse ObjDatiRiga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.VoceDiSpesa Then
                     ' Only product and expense-item rows get article codes. Each configured entry
                     ' may add one element through the _Prodotto helper, in the order of
                     ' ObjConfigurazione.Prodotti, with objConf.Valore passed alongside the value.
@@ -139,7 +139,7 @@ Partial Public Class FunzioniFattureVendita
                                     ' EAN codes apply only to variable products. A product with an
                                     ' empty Ean13 contributes nothing, and a missing product stops
                                     ' the export.
-                                    If ObjDatiRiga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.Variabile Then
+                                    If ObjDatiRiga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Variabile Then
                                         'I prodotti variabili possono avere lo stesso codice ean13 per differenti magazzini.
                                         If HashProdotti.ContainsKey((ObjDatiRiga.Prodotto & "").Trim) Then
                                             ObjProdotto = HashProdotti.Item((ObjDatiRiga.Prodotto & "").Trim)
@@ -184,7 +184,7 @@ Partial Public Class FunzioniFattureVendita
 
                 ' The description is trimmed directly, without the & "" guard used elsewhere, so
                 ' DescrizioneProdotto must not be Nothing.
-                Writer.WriteRaw(Utility.ValidateString(ObjDatiRiga.DescrizioneProdotto.Trim, TelnoVan.MatchType.NoSpecial))
+                Writer.WriteRaw(Utility.ValidateString(ObjDatiRiga.DescrizioneProdotto.Trim, TelnoVan.TelnoVan.MatchType.NoSpecial))
                 Writer.WriteEndElement()
 
                 ' By default the line uses the sale unit, the sale quantity and PrezzoVenVa. With
@@ -200,7 +200,7 @@ Partial Public Class FunzioniFattureVendita
                 End If
                 ' Only product and composition rows carry a quantity and unit; other row types
                 ' show only a price.
-                If ObjDatiRiga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.Variabile OrElse ObjDatiRiga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.Composizione Then
+                If ObjDatiRiga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Variabile OrElse ObjDatiRiga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Composizione Then
                     'Quantità
                     Writer.WriteStartElement("Quantita")
                     ' Joining a Decimal with "" uses the current culture, whose decimal separator
@@ -230,16 +230,16 @@ Partial Public Class FunzioniFattureVendita
                     ' Any setting other than EDI writes the internal code.
                     Select Case ObjConfigurazione.UM
                         Case FunzioniPegasoWeb.TipoUM.Pegaso
-                            Writer.WriteRaw(Utility.ValidateString((ObjUM.Codice & "").Trim, TelnoVan.MatchType.NoSpecial))
+                            Writer.WriteRaw(Utility.ValidateString((ObjUM.Codice & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial))
                         Case FunzioniPegasoWeb.TipoUM.EDI
                             'se codice edi è vuoto riporto il codice pegaso
                             If (ObjUM.CodiceEdi & "").Trim <> "" Then
-                                Writer.WriteRaw(Utility.ValidateString((ObjUM.CodiceEdi & "").Trim, TelnoVan.MatchType.NoSpecial))
+                                Writer.WriteRaw(Utility.ValidateString((ObjUM.CodiceEdi & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial))
                             Else
-                                Writer.WriteRaw(Utility.ValidateString((ObjUM.Codice & "").Trim, TelnoVan.MatchType.NoSpecial))
+                                Writer.WriteRaw(Utility.ValidateString((ObjUM.Codice & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial))
                             End If
                         Case Else ' FunzioniPegasoWeb.TipoUM.Pegaso
-                            Writer.WriteRaw(Utility.ValidateString((ObjUM.Codice & "").Trim, TelnoVan.MatchType.NoSpecial))
+                            Writer.WriteRaw(Utility.ValidateString((ObjUM.Codice & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial))
                     End Select
                     Writer.WriteEndElement()
                 End If
@@ -270,7 +270,7 @@ Partial Public Class FunzioniFattureVendita
                             'DataInizioPeriodo
                             Datax = New Date(DataDdt.Year, DataDdt.Month, 1)
                             Writer.WriteStartElement("DataInizioPeriodo")
-                            Writer.WriteRaw(Utility.ValidateString(Datax.ToString("yyyy-MM-dd"), TelnoVan.MatchType.NoSpecial))
+                            Writer.WriteRaw(Utility.ValidateString(Datax.ToString("yyyy-MM-dd"), TelnoVan.TelnoVan.MatchType.NoSpecial))
                             Writer.WriteEndElement()
                             'DataFinePeriodo
                             Dim FineMese As Integer = Date.DaysInMonth(DataDdt.Year, DataDdt.Month)
@@ -278,7 +278,7 @@ Partial Public Class FunzioniFattureVendita
                             ' leap year gives day 1 through day 29.
                             Datax = New Date(DataDdt.Year, DataDdt.Month, FineMese)
                             Writer.WriteStartElement("DataFinePeriodo")
-                            Writer.WriteRaw(Utility.ValidateString(Datax.ToString("yyyy-MM-dd"), TelnoVan.MatchType.NoSpecial))
+                            Writer.WriteRaw(Utility.ValidateString(Datax.ToString("yyyy-MM-dd"), TelnoVan.TelnoVan.MatchType.NoSpecial))
                             Writer.WriteEndElement()
                         End If
                     End If
@@ -370,7 +370,7 @@ Partial Public Class FunzioniFattureVendita
                         HashNatureIva.Add((ObjAssogIva.CodNatura & "").Trim, objNaturaIva)
                     End If
                     Writer.WriteStartElement("Natura")
-                    Writer.WriteRaw(Utility.ValidateString((objNaturaIva.Codice & "").Trim, TelnoVan.MatchType.NoSpecial))
+                    Writer.WriteRaw(Utility.ValidateString((objNaturaIva.Codice & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial))
                     Writer.WriteEndElement()
                 End If
 
@@ -386,7 +386,7 @@ Partial Public Class FunzioniFattureVendita
                         Prefisso = (ObjConfigurazione.PrefissoRifFattEle & "").Trim & " "
                     End If
                     Prefisso &= (ObjFatVen.RifFattEle & "").Trim
-                    Prefisso = Utility.ValidateString((Prefisso & "").Trim, TelnoVan.MatchType.NoSpecial)
+                    Prefisso = Utility.ValidateString((Prefisso & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial)
                     If (Prefisso & "").Trim.Length > 20 Then
                         Prefisso = (Prefisso & "").Trim.Substring(0, 20)
                     End If
@@ -401,7 +401,7 @@ Partial Public Class FunzioniFattureVendita
                     Else
                         If (ObjFatVen.MotivazioneDoc & "").Trim <> "" Then
                             Writer.WriteStartElement("RiferimentoAmministrazione")
-                            Writer.WriteRaw(Utility.ValidateString((ObjFatVen.MotivazioneDoc & "").Trim, TelnoVan.MatchType.NoSpecial))
+                            Writer.WriteRaw(Utility.ValidateString((ObjFatVen.MotivazioneDoc & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial))
                             Writer.WriteEndElement()
                         End If
                     End If
@@ -440,7 +440,7 @@ Partial Public Class FunzioniFattureVendita
                     ' characters, or RIF when no prefix is set.
                     Dim RifFatEle As String = ""
                     If (ObjConfigurazione.PrefissoRifFattEle & "").Trim <> "" Then
-                        RifFatEle = Utility.ValidateString((ObjConfigurazione.PrefissoRifFattEle & "").Trim, TelnoVan.MatchType.NoSpecial)
+                        RifFatEle = Utility.ValidateString((ObjConfigurazione.PrefissoRifFattEle & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial)
                         If (RifFatEle & "").Trim.Length > 10 Then RifFatEle = (RifFatEle & "").Trim.Substring(0, 10)
                     Else
                         RifFatEle = "RIF"
@@ -463,7 +463,7 @@ Partial Public Class FunzioniFattureVendita
                     ' argument; RifNum passes the same pieces as the number argument.
                     Select Case ObjConfigurazione.TipoRifFattEle
                         Case FunzioniPegasoWeb.TipoRifFattEle.RifTesto
-                            NotaText = Utility.ValidateString((ObjFatVen.RifFattEle & "").Trim, TelnoVan.MatchType.NoSpecial)
+                            NotaText = Utility.ValidateString((ObjFatVen.RifFattEle & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial)
                             If (NotaText & "").Trim.Length <= LunghezzaNotaFattOrdinaria Then
                                 GeneraDocumentoFatturazioneElettronica_Ordinario_BeniServizi_Righe_AltriDatiGestionali(Writer, RifFatEle, NotaText, Nothing, Nothing)
                             ElseIf (NotaText & "").Trim.Length > LunghezzaNotaFattOrdinaria Then
@@ -509,7 +509,7 @@ Partial Public Class FunzioniFattureVendita
                                 End If
                             End If
                         Case FunzioniPegasoWeb.TipoRifFattEle.RifNum
-                            NotaNumb = Utility.ValidateString((ObjFatVen.RifFattEle & "").Trim, TelnoVan.MatchType.NoSpecial)
+                            NotaNumb = Utility.ValidateString((ObjFatVen.RifFattEle & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial)
                             If (NotaNumb & "").Trim.Length <= LunghezzaNotaFattOrdinaria Then
                                 GeneraDocumentoFatturazioneElettronica_Ordinario_BeniServizi_Righe_AltriDatiGestionali(Writer, RifFatEle, Nothing, NotaNumb, Nothing)
                             ElseIf (NotaNumb & "").Trim.Length > LunghezzaNotaFattOrdinaria Then
@@ -556,7 +556,7 @@ Partial Public Class FunzioniFattureVendita
 
                         ' <BR/> tags are turned into spaces before validation, so words that were
                         ' on separate lines stay separate.
-                        ObjNota.pa = Utility.ValidateString(ObjNota.pa.Replace("<BR/>", " "), TelnoVan.MatchType.NoSpecial)
+                        ObjNota.pa = Utility.ValidateString(ObjNota.pa.Replace("<BR/>", " "), TelnoVan.TelnoVan.MatchType.NoSpecial)
                         Dim RifFatEle As String = ""
                         ' A *IAS* marker splits the note. The first piece becomes the TipoDato,
                         ' cut to 10 characters, and the last piece becomes the text; any middle
@@ -743,7 +743,7 @@ Partial Public Class FunzioniFattureVendita
                         ' Values are cleaned the same way as notes. The wrapped pieces are
                         ' collected into ArrTokenTest rather than written, and empty pieces are
                         ' dropped.
-                        RifEfatDipr1 = Utility.ValidateString(RifEfatDipr1.Replace("<BR/>", " "), TelnoVan.MatchType.NoSpecial)
+                        RifEfatDipr1 = Utility.ValidateString(RifEfatDipr1.Replace("<BR/>", " "), TelnoVan.TelnoVan.MatchType.NoSpecial)
                         Dim LineaCorrente As String = ""
                         Dim LenLineaCorrente As Integer = 0
                         ' An empty value adds no token, so that side contributes nothing to the
@@ -886,7 +886,7 @@ Partial Public Class FunzioniFattureVendita
                                     RifEfatDipr2 = (ObjIndiClieFatt.CodiceNegozio & "").Trim
                                 End If
                         End Select
-                        RifEfatDipr2 = Utility.ValidateString(RifEfatDipr2.Replace("<BR/>", " "), TelnoVan.MatchType.NoSpecial)
+                        RifEfatDipr2 = Utility.ValidateString(RifEfatDipr2.Replace("<BR/>", " "), TelnoVan.TelnoVan.MatchType.NoSpecial)
                         Dim LineaCorrente As String = ""
                         Dim LenLineaCorrente As Integer = 0
                         If (RifEfatDipr2 & "").Trim.Length <= LunghezzaNotaFattOrdinaria Then
@@ -972,7 +972,7 @@ Partial Public Class FunzioniFattureVendita
                     ' empty.
                     Dim GenCessioneEDI As String = ""
                     If (ObjCausaleAzienda.TipoCessioneEDI & "").Trim <> "" Then GenCessioneEDI = (ObjCausaleAzienda.TipoCessioneEDI & "").Trim
-                    If ObjDatiRiga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.VoceDiSpesa Then
+                    If ObjDatiRiga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.VoceDiSpesa Then
                         If HashVociDiSpesa.ContainsKey((ObjDatiRiga.Prodotto & "").Trim) Then
                             objVsp = HashVociDiSpesa.Item((ObjDatiRiga.Prodotto & "").Trim)
                         Else
@@ -1079,7 +1079,7 @@ Partial Public Class FunzioniFattureVendita
                         ' unaffected.
                         If (ObjNotaT.CampiCodice("POSIZIONE") & "").Trim = "TESTATA" AndAlso
                            (ObjNotaT.CampiCodice("TIPONOTA") & "").Trim <> FunzioniCommenti.TipoNota.TariffaDoganale AndAlso (ObjNotaT.CampiCodice("TIPONOTA") & "").Trim <> FunzioniCommenti.TipoNota.Commerciale Then
-                            ObjNotaT.pa = Utility.ValidateString(If(ObjNotaT.pa.Replace("<BR/>", " "), ""), TelnoVan.MatchType.NoSpecial)
+                            ObjNotaT.pa = Utility.ValidateString(If(ObjNotaT.pa.Replace("<BR/>", " "), ""), TelnoVan.TelnoVan.MatchType.NoSpecial)
                             If (ObjNotaT.pa & "").Trim.Length <= LunghezzaNotaFattOrdinaria Then
                                 GeneraDocumentoFatturazioneElettronica_Ordinario_BeniServizi_Righe_AltriDatiGestionali(Writer, "NotaT", ObjNotaT.pa.Trim, Nothing, Nothing)
                             ElseIf (ObjNotaT.pa & "").Trim.Length > LunghezzaNotaFattOrdinaria Then
@@ -1150,7 +1150,7 @@ Partial Public Class FunzioniFattureVendita
                     AltraDataFatturaElettronica = Date.ParseExact(TestataEsIva.DataRilascio, "yyyyMMdd", New Globalization.DateTimeFormatInfo).ToString("yyyy-MM-dd")
 
                     If (DiChiarazioneI & "").Trim <> "" Then
-                        DiChiarazioneI = Utility.ValidateString(If(DiChiarazioneI, ""), TelnoVan.MatchType.NoSpecial)
+                        DiChiarazioneI = Utility.ValidateString(If(DiChiarazioneI, ""), TelnoVan.TelnoVan.MatchType.NoSpecial)
                         If (DiChiarazioneI & "").Trim.Length <= LunghezzaNotaFattOrdinaria Then
                             GeneraDocumentoFatturazioneElettronica_Ordinario_BeniServizi_Righe_AltriDatiGestionali(Writer, "INTENTO", DiChiarazioneI, Nothing, AltraDataFatturaElettronica)
                         ElseIf (DiChiarazioneI & "").Trim.Length > LunghezzaNotaFattOrdinaria Then
@@ -1200,7 +1200,7 @@ Partial Public Class FunzioniFattureVendita
                         ' written as NotaF. A short note is passed here without trimming.
                         If Not objNota.pa.Trim = "" AndAlso (objNota.CampiCodice("POSIZIONE") & "").Trim = "FONDO" AndAlso
                                 (objNota.CampiCodice("TIPONOTA") & "").Trim <> FunzioniCommenti.TipoNota.TariffaDoganale AndAlso (objNota.CampiCodice("TIPONOTA") & "").Trim <> FunzioniCommenti.TipoNota.Commerciale Then
-                            objNota.pa = Utility.ValidateString(objNota.pa.Replace("<BR/>", " "), TelnoVan.MatchType.NoSpecial)
+                            objNota.pa = Utility.ValidateString(objNota.pa.Replace("<BR/>", " "), TelnoVan.TelnoVan.MatchType.NoSpecial)
                             If (objNota.pa & "").Trim.Length <= LunghezzaNotaFattOrdinaria Then
                                 GeneraDocumentoFatturazioneElettronica_Ordinario_BeniServizi_Righe_AltriDatiGestionali(Writer, "NotaF", objNota.pa, Nothing, Nothing)
                             ElseIf (objNota.pa & "").Trim.Length > LunghezzaNotaFattOrdinaria Then
@@ -1351,9 +1351,9 @@ Partial Public Class FunzioniFattureVendita
                     'Solo se la causale è omaggio vado ad inserire il tag TipoCessionePrestazione=AB
                     If ObjDatiRiga.Omaggio Then
                         Writer.WriteStartElement("TipoCessionePrestazione")
-                        Writer.WriteRaw(Utility.ValidateString("AB", TelnoVan.MatchType.NoSpecial)) ' AB Sconto in Fattura, AC Premio
+                        Writer.WriteRaw(Utility.ValidateString("AB", TelnoVan.TelnoVan.MatchType.NoSpecial)) ' AB Sconto in Fattura, AC Premio
                         Writer.WriteEndElement()
-                    ElseIf ObjDatiRiga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.VoceDiSpesa Then
+                    ElseIf ObjDatiRiga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.VoceDiSpesa Then
                         If HashVociDiSpesa.ContainsKey((ObjDatiRiga.Prodotto & "").Trim) Then
                             objVsp = HashVociDiSpesa.Item((ObjDatiRiga.Prodotto & "").Trim)
                         Else
@@ -1370,17 +1370,17 @@ Partial Public Class FunzioniFattureVendita
                         End If
                         If (objVsp.TipoCessione & "").Trim <> "" Then
                             Writer.WriteStartElement("TipoCessionePrestazione")
-                            Writer.WriteRaw(Utility.ValidateString((objVsp.TipoCessione & "").Trim, TelnoVan.MatchType.NoSpecial)) ' AB Sconto in Fattura, AC Premio
+                            Writer.WriteRaw(Utility.ValidateString((objVsp.TipoCessione & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial)) ' AB Sconto in Fattura, AC Premio
                             Writer.WriteEndElement()
                         End If
                     End If
 
                     'Descrizione
                     Writer.WriteStartElement("Descrizione")
-                    Writer.WriteRaw(Utility.ValidateString("Storno valore omaggio per rivalsa IVA", TelnoVan.MatchType.NoSpecial))
+                    Writer.WriteRaw(Utility.ValidateString("Storno valore omaggio per rivalsa IVA", TelnoVan.TelnoVan.MatchType.NoSpecial))
                     Writer.WriteEndElement()
 
-                    If ObjDatiRiga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.Variabile OrElse ObjDatiRiga.TipoRiga = TelnoVan.TipoRigaCicloAttivo.Composizione Then
+                    If ObjDatiRiga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Variabile OrElse ObjDatiRiga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Composizione Then
                         'Quantità
                         'Configurabile se mettere la Quantita a 0 o no.
                         If Not ObjConfigurazione.QtaStornoOmaggiZero Then
@@ -1405,16 +1405,16 @@ Partial Public Class FunzioniFattureVendita
                         End If
                         Select Case ObjConfigurazione.UM
                             Case FunzioniPegasoWeb.TipoUM.Pegaso
-                                Writer.WriteRaw(Utility.ValidateString((ObjUM.Codice & "").Trim, TelnoVan.MatchType.NoSpecial))
+                                Writer.WriteRaw(Utility.ValidateString((ObjUM.Codice & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial))
                             Case FunzioniPegasoWeb.TipoUM.EDI
                                 'se codice edi è vuoto riporto il codice pegaso
                                 If (ObjUM.CodiceEdi & "").Trim <> "" Then
-                                    Writer.WriteRaw(Utility.ValidateString((ObjUM.CodiceEdi & "").Trim, TelnoVan.MatchType.NoSpecial))
+                                    Writer.WriteRaw(Utility.ValidateString((ObjUM.CodiceEdi & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial))
                                 Else
-                                    Writer.WriteRaw(Utility.ValidateString((ObjUM.Codice & "").Trim, TelnoVan.MatchType.NoSpecial))
+                                    Writer.WriteRaw(Utility.ValidateString((ObjUM.Codice & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial))
                                 End If
                             Case Else ' FunzioniPegasoWeb.TipoUM.Pegaso
-                                Writer.WriteRaw(Utility.ValidateString((ObjUM.Codice & "").Trim, TelnoVan.MatchType.NoSpecial))
+                                Writer.WriteRaw(Utility.ValidateString((ObjUM.Codice & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial))
                         End Select
                         Writer.WriteEndElement()
                     End If
@@ -1436,13 +1436,13 @@ Partial Public Class FunzioniFattureVendita
                                 'DataInizioPeriodo
                                 Datax = New Date(DataDdt.Year, DataDdt.Month, 1)
                                 Writer.WriteStartElement("DataInizioPeriodo")
-                                Writer.WriteRaw(Utility.ValidateString(Datax.ToString("yyyy-MM-dd"), TelnoVan.MatchType.NoSpecial))
+                                Writer.WriteRaw(Utility.ValidateString(Datax.ToString("yyyy-MM-dd"), TelnoVan.TelnoVan.MatchType.NoSpecial))
                                 Writer.WriteEndElement()
                                 'DataFinePeriodo
                                 Dim FineMese As Integer = Date.DaysInMonth(DataDdt.Year, DataDdt.Month)
                                 Datax = New Date(DataDdt.Year, DataDdt.Month, FineMese)
                                 Writer.WriteStartElement("DataFinePeriodo")
-                                Writer.WriteRaw(Utility.ValidateString(Datax.ToString("yyyy-MM-dd"), TelnoVan.MatchType.NoSpecial))
+                                Writer.WriteRaw(Utility.ValidateString(Datax.ToString("yyyy-MM-dd"), TelnoVan.TelnoVan.MatchType.NoSpecial))
                                 Writer.WriteEndElement()
                             End If
                         End If
@@ -1518,7 +1518,7 @@ Partial Public Class FunzioniFattureVendita
                             HashNatureIva.Add((ObjAssogIvaOmaggio.CodNatura & "").Trim, objNaturaIva)
                         End If
                         Writer.WriteStartElement("Natura")
-                        Writer.WriteRaw(Utility.ValidateString((objNaturaIva.Codice & "").Trim, TelnoVan.MatchType.NoSpecial))
+                        Writer.WriteRaw(Utility.ValidateString((objNaturaIva.Codice & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial))
                         Writer.WriteEndElement()
                     End If
 
@@ -1529,7 +1529,7 @@ Partial Public Class FunzioniFattureVendita
                             Prefisso = (ObjConfigurazione.PrefissoRifFattEle & "").Trim & " "
                         End If
                         Prefisso &= (ObjFatVen.RifFattEle & "").Trim
-                        Prefisso = Utility.ValidateString((Prefisso & "").Trim, TelnoVan.MatchType.NoSpecial)
+                        Prefisso = Utility.ValidateString((Prefisso & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial)
                         If (Prefisso & "").Trim.Length > 20 Then
                             Prefisso = (Prefisso & "").Trim.Substring(0, 20)
                         End If
@@ -1544,7 +1544,7 @@ Partial Public Class FunzioniFattureVendita
                         Else
                             If (ObjFatVen.MotivazioneDoc & "").Trim <> "" Then
                                 Writer.WriteStartElement("RiferimentoAmministrazione")
-                                Writer.WriteRaw(Utility.ValidateString((ObjFatVen.MotivazioneDoc & "").Trim, TelnoVan.MatchType.NoSpecial))
+                                Writer.WriteRaw(Utility.ValidateString((ObjFatVen.MotivazioneDoc & "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecial))
                                 Writer.WriteEndElement()
                             End If
                         End If

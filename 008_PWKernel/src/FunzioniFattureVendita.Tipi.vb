@@ -11,11 +11,17 @@ Partial Public Class FunzioniFattureVendita
         Public tipoScontoPag As FunzioniModalitaPagamento.tipoScontoPag
         Public StatoFattElettronica As StatoFatturazioneElettronica
         Public RaggruppaRighe As RaggrupaRighe
-        ' Order keys stored comma-separated in CHIAVIORDINE.
-        Public ReadOnly Property ListaOrdini As List(Of Integer)
+        Private _ListaOrdini As List(Of String)
+        ' Order keys, kept comma-separated in StrChiaviOrdine (CHIAVIORDINE).
+        Public Property ListaOrdini As List(Of String)
             Get
-                Return (From s In If(StrChiaviOrdine, "").Split(","c) Where Integer.TryParse(s.Trim, Nothing) Select Integer.Parse(s.Trim)).ToList
+                If _ListaOrdini Is Nothing Then _ListaOrdini = (From s In If(StrChiaviOrdine, "").Split(","c) Where s.Trim <> "" Select s.Trim).ToList
+                Return _ListaOrdini
             End Get
+            Set(ByVal Valore As List(Of String))
+                _ListaOrdini = Valore
+                StrChiaviOrdine = If(Valore Is Nothing, "", String.Join(",", Valore))
+            End Set
         End Property
     End Structure
 

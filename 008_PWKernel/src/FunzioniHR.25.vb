@@ -535,7 +535,7 @@ Partial Public Class FunzioniHR
 
                             If Not AnalizzaListaOrari(DBData, DBDataTran, CInt(dataArr.ToString("yyyyMMdd")), Dipendente.Codice, lstOrari, False,
                                                       InizioTurno, InizioLavoroEff,
-                                                      FineTurno, FineLavoroEff, , , , ControlloAlert.No, False) Then Throw New Exception("er_AnalizzaListaOrari")
+                                                      FineTurno, FineLavoroEff, Nothing, Nothing, Nothing, ControlloAlert.No, False) Then Throw New Exception("er_AnalizzaListaOrari")
 
                             'Se ricalcolo cerca di fare il reupdate anche dei valori in precedenza salvati
                             If DaRicalcolo Then

@@ -209,8 +209,8 @@ Partial Public Class FunzioniHR
 
                     If Not DateTime.TryParseExact((dicRecap.Current("DATA") & "").Trim,
                                                                     "yyyyMMdd",
-                                                                    New Globalization.DateTimeFormatInfo,
-                                                                    Globalization.DateTimeStyles.None,
+                                                                    New System.Globalization.DateTimeFormatInfo,
+                                                                    System.Globalization.DateTimeStyles.None,
                                                                     DataWork) Then
                         Throw New Exception("er_Data_" & (dicRecap.Current("DATA") & "").Trim)
                     End If
@@ -360,7 +360,7 @@ Partial Public Class FunzioniHR
                             ' method returns False.
                             DataWorkload = DateTime.ParseExact(nota.Key,
                                                                   "yyyyMMdd",
-                                                                  New Globalization.DateTimeFormatInfo)
+                                                                  New System.Globalization.DateTimeFormatInfo)
                             ' Qui analizza tutte le note che non ha trovato nel processo recap, ovvero giorni che non avevano timbrature
                             'ma dove è stato inserito nota o ferie o qualsiasi altra cosa senza timbrature
 

@@ -113,9 +113,9 @@ Partial Public Class FunzioniHR
                 End If
                 ' effettua calcolo effettivi
                 ' GENERALE: CALCOLO EFFETTIVI PRIMA POI CALIBRO: CI SARà POI NECESSITA' DI RIFARE IL CALCOLO PER RECUPERARE GLI EFFETTIVI
-                If Not FunzioniHR.CalcolaEffettivi(DBData, DBDataTran, DBDataRead, myGiorno, myGiorno, PARAMETRO_MIN, Dipendente, Nothing, False, True) Then Throw New Exception("er_CalcolaEffettivi_" & myGiorno)
+                If Not Me.CalcolaEffettivi(DBData, DBDataTran, DBDataRead, myGiorno, myGiorno, PARAMETRO_MIN, Dipendente, Nothing, False, True) Then Throw New Exception("er_CalcolaEffettivi_" & myGiorno)
                 ' 2. INSERISCO SFORI (straordinari o assenze che vanno giustificate)
-                Dim dtListaTimbrEff As ArrayList = FunzioniHR.RecuperaListaTimbrEff(DBData, DBDataTran, Giorno, Giorno, Dipendente, FunzioniHR.RisultatoPresenza.Sforo)
+                Dim dtListaTimbrEff As ArrayList = Me.RecuperaListaTimbrEff(DBData, DBDataTran, Giorno, Giorno, Dipendente, FunzioniHR.RisultatoPresenza.Sforo)
                 ' The sfori read here exist only after the effective-time calculation above, so
                 ' that call must stay before this read. Nothing means the read failed; an empty
                 ' list simply files nothing.
@@ -142,10 +142,10 @@ Partial Public Class FunzioniHR
                                         ' False.
                                         OreStraord = Math.Floor(OreStraord / PARAMETRO_MIN) * PARAMETRO_MIN
                                         ' inserisco il giustificatvo con tipo collegato
-                                        Dim idGiust As Integer = FunzioniHR.InserisciGiustificativo(DBData, DBDataTran, Dipendente, Giorno, r.DataInizio, r.DataFine, k.Key, "", OreStraord, FunzioniHR.OrigineGiustif.Timbrature, False, FunzioniHR.Approvazione.Approvata, Login.Utente, Date.Now)
+                                        Dim idGiust As Integer = Me.InserisciGiustificativo(DBData, DBDataTran, Dipendente, Giorno, r.DataInizio, r.DataFine, k.Key, "", OreStraord, FunzioniHR.OrigineGiustif.Timbrature, False, FunzioniHR.Approvazione.Approvata, Login.Utente, Date.Now)
                                         If idGiust <= 0 Then Throw New Exception("er_InserisciGiustificativo_" & k.Key)
                                         ' lego timbratura di riferimento a giustificativo
-                                        If Not FunzioniHR.LegaGiustificativoATimbratura(DBData, DBDataTran, r.Chiave, idGiust, False) Then Throw New Exception("er_LegaGiustificativoATimbratura_" & r.Chiave)
+                                        If Not Me.LegaGiustificativoATimbratura(DBData, DBDataTran, r.Chiave, idGiust, False) Then Throw New Exception("er_LegaGiustificativoATimbratura_" & r.Chiave)
                                         ' Deduct the minutes just filed from the caller's entry.
                                         ' For example, 2 h available and 45 min filed leaves 1.25
                                         ' h. An entry that reaches zero or below is removed.
@@ -174,10 +174,10 @@ Partial Public Class FunzioniHR
                                         ' 60.
                                         OreAss = Math.Ceiling(OreAss / PARAMETRO_MIN) * PARAMETRO_MIN
                                         ' inserisco il giustificatvo con tipo collegato
-                                        Dim idGiust As Integer = FunzioniHR.InserisciGiustificativo(DBData, DBDataTran, Dipendente, Giorno, r.DataInizio, r.DataFine, k.Key, "", OreAss, FunzioniHR.OrigineGiustif.Timbrature, False, FunzioniHR.Approvazione.Approvata, Login.Utente, Date.Now)
+                                        Dim idGiust As Integer = Me.InserisciGiustificativo(DBData, DBDataTran, Dipendente, Giorno, r.DataInizio, r.DataFine, k.Key, "", OreAss, FunzioniHR.OrigineGiustif.Timbrature, False, FunzioniHR.Approvazione.Approvata, Login.Utente, Date.Now)
                                         If idGiust <= 0 Then Throw New Exception("er_InserisciGiustificativo_" & k.Key)
                                         ' lego timbratura di riferimento a giustificativo
-                                        If Not FunzioniHR.LegaGiustificativoATimbratura(DBData, DBDataTran, r.Chiave, idGiust, False) Then Throw New Exception("er_LegaGiustificativoATimbratura_" & r.Chiave)
+                                        If Not Me.LegaGiustificativoATimbratura(DBData, DBDataTran, r.Chiave, idGiust, False) Then Throw New Exception("er_LegaGiustificativoATimbratura_" & r.Chiave)
                                         ' aggiorno DIZ
                                         If k.Value - OreAss / 60D <= 0 Then DizGiust(FunzioniHR.TipoGiust.Assenze).Remove(k.Key) Else DizGiust(FunzioniHR.TipoGiust.Assenze)(k.Key) = k.Value - OreAss / 60D
                                         Exit For
@@ -206,7 +206,7 @@ Partial Public Class FunzioniHR
                                 Case Else
                                     Ore = kvpGiust.Value * 60
                             End Select
-                            If Not FunzioniHR.InserisciGiustificativo(DBData, DBDataTran, Dipendente, Giorno, TurnoInizio, FineOrario, kvpGiust.Key, "", Ore, FunzioniHR.OrigineGiustif.Calendario,
+                            If Not Me.InserisciGiustificativo(DBData, DBDataTran, Dipendente, Giorno, TurnoInizio, FineOrario, kvpGiust.Key, "", Ore, FunzioniHR.OrigineGiustif.Calendario,
                                                                False, FunzioniHR.Approvazione.Approvata, Login.Utente, Date.Now) > 0 Then Throw New Exception("er_InserisciGiustificativo")
                         Next
                     End If
@@ -225,13 +225,13 @@ Partial Public Class FunzioniHR
                     If Not InserisciTimbratura(DBData, DBDataTran, Dipendente, OraUscita, OraUscita, FunzioniHR.TipoTimbratura.Uscita, FunzioniHR.OrigineTimbratura.Manuale, "", Osservazioni, Giorno) > 0 Then Throw New Exception("er_InserisciTimbratura_USCITA")
                     ' 3. RICALCOLO EFFETTIVI
                     ' effettua calcolo effettivi
-                    If Not FunzioniHR.CalcolaEffettivi(DBData, DBDataTran, DBDataRead, myGiorno, myGiorno, PARAMETRO_MIN, Dipendente, Nothing, False, True) Then Throw New Exception("er_CalcolaEffettivi_" & myGiorno)
+                    If Not Me.CalcolaEffettivi(DBData, DBDataTran, DBDataRead, myGiorno, myGiorno, PARAMETRO_MIN, Dipendente, Nothing, False, True) Then Throw New Exception("er_CalcolaEffettivi_" & myGiorno)
 
                     Dim MyStart As DateTime = DataOraInizio
                     Dim MyEnd As DateTime = DataOraInizio
                     ' 4. GIUSTIFICATIVI
                     ' 4.A GESTIONI FIXED
-                    Dim dtListaTimbrEff As ArrayList = FunzioniHR.RecuperaListaTimbrEff(DBData, DBDataTran, Giorno, Giorno, Dipendente, FunzioniHR.RisultatoPresenza.Sforo)
+                    Dim dtListaTimbrEff As ArrayList = Me.RecuperaListaTimbrEff(DBData, DBDataTran, Giorno, Giorno, Dipendente, FunzioniHR.RisultatoPresenza.Sforo)
                     If dtListaTimbrEff Is Nothing Then Throw New Exception("er_RecuperaListaTimbrEff_" & Giorno & "_" & Dipendente)
                     Dim TimbrReference As TimbrEff = Nothing
                     If dtListaTimbrEff.Count > 0 Then TimbrReference = dtListaTimbrEff(0)
@@ -250,11 +250,11 @@ Partial Public Class FunzioniHR
                                 OreStraord = Math.Floor(OreStraord / PARAMETRO_MIN) * PARAMETRO_MIN
                                 MyEnd = MyStart.AddMinutes(OreStraord)
                                 If Not isWorkNight Then OrigineGiustif = FunzioniHR.OrigineGiustif.Calendario
-                                Dim myID As Integer = FunzioniHR.InserisciGiustificativo(DBData, DBDataTran, Dipendente, Giorno, MyStart, MyEnd, k.Key, "", OreStraord, OrigineGiustif, False, FunzioniHR.Approvazione.Approvata, Login.Utente, Date.Now)
+                                Dim myID As Integer = Me.InserisciGiustificativo(DBData, DBDataTran, Dipendente, Giorno, MyStart, MyEnd, k.Key, "", OreStraord, OrigineGiustif, False, FunzioniHR.Approvazione.Approvata, Login.Utente, Date.Now)
                                 If myID <= 0 Then Throw New Exception("er_InserisciGiustificativo_" & k.Key)
                                 If isWorkNight Then
                                     ' lego timbratura di riferimento a giustificativo
-                                    If Not FunzioniHR.LegaGiustificativoATimbratura(DBData, DBDataTran, TimbrReference.Chiave, myID, False) Then Throw New Exception("er_LegaGiustificativoATimbratura_" & TimbrReference.Chiave)
+                                    If Not Me.LegaGiustificativoATimbratura(DBData, DBDataTran, TimbrReference.Chiave, myID, False) Then Throw New Exception("er_LegaGiustificativoATimbratura_" & TimbrReference.Chiave)
                                     isWorkNight = False
                                 End If
                                 ' Entries are chained back to back from DataOraInizio: 60 and 30
@@ -266,7 +266,7 @@ Partial Public Class FunzioniHR
                 End If
             End If
             ' effettua calcolo del recap
-            If Not FunzioniHR.CalcolaRecap(DBData, DBDataTran, DBDataRead, myGiorno, myGiorno, PARAMETRO_MIN, Dipendente, New Hashtable) Then Throw New Exception("er_CalcolaRecap_" & myGiorno & "_" & Dipendente)
+            If Not Me.CalcolaRecap(DBData, DBDataTran, DBDataRead, myGiorno, myGiorno, PARAMETRO_MIN, Dipendente, New Hashtable) Then Throw New Exception("er_CalcolaRecap_" & myGiorno & "_" & Dipendente)
             Return True
         Catch ex As Exception
             ' Any failure is logged and reported as False. This method neither commits nor rolls

@@ -432,8 +432,8 @@ Partial Public Class FunzioniHR
             If listaDipResponsabile.Contains((RichPermesso.Dipendente & "").Trim) OrElse (RichPermesso.Dipendente & "").Trim = (Dipendente.Codice & "").Trim Then
 
                 'controllo se nell'anagrafica del dipendente non è impostato l'invio del Project verso il responsabile; oppure è impostato l'invio ma il project è verso se stesso
-                Dim DaApprovare As Boolean = (Dipendente.ApprovazionePermessi = DatiHrDipendente.ApprovazionePermessiEnum.mai _
-                                               OrElse (Dipendente.ApprovazionePermessi <> DatiHrDipendente.ApprovazionePermessiEnum.mai AndAlso Dipendente.Responsabile = "")) OrElse (Dipendente.ApprovazionePermessi <> DatiHrDipendente.ApprovazionePermessiEnum.mai AndAlso (Dipendente.Codice & "").Trim = (RichPermesso.Responsabile & "").Trim)
+                Dim DaApprovare As Boolean = (Dipendente.ApprovazionePermessi = PermessoApprovazione.No _
+                                               OrElse (Dipendente.ApprovazionePermessi <> PermessoApprovazione.No AndAlso Dipendente.Responsabile = "")) OrElse (Dipendente.ApprovazionePermessi <> PermessoApprovazione.No AndAlso (Dipendente.Codice & "").Trim = (RichPermesso.Responsabile & "").Trim)
 
                 If DaApprovare Then
                     ' The same connections and transactions are passed on, so the automatic

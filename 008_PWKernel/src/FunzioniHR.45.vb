@@ -56,7 +56,7 @@ Partial Public Class FunzioniHR
         Dim Sqlstr As String = ""
         Try
             'Recupero MESI
-            Dim Mesi As ImportExport_MesiRecord = RecuperaStatoMese(DBData, DBDataTran, Anno, Mese)
+            Dim Mesi As StatoMese = RecuperaStatoMese(DBData, DBDataTran, Anno, Mese)
             ' An Anno of zero or less from RecuperaStatoMese is taken to mean the month row does
             ' not exist yet.
             If Mesi.Anno > 0 Then

@@ -483,7 +483,7 @@ Partial Public Class FunzioniHR
 
         Try
             'anagrafica dipendente
-            Dim AnagraficaDipendente As AnagraficaHR = PrelevaAnagraficaDatiHR(DBdata, DBdataTran, CodiceDipendente)
+            Dim AnagraficaDipendente As DatiHrDipendente = PrelevaAnagraficaDatiHR(DBdata, DBdataTran, CodiceDipendente)
             ' An empty code means no HR record was found for the employee.
             If (AnagraficaDipendente.Codice & "").Trim = "" Then
                 Throw New Exception("er_PrelevaAnagraficaDatiHR_" & CodiceDipendente)

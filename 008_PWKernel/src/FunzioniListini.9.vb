@@ -33,7 +33,7 @@ Partial Public Class FunzioniListini
                                       ByRef DBdataTran As Odbc.OdbcTransaction, _
                                       ByVal ChiaveListino As Integer, _
                            ByVal RecuperaScontiCategorieProdotti As Boolean, _
-                                      ByVal FiltraProdotto As String) As ArrayList
+                                      Optional ByVal FiltraProdotto As String = "") As ArrayList
         Try
             Dim ListaScaglioni As ArrayList = New ArrayList
             Dim Testo As String = "SELECT * FROM dt_listin_rows WHERE DITTA=?"

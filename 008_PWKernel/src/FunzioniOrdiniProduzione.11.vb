@@ -194,7 +194,7 @@ Partial Public Class FunzioniOrdiniProduzione
                 End If
             End If
             ' PRGINUSE limits the release to locks taken by the current application.
-            ColleWhere.Add("PRGINUSE='" & Login.Applicazione & "'")
+            ColleWhere.Add("PRGINUSE='" & Login.ApplicazioneDelTab & "'")
             ' The filter has no CHIAVE, so this releases every order held by the matched user or
             ' session under the current application, not just one order.
             If Utility.DBRecordLock(DBdata, DBdataTran, "dt_ordprz", ColleWhere, False) = False Then Throw New Exception(Utility.TranslateKey("Errore", Login.Lingua, FnTraduzioni) & ": er_DBRecordLock")

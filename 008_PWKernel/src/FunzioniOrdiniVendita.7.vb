@@ -132,11 +132,11 @@ Partial Public Class FunzioniOrdiniVendita
                     ' those cases.
                     Dim objScaglione As FunzioniListini.Scaglione = Nothing
 
-                    If rigaOrdInTransito.Prodotto <> "" AndAlso rigaOrdInTransito.TipoRiga = TelnoVan.TipoRigaCicloAttivo.RigaVendita Then
+                    If rigaOrdInTransito.Prodotto <> "" AndAlso rigaOrdInTransito.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.RigaVendita Then
                         'richiamo la stessa function utilizzata nel controbo lato client di ricalcolo listini
                         If Parametri.ContainsKey("UTILIZZALISTINO") AndAlso Boolean.Parse(Parametri("UTILIZZALISTINO")) = True Then
                             objScaglione = objFunzioniListini.RecuperaScaglioneValiditaAl(DBdata, DBdataTran, rigaOrdInTransito.Prodotto, DataValiditaListino, rigaOrdInTransito.QuantitaVendita, Me.Login.ValutaAzienda,
-                                                                          objCliente.Tipo, TelnoVan.TipoOrdine.Vendita, objCliente.Codice,
+                                                                          objCliente.Tipo, TelnoVan.TelnoVan.TipoOrdine.Vendita, objCliente.Codice,
                                                                           objCliente.ClienteFatturazione, objCliente.CategoriaAppartenenza,
                                                                           objCliente.Consorzio, objCliente.Associazione, "", False, TipoListino, "", rigaOrdInTransito.UMVendita, rigaOrdInTransito.ChiaveListino)
                         End If
@@ -206,7 +206,7 @@ Partial Public Class FunzioniOrdiniVendita
                 Next
                 Dim PrezzoScontato As Decimal = CalcolaPrezzoScontatoRigaOrdineInTransito(rigaOrdInTransito)
 
-                If rigaOrdInTransito.TipoRiga = TelnoVan.TipoRigaCicloAttivo.RigaVendita Then
+                If rigaOrdInTransito.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.RigaVendita Then
                     ' References and stock recalculation apply only to sales rows; other row types
                     ' are just copied and removed from the cart.
                     Dim objRef As ReferenzaRigaTransito = objFunzioniOrdini.RecuperaReferenzaRigaTransito(DBdata, DBdataTran, rigaOrdInTransito.Chiave)
@@ -298,7 +298,7 @@ Partial Public Class FunzioniOrdiniVendita
 
                 Dim PrezzoScontato As Decimal = CalcolaPrezzoScontatoRigaOrdineInTransito(rigaOrdInTransito)
 
-                If rigaOrdInTransito.TipoRiga = TelnoVan.TipoRigaCicloAttivo.RigaVendita Then
+                If rigaOrdInTransito.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.RigaVendita Then
                     Dim objRef As ReferenzaRigaTransito = objFunzioniOrdini.RecuperaReferenzaRigaTransito(DBdata, DBdataTran, rigaOrdInTransito.Chiave)
                     If objRef.Chiave > 0 Then
                         If InserisciReferenzaRiga(DBdata, DBdataTran, Ordine.Chiave, ChiaveRiga, objRef.CodiceReferenza, objRef.DescrizioneReferenza, objRef.Etichette, objRef.DescrizioneAggiuntiva) = False Then Throw New Exception("Er_CalcolaReferenzeRiga_" & ChiaveRiga)
@@ -377,7 +377,7 @@ Partial Public Class FunzioniOrdiniVendita
                 Next
                 Dim PrezzoScontato As Decimal = CalcolaPrezzoScontatoRigaOrdineInTransito(RigaOrdineInTrans)
 
-                If RigaOrdineInTrans.TipoRiga = TelnoVan.TipoRigaCicloAttivo.RigaVendita Then
+                If RigaOrdineInTrans.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.RigaVendita Then
                     Dim objRef As ReferenzaRigaTransito = objFunzioniOrdini.RecuperaReferenzaRigaTransito(DBdata, DBdataTran, RigaOrdineInTrans.Chiave)
                     If objRef.Chiave > 0 Then
                         If InserisciReferenzaRiga(DBdata, DBdataTran, Ordine.Chiave, ChiaveRiga, objRef.CodiceReferenza, objRef.DescrizioneReferenza, objRef.Etichette, objRef.DescrizioneAggiuntiva) = False Then Throw New Exception("Er_CalcolaReferenzeRiga_" & ChiaveRiga)
@@ -401,7 +401,7 @@ Partial Public Class FunzioniOrdiniVendita
             Dim AggiornaDataoraConferma As Boolean = True
             ' Comma-separated integer values of the two row types, used as the status filter when
             ' reloading rows.
-            Dim ListaFiltriStato As String = CType(TelnoVan.TipoRigaCicloAttivo.RigaVendita, Integer) & "," & CType(TelnoVan.TipoRigaCicloAttivo.Continuazione, Integer)
+            Dim ListaFiltriStato As String = CType(TelnoVan.TelnoVan.TipoRigaCicloAttivo.RigaVendita, Integer) & "," & CType(TelnoVan.TelnoVan.TipoRigaCicloAttivo.Continuazione, Integer)
             ' This reloads every sales and continuation row of the order, including rows that
             ' existed before this import, not only the ones just inserted.
             Dim ListaRighe As ArrayList = RecuperaRigheOrdineVendita(DBdata, DBdataTran, Ordine.Chiave, , , FunzioniCommenti.ModalitaRestituzioneNota.Html, ListaFiltriStato)

@@ -127,10 +127,10 @@ Partial Public Class FunzioniPackingList
       sSQL &= ChiaveRigaDDT & ","
       'Codice prodotto
       '#codiceprodotto
-      sSQL &= "'" & Utility.ValidateString((CodiceProdotto & "").Trim, TelnoVan.MatchType.ForDBQuotedField) & "',"
+      sSQL &= "'" & Utility.ValidateString((CodiceProdotto & "").Trim, TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
       'Descrizione prodotto
       '#descrizioneprodotto
-      sSQL &= "'" & Utility.ValidateString((DescProdotto & "").Trim, TelnoVan.MatchType.ForDBQuotedField) & "',"
+      sSQL &= "'" & Utility.ValidateString((DescProdotto & "").Trim, TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
       'Tipo riga
       '#tiporiga
       sSQL &= "'" & TipoRiga & "',"
@@ -145,16 +145,16 @@ Partial Public Class FunzioniPackingList
       sSQL &= NumPalletA & ","
       'Tipo pallet
       '#tipopallet
-      sSQL &= "'" & Utility.ValidateString((TipoPallet & "").Trim, TelnoVan.MatchType.ForDBQuotedField) & "',"
+      sSQL &= "'" & Utility.ValidateString((TipoPallet & "").Trim, TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
       'Chiave imballo
       '#chiaveimballo
       sSQL &= ChiaveImballoProd & ","
       'Gruppo Imballo
       '#gruppoimballo
-      sSQL &= "'" & Utility.ValidateString((GruppoImballo & "").Trim, TelnoVan.MatchType.ForDBQuotedField) & "',"
+      sSQL &= "'" & Utility.ValidateString((GruppoImballo & "").Trim, TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
       'Componente imballo
       '#componenteimballo
-      sSQL &= "'" & Utility.ValidateString((ComponenteImballo & "").Trim, TelnoVan.MatchType.ForDBQuotedField) & "',"
+      sSQL &= "'" & Utility.ValidateString((ComponenteImballo & "").Trim, TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
       'Capacità imballo
       '#capacitaimballo
       sSQL &= Math.Round(CapacitaImballo, 6).ToString.Replace(",", ".") & ","
@@ -169,7 +169,7 @@ Partial Public Class FunzioniPackingList
       sSQL &= Math.Round(QuantitaAssociata, 6).ToString.Replace(",", ".") & ","
       'UM Peso
       '#umpeso
-      sSQL &= "'" & Utility.ValidateString((UMPeso & "").Trim, TelnoVan.MatchType.ForDBQuotedField) & "',"
+      sSQL &= "'" & Utility.ValidateString((UMPeso & "").Trim, TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
       'Peso netto
       '#pesonetto
       sSQL &= Math.Round(PesoNetto, 6).ToString.Replace(",", ".") & ","
@@ -187,7 +187,7 @@ Partial Public Class FunzioniPackingList
       sSQL &= Math.Round(DimAltImballo, 6).ToString.Replace(",", ".") & ","
       'Dimensioni imballo
       '#dimensioniimballo
-      sSQL &= "'" & Utility.ValidateString(DimensioniImballo & "", TelnoVan.MatchType.ForDBQuotedField) & "',"
+      sSQL &= "'" & Utility.ValidateString(DimensioniImballo & "", TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
       'Volume imballo
       '#volumeimballo
       sSQL &= Math.Round(VolumeImballo, 6).ToString.Replace(",", ".") & ","
@@ -202,7 +202,7 @@ Partial Public Class FunzioniPackingList
       sSQL &= Math.Round(DimAltPallet, 6).ToString.Replace(",", ".") & ","
       'Dimensioni pallet
       '#dimensionipallet
-      sSQL &= "'" & Utility.ValidateString(DimensioniPallet & "", TelnoVan.MatchType.ForDBQuotedField) & "',"
+      sSQL &= "'" & Utility.ValidateString(DimensioniPallet & "", TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
       'Volume pallet
       '#volumepallet
       sSQL &= Math.Round(VolumePallet, 6).ToString.Replace(",", ".") & ","
@@ -437,10 +437,10 @@ Partial Public Class FunzioniPackingList
       Sql &= " NUMPALLETDA=" & NumPalletDa & ","
       Sql &= " NUMPALLETA=" & NumPalletA & ","
       ' Unlike the insert, the text values are not trimmed here before being stored.
-      Sql &= " TIPOPALLET='" & Utility.ValidateString((TipoPallet & ""), TelnoVan.MatchType.ForDBQuotedField) & "',"
+      Sql &= " TIPOPALLET='" & Utility.ValidateString((TipoPallet & ""), TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
       Sql &= " CHIAVEIMBALLO=" & ChiaveImballo & ","
-      Sql &= " GRUPPOIMBALLO='" & Utility.ValidateString((GruppoImballo & ""), TelnoVan.MatchType.ForDBQuotedField) & "',"
-      Sql &= " COMPONENTEIMBALLO='" & Utility.ValidateString((ComponenteImballo & ""), TelnoVan.MatchType.ForDBQuotedField) & "',"
+      Sql &= " GRUPPOIMBALLO='" & Utility.ValidateString((GruppoImballo & ""), TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
+      Sql &= " COMPONENTEIMBALLO='" & Utility.ValidateString((ComponenteImballo & ""), TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
       Sql &= " CAPACITAIMBALLO=" & Math.Round(CapacitaImballo, 6).ToString.Replace(",", ".") & ","
       Sql &= " NUMIMBALLODA=" & NumImballoDa & ","
       Sql &= " NUMIMBALLOA=" & NumImballoA & ","
@@ -449,12 +449,12 @@ Partial Public Class FunzioniPackingList
       Sql &= " DIMLUNIMBALLO=" & Math.Round(DimLunImballo, 6).ToString.Replace(",", ".") & ","
       Sql &= " DIMLARIMBALLO=" & Math.Round(DimLarImballo, 6).ToString.Replace(",", ".") & ","
       Sql &= " DIMALTIMBALLO=" & Math.Round(DimAltImballo, 6).ToString.Replace(",", ".") & ","
-      Sql &= " DIMENSIONIIMBALLO='" & Utility.ValidateString((DimensioniImballo & ""), TelnoVan.MatchType.ForDBQuotedField) & "',"
+      Sql &= " DIMENSIONIIMBALLO='" & Utility.ValidateString((DimensioniImballo & ""), TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
       Sql &= " VOLUMEIMBALLO=" & Math.Round(VolumeImballo, 6).ToString.Replace(",", ".") & ","
       Sql &= " DIMLUNPALLET=" & Math.Round(DimLunPallet, 6).ToString.Replace(",", ".") & ","
       Sql &= " DIMLARPALLET=" & Math.Round(DimLarPallet, 6).ToString.Replace(",", ".") & ","
       Sql &= " DIMALTPALLET=" & Math.Round(DimAltPallet, 6).ToString.Replace(",", ".") & ","
-      Sql &= " DIMENSIONIPALLET='" & Utility.ValidateString((DimensioniPallet & ""), TelnoVan.MatchType.ForDBQuotedField) & "',"
+      Sql &= " DIMENSIONIPALLET='" & Utility.ValidateString((DimensioniPallet & ""), TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
       Sql &= " VOLUMEPALLET=" & Math.Round(VolumePallet, 6).ToString.Replace(",", ".") & ","
       Sql &= " PESOPALLET=" & Math.Round(PesoPallet, 6).ToString.Replace(",", ".")
       Sql &= " WHERE CHIAVE=" & ChiaveRiga
@@ -474,11 +474,11 @@ Partial Public Class FunzioniPackingList
           Sql &= " SET PWDATA=CURRENT_TIMESTAMP,"
           Sql &= " PWUTENTE='" & Login.Utente & "',"
           Sql &= " PWPROGRAMMA='" & Login.ApplicazioneDelTab & "',"
-          Sql &= " TIPOPALLET='" & Utility.ValidateString((TipoPallet & ""), TelnoVan.MatchType.ForDBQuotedField) & "',"
+          Sql &= " TIPOPALLET='" & Utility.ValidateString((TipoPallet & ""), TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
           Sql &= " DIMLUNPALLET=" & Math.Round(DimLunPallet, 6).ToString.Replace(",", ".") & ","
           Sql &= " DIMLARPALLET=" & Math.Round(DimLarPallet, 6).ToString.Replace(",", ".") & ","
           Sql &= " DIMALTPALLET=" & Math.Round(DimAltPallet, 6).ToString.Replace(",", ".") & ","
-          Sql &= " DIMENSIONIPALLET='" & Utility.ValidateString((DimensioniPallet & ""), TelnoVan.MatchType.ForDBQuotedField) & "',"
+          Sql &= " DIMENSIONIPALLET='" & Utility.ValidateString((DimensioniPallet & ""), TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
           Sql &= " VOLUMEPALLET=" & Math.Round(VolumePallet, 6).ToString.Replace(",", ".") & ","
           ' Only the pallet type and the pallet measures are copied. The pallet numbers are
           ' already equal because they are part of the match.
@@ -506,11 +506,11 @@ Partial Public Class FunzioniPackingList
           Sql &= " SET PWDATA=CURRENT_TIMESTAMP,"
           Sql &= " PWUTENTE='" & Login.Utente & "',"
           Sql &= " PWPROGRAMMA='" & Login.ApplicazioneDelTab & "',"
-          Sql &= " COMPONENTEIMBALLO='" & Utility.ValidateString((ComponenteImballo & ""), TelnoVan.MatchType.ForDBQuotedField) & "',"
+          Sql &= " COMPONENTEIMBALLO='" & Utility.ValidateString((ComponenteImballo & ""), TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
           Sql &= " DIMLUNIMBALLO=" & Math.Round(DimLunImballo, 6).ToString.Replace(",", ".") & ","
           Sql &= " DIMLARIMBALLO=" & Math.Round(DimLarImballo, 6).ToString.Replace(",", ".") & ","
           Sql &= " DIMALTIMBALLO=" & Math.Round(DimAltImballo, 6).ToString.Replace(",", ".") & ","
-          Sql &= " DIMENSIONIIMBALLO='" & Utility.ValidateString((DimensioniImballo & ""), TelnoVan.MatchType.ForDBQuotedField) & "',"
+          Sql &= " DIMENSIONIIMBALLO='" & Utility.ValidateString((DimensioniImballo & ""), TelnoVan.TelnoVan.MatchType.ForDBQuotedField) & "',"
           Sql &= " VOLUMEIMBALLO=" & Math.Round(VolumeImballo, 6).ToString.Replace(",", ".") & ","
           Sql &= " PESONETTO=" & Math.Round(PesoNetto, 6).ToString.Replace(",", ".") & ","
           ' Net and gross weight are copied together with the box data, so all rows of one box end

@@ -146,8 +146,8 @@ Partial Public Class FunzioniPremi
             CMD.Parameters.AddWithValue("PWUTENTE", Login.Utente & "")
             CMD.Parameters.AddWithValue("PWPROGRAMMA", Login.ApplicazioneDelTab & "")
             CMD.Parameters.AddWithValue("DITTA", Login.Azienda & "")
-            CMD.Parameters.AddWithValue("DESCRIZIONE", Utility.ValidateString(DescrizioneAllegato, TelnoVan.MatchType.Testo) & "")
-            CMD.Parameters.AddWithValue("TIPODOCUMENTO", Utility.ValidateString(TipoDocumento, TelnoVan.MatchType.Testo) & "")
+            CMD.Parameters.AddWithValue("DESCRIZIONE", Utility.ValidateString(DescrizioneAllegato, TelnoVan.TelnoVan.MatchType.Testo) & "")
+            CMD.Parameters.AddWithValue("TIPODOCUMENTO", Utility.ValidateString(TipoDocumento, TelnoVan.TelnoVan.MatchType.Testo) & "")
             RIns = CMD.ExecuteNonQuery()
             ' Anything other than exactly one inserted row is a failure.
             If RIns <> 1 Then
@@ -449,7 +449,7 @@ Partial Public Class FunzioniPremi
                 End If
                 ' The name passes through ValidateString with MatchType.Nome, and ValiditaDa
                 ' becomes the document date.
-                CodiceDocumentoSalvato = FunzioniDoc.SalvaFile(DBData, DBDataTran, DBArch, DBArchTran, Utility.ValidateString(Nome, TelnoVan.MatchType.Nome), IndirizzoTemp, StrutturaPremio.Chiave, descr, StrutturaPremio.Tipologia, "", "PREMIO", StrutturaPremio.Chiave, Login.Utente, VersioneDocumento, Estensione, StrutturaPremio.ValiditaDa, FunzioniDocumentale.TipoPercorso.PWArchivio, 0, StrutturaPremio.EntitaRif, 0)
+                CodiceDocumentoSalvato = FunzioniDoc.SalvaFile(DBData, DBDataTran, DBArch, DBArchTran, Utility.ValidateString(Nome, TelnoVan.TelnoVan.MatchType.Nome), IndirizzoTemp, StrutturaPremio.Chiave, descr, StrutturaPremio.Tipologia, "", "PREMIO", StrutturaPremio.Chiave, Login.Utente, VersioneDocumento, Estensione, StrutturaPremio.ValiditaDa, FunzioniDocumentale.TipoPercorso.PWArchivio, 0, StrutturaPremio.EntitaRif, 0)
 
                 If Not CodiceDocumentoSalvato > 0 Then
                     Throw New Exception("er_SalvaFile")

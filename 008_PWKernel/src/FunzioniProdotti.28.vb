@@ -444,7 +444,7 @@ Partial Public Class FunzioniProdotti
             Dim myKey As New StringCollection
             myKey.Add("CHIAVE=" & Chiave)
             Dim RigheCancellate As Integer = Utility.DeleteRecord(DBdata, DBdataTran, "an_prod_coqu_lf", myKey, _
-                USE_ANAMAG)
+                False)
             ' The delete goes by key alone, and it must remove exactly one row for the transaction
             ' to commit.
             If RigheCancellate <> 1 Then Throw New Exception("er_EliminaCOQU_LivelFor")

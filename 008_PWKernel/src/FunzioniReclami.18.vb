@@ -32,16 +32,19 @@ Partial Public Class FunzioniReclami
         Chiuso
         InviataMerceCliente
         Rifiutato
+        Aperto = Nuovo : Inviato = Nuovo : InGestione = PresoInCarico : Gestito = Chiuso
     End Enum
     Public Enum TipoRitiroReclamo
         Interno
         Cliente
+        Sconosciuto = -1
     End Enum
     Public Enum GaranziaReclamo
         NonInGaranzia = 0
         GaranziaPreviaVerifica = 1
         Garanzia = 2
         FuoriGaranziaSalvoAccordi = 3
+        Sconosciuto = -1
     End Enum
     ''' <summary>
     ''' The values are explicit, so reordering the members does not change them. NonImpostato (-1)

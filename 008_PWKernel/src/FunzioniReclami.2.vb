@@ -423,7 +423,7 @@ Partial Public Class FunzioniReclami
             End If
             ' Open here means any state below Gestito, so this filter depends on the numeric order
             ' of the StatoReclamo values.
-            QueryString = QueryString & " AND STATORECLAMO<" & Reclamo.StatoReclamo.Gestito
+            QueryString = QueryString & " AND STATORECLAMO<" & StatoReclamo.Gestito
             Dim DBCmd As OdbcCommand = Nothing
             If DBdataTran Is Nothing Then
                 DBCmd = New OdbcCommand(QueryString, DBdata)

@@ -154,7 +154,7 @@ Partial Public Class FunzioniStatistiche
                 Dim MeseOggi As Integer = DateTime.Today.Month
                 Dim NomeDocumento As String = HashValTabella("TABELLA")
 
-                Dim TipoRiga As String = GetTipoRiga(NomeDocumento)
+                Dim TipoRiga As TipoRiga = GetTipoRiga(NomeDocumento)
 
                 Dim ProiezioneAnnoPrecedenteCol12 As String = ""
                 Dim ProiezioneAnnoPrecedenteCol1_12 As String = ""

@@ -7,9 +7,6 @@ Partial Public Class FunzioniTicket
 #Region "Variabili"
 
     'Inserirle qua e vederne l'utilizzo nelle funzioni estese vb.net
-    Private Login As StrutturaLogin
-    Private Utility As TelnoVan.TelnoVan
-    Public ReadOnly UsaDittaNuovo As Boolean
 
 #End Region
 

@@ -226,7 +226,7 @@ Partial Public Class FunzioniTicket
             End If
 
 
-            Dim DlgParams As Dictionary(Of String, String) = TelnoVan.Utility.GetParameters("GestioneTicket")
+            Dim DlgParams As Dictionary(Of String, String) = Utility.GetParameters("GestioneTicket")
             Dim Lingua As String = Me.Login.Lingua
             ' CODLINGUAATTIVITALINK, when set and not blank, overrides the user's language for the
             ' dictionary used in activity texts.
@@ -236,7 +236,7 @@ Partial Public Class FunzioniTicket
                 End If
             End If
 
-            Dim langDict As Dictionary(Of String, String) = TelnoVan.Utility.GetDictionary(Lingua, (Me.Login.RootPath & "\PWNET\Applications\GestioneTicket\Dictionary"), "application")
+            Dim langDict As Dictionary(Of String, String) = Utility.GetDictionary(Lingua, (Me.Login.RootPath & "\PWNET\Applications\GestioneTicket\Dictionary"), "application")
 
             If Not AssegnaECoinvolgiSuTicket(DBdata, DBdataTran, iChiaveNuovoTicket, UtenteAssegna, GruppoAssegna, UtentiCoinvolti.Split(","), Status, True, New String() {}, "", DlgParams, langDict) Then
                 Throw New Exception("er_AssegnaTicket_" & iChiaveNuovoTicket)

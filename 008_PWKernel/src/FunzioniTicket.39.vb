@@ -36,10 +36,10 @@ Partial Public Class FunzioniTicket
             ' The dates arrive as integers in yyyyMMdd form. A value that fails IsDate leaves the
             ' date unset for the calculation.
             If Utility.IsDate(DataInizio) Then
-                DtInizioCalcolata = Date.ParseExact(DataInizio, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
+                DtInizioCalcolata = Date.ParseExact(DataInizio, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo)
             End If
             If Utility.IsDate(DataFine) Then
-                DtFineCalcolata = Date.ParseExact(DataFine, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
+                DtFineCalcolata = Date.ParseExact(DataFine, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo)
             End If
             If Not CalcolaDateInizioFineTicketDaModello(DBDataRead, DBData, DBDataTran, Attuale.ObjModello, DtInizioCalcolata, DtFineCalcolata, DtInizioImpostata, DtFineImpostata, DataInizioPrevistaPadre, DataFinePrevistaPadre) Then _
             Throw New Exception("er_CalcolaDateInizioFineTicketDaModello_" & Attuale.ObjModello.Chiave)

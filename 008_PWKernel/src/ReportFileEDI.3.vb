@@ -84,7 +84,7 @@ Partial Public Class ReportFileEDI
 
             ' The local name is fixed per document number. FileMode.Create overwrites a file left
             ' by an earlier run for the same number.
-            Dim NomeFileLocale As String = Utility.CreatePath(TelnoVan.TypePath.Generic, "GENERIC", "", "", 0, "") & "EDIFA00F_" & TestataFattura.NumeroFattura & ".txt"
+            Dim NomeFileLocale As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Generic, "GENERIC", "", "", 0, "") & "EDIFA00F_" & TestataFattura.NumeroFattura & ".txt"
 
             MioStream = New FileStream(NomeFileLocale, FileMode.Create, FileAccess.Write)
             ' Windows-1252 is a single-byte code page, so every character takes one byte and the

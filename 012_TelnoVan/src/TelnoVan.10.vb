@@ -688,7 +688,7 @@ Partial Public Class TelnoVan
             Return Nothing
         End Try
     End Function
-    Public Function GetIEnumerator(ByRef DB As Odbc.OdbcConnection, ByVal StrSql As String, ByRef RowCount As Integer, Optional ByVal Timeout As TimeSpan = Nothing) As IEnumerator(Of DataRow)
+    Public Function GetIEnumerator(ByRef DB As Odbc.OdbcConnection, ByVal StrSql As String, ByRef RowCount As Integer, ByVal Timeout As TimeSpan) As IEnumerator(Of DataRow)
         Try
             Return GetIEnumerator(DB, Nothing, StrSql, RowCount, Timeout)
         Catch ex As Exception
@@ -709,7 +709,7 @@ Partial Public Class TelnoVan
     ''' The whole result set is loaded into memory before returning, so RowCount is exact. Without a
     ''' transaction, Fill opens a closed connection and closes it again afterwards.
     ''' </summary>
-    Public Function GetIEnumerator(ByRef DB As Odbc.OdbcConnection, ByRef DBTran As Odbc.OdbcTransaction, ByVal StrSql As String, ByRef RowCount As Integer, Optional ByVal Timeout As TimeSpan = Nothing) As IEnumerator(Of DataRow)
+    Public Function GetIEnumerator(ByRef DB As Odbc.OdbcConnection, ByRef DBTran As Odbc.OdbcTransaction, ByVal StrSql As String, ByRef RowCount As Integer, ByVal Timeout As TimeSpan) As IEnumerator(Of DataRow)
         Try
 
             Dim Cmd As Odbc.OdbcCommand = Nothing

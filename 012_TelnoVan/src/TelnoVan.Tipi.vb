@@ -662,6 +662,11 @@ Partial Public Class TelnoVan
 		DigitSenzaZeroNonObbl_2 = SQL
 		AsciiExtended = SQL
 		NomeFileRegEx = fileName
+		MIXED_Match = SQL
+		AlphanumericCustomPermitted = SQL
+		DefaultString = SQL
+		ForDBQuotedField = SQL
+		ContainSpecialCharacter = SQL
 	End Enum
 
 	Public Enum TipoRigaCicloAttivo
@@ -1064,6 +1069,16 @@ Partial Public Class TelnoVan
 		TR_NotaLibera = 396
 		TR_VoceDiSpesa = 397
 		CorrispettivoOrdine = 398
+		ProdottoGestioneScarichiAResiduo = 399
+		ContoVisione = 400
+		RientroDaContoVisione = 401
+		VaiA = 402
+		Variabile = 403
+		OrdineVendita = 404
+		RigaOrdineAcquisto = 405
+		RigaOrdineAcquistoNonAtteso = 406
+		Continuazione = 407
+		MARGINE = 408
 	End Enum
 
 	Public Enum stResult
@@ -1314,6 +1329,8 @@ Partial Public Class TelnoVan
 		ProduzioneInHouse = 108
 		AcquistoProduzione = 109
 		Conto_lavoro_fornitore = 110
+		RigaLibera = 111
+		ORDINE_DI_ACQUISTO = 112
 	End Enum
 
 	Public Enum TipoBloccoMov
@@ -1649,6 +1666,7 @@ Partial Public Class TelnoVan
 		Di_Vendita = 34
 		DDTTrasferimento = 35
 		FATTURATRASPORTO = 36
+		RigaLibera = 37
 	End Enum
 
 	Public Enum TipoFattura
@@ -1905,6 +1923,7 @@ Partial Public Class TelnoVan
 		Bozza = 6
 		NonImpostata = 7
 		SenzaPrezzo = 8
+		ConfermatoFisso = 9
 	End Enum
 
 	Public Enum TipoRiportoNota
@@ -1989,6 +2008,10 @@ Partial Public Class TelnoVan
 		Inserito_da_altra_gestione = 7
 		Flag_Cons_Fatt = 8
 		Flag_Ord_Cons_Fatt = 9
+		VoceDiSpesa = 10
+		Articolo = 11
+		Piede = 12
+		RowHeader = 13
 	End Enum
 
 	Public Enum jobResultType
@@ -2008,6 +2031,7 @@ Partial Public Class TelnoVan
 		Discendente = 3
 		Nessuno = 4
 		DataOraInvioDESC = 5
+		[Nothing] = 6
 	End Enum
 
 	Public Enum DBSelection
@@ -2165,6 +2189,11 @@ Partial Public Class TelnoVan
 	Public Enum TipoRichiesta
 		PerProduzione = 0
 		Commessa = 1
+		CaricoAnticipo = 2
+		Interna = 3
+		PerVendita = 4
+		PerContoLavoro = 5
+		PerCommessa = 6
 	End Enum
 
 	Public Enum AppType

@@ -43,9 +43,10 @@ Partial Public Class Desktop
             DataAdapter.Fill(DataTableinfoNotifica)
             ' Only the last row returned is kept. If no row comes back, ObjNotifica stays the
             ' instance created above.
-            For Each InfoNotifica As DataRow In DataTableinfoNotifica.Rows
+            Dim InfoNotifica As IEnumerator = DataTableinfoNotifica.Rows.GetEnumerator
+            While InfoNotifica.MoveNext
                 ObjNotifica = FunzioniPegasoWeb.RiempiStrutturaNotifica(InfoNotifica)
-            Next
+            End While
             ' A key of zero or less counts as not found. The throw lands in this method's own
             ' Catch, which logs it and attaches nothing to Window.
             If ObjNotifica.Chiave <= 0 Then

@@ -47,7 +47,7 @@ Partial Public Class Desktop
             Conn.ConnectionString = Login.DBString
             Conn.Open()
 
-            WindowChiudi.Controls.Add(Me.Header)
+            WindowChiudi.Controls.Add(CreaHeaderBenvenuto())
 
             'ESTRAZIONE DEGLI APP AUTORIZZATI
 

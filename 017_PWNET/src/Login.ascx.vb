@@ -82,7 +82,11 @@ Public Class Login
 
             'Carico la struttura di login
             Dim ModificaPwd As Boolean = False
-            Session("PWLOGIN") = FunzioniPegasoWeb.GetLogin(Login, Request.UserHostAddress, ModificaPwd)
+            If CType(Request("user") & "", String).Trim <> "" Then Login.Username = Login.Utente
+            Login.TipoLogin = TelnoVan.TelnoVan.TipologiaLogin.VS
+            Dim Risultato As TelnoVan.TelnoVan.StrutturaLogin = Nothing
+            ModificaPwd = FunzioniPegasoWeb.GetLogin(Login, Request.UserHostAddress, Risultato) = PWKernel.FunzioniPegasoWeb.EsitoLogin.PasswordScaduta
+            Session("PWLOGIN") = If(Risultato, Login)
 
             'Eseguo il login solo se ho un App da aprire all'avvio 
             If Session("PWLOGIN").Utente & "" <> "" AndAlso Session("PWLOGIN").Password & "" <> "" AndAlso Session("PWLOGIN").Azienda & "" <> "" AndAlso Session("PWLOGIN").Gruppo & "" <> "" Then
@@ -380,7 +384,7 @@ Public Class Login
             Dim FunzioniPegasoWeb As New PWKernel.FunzioniPegasoWeb(Login)
             Dim Convalidation As PWKernel.FunzioniPegasoWeb.ConvalidationApplication = FunzioniPegasoWeb.ConvalidateSerialKey(Session("PWLOGIN"), "pwnet")
             If Convalidation.IsValid <> PWKernel.FunzioniPegasoWeb.resultConvalidation.NonValido Then
-                Chiave = FunzioniPegasoWeb.creaNuovaSessionePW(Login)
+                Chiave = FunzioniPegasoWeb.creaNuovaSessionePW(Login, PWKernel.FunzioniPegasoWeb.CODICEAPP_PEGASO, Login.TipoLogin)
                 If Chiave = "" Then
                     Throw New Exception("er_creaNuovaSessionePW_" & Login.IDLogin)
                 End If
@@ -705,7 +709,7 @@ Public Class Login
             End If
             'Controllo complessità della password
             Dim ComplessitaPassword As PWKernel.FunzioniPegasoWeb.Complessita = StrutturaUtente.PassComplex
-            If ComplessitaPassword = PWKernel.FunzioniPegasoWeb.Complessita.Inesistente Then
+            If ComplessitaPassword = PWKernel.FunzioniPegasoWeb.Complessita.[Default] Then
                 Dim StrutturaGruppoAzienda As PWKernel.FunzioniPegasoWeb.StrutturaGruppoAzienda = FunzioniPegasoWeb.RecuperaGruppoAzienda(StrutturaUtente.GruppoAziende)
                 If CType(StrutturaGruppoAzienda.Codice & "", String).Trim = "" Then
                     Throw New Exception("er_RecuperaGruppoAzienda_" & StrutturaUtente.GruppoAziende)

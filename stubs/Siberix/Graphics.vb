@@ -56,6 +56,11 @@ Namespace Siberix.Graphics
         Public Sub New(c As System.Drawing.Color)
             Me.New(c.R, c.G, c.B)
         End Sub
+        Public Shared ReadOnly Property Black As Color
+            Get
+                Return Colors.Black
+            End Get
+        End Property
     End Class
 
     Public NotInheritable Class Colors
@@ -73,6 +78,13 @@ Namespace Siberix.Graphics
         Public Property Color As Color
         Public Sub New(color As Color)
             Me.Color = color
+        End Sub
+    End Class
+
+    Public Class SolidBrush
+        Inherits SolidColorBrush
+        Public Sub New(color As Color)
+            MyBase.New(color)
         End Sub
     End Class
 

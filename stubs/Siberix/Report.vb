@@ -125,6 +125,17 @@ Namespace Siberix.Report
         End Function
     End Class
 
+    ''' <summary>As wide as the space available.</summary>
+    Public Class AutoWidth
+        Inherits WidthValue
+        Public Sub New()
+            MyBase.New(100)
+        End Sub
+        Friend Overrides Function Resolve(available As Double) As Double
+            Return available
+        End Function
+    End Class
+
     Public MustInherit Class HeightValue
         Friend ReadOnly Value As Double
         Protected Sub New(value As Double)
@@ -182,7 +193,7 @@ Namespace Siberix.Report
     End Class
 
     ''' <summary>Spacings and paddings of a block, in points.</summary>
-    Public Class Insets
+    Public MustInherit Class Insets
         Public Property Top As Double
         Public Property Bottom As Double
         Public Property Left As Double
@@ -208,6 +219,20 @@ Namespace Siberix.Report
                 Left = value : Right = value
             End Set
         End Property
+    End Class
+
+    Public Class Spacings
+        Inherits Insets
+        Public Sub New(Optional all As Double = 0)
+            Me.All = all
+        End Sub
+    End Class
+
+    Public Class Paddings
+        Inherits Insets
+        Public Sub New(Optional all As Double = 0)
+            Me.All = all
+        End Sub
     End Class
 
     Public Class Background
@@ -291,7 +316,7 @@ Namespace Siberix.Report.Section
         Inherits IContainer
         Public Property PageSize As PageSize = PageSizes.A4
         Public Property PageOrientation As PageOrientation
-        Public Property PagePaddings As New Insets With {.All = 30}
+        Public Property PagePaddings As New Paddings(30)
         Public Property PageBorders As New Borders
         Public Property PageBackground As Background
         Public Property PageNumbering As PageNumbering
@@ -338,8 +363,8 @@ Namespace Siberix.Report.Table
         Public Property Width As WidthValue
         Public Property Height As HeightValue
         Public Property Borders As New Borders
-        Public Property Spacings As New Insets
-        Public Property Paddings As New Insets
+        Public Property Spacings As New Spacings
+        Public Property Paddings As New Paddings
         Public Property KeepSolid As Boolean
         Public Property Stretch As Boolean
         Public ReadOnly Property Header As New IHeader
@@ -354,6 +379,17 @@ Namespace Siberix.Report.Table
 
     ''' <summary>The table's header and footer rows stand in a module: where Siberix.Report.Section is imported too, a bare
     ''' IHeader/IFooter then means the section's, as the callers use them; Siberix.Report.Table.IHeader still names these.</summary>
+    Public NotInheritable Class ReportConstants
+        Public Enum Alignment
+            Left = 0
+            Top = 0
+            Center = 1
+            Middle = 1
+            Right = 2
+            Bottom = 2
+        End Enum
+    End Class
+
     Public Module TableRows
         Public Class IHeader
             Inherits IRow
@@ -374,7 +410,7 @@ Namespace Siberix.Report.Table
         Friend ReadOnly Cells As New List(Of ICell)
         Public Property Height As HeightValue
         Public Property KeepSolid As Boolean
-        Public Property Spacings As New Insets
+        Public Property Spacings As New Spacings
         Public Function AddCell() As ICell
             Dim c As New ICell
             Cells.Add(c)
@@ -388,8 +424,8 @@ Namespace Siberix.Report.Table
         Public Property Height As HeightValue
         Public Property Alignment As New TextAlignment
         Public Property Borders As New Borders
-        Public Property Paddings As New Insets
-        Public Property Spacings As New Insets
+        Public Property Paddings As New Paddings
+        Public Property Spacings As New Spacings
         Public Property Background As New Background
     End Class
 
@@ -410,8 +446,8 @@ Namespace Siberix.Report.Text
         Public Property Style As Style
         Public Property Alignment As New TextAlignment
         Public Property Width As WidthValue
-        Public Property Spacings As New Insets
-        Public Property Paddings As New Insets
+        Public Property Spacings As New Spacings
+        Public Property Paddings As New Paddings
         Public Property Borders As New Borders
         Public Property KeepSolid As Boolean
         Public Sub AddContent(content As String, Optional style As Style = Nothing)

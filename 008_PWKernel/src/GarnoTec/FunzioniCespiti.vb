@@ -361,7 +361,7 @@ Partial Public Class FunzioniCespiti
                 ' DataAssegnazione is a yyyyMMdd integer; zero or an invalid date shows today's
                 ' date instead, always as dd/MM/yyyy.
                 If DataAssegnazione > 0 AndAlso Utility.IsDate(DataAssegnazione.ToString) Then
-                    Descrizione1 &= " " & Date.ParseExact(DataAssegnazione, "yyyyMMdd", New Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy")
+                    Descrizione1 &= " " & Date.ParseExact(DataAssegnazione, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy")
                 Else
                     Descrizione1 &= " " & Date.Now.ToString("dd/MM/yyyy")
                 End If

@@ -330,7 +330,7 @@ Partial Public Class FunzioniFattureProforma
 
             ' Only product rows are weighed and given origin data. Every other row type is
             ' inserted with weight 0.
-            If RigaOrdine.TipoRiga = TelnoVan.TipoRigaCicloAttivo.Prodotto Then
+            If RigaOrdine.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto Then
                 Prodotto = objFunzioniProdotti.PrelevaProdotto(DBdataRead, RigaOrdine.Prodotto, False, False)
                 ' Appending "" stops a Nothing code from failing on Trim and makes it count as not
                 ' found.

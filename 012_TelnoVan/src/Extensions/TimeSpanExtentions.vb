@@ -46,33 +46,6 @@ Namespace Extensions
         End Function
 
 
-        ''' <summary>Esegue il Trim del valore su un valore temporale in base ad una data parte</summary>
-        ''' <param name="val">Valore da elaborare</param>
-        ''' <param name="Arrotondamento">Parte di data da utilizzare per eseguire l'arrotondamento</param>
-        ''' <returns>Il valore del dato elaborato sulla base della parte indicata</returns>
-        ''' <remarks>Esegue l'arrotondamento eliminando dal valore originale tutto
-        ''' ciò che è contenuto tra l'inizio di livello gerarchico specificato e la fine
-        ''' del giorno corrente, tenendo in considerazione eventuali informazioni di TimeZone
-        ''' contenute nella variabile</remarks>
-        <Extension>
-        Public Function Trim(val As TimeSpan, Arrotondamento As DatePart) As TimeSpan
-
-            'Determino l'intervallo di arrotondamento
-            Dim window As Long
-            ' Drops the remainder below the chosen unit: 01:23:45.6 with Minuto becomes 01:23:00.
-            ' Negative values move toward zero, so -90 seconds becomes -1 minute.
-            Select Case Arrotondamento
-                Case DatePart.Secondo : window = TimeSpan.TicksPerSecond
-                Case DatePart.Minuto : window = TimeSpan.TicksPerMinute
-                Case DatePart.Ora : window = TimeSpan.TicksPerHour
-                Case DatePart.Giorno : window = TimeSpan.TicksPerDay
-                Case Else : Throw New NotImplementedException($"Trim per DateTime non implementato per {Arrotondamento}")
-            End Select
-
-            'Elimino le ultime tick
-            Return (New TimeSpan(val.Ticks - (val.Ticks Mod window)))
-
-        End Function
 
     End Module
 End Namespace

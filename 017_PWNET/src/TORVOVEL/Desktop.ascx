@@ -1,1 +1,1 @@
-<%@ Control Language="C#" AutoEventWireup="false" Inherits="TORVOVEL.Desktop" %>
+<%@ Control Language="C#" AutoEventWireup="false" Inherits="PWNET.Desktop" %>

@@ -3,15 +3,11 @@ Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 
-Namespace Global.TORVOVEL
+Namespace Global.PWNET
     Partial Public Class Desktop
         Inherits System.Web.UI.UserControl
 
-        Private Login As TelnoVan.TelnoVan.StrutturaLogin
-        Private Utility As TelnoVan.TelnoVan
         Private LanguageTORVOVEL As Collections.Generic.Dictionary(Of String, String)
-        Private TabSelezionato As String
-        Private Applicazione As String
 
         ''' <summary>
         ''' Builds the icon management window for the tab in TabSelezionato: placed icons with a

@@ -3,7 +3,7 @@ Imports System.Data.Odbc
 Imports System.IO
 Imports System.Data
 
-Namespace Global.TORVOVEL
+Namespace Global.PWNET
 Partial Public Class Desktop
     Inherits System.Web.UI.UserControl
 

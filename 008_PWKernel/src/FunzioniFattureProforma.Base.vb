@@ -1,0 +1,98 @@
+Imports System.Data.Odbc
+
+Partial Public Class FunzioniFattureProforma
+
+    Public Sub New(ByVal Login As TelnoVan.TelnoVan.StrutturaLogin)
+        Me.Login = Login
+        Utility = New TelnoVan.TelnoVan(Login)
+    End Sub
+
+    ' Fills each field from the dt_fatpro_head column of the same name; absent or null columns keep the default.
+    Private Function RiempiStrutturaTestataFatturaProforma(ByVal Riga As DataRow) As TestataFatturaProforma
+        Dim Testata As Object = New TestataFatturaProforma
+        For Each Campo As Reflection.FieldInfo In GetType(TestataFatturaProforma).GetFields()
+            If Not Riga.Table.Columns.Contains(Campo.Name) OrElse IsDBNull(Riga(Campo.Name)) Then Continue For
+            Dim Valore As Object = Riga(Campo.Name)
+            If Campo.FieldType.IsEnum Then
+                Valore = [Enum].ToObject(Campo.FieldType, CInt(Valore))
+            ElseIf Campo.FieldType Is GetType(Boolean) AndAlso TypeOf Valore Is String Then
+                Valore = CBool(If(Valore = "", "False", Valore))
+            Else
+                Valore = Convert.ChangeType(Valore, Campo.FieldType, Globalization.CultureInfo.InvariantCulture)
+            End If
+            Campo.SetValue(Testata, Valore)
+        Next
+        Return DirectCast(Testata, TestataFatturaProforma)
+    End Function
+
+    Public Function RecuperaTestataFatturaProforma(ByVal Chiave As Integer) As TestataFatturaProforma
+        Dim DBdata As New OdbcConnection(Login.DBAziendaString)
+        Try
+            DBdata.Open()
+            Return RecuperaTestataFatturaProforma(DBdata, Nothing, Chiave)
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+            Return Nothing
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
+        End Try
+    End Function
+
+    Public Function RecuperaTestataFatturaProforma(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer) As TestataFatturaProforma
+        Return RecuperaTestataFatturaProforma(DBdata, Nothing, Chiave)
+    End Function
+
+    ' An empty header when the key matches nothing; Nothing on error.
+    Public Function RecuperaTestataFatturaProforma(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer) As TestataFatturaProforma
+        Try
+            Dim Cmd As New OdbcCommand("SELECT * FROM dt_fatpro_head WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND CHIAVE=?", DBdata, DBdataTran)
+            Cmd.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
+            Cmd.Parameters.AddWithValue("@CHIAVE", Chiave)
+            Dim Tabella As New DataTable
+            Using Adapter As New OdbcDataAdapter(Cmd)
+                Adapter.Fill(Tabella)
+            End Using
+            If Tabella.Rows.Count = 0 Then Return New TestataFatturaProforma
+            Return RiempiStrutturaTestataFatturaProforma(Tabella.Rows(0))
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+            Return Nothing
+        End Try
+    End Function
+
+    ' Edit or view mode of a proforma header, taking or releasing its lock as for the other documents.
+    Public Function ImpostaModalitaFattureProforma(ByVal Chiave As Integer, ByRef RecordLock As TelnoVan.TelnoVan.RecordLock, Optional ByVal ModalitaDaImpostare As String = "") As TelnoVan.TelnoVan.ModalitaScheda
+        Dim DBdata As New OdbcConnection(Login.DBAziendaString)
+        Dim DBdataTran As OdbcTransaction = Nothing
+        Try
+            DBdata.Open()
+            DBdataTran = DBdata.BeginTransaction()
+            Dim Risultato As TelnoVan.TelnoVan.ModalitaScheda = ImpostaModalitaFattureProforma(DBdata, DBdataTran, Chiave, RecordLock, ModalitaDaImpostare)
+            DBdataTran.Commit()
+            Return Risultato
+        Catch ex As Exception
+            If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
+            Utility.LogRecord(ex, Login.Utente)
+            Return Nothing
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
+        End Try
+    End Function
+
+    Public Function ImpostaModalitaFattureProforma(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, ByRef RecordLock As TelnoVan.TelnoVan.RecordLock, Optional ByVal ModalitaDaImpostare As String = "") As TelnoVan.TelnoVan.ModalitaScheda
+        Dim Risultato As TelnoVan.TelnoVan.ModalitaScheda = TelnoVan.TelnoVan.ModalitaScheda.Visualizzazione
+        If Chiave <= 0 Then Return Risultato
+        Dim Campi As New Specialized.StringCollection
+        Campi.Add("CHIAVE=" & Chiave)
+        RecordLock = Utility.IsDBRecordLock(DBdata, DBdataTran, Campi, "dt_fatpro_head", True)
+        Dim Richiesta As String = If(ModalitaDaImpostare, "").ToLower
+        If RecordLock.isLock Then
+            If RecordLock.UserCode <> Login.SessionID Then Return Risultato
+            If Richiesta = "visualizza" AndAlso Utility.DBRecordLock(DBdata, DBdataTran, "dt_fatpro_head", Campi, False, "SessionID", "GestioneFattureProforma", True) Then Return Risultato
+            Return TelnoVan.TelnoVan.ModalitaScheda.Modifica
+        End If
+        If Richiesta = "modifica" AndAlso Utility.DBRecordLock(DBdata, DBdataTran, "dt_fatpro_head", Campi, True, "SessionID", "GestioneFattureProforma", True) Then Risultato = TelnoVan.TelnoVan.ModalitaScheda.Modifica
+        Return Risultato
+    End Function
+
+End Class

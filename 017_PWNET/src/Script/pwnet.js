@@ -1,0 +1,133 @@
+// PWNET client functions called by the scripts the server emits. Small stand-in for Prototype ($, $H, setStyle)
+// and for the Prototype Window Class (new Window(id,{...}); setContent; showCenter; close/destroy).
+function $(id) {
+  var e = typeof id == 'string' ? document.getElementById(id) : id;
+  if (e && !e.setStyle) {
+    e.setStyle = function (s) { for (var k in s) this.style[k] = s[k]; return this; };
+    e.show = function () { this.style.display = ''; return this; };
+    e.hide = function () { this.style.display = 'none'; return this; };
+  }
+  return e;
+}
+function $H(o) { return { o: o || {}, set: function (k, v) { this.o[k] = v; }, get: function (k) { return this.o[k]; } }; }
+function GetBrowser() { var u = navigator.userAgent; return /Firefox/.test(u) ? 'FF' : (/Trident|MSIE/.test(u) ? 'IE' : 'NN'); }
+function RunScripts(el) {
+  var s = el.getElementsByTagName('script'), c = [];
+  for (var i = 0; i < s.length; i++) c.push(s[i].text);
+  for (i = 0; i < c.length; i++) { try { (0, eval)(c[i]); } catch (ex) { if (window.console) console.log(ex, c[i]); } }
+}
+// params: query string; container: id of the element that receives #ExecuteAjaxResult; win: window to destroy first
+function AjaxExecute(params, container, method, win) {
+  if (!container) { var m = /(?:^|&)container=([^&]*)/.exec(params); container = m ? decodeURIComponent(m[1]) : ''; }
+  if (win && $(win) && $(win).win) $(win).win.destroy();
+  var x = new XMLHttpRequest(), post = (method || 'POST').toUpperCase() != 'GET';
+  x.open(post ? 'POST' : 'GET', 'ExecuteAjax.aspx' + (post ? '' : '?' + params), true);
+  if (post) x.setRequestHeader('Content-Type', 'application/x-www-form-urlencoded; charset=UTF-8');
+  WindowLoadingVisible(true);
+  x.onreadystatechange = function () {
+    if (x.readyState != 4) return;
+    WindowLoadingVisible(false);
+    var t = document.createElement('div'); t.innerHTML = x.responseText;
+    var r = t.querySelector('#ExecuteAjaxResult') || t, c = $(container);
+    if (c) { c.innerHTML = r.innerHTML; RunScripts(c); } else RunScripts(r);
+  };
+  x.send(post ? params : null);
+}
+function WindowLoadingVisible(v) { var l = $('ContainerLoading'); if (l) l.style.display = v ? 'block' : 'none'; }
+function ImpostaDimensioniModal() { var m = $('ContainerLoading'); if (m) m.style.display = 'none'; }
+function ImpostaDimensioniLoading() { }
+function RemoveAjaxContainerChild(id) { var c = $(id); if (c) c.innerHTML = ''; }
+function SetFocus(id) { var e = $(id); if (e && e.focus) try { e.focus(); } catch (ex) { } }
+// Window stand-in
+function Window(id, o) {
+  this.id = id; this.o = o || {}; var old = $(id); if (old && old.win) old.win.destroy();
+  var d = document.createElement('div'); d.id = id; d.className = 'dialog'; d.win = this; this.el = d;
+  d.style.width = (this.o.width || 400) + 'px';
+  var h = document.createElement('div'); h.className = 'dialog_title'; h.appendChild(document.createTextNode(this.o.title || ''));
+  if (this.o.closable !== false) { var b = document.createElement('span'); b.className = 'dialog_close'; b.innerHTML = '&times;'; var w = this; b.onclick = function () { w.close(); }; h.appendChild(b); }
+  d.appendChild(h); this.body = document.createElement('div'); this.body.className = 'dialog_content';
+  this.body.style.height = (this.o.height || 300) + 'px'; d.appendChild(this.body);
+}
+Window.keepMultiModalWindow = true;
+Window.prototype = {
+  setContent: function (cid) { var c = $(cid); if (!c) return; this.c = c; this.p = c.parentNode; this.n = c.nextSibling; this.body.appendChild(c); },
+  setDestroyOnClose: function () { }, setAlertOnClose: function (id, m) { this.alert = m; }, unsetAlertOnClose: function () { this.alert = null; },
+  showCenter: function (modal) {
+    if (modal) { this.ov = document.createElement('div'); this.ov.className = 'overlay_dialog'; document.body.appendChild(this.ov); }
+    document.body.appendChild(this.el); var e = this.el;
+    e.style.left = Math.max(0, (window.innerWidth - e.offsetWidth) / 2) + 'px';
+    e.style.top = Math.max(0, (window.innerHeight - e.offsetHeight) / 2) + 'px';
+    if (this.o.onShow) this.o.onShow();
+  },
+  maximize: function () { this.el.style.left = '0'; this.el.style.top = '0'; this.el.style.width = '100%'; this.body.style.height = (window.innerHeight - 30) + 'px'; },
+  destroy: function () {
+    if (this.c && this.p) this.p.insertBefore(this.c, this.n && this.n.parentNode == this.p ? this.n : null);
+    if (this.ov && this.ov.parentNode) this.ov.parentNode.removeChild(this.ov);
+    if (this.el.parentNode) this.el.parentNode.removeChild(this.el);
+  },
+  close: function () { if (this.alert && !confirm(this.alert)) return; this.destroy(); if (this.o.onClose) this.o.onClose(); }
+};
+// keyboard lists (KeyboardManager): a list maps a key name to the id of the element clicked
+var ActionKeyGroupList = $H(), FunctionKeyGroupList = $H(), ActiveActionKeys = [], ActiveFunctionKeys = [], EscWindow = null;
+function ActivateActionKeyList(n) { ActiveActionKeys.push(n); }
+function ActivateFunctionKeyList(n) { ActiveFunctionKeys.push(n); }
+function DeActivateActionKeyList(n) { ActiveActionKeys = ActiveActionKeys.filter(function (k) { return k != n; }); }
+function DeActivateFunctionKeyList(n) { ActiveFunctionKeys = ActiveFunctionKeys.filter(function (k) { return k != n; }); }
+function SostituisciFunctionKey(k, id) { var n = ActiveFunctionKeys[ActiveFunctionKeys.length - 1]; if (n && FunctionKeyGroupList.get(n)) FunctionKeyGroupList.get(n).set(k, id); }
+function SettaEscKeyXChiusuraWindow(id) { EscWindow = id; }
+function EliminaEscKeyXChiusuraWindow() { EscWindow = null; }
+document.addEventListener('keydown', function (ev) {
+  var map = { 13: 'EnterKey', 38: 'ArrowUpKey', 40: 'ArrowDownKey', 33: 'PageUpKey', 34: 'PageDownKey', 35: 'EndKey', 36: 'StartKey' }, k = map[ev.keyCode], l, id;
+  if (ev.keyCode == 27 && EscWindow && $(EscWindow) && $(EscWindow).win) { $(EscWindow).win.close(); return; }
+  if (ev.keyCode >= 113 && ev.keyCode <= 123) { k = 'F' + (ev.keyCode - 111) + 'Key'; l = FunctionKeyGroupList.get(ActiveFunctionKeys[ActiveFunctionKeys.length - 1]); }
+  else l = ActionKeyGroupList.get(ActiveActionKeys[ActiveActionKeys.length - 1]);
+  id = l && k ? l.get(k) : ''; if (id && $(id)) { ev.preventDefault(); $(id).click(); }
+});
+// header of the tab browser (HeaderBrowser.ascx) and its iframes Browser_Div_n
+function AggiornamentoHeader(azione, p1, p2, p3, p4, p5, azienda, gruppo) {
+  var e = encodeURIComponent;
+  AjaxExecute('app=headerbrowser&azione=' + e(azione) + '&url=' + e(p1 || '') + '&titolo=' + e(p2 || '') + '&descrizione=' + e(p3 || '') + '&icona=' + e(p4 || '') + '&azienda=' + e(azienda || '') + '&gruppo=' + e(gruppo || ''), 'Div_HeaderBrowser', 'POST');
+}
+function MostraTab(n) { for (var i = 0; $('Browser_Div_' + i); i++) $('Browser_Div_' + i).style.display = i == n ? '' : 'none'; }
+function ApriTab(n, url) { var f = $('Browser_Div_' + n); if (f) { f.src = url; MostraTab(n); } }
+function ChiudiTab(n) { var f = $('Browser_Div_' + n); if (f) f.src = 'about:blank'; MostraTab(0); }
+function setIframSize(id) { var f = $(id); if (f) { f.style.width = '100%'; f.style.height = (window.innerHeight - 40) + 'px'; } }
+function AssegnaAltezzaTabella(id, perc, off) { var t = $(id); if (t) t.style.height = (window.innerHeight * perc / 100 - off) + 'px'; }
+// instant messages
+function PosizionaControllaMessaggiIstantanei(id) { var c = $(id); if (c) c.className = 'ContainerMessaggiIstantanei'; }
+function ControllaMessaggiIstantanei(c, ga, u, g, a, ripeti) {
+  var e = encodeURIComponent;
+  AjaxExecute('app=controllamessaggiistantanei&containermessaggi=' + e(c) + '&gruppoazienda=' + e(ga) + '&utente=' + e(u) + '&gruppo=' + e(g) + '&azienda=' + e(a), c + '_Ajax', 'POST');
+  setTimeout(function () { ControllaMessaggiIstantanei(c, ga, u, g, a, true); }, 60000);
+}
+function ControllaMessaggiIstantanei_ScriviMessaggio(c, i, titolo, desc) {
+  var d = $(c); if (!d) return; var m = document.createElement('div'); m.className = 'MessaggioIstantaneo';
+  m.innerHTML = '<b></b><br/><span></span>'; m.firstChild.textContent = titolo; m.lastChild.textContent = desc;
+  m.onclick = function () { d.removeChild(m); }; d.appendChild(m); d.style.display = 'block';
+}
+function ControllaAvanzamentoProcessi_ScriviProcesso(c, titolo, desc) { ControllaMessaggiIstantanei_ScriviMessaggio(c, 0, titolo, desc); }
+// fields and tables
+function PadLeftNumber(v, n) { v = String(v == null ? '' : v); while (v.length < n) v = '0' + v; return v; }
+function CheckTextBoxValue(el, t) {
+  var re = { number: /[^0-9]/g, decimal: /[^0-9.,\-]/g, hour: /[^0-9]/g, minute: /[^0-9]/g }[t];
+  if (re) el.value = el.value.replace(re, '');
+  if ((t == 'hour' && +el.value > 23) || (t == 'minute' && +el.value > 59)) el.value = '';
+}
+function CheckboxSelection(v, tid) { var t = $(tid); if (!t) return; var c = t.querySelectorAll('input[type=checkbox]'); for (var i = 0; i < c.length; i++) c[i].checked = v; }
+function CheckedDataToString(tid, attr) {
+  var t = $(tid), r = []; if (!t) return '';
+  var c = t.querySelectorAll('input[type=checkbox]'); for (var i = 0; i < c.length; i++) if (c[i].checked && c[i].getAttribute(attr)) r.push(c[i].getAttribute(attr));
+  return encodeURIComponent(r.join(','));
+}
+function CalcPwdComplexity(p, x, id, levels) {
+  var s = 0; if (p.length >= 8) s++; if (/[0-9]/.test(p)) s++; if (/[a-z]/.test(p) && /[A-Z]/.test(p)) s++; if (/[^A-Za-z0-9]/.test(p)) s++;
+  var b = $(id); if (!b) return; b.value = s; b.setAttribute('value', s); b.style.width = (s * 25) + '%';
+  var tx = $(id + '_Text'); if (tx && levels) tx.innerHTML = levels[s] || '';
+}
+// menus (CascadeMenu) and scroll tables
+function VisualizzaMenu(menu, ctl) { var m = $(menu), c = $(ctl); if (!m) return; if (m.style.display == 'block') { m.style.display = 'none'; return; } var r = c ? c.getBoundingClientRect() : { left: 0, bottom: 0 }; m.style.position = 'fixed'; m.style.left = r.left + 'px'; m.style.top = r.bottom + 'px'; m.style.display = 'block'; }
+function CambiaStato(id, s) { var m = $(id); if (m) m.setAttribute('stato', s); }
+function VisualStato(id) { var m = $(id); if (m && m.getAttribute('stato') == 'out') m.style.display = 'none'; }
+function CancellaFigli(id, js) { var m = $(id); if (m) m.style.display = 'none'; if (js) (0, eval)(js); }
+function ScrollaContainer(id, h) { var c = $(id); if (c) { c.style.overflowY = 'auto'; if (+h > 0) c.style.maxHeight = h + 'px'; } }
+function ToogleNode(el) { var n = el.parentNode && el.parentNode.nextSibling; if (n && n.style) n.style.display = n.style.display == 'none' ? '' : 'none'; }
