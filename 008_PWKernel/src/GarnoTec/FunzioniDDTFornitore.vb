@@ -42,9 +42,9 @@ Partial Public Class FunzioniDDTFornitore
             ' return-causale test below.
             If RigaOrigine.TipoOrdine = TipoOrdine.ClienteContoLavoro AndAlso RigaOrigine.ChiaveOrdine > 0 AndAlso RigaOrigine.ChiaveRigaOrdine > 0 Then
 
-                Dim FunzioniControlloQualita As New GarnoTec.FunzioniControlloQualita(Login)
+                Dim FunzioniControlloQualita As New PWKernel.FunzioniControlloQualita(Login)
 
-                Dim FunzioniOrdiniContoLavoro As New GarnoTec.FunzioniOrdiniContoLavoro(Login)
+                Dim FunzioniOrdiniContoLavoro As New PWKernel.FunzioniOrdiniContoLavoro(Login)
                 ' Withdrawals hang off each bill of the order line, so each bill is scanned and
                 ' filtered by the origin warehouse and this line's key.
                 For Each Distinta As FunzioniOrdiniContoLavoro.DistintaRigaOrdineContoLavoro In FunzioniOrdiniContoLavoro.RecuperaDistinteRigaOrdineContoLavoro(DBdata, DBdataTran, RigaOrigine.ChiaveRigaOrdine)
@@ -57,7 +57,7 @@ Partial Public Class FunzioniDDTFornitore
 
             ElseIf objCausale.TipoCausale = FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoFornitore OrElse objCausale.TipoCausale = FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoForFatt Then
 
-                Dim FunzioniControlloQualita As New GarnoTec.FunzioniControlloQualita(Login)
+                Dim FunzioniControlloQualita As New PWKernel.FunzioniControlloQualita(Login)
 
                 ' The transit line key is passed both as the destination key and as the last
                 ' filter argument.
