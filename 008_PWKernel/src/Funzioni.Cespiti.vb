@@ -27,6 +27,7 @@ Partial Public Class FunzioniCespiti
         NonApprovata = 4
         ConfermataConOrdine = 5
         ApprovataConOrdine = 6
+        InsertaMod = Nuova
     End Enum
 
     Public Enum StatoRichiesta
@@ -69,6 +70,7 @@ Partial Public Class FunzioniCespiti
         ''' </summary>
         ManualeDaPegaso
         ManualeDaAS400
+        Inserita
     End Enum
 
     ''' <summary>

@@ -88,7 +88,7 @@ Partial Public Class FunzioniAnagrafiche
 
         Try
             'apro il database
-            DbDatOpen.ConnectionString() = Me.Login.DBAziendaString()
+            DbDatOpen.ConnectionString() = Me.Login.DBAziendaString
 
             DbDatOpen.Open()
             'imposto la transazione
@@ -202,7 +202,7 @@ Partial Public Class FunzioniAnagrafiche
         ' a transaction.
         Dim DBData As New OdbcConnection
         Try
-            DBData.ConnectionString = Me.Login.DBAziendaString()
+            DBData.ConnectionString = Me.Login.DBAziendaString
             DBData.Open()
             Dim Risposta As ModSpedizione
             Risposta = RecuperaModSpedizione(DBData, Nothing, Codice)
@@ -399,7 +399,7 @@ Partial Public Class FunzioniAnagrafiche
     Public Function RecuperaModConsegna(ByVal Codice As String) As ModConsegna
         Dim DBData As New OdbcConnection
         Try
-            DBData.ConnectionString = Me.Login.DBAziendaString()
+            DBData.ConnectionString = Me.Login.DBAziendaString
             DBData.Open()
             Dim Risposta As ModConsegna
             Risposta = RecuperaModConsegna(DBData, Nothing, Codice)
@@ -587,7 +587,7 @@ Partial Public Class FunzioniAnagrafiche
     Public Function RecuperaTariffaDoganaleDaCodice(ByVal Codice As String) As TariffaDoganale
         Dim DBData As New OdbcConnection
         Try
-            DBData.ConnectionString = Me.Login.DBAziendaString()
+            DBData.ConnectionString = Me.Login.DBAziendaString
             DBData.Open()
             Dim Risposta As TariffaDoganale
             Risposta = RecuperaTariffaDoganaleDaCodice(DBData, Nothing, Codice)
@@ -676,7 +676,7 @@ Partial Public Class FunzioniAnagrafiche
         ' Opens and closes its own connection. The lookup runs with no transaction.
         Dim DBData As New OdbcConnection
         Try
-            DBData.ConnectionString = Me.Login.DBAziendaString()
+            DBData.ConnectionString = Me.Login.DBAziendaString
             DBData.Open()
             Dim Risposta As Hashtable
             Risposta = RecuperaHashTariffaDoganale(DBData)

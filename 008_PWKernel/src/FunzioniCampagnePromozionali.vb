@@ -116,7 +116,7 @@ Partial Public Class FunzioniCampagnePromozionali
             If MultiLingua Then
                 Dim FunzioniL As New FunzioniLingue(Login)
 
-                DescrizioniInLingua = FunzioniL.RecuperaListaLingue(DBdata, DBdataTran, "dt_promo_desc", Chiave)
+                DescrizioniInLingua = FunzioniL.RecuperaListaLingue(DBdata, DBdataTran, "dt_promo_desc", Chiave, True)
 
             End If
 

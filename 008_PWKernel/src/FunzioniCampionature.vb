@@ -10,13 +10,6 @@ Partial Public Class FunzioniCampionature
 		Utility = New TelnoVan.TelnoVan(Login)
 	End Sub
 
-	''' <summary>
-	''' Values stored in STATONOPP; new records always start at InAttesaDiValidazione.
-	''' </summary>
-	Enum StatoNopp
-		InAttesaDiValidazione = 0
-		Validato = 1
-	End Enum
 
 	''' <summary>
 	''' Reads the row at Current, so the caller must already have called MoveNext. Only

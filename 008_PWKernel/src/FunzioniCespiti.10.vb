@@ -411,7 +411,7 @@ Partial Public Class FunzioniCespiti
 
     End Function
 
-    Public Function PrelevaCespite(ByRef DBdata As OdbcConnection, ByVal codeProdotto As String, ByVal UsaDitta As Boolean, ByVal ModalitaRestituzioneNota As FunzioniCommenti.ModalitaRestituzioneNota) As Cespite
+    Public Function PrelevaCespite(ByRef DBdata As OdbcConnection, ByVal codeProdotto As String, ByVal UsaDitta As Boolean, Optional ByVal ModalitaRestituzioneNota As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.TextBox) As Cespite
 
         Try
 
@@ -428,7 +428,7 @@ Partial Public Class FunzioniCespiti
 
     End Function
 
-    Public Function PrelevaCespite(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal codeProdotto As String, ByVal UsaDitta As Boolean, ByVal ModalitaRestituzioneNota As FunzioniCommenti.ModalitaRestituzioneNota) As Cespite
+    Public Function PrelevaCespite(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal codeProdotto As String, ByVal UsaDitta As Boolean, Optional ByVal ModalitaRestituzioneNota As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.TextBox) As Cespite
 
         Try
 

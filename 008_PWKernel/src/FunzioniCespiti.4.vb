@@ -362,7 +362,7 @@ Partial Public Class FunzioniCespiti
                                                     ByVal OriginalUploadedFile As String, ByVal FileTemporaneo As String, ByVal UsaDitta As Boolean) As Boolean
 
         Try
-            Dim StruLetta As New DatiNuovaRichiesta
+            Dim StruLetta As New NuovaRichiesta
             ' Keys start at 1 when the table holds no row. Otherwise the next key is the maximum
             ' plus one, e.g. a highest CHIAVE of 41 gives 42.
             Dim MaxChiave As Integer = 1
@@ -487,7 +487,7 @@ Partial Public Class FunzioniCespiti
     End Function
     Public Function ModificaAllegatoNuovaRichiesta(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByRef DBArchivio As OdbcConnection, ByRef DBArchivioTran As OdbcTransaction, ByVal ChiaveRichiesta As Integer, ByVal ChiaveAllegato As Integer, ByVal ChiaveDocumento As Integer, ByVal DescrizioneAllegato As String, ByVal NumeroDocumento As String, ByVal DataDocumento As Integer, ByVal TipoDocumento As String, ByVal UsaDitta As Boolean) As Boolean
         Try
-            Dim StruLetta As New DatiNuovaRichiesta
+            Dim StruLetta As New NuovaRichiesta
             StruLetta = RecuperaNuovaRichiesta(DBdata, DBdataTran, ChiaveRichiesta, UsaDitta)
             If Not StruLetta.Chiave > 0 Then Throw New Exception("er_TestataRichiestaNuovaRichiesta")
 

@@ -195,7 +195,7 @@ Partial Public Class FunzioniCespiti
 
     Public Function InserisciAllegatoPratica(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByRef DBArchivio As Odbc.OdbcConnection, ByRef DBArchivioTran As Odbc.OdbcTransaction, ByVal ChiavePratica As Integer, ByVal DescrizioneAllegato As String, ByVal NumeroDocumento As String, ByVal DataDocumento As Integer, ByVal TipoDocumento As String, ByVal OriginalUploadedFile As String, ByVal FileTemporaneo As String, ByVal UsaDitta As Boolean) As Integer
         Try
-            Dim TestataPratica As PraticaCespite = RecuperaPratica(DBdata, DBdataTran, ChiavePratica, UsaDitta)
+            Dim TestataPratica As Pratica = RecuperaPratica(DBdata, DBdataTran, ChiavePratica, UsaDitta)
             If TestataPratica.Chiave <= 0 Then
                 Throw New Exception("er_TestataPratica")
             End If
@@ -311,7 +311,7 @@ Partial Public Class FunzioniCespiti
 
     Public Function ModificaAllegatoPratica(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByRef DBArchivio As Odbc.OdbcConnection, ByRef DBArchivioTran As Odbc.OdbcTransaction, ByVal ChiavePratica As Integer, ByVal ChiaveAllegato As Integer, ByVal ChiaveDocumento As Integer, ByVal DescrizioneAllegato As String, ByVal NumeroDocumento As String, ByVal DataDocumento As Integer, ByVal TipoDocumento As String, ByVal UsaDitta As Boolean) As Boolean
         Try
-            Dim TestataPratica As PraticaCespite = RecuperaPratica(DBdata, DBdataTran, ChiavePratica, UsaDitta)
+            Dim TestataPratica As Pratica = RecuperaPratica(DBdata, DBdataTran, ChiavePratica, UsaDitta)
             If TestataPratica.Chiave <= 0 Then
                 Throw New Exception("er_TestataPratica")
             End If

@@ -12,7 +12,7 @@ Partial Public Class FunzioniDistintaBase
     ''' Escludi value. This runs in the caller's transaction, so a failure halfway leaves earlier
     ''' writes pending for the caller to roll back.
     ''' </summary>
-    Public Function RaggruppaFigliAlternativo( _
+    Public Overloads Function RaggruppaFigliAlternativo( _
                         ByRef DBdata As OdbcConnection, _
                         ByRef DBdataTran As OdbcTransaction, _
                         CodicePadre As String, _

@@ -373,7 +373,7 @@ Partial Public Class FunzioniDocumentale
                 End Select
                 ' The file leaves the disk at once. A later failure rolls back the database work
                 ' but not this deletion. A path that no longer exists is not an error.
-                If filedest <> "" AndAlso File.Exists(filedest) Then
+                If filedest <> "" AndAlso IO.File.Exists(filedest) Then
                     If Not DeleteFile(filedest) Then Throw New Exception("er_DeleteFile_" & filedest)
                 End If
             End If

@@ -18,7 +18,7 @@ Partial Public Class FunzioniGestioneAccessiHR
     Public Function RecuperaListaDispositiviDaZona(ByVal CodiceZona As String) As ArrayList
         Dim DBData As New OdbcConnection()
         Try
-            DBData.ConnectionString = Login.DBAziendaString()
+            DBData.ConnectionString = Login.DBAziendaString
             DBData.Open()
             ' This overload owns the connection: it opens it, runs the work without a transaction,
             ' and closes it.
@@ -138,7 +138,7 @@ Partial Public Class FunzioniGestioneAccessiHR
         Dim DBDataTran As OdbcTransaction = Nothing
 
         Try
-            DBData.ConnectionString = Login.DBAziendaString()
+            DBData.ConnectionString = Login.DBAziendaString
 
             DBData.Open()
             DBDataTran = DBData.BeginTransaction()
@@ -234,7 +234,7 @@ Partial Public Class FunzioniGestioneAccessiHR
         Dim DBDataTran As OdbcTransaction = Nothing
 
         Try
-            DBData.ConnectionString = Login.DBAziendaString()
+            DBData.ConnectionString = Login.DBAziendaString
 
             DBData.Open()
             DBDataTran = DBData.BeginTransaction()
@@ -285,7 +285,7 @@ Partial Public Class FunzioniGestioneAccessiHR
     Public Function RecuperaAbilitazioniSedeZone(ByVal CodiceSede As String, ByVal CodiceZona As String) As SedeZona
         Dim DBData As New OdbcConnection()
         Try
-            DBData.ConnectionString = Login.DBAziendaString()
+            DBData.ConnectionString = Login.DBAziendaString
             DBData.Open()
             RecuperaAbilitazioniSedeZone = RecuperaAbilitazioniSedeZone(DBData, Nothing, CodiceSede, CodiceZona)
             DBData.Close()
@@ -364,7 +364,7 @@ Partial Public Class FunzioniGestioneAccessiHR
     Public Function RecuperaSedeDaZona(ByVal CodiceZona As String) As SedeAccesso
         Dim DBData As New OdbcConnection()
         Try
-            DBData.ConnectionString = Login.DBAziendaString()
+            DBData.ConnectionString = Login.DBAziendaString
             DBData.Open()
             RecuperaSedeDaZona = RecuperaSedeDaZona(DBData, Nothing, CodiceZona)
             DBData.Close()
@@ -447,7 +447,7 @@ Partial Public Class FunzioniGestioneAccessiHR
     Public Function RecuperaListaZoneDaSede(ByVal CodiceSede As String) As List(Of SedeZona)
         Dim DBData As New OdbcConnection()
         Try
-            DBData.ConnectionString = Login.DBAziendaString()
+            DBData.ConnectionString = Login.DBAziendaString
             DBData.Open()
             RecuperaListaZoneDaSede = RecuperaListaZoneDaSede(DBData, Nothing, CodiceSede)
             DBData.Close()
@@ -546,7 +546,7 @@ Partial Public Class FunzioniGestioneAccessiHR
         Dim DBDataTran As OdbcTransaction = Nothing
 
         Try
-            DBData.ConnectionString = Login.DBAziendaString()
+            DBData.ConnectionString = Login.DBAziendaString
 
             DBData.Open()
             DBDataTran = DBData.BeginTransaction()
@@ -635,7 +635,7 @@ Partial Public Class FunzioniGestioneAccessiHR
         Dim DBDataTran As OdbcTransaction = Nothing
 
         Try
-            DBData.ConnectionString = Login.DBAziendaString()
+            DBData.ConnectionString = Login.DBAziendaString
 
             DBData.Open()
             DBDataTran = DBData.BeginTransaction()

@@ -619,7 +619,7 @@ Partial Public Class FunzioniHR
 
     End Function
 
-    Function RecuperaTurno(ByRef DBData As OdbcConnection, ByVal Codice As String, ByVal filtraStato As Boolean) As Turno
+    Function RecuperaTurno(ByRef DBData As OdbcConnection, ByVal Codice As String, Optional ByVal filtraStato As Boolean = False) As Turno
         Try
 
             Dim TurnoRecuperato As New Turno

@@ -332,7 +332,7 @@ Partial Public Class FunzioniHR
     End Function
     Public Function RecuperaTimbrRecap(ByRef DBData As OdbcConnection, _
                                        ByVal Dipendente As String, _
-                                       ByVal Data As Integer, ByVal isStorico As Boolean) As TimbrRecap
+                                       ByVal Data As Integer, Optional ByVal isStorico As Boolean = False) As TimbrRecap
         Try
             ' Same lookup, run without a transaction.
             Return RecuperaTimbrRecap(DBData, Nothing, Dipendente, Data, isStorico)
@@ -344,7 +344,7 @@ Partial Public Class FunzioniHR
     Public Function RecuperaTimbrRecap(ByRef DBData As OdbcConnection, _
                                        ByRef DBDataTran As OdbcTransaction, _
                                        ByVal Dipendente As String, _
-                                       ByVal Data As Integer, ByVal isStorico As Boolean) As TimbrRecap
+                                       ByVal Data As Integer, Optional ByVal isStorico As Boolean = False) As TimbrRecap
         Try
             ' The _sto suffix selects the history table. Rows qualify when the company is blank or
             ' the logged company, and STATO is blank. Quotes in the company are doubled for the

@@ -292,13 +292,13 @@ Partial Public Class FunzioniHR
                 If (Tipologia.Codice & "").Trim = "" Then Throw New Exception("er_RecuperaTipologia_" & KTipoTicket)
 
                 Dim tipoDoc As String = "TICKET"
-                Dim listaCodicePerNumeratore As List(Of String) = parolaChiavePerConfigurazioneNumDoc(DBData, DBDataTran, tipoDoc, Tipologia.Codice)
+                Dim listaCodicePerNumeratore As ArrayList = parolaChiavePerConfigurazioneNumDoc(DBData, DBDataTran, tipoDoc, Tipologia.Codice)
                 ' When the ticket type has no numbering configuration, falls back to the general
                 ' configuration with an empty code.
                 If listaCodicePerNumeratore.Count <= 0 Then listaCodicePerNumeratore = parolaChiavePerConfigurazioneNumDoc(DBData, DBDataTran, tipoDoc, "")
                 ' The number is drawn from the current year's counter. The counter is stored only
                 ' after the ticket is linked, and both steps run in the DBData transaction.
-                Dim NumDoc As String = calcolaNumDoc_Contatore(DBData, DBDataTran, listaCodicePerNumeratore, Date.Now.Year, True)
+                Dim NumDoc As String = FunPegasoWeb.calcolaNumDoc_Contatore(DBData, DBDataTran, listaCodicePerNumeratore, Date.Now.Year, True)
                 If (NumDoc & "").Trim = "" Then Throw New Exception("er_calcolaNumDoc_Contatore_" & tipoDoc)
 
                 Dim DatiDipendente As DatiHrDipendente = PrelevaAnagraficaDatiHR(DBDataRead, (RichPermesso.Dipendente & "").Trim)
@@ -408,7 +408,7 @@ Partial Public Class FunzioniHR
                 If Utility.SetFlag(DBData, DBDataTran, "dt_giustif_rich", Ticket.Chiave, "CHIAVETICKET", condWhere) <> 1 Then Throw New Exception("er_LegaProject_" & Chiave)
 
                 'setto il nuovo numeratore se configurato
-                If SettaContatoreNumeroDoc(DBData, DBDataTran, NumDoc, Date.Now.Year, listaCodicePerNumeratore) = False Then Throw New Exception("er_SettaContatoreNumeroDoc")
+                If FunPegasoWeb.SettaContatoreNumeroDoc(DBData, DBDataTran, NumDoc, Date.Now.Year, listaCodicePerNumeratore) = False Then Throw New Exception("er_SettaContatoreNumeroDoc")
             End If
 
             ' se l'utente collegato al dipendente è il responsabile, allora approvo il tutto in automatico senza sottoporlo alla sua approvazione

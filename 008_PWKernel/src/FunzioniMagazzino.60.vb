@@ -282,6 +282,10 @@ Partial Public Class FunzioniMagazzino
         MinQtaResiduaStock = 5
         QtaStock = 6
         QtaLettaControlloLotto = 7
+        FareAnchePrima = 8
+        FareAncheDopo = 9
+        FareSoloDopo = 10
+        FareAnchePrimaEDopo = 11
     End Enum
 
     Public Structure Area

@@ -105,11 +105,6 @@ Partial Public Class FunzioniMagazzino
         Commessa
         ChiaveReclamo
     End Enum
-    Public Enum ConfermaEccesso
-        Nessuno = 0
-        Conferma
-        Blocca
-    End Enum
     Public Enum OrigineRiga
         ''' <summary>
         ''' PWeb is 0, so a PrelievoListaMovimentazione whose OrigineRiga was not set holds PWeb.

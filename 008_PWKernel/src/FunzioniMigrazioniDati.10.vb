@@ -351,14 +351,14 @@ Partial Public Class FunzioniMigrazioniDati
                                 'AGGIORNO I CODICI PARTE, SE NECESSARIO
                                 If Prod.CodiceParte1 <> Parte1 Then
                                     Dim conditions_prod As New Specialized.StringCollection
-                                    conditions_prod.Add("CODICE='" & ValidateString(CorrCodice, TelnoVan.TelnoVan.MatchType.NoWildcards) & "'")
-                                    If SetFlag(DBData, DBDataTran, "an_prod", Parte1, "CODICEPARTE1", conditions_prod) <> 1 Then Throw New Exception("er_CODICEPARTE1_" & CorrCodice)
+                                    conditions_prod.Add("CODICE='" & Utility.ValidateString(CorrCodice, TelnoVan.TelnoVan.MatchType.NoWildcards) & "'")
+                                    If Utility.SetFlag(DBData, DBDataTran, "an_prod", Parte1, "CODICEPARTE1", conditions_prod) <> 1 Then Throw New Exception("er_CODICEPARTE1_" & CorrCodice)
                                 End If
 
                                 If Prod.CodiceParte2 <> Parte2 Then
                                     Dim conditions_prod As New Specialized.StringCollection
-                                    conditions_prod.Add("CODICE='" & ValidateString(CorrCodice, TelnoVan.TelnoVan.MatchType.NoWildcards) & "'")
-                                    If SetFlag(DBData, DBDataTran, "an_prod", Parte2, "CODICEPARTE2", conditions_prod) <> 1 Then Throw New Exception("er_CODICEPARTE2_" & CorrCodice)
+                                    conditions_prod.Add("CODICE='" & Utility.ValidateString(CorrCodice, TelnoVan.TelnoVan.MatchType.NoWildcards) & "'")
+                                    If Utility.SetFlag(DBData, DBDataTran, "an_prod", Parte2, "CODICEPARTE2", conditions_prod) <> 1 Then Throw New Exception("er_CODICEPARTE2_" & CorrCodice)
                                 End If
 
                             End If
@@ -582,7 +582,7 @@ Partial Public Class FunzioniMigrazioniDati
             ' Every failure, including the er_ tokens thrown above, ends here with CodiceTask in
             ' the log. Nothing in this method commits or rolls back DBDataTran, so work done
             ' before the error stays pending in the caller's transaction.
-            LogRecord(ex, CodiceTask)
+            Utility.LogRecord(ex, CodiceTask)
             Console.WriteLine(ex.Message)
             Return False
         End Try

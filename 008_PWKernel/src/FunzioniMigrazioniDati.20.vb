@@ -136,13 +136,13 @@ Partial Public Class FunzioniMigrazioniDati
                 For Each arrADC As Air_DatiCalcolo In listADC
                     'prendo le dimensioni in centimetri
                     If isFirst Then
-                        ConvLU = Utility.ConversioneDimensioni(DBData, arrADC.UmLun, ML)
+                        ConvLU = Utility.ConversioneDimensioni(DBData, Nothing, arrADC.UmLun, ML)
                         ' The conversion signals failure with -1 or less. Any such value aborts
                         ' before the formulas are evaluated.
                         If ConvLU <= -1 Then
                             Throw New Exception("er_ConversioneDimensioni_" & arrADC.UmLun & "_" & ML)
                         End If
-                        ConvIN = Utility.ConversioneDimensioni(DBData, arrADC.UmAlt, ALT)
+                        ConvIN = Utility.ConversioneDimensioni(DBData, Nothing, arrADC.UmAlt, ALT)
                         If ConvIN <= -1 Then
                             Throw New Exception("er_ConversioneDimensioni_" & arrADC.UmAlt & "_" & ALT)
                         End If

@@ -200,7 +200,7 @@ Partial Public Class FunzioniMigrazioniDati
                 'aggiornamento esito e messaggio di errore
                 strSql = "UPDATE garrorel_ddtfor_btsis_rows"
                 strSql = strSql & " SET NOTAESITO='" & Utility.ValidateString(strErrore, TelnoVan.TelnoVan.MatchType.LikeNoString) & "'"
-                strSql = strSql & ", ESITO=" & ImportazioneRowsDaBTSYS.errRighe
+                strSql = strSql & ", ESITO=" & CInt(EsitoImportBtSys.ConErrori)
                 strSql = strSql & " WHERE KTESTATA=?"
                 ' Runs without a transaction, so the error outcome is stored even though the
                 ' document was discarded.
@@ -213,7 +213,7 @@ Partial Public Class FunzioniMigrazioniDati
                 If Not BTSYS_AggiornaHeadEsito(DBData, DBDataTran, (kTestata & "").Trim, "garrorel_ddtfor_btsis") Then Throw New Exception("er_BTSYS_AggiornaHeadEsito_garrorel_ddtfor_btsis_" & kTestata)
             Else
                 strSql = "UPDATE garrorel_ddtfor_btsis_head"
-                strSql = strSql & " SET NOTAESITO='', ESITO=" & ImportazioneHeadDaBTSYS.elaborato
+                strSql = strSql & " SET NOTAESITO='', ESITO=" & CInt(EsitoImportBtSys.Importato)
                 ' Stored unquoted, as an eight-digit yyyyMMdd number.
                 strSql = strSql & ", DATAIMPORT=" & System.DateTime.Now.ToString("yyyyMMdd")
                 ' Links the import record to the created document.

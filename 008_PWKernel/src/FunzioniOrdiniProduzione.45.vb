@@ -317,7 +317,7 @@ Partial Public Class FunzioniOrdiniProduzione
     ''' <summary>
     ''' Holds one row of dt_ordprz_simu.
     ''' </summary>
-    Private Structure SimulazioneProgProd
+    Public Structure SimulazioneProgProd
         Dim Chiave As Integer
         Dim DataOraGenerazione As Date
         Dim UtenteGenerazione As String

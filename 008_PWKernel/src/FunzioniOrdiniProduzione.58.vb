@@ -97,13 +97,6 @@ Partial Public Class FunzioniOrdiniProduzione
         End Property
     End Structure
 
-    Public Structure AllegatoOrdine
-        Public Chiave As Integer
-        Public ChiaveOridne As Integer
-        Public CodiceDocumento As Integer
-        Public Descrizione As String
-        Public TipoDocumento As String
-    End Structure
 
     Public Structure CaricoProduzione
         Public Chiave As Integer
@@ -566,13 +559,6 @@ Partial Public Class FunzioniOrdiniProduzione
         Public Errore As String
     End Structure
 
-    Public Structure SimulazioneProgProd
-        Public Chiave As Integer
-        Public DataOraGenerazione As Date
-        Public UtenteGenerazione As String
-        Public DataOraAggProduz As Date
-        Public UtenteAggProduz As String
-    End Structure
 
     Public Structure SpecificaProduzione
         Public Chiave As Integer

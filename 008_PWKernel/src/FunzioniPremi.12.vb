@@ -99,7 +99,7 @@ Partial Public Class FunzioniPremi
         Dim DBData As New OdbcConnection()
 
         Try
-            DBData.ConnectionString = Login.DBAziendaString()
+            DBData.ConnectionString = Login.DBAziendaString
             DBData.Open()
 
             Dim lista As ArrayList = RecuperaFatturePerCalcolo(DBData, KPremio, hashFiltri, DataLastJob)
@@ -277,7 +277,7 @@ Partial Public Class FunzioniPremi
         Dim DBData As New OdbcConnection()
 
         Try
-            DBData.ConnectionString = Login.DBAziendaString()
+            DBData.ConnectionString = Login.DBAziendaString
             DBData.Open()
 
             Dim lista As Decimal = CalcolaImportoTotalePremio(DBData, KPremio, hashFiltri, ConsideraScontiPag)
@@ -451,7 +451,7 @@ Partial Public Class FunzioniPremi
         Dim DBData As New OdbcConnection()
 
         Try
-            DBData.ConnectionString = Login.DBAziendaString()
+            DBData.ConnectionString = Login.DBAziendaString
             DBData.Open()
 
             Dim testata As FunzioniFattureVendita.TestataFatturaVendita = RecuperaDettaglioFatturaCalcolo(DBData, KPremio, KFatt, listaRighe, hashFiltri, ConsideraScontiPag)

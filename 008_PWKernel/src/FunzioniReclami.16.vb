@@ -17,7 +17,7 @@ Partial Public Class FunzioniReclami
         Dim DBdata As New OdbcConnection
 
         Try
-            DBdata.ConnectionString = Login.DBAziendaString()
+            DBdata.ConnectionString = Login.DBAziendaString
             DBdata.Open()
 
             Dim lRet As Dictionary(Of String, Motivo)
@@ -99,7 +99,7 @@ Partial Public Class FunzioniReclami
         Dim DBdata As New OdbcConnection
 
         Try
-            DBdata.ConnectionString = Login.DBAziendaString()
+            DBdata.ConnectionString = Login.DBAziendaString
             DBdata.Open()
 
             Return VerificaPresenzaConfigurazione(DBdata)
@@ -162,7 +162,7 @@ Partial Public Class FunzioniReclami
         Dim DBdata As New OdbcConnection
 
         Try
-            DBdata.ConnectionString = Login.DBAziendaString()
+            DBdata.ConnectionString = Login.DBAziendaString
             DBdata.Open()
 
             Dim lRet As ComponenteReclamo
@@ -232,7 +232,7 @@ Partial Public Class FunzioniReclami
         Dim DBdata As New OdbcConnection
 
         Try
-            DBdata.ConnectionString = Login.DBAziendaString()
+            DBdata.ConnectionString = Login.DBAziendaString
             DBdata.Open()
 
             Dim lRet As ArrayList
@@ -302,7 +302,7 @@ Partial Public Class FunzioniReclami
         Dim DBdataTran As OdbcTransaction = Nothing
 
         Try
-            DBdata.ConnectionString = Login.DBAziendaString()
+            DBdata.ConnectionString = Login.DBAziendaString
             DBdata.Open()
 
             ' The insert and its row-count check commit or roll back together.
@@ -383,7 +383,7 @@ Partial Public Class FunzioniReclami
         Dim DBdataTran As OdbcTransaction = Nothing
 
         Try
-            DBdata.ConnectionString = Login.DBAziendaString()
+            DBdata.ConnectionString = Login.DBAziendaString
             DBdata.Open()
 
             DBdataTran = DBdata.BeginTransaction()
@@ -453,7 +453,7 @@ Partial Public Class FunzioniReclami
         Dim DBdataTran As OdbcTransaction = Nothing
 
         Try
-            DBdata.ConnectionString = Login.DBAziendaString()
+            DBdata.ConnectionString = Login.DBAziendaString
             DBdata.Open()
 
             DBdataTran = DBdata.BeginTransaction()
@@ -513,7 +513,7 @@ Partial Public Class FunzioniReclami
         Dim DBdataTran As OdbcTransaction = Nothing
 
         Try
-            DBdata.ConnectionString = Login.DBAziendaString()
+            DBdata.ConnectionString = Login.DBAziendaString
             DBdata.Open()
 
             DBdataTran = DBdata.BeginTransaction()
@@ -571,7 +571,7 @@ Partial Public Class FunzioniReclami
         Dim DBdata As New OdbcConnection
 
         Try
-            DBdata.ConnectionString = Login.DBAziendaString()
+            DBdata.ConnectionString = Login.DBAziendaString
             DBdata.Open()
 
             Dim lRet As String

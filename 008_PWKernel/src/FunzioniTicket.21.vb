@@ -106,7 +106,7 @@ Partial Public Class FunzioniTicket
                     End If
 
                     Descrizione &= "&nbsp;&nbsp;&nbsp;&nbsp;" & If(Language.ContainsKey("statodelticket"), Language("statodelticket"), "statodelticket")
-                    Dim Dess As String = (oFunz.RecuperaSingoloValore(Login.DBAziendaString(), "an_ticket_stati_desc", Stato.Codice, LinguaGestione, UsaDittaNuovo, Nothing) & "").Trim
+                    Dim Dess As String = (oFunz.RecuperaSingoloValore(Login.DBAziendaString, "an_ticket_stati_desc", Stato.Codice, LinguaGestione, UsaDittaNuovo, Nothing) & "").Trim
                     If Dess <> "" Then
                         Descrizione &= Dess
                     Else
@@ -121,7 +121,7 @@ Partial Public Class FunzioniTicket
                     Descrizione &= $"{If(Language.ContainsKey("cambiostato"), Language("cambiostato"), "cambiostato")}{Data.ToString("dd/MM/yyyy HH:mm")}"
 
                     Descrizione &= "&nbsp;&nbsp;&nbsp;&nbsp;" & If(Language.ContainsKey("statodelticket"), Language("statodelticket"), "statodelticket")
-                    Dim LinguaStato As String = (oFunz.RecuperaSingoloValore(Login.DBAziendaString(), "an_ticket_stati_desc", Stato.Codice, LinguaGestione, UsaDittaNuovo, Nothing) & "").Trim
+                    Dim LinguaStato As String = (oFunz.RecuperaSingoloValore(Login.DBAziendaString, "an_ticket_stati_desc", Stato.Codice, LinguaGestione, UsaDittaNuovo, Nothing) & "").Trim
                     If LinguaStato <> "" Then
                         Descrizione &= LinguaStato
                     Else
@@ -143,7 +143,7 @@ Partial Public Class FunzioniTicket
 
                     Descrizione &= $"{If(Language.ContainsKey("chiusoticket"), Language("chiusoticket"), "chiusoticket")}{Data.ToString("dd/MM/yyyy HH:mm")}. "
                     Descrizione &= $"{If(Language.ContainsKey("esito"), Language("esito"), "esito")}: "
-                    Dim Dess As String = (oFunz.RecuperaSingoloValore(Login.DBAziendaString(), "an_ticket_stati_desc", Stato.Codice, LinguaGestione, UsaDittaNuovo, Nothing) & "").Trim
+                    Dim Dess As String = (oFunz.RecuperaSingoloValore(Login.DBAziendaString, "an_ticket_stati_desc", Stato.Codice, LinguaGestione, UsaDittaNuovo, Nothing) & "").Trim
                     If Dess <> "" Then
                         Descrizione &= Dess
                     Else

@@ -232,6 +232,8 @@ Partial Public Class FunzioniTicket
         Risolto = 1
         NonRisolto = 2
         Errato = 3
+        ConPassaggio = 4
+        Nessuno = NessunEsito : Normale = NessunEsito : Indefinito = NessunEsito
     End Enum
 
     ''' <summary>

@@ -74,6 +74,7 @@ Partial Public Class FunzioniTicket
         Reparto = 5 '---> CHIAVE: CODICE
         Impianto = 6 '---> CHIAVE: CODICE
         UtentiCoinvolti = 7
+        Normale = Nessuno
     End Enum
 
     ''' <summary>
@@ -83,6 +84,7 @@ Partial Public Class FunzioniTicket
         inAttesa = -1
         NonApprovvato = 0
         Approvato = 1
+        nessuna = inAttesa
     End Enum
 
     Public Enum Ricorsivo
@@ -256,6 +258,7 @@ Partial Public Class FunzioniTicket
 
         NotificaInizioDipendenza = 28
         NotificaFineDipendenza = 29
+        AggCoinvolti = Coinvolgimento : CreazioneTicketProgetto = Inserimento : Cambiamento = CambioStato : Att_LineaGenerica = AzioneAutomatica
     End Enum
 
 

@@ -74,6 +74,11 @@ Partial Public Class FunzioniCalendario
         ''' Periodo di ferie
         ''' </summary>
         Ferie
+        NonSpecificato = Annuale
+        Ricorrente = Annuale
+        FestivitaFissa = Annuale
+        Festivita = Variabile
+        Reperibilita = 3
     End Enum
 
 #Region "allegati"

@@ -85,7 +85,7 @@ Namespace Microsoft.Reporting.WebForms
                     For Each row As DataRow In dt.Rows
                         sec.AddText().AddContent(String.Join("  ", dt.Columns.Cast(Of DataColumn)().
                             Where(Function(c) Not IsDBNull(row(c)) AndAlso row(c).ToString() <> "").
-                            Select(Function(c) c.ColumnName & ": " & row(c).ToString())) & vbLf, plain)
+                            Select(Function(c) c.ColumnName & ": " & row(c).ToString())), plain)
                     Next
                 ElseIf TypeOf ds.Value Is IEnumerable Then
                     For Each item In DirectCast(ds.Value, IEnumerable)

@@ -113,7 +113,6 @@ Namespace Siberix.Graphics
     Public Class Pen
         Public Property Color As Color
         Public Property DashStyle As DashStyle
-        Public Property Width As Double = 0.5
         Public Sub New(color As Color, Optional dashStyle As DashStyle = DashStyle.Solid)
             Me.Color = color : Me.DashStyle = dashStyle
         End Sub

@@ -218,7 +218,7 @@ Namespace Siberix.Report
         Private Function GetFont(st As Text.Style) As XFont
             Dim f = If(st Is Nothing OrElse st.Font Is Nothing, New Graphics.Font("Arial", 9), st.Font)
             Dim key = f.Name & "|" & f.Size & "|" & CInt(f.Style)
-            If Not Fonts.ContainsKey(key) Then Fonts(key) = New XFont(If(f.Name, "Arial"), If(f.Size > 0, f.Size, 9), CType(CInt(f.Style) And 7, XFontStyleEx))
+            If Not Fonts.ContainsKey(key) Then Fonts(key) = New XFont(If(f.Name, "Arial"), If(f.Size > 0, f.Size, 9), CType(CInt(f.Style) And 7, XFontStyleEx), XPdfFontOptions.UnicodeDefault)
             Return Fonts(key)
         End Function
 

@@ -47,12 +47,10 @@ Namespace Siberix.Report
 
     Public Enum HorizontalAlignment
         Left = 0
-        Center = 1
         Right = 2
     End Enum
 
     Public Enum VerticalAlignment
-        Top = 0
         Middle = 1
         Bottom = 2
     End Enum
@@ -203,18 +201,12 @@ Namespace Siberix.Report
                 Top = value : Bottom = value : Left = value : Right = value
             End Set
         End Property
-        Public Property Vertical As Double
-            Get
-                Return Top
-            End Get
+        Public WriteOnly Property Vertical As Double
             Set(value As Double)
                 Top = value : Bottom = value
             End Set
         End Property
-        Public Property Horizontal As Double
-            Get
-                Return Left
-            End Get
+        Public WriteOnly Property Horizontal As Double
             Set(value As Double)
                 Left = value : Right = value
             End Set
@@ -377,8 +369,6 @@ Namespace Siberix.Report.Table
         End Function
     End Class
 
-    ''' <summary>The table's header and footer rows stand in a module: where Siberix.Report.Section is imported too, a bare
-    ''' IHeader/IFooter then means the section's, as the callers use them; Siberix.Report.Table.IHeader still names these.</summary>
     Public NotInheritable Class ReportConstants
         Public Enum Alignment
             Left = 0
@@ -390,6 +380,8 @@ Namespace Siberix.Report.Table
         End Enum
     End Class
 
+    ''' <summary>The table's header and footer rows stand in a module: where Siberix.Report.Section is imported too, a bare
+    ''' IHeader/IFooter then means the section's, as the callers use them; Siberix.Report.Table.IHeader still names these.</summary>
     Public Module TableRows
         Public Class IHeader
             Inherits IRow

@@ -12,17 +12,12 @@ Partial Public Class FunzioniCalendario
         Lavorativo = 0
         Festa = 1
         Ferie = 2
+        Reperibilita = 3
+        Normale = Lavorativo
+        Festivo = Festa
     End Enum
 
 
-    ''' <summary>
-    ''' Ferie here is a distinct type from TipoGiornoCalendario.Ferie, though both equal 2.
-    ''' </summary>
-    Enum TipoFestivita
-        Annuale = 0
-        Variabile = 1
-        Ferie = 2
-    End Enum
 
     ''' <summary>
     ''' Being a Structure, a Pausa read from a list is a copy; changing its fields leaves the stored

@@ -26,7 +26,7 @@ Partial Public Class FunzioniCespiti
         Try
             ' CInt turns True into -1 and False into 0.
             Dim NoteAssociate As ArrayList = RecuperaNoteTestataNuovaRichiesta(DBdata, DBdataTran, Chiave, False, CInt(UsaDitta))
-            Dim Nota As New Nota
+            Dim Nota As New FunzioniCommenti.Nota
             For Each Nota In NoteAssociate
                 If Not EliminaNotaTestataNuovaRichiesta(DBdata, DBdataTran, Nota.Chiave, UsaDitta) = True Then
                     Throw New Exception("er_EliminaNotaAssociata")

@@ -352,7 +352,7 @@ Namespace Global.PWKernel
                         Dim Turno As Turno = RecuperaTurno(DBData, (CalendarioTurno.CodiceTurno & "").Trim)
                         If (Turno.Codice & "").Trim = "" Then Throw New Exception("er_RecuperaTurno_" & (CalendarioTurno.CodiceTurno & "").Trim)
 
-                        Dim ListaGiustificativi As ArrayList = RecuperaListaGiustificativiGiorno(DBData, DBDataTran, DatiControlloAccessi.CodDipendente, NumData, False, True, OrigineGiustif.Nessuno, True, stDatabaseType.TipoGiustifAssenza, False, False, "DATAINIZIO")
+                        Dim ListaGiustificativi As ArrayList = RecuperaListaGiustificativiGiorno(DBData, DBDataTran, DatiControlloAccessi.CodDipendente, NumData, False, True, OrigineGiustif.Nessuno, True, TipoGiust.Assenze, False, False, "DATAINIZIO")
                         ' Nothing from the lookup is treated as a failure, whereas an empty list
                         ' simply means no justified absence.
                         If ListaGiustificativi Is Nothing Then _

@@ -81,17 +81,6 @@ Namespace Global.PWKernel
         ''' One row of stock for a product at a storage location (area, shelf, location, column,
         ''' height, position).
         ''' </summary>
-        Public Structure UbicazioneGiacenzeProdotto
-            Public Prodotto As String
-            Public CodiceArea As String
-            Public CodiceScaffale As String
-            Public CodiceUbicazione As String
-            Public Magazzino As String
-            Public Colonna As Integer
-            Public Altezza As Integer
-            Public Posizione As Integer
-            Public Quantita As Decimal
-        End Structure
         ''' <summary>
         ''' Copies the current row into the structure. A DBNull or a value that cannot be converted
         ''' in any column raises an error, and the default (empty) structure is returned.
@@ -186,21 +175,6 @@ Namespace Global.PWKernel
         ''' A suggested location together with the rule row it came from. Result holds the outcome
         ''' of the lookup, and Chiave is 0 when no suggestion was found.
         ''' </summary>
-        Public Structure UbicazioneSuggeritaProdotto
-            Public Chiave As Int32
-            Public Magazzino As String
-            Public GruppoMagazzino As String
-            Public Prodotto As String
-            Public SottoGruppo As String
-            Public Gruppo As String
-            Public Famiglia As String
-            Public MacroFamiglia As String
-            Public ClasseMerceologica As String
-            Public Ubicazione As String
-            Public Scaffale As String
-            Public Area As String
-            Public Result As TelnoVan.TelnoVan.stResult
-        End Structure
         Public Function RiempiStrutturaUbicazioneSuggeritaProdotto(ByVal RigheDati As Generic.IEnumerator(Of DataRow)) As UbicazioneSuggeritaProdotto
             Try
                 Dim Prodotto As New UbicazioneSuggeritaProdotto
