@@ -264,6 +264,8 @@ Partial Public Class FunzioniAnagrafiche
         FattIntegrativa = 8
         RicevutaFiscale = 9
         AutoFattura = 10
+        Nota = NotaAccredito : NotaCredito = NotaAccredito : NotaDiCredito = NotaAccredito : Note_Credito = NotaAccredito : NotaCreditoClienti = NotaAccredito : Accredito = NotaAccredito
+        Fattura = Vendita : Fatture = Vendita : FatturaAlCliente = Vendita : FatturaDifferita = Vendita : FatturaAcconto = Acconto : OrdineAcconto = Acconto : ResoVendita = Reso
     End Enum
 
     Public Structure TipoDocTrasm

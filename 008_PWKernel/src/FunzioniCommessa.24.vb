@@ -73,6 +73,8 @@ Partial Public Class FunzioniCommessa
         Utilizzata
         Prenotata
         PrenotataEreditata
+        Commessa = InCommessa
+        Prenotato = Prenotata
     End Enum
 
     Public Enum TipoCostoTotaleCostiPerCommessa

@@ -485,7 +485,7 @@ Partial Public Class FunzioniPegasoWeb
 
                 Dim strQuery As String
                 strQuery = "SELECT COUNT(*) FROM pw_jobmonitor WHERE (DITTA='' OR DITTA IS NULL OR DITTA=?)"
-                strQuery &= " AND CODAJOB=? AND STATOJOB=" & jobStatus.BUSY
+                strQuery &= " AND CODAJOB=? AND STATOJOB=" & jobsState.inCorso
 
                 Dim cmd As OdbcCommand = Nothing
 
@@ -541,7 +541,7 @@ Partial Public Class FunzioniPegasoWeb
 
                 Dim strQuery As String
                 strQuery = "SELECT COUNT(*) FROM pw_jobmonitor WHERE (DITTA='' OR DITTA IS NULL OR DITTA=?)"
-                strQuery &= " AND CODAJOB=? AND STATOJOB=" & jobStatus.BUSY
+                strQuery &= " AND CODAJOB=? AND STATOJOB=" & jobsState.inCorso
                 strQuery &= " AND CODICEJOB<>?"
                 Dim cmd As OdbcCommand = Nothing
 

@@ -138,7 +138,7 @@ Partial Public Class FunzioniPegasoWeb
                                 Do While z <> DRricalcolo("GGDAAGG")
                                     Dim GiornoCalendario As FunzioniCalendario.GiornoCalendarioProduzione = FunzioneCalendario.RecuperaGiornoCalendarioProduzioneDaData(DBdata, DBdataTran, DataRicalcolo.AddDays(1).ToString("yyyyMMdd"), "")
                                     If GiornoCalendario.Chiave > 0 Then
-                                        If GiornoCalendario.TipoGiorno = ProdottoVB.TipoGiorno.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
+                                        If GiornoCalendario.TipoGiorno = FunzioniCalendario.TipoGiornoCalendario.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
                                             DataConsegnaCalcolata = GiornoCalendario.Data
                                             DataRicalcolo = DataRicalcolo.AddDays(1)
                                             z = z + 1
@@ -198,7 +198,7 @@ Partial Public Class FunzioniPegasoWeb
                             Do While x <> DRricalcolo("GGDAAGG")
                                 Dim GiornoCalendario As FunzioniCalendario.GiornoCalendarioProduzione = FunzioneCalendario.RecuperaGiornoCalendarioProduzioneDaData(DBdata, DBdataTran, DataRicalcolo.AddDays(1).ToString("yyyyMMdd"), "")
                                 If GiornoCalendario.Chiave > 0 Then
-                                    If GiornoCalendario.TipoGiorno = ProdottoVB.TipoGiorno.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
+                                    If GiornoCalendario.TipoGiorno = FunzioniCalendario.TipoGiornoCalendario.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
                                         DataConsegnaCalcolata = GiornoCalendario.Data
                                         DataRicalcolo = DataRicalcolo.AddDays(1)
                                         x = x + 1
@@ -238,7 +238,7 @@ Partial Public Class FunzioniPegasoWeb
                             Do While w <> DRricalcolo("GGDAAGG")
                                 Dim GiornoCalendario As FunzioniCalendario.GiornoCalendarioProduzione = FunzioneCalendario.RecuperaGiornoCalendarioProduzioneDaData(DBdata, DBdataTran, DataRicalcolo.AddDays(1).ToString("yyyyMMdd"), "")
                                 If GiornoCalendario.Chiave > 0 Then
-                                    If GiornoCalendario.TipoGiorno = ProdottoVB.TipoGiorno.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
+                                    If GiornoCalendario.TipoGiorno = FunzioniCalendario.TipoGiornoCalendario.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
                                         DataConsegnaCalcolata = GiornoCalendario.Data
                                         DataRicalcolo = DataRicalcolo.AddDays(1)
                                         w = w + 1
@@ -339,7 +339,7 @@ Partial Public Class FunzioniPegasoWeb
                             Do While x <> DRricalcolo("GGDAAGG")
                                 Dim GiornoCalendario As FunzioniCalendario.GiornoCalendarioProduzione = FunzioneCalendario.RecuperaGiornoCalendarioProduzioneDaData(DBdata, DBdataTran, DataRicalcolo.AddDays(1).ToString("yyyyMMdd"), "")
                                 If GiornoCalendario.Chiave > 0 Then
-                                    If GiornoCalendario.TipoGiorno = ProdottoVB.TipoGiorno.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
+                                    If GiornoCalendario.TipoGiorno = FunzioniCalendario.TipoGiornoCalendario.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
                                         DataConsegnaCalcolata = GiornoCalendario.Data
                                         DataRicalcolo = DataRicalcolo.AddDays(1)
                                         x = x + 1
@@ -531,7 +531,7 @@ Partial Public Class FunzioniPegasoWeb
                             Do While x <> DRricalcolo("GGDAAGG")
                                 Dim GiornoCalendario As FunzioniCalendario.GiornoCalendarioProduzione = FunzioneCalendario.RecuperaGiornoCalendarioProduzioneDaData(DBdata, DBdataTran, DataRicalcolo.AddDays(1).ToString("yyyyMMdd"), "")
                                 If GiornoCalendario.Chiave > 0 Then
-                                    If GiornoCalendario.TipoGiorno = ProdottoVB.TipoGiorno.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
+                                    If GiornoCalendario.TipoGiorno = FunzioniCalendario.TipoGiornoCalendario.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
                                         DataConsegnaCalcolata = GiornoCalendario.Data
                                         DataRicalcolo = DataRicalcolo.AddDays(1)
                                         x = x + 1
@@ -551,7 +551,7 @@ Partial Public Class FunzioniPegasoWeb
                         Do While x <> DRricalcolo("GGDAAGG")
                             Dim GiornoCalendario As FunzioniCalendario.GiornoCalendarioProduzione = FunzioneCalendario.RecuperaGiornoCalendarioProduzioneDaData(DBdata, DBdataTran, DataRicalcolo.AddDays(1).ToString("yyyyMMdd"), "")
                             If GiornoCalendario.Chiave > 0 Then
-                                If GiornoCalendario.TipoGiorno = ProdottoVB.TipoGiorno.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
+                                If GiornoCalendario.TipoGiorno = FunzioniCalendario.TipoGiornoCalendario.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
                                     DataConsegnaCalcolata = GiornoCalendario.Data
                                     DataRicalcolo = DataRicalcolo.AddDays(1)
                                     x = x + 1

@@ -776,6 +776,7 @@ Partial Public Class FunzioniPegasoWeb
 		Completato = 2
 		Errore = 3
 		Locked = 4
+		Fine = Completato
 	End Enum
 
 	Public Enum jobsType As Integer

@@ -152,7 +152,7 @@ Public Class FunzioniProvvigioni
             si = "SELECT KSCADCOLL FROM dt_scad" & _
                  " WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?)" & _
                  "AND (STATO IS NULL OR STATO='')"
-            si &= " AND KSCADCOLL>0 AND KSCADCOLL in(select chiave from dt_scad where chiavefattura=" & objFattura.Chiave & " AND TIPOSCADENZIARIO=" & FunzioniFattureVendita.TipoScadenzaFattura.Scad_Vendita & ")"
+            si &= " AND KSCADCOLL>0 AND KSCADCOLL in(select chiave from dt_scad where chiavefattura=" & objFattura.Chiave & " AND TIPOSCADENZIARIO=" & CInt(FunzioniScadenziari.TipoScadenziario.Cliente) & ")"
             sc = New OdbcCommand(si, DBData, DBDataTran)
             sc.Parameters.AddWithValue("DITTA", Login.Azienda & "")
             DataResponse = sc.ExecuteReader
@@ -187,7 +187,7 @@ Public Class FunzioniProvvigioni
             ' are excluded.
             si = "SELECT SUM(VALOREPAGATO) AS VALOREPAGATO FROM dt_scad_pag WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') "
             si &= " AND CHIAVESCADENZA in ("
-            si &= " select chiave from dt_scad where chiavefattura=" & objFattura.Chiave & " AND TIPOSCADENZIARIO=" & FunzioniFattureVendita.TipoScadenzaFattura.Scad_Vendita & " and KSCADCOLL=0"
+            si &= " select chiave from dt_scad where chiavefattura=" & objFattura.Chiave & " AND TIPOSCADENZIARIO=" & CInt(FunzioniScadenziari.TipoScadenziario.Cliente) & " and KSCADCOLL=0"
             If ListaScadColl.Trim <> "" Then si &= " AND CHIAVE NOT IN(" & ListaScadColl & ")"
             si &= ")"
             sc = New OdbcCommand(si, DBData, DBDataTran)

@@ -87,12 +87,12 @@ Partial Public Class FunzioniStampe
                 End If
             End If
             Dim Parametri As String = "<PRM>"
-            Parametri &= "<AZIENDA>" & ValidateString(If(StrAzienda.Descrizione, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</AZIENDA>"
-            Parametri &= "<INDIAZ>" & ValidateString(If(StrAzienda.Indirizzo & " " & StrAzienda.Citta & " " & StrAzienda.Provincia, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</INDIAZ>"
-            Parametri &= "<DESCLABEL>" & ValidateString(If(Note, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</DESCLABEL>"
-            Parametri &= "<PRODOTTO>" & ValidateString(If(ObjProdotto.Codice, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</PRODOTTO>"
-            Parametri &= "<DESCPROD>" & ValidateString(If(ObjProdotto.Descrizione, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</DESCPROD>"
-            Parametri &= "<EAN>" & ValidateString(If(ObjProdotto.Ean13, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</EAN>"
+            Parametri &= "<AZIENDA>" & Utility.ValidateString(If(StrAzienda.Descrizione, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</AZIENDA>"
+            Parametri &= "<INDIAZ>" & Utility.ValidateString(If(StrAzienda.Indirizzo & " " & StrAzienda.Citta & " " & StrAzienda.Provincia, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</INDIAZ>"
+            Parametri &= "<DESCLABEL>" & Utility.ValidateString(If(Note, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</DESCLABEL>"
+            Parametri &= "<PRODOTTO>" & Utility.ValidateString(If(ObjProdotto.Codice, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</PRODOTTO>"
+            Parametri &= "<DESCPROD>" & Utility.ValidateString(If(ObjProdotto.Descrizione, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</DESCPROD>"
+            Parametri &= "<EAN>" & Utility.ValidateString(If(ObjProdotto.Ean13, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</EAN>"
 
             ' Declared outside the header branches because ORDCLIE reads it further down.
             Dim ObjNota As New FunzioniCommenti.Nota
@@ -107,10 +107,10 @@ Partial Public Class FunzioniStampe
                 ' LOCALITA, CAP and NAZIONE tags are missing entirely rather than empty.
                 For Each ObjIndi As FunzioniElementi.AnagraficaIndirizzo In ListaIndirizzi
                     ' Medodo GTF accetta solo un indirizzo quindi per ora prelevo soloo il primo indirizzo
-                    Parametri &= "<INDI>" & ValidateString(ObjIndi.Via & " " & ObjIndi.Civico, TelnoVan.TelnoVan.MatchType.Espressione) & "</INDI>"
-                    Parametri &= "<LOCALITA>" & ValidateString(ObjIndi.Localita, TelnoVan.TelnoVan.MatchType.Espressione) & "</LOCALITA>"
-                    Parametri &= "<CAP>" & ValidateString(ObjIndi.CAP, TelnoVan.TelnoVan.MatchType.Espressione) & "</CAP>"
-                    Parametri &= "<NAZIONE>" & ValidateString(CStr(ObjIndi.Nazione), TelnoVan.TelnoVan.MatchType.Espressione) & "</NAZIONE>"
+                    Parametri &= "<INDI>" & Utility.ValidateString(ObjIndi.Via & " " & ObjIndi.Civico, TelnoVan.TelnoVan.MatchType.Espressione) & "</INDI>"
+                    Parametri &= "<LOCALITA>" & Utility.ValidateString(ObjIndi.Localita, TelnoVan.TelnoVan.MatchType.Espressione) & "</LOCALITA>"
+                    Parametri &= "<CAP>" & Utility.ValidateString(ObjIndi.CAP, TelnoVan.TelnoVan.MatchType.Espressione) & "</CAP>"
+                    Parametri &= "<NAZIONE>" & Utility.ValidateString(CStr(ObjIndi.Nazione), TelnoVan.TelnoVan.MatchType.Espressione) & "</NAZIONE>"
                     Exit For
                 Next
                 ' The reference element drives the product reference lookup below.
@@ -124,11 +124,11 @@ Partial Public Class FunzioniStampe
                     ' and the whole function returns False.
                     If If(ObjNota.pa, "").Trim <> "" AndAlso If(ObjNota.pa, "").Trim.Contains("|") Then
                         Parametri &= "<ELE></ELE>"
-                        Parametri &= "<RAGSOCIALE>" & ValidateString(ObjNota.pa.Split("|")(0), TelnoVan.TelnoVan.MatchType.Espressione) & "</RAGSOCIALE>"
-                        Parametri &= "<INDI>" & ValidateString(ObjNota.pa.Split("|")(1), TelnoVan.TelnoVan.MatchType.Espressione) & "</INDI>"
-                        Parametri &= "<LOCALITA>" & ValidateString(ObjNota.pa.Split("|")(2), TelnoVan.TelnoVan.MatchType.Espressione) & "</LOCALITA>"
-                        Parametri &= "<CAP>" & ValidateString(ObjNota.pa.Split("|")(3), TelnoVan.TelnoVan.MatchType.Espressione) & "</CAP>"
-                        Parametri &= "<NAZIONE>" & ValidateString(ObjNota.pa.Split("|")(4), TelnoVan.TelnoVan.MatchType.Espressione) & "</NAZIONE>"
+                        Parametri &= "<RAGSOCIALE>" & Utility.ValidateString(ObjNota.pa.Split("|")(0), TelnoVan.TelnoVan.MatchType.Espressione) & "</RAGSOCIALE>"
+                        Parametri &= "<INDI>" & Utility.ValidateString(ObjNota.pa.Split("|")(1), TelnoVan.TelnoVan.MatchType.Espressione) & "</INDI>"
+                        Parametri &= "<LOCALITA>" & Utility.ValidateString(ObjNota.pa.Split("|")(2), TelnoVan.TelnoVan.MatchType.Espressione) & "</LOCALITA>"
+                        Parametri &= "<CAP>" & Utility.ValidateString(ObjNota.pa.Split("|")(3), TelnoVan.TelnoVan.MatchType.Espressione) & "</CAP>"
+                        Parametri &= "<NAZIONE>" & Utility.ValidateString(ObjNota.pa.Split("|")(4), TelnoVan.TelnoVan.MatchType.Espressione) & "</NAZIONE>"
                     Else
                         Parametri &= "<ELE></ELE>"
                         Parametri &= "<RAGSOCIALE></RAGSOCIALE>"
@@ -146,7 +146,7 @@ Partial Public Class FunzioniStampe
                         Parametri &= "<INDI></INDI>"
                         Parametri &= "<LOCALITA></LOCALITA>"
                         Parametri &= "<CAP></CAP>"
-                        Parametri &= "<NAZIONE>" & ValidateString(CStr(GetCodeValue(DBMgr, "an_nazioni", Login.NazioneAzienda, "CODICE", "DESCRIZIONE", False, Nothing, "", -1) & ""), TelnoVan.TelnoVan.MatchType.Espressione) & "</NAZIONE>"
+                        Parametri &= "<NAZIONE>" & Utility.ValidateString(CStr(Utility.GetCodeValue(DBMgr, "an_nazioni", Login.NazioneAzienda, "CODICE", "DESCRIZIONE", False, Nothing, "", -1) & ""), TelnoVan.TelnoVan.MatchType.Espressione) & "</NAZIONE>"
                     Else
 
                         Parametri &= "<ELE></ELE>"
@@ -189,21 +189,21 @@ Partial Public Class FunzioniStampe
                     End If
 
                     If If(ObjClieForSped.Codice, "").Trim <> "" Then
-                        Parametri &= "<ELE>" & ValidateString(If(ObjClieForSped.Codice, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</ELE>"
-                        Parametri &= "<RAGSOCIALE>" & ValidateString(If(ObjClieForSped.RagioneSociale, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</RAGSOCIALE>"
+                        Parametri &= "<ELE>" & Utility.ValidateString(If(ObjClieForSped.Codice, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</ELE>"
+                        Parametri &= "<RAGSOCIALE>" & Utility.ValidateString(If(ObjClieForSped.RagioneSociale, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</RAGSOCIALE>"
                     Else
-                        Parametri &= "<ELE>" & ValidateString(If(ObjClieFor.Codice, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</ELE>"
-                        Parametri &= "<RAGSOCIALE>" & ValidateString(If(ObjClieFor.RagioneSociale, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</RAGSOCIALE>"
+                        Parametri &= "<ELE>" & Utility.ValidateString(If(ObjClieFor.Codice, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</ELE>"
+                        Parametri &= "<RAGSOCIALE>" & Utility.ValidateString(If(ObjClieFor.RagioneSociale, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</RAGSOCIALE>"
                     End If
 
                     ' With no delivery address found, the address tags are missing entirely. The
                     ' nation is a numeric code resolved to its description in an_nazioni.
                     If ObjIndirizzoSpedizione.Codice > 0 Then
-                        Parametri &= "<INDI>" & ValidateString(If(ObjIndirizzoSpedizione.Via, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</INDI>"
-                        Parametri &= "<LOCALITA>" & ValidateString(If(ObjIndirizzoSpedizione.Localita, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</LOCALITA>"
-                        Parametri &= "<CAP>" & ValidateString(If(ObjIndirizzoSpedizione.CAP, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</CAP>"
+                        Parametri &= "<INDI>" & Utility.ValidateString(If(ObjIndirizzoSpedizione.Via, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</INDI>"
+                        Parametri &= "<LOCALITA>" & Utility.ValidateString(If(ObjIndirizzoSpedizione.Localita, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</LOCALITA>"
+                        Parametri &= "<CAP>" & Utility.ValidateString(If(ObjIndirizzoSpedizione.CAP, "").Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</CAP>"
                         If ObjIndirizzoSpedizione.Nazione > 0 Then
-                            Parametri &= "<NAZIONE>" & ValidateString(CStr(GetCodeValue(DBMgr, "an_nazioni", If(CStr(ObjIndirizzoSpedizione.Nazione), "").Trim, "CODICE", "DESCRIZIONE", False, Nothing, "", -1)), TelnoVan.TelnoVan.MatchType.Espressione) & "</NAZIONE>"
+                            Parametri &= "<NAZIONE>" & Utility.ValidateString(CStr(Utility.GetCodeValue(DBMgr, "an_nazioni", If(CStr(ObjIndirizzoSpedizione.Nazione), "").Trim, "CODICE", "DESCRIZIONE", False, Nothing, "", -1)), TelnoVan.TelnoVan.MatchType.Espressione) & "</NAZIONE>"
                         Else
                             Parametri &= "<NAZIONE></NAZIONE>"
                         End If
@@ -231,11 +231,11 @@ Partial Public Class FunzioniStampe
                         ' none has a pipe, no header tags are written at all.
                         If If(ObjNotaRiga.pa, "").Trim <> "" AndAlso If(ObjNotaRiga.pa, "").Trim.Contains("|") Then
                             Parametri &= "<ELE></ELE>" ' sarà valorizzato dal GTF
-                            Parametri &= "<RAGSOCIALE>" & ValidateString(ObjNotaRiga.pa.Split("|")(0), TelnoVan.TelnoVan.MatchType.Espressione) & "</RAGSOCIALE>"
-                            Parametri &= "<INDI>" & ValidateString(ObjNotaRiga.pa.Split("|")(1), TelnoVan.TelnoVan.MatchType.Espressione) & "</INDI>"
-                            Parametri &= "<LOCALITA>" & ValidateString(ObjNotaRiga.pa.Split("|")(2), TelnoVan.TelnoVan.MatchType.Espressione) & "</LOCALITA>"
-                            Parametri &= "<CAP>" & ValidateString(ObjNotaRiga.pa.Split("|")(3), TelnoVan.TelnoVan.MatchType.Espressione) & "</CAP>"
-                            Parametri &= "<NAZIONE>" & ValidateString(ObjNotaRiga.pa.Split("|")(4), TelnoVan.TelnoVan.MatchType.Espressione) & "</NAZIONE>"
+                            Parametri &= "<RAGSOCIALE>" & Utility.ValidateString(ObjNotaRiga.pa.Split("|")(0), TelnoVan.TelnoVan.MatchType.Espressione) & "</RAGSOCIALE>"
+                            Parametri &= "<INDI>" & Utility.ValidateString(ObjNotaRiga.pa.Split("|")(1), TelnoVan.TelnoVan.MatchType.Espressione) & "</INDI>"
+                            Parametri &= "<LOCALITA>" & Utility.ValidateString(ObjNotaRiga.pa.Split("|")(2), TelnoVan.TelnoVan.MatchType.Espressione) & "</LOCALITA>"
+                            Parametri &= "<CAP>" & Utility.ValidateString(ObjNotaRiga.pa.Split("|")(3), TelnoVan.TelnoVan.MatchType.Espressione) & "</CAP>"
+                            Parametri &= "<NAZIONE>" & Utility.ValidateString(ObjNotaRiga.pa.Split("|")(4), TelnoVan.TelnoVan.MatchType.Espressione) & "</NAZIONE>"
                             Exit For
                         End If
                     Next
@@ -254,7 +254,7 @@ Partial Public Class FunzioniStampe
                 Parametri &= "<INDI></INDI>"
                 Parametri &= "<LOCALITA></LOCALITA>"
                 Parametri &= "<CAP></CAP>"
-                Parametri &= "<NAZIONE>" & ValidateString(CStr(GetCodeValue(DBMgr, "an_nazioni", Login.NazioneAzienda, "CODICE", "DESCRIZIONE", False, Nothing, "", -1) & ""), TelnoVan.TelnoVan.MatchType.Espressione) & "</NAZIONE>"
+                Parametri &= "<NAZIONE>" & Utility.ValidateString(CStr(Utility.GetCodeValue(DBMgr, "an_nazioni", Login.NazioneAzienda, "CODICE", "DESCRIZIONE", False, Nothing, "", -1) & ""), TelnoVan.TelnoVan.MatchType.Espressione) & "</NAZIONE>"
             Else
                 Parametri &= "<ELE></ELE>"
                 Parametri &= "<RAGSOCIALE></RAGSOCIALE>"
@@ -269,13 +269,13 @@ Partial Public Class FunzioniStampe
             ObjReferenza = ObjFunzioniProdotti.RecuperaReferenza(DBMgr, ObjProdotto.Codice, ElementoCorretto, CInt(DateTime.Now.ToString("yyyyMMdd")))
 
             If ObjReferenza.Chiave > 0 AndAlso If(ObjReferenza.CodiceReferenzaProdotto, "").Trim <> "" Then
-                Parametri &= "<RFPROD>" & ValidateString(ObjReferenza.CodiceReferenzaProdotto.Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</RFPROD>"
-                Parametri &= "<BARFPROD>" & ValidateString(ObjReferenza.CodiceReferenzaProdotto.Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</BARFPROD>"
+                Parametri &= "<RFPROD>" & Utility.ValidateString(ObjReferenza.CodiceReferenzaProdotto.Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</RFPROD>"
+                Parametri &= "<BARFPROD>" & Utility.ValidateString(ObjReferenza.CodiceReferenzaProdotto.Trim, TelnoVan.TelnoVan.MatchType.Espressione) & "</BARFPROD>"
             Else
                 ' CORO falls back to the product's ARTICOLO additional parameter, written without
                 ' ValidateString.
                 If Login.GruppoAzienda = "CORO" Then
-                    Dim RefProdoOld As String = CStr(GetCodeValue(DBMgr, "an_prod_pa", ObjProdotto.Codice, "CODICE", "ARTICOLO", True, New System.Collections.Specialized.StringCollection(), "", -1))
+                    Dim RefProdoOld As String = CStr(Utility.GetCodeValue(DBMgr, "an_prod_pa", ObjProdotto.Codice, "CODICE", "ARTICOLO", True, New System.Collections.Specialized.StringCollection(), "", -1))
                     Parametri &= "<RFPROD>" & RefProdoOld & "</RFPROD>"
                     Parametri &= "<BARFPROD>" & RefProdoOld & "</BARFPROD>"
                 Else
@@ -366,10 +366,10 @@ Partial Public Class FunzioniStampe
                 End If
             End If
 
-            Parametri &= "<IMB>" & ValidateString(StrTipoImballiOrdine, TelnoVan.TelnoVan.MatchType.Espressione) & "</IMB>"
+            Parametri &= "<IMB>" & Utility.ValidateString(StrTipoImballiOrdine, TelnoVan.TelnoVan.MatchType.Espressione) & "</IMB>"
             ' QTA carries the unrounded quantity as CStr formats it in the current culture, unlike
             ' the barcode quantity built further down.
-            Parametri &= "<QTA>" & ValidateString(CStr(QtaToPrint), TelnoVan.TelnoVan.MatchType.Espressione) & "</QTA>"
+            Parametri &= "<QTA>" & Utility.ValidateString(CStr(QtaToPrint), TelnoVan.TelnoVan.MatchType.Espressione) & "</QTA>"
 
             Dim ObjLotto As New FunzioniControlloQualita.TestataLotto
             ' A requested lot that cannot be found is an error. With no lot, lot tags are written
@@ -410,7 +410,7 @@ Partial Public Class FunzioniStampe
             Else
                 ' The order date is stored as yyyyMMdd and printed as "number del dd/MM/yyyy".
                 If ObjTestataOrdineVendita.Chiave > 0 AndAlso If(ObjTestataOrdineVendita.NumeroOrdine, "").Trim <> "" AndAlso
-                IsDate(CStr(ObjTestataOrdineVendita.DataOrdine)) Then
+                Utility.IsDate(CStr(ObjTestataOrdineVendita.DataOrdine)) Then
                     Parametri &= "<ORDCLIE>" & ObjTestataOrdineVendita.NumeroOrdine &
                     " del " & Date.ParseExact(CStr(ObjTestataOrdineVendita.DataOrdine), "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy") & "</ORDCLIE>"
                 Else
@@ -428,7 +428,7 @@ Partial Public Class FunzioniStampe
             Else
                 Parametri &= "<EXTBATCH></EXTBATCH>"
             End If
-            If ObjLotto.Chiave > 0 AndAlso IsDate(CStr(ObjLotto.DataLotto)) Then
+            If ObjLotto.Chiave > 0 AndAlso Utility.IsDate(CStr(ObjLotto.DataLotto)) Then
                 Parametri &= "<DATEBATCH>" & If(CStr(ObjLotto.DataLotto), "").Trim & "</DATEBATCH>"
             Else
                 Parametri &= "<DATEBATCH></DATEBATCH>"
@@ -454,8 +454,8 @@ Partial Public Class FunzioniStampe
             ' the payment's date and time.
             If Settimana > 0 Then
                 Parametri &= "<WEEK>" & Settimana & "/" & DateTime.Now.Year.ToString.Substring(2, 2) & "</WEEK>"
-            ElseIf ObjVersamento.Chiave > 0 AndAlso IsDate(ObjVersamento.DataOra.ToString("yyyyMMdd")) Then
-                Parametri &= "<WEEK>" & WeekOfYear(ObjVersamento.DataOra).ToString() & "/" & ObjVersamento.DataOra.Year.ToString.Substring(2, 2) & "</WEEK>"
+            ElseIf ObjVersamento.Chiave > 0 AndAlso Utility.IsDate(ObjVersamento.DataOra.ToString("yyyyMMdd")) Then
+                Parametri &= "<WEEK>" & Utility.WeekOfYear(ObjVersamento.DataOra).ToString() & "/" & ObjVersamento.DataOra.Year.ToString.Substring(2, 2) & "</WEEK>"
             Else
                 Parametri &= "<WEEK></WEEK>"
             End If
@@ -558,7 +558,7 @@ Partial Public Class FunzioniStampe
             End If
             Parametri &= "<PROGORI>" & Provenienza & "</PROGORI>"
             Parametri &= "<PWUSRINS>" & Login.Utente & "</PWUSRINS>"
-            If DoesViewExists(DBMgr, "airp_prodotti") Then
+            If Utility.DoesViewExists(DBMgr, "airp_prodotti") Then
                 Dim StrQuery As String = "SELECT * FROM airp_prodotti WHERE CODICEPRODOTTO=?"
                 Dim ObjDa As OdbcDataAdapter = New OdbcDataAdapter(StrQuery, DBMgr)
                 ObjDa.SelectCommand.Parameters.AddWithValue("CODICEPRODOTTO", If(ObjProdotto.Codice, ""))
@@ -619,7 +619,7 @@ Partial Public Class FunzioniStampe
                         Parametri &= "<TURNO>" & StrTurno & "</TURNO>"
 
                         Dim ObjRigaOrdineVendita As FunzioniOrdiniVendita.RigaOrdine = ObjFunzioniOrdiniVendita.RecuperaRigaOrdineVenditaDaOrdineProduzione(DBData, DBdataTran, ObjOrdPrz.Chiave, False)
-                        If ObjRigaOrdineVendita.Chiave > 0 AndAlso IsDate(CStr(ObjRigaOrdineVendita.DataXAppr)) Then
+                        If ObjRigaOrdineVendita.Chiave > 0 AndAlso Utility.IsDate(CStr(ObjRigaOrdineVendita.DataXAppr)) Then
                             ' The sales row's DataXAppr is stored as yyyyMMdd and printed as
                             ' dd/MM/yyyy in DESCLIBERA.
                             Parametri &= "<DESCLIBERA>" & Date.ParseExact(CStr(ObjRigaOrdineVendita.DataXAppr), "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy") & "</DESCLIBERA>"
@@ -646,7 +646,7 @@ Partial Public Class FunzioniStampe
             ' parameters, so the tags can be absent.
             If If(StrColore, "").Trim <> "" Then
                 Parametri &= "<COLORE>" & StrColore & "</COLORE>"
-                Parametri &= "<DESCCOLORE>" & GetCodeValue(DBMgr, "coro_colore", StrColore, "CODICE", "DESCRIZIONE", True, Nothing, "", -1).trim & "</DESCCOLORE>"
+                Parametri &= "<DESCCOLORE>" & Utility.GetCodeValue(DBMgr, "coro_colore", StrColore, "CODICE", "DESCRIZIONE", True, Nothing, "", -1).trim & "</DESCCOLORE>"
             End If
 
             Dim StrLineato As String = CStr(ObjFunzioniParametriAggiuntivi.recuperaValoreParametro(DBData, DBdataTran, "an_prod_pa", FunzioniParametriAggiuntivi.keyType.codice, ObjProdotto.Codice, "LINEATO", 1))
@@ -666,7 +666,7 @@ Partial Public Class FunzioniStampe
 
         Catch ex As Exception
 
-            LogRecord(ex, Login.Utente)
+            Utility.LogRecord(ex, Login.Utente)
 
             Return False
         Finally

@@ -51,6 +51,7 @@ Partial Public Class FunzioniStampe
         EtichettaReclamo = 17
         TavolaProdotto = 18
         DistintaOrdineProduzione = 19
+        Vuoto = Generico
     End Enum
     Public Enum enumModalitaCopie
         Nessuno = 0

@@ -220,9 +220,9 @@ Partial Public Class FunzioniTicket
             If InsInAllestimento Then
                 Status = StatoDefBozza(VecchioTicket.Argomento, VecchioTicket.Tipo)
             ElseIf UtenteAssegna <> "" OrElse GruppoAssegna <> "" Then
-                Status = Stati(VecchioTicket.Argomento, VecchioTicket.Tipo).Assegnato
+                Status = StatiDefTicket(VecchioTicket.Argomento, VecchioTicket.Tipo).Assegnato
             Else
-                Status = Stati(VecchioTicket.Argomento, VecchioTicket.Tipo).Nuovo
+                Status = StatiDefTicket(VecchioTicket.Argomento, VecchioTicket.Tipo).Nuovo
             End If
 
 
@@ -584,7 +584,7 @@ Partial Public Class FunzioniTicket
                 If (InserisciAttivitaTicket(DBdata, DBdataTran, VecchioTicket.Chiave, Me.Login.Utente,
                                             DateTime.Now, SKNote, FunzioniTicket.TipoAttivita.VersionaturaProject,
                                             VecchioTicket.UtenteAssegnato, VecchioTicket.UtenteAssegnato, VecchioTicket.GruppoAssegnato,
-                                            VecchioTicket.StatoTicket, Stati(VecchioTicket.Argomento, VecchioTicket.Tipo).Chiuso,
+                                            VecchioTicket.StatoTicket, StatiDefTicket(VecchioTicket.Argomento, VecchioTicket.Tipo).Chiuso,
                                             VecchioTicket.Avanzamento, FunzioniTicket.Esito.NessunEsito, langDict,
                                             FunzioniTicket.TipoRiferimentoAttivita.Ticket,
                                             iChiaveNuovoTicket,
@@ -597,7 +597,7 @@ Partial Public Class FunzioniTicket
                     Throw New Exception("er_InserisciAttivita_" & VecchioTicket.Chiave)
                 End If
 
-                If CambiaStatoTicket(DBdata, DBdataTran, VecchioTicket.Chiave, Stati(VecchioTicket.Argomento, VecchioTicket.Tipo).Chiuso, VecchioTicket.Avanzamento, VecchioTicket.TipoAvanzamento) <= 0 Then
+                If CambiaStatoTicket(DBdata, DBdataTran, VecchioTicket.Chiave, StatiDefTicket(VecchioTicket.Argomento, VecchioTicket.Tipo).Chiuso, VecchioTicket.Avanzamento, VecchioTicket.TipoAvanzamento) <= 0 Then
                     Throw New Exception("er_ChiudiTicket_" & VecchioTicket.Chiave)
                 End If
 
@@ -613,7 +613,7 @@ Partial Public Class FunzioniTicket
         Catch ex As Exception
             ' Every failure, including the exceptions thrown above, ends here, and the caller sees
             ' -1.
-            LogRecord(ex, Me.Login.Utente)
+            Utility.LogRecord(ex, Me.Login.Utente)
             iReturn = -1
         End Try
 

@@ -64,7 +64,7 @@ Partial Public Class FunzioniTicket
             ' A closed ticket keeps its state. Any other ticket moves to the Nuovo state
             ' configured for its Argomento and Tipo, and a result of 0 or less counts as failure.
             If Not ticket.StatoTicket.StatoBase = StatoBaseTicket.Chiuso Then
-                If CambiaStatoTicket(DBdata, DBdataTran, ticket.Chiave, dictStati(ticket.Argomento, ticket.Tipo).Nuovo, 0, ticket.TipoAvanzamento, Nothing, False, Nothing, Nothing) <= 0 Then Throw New Exception("er_CambiaStatoTicket_" & ticket.Chiave)
+                If CambiaStatoTicket(DBdata, DBdataTran, ticket.Chiave, StatiDefTicket(ticket.Argomento, ticket.Tipo).Nuovo, 0, ticket.TipoAvanzamento, Nothing, False, Nothing, Nothing) <= 0 Then Throw New Exception("er_CambiaStatoTicket_" & ticket.Chiave)
             End If
 
             ' Derived tickets are released recursively on the same connection and transaction, so

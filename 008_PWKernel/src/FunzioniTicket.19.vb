@@ -283,8 +283,8 @@ Partial Public Class FunzioniTicket
 	End Function
 
 	Public Function RecuperaListaAttivitaTicket(ByRef DBdata As OdbcConnection, ChiaveTicket As Integer,
-												SoloAttivitaPadre As Boolean,
-												RecuperaObsolete As Boolean,
+												Optional SoloAttivitaPadre As Boolean = False,
+												Optional RecuperaObsolete As Boolean = False,
 												Optional ModalitaRestituzione As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html,
 												Optional VersoOrdimentoDataIns As String = "",
 												Optional FiltroTipoAttivita As List(Of FunzioniTicket.TipoAttivita) = Nothing,
@@ -303,8 +303,8 @@ Partial Public Class FunzioniTicket
 	''' than a partial list.
 	''' </summary>
 	Public Function RecuperaListaAttivitaTicket(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ChiaveTicket As Integer,
-												SoloAttivitaPadre As Boolean,
-												RecuperaObsolete As Boolean,
+												Optional SoloAttivitaPadre As Boolean = False,
+												Optional RecuperaObsolete As Boolean = False,
 												Optional ModalitaRestituzione As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html,
 												Optional VersoOrdimentoDataIns As String = "",
 												Optional FiltroTipoAttivita As List(Of FunzioniTicket.TipoAttivita) = Nothing,

@@ -360,7 +360,7 @@ Partial Public Class FunzioniTicket
                     ' keyed on one user drops out at the second user, because that user's query
                     ' never returns another user's rows.
                     For Each Impostazione As ImpostazioneTicket In Impostazioni
-                        If ListaImpostazioni.Where(Function(f2) f2.Utente = Impostazione.Utente AndAlso f2.Gruppo = Impostazione.Gruppo).Count() > 0 Then
+                        If ListaImpostazioni.Where(Function(f2) f2.UtenteImpostazione = Impostazione.UtenteImpostazione AndAlso f2.GruppoImpostazione = Impostazione.GruppoImpostazione).Count() > 0 Then
                             ListaModificata.Add(Impostazione)
                         End If
                     Next

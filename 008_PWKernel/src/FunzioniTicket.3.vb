@@ -80,7 +80,7 @@ Partial Public Class FunzioniTicket
     Public Function InserisciTicket(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Numero As String, ByVal Priorita As Priorita, ByVal Argomento As String, ByVal Tipo As String, ByVal Oggetto As String, ByVal Descrizione As String, ByVal Impianto As String, ByVal CodiceElemento As String, ByVal CodiceProdotto As String, ByVal ChiaveLotto As Integer, ByVal Reparto As String, ByVal ChiaveContrManuten As Integer, ByVal ContrManutenEffettuato As Boolean, ByVal TicketOrigine As Integer, ByVal DataFinePrevista As Integer, ByVal DataInizioPrevista As Integer, ByVal OrdineCompletamento As Integer, ByVal KTicketOrigineCopia As Integer, ByVal VersioneCopia As Integer,
                                 ByVal ListaGGLavorativiConfAlert As String, ByVal Ricorsivo As Ricorsivo, ByVal KTicketOrigineRicorsivo As Integer, ByVal OreTeoriche As Decimal, ByVal OreEffettive As Decimal, ByVal Milestone As Boolean, ByVal ConteggioOreManuale As Boolean, ByVal TipoAvanzamento As TipoAvanzamento) As Integer
         Try
-            Dim ImpostazioneTicket As ImpostazioneTicket = Me(Argomento, Tipo)
+            Dim ImpostazioneTicket As ConfDefStati = Me(Argomento, Tipo)
             Dim Stato As StatoPrj = ImpostazioneTicket.Nuovo
             Dim fnPW As New FunzioniPegasoWeb(Login)
 

@@ -185,7 +185,7 @@ Partial Public Class FunzioniTicket
             If SoloAperti Then
                 ' Drops templates whose base state is Completato. Templates in every other base
                 ' state are kept.
-                SQLString &= " AND STATOBASE <> " & PWKernel.FunzioniTicket.EnumStatoBaseTicket.Completato
+                SQLString &= " AND STATOBASE <> " & PWKernel.FunzioniTicket.StatoBaseTicket.Chiuso
             End If
             ' Sorts by completion order first, then planned start and end, and puts higher
             ' priority first when those are equal.
@@ -261,7 +261,7 @@ Partial Public Class FunzioniTicket
                 SQLString &= " AND (STATO='' OR STATO IS NULL)"
             End If
             If SoloAperti Then
-                SQLString &= " AND STATOBASE <> " & PWKernel.FunzioniTicket.EnumStatoBaseTicket.Completato
+                SQLString &= " AND STATOBASE <> " & PWKernel.FunzioniTicket.StatoBaseTicket.Chiuso
             End If
             SQLString &= " ORDER BY ORDINECOMPLETAMENTO ASC, DATAINIZIOPREVISTA ASC, DATAFINEPREVISTA ASC, PRIORITA DESC "
             Dim Righe As IEnumerator = Utility.GetIEnumerator(DBdata, DBdataTran, SQLString, Nothing)

@@ -156,8 +156,8 @@ Partial Public Class FunzioniTicket
                 SQL &= " AND TICKETDIPENDENTE IN (" & String.Join(",", From A In FigliAlbero Select A.ChiaveModello) & "))"
                 Dim MieDip = From R In Utility.GetIEnumerable(DBData, DBDataTran, SQL) Select RiempiStrutturaDipendenza(R)
                 For Each X In MieDip
-                    Dim MioModTicket = (From A In FigliAlbero Where A.ChiaveModello = X.Ticket).First.IDUnico
-                    Dim MioModTicketDip = (From A In FigliAlbero Where A.ChiaveModello = X.TicketDipendente).First.IDUnico
+                    Dim MioModTicket = (From A In FigliAlbero Where A.ChiaveModello = X.ChiaveTicket).First.IDUnico
+                    Dim MioModTicketDip = (From A In FigliAlbero Where A.ChiaveModello = X.ChiaveTicketDipendente).First.IDUnico
                     Dim errInsDip = InserisciDipendenza(DBData, DBDataTran, MIADIZ(MioModTicket), MIADIZ(MioModTicketDip), X.Tipo, X.NonBloccante, X.GeneraNotifica)
                     If errInsDip <> "" Then Throw New Exception(errInsDip)
                 Next

@@ -163,7 +163,7 @@ Partial Public Class FunzioniTicket
         Try
             ' The template must exist before a document is filed against it. A Chiave of 0 or less
             ' means it was not found.
-            Dim PWTicket As ModelloTicketSave = RecuperaModelloTicket(DBdata, DBdataTran, ChiaveTicket, False)
+            Dim PWTicket As TicketSave = RecuperaModelloTicket(DBdata, DBdataTran, ChiaveTicket, False)
             If PWTicket.Chiave <= 0 Then
                 Throw New Exception("er_RecuperaModelloTicket_" & ChiaveTicket)
             End If
@@ -297,7 +297,7 @@ Partial Public Class FunzioniTicket
 
     Public Function ModificaAllegatoModelloTicket(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByRef DBArch As Odbc.OdbcConnection, ByRef DBArchTran As Odbc.OdbcTransaction, ByVal ChiaveTicket As Integer, ByVal ChiaveAllegato As Integer, ByVal ChiaveDocumento As Integer, ByVal DescrizioneAllegato As String, ByVal NumeroDocumento As String, ByVal DataDocumento As Integer, ByVal TipoDocumento As String) As Boolean
         Try
-            Dim PWTicket As ModelloTicketSave = RecuperaModelloTicket(DBdata, DBdataTran, ChiaveTicket, False)
+            Dim PWTicket As TicketSave = RecuperaModelloTicket(DBdata, DBdataTran, ChiaveTicket, False)
 
             If PWTicket.Chiave <= 0 Then
                 Throw New Exception("er_RecuperaModelloTicket_" & ChiaveTicket)
@@ -498,7 +498,7 @@ Partial Public Class FunzioniTicket
         Try
             ' The destination template must exist, because the copied document is filed under its
             ' key.
-            Dim NuovoTicket As ModelloTicketSave = RecuperaModelloTicket(DBdata, DBdataTran, ChiaveTicketDestinazione, False)
+            Dim NuovoTicket As TicketSave = RecuperaModelloTicket(DBdata, DBdataTran, ChiaveTicketDestinazione, False)
             If NuovoTicket.Chiave <= 0 Then
                 Throw New Exception("er_RecuperaModelloTicket_" & ChiaveTicketDestinazione)
             End If

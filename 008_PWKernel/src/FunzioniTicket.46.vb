@@ -154,7 +154,7 @@ Partial Public Class FunzioniTicket
                             ' AZIENDEENTITA is a comma-separated list of company codes. If the key
                             ' is missing or empty, no company is queried, and only the approve-all
                             ' and block buttons are produced.
-                            Dim ListaDitte = If(ParametriAziende.ContainsKey("AZIENDEENTITA"), ParametriAziende("AZIENDEENTITA"), "").Split(",", StringSplitOptions.RemoveEmptyEntries)
+                            Dim ListaDitte = If(ParametriAziende.ContainsKey("AZIENDEENTITA"), ParametriAziende("AZIENDEENTITA"), "").Split({","}, StringSplitOptions.RemoveEmptyEntries)
                             Dim ListaAziende = ObjPegasoWeb.RecuperaAziende(ListaDitte)
                             Dim ListaClienti As New Dictionary(Of String, List(Of DataRow))
                             Dim SQL = "select E.DITTA AS DITTA,E.CODICE AS CODICE,E.RAGIONE AS RAGIONE, I.INDIRIZZO AS INDIRIZZO,I.CIVICO AS CIVICO,I.LOCALITA AS LOCALITA,I.PROVINCIA AS PROVINCIA,I.CAP AS CAP,I.NAZIONE  AS NAZIONE"

@@ -234,6 +234,7 @@ Partial Public Class FunzioniTicket
         Errato = 3
         ConPassaggio = 4
         Nessuno = NessunEsito : Normale = NessunEsito : Indefinito = NessunEsito
+        Completato = Risolto : Negativo = NonRisolto : Senza = NessunEsito : [Nothing] = NessunEsito
     End Enum
 
     ''' <summary>
@@ -267,6 +268,7 @@ Partial Public Class FunzioniTicket
         ApprovazioneDocumenti = 12
         ApprovazioneAccessoPortale = 13
         ApprovazioneAccessoDashBoard = 14
+        Nessuna = -1
     End Enum
 
 #End Region

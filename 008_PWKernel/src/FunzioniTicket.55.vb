@@ -50,6 +50,7 @@ Partial Public Class FunzioniTicket
         InAttesa = 2
         InCorso = 3
         Chiuso = 4
+        Aperto = InCorso : InProgress = InCorso : StatoBaseTicketChiuso = Chiuso : AChiusura = Chiuso : AApertura = InCorso
 
     End Enum
 
@@ -63,6 +64,7 @@ Partial Public Class FunzioniTicket
         Media = 1
         Alta = 2
         Bloccante = 3
+        Tutte = NonVariare
     End Enum
 
     Public Enum TipoPASpecial
@@ -85,6 +87,7 @@ Partial Public Class FunzioniTicket
         NonApprovvato = 0
         Approvato = 1
         nessuna = inAttesa
+        Nessuno = inAttesa : NoApprovazone = inAttesa : NonApprovato = NonApprovvato : Rifiutato = NonApprovvato
     End Enum
 
     Public Enum Ricorsivo
@@ -259,6 +262,8 @@ Partial Public Class FunzioniTicket
         NotificaInizioDipendenza = 28
         NotificaFineDipendenza = 29
         AggCoinvolti = Coinvolgimento : CreazioneTicketProgetto = Inserimento : Cambiamento = CambioStato : Att_LineaGenerica = AzioneAutomatica
+        Assegnamento = Assegnazione : TicketAssegnazione = Assegnazione : TicketCambioPriorita = CambioPriorita : TicketCambioStato = CambioStato : TicketChiusura = Chiusura
+        AtApprovazione = ApprovazioneTicket : Approvato = ApprovazioneTicket : [Priorità] = CambioPriorita : TicketChiusuraVisionata = 30 : gpMaterialeIntegrativo = 31
     End Enum
 
 
@@ -277,6 +282,7 @@ Partial Public Class FunzioniTicket
         FatturaFornitore
         BollaTrasporto
         AzioneAutomatica
+        Nessuna = Nessuno : Ordine = OrdineAcquisto
     End Enum
 
 

@@ -106,7 +106,7 @@ Partial Public Class FunzioniTicket
                 DBData.Open()
                 ' Rows with no company are shared by every company. A duplicate Codice makes Add
                 ' throw, so nothing is cached for this key and StatiTicket returns Nothing.
-                For Each Riga As DataRow In Utility.GetIEnumerator(DBData, "SELECT * FROM an_ticket_stati " & If(UsaDittaNuovo, " WHERE (DITTA IS NULL OR DITTA = '' OR DITTA='" & Replace(Login.Azienda, "'", "''") & "')", ""))
+                For Each Riga As DataRow In Utility.GetIEnumerable(DBData, "SELECT * FROM an_ticket_stati " & If(UsaDittaNuovo, " WHERE (DITTA IS NULL OR DITTA = '' OR DITTA='" & Replace(Login.Azienda, "'", "''") & "')", ""))
                     StatoPrj = New StatoPrj(Riga)
                     DsStatiPrj.Add(StatoPrj.Codice, StatoPrj)
                 Next
@@ -128,7 +128,7 @@ Partial Public Class FunzioniTicket
                 Dim ConfStatoPrj As ConfDefStati
                 Dim DsConfStatoPrj As New Dictionary(Of Tuple(Of String, String), ConfDefStati)
                 DBData.Open()
-                For Each Riga As DataRow In Utility.GetIEnumerator(DBData, "SELECT * FROM an_ticket_stati_default " & If(UsaDittaNuovo, " WHERE (DITTA IS NULL OR DITTA = '' OR DITTA='" & Replace(Login.Azienda, "'", "''") & "')", ""))
+                For Each Riga As DataRow In Utility.GetIEnumerable(DBData, "SELECT * FROM an_ticket_stati_default " & If(UsaDittaNuovo, " WHERE (DITTA IS NULL OR DITTA = '' OR DITTA='" & Replace(Login.Azienda, "'", "''") & "')", ""))
                     ConfStatoPrj = RiempiStrutturaConfDefStati(Riga)
                     ' A duplicate (Argomento, Tipo) pair, including two generic rows, makes Add
                     ' throw and leaves this company without defaults.
@@ -202,7 +202,7 @@ Partial Public Class FunzioniTicket
                 " AND (STATOORIGINE IS NULL OR STATOORIGINE = '' OR STATOORIGINE = '" & Replace(Prj.StatoTicket.Codice, "'", "''") & "') AND AZIONEORIGINE = " & CInt(AzioneOrigine) &
                 " ORDER BY ARGOMENTO DESC, TIPOLOGIA DESC, STATOORIGINE DESC" & Utility.SQL_Paginate(0, 1)
 
-            For Each Riga As DataRow In Utility.GetIEnumerator(DBData, DBDataTran, query)
+            For Each Riga As DataRow In Utility.GetIEnumerable(DBData, DBDataTran, query)
                 Dim Azione As AzioneAutomatica = RiempiStrutturaAzioneAutomatica(Riga)
                 ' Turning a bad row into an exception makes the function return False, so the
                 ' caller can abandon the transaction.
@@ -323,7 +323,7 @@ Partial Public Class FunzioniTicket
             ' Filters on the StatoBase enum value; rows with no company are always included.
             Dim Query As String = "SELECT * FROM an_ticket_stati WHERE STATOBASE =" & CInt(StatoBase)
             If UsaDittaNuovo Then Query &= " AND (DITTA IS NULL OR DITTA = '' OR DITTA='" & Replace(Login.Azienda, "'", "''") & "')"
-            For Each RigaDB As DataRow In Utility.GetIEnumerator(DBdata, DBdataTran, Query)
+            For Each RigaDB As DataRow In Utility.GetIEnumerable(DBdata, DBdataTran, Query)
                 Result.Add(New StatoPrj(RigaDB))
             Next
             Return Result
@@ -394,7 +394,7 @@ Partial Public Class FunzioniTicket
             Dim Result As New List(Of ConfDefStati)
             Dim Query As String = "SELECT * FROM an_ticket_stati_default "
             If UsaDittaNuovo Then Query &= " WHERE (DITTA IS NULL OR DITTA = '' OR DITTA='" & Replace(Login.Azienda, "'", "''") & "')"
-            For Each RigaDB As DataRow In Utility.GetIEnumerator(DBdata, DBdataTran, Query)
+            For Each RigaDB As DataRow In Utility.GetIEnumerable(DBdata, DBdataTran, Query)
                 Result.Add(RiempiStrutturaConfDefStati(RigaDB))
             Next
             Return Result

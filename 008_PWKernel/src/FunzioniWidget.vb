@@ -120,7 +120,7 @@ Public Class FunzioniWidget
 	Public Function RecuperaAnagraficaWidget(ByVal Codice As String) As AnagWidget
 		Using DBSys As New System.Data.Odbc.OdbcConnection
 			Try
-				DBSys.ConnectionString = Login.DBString()
+				DBSys.ConnectionString = Login.DBString
 				DBSys.Open()
 
 				Dim Valore As AnagWidget = RecuperaAnagraficaWidget(DBSys, Codice)
@@ -232,7 +232,7 @@ Public Class FunzioniWidget
 	Public Function RecuperaConfigWidget(ByVal KWidget As Integer) As Collections.ArrayList
 		Dim DBSys As New System.Data.Odbc.OdbcConnection
 		Try
-			DBSys.ConnectionString = Login.DBString()
+			DBSys.ConnectionString = Login.DBString
 			DBSys.Open()
 
 			Dim Valore As Collections.ArrayList = RecuperaConfigWidget(DBSys, KWidget)
@@ -353,7 +353,7 @@ Public Class FunzioniWidget
 	Public Function RecuperaConfigDaKWidgetKDettaglio(ByVal KWidget As Integer, ByVal KDett As Integer) As ConfWidget
 		Using DBSys As New System.Data.Odbc.OdbcConnection
 			Try
-				DBSys.ConnectionString = Login.DBString()
+				DBSys.ConnectionString = Login.DBString
 				DBSys.Open()
 
 				Dim Valore As ConfWidget = RecuperaConfigDaKWidgetKDettaglio(DBSys, KWidget, KDett)
@@ -443,7 +443,7 @@ Public Class FunzioniWidget
   ByVal TipoAggr As String, ByVal ValoreAggr As Decimal) As Integer
 		Dim DBSys As New System.Data.Odbc.OdbcConnection
 		Try
-			DBSys.ConnectionString = Login.DBString()
+			DBSys.ConnectionString = Login.DBString
 			DBSys.Open()
 
 			Dim Valore As Integer = InserisciConfigurazione(DBSys, KWidget, _
@@ -619,7 +619,7 @@ Public Class FunzioniWidget
 			Dim DBSysTran As OdbcTransaction = Nothing
 
 			Try
-				DBSys.ConnectionString = Login.DBString()
+				DBSys.ConnectionString = Login.DBString
 				DBSys.Open()
 
 				DBSysTran = DBSys.BeginTransaction()
@@ -686,7 +686,7 @@ Public Class FunzioniWidget
 			Dim DBSysTran As OdbcTransaction = Nothing
 
 			Try
-				DBSys.ConnectionString = Login.DBString()
+				DBSys.ConnectionString = Login.DBString
 				DBSys.Open()
 
 				DBSysTran = DBSys.BeginTransaction()
@@ -795,7 +795,7 @@ Public Class FunzioniWidget
 	Public Function RecuperaListaFiltri(ByVal CodiceWidget As String) As Collections.ArrayList
 		Using DBSys As New System.Data.Odbc.OdbcConnection
 			Try
-				DBSys.ConnectionString = Login.DBString()
+				DBSys.ConnectionString = Login.DBString
 				DBSys.Open()
 
 				Dim Valore As Collections.ArrayList = RecuperaListaFiltri(DBSys, CodiceWidget)
@@ -876,7 +876,7 @@ Public Class FunzioniWidget
 	Public Function RecuperaConfigurazioneFiltro(ByVal CodWidget As String, ByVal Campo As String) As AnagFilter
 		Using DBSys As New System.Data.Odbc.OdbcConnection
 			Try
-				DBSys.ConnectionString = Login.DBString()
+				DBSys.ConnectionString = Login.DBString
 				DBSys.Open()
 
 				Dim Valore As AnagFilter = RecuperaConfigurazioneFiltro(DBSys, CodWidget, Campo)
@@ -959,7 +959,7 @@ Public Class FunzioniWidget
 	Public Function RecuperaConfigurazioneFiltro(ByVal KWidget As Integer, ByVal Campo As String) As ConfWidget
 		Using DBSys As New System.Data.Odbc.OdbcConnection
 			Try
-				DBSys.ConnectionString = Login.DBString()
+				DBSys.ConnectionString = Login.DBString
 				DBSys.Open()
 
 				Dim Valore As ConfWidget = RecuperaConfigurazioneFiltro(DBSys, KWidget, Campo)
@@ -1050,7 +1050,7 @@ Public Class FunzioniWidget
 	Public Function ComponiSQL(ByVal ObjWidget As AnagWidget, ByVal ListaConf As ArrayList, ByVal PerDistinct As Boolean) As String
 		Dim DBSys As New System.Data.Odbc.OdbcConnection
 		Try
-			DBSys.ConnectionString = Login.DBString()
+			DBSys.ConnectionString = Login.DBString
 			DBSys.Open()
 
 			Dim Valore As String = ComponiSQL(DBSys, ObjWidget, ListaConf, PerDistinct)
@@ -1236,7 +1236,7 @@ Public Class FunzioniWidget
 	Public Function ComponiSQLPerRiga(ByVal ObjWidget As AnagWidget, ByVal ListaConf As ArrayList, ByVal ValoreY As String) As String
 		Dim DBSys As New System.Data.Odbc.OdbcConnection
 		Try
-			DBSys.ConnectionString = Login.DBString()
+			DBSys.ConnectionString = Login.DBString
 			DBSys.Open()
 
 			Dim Valore As String = ComponiSQLPerRiga(DBSys, ObjWidget, ListaConf, ValoreY)

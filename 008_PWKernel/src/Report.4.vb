@@ -24,12 +24,12 @@ Partial Public Class Report
     ''' </summary>
     Public Function Jalvevio_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, ByVal Sottotitolo1 As String) As IHeader
         Try
-            Dim Style1 As New Style(New Siberix.Graphics.Font("Arial", 16, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim Style1 As New Style(New Siberix.Graphics.Font("Arial", 16, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim Style2 As New Style(New Siberix.Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
-            Dim Style3 As New Style(New Siberix.Graphics.Font("Arial", 7, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim Style3 As New Style(New Siberix.Graphics.Font("Arial", 7, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim Style4 As New Style(New Siberix.Graphics.Font("Arial", 5), Siberix.Graphics.Brushes.Black)
             Dim Style5 As New Style(New Siberix.Graphics.Font("Arial", 7), Siberix.Graphics.Brushes.Black)
-            Dim Style6 As New Style(New Siberix.Graphics.Font("Arial", 9, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim Style6 As New Style(New Siberix.Graphics.Font("Arial", 9, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
 
             Dim Header As IHeader = Section.AddHeader()
             ' Repeat makes the header print on every page of the section, not only the first.
@@ -92,7 +92,7 @@ Partial Public Class Report
 
     Public Function Jalvevio_Header_V(ByRef Section As ISection, ByRef DBSys As OdbcConnection) As IHeader
         Try
-            Dim Style1 As New Style(New Siberix.Graphics.Font("Arial", 8, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim Style1 As New Style(New Siberix.Graphics.Font("Arial", 8, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim Style4 As New Style(New Siberix.Graphics.Font("Arial", 7), Siberix.Graphics.Brushes.Black)
 
             Dim Header As IHeader = Section.AddHeader()
@@ -152,7 +152,7 @@ Partial Public Class Report
 #Region "TAM"
     Public Function TAM_Header_V(ByRef Section As ISection, ByRef DBSys As OdbcConnection, ByVal Titolo1 As String) As IHeader
         Try
-            Dim Style1 As New Style(New Siberix.Graphics.Font("Arial", 8, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim Style1 As New Style(New Siberix.Graphics.Font("Arial", 8, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim Style4 As New Style(New Siberix.Graphics.Font("Arial", 7), Siberix.Graphics.Brushes.Black)
 
             Dim Header As IHeader = Section.AddHeader()
@@ -215,9 +215,9 @@ Partial Public Class Report
 
     Public Function TAM_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, ByVal Titolo2 As String, ByVal Sottotitolo1 As String, ByVal Sottotitolo2 As String) As IHeader
         Try
-            Dim Style1 As New Style(New Siberix.Graphics.Font("Arial", 8, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim Style1 As New Style(New Siberix.Graphics.Font("Arial", 8, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim Style2 As New Style(New Siberix.Graphics.Font("Arial", 7), Siberix.Graphics.Brushes.Black)
-            Dim Style6 As New Style(New Siberix.Graphics.Font("AvantGarde-Demi", 14, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim Style6 As New Style(New Siberix.Graphics.Font("AvantGarde-Demi", 14, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim Style7 As New Style(New Siberix.Graphics.Font("AvantGarde-Book", 10), Siberix.Graphics.Brushes.Black)
             Dim Style8 As New Style(New Siberix.Graphics.Font("AvantGarde-Book", 8), Siberix.Graphics.Brushes.Black)
 
@@ -304,7 +304,7 @@ Partial Public Class Report
     ''' </summary>
     Public Function Germ_Header_V_FORN(ByRef Section As ISection, ByRef DBData As OdbcConnection, ByVal Titolo1 As String, CodiceElemento As String, StampaImmagine As Boolean) As IHeader
         Try
-            Dim Style1 As New Style(New Siberix.Graphics.Font("Verdana", 7, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim Style1 As New Style(New Siberix.Graphics.Font("Verdana", 7, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim Style2 As New Style(New Siberix.Graphics.Font("Verdana", 6), Siberix.Graphics.Brushes.Black)
 
             Dim Header As IHeader = Section.AddHeader()
@@ -391,7 +391,7 @@ Partial Public Class Report
 
     Public Function Germ_Header_V(ByRef Section As ISection, ByRef DBSys As OdbcConnection, ByVal Titolo1 As String) As IHeader
         Try
-            Dim Style1 As New Style(New Siberix.Graphics.Font("Verdana", 7, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim Style1 As New Style(New Siberix.Graphics.Font("Verdana", 7, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim Style2 As New Style(New Siberix.Graphics.Font("Verdana", 6), Siberix.Graphics.Brushes.Black)
 
             Dim Header As IHeader = Section.AddHeader()
@@ -451,11 +451,11 @@ Partial Public Class Report
 
     Public Function Germ_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, ByVal Titolo2 As String, ByVal Sottotitolo1 As String, ByVal Sottotitolo2 As String) As IHeader
         Try
-            Dim Style1 As New Style(New Siberix.Graphics.Font("Verdana", 7, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim Style1 As New Style(New Siberix.Graphics.Font("Verdana", 7, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim Style2 As New Style(New Siberix.Graphics.Font("Verdana", 6), Siberix.Graphics.Brushes.Black)
 
-            Dim Style5 As New Style(New Siberix.Graphics.Font("AvantGarde-Demi", 14, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
-            Dim Style6 As New Style(New Siberix.Graphics.Font("AvantGarde-Book", 10, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim Style5 As New Style(New Siberix.Graphics.Font("AvantGarde-Demi", 14, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim Style6 As New Style(New Siberix.Graphics.Font("AvantGarde-Book", 10, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim Style7 As New Style(New Siberix.Graphics.Font("AvantGarde-Book", 8), Siberix.Graphics.Brushes.Black)
 
             Dim Header As IHeader = Section.AddHeader()

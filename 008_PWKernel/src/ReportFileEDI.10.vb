@@ -145,7 +145,7 @@ Partial Public Class ReportFileEDI
                 '
                 ' CREAZIONE FISICA DEL FILE
                 '
-                strPercorsoProduzione = CreatePath(TypePath.WhitoutFileName, "GENERIC") & "DESADV_" & RecTestata.NumeroDDT & ".txt"
+                strPercorsoProduzione = Utility.CreatePath(TypePath.WhitoutFileName, "GENERIC") & "DESADV_" & RecTestata.NumeroDDT & ".txt"
                 objFile = New FileStream(strPercorsoProduzione, FileMode.Create, FileAccess.Write)
                 ' Text is encoded with code page 1252. Characters outside it are replaced when
                 ' written.
@@ -234,7 +234,7 @@ Partial Public Class ReportFileEDI
                             TotaleSegmentiEDI += 1
                             strRiga = "RFF" & strPiuEdi
                             strRiga = strRiga & "ON" & strDueEdi
-                            strRiga = strRiga & ValidateString(strCodiceOrdineCliente, MatchType.Standard) & strApiciEdi
+                            strRiga = strRiga & Utility.ValidateString(strCodiceOrdineCliente, MatchType.Standard) & strApiciEdi
                             objScrittura.WriteLine(strRiga)
                             ' DTM DATA DELLA FATTURA 171
                             TotaleSegmentiEDI += 1
@@ -254,10 +254,10 @@ Partial Public Class ReportFileEDI
                 strRiga = strRiga & "SU" & strPiuEdi
                 strRiga = strRiga & strPiuEdi
                 strRiga = strRiga & strPiuEdi
-                strRiga = strRiga & ValidateString(ObjAzienda.Descrizione, MatchType.Standard) & strPiuEdi
-                strRiga = strRiga & ValidateString(ObjAzienda.Indirizzo.Trim, MatchType.Standard) & strPiuEdi
-                strRiga = strRiga & ValidateString(ObjAzienda.Citta, MatchType.Standard) & strPiuEdi
-                strRiga = strRiga & ValidateString(ObjAzienda.Provincia, MatchType.Standard) & strPiuEdi
+                strRiga = strRiga & Utility.ValidateString(ObjAzienda.Descrizione, MatchType.Standard) & strPiuEdi
+                strRiga = strRiga & Utility.ValidateString(ObjAzienda.Indirizzo.Trim, MatchType.Standard) & strPiuEdi
+                strRiga = strRiga & Utility.ValidateString(ObjAzienda.Citta, MatchType.Standard) & strPiuEdi
+                strRiga = strRiga & Utility.ValidateString(ObjAzienda.Provincia, MatchType.Standard) & strPiuEdi
                 strRiga = strRiga & ObjAzienda.Cap & strPiuEdi
                 ' The country code is looked up in an_nazioni for PREFISSONAZIONE2. Every row
                 ' returned is appended, and with no row the country element stays empty. The
@@ -298,13 +298,13 @@ Partial Public Class ReportFileEDI
                 End If
                 strRiga = strRiga & strPiuEdi
                 ' Ragione Sociale
-                strRiga = strRiga & ValidateString(RecAnagraficaFatturazione.RagioneSociale, MatchType.Standard) & strPiuEdi
+                strRiga = strRiga & Utility.ValidateString(RecAnagraficaFatturazione.RagioneSociale, MatchType.Standard) & strPiuEdi
                 ' Indirizzo
-                strRiga = strRiga & ValidateString((RecIndirizzo.Via & " " & RecIndirizzo.Civico).Trim, MatchType.Standard) & strPiuEdi
+                strRiga = strRiga & Utility.ValidateString((RecIndirizzo.Via & " " & RecIndirizzo.Civico).Trim, MatchType.Standard) & strPiuEdi
                 ' Localita
-                strRiga = strRiga & ValidateString(RecIndirizzo.Localita, MatchType.Standard) & strPiuEdi
+                strRiga = strRiga & Utility.ValidateString(RecIndirizzo.Localita, MatchType.Standard) & strPiuEdi
                 ' Provincia
-                strRiga = strRiga & ValidateString(RecIndirizzo.Provincia, MatchType.Standard) & strPiuEdi
+                strRiga = strRiga & Utility.ValidateString(RecIndirizzo.Provincia, MatchType.Standard) & strPiuEdi
                 ' Cap
                 strRiga = strRiga & RecIndirizzo.CAP & strPiuEdi
                 ' Nazione
@@ -340,13 +340,13 @@ Partial Public Class ReportFileEDI
                     strRiga = strRiga & "CA" & strPiuEdi
                     strRiga = strRiga & strPiuEdi
                     strRiga = strRiga & strPiuEdi
-                    strRiga = strRiga & ValidateString(RecAnagraficaVettore.RagioneSociale.Trim, MatchType.Standard) & strPiuEdi
+                    strRiga = strRiga & Utility.ValidateString(RecAnagraficaVettore.RagioneSociale.Trim, MatchType.Standard) & strPiuEdi
                     ' A carrier without addresses gets only its name, and the segment ends there.
                     If RecAnagraficaVettore.Indirizzi.Count > 0 Then
                         RecIndirizzo = RecAnagraficaVettore.Indirizzi(0)
-                        strRiga = strRiga & ValidateString((RecIndirizzo.Via & " " & RecIndirizzo.Civico).Trim, MatchType.Standard) & strPiuEdi
-                        strRiga = strRiga & ValidateString(RecIndirizzo.Localita, MatchType.Standard) & strPiuEdi
-                        strRiga = strRiga & ValidateString(RecIndirizzo.Provincia, MatchType.Standard) & strPiuEdi
+                        strRiga = strRiga & Utility.ValidateString((RecIndirizzo.Via & " " & RecIndirizzo.Civico).Trim, MatchType.Standard) & strPiuEdi
+                        strRiga = strRiga & Utility.ValidateString(RecIndirizzo.Localita, MatchType.Standard) & strPiuEdi
+                        strRiga = strRiga & Utility.ValidateString(RecIndirizzo.Provincia, MatchType.Standard) & strPiuEdi
                         strRiga = strRiga & RecIndirizzo.CAP & strPiuEdi
                         If RecIndirizzo.Nazione > 0 Then
                             strAppoggio = "SELECT PREFISSONAZIONE2 FROM an_nazioni WHERE CODICE = ?"
@@ -387,22 +387,22 @@ Partial Public Class ReportFileEDI
                     ' The GLN is followed by code list agency 9 to mark it as a GS1 code.
                     strRiga = strRiga & "9" & strPiuEdi & strPiuEdi
                     ' Nome del cliente
-                    strRiga = strRiga & ValidateString((If(RecIndirizzo.Descrizione, "")).Trim, MatchType.Standard) & strPiuEdi
+                    strRiga = strRiga & Utility.ValidateString((If(RecIndirizzo.Descrizione, "")).Trim, MatchType.Standard) & strPiuEdi
                     ' Indirizzo
                     If RecIndirizzo.Codice > 0 Then
-                        strRiga = strRiga & ValidateString((If(RecIndirizzo.Via, "")).Trim, MatchType.Standard) & strPiuEdi
+                        strRiga = strRiga & Utility.ValidateString((If(RecIndirizzo.Via, "")).Trim, MatchType.Standard) & strPiuEdi
                     Else
                         strRiga = strRiga & strPiuEdi
                     End If
                     ' Localita
                     If RecIndirizzo.Codice > 0 Then
-                        strRiga = strRiga & ValidateString((If(RecIndirizzo.Localita, "")).Trim, MatchType.Standard) & strPiuEdi
+                        strRiga = strRiga & Utility.ValidateString((If(RecIndirizzo.Localita, "")).Trim, MatchType.Standard) & strPiuEdi
                     Else
                         strRiga = strRiga & strPiuEdi
                     End If
                     ' Provincia
                     If RecIndirizzo.Codice > 0 Then
-                        strRiga = strRiga & ValidateString((If(RecIndirizzo.Provincia, "")).Trim, MatchType.Standard) & strPiuEdi
+                        strRiga = strRiga & Utility.ValidateString((If(RecIndirizzo.Provincia, "")).Trim, MatchType.Standard) & strPiuEdi
                     Else
                         strRiga = strRiga & strPiuEdi
                     End If
@@ -476,7 +476,7 @@ Partial Public Class ReportFileEDI
                         Else
                             ' The GS1 package code is looked up by product code in an_prod_pimb. A
                             ' package without a code stops the whole message.
-                            strCodificaGS1 = GetCodeValue(DBDataRead, "an_prod_pimb", (If(RecProdottoImballo.Codice, "")).Trim, "CODEPRODOTTO", "CODEGS1", True)
+                            strCodificaGS1 = Utility.GetCodeValue(DBDataRead, "an_prod_pimb", (If(RecProdottoImballo.Codice, "")).Trim, "CODEPRODOTTO", "CODEGS1", True)
                             If (If(strCodificaGS1, "")).Trim = "" Then Throw New Exception("er_REcuepraCodificaGS1Imb_" & (If(RecProdottoImballo.Codice, "")).Trim)
                             HashCodificheProdotto.Add((If(RecProdottoImballo.Codice, "")).Trim, strCodificaGS1)
                         End If
@@ -534,7 +534,7 @@ Partial Public Class ReportFileEDI
                             If HashCodificheProdotto.ContainsKey((If(RecProdottoImballo.Codice, "")).Trim) Then
                                 strCodificaGS1 = HashCodificheProdotto.Item((If(RecProdottoImballo.Codice, "")).Trim)
                             Else
-                                strCodificaGS1 = GetCodeValue(DBDataRead, "an_prod_pimb", (If(RecProdottoImballo.Codice, "")).Trim, "CODEPRODOTTO", "CODEGS1", True)
+                                strCodificaGS1 = Utility.GetCodeValue(DBDataRead, "an_prod_pimb", (If(RecProdottoImballo.Codice, "")).Trim, "CODEPRODOTTO", "CODEGS1", True)
                                 If (If(strCodificaGS1, "")).Trim = "" Then Throw New Exception("er_REcuepraCodificaGS1Imb_" & (If(RecProdottoImballo.Codice, "")).Trim)
                                 HashCodificheProdotto.Add((If(RecProdottoImballo.Codice, "")).Trim, strCodificaGS1)
                             End If
@@ -642,7 +642,7 @@ Partial Public Class ReportFileEDI
                                     strRiga = strRiga & strDueEdi
                                     strRiga = strRiga & strDueEdi
                                 End If
-                                Dim strIndirizzoPunto As String = ValidateString(RecIndirizzo.Descrizione & " " & (RecIndirizzo.Via & " " & RecIndirizzo.Civico & " " & RecIndirizzo.Localita).Trim, MatchType.Standard)
+                                Dim strIndirizzoPunto As String = Utility.ValidateString(RecIndirizzo.Descrizione & " " & (RecIndirizzo.Via & " " & RecIndirizzo.Civico & " " & RecIndirizzo.Localita).Trim, MatchType.Standard)
                                 ' Address text longer than 70 characters is cut to its first 70.
                                 ' Example: 85 characters become 70.
                                 If (If(strIndirizzoPunto, "")).Trim.Length > 70 Then strIndirizzoPunto = (If(strIndirizzoPunto, "")).Trim.Substring(0, 70)
@@ -682,7 +682,7 @@ Partial Public Class ReportFileEDI
                                 ' Plus and colon are separators in the message, so they are
                                 ' escaped with the release character "?" before the description
                                 ' goes into the segment.
-                                Dim strVarProdiotto As String = ValidateString((If(objProdottoRiga.DescrizioneProdotto, "")).Trim.Replace("+", "?+").Replace(":", "?:"), MatchType.Standard)
+                                Dim strVarProdiotto As String = Utility.ValidateString((If(objProdottoRiga.DescrizioneProdotto, "")).Trim.Replace("+", "?+").Replace(":", "?:"), MatchType.Standard)
                                 If strVarProdiotto.ToString.Length > 70 Then strVarProdiotto = strVarProdiotto.Substring(0, 70)
                                 ' Cutting to 70 characters can split an escape pair and leave a
                                 ' lone "?" at the end, which would release the segment terminator
@@ -806,7 +806,7 @@ Partial Public Class ReportFileEDI
             ' Errors are logged and returned as text, and the function returns "" on success
             ' without rethrowing. The transactions are only passed through, so committing or
             ' rolling them back is left to the caller.
-            Call LogRecord(ex, Me.Login.Utente)
+            Call Utility.LogRecord(ex, Me.Login.Utente)
             If (If(ex.Message, "")).Trim <> "" Then
                 Return ex.Message
             Else

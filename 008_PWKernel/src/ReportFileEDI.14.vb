@@ -257,7 +257,7 @@ Partial Public Class ReportFileEDI
                                 NumeroRigaUNH = NumeroRigaUNH + 1
                                 StringaRiga = "RFF" & SplitRiga
                                 StringaRiga = StringaRiga & "ON" & SplitSubRiga
-                                StringaRiga = StringaRiga & ValidateString(GetNumeroOrd, MatchType.AlfaNumerico Or MatchType.Space) & Apice
+                                StringaRiga = StringaRiga & Utility.ValidateString(GetNumeroOrd, MatchType.AlfaNumerico Or MatchType.Space) & Apice
                                 StrWrite.WriteLine(StringaRiga)
                                 NumeroRigaUNH = NumeroRigaUNH + 1
                                 StringaRiga = "DTM" & SplitRiga
@@ -276,11 +276,11 @@ Partial Public Class ReportFileEDI
                     ' elements empty, so the name lands in its positional slot.
                     StringaRiga = StringaRiga & "SU" & SplitRiga & SplitRiga & SplitRiga
                     '--- nome mittente
-                    StringaRiga = StringaRiga & ValidateString(ObjAzienda.Descrizione, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                    StringaRiga = StringaRiga & Utility.ValidateString(ObjAzienda.Descrizione, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
                     '--- Indirizzo mittente
-                    StringaRiga = StringaRiga & ValidateString(ObjAzienda.Indirizzo.Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
-                    StringaRiga = StringaRiga & ValidateString(ObjAzienda.Citta, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
-                    StringaRiga = StringaRiga & ValidateString(ObjAzienda.Provincia, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                    StringaRiga = StringaRiga & Utility.ValidateString(ObjAzienda.Indirizzo.Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                    StringaRiga = StringaRiga & Utility.ValidateString(ObjAzienda.Citta, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                    StringaRiga = StringaRiga & Utility.ValidateString(ObjAzienda.Provincia, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
                     StringaRiga = StringaRiga & ObjAzienda.Cap & SplitRiga
                     ' If the country code matches several rows their prefixes are joined, and if
                     ' none match the country is left empty. The prefix follows the postcode's
@@ -321,11 +321,11 @@ Partial Public Class ReportFileEDI
                     End If
                     StringaRiga = StringaRiga & "" & SplitRiga
                     '--- nome acquirente
-                    StringaRiga = StringaRiga & ValidateString(ObjElemClienteFatturazione.RagioneSociale, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                    StringaRiga = StringaRiga & Utility.ValidateString(ObjElemClienteFatturazione.RagioneSociale, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
                     '--- Indirizzo acquirente
-                    StringaRiga = StringaRiga & ValidateString((ObjAddressMittente.Via & " " & ObjAddressMittente.Civico).Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
-                    StringaRiga = StringaRiga & ValidateString(ObjAddressMittente.Localita, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
-                    StringaRiga = StringaRiga & ValidateString(ObjAddressMittente.Provincia, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                    StringaRiga = StringaRiga & Utility.ValidateString((ObjAddressMittente.Via & " " & ObjAddressMittente.Civico).Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                    StringaRiga = StringaRiga & Utility.ValidateString(ObjAddressMittente.Localita, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                    StringaRiga = StringaRiga & Utility.ValidateString(ObjAddressMittente.Provincia, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
                     StringaRiga = StringaRiga & ObjAddressMittente.CAP & SplitRiga
                     If ObjAddressMittente.Nazione > 0 Then
                         StrSql = "SELECT PREFISSONAZIONE2 FROM an_nazioni WHERE CODICE = ?"
@@ -352,13 +352,13 @@ Partial Public Class ReportFileEDI
                         NumeroRigaUNH = NumeroRigaUNH + 1
                         StringaRiga = "NAD" & SplitRiga
                         StringaRiga = StringaRiga & "CA" & SplitRiga & SplitRiga & SplitRiga
-                        StringaRiga = StringaRiga & ValidateString(ObjElemVettore.RagioneSociale.Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                        StringaRiga = StringaRiga & Utility.ValidateString(ObjElemVettore.RagioneSociale.Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
                         ' A carrier without addresses gets a NAD with only the name.
                         If ObjElemVettore.Indirizzi.Count > 0 Then
                             ObjAddressMittente = ObjElemVettore.Indirizzi(0)
-                            StringaRiga = StringaRiga & ValidateString((ObjAddressMittente.Via & " " & ObjAddressMittente.Civico).trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
-                            StringaRiga = StringaRiga & ValidateString(ObjAddressMittente.Localita, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
-                            StringaRiga = StringaRiga & ValidateString(ObjAddressMittente.Provincia, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                            StringaRiga = StringaRiga & Utility.ValidateString((ObjAddressMittente.Via & " " & ObjAddressMittente.Civico).trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                            StringaRiga = StringaRiga & Utility.ValidateString(ObjAddressMittente.Localita, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                            StringaRiga = StringaRiga & Utility.ValidateString(ObjAddressMittente.Provincia, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
                             StringaRiga = StringaRiga & ObjAddressMittente.CAP & SplitRiga
                             If ObjAddressMittente.Nazione > 0 Then
                                 StrSql = "SELECT PREFISSONAZIONE2 FROM an_nazioni WHERE CODICE = ?"
@@ -398,20 +398,20 @@ Partial Public Class ReportFileEDI
                         StringaRiga = StringaRiga & "" & SplitSubRiga
                         StringaRiga = StringaRiga & "9" & SplitRiga & SplitRiga
                         '--- nome destinatario merce
-                        StringaRiga = StringaRiga & ValidateString(If(ObjAddressMittente.Descrizione, "").Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                        StringaRiga = StringaRiga & Utility.ValidateString(If(ObjAddressMittente.Descrizione, "").Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
                         '--- Indirizzo destinatario merce
                         If ObjAddressMittente.Codice > 0 Then
-                            StringaRiga = StringaRiga & ValidateString(If(ObjAddressMittente.Via, "").Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                            StringaRiga = StringaRiga & Utility.ValidateString(If(ObjAddressMittente.Via, "").Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
                         Else
                             StringaRiga = StringaRiga & "" & SplitRiga
                         End If
                         If ObjAddressMittente.Codice > 0 Then
-                            StringaRiga = StringaRiga & ValidateString(If(ObjAddressMittente.Localita, "").Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                            StringaRiga = StringaRiga & Utility.ValidateString(If(ObjAddressMittente.Localita, "").Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
                         Else
                             StringaRiga = StringaRiga & "" & SplitRiga
                         End If
                         If ObjAddressMittente.Codice > 0 Then
-                            StringaRiga = StringaRiga & ValidateString(If(ObjAddressMittente.Provincia, "").Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
+                            StringaRiga = StringaRiga & Utility.ValidateString(If(ObjAddressMittente.Provincia, "").Trim, MatchType.AlfaNumerico Or MatchType.Space) & SplitRiga
                         Else
                             StringaRiga = StringaRiga & "" & SplitRiga
                         End If
@@ -486,7 +486,7 @@ Partial Public Class ReportFileEDI
                             If HashCodiceGS1.ContainsKey(If(ObjProdFormatoB.Codice, "").Trim) Then
                                 GetCodiceGS1 = HashCodiceGS1(If(ObjProdFormatoB.Codice, "").Trim)
                             Else
-                                GetCodiceGS1 = GetCodeValue(DBDataRead, "an_prod_pimb", If(ObjProdFormatoB.Codice, "").Trim, "CODEPRODOTTO", "CODEGS1", True, Nothing, "", -1)
+                                GetCodiceGS1 = Utility.GetCodeValue(DBDataRead, "an_prod_pimb", If(ObjProdFormatoB.Codice, "").Trim, "CODEPRODOTTO", "CODEGS1", True, Nothing, "", -1)
                                 If If(GetCodiceGS1, "").Trim = "" Then Throw New Exception("er_REcuepraCodificaGS1Imb_" & If(ObjProdFormatoB.Codice, "").Trim)
                                 HashCodiceGS1.Add(If(ObjProdFormatoB.Codice, "").Trim, GetCodiceGS1)
                             End If
@@ -547,7 +547,7 @@ Partial Public Class ReportFileEDI
                                 If HashCodiceGS1.ContainsKey(If(ObjProdFormatoA.Codice, "").Trim) Then
                                     GetCodiceGS1 = HashCodiceGS1(If(ObjProdFormatoA.Codice, "").Trim)
                                 Else
-                                    GetCodiceGS1 = GetCodeValue(DBDataRead, "an_prod_pimb", If(ObjProdFormatoA.Codice, "").Trim, "CODEPRODOTTO", "CODEGS1", True, Nothing, "", -1)
+                                    GetCodiceGS1 = Utility.GetCodeValue(DBDataRead, "an_prod_pimb", If(ObjProdFormatoA.Codice, "").Trim, "CODEPRODOTTO", "CODEGS1", True, Nothing, "", -1)
                                     If If(GetCodiceGS1, "").Trim = "" Then Throw New Exception("er_REcuepraCodificaGS1Imb_" & If(ObjProdFormatoA.Codice, "").Trim)
                                     HashCodiceGS1.Add(If(ObjProdFormatoA.Codice, "").Trim, GetCodiceGS1)
                                 End If
@@ -685,7 +685,7 @@ Partial Public Class ReportFileEDI
                                         StringaRiga = StringaRiga & SplitSubRiga
                                         StringaRiga = StringaRiga & SplitSubRiga
                                     End If
-                                    Dim DescLuogo As String = ValidateString(ObjAddressMittente.Descrizione & " " & (ObjAddressMittente.Via & " " & ObjAddressMittente.Civico & " " & ObjAddressMittente.Localita).Trim, MatchType.AlfaNumerico Or MatchType.Space)
+                                    Dim DescLuogo As String = Utility.ValidateString(ObjAddressMittente.Descrizione & " " & (ObjAddressMittente.Via & " " & ObjAddressMittente.Civico & " " & ObjAddressMittente.Localita).Trim, MatchType.AlfaNumerico Or MatchType.Space)
                                     ' The place description is capped at 70 characters.
                                     If If(DescLuogo, "").Trim.Length > 70 Then
                                         DescLuogo = If(DescLuogo, "").Trim.Substring(0, 70)
@@ -735,7 +735,7 @@ Partial Public Class ReportFileEDI
                                     ' "+" and ":" are prefixed with the release character "?" so a
                                     ' description cannot split the segment into extra elements or
                                     ' components.
-                                    Dim DescArticolo As String = ValidateString(If(ObjRigaPacking.DescrizioneProdotto, "").Trim.Replace("+", "?+").Replace(":", "?:"), MatchType.AlfaNumerico Or MatchType.Space)
+                                    Dim DescArticolo As String = Utility.ValidateString(If(ObjRigaPacking.DescrizioneProdotto, "").Trim.Replace("+", "?+").Replace(":", "?:"), MatchType.AlfaNumerico Or MatchType.Space)
                                     If DescArticolo.ToString.Length > 70 Then
                                         DescArticolo = DescArticolo.Substring(0, 70)
                                     End If
@@ -880,7 +880,7 @@ Partial Public Class ReportFileEDI
 
                 Return ""
             Catch ex As Exception
-                LogRecord(ex, Login.Utente)
+                Utility.LogRecord(ex, Login.Utente)
                 If If(ex.Message, "").Trim() <> "" Then
                     Return ex.Message
                 Else
