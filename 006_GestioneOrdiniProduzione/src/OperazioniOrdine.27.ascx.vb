@@ -444,7 +444,7 @@ Partial Public Class OperazioniOrdine
         End Try
     End Sub
 
-    Private Sub VaiSchedaOrdine(ByVal Informazioni As String)
+    Private Sub VaiSchedaOrdine(Optional ByVal Informazioni As String = "")
         Try
             Dim Script As HtmlGenericControl
             Script = New HtmlGenericControl("SCRIPT")

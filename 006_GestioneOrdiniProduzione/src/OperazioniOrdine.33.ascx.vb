@@ -4,58 +4,6 @@ Partial Public Class OperazioniOrdine
     Private MOSTRA_COMMESSA As Boolean = False
 
 #Region "Genera window stampa etichette"
-    ''' <summary>
-    ''' Genera window stampa etichette
-    ''' se modalita "ordini": elenco ordini da stampare
-    ''' se modalita "versamenti": elenco pallet/versamenti da stampare
-    ''' Parametri URL:
-    '''     cercalineaprod: codice linea produzione
-    '''     cercasettimana: cerca ordini/versamenti con settimana minore o uguale a
-    '''     cercagiorno: cerca ordini/versamenti in data 
-    '''     stampatoetich: cerca solo gli ordini/versamenti dove "stampato=stampatoetich" 
-    '''     findnumeroordine: cerca ordine per numero
-    '''     findprodotto:   cerca ordine per prodotto (codice)
-    '''     findlotto:  cerca ordine per lotto/versamento (chiave)
-    '''     modalitastampaetich: [ordini | versamenti]
-    ''' </summary>
-    ''' <remarks></remarks>
-    Private Sub GeneraWindowStampaEtichette()
-
-        Try
-            Dim DBData As New Odbc.OdbcConnection
-            DBData.ConnectionString = Me.Login.DBAziendaString
-            DBData.Open()
-
-            Dim WebWindow As New WebWindow.WebWindow(Login, "windowstampaetichette", True, Request.Item("container2"))
-            If Me.Language.ContainsKey("stampaetichette") = True Then
-                WebWindow.Title = Language.Item("stampaetichette")
-            Else
-                WebWindow.Title = "stampaetichette"
-            End If
-            WebWindow.Width = 907
-
-            WebWindow.Height = 460
-            Dim Finestra As System.Web.UI.WebControls.Table = GeneraWindowStampaEtichette_Dati(DBData)
-            If (Finestra IsNot Nothing) Then
-                WebWindow.Body.Controls.Add(Finestra)
-            End If
-            Me.Controls.Add(WebWindow)
-
-            ' Gestione tasti
-            'F12
-            Dim listakeyEnter As ControlliGrafici.KeyboardManager.KeyboardButtonsListAction = Nothing
-            listakeyEnter.EnterKey = Me.ClientID & "_ButtonStampEtichOrd_"
-            Dim KeyBoardManager1 As New ControlliGrafici.KeyboardManager(Login, listakeyEnter, "windowstampaetichette")
-            Me.Controls.Add(KeyBoardManager1)
-            Dim KeyBoardManager3 As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowstampaetichette")
-            Me.Controls.Add(KeyBoardManager3)
-
-            DBData.Close()
-        Catch ex As Exception
-            Me.Utility.LogRecord(ex, Login.Utente)
-        End Try
-    End Sub
-
 
     ''' <summary>
     ''' Genera Window stampa etichette : Dati

@@ -161,7 +161,7 @@ Partial Public Class OperazioniOrdine
                     Dim UrlReload As String = Url
                     UrlReload &= "&tempfile=" & Utility.CryptData(PathFileTemp)
                     UrlReload &= "&originaluploadedfile='+ encodeURIComponent(OriginalUploadedFile)+'"
-                    Upload.OnUpload = "DeActivateActionKeyList('windowuploaddocumento');DeActivateFunctionKeyList('toolwindowuploaddocumento');AjaxExecute('" & UrlReload & "','" & ParametroScript(Request("container2")) & "','POST','windowuploaddocumento')"
+                    Upload.OnUpload = "DeActivateActionKeyList('windowuploaddocumento');DeActivateFunctionKeyList('toolwindowuploaddocumento');AjaxExecute('" & UrlReload & "','" & ParametroScript("container2") & "','POST','windowuploaddocumento')"
                     Cell2.Controls.Add(Upload)
 
                     If (Nomefile <> Utility.ValidateString(Nomefile, 9) OrElse Not Utility.ControlloCaratteriAllegati(Nomefile)) Then
@@ -176,7 +176,7 @@ Partial Public Class OperazioniOrdine
                     Dim UrlReload As String = Url
                     UrlReload &= "&tempfile=" & Utility.CryptData(PathFileTemp)
                     UrlReload &= "&originaluploadedfile='+ encodeURIComponent(OriginalUploadedFile)+'"
-                    Upload.OnUpload = "DeActivateActionKeyList('windowuploaddocumento');DeActivateFunctionKeyList('toolwindowuploaddocumento');AjaxExecute('" & UrlReload & "','" & ParametroScript(Request("container2")) & "','POST','windowuploaddocumento')"
+                    Upload.OnUpload = "DeActivateActionKeyList('windowuploaddocumento');DeActivateFunctionKeyList('toolwindowuploaddocumento');AjaxExecute('" & UrlReload & "','" & ParametroScript("container2") & "','POST','windowuploaddocumento')"
                     Cell2.Controls.Add(Upload)
                 End If
                 Row2.Cells.Add(Cell2)
@@ -210,7 +210,7 @@ Partial Public Class OperazioniOrdine
                     Conferma.Attributes.Add("class", "ButtonBlue")
                     Url &= "&tempfile=" & ParametroUrl(Request("tempfile"))
                     Url &= "&originaluploadedfile='+ encodeURIComponent(OriginalUploadedFile)+'"
-                    Conferma.Attributes.Add("onclick", "DeActivateActionKeyList('windowuploaddocumento');DeActivateFunctionKeyList('toolwindowuploaddocumento');AjaxExecute('" & Url & "&confermato=true" & "','" & ParametroScript(Request("container2")) & "','POST','windowuploaddocumento');if(typeof OriginalUploadedFile != 'undefined'){if(OriginalUploadedFile != null){OriginalUploadedFile=null;}}if(typeof OriginalUploadedFileType != 'undefined'){if(OriginalUploadedFileType != null){OriginalUploadedFileType=null;}}")
+                    Conferma.Attributes.Add("onclick", "DeActivateActionKeyList('windowuploaddocumento');DeActivateFunctionKeyList('toolwindowuploaddocumento');AjaxExecute('" & Url & "&confermato=true" & "','" & ParametroScript("container2") & "','POST','windowuploaddocumento');if(typeof OriginalUploadedFile != 'undefined'){if(OriginalUploadedFile != null){OriginalUploadedFile=null;}}if(typeof OriginalUploadedFileType != 'undefined'){if(OriginalUploadedFileType != null){OriginalUploadedFileType=null;}}")
                     If Language.ContainsKey("uploaddocumento") Then
                         Conferma.Value = Language.Item("uploaddocumento")
                     Else
@@ -230,7 +230,7 @@ Partial Public Class OperazioniOrdine
                 Conferma.Attributes.Add("class", "ButtonBlue")
                 Url &= "&chiaveallegato=" & ParametroUrl(Request("chiaveallegato"))
                 Url &= "&chiavedocumento=" & ParametroUrl(Request("chiavedocumento"))
-                Conferma.Attributes.Add("onclick", "DeActivateActionKeyList('windowuploaddocumento');DeActivateFunctionKeyList('toolwindowuploaddocumento');AjaxExecute('" & Url & "&confermato=true" & "','" & ParametroScript(Request("container2")) & "','POST','windowuploaddocumento');if(typeof OriginalUploadedFile != 'undefined'){if(OriginalUploadedFile != null){OriginalUploadedFile=null;}}if(typeof OriginalUploadedFileType != 'undefined'){if(OriginalUploadedFileType != null){OriginalUploadedFileType=null;}}")
+                Conferma.Attributes.Add("onclick", "DeActivateActionKeyList('windowuploaddocumento');DeActivateFunctionKeyList('toolwindowuploaddocumento');AjaxExecute('" & Url & "&confermato=true" & "','" & ParametroScript("container2") & "','POST','windowuploaddocumento');if(typeof OriginalUploadedFile != 'undefined'){if(OriginalUploadedFile != null){OriginalUploadedFile=null;}}if(typeof OriginalUploadedFileType != 'undefined'){if(OriginalUploadedFileType != null){OriginalUploadedFileType=null;}}")
                 If Language.ContainsKey("conferma") Then
                     Conferma.Value = Language.Item("conferma")
                 Else
@@ -419,10 +419,6 @@ Partial Public Class OperazioniOrdine
 
     Private Function ParametroUrl(ByVal Valore As String) As String
         Return Uri.EscapeDataString(Valore & "")
-    End Function
-
-    Private Function ParametroScript(ByVal Valore As String) As String
-        Return System.Web.HttpUtility.JavaScriptStringEncode(Valore & "")
     End Function
 
 #End Region

@@ -1041,9 +1041,9 @@ Partial Class OperazioniOrdine
                         GeneraWindowReportPianificazione()
                     End If
                 Case "elaborapianificazioneproduzione"
-                    Me.AIRP_PianificazioneProduzione()
-                Case "airp_resetprogrammazioneproduzione"
-                    Me.AIRP_ResetPianificazioneProduzione()
+                    Me.RALVONOR_PianificazioneProduzione()
+                Case "airp_resetprogrammazioneproduzione", "ralvonor_resetprogrammazioneproduzione"
+                    Me.RALVONOR_ResetPianificazioneProduzione()
                 Case "aggiornaavanzamento"
                     Dim chiavejob As Integer = 0
                     ' A missing chiavejob leaves 0. A non-numeric value makes Integer.Parse throw,

@@ -11,7 +11,6 @@ Partial Public Class SchedulazioneProduzione
 
 
 
-    Const MinutiPerGG As Integer = 1440
 
 #Region "Conferma schedulazione"
     Private Function ConfermaSched(Optional ByRef ListaProgrammi As List(Of Integer) = Nothing) As List(Of String)

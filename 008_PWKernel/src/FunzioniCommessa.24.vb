@@ -33,6 +33,7 @@ Partial Public Class FunzioniCommessa
             Prodotto = 1
             VoceDiSpesa = 2
             Nessuno = 3
+            VoceDiCosto = 4
     End Enum
 
     ''' <summary>
@@ -107,6 +108,15 @@ Partial Public Class FunzioniCommessa
         Montaggio = 13
         Produzione = 14
         FatturatoNonOrdinato = 15
+        FaVers = FatturatoAcquisto
+        RicVers = BollettatoAcquisto
+        FaContoLavoro = FatturatoContoLavoro
+        RicContoLavoro = BollettatoContoLavoro
+        ContoLavorazione = FatturatoVoceSpesaAcquisto
+        OrdineAcquistoVisione = VoceSpesaAcquisto
+        FaContoVisione = FatturatoVoceSpesaContoLavoro
+        ContoVisione = VoceSpesaContoLavoro
+        FaSenzaValore = FatturatoNonOrdinato
     End Enum
 
     ''' <summary>

@@ -266,7 +266,7 @@ Partial Public Class FunzioniContabilita
             End If
 
             'IMP 5866 gestione fatture da emettere
-            Dim hashTotContrAllaFatDaEmettere As New Dictionary(Of String, Integer)
+            Dim hashTotContrAllaFatDaEmettere As New Dictionary(Of String, String)
             '******************************************************
             '*  INSERISCO I RECORD IN PRIMA NOTA - COGE
             '******************************************************

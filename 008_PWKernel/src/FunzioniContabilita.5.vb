@@ -355,7 +355,7 @@ Partial Public Class FunzioniContabilita
             End If
 
             Dim CodConto As String = ""
-            Dim HashCodiciTot As New Generic.Dictionary(Of String, Integer)
+            Dim HashCodiciTot As New Generic.Dictionary(Of String, String)
 
             ' Each CoGe line is either a header line or a counter entry. A header line has a
             ' supplier account and is posted with the causal sign. A counter entry is posted with

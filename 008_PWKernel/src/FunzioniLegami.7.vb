@@ -177,7 +177,7 @@ Partial Public Class FunzioniLegami
 
             ' ALLA RICERCA DEI LEGAMI PER ATTIVITA PRATICHE
             Dim STRINGA_ATPR As String = "SELECT CHIAVEATTIVITAPRATICA FROM an_prod_cesp_ord " & _
-                                         "WHERE TIPOCOSTO =" & TipoCosto.Ordine & " AND CHIAVEORDINE = " & ChiaveOrdine
+                                         "WHERE TIPOCOSTO =" & FunzioniCespiti.TipoCosto.Acquisto & " AND CHIAVEORDINE = " & ChiaveOrdine
             If usaDitta Then _
                 STRINGA_ATPR = STRINGA_ATPR & " AND (DITTA IS NULL OR DITTA='' OR DITTA=?) "
             Dim COMMAND_ATPR As New OdbcCommand(STRINGA_ATPR, dbData)

@@ -426,7 +426,7 @@ Partial Public Class FunzioniMagazzino
 
                         ' When derived lists are configured with a reopening type other than No,
                         ' the new list waits in Attesa instead of staying Aperta.
-                        If ObjConfig.GeneraListeDerivate AndAlso ObjConfig.TipoRiaperturaListeDerivate <> TipoGenerazioneListaDerivata.No Then
+                        If ObjConfig.GeneraListeDerivate AndAlso ObjConfig.TipoRiaperturaListeDerivate <> TipoRiaperturaLista.NonRiaprire Then
 
                             If Not SettaStatoListaMovimentazione(DBData, DBDataTran, newLista.Chiave, FunzioniMagazzino.StatoListaMovimentazione.Attesa) Then Throw New Exception("er_ImpostaStatoListaMovimentazione_" & ObjListaOri.Chiave)
 

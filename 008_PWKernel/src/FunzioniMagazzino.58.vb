@@ -21,7 +21,7 @@ Partial Public Class FunzioniMagazzino
             CampiUpdate.Add("CODICE='" & Utility.ValidateString(Codice, TelnoVan.TelnoVan.MatchType.AllString) & "'")
 
             ' Riabilita un record sul database.
-            If Utility.SetFlag(DBData, DBDataTran, "dt_maga_list_preset", "", "STATO", CampiUpdate) <> enumEsitoOperazione.RipetibileOK Then Throw New Exception("er_RipristinaAnagraficaListeMovimentazioni_" & Codice)
+            If Utility.SetFlag(DBData, DBDataTran, "dt_maga_list_preset", "", "STATO", CampiUpdate) <> 1 Then Throw New Exception("er_RipristinaAnagraficaListeMovimentazioni_" & Codice)
 
             Return True
 

@@ -272,6 +272,7 @@ Partial Public Class FunzioniMagazzino
         ListaGenerata = 1
         ListaConfermata = 2
         AllVen_InCodaInvio = 3
+        ListaChiusa = 4
     End Enum
     Public Enum ConfermaEccesso
         QtaResidua = 0

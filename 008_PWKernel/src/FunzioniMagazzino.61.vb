@@ -32,6 +32,20 @@ Partial Public Class FunzioniMagazzino
         ''' </summary>
         Attesa = 4
         InChiusura = 5
+        Sospeso = 6
+        Cancellata = 7
+        Chiusa_non_consegnata = 8
+        NonIniziato = Aperta
+        NonEvaso = Aperta
+        ParzialmenteCompletato = Parziale
+        Completato = Chiusa
+        Evasa = Chiusa
+        Chiusa_consegnata = Chiusa
+        PronaDaEvadere = InChiusura
+    End Enum
+    Public Enum TipoStatoListaMovimentazione
+        Chiuso = StatoListaMovimentazione.Chiusa
+        InChiusura = StatoListaMovimentazione.InChiusura
     End Enum
     Public Enum StatoInventario
         Chiuso = 0
@@ -84,6 +98,9 @@ Partial Public Class FunzioniMagazzino
         PrelievoDaCommessa
         RicezioneReclamo
         ComponentiReclamo
+        SpostaAttivazioneOrdineProduzione
+        OrdineProduzione = PrelievoOrdPrz
+        TrasportoTraMagazzini = PrelievoDDTTra
     End Enum
     Public Enum TipoListaChiaviOrigine
         ''' <summary>
@@ -104,6 +121,10 @@ Partial Public Class FunzioniMagazzino
         ListaRichiamo
         Commessa
         ChiaveReclamo
+        NonDefinita = NonDefinito
+        Produzione = OrdiniProduzione
+        DettagliCommessa = Commessa
+        ComponenteCommessa = Commessa
     End Enum
     Public Enum OrigineRiga
         ''' <summary>

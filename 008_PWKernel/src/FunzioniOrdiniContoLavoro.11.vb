@@ -210,7 +210,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                         If (NotePRO.CampiCodice("TIPIDOCUMENTO") & "").trim <> "" AndAlso NotePRO.CampiCodice("TIPIDOCUMENTO").ToString.IndexOf("ORDINECONTOLAVORO") <> -1 Then
 
                             If (NotePRO.CampiCodice("LINGUA") & "").trim = "" OrElse (NotePRO.CampiCodice("LINGUA") & "").trim.ToLower = Login.Lingua.ToLower Then
-                                If Not InserisciNotaRigaOrdine(DBdata, DBdataTran, ChiaveRiga, OrdineCL.Chiave, NotePRO.Testo, TipoNotaRigaOrdineContoLavoro.RiportataDalProdotto, True, False) Then Throw New Exception("er_InserisciNotaRigaOrdine")
+                                If Not InserisciNotaRigaOrdine(DBdata, DBdataTran, ChiaveRiga, OrdineCL.Chiave, NotePRO.Nota, TipoNotaRigaOrdineContoLavoro.RiportataDalProdotto, True, False) Then Throw New Exception("er_InserisciNotaRigaOrdine")
                             End If
                         End If
 

@@ -246,7 +246,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                     ' carried over; the ones for linked lines are created afresh above. The note
                     ' text is passed through ValidateString before it is written.
                     If NotaRigaOrdine.CampiCodice!TIPONOTA = FunzioniOrdiniContoLavoro.TipoNotaRigaOrdineContoLavoro.Utente Then
-                        If Not InserisciNotaRigaOrdine(DBdata, DBdataTran, ChiaveNuovaRigaOrdine, ChiaveNuovaOrdine, Utility.ValidateString(NotaRigaOrdine.TestoNota, TelnoVan.TelnoVan.MatchType.Testo), FunzioniOrdiniContoLavoro.TipoNotaRigaOrdineContoLavoro.Utente, CBool(NotaRigaOrdine.CampiCodice!RIPORTASUORDINE), False) Then
+                        If Not InserisciNotaRigaOrdine(DBdata, DBdataTran, ChiaveNuovaRigaOrdine, ChiaveNuovaOrdine, Utility.ValidateString(NotaRigaOrdine.Nota, TelnoVan.TelnoVan.MatchType.Testo), FunzioniOrdiniContoLavoro.TipoNotaRigaOrdineContoLavoro.Utente, CBool(NotaRigaOrdine.CampiCodice!RIPORTASUORDINE), False) Then
                             Throw New Exception("er_InserisciNotaRigaOrdine")
                         End If
                     End If
@@ -284,7 +284,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                     FatturaImm = True
                 End If
 
-                If Not InserisciNotaTestataOrdineContoLavoro(DBdata, DBdataTran, ChiaveNuovaOrdine, NotaTestata.TestoNota, CStr(NotaTestata.CampiCodice.Item("POSIZIONE")), CBool(NotaTestata.CampiCodice.Item("ORDINE")),
+                If Not InserisciNotaTestataOrdineContoLavoro(DBdata, DBdataTran, ChiaveNuovaOrdine, NotaTestata.Nota, CStr(NotaTestata.CampiCodice.Item("POSIZIONE")), CBool(NotaTestata.CampiCodice.Item("ORDINE")),
                                                              CStr(NotaTestata.CampiCodice.Item("ARGOMENTONOTA")), CInt(NotaTestata.CampiCodice.Item("DATASCADENZA")), CType(NotaTestata.CampiCodice.Item("TIPONOTA"), FunzioniCommenti.TipoNota), False, NotaTestata.Chiave _
                                                              , FatturaImm _
                                                              , FatturaAccomp _

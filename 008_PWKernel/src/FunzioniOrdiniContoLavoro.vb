@@ -349,7 +349,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                                         ' note is written separately below from the job detail, so
                                         ' the line does not get it twice.
                                         If TipoNota <> FunzioniCommenti.TipoNota.AutoCommessa Then
-                                            If Not GestioneDDTTR.InserisciNotaRigaInTransito(DBdata, DBdataTran, ChiaveRigaDDTTR, NotaRiga.Testo, TipoNota, True) Then Throw New Exception("er_InserisciNotaRigaInTransito")
+                                            If Not GestioneDDTTR.InserisciNotaRigaInTransito(DBdata, DBdataTran, ChiaveRigaDDTTR, NotaRiga.Nota, TipoNota, True) Then Throw New Exception("er_InserisciNotaRigaInTransito")
                                         End If
                                     End If
                                 Next
@@ -390,7 +390,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                                     Case FunzioniOrdiniContoLavoro.TipoNotaRigaOrdineContoLavoro.Automatica3
                                         TipoNota = FunzioniCommenti.TipoNota.AutoProdotto
                                 End Select
-                                If Not GestioneDDTTR.InserisciNotaRigaInTransito(DBdata, DBdataTran, ChiaveRigaDDTTR, NotaRiga.Testo, TipoNota, True) Then Throw New Exception("er_InserisciNotaRigaInTransito")
+                                If Not GestioneDDTTR.InserisciNotaRigaInTransito(DBdata, DBdataTran, ChiaveRigaDDTTR, NotaRiga.Nota, TipoNota, True) Then Throw New Exception("er_InserisciNotaRigaInTransito")
                             End If
                         Next
 

@@ -201,7 +201,7 @@ Partial Public Class FunzioniOrdiniProduzione
                 ' Only product notes whose TIPIDOCUMENTO comma-separated list includes
                 ' ORDINEPRODUZIONE are copied onto the order.
                 If (notaRiga.CampiCodice.Item("TIPIDOCUMENTO").ToString.ListContains("ORDINEPRODUZIONE", ",")) Then
-                    Dim ris As Integer = InserisciNotaRigaOrdine(DBdata, DBdataTran, CodiceOrdine, notaRiga.TestoNota, TipoNotaRigaOrdineProduzione.Prodotto, False)
+                    Dim ris As Integer = InserisciNotaRigaOrdine(DBdata, DBdataTran, CodiceOrdine, notaRiga.Nota, TipoNotaRigaOrdineProduzione.Prodotto, False)
                     If ris <= 0 Then
                         Throw New Exception("er_InserisciNotaRigaOrdine")
                     End If

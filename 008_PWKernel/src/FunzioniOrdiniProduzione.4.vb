@@ -95,7 +95,7 @@ Partial Public Class FunzioniOrdiniProduzione
                         Continue For
                     End If
 
-                    Dim ChiaveNota As Integer = InserisciNotaRigaOrdine(DBAzienda, DBAziendaT, ChiaveOrdine, Nota.Testo, CType(Nota.CampiCodice.Item("TIPONOTA"), TipoNotaRigaOrdineProduzione), CType(Nota.CampiCodice.Item("RIPORTASUORDINE"), Boolean))
+                    Dim ChiaveNota As Integer = InserisciNotaRigaOrdine(DBAzienda, DBAziendaT, ChiaveOrdine, Nota.Nota, CType(Nota.CampiCodice.Item("TIPONOTA"), TipoNotaRigaOrdineProduzione), CType(Nota.CampiCodice.Item("RIPORTASUORDINE"), Boolean))
                     If ChiaveNota <= 0 Then Throw New Exception("er_InserisciNotaRigaOrdine_" & RigaOrdine.Chiave)
                 Next
             End If

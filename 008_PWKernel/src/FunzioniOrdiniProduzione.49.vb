@@ -683,7 +683,7 @@ Partial Public Class FunzioniOrdiniProduzione
                             Throw New Exception("er_GG_" & dataInizioCarico.ToString("yyyyMMdd") & "_" & OrdiniOrigine.Impianto)
                         End If
 
-                        If GiornoCalendario.TipoGiorno = TipoGiornoCalendario.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
+                        If GiornoCalendario.TipoGiorno = FunzioniCalendario.TipoGiornoCalendario.Lavorativo AndAlso GiornoCalendario.OreLavorative > 0 Then
                             'SE RIPROGRAMMO PER LO STESSO GIORNO DELLA DATA DI PARTENZA CONSIDERO LE ORE ANCHE DELLA PARTE PASSATA
                             HHCalcolo = GiornoCalendario.OraInizio
                             ' On dataInizio's own day, capacity counts only from its clock time if

@@ -518,7 +518,7 @@ Partial Public Class FunzioniOrdiniProduzione
                             Throw New Exception("er_GG_" & DataRipropCar.ToString("yyyyMMdd") & "_" & CaricoOrigine.Impianto)
                         End If
 
-                        If GG.TipoGiorno <> TipoGiorno.Lavorativo OrElse GG.OreLavorative <= 0 Then
+                        If GG.TipoGiorno <> FunzioniCalendario.TipoGiornoCalendario.Lavorativo OrElse GG.OreLavorative <= 0 Then
                             GoTo GiornoSucc
                         End If
 

@@ -7,6 +7,11 @@ Public Class FunzioniParametriAggiuntivi
     Public Enum keyType
         chiave = 0
         codice = 1
+        ' names callers use for the numeric key
+        KEY1 = chiave
+        tpTestata = chiave
+        ChiaveTabella = chiave
+        peChiave = chiave
     End Enum
     Public Enum ModalitaGestione
         RecordSingolo = 0

@@ -82,6 +82,8 @@ Partial Public Class FunzioniPegasoWeb
 		OrdinDDT = 13
 		DDTinFat = 14
 		ValoriOrdine = 15
+		EmissioneOrdine = OrdinDDT
+		FatturaVendita = DDTinFat
 	End Enum
 
 	''' <summary>
@@ -93,6 +95,7 @@ Partial Public Class FunzioniPegasoWeb
 		Elemento = 1
 		OrdineVendita = 3
 		DDTVendita = 4
+		Testata = OrdineVendita
 	End Enum
 
 	Public Structure CampoTabella
@@ -777,6 +780,23 @@ Partial Public Class FunzioniPegasoWeb
 		Errore = 3
 		Locked = 4
 		Fine = Completato
+		' names callers in 001/006/013/014 use
+		Schedulato = inAttesa
+		inattesadiavvio = inAttesa
+		ready = inAttesa
+		Programmed = inAttesa
+		Deffered = inAttesa
+		inEsecuzione = inCorso
+		runnig = inCorso
+		Running = inCorso
+		complete = Completato
+		Completed = Completato
+		terminato = Completato
+		Abended = Errore
+		eseguitoInErrore = Errore
+		eseguitoInErroreGestito = Errore
+		Occupato = Locked
+		semaforoRosso = Locked
 	End Enum
 
 	Public Enum jobsType As Integer

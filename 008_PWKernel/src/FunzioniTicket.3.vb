@@ -18,7 +18,7 @@ Partial Public Class FunzioniTicket
             strSQL += " AND STATOBASE <> " & 4
 
             If Impostazioni.UsaEntitaSottotask Then
-                If Entita.IsEmpty Then
+                If TelnoVan.Extensions.StringExtensions.IsEmpty(Entita) Then
                     Throw New Exception("er_EntitaVuota")
                 Else
                     strSQL += " AND CODICEELEMENTO = '" & Utility.ValidateString(Entita, TelnoVan.TelnoVan.MatchType.SoloSpecialChar) & "'"
@@ -86,7 +86,7 @@ Partial Public Class FunzioniTicket
 
             Dim lstConfigSottoscorta As ArrayList = RecuperaConfCodiceTicket(DBdata, DBdataTran, Argomento, Tipo)
             Dim SottoscortaRisultato As String = fnPW.AggiornaContatoriSubordinati(DBdata, DBdataTran, lstConfigSottoscorta, Numero, True)
-            If SottoscortaRisultato.IsEmpty Then
+            If TelnoVan.Extensions.StringExtensions.IsEmpty(SottoscortaRisultato) Then
                 Throw New Exception("er_AggiornaContatoriSubordinati_" & Numero)
             End If
 

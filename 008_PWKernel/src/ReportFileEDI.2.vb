@@ -77,7 +77,7 @@ Partial Public Class ReportFileEDI
                 Dim ObjNota As FunzioniCommenti.Nota
                 For Each ObjNota In ArrayNoteFattura
                     If (ObjNota.CampiCodice("FATTURA") & "").ToString.Trim.ToLower = "true" Then
-                        NoteTestata_METEL = NoteTestata_METEL & " " & CStr(ObjNota.Testo & "").Trim.Replace("<BR/>", " ")
+                        NoteTestata_METEL = NoteTestata_METEL & " " & CStr(ObjNota.Nota & "").Trim.Replace("<BR/>", " ")
                     End If
                 Next
                 NoteTestata_METEL = NoteTestata_METEL.TrimStart
@@ -247,7 +247,7 @@ Partial Public Class ReportFileEDI
                     If (ObjNota.CampiCodice("POSIZIONE") & "").trim = "TESTATA" Then
                         If (ObjNota.CampiCodice("FATTURA") & "").ToString.Trim.ToLower = "true" Then
                             If ObjNota.CampiCodice("TIPONOTA") <> FunzioniCommenti.TipoNota.TariffaDoganale Then
-                                Esenzioneiva = ObjNota.Testo
+                                Esenzioneiva = ObjNota.Nota
                             End If
                         End If
                     End If
@@ -878,7 +878,7 @@ Partial Public Class ReportFileEDI
                     If ArrayRigheNote.Count > 0 Then
                         For Each ObjNotaRiga In ArrayRigheNote
                             If (ObjNotaRiga.CampiCodice("RIPORTASUFATTURA") & "").ToString.Trim.ToLower = "true" Then
-                                appoggionote &= " " & CStr(ObjNotaRiga.Testo & "").Trim.Replace("<BR/>", " ")
+                                appoggionote &= " " & CStr(ObjNotaRiga.Nota & "").Trim.Replace("<BR/>", " ")
                             End If
                         Next
                         appoggionote = appoggionote.TrimStart

@@ -873,7 +873,7 @@ Partial Public Class ReportFileEDI
                 ' The file is saved inside the caller's DBData and DBArchivio transactions, and
                 ' committing or rolling back is left to the caller. A document number of zero or
                 ' less counts as failure.
-                NumeroDocumento = myDocumenti.SalvaFile(DBData, DBDataTran, DBArchivio, DBArchivioTran, "DESADV_" & StrTestataDdt.NumeroDDT & ".txt", PathFileEDI, 0, "", "DFLU", StrTestataDdt.NumeroDDT, , , Me.Login.Utente, , "txt", DateTime.Now.ToString("yyyyMMdd"), FunzioniDocumentale.TipoPercorso.PWArchivio)
+                NumeroDocumento = myDocumenti.SalvaFile(DBData, DBDataTran, DBArchivio, DBArchivioTran, "DESADV_" & StrTestataDdt.NumeroDDT & ".txt", PathFileEDI, 0, "", "DFLU", StrTestataDdt.NumeroDDT, "", "", Me.Login.Utente, 0, "txt", DateTime.Now.ToString("yyyyMMdd"), FunzioniDocumentale.TipoPercorso.PWArchivio)
                 If NumeroDocumento <= 0 Then Throw New Exception("er_SalvaFile")
 
                 If Not myEl.InserisciDocFlussoEDI(DBData, DBDataTran, StrTestataDdt.Chiave, NumeroDocumento, ObjAnagraficaFlusso.Codice, "ddtvendita") Then Throw New Exception("er_InserisciDocFlussoEDI_" & CStr(NumeroDocumento))

@@ -405,7 +405,7 @@ Public Class PopupGenerico
             End If
 
             Dim ClasGen As New GeneraSql(Login)
-            Dim Query As String = ClasGen.Genera_SQL(Request("tabella") & "", cCodice, cCodeAlias, cDescrizione, cDescrAlias, CBool(Request("usafiltrostato") & ""), CBool(Request("usafiltroditta") & ""), Utility.CryptData(Filtro), Valore, Ordinamento, ArrayFiltriImputati, False, OrderBy & "", Raggruppamento, cDitta, True)
+            Dim Query As String = ClasGen.GeneraSql(Request("tabella") & "", cCodice, cCodeAlias, cDescrizione, cDescrAlias, CBool(Request("usafiltrostato") & ""), CBool(Request("usafiltroditta") & ""), Utility.CryptData(Filtro), Valore, Ordinamento, ArrayFiltriImputati, False, OrderBy & "", Raggruppamento, cDitta, True)
             Dim Comando As New OdbcCommand(Query, DBConn)
             Dim Lettore As OdbcDataReader = Comando.ExecuteReader
             While Lettore.Read
@@ -1303,7 +1303,7 @@ Public Class PopupGenerico
                 ValoreForzatoDescr = (Request("PF_DESCRIZIONE") & "")
             End If
             'Recupero query e adapter
-            Query = ClasseGenerica.Genera_SQL(Request("table") & "", cCodice, cCodeAlias, cDescrizione, cDescrAlias, CBool(Request("usafiltrostato") & ""), CBool(Request("usafiltroditta") & ""), Request("filter") & "", ValoreForzatoCode, ValoreForzatoDescr, New ArrayList, True, orderby & "", GroupBy, cDitta, False)
+            Query = ClasseGenerica.GeneraSql(Request("table") & "", cCodice, cCodeAlias, cDescrizione, cDescrAlias, CBool(Request("usafiltrostato") & ""), CBool(Request("usafiltroditta") & ""), Request("filter") & "", ValoreForzatoCode, ValoreForzatoDescr, New ArrayList, True, orderby & "", GroupBy, cDitta, False)
 
             'Creo l'adapter e verifico che nn abbiamo troppi elementi 
             Dim Comando As New OdbcCommand(Query, DBConn)
@@ -1328,7 +1328,7 @@ Public Class PopupGenerico
                 Dim ValoriPassati As New ArrayList
                 ValoriPassati.AddRange((Request("values") & "").Trim.Split(","))
 
-                Comando = New OdbcCommand(ClasseGenerica.Genera_SQL(Request("table") & "", cCodice, cCodeAlias, cDescrizione, cDescrAlias, CBool(Request("usafiltrostato") & ""), CBool(Request("usafiltroditta") & ""), Request("filter") & "", ValoreForzatoCode, ValoreForzatoDescr, New ArrayList, False, orderby & "", GroupBy, cDitta, False), DBConn)
+                Comando = New OdbcCommand(ClasseGenerica.GeneraSql(Request("table") & "", cCodice, cCodeAlias, cDescrizione, cDescrAlias, CBool(Request("usafiltrostato") & ""), CBool(Request("usafiltroditta") & ""), Request("filter") & "", ValoreForzatoCode, ValoreForzatoDescr, New ArrayList, False, orderby & "", GroupBy, cDitta, False), DBConn)
                 Dim dbread As OdbcDataReader = Comando.ExecuteReader
                 'Eseguo il ciclo di riempimento delle informazioni  della lista della popup ricerca
                 While dbread.Read
@@ -1480,7 +1480,7 @@ Public Class PopupGenerico
 
             'Preparo la qyery
             Dim GeneratoreQuery As New GeneraSql(Login)
-            Query = GeneratoreQuery.Genera_SQL(Request("table") & "", cCodice, cCodeAlias, cDescrizione, cDescrAlias, CBool(Request("usafiltrostato") & ""), CBool(Request("usafiltroditta") & ""), Request("filter") & "", ValoreForzatoCode, ValoreForzatoDescr, ConfigurazionePerQuery, True, orderby & "", GroupBy, cDitta, False)
+            Query = GeneratoreQuery.GeneraSql(Request("table") & "", cCodice, cCodeAlias, cDescrizione, cDescrAlias, CBool(Request("usafiltrostato") & ""), CBool(Request("usafiltroditta") & ""), Request("filter") & "", ValoreForzatoCode, ValoreForzatoDescr, ConfigurazionePerQuery, True, orderby & "", GroupBy, cDitta, False)
             Dim Comando As New OdbcCommand(Query, DBConn)
             Dim total As Integer = Comando.ExecuteScalar
             If total > NumeroMassimoRigheSenzaFiltro Then
@@ -1520,7 +1520,7 @@ Public Class PopupGenerico
                 DimensioneOccupata += (DimensioneCalcolata * NumeroSenzaDimensioneDefinita)
 
                 'Preparo il comando da mandare in esecuzione
-                Comando = New OdbcCommand(GeneratoreQuery.Genera_SQL(Request("table") & "", cCodice, cCodeAlias, cDescrizione, cDescrAlias, CBool(Request("usafiltrostato") & ""), CBool(Request("usafiltroditta") & ""), Request("filter") & "", ValoreForzatoCode, ValoreForzatoDescr, ConfigurazionePerQuery, False, orderby & "", GroupBy, cDitta, False), DBConn)
+                Comando = New OdbcCommand(GeneratoreQuery.GeneraSql(Request("table") & "", cCodice, cCodeAlias, cDescrizione, cDescrAlias, CBool(Request("usafiltrostato") & ""), CBool(Request("usafiltroditta") & ""), Request("filter") & "", ValoreForzatoCode, ValoreForzatoDescr, ConfigurazionePerQuery, False, orderby & "", GroupBy, cDitta, False), DBConn)
                 Dim DBRead As OdbcDataReader = Comando.ExecuteReader
                 Dim AzioneClient As String = ""
                 While DBRead.Read

@@ -684,12 +684,12 @@ Public Class PopupRicerca
             Dim DescrizioneTMP As String = ""
             PreFiltri.TryGetValue("CODICE", CodiceTMP)
             PreFiltri.TryGetValue("DESCRIZIONE", DescrizioneTMP)
-            SqlText = Gen.GeneraSqlAutocompletamento(Utility.CryptData(NomeTabella), CampoCodice, AliasCod,
+            SqlText = Gen.GeneraSql(Utility.CryptData(NomeTabella), CampoCodice, AliasCod,
                                                      CampoDescrizione, AliasDesc, UsaFiltroStato, UsaFiltroDitta,
                                                      Utility.CryptData(Filtro), CodiceTMP & "", DescrizioneTMP & "", TotaleCampiFiltro, True, "", GroupBy, campoDitta, False)
             Dim Comando As New Odbc.OdbcCommand(SqlText, DBConn)
             If Comando.ExecuteScalar = 1 Then
-                SqlText = Gen.GeneraSqlAutocompletamento(Utility.CryptData(NomeTabella), CampoCodice, AliasCod,
+                SqlText = Gen.GeneraSql(Utility.CryptData(NomeTabella), CampoCodice, AliasCod,
                                                          CampoDescrizione, AliasDesc, UsaFiltroStato, UsaFiltroDitta,
                                                          Utility.CryptData(Filtro), CodiceTMP & "", DescrizioneTMP & "", TotaleCampiFiltro, False, "", GroupBy, campoDitta, False)
                 Comando = New Odbc.OdbcCommand(SqlText, DBConn)

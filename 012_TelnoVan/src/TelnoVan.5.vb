@@ -563,7 +563,7 @@ Partial Public Class TelnoVan
 
     End Function
 
-    Public Function DBRecordLock(ByVal DBConnString As String, Table As String, ByVal Keys As StringCollection, ByVal Lock As Boolean, Optional ByVal User As String = "SessionID", Optional ByVal Application As String = "", Optional Ditta As Boolean = True) As Boolean
+    Public Function DBRecordLock(ByVal DBConnString As String, Table As String, ByVal Keys As StringCollection, Optional ByVal Lock As Boolean = False, Optional ByVal User As String = "SessionID", Optional ByVal Application As String = "", Optional Ditta As Boolean = True) As Boolean
         Dim DBConn As New OdbcConnection
         Dim DBTran As OdbcTransaction = Nothing
 
@@ -594,7 +594,7 @@ Partial Public Class TelnoVan
         End Try
     End Function
 
-    Public Function DBRecordLock(ByRef DBConn As OdbcConnection, ByRef DBTran As OdbcTransaction, ByVal Table As String, ByVal Keys As StringCollection, ByVal Lock As Boolean, Optional ByVal User As String = "SessionID", Optional ByVal Application As String = "", Optional Ditta As Boolean = True) As Boolean
+    Public Function DBRecordLock(ByRef DBConn As OdbcConnection, ByRef DBTran As OdbcTransaction, ByVal Table As String, ByVal Keys As StringCollection, Optional ByVal Lock As Boolean = False, Optional ByVal User As String = "SessionID", Optional ByVal Application As String = "", Optional Ditta As Boolean = True) As Boolean
 
         Try
 

@@ -162,6 +162,10 @@ Partial Public Class TelnoVan
 		Return GetFunctions(DB, Applicazione, Gruppo, UseUser)
 	End Function
 
+	Public Function GetParameters(ByRef DB As OdbcConnection, ByRef DBTran As OdbcTransaction, ByVal Applicazione As String, Optional ByVal Gruppo As String = "", Optional ByVal UseUser As Boolean = True) As Dictionary(Of String, String)
+		Return GetParameters(Applicazione, Gruppo, UseUser)
+	End Function
+
 	''' <summary>One parameter value; "" when it is not set.</summary>
 	Public Function GetParameter(ByVal Codice As String, ByVal Gruppo As String, ByVal Applicazione As String, ByVal UseUser As Boolean) As String
 		Return Valore(GetParameters(Applicazione, If(Gruppo, ""), UseUser), Codice)

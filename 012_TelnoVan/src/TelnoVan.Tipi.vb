@@ -667,6 +667,7 @@ Partial Public Class TelnoVan
 		DefaultString = SQL
 		ForDBQuotedField = SQL
 		ContainSpecialCharacter = SQL
+		LikeClause = SQL
 	End Enum
 
 	Public Enum TipoRigaCicloAttivo

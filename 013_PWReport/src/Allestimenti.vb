@@ -8,22 +8,6 @@ Partial Public Class Allestimenti
     Partial Public Class NoteTestataDataTable
         Inherits TypedTableBase(Of NoteTestataRow)
 
-        ''' <summary>
-        ''' These four typed events carry the row already cast to NoteTestataRow and are raised from
-        ''' the On... overrides below.
-        ''' </summary>
-        <GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "4.0.0.0")> _
-        Public Event NoteTestataRowChanging As NoteTestataRowChangeEventHandler
-
-        <GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "4.0.0.0")> _
-        Public Event NoteTestataRowChanged As NoteTestataRowChangeEventHandler
-
-        <GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "4.0.0.0")> _
-        Public Event NoteTestataRowDeleting As NoteTestataRowChangeEventHandler
-
-        <GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "4.0.0.0")> _
-        Public Event NoteTestataRowDeleted As NoteTestataRowChangeEventHandler
-
         <DebuggerNonUserCodeAttribute(), _
          GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "4.0.0.0")> _
         Public Overloads Function AddNoteTestataRow(ByVal CHIAVEALLESTIMENTO As String, ByVal NOTA As String, ByVal POSIZIONE As String) As NoteTestataRow

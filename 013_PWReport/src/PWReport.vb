@@ -18,7 +18,7 @@ Partial Public Class PWReport
     Private DBData As OdbcConnection
 
     Private Report As Microsoft.Reporting.WebForms.LocalReport
-    Private ListaParam As List(Of Reporting.WebForms.ReportParameter) 'per creare i parametri da associare al report
+    Private ListaParam As List(Of Microsoft.Reporting.WebForms.ReportParameter) 'per creare i parametri da associare al report
     Private Language As Dictionary(Of String, String) ' lista delle key della multilingua
     Private Lingua As String 'lingua da utilizzare
     Private TableBuilder As DBTableBuilder

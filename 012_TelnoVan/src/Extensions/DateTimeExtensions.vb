@@ -189,7 +189,7 @@ Namespace Extensions
         ''' del giorno corrente, tenendo in considerazione eventuali informazioni di TimeZone
         ''' contenute nella variabile</remarks>
         <Extension>
-        Public Function Trim(val As Date, Arrotondamento As DatePart) As Date
+        Public Function Trim(val As Date, Optional Arrotondamento As DatePart = DatePart.Giorno) As Date
 
             'Determino l'intervallo di arrotondamento
             Dim window As Long

@@ -12,16 +12,6 @@ Public Module IEnumerableExtensions
     End If
   End Function
 
-  <Runtime.CompilerServices.Extension()>
-  Public Function IsEmpty(Of T)(Value As IEnumerable(Of T)) As Boolean
-    ' A Nothing sequence counts as empty, the same as a sequence with no elements.
-    Return Value Is Nothing OrElse Not Value.Any
-  End Function
-
-  <Runtime.CompilerServices.Extension()>
-  Public Function IsNotEmpty(Of T)(Value As IEnumerable(Of T)) As Boolean
-    Return Value IsNot Nothing AndAlso Value.Any
-  End Function
 
   ''' <summary>
   ''' Selects the minimum and maximum values in a sequence.

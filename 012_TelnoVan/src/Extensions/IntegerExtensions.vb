@@ -61,5 +61,11 @@ Namespace Extensions
 
         End Function
 
-    End Module
+        ''' <summary>The date of an internal yyyyMMdd number, as DateFromString of its text.</summary>
+    <Runtime.CompilerServices.Extension()>
+    Public Function DateFromString(Value As Integer) As Date
+        Return DateTimeExtensions.DateFromString(Value.ToString)
+    End Function
+
+End Module
 End Namespace

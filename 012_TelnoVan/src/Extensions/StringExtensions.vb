@@ -20,6 +20,22 @@ Namespace Extensions
             Return (Not String.IsNullOrWhiteSpace(Value))
         End Function
 
+      <Runtime.CompilerServices.Extension()>
+      Public Function IsEmpty(Of T)(Value As IEnumerable(Of T)) As Boolean
+        ' A Nothing sequence counts as empty, the same as a sequence with no elements.
+        Return Value Is Nothing OrElse Not Value.Any
+      End Function
+
+      <Runtime.CompilerServices.Extension()>
+      Public Function IsNotEmpty(Of T)(Value As IEnumerable(Of T)) As Boolean
+        Return Value IsNot Nothing AndAlso Value.Any
+      End Function
+
+        ''' <summary>True when the string has a character other than white space.</summary>
+        Public Function StringIsNotNullOrWhiteSpace(Value As String) As Boolean
+            Return Not String.IsNullOrWhiteSpace(Value)
+        End Function
+
         ''' <summary>Replaces the first occurrence of the OldText by NewText.</summary>
         ''' <param name="Value">The source text.</param>
         ''' <param name="oldValue">The old text to be replaced.</param>
