@@ -15,7 +15,7 @@ Partial Public Class OperazioniFatture
     ''' Emits a script that reloads the invoice detail page (page 6) of the current app into
     ''' container1. Informazioni carries the result key to show.
     ''' </summary>
-    Private Sub VaiSchedaFattura(Informazioni As String)
+    Private Sub VaiSchedaFattura(Optional Informazioni As String = "")
         Try
             'se si e' in gestione il documento di vendita
             Dim Codice As HtmlGenericControl = New HtmlGenericControl("SCRIPT")
@@ -54,7 +54,7 @@ Partial Public Class OperazioniFatture
     ''' Emits a script that reloads the sales delivery note detail page into container1, keeping the
     ''' current tab.
     ''' </summary>
-    Private Sub VaiSchedaDDT(Informazioni As String)
+    Private Sub VaiSchedaDDT(Optional Informazioni As String = "")
         Try
             'se si e' in gestione il documento di vendita
             Dim Codice As HtmlGenericControl = New HtmlGenericControl("SCRIPT")

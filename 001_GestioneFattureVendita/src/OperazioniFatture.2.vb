@@ -186,7 +186,7 @@ Partial Public Class OperazioniFatture
   ''' Appends the current page state to Url by reference. The three flags choose which groups of
   ''' parameters are carried over. On an error, Url keeps whatever was appended before it.
   ''' </summary>
-  Private Sub GeneraUrl(ByRef Url As String, ByVal UsaTipoRiga As Boolean, ByVal ChiaveFatturaInTransito As Boolean, ByVal ChiaveFattura As Boolean)
+  Private Sub GeneraUrl(ByRef Url As String, Optional ByVal UsaTipoRiga As Boolean = False, Optional ByVal ChiaveFatturaInTransito As Boolean = False, Optional ByVal ChiaveFattura As Boolean = False)
     Try
       Url = Url & "&container1=" & HttpUtility.UrlEncode(Request.Item("container1"))
       Url = Url & "&container2=" & HttpUtility.UrlEncode(Request.Item("container2"))

@@ -373,7 +373,7 @@ Partial Public Class OperazioniFatture
     ''' Informazioni is appended as given. It must already be valid both in a URL and inside a
     ''' single-quoted JavaScript string. The callers here pass only fixed message keys.
     ''' </summary>
-    Private Sub VaiAreaTransitoRigheFattura(ByVal Informazioni As String)
+    Private Sub VaiAreaTransitoRigheFattura(Optional ByVal Informazioni As String = "")
         Try
             Dim ObjScript As New HtmlGenericControl("SCRIPT")
             Dim queryString As String = "app=" & HttpUtility.JavaScriptStringEncode(Request("app") & "")

@@ -19,7 +19,7 @@ Partial Public Class RicercaFatture
     ''' UrlAjax is ByRef and appended to step by step, so if any step throws, the caller keeps the
     ''' parameters added so far and the error is only logged.
     ''' </summary>
-    Private Sub GeneraUrl(ByRef UrlAjax As String, ByVal Container As Boolean, ByVal Cerca As Boolean, ByVal Paginazione As Boolean, ByVal Ordinamento As Boolean, ByVal Modalita As Boolean)
+    Private Sub GeneraUrl(ByRef UrlAjax As String, Optional ByVal Container As Boolean = True, Optional ByVal Cerca As Boolean = True, Optional ByVal Paginazione As Boolean = True, Optional ByVal Ordinamento As Boolean = True, Optional ByVal Modalita As Boolean = False)
         Try
             If Container Then
                 UrlAjax = UrlAjax & "&" & "container1=" & CodificaValoreUrl(Request.Item("container1"))

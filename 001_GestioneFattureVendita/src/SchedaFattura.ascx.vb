@@ -504,6 +504,9 @@ Partial Public Class SchedaFattura
         End Try
 
     End Sub
+    Private Sub GeneraUrl(ByRef Url As String, ByVal IFContainer As Boolean, ByVal IFDettagliRicerca As Boolean, ByVal IFDettagliScheda As Boolean)
+        GeneraUrl(Url, IFContainer, IFDettagliRicerca, False, IFDettagliScheda)
+    End Sub
 
     Private Function ValoreUrl(ByVal Nome As String) As String
         ' A missing parameter becomes an empty string. Percent-encoding keeps &, = and quotes from

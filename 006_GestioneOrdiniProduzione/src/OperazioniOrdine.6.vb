@@ -323,6 +323,34 @@ Partial Public Class OperazioniOrdine
         End Try
     End Sub
 
+    Private Sub GeneraWindowSaldaFasiMassivo_Tabella(ByRef Window As WebWindow.WebWindow, ByRef Connection As OdbcConnection)
+        GeneraWindowSaldaFasiMassivo_Tabella_Intestazione(Window)
+        Dim Scroll As New ControlliGrafici.ScrollTable(Login, Me.ClientID, "scrollsaldamassivo", 300, True, Window.Width, True, True)
+        Window.Controls.Add(Scroll)
+        Dim Titoli() As String = {"", "sequenza", "fase", "quantita", "quantitaprodotta"}
+        Dim Header As New WebControls.Table, Body As New WebControls.Table, Row As New WebControls.TableRow
+        Header.CssClass = "CoolGridSmall" : Body.CssClass = "CoolGridSmall"
+        For Each Titolo As String In Titoli
+            Row.Cells.Add(New WebControls.TableCell With {.CssClass = "BoldBlueCell", .Text = If(Titolo = "", "", Language.Translate(Titolo, ""))})
+        Next
+        Header.Rows.Add(Row)
+        For Each Fase As FasediProduzione In FunzioniOrdiniProduzione.RecuperaFasidiProduzioneDaChiaveOrdine(Connection, CInt(Request("chiaveordine")))
+            Row = New WebControls.TableRow
+            Dim Cell As New WebControls.TableCell With {.CssClass = "CellaBordataInferiore"}
+            Dim Check As New HtmlControls.HtmlInputCheckBox
+            Check.Attributes.Add("kfase", Fase.Chiave)
+            Cell.Controls.Add(Check)
+            Row.Cells.Add(Cell)
+            For Each Testo As String In {Fase.Sequenza.ToString(), Fase.CodiceFase & " - " & Utility.GetCodeValue(Connection, "an_prz_fasi", Fase.CodiceFase, "CODICE", "DESCRIZIONE") & "", Fase.Quantita.ToString("N2"), Fase.QuantitaProdotta.ToString("N2")}
+                Row.Cells.Add(New WebControls.TableCell With {.CssClass = "CellaBordataInferiore", .Text = HttpUtility.HtmlEncode(Testo)})
+            Next
+            Body.Rows.Add(Row)
+        Next
+        Scroll.Header = Header
+        Scroll.Body = Body
+        Scroll.Footer = GeneraWindowSaldaFasiMassivo_Tabella_Footer(Window)
+    End Sub
+
     Private Sub GeneraWindowSaldaFasiMassivo_Tabella_Intestazione(ByRef Window As WebWindow.WebWindow)
         Try
             Dim Table As New WebControls.Table

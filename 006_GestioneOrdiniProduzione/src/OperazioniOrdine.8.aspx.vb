@@ -192,6 +192,12 @@ Partial Public Class OperazioniOrdine
         End Try
     End Sub
 
+    Private Sub OnComplete(ByVal Container As Control)
+        Dim ChiaveJob As Integer = 0
+        Integer.TryParse(Request("chiavejob") & "", ChiaveJob)
+        GeneraWindowAvanzamentoCompletato(Container, (FunzioniPegasoWeb.RecuperajobMonitor(ChiaveJob).noteEsito & "").Trim)
+    End Sub
+
     Private Sub GeneraWindowAvanzamentoCompletato(ByVal Container As Control, ByVal NotaEsitoJob As String)
         Try
             Dim windowMessage As New WebWindow.ConfirmWindow(Login, "WindowProcessoCompletato")

@@ -411,14 +411,14 @@ Partial Public Class FunzioniAnagraficheCoge
             With RigheDati
                 ' Every column must be present in the current row. Any read or conversion error is
                 ' logged, and Nothing is returned.
-                ConfCausCont = New ConfCausCont With {.Chiave = .Current("CHIAVE"),
-                .CodCausCont = .Current("CODICECAUSCONT"),
-                .Ciclo = .Current("CICLO"),
-                .TipoCausale = .Current("TIPOCAUSALE"),
-                .LocaleEst = .Current("LOCALEESTERO"),
-                .FattEle = .Current("FATTELE"),
-                .Elemento = .Current("ELEMENTO"),
-                .NoIva = .Current("NOIVA")}
+                ConfCausCont = New ConfCausCont With {.Chiave = RigheDati.Current("CHIAVE"),
+                .CodCausCont = RigheDati.Current("CODICECAUSCONT"),
+                .Ciclo = RigheDati.Current("CICLO"),
+                .TipoCausale = RigheDati.Current("TIPOCAUSALE"),
+                .LocaleEst = RigheDati.Current("LOCALEESTERO"),
+                .FattEle = RigheDati.Current("FATTELE"),
+                .Elemento = RigheDati.Current("ELEMENTO"),
+                .NoIva = RigheDati.Current("NOIVA")}
             End With
 
             Return ConfCausCont

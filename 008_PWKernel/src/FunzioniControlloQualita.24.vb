@@ -135,7 +135,7 @@ Partial Public Class FunzioniControlloQualita
             ' recupero informazioni ddt
             ' recupero testata ddt
             Dim objFunzioniDDTFornitore As FunzioniDDTFornitore = New FunzioniDDTFornitore(Login)
-            Dim objTestataDDT As FunzioniDDTFornitore.TestataDDT = objFunzioniDDTFornitore.RecuperaTestataDDTFornitore(dbData, dbDataTran, KDdt)
+            Dim objTestataDDT As FunzioniDDTFornitore.TestataDDTFornitore = objFunzioniDDTFornitore.RecuperaTestataDDTFornitore(dbData, dbDataTran, KDdt)
 
             If objTestataDDT.Chiave <= 0 Then
                 Throw New Exception("er_RecuperaTestataDDTFornitore")

@@ -351,7 +351,7 @@ Partial Public Class FunzioniMagazzino
             For Each ObjAllVenRow As FunzioniAllestimentiVendita.RigaAllestimento In ArrAllVenRows
 
                 'Controlla che la riga dell'ordine di riferimento esista
-                Dim ObjRigaRifOrdineVendita As FunzioniOrdiniVendita.RigaOrdineVendita = ObjOrdini.RecuperaRigaOrdineVendita(DBdata, DBdataTran, ObjAllVenRow.ChiaveRigaOrdine, False, FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                Dim ObjRigaRifOrdineVendita As FunzioniOrdiniVendita.RigaOrdine = ObjOrdini.RecuperaRigaOrdineVendita(DBdata, DBdataTran, ObjAllVenRow.ChiaveRigaOrdine, False, FunzioniCommenti.ModalitaRestituzioneNota.Html)
                 ' Every preparation row must point to an existing sales order row. One missing row
                 ' aborts the whole list.
                 If ObjRigaRifOrdineVendita.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaOrdineVendita_" & ObjAllVenRow.ChiaveRigaOrdine)

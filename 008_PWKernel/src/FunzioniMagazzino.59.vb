@@ -313,7 +313,7 @@ Partial Public Class FunzioniMagazzino
             ColumnsWhere.Add("CHIAVE=" & ChiaveConf)
             ' The lock is taken only when IsDBRecordLock reports none. When a lock is already
             ' reported, nothing is written and the method still returns True.
-            Dim IsLock As IsDBRecordLockType = Utility.IsDBRecordLock(DBdata, DBdataTran, ColumnsWhere, "pw_marginiconf", True)
+            Dim IsLock As RecordLock = Utility.IsDBRecordLock(DBdata, DBdataTran, ColumnsWhere, "pw_marginiconf", True)
             'Blocco della risorse se non già bloccata
             If (IsLock.isLock = False) Then
                 ' The lock is tagged with the current Login.SessionID and the name

@@ -71,7 +71,7 @@ Partial Public Class FunzioniOrdiniProduzione
             ad.Fill(TabPrg)
             Dim RigheDati As IEnumerator(Of DataRow) = TabPrg.Rows.GetEnumerator
             While RigheDati.MoveNext
-                Dim Record As StrutturaRilevazioneCambioLottoComponenteGALDANEX
+                Dim Record As RilevazioneCambioLottoComponenteGALDANEX
 
                 Record = RiempiStrutturaRilevazioneCambioLottoComponenteGALDANEX(RigheDati)
                 Result.Add(Record)
@@ -145,7 +145,7 @@ Partial Public Class FunzioniOrdiniProduzione
             ad.Fill(TabPrg)
             Dim RigheDati As IEnumerator(Of DataRow) = TabPrg.Rows.GetEnumerator
             While RigheDati.MoveNext
-                Dim Record As StrutturaRilevazioneCambioLottoComponenteGALDANEX
+                Dim Record As RilevazioneCambioLottoComponenteGALDANEX
 
                 Record = RiempiStrutturaRilevazioneCambioLottoComponenteGALDANEX(RigheDati)
                 Result.Add(Record)

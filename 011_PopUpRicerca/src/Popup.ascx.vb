@@ -281,7 +281,7 @@ Public Class PopupGenerico
                 Dim Document As FunzioniDocumentale.DocumentProperty
                 Document = FunzDocumentale.ProprietaDocumento(DBGlobal, CodeDoc)
                 Select Case Document.TipoPercorso
-                    Case FunzioniDocumentale.TipoPercorso.FileSystem
+                    Case FunzioniDocumentale.TipoPercorso.Relativo
                         If Document.File <> "" Then
                             AliasPath = "~\Fileviewer.aspx?file=" & Utility.CryptData(Login.RootPath & "\" & Document.File & "") & "&mime=" & Document.Mime & "&contenttype=image"
                             Percorso = Login.RootPath & "\" & Document.File & ""
@@ -604,7 +604,7 @@ Public Class PopupGenerico
 
     Private Sub GeneraPopup_Tabella_ToolBar(ByRef Window As WebWindow.WebWindow)
         Try
-            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolWindow_" & Request("idpopupricerca"), False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.AttivaConPulsanti)
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolWindow_" & Request("idpopupricerca"), False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
             'Bottoni aggiunti al toolbar
             Dim TastoAggiunto As String = ""
             'Seleziona tutti
@@ -613,14 +613,14 @@ Public Class PopupGenerico
             Else
                 TastoAggiunto = "selezionatutti"
             End If
-            ToolBar.AddButton("PRCheckboxSelection(true,'" & Me.ClientID & "_TableDati','GruppoCheck_" & Me.ID & "','" & Me.ClientID & "_HiddenValue');", "ButtonCheck", TastoAggiunto, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.ButtonMarkAll)
+            ToolBar.AddButton("PRCheckboxSelection(true,'" & Me.ClientID & "_TableDati','GruppoCheck_" & Me.ID & "','" & Me.ClientID & "_HiddenValue');", "ButtonCheck", TastoAggiunto, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None)
             'Deseleziona tutti
             If Language.ContainsKey("deselezionatutti") Then
                 TastoAggiunto = Language("deselezionatutti")
             Else
                 TastoAggiunto = "deselezionatutti"
             End If
-            ToolBar.AddButton("PRCheckboxSelection(false,'" & Me.ClientID & "_TableDati','GruppoCheck_" & Me.ID & "','" & Me.ClientID & "_HiddenValue');", "ButtonUncheck", TastoAggiunto, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.ButtonUnMarkAll)
+            ToolBar.AddButton("PRCheckboxSelection(false,'" & Me.ClientID & "_TableDati','GruppoCheck_" & Me.ID & "','" & Me.ClientID & "_HiddenValue');", "ButtonUncheck", TastoAggiunto, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None)
             'Aggiunta del toolbar alla finestra
             Window.Controls.Add(ToolBar)
         Catch ex As Exception

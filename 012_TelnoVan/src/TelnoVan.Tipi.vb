@@ -17,9 +17,13 @@ Partial Public Class TelnoVan
 		Public Const LNG_EN As String = "EN"
 		Public Utente, Username, Password, NomeUtente, CognomeUtente, DescrizioneUtente, EMail, Stampante, UtenteZetaFax, CultureInfo As String
 		Public Azienda, AliasAzienda, GruppoAzienda, ValutaAzienda, NazioneAzienda, NAZIONE, IVAAzienda, Gruppo, UserGroupsList As String
-		Public DBString, DBAziendaString, DBAzienda2String, DBArchivioString, DBGlobalString As String
+		Public DBAzienda2String, DBArchivioString, DBGlobalString As String
+		' properties: callers also read them as DBString() and DBAziendaString()
+		Public Property DBString As String
+		Public Property DBAziendaString As String
 		Public DBType As DBType
-		Public Lingua, SessionID, IDLogin, SessionLogin As String
+		Public Lingua, SessionID, SessionLogin As String
+		Public Property IDLogin As String
 		Public ApplicazioneDelTab, TitoloDelTab, TitoloApplicazioneDelTab, TabSelezionata, Icona, IconaArgo, ColoreArgomento As String
 		Public RootPath, AliasWeb, Image, Storage, TempPath, DocPath, ImagePath, TemplatePath, PWArchivioPath, MessaggiIstantaneiPath As String
 		Public IndirizzoVecchiaPWNET, RangeIndirizziInterni As String

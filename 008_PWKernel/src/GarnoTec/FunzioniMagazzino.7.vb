@@ -250,7 +250,7 @@ Partial Public Class FunzioniMagazzino
                     If (Prodotto.Codice & "").Trim = "" Then Throw New Exception("er_PrelevaProdotto_" & (row("PRODOTTO") & "").Trim)
                     ListaCodiceProdotto.Add((Prodotto.Codice & "").Trim, Prodotto)
                 Else
-                    Prodotto = DirectCast(ListaCodiceProdotto.Item((row("PRODOTTO") & "").Trim), GarnoTec.FunzioniProdotti.Prodotto)
+                    Prodotto = DirectCast(ListaCodiceProdotto.Item((row("PRODOTTO") & "").Trim), FunzioniProdotti.Prodotto)
                 End If
 
                 'ATTENZIONE! Il prodotto è unico a meno del magazzino, vale a dire che uno stesso 
