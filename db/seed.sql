@@ -19,3 +19,19 @@ INSERT IGNORE INTO pw_dashboard_tab (CHIAVE, DESCRIZIONE, ORDINE, UTENTE, GRUPPO
 INSERT IGNORE INTO pw_notifiche (DITTA, CHIAVE, PROGRAMMAORIGINE, TITOLONOTIFICA, DESCNOTIFICA, UTENTENOTIFICA, DATAORANOTIFICA,
   DATAORANOTIFICAORIGINALE, DATACREAZIONE, USERCREAZIONE, MOSTRATA)
   VALUES ('01', 1, 'PWNET', 'Benvenuto', 'Prima notifica di prova', 'pwnet', CURRENT_TIMESTAMP, CURRENT_TIMESTAMP, CURRENT_TIMESTAMP, 'pwnet', 1);
+-- 006 GestioneOrdiniProduzione: one page configuration row per screen
+DELETE FROM an_app_conf WHERE PROGRAMMA = 'GestioneOrdiniProduzione';
+INSERT INTO an_app_conf (PROGRAMMA, PAGINA, TITLE, TITLETAB, ASCX) VALUES
+  ('GestioneOrdiniProduzione', 1, 'Ordini di produzione', 'Ordini produzione', 'Applications/GestioneOrdiniProduzione/Desktop.ascx'),
+  ('GestioneOrdiniProduzione', 2, 'Operazioni ordine', 'Ordini produzione', 'Applications/GestioneOrdiniProduzione/OperazioniOrdine.ascx'),
+  ('GestioneOrdiniProduzione', 3, 'Gestione montaggio', 'Montaggio', 'Applications/GestioneOrdiniProduzione/GestioneMontaggio.ascx'),
+  ('GestioneOrdiniProduzione', 4, 'Gestione lavorazioni', 'Lavorazioni', 'Applications/GestioneOrdiniProduzione/GestioneLavorazioni.ascx'),
+  ('GestioneOrdiniProduzione', 5, 'Ricerca ordini di produzione', 'Ricerca ordini', 'Applications/GestioneOrdiniProduzione/RicercaOrdini.ascx'),
+  ('GestioneOrdiniProduzione', 6, 'Scheda ordine di produzione', 'Scheda ordine', 'Applications/GestioneOrdiniProduzione/SchedaOrdine.ascx'),
+  ('GestioneOrdiniProduzione', 7, 'Parametri macchine', 'Parametri macchine', 'Applications/GestioneOrdiniProduzione/AssegnaParametriMacchine.ascx'),
+  ('GestioneOrdiniProduzione', 8, 'Programmazione produzione', 'Programmazione', 'Applications/GestioneOrdiniProduzione/ProgrammazioneProduzione.ascx'),
+  ('GestioneOrdiniProduzione', 9, 'Programmazione produzione', 'Programmazione', 'Applications/GestioneOrdiniProduzione/Melrotro_ProgProd.ascx'),
+  ('GestioneOrdiniProduzione', 10, 'Gestione MES', 'MES', 'Applications/GestioneOrdiniProduzione/GestioneMES.ascx'),
+  ('GestioneOrdiniProduzione', 11, 'Schedulazione produzione', 'Schedulazione', 'Applications/GestioneOrdiniProduzione/SchedulazioneProduzione.ascx'),
+  ('GestioneOrdiniProduzione', 12, 'Ore commesse', 'Ore commesse', 'Applications/GestioneOrdiniProduzione/GestioneOreCommesse.ascx'),
+  ('GestioneOrdiniProduzione', 13, 'Ore commessa', 'Ore commessa', 'Applications/GestioneOrdiniProduzione/OperazioniOreCommessa.ascx');

@@ -72,7 +72,7 @@ Public Class BrataLor_FatturaVendita
             ' Reprinting the same invoice targets the same path.
             Dim NomeFile As String = "FTV_" & Fattura.NumeroFattura & "_" & Fattura.DataFattura & ".pdf"
             Dim PathFile As String = Utility.CreatePath(TypePath.Documenti, "GENERIC") & NomeFile
-            Dim Report As New Report
+            Dim Report As New Siberix.Report.Report
 
             PDF(DBData, Report, Fattura)
 
@@ -99,7 +99,7 @@ Public Class BrataLor_FatturaVendita
     ''' Sets up an A4 portrait section with header and footer before the body container. Errors are
     ''' logged, not raised, so GeneraStampa publishes whatever was built.
     ''' </summary>
-    Private Sub PDF(ByRef DBData As OdbcConnection, ByRef Report As Report, ByVal TestataFattura As TestataFatturaVendita)
+    Private Sub PDF(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal TestataFattura As TestataFatturaVendita)
         Try
             'SECTION
             Dim Section As ISection = Report.AddSection()

@@ -150,7 +150,7 @@ Public Class Dordavio_FatturaVendita
   ''' Sets up an A4 portrait section, adds the page header and footer, then fills the body
   ''' container. The header and footer repeat on every page.
   ''' </summary>
-  Private Sub PDF(ByRef DBData As OdbcConnection, ByRef DBsys As OdbcConnection, ByRef Report As Report,
+  Private Sub PDF(ByRef DBData As OdbcConnection, ByRef DBsys As OdbcConnection, ByRef Report As Siberix.Report.Report,
                   ByVal TestataFattura As FunzioniFattureVendita.TestataFatturaVendita,
                   ByVal StampaImballi As Boolean,
                   ByVal Intestatario As FunzioniElementi.AnagraficaElementi)

@@ -213,7 +213,7 @@ Partial Public Class OperazioniFatture
         Dim Tabella As Table
         Dim Riga As TableRow
         Dim Cella As TableCell
-        Dim RicercaFornitore As PopupRicerca
+        Dim RicercaFornitore As PopUpRicerca.PopupRicerca
 
         Try
             VenAppDBConnection.ConnectionString = Login.DBAziendaString
@@ -260,7 +260,7 @@ Partial Public Class OperazioniFatture
             CellaBorder.Width = Unit.Percentage(70)
             ' The search is limited to supplier entities by the filter below and shows RAGIONE as
             ' its description.
-            RicercaFornitore = New PopupRicerca(Login, "RicercaFornitore", "an_enti", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+            RicercaFornitore = New PopUpRicerca.PopupRicerca(Login, "RicercaFornitore", "an_enti", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
             RicercaFornitore.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
             RicercaFornitore.Width = Unit.Percentage(98)
             RicercaFornitore.DescriptionField = "RAGIONE"

@@ -96,7 +96,7 @@ Public Class Jalvevio_FatturaProforma
             Dim PathFilePDF As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.CartellaGenerica, "GENERIC", "", "", 0, "") & NomeFile
 
             ' Carico la classe per la creazione del report
-            Dim ClassReport As New Report.Report
+            Dim ClassReport As New Siberix.Report.Report
 
             ' Richiama la funziona per generare i documenti in PDF
             PDF(DBData, DBsys, ClassReport, Testata, Intestatario)
@@ -192,7 +192,7 @@ Public Class Jalvevio_FatturaProforma
         Try
             ' Imposto lo stile del font per l'inserimento della numerazione delle pagine
             Dim StileNumPag As Siberix.Report.Text.Style = _
-                                                New Report.Text.Style(New Graphics.Font("Arial", 8), _
+                                                New Siberix.Report.Text.Style(New Graphics.Font("Arial", 8), _
                                                                       Siberix.Graphics.Brushes.Black)
 
             ' Imposto il footer del documento 
@@ -306,18 +306,18 @@ Public Class Jalvevio_FatturaProforma
         Try
             ' Costruisco gli stili che andrò ad utilizzare 
             Dim StileTesto9Grass As Siberix.Report.Text.Style = _
-                                                                New Report.Text.Style(New Graphics.Font("Arial", 9, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+                                                                New Siberix.Report.Text.Style(New Graphics.Font("Arial", 9, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
 
             ' Costruisco gli stili che andrò ad utilizzare 
             Dim StileTesto8Grass As Siberix.Report.Text.Style = _
-                                                                New Report.Text.Style(New Graphics.Font("Arial", 8, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+                                                                New Siberix.Report.Text.Style(New Graphics.Font("Arial", 8, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
 
             Dim StileTestoNormaleBold As Siberix.Report.Text.Style = _
-                                                                    New Report.Text.Style(New Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
+                                                                    New Siberix.Report.Text.Style(New Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
 
             ' Costruisco gli stili che andrò ad utilizzare 
             Dim StileTesto5Grass As Siberix.Report.Text.Style = _
-                                                                New Report.Text.Style(New Graphics.Font("Arial", 5), Siberix.Graphics.Brushes.Black)
+                                                                New Siberix.Report.Text.Style(New Graphics.Font("Arial", 5), Siberix.Graphics.Brushes.Black)
 
 
             ' Ricavo l'oggetto HEADER della tabella
@@ -944,7 +944,7 @@ Public Class Jalvevio_FatturaProforma
         Try
             ' Costruisco gli stili che andrò ad utilizzare 
             Dim StileTesto8GrassBis As Siberix.Report.Text.Style = _
-            New Report.Text.Style(New Graphics.Font("Arial", 8, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            New Siberix.Report.Text.Style(New Graphics.Font("Arial", 8, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
 
             ' Creo il colore di sfondo per l'Header della tabella secondaria 
             Dim Sfondo As New SolidColorBrush(New Color(170, 221, 187))
@@ -1095,7 +1095,7 @@ Public Class Jalvevio_FatturaProforma
             Dim FunzProd As New PWKernel.FunzioniProdotti(Login)
 
             Dim StileTesto7 As Siberix.Report.Text.Style = _
-                    New Report.Text.Style(New Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
+                    New Siberix.Report.Text.Style(New Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
 
             ' Carico prima tutte le NOTE in TESTATA per la fattura e da qui verifico se trascriverle e quali trascrivere
             ' Si considera, per il momento, che nelle note di testa con FATTURA a TRUE vengono stampate a prescindere
@@ -1594,7 +1594,7 @@ Public Class Jalvevio_FatturaProforma
                                                        ByVal RigaFattura As PWKernel.FunzioniFattureProforma.RigaFatturaProforma)
         Try
             Dim StileTestoPiccoloItalic As Siberix.Report.Text.Style = _
-                                                                        New Report.Text.Style(New Graphics.Font("Arial", 7, FontStyle.Italic), Siberix.Graphics.Brushes.Black)
+                                                                        New Siberix.Report.Text.Style(New Graphics.Font("Arial", 7, FontStyle.Italic), Siberix.Graphics.Brushes.Black)
 
             ' Aggiungo la nota collegata alla riga (sempre se questa esiste ed è ascrivibile al documento e non SOLO all'etichetta)
             For Each Nota As PWKernel.FunzioniCommenti.Nota In RigaFattura.ListaNote
@@ -1675,7 +1675,7 @@ Public Class Jalvevio_FatturaProforma
         ' so the components sit directly under their kit.
         Try
             Dim StileTestoPiccoloItalic As Siberix.Report.Text.Style =
-                                                                New Report.Text.Style(New Graphics.Font("Arial", 7, FontStyle.Italic), Siberix.Graphics.Brushes.Black)
+                                                                New Siberix.Report.Text.Style(New Graphics.Font("Arial", 7, FontStyle.Italic), Siberix.Graphics.Brushes.Black)
 
             Dim LocalFunzProd As New PWKernel.FunzioniProdotti(Login)
             Dim LocalFunzDB As New PWKernel.FunzioniDistintaBase(Login)
@@ -1824,7 +1824,7 @@ Public Class Jalvevio_FatturaProforma
 
         Try
             Dim StileTestoNormale As Siberix.Report.Text.Style = _
-               New Report.Text.Style(New Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
+               New Siberix.Report.Text.Style(New Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
 
             ' Imposto il DIVIDER nella tabella principale 
             Dim Divider As Siberix.Report.Table.IDivider = TablePrincipale.Divider
@@ -1881,16 +1881,16 @@ Public Class Jalvevio_FatturaProforma
         Try
             ' Imposto gli stili che mi serviranno nel table
             Dim StileTestoGrassBis As Siberix.Report.Text.Style = _
-          New Report.Text.Style(New Graphics.Font("Arial", 9, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+          New Siberix.Report.Text.Style(New Graphics.Font("Arial", 9, FontStyle.Bold), Siberix.Graphics.Brushes.Black)
 
             Dim StileTestoNormaleBis As Siberix.Report.Text.Style = _
-                    New Report.Text.Style(New Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
+                    New Siberix.Report.Text.Style(New Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
 
             Dim StileTestoMicro As Siberix.Report.Text.Style = _
-           New Report.Text.Style(New Graphics.Font("Arial", 4), Siberix.Graphics.Brushes.Black)
+           New Siberix.Report.Text.Style(New Graphics.Font("Arial", 4), Siberix.Graphics.Brushes.Black)
 
             Dim StileTestoPiccoloBis As Siberix.Report.Text.Style = _
-                            New Report.Text.Style(New Graphics.Font("Arial", 6), Siberix.Graphics.Brushes.Black)
+                            New Siberix.Report.Text.Style(New Graphics.Font("Arial", 6), Siberix.Graphics.Brushes.Black)
 
             ' 1) STAMPO LA LEGENDA SUL RIGUARDO DEL TOTALE IL TRASPORTO E LO SCADENZARIO
             ' Inserisco le colonne corrispondenti all'IVA, imponibile, imposta.

@@ -186,7 +186,7 @@ Public Class MELLEVIA_FatturaProforma
 #Region "PDF"
 
     ' Riempie il report
-    Private Sub PDF(ByRef DBData As Odbc.OdbcConnection, ByRef Dbsys As Odbc.OdbcConnection, ByRef Report As Report, _
+    Private Sub PDF(ByRef DBData As Odbc.OdbcConnection, ByRef Dbsys As Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, _
                     ByVal TestataFattura As FunzioniFattureProforma.TestataFatturaProforma, ByVal Intestatario As FunzioniElementi.AnagraficaElementi)
         Try
 
@@ -1066,7 +1066,7 @@ Public Class MELLEVIA_FatturaProforma
 
             ' Costruzione Descrizione
             Text = Cella.AddText
-            Text.Alignment.Horizontal = Report.Alignment.Left
+            Text.Alignment.Horizontal = Siberix.Report.Alignment.Left
             Text.Style = DefaultStyleHeader
             Text.AddContent(Language("jalvevio_articolo"))
 
@@ -1084,7 +1084,7 @@ Public Class MELLEVIA_FatturaProforma
 
             ' Costruzione Descrizione
             Text = Cella.AddText
-            Text.Alignment.Horizontal = Report.Alignment.Center
+            Text.Alignment.Horizontal = Siberix.Report.Alignment.Center
             Text.Style = DefaultStyleHeader
             Text.AddContent("um")
 
@@ -1101,7 +1101,7 @@ Public Class MELLEVIA_FatturaProforma
 
             ' Costruzione Descrizione
             Text = Cella.AddText
-            Text.Alignment.Horizontal = Report.Alignment.Center
+            Text.Alignment.Horizontal = Siberix.Report.Alignment.Center
             Text.Style = DefaultStyleHeader
             Text.AddContent(Language("jalvevio_quantordine"))
 
@@ -1119,7 +1119,7 @@ Public Class MELLEVIA_FatturaProforma
 
             ' Costruzione Descrizione
             Text = Cella.AddText
-            Text.Alignment.Horizontal = Report.Alignment.Center
+            Text.Alignment.Horizontal = Siberix.Report.Alignment.Center
             Text.Style = DefaultStyleHeader
             Text.AddContent(Language("jalvevio_prezzo"))
 
@@ -1136,7 +1136,7 @@ Public Class MELLEVIA_FatturaProforma
 
             ' Costruzione Descrizione
             Text = Cella.AddText
-            Text.Alignment.Horizontal = Report.Alignment.Center
+            Text.Alignment.Horizontal = Siberix.Report.Alignment.Center
             Text.Style = DefaultStyleHeader
             Text.AddContent(Language("jalvevio_sconti"))
 
@@ -1154,7 +1154,7 @@ Public Class MELLEVIA_FatturaProforma
 
             ' Costruzione Descrizione
             Text = Cella.AddText
-            Text.Alignment.Horizontal = Report.Alignment.Center
+            Text.Alignment.Horizontal = Siberix.Report.Alignment.Center
             Text.Style = DefaultStyleHeader
             Text.AddContent(Language("jalvevio_importonetto"))
 
@@ -1172,7 +1172,7 @@ Public Class MELLEVIA_FatturaProforma
 
             ' Costruzione Descrizione
             Text = Cella.AddText
-            Text.Alignment.Horizontal = Report.Alignment.Center
+            Text.Alignment.Horizontal = Siberix.Report.Alignment.Center
             Text.Style = DefaultStyleHeader
             Text.AddContent(Language("jalvevio_iva"))
 

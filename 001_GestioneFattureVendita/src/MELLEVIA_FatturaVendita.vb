@@ -1126,10 +1126,10 @@ Public Class MELLEVIA_FatturaVendita
             DDT = Funzioni.RecuperaTestataDDTVendita(DBData, ChiaveDDT)
             If DDT.Chiave <= 0 Then Throw New Exception("er_RecuperaTestataDDTVendita")
 
-            Dim StileTesto As Report.Text.Style
+            Dim StileTesto As Siberix.Report.Text.Style
             ' Italic style made bold here, so the DDT heading stands out from the italic reference
             ' lines.
-            StileTesto = New Report.Text.Style(New Siberix.Graphics.Font("Arial", 8, Siberix.Graphics.FontStyle.Italic), Siberix.Graphics.Brushes.Black)
+            StileTesto = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 8, Siberix.Graphics.FontStyle.Italic), Siberix.Graphics.Brushes.Black)
             StileTesto.Font.Bold = True
             Dim RowData As Table.IRow
             RowData = Table.AddRow
@@ -1144,7 +1144,7 @@ Public Class MELLEVIA_FatturaVendita
             CellData.Paddings.Bottom = 3
             CellData.Paddings.Horizontal = 3
             CellData.Alignment.Vertical = Siberix.Report.Alignment.Middle
-            Dim Txt As Report.Text.IText
+            Dim Txt As Siberix.Report.Text.IText
             Txt = CellData.AddText
             Txt.Alignment.Horizontal = Siberix.Report.Alignment.Near
             Txt.Style = StileTesto
@@ -1251,8 +1251,8 @@ Public Class MELLEVIA_FatturaVendita
     ''' </summary>
     Private Sub PDF_Body_DatiDoc_RigheDoc_Dati_Riferimenti(ByRef Table As Table.ITable, ByVal RigaFattura As PWKernel.FunzioniFattureVendita.RigaFattura)
         Try
-            Dim StileTesto As Report.Text.Style
-            StileTesto = New Report.Text.Style(New Siberix.Graphics.Font("Arial", 8, Siberix.Graphics.FontStyle.Italic), Siberix.Graphics.Brushes.Black)
+            Dim StileTesto As Siberix.Report.Text.Style
+            StileTesto = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 8, Siberix.Graphics.FontStyle.Italic), Siberix.Graphics.Brushes.Black)
             Dim RowData As Table.IRow
             RowData = Table.AddRow
 
@@ -1266,7 +1266,7 @@ Public Class MELLEVIA_FatturaVendita
             CellData.Paddings.Bottom = 3
             CellData.Paddings.Horizontal = 3
             CellData.Alignment.Vertical = Siberix.Report.Alignment.Middle
-            Dim Txt As Report.Text.IText
+            Dim Txt As Siberix.Report.Text.IText
             Txt = CellData.AddText
             Txt.Alignment.Horizontal = Siberix.Report.Alignment.Near
             Txt.Style = StileTesto
@@ -1370,11 +1370,11 @@ Public Class MELLEVIA_FatturaVendita
     ''' </summary>
     Private Sub PDF_Body_RigheDoc_Dati_Nota(ByRef Table As Table.ITable, ByVal TestoNota As String, ByRef PrimaNota As Boolean)
         Try
-            Dim StileTesto As Report.Text.Style
-            StileTesto = New Report.Text.Style(New Siberix.Graphics.Font("Arial", 7, Siberix.Graphics.FontStyle.Italic), Siberix.Graphics.Brushes.Black)
+            Dim StileTesto As Siberix.Report.Text.Style
+            StileTesto = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 7, Siberix.Graphics.FontStyle.Italic), Siberix.Graphics.Brushes.Black)
             Dim RowData As Table.IRow = Nothing
             Dim CellData As Table.ICell = Nothing
-            Dim Txt As Report.Text.IText = Nothing
+            Dim Txt As Siberix.Report.Text.IText = Nothing
 
             'Aggiunge la riga
             RowData = Table.AddRow
@@ -1435,15 +1435,15 @@ Public Class MELLEVIA_FatturaVendita
     Private Sub PDF_Body_DatiDoc_RigheDoc_Dati(ByRef DBData As OdbcConnection, ByRef Table As Table.ITable, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita, ByRef ElencoImponibili As Hashtable, ByVal Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi, ByVal ObjCausale As PWKernel.FunzioniAnagrafiche.CausaleVendita)
         Try
             'Imposta i font per le note e per le descrizioni delle righe
-            Dim StileNote As Report.Text.Style
-            StileNote = New Report.Text.Style(New Siberix.Graphics.Font("Arial", 7), Siberix.Graphics.Brushes.Black)
-            Dim StileTesto As Report.Text.Style
-            StileTesto = New Report.Text.Style(New Siberix.Graphics.Font("Arial", 8, Siberix.Graphics.FontStyle.Italic), Siberix.Graphics.Brushes.Black)
+            Dim StileNote As Siberix.Report.Text.Style
+            StileNote = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 7), Siberix.Graphics.Brushes.Black)
+            Dim StileTesto As Siberix.Report.Text.Style
+            StileTesto = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 8, Siberix.Graphics.FontStyle.Italic), Siberix.Graphics.Brushes.Black)
 
             'Aggiunge le note
             Dim RowData As Table.IRow = Nothing
             Dim CellData As Table.ICell = Nothing
-            Dim Txt As Report.Text.IText = Nothing
+            Dim Txt As Siberix.Report.Text.IText = Nothing
             Dim Primanota As Boolean = True
             Dim DocNote As ArrayList
             ' The notes include both internal and public ones. In every pass below, a note is
@@ -1763,11 +1763,11 @@ Public Class MELLEVIA_FatturaVendita
     Private Sub PDF_Body_DatiDoc_RigheDoc_Dati_RigaDettagliata(ByRef DBData As OdbcConnection, ByRef Table As Table.ITable, ByVal RigaFattura As PWKernel.FunzioniFattureVendita.RigaFattura)
         Try
             'Imposta il font per le note delle righe
-            Dim StileTesto As Report.Text.Style
-            StileTesto = New Report.Text.Style(New Siberix.Graphics.Font("Arial", 7, Siberix.Graphics.FontStyle.Italic), Siberix.Graphics.Brushes.Black)
+            Dim StileTesto As Siberix.Report.Text.Style
+            StileTesto = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 7, Siberix.Graphics.FontStyle.Italic), Siberix.Graphics.Brushes.Black)
             Dim RowData As Table.IRow
             Dim CellData As Table.ICell
-            Dim Txt As Report.Text.IText
+            Dim Txt As Siberix.Report.Text.IText
 
             'Aggiungo le note
             For Each CurrentNote As PWKernel.FunzioniCommenti.Nota In RigaFattura.ListaNote
@@ -1833,8 +1833,8 @@ Public Class MELLEVIA_FatturaVendita
     ''' </summary>
     Private Sub PDF_Body_Divider(ByRef TablePrincipale As Table.ITable)
         Try
-            Dim StileDivider As Report.Text.Style
-            StileDivider = New Report.Text.Style(New Siberix.Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
+            Dim StileDivider As Siberix.Report.Text.Style
+            StileDivider = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
             Dim Divider As Table.IDivider
             Divider = TablePrincipale.Divider
             Divider.Inner = True
@@ -1861,10 +1861,10 @@ Public Class MELLEVIA_FatturaVendita
     Private Sub PDF_Body_TabellaFooter(ByRef DBData As OdbcConnection, ByRef Table As Table.ITable, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita, ByVal ElencoImponibili As Hashtable, ByVal Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi)
         Try
             'Crea lo stile 
-            Dim StileTitoloFooter As Report.Text.Style
-            StileTitoloFooter = New Report.Text.Style(New Siberix.Graphics.Font("Arial", 9, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
-            Dim StileDatiFooter As Report.Text.Style
-            StileDatiFooter = New Report.Text.Style(New Siberix.Graphics.Font("Arial", 9), Siberix.Graphics.Brushes.Black)
+            Dim StileTitoloFooter As Siberix.Report.Text.Style
+            StileTitoloFooter = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 9, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim StileDatiFooter As Siberix.Report.Text.Style
+            StileDatiFooter = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 9), Siberix.Graphics.Brushes.Black)
 
             'Scrive i totali 
             PDF_Body_TabellaFooter_TotaleFattura(DBData, Table, TestataFattura, ElencoImponibili, Intestatario)
@@ -1881,27 +1881,27 @@ Public Class MELLEVIA_FatturaVendita
     Private Sub PDF_Body_TabellaFooter_TotaleFattura(ByRef DBData As OdbcConnection, ByRef Table As Table.ITable, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita, ByVal ElencoImponibili As Hashtable, ByVal Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi)
         Try
             'Crea lo stile 
-            Dim StileTitoloFooter As Report.Text.Style
-            StileTitoloFooter = New Report.Text.Style(New Siberix.Graphics.Font("Arial", 9, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
-            Dim StileDatiFooter As Report.Text.Style
-            StileDatiFooter = New Report.Text.Style(New Siberix.Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
-            Dim StileMiniDatiFooter As Report.Text.Style
-            StileMiniDatiFooter = New Report.Text.Style(New Siberix.Graphics.Font("Arial", 6), Siberix.Graphics.Brushes.Black)
+            Dim StileTitoloFooter As Siberix.Report.Text.Style
+            StileTitoloFooter = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 9, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
+            Dim StileDatiFooter As Siberix.Report.Text.Style
+            StileDatiFooter = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
+            Dim StileMiniDatiFooter As Siberix.Report.Text.Style
+            StileMiniDatiFooter = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 6), Siberix.Graphics.Brushes.Black)
 
             '----------------------> RIGA IMPONIBILI IVA, SCADENZE E TOTALE
             'Aggiunge una riga
-            Dim RowData As Report.Table.IRow
+            Dim RowData As Siberix.Report.Table.IRow
             RowData = Table.AddRow
             ' The 50-point height is fixed. A long VAT summary or six due dates have to fit in it.
             RowData.Height = New Siberix.Report.FixedHeight(50)
 
             'Imponibili IVA
-            Dim tblInnerIva As Report.Table.ITable
-            Dim RowIva1 As Report.Table.IRow
-            Dim CellIva1 As Report.Table.ICell
-            Dim TxtIva As Report.Text.IText
-            Dim CellData As Report.Table.ICell
-            Dim Txt As Report.Text.IText
+            Dim tblInnerIva As Siberix.Report.Table.ITable
+            Dim RowIva1 As Siberix.Report.Table.IRow
+            Dim CellIva1 As Siberix.Report.Table.ICell
+            Dim TxtIva As Siberix.Report.Text.IText
+            Dim CellData As Siberix.Report.Table.ICell
+            Dim Txt As Siberix.Report.Text.IText
 
             CellData = RowData.AddCell()
             CellData.Width = New RelativeWidth(45)
@@ -1918,7 +1918,7 @@ Public Class MELLEVIA_FatturaVendita
             CellIva1 = RowIva1.AddCell
             CellIva1.Paddings.Vertical = 1
             CellIva1.Paddings.Horizontal = 1
-            CellIva1.Width = New Report.RelativeWidth(50)
+            CellIva1.Width = New Siberix.Report.RelativeWidth(50)
 
             TxtIva = CellIva1.AddText
 
@@ -1977,7 +1977,7 @@ Public Class MELLEVIA_FatturaVendita
                     CellIva1 = RowIva1.AddCell
                     CellIva1.Paddings.Vertical = 1
                     CellIva1.Paddings.Horizontal = 1
-                    CellIva1.Width = New Report.RelativeWidth(50)
+                    CellIva1.Width = New Siberix.Report.RelativeWidth(50)
                     TxtIva = CellIva1.AddText
                     TxtIva.Alignment.Horizontal = Siberix.Report.Alignment.Near
                     TxtIva.Style = StileDatiFooter
@@ -2026,7 +2026,7 @@ Public Class MELLEVIA_FatturaVendita
                 CellIva1 = RowIva1.AddCell
                 CellIva1.Paddings.Vertical = 1
                 CellIva1.Paddings.Horizontal = 1
-                CellIva1.Width = New Report.RelativeWidth(100)
+                CellIva1.Width = New Siberix.Report.RelativeWidth(100)
                 TxtIva = CellIva1.AddText
                 TxtIva.Alignment.Horizontal = Siberix.Report.Alignment.Near
                 TxtIva.Style = StileDatiFooter
@@ -2043,7 +2043,7 @@ Public Class MELLEVIA_FatturaVendita
             CellData.Paddings.Vertical = 1
             CellData.Paddings.Horizontal = 1
             CellData.Alignment.Vertical = Siberix.Report.Alignment.Top
-            Dim TableScadenze As Report.Table.ITable
+            Dim TableScadenze As Siberix.Report.Table.ITable
             TableScadenze = CellData.AddTable
 
             Dim RowScadenze As Table.IRow
@@ -2052,7 +2052,7 @@ Public Class MELLEVIA_FatturaVendita
             CellScadenze = RowScadenze.AddCell
             CellScadenze.Paddings.Vertical = 1
             CellScadenze.Paddings.Horizontal = 1
-            CellScadenze.Width = New Report.RelativeWidth(100)
+            CellScadenze.Width = New Siberix.Report.RelativeWidth(100)
             Dim TextScadenze As Text.IText
             TextScadenze = CellScadenze.AddText
             TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
@@ -2096,7 +2096,7 @@ Public Class MELLEVIA_FatturaVendita
                         CellScadenze = RowScadenze.AddCell
                         CellScadenze.Paddings.Vertical = 1
                         CellScadenze.Paddings.Horizontal = 1
-                        CellScadenze.Width = New Report.RelativeWidth(50)
+                        CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                         TextScadenze = CellScadenze.AddText
                         TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                         TextScadenze.Style = StileDatiFooter
@@ -2107,7 +2107,7 @@ Public Class MELLEVIA_FatturaVendita
                             CellScadenze = RowScadenze.AddCell
                             CellScadenze.Paddings.Vertical = 1
                             CellScadenze.Paddings.Horizontal = 1
-                            CellScadenze.Width = New Report.RelativeWidth(50)
+                            CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                             TextScadenze = CellScadenze.AddText
                             TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                             TextScadenze.Style = StileDatiFooter
@@ -2117,7 +2117,7 @@ Public Class MELLEVIA_FatturaVendita
                             CellScadenze = RowScadenze.AddCell
                             CellScadenze.Paddings.Vertical = 1
                             CellScadenze.Paddings.Horizontal = 1
-                            CellScadenze.Width = New Report.RelativeWidth(50)
+                            CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                             TextScadenze = CellScadenze.AddText
                             TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                             TextScadenze.Style = StileDatiFooter
@@ -2130,7 +2130,7 @@ Public Class MELLEVIA_FatturaVendita
                         CellScadenze = RowScadenze.AddCell
                         CellScadenze.Paddings.Vertical = 1
                         CellScadenze.Paddings.Horizontal = 1
-                        CellScadenze.Width = New Report.RelativeWidth(50)
+                        CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                         TextScadenze = CellScadenze.AddText
                         TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                         TextScadenze.Style = StileDatiFooter
@@ -2141,7 +2141,7 @@ Public Class MELLEVIA_FatturaVendita
                             CellScadenze = RowScadenze.AddCell
                             CellScadenze.Paddings.Vertical = 1
                             CellScadenze.Paddings.Horizontal = 1
-                            CellScadenze.Width = New Report.RelativeWidth(50)
+                            CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                             TextScadenze = CellScadenze.AddText
                             TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                             TextScadenze.Style = StileDatiFooter
@@ -2151,7 +2151,7 @@ Public Class MELLEVIA_FatturaVendita
                             CellScadenze = RowScadenze.AddCell
                             CellScadenze.Paddings.Vertical = 1
                             CellScadenze.Paddings.Horizontal = 1
-                            CellScadenze.Width = New Report.RelativeWidth(50)
+                            CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                             TextScadenze = CellScadenze.AddText
                             TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                             TextScadenze.Style = StileDatiFooter
@@ -2165,7 +2165,7 @@ Public Class MELLEVIA_FatturaVendita
                         CellScadenze = RowScadenze.AddCell
                         CellScadenze.Paddings.Vertical = 1
                         CellScadenze.Paddings.Horizontal = 1
-                        CellScadenze.Width = New Report.RelativeWidth(50)
+                        CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                         TextScadenze = CellScadenze.AddText
                         TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                         TextScadenze.Style = StileDatiFooter
@@ -2176,7 +2176,7 @@ Public Class MELLEVIA_FatturaVendita
                             CellScadenze = RowScadenze.AddCell
                             CellScadenze.Paddings.Vertical = 1
                             CellScadenze.Paddings.Horizontal = 1
-                            CellScadenze.Width = New Report.RelativeWidth(50)
+                            CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                             TextScadenze = CellScadenze.AddText
                             TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                             TextScadenze.Style = StileDatiFooter
@@ -2186,7 +2186,7 @@ Public Class MELLEVIA_FatturaVendita
                             CellScadenze = RowScadenze.AddCell
                             CellScadenze.Paddings.Vertical = 1
                             CellScadenze.Paddings.Horizontal = 1
-                            CellScadenze.Width = New Report.RelativeWidth(50)
+                            CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                             TextScadenze = CellScadenze.AddText
                             TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                             TextScadenze.Style = StileDatiFooter
@@ -2212,7 +2212,7 @@ Public Class MELLEVIA_FatturaVendita
                             CellScadenze = RowScadenze.AddCell
                             CellScadenze.Paddings.Vertical = 1
                             CellScadenze.Paddings.Horizontal = 1
-                            CellScadenze.Width = New Report.RelativeWidth(50)
+                            CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                             TextScadenze = CellScadenze.AddText
                             TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                             TextScadenze.Style = StileDatiFooter
@@ -2223,7 +2223,7 @@ Public Class MELLEVIA_FatturaVendita
                                 CellScadenze = RowScadenze.AddCell
                                 CellScadenze.Paddings.Vertical = 1
                                 CellScadenze.Paddings.Horizontal = 1
-                                CellScadenze.Width = New Report.RelativeWidth(50)
+                                CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                                 TextScadenze = CellScadenze.AddText
                                 TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                                 TextScadenze.Style = StileDatiFooter
@@ -2233,7 +2233,7 @@ Public Class MELLEVIA_FatturaVendita
                                 CellScadenze = RowScadenze.AddCell
                                 CellScadenze.Paddings.Vertical = 1
                                 CellScadenze.Paddings.Horizontal = 1
-                                CellScadenze.Width = New Report.RelativeWidth(50)
+                                CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                                 TextScadenze = CellScadenze.AddText
                                 TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                                 TextScadenze.Style = StileDatiFooter
@@ -2246,7 +2246,7 @@ Public Class MELLEVIA_FatturaVendita
                             CellScadenze = RowScadenze.AddCell
                             CellScadenze.Paddings.Vertical = 1
                             CellScadenze.Paddings.Horizontal = 1
-                            CellScadenze.Width = New Report.RelativeWidth(50)
+                            CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                             TextScadenze = CellScadenze.AddText
                             TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                             TextScadenze.Style = StileDatiFooter
@@ -2257,7 +2257,7 @@ Public Class MELLEVIA_FatturaVendita
                                 CellScadenze = RowScadenze.AddCell
                                 CellScadenze.Paddings.Vertical = 1
                                 CellScadenze.Paddings.Horizontal = 1
-                                CellScadenze.Width = New Report.RelativeWidth(50)
+                                CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                                 TextScadenze = CellScadenze.AddText
                                 TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                                 TextScadenze.Style = StileDatiFooter
@@ -2267,7 +2267,7 @@ Public Class MELLEVIA_FatturaVendita
                                 CellScadenze = RowScadenze.AddCell
                                 CellScadenze.Paddings.Vertical = 1
                                 CellScadenze.Paddings.Horizontal = 1
-                                CellScadenze.Width = New Report.RelativeWidth(50)
+                                CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                                 TextScadenze = CellScadenze.AddText
                                 TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                                 TextScadenze.Style = StileDatiFooter
@@ -2281,7 +2281,7 @@ Public Class MELLEVIA_FatturaVendita
                             CellScadenze = RowScadenze.AddCell
                             CellScadenze.Paddings.Vertical = 1
                             CellScadenze.Paddings.Horizontal = 1
-                            CellScadenze.Width = New Report.RelativeWidth(50)
+                            CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                             TextScadenze = CellScadenze.AddText
                             TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                             TextScadenze.Style = StileDatiFooter
@@ -2292,7 +2292,7 @@ Public Class MELLEVIA_FatturaVendita
                                 CellScadenze = RowScadenze.AddCell
                                 CellScadenze.Paddings.Vertical = 1
                                 CellScadenze.Paddings.Horizontal = 1
-                                CellScadenze.Width = New Report.RelativeWidth(50)
+                                CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                                 TextScadenze = CellScadenze.AddText
                                 TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                                 TextScadenze.Style = StileDatiFooter
@@ -2302,7 +2302,7 @@ Public Class MELLEVIA_FatturaVendita
                                 CellScadenze = RowScadenze.AddCell
                                 CellScadenze.Paddings.Vertical = 1
                                 CellScadenze.Paddings.Horizontal = 1
-                                CellScadenze.Width = New Report.RelativeWidth(50)
+                                CellScadenze.Width = New Siberix.Report.RelativeWidth(50)
                                 TextScadenze = CellScadenze.AddText
                                 TextScadenze.Alignment.Horizontal = Siberix.Report.Alignment.Near
                                 TextScadenze.Style = StileDatiFooter
@@ -2325,10 +2325,10 @@ Public Class MELLEVIA_FatturaVendita
                 CellData.Paddings.Vertical = 3
                 CellData.Paddings.Horizontal = 3
                 CellData.Alignment.Vertical = Siberix.Report.Alignment.Top
-                Dim tblTotali As Report.Table.ITable = CellData.AddTable
-                Dim rTotali As Report.Table.IRow
-                Dim cTot As Report.Table.ICell
-                Dim tTot As Report.Text.IText
+                Dim tblTotali As Siberix.Report.Table.ITable = CellData.AddTable
+                Dim rTotali As Siberix.Report.Table.IRow
+                Dim cTot As Siberix.Report.Table.ICell
+                Dim tTot As Siberix.Report.Text.IText
                 ' The withholding row appears only when TotRitenuta is non-zero. Its amount is
                 ' always formatted with 2 decimals and prefixed by the currency code.
                 If TestataFattura.TotRitenuta <> 0 Then
@@ -2336,7 +2336,7 @@ Public Class MELLEVIA_FatturaVendita
                     cTot = rTotali.AddCell
                     cTot.Paddings.Vertical = 1
                     cTot.Paddings.Horizontal = 1
-                    cTot.Width = New Report.RelativeWidth(40)
+                    cTot.Width = New Siberix.Report.RelativeWidth(40)
                     tTot = cTot.AddText
                     tTot.Alignment.Horizontal = Siberix.Report.Alignment.Far
                     tTot.Style = StileTitoloFooter
@@ -2348,7 +2348,7 @@ Public Class MELLEVIA_FatturaVendita
                     tTot.AddContent(": ")
 
                     cTot = rTotali.AddCell
-                    cTot.Width = New Report.RelativeWidth(60)
+                    cTot.Width = New Siberix.Report.RelativeWidth(60)
                     cTot.Paddings.Vertical = 1
                     cTot.Paddings.Horizontal = 1
                     cTot.Alignment.Vertical = Siberix.Report.Alignment.Top
@@ -2362,7 +2362,7 @@ Public Class MELLEVIA_FatturaVendita
                 cTot = rTotali.AddCell
                 cTot.Paddings.Vertical = 1
                 cTot.Paddings.Horizontal = 1
-                cTot.Width = New Report.RelativeWidth(40)
+                cTot.Width = New Siberix.Report.RelativeWidth(40)
                 tTot = cTot.AddText
                 tTot.Alignment.Horizontal = Siberix.Report.Alignment.Far
                 tTot.Style = StileTitoloFooter
@@ -2374,7 +2374,7 @@ Public Class MELLEVIA_FatturaVendita
                 tTot.AddContent(": ")
 
                 cTot = rTotali.AddCell
-                cTot.Width = New Report.RelativeWidth(60)
+                cTot.Width = New Siberix.Report.RelativeWidth(60)
                 cTot.Paddings.Vertical = 1
                 cTot.Paddings.Horizontal = 1
                 cTot.Alignment.Vertical = Siberix.Report.Alignment.Top

@@ -509,7 +509,7 @@ Partial Public Class OperazioniFatture
                 If (Request("azione") = "trasformarighefatturaintransito" OrElse If(Request("azione"), "").Trim = "creafatturadaddt" OrElse If(Request("azione"), "").Trim = "creafatturadaallestimento") AndAlso ListaParametri.ContainsKey("NONFILTRAREPERCAUSALEVENDITA") AndAlso Boolean.Parse(ListaParametri("NONFILTRAREPERCAUSALEVENDITA")) = True Then
                     'CASO TRASFORMAZIONE IN FATTURA DELLE RIGHE CONSEGNA IN TRANSITO
                     'L'UTENTE CAMBIA NELLA SCELTA OPZIONI UNA CAUSALE COMPATIBILE PER OGNI RIGA
-                    ContainerCausale = New PopupRicerca(Me.Login, "RicercaCausale", "an_causaliven", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                    ContainerCausale = New PopUpRicerca.PopupRicerca(Me.Login, "RicercaCausale", "an_causaliven", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                     ContainerCausale.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
                     ContainerCausale.Width = Unit.Percentage(90)
                     ContainerCausale.Filter = "TIPOCAUSALE NOT IN('P','T','O')"
@@ -539,7 +539,7 @@ Partial Public Class OperazioniFatture
                     CellaRigaTabellaTestata.Controls.Add(ContainerCausale)
                 ElseIf (If(Request("azione"), "").Trim = "creanotaaccreditodaresocommerciale") OrElse _
                 (If(Request("azione"), "").Trim = "creanotacdareclamo") Then
-                    ContainerCausale = New PopupRicerca(Me.Login, "RicercaCausale", "an_causaliven", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                    ContainerCausale = New PopUpRicerca.PopupRicerca(Me.Login, "RicercaCausale", "an_causaliven", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                     ContainerCausale.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
                     ContainerCausale.Width = Unit.Percentage(90)
                     ContainerCausale.Filter = "TIPOCAUSALE='N'"
@@ -554,7 +554,7 @@ Partial Public Class OperazioniFatture
                 ElseIf If(Request("azione"), "").Trim = "creafatturaaccontodaordinevendita" Then
                     'l'utente cambia nella scelta opzioni eventualmete l'ordine
                     '  'di vendita di riferimento per la fattura di acconto
-                    ContainerCausale = New PopupRicerca(Me.Login, "RicercaCausale", "an_causaliven", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                    ContainerCausale = New PopUpRicerca.PopupRicerca(Me.Login, "RicercaCausale", "an_causaliven", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                     ContainerCausale.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
                     ContainerCausale.Width = Unit.Percentage(90)
                     ContainerCausale.Filter = "TIPOCAUSALE='A'"
@@ -661,7 +661,7 @@ Partial Public Class OperazioniFatture
             CellaRigaTabellaTestata = New TableCell
             If If(Request("azione"), "").Trim <> "fatturazionecentralizzata" Then
 
-                Dim ContainerMod As New PopupRicerca(Me.Login, "RicercaModalitaPagamento", "an_modpag", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                Dim ContainerMod As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaModalitaPagamento", "an_modpag", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                 ContainerMod.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
                 ContainerMod.Width = Unit.Percentage(90)
                 ContainerMod.HighLight = True
@@ -865,7 +865,7 @@ Partial Public Class OperazioniFatture
                 End If
                 RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
                 CellaRigaTabellaTestata = New TableCell
-                Dim ContainerModCons As New PopupRicerca(Me.Login, "RicercaModalitaConsegna", "an_modcons", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                Dim ContainerModCons As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaModalitaConsegna", "an_modcons", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                 ContainerModCons.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
                 ContainerModCons.Width = Unit.Percentage(90)
                 ContainerModCons.HighLight = False
@@ -910,7 +910,7 @@ Partial Public Class OperazioniFatture
                 End If
                 RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
                 CellaRigaTabellaTestata = New TableCell
-                Dim ContainerModSped As New PopupRicerca(Me.Login, "RicercaModalitaSpedizione", "an_modsped", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                Dim ContainerModSped As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaModalitaSpedizione", "an_modsped", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                 ContainerModSped.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
                 ContainerModSped.Width = Unit.Percentage(90)
                 ContainerModSped.HighLight = False
@@ -957,7 +957,7 @@ Partial Public Class OperazioniFatture
                 End If
                 RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
                 CellaRigaTabellaTestata = New TableCell
-                Dim ContainerVettore As New PopupRicerca(Me.Login, "RicercaVettore", "an_enti", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                Dim ContainerVettore As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaVettore", "an_enti", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                 ContainerVettore.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
                 ContainerVettore.Width = Unit.Percentage(90)
                 ContainerVettore.HighLight = False
@@ -977,7 +977,7 @@ Partial Public Class OperazioniFatture
                 End If
                 RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
                 CellaRigaTabellaTestata = New TableCell
-                Dim ContainerVettore2 As New PopupRicerca(Me.Login, "RicercaVettore2", "an_enti", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                Dim ContainerVettore2 As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaVettore2", "an_enti", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                 ContainerVettore2.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
                 ContainerVettore2.Width = Unit.Percentage(90)
                 ContainerVettore2.HighLight = False
@@ -1118,7 +1118,7 @@ Partial Public Class OperazioniFatture
                     RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
                     CellaRigaTabellaTestata = New TableCell
                     CellaRigaTabellaTestata.Width = Unit.Percentage(35)
-                    Dim ContainerContattoRifInt As New PopupRicerca(Me.Login, "RicercaContattoRifIntestatario", "an_enti_cont", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                    Dim ContainerContattoRifInt As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaContattoRifIntestatario", "an_enti_cont", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                     ContainerContattoRifInt.CodeField = "CODICE"
                     ContainerContattoRifInt.DescriptionField = "DESCRIZIONE"
                     ContainerContattoRifInt.VisualizzaValue = ModalitaVisualizza.Descrizione
@@ -1186,7 +1186,7 @@ Partial Public Class OperazioniFatture
                     RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
                     CellaRigaTabellaTestata = New TableCell
                     CellaRigaTabellaTestata.ColumnSpan = 3
-                    Dim ContainerIndirizzoIntestatario As New PopupRicerca(Me.Login, "RicercaIndirizzoIntestatario", "an_enti_indi", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                    Dim ContainerIndirizzoIntestatario As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaIndirizzoIntestatario", "an_enti_indi", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                     ContainerIndirizzoIntestatario.Width = Unit.Percentage(95)
                     ContainerIndirizzoIntestatario.CodeField = "CODICE"
                     ContainerIndirizzoIntestatario.DescriptionField = "CONCAT(DESCRIZIONE,' (',INDIRIZZO,' ',CIVICO,' ',LOCALITA,')')"
@@ -1243,7 +1243,7 @@ Partial Public Class OperazioniFatture
                 RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
                 CellaRigaTabellaTestata = New TableCell
                 CellaRigaTabellaTestata.Width = Unit.Percentage(35)
-                Dim ContainerContattoRifFatt As New PopupRicerca(Me.Login, "RicercaContattoRifFatturazione", "an_enti_cont", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                Dim ContainerContattoRifFatt As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaContattoRifFatturazione", "an_enti_cont", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                 ContainerContattoRifFatt.CodeField = "CODICE"
                 ContainerContattoRifFatt.DescriptionField = "DESCRIZIONE"
                 ContainerContattoRifFatt.VisualizzaValue = ModalitaVisualizza.Descrizione
@@ -1322,7 +1322,7 @@ Partial Public Class OperazioniFatture
                 RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
                 CellaRigaTabellaTestata = New TableCell
                 CellaRigaTabellaTestata.ColumnSpan = 3
-                Dim ContainerIndirizzoClieFatt As New PopupRicerca(Me.Login, "RicercaIndirizzoClieFatt", "an_enti_indi", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                Dim ContainerIndirizzoClieFatt As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaIndirizzoClieFatt", "an_enti_indi", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                 ContainerIndirizzoClieFatt.Width = Unit.Percentage(95)
                 ContainerIndirizzoClieFatt.CodeField = "CODICE"
                 ContainerIndirizzoClieFatt.DescriptionField = "CONCAT(DESCRIZIONE,' (',INDIRIZZO,' ',CIVICO,' ',LOCALITA,')')"
@@ -1343,7 +1343,7 @@ Partial Public Class OperazioniFatture
 
                 '  'INSERIMENTO DATI SPEDIZIONE
 
-                Dim RicercaClieSped As PopupRicerca = Nothing
+                Dim RicercaClieSped As PopUpRicerca.PopupRicerca = Nothing
 
                 Dim NascondiClieSped As Boolean = True
 
@@ -1414,7 +1414,7 @@ Partial Public Class OperazioniFatture
                     End If
                     RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
                     CellaRigaTabellaTestata = New TableCell
-                    RicercaClieSped = New PopupRicerca(Me.Login, "RicercaRifClieSped", "an_enti", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                    RicercaClieSped = New PopUpRicerca.PopupRicerca(Me.Login, "RicercaRifClieSped", "an_enti", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                     RicercaClieSped.CodeField = "CODICE"
                     RicercaClieSped.DescriptionField = "RAGIONE"
                     RicercaClieSped.Width = Unit.Percentage(90)
@@ -1438,7 +1438,7 @@ Partial Public Class OperazioniFatture
 
                     RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
                     CellaRigaTabellaTestata = New TableCell
-                    Dim ContainerContattoRifSped As New PopupRicerca(Me.Login, "RicercaContattoRifSpedizione", "an_enti_cont", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                    Dim ContainerContattoRifSped As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaContattoRifSpedizione", "an_enti_cont", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                     ContainerContattoRifSped.CodeField = "CODICE"
                     ContainerContattoRifSped.DescriptionField = "DESCRIZIONE"
                     ContainerContattoRifSped.VisualizzaValue = ModalitaVisualizza.Descrizione
@@ -1520,7 +1520,7 @@ Partial Public Class OperazioniFatture
                     RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
                     CellaRigaTabellaTestata = New TableCell
                     CellaRigaTabellaTestata.ColumnSpan = 3
-                    Dim ContainerIndirizzoClieSped As New PopupRicerca(Me.Login, "RicercaIndirizzoClieSped", "an_enti_indi", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                    Dim ContainerIndirizzoClieSped As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaIndirizzoClieSped", "an_enti_indi", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                     ContainerIndirizzoClieSped.Width = Unit.Percentage(95)
                     ContainerIndirizzoClieSped.CodeField = "CODICE"
                     ContainerIndirizzoClieSped.DescriptionField = "CONCAT(DESCRIZIONE,' (',INDIRIZZO,' ',CIVICO,' ',LOCALITA,')')"
@@ -1559,7 +1559,7 @@ Partial Public Class OperazioniFatture
             RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
             CellaRigaTabellaTestata = New TableCell
             CellaRigaTabellaTestata.Width = Unit.Percentage(35)
-            Dim ContainerBancaApp As New PopupRicerca(Me.Login, "RicercaBancaAppoggio", "an_aziende_bank", Me.ClientID & "_Container4", Me.Login.DBString, Application, Me.ClientID & "_Container5", False, Nothing)
+            Dim ContainerBancaApp As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaBancaAppoggio", "an_aziende_bank", Me.ClientID & "_Container4", Me.Login.DBString, Application, Me.ClientID & "_Container5", False, Nothing)
             ContainerBancaApp.FiltraDitta = False
             ContainerBancaApp.Filter = "CODICEAZIENDA='" & Login.Azienda & "'"
             ContainerBancaApp.CodeField = "CODICEBANCA"
@@ -1614,7 +1614,7 @@ Partial Public Class OperazioniFatture
             RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
             CellaRigaTabellaTestata = New TableCell
             CellaRigaTabellaTestata.Width = Unit.Percentage(35)
-            Dim ContainerOrigineMerce As New PopupRicerca(Me.Login, "RicercaOrigineMerce", "an_nazioni", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+            Dim ContainerOrigineMerce As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaOrigineMerce", "an_nazioni", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
             ContainerOrigineMerce.CodeField = "ISO3166"
             ContainerOrigineMerce.DescriptionField = "DESCRIZIONE"
             ContainerOrigineMerce.FiltraDitta = False
@@ -1645,7 +1645,7 @@ Partial Public Class OperazioniFatture
             RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
             CellaRigaTabellaTestata = New TableCell
             CellaRigaTabellaTestata.Width = Unit.Percentage(35)
-            Dim ContainerBancaCliente As New PopupRicerca(Me.Login, "RicercaBancaCliente", "an_banche", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+            Dim ContainerBancaCliente As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaBancaCliente", "an_banche", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
             ContainerBancaCliente.AutoComplete = False
             ContainerBancaCliente.Width = Unit.Percentage(90)
             ContainerBancaCliente.VisualizzaValue = ModalitaVisualizza.Descrizione
@@ -1683,7 +1683,7 @@ Partial Public Class OperazioniFatture
                     CellaRigaTabellaTestata = New TableCell
                     CellaRigaTabellaTestata.ColumnSpan = 3
 
-                    Dim ContainerAspettoBeni1 As New PopupRicerca(Me.Login, "RicercaAspetto1", "an_aspbeni", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                    Dim ContainerAspettoBeni1 As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaAspetto1", "an_aspbeni", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                     ContainerAspettoBeni1.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
                     ContainerAspettoBeni1.Width = Unit.Percentage(95)
                     ContainerAspettoBeni1.CodeField = "CODICE"
@@ -1727,7 +1727,7 @@ Partial Public Class OperazioniFatture
                     RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
                     CellaRigaTabellaTestata = New TableCell
                     CellaRigaTabellaTestata.ColumnSpan = 3
-                    Dim ContainerAspettoBeni2 As New PopupRicerca(Me.Login, "RicercaAspetto2", "an_aspbeni", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                    Dim ContainerAspettoBeni2 As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaAspetto2", "an_aspbeni", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                     ContainerAspettoBeni2.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
                     ContainerAspettoBeni2.Width = Unit.Percentage(95)
                     ContainerAspettoBeni2.CodeField = "CODICE"
@@ -1995,7 +1995,7 @@ Partial Public Class OperazioniFatture
                 RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
                 CellaRigaTabellaTestata = New TableCell
                 CellaRigaTabellaTestata.ColumnSpan = 3
-                Dim ContainerRiferimentiFatture As New PopupRicerca(Me.Login, "RicercaRiferimentiFatture", "dt_fatven_head", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                Dim ContainerRiferimentiFatture As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaRiferimentiFatture", "dt_fatven_head", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                 ContainerRiferimentiFatture.Width = Unit.Percentage(90)
                 ContainerRiferimentiFatture.CodeField = "CHIAVE"
                 ContainerRiferimentiFatture.DescriptionField = "CONCAT(NUMEROFATTURA,' del '," & Utility.SQL_DateFormat("DATAFATTURA", TelnoVan.TelnoVan.DateColType.yyyymmdd, "%d/%m/%Y") & ")"
@@ -2101,7 +2101,7 @@ Partial Public Class OperazioniFatture
             RigaTabellaTestata.Cells.Add(CellaRigaTabellaTestata)
             CellaRigaTabellaTestata = New TableCell
             CellaRigaTabellaTestata.ColumnSpan = 3
-            Dim ContainerMotivazioneDoc As New PopupRicerca(Me.Login, "RicercaMotivazioneDoc", "an_motiv_notecr", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+            Dim ContainerMotivazioneDoc As New PopUpRicerca.PopupRicerca(Me.Login, "RicercaMotivazioneDoc", "an_motiv_notecr", Me.ClientID & "_Container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
             ContainerMotivazioneDoc.Width = Unit.Percentage(90)
             ContainerMotivazioneDoc.CodeField = "CODICE"
             ContainerMotivazioneDoc.DescriptionField = "DESCRIZIONE"

@@ -183,7 +183,7 @@ Partial Public Class OperazioniFatture
                 If DateTime.TryParseExact(("" & StatoFattElettronica.DataInvio).Trim,
                                           "yyyy'-'MM'-'dd'T'HH':'mm':'ss'.'fff'Z'",
                                           New System.Globalization.DateTimeFormatInfo(),
-                                          Globalization.DateTimeStyles.None,
+                                          System.Globalization.DateTimeStyles.None,
                                           DataInvio) = False Then
                     Throw New Exception("er_ParseData_" & StatoFattElettronica.DataInvio)
                 End If

@@ -413,7 +413,7 @@ Partial Public Class OperazioniFatture
             Cella = New TableCell
             'AGGIUNGO LA POPUP DI RICERCA DELLA COMMESSA
             Cella.Style.Add("text-align", "-webkit-center")
-            Dim PopupRicCommessa As New PopupRicerca(Login, "TextCommessa", "dt_commes", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+            Dim PopupRicCommessa As New PopUpRicerca.PopupRicerca(Login, "TextCommessa", "dt_commes", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
             ' Lists only job orders whose DATACHIUSURA is 0 or not earlier than the invoice
             ' date. DataFattura is concatenated without quotes, so it is compared as a number.
             PopupRicCommessa.Filter = "(DATACHIUSURA = 0 OR DATACHIUSURA >= " & ObjFattura.DataFattura & ")"
@@ -530,7 +530,7 @@ Partial Public Class OperazioniFatture
                 BodyCell.Width = Unit.Percentage(50)
                 BodyCell.HorizontalAlign = HorizontalAlign.Center
                 'AGGIUNGO LA POPUP DI RICERCA DELLA COMMESSA per ogni riga
-                Dim PopupRicCommessa = New PopupRicerca(Login, "TextCommessa_" & ObjRigaFattura.Chiave, "dt_commes", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
+                Dim PopupRicCommessa = New PopUpRicerca.PopupRicerca(Login, "TextCommessa_" & ObjRigaFattura.Chiave, "dt_commes", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                 PopupRicCommessa.Filter = "(DATACHIUSURA = 0 OR DATACHIUSURA >= " & ObjFattura.DataFattura & ")"
                 If Login.ParametriAziendali.ContainsKey("FILTROCOMMESSAPERCLIENTE") AndAlso Boolean.Parse(Login.ParametriAziendali("FILTROCOMMESSAPERCLIENTE")) Then
                     PopupRicCommessa.Filter &= " AND (CODICEELEMENTO = '' OR CODICEELEMENTO = '" & Replace(ObjFattura.ClienteFatturazione, "'", "''") & "')"

@@ -23,6 +23,9 @@ Imports OfficeOpenXml.Style
 Partial Public Class OperazioniFattureProforma
     Inherits System.Web.UI.UserControl
 
+    ' Non-breaking space between a label and what follows it in the header cells.
+    Private Const ourNONbrSpace As String = "&nbsp;"
+
 #Region "FattureProformaVendita"
     ''' <summary>
     ''' Builds the header panel for creating, copying or editing a proforma invoice and adds it to
@@ -207,7 +210,7 @@ Partial Public Class OperazioniFattureProforma
                     If CodiceValuta = Login.ValutaAzienda Then
                         TassoCambio = 1
                     Else
-                        CambioValuta(DBData, Login.ValutaAzienda, CodiceValuta, DataFattura, 1, TassoCambio)
+                        Utility.CambioValuta(DBData, Login.ValutaAzienda, CodiceValuta, DataFattura, 1, TassoCambio)
                     End If
                 End If
             Else
@@ -220,7 +223,7 @@ Partial Public Class OperazioniFattureProforma
                         If CodiceValuta = Login.ValutaAzienda Then
                             TassoCambio = 1
                         Else
-                            CambioValuta(DBData, Login.ValutaAzienda, CodiceValuta, DataFattura, 1, TassoCambio)
+                            Utility.CambioValuta(DBData, Login.ValutaAzienda, CodiceValuta, DataFattura, 1, TassoCambio)
                         End If
                     End If
                 End If
@@ -250,7 +253,7 @@ Partial Public Class OperazioniFattureProforma
             Dim CollNumDoc As String
             Dim CellaTestataNumeroFattura As New TableCell
             CollNumDoc = ""
-            If Not generaHTMLConfCodice(CellaTestataNumeroFattura, listConfNumDoc, NumeroFattura, "", Me.ClientID, CollNumDoc, "") Then Throw New Exception("er_generaHTMLConfCodice")
+            If Not FunzioniPegasoWeb.generaHTMLConfCodice(CellaTestataNumeroFattura, listConfNumDoc, NumeroFattura, "", Me.ClientID, CollNumDoc, "") Then Throw New Exception("er_generaHTMLConfCodice")
             ' ParamContainer is the body of a single-quoted JavaScript string that AjaxExecute
             ' receives. Server values are URL-encoded and then JavaScript-escaped. Client values
             ' are spliced in as "' + expr + '", so they are read from the form when the handler
@@ -380,7 +383,7 @@ Partial Public Class OperazioniFattureProforma
                 ' automatically.
                 If If(Request("azione"), "").Trim = "creafatturaproformadaddttrasporto" AndAlso ObjDDTTrasporto.TipoElemento = "FORNITORE" Then
 
-                    RicercaIntestatario.Filter += "  AND CODICE IN (SELECT ELEMENTO FROM an_enti_pfin WHERE CODFORNCORR = '" & ValidateString(ObjDDTTrasporto.CodiceElemento) & "')"
+                    RicercaIntestatario.Filter += "  AND CODICE IN (SELECT ELEMENTO FROM an_enti_pfin WHERE CODFORNCORR = '" & Utility.ValidateString(ObjDDTTrasporto.CodiceElemento) & "')"
                     RicercaIntestatario.AutocompleteIfSingleEntry = True
                 End If
 
@@ -819,7 +822,7 @@ Partial Public Class OperazioniFattureProforma
             CellaTestata.Width = Unit.Percentage(35)
             ' Shows the billing customer when one is set, otherwise the holder.
             If If(ObjCliente.ClienteFatturazione, "").Trim <> "" Then
-                CellaTestata.Text = ObjCliente.ClienteFatturazione & " - " & GetCodeValue(DBData, "an_enti", ObjCliente.ClienteFatturazione, "CODICE", "RAGIONE") & ""
+                CellaTestata.Text = ObjCliente.ClienteFatturazione & " - " & Utility.GetCodeValue(DBData, "an_enti", ObjCliente.ClienteFatturazione, "CODICE", "RAGIONE") & ""
             ElseIf If(ObjCliente.Codice, "").Trim() <> "" Then
                 CellaTestata.Text = ObjCliente.Codice & " - " & ObjCliente.RagioneSociale
             End If
@@ -972,7 +975,7 @@ Partial Public Class OperazioniFattureProforma
                     ConfigurazioneIndirizzoInt.Add("(STATO IS NULL OR STATO='')")
                     ' Counts only active addresses, meaning STATO is empty or NULL. More than one
                     ' active address shows a warning icon with a tooltip.
-                    NumInd = GetCodeValue(DBData, "an_enti_indi", ObjCliente.Codice, "ELEMENTO", "COUNT(INDIRIZZO)", True, ConfigurazioneIndirizzoInt)
+                    NumInd = Utility.GetCodeValue(DBData, "an_enti_indi", ObjCliente.Codice, "ELEMENTO", "COUNT(INDIRIZZO)", True, ConfigurazioneIndirizzoInt)
                     If NumInd > 1 Then
                         If Language.ContainsKey("at_indirizzi") Then
                             CellaTestata.ToolTip = Language("at_indirizzi")
@@ -1047,7 +1050,7 @@ Partial Public Class OperazioniFattureProforma
 
                 Dim ConfigurazioneIndirizzoInt As New StringCollection
                 ConfigurazioneIndirizzoInt.Add("(STATO IS NULL OR STATO='')")
-                Dim NumInd As Integer = GetCodeValue(DBData, "an_enti_indi", CodiceClienteInd, "ELEMENTO", "COUNT(INDIRIZZO)", True, ConfigurazioneIndirizzoInt)
+                Dim NumInd As Integer = Utility.GetCodeValue(DBData, "an_enti_indi", CodiceClienteInd, "ELEMENTO", "COUNT(INDIRIZZO)", True, ConfigurazioneIndirizzoInt)
                 RigaTestata = New TableRow
                 CellaTestata = New TableCell
                 Dim LabelIndirizzo As New Label
@@ -1645,7 +1648,7 @@ Partial Public Class OperazioniFattureProforma
 
         Catch ex As Exception
             ' Errors are logged with the current user and not rethrown.
-            LogRecord(ex, Login.Utente)
+            Utility.LogRecord(ex, Login.Utente)
         End Try
     End Sub
 

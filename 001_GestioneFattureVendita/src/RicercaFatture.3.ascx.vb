@@ -545,7 +545,7 @@ Partial Public Class RicercaFatture
             StampaTabella_ToolBar_Caption(TB)
             Me.Controls.Add(TB)
         Catch ex As Exception
-            LogRecord(ex, Login.Utente)
+            Utility.LogRecord(ex, Login.Utente)
         End Try
     End Sub
 

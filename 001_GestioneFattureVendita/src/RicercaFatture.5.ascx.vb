@@ -763,7 +763,7 @@ Partial Public Class RicercaFatture
 
             Return risultato
         Catch ex As Exception
-            LogRecord(ex, Login.Utente)
+            Utility.LogRecord(ex, Login.Utente)
             Return Nothing
         End Try
     End Function

@@ -423,7 +423,7 @@ Partial Public Class OperazioniFatture
     ''' Builds the document-link dialog and its keyboard handlers, and adds them to this control.
     ''' Errors are only logged, so the page still renders without the dialog.
     ''' </summary>
-    Private Sub GeneraWindowLegaDocumento(ByVal Errore As String)
+    Private Sub GeneraWindowLegaDocumento(Optional ByVal Errore As String = "")
         Try
             Dim WindowLegaDocumento As New WebWindow.WebWindow(Login, "windowlegamidocumento", True, Request("container2"))
             If Language.ContainsKey("legamidocumento") Then

@@ -48,7 +48,7 @@ Partial Class SchedaFattura
             Dim AnagraficaElemento As AnagraficaElementi
 
             ' The throw is caught below; the message carries the holder code for the log.
-            AnagraficaElemento = PrelevaAnagraficaElementi(DBData, TestataFatturaVendita.IntestatarioOriginale)
+            AnagraficaElemento = FunzioniElementi.PrelevaAnagraficaElementi(DBData, TestataFatturaVendita.IntestatarioOriginale)
             If CStr(AnagraficaElemento.Codice).Trim = "" Then
                 Throw New Exception("er_PrelevaAnagraficaElementi_" & TestataFatturaVendita.IntestatarioOriginale)
             End If
@@ -711,7 +711,7 @@ Partial Class SchedaFattura
                 ' The holder is fetched again, with an extra argument, for the e-invoice checks.
                 ' An empty code throws here, and since the toolbar has not been added yet, every
                 ' button built above is lost too.
-                AnagraficaElementoFE = PrelevaAnagraficaElementi(DBData, TestataFatturaVendita.IntestatarioOriginale, , , True)
+                AnagraficaElementoFE = FunzioniElementi.PrelevaAnagraficaElementi(DBData, TestataFatturaVendita.IntestatarioOriginale, , , True)
                 If CStr(AnagraficaElementoFE.Codice).Trim = "" Then
                     Throw New Exception("er_PrelevaAnagraficaElementi_" & TestataFatturaVendita.IntestatarioOriginale)
                 End If

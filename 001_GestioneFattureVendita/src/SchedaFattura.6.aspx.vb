@@ -490,7 +490,7 @@ Partial Public Class SchedaFattura
 
                 ' Stampa prodotti della distinta base mellalia
                 If ListaParametri.ContainsKey("DISTINTABASEELOS") AndAlso Boolean.Parse(ListaParametri("DISTINTABASEELOS")) = True Then
-                    If RigaFattura.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto Then StampaTabellaRighe_Dati_EsplodiDistinta_Mellalia(DBData, Table, RigaFattura)
+                    If RigaFattura.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto Then StampaTabellaRighe_Dati_EsplodiDistinta_Elos(DBData, Table, RigaFattura)
                 End If
 
                 ' Stampa prodotti della distinta base jalvevio

@@ -237,7 +237,7 @@ Partial Public Class SchedaFattura
                         cella.Text += "scadenza"
                     End If
                     cella.Text += ": "
-                    cella.Text += Date.ParseExact(CType(Nota.CampiCodice.Item("DATASCADENZA"), String), "yyyyMMdd", New Globalization.DateTimeFormatInfo()).ToString("dd/MM/yyyy")
+                    cella.Text += Date.ParseExact(CType(Nota.CampiCodice.Item("DATASCADENZA"), String), "yyyyMMdd", New System.Globalization.DateTimeFormatInfo()).ToString("dd/MM/yyyy")
                     If Nota.CampiCodice.Item("ARGOMENTONOTA") & "" <> "" Then
                         cella.Text += ", "
                     End If

@@ -13,7 +13,7 @@ Partial Public Class StampaFattura
     ''' Adds one A4 portrait section to Report with a header, a footer and the body table. A failure
     ''' is logged and not rethrown, so the caller may receive a partly built report.
     ''' </summary>
-    Private Sub Pelsavia_GeneraDocumentoPDF(ByRef DBData As System.Data.Odbc.OdbcConnection, ByRef Report As Report, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita, ByVal Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi)
+    Private Sub Pelsavia_GeneraDocumentoPDF(ByRef DBData As System.Data.Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita, ByVal Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi)
         Try
             Dim Section As Section.ISection = Report.AddSection()
 

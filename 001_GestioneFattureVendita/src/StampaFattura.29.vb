@@ -231,8 +231,8 @@ Partial Public Class StampaFattura
                 ' unspecified.
                 For Each Art As Object In ElencoImponibili
                     Dim ImportoScontato As Decimal = CDec(Art.Value)
-                    Dim AliquotaIva As Decimal = CDec(GetCodeValue(DBData, "an_assogiva", Art.Key, "CODICE", "ALIQUOTA", True, Nothing, "", -1))
-                    Dim AliquotaSplit As Decimal = CDec(GetCodeValue(DBData, "an_assogiva", Art.Key, "CODICE", "SPLITPAYMENT", True, Nothing, "", -1))
+                    Dim AliquotaIva As Decimal = CDec(Utility.GetCodeValue(DBData, "an_assogiva", Art.Key, "CODICE", "ALIQUOTA", True, Nothing, "", -1))
+                    Dim AliquotaSplit As Decimal = CDec(Utility.GetCodeValue(DBData, "an_assogiva", Art.Key, "CODICE", "SPLITPAYMENT", True, Nothing, "", -1))
                     ' VAT is rounded per code to 2 decimals, with halves rounded away from
                     ' zero. Example: 100.25 at rate 10 gives 10.025, which becomes 10.03.
                     Dim ivaRiga As Decimal = Math.Round(((ImportoScontato / 100) * AliquotaIva), 2, MidpointRounding.AwayFromZero)
@@ -359,7 +359,7 @@ Partial Public Class StampaFattura
             ' Appending "" turns Nothing into an empty string, so Trim does not fail on a
             ' missing payment method.
             If Not (TestataFatturaVendita.ModalitaPagamento & "").Trim() = "" Then
-                Testo.AddContent((GetCodeValue(DBData, "an_modpag", TestataFatturaVendita.ModalitaPagamento, "CODICE", "DESCRIZIONE", True, Nothing, "", -1) & "").ToString())
+                Testo.AddContent((Utility.GetCodeValue(DBData, "an_modpag", TestataFatturaVendita.ModalitaPagamento, "CODICE", "DESCRIZIONE", True, Nothing, "", -1) & "").ToString())
             Else
                 Testo.AddContent(" ")
             End If
@@ -746,7 +746,7 @@ Partial Public Class StampaFattura
         Catch ex As Exception
             ' The exception is logged against the current user and not rethrown. The caller
             ' receives whatever rows were already added.
-            LogRecord(ex, Login.Utente)
+            Utility.LogRecord(ex, Login.Utente)
         Finally
             ' 0 is ConnectionState.Closed. Only the connection created here is closed; DBData
             ' belongs to the caller and stays open.

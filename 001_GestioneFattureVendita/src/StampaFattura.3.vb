@@ -27,7 +27,7 @@ Partial Public Class StampaFattura
             Dim Defautsystylesmall As New Style(New Graphics.Font("Arial", 5), Graphics.Brushes.Black)
 
             'HEADER
-            Dim Header As IHeader = TablePrincipale.Header
+            Dim Header As Siberix.Report.Table.IHeader = TablePrincipale.Header
             ' The header is set to repeat, so this whole block comes back on every page the table
             ' spans.
             Header.Repeat = True

@@ -16,7 +16,7 @@ Partial Public Class StampaFattura
     ''' Every step logs its own errors and does not rethrow, so a failure in one part still returns
     ''' a report with the other parts built.
     ''' </summary>
-    Private Sub Dallevan_GeneraDocumentoPDF(ByRef DBData As OdbcConnection, ByRef Report As Report,
+    Private Sub Dallevan_GeneraDocumentoPDF(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report,
                                             TestataFattura As TestataFatturaVendita)
         Dim Intestatario As FunzioniElementi.AnagraficaElementi
         Try

@@ -90,13 +90,13 @@ Partial Public Class Velvoro_FatturaProForma
             cella = riga.AddCell()
             ' These widths (4, 20, 31, 4, 8, 8, 11, 11, 5) are repeated in the reference and
             ' note rows. Change them together so the column borders line up.
-            cella.Width = New Report.RelativeWidth(4.0F)
-            cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
+            cella.Width = New Siberix.Report.RelativeWidth(4.0F)
+            cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
             cella.Paddings.Top = 5.0F
             cella.Paddings.Horizontal = 3.0F
-            cella.Alignment.Vertical = Report.Alignment.Top
+            cella.Alignment.Vertical = Siberix.Report.Alignment.Top
             testo = cella.AddText()
-            testo.Alignment.Horizontal = Report.Alignment.Center
+            testo.Alignment.Horizontal = Siberix.Report.Alignment.Center
             testo.Style = TextStyle
             If TipoRigaSel = TipoRigaCicloAttivo.Prodotto Then
               testo.AddContent(CStr(Progressivo))
@@ -104,13 +104,13 @@ Partial Public Class Velvoro_FatturaProForma
 
             'codice
             cella = riga.AddCell()
-            cella.Width = New Report.RelativeWidth(20.0F)
+            cella.Width = New Siberix.Report.RelativeWidth(20.0F)
             cella.Paddings.Top = 5.0F
             cella.Paddings.Horizontal = 3.0F
-            cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-            cella.Alignment.Vertical = Report.Alignment.Top
+            cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+            cella.Alignment.Vertical = Siberix.Report.Alignment.Top
             testo = cella.AddText()
-            testo.Alignment.Horizontal = Report.Alignment.Near
+            testo.Alignment.Horizontal = Siberix.Report.Alignment.Near
             testo.Style = TextStyle
 
             ' Every branch must add the 31-wide description cell. A branch that omits it shifts
@@ -146,13 +146,13 @@ Partial Public Class Velvoro_FatturaProForma
 
                 'Descrizione
                 cella = riga.AddCell()
-                cella.Width = New Report.RelativeWidth(31.0F)
+                cella.Width = New Siberix.Report.RelativeWidth(31.0F)
                 cella.Paddings.Top = 5.0F
                 cella.Paddings.Horizontal = 3.0F
-                cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-                cella.Alignment.Vertical = Report.Alignment.Top
+                cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+                cella.Alignment.Vertical = Siberix.Report.Alignment.Top
                 testo = cella.AddText()
-                testo.Alignment.Horizontal = Report.Alignment.Near
+                testo.Alignment.Horizontal = Siberix.Report.Alignment.Near
                 testo.Style = TextStyle
                 testo.AddContent(ProdDescrizione)
 
@@ -161,13 +161,13 @@ Partial Public Class Velvoro_FatturaProForma
 
                 'Descrizione
                 cella = riga.AddCell()
-                cella.Width = New Report.RelativeWidth(31.0F)
+                cella.Width = New Siberix.Report.RelativeWidth(31.0F)
                 cella.Paddings.Top = 5.0F
                 cella.Paddings.Horizontal = 3.0F
-                cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-                cella.Alignment.Vertical = Report.Alignment.Top
+                cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+                cella.Alignment.Vertical = Siberix.Report.Alignment.Top
                 testo = cella.AddText()
-                testo.Alignment.Horizontal = Report.Alignment.Near
+                testo.Alignment.Horizontal = Siberix.Report.Alignment.Near
                 testo.Style = TextStyle
                 testo.AddContent(objRigaFattura.DescrizioneProdotto)
 
@@ -176,13 +176,13 @@ Partial Public Class Velvoro_FatturaProForma
 
                 'Descrizione
                 cella = riga.AddCell()
-                cella.Width = New Report.RelativeWidth(31.0F)
+                cella.Width = New Siberix.Report.RelativeWidth(31.0F)
                 cella.Paddings.Top = 5.0F
                 cella.Paddings.Horizontal = 3.0F
-                cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-                cella.Alignment.Vertical = Report.Alignment.Top
+                cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+                cella.Alignment.Vertical = Siberix.Report.Alignment.Top
                 testo = cella.AddText()
-                testo.Alignment.Horizontal = Report.Alignment.Near
+                testo.Alignment.Horizontal = Siberix.Report.Alignment.Near
                 testo.Style = TextStyle
                 testo.AddContent(objRigaFattura.DescrizioneProdotto)
 
@@ -191,13 +191,13 @@ Partial Public Class Velvoro_FatturaProForma
 
                 'Descrizione
                 cella = riga.AddCell()
-                cella.Width = New Report.RelativeWidth(31.0F)
+                cella.Width = New Siberix.Report.RelativeWidth(31.0F)
                 cella.Paddings.Top = 5.0F
                 cella.Paddings.Horizontal = 3.0F
-                cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-                cella.Alignment.Vertical = Report.Alignment.Top
+                cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+                cella.Alignment.Vertical = Siberix.Report.Alignment.Top
                 testo = cella.AddText()
-                testo.Alignment.Horizontal = Report.Alignment.Near
+                testo.Alignment.Horizontal = Siberix.Report.Alignment.Near
                 testo.Style = TextStyle
                 testo.AddContent(objRigaFattura.DescrizioneProdotto)
 
@@ -206,38 +206,38 @@ Partial Public Class Velvoro_FatturaProForma
 
                 'Descrizione
                 cella = riga.AddCell()
-                cella.Width = New Report.RelativeWidth(31.0F)
+                cella.Width = New Siberix.Report.RelativeWidth(31.0F)
                 cella.Paddings.Top = 5.0F
                 cella.Paddings.Horizontal = 3.0F
-                cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-                cella.Alignment.Vertical = Report.Alignment.Top
+                cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+                cella.Alignment.Vertical = Siberix.Report.Alignment.Top
                 testo = cella.AddText()
-                testo.Alignment.Horizontal = Report.Alignment.Near
+                testo.Alignment.Horizontal = Siberix.Report.Alignment.Near
                 testo.Style = TextStyle
                 testo.AddContent(objRigaFattura.DescrizioneProdotto)
             End Select
 
             'unità di misura
             cella = riga.AddCell()
-            cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-            cella.Width = New Report.RelativeWidth(4.0F)
+            cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+            cella.Width = New Siberix.Report.RelativeWidth(4.0F)
             cella.Paddings.Top = 5.0F
             cella.Paddings.Horizontal = 3.0F
-            cella.Alignment.Vertical = Report.Alignment.Top
+            cella.Alignment.Vertical = Siberix.Report.Alignment.Top
             testo = cella.AddText()
-            testo.Alignment.Horizontal = Report.Alignment.Center
+            testo.Alignment.Horizontal = Siberix.Report.Alignment.Center
             testo.Style = TextStyle
             testo.AddContent(objRigaFattura.UnitaMisura)
 
             'Quantita 
             cella = riga.AddCell()
-            cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-            cella.Width = New Report.RelativeWidth(8.0F)
+            cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+            cella.Width = New Siberix.Report.RelativeWidth(8.0F)
             cella.Paddings.Top = 5.0F
             cella.Paddings.Horizontal = 3.0F
-            cella.Alignment.Vertical = Report.Alignment.Top
+            cella.Alignment.Vertical = Siberix.Report.Alignment.Top
             testo = cella.AddText()
-            testo.Alignment.Horizontal = Report.Alignment.Far
+            testo.Alignment.Horizontal = Siberix.Report.Alignment.Far
             testo.Style = TextStyle
             ' Quantity is left blank for text and calculation lines.
             If objRigaFattura.TipoRiga = TipoRigaCicloAttivo.Servizio OrElse objRigaFattura.TipoRiga = TipoRigaCicloAttivo.Prodotto OrElse objRigaFattura.TipoRiga = TipoRigaCicloAttivo.Descrittivo Then
@@ -246,13 +246,13 @@ Partial Public Class Velvoro_FatturaProForma
 
             'Prezzo
             cella = riga.AddCell()
-            cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-            cella.Width = New Report.RelativeWidth(8.0F)
+            cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+            cella.Width = New Siberix.Report.RelativeWidth(8.0F)
             cella.Paddings.Top = 5.0F
             cella.Paddings.Horizontal = 3.0F
-            cella.Alignment.Vertical = Report.Alignment.Top
+            cella.Alignment.Vertical = Siberix.Report.Alignment.Top
             testo = cella.AddText()
-            testo.Alignment.Horizontal = Report.Alignment.Far
+            testo.Alignment.Horizontal = Siberix.Report.Alignment.Far
             testo.Style = TextStyle
             ' Lines with a zero price leave price, discount, total and VAT blank. Their VaTot is
             ' still added to ElencoIva unless they are free of charge.
@@ -262,13 +262,13 @@ Partial Public Class Velvoro_FatturaProForma
 
             'sconto
             cella = riga.AddCell()
-            cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-            cella.Width = New Report.RelativeWidth(11.0F)
+            cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+            cella.Width = New Siberix.Report.RelativeWidth(11.0F)
             cella.Paddings.Top = 5.0F
             cella.Paddings.Horizontal = 3.0F
-            cella.Alignment.Vertical = Report.Alignment.Top
+            cella.Alignment.Vertical = Siberix.Report.Alignment.Top
             testo = cella.AddText()
-            testo.Alignment.Horizontal = Report.Alignment.Far
+            testo.Alignment.Horizontal = Siberix.Report.Alignment.Far
             Dim MostraOmaggio As Boolean = False
             ' A compound discount string needs the 7pt font to fit the 11-wide cell. The test is
             ' Sconto1 nonzero and Sconto2 at least 1, not whether the string is long.
@@ -309,13 +309,13 @@ Partial Public Class Velvoro_FatturaProForma
 
             'Totale
             cella = riga.AddCell()
-            cella.Width = New Report.RelativeWidth(11.0F)
+            cella.Width = New Siberix.Report.RelativeWidth(11.0F)
             cella.Paddings.Top = 5.0F
             cella.Paddings.Horizontal = 3.0F
-            cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-            cella.Alignment.Vertical = Report.Alignment.Top
+            cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+            cella.Alignment.Vertical = Siberix.Report.Alignment.Top
             testo = cella.AddText()
-            testo.Alignment.Horizontal = Report.Alignment.Far
+            testo.Alignment.Horizontal = Siberix.Report.Alignment.Far
             testo.Style = TextStyle
             If objRigaFattura.TipoRiga <> TipoRigaCicloAttivo.Descrittivo AndAlso objRigaFattura.Prezzo <> 0 Then
               If objRigaFattura.Omaggio Then
@@ -342,15 +342,15 @@ Partial Public Class Velvoro_FatturaProForma
             Next
 
             cella = riga.AddCell()
-            cella.Width = New Report.RelativeWidth(5.0F)
+            cella.Width = New Siberix.Report.RelativeWidth(5.0F)
             cella.Paddings.Top = 5.0F
             cella.Paddings.Horizontal = 3.0F
-            cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
+            cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
             ' Only the last column carries a right border, which closes the table's edge.
-            cella.Borders.Right = New Report.Border(Siberix.Graphics.Pens.Black)
-            cella.Alignment.Vertical = Report.Alignment.Top
+            cella.Borders.Right = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+            cella.Alignment.Vertical = Siberix.Report.Alignment.Top
             testo = cella.AddText()
-            testo.Alignment.Horizontal = Report.Alignment.Center
+            testo.Alignment.Horizontal = Siberix.Report.Alignment.Center
             testo.Style = TextStyle
             If objRigaFattura.TipoRiga <> TipoRigaCicloAttivo.Descrittivo AndAlso objRigaFattura.Prezzo <> 0 Then
               ' This cell prints the line's own VAT code, not the exemption code chosen above.
@@ -422,33 +422,33 @@ Partial Public Class Velvoro_FatturaProForma
 
       'Progressivo
       cella = riga.AddCell()
-      cella.Width = New Report.RelativeWidth(4.0F)
-      cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
+      cella.Width = New Siberix.Report.RelativeWidth(4.0F)
+      cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
       cella.Paddings.Top = 5.0F
       cella.Paddings.Horizontal = 3.0F
-      cella.Alignment.Vertical = Report.Alignment.Top
+      cella.Alignment.Vertical = Siberix.Report.Alignment.Top
       testo = cella.AddText()
-      testo.Alignment.Horizontal = Report.Alignment.Center
+      testo.Alignment.Horizontal = Siberix.Report.Alignment.Center
       testo.Style = TextStyle
 
       'codice
       cella = riga.AddCell()
-      cella.Width = New Report.RelativeWidth(20.0F)
+      cella.Width = New Siberix.Report.RelativeWidth(20.0F)
       cella.Paddings.Top = 5.0F
       cella.Paddings.Horizontal = 3.0F
-      cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      cella.Alignment.Vertical = Report.Alignment.Top
+      cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      cella.Alignment.Vertical = Siberix.Report.Alignment.Top
 
 
       'Descrizione
       cella = riga.AddCell()
-      cella.Width = New Report.RelativeWidth(31.0F)
+      cella.Width = New Siberix.Report.RelativeWidth(31.0F)
       cella.Paddings.Top = 5.0F
       cella.Paddings.Horizontal = 3.0F
-      cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      cella.Alignment.Vertical = Report.Alignment.Top
+      cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      cella.Alignment.Vertical = Siberix.Report.Alignment.Top
       testo = cella.AddText()
-      testo.Alignment.Horizontal = Report.Alignment.Near
+      testo.Alignment.Horizontal = Siberix.Report.Alignment.Near
       testo.Style = TextStyle
       ' When the translation is missing, the key itself is printed, so the gap is visible
       ' instead of failing the row.
@@ -462,53 +462,53 @@ Partial Public Class Velvoro_FatturaProForma
 
       'unità di misura
       cella = riga.AddCell()
-      cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      cella.Width = New Report.RelativeWidth(4.0F)
+      cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      cella.Width = New Siberix.Report.RelativeWidth(4.0F)
       cella.Paddings.Top = 5.0F
       cella.Paddings.Horizontal = 3.0F
-      cella.Alignment.Vertical = Report.Alignment.Top
+      cella.Alignment.Vertical = Siberix.Report.Alignment.Top
 
       'Quantita 
       cella = riga.AddCell()
-      cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      cella.Width = New Report.RelativeWidth(8.0F)
+      cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      cella.Width = New Siberix.Report.RelativeWidth(8.0F)
       cella.Paddings.Top = 5.0F
       cella.Paddings.Horizontal = 3.0F
-      cella.Alignment.Vertical = Report.Alignment.Top
+      cella.Alignment.Vertical = Siberix.Report.Alignment.Top
 
       'Prezzo
       cella = riga.AddCell()
-      cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      cella.Width = New Report.RelativeWidth(8.0F)
+      cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      cella.Width = New Siberix.Report.RelativeWidth(8.0F)
       cella.Paddings.Top = 5.0F
       cella.Paddings.Horizontal = 3.0F
-      cella.Alignment.Vertical = Report.Alignment.Top
+      cella.Alignment.Vertical = Siberix.Report.Alignment.Top
 
       'sconto
       cella = riga.AddCell()
-      cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      cella.Width = New Report.RelativeWidth(11.0F)
+      cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      cella.Width = New Siberix.Report.RelativeWidth(11.0F)
       cella.Paddings.Top = 5.0F
       cella.Paddings.Horizontal = 3.0F
-      cella.Alignment.Vertical = Report.Alignment.Top
+      cella.Alignment.Vertical = Siberix.Report.Alignment.Top
 
       'Totale
       cella = riga.AddCell()
-      cella.Width = New Report.RelativeWidth(11.0F)
+      cella.Width = New Siberix.Report.RelativeWidth(11.0F)
       cella.Paddings.Top = 5.0F
       cella.Paddings.Horizontal = 3.0F
-      cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      cella.Alignment.Vertical = Report.Alignment.Top
+      cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      cella.Alignment.Vertical = Siberix.Report.Alignment.Top
 
 
       'Iva
       cella = riga.AddCell()
-      cella.Width = New Report.RelativeWidth(5.0F)
+      cella.Width = New Siberix.Report.RelativeWidth(5.0F)
       cella.Paddings.Top = 5.0F
       cella.Paddings.Horizontal = 3.0F
-      cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      cella.Borders.Right = New Report.Border(Siberix.Graphics.Pens.Black)
-      cella.Alignment.Vertical = Report.Alignment.Top
+      cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      cella.Borders.Right = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      cella.Alignment.Vertical = Siberix.Report.Alignment.Top
 
 
     Catch ex As Exception
@@ -532,18 +532,18 @@ Partial Public Class Velvoro_FatturaProForma
       riga = Table.AddRow()
 
       Cella = riga.AddCell()
-      Cella.Width = New Report.RelativeWidth(100)
+      Cella.Width = New Siberix.Report.RelativeWidth(100)
       If PrimaNota = True Then
         Cella.Paddings.Top = 5
       End If
       Cella.Paddings.Bottom = 2
-      Cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      Cella.Borders.Right = New Report.Border(Siberix.Graphics.Pens.Black)
-      Cella.Alignment.Vertical = Report.Alignment.Top
+      Cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      Cella.Borders.Right = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      Cella.Alignment.Vertical = Siberix.Report.Alignment.Top
       Cella.Paddings.Horizontal = 3.0F
 
       testo = Cella.AddText()
-      testo.Alignment.Horizontal = Report.Alignment.Near
+      testo.Alignment.Horizontal = Siberix.Report.Alignment.Near
       testo.Style = TextStyle
       testo.AddContent(Nota.Nota)
 
@@ -571,59 +571,59 @@ Partial Public Class Velvoro_FatturaProForma
       riga = Table.AddRow()
 
       Cella = riga.AddCell()
-      Cella.Width = New Report.RelativeWidth(4)
-      Cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      Cella.Alignment.Vertical = Report.Alignment.Top
+      Cella.Width = New Siberix.Report.RelativeWidth(4)
+      Cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      Cella.Alignment.Vertical = Siberix.Report.Alignment.Top
       testo = Cella.AddText()
 
       Cella = riga.AddCell()
-      Cella.Width = New Report.RelativeWidth(20)
-      Cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      Cella.Alignment.Vertical = Report.Alignment.Top
+      Cella.Width = New Siberix.Report.RelativeWidth(20)
+      Cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      Cella.Alignment.Vertical = Siberix.Report.Alignment.Top
 
       Cella = riga.AddCell()
-      Cella.Width = New Report.RelativeWidth(31)
-      Cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
+      Cella.Width = New Siberix.Report.RelativeWidth(31)
+      Cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
       Cella.Paddings.Top = 5.0F
       Cella.Paddings.Horizontal = 3.0F
-      Cella.Alignment.Vertical = Report.Alignment.Top
+      Cella.Alignment.Vertical = Siberix.Report.Alignment.Top
       testo = Cella.AddText()
-      testo.Alignment.Horizontal = Report.Alignment.Near
+      testo.Alignment.Horizontal = Siberix.Report.Alignment.Near
       testo.Style = TextStyle
 
       testo.AddContent(Nota.Nota)
 
       Cella = riga.AddCell()
       Cella.Paddings.Vertical = 3
-      Cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      Cella.Width = New Report.RelativeWidth(4)
+      Cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      Cella.Width = New Siberix.Report.RelativeWidth(4)
 
       Cella = riga.AddCell()
       Cella.Paddings.Vertical = 3
-      Cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      Cella.Width = New Report.RelativeWidth(8)
+      Cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      Cella.Width = New Siberix.Report.RelativeWidth(8)
 
       Cella = riga.AddCell()
       Cella.Paddings.Vertical = 3
-      Cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      Cella.Width = New Report.RelativeWidth(8)
+      Cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      Cella.Width = New Siberix.Report.RelativeWidth(8)
 
       Cella = riga.AddCell()
       Cella.Paddings.Vertical = 3
-      Cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      Cella.Width = New Report.RelativeWidth(11)
+      Cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      Cella.Width = New Siberix.Report.RelativeWidth(11)
 
 
       Cella = riga.AddCell()
-      Cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
+      Cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
       Cella.Paddings.Vertical = 3
-      Cella.Width = New Report.RelativeWidth(11)
+      Cella.Width = New Siberix.Report.RelativeWidth(11)
 
       Cella = riga.AddCell()
-      Cella.Borders.Right = New Report.Border(Siberix.Graphics.Pens.Black)
-      Cella.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
+      Cella.Borders.Right = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      Cella.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
       Cella.Paddings.Vertical = 3
-      Cella.Width = New Report.RelativeWidth(5.0F)
+      Cella.Width = New Siberix.Report.RelativeWidth(5.0F)
 
 
     Catch ex As Exception
@@ -658,14 +658,14 @@ Partial Public Class Velvoro_FatturaProForma
       rigaDiv = TabellaDivisore.AddRow()
 
       cellaDiv = rigaDiv.AddCell()
-      cellaDiv.Borders.Top = New Report.Border(Siberix.Graphics.Pens.Black)
-      cellaDiv.Borders.Left = New Report.Border(Siberix.Graphics.Pens.Black)
-      cellaDiv.Borders.Right = New Report.Border(Siberix.Graphics.Pens.Black)
-      cellaDiv.Alignment.Vertical = Report.Alignment.Top
+      cellaDiv.Borders.Top = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      cellaDiv.Borders.Left = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      cellaDiv.Borders.Right = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
+      cellaDiv.Alignment.Vertical = Siberix.Report.Alignment.Top
 
       testoDiv = cellaDiv.AddText
       testoDiv.Style = TextStyle
-      testoDiv.Alignment = Report.TextAlignment.Center
+      testoDiv.Alignment = Siberix.Report.TextAlignment.Center
       If Language.ContainsKey("report_divider") Then
         testoDiv.AddContent(Language("report_divider"))
       Else

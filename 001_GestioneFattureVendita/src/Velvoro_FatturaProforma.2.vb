@@ -198,10 +198,10 @@ Partial Public Class Velvoro_FatturaProForma
                     ' Object, so key and value are resolved late, at run time, from the Hashtable
                     ' entry.
                     If Elemento.value > 0 Then
-                        Dim Catalogo As String = GetCodeValue(DBData, "an_assogiva", Elemento.key, "CODICE", "DESCRIZIONE", False)
+                        Dim Catalogo As String = Utility.GetCodeValue(DBData, "an_assogiva", Elemento.key, "CODICE", "DESCRIZIONE", False)
                         Text.AddContent(Environment.NewLine & "Total " & Elemento.key.ToString & " - " & Catalogo & " : ")
                         Dim Imponibile As Decimal = Elemento.value
-                        Dim AliquotaIva As Decimal = GetCodeValue(DBData, "an_assogiva", Elemento.key, "CODICE", "ALIQUOTA", True)
+                        Dim AliquotaIva As Decimal = Utility.GetCodeValue(DBData, "an_assogiva", Elemento.key, "CODICE", "ALIQUOTA", True)
                         ' VAT per rate is rounded to 2 decimals with midpoints away from zero.
                         ' Taxable 1234.56 at 22 gives 12.3456 * 22 = 271.6032, shown as 271.60.
                         ' Taxable 0.25 at 10 gives 0.025, which becomes 0.03 here where banker's
@@ -300,18 +300,18 @@ Partial Public Class Velvoro_FatturaProForma
 
                         ' Appending "" turns a Nothing lookup result into an empty string before
                         ' the blank test.
-                        Ass = GetCodeValue(DBData, "an_assogiva", Elemento.key.ToString(), "CODICE", "DESCRIZIONEAGGIUNTIVA", True) & ""
+                        Ass = Utility.GetCodeValue(DBData, "an_assogiva", Elemento.key.ToString(), "CODICE", "DESCRIZIONEAGGIUNTIVA", True) & ""
                         If If(Ass, "").Trim <> "" Then
                             ' With an additional description, the cell uses rich content so the
                             ' "<br>" splits it into two lines: the code with the additional
                             ' description, then the description.
-                            Text1.AddRichContent(Elemento.key.ToString() & " - " & Ass & "<br>" & GetCodeValue(DBData, "an_assogiva", Elemento.key, "CODICE", "DESCRIZIONE", True).ToString)
+                            Text1.AddRichContent(Elemento.key.ToString() & " - " & Ass & "<br>" & Utility.GetCodeValue(DBData, "an_assogiva", Elemento.key, "CODICE", "DESCRIZIONE", True).ToString)
                         Else
-                            Text1.AddContent(Elemento.key.ToString() & " - " & GetCodeValue(DBData, "an_assogiva", Elemento.key, "CODICE", "DESCRIZIONE", True).ToString)
+                            Text1.AddContent(Elemento.key.ToString() & " - " & Utility.GetCodeValue(DBData, "an_assogiva", Elemento.key, "CODICE", "DESCRIZIONE", True).ToString)
                         End If
 
                         Dim TOTALE As Decimal = Elemento.value
-                        Dim PERCUALIQUOTA As Decimal = GetCodeValue(DBData, "an_assogiva", Elemento.key, "CODICE", "ALIQUOTA", True)
+                        Dim PERCUALIQUOTA As Decimal = Utility.GetCodeValue(DBData, "an_assogiva", Elemento.key, "CODICE", "ALIQUOTA", True)
 
                         Dim TOTALEIVA As Decimal = Math.Round(((TOTALE / 100) * PERCUALIQUOTA), 2, MidpointRounding.AwayFromZero)
 

@@ -87,7 +87,7 @@ Public Class Dordavio_DistintaPrelievo
             Dim FullName As String
             FullName = Utility.CreatePath(0, "GENERIC", "", "", 0, "") & NomeFile
 
-            Dim Report As New Report()
+            Dim Report As New Siberix.Report.Report()
 
             ' PDF and every helper it calls log their own exceptions and do not rethrow. Publish
             ' therefore still runs, and a path is returned, even when part of the content could

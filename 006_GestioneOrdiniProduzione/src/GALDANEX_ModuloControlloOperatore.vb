@@ -72,7 +72,7 @@ Public Class GALDANEX_ModuloControlloOperatore
             ' The same ChiaveControllo always maps to the same file name in the same folder.
             Dim NomeFile As String = "ModuloControlloOperatore_" & ChiaveControllo & ".pdf"
             Dim CompleteName As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.PathGenericData, "GENERIC", "", "", 0, "") + NomeFile
-            Dim Report As New Report()
+            Dim Report As New Siberix.Report.Report()
 
             ' GeneraDocumentoPDF logs its errors and does not rethrow. A missing control, lot
             ' header or order still reaches Publish with whatever part of the section was built.
@@ -94,7 +94,7 @@ Public Class GALDANEX_ModuloControlloOperatore
     ''' Builds one A4 portrait section into Report: the page header, the footer and the data
     ''' container. Errors are logged here and not rethrown.
     ''' </summary>
-    Private Sub GeneraDocumentoPDF(ByRef DBData As OdbcConnection, ByRef DBSys As OdbcConnection, ByRef Report As Report, ByVal ChiaveControllo As Integer)
+    Private Sub GeneraDocumentoPDF(ByRef DBData As OdbcConnection, ByRef DBSys As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal ChiaveControllo As Integer)
         Try
             '--------------Creazione della nuova sekzione sotto forma di A4 verticale
             Dim Section As Section.ISection = Report.AddSection

@@ -89,7 +89,7 @@ Public Class GALDANEX_ReportProgrammazioneProduzione
     End Function
     Private Sub PDF(ByRef DBData As OdbcConnection, ByVal IndirizzoFile As String, ByVal Impianto As String, ByVal Mese As String, ByVal Anno As String)
         Try
-            Dim Report As New Report
+            Dim Report As New Siberix.Report.Report
             Dim Section As ISection
 
             ''''''''''''''''''''''''''''''''

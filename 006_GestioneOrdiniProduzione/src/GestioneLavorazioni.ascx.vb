@@ -18,7 +18,7 @@ Public Class GestioneLavorazioni
     Private ListaFunzioni As Generic.Dictionary(Of String, String)
     Private ListaParametri As Generic.Dictionary(Of String, String)
     Private FunzioniOrdiniProduzione As PWKernel.FunzioniOrdiniProduzione
-    Dim FormatoDecimali As Globalization.NumberFormatInfo
+    Dim FormatoDecimali As System.Globalization.NumberFormatInfo
     Private NumeroDecimali As Integer
     Private FunzioniCommessa As PWKernel.FunzioniCommessa
     Private Ordinamento As String, VersoOrdinamento As String
@@ -69,7 +69,7 @@ Public Class GestioneLavorazioni
             ListaFunzioni = Utility.GetFunctions(Request("app"), "", True)
             ListaParametri = Utility.GetParameters(Request("app"), "", True)
             FunzioniOrdiniProduzione = New PWKernel.FunzioniOrdiniProduzione(Login)
-            FormatoDecimali = New Globalization.NumberFormatInfo()
+            FormatoDecimali = New System.Globalization.NumberFormatInfo()
             FormatoDecimali.CurrencyDecimalSeparator = ","
 
 

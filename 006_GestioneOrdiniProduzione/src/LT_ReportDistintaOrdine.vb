@@ -110,7 +110,7 @@ Public Class LT_ReportDistintaOrdine
     ''' </summary>
     Private Sub PDF(ByRef DBData As OdbcConnection, IndirizzoFile As String, OrdineProduzione As PWKernel.FunzioniOrdiniProduzione.OrdineProduzione)
         Try
-            Dim Report As New Report()
+            Dim Report As New Siberix.Report.Report()
 
             Dim Section As Section.ISection = Report.AddSection()
             Section.PageSize = Siberix.Report.PageSizes.A4

@@ -39,17 +39,17 @@ Partial Public Class OperazioniOrdine
             CN.Open()
 
             ' Recupero Rilevazione
-            Dim Rilevazione As RilevazioneOre = RecuperaRilevazioneOre(CN, CInt(Request("chiaverilevazione")))
+            Dim Rilevazione As RilevazioneOre = FunzioniOrdiniProduzione.RecuperaRilevazioneOre(CN, CInt(Request("chiaverilevazione")))
             ' A lookup that finds nothing returns a key of zero or less. Throwing jumps to the
             ' catch, which only logs the error.
             If Rilevazione.Chiave <= 0 Then Throw New Exception("er_RecuperaRilevazioneOre")
 
             ' Recupero Programma
-            Dim Programma As ProgrammaProduzione = RecuperaProgrammaProduzione(CN, Rilevazione.ChiaveProgramma)
+            Dim Programma As ProgrammaProduzione = FunzioniOrdiniProduzione.RecuperaProgrammaProduzione(CN, Rilevazione.ChiaveProgramma)
             If Programma.Chiave <= 0 Then Throw New Exception("er_RecuperaProgrammaProduzione")
 
             ' Recupero Ordine
-            Dim Ordine As OrdineProduzione = RecuperaRigaOrdineProduzione(CN, Rilevazione.ChiaveOrdine, False, Nothing)
+            Dim Ordine As OrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(CN, Rilevazione.ChiaveOrdine, False, Nothing)
             If Ordine.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaOrdineProduzione")
 
             Dim QuantitaRimanente As Decimal = Rilevazione.Quantita

@@ -102,7 +102,7 @@ Partial Public Class OperazioniOrdine
             MyRow = New TableRow
             MyCell = New TableCell
             MyCell.ColumnSpan = 5
-            MyCell.HorizontalAlign = HorizontalAlign.Right
+            MyCell.HorizontalAlign = WebControls.HorizontalAlign.Right
             Dim BottoneConferma As New HtmlControls.HtmlInputButton
             BottoneConferma.Attributes.Add("class", "ButtonBlue")
             If Language.ContainsKey("inserisciprelievo") = True Then

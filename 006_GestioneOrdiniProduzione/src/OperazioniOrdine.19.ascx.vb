@@ -322,7 +322,7 @@ Partial Public Class OperazioniOrdine
     ''' match the key lists deactivated on close and the KeyboardManager names below. Errors are
     ''' logged and the window may be left partly built.
     ''' </summary>
-    Private Sub GeneraWindowPrelievoPerProduzioneConBarCode(ByVal Errore As String)
+    Private Sub GeneraWindowPrelievoPerProduzioneConBarCode(Optional ByVal Errore As String = "")
         Try
             Dim wdWindow As New WebWindow.WebWindow(Login, "windowprelievoperproduzioneconbarcode", True, Request("container2"))
 

@@ -328,7 +328,7 @@ Partial Public Class OperazioniOrdine
 #End Region
 
 #Region "CAMBIO LOTTO MATERIE PRIME GALDANEX"
-    Private Sub GeneraWindowCambioLottoComponentiGALDANEX(Errore As String)
+    Private Sub GeneraWindowCambioLottoComponentiGALDANEX(Optional Errore As String = "")
         Try
             Dim Window As WebWindow.WebWindow
             Window = New WebWindow.WebWindow(Login, "windowcambiolottocomponentihtp", True, Request("container2"))

@@ -524,7 +524,7 @@ Partial Public Class OperazioniOrdine
     ''' string, as every caller here uses it. If anything throws, Url keeps what was appended so
     ''' far and the caller goes on with it.
     ''' </summary>
-    Private Sub GeneraUrl(ByRef Url As String, ByVal TabSel As Boolean, Optional ByVal CercaLineaProduzione As Boolean = True, Optional ByVal AggiuntiviDistinta As Boolean = False)
+    Private Sub GeneraUrl(ByRef Url As String, Optional ByVal TabSel As Boolean = True, Optional ByVal CercaLineaProduzione As Boolean = True, Optional ByVal AggiuntiviDistinta As Boolean = False)
         Dim ListaDistinte As ArrayList
 
         Try

@@ -549,7 +549,7 @@ Partial Public Class OperazioniOrdine
     ''' ricercaordine, and the order's details (page 6) otherwise. Both results go into
     ''' container1.
     ''' </summary>
-    Private Sub GeneraWindowRilasciaOrdine(ByVal Errore As String)
+    Private Sub GeneraWindowRilasciaOrdine(Optional ByVal Errore As String = "")
         Try
             Dim Window As New WebWindow.WebWindow(Login, "windowrilasciaordine", True, Request("container2"))
             If Language.ContainsKey("rilasciaordine") Then

@@ -116,7 +116,7 @@ Partial Public Class OperazioniOrdine
                 ' cercagiorno must be an integer in yyyyMMdd form. It is parsed as a number first,
                 ' then converted back to text for ParseExact.
                 Settimana = Utility.WeekOfYear(Integer.Parse(Request("cercagiorno")))
-                Giorno = Date.ParseExact(Integer.Parse(Request("cercagiorno")), "yyyyMMdd", New Globalization.DateTimeFormatInfo)
+                Giorno = Date.ParseExact(Integer.Parse(Request("cercagiorno")), "yyyyMMdd", New System.Globalization.DateTimeFormatInfo)
             End If
 
             Dim ParametriRitorno As String

@@ -238,7 +238,7 @@ Partial Public Class OperazioniOrdine
             Dim JobStateCartella As PWKernel.FunzioniPegasoWeb.jobMonitor = FunzioniPegasoWeb.RecuperaLastjob(DBDataTM, "Lomb_ImportVers", "")
             ' In these two job states no rows are listed and a single full-width notice cell takes
             ' their place.
-            If JobStateCartella.statoJob = jobsState.startStopLettura OrElse JobStateCartella.statoJob = jobsState.FineLavoro Then
+            If JobStateCartella.statoJob = PWKernel.FunzioniPegasoWeb.jobsState.startStopLettura OrElse JobStateCartella.statoJob = PWKernel.FunzioniPegasoWeb.jobsState.FineLavoro Then
 
                 oDataRow = New TableRow
                 oCell = New TableCell

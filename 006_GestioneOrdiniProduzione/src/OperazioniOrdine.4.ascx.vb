@@ -25,12 +25,12 @@ Partial Public Class OperazioniOrdine
       Conn.ConnectionString = Login.DBAziendaString
       Conn.Open()
 
-      Dim OrdineProduzione As OrdineProduzione = RecuperaRigaOrdineProduzione(Conn, CInt(Request("chiaveordine")))
+      Dim OrdineProduzione As OrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(Conn, CInt(Request("chiaveordine")))
       If OrdineProduzione.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaOrdineProduzione")
-      Dim FasediProduzione As FasediProduzione = RecuperaFasediProduzione(Conn, CInt(Request("chiavefase")))
+      Dim FasediProduzione As FasediProduzione = FunzioniOrdiniProduzione.RecuperaFasediProduzione(Conn, CInt(Request("chiavefase")))
       If FasediProduzione.Chiave <= 0 Then Throw New Exception("er_RecuperaFasediProduzione")
       'Nel caso però l'ordine sia già stato generato
-      Dim ListaProgrammazione As ArrayList = RecuperaProgrammaProduzioneDaChiaveFase(Conn, FasediProduzione.Chiave)
+      Dim ListaProgrammazione As ArrayList = FunzioniOrdiniProduzione.RecuperaProgrammaProduzioneDaChiaveFase(Conn, FasediProduzione.Chiave)
       Dim DisabilitaModificaProgrammaFase As Boolean = False
       ' Editing of existing schedules is locked only when the flag parses to True. A flag that
       ' isn't a boolean string makes Boolean.Parse throw, and the table is not built. The entry
@@ -138,7 +138,7 @@ Partial Public Class OperazioniOrdine
         CellHeaderProgramma.Width = WebControls.Unit.Percentage(12)
         CellHeaderProgramma.CssClass = "textTruncate"
         If (Programma.Impianto & "").Trim <> "" Then
-          Dim DescrizioneCentroLavoro As String = GetCodeValue(Conn, "an_prz_impianti", Programma.Impianto) & ""
+          Dim DescrizioneCentroLavoro As String = Utility.GetCodeValue(Conn, "an_prz_impianti", Programma.Impianto) & ""
           CellHeaderProgramma.Text = Programma.Impianto & " - " & DescrizioneCentroLavoro
           CellHeaderProgramma.ToolTip = CellHeaderProgramma.Text
         End If
@@ -156,7 +156,7 @@ Partial Public Class OperazioniOrdine
         CellHeaderProgramma.Width = WebControls.Unit.Percentage(12)
         CellHeaderProgramma.CssClass = "textTruncate"
         If (Programma.Turno & "").Trim <> "" Then
-          CellHeaderProgramma.Text = Programma.Turno & " - " & GetCodeValue(Conn, "an_prz_turni", Programma.Turno) & ""
+          CellHeaderProgramma.Text = Programma.Turno & " - " & Utility.GetCodeValue(Conn, "an_prz_turni", Programma.Turno) & ""
           CellHeaderProgramma.ToolTip = CellHeaderProgramma.Text
         End If
         RowProgramma.Cells.Add(CellHeaderProgramma)
@@ -669,7 +669,7 @@ Partial Public Class OperazioniOrdine
         ' that RecuperaImpiantoProduzione cannot find throws, and the table is not rendered.
         Dim NumeroOperai As Decimal = 0
         If (ImpiantoDefault & "").Trim <> "" Then
-          Dim Impianto As ImpiantoProduzione = RecuperaImpiantoProduzione(Conn, ImpiantoDefault)
+          Dim Impianto As ImpiantoProduzione = FunzioniAnagrafiche.RecuperaImpiantoProduzione(Conn, ImpiantoDefault)
           If (Impianto.Codice & "").Trim = "" Then Throw New Exception("er_RecuperaImpiantoProduzione_" & ImpiantoDefault)
           NumeroOperai = Impianto.NumeroOperai
         End If
@@ -752,7 +752,7 @@ Partial Public Class OperazioniOrdine
         Else
           Label.Text = "controllacalendarioprimadirilasciare"
         End If
-        Label.Attributes.Add("onclick", CreaScriptCambioTab("default.aspx?" & UrlCalendario & "&modalitascheda=visualizza", ""))
+        Label.Attributes.Add("onclick", Utility.CreaScriptCambioTab("default.aspx?" & UrlCalendario & "&modalitascheda=visualizza", ""))
         If Language.ContainsKey("at_caricoproduzione") Then
           Label.Text = Language("at_caricoproduzione")
         Else
@@ -761,7 +761,7 @@ Partial Public Class OperazioniOrdine
         CellHeaderProgramma.Controls.Add(Label)
         Dim Bottone As New HtmlControls.HtmlInputButton
         Bottone.Attributes.Add("class", "ButtonCalendar")
-        Bottone.Attributes.Add("onclick", CreaScriptCambioTab("default.aspx?" & UrlCalendario & "&modalitascheda=visualizza", ""))
+        Bottone.Attributes.Add("onclick", Utility.CreaScriptCambioTab("default.aspx?" & UrlCalendario & "&modalitascheda=visualizza", ""))
         CellHeaderProgramma.Controls.Add(Bottone)
         RowProgramma.Cells.Add(CellHeaderProgramma)
         TableProgramma.Rows.Add(RowProgramma)
@@ -800,7 +800,7 @@ Partial Public Class OperazioniOrdine
       Conn.Close()
     Catch ex As Exception
       ' Every error is logged and swallowed; the caller sees only the missing table.
-      LogRecord(ex, Login.Utente)
+      Utility.LogRecord(ex, Login.Utente)
     Finally
       ' This also closes the connection when an exception skipped the Close above.
       If Conn.State <> ConnectionState.Closed Then Conn.Close()

@@ -222,7 +222,7 @@ Partial Class OperazioniOrdine
 
             Riga = New TableRow
             Cella = New TableCell
-            Cella.HorizontalAlign = HorizontalAlign.Right
+            Cella.HorizontalAlign = WebControls.HorizontalAlign.Right
             Dim Button As New HtmlControls.HtmlInputButton
             Button.ID = "ButtonConferma"
             Button.Attributes.Add("class", "ButtonBlue")

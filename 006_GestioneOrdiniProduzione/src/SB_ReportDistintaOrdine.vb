@@ -122,7 +122,7 @@ Public Class SB_ReportDistintaOrdine
     ''' </summary>
     Private Sub PDF(ByRef DBData As Odbc.OdbcConnection, ByVal IndirizzoFile As String, ByVal OrdineProduzione As FunzioniOrdiniProduzione.OrdineProduzione)
         Try
-            Dim NewReport As New Report
+            Dim NewReport As New Siberix.Report.Report
             Dim Section As Siberix.Report.Section.ISection = NewReport.AddSection
 
             Section.PageSize = PageSizes.A4

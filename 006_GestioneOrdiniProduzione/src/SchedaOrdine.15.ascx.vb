@@ -28,7 +28,7 @@ Partial Public Class SchedaOrdine
                 Case TipoSpecificaTecnica.NumeroIntero, TipoSpecificaTecnica.NumeroDecimale, TipoSpecificaTecnica.ValoreStringa, TipoSpecificaTecnica.ClassiDato
                     If Request("valoretestuale").IsEmpty() Then Return "at_valorevuoto"
                 Case TipoSpecificaTecnica.NumeroIntervallo
-                    If Specifica.TipoConfronto = TipoConfronto.Intervallo Then
+                    If Specifica.TipoConfronto = FunzioniAnagrafiche.TipoConfronto.Intervallo Then
                         If Request("valorenumerico1").IsEmpty() Then Return "at_valorevuoto1"
                         If Request("valorenumerico2").IsEmpty() Then Return "at_valorevuoto2"
                     Else

@@ -1,6 +1,7 @@
 Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
+Imports TelnoVan.Extensions
 
 Partial Public Class SchedulazioneProduzione
     Inherits System.Web.UI.UserControl

@@ -619,7 +619,7 @@ Partial Public Class FunzioniAllestimentiVendita
             ' INUSE=0 excludes lines currently locked, which is the "Non in Uso" rule.
             SQLString &= " AND INUSE=0"
             SQLString &= " AND BLKCONSEGNE<>" & StatoBloccoOrdine.BloccoTotale
-            SQLString &= " AND APPROVATO<>" & StatoApprovazioneOrdine.NonApprovato
+            SQLString &= " AND APPROVATO<>" & FunzioniOrdiniVendita.Approvazione.NonApprovato
             If (Elemento IsNot Nothing) AndAlso Elemento.Trim <> "" Then
                 SQLString &= " AND ELEMENTO='" & Utility.ValidateString(Elemento.Trim, MatchType.LikeNo) & "'"
             End If

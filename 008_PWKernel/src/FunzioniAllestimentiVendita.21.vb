@@ -33,7 +33,7 @@ Partial Public Class FunzioniAllestimentiVendita
             Dim DataMassimaSpedizione As Date = Date.MaxValue
 
             Dim objFunzioniElementi As New FunzioniElementi(Me.Login)
-            Dim objCliente As FunzioniElementi.Elemento = objFunzioniElementi.PrelevaAnagraficaElementi(DBdataRead, DatiTestata.Intestatario, FunzioniElementi.ModalitaRecuperoindirizzi.NonRecuperare, False, False, False, False, False)
+            Dim objCliente As FunzioniElementi.AnagraficaElementi = objFunzioniElementi.PrelevaAnagraficaElementi(DBdataRead, DatiTestata.Intestatario, FunzioniElementi.ModalitaRecuperoindirizzi.NonRecuperare, False, False, False, False, False)
             ' A blank code means the client for the header's Intestatario was not found.
             If (objCliente.Codice & "").Trim = "" Then
                 Throw New Exception("er_objCliente_" & DatiTestata.Intestatario)

@@ -17,7 +17,7 @@ Partial Public Class FunzioniAllestimentiVendita
                 If RecuperaNote = True Then
                     NoteRiga = PrelevaNoteRigaAllestimento(DBdata, DBdataTran, Ie.Current.Item("CHIAVE"), ModalitaRestituzioneNote) ' FAR RECUPERARE LE NOTE DELLA RIGA
                 End If
-                Dim RigaAllestimento As StrutturaRigaAllestimento = RiempiStrutturaRigaAllestimento(Ie, NoteRiga) ' FAR RECUPERARE LA RIGA
+                Dim RigaAllestimento As RigaAllestimento = RiempiStrutturaRigaAllestimento(Ie, NoteRiga) ' FAR RECUPERARE LA RIGA
                 ArrRighe.Add(RigaAllestimento)
             End While
             Return ArrRighe

@@ -592,7 +592,7 @@ Partial Public Class FunzioniCommessa
         Catch ex As Exception
             ' Nothing here removes rows already inserted, so a failed run can leave part of a
             ' report under this session.
-            LogRecord(ex, Login.Utente)
+            Utility.LogRecord(ex, Login.Utente)
             Return False
         End Try
     End Function

@@ -23,7 +23,7 @@ Partial Public Class FunzioniCommessa
             Dim Doc As FunzioniDocumentale.DocumentProperty
             ' Looks up the document already linked to this job, if there is one. Its Codice and
             ' Versione decide whether it is deleted and which version the new file gets.
-            Doc = Documentale.RecuperaDocumentoDaRiferimenti(DBdata, DBdataTran, Commessa, "COMMESSA", Commessa, "COMMESSA")
+            Doc = Documentale.RecuperaDocumentoDaRiferimenti(DBdata, DBdataTran, Commessa, "COMMESSA", Commessa, "COMMESSA", "")
             'Settaggio degli altri parametri per il salvataggio
             If Doc.Codice > 0 AndAlso Doc.Versione = -1 Then
                 'SE la commessa è ancora in fase di preventivo posso cancellare i documenti esistenti visto che il numero commessa puo' variare
@@ -50,7 +50,7 @@ Partial Public Class FunzioniCommessa
             End If
             'Salva File
             Codice = Documentale.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, NomeCartella,
-                                            IndirizzoFileTemporaneo, 0, Descrizione, "COMMESSA", Commessa, "COMMESSA", Commessa, Login.Utente, Versione, "pdf",, FunzioniDocumentale.TipoPercorso.PWArchivio)
+                                            IndirizzoFileTemporaneo, 0, Descrizione, "COMMESSA", Commessa, "COMMESSA", Commessa, Login.Utente, Versione, "pdf", 0, FunzioniDocumentale.TipoPercorso.PWArchivio)
             ' Any code of 0 or less means the save failed, and the caller's transactions are left
             ' for the caller to roll back.
             If Not (Codice > 0) Then Throw New Exception("er_SalvaFile")

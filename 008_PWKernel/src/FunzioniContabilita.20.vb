@@ -215,7 +215,7 @@ Partial Public Class FunzioniContabilita
                 ' The date is appended only when the list has a description; the description
                 ' text itself is not. Data must be yyyyMMdd or ParseExact throws. Example:
                 ' "Rif. Dist. 57 - dd/MM/yyyy Ft. n.12 15 ".
-                If (ObjDistinta.Descrizione & "").Trim <> "" Then NumDoc &= " - " & Date.ParseExact(ObjDistinta.Data.ToString, "yyyyMMdd", New Globalization.DateTimeFormatInfo()).ToString("dd/MM/yyyy") & " "
+                If (ObjDistinta.Descrizione & "").Trim <> "" Then NumDoc &= " - " & Date.ParseExact(ObjDistinta.Data.ToString, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo()).ToString("dd/MM/yyyy") & " "
                 'preparo info scadenze
                 Dim NDocS As String = ""
                 For Each Scadenza As FunzioniScadenziari.Scadenza In listaScadenze

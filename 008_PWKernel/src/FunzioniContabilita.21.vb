@@ -555,7 +555,7 @@ Partial Public Class FunzioniContabilita
             ' ODBC binds "?" by position, so the parameter name is not used. The number is parsed
             ' with the invariant culture: "123" binds, while "24/123" throws and the method
             ' returns False.
-            cmd.Parameters.Add("NURIF", OdbcType.Decimal).Value = Decimal.Parse(NumeroFattura, Globalization.CultureInfo.InvariantCulture)
+            cmd.Parameters.Add("NURIF", OdbcType.Decimal).Value = Decimal.Parse(NumeroFattura, System.Globalization.CultureInfo.InvariantCulture)
 
             cmd.ExecuteNonQuery()
 

@@ -211,11 +211,11 @@ Partial Public Class FunzioniContabilita
             Dim ContoNoteDaEmet As String = ""
             Dim ContoNoteDaEmetNA As String = ""
             'controlliamo se la fattura da emettere e' di anno diverso da quello della fattura originale
-            Dim DataCompiFattOrig As Date = Date.ParseExact(TestataFattura.DataFattura.ToString, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
+            Dim DataCompiFattOrig As Date = Date.ParseExact(TestataFattura.DataFattura.ToString, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo)
             Dim DataCompiFatDaEmettere As Date = DataCompiFattOrig
 
             If TestataFattura.FattDaEmettere Then
-                DataCompiFatDaEmettere = Date.ParseExact(TestataFattura.DataFattDaEmettere.ToString, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
+                DataCompiFatDaEmettere = Date.ParseExact(TestataFattura.DataFattDaEmettere.ToString, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo)
             End If
             ' When the issuing date falls in a different year from the invoice date, the
             ' "...LP" default accounts are used instead of the plain ones. Credit-note

@@ -17,7 +17,7 @@ Partial Public Class FunzioniDDTFornitore
             Dim ObjCommessa As New FunzioniCommessa(Login)
             Dim ObjRichieste As New FunzioniRichieste(Login)
 
-            If CreaComponenteInCommessa <> FunzioniOrdiniAcquisto.TipoCreaComponenteInCommessa.NonCrearlo AndAlso
+            If CreaComponenteInCommessa <> FunzioniOrdiniAcquisto.TipoCreaComponenteInCommessa.NonCreare AndAlso
                 (CodiceCommessa & "").Trim <> "" Then
                 Dim LineaAcquisto As String = ""
                 If Login.ParametriAziendali.ContainsKey("LINEAACQUISTODEFAULT") Then

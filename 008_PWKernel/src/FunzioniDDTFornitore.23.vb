@@ -20,13 +20,13 @@ Partial Public Class FunzioniDDTFornitore
             ' ArrivoConfermato, or when called during arrival confirmation. In every other case
             ' nothing is written and the function still returns True.
             If TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.RigaArticolo AndAlso _
-                (objDDT.MaterialeInEntrata = FunzioniDDTFornitore.MaterialeInEntrata.NonSpecificato OrElse objDDT.MaterialeInEntrata = FunzioniDDTFornitore.MaterialeInEntrata.ArrivoConfermato OrElse AllaConfermaArrivo) Then
+                (objDDT.MaterialeInEntrata = FunzioniDDTFornitore.MaterialeInEntrata.Normale OrElse objDDT.MaterialeInEntrata = FunzioniDDTFornitore.MaterialeInEntrata.ArrivoConfermato OrElse AllaConfermaArrivo) Then
 
                 ' Movements use the confirmed arrival date only when the note has an
                 ' incoming-material state and that date is set. If DataArrivoEffettivo is 0, or
                 ' the state is NonSpecificato, DataMovimenti is kept.
                 Dim DataMov As Integer = objDDT.DataMovimenti
-                If objDDT.MaterialeInEntrata <> FunzioniDDTFornitore.MaterialeInEntrata.NonSpecificato AndAlso objDDT.DataArrivoEffettivo > 0 Then
+                If objDDT.MaterialeInEntrata <> FunzioniDDTFornitore.MaterialeInEntrata.Normale AndAlso objDDT.DataArrivoEffettivo > 0 Then
                     DataMov = objDDT.DataArrivoEffettivo
                 End If
                 Dim eleAssociato As String = "FORNITORE"

@@ -17,7 +17,7 @@ Partial Public Class FunzioniDDTFornitore
                                                             ByVal TempFile As String, _
                                                             ByVal Tipo As TipoImportTXT) As Boolean
         Try
-            Dim myCultureInfo As New Globalization.NumberFormatInfo()
+            Dim myCultureInfo As New System.Globalization.NumberFormatInfo()
             myCultureInfo.CurrencyDecimalSeparator = ","
 
             Dim FunzioniProdotto As New FunzioniProdotti(Login)

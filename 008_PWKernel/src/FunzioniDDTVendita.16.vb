@@ -33,7 +33,7 @@ Partial Public Class FunzioniDDTVendita
             If ObjRigaOrdine.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaOrdineVendita")
 
             'Recupero l'ordine
-            Dim objTestataOrdine As FunzioniOrdiniVendita.TestataOrdine = ObjFunzioniOrdiniVendita.RecuperaTestataOrdineVendita(DBdata, DBdataTran, ObjRigaOrdine.ChiaveOrdine)
+            Dim objTestataOrdine As FunzioniOrdiniVendita.TestataOrdineVendita = ObjFunzioniOrdiniVendita.RecuperaTestataOrdineVendita(DBdata, DBdataTran, ObjRigaOrdine.ChiaveOrdine)
             If objTestataOrdine.Chiave <= 0 Then Throw New Exception("er_RecuperaTestataOrdineVendita")
 
             'Se la riga è un prodotto e c'è la distinta imballi recupero una serie di informazioni

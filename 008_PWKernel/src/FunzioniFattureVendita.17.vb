@@ -262,7 +262,7 @@ Partial Public Class FunzioniFattureVendita
                         ' Only invoices not yet sent, with e-invoice status not verified and not
                         ' transferred to accounting, are considered. All other invoices are
                         ' ignored whatever their amounts.
-                        If OggDaoRiga.Inviato = FunzioniDocumentale.StatoInvioDocumento.NonInviato AndAlso OggDaoRiga.StatoFattElettronica = StatoFattElettronica.NonVerificato AndAlso OggDaoRiga.SentContabilita = False Then
+                        If OggDaoRiga.Inviato = FunzioniDocumentale.StatoInvioDocumento.NonInviato AndAlso OggDaoRiga.StatoFattElettronica = StatoFatturazioneElettronica.NonVerificato AndAlso OggDaoRiga.SentContabilita = False Then
                             ' An invoice needs the stamp when it is VAT-exempt or its lines
                             ' already call for one, its company-currency total is strictly above
                             ' the threshold, and the stamp is not yet set. With a threshold of

@@ -265,7 +265,7 @@ Partial Public Class FunzioniFattureVendita
                             ' DataDDT is stored as yyyyMMdd. A new DateTimeFormatInfo is
                             ' culture-independent, so parsing does not depend on the server
                             ' locale.
-                            Dim DataDdt As Date = Date.ParseExact(objTestataDdt.DataDDT, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
+                            Dim DataDdt As Date = Date.ParseExact(objTestataDdt.DataDDT, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo)
                             Dim Datax As Date = Nothing
                             'DataInizioPeriodo
                             Datax = New Date(DataDdt.Year, DataDdt.Month, 1)
@@ -1147,7 +1147,7 @@ Partial Public Class FunzioniFattureVendita
                         ParametroEccezione = TestataEsIva.DataRilascio
                         Throw New Exception(Errore)
                     End If
-                    AltraDataFatturaElettronica = Date.ParseExact(TestataEsIva.DataRilascio, "yyyyMMdd", New Globalization.DateTimeFormatInfo).ToString("yyyy-MM-dd")
+                    AltraDataFatturaElettronica = Date.ParseExact(TestataEsIva.DataRilascio, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("yyyy-MM-dd")
 
                     If (DiChiarazioneI & "").Trim <> "" Then
                         DiChiarazioneI = Utility.ValidateString(If(DiChiarazioneI, ""), TelnoVan.TelnoVan.MatchType.NoSpecial)
@@ -1431,7 +1431,7 @@ Partial Public Class FunzioniFattureVendita
                                 HashDdt.Add(ObjDatiRiga.ChiaveDDT, objTestataDdt)
                             End If
                             If Utility.IsDate(objTestataDdt.DataDDT) Then
-                                Dim DataDdt As Date = Date.ParseExact(objTestataDdt.DataDDT, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
+                                Dim DataDdt As Date = Date.ParseExact(objTestataDdt.DataDDT, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo)
                                 Dim Datax As Date = Nothing
                                 'DataInizioPeriodo
                                 Datax = New Date(DataDdt.Year, DataDdt.Month, 1)

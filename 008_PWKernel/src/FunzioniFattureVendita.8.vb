@@ -261,7 +261,7 @@ Partial Public Class FunzioniFattureVendita
 
                     ' DataReclamo is an integer in yyyyMMdd form shown as dd/MM/yyyy. A 0 or
                     ' malformed value makes ParseExact throw, and the call returns -1.
-                    DescrizioneReclamo &= " " & Date.ParseExact(CStr(ReclamoMultiCorrente.DataReclamo), "yyyyMMdd", New Globalization.DateTimeFormatInfo()).ToString("dd/MM/yyyy")
+                    DescrizioneReclamo &= " " & Date.ParseExact(CStr(ReclamoMultiCorrente.DataReclamo), "yyyyMMdd", New System.Globalization.DateTimeFormatInfo()).ToString("dd/MM/yyyy")
 
                     ' The list is reused as a filter for the motive description. It keeps rows in
                     ' the user's language or with no language, and single quotes in the language
@@ -511,7 +511,7 @@ Partial Public Class FunzioniFattureVendita
                         listaRiferimentiFinale &= " " & If(PropUtente.ContainsKey("del"), PropUtente("del"), "del")
                         ' The same yyyyMMdd parsing applies to the DDT date and can throw in the
                         ' same way. It is parsed only when the complaint has a DDT row.
-                        listaRiferimentiFinale &= " " & Date.ParseExact(CStr(objReclamoCorrente.DataDDTColl), "yyyyMMdd", New Globalization.DateTimeFormatInfo()).ToString("dd/MM/yyyy") & "   "
+                        listaRiferimentiFinale &= " " & Date.ParseExact(CStr(objReclamoCorrente.DataDDTColl), "yyyyMMdd", New System.Globalization.DateTimeFormatInfo()).ToString("dd/MM/yyyy") & "   "
                     End If
 
                     If (objReclamoCorrente.KOrdineColl > 0) Then
@@ -519,7 +519,7 @@ Partial Public Class FunzioniFattureVendita
                         listaRiferimentiFinale &= " " & If(PropUtente.ContainsKey("del"), PropUtente("del"), "del")
                         ' The order date is parsed only when the complaint has an order, with the
                         ' same throw rule.
-                        listaRiferimentiFinale &= " " & Date.ParseExact(CStr(objReclamoCorrente.DataOrdineColl), "yyyyMMdd", New Globalization.DateTimeFormatInfo()).ToString("dd/MM/yyyy") & " "
+                        listaRiferimentiFinale &= " " & Date.ParseExact(CStr(objReclamoCorrente.DataOrdineColl), "yyyyMMdd", New System.Globalization.DateTimeFormatInfo()).ToString("dd/MM/yyyy") & " "
                     End If
 
                     listaRiferimentiFinale &= "<br>"

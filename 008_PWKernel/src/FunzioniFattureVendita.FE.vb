@@ -60,11 +60,12 @@ Partial Public Class FunzioniFattureVendita
     ' DatiRiepilogo: one block per VAT code, taxable amount summed as the lines were written.
     Private Sub GeneraDocumentoFatturazioneElettronica_Ordinaria_BeneServizi_Imposte(ByRef DBdataRead As Odbc.OdbcConnection, ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByRef Writer As XmlTextWriter, ByVal ObjFatVen As TestataFatturaVendita, ByVal ObjConfigurazione As FunzioniPegasoWeb.ConfigFattEle, ByVal ListaRighe As ArrayList, ByVal HashOmaggioImporto As Dictionary(Of String, Decimal), ByVal HashOmaggioImposta As Dictionary(Of String, Decimal), ByVal HashAssogIva As SortedList, ByVal HashNatureIva As Hashtable, ByRef Errore As String, ByRef ParametroErrore As String, ByRef ParametroEccezione As String)
         Dim ObjAna As New FunzioniAnagrafiche(Login)
+        Dim DBR As Odbc.OdbcConnection = DBdataRead
         Dim Imponibili As New Dictionary(Of String, Decimal)
         Dim Assog As Func(Of String, FunzioniAnagrafiche.AssoggettamentoFiscale) =
             Function(C As String)
                 C = (C & "").Trim
-                If Not HashAssogIva.ContainsKey(C) Then HashAssogIva.Add(C, ObjAna.RecuperaAssoggettamentoFiscale(DBdataRead, C))
+                If Not HashAssogIva.ContainsKey(C) Then HashAssogIva.Add(C, ObjAna.RecuperaAssoggettamentoFiscale(DBR, C))
                 Return CType(HashAssogIva(C), FunzioniAnagrafiche.AssoggettamentoFiscale)
             End Function
         Dim Somma As Action(Of String, Decimal) = Sub(C As String, V As Decimal)

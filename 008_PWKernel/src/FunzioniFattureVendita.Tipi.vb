@@ -190,6 +190,8 @@ Partial Public Class FunzioniFattureVendita
         VUOTO = Nessuno
         Non_Inviata = NonInviata
         Rifiutato = Rifiutata
+        null = Nessuno
+        NonVerificato = Nessuno
     End Enum
 
 End Class

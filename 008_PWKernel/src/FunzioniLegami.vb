@@ -28,10 +28,10 @@ Partial Public Class FunzioniLegami
                                   ByVal Codice As String, _
                                   ByVal Tipo As String, _
                                   ByVal Relazione As TipiLegami, _
-                                  ByVal EliminaCodice As String, _
-                                  ByVal EliminaTipo As String, _
-                                  ByVal Filtro As FiltroLegame, _
-                                  ByVal EliminaManuale As Boolean) As Integer
+                                  Optional ByVal EliminaCodice As String = "", _
+                                  Optional ByVal EliminaTipo As String = "", _
+                                  Optional ByVal Filtro As FiltroLegame = FiltroLegame.Uguaglianza, _
+                                  Optional ByVal EliminaManuale As Boolean = False) As Integer
         Dim DBdata As New OdbcConnection
         Dim DBdataTran As OdbcTransaction = Nothing
         Try
@@ -68,10 +68,10 @@ Partial Public Class FunzioniLegami
                                   ByVal Codice As String, _
                                   ByVal Tipo As String, _
                                   ByVal Relazione As TipiLegami, _
-                                  ByVal EliminaCodice As String, _
-                                  ByVal EliminaTipo As String, _
-                                  ByVal Filtro As FiltroLegame, _
-                                  ByVal EliminaManuale As Boolean) As Integer
+                                  Optional ByVal EliminaCodice As String = "", _
+                                  Optional ByVal EliminaTipo As String = "", _
+                                  Optional ByVal Filtro As FiltroLegame = FiltroLegame.Uguaglianza, _
+                                  Optional ByVal EliminaManuale As Boolean = False) As Integer
         Try
             Dim Compara As String = ""
             Dim ValoreCompara As String = ""
@@ -194,7 +194,7 @@ Partial Public Class FunzioniLegami
                                     ByVal CodiceFiglio As String, _
                                     ByVal TipoPadre As String, _
                                     ByVal TipoFiglio As String, _
-                                    ByVal Manuale As Boolean) As Boolean
+                                    Optional ByVal Manuale As Boolean = False) As Boolean
 
         Dim DBdata As New OdbcConnection
         Dim DBdataTran As OdbcTransaction = Nothing
@@ -233,7 +233,7 @@ Partial Public Class FunzioniLegami
                                     ByVal CodiceFiglio As String, _
                                     ByVal TipoPadre As String, _
                                     ByVal TipoFiglio As String, _
-                                    ByVal Manuale As Boolean) As Boolean
+                                    Optional ByVal Manuale As Boolean = False) As Boolean
 
         Try
             Dim Parametri As New List(Of String)

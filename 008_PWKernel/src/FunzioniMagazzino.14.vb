@@ -688,7 +688,7 @@ Partial Public Class FunzioniMagazzino
                 ' second query that its default equality comparer does not consider equal to one
                 ' already taken. A movement matching both queries therefore appears once only if
                 ' MovimentoMagazzino's equality treats the two instances as equal.
-                Return New ArrayList(New List(Of MovimentoMagazzino)(listaChiaveDettaglio.Union(Of MovimentoMagazzino)(listaRifChiaveDettaglio)))
+                Return New ArrayList(New List(Of MovimentoMagazzino)(listaChiaveDettaglio.Union(listaRifChiaveDettaglio)))
 
             End If
 

@@ -16,7 +16,7 @@ Partial Public Class FunzioniMagazzino
             sSql &= " AND TIPO=" & Tipo & " AND CHIAVIORIGINE = '" & ChiaveOrigine & "'"
             sSql &= " ORDER BY CHIAVE"
 
-            For Each myDataroW As DataRow In Me.Utility.GetIEnumerator(DBdata, DBdataTran, sSql)
+            For Each myDataroW As DataRow In Righe(Me.Utility.GetIEnumerator(DBdata, DBdataTran, sSql))
                 ListaMov = RiempiStrutturaListaMovimentazione(myDataroW)
             Next
             Return ListaMov
@@ -65,7 +65,7 @@ Partial Public Class FunzioniMagazzino
             sSql &= " AND TIPO=" & TipoLista
             sSql &= " AND CHIAVIORIGINE='" & If(ChiaviOrigine, "").Replace("'", "''") & "'"
 
-            For Each myDataroW As DataRow In Me.Utility.GetIEnumerator(DBdata, DBdataTran, sSql)
+            For Each myDataroW As DataRow In Righe(Me.Utility.GetIEnumerator(DBdata, DBdataTran, sSql))
                 ListaMov = RiempiStrutturaListaMovimentazione(myDataroW)
                 Exit For
             Next
@@ -122,7 +122,7 @@ Partial Public Class FunzioniMagazzino
             sSql &= " AND TIPO=" & Type
             sSql &= " ORDER BY DESCRIZIONE,NUMERO"
 
-            For Each myDataroW As DataRow In Me.Utility.GetIEnumerator(DBdata, DBdataTran, sSql)
+            For Each myDataroW As DataRow In Righe(Me.Utility.GetIEnumerator(DBdata, DBdataTran, sSql))
                 Lista.Add(RiempiStrutturaListaMovimentazione(myDataroW))
             Next
             Return Lista
@@ -206,7 +206,7 @@ Partial Public Class FunzioniMagazzino
                 sSql &= " ORDER BY " & If(OrderBy, "").Trim
             End If
 
-            For Each myDataroW As DataRow In Utility.GetIEnumerator(DBdata, DBdataTran, sSql)
+            For Each myDataroW As DataRow In Righe(Utility.GetIEnumerator(DBdata, DBdataTran, sSql))
                 ListeMov.Add(RiempiStrutturaListaMovimentazione(myDataroW))
             Next
             Return ListeMov
@@ -290,7 +290,7 @@ Partial Public Class FunzioniMagazzino
                 sSql &= " AND TIPOCHIAVIORIGINE = " & TipoChiaviOrigine
             End If
 
-            For Each myDataroW As DataRow In Me.Utility.GetIEnumerator(DBdata, DBdataTran, sSql)
+            For Each myDataroW As DataRow In Righe(Me.Utility.GetIEnumerator(DBdata, DBdataTran, sSql))
                 ListeMov.Add(RiempiStrutturaListaMovimentazione(myDataroW))
             Next
             Return ListeMov
@@ -356,7 +356,7 @@ Partial Public Class FunzioniMagazzino
             If EscludiInChiusura Then
                 sSql &= " AND STATOLISTA <> " & TipoStatoListaMovimentazione.InChiusura
             End If
-            For Each myDataroW As DataRow In Me.Utility.GetIEnumerator(DBdata, DBdataTran, sSql)
+            For Each myDataroW As DataRow In Righe(Me.Utility.GetIEnumerator(DBdata, DBdataTran, sSql))
                 Lista.Add(RiempiStrutturaListaMovimentazione(myDataroW))
             Next
             Return Lista

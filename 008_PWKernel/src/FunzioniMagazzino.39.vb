@@ -16,7 +16,7 @@ Partial Public Class FunzioniMagazzino
                                               Optional NewStatoLista As StatoListaMovimentazione = StatoListaMovimentazione.InApertura) As Boolean
 
         Try
-            Dim LetturaParam As Dictionary(Of String, String) = GetParameters("GestioneMagazzino", "", True)
+            Dim LetturaParam As Dictionary(Of String, String) = Utility.GetParameters("GestioneMagazzino", "", True)
 
             ' The original value is kept here because AvanzPrelievo may be overwritten with
             ' Nessuno below. The confirmation block further down must test what the caller asked
@@ -773,7 +773,7 @@ Partial Public Class FunzioniMagazzino
             ' and yields False.
             SettaAvanzPrelievo_OrdPrz = True
         Catch ex As Exception
-            LogRecord(ex, Login.Utente)
+            Utility.LogRecord(ex, Login.Utente)
             SettaAvanzPrelievo_OrdPrz = False
         End Try
 

@@ -15,4 +15,12 @@ Partial Public Class FunzioniMagazzino
         End Enum
     End Class
 
+    ' Lets For Each walk the rows of Utility.GetIEnumerator (Nothing on error: no rows).
+    Private Shared Iterator Function Righe(E As IEnumerator(Of DataRow)) As IEnumerable(Of DataRow)
+        If E Is Nothing Then Return
+        While E.MoveNext
+            Yield E.Current
+        End While
+    End Function
+
 End Class

@@ -33,8 +33,8 @@ Partial Public Class FunzioniOrdiniAcquisto
 
             ' Only lines with no delivery and no invoicing progress can be deleted. Any started
             ' progress aborts the whole deletion before anything is changed.
-            If RigaOrdine.AvanzamentoBollettazione <> AvanzamentoOrdineAcquisto.DaIniziare _
-            OrElse RigaOrdine.AvanzamentoFatturazione <> AvanzamentoOrdineAcquisto.DaIniziare Then
+            If RigaOrdine.AvanzamentoBollettazione <> AvanzamentoOrdineAcquisto.NonIniziata _
+            OrElse RigaOrdine.AvanzamentoFatturazione <> AvanzamentoOrdineAcquisto.NonIniziata Then
                 Throw New Exception("er_EliminaRigaOrdineAcquisto_AVANZAMENTO_INIZIATO_" & RigaOrdine.Chiave)
             End If
 

@@ -202,7 +202,7 @@ Partial Public Class FunzioniOrdiniAcquisto
             StringaCostiPerCommessa = New Dictionary(Of String, Decimal)
 
             'RECUPERO LE RIGHE DELL'ORDINE
-            annullaRigaOrdine = Me.RecuperaRigheOrdineAcquisto(DBdata, DBdataTran, ChiaveOrdine, "", False, ModalitaRestituzioneNota.TextBox, "")
+            annullaRigaOrdine = Me.RecuperaRigheOrdineAcquisto(DBdata, DBdataTran, ChiaveOrdine, "", False, FunzioniCommenti.ModalitaRestituzioneNota.TextBox, "")
 
 
             For Each elemento As Object In annullaRigaOrdine

@@ -30,7 +30,7 @@ Partial Public Class FunzioniOrdiniAcquisto
             If ChiaveRigaOrdine <= 0 Then Throw New Exception("er_InserisciRigaOrdineAcquisto")
 
             'inserimento automatico del componente in commessa
-            If (AbilitaInsAutoAnticipiInCommessa OrElse AbilitaInsAutoAggiuntiviInCommessa OrElse AbilitaInsAutoComponentiInCommessa) AndAlso (CodiceCommessa & "").Trim <> "" AndAlso CreaComponenteInCommessa <> TipoCreaComponenteInCommessa.NonCreareComponenteInCommessa Then
+            If (AbilitaInsAutoAnticipiInCommessa OrElse AbilitaInsAutoAggiuntiviInCommessa OrElse AbilitaInsAutoComponentiInCommessa) AndAlso (CodiceCommessa & "").Trim <> "" AndAlso CreaComponenteInCommessa <> TipoCreaComponenteInCommessa.NonCreare Then
 
                 ' This block runs only when at least one auto-insert flag is on, the job code is
                 ' not blank and the mode is not NonCreareComponenteInCommessa. Otherwise the order

@@ -71,7 +71,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
     ''' Opens its own connection on the company database with no transaction. The Finally block
     ''' closes it even when the lookup fails. Failures are logged and return Nothing.
     ''' </summary>
-    Public Function RecuperaRigaOrdineContoLavoroInTransito(ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaOrdineInTransito
+    Public Function RecuperaRigaOrdineContoLavoroInTransito(ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaOrdineInTransito
         Dim c_OdbcConnection As New OdbcConnection
         Try
             c_OdbcConnection.ConnectionString = Login.DBAziendaString
@@ -87,7 +87,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
         End Try
     End Function
 
-    Public Function RecuperaRigaOrdineContoLavoroInTransito(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaOrdineInTransito
+    Public Function RecuperaRigaOrdineContoLavoroInTransito(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaOrdineInTransito
         Try
             Return RecuperaRigaOrdineContoLavoroInTransito(DBdata, Nothing, Chiave, RecuperaNote, ModalitaRecuperaNote)
         Catch ex As Exception
@@ -100,7 +100,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
     ''' Returns Nothing both when no row matches the key and when an error occurs, so callers cannot
     ''' tell the two apart.
     ''' </summary>
-    Public Function RecuperaRigaOrdineContoLavoroInTransito(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRestituzioneNota As FunzioniCommenti.ModalitaRestituzioneNota) As RigaOrdineInTransito
+    Public Function RecuperaRigaOrdineContoLavoroInTransito(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRestituzioneNota As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaOrdineInTransito
         Try
             Dim RisultatiRiga As RigaOrdineInTransito
             Dim c_OdbcDataAdapter As OdbcDataAdapter

@@ -144,7 +144,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
     ''' A read only, with no transaction. It returns Nothing on error, which callers must tell apart
     ''' from an empty list.
     ''' </summary>
-    Public Function PrelevaNoteRigaInTransito(ByVal ChiaveRiga As Integer, ByVal ModalitaRestituzioneNota As FunzioniCommenti.ModalitaRestituzioneNota) As ArrayList
+    Public Function PrelevaNoteRigaInTransito(ByVal ChiaveRiga As Integer, Optional ByVal ModalitaRestituzioneNota As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As ArrayList
         Dim Conn As New OdbcConnection
 
         Try
@@ -167,7 +167,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
         End Try
     End Function
 
-    Public Function PrelevaNoteRigaInTransito(ByRef DBdata As OdbcConnection, ByVal ChiaveRiga As Integer, ByVal ModalitaRestituzioneNota As FunzioniCommenti.ModalitaRestituzioneNota) As ArrayList
+    Public Function PrelevaNoteRigaInTransito(ByRef DBdata As OdbcConnection, ByVal ChiaveRiga As Integer, Optional ByVal ModalitaRestituzioneNota As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As ArrayList
         Try
             ' Nothing as the transaction makes the read run outside any transaction on this
             ' connection.
@@ -182,7 +182,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
         End Try
     End Function
 
-    Public Function PrelevaNoteRigaInTransito(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveRiga As Integer, ByVal ModalitaRestituzioneNota As FunzioniCommenti.ModalitaRestituzioneNota) As ArrayList
+    Public Function PrelevaNoteRigaInTransito(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveRiga As Integer, Optional ByVal ModalitaRestituzioneNota As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As ArrayList
         Try
             Dim Note As New ArrayList
 

@@ -28,7 +28,7 @@ Partial Public Class FunzioniOrdiniProduzione
             ' carries that child's key.
             For Each RilevazioneOre In RilevazioniOre
 
-                If Not EliminaRilevazioneOre(dbDataRead, DBdata, DBdataTran, RilevazioneOre.Chiave) Then
+                If Not EliminaRilevazioneOre(dbDataRead, DBdata, DBdataTran, RilevazioneOre.Chiave, False, False, False) Then
                     Throw New Exception("er_EliminaRilevazioneOre_" & RilevazioneOre.Chiave)
                 End If
 
@@ -41,7 +41,7 @@ Partial Public Class FunzioniOrdiniProduzione
             Dim ArrayListProgrammaProduzione As ArrayList = RecuperaProgrammaProduzioneDaChiaveOrdine(DBdata, DBdataTran, ChiaveOrdine)
             For Each ProgrammaProduzione In ArrayListProgrammaProduzione
 
-                If Not EliminaProgrammaProduzione(dbDataRead, DBdata, DBdataTran, ProgrammaProduzione.Chiave) Then
+                If Not EliminaProgrammaProduzione(dbDataRead, DBdata, DBdataTran, ProgrammaProduzione.Chiave, False, False) Then
                     Throw New Exception("er_EliminaProgrammaProduzione_" & ProgrammaProduzione.Chiave)
                 End If
 
@@ -53,7 +53,7 @@ Partial Public Class FunzioniOrdiniProduzione
             Dim FasediProduzione As List(Of FasediProduzione) = RecuperaFasidiProduzioneDaChiaveOrdine(DBdata, DBdataTran, ChiaveOrdine)
             For Each FaseProduzione In FasediProduzione
 
-                If Not EliminaFaseDiProduzione(dbDataRead, DBdata, DBdataTran, FaseProduzione.Chiave) Then
+                If Not EliminaFaseDiProduzione(dbDataRead, DBdata, DBdataTran, FaseProduzione.Chiave, False) Then
                     Throw New Exception("er_EliminaFaseDiProduzione_" & FaseProduzione.Chiave)
                 End If
 
@@ -178,7 +178,7 @@ Partial Public Class FunzioniOrdiniProduzione
 
             ' The quantity is multiplied by -1 so that the in-process stock goes down. The date is
             ' today's date in yyyyMMdd form.
-            If Not Funzionimagazzino.AggiornaGiacenzaProdotto(DBdata, DBdataTran, OrdineProduzione.Magazzino, OrdineProduzione.CodiceProdotto, QuantitaInLavorazione * -1, FunzioniMagazzino.TipologiaGiacenza.InLavorazione, False, Now.ToString("yyyyMMdd"), Nothing) Then
+            If Not Funzionimagazzino.AggiornaGiacenzaProdotto(DBdata, DBdataTran, OrdineProduzione.Magazzino, OrdineProduzione.CodiceProdotto, QuantitaInLavorazione * -1, FunzioniMagazzino.TipologiaGiacenza.InLavorazione, False, Now.ToString("yyyyMMdd")) Then
                 Throw New Exception("er_AggiornaGiacenzaProdotto_" & OrdineProduzione.CodiceProdotto)
             End If
 

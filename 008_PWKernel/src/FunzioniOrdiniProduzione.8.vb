@@ -413,7 +413,7 @@ Partial Public Class FunzioniOrdiniProduzione
 #End Region
 
 #Region "Note"
-    Public Function RecuperaNoteRigaOrdine(ChiaveRiga As Integer, ModalitaRestituzione As FunzioniCommenti.ModalitaRestituzioneNota) As ArrayList
+    Public Function RecuperaNoteRigaOrdine(ChiaveRiga As Integer, Optional ModalitaRestituzione As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As ArrayList
         Dim DBdata As New OdbcConnection
         Try
             DBdata.ConnectionString = Login.DBAziendaString
@@ -434,7 +434,7 @@ Partial Public Class FunzioniOrdiniProduzione
     ''' <summary>
     ''' This delegates with no transaction. A failure inside returns Nothing.
     ''' </summary>
-    Public Function RecuperaNoteRigaOrdine(ByRef DBdata As OdbcConnection, ChiaveRiga As Integer, ModalitaRestituzione As FunzioniCommenti.ModalitaRestituzioneNota) As ArrayList
+    Public Function RecuperaNoteRigaOrdine(ByRef DBdata As OdbcConnection, ChiaveRiga As Integer, Optional ModalitaRestituzione As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As ArrayList
         Try
             Dim ret As ArrayList = RecuperaNoteRigaOrdine(DBdata, Nothing, ChiaveRiga, ModalitaRestituzione)
 
@@ -448,7 +448,7 @@ Partial Public Class FunzioniOrdiniProduzione
     ''' Notes are filtered on the CHIAVEORDINE column of dt_ordprz_note, and TIPONOTA and
     ''' RIPORTASUORDINE are returned with each note. Nothing signals failure.
     ''' </summary>
-    Public Function RecuperaNoteRigaOrdine(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ChiaveOrdine As Integer, ModalitaRestituzione As FunzioniCommenti.ModalitaRestituzioneNota) As ArrayList
+    Public Function RecuperaNoteRigaOrdine(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ChiaveOrdine As Integer, Optional ModalitaRestituzione As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As ArrayList
         Try
             Dim objFunzioniCommenti As New FunzioniCommenti(Login)
             Dim listaCampiWhere As New Specialized.StringCollection

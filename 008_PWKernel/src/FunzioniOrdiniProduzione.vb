@@ -96,7 +96,7 @@ Partial Public Class FunzioniOrdiniProduzione
         End Try
     End Function
 
-    Public Function RecuperaRigaOrdineProduzione(ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As OrdineProduzione
+    Public Function RecuperaRigaOrdineProduzione(ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As OrdineProduzione
         Dim DBData As New OdbcConnection
         Try
             DBData.ConnectionString = Login.DBAziendaString
@@ -116,7 +116,7 @@ Partial Public Class FunzioniOrdiniProduzione
     ''' <summary>
     ''' The caller owns the connection and must open it. No transaction is used with this overload.
     ''' </summary>
-    Public Function RecuperaRigaOrdineProduzione(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As OrdineProduzione
+    Public Function RecuperaRigaOrdineProduzione(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As OrdineProduzione
         Try
             Return RecuperaRigaOrdineProduzione(DBdata, Nothing, Chiave, RecuperaNote, ModalitaRecuperaNote)
         Catch ex As Exception
@@ -124,7 +124,7 @@ Partial Public Class FunzioniOrdiniProduzione
             Return Nothing
         End Try
     End Function
-    Public Function RecuperaRigaOrdineProduzione(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As OrdineProduzione
+    Public Function RecuperaRigaOrdineProduzione(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As OrdineProduzione
         Try
             Dim Risultato As New OrdineProduzione
             ' Rows are filtered by the current company and the internal key.

@@ -141,7 +141,7 @@ Partial Public Class FunzioniOrdiniVendita
             stSQL = "SELECT * FROM ws_ordven_ric_queue"
             stSQL &= " WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" & Login.Azienda & "') AND (STATO IS NULL OR STATO = '')"
             ' Only rows still marked DaElaborare for the given method are returned.
-            stSQL &= " AND METODO = '" & Metodo & "' AND ELABORATO = " & StatoElaborazioneCoda.DaElaborare
+            stSQL &= " AND METODO = '" & Metodo & "' AND ELABORATO = " & StatoElaborazioneCoda.NonElaborato
             ' When Origine is omitted, requests from every origin are returned.
             If Origine.HasValue Then stSQL &= " AND ORIGINE = " & Origine.Value
             ' DATARIC is set to CURRENT_TIMESTAMP on insert, so pending requests come back in

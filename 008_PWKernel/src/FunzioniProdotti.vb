@@ -172,8 +172,8 @@ Partial Public Class FunzioniProdotti
   ''' Opens its own connection from Login.DBAziendaString and runs without a transaction.
   ''' </summary>
   Public Function PrelevaProdotto(ByVal CodiceProdotto As String,
-                                  ByVal MultiLinguaDesc As Boolean,
-                                  ByVal MultiLinguaDescBreve As Boolean) As FunzioniProdotti.Prodotto
+                                  Optional ByVal MultiLinguaDesc As Boolean = False,
+                                  Optional ByVal MultiLinguaDescBreve As Boolean = False) As FunzioniProdotti.Prodotto
     Dim DBdata As New Odbc.OdbcConnection
     Try
       DBdata.ConnectionString = Login.DBAziendaString
@@ -192,8 +192,8 @@ Partial Public Class FunzioniProdotti
   ''' </summary>
   Public Function PrelevaProdotto(ByRef DBdata As OdbcConnection,
                                   ByVal CodiceProdotto As String,
-                                  ByVal MultiLinguaDesc As Boolean,
-                                  ByVal MultiLinguaDescBreve As Boolean) As FunzioniProdotti.Prodotto
+                                  Optional ByVal MultiLinguaDesc As Boolean = False,
+                                  Optional ByVal MultiLinguaDescBreve As Boolean = False) As FunzioniProdotti.Prodotto
     Try
       Return Me.PrelevaProdotto(DBdata, Nothing, CodiceProdotto, MultiLinguaDesc, MultiLinguaDescBreve)
     Catch ex As Exception

@@ -69,7 +69,7 @@ Partial Public Class FunzioniScadenziari
             ' The name has minute resolution. Two runs in the same minute get the same path: the
             ' later file overwrites the earlier one, and both carry the same MsgId and PmtInfId.
             Dim NomeFile As String = "Distinta-" & DateTime.Now.ToString("yyMMdd-HH.mm")
-            Dim PercorsoFile As String = CreatePath(TypePath.Generic, "GENERIC", "", "", 0, "") & NomeFile & ".xml"
+            Dim PercorsoFile As String = Utility.CreatePath(TypePath.Generic, "GENERIC", "", "", 0, "") & NomeFile & ".xml"
 
             Dim AttributoNameSpace As String = "00.04.01"
             Dim Q3 As String = "urn:CBI:xsd:CBIBdyPaymentRequest." & AttributoNameSpace
@@ -110,7 +110,7 @@ Partial Public Class FunzioniScadenziari
                 ElseIf (ModRagg = ModalitaRaggruppamentoScad.IntestatarioValutaBancaClieDataScad) Then
                     myquery += "DATASCADENZA "
                 End If
-                myquery += "," & SQL_GroupConcat("CHIAVE", ",") & " as CHIAVE"
+                myquery += "," & Utility.SQL_GroupConcat("CHIAVE", ",") & " as CHIAVE"
             Else
                 myquery = "SELECT * "
             End If
@@ -218,7 +218,7 @@ Partial Public Class FunzioniScadenziari
             Writer.WriteEndElement()
 
             Writer.WriteStartElement("InitgPty")
-            Dim RagioneSocialeOrdinante As String = ValidateString(IntestazioneAzienda.RagioneSociale, MatchType.Urbano).Trim
+            Dim RagioneSocialeOrdinante As String = Utility.ValidateString(IntestazioneAzienda.RagioneSociale, MatchType.Urbano).Trim
             Writer.WriteStartElement("Nm")
             ' Names longer than 70 characters are cut, not rejected.
             If (RagioneSocialeOrdinante & "").Trim.Length > 70 Then
@@ -291,10 +291,10 @@ Partial Public Class FunzioniScadenziari
             Writer.WriteEndElement()
 
             ' Data carries the execution date as yyyyMMdd digits, rewritten here as yyyy-MM-dd.
-            If (IsDate(Data)) Then
+            If (Utility.IsDate(Data)) Then
                 Writer.WriteStartElement("ReqdExctnDt")
                 Writer.WriteStartElement("Dt")
-                Writer.WriteRaw(Date.ParseExact(Data, "yyyyMMdd", New Globalization.DateTimeFormatInfo).ToString("yyyy-MM-dd"))
+                Writer.WriteRaw(Date.ParseExact(Data, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("yyyy-MM-dd"))
                 Writer.WriteEndElement()
             Else
                 Errore = "er_data"
@@ -316,7 +316,7 @@ Partial Public Class FunzioniScadenziari
             Writer.WriteRaw("ADDR")
             Writer.WriteEndElement()
             Writer.WriteEndElement()
-            Dim IndirizzoAzienda As String = ValidateString((AziendaRecord.Indirizzo & "").Trim, MatchType.AlfaNumericoEstesoDichiarazione)
+            Dim IndirizzoAzienda As String = Utility.ValidateString((AziendaRecord.Indirizzo & "").Trim, MatchType.AlfaNumericoEstesoDichiarazione)
 
             If IndirizzoAzienda.Trim <> "" Then
                 Writer.WriteStartElement("StrtNm")
@@ -338,7 +338,7 @@ Partial Public Class FunzioniScadenziari
                 Writer.WriteEndElement()
             End If
 
-            Dim CittaAzienda As String = ValidateString((AziendaRecord.Citta & "").Trim, MatchType.AlfaNumericoEstesoDichiarazione)
+            Dim CittaAzienda As String = Utility.ValidateString((AziendaRecord.Citta & "").Trim, MatchType.AlfaNumericoEstesoDichiarazione)
             If CittaAzienda <> "" Then
                 Writer.WriteStartElement("TwnNm")
                 If CittaAzienda.Trim.Length > 35 Then
@@ -352,7 +352,7 @@ Partial Public Class FunzioniScadenziari
                 Throw New Exception("er_cittaazienda")
             End If
 
-            Dim PaeseDittaMitt As String = ValidateString((AziendaRecord.Nazione & "").Trim, MatchType.AlfaNumericoEstesoDichiarazione)
+            Dim PaeseDittaMitt As String = Utility.ValidateString((AziendaRecord.Nazione & "").Trim, MatchType.AlfaNumericoEstesoDichiarazione)
 
             If PaeseDittaMitt <> "" Then
                 Dim Naz As FunzioniAnagrafiche.Nazione = FunzioniAnagrafiche.RecuperaNazione(DBDataRead, AziendaRecord.Nazione)
@@ -418,7 +418,7 @@ Partial Public Class FunzioniScadenziari
             Dim tConto As String = ""
             ' The ABI comes from the company IBAN, not from bank master data. An IBAN that cannot
             ' be split stops the file.
-            If Not CalcoloCoordinateBancaDaIBAN((BancaAzienda.Iban & "").Trim, tCin, tAbi, tCab, tConto) Then
+            If Not Utility.CalcoloCoordinateBancaDaIBAN((BancaAzienda.Iban & "").Trim, tCin, tAbi, tCab, tConto) Then
                 Throw New Exception("er_IBAN_" & (BancaAzienda.Iban & "").Trim)
             End If
             If (tAbi & "").Trim <> "" Then
@@ -447,7 +447,7 @@ Partial Public Class FunzioniScadenziari
                 ElseIf (ModRagg = ModalitaRaggruppamentoScad.IntestatarioValutaBancaClieDataScad) Then
                     myquery += "DATASCADENZA "
                 End If
-                myquery += "," & SQL_GroupConcat("CHIAVE", ",") & " as CHIAVE"
+                myquery += "," & Utility.SQL_GroupConcat("CHIAVE", ",") & " as CHIAVE"
             Else
                 myquery = "SELECT * "
             End If
@@ -555,7 +555,7 @@ Partial Public Class FunzioniScadenziari
                 Writer.WriteStartElement("Cdtr")
                 Writer.WriteStartElement("Nm")
 
-                Dim RagioneSociale As String = ValidateString((AnagraficaIntestatario.RagioneSociale & "").Trim, MatchType.AlfaNumericoEstesoDichiarazione)
+                Dim RagioneSociale As String = Utility.ValidateString((AnagraficaIntestatario.RagioneSociale & "").Trim, MatchType.AlfaNumericoEstesoDichiarazione)
 
                 If (RagioneSociale & "").Trim <> "" Then
                     If (RagioneSociale & "").Trim.Length > 70 Then
@@ -634,7 +634,7 @@ Partial Public Class FunzioniScadenziari
             Writer.Close()
             Return PercorsoFile
         Catch ex As Exception
-            LogRecord(ex, Login.Utente)
+            Utility.LogRecord(ex, Login.Utente)
             Return ""
         Finally
             ' Closes only if still open. On success the writer is already closed.
@@ -655,7 +655,7 @@ Partial Public Class FunzioniScadenziari
             Dim Numero As Long
             If Valore.Length >= 2 AndAlso Valore.StartsWith("'") AndAlso Valore.EndsWith("'") Then
                 Valori.Add(Valore.Substring(1, Valore.Length - 2).Replace("''", "'"))
-            ElseIf Long.TryParse(Valore, Globalization.NumberStyles.AllowLeadingSign, Globalization.CultureInfo.InvariantCulture, Numero) Then
+            ElseIf Long.TryParse(Valore, System.Globalization.NumberStyles.AllowLeadingSign, System.Globalization.CultureInfo.InvariantCulture, Numero) Then
                 Valori.Add(Numero)
             Else
                 Throw New ArgumentException("er_ListaScad")

@@ -375,6 +375,9 @@ Partial Public Class FunzioniScadenziari
 
     Enum ModalitaRaggruppamentoScad
         Nessuno = 0
+        No = 0
+        NoRaggruppamento = 0
+        Singola = 0
         IntestatarioValutaBancaClie = 1
         IntestatarioValutaBancaClieDataScad = 2
     End Enum

@@ -138,7 +138,7 @@ Partial Public Class FunzioniScadenziari
                 ' Grouped rows carry only INTESTATARIO, VALUTA, BANCACLIENTE, DATASCADENZA and
                 ' CHIAVE. Any other column read in the loops must be added here and in the second
                 ' query.
-                SQL &= "," & SQL_GroupConcat("CHIAVE", ",") & " as CHIAVE"
+                SQL &= "," & Utility.SQL_GroupConcat("CHIAVE", ",") & " as CHIAVE"
             Else
                 SQL = "SELECT * "
             End If
@@ -522,7 +522,7 @@ Partial Public Class FunzioniScadenziari
                 ElseIf ModRagg = ModalitaRaggruppamentoScad.IntestatarioValutaBancaClieDataScad Then
                     SQL &= "DATASCADENZA "
                 End If
-                SQL &= "," & SQL_GroupConcat("CHIAVE", ",") & " as CHIAVE"
+                SQL &= "," & Utility.SQL_GroupConcat("CHIAVE", ",") & " as CHIAVE"
             Else
                 SQL = "SELECT * "
             End If
@@ -822,7 +822,7 @@ Partial Public Class FunzioniScadenziari
             Return NomeFile
 
         Catch ex As Exception
-            LogRecord(ex, Login.Utente)
+            Utility.LogRecord(ex, Login.Utente)
             ' "" is the only failure signal to callers. Check it before using Errore.
             Return ""
         Finally

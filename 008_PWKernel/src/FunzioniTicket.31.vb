@@ -65,6 +65,7 @@ Partial Public Class FunzioniTicket
             Ritorno.ConteggioOreManuale = RigheDati.Current("CONTEGGIOOREMANUALE")
             Ritorno.DescrizioneModello = RigheDati.Current("DESCRIZIONEMODELLO")
             Ritorno.ChiaveTicketPerSottoTask = RigheDati.Current("CHIAVETICKETPERSOTTOTASK")
+            LeggiCnsParametroAgg(Ritorno, RigheDati.Current)
             Return Ritorno
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -93,7 +94,7 @@ Partial Public Class FunzioniTicket
             ' EREDITATODA holds a comma-separated list of integers, and blank entries are skipped.
             ' For example, "3,,7," gives {3, 7}. An entry that is not an integer throws, and the
             ' whole parameter returns Nothing.
-            Ritorno.EreditatoDa = (From S In RigheDati.Current("EREDITATODA").ToString.Split(","c) Where StringIsNotNullOrWhiteSpace(S) Select Integer.Parse(S)).ToList
+            Ritorno.EreditatoDa = (From S In RigheDati.Current("EREDITATODA").ToString.Split(","c) Where TelnoVan.Extensions.StringIsNotNullOrWhiteSpace(S) Select Integer.Parse(S)).ToList
             Return Ritorno
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)

@@ -274,19 +274,19 @@ Partial Public Class FunzioniTicket
                         CodRepartoFiglio = (CodReparto & "").Trim
                     End If
                     '-- Verifico i parametri su lista (Entita, CodProdotto e Impianto)
-                    Dim PAEntita As String = (From CnsParamFiglio In TutteConfParam Where CnsParamFiglio.CodiceConf = FiglioDL.CnsParametroAgg
+                    Dim PAEntita As String = (From CnsParamFiglio In TutteConfParam Where CnsParamFiglio.CodiceConf = FiglioDL.ObjModello.CnsParametroAgg
                                               Select CnsParamFiglio.Nome).FirstOrDefault & ""
                     If HashPA.ContainsKey(PAEntita) Then EntitaFiglio = HashPA(PAEntita)
-                    Dim PACodProdotto As String = (From CnsParamFiglio In TutteConfParam Where CnsParamFiglio.CodiceConf = FiglioDL.CnsParametroAggCHK
+                    Dim PACodProdotto As String = (From CnsParamFiglio In TutteConfParam Where CnsParamFiglio.CodiceConf = FiglioDL.ObjModello.CnsParametroAggCHK
                                                    Select CnsParamFiglio.Nome).FirstOrDefault & ""
                     If HashPA.ContainsKey(PACodProdotto) Then CodProdottoFiglio = HashPA(PACodProdotto)
-                    Dim PAImpianto As String = (From CnsParamFiglio In TutteConfParam Where CnsParamFiglio.CodiceConf = FiglioDL.CnsParametroAggINC
+                    Dim PAImpianto As String = (From CnsParamFiglio In TutteConfParam Where CnsParamFiglio.CodiceConf = FiglioDL.ObjModello.CnsParametroAggINC
                                                 Select CnsParamFiglio.Nome).FirstOrDefault & ""
                     If HashPA.ContainsKey(PAImpianto) Then CodImpiantoFiglio = HashPA(PAImpianto)
-                    Dim PAReparto As String = (From CnsParamFiglio In TutteConfParam Where CnsParamFiglio.CodiceConf = FiglioDL.CnsParametroAggRIF
+                    Dim PAReparto As String = (From CnsParamFiglio In TutteConfParam Where CnsParamFiglio.CodiceConf = FiglioDL.ObjModello.CnsParametroAggRIF
                                                Select CnsParamFiglio.Nome).FirstOrDefault & ""
                     If HashPA.ContainsKey(PAReparto) Then CodRepartoFiglio = HashPA(PAReparto)
-                    Dim PALotto As String = (From CnsParamFiglio In TutteConfParam Where CnsParamFiglio.CodiceConf = FiglioDL.CnsParametroAggSER
+                    Dim PALotto As String = (From CnsParamFiglio In TutteConfParam Where CnsParamFiglio.CodiceConf = FiglioDL.ObjModello.CnsParametroAggSER
                                              Select CnsParamFiglio.Nome).FirstOrDefault & ""
                     ' The "0" prefix keeps CInt below from failing on an empty value. An empty
                     ' value gives "0" -> 0, and "12" gives "012" -> 12.

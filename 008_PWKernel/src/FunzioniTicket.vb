@@ -266,7 +266,7 @@ Partial Public Class FunzioniTicket
 
                 ' Merges both comma lists, drops duplicates and blanks, without trimming. Example:
                 ' "a,b" and "b,,c" give a, b, c.
-                Dim uCoinvolti As IEnumerable(Of String) = Prj.UtentiCoinvolti.Split(CType(",", Char)).Union((Azione.UtentiCoinvolti & "").Split(CType(",", Char))).Where(AddressOf StringIsNotNullOrWhiteSpace)
+                Dim uCoinvolti As IEnumerable(Of String) = Prj.UtentiCoinvolti.Split(CType(",", Char)).Union((Azione.UtentiCoinvolti & "").Split(CType(",", Char))).Where(AddressOf TelnoVan.Extensions.StringIsNotNullOrWhiteSpace)
 
                 If Not AssegnaECoinvolgiSuTicket(DBData, DBDataTran, Prj.Chiave, uAs, gAs, uCoinvolti, Prj.StatoTicket, True, New String() {}, "", Nothing, Nothing) Then Throw New Exception("er_AssegnaECoinvolgiSuTicket_" & Prj.Chiave)
             End If

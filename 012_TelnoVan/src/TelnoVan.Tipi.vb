@@ -2243,4 +2243,24 @@ Partial Public Class TelnoVan
 		Base = 0
 	End Enum
 
+	Public Enum GETDDTTR_TipoRiga
+		Descrizione = 0
+		Classificazione = 1
+		ClassificazioneLibera = 2
+		SoloValore = 3
+		SoloValoreLibero = 4
+	End Enum
+
+	Public Enum OrderPrioritaScadenza
+		PIU_PRIORITA = 0
+		MENO_PRIORITA = 1
+	End Enum
+
+	Public Enum TipoStatoEstratto
+		BLOCCATA = 0
+		NON_GESTITA = 1
+		URGENTE = 2
+		WARNING = 3
+	End Enum
+
 End Class

@@ -1,3 +1,4 @@
+Imports TelnoVan.Extensions
 Imports System.Data.Odbc
 Imports Microsoft.Reporting.WebForms
 Imports System.Text

@@ -390,7 +390,7 @@ Partial Public Class PWReport
     AnalisiSpedizione = 16
     ListaRichiamo = 18
     DistintaOrdineProduzione = 19
-    Commessa = 22
+    Commessa = 28
     Sollecito = 20
     AvvisoPagamento = 21
     OrdineProduzione = 22

@@ -259,8 +259,10 @@ Partial Public Class PWReport
                     If GeneraPDF_ListaRichiamo(ChiaveDoc, HashFiltriAgg) = False Then Throw New Exception("er_GeneraPDF_ListaRichiamo_" & NomeModello & " " & ChiaveDoc)
                 Case PWReport.TipoStampa.DistintaOrdineProduzione
                     If GeneraPDF_DistintaOrdineProduzione(ChiaveDoc, HashFiltriAgg) = False Then Throw New Exception("er_GeneraPDF_DistintaOrdineProduzione" & NomeModello & " " & ChiaveDoc)
-                Case PWReport.TipoStampa.Commessa
+                Case PWReport.TipoStampa.OrdineProduzione
                     If GeneraPDF_OrdineProduzione(ChiaveDoc, HashFiltriAgg) = False Then Throw New Exception("er_GeneraPDF_DistintaOrdineProduzione" & NomeModello & " " & ChiaveDoc)
+                Case PWReport.TipoStampa.Commessa
+                    If GeneraPDF_Commessa(ChiaveDoc, HashFiltriAgg) = False Then Throw New Exception("er_GeneraPDF_Commessa_" & NomeModello & " " & ChiaveDoc)
                 Case PWReport.TipoStampa.Sollecito
                     If GeneraPDF_Sollecito(ChiaveDoc, HashFiltriAgg) = False Then Throw New Exception("er_GeneraPdf_Sollecito" & NomeModello & " " & ChiaveDoc & " " & HashFiltriAgg("intestatario"))
                 Case PWReport.TipoStampa.AvvisoPagamento

@@ -85,19 +85,19 @@ Public Class PWReportXLS
       Dim StyleGreen As Style.ExcelStyle = Workbook.Styles.CreateNamedStyle("StyleGreen").Style
       StyleGreen.HorizontalAlignment = ExcelHorizontalAlignment.Left
       StyleGreen.VerticalAlignment = ExcelVerticalAlignment.Center
-      StyleGreen.Font.Color.SetColor(Drawing.Color.Green)
+      StyleGreen.Font.Color.SetColor(System.Drawing.Color.Green)
       StyleGreen.Numberformat.Format = ("@")
 
       Dim StyleBlue As Style.ExcelStyle = Workbook.Styles.CreateNamedStyle("StyleBlue").Style
       StyleBlue.HorizontalAlignment = ExcelHorizontalAlignment.Left
       StyleBlue.VerticalAlignment = ExcelVerticalAlignment.Center
-      StyleBlue.Font.Color.SetColor(Drawing.Color.Blue)
+      StyleBlue.Font.Color.SetColor(System.Drawing.Color.Blue)
       StyleBlue.Numberformat.Format = ("@")
 
       Dim StyleRed As Style.ExcelStyle = Workbook.Styles.CreateNamedStyle("StyleRed").Style
       StyleRed.HorizontalAlignment = ExcelHorizontalAlignment.Left
       StyleRed.VerticalAlignment = ExcelVerticalAlignment.Center
-      StyleRed.Font.Color.SetColor(Drawing.Color.Red)
+      StyleRed.Font.Color.SetColor(System.Drawing.Color.Red)
       StyleRed.Numberformat.Format = ("@")
 
       stile = Workbook.Styles.CreateNamedStyle("StyleBlackCenter").Style
@@ -154,13 +154,13 @@ Public Class PWReportXLS
       styleDecimalGreen.HorizontalAlignment = ExcelHorizontalAlignment.Right
       styleDecimalGreen.VerticalAlignment = ExcelVerticalAlignment.Center
       styleDecimalGreen.Numberformat.Format = (calcolaStringaFormatoValore(NumeroDecimaliValori))
-      styleDecimalGreen.Font.Color.SetColor(Drawing.Color.Green)
+      styleDecimalGreen.Font.Color.SetColor(System.Drawing.Color.Green)
 
       Dim styleDecimalRed As Style.ExcelStyle = Workbook.Styles.CreateNamedStyle("StyleDecimalRed").Style
       styleDecimalRed.HorizontalAlignment = ExcelHorizontalAlignment.Right
       styleDecimalRed.VerticalAlignment = ExcelVerticalAlignment.Center
       styleDecimalRed.Numberformat.Format = (calcolaStringaFormatoValore(NumeroDecimaliValori))
-      styleDecimalRed.Font.Color.SetColor(Drawing.Color.Red)
+      styleDecimalRed.Font.Color.SetColor(System.Drawing.Color.Red)
 
       stile = Workbook.Styles.CreateNamedStyle("StyleBlackCenterData").Style
       stile.HorizontalAlignment = ExcelHorizontalAlignment.Center
@@ -395,7 +395,7 @@ Public Class PWReportXLS
       Case "dataora"
         WorkSheet.Cells(ContaRighe, ContaColonne).StyleName = "StyleBlackCenterDataOra"
         ' The stored value is written as it is, and the date-time style does the formatting.
-        If (Current(config.Campo) & "") <> "" AndAlso IsDate(Current(config.Campo)) Then WorkSheet.Cells(ContaRighe, ContaColonne).Value = Current(config.Campo)
+        If (Current(config.Campo) & "") <> "" AndAlso Microsoft.VisualBasic.IsDate(Current(config.Campo)) Then WorkSheet.Cells(ContaRighe, ContaColonne).Value = Current(config.Campo)
       Case "valore"
         If GestisciValore IsNot Nothing Then
           GestisciValore.Invoke(DBSys, DBData, config, WorkSheet, ContaRighe, ContaColonne, Current, hashGetCode, hashNazioni, hashUsers, hashBancaClie)

@@ -32,6 +32,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
         Parziale = 1
         Completata = 2
         RigheInTransito = 3
+        Nessuno = NonIniziata
     End Enum
 
     Public Structure TestataOrdineContoLavoro

@@ -1,0 +1,39 @@
+Partial Public Class FunzioniControlloQualita
+
+    ' Reverse of BloccaLotto: moves Quantita of the batch from MagazzinoBlocco back to Magazzino
+    ' (unload with BloccoLottoScarico, load with BloccoLottoCarico) and sets the header back to Inutilizzo.
+    Public Function SbloccaLotto(ByRef DBdataRead As OdbcConnection, ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal ChiaveTestataLotto As Integer, ByVal Quantita As Decimal, ByVal Magazzino As String, ByVal MagazzinoBlocco As String) As Boolean
+        Try
+            Dim FunMagaz As New FunzioniMagazzino(Login)
+            Dim Oggi As Integer = CInt(Date.Now.ToString("yyyyMMdd"))
+            Dim GiacenzaIn As GiacenzaLotto = RecuperaGiacenzeLottoDaChiaveTestataLottoMagazzino(DBData, DBDataTran, ChiaveTestataLotto, MagazzinoBlocco)
+            If GiacenzaIn.Chiave <= 0 Then Throw New Exception("er_RecuperaGiacenzeLotto_" & ChiaveTestataLotto & "_" & MagazzinoBlocco)
+            If Quantita <= 0 OrElse Quantita > GiacenzaIn.QuantitaDisponibile Then Throw New Exception("er_SbloccaLotto_Quantita_" & Quantita)
+            Dim Prodotto As FunzioniProdotti.Prodotto = New FunzioniProdotti(Login).PrelevaProdotto(DBData, DBDataTran, GiacenzaIn.CodiceProdotto, False, False)
+            If Prodotto.Codice = "" Then Throw New Exception("Er_PRelevaProdotto_" & GiacenzaIn.CodiceProdotto)
+            Dim Causale As FunzioniMagazzino.CausaliMovimentoMagazzino = FunMagaz.RecuperaCausaleMovimentoDaComportamentoCausale(DBdataRead, FunzioniMagazzino.ComportamentoCausale.BloccoLottoScarico)
+            If Causale.Codice = "" Then Throw New Exception("Er_RecuperaCausaleMovimentoDaComportamentoCausale")
+            Dim ChiavePrelievo As Integer = InserisciPrelievoPerMovimentoManuale(DBData, DBDataTran, False, GiacenzaIn.Chiave, ChiaveTestataLotto, MagazzinoBlocco, Prodotto.Codice, Causale, Prodotto.UnitaMisura,
+                                                                                 Quantita, 0, Oggi, "", "", 0, 0, 0, 0, "", 0, Nothing, 0, 0, "", 0, Nothing, 0, 0, Nothing, "", 0, "", 0, 0, "", 0, 0, "", "", "")
+            If Not ChiavePrelievo > 0 Then Throw New Exception("er_InserisciMovimentoMagazzinoConComportamentoCausale_Scarico")
+            Dim GiacenzaOut As GiacenzaLotto = RecuperaGiacenzeLottoDaChiaveTestataLottoMagazzino(DBData, DBDataTran, ChiaveTestataLotto, Magazzino)
+            If GiacenzaOut.Chiave <= 0 Then
+                Dim ChiaveGiacenza As Integer = InserisciGiacenzaLotto(DBData, DBDataTran, ChiaveTestataLotto, GiacenzaIn.TipoLotto, GiacenzaIn.LottoInterno, GiacenzaIn.LottoEsterno, GiacenzaIn.CodiceProdotto, Magazzino)
+                If Not ChiaveGiacenza > 0 Then Throw New Exception("er_InserisciGiacenzaLotto")
+                GiacenzaOut = RecuperaGiacenzaLotto(DBData, DBDataTran, ChiaveGiacenza)
+                If Not GiacenzaOut.Chiave > 0 Then Throw New Exception("er_RecuperaGiacenzaLotto_" & ChiaveGiacenza)
+            End If
+            Dim ChiaveMovCarico As Integer = FunMagaz.InserisciMovimentoMagazzinoConComportamentoCausale(DBdataRead, DBData, DBDataTran, Magazzino, GiacenzaOut.CodiceProdotto, FunzioniMagazzino.ComportamentoCausale.BloccoLottoCarico,
+                                                Prodotto.UnitaMisura, Quantita, 0, Oggi, "", "", 0, 0, "", 0, Nothing, 0, 0, "", 0, Nothing, 0, 0, Nothing, "", 0, "", 0, ChiavePrelievo, "", 0, GiacenzaOut.Chiave, GiacenzaOut.ChiaveTestataLotto, 0, "", "", "", 0)
+            If Not ChiaveMovCarico > 0 Then Throw New Exception("er_InserisciMovimentoMagazzinoConComportamentoCausale_Carico")
+            Dim Testata As TestataLotto = RecuperaTestataLotto(DBData, DBDataTran, ChiaveTestataLotto)
+            If Not Testata.Chiave > 0 Then Throw New Exception("er_RecuperaTestataLotto_" & ChiaveTestataLotto)
+            If Not ModificaTestataLotto(DBData, DBDataTran, ChiaveTestataLotto, Testata.LottoEsterno, Testata.DataLotto, Testata.DataScadenza, Testata.DataScadenzaRiqualificata, StatoUtilizzo.Inutilizzo) Then Throw New Exception("er_ModificaTestataLotto_" & ChiaveTestataLotto)
+            Return True
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+            Return False
+        End Try
+    End Function
+
+End Class
