@@ -35,3 +35,17 @@ INSERT INTO an_app_conf (PROGRAMMA, PAGINA, TITLE, TITLETAB, ASCX) VALUES
   ('GestioneOrdiniProduzione', 11, 'Schedulazione produzione', 'Schedulazione', 'Applications/GestioneOrdiniProduzione/SchedulazioneProduzione.ascx'),
   ('GestioneOrdiniProduzione', 12, 'Ore commesse', 'Ore commesse', 'Applications/GestioneOrdiniProduzione/GestioneOreCommesse.ascx'),
   ('GestioneOrdiniProduzione', 13, 'Ore commessa', 'Ore commessa', 'Applications/GestioneOrdiniProduzione/OperazioniOreCommessa.ascx');
+-- 001 GestioneFattureVendita: one page configuration row per screen
+DELETE FROM an_app_conf WHERE PROGRAMMA = 'GestioneFattureVendita';
+INSERT INTO an_app_conf (PROGRAMMA, PAGINA, TITLE, TITLETAB, ASCX) VALUES
+  ('GestioneFattureVendita', 1, 'Fatture di vendita', 'Fatture vendita', 'Applications/GestioneFattureVendita/Desktop.ascx'),
+  ('GestioneFattureVendita', 2, 'Righe da fatturare', 'Righe da fatturare', 'Applications/GestioneFattureVendita/IngressoAreaTransitoRigheFattura.ascx'),
+  ('GestioneFattureVendita', 3, 'Operazioni fattura', 'Fatture vendita', 'Applications/GestioneFattureVendita/OperazioniFatture.ascx'),
+  ('GestioneFattureVendita', 4, 'Area di transito righe fattura', 'Righe in transito', 'Applications/GestioneFattureVendita/AreaTransitoRigheFattura.ascx'),
+  ('GestioneFattureVendita', 5, 'Ricerca fatture di vendita', 'Ricerca fatture', 'Applications/GestioneFattureVendita/RicercaFatture.ascx'),
+  ('GestioneFattureVendita', 6, 'Scheda fattura di vendita', 'Scheda fattura', 'Applications/GestioneFattureVendita/SchedaFattura.ascx'),
+  ('GestioneFattureVendita', 7, 'Ricerca righe fattura', 'Ricerca righe', 'Applications/GestioneFattureVendita/RicercaRigheFattura.ascx'),
+  ('GestioneFattureVendita', 8, 'Ricerca fatture proforma', 'Ricerca proforma', 'Applications/GestioneFattureVendita/RicercaFattureProforma.ascx'),
+  ('GestioneFattureVendita', 9, 'Scheda fattura proforma', 'Scheda proforma', 'Applications/GestioneFattureVendita/SchedaFatturaProforma.ascx'),
+  ('GestioneFattureVendita', 10, 'Operazioni fattura proforma', 'Fatture proforma', 'Applications/GestioneFattureVendita/OperazioniFattureProforma.ascx'),
+  ('GestioneFattureVendita', 11, 'Ricerca righe fattura proforma', 'Ricerca righe proforma', 'Applications/GestioneFattureVendita/RicercaRigheFatturaProforma.ascx');

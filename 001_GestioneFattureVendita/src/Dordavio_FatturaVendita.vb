@@ -120,7 +120,7 @@ Public Class Dordavio_FatturaVendita
 
       ' Each section method logs its own errors without rethrowing, so the file is published even
       ' when part of the layout failed.
-      Report.Publish(Path, PWReport.FileFormat.PDF)
+      Report.Publish(Path, Siberix.Report.FileFormat.PDF)
 
       DBData.Close()
       DBOrig.Close()

@@ -7,6 +7,15 @@ Imports PWKernel.FunzioniFattureVendita
 Partial Public Class OperazioniFatture
     Inherits System.Web.UI.UserControl
 
+    ''' <summary>Values of the itaest drop-down (DropItaEst) of the centralised and mass invoicing windows.</summary>
+    Private Enum FiltraItaEst
+        Tutti = 0
+        Italia = 1
+        Estero = 2
+        EsteroUE = 3
+        EsteroNoUE = 4
+    End Enum
+
 #Region "Stampa fatture in blocco"
     ''' <summary>"" when the block print may go on, else an at_ key. Runs on every request of stampafattureinblocco.</summary>
     Private Function ControllaDatiStampaBloccoFatture() As String

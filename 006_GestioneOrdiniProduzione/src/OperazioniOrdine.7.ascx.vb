@@ -392,7 +392,7 @@ Partial Public Class OperazioniOrdine
             'COLONNA 1 - TABELLA PER PAUSE'
             colonna = New TableCell
             colonna.CssClass = "PadCell"
-            colonna.Width = New Unit(60, UnitType.Percent)
+            colonna.Width = New Unit(60, UnitType.Percentage)
             tbl2 = New Table
             tbl2.CssClass = "WhiteTable"
             riga2 = New TableRow
@@ -407,7 +407,7 @@ Partial Public Class OperazioniOrdine
             'COLONNA 2 - TABELLA PER DIFETTOSITA'
             colonna = New TableCell
             colonna.CssClass = "PadCell"
-            colonna.Width = New Unit(40, UnitType.Percent)
+            colonna.Width = New Unit(40, UnitType.Percentage)
             tbl2 = New Table
             tbl2.CssClass = "WhiteTable"
             riga2 = New TableRow

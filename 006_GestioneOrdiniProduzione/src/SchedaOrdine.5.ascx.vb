@@ -143,7 +143,7 @@ Inherits System.Web.UI.UserControl
             ' unconfirmed one. Confirmed orders get a label and no icon. Any state not listed
             ' falls into Case Else and is shown as cancelled.
             Select Case Ordine.StatoOrdine
-                Case StatoOrdineProduzione.NonConfermato
+                Case PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.NonConfermato
                     btnNonConfermato = New HtmlInputButton
                     btnNonConfermato.Attributes.Add("class", "ButtonHelp")
 
@@ -162,7 +162,7 @@ Inherits System.Web.UI.UserControl
                     End If
                     txtNonConfermato.Style.Add("vertical-align", "bottom")
                     NewCell.Controls.Add(txtNonConfermato)
-                Case StatoOrdineProduzione.Confermato
+                Case PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.Confermato
                     Dim txtConfermato As New Label
                     txtConfermato.Text = " "
                     If Language.ContainsKey("confermato") Then
@@ -171,7 +171,7 @@ Inherits System.Web.UI.UserControl
                         txtConfermato.Text &= "confermato"
                     End If
                     NewCell.Controls.Add(txtConfermato)
-                Case StatoOrdineProduzione.Rilasciato
+                Case PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.Rilasciato
                     btnNonConfermato = New HtmlInputButton
                     btnNonConfermato.Attributes.Add("class", "ButtonLoadingGreen")
 
@@ -190,7 +190,7 @@ Inherits System.Web.UI.UserControl
                     End If
                     txtRilasciato.Style.Add("vertical-align", "bottom")
                     NewCell.Controls.Add(txtRilasciato)
-                Case StatoOrdineProduzione.Incorso
+                Case PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.Incorso
                     btnNonConfermato = New HtmlInputButton
                     btnNonConfermato.Attributes.Add("class", "ButtonLoading")
 
@@ -209,7 +209,7 @@ Inherits System.Web.UI.UserControl
                     End If
                     txtIncorso.Style.Add("vertical-align", "bottom")
                     NewCell.Controls.Add(txtIncorso)
-                Case StatoOrdineProduzione.Pausa
+                Case PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.Pausa
                     btnNonConfermato = New HtmlInputButton
                     btnNonConfermato.Attributes.Add("class", "ButtonPause")
 
@@ -228,7 +228,7 @@ Inherits System.Web.UI.UserControl
                     End If
                     txtPausa.Style.Add("vertical-align", "bottom")
                     NewCell.Controls.Add(txtPausa)
-                Case StatoOrdineProduzione.InProduzione
+                Case PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.InProduzione
                     btnNonConfermato = New HtmlInputButton
                     btnNonConfermato.Attributes.Add("class", "ButtonLoadingRed")
 
@@ -247,7 +247,7 @@ Inherits System.Web.UI.UserControl
                     End If
                     txtInProduzione.Style.Add("vertical-align", "bottom")
                     NewCell.Controls.Add(txtInProduzione)
-                Case StatoOrdineProduzione.InFaseProdPrincipale
+                Case PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.InFaseProdPrincipale
                     btnNonConfermato = New HtmlInputButton
                     btnNonConfermato.Attributes.Add("class", "ButtonLoadingBlue")
 
@@ -266,7 +266,7 @@ Inherits System.Web.UI.UserControl
                     End If
                     txtInFaseProdPrinc.Style.Add("vertical-align", "bottom")
                     NewCell.Controls.Add(txtInFaseProdPrinc)
-                Case StatoOrdineProduzione.Saldato
+                Case PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.Saldato
                     btnNonConfermato = New HtmlInputButton
                     btnNonConfermato.Attributes.Add("class", "ButtonTick")
 
@@ -404,7 +404,7 @@ Inherits System.Web.UI.UserControl
                 If If(Ordine.CodiceCommessa, "").Trim <> "" Then
                     NewCell.CssClass &= " LinkCell"
                     NewCell.Text &= " - " & Utility.GetCodeValue(DBData, "dt_commes", If(Ordine.CodiceCommessa, "").Trim, "CODICE", "DESCRIZIONE", True, Nothing, "", -1) & ""
-                    NewCell.Attributes.Add("ondblclick", CreaScriptCambioTab("default.aspx?app=GestioneCommessa&page=3&commessa=" & ValidateString(If(Ordine.CodiceCommessa, "").Trim, TelnoVan.TelnoVan.MatchType.Codice), ""))
+                    NewCell.Attributes.Add("ondblclick", Utility.CreaScriptCambioTab("default.aspx?app=GestioneCommessa&page=3&commessa=" & Utility.ValidateString(If(Ordine.CodiceCommessa, "").Trim, TelnoVan.TelnoVan.MatchType.Codice), ""))
                 End If
                 ' The tooltip repeats the full text because the textTruncate class can cut it
                 ' visually.
@@ -803,7 +803,7 @@ Inherits System.Web.UI.UserControl
             ' The residual label appears only while the order is not balanced, its row is not
             ' flagged to be balanced, and ordered quantity exceeds deposited. Otherwise the label
             ' cell stays empty but is still added.
-            If Ordine.StatoOrdine <> StatoOrdineProduzione.Saldato AndAlso Ordine.SaldaRigaOrdine = False AndAlso Ordine.Quantita > Ordine.QuantitaVersata Then
+            If Ordine.StatoOrdine <> PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.Saldato AndAlso Ordine.SaldaRigaOrdine = False AndAlso Ordine.Quantita > Ordine.QuantitaVersata Then
                 If Language.ContainsKey("qresidua") Then
                     NewCell.Text = Language("qresidua")
                 Else
@@ -822,7 +822,7 @@ Inherits System.Web.UI.UserControl
             ' This must use the same condition as the label cell so the label and the value appear
             ' or disappear together. Residual is ordered minus deposited, for example 100 ordered
             ' and 90 deposited gives 10. The empty cell is still added so the row keeps 8 columns.
-            If Ordine.StatoOrdine <> StatoOrdineProduzione.Saldato AndAlso Ordine.SaldaRigaOrdine = False AndAlso Ordine.Quantita > Ordine.QuantitaVersata Then
+            If Ordine.StatoOrdine <> PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.Saldato AndAlso Ordine.SaldaRigaOrdine = False AndAlso Ordine.Quantita > Ordine.QuantitaVersata Then
                 NewCell.Text = Decimal.Parse(Ordine.Quantita - Ordine.QuantitaVersata).ToString("N" & NumeroDecimali)
             End If
             NewRow.Cells.Add(NewCell)
@@ -963,7 +963,7 @@ Inherits System.Web.UI.UserControl
         Catch ex As Exception
             ' The error is logged with the current user. Returning Nothing tells the caller the
             ' header could not be built.
-            LogRecord(ex, Login.Utente)
+            Utility.LogRecord(ex, Login.Utente)
             If DatabaseUT.State <> ConnectionState.Closed Then
                 DatabaseUT.Close()
             End If

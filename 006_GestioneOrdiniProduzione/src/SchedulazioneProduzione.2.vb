@@ -140,6 +140,16 @@ Partial Public Class SchedulazioneProduzione
     Public Descrizione As String
     Public Inizio As Integer
     Public Fine As Integer
+    Public ReadOnly Property InizioObj As Date
+      Get
+        Return If(DataDa > 0, Date.ParseExact(DataDa.ToString(), "yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture), Date.MinValue)
+      End Get
+    End Property
+    Public ReadOnly Property FineObj As Date
+      Get
+        Return If(DataA > 0, Date.ParseExact(DataA.ToString(), "yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture), Date.MaxValue)
+      End Get
+    End Property
     Public Sub New(PausaCal As PWKernel.FunzioniCalendario.Pausa)
       DataDa = PausaCal.ValiditaDa
       DataA = PausaCal.ValiditaA
@@ -201,6 +211,11 @@ Partial Public Class SchedulazioneProduzione
     Public StatoAttrezzatura As StatoAttr
     Public Attrezzo As String
     Public DescAttrezzo As String
+    Public ReadOnly Property II As String
+      Get
+        Return ChiaveFase & "_" & ChiaveProgramma
+      End Get
+    End Property
 
     Public Sub New()
     End Sub

@@ -328,7 +328,7 @@ Partial Public Class SchedulazioneProduzione
     ''' single-quoted script literal. Example: "...&amp;cercaimpianto=' + encodeURIComponent('A') +
     ''' '".
     ''' </summary>
-    Private Sub GeneraUrl(ByRef Url As String, Container As Boolean, Filtri As Boolean)
+    Private Sub GeneraUrl(ByRef Url As String, Container As Boolean, Optional Filtri As Boolean = True)
         Try
             If Container Then
                 ' Container values are escaped for the JavaScript string only and are not wrapped

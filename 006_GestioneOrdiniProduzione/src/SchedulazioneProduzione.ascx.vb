@@ -89,7 +89,7 @@ Partial Public Class SchedulazioneProduzione
             ' working-days-only flag is the same. Anything else rebuilds days, pauses and
             ' efficiencies.
             If ImpiantoCambiato = False AndAlso InfoSched.Giorni IsNot Nothing AndAlso InfoSched.Giorni.Count <> 0 Then
-                If InfoSched.Giorni(0).ObjData.Date = VisSchedDataDa.Date AndAlso Last(InfoSched.Giorni).ObjData.Date = VisSchedDataA.Date AndAlso InfoSched.VisualizzaSoloLav = VisualizzaSoloLavorativi Then
+                If InfoSched.Giorni(0).ObjData.Date = VisSchedDataDa.Date AndAlso InfoSched.Giorni.Last().ObjData.Date = VisSchedDataA.Date AndAlso InfoSched.VisualizzaSoloLav = VisualizzaSoloLavorativi Then
                 Else
                     CambiatoInterval = True
 
@@ -113,8 +113,8 @@ Partial Public Class SchedulazioneProduzione
                                 If InfoSched.Effi.All(Function(P) P.DataDa <> PR.DataDa) Then InfoSched.Effi.Add(New EfficienzaImp(PR))
                             Next
                         End If
-                        If Last(InfoSched.Giorni).ObjData.Date < VisSchedDataA.Date Then
-                            Dim PRi As List(Of FunzioniOrdiniProduzione.EffImpianto) = FunzioniOrdiniProduzione.RecuperaEffImpiantoTraDate(CN, ImpiantoSel.Codice, Last(InfoSched.Giorni).ObjData, VisSchedDataA)
+                        If InfoSched.Giorni.Last().ObjData.Date < VisSchedDataA.Date Then
+                            Dim PRi As List(Of FunzioniOrdiniProduzione.EffImpianto) = FunzioniOrdiniProduzione.RecuperaEffImpiantoTraDate(CN, ImpiantoSel.Codice, InfoSched.Giorni.Last().ObjData, VisSchedDataA)
                             For Each PR As FunzioniOrdiniProduzione.EffImpianto In PRi
                                 If InfoSched.Effi.All(Function(P) P.DataDa <> PR.DataDa) Then InfoSched.Effi.Add(New EfficienzaImp(PR))
                             Next

@@ -462,7 +462,7 @@ Partial Public Class SchedulazioneProduzione
 
             If ImpiantoSel.Codice.IsNotEmpty Then
                 ' se devo filtrare, metto nella lista solo quelle che hanno a che fare con l'impianto
-                Me.ListaCompletaLineeProd = ImpiantoSel.LineaProduzione.Split(",", StringSplitOptions.RemoveEmptyEntries).ToList()
+                Me.ListaCompletaLineeProd = ImpiantoSel.LineaProduzione.Split({","}, StringSplitOptions.RemoveEmptyEntries).ToList()
                 Me.ListaLineeProd = New List(Of String)(Me.ListaCompletaLineeProd)
 
                 ' The line filter applies only when the plant has more than one line. Unknown
@@ -471,7 +471,7 @@ Partial Public Class SchedulazioneProduzione
                 If Me.ListaLineeProd.Count > 1 AndAlso FiltriSalvati("cercalineeprod").IsNotEmpty Then
                     Dim ListaFiltrate As New List(Of String)
 
-                    For Each LineaProdTemp As String In (FiltriSalvati("cercalineeprod") & "").Split(",", StringSplitOptions.RemoveEmptyEntries)
+                    For Each LineaProdTemp As String In (FiltriSalvati("cercalineeprod") & "").Split({","}, StringSplitOptions.RemoveEmptyEntries)
                         If Not Me.ListaLineeProd.Contains(LineaProdTemp) Then
                             Continue For
                         End If

@@ -75,6 +75,42 @@ Public Class FunzioniCommenti
                 pa = value
             End Set
         End Property
+        ' Other names callers use for the note text.
+        Public ReadOnly Property Testo As String
+            Get
+                Return pa
+            End Get
+        End Property
+        Public ReadOnly Property TestoFormattato As String
+            Get
+                Return pa
+            End Get
+        End Property
+        Public ReadOnly Property Notes As String
+            Get
+                Return pa
+            End Get
+        End Property
+        Public ReadOnly Property ParolaChiave As String
+            Get
+                Return pa
+            End Get
+        End Property
+        Public ReadOnly Property pathAllegato As String
+            Get
+                Return pa
+            End Get
+        End Property
+        Public ReadOnly Property PosizionamentoNota As String
+            Get
+                Return pa
+            End Get
+        End Property
+        Public ReadOnly Property CCForm As String
+            Get
+                Return pa
+            End Get
+        End Property
     End Structure
 
     '--- GLOBAL VARIABLES

@@ -76,4 +76,39 @@ Partial Public Class FunzioniOrdiniVendita
         End Try
     End Function
 
+    'Riga di dt_ordven_fascerit: Nothing su errore.
+    Private Function RiempiStrutturaFasciaOrariaRitiro(ByVal RigheDati As IEnumerator) As FasciaOrariaRitiro
+        Try
+            Dim R = RigheDati.Current
+            Return New FasciaOrariaRitiro With {.Chiave = R("CHIAVE"), .ChiaveOrdine = R("CHIAVEORDINE"), .Lunedi = R("LUNEDI") & "", .Martedi = R("MARTEDI") & "", .Mercoledi = R("MERCOLEDI") & "",
+                .Giovedi = R("GIOVEDI") & "", .Venerdi = R("VENERDI") & "", .Sabato = R("SABATO") & "", .Domenica = R("DOMENICA") & ""}
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+            Return Nothing
+        End Try
+    End Function
+
+    'Arrotondamento degli importi riga a due decimali (12.50 x 4 = 50.00).
+    Private Function Move_Arrotonda(ByVal Valore As Decimal) As Decimal
+        Return Math.Round(Valore, 2, MidpointRounding.AwayFromZero)
+    End Function
+
+    'Aggiunge a Lista le chiavi (CHIAVEORDPRGORI) degli ordini da programma da cui vengono le righe dell'ordine; False su errore.
+    Private Function RecuperaListaChiaviOrdiniVenditaProgramma(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveOrdine As Integer, ByRef Lista As ArrayList) As Boolean
+        Try
+            Dim Cmd As New OdbcCommand("SELECT DISTINCT CHIAVEORDPRGORI FROM dt_ordven_rows WHERE CHIAVEORDINE=? AND (STATO IS NULL OR STATO='') AND CHIAVEORDPRGORI<>0", DBdata, DBdataTran)
+            Cmd.Parameters.AddWithValue("@CHIAVEORDINE", ChiaveOrdine)
+            Dim Tab As New DataTable
+            Dim Da As New OdbcDataAdapter(Cmd) : Da.Fill(Tab)
+            If Lista Is Nothing Then Lista = New ArrayList
+            For Each R As DataRow In Tab.Rows
+                If Not Lista.Contains(CInt(R(0))) Then Lista.Add(CInt(R(0)))
+            Next
+            Return True
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+            Return False
+        End Try
+    End Function
+
 End Class

@@ -205,8 +205,8 @@ Partial Public Class FunzioniProdotti
   Public Function PrelevaProdotto(ByRef DBdata As OdbcConnection,
                                   ByRef DBdataTran As OdbcTransaction,
                                   ByVal CodiceProdotto As String,
-                                  ByVal MultiLinguaDesc As Boolean,
-                                  ByVal MultiLinguaDescBreve As Boolean) As FunzioniProdotti.Prodotto
+                                  Optional ByVal MultiLinguaDesc As Boolean = False,
+                                  Optional ByVal MultiLinguaDescBreve As Boolean = False) As FunzioniProdotti.Prodotto
     Try
       Dim DescrizioniInLingua As ArrayList = Nothing
       If MultiLinguaDesc Then

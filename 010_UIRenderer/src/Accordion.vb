@@ -51,7 +51,7 @@ Public Class Accordion
         ' Only tabs in Tabs stay as children; anything else added to Controls is removed.
         Controls.Clear()
 
-        For Each tab In Tabs
+        For Each tab As AccordionTab In Tabs
             Me.Controls.Add(tab)
         Next
 

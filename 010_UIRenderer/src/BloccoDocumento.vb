@@ -267,7 +267,7 @@ Public Class BloccoDocumento
             ' Preview is offered only when the file exists, whatever the view mode.
             If Documento.Exists(Me.Login) Then
                 Abilitato = True
-                Menu.AddButton(FileManager.FileManager.GetDocumentOpenScript(Me.Login, Session.SessionID, Documento.Codice), "ButtonDownload", Tootltip2, Direzione.UpSx)
+                Menu.AddButton(FileManager.FileManager.GetDocumentOpenScript(Me.Login, Session.SessionID, Documento.Codice), "ButtonDownload", Tootltip2, Direzione.Sinistra)
             End If
 
             'Controllo se è in modifica per determinare se aggiungere i pulsanti di modifica ed elimina e cestino
@@ -277,13 +277,13 @@ Public Class BloccoDocumento
                 If Not If(EditUrl, "").Trim = "" Then
                     Abilitato = True
                     Tootltip2 = If(Language.ContainsKey("modificaallegato"), Language("modificaallegato"), "modificaallegato")
-                    Menu.AddButton(EditUrl, "ButtonModify", Tootltip2, Direzione.UpDx)
+                    Menu.AddButton(EditUrl, "ButtonModify", Tootltip2, Direzione.Destra)
                 End If
 
                 If Not If(DeleteUrl, "").Trim = "" Then
                     Abilitato = True
                     Tootltip2 = If(Language.ContainsKey("eliminaallegato"), Language("eliminaallegato"), "eliminaallegato")
-                    Menu.AddButton(DeleteUrl, "ButtonDelete", Tootltip2, Direzione.UpSx)
+                    Menu.AddButton(DeleteUrl, "ButtonDelete", Tootltip2, Direzione.Sinistra)
                 End If
 
                 If Not AzioniAggiuntive Is Nothing AndAlso AzioniAggiuntive.Count > 0 Then
@@ -537,7 +537,7 @@ Public Class BloccoDocumento
                     End If
                     Abilitato = True
                     Tootltip2 = TelnoVan.Extensions.DictionaryExtensions.Translate(Me.LanguageSP, "annullaupload")
-                    Menu.AddButton("AjaxExecute('" & UrlAnnulla & "&azione=annullauploadfileSP','" & ClientID & "_" & IDContOperazioni & "','POST');", "ButtonDelete", Tootltip2, Direzione.UpSx)
+                    Menu.AddButton("AjaxExecute('" & UrlAnnulla & "&azione=annullauploadfileSP','" & ClientID & "_" & IDContOperazioni & "','POST');", "ButtonDelete", Tootltip2, Direzione.Sinistra)
                 End If
             Else
                 ' Download is offered only when the item has a download URL.
@@ -548,7 +548,7 @@ Public Class BloccoDocumento
                     UrlDownload &= "&windowid=" & HttpUtility.UrlEncode(ClientID & "_" & IDContOperazioni)
                     Abilitato = True
                     Tootltip2 = TelnoVan.Extensions.DictionaryExtensions.Translate(Me.LanguageSP, "scarica")
-                    Menu.AddButton("AjaxExecute('" & UrlDownload & "&azione=downloadfileSP','" & ClientID & "_" & IDContOperazioni & "','POST');", "ButtonDownload", Tootltip2, Direzione.UpSx)
+                    Menu.AddButton("AjaxExecute('" & UrlDownload & "&azione=downloadfileSP','" & ClientID & "_" & IDContOperazioni & "','POST');", "ButtonDownload", Tootltip2, Direzione.Sinistra)
                 End If
 
                 If Documento.Url.IsNotEmpty Then
@@ -556,7 +556,7 @@ Public Class BloccoDocumento
                     Abilitato = True
                     Tootltip2 = TelnoVan.Extensions.DictionaryExtensions.Translate(Me.LanguageSP, "visualizzasharepoint")
                     ' noopener keeps the opened SharePoint page from reaching this window.
-                    Menu.AddButton("window.open('" & System.Web.HttpUtility.JavaScriptStringEncode(Documento.Url) & "','_blank','noopener');", "ButtonRelease", Tootltip2, Direzione.UpSx)
+                    Menu.AddButton("window.open('" & System.Web.HttpUtility.JavaScriptStringEncode(Documento.Url) & "','_blank','noopener');", "ButtonRelease", Tootltip2, Direzione.Sinistra)
                 End If
 
                 'Controllo se è in modifica per determinare se aggiungere i pulsanti di modifica ed elimina
@@ -588,7 +588,7 @@ Public Class BloccoDocumento
 
                     Abilitato = True
                     Tootltip2 = TelnoVan.Extensions.DictionaryExtensions.Translate(Me.LanguageSP, "modificaallegato")
-                    Menu.AddButton("AjaxExecute('" & UrlModifica & "&azione=modifyfileSP','" & ClientID & "_" & IDContOperazioni & "','POST');", "ButtonModify", Tootltip2, Direzione.UpSx)
+                    Menu.AddButton("AjaxExecute('" & UrlModifica & "&azione=modifyfileSP','" & ClientID & "_" & IDContOperazioni & "','POST');", "ButtonModify", Tootltip2, Direzione.Sinistra)
 
                     'Pulsante di eliminazione
                     Dim UrlElimina As String = "app=fileupload"
@@ -600,7 +600,7 @@ Public Class BloccoDocumento
                     End If
                     Abilitato = True
                     Tootltip2 = TelnoVan.Extensions.DictionaryExtensions.Translate(Me.LanguageSP, "eliminaallegato")
-                    Menu.AddButton("AjaxExecute('" & UrlElimina & "&azione=eliminafileSP','" & ClientID & "_" & IDContOperazioni & "','POST');", "ButtonDelete", Tootltip2, Direzione.UpSx)
+                    Menu.AddButton("AjaxExecute('" & UrlElimina & "&azione=eliminafileSP','" & ClientID & "_" & IDContOperazioni & "','POST');", "ButtonDelete", Tootltip2, Direzione.Sinistra)
 
                     If Not AzioniAggiuntive Is Nothing AndAlso AzioniAggiuntive.Count > 0 Then
                         Abilitato = True

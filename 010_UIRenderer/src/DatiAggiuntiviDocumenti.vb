@@ -569,11 +569,11 @@ Public Class DatiAggiuntiviDocumenti
                         ' key.
                         Select Case _ParamAggDoc.TipologiaCampo
                             Case TelnoVan.TelnoVan.TipologiaCampo.CampoPopUpRicerca
-                                _PopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Standard
+                                _PopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Single
                             Case TelnoVan.TelnoVan.TipologiaCampo.CampoMultiPopUpRicerca
-                                _PopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiplo
+                                _PopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
                             Case TelnoVan.TelnoVan.TipologiaCampo.CampoPkBindinkey
-                                _PopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.BindingKey
+                                _PopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Single
                         End Select
 
                         If ((Request("pa_" & _ParamAggDoc.Campo & "_" & _ParamAggDoc.Ordine) & "").Trim <> "") Then

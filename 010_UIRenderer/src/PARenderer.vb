@@ -219,13 +219,13 @@ Public Module PARenderer
                 ' SelectionMode.
                 Select Case Config.Tipo
                     Case "rs" 'Request con singolo risultato
-                        PopUP.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Singola
+                        PopUP.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Single
 
                     Case "rm" 'Request con risultato multiplo
-                        PopUP.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multipla
+                        PopUP.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
 
                     Case "rx" 'Request con risultato singolo/multiplo
-                        PopUP.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Mista
+                        PopUP.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Mixed
                 End Select
 
                 PopUP.Width = Unit.Percentage(91)
@@ -234,7 +234,7 @@ Public Module PARenderer
                 PopUP.CodeField = Config.CodiceRiferimento
                 PopUP.DescriptionField = Config.DescrizioneRiferimento
 
-                PopUP.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.InCettezza
+                PopUP.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
 
                 If (ContainsImm(Config)) Then
                     PopUP.Value = ValoriImmessi(Config.KConf)

@@ -727,7 +727,7 @@ Partial Public Class TelnoVan
             Dim DT As New DataTable
             Dim DER As IEnumerator(Of DataRow)
             DA.Fill(DT)
-            DER = DirectCast(DT.Rows.GetEnumerator, IEnumerator(Of DataRow))
+            DER = DT.Rows.Cast(Of DataRow)().GetEnumerator()
             RowCount = DT.Rows.Count
             DA.Dispose()
             DT.Dispose()

@@ -21,7 +21,7 @@ Partial Public Class TelnoVan
   ''' below returns "". Any exception is logged and also gives "", so callers cannot tell failure
   ''' from empty input.
   ''' </summary>
-  Public Function ValidateString(ByVal [Value] As String, ByVal [Type] As MatchType) As String
+  Public Function ValidateString(ByVal [Value] As String, ByVal ValidateType As MatchType) As String
 
     Try
 
@@ -31,7 +31,7 @@ Partial Public Class TelnoVan
 
       Dim strRet As String
       strRet = ""
-      Select Case [Type]
+      Select Case ValidateType
         Case MatchType.OnlyNumbers
           ' Strips ASCII letters, ASCII punctuation and spaces; signs and separators go too, so
           ' "-3.5" becomes "35". Accented letters, tabs and other characters pass.
@@ -259,7 +259,7 @@ Partial Public Class TelnoVan
           ' unless Trim treats it as white space, in which case it stays. This runs before the
           ' references below, so "€" and "™" turn into spaces for FattEle but into "&#8364;" and
           ' "&#8482;" for Xml.
-          If [Type] = MatchType.FattEle Then
+          If ValidateType = MatchType.FattEle Then
             Dim allowable As String = "([\u00a0-\u00ff]|[\u0020-\u007e])"
             Dim notAllowed As String = Regex.Replace(strRet, allowable, "")
             If (notAllowed.Length > 0) Then

@@ -105,9 +105,11 @@ Partial Public Class TelnoVan
 		End Try
 	End Function
 
-	''' <summary>Sets Field to Value (a parameter) in the rows of Table matching Where; returns the rows changed, -1 on error.</summary>
-	Public Function SetFlag(ByRef DB As OdbcConnection, ByRef DBTran As OdbcTransaction, ByVal Table As String, ByVal Value As Object, ByVal Field As String, ByVal Where As StringCollection) As Integer
+	''' <summary>Sets Field to Value (a parameter) in the rows of Table matching Where; returns the rows changed, -1 on error.
+	''' With no Field it changes nothing and returns how many rows match.</summary>
+	Public Function SetFlag(ByRef DB As OdbcConnection, ByRef DBTran As OdbcTransaction, ByVal Table As String, Optional ByVal Value As Object = Nothing, Optional ByVal Field As String = "", Optional ByVal Where As StringCollection = Nothing) As Integer
 		Try
+			If String.IsNullOrEmpty(Field) Then Return CInt(New OdbcCommand("SELECT COUNT(*) FROM " & Table & Condizioni(Where), DB, DBTran).ExecuteScalar())
 			Dim Cmd As New OdbcCommand("UPDATE " & Table & " SET " & Field & "=?" & Condizioni(Where), DB, DBTran)
 			Cmd.Parameters.AddWithValue("@VALORE", If(Value, DBNull.Value))
 			Return Cmd.ExecuteNonQuery()

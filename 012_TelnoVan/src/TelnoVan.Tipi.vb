@@ -47,6 +47,11 @@ Partial Public Class TelnoVan
 			Return Data.Date <= Blocco.Date
 		End Function
 
+		Public Function DataMovimentoBloccata(ByVal Data As Integer) As Boolean
+			Dim Giorno As Date
+			Return Date.TryParseExact(Data.ToString, "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, Giorno) AndAlso DataMovimentoBloccata(Giorno)
+		End Function
+
 		Public Function Clone() As StrutturaLogin
 			Dim Copia As StrutturaLogin = DirectCast(MemberwiseClone(), StrutturaLogin)
 			If ParametriAziendali IsNot Nothing Then Copia.ParametriAziendali = DirectCast(ParametriAziendali.Clone(), Hashtable)

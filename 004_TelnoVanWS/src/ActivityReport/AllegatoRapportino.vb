@@ -49,7 +49,7 @@ Namespace ActivityReport
       MyBase.New(Allegato.Chiave, ObjDoc, descrTipoDoc, mime, preview)
 
       Dim Utente = FunzioniPegasoWeb.RecuperaUtente(DBSys, Allegato.UtenteCreazione)
-      Me.CreatedBy = New ActivityReport.Utente(Utente)
+      Me.CreatedBy = New Global.TelnoVanWS.Utente(Utente)
       Me.CreatedAt = Allegato.DataCreazione
 
       'Se concesse al ruolo, visualizza e modifica tutti gli allegati

@@ -156,7 +156,7 @@ Public Class PermitInfo
         Employee = Richiesta.Dipendente
         ' The name is looked up only for a non-blank code, otherwise it is "".
         EmployeeDesc = If(Not String.IsNullOrWhiteSpace(Richiesta.Dipendente), Utility.GetCodeValue(DBData, "an_hr_dipendenti", Richiesta.Dipendente, "CODICE", "CONCAT(NOME, ' ', COGNOME)", True, Nothing, "", -1), "")
-        RequestDate = DateFromString(Richiesta.DataRichiesta)
+        RequestDate = IntegerExtensions.DateFromString(Richiesta.DataRichiesta)
         Justificative = Richiesta.CodGiustif
         ' Appending "" turns a Nothing result into "".
         JustificativeDesc = Utility.GetCodeValue(DBData, "an_hr_giustif", Richiesta.CodGiustif, "CODICE", "DESCRIZIONE", True, Nothing, "", -1) & ""
