@@ -61,7 +61,7 @@ Public Module TelnoVanWS
         Next
     End Sub
 
-    Public Function Json_WriteFromObject(Obj As Object) As String
+    Public Function Json_WriteFromObject(Of T)(Obj As T) As String
         Try
             Return JsonConvert.SerializeObject(Obj)
         Catch

@@ -166,7 +166,7 @@ Public Class MSHelper
         Return New DocumentPathIDs With {.DriveID = DriveID, .FolderID = Cartella.ID}
     End Function
 
-    Public Function DoesPathExist(DriveID As String, FolderPath As String, Optional DoNotUpdate As Boolean = False) As DocumentPathIDs
+    Public Function DoesPathExist(DriveID As String, FolderPath As String, Optional DoNotUpdate As Boolean = False) As DocumentPathIDs Implements FunzioniMicrosoft.IMSHelper.DoesPathExist
         Try
             ' Same walk as EnsureFolderExists, but nothing is created. Nothing is returned as soon
             ' as a segment is missing.
@@ -536,6 +536,12 @@ Public Class MSHelper
         End Try
     End Function
 
+    ''' <summary>Folder name SharePoint accepts: its forbidden characters become _, no leading/trailing spaces or trailing dots.</summary>
+    Private Shared Function ValidaNomeCartella(Nome As String) As String
+        Dim Valido = Regex.Replace(If(Nome, ""), "[""*:<>?/\\|]", "_").Trim().TrimEnd("."c).Trim()
+        Return If(Valido = "", "_", Valido)
+    End Function
+
     Public Sub MoveFolder(OriginalPath As DocumentPath, NewPath As PWKernel.FunzioniMicrosoft.DocumentPath, Optional NewName As String = Nothing) Implements FunzioniMicrosoft.IMSHelper.MoveFolder
         Try
             Dim DriveID = GetDriveIdFromSite(OriginalPath.SiteName, OriginalPath.DriveName)
@@ -654,7 +660,7 @@ Public Class MSHelper
                     Dim response = responses.GetResponseByIdAsync(CStr(i)).Result
                     If Not response Is Nothing Then
                         If Not response.IsSuccessStatusCode Then
-                            Throw New ServiceException(response.ReasonPhrase, response.Headers, CInt(response.StatusCode), Nothing)
+                            Throw New ServiceException(response.ReasonPhrase, response.Headers, CInt(response.StatusCode))
                         End If
                         ' A successful copy returns no body, only a Location header pointing at
                         ' its monitor. StartList maps that monitor to the destination path.
@@ -677,7 +683,7 @@ Public Class MSHelper
                 Dim response As HttpResponseMessage = TryCast(singleHandler.Value, HttpResponseMessage)
                 If Not response Is Nothing Then
                     If Not response.IsSuccessStatusCode Then
-                        Throw New ServiceException(response.ReasonPhrase, response.Headers, CInt(response.StatusCode), Nothing)
+                        Throw New ServiceException(response.ReasonPhrase, response.Headers, CInt(response.StatusCode))
                     End If
                     If response.Headers.Contains("Location") Then
                         Dim itemNewsLoc As String = response.Headers.GetValues("Location").FirstOrDefault
@@ -926,17 +932,17 @@ Public Class MSHelper
     ''' </summary>
     Public Shared Function DispKernelToMS(Disp As DisponibilitaEvento) As FreeBusyStatus
         Select Case Disp
-            Case DisponibilitaEvento.NonDisturbare
+            Case DisponibilitaEvento.AltraPostazioneDiLavoro
                 Return FreeBusyStatus.WorkingElsewhere
-            Case DisponibilitaEvento.Libero
+            Case DisponibilitaEvento.Disponibile
                 Return FreeBusyStatus.Free
-            Case DisponibilitaEvento.InServizio
+            Case DisponibilitaEvento.FuoriSede
                 Return FreeBusyStatus.Oof
-            Case DisponibilitaEvento.Sconosciuto
+            Case DisponibilitaEvento.Nessuno
                 Return FreeBusyStatus.Unknown
-            Case DisponibilitaEvento.InRiunione
+            Case DisponibilitaEvento.Occupato
                 Return FreeBusyStatus.Busy
-            Case DisponibilitaEvento.Lavorando
+            Case DisponibilitaEvento.Provvisorio
                 Return FreeBusyStatus.Tentative
             Case Else
                 Return FreeBusyStatus.Unknown
@@ -949,19 +955,19 @@ Public Class MSHelper
     Public Shared Function DispMSToKernel(Disp As FreeBusyStatus) As DisponibilitaEvento
         Select Case Disp
             Case FreeBusyStatus.WorkingElsewhere
-                Return DisponibilitaEvento.NonDisturbare
+                Return DisponibilitaEvento.AltraPostazioneDiLavoro
             Case FreeBusyStatus.Free
-                Return DisponibilitaEvento.Libero
+                Return DisponibilitaEvento.Disponibile
             Case FreeBusyStatus.Oof
-                Return DisponibilitaEvento.InServizio
+                Return DisponibilitaEvento.FuoriSede
             Case FreeBusyStatus.Unknown
-                Return DisponibilitaEvento.Sconosciuto
+                Return DisponibilitaEvento.Nessuno
             Case FreeBusyStatus.Busy
-                Return DisponibilitaEvento.InRiunione
+                Return DisponibilitaEvento.Occupato
             Case FreeBusyStatus.Tentative
-                Return DisponibilitaEvento.Lavorando
+                Return DisponibilitaEvento.Provvisorio
             Case Else
-                Return DisponibilitaEvento.Sconosciuto
+                Return DisponibilitaEvento.Nessuno
         End Select
     End Function
 

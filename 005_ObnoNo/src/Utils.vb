@@ -216,7 +216,7 @@ Public Module Utils
 
         ' NoPrompt sends prompt=none: sign-in completes only silently, and Entra returns an error
         ' when interaction is needed.
-        If ShowPrompt Then AuthURLBld = AuthURLBld.WithPrompt(Prompt.SelectAccount) Else AuthURLBld = AuthURLBld.WithPrompt(Prompt.NoPrompt)
+        If ShowPrompt Then AuthURLBld = AuthURLBld.WithPrompt(Microsoft.Identity.Client.Prompt.SelectAccount) Else AuthURLBld = AuthURLBld.WithPrompt(Microsoft.Identity.Client.Prompt.NoPrompt)
 
         If LoginHint.IsNotEmpty() Then AuthURLBld = AuthURLBld.WithLoginHint(LoginHint)
 
@@ -290,7 +290,7 @@ Public Module Utils
                 ' Only the roots are copied into Value. Nested nodes are reached through Figli
                 ' when they are indexed.
                 Value = New List(Of FunzioniMicrosoft.DriveItem)(original)
-                For Each Item In original
+                For Each Item As FunzioniMicrosoft.DriveItem In original
                     CtorExploreAdd(Item)
                 Next
 

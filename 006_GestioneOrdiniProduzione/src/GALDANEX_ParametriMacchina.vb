@@ -1169,7 +1169,7 @@ Public Class GALDANEX_ParametriMacchina
                 ' The user name is looked up through Login.DBString, not through the DBData
                 ' connection used for the rest of the sheet. Concatenating with "" turns a Nothing
                 ' result into an empty string.
-                Text.AddContent(Utility.GetCodeValue(Login.DBString, "an_utenti", CombinazionePresseStampiMescoleSuOrdine.UtenteInizioConfermato, , , , , "CONCAT(NOME,' ',COGNOME)") & "")
+                Text.AddContent(Utility.GetCodeValue(Login.DBString, "an_utenti", CombinazionePresseStampiMescoleSuOrdine.UtenteInizioConfermato, "CODICE", "CONCAT(NOME,' ',COGNOME)") & "")
             End If
 
 
@@ -1246,7 +1246,7 @@ Public Class GALDANEX_ParametriMacchina
             Text.AddContent("Firma: ")
 
             If CombinazionePresseStampiMescoleSuOrdine.InizioConfermato AndAlso CombinazionePresseStampiMescoleSuOrdine.UtenteInizioConfermato.Trim <> "" Then
-                Text.AddContent(Utility.GetCodeValue(Login.DBString, "an_utenti", CombinazionePresseStampiMescoleSuOrdine.UtenteInizioConfermato, , , , , "CONCAT(NOME,' ',COGNOME)") & "")
+                Text.AddContent(Utility.GetCodeValue(Login.DBString, "an_utenti", CombinazionePresseStampiMescoleSuOrdine.UtenteInizioConfermato, "CODICE", "CONCAT(NOME,' ',COGNOME)") & "")
             End If
 
             Row = Table.AddRow
@@ -1299,7 +1299,7 @@ Public Class GALDANEX_ParametriMacchina
                 ' The author and timestamp line is added only when the note has a user. Notes
                 ' without one show their text alone.
                 If Nota0.PWUtente <> "" Then
-                    Text.AddRichContent(Utility.GetCodeValue(Login.DBString, "an_utenti", Nota0.PWUtente, , , , , "CONCAT(NOME,' ',COGNOME)").ToString & " - " & Nota0.PWData.ToString("dd/MM/yyyy HH:mm"))
+                    Text.AddRichContent(Utility.GetCodeValue(Login.DBString, "an_utenti", Nota0.PWUtente, "CODICE", "CONCAT(NOME,' ',COGNOME)").ToString & " - " & Nota0.PWData.ToString("dd/MM/yyyy HH:mm"))
                 End If
 
             Next

@@ -343,6 +343,7 @@ Partial Public Class FunzioniAnagrafiche
         Estero = 2
         Cee = 3
         ExtraCee = 4
+        Tutti = Nessuno
     End Enum
 
     ''' <summary>

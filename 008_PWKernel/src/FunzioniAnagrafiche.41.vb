@@ -205,6 +205,7 @@ Partial Public Class FunzioniAnagrafiche
         Acquisto = 1
         Vendita = 2
         DDTForn = Acquisto
+        CausaleFattureVendita = Vendita : CausaleVendita = Vendita : Standard = Nessuno : Acquisto_PreBolla = TipoCausaleAcquisto.Prebolla : Acquisto_di_servizio = TipoCausaleAcquisto.FornitoreServizi : RESO_SEMPLICE = TipoCausaleAcquisto.RicezioneResoCliente : ACQUISTO_DI_TRASFERIMENTO = TipoCausaleAcquisto.AcquistoDiTrasferimento : Reso_DI_TRASFERIMENTO = TipoCausaleAcquisto.ResoDiTrasferimento : Resi_Straordinari = TipoCausaleAcquisto.ResiStraordinari
     End Enum
 
     ''' <summary>
@@ -224,6 +225,7 @@ Partial Public Class FunzioniAnagrafiche
         ChiusuraClieForn
         Frazionate
         DifferenzeCambi
+        FatturaAcquisto = FattAcquisto
     End Enum
 
     ''' <summary>
@@ -245,6 +247,7 @@ Partial Public Class FunzioniAnagrafiche
         NotaCredFornitoreServizi = 10
         ResoContoVisione = 11
         Prebolla = 12
+        AcquistoDiTrasferimento = 13 : ResoDiTrasferimento = 14 : ResiStraordinari = 15 : Finanziaria = 16 : AccreditoSuSospeso = 17
     End Enum
 
     ''' <summary>
@@ -390,6 +393,7 @@ Partial Public Class FunzioniAnagrafiche
         Rilavorazione = 1
         Smontaggio = 2
         LavorazioneCommessa = 3
+        Nessuna = Standard
     End Enum
 
     Public Enum TipoSpecificaTecnica

@@ -33,7 +33,9 @@ Partial Public Class FunzioniAnagrafiche
     {TipoCausaleAcquisto.FornitoreServizi, "S"},
     {TipoCausaleAcquisto.NotaCredFornitoreServizi, "U"},
     {TipoCausaleAcquisto.ResoContoVisione, "V"},
-    {TipoCausaleAcquisto.Prebolla, "B"}
+    {TipoCausaleAcquisto.Prebolla, "B"},
+    {TipoCausaleAcquisto.AcquistoDiTrasferimento, "T"}, {TipoCausaleAcquisto.ResoDiTrasferimento, "W"}, {TipoCausaleAcquisto.ResiStraordinari, "X"},
+    {TipoCausaleAcquisto.Finanziaria, "F"}, {TipoCausaleAcquisto.AccreditoSuSospeso, "K"}
   }
 
   Public Sub New(ByVal LoginValue As StrutturaLogin)

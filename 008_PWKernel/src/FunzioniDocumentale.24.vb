@@ -208,6 +208,7 @@ Partial Public Class FunzioniDocumentale
         NonStampato = 0
         DocumentoPegaso = 1
         DocFirmato_DocConferma = 2
+        NessunDocumento = NonStampato
     End Enum
     ''' <summary>
     ''' The values are implicit, 0, 1 and 2 by position. Inserting or reordering a member changes

@@ -573,19 +573,19 @@ Partial Public Class FunzioniPegasoWeb
         End Try
     End Function
 
-    Public Function LanciaJob(kJobSched As Integer,
-                              codiceJob As String, tipoJob As jobsType,
-                              codeDitta As String,
-                              utenteImmissione As String,
-                              DataOraImmissione As DateTime,
-                              SessionID As String,
-                              Parametri As String,
-                              codaJob As String,
-                              credentialUser As String,
-                          credentialPwd As String,
-                          Hide As Boolean,
-                          oraMinAvvio As Decimal,
-                          oraMaxAvvio As Decimal) As Integer
+    Public Function LanciaJob(Optional kJobSched As Integer = 0,
+                              Optional codiceJob As String = "", Optional tipoJob As jobsType = jobsType.system,
+                              Optional codeDitta As String = "",
+                              Optional utenteImmissione As String = "",
+                              Optional DataOraImmissione As DateTime = Nothing,
+                              Optional SessionID As String = "",
+                              Optional Parametri As String = "",
+                              Optional codaJob As String = "",
+                              Optional credentialUser As String = "",
+                          Optional credentialPwd As String = "",
+                          Optional Hide As Boolean = False,
+                          Optional oraMinAvvio As Decimal = 0D,
+                          Optional oraMaxAvvio As Decimal = 0D) As Integer
 
         Dim cn As New OdbcConnection
         Try

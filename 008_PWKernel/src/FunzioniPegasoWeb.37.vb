@@ -802,6 +802,7 @@ Partial Public Class FunzioniPegasoWeb
 	Public Enum jobsType As Integer
 		system = 0
 		user = 1
+		Utilità = user : GenerazioneReport = user : SyncFunctionsJob = user : job_command = user : AggiornamentoDati = user : ImportStandard = user : RESTbasedProcLink = user : SoloLancio = user : ReportWriter = user : Batch = user : Produzione = user
 	End Enum
 
 	Public Enum modDisponibilita As Integer

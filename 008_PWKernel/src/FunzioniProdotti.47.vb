@@ -150,6 +150,12 @@ Partial Public Class FunzioniProdotti
         Public DescrizioneBreve As String
         Public ClasseMerceologica As String
         Public UnitaMisura As String
+        ' The stock unit is the product's own unit.
+        Public ReadOnly Property UnitaMisuraMagazzino As String
+            Get
+                Return UnitaMisura
+            End Get
+        End Property
         Public FornitoreSuggerito As String
         Public CodiceCommerciale As String
         Public Dimensioni As String 'e qui ??? siamo tutte etichette di testo qualunque cosa può essere messo qui dentro, messo con spazio. Aggiunto anche DimensioniLUn, DimensioniLar, DimensioniAlt campi numerici dove gestire le vere dimensioni
@@ -477,6 +483,7 @@ Partial Public Class FunzioniProdotti
         MateriaPrima = 3
         Servizi = 4
         DPI = 5
+        ComplessoATecnologiaDiGruppo = 6
     End Enum
 
 
@@ -493,6 +500,7 @@ Partial Public Class FunzioniProdotti
         ''' of the three.
         ''' </summary>
         PerAll = 6
+        PerVenditaNonProduz = PerVendita : Standard = PerVendita : NonSpecificato = PerVendita : PerNonDefinito = PerVendita : Cliente = PerVendita : Nazione = PerVendita : Fornitore = PerFornitura : Acquisto = PerFornitura : Automatico = PerProduzione : RiCaricoFinale = PerProduzione : ImballoPrimario = PerProduzione : ImballoSingolo = PerProduzione : ComponentediLottoOrdineProduzione = PerProduzione
     End Enum
 
 

@@ -240,7 +240,7 @@ Partial Public Class TelnoVan
 
 #Region "Gestione Funzioni Applicazione"
 
-    Public Function GetFunctions(Applicazione As String, GruppoFunzioni As String, UseUser As Boolean, Optional ByVal ExcludeDefaultApps As Boolean = False) As Dictionary(Of String, String)
+    Public Function GetFunctions(Applicazione As String, Optional GruppoFunzioni As String = "", Optional UseUser As Boolean = True, Optional ByVal ExcludeDefaultApps As Boolean = False) As Dictionary(Of String, String)
         Dim DB As New OdbcConnection
         Try
             DB.ConnectionString = Login.DBString

@@ -601,7 +601,7 @@ Partial Public Class TelnoVan
     ''' Ritorna la funzione SQL di formattazione di Data.
     ''' </summary>
     ''' <remarks>Il colType è di fatto inutile poiché la funziona lo relaziona già per ricavare i vari datepart</remarks>
-    Public Function SQL_DateFormat(ByVal ColName As String, ColType As DateColType, ByVal format As String)
+    Public Function SQL_DateFormat(ByVal ColName As String, Optional ColType As DateColType = Nothing, Optional ByVal format As String = "%d/%m/%Y")
         ' Rewrites a MySQL DATE_FORMAT-style format as a CONCAT of date parts, so the same format
         ' string can be used on both DBMSs. Only %d, %e, %H, %i, %k, %m, %S, %s, %Y and %y produce
         ' output. The other specifiers are left in the text as they are.

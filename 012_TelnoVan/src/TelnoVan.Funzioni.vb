@@ -44,18 +44,18 @@ Partial Public Class TelnoVan
 	''' company filter (Ditta, on DITTA), STATO when Stato is given and ANNO when Anno is above 0.
 	''' Nothing when no row matches.
 	''' </summary>
-	Public Function GetCodeValue(ByRef DB As OdbcConnection, ByVal Table As String, ByVal Code As String, ByVal CodeField As String, ByVal ValueField As String, Optional ByVal ReturnString As Boolean = True, Optional ByVal Filters As StringCollection = Nothing, Optional ByVal Stato As String = "", Optional ByVal Anno As Integer = -1) As Object
+	Public Function GetCodeValue(ByRef DB As OdbcConnection, ByVal Table As String, ByVal Code As String, Optional ByVal CodeField As String = "CODICE", Optional ByVal ValueField As String = "DESCRIZIONE", Optional ByVal ReturnString As Boolean = True, Optional ByVal Filters As StringCollection = Nothing, Optional ByVal Stato As String = "", Optional ByVal Anno As Integer = -1) As Object
 		Return GetCodeValue(DB, Nothing, Table, Code, CodeField, ValueField, ReturnString, Filters, Stato, Anno)
 	End Function
 
-	Public Function GetCodeValue(ByVal DBString As String, ByVal Table As String, ByVal Code As String, ByVal CodeField As String, ByVal ValueField As String, Optional ByVal ReturnString As Boolean = True, Optional ByVal Filters As StringCollection = Nothing, Optional ByVal Stato As String = "", Optional ByVal Anno As Integer = -1) As Object
+	Public Function GetCodeValue(ByVal DBString As String, ByVal Table As String, ByVal Code As String, Optional ByVal CodeField As String = "CODICE", Optional ByVal ValueField As String = "DESCRIZIONE", Optional ByVal ReturnString As Boolean = True, Optional ByVal Filters As StringCollection = Nothing, Optional ByVal Stato As String = "", Optional ByVal Anno As Integer = -1) As Object
 		Using DB As New OdbcConnection(DBString)
 			DB.Open()
 			Return GetCodeValue(DB, Nothing, Table, Code, CodeField, ValueField, ReturnString, Filters, Stato, Anno)
 		End Using
 	End Function
 
-	Public Function GetCodeValue(ByRef DB As OdbcConnection, ByRef DBTran As OdbcTransaction, ByVal Table As String, ByVal Code As String, ByVal CodeField As String, ByVal ValueField As String, Optional ByVal ReturnString As Boolean = True, Optional ByVal Filters As StringCollection = Nothing, Optional ByVal Stato As String = "", Optional ByVal Anno As Integer = -1) As Object
+	Public Function GetCodeValue(ByRef DB As OdbcConnection, ByRef DBTran As OdbcTransaction, ByVal Table As String, ByVal Code As String, Optional ByVal CodeField As String = "CODICE", Optional ByVal ValueField As String = "DESCRIZIONE", Optional ByVal ReturnString As Boolean = True, Optional ByVal Filters As StringCollection = Nothing, Optional ByVal Stato As String = "", Optional ByVal Anno As Integer = -1) As Object
 		Try
 			Dim Cmd As New OdbcCommand("", DB, DBTran)
 			Dim SQL As String = "SELECT " & ValueField & " FROM " & Table & " WHERE " & CodeField & "=?"

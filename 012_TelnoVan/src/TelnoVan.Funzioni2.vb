@@ -186,7 +186,7 @@ Partial Public Class TelnoVan
 		Return GetFunctions(Applicazione, "", True)
 	End Function
 
-	Public Function GetUserModules(ByVal Applicazione As String, ByVal UseUser As Boolean, Optional ByVal ExcludeDefaultApps As Boolean = False) As Dictionary(Of String, String)
+	Public Function GetUserModules(ByVal Applicazione As String, Optional ByVal UseUser As Boolean = True, Optional ByVal ExcludeDefaultApps As Boolean = False) As Dictionary(Of String, String)
 		Try
 			Using DB As New OdbcConnection(Login.DBString)
 				DB.Open()
@@ -325,7 +325,7 @@ Partial Public Class TelnoVan
 	End Function
 
 	''' <summary>JavaScript that renames the current tab of the desktop.</summary>
-	Public Function CreaScriptAggirnaTab(ByVal Titolo As String, ByVal Descrizione As String, ByVal Icona As String) As String
+	Public Function CreaScriptAggirnaTab(ByVal Titolo As String, ByVal Descrizione As String, Optional ByVal Icona As String = "") As String
 		Dim J = Function(s As String) HttpUtility.JavaScriptStringEncode(s & "")
 		Return "top.AggiornamentoHeader('aggiornatab','" & J(Login.SessionID) & "','" & J(Titolo) & "','" & J(Descrizione) & "','" & J(Icona) & "','','" & J(Login.Azienda) & "','" & J(Login.Gruppo) & "');"
 	End Function

@@ -677,6 +677,9 @@ Partial Public Class TelnoVan
 		ForDBQuotedField = SQL
 		ContainSpecialCharacter = SQL
 		LikeClause = SQL
+		NumericInt = SQL
+		Text_AttributeString = SQL
+		Text_HTMLEncode = Nota_DataBaseToCella
 	End Enum
 
 	Public Enum TipoRigaCicloAttivo

@@ -335,7 +335,7 @@ Partial Public Class Desktop
 
             Dim KeyM As New KeyboardManager(Login, Tasti, "windowallnotifications")
             Me.Controls.Add(KeyM)
-            Dim KeyMFunction As New KeyboardManager(Login, Nothing, "toolwindowallnotifications")
+            Dim KeyMFunction As New KeyboardManager(Login, New KeyboardManager.KeyboardButtonsListFunction, "toolwindowallnotifications")
             Me.Controls.Add(KeyMFunction)
 
 
@@ -420,7 +420,7 @@ Partial Public Class Desktop
             Dim ToolTipLanguage As String = ""
             Dim ToolTipValue As String = " "
 
-            Dim ToolBarInfo As New ToolBar(Login, "toolallnotification", False, ToolBar.AttivaStutturaTastiFunzione.FunctionKeysNonGestite)
+            Dim ToolBarInfo As New ToolBar(Login, "toolallnotification", False, ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
 
             '----------------------------------------
             '--------- Segna come Letto --------------------

@@ -504,7 +504,7 @@ Partial Public Class Desktop
 
             GeneraUrl(StrTMP)
 
-            CascadeMenu.AddButton("AjaxExecute('" & StrTMP & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');", "ButtonAccept", TitleCascadeMenu, CascadeMenu.Direzione.Down)
+            CascadeMenu.AddButton("AjaxExecute('" & StrTMP & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');", "ButtonAccept", TitleCascadeMenu, CascadeMenu.Direzione.Destra)
 
             '---------------------------------------------------------------------------------------------
             '   RIMANDA
@@ -523,7 +523,7 @@ Partial Public Class Desktop
             StrTMP &= "&combochiaveprog=" & RigheDati.Current("CHIAVE") & "-" & RigheDati.Current("PROGRAMMAORIGINE")
 
             GeneraUrl(StrTMP)
-            CascadeMenu.AddButton("AjaxExecute('" & StrTMP & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonClock", TitleCascadeMenu, CascadeMenu.Direzione.Down)
+            CascadeMenu.AddButton("AjaxExecute('" & StrTMP & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonClock", TitleCascadeMenu, CascadeMenu.Direzione.Destra)
             '-------------------------------------------------------
             ' Gestione finale
             ' se ci fosse un link lo aggiunge
@@ -539,7 +539,7 @@ Partial Public Class Desktop
                 End If
                 StrTMP = ""
                 GeneraUrl(StrTMP)
-                CascadeMenu.AddButton(Utility.CreaScriptCambioTab("default.aspx?" & (RigheDati.Current("LINK") & "").trim & StrTMP, ""), "ButtonNext", TitleCascadeMenu, CascadeMenu.Direzione.Down)
+                CascadeMenu.AddButton(Utility.CreaScriptCambioTab("default.aspx?" & (RigheDati.Current("LINK") & "").trim & StrTMP, ""), "ButtonNext", TitleCascadeMenu, CascadeMenu.Direzione.Destra)
                 '-----------------------------------------------
             End If
             '-----------------------------------------------
@@ -552,7 +552,7 @@ Partial Public Class Desktop
             '---------------------------------------------------------------------------------------------
             '   COLLEGAMENTO DEL BUTTON CASCADE CON CASCADE
             '---------------------------------------------------------------------------------------------
-            CascadeMenu.LinkToControl(Button_EditNotifica, CascadeMenu.MouseButtons.Left, CascadeMenu.Direzione.Down)
+            CascadeMenu.LinkToControl(Button_EditNotifica, CascadeMenu.MouseButtons.LeftButton, CascadeMenu.Direzione.Destra)
             CellTMP.Controls.Add(Button_EditNotifica)
 
             Row.Cells.Add(CellTMP)

@@ -169,7 +169,7 @@ Namespace Access
         <Runtime.Serialization.DataMember()> Public unitOfMeasure As List(Of UnitOfMeasure)
         <Runtime.Serialization.DataMember()> Public enableCommercialReturns As Boolean
         <Runtime.Serialization.DataMember()> Public enableShowRoom As Boolean
-        <Runtime.Serialization.DataMember()> Public requireInventoryPhoto As RequireInventoryPhoto
+        <Runtime.Serialization.DataMember()> Public requireInventoryPhoto As Warehouse.RequireInventoryPhoto
         <Runtime.Serialization.DataMember()> Public inventoryNotResetSite As Boolean
         <Runtime.Serialization.DataMember()> Public inventoryMaxProductLength As Int32
         <Runtime.Serialization.DataMember()> Public inventoryRequireUM As Boolean

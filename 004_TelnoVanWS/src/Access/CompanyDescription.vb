@@ -47,7 +47,7 @@ Public Structure CompanyDescription
     ''' <summary>
     ''' Falls back to the enum's zero value when never set or left out of the serialized data.
     ''' </summary>
-    <DataMember> Public Property RequireInventoryPhoto As RequireInventoryPhoto
+    <DataMember> Public Property RequireInventoryPhoto As Warehouse.RequireInventoryPhoto
     <DataMember> Public Property InventoryNotResetSite As Boolean
     <DataMember> Public Property InventoryMaxProductLength As Integer
     <DataMember> Public Property InventoryRequireUM As Boolean

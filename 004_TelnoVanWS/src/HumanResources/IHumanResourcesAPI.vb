@@ -15,14 +15,14 @@ Namespace HumanResources
         ''' <param name="query">Query JSON query di ricerca</param>
         <OperationContract()>
         <WebInvoke(Method:="GET", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Bare, UriTemplate:="permits?query={query}&type={Type}")>
-        Function GetPermits(query As String, Type As PermitInfoType) As TelnoVan.GetResult(Of List(Of HumanResources.PermitInfo))
+        Function GetPermits(query As String, Type As PermitInfoType) As GetResult(Of List(Of HumanResources.PermitInfo))
 
         ''' <summary>
         ''' Ottiene una richiesta di straordinari/permessi/ferie per Key
         ''' </summary>
         <OperationContract()>
         <WebInvoke(Method:="GET", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Bare, UriTemplate:="permits/{Key}")>
-        Function GetPermit(Key As String) As TelnoVan.GetResult(Of HumanResources.PermitInfo)
+        Function GetPermit(Key As String) As GetResult(Of HumanResources.PermitInfo)
 
         ''' <summary>
         ''' Ottiene  configurazione per permessi dell'utente
@@ -30,7 +30,7 @@ Namespace HumanResources
         ''' <returns>Configurazione </returns>
         <OperationContract()>
         <WebInvoke(Method:="GET", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Bare, UriTemplate:="permits/configuration")>
-        Function GetConfiguration() As TelnoVan.GetResult(Of PermitConfiguration)
+        Function GetConfiguration() As GetResult(Of PermitConfiguration)
 
         ''' <summary>
         ''' Crea una nuova richiesta di presenza
@@ -39,7 +39,7 @@ Namespace HumanResources
         ''' <returns>Richiesta  creata</returns>
         <OperationContract()>
         <WebInvoke(Method:="POST", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Bare, UriTemplate:="permits")>
-        Function CreatePermit(obj As HumanResources.PermitCreate) As TelnoVan.GetResult(Of List(Of PermitInfo))
+        Function CreatePermit(obj As HumanResources.PermitCreate) As GetResult(Of List(Of PermitInfo))
 
         ''' <summary>
         ''' Modifica una richiesta di straordinario/permesso 
@@ -48,7 +48,7 @@ Namespace HumanResources
         ''' <param name="Key">Chiave della richiesta</param>
         <OperationContract()>
         <WebInvoke(Method:="PUT", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Bare, UriTemplate:="permits/{key}")>
-        Function ModifyPermit(Key As String, obj As PermitUpdate) As TelnoVan.GetResult(Of HumanResources.PermitInfo)
+        Function ModifyPermit(Key As String, obj As PermitUpdate) As GetResult(Of HumanResources.PermitInfo)
 
         ''' <summary>
         ''' Modifica l'approvazione di una richiesta di straordinario/permesso
@@ -57,7 +57,7 @@ Namespace HumanResources
         ''' <returns>True o False</returns>
         <OperationContract()>
         <WebInvoke(Method:="PUT", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Bare, UriTemplate:="permits/{Key}/approval")>
-        Function ChangeApproval(Key As String, Obj As PermitApproval) As TelnoVan.GetResult(Of Boolean)
+        Function ChangeApproval(Key As String, Obj As PermitApproval) As GetResult(Of Boolean)
 
         ''' <summary>
         ''' MODIFICA LO STATO DELL'APPROVAZIONE DI UNA SERIE DI PERMESSI
@@ -66,7 +66,7 @@ Namespace HumanResources
         ''' <returns>LISTA CON LE CHIAVI CHE HANNO AVUTO UN MODIFICA</returns>
         <OperationContract()>
         <WebInvoke(Method:="PUT", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Bare, UriTemplate:="permits/approval")>
-        Function ChangeMultiApproval(obj As MultiPermitApproval) As TelnoVan.GetResult(Of List(Of Integer))
+        Function ChangeMultiApproval(obj As MultiPermitApproval) As GetResult(Of List(Of Integer))
 
         ''' <summary>
         ''' Cancella una richiesta se possibile
@@ -75,7 +75,7 @@ Namespace HumanResources
         ''' <returns>TRUE O FALSE</returns>
         <OperationContract()>
         <WebInvoke(Method:="DELETE", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Bare, UriTemplate:="permits/{Key}")>
-        Function DeletePermit(Key As String) As TelnoVan.GetResult(Of Boolean)
+        Function DeletePermit(Key As String) As GetResult(Of Boolean)
 
 
         ''' <summary>
@@ -85,7 +85,7 @@ Namespace HumanResources
         ''' <returns>TRUE O FALSE</returns>
         <OperationContract()>
         <WebInvoke(Method:="PATCH", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Bare, UriTemplate:="permits/{Key}/approval")>
-        Function RequireApproval(Key As String) As TelnoVan.GetResult(Of Boolean)
+        Function RequireApproval(Key As String) As GetResult(Of Boolean)
 #End Region
 
     End Interface

@@ -190,7 +190,7 @@ Public Class PAggProgetto
     <DataMember> Public description As String
     <DataMember> Public value As String
     <DataMember> Public valueDescription As String
-    <DataMember> Public type As TipoPAgg
+    <DataMember> Public type As SelnovanMobile.TipoPAgg
 End Class
 
 <DataContract()> Public Class Allegato

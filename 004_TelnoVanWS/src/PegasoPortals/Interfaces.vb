@@ -90,7 +90,7 @@ End Class
 Public Class PopUpFiltroCompleta
     Public NomeCampo As String
     Public Campo As String
-    Public TipoFiltro As FilterType
+    Public TipoFiltro As PegasoMobile.FilterType
     Public Valori As String
     Public Ordine As Integer
     Public NomeConfigurazione As String

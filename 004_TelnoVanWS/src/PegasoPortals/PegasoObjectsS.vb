@@ -28,7 +28,7 @@ Namespace PegasoPortals
         <DataMember(Name:="fieldName")>
         Public Property NomeCampo As String
         <DataMember(Name:="filterType")>
-        Public Property TipoFiltro As PWKernel.FunzioniPegasoWeb.FilterType
+        Public Property TipoFiltro As PegasoMobile.FilterType
         <DataMember(Name:="value")>
         Public Property Valore As String
         <DataMember(Name:="value2")>
@@ -101,7 +101,6 @@ Namespace PegasoPortals
         ''' </summary>
         Public Sub New(ObjNotifica As PWKernel.FunzioniPegasoWeb.Notifica, HashColori As Dictionary(Of String, String))
 
-            MyBase.New()
             key = ObjNotifica.Chiave
             user = ObjNotifica.UtenteNotifica
             ' Both timestamps use the same 24-hour sortable pattern as the other date strings in
@@ -143,7 +142,6 @@ Namespace PegasoPortals
 
         Public Sub New(ObjArg As PWKernel.FunzioniTicket.Argomento,
                        HexColore As String, ClasseIcona As String)
-            MyBase.New()
 
             code = ObjArg.Codice
             description = ObjArg.Descrizione
@@ -167,7 +165,6 @@ Namespace PegasoPortals
         Public isApproval As Boolean
 
         Public Sub New(ObjTipo As PWKernel.FunzioniTicket.Tipologia)
-            MyBase.New()
 
             code = ObjTipo.Codice
             description = ObjTipo.Descrizione
@@ -408,7 +405,6 @@ Namespace PegasoPortals
                        DizGruppi As Dictionary(Of String, PWKernel.FunzioniPegasoWeb.StrutturaGruppo)
                        )
 
-            MyBase.New()
             user = If(ObjAttivita.Utente = "" OrElse Not DizUtenti.ContainsKey(ObjAttivita.Utente), Nothing, New Utente(DizUtenti(ObjAttivita.Utente)))
             Me.date = ObjAttivita.Data.ToString("yyyy-MM-dd HH:mm:ss")
             note = ObjAttivita.Nota

@@ -85,7 +85,7 @@ Namespace SelnovanMobile
 
         Public Campo As String
 
-        Public TipoFiltro As FilterType
+        Public TipoFiltro As PegasoMobile.FilterType
 
         Public Valori As String
 

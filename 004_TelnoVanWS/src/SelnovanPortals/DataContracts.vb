@@ -13,7 +13,7 @@ Namespace SelnovanPortals
     ''' </summary>
     <System.Runtime.Serialization.DataContractAttribute()>
     Public Structure ArgumentCount
-        <System.Runtime.Serialization.DataMember()> Public argument As Argomento
+        <System.Runtime.Serialization.DataMember()> Public argument As PegasoPortals.Argomento
         <System.Runtime.Serialization.DataMember()> Public count As Integer
         <System.Runtime.Serialization.DataMember()> Public assignedToYou As Integer
     End Structure
