@@ -49,3 +49,8 @@ INSERT INTO an_app_conf (PROGRAMMA, PAGINA, TITLE, TITLETAB, ASCX) VALUES
   ('GestioneFattureVendita', 9, 'Scheda fattura proforma', 'Scheda proforma', 'Applications/GestioneFattureVendita/SchedaFatturaProforma.ascx'),
   ('GestioneFattureVendita', 10, 'Operazioni fattura proforma', 'Fatture proforma', 'Applications/GestioneFattureVendita/OperazioniFattureProforma.ascx'),
   ('GestioneFattureVendita', 11, 'Ricerca righe fattura proforma', 'Ricerca righe proforma', 'Applications/GestioneFattureVendita/RicercaRigheFatturaProforma.ascx');
+-- 011 PopUpRicerca search popup and 019 RicercaAvanzataCodice code check, reached through ExecuteAjax (app=..., page 1)
+INSERT INTO an_app_conf (PROGRAMMA, PAGINA, TITLE, TITLETAB, ASCX)
+  SELECT * FROM (SELECT 'PopupRicerca' P, 1 N, 'Ricerca' T, 'Ricerca' TT, 'Applications/PopUpRicerca/Popup.ascx' A UNION ALL
+    SELECT 'RicercaAvanzataCodice', 1, 'Ricerca avanzata codice', 'Ricerca avanzata codice', 'Applications/RicercaAvanzataCodice/OperazioniRicercaAvanzataCodice.ascx') R
+  WHERE NOT EXISTS (SELECT 1 FROM an_app_conf C WHERE C.PROGRAMMA = R.P AND C.PAGINA = R.N AND COALESCE(C.ASCX,'') <> '');

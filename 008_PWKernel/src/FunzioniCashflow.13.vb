@@ -93,7 +93,7 @@ Partial Public Class FunzioniCashflow
         ''' The dictionary is sorted by the enum's numeric value, so ModalitaPagamento always comes
         ''' first and Categoria last.
         ''' </summary>
-        Public ReadOnly Property ValoriFiltri(ByVal escludiVuote As Boolean) As SortedDictionary(Of FunzioniCashflow.FiltroApplicabile, FunzioniCashflow.ValoreFiltro)
+        Default Public ReadOnly Property ValoriFiltri(ByVal escludiVuote As Boolean) As SortedDictionary(Of FunzioniCashflow.FiltroApplicabile, FunzioniCashflow.ValoreFiltro)
             Get
                 Dim toRet As New SortedDictionary(Of FiltroApplicabile, ValoreFiltro)
                 For Each FiltroApp In FiltriApplicabili
@@ -562,7 +562,7 @@ Partial Public Class FunzioniCashflow
         OrdineAcquisto = 3
         OrdineContoLavoro = 4
         DDTFornitore = 5
-        FatturaFornitore = 6
+        FatturaFornitore = 6 : ACQFatt = FatturaFornitore : VenFatt = FatturaVendita : ACQPart = 7 : ACQScad = 8 : ACQRB = 9 : VenPart = 10 : VenScad = 11
     End Enum
     Public Enum Segno
         Piu = 0

@@ -375,7 +375,7 @@ Partial Public Class FunzioniContabilita
             Dim query = "SELECT CHIAVE FROM dt_scad_pagh WHERE DATAREGISTRAZIONE >= " + DataInizio.ToString()
             If (Utility.IsDate(DataFine)) Then query = query + " AND DATAREGISTRAZIONE <= " + DataFine.ToString()
             If EscludiGiaTrasferite Then query = query + " AND INVIATO=" + CStr(0)
-            query = query + " AND TIPOSCADENZIARIO=" + CInt(TipoScadenziario.DEBITOR).ToString
+            query = query + " AND TIPOSCADENZIARIO=" + CInt(FunzioniScadenziari.TipoScadenziario.DEBITOR).ToString
             ' The command must carry DBDataTran, because ADO.NET refuses to run a command on a
             ' connection that has a pending local transaction unless the command is enlisted in
             ' it.

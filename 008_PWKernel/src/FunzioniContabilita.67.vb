@@ -823,7 +823,7 @@ Partial Public Class FunzioniContabilita
         NonIniziata = 0
         Parziale = 1
         Completata = 2
-        RilevazioneExtra = 3
+        RilevazioneExtra = 3 : Contabilizzato = Completata : ContabilizzatoExtra = RilevazioneExtra
     End Enum
 
     ''' <summary>
@@ -966,7 +966,7 @@ Partial Public Class FunzioniContabilita
         Evtebex_LEMCO = 4
         Lorrenix_jGalileo = 5
         PegasoWeb = 6
-        AS400_ACG = 7
+        AS400_ACG = 7 : Evtebex_MIRONO = 8
     End Enum
 
     ''' <summary>

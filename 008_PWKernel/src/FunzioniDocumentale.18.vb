@@ -372,7 +372,7 @@ Partial Public Class FunzioniDocumentale
     ''' <summary>
     ''' Opens its own connection and runs without a transaction.
     ''' </summary>
-    Public Function RecuperaTipoDoc_DaCausale(Documento As String, CausaleAcqVen As FunzioniAnagrafiche.TipoCausale, TipoCausale As String, CodCausale As String) As String
+    Public Function RecuperaTipoDoc_DaCausale(Documento As String, CausaleAcqVen As FunzioniAnagrafiche.TipoCausale, Optional TipoCausale As String = "", Optional CodCausale As String = "") As String
         Dim DBData As New OdbcConnection
         Try
             DBData.ConnectionString = Login.DBAziendaString
@@ -392,7 +392,7 @@ Partial Public Class FunzioniDocumentale
     ''' <summary>
     ''' Uses the caller's open connection without a transaction.
     ''' </summary>
-    Public Function RecuperaTipoDoc_DaCausale(ByRef DBdata As OdbcConnection, Documento As String, CausaleAcqVen As FunzioniAnagrafiche.TipoCausale, TipoCausale As String, CodCausale As String) As String
+    Public Function RecuperaTipoDoc_DaCausale(ByRef DBdata As OdbcConnection, Documento As String, CausaleAcqVen As FunzioniAnagrafiche.TipoCausale, Optional TipoCausale As String = "", Optional CodCausale As String = "") As String
         Try
             Return RecuperaTipoDoc_DaCausale(DBdata, Nothing, Documento, CausaleAcqVen, TipoCausale, CodCausale)
         Catch ex As Exception
@@ -406,7 +406,7 @@ Partial Public Class FunzioniDocumentale
     ''' with CICLO NULL or 0 act the same way. Only the first row returned is used, so the ORDER BY
     ''' decides which row wins.
     ''' </summary>
-    Public Function RecuperaTipoDoc_DaCausale(ByRef DBdata As OdbcConnection, ByRef DBTran As OdbcTransaction, Documento As String, CausaleAcqVen As FunzioniAnagrafiche.TipoCausale, TipoCausale As String, CodCausale As String) As String
+    Public Function RecuperaTipoDoc_DaCausale(ByRef DBdata As OdbcConnection, ByRef DBTran As OdbcTransaction, Documento As String, CausaleAcqVen As FunzioniAnagrafiche.TipoCausale, Optional TipoCausale As String = "", Optional CodCausale As String = "") As String
         Try
             ' Documento is put into the SQL as a column name and cannot be a parameter. Only
             ' letters, digits and underscore get this far.

@@ -474,7 +474,7 @@ Partial Public Class FunzioniDocumentale
     Public Function SalvaFile(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByRef DBArchivio As OdbcConnection, ByRef DBArchivioTran As OdbcTransaction,
                               ByVal NewFilePath As String, ByVal FilePathOrigine As String, ByVal AliasCodice As Integer, ByVal Descrizione As String,
                               ByVal TipoDocumento As String, ByVal NumeroDocumento As String, ByVal TipoRiferimento As String, ByVal CodiceRiferimento As String,
-                              ByVal UtenteProprietario As String, ByVal Versione As Integer, ByVal Mime As String, ByVal DataDocumento As Integer, ByVal TipoPercorso As FunzioniDocumentale.TipoPercorso,
+                              ByVal UtenteProprietario As String, ByVal Versione As Integer, ByVal Mime As String, ByVal DataDocumento As Integer, Optional ByVal TipoPercorso As FunzioniDocumentale.TipoPercorso = FunzioniDocumentale.TipoPercorso.PWArchivio,
                               Optional ByVal Comunicazione As Integer = 0, Optional ByVal EleIntestatario As String = "", Optional ByVal DocPadre As Integer = 0) As Integer
         ' The order of steps matters. The metadata is inserted first to obtain the key, then
         ' the content is stored under that key, then encrypted, then the folder is created.

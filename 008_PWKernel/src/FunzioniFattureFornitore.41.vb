@@ -132,7 +132,7 @@ Partial Public Class FunzioniFattureFornitore
 
                 'Ottengo l'eleco delle chiavi delle righe di orine non fatturati che verranno fatturati per ultimi.
                 ElencoRigheOrdiniFornitore = objFunzioniDDTFornitore.RecuperaRigheOrdiniFornitoreNoFatt(dbDataRead, (AnagFornitore.Codice & "").Trim, False, FunzioniCommenti.ModalitaRestituzioneNota.Html _
-                                                                                                              , CausEle.Codice, FunzioniOrdiniAcquisto.AvanzamentoOrdineAcquisto.NonIniziata & "," & FunzioniOrdiniAcquisto.AvanzamentoOrdineAcquisto.InCorso, "", FiltroMagazzino, 0, FiltroDataDocDa, FiltroDataDocA _
+                                                                                                              , CausEle.Codice, FunzioniOrdiniAcquisto.AvanzamentoOrdineAcquisto.NonIniziata & "," & FunzioniOrdiniAcquisto.AvanzamentoOrdineAcquisto.Parziale, "", FiltroMagazzino, 0, FiltroDataDocDa, FiltroDataDocA _
                                                                                                               , "", "", (ModPag & "").Trim, CausEle.TipoCausale, "")
                 If ElencoRigheOrdiniFornitore Is Nothing Then Throw New Exception("er_RecuperaRigheOrdiniFornitoreNoFatt_" & (AnagFornitore.Codice & "").Trim)
 
@@ -347,7 +347,7 @@ Partial Public Class FunzioniFattureFornitore
                             End If
 
                             'Effettuo l'inserimento della riga considerando che può essere un componente che riconduce ad un ordine.
-                            If objFunzioniPW.CalcolaContiCont(dbDataRead, FunzioniAnagrafiche.TipoCausale.Acquisto, Elemento.TipoRiga, ContoRigaF, "", "", Elemento.Prodotto, Elemento.MagazzinoDestinazione, Elemento.Causale, False, False, AnagFornitore.Codice) = False Then Throw New Exception("er_CalcolaContiCont")
+                            If oFunzioniPW.CalcolaContiCont(dbDataRead, FunzioniAnagrafiche.TipoCausale.Acquisto, Elemento.TipoRiga, ContoRigaF, "", "", Elemento.Prodotto, Elemento.MagazzinoDestinazione, Elemento.Causale, False, False, AnagFornitore.Codice) = False Then Throw New Exception("er_CalcolaContiCont")
                             If Elemento.TipoRiga = TipoRigaCicloAttivo.Articoli Then
                                 If objFunzioniAnagrafiche.RecuperaMadeInOriPrefEU(dbDataRead, Elemento.Prodotto, MadeInRow, OriPref) = False Then Throw New Exception("er_RecuperaMadeInOriPrefEU_" & Elemento.Prodotto)
                             End If
@@ -388,7 +388,7 @@ Partial Public Class FunzioniFattureFornitore
                 ' This time the query excludes the order rows already billed through delivery
                 ' notes above. The first pass passed empty exclusion lists.
                 ElencoRigheOrdiniFornitore = objFunzioniDDTFornitore.RecuperaRigheOrdiniFornitoreNoFatt(dbDataRead, (AnagFornitore.Codice & "").Trim, False, FunzioniCommenti.ModalitaRestituzioneNota.Html _
-                                                                                                                    , CausEle.Codice, CType(FunzioniOrdiniAcquisto.AvanzamentoOrdineAcquisto.NonIniziata, Integer) & "," & FunzioniOrdiniAcquisto.AvanzamentoOrdineAcquisto.InCorso, "", FiltroMagazzino, 0, FiltroDataDocDa, FiltroDataDocA _
+                                                                                                                    , CausEle.Codice, CType(FunzioniOrdiniAcquisto.AvanzamentoOrdineAcquisto.NonIniziata, Integer) & "," & FunzioniOrdiniAcquisto.AvanzamentoOrdineAcquisto.Parziale, "", FiltroMagazzino, 0, FiltroDataDocDa, FiltroDataDocA _
                                                                                                                     , ElencoChiaviOrdGiaFatturati, ElencoChiaviOrdTerGiaFatturati, (ModPag & "").Trim, CausFat.TipoCausale, "")
                 If ElencoRigheOrdiniFornitore Is Nothing Then Throw New Exception("er_RecuperaRigheOrdiniFornitoreNoFatt_" & (AnagFornitore.Codice & "").Trim)
 
@@ -408,7 +408,7 @@ Partial Public Class FunzioniFattureFornitore
                                 ' and VAT come straight from the order row, and both delivery note
                                 ' keys are 0.
                                 If Elemento_OF.ObjRigaOrdAcq.AvanzamentoFatturazione = FunzioniOrdiniAcquisto.AvanzamentoOrdineAcquisto.NonIniziata Then
-                                    If objFunzioniPW.CalcolaContiCont(dbDataRead, FunzioniAnagrafiche.TipoCausale.Acquisto, Elemento_OF.ObjRigaOrdAcq.TipoRiga, ContoRigaF, "", "", Elemento_OF.ObjRigaOrdAcq.Prodotto, Elemento_OF.ObjRigaOrdAcq.Magazzino, Elemento_OF.ObjRigaOrdAcq.Causale, False, False, AnagFornitore.Codice) = False Then Throw New Exception("er_CalcolaContiCont")
+                                    If oFunzioniPW.CalcolaContiCont(dbDataRead, FunzioniAnagrafiche.TipoCausale.Acquisto, Elemento_OF.ObjRigaOrdAcq.TipoRiga, ContoRigaF, "", "", Elemento_OF.ObjRigaOrdAcq.Prodotto, Elemento_OF.ObjRigaOrdAcq.Magazzino, Elemento_OF.ObjRigaOrdAcq.Causale, False, False, AnagFornitore.Codice) = False Then Throw New Exception("er_CalcolaContiCont")
                                     If Elemento_OF.ObjRigaOrdAcq.TipoRiga = TipoRigaCicloAttivo.Articoli Then
                                         If objFunzioniAnagrafiche.RecuperaMadeInOriPrefEU(dbDataRead, Elemento_OF.ObjRigaOrdAcq.Prodotto, MadeInRow, OriPref) = False Then Throw New Exception("er_RecuperaMadeInOriPrefEU_ " & Elemento_OF.ObjRigaOrdAcq.Prodotto)
                                     End If
@@ -431,7 +431,7 @@ Partial Public Class FunzioniFattureFornitore
                                 ' This follows the same rule as purchase rows. Subcontracting rows
                                 ' always pass 0 as the kit key.
                                 If Elemento_OF.ObjRigaOrdTer.AvanzamentoFatturazione = FunzioniOrdiniContoLavoro.AvanzamentoOrdineContoLavoro.NonIniziata Then
-                                    If objFunzioniPW.CalcolaContiCont(dbDataRead, FunzioniAnagrafiche.TipoCausale.Acquisto, Elemento_OF.ObjRigaOrdTer.TipoRiga, ContoRigaF, "", "", Elemento_OF.ObjRigaOrdTer.Prodotto, Elemento_OF.ObjRigaOrdTer.Magazzino, Elemento_OF.ObjRigaOrdTer.Causale, False, False, AnagFornitore.Codice) = False Then Throw New Exception("er_CalcolaContiCont")
+                                    If oFunzioniPW.CalcolaContiCont(dbDataRead, FunzioniAnagrafiche.TipoCausale.Acquisto, Elemento_OF.ObjRigaOrdTer.TipoRiga, ContoRigaF, "", "", Elemento_OF.ObjRigaOrdTer.Prodotto, Elemento_OF.ObjRigaOrdTer.Magazzino, Elemento_OF.ObjRigaOrdTer.Causale, False, False, AnagFornitore.Codice) = False Then Throw New Exception("er_CalcolaContiCont")
                                     If Elemento_OF.ObjRigaOrdTer.TipoRiga = TipoRigaCicloAttivo.Articoli Then
                                         If objFunzioniAnagrafiche.RecuperaMadeInOriPrefEU(dbDataRead, Elemento_OF.ObjRigaOrdTer.Prodotto, MadeInRow, OriPref) = False Then Throw New Exception("er_RecuperaMadeInOriPrefEU_ " & Elemento_OF.ObjRigaOrdTer.Prodotto)
                                     End If

@@ -584,7 +584,7 @@ Partial Public Class FunzioniFattureFornitore
     ''' </summary>
     Public Enum TipoRigaFatturaAcconto
         ValoreAssoluto = 1
-        PercentualeSulTotale = 2
+        PercentualeSulTotale = 2 : RigaDescrittiva = 3 : CicloTerminato = 4
     End Enum
 
 #End Region

@@ -532,10 +532,10 @@ Partial Public Class FunzioniListini
     Public Function RecuperaAssoggettamentoIva(ByRef DBdata As OdbcConnection,
                                                ByVal CodiceElemento As String,
                                                ByVal CodiceProdotto As String,
-                                               ByVal VoceDiSpesa As String,
-                                               ByVal CodiceEsenzione As Integer,
-                                               ByVal rigaOmaggio As Boolean,
-                                               ByVal Ciclo As FunzioniAnagrafiche.TipoCausale) As FunzioniAnagrafiche.AssoggettamentoFiscale
+                                               Optional ByVal VoceDiSpesa As String = "",
+                                               Optional ByVal CodiceEsenzione As Integer = 0,
+                                               Optional ByVal rigaOmaggio As Boolean = False,
+                                               Optional ByVal Ciclo As FunzioniAnagrafiche.TipoCausale = FunzioniAnagrafiche.TipoCausale.Vendita) As FunzioniAnagrafiche.AssoggettamentoFiscale
         Try
             ' Nothing is passed as the transaction, so the lookup runs outside any transaction on
             ' the given connection.

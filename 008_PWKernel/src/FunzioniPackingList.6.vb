@@ -78,15 +78,15 @@ Partial Public Class FunzioniPackingList
                                            ByVal DimAltImballo As Decimal, _
                                            ByVal DimensioniImballo As String, _
                                            ByVal VolumeImballo As Decimal, _
-                                           ByVal DimLunPallet As Decimal, _
-                                           ByVal DimLarPallet As Decimal, _
-                                           ByVal DimAltPallet As Decimal, _
-                                           ByVal DimensioniPallet As String, _
-                                           ByVal VolumePallet As Decimal, _
-                                           ByVal AggiornaTestata As Boolean, _
-                                           ByVal DescProdotto As String, _
-                                           ByVal PesoPallet As Decimal, _
-                                           ByVal CodIndiCons As Integer) As Integer
+                                           Optional ByVal DimLunPallet As Decimal = 0, _
+                                           Optional ByVal DimLarPallet As Decimal = 0, _
+                                           Optional ByVal DimAltPallet As Decimal = 0, _
+                                           Optional ByVal DimensioniPallet As String = "", _
+                                           Optional ByVal VolumePallet As Decimal = 0, _
+                                           Optional ByVal AggiornaTestata As Boolean = False, _
+                                           Optional ByVal DescProdotto As String = "", _
+                                           Optional ByVal PesoPallet As Decimal = 0, _
+                                           Optional ByVal CodIndiCons As Integer = 0) As Integer
 
     Try
       If Not Login.validLicense Then

@@ -320,7 +320,7 @@ Partial Public Class FunzioniPegasoWeb
     Public Function calcolaNumDoc(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal documento As String, _
                           ByVal cicloAttPass As FunzioniAnagrafiche.TipoCausale, ByVal tipoCausale As String, ByVal codiceCausale As String, _
                           ByVal dataDOC As String, ByVal oldNumDoc As String, ByVal oldDataDoc As Integer, ByVal oldTipoCausale As String, ByVal oldCausale As String, _
-                          ByRef listConfNumDoc As ArrayList, ByVal contatoreDefinitivo As Boolean, ByVal NoSblocco As Boolean) As String
+                          ByRef listConfNumDoc As ArrayList, ByVal contatoreDefinitivo As Boolean, Optional ByVal NoSblocco As Boolean = False) As String
 
         Try
 

@@ -10,7 +10,8 @@ Partial Public Class FunzioniScadenziari
     Public Enum TipoScadenziario
         Nessuno = -1
         Cliente = 0
-        Fornitore = 1
+        Fornitore = 1 : DEBITOR = Cliente : Vendite = Cliente : Venditore = Cliente : Attivo = Cliente : AttivoPassivo = Cliente : Crediti = Cliente : Incassi = Cliente : Normale = Cliente
+        Fatture = Cliente : FatturaVendita = Cliente : FattureVendita = Cliente : FatturaDiVendita = Cliente
     End Enum
 
     ''' <summary>

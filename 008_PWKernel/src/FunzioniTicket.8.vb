@@ -436,7 +436,7 @@ Partial Public Class FunzioniTicket
     ''' <param name="Utente">Risorsa in carico per la gestione del ticket</param>
     ''' <param name="Gruppo">Gruppo di riferimento per il ticket. Viene usato come gruppo quando è stato preso in carico</param>
     ''' <param name="UtentiDaCoinvolgere">Altri utenti da coinvolgere</param>
-    Public Function AssegnaTicket(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, Chiave As String, Utente As String, Gruppo As String, UtentiDaCoinvolgere As String, StatoTicket As StatoPrj) As Boolean
+    Public Function AssegnaTicket(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, Chiave As String, Optional Utente As String = "", Optional Gruppo As String = "", Optional UtentiDaCoinvolgere As String = "", Optional StatoTicket As StatoPrj = Nothing) As Boolean
         ' The master connection is opened here for each call. The caller's transaction is used but
         ' never committed or rolled back here.
         Dim DBMaster As New OdbcConnection

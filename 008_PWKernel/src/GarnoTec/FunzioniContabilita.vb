@@ -81,7 +81,7 @@ Partial Public Class FunzioniContabilita
 
                         'recuperiamo il conto contabile in base al tipo riga
                         Select Case RigaFattura.TipoRiga
-                            Case TipoRigaDDT.Prodotto
+                            Case TipoRigaCicloAttivo.Prodotto
                                 Dim AnagraficaProdotto As FunzioniProdotti.Prodotto = FunzioniProdotto.PrelevaProdotto(DbdataRead, RigaFattura.Prodotto, False, False)
                                 If (AnagraficaProdotto.Codice & "").Trim = "" Then Throw New Exception("er_PrelevaProdotto_" & RigaFattura.Prodotto)
                                 If AnagraficaProdotto.ContoStandardAcquisti <> "" Then
@@ -92,9 +92,9 @@ Partial Public Class FunzioniContabilita
                                     ' below.
                                     If AnagraficaProdotto.ClasseMerceologica <> "" Then ContoSt = (Utility.GetCodeValue(Login.DBAziendaString, "an_prod_clsme", AnagraficaProdotto.ClasseMerceologica, "CODICE", "CONTOSTANDARDACQUISTI", True, Nothing, "") & "").ToString.Trim
                                 End If
-                            Case TipoRigaDDT.Servizio
+                            Case TipoRigaCicloAttivo.Servizio
                                 ContoSt = "900003"
-                            Case TipoRigaDDT.VoceDiSpesa
+                            Case TipoRigaCicloAttivo.VoceDiSpesa
                                 Dim AnagraficaVspesa As FunzioniAnagrafiche.VoceDiSpesa = FunzioniAnagrafiche.RecuperaVoceDiSpesa(DbdataRead, RigaFattura.Prodotto)
                                 If (AnagraficaVspesa.Codice & "").Trim = "" Then Throw New Exception("er_RecuperaVoceDiSpesa_" & RigaFattura.Prodotto)
                                 If AnagraficaVspesa.ContoStandardAcquisti <> "" Then
@@ -102,7 +102,7 @@ Partial Public Class FunzioniContabilita
                                 Else
                                     If AnagraficaVspesa.ClasseMerceologica <> "" Then ContoSt = (Utility.GetCodeValue(Login.DBAziendaString, "an_prod_clsme", AnagraficaVspesa.ClasseMerceologica, "CODICE", "CONTOSTANDARDACQUISTI", True, Nothing, "") & "").ToString.Trim
                                 End If
-                            Case TipoRigaDDT.Commento
+                            Case TipoRigaCicloAttivo.Commento
                                 ContoSt = "901014"
                         End Select
 

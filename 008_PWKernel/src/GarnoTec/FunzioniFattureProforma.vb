@@ -3,7 +3,7 @@ Imports System.Data.Odbc
 Imports TelnoVan
 Imports TelnoVan.TelnoVan
 Imports ConvalidateSerialKey
-Imports GarnoTec.FunzioniCommenti
+Imports PWKernel.FunzioniCommenti
 
 Namespace Global.PWKernel
 Partial Public Class FunzioniFattureProforma

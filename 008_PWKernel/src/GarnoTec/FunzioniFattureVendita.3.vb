@@ -4,7 +4,7 @@ Imports System.Math
 Imports TelnoVan.TelnoVan
 Imports System.IO
 
-Imports GarnoTec.FunzioniCommenti
+Imports PWKernel.FunzioniCommenti
 Imports GarnoTec.FunzioniVendita
 Imports GarnoTec.FunzioniDocumentoBase
 Namespace Global.PWKernel

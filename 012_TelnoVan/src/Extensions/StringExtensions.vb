@@ -32,6 +32,11 @@ Namespace Extensions
       End Function
 
         ''' <summary>True when the string has a character other than white space.</summary>
+        <Extension>
+        Public Function SafeTrim(Value As String) As String
+            Return If(Value, "").Trim()
+        End Function
+
         Public Function StringIsNotNullOrWhiteSpace(Value As String) As Boolean
             Return Not String.IsNullOrWhiteSpace(Value)
         End Function

@@ -4,6 +4,7 @@ Imports System.Runtime.Serialization
 ''' Only members marked DataMember are sent. They go in alphabetical order because none sets
 ''' Order, and their names are the wire names.
 ''' </summary>
+Namespace Access
 <DataContract>
 Public Structure Login
 
@@ -21,3 +22,4 @@ Public Structure Login
 #End Region
 
 End Structure
+End Namespace
