@@ -33,6 +33,7 @@ Public Class FunzioniCommenti
         NoteTestataProforma = 38 : Progressiva = 39 : rago = 40 : Remark = 41 : Rifeimento_tecnico = 42 : Riferimento_ordine = 43
         RigaCarta = 44 : RigaCarta_Rif = 45 : RigaParlante = 46 : RigaPartitario = 47 : RiportaDDT = 48 : SchedaTecnica = 49
         SOTTOCORPO = 50 : STAMPADISTINTAPRELIEVOORDINIPRODUZIONE = 51
+        AngolareRientrata = Commerciale : FinoAlQuinto = RiportataDaCausale
     End Enum
     Public Enum ModalitaRestituzioneNota
         Html = 0

@@ -29,4 +29,11 @@ Partial Public Class FunzioniContabilita
         End Try
     End Function
 
+    ' Values of the DATACOMPIVACOGE parameter: which date the VAT of a sales invoice takes.
+    Public Enum TipoDataCompetenzaIVA
+        DataFineCompetenza = 0
+        DataFattura = 1
+        DataInizioCompetenza = 2
+    End Enum
+
 End Class

@@ -132,7 +132,7 @@ Partial Public Class FunzioniOrdiniProduzione
                 End If
             Else
                 ' Today's date is passed as an integer in yyyyMMdd form.
-                If Not CalcolaReferenzeRiga(DBAzienda, DBAziendaT, CodiceProdotto, ChiaveOrdine, Nothing, Integer.Parse(DateTime.Today.ToString("yyyyMMdd")), True) Then Throw New Exception("er_CalcolaReferenzeRiga_" & ChiaveOrdine)
+                If Not CalcolaReferenzeRiga(DBAzienda, DBAziendaT, CodiceProdotto, ChiaveOrdine, New FunzioniElementi.AnagraficaElementi, Integer.Parse(DateTime.Today.ToString("yyyyMMdd")), True) Then Throw New Exception("er_CalcolaReferenzeRiga_" & ChiaveOrdine)
             End If
 
             If CopiaDistinta Then

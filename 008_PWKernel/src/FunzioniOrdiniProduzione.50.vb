@@ -175,7 +175,7 @@ Partial Public Class FunzioniOrdiniProduzione
                 & " AND ril.QUANTITA=0 AND ril.REPARTO IN (" _
                 & "     SELECT rep.CODICE FROM an_prz_reparti rep" _
                 & "     WHERE (rep.DITTA IS NULL OR rep.DITTA = '' OR rep.DITTA = '" & Replace(Login.Azienda, "'", "''") & "') AND (rep.STATO IS NULL OR rep.STATO = '')" _
-                & "     AND rep.TIPO = " & TipoReparto.PreventivazioneProdotto _
+                & "     AND rep.TIPO = " & FunzioniAnagrafiche.TipoReparto.PreventivazioneProdotto _
                 & " )" _
                 & " AND odp.QUANTITAVERSATA=0"
 

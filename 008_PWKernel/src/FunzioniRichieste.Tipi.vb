@@ -72,4 +72,11 @@ Partial Public Class FunzioniRichieste
         Public Competenza As Double
     End Structure
 
+    ''' <summary>Delivery (DDT) progress of a request; same values as FunzioniDDTFornitore.AvanzamentoDDTFornitore.</summary>
+    Public Enum AvanzamentoBollettazioneRichiesta
+        NonIniziata = FunzioniDDTFornitore.AvanzamentoDDTFornitore.NonIniziata
+        Parziale = FunzioniDDTFornitore.AvanzamentoDDTFornitore.Parziale
+        Completata = FunzioniDDTFornitore.AvanzamentoDDTFornitore.Completata
+    End Enum
+
 End Class

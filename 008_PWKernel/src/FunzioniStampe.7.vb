@@ -7,6 +7,7 @@ Partial Public Class FunzioniStampe
     Public Enum SovrascriviDefault
         UsaDefault = 0
         Sovrascrivi = 1
+        usa_default = UsaDefault : Off = UsaDefault : [On] = Sovrascrivi
     End Enum
     Public Enum EnumAutoStampa
         Nessuno = 0
@@ -14,11 +15,16 @@ Partial Public Class FunzioniStampe
         Invia = 2
         StampaInvia = 3
         ArchiviaStampa = 4
+        ABILITATA = Stampa : ABILITATA_INV = StampaInvia : IN_INVIO = ArchiviaStampa : Si = Stampa : DaConfermaAutomatica = StampaInvia : Manuale = ArchiviaStampa
+        StampaSenzaGenerare = Stampa : StampaGeneraInviaMail = Invia : StampaStampa = StampaInvia : StampaGeneraStampa = ArchiviaStampa
+        ManualmenteDaStampa = Stampa : DopoSalvataggio = Invia : SalvataggioEStampa = StampaInvia : Modificato = ArchiviaStampa
+        StampaSempre = Stampa : StampatoNessunaEtich = StampaInvia : StampaSempreSuStesso = ArchiviaStampa
     End Enum
     Public Enum RicercaStampato
         All = -1
         NotPrint = 0
         Print = 1
+        Tutti = All : SoloDaStampare = NotPrint : SoloGiaStampati = Print
     End Enum
     ''' <summary>
     ''' Values match the integer stored in the SOFTWARE column of an_formatifoglio, which is read
@@ -29,6 +35,9 @@ Partial Public Class FunzioniStampe
         EasyLabel = 1
         CodeSoft = 2
         Spooler = 3
+        NoSoftware = Nessuno : Standard = Nessuno : PDF = Nessuno : Windows = Spooler
+        TRest = 4 : SATO = 5 : HOROMA = 6 : SCRIPT = 7 : DRWE = 8 : MAGE = 9 : GSIE = 10 : NIIMBOT = 11 : BarcodeWriter = 12 : Siberix = 13
+        Delphi = 14 : Sicelweb = 15 : Zebra = 16 : TAPWIN = 17 : Pagnoni = 18 : BarTender = 19 : Seagull = 20
     End Enum
     Public Enum Tipologia
         Generico = 0
@@ -52,11 +61,21 @@ Partial Public Class FunzioniStampe
         TavolaProdotto = 18
         DistintaOrdineProduzione = 19
         Vuoto = Generico
+        Generica = Generico : NESSUNO = Generico : Etichetta = Generico : EtichettaInfinity = Generico : DDTFornitore = DDTFor : Ddt_Fornitore = DDTFor : DDT_FORNITORE_IN_ENTRATA = DDTFor
+        ProduzioneInterna = Produzione : PRODUZIONE_INTERNA = Produzione : Etichette = Produzione : EtichettaProdotto = Produzione : EtichettaTestata = Produzione : EtichettaVersamento = Produzione : ProvaElettrica = Produzione
+        EtichettatraceProduzione = Produzione : EtichettatricePrimaria = Produzione : ETICHETTE_VERSAMENTI_PRODUZIONE = Produzione : ETICHETTE_LOTTO_PRODUZIONE_FORNITORE = Produzione : DatiRiferimentoEtich = Produzione
+        OrdineProduzione = OrdProduz : ORDINE_DI_PRODUZIONE = OrdProduz : FoglioDiLavoroOrdini = OrdProduz : TipoDocumento = OrdProduz : OrdineTerzista = OrdTerz : ORDINE_TERZISTA = OrdTerz : Terzista = OrdTerz
+        OrdineAcquisto = OrdAcq : ORDINE_DI_ACQUISTO = OrdAcq : ALLESTIMENTO = DocAllestimento : DDT_CLIENTE_ENTRATA = DocDDTVen : DocOrdCli = DocOrdTer : Documento_Ordine_Ricezione = DocOrdTer : Ubicazione = Ubicazioni
+        DocFattVen = DocFatturaVen : DocFatVen = DocFatturaVen : Documento_Fatture = DocFatturaVen : Fattura = DocFatturaVen : FatturaVendita = DocFatturaVen : FattureVendita = DocFatturaVen : documenti = DocFatturaVen : Archivia = DocFatturaVen : FTPDest = DocFatturaVen
+        EtichettaVettore = EtichVettore : ETICHETTA_VETTORE = EtichVettore : etichetteVettori = EtichVettore : EtichettaPklist = EtichPkList : ETICHETTA_PACKING_LIST = EtichPkList : PKL = EtichPkList : MultiPrinting = EtichPkList
+        TRASPORTO_MERCI = TrasportoMerci : CespiteAmmortizzabile = Cespite : ASS_DICH_VENDITA = Cespite : DOCUMENTO_GENERICO_RESO = PrelDDTVen : prelevddtven = PrelDDTVen : PrelievoPallet = PrelDDTVen
+        ETICHETTA_OSPITE = EtichettaOspite : RECLAMO = EtichettaReclamo : TAVOLA_PRODOTTO = TavolaProdotto : StampaTavole = TavolaProdotto : DISTINTA_ORDINE_PRODUZIONE = DistintaOrdineProduzione : RC_DISTINTA = DistintaOrdineProduzione
     End Enum
     Public Enum enumModalitaCopie
         Nessuno = 0
         PerPezzo = 1
         PerImballo = 2
+        Nessuna = Nessuno : nessunaCopia = Nessuno : NelleCopieNonStampareNulla = Nessuno : NelleCopieStampaQtaPerUNO = PerPezzo
     End Enum
 
     ''' <summary>

@@ -19,6 +19,7 @@ Public Class FunzioniWS
         Nessuno = 0
         Inserisci = 1
         Aggiorna = 2
+        Richiesto = Aggiorna : Retry = Inserisci
     End Enum
 
     ''' <summary>
@@ -30,6 +31,12 @@ Public Class FunzioniWS
         Completo = 1
         PortaleClienti = 2
         DashBoard = 3
+        NoApproval = Nessuno : Automatic = Nessuno : ApprovalRequired = Completo : Manual = Completo : InternalApproval = PortaleClienti : UserRequested = PortaleClienti : InternalApprovalNUV = DashBoard : DenyRequired = 4
+    End Enum
+    ' TIPOFLUSSO values of pw_app_info, as named by the access services.
+    Public Enum TipoFlussoApplicazione As Integer
+        Portale = ApprovalType.PortaleClienti
+        Dashboard = ApprovalType.DashBoard
     End Enum
 
     Public Class MobileUser

@@ -154,6 +154,7 @@ Partial Public Class TelnoVan
 					Modulo_.Argomento = Lettore("ARGOMENTO") & ""
 					Modulo_.RouteMobile = Lettore("ROUTEMOBILE") & ""
 					Modulo_.Mobile = (Lettore("MOBILE") & "") = "1" OrElse (Lettore("MOBILE") & "").ToLower = "true"
+					Modulo_.Vecchia = (Lettore("VECCHIA") & "") = "1" OrElse (Lettore("VECCHIA") & "").ToLower = "true"
 				End If
 			End Using
 		Catch ex As Exception

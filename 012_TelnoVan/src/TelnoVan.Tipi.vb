@@ -22,7 +22,7 @@ Partial Public Class TelnoVan
 		Public Property DBString As String
 		Public Property DBAziendaString As String
 		Public DBType As DBType
-		Public Lingua, SessionID, SessionLogin As String
+		Public Lingua, SessionID, SessionLogin, Menu As String
 		Public Property IDLogin As String
 		Public ApplicazioneDelTab, TitoloDelTab, TitoloApplicazioneDelTab, TabSelezionata, Icona, IconaArgo, ColoreArgomento As String
 		Public RootPath, AliasWeb, Image, Storage, TempPath, DocPath, ImagePath, TemplatePath, PWArchivioPath, MessaggiIstantaneiPath As String
@@ -75,7 +75,7 @@ Partial Public Class TelnoVan
 
 	Public Structure ModuloApplicazione
 		Public Applicazione, Modulo, Descrizione, Icona, Url, Argomento, RouteMobile As String
-		Public Mobile As Boolean
+		Public Mobile, Vecchia As Boolean
 	End Structure
 
 	Public Structure StrutturaFunzione

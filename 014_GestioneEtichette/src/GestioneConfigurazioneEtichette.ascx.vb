@@ -28,6 +28,9 @@ Public Class GestioneConfigurazioneEtichette
     Private ActualPage As Integer
     Private Ord_Dettaglio As String
     Private Ord_Verso As String
+    Private Enum Stampa_ModCopie
+        nessuna_modalita_di_copia = FunzioniStampe.enumModalitaCopie.Nessuno : per_pezzo = FunzioniStampe.enumModalitaCopie.PerPezzo : per_imballo = FunzioniStampe.enumModalitaCopie.PerImballo
+    End Enum
 
 #End Region
 

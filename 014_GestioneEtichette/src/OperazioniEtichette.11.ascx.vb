@@ -331,7 +331,7 @@ Partial Public Class OperazioniEtichette
             Ricerca.WidthWindow = 500
             Ricerca.DescriptionField = "CONCAT(NOME,' ',COGNOME)"
             Ricerca.FiltraDitta = False
-            Ricerca.VisualizzaValue = Codice
+            Ricerca.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice
             ' A value posted with the request takes precedence over the stored rule, so the
             ' operator's choice survives a round trip. The stored value is used only in modify
             ' mode; on add the field starts empty.
@@ -364,7 +364,7 @@ Partial Public Class OperazioniEtichette
             ' lookup displays the code.
             Ricerca.CodeField = "CHIAVE"
             Ricerca.DescriptionField = "DESCRIZIONE"
-            Ricerca.VisualizzaValue = Descrizione
+            Ricerca.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Descrizione
             If (CType(Request("stampanteori"), String) & "").Trim <> "" Then
                 Ricerca.Value = CType(Request("stampanteori"), String)
             ElseIf (CType(Request("azione"), String) & "").Trim = "modificaconfigstamp" Then
@@ -390,7 +390,7 @@ Partial Public Class OperazioniEtichette
             Ricerca.WidthWindow = 700
             Ricerca.CodeField = "CHIAVE"
             Ricerca.DescriptionField = "DESCRIZIONE"
-            Ricerca.VisualizzaValue = Descrizione
+            Ricerca.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Descrizione
             If (CType(Request("stampante"), String) & "").Trim <> "" Then
                 Ricerca.Value = CType(Request("stampante"), String)
             ElseIf (CType(Request("azione"), String) & "").Trim = "modificaconfigstamp" Then

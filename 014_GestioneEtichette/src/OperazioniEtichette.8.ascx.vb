@@ -20,7 +20,7 @@ Partial Public Class OperazioniEtichette
         Dim TrnAz As System.Data.Odbc.OdbcTransaction = Nothing
 
         Try
-            ConnAz.ConnectionString = DBAziendaString
+            ConnAz.ConnectionString = Login.DBAziendaString
             ConnAz.Open()
 
             ' Every query and insert below runs on this one transaction, so the labels of one call
@@ -82,7 +82,7 @@ Partial Public Class OperazioniEtichette
             'Leggo il soggetto alotto da an_etichette
             If (Request("tabattuale") & "").Trim <> "" Then
                 'Se ci sono le condizioni per l'accorpamento del peso sul soggetto alotto
-                Dim TempSoggettoAlLotto As String = GetCodeValue(DBAziendaString, "an_etichette", Integer.Parse((Request("tabattuale") & "").Trim()), "CODICE", "SOGGETTOALOTTO", True, Nothing, "") & ""
+                Dim TempSoggettoAlLotto As String = Utility.GetCodeValue(Login.DBAziendaString, "an_etichette", Integer.Parse((Request("tabattuale") & "").Trim()), "CODICE", "SOGGETTOALOTTO", True, Nothing, "") & ""
                 ' Boolean.Parse accepts only "True" or "False", ignoring case. Any other non-empty
                 ' text throws and aborts the call.
                 If (TempSoggettoAlLotto & "").Trim <> "" AndAlso Boolean.Parse(TempSoggettoAlLotto) Then
@@ -696,7 +696,7 @@ Partial Public Class OperazioniEtichette
 
                     ' The unit of measure is read from an_prod by product code, not from the
                     ' inventory row.
-                    Dim UnimisProd As String = GetCodeValue(DBAziendaString, "an_prod", DetrazioneRigaInventario.CodiceProdotto, "CODICE", "UM", True, Nothing, "")
+                    Dim UnimisProd As String = Utility.GetCodeValue(Login.DBAziendaString, "an_prod", DetrazioneRigaInventario.CodiceProdotto, "CODICE", "UM", True, Nothing, "")
 
                     UltimaQuantitaPacco = DetrazioneRigaInventario.Quantita
 
@@ -825,7 +825,7 @@ Partial Public Class OperazioniEtichette
             End If
             ' The exception is logged and not rethrown, so the caller gets no signal that no
             ' labels were queued.
-            LogRecord(ex, Utente)
+            Utility.LogRecord(ex, Login.Utente)
         Finally
             ' After a successful Commit the connection is already closed. This check avoids a
             ' second Close and covers every path that threw.

@@ -14,7 +14,7 @@ Partial Public Class StampaEtichetta
     ''' Builds one A5 landscape label page for the external layout, with product code, customer
     ''' reference, order reference, quantity and batch in large type.
     ''' </summary>
-    Private Sub Stampa_GALDANEX_WATTS_ESTERNA(ByRef DBData As Odbc.OdbcConnection, ByRef Report As Report, ByVal Etichetta As PWKernel.FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
+    Private Sub Stampa_GALDANEX_WATTS_ESTERNA(ByRef DBData As Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As PWKernel.FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
 
         Try
 
@@ -304,7 +304,7 @@ Partial Public Class StampaEtichetta
     ''' Builds one small label page for the INT layout, with product code, customer reference
     ''' captioned by the element's Sigla, material, quantity and batch. It shows no order reference.
     ''' </summary>
-    Private Sub Stampa_GALDANEX_DORSANOR_INT(ByRef DBData As Odbc.OdbcConnection, ByRef Report As Report, ByVal Etichetta As PWKernel.FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
+    Private Sub Stampa_GALDANEX_DORSANOR_INT(ByRef DBData As Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As PWKernel.FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
 
         Try
 

@@ -28,7 +28,7 @@ Partial Public Class StampaEtichetta
     ''' Builds one external label page (200 wide, 130 high) and adds it to Report. Errors are logged
     ''' and not rethrown, so the caller cannot tell a skipped label from a printed one.
     ''' </summary>
-    Private Sub Stampa_GALDANEX_DORSANOR_EST(ByRef DBData As OdbcConnection, ByRef Report As Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
+    Private Sub Stampa_GALDANEX_DORSANOR_EST(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
         Try
             Dim AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(DBData, Etichetta.Elemento, FunzioniElementi.ModalitaRecuperoindirizzi.Nessuno, False, False, False, False, False)
             ' Today as a yyyyMMdd integer, year * 10000 + month * 100 + day. It is used as the
@@ -190,7 +190,7 @@ Partial Public Class StampaEtichetta
     ''' failure is logged and swallowed. A failure before AddSection adds no page. A later one can
     ''' leave a partly filled page in the report.
     ''' </summary>
-    Private Sub Stampa_GALDANEX_UL_OBMEREN_INT(ByRef DBData As OdbcConnection, ByRef Report As Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
+    Private Sub Stampa_GALDANEX_UL_OBMEREN_INT(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
         Try
             Dim AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(DBData, Etichetta.Elemento, FunzioniElementi.ModalitaRecuperoindirizzi.Nessuno, False, False, False, False, False)
             Dim PeriodoValidita As Integer = CInt(DateTime.Now.ToString("yyyyMMdd"))

@@ -23,7 +23,7 @@ Partial Public Class StampaEtichetta
     ''' Adds one return-pickup label section to Report, with the header, the fixed destination, the
     ''' return figures and a barcode. ContaEtich is the position printed before the package total.
     ''' </summary>
-    Private Sub Stampa_TORDELIX_RitiroReso(ByRef DBData As Odbc.OdbcConnection, ByRef Report As Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String, ByVal ContaEtich As Integer)
+    Private Sub Stampa_TORDELIX_RitiroReso(ByRef DBData As Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String, ByVal ContaEtich As Integer)
         Dim Connessione As New Odbc.OdbcConnection
 
         Try
@@ -508,7 +508,7 @@ Partial Public Class StampaEtichetta
     ''' number. The lot header and the product must both exist or nothing is added, and errors are
     ''' logged, not rethrown.
     ''' </summary>
-    Private Sub Stampa_MELLALIA_GENERICA(ByRef DBData As Odbc.OdbcConnection, ByRef Report As Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
+    Private Sub Stampa_MELLALIA_GENERICA(ByRef DBData As Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
 
         Try
 

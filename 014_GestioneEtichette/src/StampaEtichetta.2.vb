@@ -8,7 +8,7 @@ Imports Siberix.Graphics
 
 Partial Public Class StampaEtichetta
 #Region "GALDANEX Fase X"
-    Private Sub Stampa_GALDANEX_RICEZ_MERCE(ByRef DBData As OdbcConnection, ByRef Report As Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
+    Private Sub Stampa_GALDANEX_RICEZ_MERCE(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
         Try
 
             Dim AnagraficaElemento As PWKernel.FunzioniElementi.AnagraficaElementi
@@ -232,7 +232,7 @@ Partial Public Class StampaEtichetta
     ''' Landscape A4 label for compound batches. Unlike the goods-receipt label, a valid batch is
     ''' mandatory here.
     ''' </summary>
-    Private Sub Stampa_GALDANEX_RICEZ_MESCOLE(ByRef DBData As OdbcConnection, ByRef Report As Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
+    Private Sub Stampa_GALDANEX_RICEZ_MESCOLE(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
         Try
 
             Dim TestataControlloQualita As PWKernel.FunzioniControlloQualita.TestataLotto

@@ -28,7 +28,7 @@ Partial Public Class StampaEtichetta
     ''' <param name="DBData">Connessione al database dati</param>
     ''' <param name="Report">Istanza del report</param>
     ''' <param name="Etichetta">Dati dell'etichetta da stampare</param>
-    Private Sub Stampa_GALDANEX_JALBEREL_ESTERNA(ByRef DBData As Odbc.OdbcConnection, ByRef Report As Report, ByVal Etichetta As Etichetta, ByVal IndirizzoCartellaFont As String)
+    Private Sub Stampa_GALDANEX_JALBEREL_ESTERNA(ByRef DBData As Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As Etichetta, ByVal IndirizzoCartellaFont As String)
         ' Builds one page for a shipping label. Any exception, including the ones thrown below on
         ' purpose, ends up in the Catch at the end. Exceptions thrown before AddSection leave
         ' Report without a new page.

@@ -1,6 +1,6 @@
-Imports GarnoTec
-Imports GarnoTec.FunzioniAnagrafiche
-Imports GarnoTec.FunzioniEtichette
+Imports PWKernel
+Imports PWKernel.FunzioniAnagrafiche
+Imports PWKernel.FunzioniEtichette
 Imports TelnoVan.TelnoVan
 Imports System.Data.Odbc
 Imports System.Drawing
@@ -367,7 +367,7 @@ Partial Public Class StampaEtichetta
 
         'DATI ETICHETTA COMUNI
         Try
-            Dim DatiElemento As FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(DBData, Etichetta.Elemento, GarnoTec.FunzioniElementi.ModalitaRecuperoindirizzi.mri_Nessuno, False, False, False, False, False)
+            Dim DatiElemento As FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(DBData, Etichetta.Elemento, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.mri_Nessuno, False, False, False, False, False)
             ' Today's date as an Integer in yyyyMMdd form, as passed to RecuperaReferenza below.
             Dim DataCorrente As Integer = CInt(System.DateTime.Now.ToString("yyyyMMdd"))
             Dim CodiceRefOrd As String = ""

@@ -304,10 +304,10 @@ Partial Public Class StampaEtichetta
                     Call Stampa_GALDANEX_JALBEREL_ESTERNA(DBData, Report, Etichetta, IndirizzoCartellaFont)
 
                 Case PWKernel.FunzioniEtichette.TipoEtichetta.GALDANEX_JALBEREL_INTERNA
-                    Call Stampa_GALDANEX_JALBEREL_INTERNA(DBData, Report, Etichetta, IndirizzoCartellaFont)
+                    Call Stampa_GALDANEX_TSAZIS_INTERNA(DBData, Report, Etichetta, IndirizzoCartellaFont)
 
                 Case PWKernel.FunzioniEtichette.TipoEtichetta.GALDANEX_JALBEREL_PESIESTER
-                    Call Stampa_GALDANEX_JALBEREL_PESIESTER(DBData, Report, Etichetta, IndirizzoCartellaFont)
+                    Call Stampa_GALDANEX_TSAZIS_PESIESTER(DBData, Report, Etichetta, IndirizzoCartellaFont)
 
                     '***********************
 
@@ -365,7 +365,7 @@ Partial Public Class StampaEtichetta
                 Case PWKernel.FunzioniEtichette.TipoEtichetta.GALDANEX_SAGOM_ESTERNA
                     Call Stampa_GALDANEX_SAGOM_ESTERNA(DBData, Report, Etichetta, IndirizzoCartellaFont)
                 Case PWKernel.FunzioniEtichette.TipoEtichetta.GALDANEX_SAGOM_INTERNA
-                    Call Stampa_GALDANEX_SAGOM_INTERNA(DBData, Report, Etichetta, IndirizzoCartellaFont)
+                    Call Stampa_GALDANEX_DRAVIREN_INTERNA(DBData, Report, Etichetta, IndirizzoCartellaFont)
             End Select
 
             Return True
