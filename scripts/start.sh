@@ -26,6 +26,12 @@ for part in 0*/src; do
   cp -u "$part"/bin/"$CONFIG"/*.dll "$SITE/bin/" 2>/dev/null || true
 done
 cp -u stubs/*/bin/"$CONFIG"/*.dll "$SITE/bin/" 2>/dev/null || true
+# the code asks for pages in other cases than their files' (default.aspx, Fileviewer.aspx): links under those names
+for name in $(grep -rhoP '[A-Za-z_]+\.as[pc]x\b' --include=*.vb 0*/src | sort -u); do
+  for f in $(cd "$SITE" && find . -iname "$name" -type f); do
+    [ -e "$SITE/$(dirname "$f")/$name" ] || ln -s "$(basename "$f")" "$SITE/$(dirname "$f")/$name"
+  done
+done
 
 # fastcgi-mono-server4 serves the ASP.NET application; nginx passes every request to it
 pkill -f "fastcgi-mono-server4.*$SITE" 2>/dev/null || true

@@ -618,7 +618,7 @@ Partial Public Class FunzioniAllestimentiVendita
                 TipoRigaCicloAttivo.ProdottoNonGestito & ")"
             ' INUSE=0 excludes lines currently locked, which is the "Non in Uso" rule.
             SQLString &= " AND INUSE=0"
-            SQLString &= " AND BLKCONSEGNE<>" & StatoBloccoOrdine.BloccoTotale
+            SQLString &= " AND BLKCONSEGNE<>" & TipoBloccoMov.Bloccante
             SQLString &= " AND APPROVATO<>" & FunzioniOrdiniVendita.Approvazione.NonApprovato
             If (Elemento IsNot Nothing) AndAlso Elemento.Trim <> "" Then
                 SQLString &= " AND ELEMENTO='" & Utility.ValidateString(Elemento.Trim, MatchType.LikeNo) & "'"

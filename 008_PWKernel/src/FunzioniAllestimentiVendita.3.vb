@@ -257,7 +257,7 @@ Partial Public Class FunzioniAllestimentiVendita
                     If Not If(Allestimento.IndirizzoAlternativo, "").Trim = "" Then
                         ' A non-numeric alternative address makes Integer.Parse throw.
                         If Allestimento.Chiave > 0 AndAlso Not If(Allestimento.IndirizzoAlternativo, "").Trim = "" AndAlso Integer.Parse(If(Allestimento.IndirizzoAlternativo, "")) > 0 Then
-                            Dim IndDestDDT As AnagraficaIndirizzo = FunEle.PrelevaAnagraficaIndirizzo(DBdata, DBdataTran, Allestimento.IndirizzoAlternativo)
+                            Dim IndDestDDT As FunzioniElementi.AnagraficaIndirizzo = FunEle.PrelevaAnagraficaIndirizzo(DBdata, DBdataTran, Allestimento.IndirizzoAlternativo)
                             If IndDestDDT.Nazione > 0 Then
                                 NazioneDestinazione = FunAnag.RecuperaNazione(DBdata, DBdataTran, IndDestDDT.Nazione)
                                 If NazioneDestinazione.Codice <= 0 Then Throw New Exception("er_RecuperaNazione_" & IndDestDDT.Nazione)

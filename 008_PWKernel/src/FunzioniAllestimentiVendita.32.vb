@@ -637,7 +637,7 @@ Partial Public Class FunzioniAllestimentiVendita
                     End If
                 End If
             ElseIf (ChiaveOrdine > 0) Then ''SE HO PASSATO ANCHE UNA CHIAVE ORDINE
-                Dim ObjFasciaOriginaria As FunzioniOrdiniVendita.FasciaOrariaRitiro = ObjFncOrdini.PrelevaFasciaOrariaRitiroDaKOrdine(DbdataRead, ChiaveOrdine)
+                Dim ObjFasciaOriginaria As FunzioniOrdiniVendita.FasciaOrariaRitiro = ObjFncOrdini.PrelevaFasciaOrariaRitiroDaKOrdine(DbdataRead, Nothing, ChiaveOrdine)
                 If (ObjFasciaOriginaria.Chiave > 0) Then
                     If (InserisciFasciaOrariaRitiro(DBdata, DBdataTran, ObjTestataAll.Chiave, ObjFasciaOriginaria.Lunedi,
                                                     ObjFasciaOriginaria.Martedi, ObjFasciaOriginaria.Mercoledi, ObjFasciaOriginaria.Giovedi,

@@ -248,6 +248,7 @@ Partial Public Class FunzioniAnagrafiche
         ResoContoVisione = 11
         Prebolla = 12
         AcquistoDiTrasferimento = 13 : ResoDiTrasferimento = 14 : ResiStraordinari = 15 : Finanziaria = 16 : AccreditoSuSospeso = 17
+        CARICOVERIFICATODITERZI = RicezioneResoCliente : CARICO_DI_PRODUZIONE = RicezioneResoFornitore : CARICO_DI_PRODUZIONE_LOTTO = RicezioneResoForFatt
     End Enum
 
     ''' <summary>
@@ -269,6 +270,7 @@ Partial Public Class FunzioniAnagrafiche
         AutoFattura = 10
         Nota = NotaAccredito : NotaCredito = NotaAccredito : NotaDiCredito = NotaAccredito : Note_Credito = NotaAccredito : NotaCreditoClienti = NotaAccredito : Accredito = NotaAccredito
         Fattura = Vendita : Fatture = Vendita : FatturaAlCliente = Vendita : FatturaDifferita = Vendita : FatturaAcconto = Acconto : OrdineAcconto = Acconto : ResoVendita = Reso
+        Avere = NotaAccredito : NotaCreditoSenzaFattura = NotaAccredito : FatturaAccreditoOmaggio = Omaggio : Utente_SottosCorrentePassivo = AutoFattura : CorrispettiviConFattura = RicevutaFiscale : CorrispettiviSenzaFattura = RicevutaFiscale : FatturaItaliaOnCloud = 11 : SoloMerce = 12
     End Enum
 
     Public Structure TipoDocTrasm
@@ -349,6 +351,7 @@ Partial Public Class FunzioniAnagrafiche
         Progettazione = 1
         Lavorazione = 2
         Montaggio = 3
+        PreventivazioneProdotto = 4
     End Enum
 
 
@@ -357,6 +360,7 @@ Partial Public Class FunzioniAnagrafiche
         Minore = 1
         Maggiore = 2
         CompresoTra = 3
+        Intervallo = CompresoTra
     End Enum
 
 
@@ -405,6 +409,7 @@ Partial Public Class FunzioniAnagrafiche
         Calcolato = 5
         Forzato = 6
         Ereditato = 7
+        TestoLibero = Descrittivo : Logico = Booleano : SiNo = Booleano : ValorePredefinito = SelezioneMultipla : ValoriPredefiniti = SelezioneMultipla : ValoreNumerico = Numerico : CicloLavorativo = 8 : MacchinaAusiliaria = 9 : TestoValoriPredefiniti = 10
     End Enum
 
 
@@ -412,6 +417,7 @@ Partial Public Class FunzioniAnagrafiche
         NonGestito = 0
         Esterno = 1
         Interno = 2
+        Nessuna = NonGestito : Imballo = Esterno : L1 = Esterno : L2 = Interno
     End Enum
 
     ''' <summary>

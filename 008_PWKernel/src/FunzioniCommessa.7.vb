@@ -247,7 +247,7 @@ Partial Public Class FunzioniCommessa
     ''' An order-type key (CARICOQTAORDINE_ODA, _ODT, _ODP) takes precedence over the generic
     ''' CARICOQTAORDINE. Other order types only read the generic key.
     ''' </summary>
-    Public Function CalcolaModalitaCaricamentoQtaInCommessa(ByVal TipoOrdine As TelnoVan.TelnoVan.TipoOrdine) As ModalitaCaricoInCommessa
+    Public Function CalcolaModalitaCaricamentoQtaInCommessa(Optional ByVal TipoOrdine As TelnoVan.TelnoVan.TipoOrdine = TelnoVan.TelnoVan.TipoOrdine.Nessuno) As ModalitaCaricoInCommessa
         Try
             Dim ParametriBolle As Dictionary(Of String, String) = Utility.GetParameters("GestioneCommessa", "", True)
             Dim Valore As ModalitaCaricoInCommessa = ModalitaCaricoInCommessa.NonCaricare

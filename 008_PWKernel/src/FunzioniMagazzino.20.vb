@@ -17,7 +17,7 @@ Partial Public Class FunzioniMagazzino
     ''' written through it.
     ''' </summary>
     Public Function EliminaMovimentoMagazzino(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveMovimento As Integer, _
-                                              ByVal EliminaRigaFisicamente As Boolean, ByVal EliminaMovimentoOrigine As Boolean, ByVal MagazzinoOrdine As String) As Boolean
+                                              Optional ByVal EliminaRigaFisicamente As Boolean = True, Optional ByVal EliminaMovimentoOrigine As Boolean = False, Optional ByVal MagazzinoOrdine As String = "") As Boolean
         Try
             Dim Movimento As MovimentoMagazzino = Me.RecuperaMovimentoMagazzino(DBdata, DBdataTran, ChiaveMovimento)
             ' A key of zero or less means the movement was not found. The error text carries the

@@ -140,7 +140,7 @@ Partial Public Class FunzioniMagazzino
                         ' withdrawal, so only movements that came from this row's withdrawals are
                         ' removed.
                         For Each objMov As FunzioniMagazzino.MovimentoUbicazioni In RecuperaMovimentiUbicazioniDaOrigine(Nothing, Nothing, ObjRigaListaMov.Chiave, objPrelievo.Chiave)
-                            If Not EliminaMovimentoUbicazioni(Nothing, Nothing, objMov) Then Throw New Exception(String.Concat("er_EliminaMovimentoUbicazioni_", objMov.Chiave))
+                            If Not EliminaMovimentoUbicazioni(Nothing, Nothing, objMov, False, 0) Then Throw New Exception(String.Concat("er_EliminaMovimentoUbicazioni_", objMov.Chiave))
                         Next
 
                     Next
@@ -229,7 +229,7 @@ Partial Public Class FunzioniMagazzino
 
                 '### RECUPERO I MOVIMENTI DI PRELIEVO ###################################################################################################################################################
                 '########################################################################################################################################################################################
-                ListaMovMagErr = RecuperaMovimentiMagazzinoDaChiaveRigaOrdine(DBdata, DBdataTran, objDistinta.ChiaveOrdine, , TelnoVan.TelnoVan.TipoOrdine.ORDPRZ)
+                ListaMovMagErr = RecuperaMovimentiMagazzinoDaChiaveRigaOrdine(DBdata, DBdataTran, objDistinta.ChiaveOrdine, 0, TelnoVan.TelnoVan.TipoOrdine.ORDPRZ)
                 If ListaMovMagErr Is Nothing Then Throw New Exception("er_RecuperaMovimentiMagazzinoDaChiaveRigaOrdine_" & objDistinta.ChiaveOrdine & "_ORDPRZ")
 
                 '### PER OGNI PRELIEVO TROVATO ##########################################################################################################################################################
@@ -375,7 +375,7 @@ Partial Public Class FunzioniMagazzino
                     ' returns True.
                     If Trim(ListaIdProg) <> "" Then
                         '### CREO LE MOVIMENTAZIONI
-                        ListaChiavi = CreaListaMovimentazioneDaProgrammiProduzione(DBData, DBDataTran, ListaIdProg, , ObjConfig.UbicazioneOrigine, ObjConfig.UbicazioneDestinazione, ListaIdProg.Count = 1, False, ObjListaOri.Chiave)
+                        ListaChiavi = CreaListaMovimentazioneDaProgrammiProduzione(DBData, DBDataTran, ListaIdProg, "", ObjConfig.UbicazioneOrigine, ObjConfig.UbicazioneDestinazione, ListaIdProg.Count = 1, False, ObjListaOri.Chiave)
                         If ListaChiavi Is Nothing OrElse ListaChiavi.Count <= 0 Then Throw New Exception("er_CreaListaMovimentazioneDaProgrammiProduzione_" & ObjListaOri.Chiave)
                     End If
 
@@ -383,7 +383,7 @@ Partial Public Class FunzioniMagazzino
                     For Each Chiave As Integer In ListaChiavi
 
                         'TROVO LE RIGHE DI MOVIMENTAZIONE
-                        Dim ListaRigHead As ArrayList = RecuperaRigheListaMovimentazione(DBData, DBDataTran, Chiave)
+                        Dim ListaRigHead As ArrayList = RecuperaRigheListaMovimentazione(DBData, DBDataTran, Chiave, False)
                         If ListaRigHead Is Nothing Then Throw New Exception("er_RecuperaRigheListaMovimentazione_" & Chiave)
 
                         '### SE LA LSITA NON HA RIGHE LA CANCELLO
@@ -408,7 +408,7 @@ Partial Public Class FunzioniMagazzino
                         ' The new header takes today's date as yyyyMMdd, the configured type and
                         ' warehouses, the original's origin keys, and the original key as its
                         ' parent.
-                        Dim ChiaveNewLista As Integer = InserisciListaMovimentazione(DBData, DBDataTran, NumeroLista, Date.Now.ToString("yyyyMMdd"), DescrLista, ObjConfig.TipoLista, ObjConfig.MagazzinoOrigine, ObjConfig.MagazzinoDestinazione, , ObjListaOri.ChiaviOrigine, ObjConfig.CodiceEntita, ObjConfig.Codice, , ObjListaOri.TipoChiaviOrigine, ObjConfig.TipoRiaperturaListeDerivate, ObjListaOri.Chiave, FunzioniMagazzino.StatoListaMovimentazione.Aperta)
+                        Dim ChiaveNewLista As Integer = InserisciListaMovimentazione(DBData, DBDataTran, NumeroLista, Date.Now.ToString("yyyyMMdd"), DescrLista, ObjConfig.TipoLista, ObjConfig.MagazzinoOrigine, ObjConfig.MagazzinoDestinazione, "", ObjListaOri.ChiaviOrigine, ObjConfig.CodiceEntita, ObjConfig.Codice, 0, ObjListaOri.TipoChiaviOrigine, ObjConfig.TipoRiaperturaListeDerivate, ObjListaOri.Chiave, FunzioniMagazzino.StatoListaMovimentazione.Aperta)
                         If ChiaveNewLista <= 0 Then Throw New Exception("er_InserisciListaMovimentazione_RiapriLista_" & ObjListaOri.Chiave)
 
 
@@ -416,7 +416,7 @@ Partial Public Class FunzioniMagazzino
 
                             ' Each row carries only its remaining quantity. For example, 10
                             ' planned with 7 completed gives a row of 3.
-                            If InserisciRigaListaMovimentazione(DBData, DBDataTran, ChiaveNewLista, RigList.CodiceProdotto, RigList.UM, RigList.Quantita - RigList.QuantitaCompletata, ObjConfig.TipoLista, RigList.ChiaveOrigine, RigList.ListaChiaviRigheOrigine, RigList.ChiaveTestataLotto, RigList.ChiaveLotto, , ObjConfig.UbicazioneOrigine, ObjConfig.UbicazioneDestinazione, ObjConfig.MagazzinoOrigine, RigList.TipoListaChiaviOrigine) <= 0 Then Throw New Exception("er_InserisciRigaListaMovimentazione_CopiaListaOri_" & RigList.Chiave)
+                            If InserisciRigaListaMovimentazione(DBData, DBDataTran, ChiaveNewLista, RigList.CodiceProdotto, RigList.UM, RigList.Quantita - RigList.QuantitaCompletata, ObjConfig.TipoLista, RigList.ChiaveOrigine, RigList.ListaChiaviRigheOrigine, RigList.ChiaveTestataLotto, RigList.ChiaveLotto, False, ObjConfig.UbicazioneOrigine, ObjConfig.UbicazioneDestinazione, ObjConfig.MagazzinoOrigine, RigList.TipoListaChiaviOrigine) <= 0 Then Throw New Exception("er_InserisciRigaListaMovimentazione_CopiaListaOri_" & RigList.Chiave)
 
                         Next
 

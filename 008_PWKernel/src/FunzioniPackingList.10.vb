@@ -6,7 +6,7 @@ Partial Public Class FunzioniPackingList
     ''' then the notes of Elemento not already copied. Either key list may be empty, in which case
     ''' that source is skipped.
     ''' </summary>
-    Public Function InserisciNoteTestataDaElemento(ByRef DBData As Odbc.OdbcConnection, ByRef DBDataTran As Odbc.OdbcTransaction, ChiavePkList As Integer, Elemento As String, StrChiaviDDTVen As String, StrChiaviAllVen As String) As Boolean
+    Public Function InserisciNoteTestataDaElemento(ByRef DBData As Odbc.OdbcConnection, ByRef DBDataTran As Odbc.OdbcTransaction, ChiavePkList As Integer, Elemento As String, Optional StrChiaviDDTVen As String = "", Optional StrChiaviAllVen As String = "") As Boolean
         Try
             Dim qS As String = ""
             Dim Comando As OdbcCommand = Nothing

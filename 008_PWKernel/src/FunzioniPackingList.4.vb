@@ -59,7 +59,7 @@ Partial Public Class FunzioniPackingList
  ''' Never commits or rolls back. The caller owns DBdata and DBdataTran, and a False return leaves
  ''' partial work in the caller's transaction.
  ''' </summary>
- Public Function InserisciNotaTestataPackingList(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiavePackingList As Integer, ByVal Nota As String, ByVal kNotaOrigine As Integer, ByVal IfAggiornaTestataPackingList As Boolean) As Boolean
+ Public Function InserisciNotaTestataPackingList(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiavePackingList As Integer, ByVal Nota As String, ByVal kNotaOrigine As Integer, Optional ByVal IfAggiornaTestataPackingList As Boolean = False) As Boolean
         Try
             Dim FunCommenti As New FunzioniCommenti(Login)
             Dim HashCampi As New Hashtable

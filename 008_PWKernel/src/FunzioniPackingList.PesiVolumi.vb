@@ -118,3 +118,41 @@ Partial Public Class FunzioniPackingList
     End Function
 
 End Class
+
+Partial Public Class FunzioniPackingList
+
+    'Packing list da DDT di vendita: testata dal DDT, una riga per riga DDT (prodotti con peso), note dell'intestatario; restituisce la chiave, -1 su errore.
+    Public Function CreaPackingListDaDDT(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveDDT As Integer) As Integer
+        Try
+            Dim FDDT As New FunzioniDDTVendita(Login)
+            Dim T As FunzioniDDTVendita.TestataDDTVendita = FDDT.RecuperaTestataDDTVendita(DBdata, DBdataTran, ChiaveDDT)
+            If T.Chiave <= 0 Then Throw New Exception("er_RecuperaTestataDDTVendita_" & ChiaveDDT)
+            Dim NumeroDaUtilizzare As ArrayList = Nothing
+            Dim Numero As String = New FunzioniPegasoWeb(Login).calcolaNumDoc(DBdata, DBdataTran, "PKLIST", FunzioniAnagrafiche.TipoCausale.Nessuno, "", "", T.DataDDT, "", 0, "", "", NumeroDaUtilizzare, True, False)
+            If (Numero & "").Trim = "" Then Throw New Exception("ER_calcolaNumDoc_PKLIST")
+            Dim Chiave As Integer = InserisciTestataPackingList(DBdata, DBdataTran, Numero, T.DataDDT, 0, "", 0, TipoDDT.Vendita, ChiaveDDT, T.NumeroDDT, T.DataDDT,
+                                                                T.IntestatarioOriginale, T.ClienteFatturazione, T.IndirizzoAlternativo)
+            If Chiave <= 0 Then Throw New Exception("er_InserisciTestataPackingList")
+            If Not SettaContatoreNumeroPackingList(DBdata, DBdataTran, Numero, CInt(T.DataDDT.ToString.Substring(0, 4)), NumeroDaUtilizzare) Then Throw New Exception("ER_SettaContatoreNumeroPackingList")
+            If Not InserisciNoteTestataDaElemento(DBdata, DBdataTran, Chiave, T.IntestatarioOriginale, CStr(ChiaveDDT)) Then Throw New Exception("er_InserisciNoteTestataDaElemento_" & T.IntestatarioOriginale)
+            Dim FProd As New FunzioniProdotti(Login)
+            Dim Collo As Integer = 0
+            For Each Riga As FunzioniDDTVendita.RigaDDT In FDDT.RecuperaRigheDDTVendita(DBdata, DBdataTran, ChiaveDDT, "", False, FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                Dim Peso As Decimal = 0
+                If Riga.TipoRiga = TipoRigaCicloAttivo.Prodotto Then
+                    Dim P As FunzioniProdotti.Prodotto = FProd.PrelevaProdotto(DBdata, DBdataTran, Riga.Prodotto)
+                    Peso = Riga.Quantita * Utility.ConversionePesoProdotti(DBdata, P.UnitaMisuraPeso, P.Peso)
+                    Collo += 1
+                End If
+                If InserisciRigaPackingList(DBdata, DBdataTran, Chiave, 0, 0, TipoDDT.Vendita, ChiaveDDT, Riga.Chiave, Riga.Prodotto, Riga.TipoRiga, Riga.Quantita, 0, 0, "", 0, "", "", 0,
+                                            Collo, Collo, Riga.Quantita, "KG", Peso, Peso, 0, 0, 0, "", 0, , , , , , , Riga.DescrizioneProdotto) <= 0 Then Throw New Exception("er_InserisciRigaPackingList_" & Riga.Chiave)
+            Next
+            If Not AggiornaTestataPackingList(DBdata, DBdataTran, Chiave) Then Throw New Exception("er_AggiornaTestataPackingList")
+            Return Chiave
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+            Return -1
+        End Try
+    End Function
+
+End Class

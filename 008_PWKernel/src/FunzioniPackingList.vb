@@ -338,15 +338,15 @@ Partial Public Class FunzioniPackingList
                                                 ByVal Intestatario As String, _
                                                 ByVal ClienteFatturazione As String, _
                                                 ByVal IndirizzoAlternativo As String, _
-                                                ByVal TotaleColli As Decimal, _
-                                                ByVal TotalePesoNetto As Decimal, _
-                                                ByVal TotalePesoLordo As Decimal, _
-                                                ByVal TotalePallet As Decimal, _
-                                                ByVal TotalePesoPallet As Decimal, _
-                                                ByVal TotaleVolume As Decimal, _
-                                                ByVal InserisciNoteElemento As Boolean, _
-                                                ByVal AliasAS400 As String, _
-                                                ByVal TotaleVolumeTeorico As Decimal) As Integer
+                                                Optional ByVal TotaleColli As Decimal = 0, _
+                                                Optional ByVal TotalePesoNetto As Decimal = 0, _
+                                                Optional ByVal TotalePesoLordo As Decimal = 0, _
+                                                Optional ByVal TotalePallet As Decimal = 0, _
+                                                Optional ByVal TotalePesoPallet As Decimal = 0, _
+                                                Optional ByVal TotaleVolume As Decimal = 0, _
+                                                Optional ByVal InserisciNoteElemento As Boolean = False, _
+                                                Optional ByVal AliasAS400 As String = "", _
+                                                Optional ByVal TotaleVolumeTeorico As Decimal = 0) As Integer
         Try
             Dim ChiaveInserimento As Integer = InserisciTestataPackingList_Dati(DBdata, DBdataTran, NumeroPackingList, DataPackingList, ChiaveAllestimento, NumeroAllestimento, DataAllestimento, TipoDDT, ChiaveDDT, NumeroDDT, DataDDT, Intestatario, ClienteFatturazione, IndirizzoAlternativo, TotaleColli, TotalePesoNetto, TotalePesoLordo, TotalePallet, TotalePesoPallet, TotaleVolume, AliasAS400, TotaleVolumeTeorico)
             If ChiaveInserimento <= 0 Then Throw New Exception("er_InserisciTestataPackingList")

@@ -29,7 +29,7 @@ Public Class GestioneConfigurazioneEtichette
     Private Ord_Dettaglio As String
     Private Ord_Verso As String
     Private Enum Stampa_ModCopie
-        nessuna_modalita_di_copia = FunzioniStampe.enumModalitaCopie.Nessuno : per_pezzo = FunzioniStampe.enumModalitaCopie.PerPezzo : per_imballo = FunzioniStampe.enumModalitaCopie.PerImballo
+        nessuna_modalita_di_copia = PWKernel.FunzioniStampe.enumModalitaCopie.Nessuno : per_pezzo = PWKernel.FunzioniStampe.enumModalitaCopie.PerPezzo : per_imballo = PWKernel.FunzioniStampe.enumModalitaCopie.PerImballo
     End Enum
 
 #End Region

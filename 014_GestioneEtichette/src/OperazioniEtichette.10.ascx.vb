@@ -59,7 +59,7 @@ Partial Public Class OperazioniEtichette
             ' In edit mode a key that is not positive means no configuration was found. The form
             ' is abandoned through the outer Catch.
             If (Request("azione") & "").Trim = "modificaconfig" Then
-                Configurazione = GestioneEtichette.FunzioniStampe.RecuperaConfigurazioneDaChiave(ConnectionMastro, (Request("chiave") & "").Trim)
+                Configurazione = FunzioniStampe.RecuperaConfigurazioneDaChiave(ConnectionMastro, (Request("chiave") & "").Trim)
                 If Configurazione.Chiave <= 0 Then
                     Throw New Exception("er_RecuperaConfigurazioneDaChiave_" & (Request("chiave") & "").Trim)
                 End If
@@ -84,12 +84,12 @@ Partial Public Class OperazioniEtichette
             ' A printer key that finds nothing, shown by a blank Chiave, aborts the form.
             ' Otherwise the queue default at cambiatostampante would have no source.
             If (Request("stampante") & "").Trim <> "" Then
-                Stampante = GestioneEtichette.FunzioniStampe.RecuperaStampante(ConnectionMastro, (Request("stampante") & "").Trim)
+                Stampante = FunzioniStampe.RecuperaStampante(ConnectionMastro, (Request("stampante") & "").Trim)
                 If (Stampante.Chiave & "").Trim = "" Then
                     Throw New Exception("er_RecuperaStampante_" & (Request("stampante") & "").Trim)
                 End If
             ElseIf (Request("azione") & "").Trim = "modificaconfig" AndAlso Configurazione.Stampante <> "" Then
-                Stampante = GestioneEtichette.FunzioniStampe.RecuperaStampante(ConnectionMastro, Configurazione.Stampante)
+                Stampante = FunzioniStampe.RecuperaStampante(ConnectionMastro, Configurazione.Stampante)
                 If (Stampante.Chiave & "").Trim = "" Then
                     Throw New Exception("er_RecuperaStampante_" & Configurazione.Stampante)
                 End If
@@ -246,7 +246,7 @@ Partial Public Class OperazioniEtichette
                     Dim TabellaCausale As String = ""
                     ' The lookup table for causale is chosen from the type now selected. An empty
                     ' selection also disables the popup below.
-                    TabellaCausale = GestioneEtichette.FunzioniStampe.recuperaTabellaCausaleDaTipologia(DropTipologia.SelectedValue)
+                    TabellaCausale = FunzioniStampe.recuperaTabellaCausaleDaTipologia(DropTipologia.SelectedValue)
                     PopupRicercaCausale = New PopUpRicerca.PopupRicerca(Me.Login, "RicercaCausale", TabellaCausale, Me.ClientID & "_container4", Me.Login.DBAziendaString, Application, Me.ClientID & "_container5", False, Nothing)
                     PopupRicercaCausale.Width = Unit.Percentage(98)
                     PopupRicercaCausale.HeightWindow = 500

@@ -353,7 +353,7 @@ Partial Public Class OperazioniEtichette
             Dim KeyboardWindow As New ControlliGrafici.KeyboardManager(Login, FasciaPulsiera, "windowlottoetichetta")
             Me.Controls.Add(KeyboardWindow)
 
-            Dim KeyboardToolWindow As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowlottoetichetta")
+            Dim KeyboardToolWindow As New ControlliGrafici.KeyboardManager(Login, CType(Nothing, ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction), "toolwindowlottoetichetta")
             Me.Controls.Add(KeyboardToolWindow)
 
             ' The lot search popup renders into Container4 and Container5 by client id, so both
@@ -601,7 +601,7 @@ Partial Public Class OperazioniEtichette
             Dim KeyboardWindow As New ControlliGrafici.KeyboardManager(Login, FasciaPulsiera, "windowconfprtdefault")
             Me.Controls.Add(KeyboardWindow)
 
-            Dim KeyboardToolWindow As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowconfprtdefault")
+            Dim KeyboardToolWindow As New ControlliGrafici.KeyboardManager(Login, CType(Nothing, ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction), "toolwindowconfprtdefault")
             Me.Controls.Add(KeyboardToolWindow)
 
             Dim Container4 As New HtmlControls.HtmlGenericControl("DIV")

@@ -47,7 +47,7 @@ Partial Public Class OperazioniEtichette
             Me.Controls.Add(KeyBoard)
 
             'Generazione della keyboard manager
-            Dim FunctionKeyBoard As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindownuovaetichetta")
+            Dim FunctionKeyBoard As New ControlliGrafici.KeyboardManager(Login, CType(Nothing, ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction), "toolwindownuovaetichetta")
 
             'Aggiunta dell'oggetto agli elementi della pagina
             Me.Controls.Add(FunctionKeyBoard)

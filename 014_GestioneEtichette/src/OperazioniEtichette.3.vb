@@ -212,7 +212,7 @@ Partial Public Class OperazioniEtichette
             Dim Tastiera As KeyboardManager = New KeyboardManager(Login, KeyboardButtonsList, "windowimportxls")
             Me.Controls.Add(Tastiera)
 
-            Dim ToolTastiera As KeyboardManager = New KeyboardManager(Login, Nothing, "toolwindowimportxls")
+            Dim ToolTastiera As KeyboardManager = New KeyboardManager(Login, CType(Nothing, ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction), "toolwindowimportxls")
             Me.Controls.Add(ToolTastiera)
 
             Dim containerdialogscript As New HtmlGenericControl("DIV")
@@ -497,7 +497,7 @@ Partial Public Class OperazioniEtichette
             Dim Tastiera As KeyboardManager = New KeyboardManager(Login, KeyboardButtonsList, "windowrighesospese")
             Me.Controls.Add(Tastiera)
 
-            Dim ToolTastiera As KeyboardManager = New KeyboardManager(Login, Nothing, "toolwindowrighesospese")
+            Dim ToolTastiera As KeyboardManager = New KeyboardManager(Login, CType(Nothing, ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction), "toolwindowrighesospese")
             Me.Controls.Add(ToolTastiera)
 
             Dim containerdialogscript As New HtmlGenericControl("DIV")

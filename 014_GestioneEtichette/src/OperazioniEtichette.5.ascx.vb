@@ -155,7 +155,7 @@ Partial Class OperazioniEtichette
                     ChiaveLottoAnno = RigaDDTFornitore.DataDDT
 
                     'Recupero i componenti L1/L2 dell'imballo della UDM
-                    Dim ArrayImballi As ArrayList = PWKernel.FunzioniProdotti.RecuperaImballiProdotto(ConnessioneDiLavoro, Prodotto, RigaDDTFornitore.Fornitore, False)
+                    Dim ArrayImballi As ArrayList = FunzioniProdotti.RecuperaImballiProdotto(ConnessioneDiLavoro, Prodotto, RigaDDTFornitore.Fornitore, False)
                     ' Only the first packaging with a non-blank group is used, because of the
                     ' Exit For after its components. Within that group the first L1 component
                     ' gives the outer capacity and the first L2 the inner one, since each is
@@ -166,7 +166,7 @@ Partial Class OperazioniEtichette
 
                             If If(ImballoProdotto.GruppoImballo, "").Trim() <> "" Then
 
-                                Dim ArrayGruppoImballi As ArrayList = PWKernel.FunzioniAnagrafiche.RecuperaListaComponentiGruppoImballi(ConnessioneDiLavoro, ImballoProdotto.GruppoImballo)
+                                Dim ArrayGruppoImballi As ArrayList = FunzioniAnagrafiche.RecuperaListaComponentiGruppoImballi(ConnessioneDiLavoro, ImballoProdotto.GruppoImballo)
                                 For Each objComponenteGruppoImballi As Object In ArrayGruppoImballi
                                     Dim ComponenteGruppoImballi As ComponenteGruppoImballi = CType(objComponenteGruppoImballi, ComponenteGruppoImballi)
 
@@ -394,7 +394,7 @@ Partial Class OperazioniEtichette
                     ChiaveTestata = TestataOP.Chiave
                     ' The production lot is found by product, production lot type and the
                     ' order number used as the external lot. A missing lot aborts the window.
-                    Dim TestataLotto As TestataLotto = PWKernel.FunzioniControlloQualita.RecuperaTestataLottoDaLottoEsterno(ConnessioneDiLavoro,
+                    Dim TestataLotto As TestataLotto = FunzioniControlloQualita.RecuperaTestataLottoDaLottoEsterno(ConnessioneDiLavoro,
                                                                                                                             TestataOP.CodiceProdotto,
                                                                                                                             PWKernel.FunzioniControlloQualita.TipoLotto.Produzione,
                                                                                                                             TestataOP.NumeroOrdine,

@@ -257,7 +257,7 @@ Partial Public Class OperazioniEtichette
             'CREAZIONE BODY TABELLA
             TableBody(Window)
             ' Binds the function keys to the toolbar ID, including the F2 add button.
-            Dim myWindowKeyManager As New ControlliGrafici.KeyboardManager(Login,, "toolwindowconfigstampanti")
+            Dim myWindowKeyManager As New ControlliGrafici.KeyboardManager(Login, CType(Nothing, ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction), "toolwindowconfigstampanti")
             Me.Controls.Add(myWindowKeyManager)
             Dim containerWindow4 As System.Web.UI.HtmlControls.HtmlGenericControl
             containerWindow4 = New System.Web.UI.HtmlControls.HtmlGenericControl("DIV")

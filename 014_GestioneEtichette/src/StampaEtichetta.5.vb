@@ -121,7 +121,7 @@ Partial Public Class StampaEtichetta
                 ' without error.
                 If RA.ChiaveRigaOrdine > 0 Then
                     Dim Referenza As FunzioniOrdiniVendita.ReferenzaRiga
-                    Referenza = FunzioniOrdiniVendita.RecuperaReferenzaRiga(DBData, RA.ChiaveRigaOrdine())
+                    Referenza = FunzioniOrdiniVendita.RecuperaReferenzaRiga(DBData, RA.ChiaveRigaOrdine)
                     If Referenza.Chiave > 0 Then
                         CodiceReferenza = Referenza.CodiceReferenza
                         DescrizioneFase = Referenza.DescrizioneReferenza
@@ -392,7 +392,7 @@ Partial Public Class StampaEtichetta
             ' parsed with an invariant format provider. A value that is not a valid yyyyMMdd
             ' throws FormatException, which is logged and ends the label. The "/" in the output
             ' format is replaced by the current culture's date separator.
-            If DataRichiestaSpedizione <> 0 Then Text.AddContent(Date.ParseExact(DataRichiestaSpedizione, "yyyyMMdd", New Globalization.DateTimeFormatInfo()).ToString("MM/yyyy"))
+            If DataRichiestaSpedizione <> 0 Then Text.AddContent(Date.ParseExact(DataRichiestaSpedizione, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo()).ToString("MM/yyyy"))
             Row = Table.AddRow()
             Cell = Row.AddCell()
             Cell.Width = New RelativeWidth(35)

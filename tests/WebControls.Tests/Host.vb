@@ -24,24 +24,30 @@ Friend Module Host
     End Sub
 
     ' A Page of type T serving Pagina?Query (POST of Corpo when given), with a session.
-    Function Pagina(Of T As {Page, New})(Optional Pagina As String = "Default.aspx", Optional Query As String = "", Optional Corpo As Byte() = Nothing, Optional TipoCorpo As String = Nothing) As T
-        Dim Ctx As New HttpContext(New Richiesta(Pagina, Query, Corpo, TipoCorpo))
+    Function Pagina(Of T As {Page, New})(Optional Url As String = "Default.aspx", Optional Query As String = "", Optional Corpo As Byte() = Nothing, Optional TipoCorpo As String = Nothing) As T
+        Dim Ctx As New HttpContext(New Richiesta(Url, Query, Corpo, TipoCorpo))
         SessionState.SessionStateUtility.AddHttpSessionStateToContext(Ctx, New SessionState.HttpSessionStateContainer("SRV", New SessionState.SessionStateItemCollection, New HttpStaticObjectsCollection, 20, True, HttpCookieMode.UseCookies, SessionState.SessionStateMode.InProc, False))
         HttpContext.Current = Ctx
         Dim P As New T
-        GetType(Page).GetField("_context", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(P, Ctx)
+        GetType(Page).GetMethod("SetContext", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(P, {Ctx})
         Return P
     End Function
 
     ' Runs the PreRender pass of C (and of the children it adds) on a page, then renders it.
     Function Render(C As Control, Optional P As Page = Nothing) As String
-        If P Is Nothing Then P = Pagina(Of Page)()
+        If P Is Nothing Then P = Pagina(Of Sito)()
         P.Controls.Add(C)
         GetType(Control).GetMethod("PreRenderRecursiveInternal", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(C, Nothing)
         Dim S As New StringWriter
         C.RenderControl(New HtmlTextWriter(S))
         Return S.ToString
     End Function
+
+    ' The page of a site whose markup puts the controls inside its server form.
+    Class Sito : Inherits Page
+        Public Overrides Sub VerifyRenderingInServerForm(C As Control)
+        End Sub
+    End Class
 
     Private Class Richiesta : Inherits Hosting.SimpleWorkerRequest
         Private ReadOnly Corpo As Byte(), TipoCorpo As String
