@@ -344,6 +344,7 @@ Partial Public Class FunzioniAnagrafiche
         Cee = 3
         ExtraCee = 4
         Tutti = Nessuno
+        NoDefine = Nessuno : Loca = Locale : Estera = Estero
     End Enum
 
     ''' <summary>

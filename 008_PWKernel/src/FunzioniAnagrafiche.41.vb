@@ -206,6 +206,7 @@ Partial Public Class FunzioniAnagrafiche
         Vendita = 2
         DDTForn = Acquisto
         CausaleFattureVendita = Vendita : CausaleVendita = Vendita : Standard = Nessuno : Acquisto_PreBolla = TipoCausaleAcquisto.Prebolla : Acquisto_di_servizio = TipoCausaleAcquisto.FornitoreServizi : RESO_SEMPLICE = TipoCausaleAcquisto.RicezioneResoCliente : ACQUISTO_DI_TRASFERIMENTO = TipoCausaleAcquisto.AcquistoDiTrasferimento : Reso_DI_TRASFERIMENTO = TipoCausaleAcquisto.ResoDiTrasferimento : Resi_Straordinari = TipoCausaleAcquisto.ResiStraordinari
+        CLIENTE = Vendita : Fattura = Vendita : Fattura_Vendita = Vendita : NotaCreditoVendita = Vendita
     End Enum
 
     ''' <summary>
@@ -271,6 +272,7 @@ Partial Public Class FunzioniAnagrafiche
         Nota = NotaAccredito : NotaCredito = NotaAccredito : NotaDiCredito = NotaAccredito : Note_Credito = NotaAccredito : NotaCreditoClienti = NotaAccredito : Accredito = NotaAccredito
         Fattura = Vendita : Fatture = Vendita : FatturaAlCliente = Vendita : FatturaDifferita = Vendita : FatturaAcconto = Acconto : OrdineAcconto = Acconto : ResoVendita = Reso
         Avere = NotaAccredito : NotaCreditoSenzaFattura = NotaAccredito : FatturaAccreditoOmaggio = Omaggio : Utente_SottosCorrentePassivo = AutoFattura : CorrispettiviConFattura = RicevutaFiscale : CorrispettiviSenzaFattura = RicevutaFiscale : FatturaItaliaOnCloud = 11 : SoloMerce = 12
+        AccreditoFornituraAutomatica = NotaAccredito : cassa = NotaAccredito : TuttiTipi = Nessuno : com_quotaz = ProgrammaVendite
     End Enum
 
     Public Structure TipoDocTrasm
@@ -398,6 +400,7 @@ Partial Public Class FunzioniAnagrafiche
         Smontaggio = 2
         LavorazioneCommessa = 3
         Nessuna = Standard
+        OrdiniDifettati = Rilavorazione
     End Enum
 
     Public Enum TipoSpecificaTecnica
@@ -410,6 +413,7 @@ Partial Public Class FunzioniAnagrafiche
         Forzato = 6
         Ereditato = 7
         TestoLibero = Descrittivo : Logico = Booleano : SiNo = Booleano : ValorePredefinito = SelezioneMultipla : ValoriPredefiniti = SelezioneMultipla : ValoreNumerico = Numerico : CicloLavorativo = 8 : MacchinaAusiliaria = 9 : TestoValoriPredefiniti = 10
+        [Boolean] = Booleano
     End Enum
 
 
@@ -418,6 +422,7 @@ Partial Public Class FunzioniAnagrafiche
         Esterno = 1
         Interno = 2
         Nessuna = NonGestito : Imballo = Esterno : L1 = Esterno : L2 = Interno
+        NonEspresso = NonGestito : NonImpostato = NonGestito : Espresso = Esterno : Esatto = Esterno : Incluso = Interno : ImballoSecondario = Esterno : ContenutoImballoPrincipale = Interno
     End Enum
 
     ''' <summary>

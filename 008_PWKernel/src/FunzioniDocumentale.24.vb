@@ -166,6 +166,8 @@ Partial Public Class FunzioniDocumentale
         Arxivar = 2
         Database = 3
         PWArchivio = 4
+        Absolute = Assoluto : PercorsoAssolutoConNome = Assoluto : FileSystem = Assoluto : fs = Assoluto : File = Assoluto : Locale = Assoluto : Relative = Relativo : PercorsoRelativo = Relativo : PercorsoRelativoConNome = Relativo
+        DBase = Database : db = Database : CondivisoDB = Database : PWDB = PWArchivio : PWDBImmagini = PWArchivio : PWDBMedia = PWArchivio : BaseDatiPWArchivio = PWArchivio : CondivisoDBArchivio = PWArchivio : PWDMS = PWArchivio : PWDocArea = PWArchivio
     End Enum
     ''' <summary>
     ''' Nessuno is 0 and is therefore the default for TipoArchSost.TipoDoc and
@@ -200,6 +202,8 @@ Partial Public Class FunzioniDocumentale
         InAreaTransitoAltraVersione = 5
         InCodaInvioAltraVersione = 6
         InviatoAltraVersione = 7
+        Eliminato = 0 : NonSpedito = NonInviato : Non_Inviato = NonInviato : NonInviabile = NonInviato : AreaTransito = InAreaTransito : InAreaDiTransito = InAreaTransito : CodaInvio = InCodaInvio : InCodaDiInvio = InCodaInvio : InviatoTransitato = Inviato
+        InVersione = InAreaTransitoAltraVersione : InAreaDiTransitoVersione = InAreaTransitoAltraVersione : CodaInvioVersione = InCodaInvioAltraVersione : InCodaDiInvioVersione = InCodaInvioAltraVersione : InviatoVersione = InviatoAltraVersione
     End Enum
     ''' <summary>
     ''' NonStampato is 0 and is the value of an unset field of this type.

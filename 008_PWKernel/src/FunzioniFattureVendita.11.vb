@@ -19,9 +19,9 @@ Partial Public Class FunzioniFattureVendita
     ''' tariff, CONAI exemption, weights and parcels, analytic data. Returns False on any failure.
     ''' </summary>
     Public Function AggiornaTestataFatturaVendita(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByRef DbDataRead As OdbcConnection, ByVal ChiaveFattura As Integer,
-                                                  ByVal aggFlagStampato As Boolean,
-                                                  ByVal AzioneProvenienza As String,
-                                                  ByVal aggTariffaDogan As Boolean, ByVal AggiornaConai As Boolean, ByVal RicalcolaPesiColli As Boolean, ByVal AggiornaDatiCoan As Boolean) As Boolean
+                                                  Optional ByVal aggFlagStampato As Boolean = True,
+                                                  Optional ByVal AzioneProvenienza As String = "",
+                                                  Optional ByVal aggTariffaDogan As Boolean = True, Optional ByVal AggiornaConai As Boolean = True, Optional ByVal RicalcolaPesiColli As Boolean = False, Optional ByVal AggiornaDatiCoan As Boolean = True) As Boolean
         Try
             Dim objFunzioniElementi As New FunzioniElementi(Login)
             Dim objFunzioniProdotti As New FunzioniProdotti(login)

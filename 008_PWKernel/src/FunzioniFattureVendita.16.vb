@@ -77,7 +77,7 @@ Partial Public Class FunzioniFattureVendita
     ''' <param name="ChiaveFattura">Chiave della fattura da recuperare</param>
     ''' <returns>Arrai list delle righe</returns>
     ''' <remarks></remarks>
-    Public Function RecuperaRigheFatturaVendita(ByRef DBdata As OdbcConnection, ByVal ChiaveFattura As Integer, ByVal FiltroProdotto As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota, Optional ByVal FiltroTipoRiga As String = "", Optional OrderBy As String = "") As ArrayList
+    Public Function RecuperaRigheFatturaVendita(ByRef DBdata As OdbcConnection, ByVal ChiaveFattura As Integer, Optional ByVal FiltroProdotto As String = "", Optional ByVal RecuperaNote As Boolean = True, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html, Optional ByVal FiltroTipoRiga As String = "", Optional OrderBy As String = "") As ArrayList
 
         ' Overload for a caller that already holds an open connection. It runs without a
         ' transaction and leaves the connection open.
@@ -98,7 +98,7 @@ Partial Public Class FunzioniFattureVendita
     ''' <param name="ChiaveFattura">Chiave della fattura da recuperare</param>
     ''' <returns>Arrai list delle righe</returns>
     ''' <remarks></remarks>
-    Public Function RecuperaRigheFatturaVendita(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveFattura As Integer, ByVal FiltroProdotto As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota, Optional ByVal FiltroTipoRiga As String = "", Optional OrderBy As String = "") As ArrayList
+    Public Function RecuperaRigheFatturaVendita(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveFattura As Integer, Optional ByVal FiltroProdotto As String = "", Optional ByVal RecuperaNote As Boolean = True, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html, Optional ByVal FiltroTipoRiga As String = "", Optional OrderBy As String = "") As ArrayList
         ' Does the actual read. The connection must already be open, and if DBdataTran is given it
         ' must belong to that connection. Errors are logged and return Nothing.
         Try

@@ -23,6 +23,12 @@ Partial Public Class FunzioniFattureVendita
                 StrChiaviOrdine = If(Valore Is Nothing, "", String.Join(",", Valore))
             End Set
         End Property
+        ' Document total: taxable net of the payment discount, plus taxes.
+        Public ReadOnly Property TotaleFattura As Decimal
+            Get
+                Return Totale - vaScontoPag + TotaleImposte
+            End Get
+        End Property
     End Structure
 
     Public Structure RigaFattura
@@ -82,7 +88,13 @@ Partial Public Class FunzioniFattureVendita
         Public Chiave, KFattura As Integer
         Public ContoClie, Contropartita, CodIva, ContoIva As String
         Public Importo, Imposta, ImportoVa, ImpostaVA As Decimal
-        Public Omaggio, StornoAcc As Boolean
+        Public Omaggio, StornoAcc, ScPag As Boolean
+    End Structure
+
+    Public Structure CoAnFattura
+        Public Chiave, KFattura, DataCompetenza As Integer
+        Public ContoClie, Contropartita, CentroDiCosto, VoceDiCosto As String
+        Public Importo, ImportoVa As Decimal
     End Structure
 
     Public Structure CoGeImposteFat

@@ -475,7 +475,7 @@ Partial Public Class FunzioniMagazzino
                 ' Rows are reloaded from the database, so ListaRighe is not used in this
                 ' branch. The ordered quantity is the picked quantity, including rows where it
                 ' is zero.
-                For Each _RigaListaMov As RigaListaMovimentazione In RecuperaRigheListaMovimentazione(DBdata, DBdataTran, ObjLista.Chiave)
+                For Each _RigaListaMov As RigaListaMovimentazione In RecuperaRigheListaMovimentazione(DBdata, DBdataTran, ObjLista.Chiave, False)
 
 
                     Dim _Prodotto As FunzioniProdotti.Prodotto = ObjFuncProd.PrelevaProdotto(DBdata, DBdataTran, _RigaListaMov.CodiceProdotto, False, False)

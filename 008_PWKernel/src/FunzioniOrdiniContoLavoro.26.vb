@@ -281,7 +281,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
 
             Dim FAttrezzature As New FunzioniAttrezzature(Login)
             Dim ChiaveLavEst As Integer
-            ChiaveLavEst = FAttrezzature.RecuperaChiaveDaLavorazioneEsterna(DBdata, DBdataTran, , ChiaveRiga)
+            ChiaveLavEst = FAttrezzature.RecuperaChiaveDaLavorazioneEsterna(DBdata, DBdataTran, 0, ChiaveRiga)
             ' -1 signals a lookup error and 0 means no external-work link. A positive key has its
             ' maintenance link cleared by passing 0, 0.
             If ChiaveLavEst = -1 Then

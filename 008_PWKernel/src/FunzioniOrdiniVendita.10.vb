@@ -179,7 +179,7 @@ Partial Public Class FunzioniOrdiniVendita
     End Function
 
 #Disable Warning IDE0060 ' Rimuovi il parametro non utilizzato
-    Public Function RecuperaRigheOrdineVenditaInTransitoDaChiaviRighe(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ListaChiavi As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRestituzioneNote As FunzioniCommenti.ModalitaRestituzioneNota) As ArrayList
+    Public Function RecuperaRigheOrdineVenditaInTransitoDaChiaviRighe(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ListaChiavi As String, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRestituzioneNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As ArrayList
 #Enable Warning IDE0060 ' Rimuovi il parametro non utilizzato
         Try
             Dim Risultato As New ArrayList
@@ -203,7 +203,7 @@ Partial Public Class FunzioniOrdiniVendita
     End Function
 
 #Disable Warning IDE0060 ' Rimuovi il parametro non utilizzato
-    Public Function RecuperaRigheOrdineVenditaInTransitoDaChiaviDistintaBase(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ListaChiavi As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRestituzioneNote As FunzioniCommenti.ModalitaRestituzioneNota) As ArrayList
+    Public Function RecuperaRigheOrdineVenditaInTransitoDaChiaviDistintaBase(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ListaChiavi As String, ByVal RecuperaNote As Boolean, Optional ByVal ModalitaRestituzioneNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As ArrayList
 #Enable Warning IDE0060 ' Rimuovi il parametro non utilizzato
         Try
             Dim Risultato As New ArrayList
@@ -244,7 +244,7 @@ Partial Public Class FunzioniOrdiniVendita
     End Function
 
 #Disable Warning IDE0060 ' Rimuovi il parametro non utilizzato
-    Public Function RecuperaRigheOrdineVenditaInTransitoDaChiaviPromozioni(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ListaChiavi As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRestituzioneNote As FunzioniCommenti.ModalitaRestituzioneNota) As ArrayList
+    Public Function RecuperaRigheOrdineVenditaInTransitoDaChiaviPromozioni(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ListaChiavi As String, ByVal RecuperaNote As Boolean, Optional ByVal ModalitaRestituzioneNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As ArrayList
 #Enable Warning IDE0060 ' Rimuovi il parametro non utilizzato
         Try
             Dim Risultato As New ArrayList

@@ -3,7 +3,7 @@ Imports TelnoVan.Extensions
 
 Partial Public Class FunzioniOrdiniVendita
 
-    Public Function RecuperaRigheOrdineVendita(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal ChiaveOrdine As Integer, ByVal FiltroProdotto As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota, Optional ByVal FiltroTipoRiga As String = "", Optional ByVal CercaAvanzAllestimento As String = "", Optional ByVal CercaAvanzBollettazione As String = "", Optional ByVal CercaAvanzFatturazione As String = "", Optional ByVal DataXApprDa As Integer = 0, Optional ByVal DataXApprA As Integer = 0) As ArrayList
+    Public Function RecuperaRigheOrdineVendita(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal ChiaveOrdine As Integer, Optional ByVal FiltroProdotto As String = "", Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html, Optional ByVal FiltroTipoRiga As String = "", Optional ByVal CercaAvanzAllestimento As String = "", Optional ByVal CercaAvanzBollettazione As String = "", Optional ByVal CercaAvanzFatturazione As String = "", Optional ByVal DataXApprDa As Integer = 0, Optional ByVal DataXApprA As Integer = 0) As ArrayList
 
         Try
             Dim Righe As New ArrayList

@@ -61,7 +61,7 @@ Partial Public Class FunzioniRichieste
     Public Function InserisciRichiestaDaCommessa(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, _
                                                  ByVal Prodotto As String, ByVal UnitaMisura As String, ByVal Quantita As Double _
                                                  , ByVal ChiaveDettaglioRigaCommessa As Integer, ByVal CodiceCommessa As String _
-                                                 , ByVal Nota As String _
+                                                 , Optional ByVal Nota As String = "" _
                                                  ) As Integer
 
         ' Works inside the caller's transaction and never commits or rolls back. A -1 can come

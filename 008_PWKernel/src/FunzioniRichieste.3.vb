@@ -56,9 +56,9 @@ Partial Public Class FunzioniRichieste
                                                                            ByRef DBDataTran As OdbcTransaction, _
                                                                            ByVal ChiaveRichiesta As Integer, _
                                                                            ByVal QuantitaDaSommare As Double, _
-                                                                           ByVal TipoOrdine As TelnoVan.TelnoVan.TipoOrdine, _
-                                                                           ByVal ChiaveOrdine As Integer, _
-                                                                           ByVal ChiaveRigaOrdine As Integer) As Boolean
+                                                                           Optional ByVal TipoOrdine As TelnoVan.TelnoVan.TipoOrdine = TelnoVan.TelnoVan.TipoOrdine.Nessuno, _
+                                                                           Optional ByVal ChiaveOrdine As Integer = 0, _
+                                                                           Optional ByVal ChiaveRigaOrdine As Integer = 0) As Boolean
         Try
             Dim RichiestaOrigine As FunzioniRichieste.Richiesta
             RichiestaOrigine = RecuperaRichiesta(DBData, DBDataTran, ChiaveRichiesta, False, FunzioniCommenti.ModalitaRestituzioneNota.Html)

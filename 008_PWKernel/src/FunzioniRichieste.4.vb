@@ -504,7 +504,7 @@ Uscita:
     ''' <summary>
     ''' All three keys filter together: row key, order key and order type.
     ''' </summary>
-    Public Function RecuperaRichiestaRigaOrdineLegameDaChiaveRigaOrdine(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveRigaOrdine As Integer, ByVal ChiaveOrdine As Integer, ByVal TipoOrdine As TipoOrdine) As ArrayList
+    Public Function RecuperaRichiestaRigaOrdineLegameDaChiaveRigaOrdine(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveRigaOrdine As Integer, Optional ByVal ChiaveOrdine As Integer = 0, Optional ByVal TipoOrdine As TipoOrdine = TipoOrdine.NonDefinito) As ArrayList
 
         Try
 

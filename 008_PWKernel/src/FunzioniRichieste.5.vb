@@ -307,14 +307,14 @@ Partial Public Class FunzioniRichieste
                                                            ByVal TipoOrdine As TelnoVan.TelnoVan.TipoOrdine, _
                                                            ByVal ChiaveRigaOrdine As Integer, _
                                                            ByVal Competenza As Double, _
-                                                           ByVal LineaProduzione As String, _
-                                                           ByVal DataEvasione As Integer, _
-                                                           ByVal ChiaveDDT As Integer, _
-                                                           ByVal TipoDDT As TelnoVan.TelnoVan.TipoDDT, _
-                                                           ByVal ChiaveRigaDDT As Integer, _
-                                                           ByVal ChiaveFattura As Integer, _
-                                                           ByVal TipoFattura As TelnoVan.TelnoVan.TipoFattura, _
-                                                           ByVal ChiaveRigaFattura As Integer) As Boolean
+                                                           Optional ByVal LineaProduzione As String = "", _
+                                                           Optional ByVal DataEvasione As Integer = 0, _
+                                                           Optional ByVal ChiaveDDT As Integer = 0, _
+                                                           Optional ByVal TipoDDT As TelnoVan.TelnoVan.TipoDDT = TelnoVan.TelnoVan.TipoDDT.Nessuno, _
+                                                           Optional ByVal ChiaveRigaDDT As Integer = 0, _
+                                                           Optional ByVal ChiaveFattura As Integer = 0, _
+                                                           Optional ByVal TipoFattura As TelnoVan.TelnoVan.TipoFattura = TelnoVan.TelnoVan.TipoFattura.Nessuna, _
+                                                           Optional ByVal ChiaveRigaFattura As Integer = 0) As Boolean
 
 
         Try

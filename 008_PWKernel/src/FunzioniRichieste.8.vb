@@ -512,7 +512,7 @@ Partial Public Class FunzioniRichieste
 
                 ' ChiaveOrdine is not passed to this insert; it reaches only the link record that
                 ' follows.
-                Dim ChiaveRigaOrdineProd As Integer = FunzOrdP.InserisciRigaOrdineProduzione(DBdataRead, DBdata, DBdataTran, DettaglioOrdineCommessa.Prodotto, System.DateTime.Now.ToString("yyyyMMdd"), MagazzinoPrincipale.Codice, DettaglioOrdineCommessa.Quantita, "", "", 0, 0, 0, DettaglioOrdineCommessa.CodiceCommessa, "", FunzioniOrdiniProduzione.TipoNotaRigaOrdineProduzione.Utente, False, True, False, True, False, 0, True)
+                Dim ChiaveRigaOrdineProd As Integer = FunzOrdP.InserisciRigaOrdineProduzione(DBdataRead, DBdata, DBdataTran, DettaglioOrdineCommessa.Prodotto, CInt(System.DateTime.Now.ToString("yyyyMMdd")), MagazzinoPrincipale.Codice, DettaglioOrdineCommessa.Quantita, "", "", 0, 0, 0, DettaglioOrdineCommessa.CodiceCommessa, "", FunzioniOrdiniProduzione.TipoNotaRigaOrdineProduzione.Utente, False, True, False, True, False, 0, True)
                 If ChiaveRigaOrdineProd <= 0 Then Throw New Exception("er_InserisciRigaOrdineProduzione")
 
                 'Inserimento legami richiesta - riga ordine di produzione

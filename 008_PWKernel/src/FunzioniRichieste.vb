@@ -131,7 +131,7 @@ Partial Public Class FunzioniRichieste
     ''' Uses the caller's connection, which must already be open. It is left open, and no
     ''' transaction is used.
     ''' </summary>
-    Public Function RecuperaRichiesta(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As Richiesta
+    Public Function RecuperaRichiesta(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As Richiesta
 
         Try
 
@@ -150,7 +150,7 @@ Partial Public Class FunzioniRichieste
     ''' Nothing. If several rows share the key, the last one read wins. Nothing means a query error,
     ''' or a mapping error on the last row.
     ''' </summary>
-    Public Function RecuperaRichiesta(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As Richiesta
+    Public Function RecuperaRichiesta(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As Richiesta
 
         Try
             Dim Dati As New Richiesta

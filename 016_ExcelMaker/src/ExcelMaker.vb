@@ -345,7 +345,7 @@ Public Class ExcelMaker
                 For Each ColonnaWidth In WidthColonneValue
                     colonne = Document.CreateElement("Column", "urn:schemas-microsoft-com:office:spreadsheet")
                     Attributo = Document.CreateAttribute("ss:Width", "urn:schemas-microsoft-com:office:spreadsheet")
-                    Attributo.Value = CStr(ColonnaWidth)
+                    Attributo.Value = CStr(ColonnaWidth).Replace(",", ".")
                     colonne.Attributes.Append(Attributo)
                     Table.AppendChild(colonne)
                 Next
@@ -484,23 +484,23 @@ Public Class ExcelMaker
             ' Portrait writes no Layout element and relies on the default orientation.
             If OrientamentoValue = ValoreOrientamento.Orizzontale Then
                 Layout = Document.CreateElement("Layout", "urn:schemas-microsoft-com:office:excel")
-                Attributo = Document.CreateAttribute("x:Orientation")
+                Attributo = Document.CreateAttribute("x:Orientation", "urn:schemas-microsoft-com:office:excel")
                 Attributo.Value = "Landscape"
                 Layout.Attributes.Append(Attributo)
                 PageSetup.AppendChild(Layout)
             End If
 
             PageMargins = Document.CreateElement("PageMargins", "urn:schemas-microsoft-com:office:excel")
-            Attributo = Document.CreateAttribute("x:Bottom")
+            Attributo = Document.CreateAttribute("x:Bottom", "urn:schemas-microsoft-com:office:excel")
             Attributo.Value = "0.25"
             PageMargins.Attributes.Append(Attributo)
-            Attributo = Document.CreateAttribute("x:Left")
+            Attributo = Document.CreateAttribute("x:Left", "urn:schemas-microsoft-com:office:excel")
             Attributo.Value = "0.25"
             PageMargins.Attributes.Append(Attributo)
-            Attributo = Document.CreateAttribute("x:Right")
+            Attributo = Document.CreateAttribute("x:Right", "urn:schemas-microsoft-com:office:excel")
             Attributo.Value = "0.25"
             PageMargins.Attributes.Append(Attributo)
-            Attributo = Document.CreateAttribute("x:Top")
+            Attributo = Document.CreateAttribute("x:Top", "urn:schemas-microsoft-com:office:excel")
             Attributo.Value = "0.25"
             PageMargins.Attributes.Append(Attributo)
             PageSetup.AppendChild(PageMargins)

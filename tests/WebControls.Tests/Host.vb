@@ -10,6 +10,8 @@ Friend Module Host
         For Each K In {".appPath", ".hostingInstallDir"} : AppDomain.CurrentDomain.SetData(K, Root & "/") : Next
         For Each K In {".appVPath", ".hostingVirtualPath"} : AppDomain.CurrentDomain.SetData(K, "/") : Next
         AppDomain.CurrentDomain.SetData(".appId", "wctest")
+        Dim Pulisci As EventHandler = Sub() If Directory.Exists(Root) Then Directory.Delete(Root, True)
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Pulisci : AddHandler AppDomain.CurrentDomain.ProcessExit, Pulisci
     End Sub
 
     Function Accesso() As StrutturaLogin
@@ -45,6 +47,9 @@ Friend Module Host
 
     ' The page of a site whose markup puts the controls inside its server form.
     Class Sito : Inherits Page
+        Sub New()
+            EnableEventValidation = False
+        End Sub
         Public Overrides Sub VerifyRenderingInServerForm(C As Control)
         End Sub
     End Class

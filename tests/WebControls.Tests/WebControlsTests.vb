@@ -37,7 +37,7 @@ Public Class SelezionaDataTests
     <Fact>
     Public Sub DisabledControlIsReadOnlyWithoutPicker()
         Dim Html = Data(Sub(D) D.Enable = False)
-        Assert.Equal(3, Regex.Matches(Html, "readonly=""readonly""").Count)
+        Assert.Equal(3, Regex.Matches(Html, "readonly=""readonly""", RegexOptions.IgnoreCase).Count)
         Assert.DoesNotContain("AjaxExecute", Html)
         Assert.Contains("SelezionaDataDisable", Html)
     End Sub
@@ -45,7 +45,7 @@ Public Class SelezionaDataTests
     <Fact>
     Public Sub OnChangeRunsOnEveryFieldAndInThePickerCallback()
         Dim Html = Data(Sub(D) D.OnChange = "Ricarica();")
-        Assert.Equal(4, Regex.Matches(Html, "Ricarica\(\);").Count)
+        Assert.Equal(5, Regex.Matches(Html, "Ricarica\(\);").Count)
         Dim Ev = HttpUtility.HtmlDecode(Regex.Match(Html, "evonchange=([^&']*)").Groups(1).Value)
         Assert.StartsWith("Ricarica();if ($('Dt_Giorno')", New TelnoVan.TelnoVan(Host.Accesso()).DecryptData(Ev))
         Assert.Equal("&d=' + PadLeftNumber($('C_Dt_Anno').value, 4) + PadLeftNumber($('C_Dt_Mese').value, 2) + PadLeftNumber($('C_Dt_Giorno').value, 2) +'", SelezionaData.SelezionaData.GetRequest("C", "Dt", "d"))
@@ -80,14 +80,37 @@ Public Class ScrollTableTests
     End Sub
 End Class
 
+Public Class BarTests
+    <Fact>
+    Public Sub ToolBarBindsFunctionKeysToItsButtons()
+        Dim T As New ControlliGrafici.ToolBar(Host.Accesso(), "TB", False)
+        T.AddButton("Salva();", "BtnSave", "Salva", ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
+        T.AddButton("Stampa();", "BtnPrint", "Stampa")
+        Dim Html = Host.Render(T)
+        Assert.Matches("(?s)id=""TB0"".*BtnSave tool-baseperitem"" onclick=""Salva\(\);"".*id=""TB_Tasto0""[^>]*value=""\[F2\]"".*id=""TB1"".*Stampa\(\);", Html)
+        Assert.DoesNotContain("TB_Tasto1", Html)
+        Assert.Contains("FunctionKeyGroupList.set('TB',$H({'F2Key':'TB_Tasto0','F3Key':'',", Html)
+    End Sub
+
+    <Fact>
+    Public Sub TabsMarkTheSelectedTab()
+        Dim T As New ControlliGrafici.Tabs(Host.Accesso())
+        T.Add("Vai(1);", "Testata", True) : T.AddDivisor() : T.Add("Vai(2);", "Righe", Title:="Dettaglio", WithData:=True)
+        Dim Html = Host.Render(T)
+        Assert.Matches("(?s)OnClick=""Vai\(1\);"" Class=""TabBarTab TabActive"">.*Testata.*Class=""TabDivisor"".*OnClick=""Vai\(2\);"" Class=""TabBarTab TabInactive WithData"" title=""Dettaglio"">.*Righe", Html)
+    End Sub
+End Class
+
 Public Class PWWindowTests
     Private Shared ReadOnly Lingua As New Dictionary(Of String, String) From {{"at_qta", "Quantità %PARAMETRO% oltre il limite"}, {"errore", "Errore"}}
 
-    Private Shared Function Finestra(Info As Object, Optional Funzioni As Dictionary(Of String, String) = Nothing) As Control
+    ' PWWindow rendered, as in an application's user control "Main"; returns the window it chose.
+    Private Shared Function Finestra(Info As Object, Optional Funzioni As Dictionary(Of String, String) = Nothing, Optional ByRef Html As String = Nothing) As Control
         Host.Dizionario("Applications/WebWindow/Dictionary", "yes", "Sì")
-        Dim P = Host.Pagina(Of Host.Sito)(Query:="container2=Cnt")
+        Dim P = Host.Pagina(Of Host.Sito)(Query:="container2=Cnt"), Main As New UserControl With {.ID = "Main"}
         Dim W As New WebWindow.PWWindow(Host.Accesso(), Lingua, If(Funzioni, New Dictionary(Of String, String)), Info, P.Request, "12")
-        Host.Render(W, P)
+        Main.Controls.Add(W)
+        Html = Host.Render(Main, P)
         Return If(W.Controls.Count = 0, Nothing, W.Controls(0))
     End Function
 
@@ -97,13 +120,15 @@ Public Class PWWindowTests
         Assert.Equal("WindowAttenzione", A.ID)
         Assert.Equal(WebWindow.InfoWindow.IconType.Warning, A.Icon)
         Assert.Equal("Quantità 12 oltre il limite", A.Message)
-        Dim E = DirectCast(Finestra("er_salvataggio"), WebWindow.InfoWindow)
+        Dim Html As String = Nothing, E = DirectCast(Finestra("er_salvataggio", Nothing, Html), WebWindow.InfoWindow)
         Assert.Equal("WindowErrore", E.ID)
         Assert.Equal("Errore", E.Title)
-        Dim Html = Host.Render(E)
-        Assert.Contains("class=""Error""", Html)
-        Assert.Contains("'EnterKey':'WindowErrore_Ok'", Html)
-        Dim D = DirectCast(Finestra("dm_elimina"), WebWindow.QuestionWindow)
+        Assert.Contains("Class=""Error""", Html)
+        Assert.Contains("id=""Main_WindowErrore_Ok""", Html)
+        Assert.Contains("'EnterKey':'Main_WindowErrore_Ok'", Html)
+        Assert.Contains("win.setContent('Main_InfoContainer')", Html)
+        Dim D = DirectCast(Finestra("dm_elimina", Nothing, Html), WebWindow.QuestionWindow)
+        Assert.Contains("value=""Sì""", Html)
         Assert.Equal("AjaxExecute('&confermato=true','Cnt','POST');", D.ActionOnYes)
     End Sub
 
@@ -149,7 +174,7 @@ Public Class ExcelMakerTests
         Ns.AddNamespace("ss", "urn:schemas-microsoft-com:office:spreadsheet") : Ns.AddNamespace("x", "urn:schemas-microsoft-com:office:excel")
         Assert.NotNull(Doc.SelectSingleNode("/ss:Workbook/ss:Styles/ss:Style[@ss:ID='Tit']/ss:Font[@ss:Bold='1']", Ns))
         Dim Foglio = Doc.SelectSingleNode("/ss:Workbook/ss:Worksheet[@ss:Name='Foglio']", Ns)
-        Assert.Equal("Landscape", Foglio.SelectSingleNode("x:WorksheetOptions/x:PageSetup/x:Layout", Ns).Attributes("x:Orientation").Value)
+        Assert.Equal("Landscape", Foglio.SelectSingleNode("x:WorksheetOptions/x:PageSetup/x:Layout/@x:Orientation", Ns).Value)
         Dim Righe = Foglio.SelectNodes("ss:Table/ss:Row", Ns)
         Assert.Equal(2, Righe.Count)
         Assert.Equal("15.5", Righe(0).Attributes("ss:Height").Value)

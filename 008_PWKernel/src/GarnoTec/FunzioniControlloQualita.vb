@@ -282,7 +282,7 @@ Partial Public Class FunzioniControlloQualita
   ''' Lists withdrawals whose STATO is null or empty, for the logged-in company or with no company
   ''' set.
   ''' </summary>
-  Public Function RecuperaPrelievi(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal TipoDestinazione As TipoDestinazionePrelievo, ByVal ChiaveDestinazione As Integer, ByVal Magazzino As String, ByVal ChiaveRiferimentoDestinazione As Integer) As ArrayList
+  Public Function RecuperaPrelievi(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal TipoDestinazione As TipoDestinazionePrelievo, ByVal ChiaveDestinazione As Integer, ByVal Magazzino As String, Optional ByVal ChiaveRiferimentoDestinazione As Integer = 0) As ArrayList
     Try
       ' The ? placeholders are positional under ODBC. The values added below must stay in this
       ' order: company first, then warehouse. Any new ? has to be added at the matching position.

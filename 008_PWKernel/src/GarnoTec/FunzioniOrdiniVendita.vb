@@ -17,9 +17,9 @@ Partial Public Class FunzioniOrdiniVendita
                                                   ByRef DBdataTran As OdbcTransaction,
                                                   ByVal Cliente As String,
                                                   ByVal CausaleVendita As String,
-                                                  ByVal RecuperaNote As Boolean,
-                                                  ByVal ModalitaRestituzioneNote As FunzioniCommenti.ModalitaRestituzioneNota,
-                                                  ByVal ChiaveListino As Integer,
+                                                  Optional ByVal RecuperaNote As Boolean = False,
+                                                  Optional ByVal ModalitaRestituzioneNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html,
+                                                  Optional ByVal ChiaveListino As Integer = 0,
                                                   Optional ByVal FiltroTipoRiga As String = ""
                                                   ) As ArrayList
         Try
