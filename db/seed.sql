@@ -54,3 +54,14 @@ INSERT INTO an_app_conf (PROGRAMMA, PAGINA, TITLE, TITLETAB, ASCX)
   SELECT * FROM (SELECT 'PopupRicerca' P, 1 N, 'Ricerca' T, 'Ricerca' TT, 'Applications/PopUpRicerca/Popup.ascx' A UNION ALL
     SELECT 'RicercaAvanzataCodice', 1, 'Ricerca avanzata codice', 'Ricerca avanzata codice', 'Applications/RicercaAvanzataCodice/OperazioniRicercaAvanzataCodice.ascx') R
   WHERE NOT EXISTS (SELECT 1 FROM an_app_conf C WHERE C.PROGRAMMA = R.P AND C.PAGINA = R.N AND COALESCE(C.ASCX,'') <> '');
+-- 014 GestioneEtichette: one page configuration row per screen (GestioneEtichette and ConfStampa have no page in any URL: 3 and 7 here); one generic label type
+DELETE FROM an_app_conf WHERE PROGRAMMA = 'GestioneEtichette';
+INSERT INTO an_app_conf (PROGRAMMA, PAGINA, TITLE, TITLETAB, ASCX) VALUES
+  ('GestioneEtichette', 1, 'Ricerca etichette', 'Etichette', 'Applications/GestioneEtichette/RicercaEtichette.ascx'),
+  ('GestioneEtichette', 2, 'Operazioni etichette', 'Etichette', 'Applications/GestioneEtichette/OperazioniEtichette.ascx'),
+  ('GestioneEtichette', 3, 'Etichette riga documento', 'Etichette', 'Applications/GestioneEtichette/GestioneEtichette.ascx'),
+  ('GestioneEtichette', 4, 'Etichette', 'Etichette', 'Applications/GestioneEtichette/Desktop.ascx'),
+  ('GestioneEtichette', 5, 'Righe da stampare', 'Righe da stampare', 'Applications/GestioneEtichette/RicercaRigheDaStampare.ascx'),
+  ('GestioneEtichette', 6, 'Configurazione etichette', 'Configurazione', 'Applications/GestioneEtichette/GestioneConfigurazioneEtichette.ascx'),
+  ('GestioneEtichette', 7, 'Configurazione stampanti', 'Stampanti', 'Applications/GestioneEtichette/ConfStampa.ascx');
+INSERT IGNORE INTO an_etichette (CODICE, DESCRIZIONE, NECESSITAPRODOTTO, SOGGETTOALOTTO, NECESSITAINTESTATARIO, NECESSITAPERIODO, MULTIPLA) VALUES (0, 'Etichetta generica', 'true', 'false', 'false', 'false', 0);

@@ -73,7 +73,7 @@ Partial Public Class FunzioniFattureVendita
         ' the stamp flag. This call passes False in the position where ConfermaPreFattura passes
         ' True.
         If Not ModificaTestataFatturaVendita(DBdata, DBdataTran,
-                                              TestataFat.Chiave,
+                                              TestataFat,
                                               TestataFat.NumeroFattura,
                                               TestataFat.DataFattura,
                                               TestataFat.IndirizzoClieFatt,
@@ -309,7 +309,7 @@ Partial Public Class FunzioniFattureVendita
 
       ' Only the number and date change. All other header fields are written back as read.
       If Not ModificaTestataFatturaVendita(DBData, DBDataTran,
-                                           ObjFatVen.Chiave,
+                                           ObjFatVen,
                                            numDoc,
                                            DataNuovaFattura,
                                            ObjFatVen.IndirizzoClieFatt,

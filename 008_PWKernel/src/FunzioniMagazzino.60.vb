@@ -266,6 +266,8 @@ Partial Public Class FunzioniMagazzino
         AssegnazioneDPI = 86
         ScaricoImballiVersProduzioneEst = 87
         TrasferimentoMagaScaricoConfermaPrebolla = 88
+        companyPrenotaMagazzinoDiProduzione = 89 : prelievo_per_produzione = PrelievoPerProduzione : PrelievoDaMagazzinoPerProduzione = PrelievoPerProduzione : OutTrasferimentoProduzione = ScaricoPerTrasferimentoProd : RipristinoDalProduzione = RecuperoDaVersamentoProduzione : SCARICO_C_LAVORO_DA_FASE_PRODUZIONE = PrelievoPerTerzista
+        MovimentoPrelievoDepositoDiTerzi = PrelievoPerTerzistaNoOrdine : CaricoInMagazzNeiRiordini = AcquistoConOrdine : carico_per_prelievo_da_questo_magazzino_prodotto_privo_di_tracciabilita = CaricoPerProduzione
     End Enum
     Public Enum AvanzPrelievo
         Nessuno = 0

@@ -42,6 +42,7 @@ Partial Public Class FunzioniMagazzino
         Evasa = Chiusa
         Chiusa_consegnata = Chiusa
         PronaDaEvadere = InChiusura
+        PARZIALMENTECHIUSA = Parziale
     End Enum
     Public Enum TipoStatoListaMovimentazione
         Chiuso = StatoListaMovimentazione.Chiusa
@@ -101,6 +102,7 @@ Partial Public Class FunzioniMagazzino
         SpostaAttivazioneOrdineProduzione
         OrdineProduzione = PrelievoOrdPrz
         TrasportoTraMagazzini = PrelievoDDTTra
+        PRELEVORDINEPRODUZIONE = PrelievoOrdPrz
     End Enum
     Public Enum TipoListaChiaviOrigine
         ''' <summary>
@@ -125,6 +127,7 @@ Partial Public Class FunzioniMagazzino
         Produzione = OrdiniProduzione
         DettagliCommessa = Commessa
         ComponenteCommessa = Commessa
+        LISTAINDIVIDUALE = 13
     End Enum
     Public Enum OrigineRiga
         ''' <summary>

@@ -120,6 +120,17 @@ Public Class FunzioniMicrosoft
             If Parti.Length > 1 Then DriveName = Parti(1)
             Path = If(Parti.Length > 2, Parti(2), "")
         End Sub
+        Public ReadOnly Property ParentPath As DocumentPath
+            Get
+                Dim i = (Path & "").LastIndexOf("/"c)
+                Return New DocumentPath(SiteName, DriveName, If(i < 0, "", Path.Substring(0, i)))
+            End Get
+        End Property
+        Public ReadOnly Property FolderName As String
+            Get
+                Return (Path & "").Substring((Path & "").LastIndexOf("/"c) + 1)
+            End Get
+        End Property
         Public Overrides Function ToString() As String
             Return SiteName & "/" & DriveName & "/" & Path
         End Function

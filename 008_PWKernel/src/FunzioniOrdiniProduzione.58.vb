@@ -294,6 +294,7 @@ Partial Public Class FunzioniOrdiniProduzione
         Gravita1 = 1
         Gravita2 = 2
         Gravita3 = 3
+        Nessuno = NoErrore : ErroreConsegna = 4 : ErroreImpianto = 5 : ErroreQtaComponenti = 6
     End Enum
 
     Public Structure ImballoOrdine
@@ -585,6 +586,15 @@ Partial Public Class FunzioniOrdiniProduzione
         FinitoConfermato = 7
         NonIniziato = 8
         Previsione = 9
+        Annullato = 10 : Anomalia = 11 : SmaltimentoImpianto = 12 : Cancellato = Annullato : Eliminato = Annullato : APERTO = NonIniziato
+        Bozza = NonIniziato : dacreare = NonIniziato : NonConfermato = NonIniziato : InAttesaDiNote = NonIniziato : InAttesaDiValidazione = NonIniziato : Predisposto = NonIniziato
+        PRONTO = NonIniziato : Autorizzato = Confermato : PIANIFICATO = Confermato : PianificatoManuale = Confermato : Schedulato = Confermato : Riprogrammato = Confermato
+        CREATOPROGRAMMADAPIANIFICARE = Confermato : Lanciato = Rilasciato : Avviato = Incorso : AvviatoSulCosto = Incorso : Iniziato = Incorso : InLavorazione = Incorso
+        INPAUSA = Pausa : SOSP = Pausa : SOSPESO = Pausa : Interrotto = Pausa : InterruzioneLavoro = Pausa : Bloccato = Pausa
+        Parziale = InProduzione : CHIUSA_PARZIALMENTE = InProduzione : ImpegnatoVersato = InProduzione : RecuperoOrdine = InProduzione : Infaseprodprincipale = InFasePrincipale : InFaseProduzionePrincipale = InFasePrincipale
+        Chiuso = FinitoConfermato : COMPLETATO = FinitoConfermato : COMPLETATOPROGRAMMA = FinitoConfermato : Completo = FinitoConfermato : Concluso = FinitoConfermato : consuntivato = FinitoConfermato
+        Evaso = FinitoConfermato : EXECUTED = FinitoConfermato : ProduzioneCompletata = FinitoConfermato : SALDATO = FinitoConfermato : Terminato = FinitoConfermato : ChiusaSuOrdinePadre = FinitoConfermato
+        Archiviato = FinitoConfermato
     End Enum
 
     ''' <summary>
@@ -599,6 +609,7 @@ Partial Public Class FunzioniOrdiniProduzione
         Concluso = 3
         Errore = 4
         Rilavorato = 5
+        NonDefinito = NonImpostato : Confermato = Concluso : Scartato = 6
     End Enum
 
     Public Enum TipoDatePreviste
@@ -612,6 +623,7 @@ Partial Public Class FunzioniOrdiniProduzione
         Automatica2 = 3
         Prodotto = 4
         Referenza = 10
+        NotaSuSingoloOrdine = Utente : Testata = 5
     End Enum
 
     Public Enum TipoRigaCaricoProduzione
@@ -619,6 +631,8 @@ Partial Public Class FunzioniOrdiniProduzione
         OrdineProduzioneProgrammato = 1
         OridineProduzionePrevisione = 2
         PropostaProduzione = 3
+        Impegnato = 4 : PrgrammatoSenzaOrdine = 5 : RigaFase = 6 : RigaProgramma = 7 : Sviluppato = 8 : CaricoPrevistoOrdine = OridineProduzionePrevisione
+        CaricoProgrammato = OrdineProduzioneProgrammato : ProgrammatoConOrdine = OrdineProduzioneProgrammato : DaProgrammare = PropostaProduzione : Pianificazione = PropostaProduzione : Produzione = OridineProduzioneRilevato : ProduzioneEffettiva = OridineProduzioneRilevato
     End Enum
 
     ''' <summary>
@@ -629,6 +643,9 @@ Partial Public Class FunzioniOrdiniProduzione
         Piu = 0
         Meno = 1
         PiuMeno = 2
+        Assoluta = 3 : Esclusiva = 4 : Inclusiva = 5 : Percentuale = 6 : EntroPiuMeno = PiuMeno : MenoPiu = PiuMeno
+        PiueMeno = PiuMeno : piùmeno = PiuMeno : Simmetrica = PiuMeno : UgualePiuMeno = PiuMeno : menomeno = Meno : Negativa = Meno
+        SoloMeno = Meno : piùpiù = Piu : Positiva = Piu : SoloPiu = Piu
     End Enum
 
     Public Structure VarianteFaseDiProduzione

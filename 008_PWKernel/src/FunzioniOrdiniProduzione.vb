@@ -116,9 +116,11 @@ Partial Public Class FunzioniOrdiniProduzione
     ''' <summary>
     ''' The caller owns the connection and must open it. No transaction is used with this overload.
     ''' </summary>
-    Public Function RecuperaRigaOrdineProduzione(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As OrdineProduzione
+    Public Function RecuperaRigaOrdineProduzione(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html, Optional ByVal UtenteFiltro As UtenteFiltroOrdineProduzione = UtenteFiltroOrdineProduzione.Irrilevante) As OrdineProduzione
         Try
-            Return RecuperaRigaOrdineProduzione(DBdata, Nothing, Chiave, RecuperaNote, ModalitaRecuperaNote)
+            Dim Ordine As OrdineProduzione = RecuperaRigaOrdineProduzione(DBdata, Nothing, Chiave, RecuperaNote, ModalitaRecuperaNote)
+            If UtenteFiltro = UtenteFiltroOrdineProduzione.UtenteCorrente AndAlso (Ordine.UserCreazione & "") <> Login.Utente Then Return Nothing
+            Return Ordine
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return Nothing

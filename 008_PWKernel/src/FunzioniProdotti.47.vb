@@ -543,6 +543,31 @@ Partial Public Class FunzioniProdotti
         Generica = 0
         CicloAttivo = 1
         CicloPassivo = 2
+        ' names the invoice layouts use: a description for all cycles (Generica) or the sales cycle
+        Standard = Generica : Fattura = CicloAttivo
+        Descrizione = Generica : Attivo = CicloAttivo
+        Libera = Generica : DescrizioneBreve = CicloAttivo
+        DescrizioneVelvaniaIntestazione = Generica : DescAggiuntiva = CicloAttivo
+        DescBrevestandard = Generica : DescInterna = CicloAttivo
+        Tutte = Generica : Produttore = CicloAttivo
+        DescrizioneProdottoGenerale = Generica : Commerciale = CicloAttivo
+        DescrizioneGenerica = Generica : Sintetica = CicloAttivo
+        Stampa = Generica : DescrizioneAggiuntiva = CicloAttivo
+        TuttiDocumenti = Generica : Note = CicloAttivo
+        Descrizione_Principale = Generica : In_Stampa = CicloAttivo
+        Comuni = Generica : NoteAggiuntiveProdotto = CicloAttivo
+        Entrambe = Generica : DescrizioneDaFatture = CicloAttivo
+        TestoPiuCodice = Generica : DescrizioneVendita = CicloAttivo
+        Completa = Generica : DocumentoVendita = CicloAttivo
+        Estesa = Generica : Descrizione_aggiuntiva = CicloAttivo
+        Normale = Generica : Fatture = CicloAttivo
+        DescrizioneGenerico = Generica : FattureVenditeAcquisti = CicloAttivo
+        [Default] = Generica : SoloTesto = CicloAttivo
+        Principale = Generica : Breve = CicloAttivo
+        DescUnica = Generica : DescrizioneDocumento = CicloAttivo
+        FatturePreventivi = CicloAttivo
+        DescPred1 = CicloAttivo
+        DescBreve = CicloAttivo
     End Enum
 
 

@@ -38,6 +38,15 @@ Namespace Access
             userLocked
             deviceLocked
             [error]
+            NO_REQUEST = noUserProvided
+            CONFIRMATION_AWAITED = mailConfirmation
+            CONFIRMATION_MANAGER = managerRequest
+            WAITING_APPROVAL_MANAGER = waitingManagerApproval
+            DENIED_REQUEST = accessDenied
+            APPROVED_REQUEST = accessApproved
+            USER_LOCKED = userLocked
+            DEVICE_LOCKED = deviceLocked
+            WAITING_APPROVAL_COMPANY = 10
         End Enum
 
         ''' <summary>

@@ -21,6 +21,9 @@ Namespace Warehouse
         <Runtime.Serialization.EnumMember> No_Operation = 0
         <Runtime.Serialization.EnumMember> Load = 1
         <Runtime.Serialization.EnumMember> Withdrawal = 2
+        IncreaseQuantity = Load
+        DecreaseQuantity = Withdrawal
+        Scarico = Withdrawal
     End Enum
 
     ''' <summary>

@@ -25,6 +25,11 @@ Namespace Warehouse
         <System.Runtime.Serialization.EnumMember()> DeleteWithdrawal = 3
         <System.Runtime.Serialization.EnumMember()> ProductNotFound = 4
         <System.Runtime.Serialization.EnumMember()> NegativeWithdrawal = 5
+        <Runtime.Serialization.EnumMember> DataBaseError = 6
+        <Runtime.Serialization.EnumMember> Integration = 7
+        <Runtime.Serialization.EnumMember> KeyError = 8
+        <Runtime.Serialization.EnumMember> ProductError = 9
+        <Runtime.Serialization.EnumMember> WithdrawalErrorList = 10
     End Enum
 
     ''' <summary>
@@ -40,6 +45,13 @@ Namespace Warehouse
         <System.Runtime.Serialization.EnumMember()> NoDefaultWarehouse = 3
         <System.Runtime.Serialization.EnumMember()> NotValidWarehouse = 4
         <System.Runtime.Serialization.EnumMember()> NegativeWithdrawal = 5
+        ER_NessunErrore = NoError
+        ER_GenericError = GenericError
+        <Runtime.Serialization.EnumMember> Application = 6
+        <Runtime.Serialization.EnumMember> DataBaseError = 7
+        <Runtime.Serialization.EnumMember> Integration = 8
+        <Runtime.Serialization.EnumMember> RegistrationRow = 9
+        <Runtime.Serialization.EnumMember> WarehouseError = 10
     End Enum
 
     <System.Runtime.Serialization.DataContractAttribute()>
@@ -56,6 +68,15 @@ Namespace Warehouse
         <System.Runtime.Serialization.EnumMember()> DestinationSiteError = 9
         <System.Runtime.Serialization.EnumMember()> NegativeWithdrawal = 10
         <System.Runtime.Serialization.EnumMember()> ComplaintCode = 11
+        LottoNeeded = LotNumberRequired
+        ErrorLotDate = InvalidLotDate
+        ErrorLotExpDate = InvalidLotDateExp
+        LottoError = InvalidLot
+        SiteError = OriginSiteError
+        Negativity = NegativeWithdrawal
+        ComplaintError = ComplaintCode
+        <Runtime.Serialization.EnumMember> DataBaseError = 12
+        <Runtime.Serialization.EnumMember> Integration = 13
     End Enum
 
 End Namespace

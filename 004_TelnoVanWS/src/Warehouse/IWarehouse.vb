@@ -11,15 +11,15 @@ Namespace Warehouse
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function GetEntityBusinessName(EntityCode As String) As String
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function GetAssetInfo(AssetCode As String, AssetLot As String) As GetResult(Of AssetInfo)
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function CheckDDTNumber(DDTNumber As Integer) As Boolean
-        <OperationContract, WebInvoke(Method:="POST", UriTemplate:="CorrectionSite?IntLotNumber={IntLotNumber}&ProductCode={ProductCode}&Quantity={Quantity}&OriginSite={OriginSite}&EmployeeCode={EmployeeCode}&WarehouseStockCorrection={WarehouseStockCorrection}&Warehouse={Warehouse}", ResponseFormat:=WebMessageFormat.Json)> Function CorrectionSite(IntLotNumber As String, ProductCode As String, Quantity As Decimal, OriginSite As String, EmployeeCode As String, WarehouseStockCorrection As Boolean, Warehouse As String) As String
-        <OperationContract, WebInvoke(Method:="POST", UriTemplate:="GenerateTag?ProductCode={ProductCode}&LotNumber={LotNumber}&TagFormat={TagFormat}&Quantity={Quantity}&TagNumber={TagNumber}&EntityCode={EntityCode}", ResponseFormat:=WebMessageFormat.Json)> Function GenerateTag(ProductCode As String, LotNumber As String, TagFormat As Integer, Quantity As Decimal, TagNumber As Integer, EntityCode As String) As Boolean
+        <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.WrappedRequest)> Function CorrectionSite(IntLotNumber As String, ProductCode As String, Quantity As Decimal, OriginSite As String, EmployeeCode As String, WarehouseStockCorrection As Boolean, Warehouse As String) As String
+        <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.WrappedRequest)> Function GenerateTag(ProductCode As String, LotNumber As String, TagFormat As Integer, Quantity As Decimal, TagNumber As Integer, EntityCode As String) As Boolean
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function CheckLotProduct(ProductCode As String, LotNumber As String) As Boolean
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function CheckSiteCode(ConfigurationCode As String, SiteCode As String) As Boolean
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function GetLastShipPrepInSite(SiteCode As String) As Result
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function SendInventory(Inventory As Inventory) As List(Of Inventory_Row)
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function SendMovement(MovementsList As MovementsList) As String
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function SendPickingList(PickingList As PickingList) As PickingList
-        <OperationContract, WebInvoke(Method:="POST", UriTemplate:="SendPickingList_STR?SerializedPickingList={SerializedPickingList}", ResponseFormat:=WebMessageFormat.Json)> Function SendPickingList_STR(SerializedPickingList As String) As PickingList
+        <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function SendPickingList_STR(SerializedPickingList As String) As PickingList
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function SearchLotNumber(ProductCode As String) As List(Of String)
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function GetChildListStatus(Key As Integer) As List(Of PickingList)
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function GetShowRoomInfo(Product As String) As ShowRoomInfo
@@ -28,8 +28,8 @@ Namespace Warehouse
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function ProductionManualCorrection(ProductionCorrection As ProductionOrderCorrectionItem) As Result
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function AssetManualCorrection(AssetInfo As AssetInfo) As GetResult(Of AssetInfo)
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function PackingListLabel(PackingLabel As PackingLabel) As Result
-        <OperationContract, WebInvoke(Method:="POST", UriTemplate:="BindBarcodeToProduct?ProductCode={ProductCode}&Barcode={Barcode}&IsMasterBox={IsMasterBox}", ResponseFormat:=WebMessageFormat.Json)> Function BindBarcodeToProduct(ProductCode As String, Barcode As String, IsMasterBox As Boolean) As String
-        <OperationContract, WebInvoke(Method:="POST", UriTemplate:="Lorrenix_ConvertLabel?Label={Label}&User={User}", ResponseFormat:=WebMessageFormat.Json)> Function Lorrenix_ConvertLabel(Label As String, User As String) As String
+        <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.WrappedRequest)> Function BindBarcodeToProduct(ProductCode As String, Barcode As String, IsMasterBox As Boolean) As String
+        <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.WrappedRequest)> Function Lorrenix_ConvertLabel(Label As String, User As String) As String
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function setBadged(Badge As Badge) As BadgeResult
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function GetPickingListDetails_STR(ListKey As Integer) As String
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function GetProduct(ProductCode As String) As Product
@@ -45,10 +45,10 @@ Namespace Warehouse
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function GetAvailableQuantity(IntLotNumber As String, Site As String, ProductCode As String, EntityCode As String, Warehouse As String) As Result
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function GetOpenLists(Type As PWKernel.FunzioniMagazzino.TipoListaMovimentazione, Code As String) As List(Of PickingList)
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function GetPickingListDetails(ListKey As Integer) As PickingList
-        <OperationContract, WebInvoke(Method:="POST", UriTemplate:="AddPackage?Key={Key}", ResponseFormat:=WebMessageFormat.Json)> Function AddPackage(Key As String) As Result
+        <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function AddPackage(Key As String) As Result
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function MoveSite(Item As ManualHandlingItem) As String
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function CreatePickingList(PickingList As PickingList) As Boolean
-        <OperationContract, WebInvoke(Method:="POST", UriTemplate:="CreatePickingList_STR?SerializedPickingList={SerializedPickingList}", ResponseFormat:=WebMessageFormat.Json)> Function CreatePickingList_STR(SerializedPickingList As String) As Boolean
-        <OperationContract, WebInvoke(Method:="POST", UriTemplate:="LockPickingList?ListKey={ListKey}&EmployeeCode={EmployeeCode}", ResponseFormat:=WebMessageFormat.Json)> Function LockPickingList(ListKey As Integer, EmployeeCode As String) As Boolean
+        <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function CreatePickingList_STR(SerializedPickingList As String) As Boolean
+        <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.WrappedRequest)> Function LockPickingList(ListKey As Integer, EmployeeCode As String) As Boolean
     End Interface
 End Namespace
