@@ -193,7 +193,7 @@ Partial Class OperazioniFatture
             CercaCliente.Filter = "TIPO = 'CLIENTE'"
             CercaCliente.Width = Unit.Percentage(98)
             CercaCliente.NumeroMinimoCaratteriXAutocompletamentoValue = 1
-            CercaCliente.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Any
+            CercaCliente.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Mixed
 
             CellaTabellaBianca.Controls.Add(CercaCliente)
             CellaTabellaBianca.Width = Unit.Percentage(34)
@@ -242,7 +242,7 @@ Partial Class OperazioniFatture
             CercaCliente.orderBy = "DESCRIZIONE"
             CercaCliente.Width = Unit.Percentage(98)
             CercaCliente.NumeroMinimoCaratteriXAutocompletamentoValue = 1
-            CercaCliente.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Any
+            CercaCliente.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Mixed
 
             CellaTabellaBianca.Controls.Add(CercaCliente)
             CellaTabellaBianca.Width = Unit.Percentage(34)
@@ -670,7 +670,7 @@ Partial Class OperazioniFatture
             RicerCodRitenuta.FiltraStato = True
             RicerCodRitenuta.Width = Unit.Percentage(98)
             RicerCodRitenuta.NumeroMinimoCaratteriXAutocompletamentoValue = 1
-            RicerCodRitenuta.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Any
+            RicerCodRitenuta.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Mixed
             ' When the invoice already has a code, the search is limited to that single code.
             If (CodRitenuta & "").Trim <> "" Then
                 RicerCodRitenuta.Filter = " CODICE='" & (CodRitenuta & "").Trim & "'"

@@ -266,8 +266,8 @@ Partial Public Class AreaTransitoRigheFattura
 
     Private Sub StampaTabella_ToolBar(ByRef DBData As OdbcConnection, ByVal RecordLock As TelnoVan.TelnoVan.RecordLock, ByVal trovatoRigaDaProporzionare As Boolean)
         Try
-            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolareatransitorighefattura", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Nessuno)
-            ToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.RighePrefetture
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolareatransitorighefattura", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
+            ToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.Standard
 
             'Verifico quale pulsante di ricerca mostrare
             Dim Tooltip As String = ""
@@ -279,7 +279,7 @@ Partial Public Class AreaTransitoRigheFattura
                 MyUrl += "&prefattura=true"
                 GeneraUrl(MyUrl, True, True)
                 If Language.ContainsKey("creaprefattura") Then Tooltip = Language.Item("creaprefattura") Else Tooltip = "creaprefattura"
-                ToolBar.AddButton("AjaxExecute('" & MyUrl & "','" & ParametroScript("container2") & "','POST')", "ButtonOffer", Tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.StampaSezione, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & MyUrl & "','" & ParametroScript("container2") & "','POST')", "ButtonOffer", Tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
             Else
                 Dim GestisciFatture As Boolean
                 If ListaParametri.ContainsKey("GESTISCIFATTURE") AndAlso Boolean.Parse(ListaParametri("GESTISCIFATTURE") & "") AndAlso ListaFunzioni.ContainsKey("GESTISCIFATTURE") Then
@@ -293,7 +293,7 @@ Partial Public Class AreaTransitoRigheFattura
                     MyUrl += "&azione=trasformarighefatturaintransito"
                     GeneraUrl(MyUrl, True, True)
                     If Language.ContainsKey("creafattura") Then Tooltip = Language.Item("creafattura") Else Tooltip = "creafattura"
-                    ToolBar.AddButton("AjaxExecute('" & MyUrl & "','" & ParametroScript("container2") & "','POST')", "ButtonAccept", Tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.StampaSezione, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & MyUrl & "','" & ParametroScript("container2") & "','POST')", "ButtonAccept", Tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
 
                     If trovatoRigaDaProporzionare Then
                         MyUrl = "app=" & ParametroScript("app")
@@ -301,7 +301,7 @@ Partial Public Class AreaTransitoRigheFattura
                         MyUrl += "&azione=riproporzionaspeseintransito"
                         GeneraUrl(MyUrl, True, True)
                         If Language.ContainsKey("riproporzionaspese") Then Tooltip = Language.Item("riproporzionaspese") Else Tooltip = "riproporzionaspese"
-                        ToolBar.AddButton("AjaxExecute('" & MyUrl & "','" & ParametroScript("container2") & "','POST')", "ButtonError", Tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.StampaSezione, Nothing)
+                        ToolBar.AddButton("AjaxExecute('" & MyUrl & "','" & ParametroScript("container2") & "','POST')", "ButtonError", Tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
                     End If
                 End If
             End If
@@ -314,16 +314,16 @@ Partial Public Class AreaTransitoRigheFattura
             GeneraUrl(MyUrl, True, False)
 
             If Language.ContainsKey("ricarica") Then Tooltip = Language.Item("ricarica") Else Tooltip = "ricarica"
-            ToolBar.AddButton("AjaxExecute('" & MyUrl & "','" & ParametroScript("container1") & "','POST')", "ButtonRefresh", Tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.NuovaScheda, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & MyUrl & "','" & ParametroScript("container1") & "','POST')", "ButtonRefresh", Tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
 
 
             If Language.ContainsKey("tornaaselezione") Then Tooltip = Language.Item("tornaaselezione") Else Tooltip = "tornaaselezione"
             MyUrl = "app=" & ParametroScript("app") & "&page=2"
             GeneraUrl(MyUrl, True, False)
-            ToolBar.AddButton("window.location.href='default.aspx?" & MyUrl & "';", "ButtonDesktop", Tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Desktop, Nothing)
+            ToolBar.AddButton("window.location.href='default.aspx?" & MyUrl & "';", "ButtonDesktop", Tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F12Key, Nothing)
 
             If Language.ContainsKey("tornaadesktop") Then Tooltip = Language.Item("tornaadesktop") Else Tooltip = "tornaadesktop"
-            ToolBar.AddButton("window.location.href = 'default.aspx?app=" & ParametroScript("app") & "&page=1';", "ButtonDesktop", Tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Utility, Nothing)
+            ToolBar.AddButton("window.location.href = 'default.aspx?app=" & ParametroScript("app") & "&page=1';", "ButtonDesktop", Tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F12Key, Nothing)
 
             StampaTabella_ToolBar_Caption(ToolBar)
 
@@ -1749,7 +1749,7 @@ Partial Public Class AreaTransitoRigheFattura
             MyInput.ID = "ButtonMenu_" & RigaFatturaInTransito.Chiave
             myString = ""
             If Language.ContainsKey("azioni") Then myString = Language.Item("azioni") Else myString = "azioni"
-            Dim MyMenu As New ControlliGrafici.CascadeMenu(Login, "Menu_" & RigaFatturaInTransito.Chiave, Me.ClientID, True, False, myString, ControlliGrafici.CascadeMenu.MenuColor.Generico)
+            Dim MyMenu As New ControlliGrafici.CascadeMenu(Login, "Menu_" & RigaFatturaInTransito.Chiave, Me.ClientID, True, False, myString)
             If RigaFatturaInTransito.ProporzionaValoreSuFatt = 0 Then
                 Dim Url As String = "app=" & ParametroScript("app")
                 Url += "&page=3"
@@ -1758,7 +1758,7 @@ Partial Public Class AreaTransitoRigheFattura
                 Url += "&chiaveriga=" & RigaFatturaInTransito.Chiave
                 GeneraUrl(Url, True, True)
                 If Language.ContainsKey("modificariga") Then myString = Language.Item("modificariga") Else myString = "modificariga"
-                MyMenu.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonModify", myString, ControlliGrafici.CascadeMenu.Direzione.Basso)
+                MyMenu.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonModify", myString, ControlliGrafici.CascadeMenu.Direzione.Destra)
             End If
             If Not (ListaParametri.ContainsKey("NOMODDESCPROD") AndAlso ListaParametri.Item("NOMODDESCPROD") <> "") OrElse Not Boolean.Parse(ListaParametri.Item("NOMODDESCPROD")) Then
                 Dim Url As String = "app=" & ParametroScript("app")
@@ -1768,7 +1768,7 @@ Partial Public Class AreaTransitoRigheFattura
                 Url += "&chiaveriga=" & RigaFatturaInTransito.Chiave
                 GeneraUrl(Url, True, True)
                 If Language.ContainsKey("modificadescrizione") Then myString = Language.Item("modificadescrizione") Else myString = "modificadescrizione"
-                MyMenu.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonModify", myString, ControlliGrafici.CascadeMenu.Direzione.Basso)
+                MyMenu.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonModify", myString, ControlliGrafici.CascadeMenu.Direzione.Destra)
             End If
 
             If RigaFatturaInTransito.Promozione <> 0 AndAlso RigaFatturaInTransito.ChiaveRigaDDT = 0 Then
@@ -1779,7 +1779,7 @@ Partial Public Class AreaTransitoRigheFattura
                 Url += "&chiavedettagliopromozione='+ encodeURIComponent('" & Utility.ValidateString(CType(RigaFatturaInTransito.Promozione, String) & "", MatchType.Generico) & "')+'"
                 GeneraUrl(Url, True, True)
                 If Language.ContainsKey("slegapromozione") Then myString = Language.Item("slegapromozione") Else myString = "slegapromozione"
-                MyMenu.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonUncheck", myString, ControlliGrafici.CascadeMenu.Direzione.Basso)
+                MyMenu.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonUncheck", myString, ControlliGrafici.CascadeMenu.Direzione.Destra)
             End If
 
             If RigaFatturaInTransito.ChiaveDDT = 0 Then
@@ -1789,7 +1789,7 @@ Partial Public Class AreaTransitoRigheFattura
                 Url += "&chiavirighefatturavendita=" & RigaFatturaInTransito.Chiave
                 GeneraUrl(Url, True, True)
                 If Language.ContainsKey("eliminariga") Then myString = Language.Item("eliminariga") Else myString = "eliminariga"
-                MyMenu.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonDelete", myString, ControlliGrafici.CascadeMenu.Direzione.Basso)
+                MyMenu.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonDelete", myString, ControlliGrafici.CascadeMenu.Direzione.Destra)
             End If
 
             If RigaFatturaInTransito.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Normale Then
@@ -1803,13 +1803,13 @@ Partial Public Class AreaTransitoRigheFattura
                     Url += "&opzione=sololettura"
                     GeneraUrl(Url, True, True)
                     If Language.ContainsKey("gestioneprelievolotti") Then myString = Language.Item("gestioneprelievolotti") Else myString = "gestioneprelievolotti"
-                    MyMenu.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonPackageDown", myString, ControlliGrafici.CascadeMenu.Direzione.Basso)
+                    MyMenu.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonPackageDown", myString, ControlliGrafici.CascadeMenu.Direzione.Destra)
                 End If
             End If
 
             MyCell.Controls.Add(MyInput)
             Me.Controls.Add(MyMenu)
-            MyMenu.LinkToControl(MyInput, ControlliGrafici.CascadeMenu.MouseButtons.left, ControlliGrafici.CascadeMenu.Direzione.Alto, False)
+            MyMenu.LinkToControl(MyInput, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra, False)
             MyRow.Cells.Add(MyCell)
 
             Table.Rows.Add(MyRow)

@@ -403,7 +403,7 @@ Partial Public Class OperazioniFattureProforma
                 Next key
 
                 Me.Controls.Add(New WebWindow.PWWindow(Login, Language, ListaFunzioni, "at_prodottoobsoleto", Request, ,
-                                                       ajaxcall:="AjaxExecute('" & HttpUtility.JavaScriptStringEncode(ActionYes & "&prodottoobsoleto=" & Request("prodotto")) & "','" & HttpUtility.JavaScriptStringEncode(If(Request("container2"), "")) & "','POST','windowrigafatturaproforma');"))
+                                                       DeactivateWindowValue:="windowrigafatturaproforma", UrlConfermatoValue:=HttpUtility.JavaScriptStringEncode("&prodottoobsoleto=" & Request("prodotto"))))
             End If
             '#Fine gestione prodotto obsoleto
 

@@ -123,7 +123,7 @@ Partial Public Class SchedaFatturaProforma
                 Else
                     TestoMenu = "modifica"
                 End If
-                MenuInserisci.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonModify", TestoMenu, ControlliGrafici.CascadeMenu.Direzione.Out)
+                MenuInserisci.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonModify", TestoMenu, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
                 Url = "app=" & Request("app")
                 Url += "&page=10"
@@ -136,8 +136,8 @@ Partial Public Class SchedaFatturaProforma
                 Else
                     TestoMenu = "elimina"
                 End If
-                MenuInserisci.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonDelete", TestoMenu, ControlliGrafici.CascadeMenu.Direzione.In)
-                MenuInserisci.LinkToControl(ButtonDownload, ControlliGrafici.CascadeMenu.MouseButtons.sinistro, ControlliGrafici.CascadeMenu.Direzione.Out, False)
+                MenuInserisci.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonDelete", TestoMenu, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
+                MenuInserisci.LinkToControl(ButtonDownload, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra, False)
                 Me.Controls.Add(MenuInserisci)
 
                 Cella.Controls.Add(ButtonDownload)
@@ -267,7 +267,7 @@ Partial Public Class SchedaFatturaProforma
     Private Sub StampaTabellaNote_ToolBar()
         Try
             Dim ToolBar As ControlliGrafici.ToolBar
-            ToolBar = New ControlliGrafici.ToolBar(Login, "ToolNote", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Si)
+            ToolBar = New ControlliGrafici.ToolBar(Login, "ToolNote", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
 
             Dim TestoMenu As String = ""
 
@@ -299,7 +299,7 @@ Partial Public Class SchedaFatturaProforma
                     End If
                 End If
 
-                ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonAdd", TestoMenu, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Inserimento, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonAdd", TestoMenu, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
 
             End If
 

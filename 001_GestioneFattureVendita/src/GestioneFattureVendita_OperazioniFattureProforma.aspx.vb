@@ -203,10 +203,10 @@ Partial Public Class OperazioniFattureProforma
             Window.OnCloseWindow = "DeActivateActionKeyList('windowcomponenteimballo');DeActivateFunctionKeyList('toolwindowcomponenteimballo');"
             Me.Controls.Add(Window)
             'Generazione ActionKeyList della Window 
-            Dim ActionKeyList As New ControlliGrafici.KeyboardManager(Login, ControlliGrafici.KeyboardManager.KeyboardButtonsListAction.Nessuna, "windowcomponenteimballo")
+            Dim ActionKeyList As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowcomponenteimballo")
             Me.Controls.Add(ActionKeyList)
             'Generazione FunctionKeyList della Window 
-            Dim FunctionKeyList As New ControlliGrafici.KeyboardManager(Login, ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction.Nessuna, "toolwindowcomponenteimballo")
+            Dim FunctionKeyList As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowcomponenteimballo")
             Me.Controls.Add(FunctionKeyList)
 
             'Generazione div per il popup ricerca componente imballo

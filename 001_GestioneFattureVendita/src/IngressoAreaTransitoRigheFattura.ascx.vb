@@ -66,7 +66,7 @@ Public Class IngressoAreaTransitoRigheFattura
                     ' Shows which user is working on the customer. The user is taken from the
                     ' idlogin request value.
                     Dim MyInfoWin As InfoWindow = New WebWindow.InfoWindow(Login, "popuperrore")
-                    MyInfoWin.Icon = InfoWindow.IconType.Window_Critical
+                    MyInfoWin.Icon = InfoWindow.IconType.[Error]
                     MyInfoWin.Title = Language("errore")
                     MyInfoWin.Message = Language("lutente") & Utility.RecuperaInformazioniLogin(Request("idlogin")).DescrizioneUtente & Language("staattualmentelavorandosulcliente")
                     MyInfoWin.Height = 150
@@ -241,7 +241,7 @@ Public Class IngressoAreaTransitoRigheFattura
     Private Sub StampaTabella_ToolBar()
         Try
             'Toolbar
-            Dim ToolbarGenerica As New ToolBar(Login, "toolingareatrfatt", False, ToolBar.AttivaStutturaTastiFunzione.No)
+            Dim ToolbarGenerica As New ToolBar(Login, "toolingareatrfatt", False, ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
 
             'Bottoni toolbar
             Dim testo As String = ""
@@ -255,7 +255,7 @@ Public Class IngressoAreaTransitoRigheFattura
             Else
                 testo = "nuoverighepercliente"
             End If
-            ToolbarGenerica.AddButton("AjaxExecute('" & Url & "','" & ParametroScript(Request("container2")) & "','POST')", "ButtonAdd", testo, KeyboardManager.KeyboardButtonsFunction.Nuovo, Nothing)
+            ToolbarGenerica.AddButton("AjaxExecute('" & Url & "','" & ParametroScript(Request("container2")) & "','POST')", "ButtonAdd", testo, KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
 
             Url = "app=" & ParametroUrl(Request("app"))
             Url += "&page=3"
@@ -281,7 +281,7 @@ Public Class IngressoAreaTransitoRigheFattura
                 End If
             End If
 
-            ToolbarGenerica.AddButton("AjaxExecute('" & Url & "','" & ParametroScript(Request("container2")) & "','POST')", "ButtonAdd", testo, KeyboardManager.KeyboardButtonsFunction.Custom1, Nothing)
+            ToolbarGenerica.AddButton("AjaxExecute('" & Url & "','" & ParametroScript(Request("container2")) & "','POST')", "ButtonAdd", testo, KeyboardManager.KeyboardButtonsFunction.F3Key, Nothing)
 
             Url = "app=" & ParametroUrl(Request("app"))
             Url += "&page=3"
@@ -325,14 +325,14 @@ Public Class IngressoAreaTransitoRigheFattura
                     testo = "fatturazionedimassa"
                 End If
             End If
-            ToolbarGenerica.AddButton("AjaxExecute('" & Url & "','" & ParametroScript(Request("container2")) & "','POST')", "ButtonAdd", testo, KeyboardManager.KeyboardButtonsFunction.Custom2, Nothing)
+            ToolbarGenerica.AddButton("AjaxExecute('" & Url & "','" & ParametroScript(Request("container2")) & "','POST')", "ButtonAdd", testo, KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
 
             If Language.ContainsKey("tornaadesktop") = True Then
                 testo = Language("tornaadesktop")
             Else
                 testo = "tornaadesktop"
             End If
-            ToolbarGenerica.AddButton("window.location.href = 'default.aspx?app=" & ParametroUrl(Request("app")) & "&page=1';", "ButtonDesktop", testo, KeyboardManager.KeyboardButtonsFunction.Esci, Nothing)
+            ToolbarGenerica.AddButton("window.location.href = 'default.aspx?app=" & ParametroUrl(Request("app")) & "&page=1';", "ButtonDesktop", testo, KeyboardManager.KeyboardButtonsFunction.F12Key, Nothing)
 
             'Aggiunge la toolbar
             Me.Controls.Add(ToolbarGenerica)
@@ -555,7 +555,7 @@ Public Class IngressoAreaTransitoRigheFattura
             If (Request("findcliefatt") & "").Trim <> "" Then
                 MyPopupRicerca.Value = Request("findcliefatt") & ""
             End If
-            MyPopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SelezioneMultipla
+            MyPopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             MyCell.Controls.Add(MyPopupRicerca)
             MyRow.Cells.Add(MyCell)
 
@@ -571,7 +571,7 @@ Public Class IngressoAreaTransitoRigheFattura
             If (Request("findcliesped") & "").Trim <> "" Then
                 MyPopupRicerca.Value = Request("findcliesped") & ""
             End If
-            MyPopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SelezioneMultipla
+            MyPopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             MyCell.Controls.Add(MyPopupRicerca)
             MyRow.Cells.Add(MyCell)
 
@@ -586,7 +586,7 @@ Public Class IngressoAreaTransitoRigheFattura
             MyPopupRicerca.DescriptionField = "DESCRIZIONE"
             MyPopupRicerca.Width = Unit.Percentage(98)
             MyPopupRicerca.NumeroMinimoCaratteriXAutocompletamentoValue = 1
-            MyPopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SelezioneMultipla
+            MyPopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             If (Request("findcausale") & "").Trim <> "" Then
                 MyPopupRicerca.Value = Request("findcausale") & ""
             End If
@@ -604,7 +604,7 @@ Public Class IngressoAreaTransitoRigheFattura
             MyPopupRicerca.DescriptionField = "DESCRIZIONE"
             MyPopupRicerca.Width = Unit.Percentage(98)
             MyPopupRicerca.NumeroMinimoCaratteriXAutocompletamentoValue = 1
-            MyPopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SelezioneMultipla
+            MyPopupRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             If (Request("findmodalitapagamento") & "").Trim <> "" Then
                 MyPopupRicerca.Value = Request("findmodalitapagamento") & ""
             End If

@@ -193,7 +193,7 @@ Partial Class OperazioniFattureProforma
 
                 'recupero le note che si sono generate relativamente alle referenze (se gestita con le configurazioni e gli elementi)
                 If RigaOrdine.TipoRiga = TipoRigaCicloAttivo.Prodotto Then
-                    Dim ReferenzaRigaOrdine As ReferenzaRiga = FunzioniOrdiniVendita.RecuperaReferenzaRiga(CDOUtility, TransazioneSQL, RigaOrdine.Chiave)
+                    Dim ReferenzaRigaOrdine As PWKernel.FunzioniOrdiniVendita.ReferenzaRiga = FunzioniOrdiniVendita.RecuperaReferenzaRiga(CDOUtility, TransazioneSQL, RigaOrdine.Chiave)
                     ' The reference stored on the order row takes precedence over a computed one.
                     ' A key of 0 means the row has none.
                     If ReferenzaRigaOrdine.Chiave > 0 Then 'se chiave della referenza è 0, allora non c'è una referenza associata alla riga

@@ -2002,12 +2002,12 @@ Partial Public Class OperazioniFatture
                 ContainerRiferimentiFatture.Filter = "INTESTATARIO IN('" & IntestatariFattura.Replace(",", "','") & "') AND CAUSALE IN('" & CausaliSelezionabili.Replace(",", "','") & "') "
                 ContainerRiferimentiFatture.orderBy = "CHIAVE DESC"
                 'da dt2955 se non è tra le causali da abilitare la ricerca del documento di riferimento deve essere non selezionabile
-                ContainerRiferimentiFatture.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.MultiSelect
+                ContainerRiferimentiFatture.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
                 'da dt2955 per le fatture ed le note di credito selezionare solo le fatture di riferimento precedenti alla data documento emessa
                 If ObjCausale.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.Fatture OrElse ObjCausale.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.NotaCreditoClienti Then
                     ContainerRiferimentiFatture.Filter &= " AND DATAFATTURA <= " & DataFattura
                     If If(TipoDocTrasmDaFlusso, "").Trim.IndexOf(ObjCausale.TipoDocTrasm) = -1 Then
-                        ContainerRiferimentiFatture.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Singola
+                        ContainerRiferimentiFatture.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
                     Else
                         'se c'è l'inserimento del rif fatt ele cambio la classe del campo
                         ContainerRiferimentiFatture.OnChangeValue = "if($('" & Me.ClientID & "_RicercaRiferimentiFatture_Hidden').value !== '') {" & _

@@ -492,7 +492,7 @@ Partial Public Class OperazioniFatture
             RicercaCausale = New PopUpRicerca.PopupRicerca(Login, "RicercaContattoRifIntestatario", "an_enti_cont", ClientID & "_Container4", Login.DBAziendaString, Application, ClientID & "_Container5", False, Nothing)
             RicercaCausale.CodeField = "CODICE"
             RicercaCausale.DescriptionField = "DESCRIZIONE"
-            RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice_Descrizione
+            RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             RicercaCausale.Width = Unit.Percentage(90)
             ' Single quotes are doubled so the code stays inside the SQL literal.
             RicercaCausale.Filter = "ELEMENTO='" & (CodClienteFatt & "").Replace("'", "''") & "'"
@@ -575,7 +575,7 @@ Partial Public Class OperazioniFatture
             RicercaCausale.Width = Unit.Percentage(96)
             RicercaCausale.CodeField = "CODICE"
             RicercaCausale.DescriptionField = "CONCAT(DESCRIZIONE,' (',INDIRIZZO,' ',CIVICO,' ',LOCALITA,')')"
-            RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice_Descrizione
+            RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             RicercaCausale.Filter = "ELEMENTO='" & objIntestatario.Codice & "'"
 
             ' Address fallback order: the posted value, then the source invoice's address, then
@@ -660,7 +660,7 @@ Partial Public Class OperazioniFatture
             RicercaCausale = New PopUpRicerca.PopupRicerca(Login, "RicercaContattoRifFatturazione", "an_enti_cont", ClientID & "_Container4", Login.DBAziendaString, Application, ClientID & "_Container5", False, Nothing)
             RicercaCausale.CodeField = "CODICE"
             RicercaCausale.DescriptionField = "DESCRIZIONE"
-            RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice_Descrizione
+            RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             RicercaCausale.Width = Unit.Percentage(90)
             RicercaCausale.Filter = "ELEMENTO='" & objClieFatt.Codice & "'"
 
@@ -733,7 +733,7 @@ Partial Public Class OperazioniFatture
             RicercaCausale.Width = Unit.Percentage(96)
             RicercaCausale.CodeField = "CODICE"
             RicercaCausale.DescriptionField = "CONCAT(DESCRIZIONE,' (',INDIRIZZO,' ',CIVICO,' ',LOCALITA,')')"
-            RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice_Descrizione
+            RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             RicercaCausale.Filter = "ELEMENTO='" & (objClieFatt.Codice & "").Trim() & "'"
 
             Dim CodIndirizzoClieFatt As Integer = 0
@@ -824,7 +824,7 @@ Partial Public Class OperazioniFatture
             RicercaCausale = New PopUpRicerca.PopupRicerca(Login, "RicercaContattoRifSpedizione", "an_enti_cont", ClientID & "_Container4", Login.DBAziendaString, Application, ClientID & "_Container5", False, Nothing)
             RicercaCausale.CodeField = "CODICE"
             RicercaCausale.DescriptionField = "DESCRIZIONE"
-            RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice_Descrizione
+            RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             RicercaCausale.Width = Unit.Percentage(90)
             RicercaCausale.Filter = "ELEMENTO='" & (CodClienteSped & "").Replace("'", "''") & "'"
 
@@ -900,7 +900,7 @@ Partial Public Class OperazioniFatture
             RicercaCausale.Width = Unit.Percentage(96)
             RicercaCausale.CodeField = "CODICE"
             RicercaCausale.DescriptionField = "CONCAT(DESCRIZIONE,' (',INDIRIZZO,' ',CIVICO,' ',LOCALITA,')')"
-            RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice_Descrizione
+            RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             RicercaCausale.Filter = "ELEMENTO='" & (CodClienteSped & "").Replace("'", "''") & "'"
 
             Dim CodIndirizzoClieSped As Integer = 0
@@ -975,7 +975,7 @@ Partial Public Class OperazioniFatture
                         RicercaCausale.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.multiple
                     End If
                 End If
-                RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice_Descrizione
+                RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
                 ' A posted value always wins. If the chosen reason is an invoice type different
                 ' from the source invoice's reason, the source invoice itself becomes the default
                 ' reference.

@@ -467,7 +467,7 @@ Partial Public Class OperazioniFatture
         ' the checked keys.
         Try
 
-            Dim ToolBar As ToolBar = New ToolBar(Login, "toolricercacodafatture", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Nessuna)
+            Dim ToolBar As ToolBar = New ToolBar(Login, "toolricercacodafatture", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
             Dim Titolo As String = ""
             Dim Url As String = ""
 
@@ -479,7 +479,7 @@ Partial Public Class OperazioniFatture
             End If
             ' Select and deselect all reach only rows that have a checkbox, which means unsent
             ' DaFatturaInt entries.
-            ToolBar.AddButton("CheckboxSelection(true,'" & Me.ClientID & "_TabellaCodaInvio');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+            ToolBar.AddButton("CheckboxSelection(true,'" & Me.ClientID & "_TabellaCodaInvio');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             'DESELEZIONA TUTTO
             If Language.ContainsKey("deselezionatutto") = True Then
@@ -487,7 +487,7 @@ Partial Public Class OperazioniFatture
             Else
                 Titolo = "deselezionatutto"
             End If
-            ToolBar.AddButton("CheckboxSelection(false,'" & Me.ClientID & "_TabellaCodaInvio');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+            ToolBar.AddButton("CheckboxSelection(false,'" & Me.ClientID & "_TabellaCodaInvio');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             'AGGIORNA
             Url = "app=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("app"))
@@ -506,7 +506,7 @@ Partial Public Class OperazioniFatture
             Else
                 Titolo = "aggiornaselezionati"
             End If
-            ToolBar.AddButton("AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST', 'windowcodainviofattele');", "ButtonRefresh", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST', 'windowcodainviofattele');", "ButtonRefresh", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             Window.Controls.Add(ToolBar)
 

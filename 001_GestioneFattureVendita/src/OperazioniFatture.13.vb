@@ -41,7 +41,7 @@ Partial Public Class OperazioniFatture
 
                 ' The customer's country is needed to choose the print configurations. An empty
                 ' code means the customer record was not found.
-                Dim anaFatt As FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(dbdata, Fattura.IntestatarioOriginale, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.Predefinitoperelemento, False, False, False, False, False)
+                Dim anaFatt As PWKernel.FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(dbdata, Fattura.IntestatarioOriginale, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.Predefinitoperelemento, False, False, False, False, False)
                 If (anaFatt.Codice & "").Trim = "" Then Throw New Exception("er_PrelevaAnagraficaElementi_" & Fattura.IntestatarioOriginale)
 
                 Dim listPar As System.Collections.ArrayList = FunzioniStampe.RecuperaConfigurazioni(dbdata, PWKernel.FunzioniStampe.Tipologia.FattureVendita,
@@ -62,7 +62,7 @@ Partial Public Class OperazioniFatture
 
                         ' The document is archived at most once, by the first configuration that
                         ' needs it. Later configurations reuse ChiaveArchiviazione.
-                        For Each conf As FunzioniStampe.ConfigurazioneStampa In listPar
+                        For Each conf As PWKernel.FunzioniStampe.ConfigurazioneStampa In listPar
                             ' The negated test is true when AutoStampa is StampaGeneraStampa or
                             ' StampaStampa. Together with StampaGeneraInviaMail, these are the
                             ' three modes that work from the archived copy.
@@ -419,7 +419,7 @@ Partial Public Class OperazioniFatture
                 dbDataDocTran.Commit()
                 dbdatatran.Commit()
 
-                Dim anaFatt As FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(dbdata, intestatario, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.Predefinitoperelemento, False, False, False, False, False)
+                Dim anaFatt As PWKernel.FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(dbdata, intestatario, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.Predefinitoperelemento, False, False, False, False, False)
                 If (anaFatt.Codice & "").Trim = "" Then Throw New Exception("er_PrelevaAnagraficaElementi_" & intestatario)
 
                 Dim esito As Boolean = False
@@ -438,7 +438,7 @@ Partial Public Class OperazioniFatture
                         ' Same rules as the line conversion: archive once for the modes that use
                         ' the archived copy, send raw PDF for StampaSenzaGenerare, and queue the
                         ' archived document for StampaStampa or StampaGeneraInviaMail.
-                        For Each conf As FunzioniStampe.ConfigurazioneStampa In listPar
+                        For Each conf As PWKernel.FunzioniStampe.ConfigurazioneStampa In listPar
                             If FlgArchiviato = False AndAlso (Not (conf.AutoStampa <> FunzioniStampe.EnumAutoStampa.StampaGeneraStampa AndAlso conf.AutoStampa <> FunzioniStampe.EnumAutoStampa.StampaStampa) OrElse conf.AutoStampa = FunzioniStampe.EnumAutoStampa.StampaGeneraInviaMail) Then
                                 ChiaveArchiviazione = FunzioniFattureVendita.ArchiviaDocFatturaVendita(ChiaveFattura, Utility.DecryptData(pdfFattura), False, False, "")
                                 If Not ChiaveArchiviazione > 0 Then Throw New Exception("er_ArchiviaDocFatturaVendita_" & ChiaveFattura)

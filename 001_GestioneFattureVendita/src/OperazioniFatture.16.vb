@@ -756,7 +756,7 @@ Partial Public Class OperazioniFatture
 
             Me.Controls.Add(WindowImballiRiga)
 
-            Dim KeyboardManagerWindow As New ControlliGrafici.KeyboardManager(Me.Login, Nothing, "windowimballiriga")
+            Dim KeyboardManagerWindow As New ControlliGrafici.KeyboardManager(Me.Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowimballiriga")
             Me.Controls.Add(KeyboardManagerWindow)
 
             ' These empty DIVs are AJAX targets. Inside the user control the ID renders with the
@@ -791,7 +791,7 @@ Partial Public Class OperazioniFatture
 
         Try
 
-            Dim ToolBar As ToolBar = New ToolBar(Me.Login, "toolwindowimballiriga", False, ToolBar.AttivaStutturaTastiFunzione.No)
+            Dim ToolBar As ToolBar = New ToolBar(Me.Login, "toolwindowimballiriga", False, ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
 
             Dim Titolo As String = ""
 
@@ -814,7 +814,7 @@ Partial Public Class OperazioniFatture
 
                 ' The URL is JavaScript-encoded because it sits inside a single-quoted literal of
                 ' the inline handler.
-                ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Add)
+                ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
             End If
 
             Window.Controls.Add(ToolBar)

@@ -383,9 +383,9 @@ Partial Public Class OperazioniFatture
 
             ' The key lists are named after the window; OnCloseWindow deactivates the same
             ' names.
-            Dim AbdmKL As New ControlliGrafici.KeyboardManager(Login, ControlliGrafici.KeyboardManager.KeyboardButtonsListAction.AbbandonaEsci, "windowcomponenteimballo")
+            Dim AbdmKL As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowcomponenteimballo")
             Me.Controls.Add(AbdmKL)
-            Dim AbdmKLT As New ControlliGrafici.KeyboardManager(Login, ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction.AbbandonaEsci, "toolwindowcomponenteimballo")
+            Dim AbdmKLT As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowcomponenteimballo")
             Me.Controls.Add(AbdmKLT)
 
             Dim DIV As HtmlGenericControl

@@ -640,7 +640,7 @@ Partial Public Class OperazioniFatture
 
             ' The keyboard manager uses the same window name as the window itself and the
             ' DeActivate calls in OnCloseWindow.
-            Dim keymanager As New KeyboardManager(Login, KeyboardManager.KeyboardButtonsListAction.NONE, "windowscadenzefat")
+            Dim keymanager As New KeyboardManager(Login, New KeyboardManager.KeyboardButtonsListAction, "windowscadenzefat")
             Me.Controls.Add(keymanager)
 
             ' Because a UserControl is a naming container, these divs get client IDs prefixed with

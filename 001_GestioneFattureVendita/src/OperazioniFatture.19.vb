@@ -170,7 +170,7 @@ Partial Public Class OperazioniFatture
             ' Totale + TotaleImposte - TotaleImpSplit - TotRitenuta - TotaleScadenze, e.g. 1000 +
             ' 220 - 0 - 20 - 700 = 500. At zero or below no new instalment can be started here.
             If (TestataFattura.Totale + TestataFattura.TotaleImposte - TestataFattura.TotaleImpSplit - TestataFattura.TotRitenuta - TotaleScadenze) > 0 Then
-                Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolwindowscadenzefat", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NoTastiFunzione)
+                Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolwindowscadenzefat", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
                 Dim Descrizione As String = ""
                 Dim UrlRinominaCartella As String = "app=" & Request("app")
 
@@ -363,7 +363,7 @@ Partial Public Class OperazioniFatture
 
             Me.Controls.Add(Window)
 
-            Dim KeyboardManager As New ControlliGrafici.KeyboardManager(Login, Nothing, "windowinserisciscadenzafat")
+            Dim KeyboardManager As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowinserisciscadenzafat")
             Me.Controls.Add(KeyboardManager)
 
             Dim Output As New HtmlGenericControl("DIV")

@@ -388,7 +388,7 @@ Partial Public Class OperazioniFatture
             End If
 
             RicercaElemento.FiltraDitta = False
-            RicercaElemento.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.soloValue
+            RicercaElemento.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice
             If (Me.Request("nazione") & "").Trim <> "" Then
                 RicercaElemento.Value = Me.Request("nazione") & ""
             End If

@@ -340,7 +340,7 @@ Partial Public Class OperazioniFatture
                 End If
             End If
             RicercaNazione.FiltraDitta = False
-            RicercaNazione.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.VisualizzaCodiceTrattinoDescrizione
+            RicercaNazione.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             If (Request("nazione") IsNot Nothing AndAlso Request("nazione").Trim <> "") Then
                 RicercaNazione.Value = If(Request("nazione"), "")
             End If
@@ -398,7 +398,7 @@ Partial Public Class OperazioniFatture
                     RicercaAgente.Filter &= " AND CODICE IN ('" & ListaFunzioni("AGENTIAUTORIZZATI").Replace(",", "','") & "')"
                 End If
             End If
-            RicercaAgente.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SingleSelection
+            RicercaAgente.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             RicercaAgente.CodeField = "CODICE"
             RicercaAgente.DescriptionField = "RAGIONE"
             RicercaAgente.Width = Unit.Pixel(200)

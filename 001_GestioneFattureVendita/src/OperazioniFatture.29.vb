@@ -296,7 +296,7 @@ Partial Public Class OperazioniFatture
             Dim Window As New WebWindow.ConfirmWindow(Login, "WindowProcessoCompletato")
             Window.Width = 300
             Window.Height = 100
-            Window.Icon = WebWindow.ConfirmWindow.IconType.OK
+            Window.Icon = WebWindow.ConfirmWindow.IconType.Information
             If Language.ContainsKey("processocompletato") Then
                 Window.Title = Language("processocompletato")
             Else
@@ -378,7 +378,7 @@ Partial Public Class OperazioniFatture
             Window.Icon = WebWindow.ConfirmWindow.IconType.Warning
             Window.Width = 300
             Window.Height = 100
-            Window.Icon = WebWindow.ConfirmWindow.IconType.OK
+            Window.Icon = WebWindow.ConfirmWindow.IconType.Information
             If Language.ContainsKey("processobloccato") Then
                 Window.Title = Language("processobloccato")
             Else

@@ -186,7 +186,7 @@ Partial Public Class OperazioniFatture
                 End If
             End If
 
-            SelUM.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Immediate
+            SelUM.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             TCQuantita.Controls.Add(SelUM)
             TRQuantita.Cells.Add(TCQuantita)
 

@@ -119,7 +119,7 @@ Partial Public Class OperazioniFatture
             PopUpCausale.Width = Unit.Percentage(98)
             ' Autocomplete starts after one typed character.
             PopUpCausale.NumeroMinimoCaratteriXAutocompletamentoValue = 1
-            PopUpCausale.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SingleRowSelection
+            PopUpCausale.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             Cella2.Controls.Add(PopUpCausale)
             Cella2.Width = Unit.Percentage(70)
             Riga2.Cells.Add(Cella2)
@@ -144,7 +144,7 @@ Partial Public Class OperazioniFatture
             PopUpRegistroIva.orderBy = "DESCRIZIONE"
             PopUpRegistroIva.Width = Unit.Percentage(98)
             PopUpRegistroIva.NumeroMinimoCaratteriXAutocompletamentoValue = 1
-            PopUpRegistroIva.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SingleRowSelection
+            PopUpRegistroIva.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             Cella2.Controls.Add(PopUpRegistroIva)
             Cella2.Width = Unit.Percentage(70)
             Riga2.Cells.Add(Cella2)

@@ -136,7 +136,7 @@ Partial Public Class OperazioniFatture
 
 
             'gestore tasti funzione
-            Dim KBM As New ControlliGrafici.KeyboardManager(Login, ControlliGrafici.KeyboardManager.KeyboardButtonsListAction.nothingAction, "windowordini")
+            Dim KBM As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowordini")
             Me.Controls.Add(KBM)
 
             Dim DivA As New Web.UI.HtmlControls.HtmlGenericControl("DIV")
@@ -308,7 +308,7 @@ Partial Public Class OperazioniFatture
 
     Private Sub GeneraWindowLegamiOrdini_Tabella_ToolBar(ByRef Window As WebWindow.WebWindow)
         Try
-            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolwindowordini", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.FunzioniRiservate)
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolwindowordini", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
 
             Dim descrizioneBottone As String = "" : Dim url As String
             url = "app=" & Request("app")
@@ -377,7 +377,7 @@ Partial Public Class OperazioniFatture
 
             Me.Controls.Add(WindowInserisciLegameOrdine)
 
-            Dim KBM As New ControlliGrafici.KeyboardManager(Login, ControlliGrafici.KeyboardManager.KeyboardButtonsListAction.nothingAction, "windowinseriscilegameordine")
+            Dim KBM As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowinseriscilegameordine")
             Me.Controls.Add(KBM)
 
             Dim DivA As New Web.UI.HtmlControls.HtmlGenericControl("DIV")
@@ -438,7 +438,7 @@ Partial Public Class OperazioniFatture
                 "AVANZAMENTOFATTURAZIONE = 'N' AND CLIENTEFATTURAZIONE = '" & If(TestataFattura.ClienteFatturazione, "").Replace("'", "''") & "'"
             CercaOrdine.CodeField = "CHIAVE"
             CercaOrdine.DescriptionField = "CONCAT(NUMEROORDINE,' del '," & Utility.SQL_DateFormat("DATAORDINE") & ")"
-            CercaOrdine.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.dopoilcodice
+            CercaOrdine.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             CercaOrdine.HighLight = True
             If (Request("chiaveordine") Is Nothing OrElse Request("chiaveordine").Trim = "") = False Then CercaOrdine.Value = Request("chiaveordine")
             Cella2.Controls.Add(CercaOrdine)

@@ -89,9 +89,9 @@ Partial Public Class OperazioniFatture
             Controls.Add(Window)
 
 
-            Dim keyboard1 As New ControlliGrafici.KeyboardManager(Login, ControlliGrafici.KeyboardManager.KeyboardButtonsListAction.None, "windowconfermaprefatture")
+            Dim keyboard1 As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowconfermaprefatture")
             Me.Controls.Add(keyboard1)
-            Dim keyboard2 As New ControlliGrafici.KeyboardManager(Login, ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction.None, "toolwindowconfermaprefatture")
+            Dim keyboard2 As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowconfermaprefatture")
             Me.Controls.Add(keyboard2)
 
 
@@ -284,9 +284,9 @@ Partial Public Class OperazioniFatture
             Controls.Add(Window)
 
 
-            Dim keyboard1 As New ControlliGrafici.KeyboardManager(Login, ControlliGrafici.KeyboardManager.KeyboardButtonsListAction.None, "windowconfermaprefatturedaa")
+            Dim keyboard1 As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowconfermaprefatturedaa")
             Me.Controls.Add(keyboard1)
-            Dim keyboard2 As New ControlliGrafici.KeyboardManager(Login, ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction.None, "toolwindowconfermaprefatturedaa")
+            Dim keyboard2 As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowconfermaprefatturedaa")
             Me.Controls.Add(keyboard2)
 
 

@@ -218,7 +218,7 @@ Partial Public Class OperazioniFatture
             Dim ControlloTipoDocumento As New PopUpRicerca.PopupRicerca(Login, "tipodocumento", "an_tipidoc", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
             ControlloTipoDocumento.Width = Unit.Percentage(98)
             ControlloTipoDocumento.NumeroMinimoCaratteriXAutocompletamentoValue = 1
-            ControlloTipoDocumento.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.DCL
+            ControlloTipoDocumento.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             ControlloTipoDocumento.Value = Request("tipodocumento")
             CellaCampi.Controls.Add(ControlloTipoDocumento)
             RigaCampi.Cells.Add(CellaCampi)

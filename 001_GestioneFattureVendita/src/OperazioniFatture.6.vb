@@ -1012,7 +1012,7 @@ Partial Public Class OperazioniFatture
                         PopUpRicercaUMRiga.Value = Login.ParametriAziendali("UMNUMERICA")
                     End If
                 End If
-                PopUpRicercaUMRiga.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Click
+                PopUpRicercaUMRiga.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
                 CellCellDati.Controls.Add(PopUpRicercaUMRiga)
             End If
             RowCellDati.Cells.Add(CellCellDati)
@@ -1123,7 +1123,7 @@ Partial Public Class OperazioniFatture
                     Else
                         PopUpRicercaUMVen.Value = UMProdotto.UM
                     End If
-                    PopUpRicercaUMVen.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Value
+                    PopUpRicercaUMVen.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice
                     CellCellDati.Controls.Add(PopUpRicercaUMVen)
                 End If
                 RowCellDati.Cells.Add(CellCellDati)

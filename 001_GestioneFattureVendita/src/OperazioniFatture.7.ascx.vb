@@ -159,7 +159,7 @@ Partial Public Class OperazioniFatture
 
             ' The keyboard manager is bound to the same window ID that OnCloseWindow
             ' deactivates.
-            Dim KeyboardManager As New ControlliGrafici.KeyboardManager(Login, Nothing, "windowacconti")
+            Dim KeyboardManager As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowacconti")
             Me.Controls.Add(KeyboardManager)
 
             Dim ContenitoreDiv As HtmlControls.HtmlGenericControl
@@ -304,7 +304,7 @@ Partial Public Class OperazioniFatture
 
     Private Sub GeneraWindowAcconti_Tabella_ToolBar(ByRef Window As WebWindow.WebWindow)
         Try
-            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolwindowacconti", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.SottoMaschera)
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolwindowacconti", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Aggiungi)
 
             Dim TestoButton As String = ""
 
@@ -320,7 +320,7 @@ Partial Public Class OperazioniFatture
                 Else
                     TestoButton = "insertaccontoscad"
                 End If
-                ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", TestoButton, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Tasto_F11, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", TestoButton, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11Key, Nothing)
 
                 Url = "app=" & Request("app")
                 Url &= "&page=" & Request("page")
@@ -331,7 +331,7 @@ Partial Public Class OperazioniFatture
                 Else
                     TestoButton = "insertaccontofatt"
                 End If
-                ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", TestoButton, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Tasto_F11, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", TestoButton, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11Key, Nothing)
 
             End If
 
@@ -453,7 +453,7 @@ Partial Public Class OperazioniFatture
             Window.OnCloseWindow = "DeActivateActionKeyList('windowinserisciacconto');DeActivateFunctionKeyList('toolwindowinserisciacconto');"
             Me.Controls.Add(Window)
 
-            Dim KeyboardManager As New ControlliGrafici.KeyboardManager(Login, Nothing, "windowinserisciacconto")
+            Dim KeyboardManager As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowinserisciacconto")
             Me.Controls.Add(KeyboardManager)
 
             Dim ContenitoreDiv As HtmlControls.HtmlGenericControl

@@ -205,7 +205,7 @@ Partial Public Class OperazioniFatture
                     FindCausaleVen.orderBy = "DESCRIZIONE"
                     FindCausaleVen.Width = Unit.Percentage(98)
                     FindCausaleVen.NumeroMinimoCaratteriXAutocompletamentoValue = 1
-                    FindCausaleVen.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Mono
+                    FindCausaleVen.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
                     If (Request("findcausale") & "").Trim <> "" Then FindCausaleVen.Value = Request("findcausale")
                     Cell.Controls.Add(FindCausaleVen)
                     Row.Cells.Add(Cell)

@@ -62,7 +62,7 @@ Partial Public Class OperazioniFatture
             TempPopUpRicerca.WidthWindow = 800
             TempPopUpRicerca.Width = Unit.Percentage(98)
             TempPopUpRicerca.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
-            TempPopUpRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Monoriga
+            TempPopUpRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             TempCell.Controls.Add(TempPopUpRicerca)
             TempRow.Cells.Add(TempCell)
 
@@ -97,7 +97,7 @@ Partial Public Class OperazioniFatture
             TempPopUpRicerca.WidthWindow = 800
             TempPopUpRicerca.Width = Unit.Percentage(98)
             TempPopUpRicerca.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
-            TempPopUpRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Monoriga
+            TempPopUpRicerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             TempCell.Controls.Add(TempPopUpRicerca)
             TempRow.Cells.Add(TempCell)
 
@@ -329,7 +329,7 @@ Partial Public Class OperazioniFatture
             TempPopupRicercaEtichette.Width = Unit.Percentage(90)
             ' Multiriga lets several labels be picked. The hidden field sent as etichette then
             ' carries all of them.
-            TempPopupRicercaEtichette.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiriga
+            TempPopupRicercaEtichette.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             TempPopupRicercaEtichette.WidthWindow = 800
 
             ' Unlike code and description, a whitespace-only value here counts as absent and falls

@@ -309,7 +309,7 @@ Partial Public Class OperazioniFatture
 
             'Pulsante per creare una nuova commessa
             If ListaParametri.ContainsKey("ABILITACREAZIONECOMMESSA") AndAlso Boolean.Parse(ListaParametri("ABILITACREAZIONECOMMESSA")) Then
-                Dim ToolWindow As New ControlliGrafici.ToolBar(Login, "toolwindowgestcommesse", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Disattiva)
+                Dim ToolWindow As New ControlliGrafici.ToolBar(Login, "toolwindowgestcommesse", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
                 Dim TestoPulsante As String = ""
                 ' Container6 receives the job-order creation form, and prov=windowgestcomm is
                 ' passed along to GestioneCommessa.
@@ -318,7 +318,7 @@ Partial Public Class OperazioniFatture
                     TestoPulsante = Language("creacommessa")
                 Else : TestoPulsante = "creacommessa"
                 End If
-                ToolWindow.AddButton(AzioneCrea, "ButtonAdd", TestoPulsante, KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+                ToolWindow.AddButton(AzioneCrea, "ButtonAdd", TestoPulsante, KeyboardManager.KeyboardButtonsFunction.None, Nothing)
                 Window.Controls.Add(ToolWindow)
             End If
 

@@ -371,7 +371,7 @@ Partial Public Class OperazioniFattureProforma
             ' page 9 table into container1 when the window closes.
             Me.Controls.Add(Window)
 
-            Dim KeyboardManager As New ControlliGrafici.KeyboardManager(Login, , "windowscadenzefat")
+            Dim KeyboardManager As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowscadenzefat")
             Me.Controls.Add(KeyboardManager)
 
             'Control Container delle scadenze
@@ -495,7 +495,7 @@ Partial Public Class OperazioniFattureProforma
 
     Private Sub GeneraWindowScadenzeFat_Tabella_ToolBar(ByRef Window As WebWindow.WebWindow)
         Try
-            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolwindowscadenzefat")
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolwindowscadenzefat", False)
             Dim Titolo As String = ""
 
             'Inserisci

@@ -382,7 +382,7 @@ Partial Public Class OperazioniFattureProforma
     End Sub
     Private Sub GeneraWindowImballiRiga_Tabella_ToolBar(ByRef Window As WebWindow.WebWindow)
         Try
-            Dim ToolBar1 As New ControlliGrafici.ToolBar(Login, "toolwindowimballiriga", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.No)
+            Dim ToolBar1 As New ControlliGrafici.ToolBar(Login, "toolwindowimballiriga", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
             Dim tooltip As String = ""
             ' In the visualizzaimballi action the window is read-only: the toolbar is still added
             ' but without the new-group button.
@@ -400,7 +400,7 @@ Partial Public Class OperazioniFattureProforma
                 End If
                 ' The reply of the new-group request is loaded into Container4, the div that
                 ' GeneraWindowImballiRiga adds to this control.
-                ToolBar1.AddButton("AjaxExecute('" & ActionNuovo & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5, Nothing)
+                ToolBar1.AddButton("AjaxExecute('" & ActionNuovo & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", tooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
             End If
             Window.Controls.Add(ToolBar1)
 

@@ -57,11 +57,11 @@ Partial Public Class OperazioniFattureProforma
             Dim oldcausale As String = ""
             If Not Request("oldcausale") Is Nothing Then oldcausale = CType(Request("oldcausale"), String).Trim
 
-            Dim fatturaproformadaallestimento As New FunzioniFattureProforma.TestataFatturaProforma
-            Dim allestimentodavendita As New FunzioniAllestimentiVendita.TestataAllestimentoVendita
-            Dim ordinedavendita As New FunzioniOrdiniVendita.TestataOrdineVendita
-            Dim offertadavendita As New FunzioniOfferteVendita.TestataOffertaVendita
-            Dim ddtdavendita As New FunzioniDDTTrasporto.TestataDDTTrasporto
+            Dim fatturaproformadaallestimento As New PWKernel.FunzioniFattureProforma.TestataFatturaProforma
+            Dim allestimentodavendita As New PWKernel.FunzioniAllestimentiVendita.TestataAllestimentoVendita
+            Dim ordinedavendita As New PWKernel.FunzioniOrdiniVendita.TestataOrdineVendita
+            Dim offertadavendita As New PWKernel.FunzioniOfferteVendita.TestataOffertaVendita
+            Dim ddtdavendita As New PWKernel.FunzioniDDTTrasporto.TestataDDTTrasporto
 
             ' Values from the request take priority. Stored invoice values only fill fields the
             ' request left blank.
@@ -133,7 +133,7 @@ Partial Public Class OperazioniFattureProforma
                 If causale.Trim = "" Then causale = ddtdavendita.Causale
             End If
 
-            Dim causalevenditaeffettiva As New FunzioniAnagrafiche.CausaleVendita
+            Dim causalevenditaeffettiva As New PWKernel.FunzioniAnagrafiche.CausaleVendita
             Dim vLogs As ArrayList = Nothing
 
             ' The number is recalculated only when a holder is known. Otherwise numerofattura
@@ -157,7 +157,7 @@ Partial Public Class OperazioniFattureProforma
                     ' The type of the previous causale is passed only when an old causale exists.
                     ' An empty string is passed otherwise.
                     If oldcausale <> "" Then
-                        Dim oldcausalevenditaeffettiva As FunzioniAnagrafiche.CausaleVendita = FunzioniAnagrafiche.RecuperaCausaleVendita(cn, oldcausale)
+                        Dim oldcausalevenditaeffettiva As PWKernel.FunzioniAnagrafiche.CausaleVendita = FunzioniAnagrafiche.RecuperaCausaleVendita(cn, oldcausale)
                         If oldcausalevenditaeffettiva.Codice Is Nothing OrElse oldcausalevenditaeffettiva.Codice.Trim = "" Then
                             Throw New Exception("er_RecuperaCausaleVendita_" & oldcausale)
                         End If

@@ -256,7 +256,7 @@ Partial Public Class OperazioniFattureProforma
             Dim PopupTipoDocument As New PopUpRicerca.PopupRicerca(Login, "tipodocumento", "an_tipidoc", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
             PopupTipoDocument.Width = Unit.Percentage(98)
             PopupTipoDocument.NumeroMinimoCaratteriXAutocompletamentoValue = 1
-            PopupTipoDocument.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Default
+            PopupTipoDocument.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             ' Each field is refilled from the request, so values typed before the upload round
             ' trip are still shown after it.
             PopupTipoDocument.Value = Request("tipodocumento")

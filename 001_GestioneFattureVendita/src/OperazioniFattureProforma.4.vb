@@ -110,7 +110,7 @@ Partial Public Class OperazioniFattureProforma
                         RicercaOrdine.Width = Unit.Percentage(98)
                         RicercaOrdine.CodeField = "CHIAVE"
                         RicercaOrdine.DescriptionField = "NUMEROORDINE"
-                        RicercaOrdine.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Code_Description
+                        RicercaOrdine.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
                         If (Request("chiavelegame") & "").Trim <> "" Then
                             RicercaOrdine.Value = Request("chiavelegame")
                         End If
@@ -371,10 +371,10 @@ Partial Public Class OperazioniFattureProforma
             WindowNota.OnCloseWindow = "DeActivateActionKeyList('windownotetestata');DeActivateFunctionKeyList('toolwindownotetestata');"
 
             Me.Controls.Add(WindowNota)
-            Dim GestioneTastieraWindow As New KeyboardManager(Login, KeyboardManager.KeyboardButtonsListAction.None, "windownotetestata")
+            Dim GestioneTastieraWindow As New KeyboardManager(Login, New KeyboardManager.KeyboardButtonsListAction, "windownotetestata")
             Me.Controls.Add(GestioneTastieraWindow)
 
-            Dim DivTastieraToolWindow As New KeyboardManager(Login, KeyboardManager.KeyboardButtonsListFunction.None, "toolwindownotetestata")
+            Dim DivTastieraToolWindow As New KeyboardManager(Login, New KeyboardManager.KeyboardButtonsListFunction, "toolwindownotetestata")
             Me.Controls.Add(DivTastieraToolWindow)
 
             ' Container4 and Container5 host the argument search and date picker, which refer to

@@ -182,7 +182,7 @@ Partial Public Class OperazioniFattureProforma
             Else
                 PopUpUM.Value = Request("um")
             End If
-            PopUpUM.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.All
+            PopUpUM.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             TableCellCella.Controls.Add(PopUpUM)
             TableRowCella.Cells.Add(TableCellCella)
 

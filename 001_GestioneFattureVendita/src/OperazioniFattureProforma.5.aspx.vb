@@ -135,7 +135,7 @@ Partial Public Class OperazioniFattureProforma
             Dim SelectKeyboardManager As New ControlliGrafici.KeyboardManager(Login, ActionList, "windowopzionistampafattura")
             Me.Controls.Add(SelectKeyboardManager)
 
-            Dim SelectToolKeyboardManager As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowopzionistampafattura")
+            Dim SelectToolKeyboardManager As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowopzionistampafattura")
             Me.Controls.Add(SelectToolKeyboardManager)
 
             ' The variable is reused, so two separate empty divs are added, Container4 and
@@ -380,10 +380,10 @@ Partial Public Class OperazioniFattureProforma
 
             Me.Controls.Add(Window)
 
-            Dim SelectKeyboardManager As New ControlliGrafici.KeyboardManager(Login, Nothing, "windowuploaddocumento")
+            Dim SelectKeyboardManager As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowuploaddocumento")
             Me.Controls.Add(SelectKeyboardManager)
 
-            Dim SelectToolKeyboardManager As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowuploaddocumento")
+            Dim SelectToolKeyboardManager As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowuploaddocumento")
             Me.Controls.Add(SelectToolKeyboardManager)
 
             Dim Container4 As New System.Web.UI.HtmlControls.HtmlGenericControl("DIV")

@@ -136,7 +136,7 @@ Partial Public Class OperazioniFattureProforma
             CellaTabellaContenuto = New Web.UI.WebControls.TableCell
             Dim RicercaEtichette As New PopUpRicerca.PopupRicerca(Login, "RicercaEtichette", "an_formatifoglio", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
             RicercaEtichette.Width = Web.UI.WebControls.Unit.Percentage(90)
-            RicercaEtichette.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.CheckBoxSelection
+            RicercaEtichette.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             RicercaEtichette.WidthWindow = 800
             ' Here a value of only spaces counts as absent, unlike the code and description boxes
             ' above.

@@ -98,7 +98,7 @@ Partial Public Class OperazioniFattureProforma
 
             Me.Controls.Add(KeyboardManagerActionWindow)
 
-            Dim KeyboardManagerToolWindow As New ControlliGrafici.KeyboardManager(Login, , "toolwindowrigafatturaproforma")
+            Dim KeyboardManagerToolWindow As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowrigafatturaproforma")
             Me.Controls.Add(KeyboardManagerToolWindow)
 
             Dim ContainerRigaFatturaProforma4 As New System.Web.UI.HtmlControls.HtmlGenericControl("DIV")

@@ -763,7 +763,7 @@ Partial Public Class OperazioniFattureProforma
                         PopUpRicercaUM.Value = Login.ParametriAziendali("UMNUMERICA")
                     End If
                 End If
-                PopUpRicercaUM.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.UNICAESATTA
+                PopUpRicercaUM.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
                 CellDX.Controls.Add(PopUpRicercaUM)
             End If
             RowDX.Cells.Add(CellDX)

@@ -109,7 +109,7 @@ Public Class ReportXlsRigheFattura
                 ' The delegate signature has no causale parameter, so this lambda adds
                 ' dictionaryCausali. One causale cache is then shared by every row of this export,
                 ' and each causale is read from the database once.
-                Report.GestisciValore = Sub(_DBSys, _DBData, _config, _WorkSheet, _ContaRighe, _ContaColonne, _Current, _HashGetCode, _HashNazioni, _HashUsers, _HashBancaClie) GestioneValore(_DBSys, _DBData, _config, _WorkSheet, _ContaRighe, _ContaColonne, _Current, _HashGetCode, _HashNazioni, _HashUsers, _HashBancaClie, dictionaryCausali)
+                Report.GestisciValore = Sub(ByRef _DBSys, ByRef _DBData, _config, ByRef _WorkSheet, ByRef _ContaRighe, ByRef _ContaColonne, _Current, ByRef _HashGetCode, ByRef _HashNazioni, ByRef _HashUsers, ByRef _HashBancaClie) GestioneValore(_DBSys, _DBData, _config, _WorkSheet, _ContaRighe, _ContaColonne, _Current, _HashGetCode, _HashNazioni, _HashUsers, _HashBancaClie, dictionaryCausali)
                 Report.GestisciSpecial = AddressOf GestioneSpecial
                 Report.GestisciNote = AddressOf GestioneNote
                 Dim ContaRighe As Integer = 1

@@ -28,7 +28,7 @@ Partial Public Class RicercaFatture
                 End If
             End If
 
-            Dim TB As New ControlliGrafici.ToolBar(Login, "MainToolBar")
+            Dim TB As New ControlliGrafici.ToolBar(Login, "MainToolBar", False)
 
             Dim Url As String = ""
             Dim Titolo As String = ""
@@ -40,14 +40,14 @@ Partial Public Class RicercaFatture
                     Titolo = "selezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key6)
+                TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
                 If Language.ContainsKey("deselezionatutti") Then
                     Titolo = Language("deselezionatutti")
                 Else
                     Titolo = "deselezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key7)
+                TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
                 If ListaTipiDocAutorizzati.IndexOf("FATTURAVENDITA") <> -1 Then
                     If (Request("sezione") & "").Trim <> "prefatture" Then
                         Url = "app=" & Request("app")
@@ -128,14 +128,14 @@ Partial Public Class RicercaFatture
                     Titolo = "selezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key6)
+                TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
                 If Language.ContainsKey("deselezionatutti") Then
                     Titolo = Language("deselezionatutti")
                 Else
                     Titolo = "deselezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key7)
+                TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
                 Url = "app=" & Request("app")
                 Url &= "&page=3"
                 Url &= "&azione=emettiscadenzemultiple"
@@ -155,14 +155,14 @@ Partial Public Class RicercaFatture
                     Titolo = "selezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key6)
+                TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
                 If Language.ContainsKey("deselezionatutti") Then
                     Titolo = Language("deselezionatutti")
                 Else
                     Titolo = "deselezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key7)
+                TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
                 Url = "app=" & Request("app")
                 Url &= "&page=3"
                 Url &= "&azione=transfercontabilita"
@@ -187,7 +187,7 @@ Partial Public Class RicercaFatture
                     Titolo = "transfercontabilitadaa"
                 End If
 
-                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonRelease", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key9)
+                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonRelease", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9Key)
             ElseIf (ModVisualizza & "").Trim = "fatturazioneelettronica" Then
                 If Language.ContainsKey("selezionatutti") Then
                     Titolo = Language("selezionatutti")
@@ -195,14 +195,14 @@ Partial Public Class RicercaFatture
                     Titolo = "selezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key2)
+                TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
                 If Language.ContainsKey("deselezionatutti") Then
                     Titolo = Language("deselezionatutti")
                 Else
                     Titolo = "deselezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key3)
+                TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key)
                 Url = "app=" & Request("app")
                 Url &= "&page=3"
                 Url &= "&azione=fattelettronica"
@@ -215,7 +215,7 @@ Partial Public Class RicercaFatture
                     Titolo = "fattelettronica"
                 End If
 
-                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST');", "ButtonRelease", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key4)
+                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST');", "ButtonRelease", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key)
                 Url = "app=" & Request("app")
                 Url &= "&page=3"
                 Url &= "&azione=fattelettronicadaa"
@@ -227,7 +227,7 @@ Partial Public Class RicercaFatture
                     Titolo = "fattelettronicadaa"
                 End If
 
-                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonRelease", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key5)
+                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonRelease", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key)
 
                 Url = "app=" & Request("app")
                 Url &= "&page=3"
@@ -243,7 +243,7 @@ Partial Public Class RicercaFatture
                     Titolo = "<font class='RedCell'>" & Titolo & "</font>"
                     ButtonError = "ButtonRedAsteriskBlink"
                 End If
-                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", ButtonError, Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key6)
+                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", ButtonError, Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
                 Url = "app=" & Request("app")
                 Url &= "&page=3"
                 Url &= "&azione=generazip"
@@ -253,7 +253,7 @@ Partial Public Class RicercaFatture
                 Else
                     Titolo = "generazip"
                 End If
-                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonFileZip", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key7)
+                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonFileZip", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
 
             End If
 
@@ -273,7 +273,7 @@ Partial Public Class RicercaFatture
                             Titolo = "nuovaprefattura"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonOffer", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key2)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonOffer", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
 
                         Url = "app=" & Request("app")
                         Url &= "&page=3"
@@ -288,7 +288,7 @@ Partial Public Class RicercaFatture
                             Titolo = "prefatturazionecentralizzata"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonOffer", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key3)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonOffer", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key)
                         Url = "app=" & Request("app")
                         Url &= "&page=3"
                         Url &= "&azione=fatturazionedimassa"
@@ -322,7 +322,7 @@ Partial Public Class RicercaFatture
                             Titolo = "prefatturazionedimassa"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonOffer", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key4)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonOffer", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key)
 
                         Url = "app=" & Request("app")
                         Url &= "&page=3"
@@ -336,7 +336,7 @@ Partial Public Class RicercaFatture
                             Titolo = "eliminafatture"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key0)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None)
                     End If
 
                     If ListaParametri.ContainsKey("GESTISCIFATTURE") AndAlso (Boolean.Parse(ListaParametri("GESTISCIFATTURE") & "") AndAlso ListaFunzioni.ContainsKey("GESTISCIFATTURE")) Then
@@ -351,14 +351,14 @@ Partial Public Class RicercaFatture
                             Titolo = "selezionatutti"
                         End If
 
-                        TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key6)
+                        TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
                         If Language.ContainsKey("deselezionatutti") Then
                             Titolo = Language("deselezionatutti")
                         Else
                             Titolo = "deselezionatutti"
                         End If
 
-                        TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key7)
+                        TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
                         Dim ChildButtonLista As ArrayList = New ArrayList
                         Dim b As ControlliGrafici.ToolBar.OpzioniToolItem
 
@@ -406,7 +406,7 @@ Partial Public Class RicercaFatture
                         Else
                             Titolo = "confermaprefatture"
                         End If
-                        TB.AddButton("", "ButtonAccept", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key10, ChildButtonLista)
+                        TB.AddButton("", "ButtonAccept", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F10Key, ChildButtonLista)
                     End If
                 End If
             Else
@@ -423,7 +423,7 @@ Partial Public Class RicercaFatture
                             Titolo = "nuovafattura"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key2)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
 
                         Url = "app=" & Request("app")
                         Url &= "&page=3"
@@ -437,7 +437,7 @@ Partial Public Class RicercaFatture
                             Titolo = "fatturazionecentralizzata"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key3)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key)
                         Url = "app=" & Request("app")
                         Url &= "&page=3"
                         Url &= "&azione=fatturazionedimassa"
@@ -469,7 +469,7 @@ Partial Public Class RicercaFatture
                             Titolo = "fatturazionedimassa"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key4)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key)
                         If ListaParametri.ContainsKey("FATTMASSASINGOLA") AndAlso Boolean.Parse(ListaParametri("FATTMASSASINGOLA")) Then
 
                             Url = "app=" & Request("app")
@@ -504,7 +504,7 @@ Partial Public Class RicercaFatture
                                 Titolo = "fatturazionedimassaspeciale"
                             End If
 
-                            TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key5)
+                            TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key)
                         End If
 
                         Url = "app=" & Request("app")
@@ -518,7 +518,7 @@ Partial Public Class RicercaFatture
                             Titolo = "eliminafatture"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Key6)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
                     End If
 
                 End If
@@ -541,7 +541,7 @@ Partial Public Class RicercaFatture
                 Titolo = "tornaadesktop"
             End If
 
-            TB.AddButton("window.location.href = 'default.aspx?app=" & Request("app") & "&page=1';", "ButtonDesktop", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.KeyF)
+            TB.AddButton("window.location.href = 'default.aspx?app=" & Request("app") & "&page=1';", "ButtonDesktop", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F12Key)
             StampaTabella_ToolBar_Caption(TB)
             Me.Controls.Add(TB)
         Catch ex As Exception

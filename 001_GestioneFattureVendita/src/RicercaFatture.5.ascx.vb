@@ -402,7 +402,7 @@ Partial Public Class RicercaFatture
             CLIENTE_PopUp.DescriptionField = "RAGIONE"
             CLIENTE_PopUp.Value = (Request.Item("findclieint") & "")
             ' Single selection, unlike the reason picker's mode.
-            CLIENTE_PopUp.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SingleLine
+            CLIENTE_PopUp.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
 
             If ListaFunzioni.ContainsKey("VISUALIZZASOLOAUTORIZZATI") AndAlso Boolean.Parse((ListaFunzioni.Item("VISUALIZZASOLOAUTORIZZATI") & "").Trim()) = True Then
                 If Login.ElementoCollegato <> "" Then
@@ -437,7 +437,7 @@ Partial Public Class RicercaFatture
                 CLIEFATT_PopUp.DescriptionField = "RAGIONE"
                 CLIEFATT_PopUp.Filter = "CODICE=ELEMENTO"
                 CLIEFATT_PopUp.Value = (Request.Item("findcliefatt") & "")
-                CLIEFATT_PopUp.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SingleLine
+                CLIEFATT_PopUp.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
 
                 If ListaFunzioni.ContainsKey("VISUALIZZASOLOAUTORIZZATI") AndAlso Boolean.Parse((ListaFunzioni.Item("VISUALIZZASOLOAUTORIZZATI") & "").Trim()) = True Then
                     If Login.ElementoCollegato <> "" Then
@@ -462,7 +462,7 @@ Partial Public Class RicercaFatture
             CLIESPED_PopUp.Width = Unit.Percentage(98)
             CLIESPED_PopUp.DescriptionField = "RAGIONE"
             CLIESPED_PopUp.Value = (Request.Item("findcliesped") & "")
-            CLIESPED_PopUp.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SingleLine
+            CLIESPED_PopUp.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             td.Controls.Add(CLIESPED_PopUp)
             tr.Cells.Add(td)
 
@@ -625,7 +625,7 @@ Partial Public Class RicercaFatture
                     End If
                     ' The value posted for each state is the text form of the
                     ' StatoFatturaElettronica member, not the translated label.
-                    I.Value = StatoFatturaElettronica.Nessuno
+                    I.Value = FunzioniFattureVendita.StatoFatturazioneElettronica.Nessuno
                     DropFattEle.Items.Add(I)
                     I = New ListItem()
                     If Language.ContainsKey("incoda") Then
@@ -633,7 +633,7 @@ Partial Public Class RicercaFatture
                     Else
                         I.Text = "incoda"
                     End If
-                    I.Value = StatoFatturaElettronica.InCoda
+                    I.Value = FunzioniFattureVendita.StatoFatturazioneElettronica.InCoda
                     DropFattEle.Items.Add(I)
                     I = New ListItem()
                     If Language.ContainsKey("intransitoversosdi") Then
@@ -641,7 +641,7 @@ Partial Public Class RicercaFatture
                     Else
                         I.Text = "intransitoversosdi"
                     End If
-                    I.Value = StatoFatturaElettronica.InTransitoVersoSDI
+                    I.Value = FunzioniFattureVendita.StatoFatturazioneElettronica.InTransitoVersoSDI
                     DropFattEle.Items.Add(I)
                     I = New ListItem()
                     If Language.ContainsKey("inviato") Then
@@ -649,7 +649,7 @@ Partial Public Class RicercaFatture
                     Else
                         I.Text = "inviato"
                     End If
-                    I.Value = StatoFatturaElettronica.Inviata
+                    I.Value = FunzioniFattureVendita.StatoFatturazioneElettronica.Inviato
                     DropFattEle.Items.Add(I)
                     I = New ListItem()
                     If Language.ContainsKey("inviatosdi") Then
@@ -657,7 +657,7 @@ Partial Public Class RicercaFatture
                     Else
                         I.Text = "inviatosdi"
                     End If
-                    I.Value = StatoFatturaElettronica.InviataSDI
+                    I.Value = FunzioniFattureVendita.StatoFatturazioneElettronica.InviatoSdi
                     DropFattEle.Items.Add(I)
                     I = New ListItem()
                     If Language.ContainsKey("anomalia") Then
@@ -665,7 +665,7 @@ Partial Public Class RicercaFatture
                     Else
                         I.Text = "anomalia"
                     End If
-                    I.Value = StatoFatturaElettronica.Anomalia
+                    I.Value = FunzioniFattureVendita.StatoFatturazioneElettronica.Anomalia
                     DropFattEle.Items.Add(I)
                     I = New ListItem()
                     If Language.ContainsKey("scartata") Then
@@ -673,7 +673,7 @@ Partial Public Class RicercaFatture
                     Else
                         I.Text = "scartata"
                     End If
-                    I.Value = StatoFatturaElettronica.Scartata
+                    I.Value = FunzioniFattureVendita.StatoFatturazioneElettronica.Scartata
                     DropFattEle.Items.Add(I)
                     I = New ListItem()
                     If Language.ContainsKey("confermata") Then
@@ -681,7 +681,7 @@ Partial Public Class RicercaFatture
                     Else
                         I.Text = "confermata"
                     End If
-                    I.Value = StatoFatturaElettronica.Confermata
+                    I.Value = FunzioniFattureVendita.StatoFatturazioneElettronica.Confermata
                     DropFattEle.Items.Add(I)
                     I = New ListItem()
                     If Language.ContainsKey("esclusa") Then
@@ -689,7 +689,7 @@ Partial Public Class RicercaFatture
                     Else
                         I.Text = "esclusa"
                     End If
-                    I.Value = StatoFatturaElettronica.Esclusa
+                    I.Value = FunzioniFattureVendita.StatoFatturazioneElettronica.Esclusa
                     DropFattEle.Items.Add(I)
 
                     If (Request.Item("findstatofattele") & "").Trim <> "" Then

@@ -320,7 +320,7 @@ Partial Public Class RicercaFatture
 
 
                 Controls.Add(CascadeMenu)
-                CascadeMenu.LinkToControl(ButtonMenuCommessa, ControlliGrafici.CascadeMenu.MouseButtons.Left, ControlliGrafici.CascadeMenu.Direzione.Sotto, False)
+                CascadeMenu.LinkToControl(ButtonMenuCommessa, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra, False)
                 cella.Controls.Add(ButtonMenuCommessa)
 
             End If

@@ -355,7 +355,7 @@ Public Class RicercaFattureProforma
                 Else
                     ToolTip = "creafattura"
                 End If
-                ToolBar1.AddButton("AjaxExecute('" & UrlAzione & "','" & ParametroScript("container2") & "','POST')", "ButtonAdd", ToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Ins, Nothing)
+                ToolBar1.AddButton("AjaxExecute('" & UrlAzione & "','" & ParametroScript("container2") & "','POST')", "ButtonAdd", ToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
             End If
 
             'AGGIUNGO IL PULSANTE DI EXPORT XLS
@@ -370,7 +370,7 @@ Public Class RicercaFattureProforma
             Else
                 ToolTip = "generaxlstestateproforma"
             End If
-            ToolBar1.AddButton("AjaxExecute('" & UrlAzione & "','" & ParametroScript("container2") & "','POST')", "ButtonFileXls", ToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.CTRLZ, Nothing)
+            ToolBar1.AddButton("AjaxExecute('" & UrlAzione & "','" & ParametroScript("container2") & "','POST')", "ButtonFileXls", ToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
 
             'AGGIUNGO IL PULSANTE DESKTOP
             If Language.ContainsKey("tornaadesktop") Then
@@ -379,7 +379,7 @@ Public Class RicercaFattureProforma
                 ToolTip = "tornaadesktop"
             End If
             ' A full page navigation to the desktop page, not an AJAX call.
-            ToolBar1.AddButton("window.location.href = 'default.aspx?app=" & ParametroScript("app") & "&page=1';", "ButtonDesktop", ToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Del, Nothing)
+            ToolBar1.AddButton("window.location.href = 'default.aspx?app=" & ParametroScript("app") & "&page=1';", "ButtonDesktop", ToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F12Key, Nothing)
 
             'INSERISCO IL CONTROLLO MODALITA
             InserisciToolBar_Caption(ToolBar1)
@@ -714,7 +714,7 @@ Public Class RicercaFattureProforma
         findcausale.orderBy = "DESCRIZIONE"
         findcausale.Width = Unit.Percentage(98)
         findcausale.NumeroMinimoCaratteriXAutocompletamentoValue = 1
-        findcausale.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SingleSelection
+        findcausale.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
         findcausale.Value = Request.Item("findcausale")
         Cella.Controls.Add(findcausale)
         row.Cells.Add(Cella)
@@ -727,7 +727,7 @@ Public Class RicercaFattureProforma
         finduser.Width = Unit.Percentage(98)
         finduser.DescriptionField = "RAGIONE"
         finduser.Value = Request.Item("findintestatario") & ""
-        finduser.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SingleSelection
+        finduser.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
         If ListaFunzioni.ContainsKey("VISUALIZZASOLOAUTORIZZATI") AndAlso Boolean.Parse((ListaFunzioni("VISUALIZZASOLOAUTORIZZATI") & "").Trim) Then
             If Not Login.ElementoCollegato = "" Then
                 ' A comma-separated list such as C01,C02 becomes IN('C01','C02').
@@ -754,7 +754,7 @@ Public Class RicercaFattureProforma
         SearchClienteFatturazione.Filter = " STATO <> 'A' AND DITTA='" & Login.Azienda & "'"
         SearchClienteFatturazione.orderBy = "RAGIONE"
         SearchClienteFatturazione.Value = Request.Item("findclientefatturazione") & ""
-        SearchClienteFatturazione.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SingleSelection
+        SearchClienteFatturazione.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
         If ListaFunzioni.ContainsKey("VISUALIZZASOLOAUTORIZZATI") AndAlso Boolean.Parse((ListaFunzioni("VISUALIZZASOLOAUTORIZZATI") & "").Trim) Then
             If Not Login.ElementoCollegato = "" Then
                 SearchClienteFatturazione.Filter = " (TIPO='CLIENTE' OR TIPO='AGENTE') AND  CODICE IN('" & ListaElementiAutorizzati.Replace(",", "','") & "') AND STATO <> 'A' AND DITTA='" & Login.Azienda & "'"
@@ -1337,14 +1337,14 @@ Public Class RicercaFattureProforma
             Else
                 MenuTitle = "visualizzafattura"
             End If
-            MenuAzioneRiga.AddButton("window.location.href = 'default.aspx?" & UrlAzione & "&modalitascheda=visualizza';", "ButtonAccept", MenuTitle, ControlliGrafici.CascadeMenu.Direzione.Orizzontale)
+            MenuAzioneRiga.AddButton("window.location.href = 'default.aspx?" & UrlAzione & "&modalitascheda=visualizza';", "ButtonAccept", MenuTitle, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
             If Language.ContainsKey("visualizzafatturainnuovascheda") Then
                 MenuTitle = Language("visualizzafatturainnuovascheda")
             Else
                 MenuTitle = "visualizzafatturainnuovascheda"
             End If
-            MenuAzioneRiga.AddButton(Utility.CreaScriptCambioTab("default.aspx?" & UrlAzione & "&modalitascheda=visualizza", ""), "ButtonAccept", MenuTitle, ControlliGrafici.CascadeMenu.Direzione.Orizzontale)
+            MenuAzioneRiga.AddButton(Utility.CreaScriptCambioTab("default.aspx?" & UrlAzione & "&modalitascheda=visualizza", ""), "ButtonAccept", MenuTitle, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
             If Not RigheDati.Current.Item("INUSE") OrElse (CBool(RigheDati.Current.Item("INUSE")) AndAlso RigheDati.Current.Item("USERINUSE") & "" = Login.SessionID) Then
                 If Language.ContainsKey("modificafattura") Then
@@ -1352,20 +1352,20 @@ Public Class RicercaFattureProforma
                 Else
                     MenuTitle = "modificafattura"
                 End If
-                MenuAzioneRiga.AddButton("window.location.href = 'default.aspx?" & UrlAzione & "&modalitascheda=modifica';", "ButtonModify", MenuTitle, ControlliGrafici.CascadeMenu.Direzione.Orizzontale)
+                MenuAzioneRiga.AddButton("window.location.href = 'default.aspx?" & UrlAzione & "&modalitascheda=modifica';", "ButtonModify", MenuTitle, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
                 If Language.ContainsKey("visualizzafatturainnuovascheda") Then
                     MenuTitle = Language("visualizzafatturainnuovascheda")
                 Else
                     MenuTitle = "visualizzafatturainnuovascheda"
                 End If
-                MenuAzioneRiga.AddButton(Utility.CreaScriptCambioTab("default.aspx?" & UrlAzione & "&modalitascheda=modifica", ""), "ButtonModify", MenuTitle, ControlliGrafici.CascadeMenu.Direzione.Orizzontale)
+                MenuAzioneRiga.AddButton(Utility.CreaScriptCambioTab("default.aspx?" & UrlAzione & "&modalitascheda=modifica", ""), "ButtonModify", MenuTitle, ControlliGrafici.CascadeMenu.Direzione.Destra)
             End If
 
             ' The menu is added to the control tree outside the table and linked to the row
             ' button.
             Me.Controls.Add(MenuAzioneRiga)
-            MenuAzioneRiga.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.LeftMouseButton, ControlliGrafici.CascadeMenu.Direzione.Verticale, False)
+            MenuAzioneRiga.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra, False)
             TableCell.Controls.Add(ButtonMenu)
             Row.Cells.Add(TableCell)
         Catch ex As Exception

@@ -300,7 +300,7 @@ Public Class RicercaRigheFatturaProforma
     Private Sub StampaTabella_ToolBar()
 
         Try
-            Dim ToolBar As ToolBar = New ToolBar(Login, "toolricercarighefatturaproforma", False, ToolBar.AttivaStutturaTastiFunzione.NO)
+            Dim ToolBar As ToolBar = New ToolBar(Login, "toolricercarighefatturaproforma", False, ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
 
             Dim Testo As String = ""
 
@@ -313,11 +313,11 @@ Public Class RicercaRigheFatturaProforma
             ' through. The result is loaded into container2.
             GeneraUrl(Url, True, True, False, True)
             If Language.ContainsKey("generaxlsrighefattureproforma") Then Testo = Language("generaxlsrighefattureproforma") Else Testo = "generaxlsrighefattureproforma"
-            ToolBar.AddButton("AjaxExecute('" + Url + "','" + CodificaJs(Request("container2")) + "','POST');", "ButtonFileXls", Testo, KeyboardManager.KeyboardButtonsFunction.F5, Nothing)
+            ToolBar.AddButton("AjaxExecute('" + Url + "','" + CodificaJs(Request("container2")) + "','POST');", "ButtonFileXls", Testo, KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
 
             'BottoneDesktop
             If Language.ContainsKey("tornaadesktop") Then Testo = Language("tornaadesktop") Else Testo = "tornaadesktop"
-            ToolBar.AddButton("window.location.href = 'default.aspx?app=" + CodificaJs(Request("app")) + "&page=1';", "ButtonDesktop", Testo, KeyboardManager.KeyboardButtonsFunction.F9, Nothing)
+            ToolBar.AddButton("window.location.href = 'default.aspx?app=" + CodificaJs(Request("app")) + "&page=1';", "ButtonDesktop", Testo, KeyboardManager.KeyboardButtonsFunction.F9Key, Nothing)
 
             Me.Controls.Add(ToolBar)
 
@@ -656,7 +656,7 @@ Public Class RicercaRigheFatturaProforma
             PopUpCerca.DescriptionField = "DESCRIZIONE"
             PopUpCerca.Width = Unit.Percentage(98)
             PopUpCerca.NumeroMinimoCaratteriXAutocompletamentoValue = 1
-            PopUpCerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multi
+            PopUpCerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             If Not Request("cercacausale") Is Nothing AndAlso Not Request("cercacausale").trim = "" Then PopUpCerca.Value = Request("cercacausale")
             Cella.Controls.Add(PopUpCerca)
             Riga.Cells.Add(Cella)
@@ -669,7 +669,7 @@ Public Class RicercaRigheFatturaProforma
             PopUpCerca.WidthWindow = 900
             PopUpCerca.Width = Unit.Percentage(98)
             PopUpCerca.DescriptionField = "RAGIONE"
-            PopUpCerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multi
+            PopUpCerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             If Not Request("findintestatario") Is Nothing AndAlso Not Request("findintestatario").trim = "" Then PopUpCerca.Value = Request("findintestatario")
             Dim FunzioniElementi As FunzioniElementi = New FunzioniElementi(Login)
             Dim ElementiAutorizzati As String = ""
@@ -702,7 +702,7 @@ Public Class RicercaRigheFatturaProforma
             PopUpCerca.WidthWindow = 900
             PopUpCerca.Width = Unit.Percentage(98)
             PopUpCerca.DescriptionField = "RAGIONE"
-            PopUpCerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multi
+            PopUpCerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             If Not Request("findcliefatt") Is Nothing AndAlso Not Request("findcliefatt").trim = "" Then PopUpCerca.Value = Request("findcliefatt")
             If ListaFunzioni.ContainsKey("VISUALIZZASOLOAUTORIZZATI") AndAlso Boolean.Parse((ListaFunzioni("VISUALIZZASOLOAUTORIZZATI") & "").Trim) Then
                 If Login.ElementoCollegato <> "" Then
@@ -1200,7 +1200,7 @@ Public Class RicercaRigheFatturaProforma
             Me.Controls.Add(CascadeMenu)
 
             'Collego
-            CascadeMenu.LinkToControl(ButtonMenu)
+            CascadeMenu.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra)
             Cella.Controls.Add(ButtonMenu)
 
             'Aggiungo Cella

@@ -185,9 +185,9 @@ Partial Public Class SchedaFattura
 			Else
 				TextDettaglio = "dettaglifattele"
 			End If
-			CascadeMenu.AddButton("AjaxExecute('" & StrFunzione & "','" & System.Web.HttpUtility.JavaScriptStringEncode(If(Request("container2"), "")) & "','POST');", "ButtonInfo", TextDettaglio, ControlliGrafici.CascadeMenu.Direzione.automatica)
+			CascadeMenu.AddButton("AjaxExecute('" & StrFunzione & "','" & System.Web.HttpUtility.JavaScriptStringEncode(If(Request("container2"), "")) & "','POST');", "ButtonInfo", TextDettaglio, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
-			CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.Left, ControlliGrafici.CascadeMenu.Direzione.basso, False)
+			CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra, False)
 			CellId.Controls.Add(Button)
 			' The menu is added to the user control rather than to the row. It is tied to the
 			' row only through LinkToControl on the button.

@@ -34,14 +34,14 @@ Partial Class SchedaFattura
     ''' </summary>
     ''' <param name="DBData">Database aperto in lettura</param>
     ''' =======================================================================
-    Private Sub StampaTabella_ToolBar(ByRef DBData As OdbcConnection, ByVal RecordLock As RecordLock, ByVal ObjCausale As FunzioniAnagrafiche.CausaleVendita)
+    Private Sub StampaTabella_ToolBar(ByRef DBData As OdbcConnection, ByVal RecordLock As RecordLock, ByVal ObjCausale As PWKernel.FunzioniAnagrafiche.CausaleVendita)
         ' Everything up to adding the toolbar runs inside this Try, and the catch only logs. Any
         ' exception leaves the page with no toolbar at all rather than a partial one. That
         ' includes Boolean.Parse on a flag whose text is not True or False, and a failed holder
         ' lookup.
         Try
 
-            Dim TBNav As New ToolBar(Login, "toolschedafattura")
+            Dim TBNav As New ToolBar(Login, "toolschedafattura", False)
             Dim Titolo As String = ""
             Dim Informazioni As String = ""
             Dim ListaCausaliContabili As String = ""
@@ -102,7 +102,7 @@ Partial Class SchedaFattura
 
                     ' Actions on page 3 run in container2. Switching edit mode or returning
                     ' reloads the current page into container1.
-                    TBNav.AddButton(ScriptAjaxExecute(Informazioni, Request("container2")), "ButtonUnlock", Titolo, KeyboardButtonsFunction.F3)
+                    TBNav.AddButton(ScriptAjaxExecute(Informazioni, Request("container2")), "ButtonUnlock", Titolo, KeyboardButtonsFunction.F3Key)
                 End If
 
             ElseIf TestataFatturaVendita.EsitoPagamento <> FunzioniFattureVendita.EsitoPagamentoFattura.InZucca Then
@@ -195,7 +195,7 @@ Partial Class SchedaFattura
                                 Titolo = "passaamodalitamodifica"
                             End If
 
-                            TBNav.AddButton(ScriptAjaxExecute(Informazioni, Request("container1")), "ButtonModify", Titolo, KeyboardButtonsFunction.F2)
+                            TBNav.AddButton(ScriptAjaxExecute(Informazioni, Request("container1")), "ButtonModify", Titolo, KeyboardButtonsFunction.F2Key)
                         Else
                             Informazioni = "app=" & Request("app")
                             Informazioni &= "&page=3"
@@ -214,7 +214,7 @@ Partial Class SchedaFattura
 
                             ' Same F2 key as the edit button it replaces; the caption is wrapped
                             ' in the RedCell class.
-                            TBNav.AddButton(ScriptAjaxExecute(Informazioni, Request("container2")), "ButtonError", "<font class='RedCell'>" & Titolo & "</font>", KeyboardButtonsFunction.F2)
+                            TBNav.AddButton(ScriptAjaxExecute(Informazioni, Request("container2")), "ButtonError", "<font class='RedCell'>" & Titolo & "</font>", KeyboardButtonsFunction.F2Key)
                         End If
                     End If
 
@@ -338,7 +338,7 @@ Partial Class SchedaFattura
                                 Titolo = "passaamodalitamodifica"
                             End If
 
-                            TBNav.AddButton(ScriptAjaxExecute(Informazioni, Request("container1")), "ButtonModify", Titolo, KeyboardButtonsFunction.F2)
+                            TBNav.AddButton(ScriptAjaxExecute(Informazioni, Request("container1")), "ButtonModify", Titolo, KeyboardButtonsFunction.F2Key)
                         Else
                             Informazioni = "app=" & Request("app")
                             Informazioni &= "&page=3"
@@ -353,7 +353,7 @@ Partial Class SchedaFattura
                                 Titolo = "elementoinuso"
                             End If
 
-                            TBNav.AddButton(ScriptAjaxExecute(Informazioni, Request("container2")), "ButtonError", "<font class='RedCell'>" & Titolo & "</font>", KeyboardButtonsFunction.F2)
+                            TBNav.AddButton(ScriptAjaxExecute(Informazioni, Request("container2")), "ButtonError", "<font class='RedCell'>" & Titolo & "</font>", KeyboardButtonsFunction.F2Key)
                         End If
                     End If
 
@@ -373,7 +373,7 @@ Partial Class SchedaFattura
 
                     ' F2 toggles the mode: it enters edit mode from view and returns to view from
                     ' edit.
-                    TBNav.AddButton(ScriptAjaxExecute(Informazioni, Request("container1")), "ButtonRefresh", Titolo, KeyboardButtonsFunction.F2)
+                    TBNav.AddButton(ScriptAjaxExecute(Informazioni, Request("container1")), "ButtonRefresh", Titolo, KeyboardButtonsFunction.F2Key)
 
                 End If
 
@@ -692,7 +692,7 @@ Partial Class SchedaFattura
 
             ' MenuBottoni always holds at least the archived PDF or the preview entry, so this
             ' menu is never empty.
-            TBNav.AddButton("", "ButtonFilePdf", Titolo, KeyboardButtonsFunction.F10, MenuBottoni)
+            TBNav.AddButton("", "ButtonFilePdf", Titolo, KeyboardButtonsFunction.F10Key, MenuBottoni)
 
             '************************************************************************************************************************ 
 
@@ -915,7 +915,7 @@ Partial Class SchedaFattura
             Else
                 Titolo = "torna"
             End If
-            TBNav.AddButton("", "ButtonDesktop", Titolo, KeyboardButtonsFunction.F11, TornaMenuButtons)
+            TBNav.AddButton("", "ButtonDesktop", Titolo, KeyboardButtonsFunction.F11Key, TornaMenuButtons)
 
             ' The toolbar joins the control tree only here, after every button is built, so an
             ' exception anywhere above drops all of it.

@@ -38,7 +38,7 @@ Partial Public Class SchedaFattura
             If Not ListaRighe Is Nothing AndAlso ListaRighe.Count > 0 Then
                 For Each Riga As FunzioniFattureVendita.RigaFattura In ListaRighe
                     If Not ListaOrdini.Contains(Riga.ChiaveOrdine) AndAlso Riga.ChiaveOrdine > 0 Then
-                        ListaRigheOrdini = FunzioniOrdiniVendita.RecuperaRigheOrdineVendita(DBData, Riga.ChiaveOrdine, "", False, FunzioniCommenti.ModalitaRestituzioneNota.SoloTesto, FunzioniOrdiniVendita.RigaOrdine.TipoRiga.Servizi, "", "", "", 0, 0)
+                        ListaRigheOrdini = FunzioniOrdiniVendita.RecuperaRigheOrdineVendita(DBData, Riga.ChiaveOrdine, "", False, FunzioniCommenti.ModalitaRestituzioneNota.SoloTesto, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Servizio, "", "", "", 0, 0)
                         If Not ListaRigheOrdini Is Nothing AndAlso ListaRigheOrdini.Count > 0 Then
                             For Each RigaOrdine As FunzioniOrdiniVendita.RigaOrdine In ListaRigheOrdini
                                 If Convert.ToBoolean(RigaOrdine.ProporzionaValoreSuFatt) Then
@@ -109,10 +109,10 @@ Partial Public Class SchedaFattura
                     UrlAjax &= "&page=" & Request("page")
                     UrlAjax &= "&azione=caricatabellarighe"
                     GeneraUrl(UrlAjax, True, True, False, True)
-                    ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonMoveRow", Language.Translate("confermaordinarighefattura", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonMoveRow", Language.Translate("confermaordinarighefattura", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
                 ElseIf (Request("azione") & "") = "impostaesenzconai" Then
-                    ToolBar.AddButton("CheckboxSelection(true,'" & Me.ClientID & "_TabellaRighe','" & Request("azione") & "','EQU');", "ButtonCheck", Language.Translate("selezionatutte", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
-                    ToolBar.AddButton("CheckboxSelection(false,'" & Me.ClientID & "_TabellaRighe','" & Request("azione") & "','EQU');", "ButtonUncheck", Language.Translate("deselezionatutte", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+                    ToolBar.AddButton("CheckboxSelection(true,'" & Me.ClientID & "_TabellaRighe','" & Request("azione") & "','EQU');", "ButtonCheck", Language.Translate("selezionatutte", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+                    ToolBar.AddButton("CheckboxSelection(false,'" & Me.ClientID & "_TabellaRighe','" & Request("azione") & "','EQU');", "ButtonUncheck", Language.Translate("deselezionatutte", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
                     UrlAjax = "app=" & Request("app")
                     UrlAjax &= "&page=3"
@@ -121,13 +121,13 @@ Partial Public Class SchedaFattura
                     UrlAjax &= "&chiavirighechecked='+ encodeURIComponent(CheckedDataToString('" & Me.ClientID & "_TabellaRighe','" & Request("azione") & "')) + '"
                     UrlAjax &= "&chiavirigheunchecked='+ encodeURIComponent(UnCheckedDataToString('" & Me.ClientID & "_TabellaRighe','" & Request("azione") & "')) + '"
                     GeneraUrl(UrlAjax, True, True, True, True)
-                    ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & TestoJs(Request("container2")) & "','POST')", "ButtonAccept", Language.Translate("conferma", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & TestoJs(Request("container2")) & "','POST')", "ButtonAccept", Language.Translate("conferma", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
                     UrlAjax = "app=" & Request("app")
                     UrlAjax &= "&page=" & Request("page")
                     UrlAjax &= "&azione=caricatabellarighe"
                     GeneraUrl(UrlAjax, True, True, True, True)
-                    ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonCancel", Language.Translate("annulla", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonCancel", Language.Translate("annulla", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
                 End If
             Else
@@ -136,40 +136,40 @@ Partial Public Class SchedaFattura
                 Dim ToolVoci As ControlliGrafici.ToolBar.OpzioniToolItem
                 If AbilitaModifica = stResult.Pieno Then
                     If (Request("modalitavisualizza") & "").Trim() = "ritenute" Then
-                        ToolBar.AddButton("CheckboxSelection(true,'" & Me.ClientID & "_TabellaRighe');", "ButtonCheck", Language.Translate("selezionatutti", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7, Nothing)
-                        ToolBar.AddButton("CheckboxSelection(false,'" & Me.ClientID & "_TabellaRighe');", "ButtonUncheck", Language.Translate("deselezionatutti", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F8, Nothing)
+                        ToolBar.AddButton("CheckboxSelection(true,'" & Me.ClientID & "_TabellaRighe');", "ButtonCheck", Language.Translate("selezionatutti", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
+                        ToolBar.AddButton("CheckboxSelection(false,'" & Me.ClientID & "_TabellaRighe');", "ButtonUncheck", Language.Translate("deselezionatutti", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F8Key, Nothing)
 
                         UrlAjax = "app=" & Request("app")
                         UrlAjax &= "&page=3"
                         UrlAjax &= "&azione=settaritenuta"
                         UrlAjax &= "&chiavifatt='+ encodeURIComponent(CheckedDataToString('" & Me.ClientID & "_TabellaRighe','righeritenuta')) +'"
                         GeneraUrl(UrlAjax, True, True, True, True)
-                        ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & TestoJs(Request("container2")) & "','POST')", "ButtonAccept", Language.Translate("settaritenuta", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9, Nothing)
+                        ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & TestoJs(Request("container2")) & "','POST')", "ButtonAccept", Language.Translate("settaritenuta", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9Key, Nothing)
 
                     Else
                         UrlAjax = "app=" & Request("app")
                         UrlAjax &= "&page=3"
                         UrlAjax &= "&azione=inseriscirigalibera"
                         If Causale.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.SoloMerce Then
-                            UrlAjax &= "&tiporiga=" & PWKernel.FunzioniFattureVendita.RigaFattura.TipoRiga.InserimentoLibero
+                            UrlAjax &= "&tiporiga=" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.ValoreConClassificazioneLibera
                         Else
                             If ListaParametri.ContainsKey("TIPORIGADEFAULT") Then
                                 Select Case ListaParametri("TIPORIGADEFAULT")
                                     Case "CODICE"
-                                        UrlAjax &= "&tiporiga=" & PWKernel.FunzioniFattureVendita.RigaFattura.TipoRiga.InserimentoConCodice
+                                        UrlAjax &= "&tiporiga=" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.Classico
                                     Case "DESCRITTIVA"
-                                        UrlAjax &= "&tiporiga=" & PWKernel.FunzioniFattureVendita.RigaFattura.TipoRiga.DescrittivaPreDefinita
+                                        UrlAjax &= "&tiporiga=" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.Descrittiva
                                     Case "LIBERA"
-                                        UrlAjax &= "&tiporiga=" & PWKernel.FunzioniFattureVendita.RigaFattura.TipoRiga.InserimentoLibero
+                                        UrlAjax &= "&tiporiga=" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.ValoreConClassificazioneLibera
                                     Case Else
-                                        UrlAjax &= "&tiporiga=" & PWKernel.FunzioniFattureVendita.RigaFattura.TipoRiga.InserimentoConCodice
+                                        UrlAjax &= "&tiporiga=" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.Classico
                                 End Select
                             Else
-                                UrlAjax &= "&tiporiga=" & PWKernel.FunzioniFattureVendita.RigaFattura.TipoRiga.InserimentoConCodice
+                                UrlAjax &= "&tiporiga=" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.Classico
                             End If
                         End If
                         GeneraUrl(UrlAjax, True, True, True, True)
-                        ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & TestoJs(Request("container2")) & "','POST');", "ButtonAdd", Language.Translate("inserisciriga", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4, Nothing)
+                        ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & TestoJs(Request("container2")) & "','POST');", "ButtonAdd", Language.Translate("inserisciriga", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
 
 
                         If trovatoRigaDaProporzionare Then
@@ -177,7 +177,7 @@ Partial Public Class SchedaFattura
                             UrlAjax &= "&page=3"
                             UrlAjax &= "&azione=riproporzionaspese"
                             GeneraUrl(UrlAjax, True, True, True, True)
-                            ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & TestoJs(Request("container2")) & "','POST')", "ButtonError", Language.Translate("riproporzionaspese", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4, Nothing)
+                            ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & TestoJs(Request("container2")) & "','POST')", "ButtonError", Language.Translate("riproporzionaspese", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
                         End If
 
 
@@ -189,14 +189,14 @@ Partial Public Class SchedaFattura
                             UrlAjax &= "&azione=inseriscipromozione"
                             GeneraUrl(UrlAjax, True, True, True, True)
                             UrlAjax &= "','" & TestoJs(Request("container2")) & "','POST');"
-                            ToolBar.AddButton(UrlAjax, "ButtonAdd", Language.Translate("inseriscipromozione", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6, Nothing)
+                            ToolBar.AddButton(UrlAjax, "ButtonAdd", Language.Translate("inseriscipromozione", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key, Nothing)
 
                             If FunzioniCampagnePromozionali.ControllaPossibilitaPromozioni(DBData, PWKernel.FunzioniCampagnePromozionali.TipoDocumento.FatturaVenditaDettaglio, TestataFatturaVendita.Chiave, "", "", "", 0) Then
                                 UrlAjax = "app=" & Request("app")
                                 UrlAjax &= "&page=3"
                                 UrlAjax &= "&azione=applicapromozione"
                                 GeneraUrl(UrlAjax, True, True, True, True)
-                                ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & TestoJs(Request("container2")) & "','POST')", "ButtonInfo", Language.Translate("promozionidisponibili", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F8, Nothing)
+                                ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & TestoJs(Request("container2")) & "','POST')", "ButtonInfo", Language.Translate("promozionidisponibili", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F8Key, Nothing)
                             End If
                         End If
                         ToolVoci = New ControlliGrafici.ToolBar.OpzioniToolItem
@@ -283,14 +283,14 @@ Partial Public Class SchedaFattura
                 End If
 
                 If ListaToolVoci.Count > 0 Then
-                    ToolBar.AddButton("", "ButtonPlugin", Language.Translate("funzioni", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nessuno, ListaToolVoci)
+                    ToolBar.AddButton("", "ButtonPlugin", Language.Translate("funzioni", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, ListaToolVoci)
                 End If
 
                 UrlAjax = "app=" & Request("app")
                 UrlAjax &= "&page=" & Request("page")
                 UrlAjax &= "&azione=ordinarighefattura"
                 GeneraUrl(UrlAjax, True, True, False, True)
-                ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonMoveRow", Language.Translate("ordinarighefattura", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonMoveRow", Language.Translate("ordinarighefattura", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
 
             End If
 
@@ -391,11 +391,11 @@ Partial Public Class SchedaFattura
             DropDown.CssClass = "InputWhite"
 
             DropDown.Items.Add(New ListItem("", ""))
-            DropDown.Items.Add(New ListItem(If(Language.ContainsKey("classica"), Language("classica"), "classica"), PWKernel.FunzioniFattureVendita.RigaFattura.TipoRiga.InserimentoConCodice))
-            DropDown.Items.Add(New ListItem(If(Language.ContainsKey("classicalibera"), Language("classicalibera"), "classicalibera"), PWKernel.FunzioniFattureVendita.RigaFattura.TipoRiga.InserimentoLibero))
-            DropDown.Items.Add(New ListItem(If(Language.ContainsKey("solovalore"), Language("solovalore"), "solovalore"), PWKernel.FunzioniFattureVendita.RigaFattura.TipoRiga.SoloValore))
-            DropDown.Items.Add(New ListItem(If(Language.ContainsKey("solovalorelibera"), Language("solovalorelibera"), "solovalorelibera"), PWKernel.FunzioniFattureVendita.RigaFattura.TipoRiga.SoloValoreLibero))
-            DropDown.Items.Add(New ListItem(If(Language.ContainsKey("descrittiva"), Language("descrittiva"), "descrittiva"), PWKernel.FunzioniFattureVendita.RigaFattura.TipoRiga.DescrittivaPreDefinita))
+            DropDown.Items.Add(New ListItem(If(Language.ContainsKey("classica"), Language("classica"), "classica"), TelnoVan.TelnoVan.TipoRigaCicloAttivo.Classico))
+            DropDown.Items.Add(New ListItem(If(Language.ContainsKey("classicalibera"), Language("classicalibera"), "classicalibera"), TelnoVan.TelnoVan.TipoRigaCicloAttivo.ValoreConClassificazioneLibera))
+            DropDown.Items.Add(New ListItem(If(Language.ContainsKey("solovalore"), Language("solovalore"), "solovalore"), TelnoVan.TelnoVan.TipoRigaCicloAttivo.SoloValore))
+            DropDown.Items.Add(New ListItem(If(Language.ContainsKey("solovalorelibera"), Language("solovalorelibera"), "solovalorelibera"), TelnoVan.TelnoVan.TipoRigaCicloAttivo.SoloValoreConClassificazioneLibera))
+            DropDown.Items.Add(New ListItem(If(Language.ContainsKey("descrittiva"), Language("descrittiva"), "descrittiva"), TelnoVan.TelnoVan.TipoRigaCicloAttivo.Descrittiva))
 
             DropDown.SelectedValue = FindTipoRiga
             DropDown.Attributes.Add("onchange", "AjaxExecute('" & JsAjax & "','" & Me.ClientID & "_ContainerTableDati','POST');")

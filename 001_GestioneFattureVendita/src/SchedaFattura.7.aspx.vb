@@ -616,7 +616,7 @@ Partial Public Class SchedaFattura
                         End If
 
                         'Associo il menu al ButtonTable
-                        CascadeMenu.LinkToControl(HtmlButonne, ControlliGrafici.CascadeMenu.MouseButtons.Sinistro, ControlliGrafici.CascadeMenu.Direzione.Destra)
+                        CascadeMenu.LinkToControl(HtmlButonne, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
                         'inserisco nella cella il bottone che apre il menu a cascata
                         Cell.Controls.Add(HtmlButonne)
@@ -755,7 +755,7 @@ Partial Public Class SchedaFattura
                 End If
 
                 'Associo il menu al ButtonTable
-                CascadeMenu.LinkToControl(HtmlButonne, ControlliGrafici.CascadeMenu.MouseButtons.Sinistro, ControlliGrafici.CascadeMenu.Direzione.Destra)
+                CascadeMenu.LinkToControl(HtmlButonne, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
                 'inserisco il nella cella il bottone che apre il menu a cascata
                 Cell.Controls.Add(HtmlButonne)

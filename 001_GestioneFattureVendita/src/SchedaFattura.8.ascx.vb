@@ -381,7 +381,7 @@ Partial Public Class SchedaFattura
                 Login, _
                 "ToolAllegati", _
                 False, _
-                ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Inserisci _
+                ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva _
             )
 
             Dim QueryString As String = ""
@@ -413,7 +413,7 @@ Partial Public Class SchedaFattura
                 End If
                 ' This button is also bound to the Delega keyboard function, while the insert
                 ' button above has no key.
-                ToolBarAllegati.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryString) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", ToolTipInserisci, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Delega)
+                ToolBarAllegati.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryString) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", ToolTipInserisci, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
 
             End If
 
@@ -549,7 +549,7 @@ Partial Public Class SchedaFattura
                 Login, _
                 "ToolDocumentiLegati", _
                 False, _
-                ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Associa _
+                ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva _
             )
 
             ' VERIFICA LE ABILITAZIONI DI MODIFICA
@@ -580,7 +580,7 @@ Partial Public Class SchedaFattura
                 ToolTipInserisci = "calcolalegami"
             End If
             ' Calculate is bound to the Crea keyboard function.
-            ToolBarTastiAssociaCalcola.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryString) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonRefresh", ToolTipInserisci, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Crea)
+            ToolBarTastiAssociaCalcola.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryString) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonRefresh", ToolTipInserisci, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
 
 
             ' Cambio Modalità Visualizzazione

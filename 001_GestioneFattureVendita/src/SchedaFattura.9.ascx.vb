@@ -142,7 +142,7 @@ Partial Public Class SchedaFattura
                     titleButtonModifica = "modifica"
                 End If
 
-                MenuAll.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonModify", titleButtonModifica, ControlliGrafici.CascadeMenu.Direzione.Orizzontale)
+                MenuAll.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonModify", titleButtonModifica, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
                 'EliminaRiga
                 'Parametri fissi 
@@ -162,9 +162,9 @@ Partial Public Class SchedaFattura
                     titleButtonElimina = "elimina"
                 End If
 
-                MenuAll.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonDelete", titleButtonElimina, ControlliGrafici.CascadeMenu.Direzione.Verticale)
+                MenuAll.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonDelete", titleButtonElimina, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
-                MenuAll.LinkToControl(buttonDownload, ControlliGrafici.CascadeMenu.MouseButtons.Left, ControlliGrafici.CascadeMenu.Direzione.Orizzontale, False)
+                MenuAll.LinkToControl(buttonDownload, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra, False)
                 Controls.Add(MenuAll)
                 'bottoniera dinamica
                 cella.Controls.Add(buttonDownload)
@@ -331,7 +331,7 @@ Partial Public Class SchedaFattura
                     End If
 
 
-                    toolBarNote.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonAdd", ButtonTitle, KeyboardManager.KeyboardButtonsFunction.Nuovo, Nothing)
+                    toolBarNote.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonAdd", ButtonTitle, KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
 
                 End If
             End If
@@ -364,7 +364,7 @@ Partial Public Class SchedaFattura
     Private Sub StampaTabellaFatturazioneElettronica_ToolBar()
         Try
             Dim titleButtonAggiungi As String = ""
-            Dim toolBarFatturazioneElettronica As New ToolBar(Login, "ToolFatturazioneElettronica", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttiva)
+            Dim toolBarFatturazioneElettronica As New ToolBar(Login, "ToolFatturazioneElettronica", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
             Dim ButtonTitle As String = ""
             Me.Controls.Add(toolBarFatturazioneElettronica)
         Catch ex As Exception

@@ -358,7 +358,7 @@ Partial Public Class SchedaFattura
 
         Try
 
-            Dim Tool As New ControlliGrafici.ToolBar(Login, "toolschedafattura_testata", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.PgDwToolBarButtons)
+            Dim Tool As New ControlliGrafici.ToolBar(Login, "toolschedafattura_testata", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
 
             If Me.ModalitaScheda = TelnoVan.TelnoVan.ModalitaScheda.Modifica Then
 
@@ -388,7 +388,7 @@ Partial Public Class SchedaFattura
                     ' single-quoted JavaScript literals in the click handler.
                     ' JavaScriptStringEncode keeps a quote or backslash in either value from
                     ' ending the literal early.
-                    Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonModify", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5_Aggiorna, Nothing)
+                    Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonModify", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
 
                     '---------------------------------------------------------------------
                     ' Legaordini
@@ -409,7 +409,7 @@ Partial Public Class SchedaFattura
 
                         ' This button and the down payment button both use F6. They never appear
                         ' together, because one needs FatturaDifferita and the other excludes it.
-                        Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonCopy", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6_Inserisci, Nothing)
+                        Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonCopy", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key, Nothing)
 
                     End If
 
@@ -432,7 +432,7 @@ Partial Public Class SchedaFattura
                                 strName = "gestioneacconti"
                             End If
 
-                            Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonCoins", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6_Inserisci, Nothing)
+                            Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonCoins", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key, Nothing)
 
                         End If
 
@@ -451,7 +451,7 @@ Partial Public Class SchedaFattura
                             strName = "gestionescadenzefat"
                         End If
 
-                        Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonClock", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7_Elimina, Nothing)
+                        Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonClock", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
 
                     End If
 
@@ -473,7 +473,7 @@ Partial Public Class SchedaFattura
                             strName = "gestionefornautofatt"
                         End If
 
-                        Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonUser", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F8_Storico, Nothing)
+                        Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonUser", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F8Key, Nothing)
 
                     End If
 
@@ -507,7 +507,7 @@ Partial Public Class SchedaFattura
                                 strName = "gestionerateorisconto"
                             End If
 
-                            Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonCalendar", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9_Query, Nothing)
+                            Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonCalendar", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9Key, Nothing)
                         End If
                     End If
 
@@ -531,7 +531,7 @@ Partial Public Class SchedaFattura
                         strName = "aggiornatestatafattura"
                     End If
 
-                    Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonRefresh", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F10_Menu, Nothing)
+                    Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonRefresh", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F10Key, Nothing)
 
                 End If
             End If

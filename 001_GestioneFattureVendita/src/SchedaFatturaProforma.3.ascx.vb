@@ -145,7 +145,7 @@ Partial Public Class SchedaFatturaProforma
             ' text after the table is reloaded.
             If (Request("cercaschedaproduct") & "").Trim() <> "" Then SearchSchedaProduct.Value = Request("cercaschedaproduct")
             SearchSchedaProduct.LimiteDiRigheContainerOpzioni = NumeroRigheAutocompletamento
-            SearchSchedaProduct.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.nope
+            SearchSchedaProduct.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             TableCellTestata_RicercaColonne.Controls.Add(SearchSchedaProduct)
             TableRowTestata_RiceraColonne.Cells.Add(TableCellTestata_RicercaColonne)
 

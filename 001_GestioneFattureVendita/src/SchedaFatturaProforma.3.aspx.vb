@@ -237,7 +237,7 @@ Partial Public Class SchedaFatturaProforma
     Private Sub StampaTabellaRighe_ToolBar()
         Try
             '----- Crea ToolBar
-            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolschedafattura_righe", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttiva)
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolschedafattura_righe", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
             Dim Totale As String = ""
 
             '------ Menu a tendina
@@ -255,7 +255,7 @@ Partial Public Class SchedaFatturaProforma
                     Else
                         Totale = "confermaordinarighefattura"
                     End If
-                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonMoveRow", Totale, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Aggiorna, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonMoveRow", Totale, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
                 Else
                     Dim Url As String = "app=" & Uri.EscapeDataString(Request("app") & "")
                     Url &= "&page=10"
@@ -286,7 +286,7 @@ Partial Public Class SchedaFatturaProforma
                     End If
                     ' Here the target container comes from the request and is JavaScript-encoded,
                     ' while the other buttons target this control's own container.
-                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonAdd", Totale, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Aggiorna, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonAdd", Totale, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
                     Url = "app=" & Uri.EscapeDataString(Request("app") & "")
                     Url &= "&page=" & Uri.EscapeDataString(Request("page") & "")
                     Url &= "&azione=ordinarighefattura"
@@ -296,7 +296,7 @@ Partial Public Class SchedaFatturaProforma
                     Else
                         Totale = "ordinarighefattura"
                     End If
-                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonMoveRow", Totale, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Avanza, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonMoveRow", Totale, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
                 End If
             End If
 

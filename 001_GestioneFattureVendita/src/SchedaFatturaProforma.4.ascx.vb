@@ -94,7 +94,7 @@ Partial Public Class SchedaFatturaProforma
                         Else
                             Testo = "modificariga"
                         End If
-                        CascadeMenu.AddButton("AjaxExecute('" & Url & "','" & Container2 & "','POST');", "ButtonModify", Testo, ControlliGrafici.CascadeMenu.Direzione.Alto)
+                        CascadeMenu.AddButton("AjaxExecute('" & Url & "','" & Container2 & "','POST');", "ButtonModify", Testo, ControlliGrafici.CascadeMenu.Direzione.Destra)
                     End If
 
                     ' When NOMODDESCPROD is true, descriptions cannot be edited. A missing or
@@ -206,10 +206,10 @@ Partial Public Class SchedaFatturaProforma
                     Else
                         Testo = "eliminariga"
                     End If
-                    CascadeMenu.AddButton("AjaxExecute('" & Url3 & "','" & Container2 & "','POST');", "ButtonDelete", Testo, ControlliGrafici.CascadeMenu.Direzione.Alto)
+                    CascadeMenu.AddButton("AjaxExecute('" & Url3 & "','" & Container2 & "','POST');", "ButtonDelete", Testo, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
                     ' The menu opens upward on a left click of the row's button.
-                    CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.sinistro, ControlliGrafici.CascadeMenu.Direzione.Alto, False)
+                    CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra, False)
                     ColumnMenu.Controls.Add(Button)
                     ' The menu goes into the user control itself rather than the cell. The cell
                     ' holds only the button.
@@ -254,7 +254,7 @@ Partial Public Class SchedaFatturaProforma
                     End If
                     CascadeMenu.AddButton("AjaxExecute('" & Url & "','" & Container2 & "','POST');", "ButtonPackage", Testo, ControlliGrafici.CascadeMenu.Direzione.Destra)
                 End If
-                CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.sinistro, ControlliGrafici.CascadeMenu.Direzione.Alto, False)
+                CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra, False)
                 ColumnMenu.Controls.Add(Button)
                 Me.Controls.Add(CascadeMenu)
 

@@ -485,7 +485,7 @@ Partial Public Class SchedaFatturaProforma
         Try
             Dim Path As String = ""
 
-            Dim toolbar As New ControlliGrafici.ToolBar(Me.Login, "ToolDocumentiLegati", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Standard)
+            Dim toolbar As New ControlliGrafici.ToolBar(Me.Login, "ToolDocumentiLegati", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
 
             Dim ToolTip As String
 
@@ -496,7 +496,7 @@ Partial Public Class SchedaFatturaProforma
                 Path &= "&page=10"
                 Path &= "&azione=legadocumentomanuale"
                 GeneraUrl(Path, True, True, True)
-                toolbar.AddButton("AjaxExecute('" & Path & "','" & ParametroScript("container2") & "','POST');", "ButtonAdd", Language("aggiungilegamemanuale"), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Inserisci)
+                toolbar.AddButton("AjaxExecute('" & Path & "','" & ParametroScript("container2") & "','POST');", "ButtonAdd", Language("aggiungilegamemanuale"), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
             End If
 
             Path = "app=" & ParametroUrl("app")

@@ -471,7 +471,7 @@ Partial Public Class SchedaFatturaProforma
 
     Private Sub StampaTabella_Allegati_ToolBar(ByVal GestisciAllegati As Boolean)
         Try
-            Dim myToolBar As New ControlliGrafici.ToolBar(Login, "ToolAllegati", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Si)
+            Dim myToolBar As New ControlliGrafici.ToolBar(Login, "ToolAllegati", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
             Dim strscript As String = ""
 
             If ModalitaScheda = TelnoVan.TelnoVan.ModalitaScheda.Inserimento Then
@@ -488,7 +488,7 @@ Partial Public Class SchedaFatturaProforma
                         labelAzione = "inserisciallegato"
                     End If
 
-                    myToolBar.AddButton("AjaxExecute('" & strscript & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", labelAzione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Salva, Nothing)
+                    myToolBar.AddButton("AjaxExecute('" & strscript & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", labelAzione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
 
                     strscript = "app=" & System.Web.HttpUtility.UrlEncode(Request("app"))
                     strscript &= "&page=10"
@@ -500,7 +500,7 @@ Partial Public Class SchedaFatturaProforma
                     Else
                         labelAzione = "archiviadocfirmato"
                     End If
-                    myToolBar.AddButton("AjaxExecute('" & strscript & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", labelAzione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Cerca, Nothing)
+                    myToolBar.AddButton("AjaxExecute('" & strscript & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", labelAzione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key, Nothing)
                 End If
             End If
             Me.Controls.Add(myToolBar)

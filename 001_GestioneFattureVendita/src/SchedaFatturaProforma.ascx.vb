@@ -270,7 +270,7 @@ Partial Public Class SchedaFatturaProforma
     ''' </summary>
     Private Sub StampaTabella_ToolBar(ByVal RecordLock As TelnoVan.TelnoVan.RecordLock)
         Try
-            Dim Tab As New ControlliGrafici.ToolBar(Login, "toolschedafattura", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.No)
+            Dim Tab As New ControlliGrafici.ToolBar(Login, "toolschedafattura", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
             Dim Titolo As String = ""
             Dim Url As String = ""
             If ModalitaScheda = TelnoVan.TelnoVan.ModalitaScheda.Visualizza Then
@@ -290,7 +290,7 @@ Partial Public Class SchedaFatturaProforma
                         Else
                             Titolo = "passaamodalitamodifica"
                         End If
-                        Tab.AddButton(ComponiChiamataAjax(Url, Request("container1")), "ButtonModify", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+                        Tab.AddButton(ComponiChiamataAjax(Url, Request("container1")), "ButtonModify", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
                     Else
                         ' Another session holds the lock, so the button opens the lock details in
                         ' container2, always with page=2 whatever the current page.
@@ -304,7 +304,7 @@ Partial Public Class SchedaFatturaProforma
                         Else
                             Titolo = "elementoinuso"
                         End If
-                        Tab.AddButton(ComponiChiamataAjax(Url, Request("container2")), "ButtonError", "<font class='RedCell'>" & Titolo & "</font>", ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+                        Tab.AddButton(ComponiChiamataAjax(Url, Request("container2")), "ButtonError", "<font class='RedCell'>" & Titolo & "</font>", ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
                     End If
                 End If
             Else
@@ -319,7 +319,7 @@ Partial Public Class SchedaFatturaProforma
                 Url &= "&page=" & Request("page")
                 Url &= "&azione=passamodalitavisualizza"
                 GeneraUrl(Url, True, True, True)
-                Tab.AddButton(ComponiChiamataAjax(Url, Request("container1")), "ButtonRefresh", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+                Tab.AddButton(ComponiChiamataAjax(Url, Request("container1")), "ButtonRefresh", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
                 'crea revisione
                 If Language.ContainsKey("crearevisione") Then
                     Titolo = Language("crearevisione")
@@ -331,7 +331,7 @@ Partial Public Class SchedaFatturaProforma
                 Url &= "&page=" & 10
                 Url &= "&azione=revisionefattura"
                 GeneraUrl(Url, True, True, True)
-                Tab.AddButton(ComponiChiamataAjax(Url, Request("container2")), "ButtonReview", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.SalvaDati, Nothing)
+                Tab.AddButton(ComponiChiamataAjax(Url, Request("container2")), "ButtonReview", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
             End If
             If ModalitaScheda = TelnoVan.TelnoVan.ModalitaScheda.Modifica Then
                 'elimina (annulla)
@@ -344,7 +344,7 @@ Partial Public Class SchedaFatturaProforma
                 Url &= "&page=" & 10
                 Url &= "&azione=annullafatturaproforma"
                 GeneraUrl(Url, True, True, True)
-                Tab.AddButton(ComponiChiamataAjax(Url, Request("container2")), "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.EliminaDati, Nothing)
+                Tab.AddButton(ComponiChiamataAjax(Url, Request("container2")), "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key, Nothing)
                 'Copia
                 If ListaParametri.ContainsKey("GESTISCIFATTUREPROFORMA") AndAlso Boolean.Parse(ListaParametri("GESTISCIFATTUREPROFORMA") & "") AndAlso ListaFunzioni.ContainsKey("GESTISCIFATTUREPROFORMA") AndAlso Boolean.Parse(ListaFunzioni("GESTISCIFATTUREPROFORMA") & "") Then
                     If Language.ContainsKey("copiafattura") Then
@@ -356,7 +356,7 @@ Partial Public Class SchedaFatturaProforma
                     Url &= "&page=" & 10
                     Url &= "&azione=copiafatturaproforma"
                     GeneraUrl(Url, True, True, True)
-                    Tab.AddButton(ComponiChiamataAjax(Url, Request("container2")), "ButtonCopy", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.CopiaDati, Nothing)
+                    Tab.AddButton(ComponiChiamataAjax(Url, Request("container2")), "ButtonCopy", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
                 End If
             End If
 
@@ -480,7 +480,7 @@ Partial Public Class SchedaFatturaProforma
             End If
             ' The empty script makes this button only the opener of the drop-down built from
             ' ToolItems.
-            Tab.AddButton("", "ButtonFilePdf", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.DocumentoPdf, ToolItems)
+            Tab.AddButton("", "ButtonFilePdf", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9Key, ToolItems)
             'tornaaselezione - torna
             Dim ToolBarItems As New ArrayList
             Dim ToolBarItem As ControlliGrafici.ToolBar.OpzioniToolItem
@@ -517,7 +517,7 @@ Partial Public Class SchedaFatturaProforma
             Else
                 Titolo = "torna"
             End If
-            Tab.AddButton("", "ButtonDesktop", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Desktop, ToolBarItems)
+            Tab.AddButton("", "ButtonDesktop", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F12Key, ToolBarItems)
             ' Any exception above skips this line, so the toolbar is left out entirely rather than
             ' drawn in part.
             Me.Controls.Add(Tab)

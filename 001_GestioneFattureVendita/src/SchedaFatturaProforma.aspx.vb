@@ -227,7 +227,7 @@ Partial Public Class SchedaFatturaProforma
     ''' </summary>
     Private Sub StampaTabellaTestata_ToolBar()
         Try
-            Dim OperationToolBar As New ControlliGrafici.ToolBar(Me.Login, "toolschedafattura_testata", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.FrecciaDestra)
+            Dim OperationToolBar As New ControlliGrafici.ToolBar(Me.Login, "toolschedafattura_testata", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
 
             ' In every other mode the toolbar is added empty, so no header, pro-forma or due-date
             ' action is offered.
@@ -248,7 +248,7 @@ Partial Public Class SchedaFatturaProforma
                 ' Both the command and the container2 request value are JavaScript-encoded because
                 ' they are placed inside single-quoted literals of the onclick script. Unencoded
                 ' quotes in the request would break the script.
-                OperationToolBar.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlCommand) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonModify", TestoToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.ModificaDati, Nothing)
+                OperationToolBar.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlCommand) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonModify", TestoToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
                 ' The command string is rebuilt from scratch for each button, so no parameters
                 ' leak from the previous one.
                 UrlCommand = "app=" & Request("app")
@@ -263,7 +263,7 @@ Partial Public Class SchedaFatturaProforma
                 End If
                 ' This button and the due-date button both use the ChiamaProgramma keyboard
                 ' function, while header editing uses ModificaDati.
-                OperationToolBar.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlCommand) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonPageEdit", TestoToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.ChiamaProgramma, Nothing)
+                OperationToolBar.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlCommand) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonPageEdit", TestoToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key, Nothing)
 
                 UrlCommand = "app=" & Request("app")
                 UrlCommand &= "&page=10"
@@ -275,7 +275,7 @@ Partial Public Class SchedaFatturaProforma
                 Else
                     TestoToolTip = "gestionescadenzefat"
                 End If
-                OperationToolBar.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlCommand) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonClock", TestoToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.ChiamaProgramma, Nothing)
+                OperationToolBar.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlCommand) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonClock", TestoToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
 
             End If
 

@@ -208,7 +208,7 @@ Partial Public Class StampaFattura
                 Dim Scadenziario As New PWKernel.FunzioniScadenziari(Login)
                 ' Only receivables entries for this invoice are requested.
                 Dim ElencoScadenziario As ArrayList = Scadenziario.PrelevaScadenzeFattura(DBData, Nothing, TestataFattura.Chiave, PWKernel.FunzioniScadenziari.TipoScadenziario.Attivo)
-                Dim ElencoScaduto As ArrayList = RecuperaListaScadenzeFattura(DBData, TestataFattura.Chiave)
+                Dim ElencoScaduto As ArrayList = FunzioniFattureVendita.RecuperaListaScadenzeFattura(DBData, TestataFattura.Chiave)
                 ' The sources are tried in a fixed order. Recorded instalments come first, then
                 ' the receivables schedule, and only when both are empty is a schedule computed
                 ' from the payment terms. Both lists are fetched before the choice is made, even

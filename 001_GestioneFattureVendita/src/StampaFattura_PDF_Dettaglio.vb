@@ -95,7 +95,7 @@ Partial Public Class StampaFattura
       ''''''''''''''''''''''''''''
       Dim StileCommenti As New Style(New Graphics.Font("Arial", 8), New Graphics.SolidBrush(Graphics.Color.Black))
       ' One instance serves every component lookup in the loop below.
-      Dim FunzPro As New FunzioniProdotti(Login)
+      Dim FunzPro As New PWKernel.FunzioniProdotti(Login)
       '*** LISTA RIGHE DISTINTA (FIGLI)
       Dim SQL As String = "SELECT * FROM dt_fatven_rows_dis WHERE CHIAVERIGA=?"
       Dim DARigheDisFiglie As New OdbcDataAdapter(SQL, DBData)
@@ -159,7 +159,7 @@ Partial Public Class StampaFattura
         Dim DescrizioneFiglio As String = ""
         ' A NULL PRODOTTO makes CStr throw. The Catch below then stops the loop, so later
         ' components are not printed.
-        Dim ProFiglio As FunzioniProdotti.Prodotto = FunzPro.PrelevaProdotto(DBData, CStr(RigaFiglia.Item("PRODOTTO")), True, True)
+        Dim ProFiglio As PWKernel.FunzioniProdotti.Prodotto = FunzPro.PrelevaProdotto(DBData, CStr(RigaFiglia.Item("PRODOTTO")), True, True)
         '****************************
         '*** DESCRIZIONE OGGETTO
         '****************************
@@ -331,7 +331,7 @@ Partial Public Class StampaFattura
       ' In VB, comparing Nothing with "" is true, so a missing bank code also falls through to the
       ' fixed text below.
       If TestataFattura.BancaAppoggio <> "" Then
-        Dim FunzPegW As New FunzioniPegasoWeb(Login)
+        Dim FunzPegW As New PWKernel.FunzioniPegasoWeb(Login)
         Dim StrutturaBanca As New StrutturaBancaAzienda
         StrutturaBanca = FunzPegW.RecuperaBancaAzienda(TestataFattura.BancaAppoggio, True)
         ' AddRichContent is used, so the bank description is interpreted as rich content rather

@@ -275,7 +275,7 @@ Public Class RicercaRigheFattura
     Private Sub StampaTabella_ToolBar()
         Try
             'CREA I BOTTONI PER LA GESTIONE DEL FORM
-            Dim Toolbar As New ControlliGrafici.ToolBar(Login, "toolricercarighefattura", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.No)
+            Dim Toolbar As New ControlliGrafici.ToolBar(Login, "toolricercarighefattura", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
             Dim ToolTipText As String = ""
             If (Request("sezione") & "").Trim = "prefatture" Then
                 If ListaFunzioni.ContainsKey("GESTISCIPREFATTURE") AndAlso
@@ -290,7 +290,7 @@ Public Class RicercaRigheFattura
                     Toolbar.AddButton("window.location.href='default.aspx?app=" & Request("app") & "&page=" & "2&sezione=prefatture'",
                               "ButtonAdd",
                               ToolTipText,
-                              ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Inserimento,
+                              ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key,
                               Nothing)
                 End If
             Else
@@ -309,7 +309,7 @@ Public Class RicercaRigheFattura
                     Toolbar.AddButton("window.location.href='default.aspx?app=" & Request("app") & "&page=" & "2'",
                                       "ButtonAdd",
                                       ToolTipText,
-                                      ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Inserimento,
+                                      ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key,
                                       Nothing)
                 End If
             End If
@@ -334,7 +334,7 @@ Public Class RicercaRigheFattura
                 Toolbar.AddButton("AjaxExecute('" & OpenParam & "','" & Request("container2") & "','POST');",
                               "ButtonFileXls",
                               ToolTipText,
-                              ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Stampa,
+                              ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9Key,
                               Nothing)
             Else
                 'TASTO PER STAMPARE IN EXCEL
@@ -346,7 +346,7 @@ Public Class RicercaRigheFattura
                 Toolbar.AddButton("AjaxExecute('" & OpenParam & "','" & Request("container2") & "','POST');",
                               "ButtonFileXls",
                               ToolTipText,
-                              ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Stampa,
+                              ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9Key,
                               Nothing)
             End If
 
@@ -359,7 +359,7 @@ Public Class RicercaRigheFattura
             Toolbar.AddButton("window.location.href = 'default.aspx?app=" & Request("app") & "&page=1';",
                               "ButtonDesktop",
                               ToolTipText,
-                              ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.TornaIndietro,
+                              ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F12Key,
                               Nothing)
 
             'AGGIUNTA DEL TOOLBAR
@@ -1162,7 +1162,7 @@ Public Class RicercaRigheFattura
             Ricerca.WidthWindow = 900
             Ricerca.Width = Unit.Percentage(98)
             Ricerca.DescriptionField = "RAGIONE"
-            Ricerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Singola
+            Ricerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             If (Request("findclieint") & "").Trim <> "" Then
                 Ricerca.Value = Request("findclieint") & ""
             End If
@@ -1197,7 +1197,7 @@ Public Class RicercaRigheFattura
                 Ricerca.WidthWindow = 900
                 Ricerca.Width = Unit.Percentage(98)
                 Ricerca.DescriptionField = "RAGIONE"
-                Ricerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Singola
+                Ricerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
                 If (Request("findcliefatt") & "").Trim <> "" Then
                     Ricerca.Value = Request("findcliefatt") & ""
                 End If
@@ -1231,7 +1231,7 @@ Public Class RicercaRigheFattura
             Ricerca.WidthWindow = 900
             Ricerca.Width = Unit.Percentage(98)
             Ricerca.DescriptionField = "RAGIONE"
-            Ricerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Singola
+            Ricerca.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             If (Request("findcliesped") & "").Trim <> "" Then
                 Ricerca.Value = Request("findcliesped") & ""
             End If
@@ -1846,7 +1846,7 @@ Public Class RicercaRigheFattura
             Else
                 ToolTipText = "azioni"
             End If
-            Dim Cascade As New ControlliGrafici.CascadeMenu(Login, "Menu_" & RigheDati.Current("CHIAVE"), Me.ClientID, True, False, ToolTipText, CascadeMenu.Direzione.DestraSinistra)
+            Dim Cascade As New ControlliGrafici.CascadeMenu(Login, "Menu_" & RigheDati.Current("CHIAVE"), Me.ClientID, True, False, ToolTipText)
             Dim EnablePopUp As Boolean = False
             'CREAZIONE DELL'URL DA PASSARE AL BOTTONE
             Dim ControlUrl As String = "app=" & Request("app")
@@ -1873,7 +1873,7 @@ Public Class RicercaRigheFattura
                           "&modalitascheda=visualizza';",
                           "ButtonAccept",
                           ToolTipText,
-                          CascadeMenu.Direzione.DestraSinistra)
+                          CascadeMenu.Direzione.Sinistra)
 
             If Language.ContainsKey("visualizzafatturainnuovascheda") Then
                 ToolTipText = Language("visualizzafatturainnuovascheda")
@@ -1885,7 +1885,7 @@ Public Class RicercaRigheFattura
                           "&modalitascheda=visualizza", ""),
                           "ButtonAccept",
                           ToolTipText,
-                          CascadeMenu.Direzione.DestraSinistra)
+                          CascadeMenu.Direzione.Sinistra)
 
             'CONTROLLA LO STATO DEL RECORD E DECIDE SE AGGIUNGERE IL TASTO DI MODIFICA OPPURE NO
             If AgentiAutorizzati = "" OrElse String.Concat(",", AgentiAutorizzati, ",").Contains("," & RigheDati.Current("AGENTE") & ",") Then
@@ -1909,7 +1909,7 @@ Public Class RicercaRigheFattura
                                       "&modalitascheda=modifica';",
                                       "ButtonModify",
                                       ToolTipText,
-                                      CascadeMenu.Direzione.DestraSinistra)
+                                      CascadeMenu.Direzione.Sinistra)
 
                     If Language.ContainsKey("modificafatturainnuovascheda") Then
                         ToolTipText = Language("modificafatturainnuovascheda")
@@ -1921,13 +1921,13 @@ Public Class RicercaRigheFattura
                              "&modalitascheda=modifica", ""),
                              "ButtonModify",
                              ToolTipText,
-                             CascadeMenu.Direzione.DestraSinistra)
+                             CascadeMenu.Direzione.Sinistra)
 
 
                 End If
             End If
             Me.Controls.Add(Cascade)
-            Cascade.LinkToControl(ButtonMenu, CascadeMenu.MouseButtons.Sinistro, CascadeMenu.Direzione.SinistraDestra, False)
+            Cascade.LinkToControl(ButtonMenu, CascadeMenu.MouseButtons.LeftButton, CascadeMenu.Direzione.Destra, False)
             Cell.Controls.Add(ButtonMenu)
             Row.Cells.Add(Cell)
         Catch ex As Exception

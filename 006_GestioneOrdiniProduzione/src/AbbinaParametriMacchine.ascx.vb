@@ -173,8 +173,8 @@ Partial Public Class AssegnaParametriMacchine
 
     Private Sub GeneraWindowAbbinamento_Parametri_Tabella(ByRef Window As WebWindow.WebWindow, ByRef DBData As OdbcConnection)
         Try
-            Dim ToolBar As New ToolBar(Login, "toolwindowabbinamentoparametri", False, AttivaStutturaTastiFunzione.Si)
-            ToolBar.Style = ToolbarStyle.Text
+            Dim ToolBar As New ToolBar(Login, "toolwindowabbinamentoparametri", False, AttivaStutturaTastiFunzione.Attiva)
+            ToolBar.Style = ToolbarStyle.Standard
 
             'Stampa Pdf
             Dim StampaPDFUrl As String = ""
@@ -195,7 +195,7 @@ Partial Public Class AssegnaParametriMacchine
                 StampaPDFMessage = "stampapdf"
             End If
 
-            ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(StampaPDFUrl) & "','" & HttpUtility.JavaScriptStringEncode(Request("container3") & "") & "','POST');", "ButtonFilePdf", StampaPDFMessage, KeyboardManager.KeyboardButtonsFunction.stampa, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(StampaPDFUrl) & "','" & HttpUtility.JavaScriptStringEncode(Request("container3") & "") & "','POST');", "ButtonFilePdf", StampaPDFMessage, KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             Window.Controls.Add(ToolBar)
 

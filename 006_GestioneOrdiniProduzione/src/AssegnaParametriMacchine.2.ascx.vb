@@ -462,7 +462,7 @@ Partial Public Class AssegnaParametriMacchine
             If ModificaPermesso OrElse NumeroNote > 0 Then
                 CellMenu.Controls.Add(ButtonMenu)
                 Me.Controls.Add(CascadingMenu)
-                CascadingMenu.LinkToControl(ButtonMenu, CascadeMenu.MouseButtons.Left, CascadeMenu.Direzione.Basso, False)
+                CascadingMenu.LinkToControl(ButtonMenu, CascadeMenu.MouseButtons.LeftButton, CascadeMenu.Direzione.Sinistra, False)
 
             End If
 

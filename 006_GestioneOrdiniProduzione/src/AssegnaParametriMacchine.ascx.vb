@@ -385,8 +385,8 @@ Partial Public Class AssegnaParametriMacchine
         Try
 
             ' Genero il toolbar
-            Dim toolbar As New ControlliGrafici.ToolBar(Login, "toolricercaordprod")
-            toolbar.Style = ControlliGrafici.ToolBar.ToolbarStyle.DinaminicTools
+            Dim toolbar As New ControlliGrafici.ToolBar(Login, "toolricercaordprod", False)
+            toolbar.Style = ControlliGrafici.ToolBar.ToolbarStyle.Standard
 
             Dim urlComandi As String
             Dim stringaAAC As String = ""

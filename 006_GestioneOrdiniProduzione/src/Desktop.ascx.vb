@@ -188,13 +188,13 @@ Public Class Desktop
                 If ListaModuli.GetAnyFlag({"MONTAGGIOPERCOMMESSA", "MONTAGGIOPERDIPENDENTE"}, False) Then
                     ' Montaggio and lavorazioni share page 12. The tipireparto value selects the
                     ' department type.
-                    I = New Icon(Login, Language.Translate("montaggio", ""), "window.location.href = 'default.aspx?app=" & JsStringa(Request("app")) & "&page=12&tipireparto=" & TipoReparto.Montaggio & "'", "FolderBlue")
+                    I = New Icon(Login, Language.Translate("montaggio", ""), "window.location.href = 'default.aspx?app=" & JsStringa(Request("app")) & "&page=12&tipireparto=" & FunzioniAnagrafiche.TipoReparto.Montaggio & "'", "FolderBlue")
                     Cont.Controls.Add(I)
                 End If
 
                 ' Lavorazioni per centro di lavoro/commessa
                 If ListaModuli.GetAnyFlag({"LAVORAZIONIPERCENTRODILAVORO", "LAVORAZIONIPERCOMMESSA"}, False) Then
-                    I = New Icon(Login, Language.Translate("lavorazioni", ""), "window.location.href = 'default.aspx?app=" & JsStringa(Request("app")) & "&page=12&tipireparto=" & TipoReparto.Lavorazione & "'", "FolderBlue")
+                    I = New Icon(Login, Language.Translate("lavorazioni", ""), "window.location.href = 'default.aspx?app=" & JsStringa(Request("app")) & "&page=12&tipireparto=" & FunzioniAnagrafiche.TipoReparto.Lavorazione & "'", "FolderBlue")
                     Cont.Controls.Add(I)
                 End If
 

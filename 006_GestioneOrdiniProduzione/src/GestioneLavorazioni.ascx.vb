@@ -224,8 +224,8 @@ Public Class GestioneLavorazioni
 
         Try
 
-            ToolBar = New ControlliGrafici.ToolBar(Login, "toolgestionemontaggio", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Nessuna)
-            ToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.Text
+            ToolBar = New ControlliGrafici.ToolBar(Login, "toolgestionemontaggio", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
+            ToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.Standard
 
 
             ' Inserisci una nuova lavorazione 
@@ -252,7 +252,7 @@ Public Class GestioneLavorazioni
                 Else
                     Descrizione = "inseriscilavorazione"
                 End If
-                ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST')", "ButtonAdd", Descrizione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Configura, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST')", "ButtonAdd", Descrizione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
 
                 ' Inserisci un blocco di lavori
@@ -268,7 +268,7 @@ Public Class GestioneLavorazioni
                 Else
                     Descrizione = "inseriscibloccolavorazione"
                 End If
-                ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST')", "ButtonAdd", Descrizione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nuovo, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST')", "ButtonAdd", Descrizione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
 
                 CascadeMenu = New ArrayList
@@ -317,7 +317,7 @@ Public Class GestioneLavorazioni
                     Descrizione = "inseriscilavorazionesettimana"
                 End If
                 ' There is no script here: this button only opens the cascade menu built above.
-                ToolBar.AddButton("", "ButtonAdd", Descrizione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.AggiungiRigaDettaglio, CascadeMenu)
+                ToolBar.AddButton("", "ButtonAdd", Descrizione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, CascadeMenu)
 
             End If
 
@@ -331,7 +331,7 @@ Public Class GestioneLavorazioni
             Url = "app=" & ParametroScript("app")
             Url &= "&page=" & ParametroScript("page")
             Url &= "&azione=tornaadesktop"
-            ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container1") & "','POST');", "ButtonDesktop", Descrizione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.BackToDesktop, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container1") & "','POST');", "ButtonDesktop", Descrizione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
 
             Me.Controls.Add(ToolBar)
@@ -745,7 +745,7 @@ Public Class GestioneLavorazioni
             ' filtro solo gli impianti che sono stati selezionati nei parametri per la lavorazione
             PopUpRicerca.Filter = "CODICE IN ('" & ImpiantiLavorazione.Replace(",", "','") & "')"
             PopUpRicerca.FiltraStato = True
-            PopUpRicerca.VisualizzaValue = Global.PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescr
+            PopUpRicerca.VisualizzaValue = Global.PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             PopUpRicerca.Width = Unit.Percentage(90)
             If String.Concat(Request("cercacentrodilavoro")).Trim <> "" Then
                 PopUpRicerca.Value = Request("cercacentrodilavoro")
@@ -1166,7 +1166,7 @@ Public Class GestioneLavorazioni
             ' The menu is added to the control itself, not to the row; LinkToControl ties it to
             ' the row's button.
             Me.Controls.Add(MenuGruppo)
-            MenuGruppo.LinkToControl(ButtonFamiglia, ControlliGrafici.CascadeMenu.MouseButtons.Sinistro, ControlliGrafici.CascadeMenu.Direzione.Basso, False)
+            MenuGruppo.LinkToControl(ButtonFamiglia, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Sinistra, False)
 
             Row.Cells.Add(Cell)
 

@@ -221,8 +221,8 @@ Public Class GestioneMES
     Private Sub StampaTabella_ToolBar(ByRef DBData As Odbc.OdbcConnection)
         Try
             ' preparo la toolbar 
-            Dim TmpToolBar As New ControlliGrafici.ToolBar(Login, "toolgestionemes", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NO)
-            TmpToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.NewGrande
+            Dim TmpToolBar As New ControlliGrafici.ToolBar(Login, "toolgestionemes", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
+            TmpToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.Standard
 
             Dim Testo, Url As String
             Testo = ""
@@ -238,7 +238,7 @@ Public Class GestioneMES
 
             GeneraUrl(Url)
 
-            TmpToolBar.AddButton("AjaxExecute('" & Url & "','" & ValoreRichiestaScript("container1") & "','POST');", "ButtonRefresh", Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Aggiorna, Nothing)
+            TmpToolBar.AddButton("AjaxExecute('" & Url & "','" & ValoreRichiestaScript("container1") & "','POST');", "ButtonRefresh", Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             ' permetto di eliminare i programmi completati
             If Language.ContainsKey("eliminacompletati") Then Testo = Language.Item("eliminacompletati") Else Testo = "eliminacompletati"
@@ -249,7 +249,7 @@ Public Class GestioneMES
             Url += "&azione=eliminacompletati"
             GeneraUrl(Url)
 
-            TmpToolBar.AddButton("AjaxExecute('" & Url & "','" & ValoreRichiestaScript("container2") & "','POST');", "ButtonDelete", Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Elimina, Nothing)
+            TmpToolBar.AddButton("AjaxExecute('" & Url & "','" & ValoreRichiestaScript("container2") & "','POST');", "ButtonDelete", Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             ' se ci sono ordini senza impianto, faccio vedere il bottone che me lo dice, se clicco allora me lo fa vedere a parte
             If FunzioniOrdiniProduzione.ControllaPresenzaOrdiniMESSenzaImpianto(DBData) Then
@@ -270,7 +270,7 @@ Public Class GestioneMES
             Url += "&azione=tornaadesktop"
 
 
-            TmpToolBar.AddButton("AjaxExecute('" & Url & "','" & ValoreRichiestaScript("container1") & "','POST');", "ButtonDesktop", Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Desktop, Nothing)
+            TmpToolBar.AddButton("AjaxExecute('" & Url & "','" & ValoreRichiestaScript("container1") & "','POST');", "ButtonDesktop", Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             TmpToolBar.Caption = StampaTabella_ToolBar_Caption()
 

@@ -189,8 +189,8 @@ Public Class GestioneMontaggio
     Private Sub StampaTabella_ToolBar()
         Try
             Dim ToolBar As ControlliGrafici.ToolBar
-            ToolBar = New ControlliGrafici.ToolBar(Login, "toolgestionemontaggio", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.No)
-            ToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.OnlyImage
+            ToolBar = New ControlliGrafici.ToolBar(Login, "toolgestionemontaggio", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
+            ToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.Standard
 
             Dim LabelPulsante As String = ""
 
@@ -216,7 +216,7 @@ Public Class GestioneMontaggio
                 Else
                     LabelPulsante = "inseriscimontaggiodettagliato"
                 End If
-                ToolBar.AddButton("AjaxExecute('" & Url & "','" & CodificaTestoScript(Request("container2")) & "','POST')", "ButtonAdd", LabelPulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & CodificaTestoScript(Request("container2")) & "','POST')", "ButtonAdd", LabelPulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
 
                 Url = "app=" & CodificaValoreUrl(Request("app"))
                 Url = Url & "&page=2"
@@ -232,7 +232,7 @@ Public Class GestioneMontaggio
                     LabelPulsante = "inseriscimontaggioblocco"
                 End If
 
-                ToolBar.AddButton("AjaxExecute('" & Url & "','" & CodificaTestoScript(Request("container2")) & "','POST')", "ButtonAdd", LabelPulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & CodificaTestoScript(Request("container2")) & "','POST')", "ButtonAdd", LabelPulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key, Nothing)
             End If
 
 
@@ -245,7 +245,7 @@ Public Class GestioneMontaggio
             Url = Url & "&page=" & CodificaValoreUrl(Request("page"))
             Url = Url & "&azione=tornaadesktop"
 
-            ToolBar.AddButton("AjaxExecute('" & Url & "','" & CodificaTestoScript(Request("container1")) & "','POST');", "ButtonDesktop", LabelPulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F12, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & CodificaTestoScript(Request("container1")) & "','POST');", "ButtonDesktop", LabelPulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F12Key, Nothing)
 
             Me.Controls.Add(ToolBar)
 
@@ -1000,7 +1000,7 @@ Public Class GestioneMontaggio
 
                 Cella_Dati.Controls.Add(ButtonMenu)
                 Me.Controls.Add(CascadeMenu)
-                CascadeMenu.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.Sinistro, ControlliGrafici.CascadeMenu.Direzione.Destra, False)
+                CascadeMenu.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra, False)
 
             Else
                 Cella_Dati.Text = ""

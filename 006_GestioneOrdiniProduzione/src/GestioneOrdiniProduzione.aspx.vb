@@ -221,7 +221,7 @@ Partial Public Class OperazioniOrdine
     End Sub
     Private Sub GeneraWindowOrdiniContoLavoroDaFase_Tabella_ToolBar(ByRef Window As WebWindow.WebWindow)
         Try
-            Dim _Toolbar As ControlliGrafici.ToolBar = New ControlliGrafici.ToolBar(Login, "toowindowordinicontolavorodafase")
+            Dim _Toolbar As ControlliGrafici.ToolBar = New ControlliGrafici.ToolBar(Login, "toowindowordinicontolavorodafase", False)
 
             Dim Value As String = ""
             'creo il link

@@ -29,7 +29,7 @@ Public Class GestioneOreCommesse
     Private ReadOnly Property FILTRO_REPARTI As String
         Get
             If Request("tipireparto") Is Nothing OrElse (Request("tipireparto") & "").IsEmpty() Then
-                Return {If(MODULO_LAVORAZIONI, PWKernel.REPARTI_TIPO.LAVORAZIONI & "", ""), If(MODULO_MONTAGGIO, PWKernel.REPARTI_TIPO.MONTAGGIO & "", "")}.WhereNotEmpty().Concat(",")
+                Return {If(MODULO_LAVORAZIONI, FunzioniAnagrafiche.TipoReparto.Lavorazione & "", ""), If(MODULO_MONTAGGIO, FunzioniAnagrafiche.TipoReparto.Montaggio & "", "")}.WhereNotEmpty().Concat(",")
             Else
                 Return String.Join(",", (Request("tipireparto") & "").Split(","c).Select(Function(Tipo) Tipo.Trim()).Where(Function(Tipo) Tipo <> "" AndAlso Tipo.All(Function(Carattere) Carattere >= "0"c AndAlso Carattere <= "9"c)))
             End If
@@ -38,13 +38,13 @@ Public Class GestioneOreCommesse
 
     Private ReadOnly Property ABILITA_LAVORAZIONI As Boolean
         Get
-            Return MODULO_LAVORAZIONI AndAlso GESTISCI_LAVORAZIONI AndAlso FILTRO_REPARTI.Split(",").Contains(CStr(PWKernel.REPARTI_TIPO.LAVORAZIONI))
+            Return MODULO_LAVORAZIONI AndAlso GESTISCI_LAVORAZIONI AndAlso FILTRO_REPARTI.Split(",").Contains(CStr(FunzioniAnagrafiche.TipoReparto.Lavorazione))
         End Get
     End Property
 
     Private ReadOnly Property ABILITA_MONTAGGIO As Boolean
         Get
-            Return MODULO_MONTAGGIO AndAlso GESTISCI_MONTAGGIO AndAlso FILTRO_REPARTI.Split(",").Contains(CStr(PWKernel.REPARTI_TIPO.MONTAGGIO))
+            Return MODULO_MONTAGGIO AndAlso GESTISCI_MONTAGGIO AndAlso FILTRO_REPARTI.Split(",").Contains(CStr(FunzioniAnagrafiche.TipoReparto.Montaggio))
         End Get
     End Property
 
@@ -271,7 +271,7 @@ Public Class GestioneOreCommesse
     Private Sub StampaTabella_ToolBar()
         Try
             Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolgestionemontaggio", False)
-            ToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.Schede
+            ToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.Standard
             Dim Url As String = ""
             Dim UrlNuovo As String = ""
 
@@ -281,7 +281,7 @@ Public Class GestioneOreCommesse
                 UrlNuovo &= "&azione=inseriscilavorazione"
                 UrlNuovo &= "&commessa='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaCodiceCommessa_Hidden').value)+'"
                 Call GeneraUrl(UrlNuovo, True, True, True, True)
-                ToolBar.AddButton("AjaxExecute('" & UrlNuovo & "','" & Request("container2") & "','POST')", "ButtonAdd", Language.Translate("inserisci"), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.INSERISCI)
+                ToolBar.AddButton("AjaxExecute('" & UrlNuovo & "','" & Request("container2") & "','POST')", "ButtonAdd", Language.Translate("inserisci"), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None)
                 If INSERISCI_MULTI_LAVORAZIONI Then
                     UrlNuovo = "app=" & Request("app")
                     UrlNuovo &= "&page=13"
@@ -289,7 +289,7 @@ Public Class GestioneOreCommesse
                     UrlNuovo &= "&dettagliato=true"
                     UrlNuovo &= "&commessa='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaCodiceCommessa_Hidden').value)+'"
                     Call GeneraUrl(UrlNuovo, True, True, True, True)
-                    ToolBar.AddButton("AjaxExecute('" & UrlNuovo & "','" & Request("container2") & "','POST')", "ButtonAdd", Language.Translate("inseriscidettagliato"), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.INSERISCI)
+                    ToolBar.AddButton("AjaxExecute('" & UrlNuovo & "','" & Request("container2") & "','POST')", "ButtonAdd", Language.Translate("inseriscidettagliato"), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None)
                 End If
 
                 UrlNuovo = "app=" & Request("app")
@@ -298,7 +298,7 @@ Public Class GestioneOreCommesse
                 UrlNuovo &= "&commessa='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaCodiceCommessa_Hidden').value)+'"
                 UrlNuovo &= "&centrodilavoro='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaCentroDiLavoro_Hidden').value)+'"
                 Call GeneraUrl(UrlNuovo, True, True, True, True)
-                ToolBar.AddButton("AjaxExecute('" & UrlNuovo & "','" & Request("container2") & "','POST')", "ButtonAdd", Language.Translate("inserisciblocco"), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.VARIANTE2)
+                ToolBar.AddButton("AjaxExecute('" & UrlNuovo & "','" & Request("container2") & "','POST')", "ButtonAdd", Language.Translate("inserisciblocco"), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None)
 
                 Dim ListaOpzioni As New ArrayList
 
@@ -330,13 +330,13 @@ Public Class GestioneOreCommesse
                 OpzioneDipendente.JavaScripts = "AjaxExecute('" & UrlNuovo & "','" & Request("container2") & "','POST');"
                 ListaOpzioni.Add(OpzioneDipendente)
 
-                ToolBar.AddButton("", "ButtonAdd", Language.Translate("inseriscisettimana"), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.PIUPARAMETRI, ListaOpzioni)
+                ToolBar.AddButton("", "ButtonAdd", Language.Translate("inseriscisettimana"), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, ListaOpzioni)
             End If
 
             Url = "app=" & Request("app")
             Url &= "&page=" & Request("page")
             Url &= "&azione=tornaadesktop"
-            ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container1") & "','POST');", "ButtonDesktop", Language.Translate("tornaadesktop"), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.TORNAADESKTOP)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container1") & "','POST');", "ButtonDesktop", Language.Translate("tornaadesktop"), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None)
 
             ToolBar.Caption = StampaTabella_ToolBar_Caption()
 
@@ -358,13 +358,13 @@ Public Class GestioneOreCommesse
             objCombo.ID = "DropReparto"
             objCombo.CssClass = "InputWhite"
             If MODULO_LAVORAZIONI AndAlso MODULO_MONTAGGIO Then
-                objCombo.Items.Add(New WebControls.ListItem(Language.Translate("lavormont"), REPARTI_TIPO.LAVORAZIONI & "," & REPARTI_TIPO.MONTAGGIO))
+                objCombo.Items.Add(New WebControls.ListItem(Language.Translate("lavormont"), FunzioniAnagrafiche.TipoReparto.Lavorazione & "," & FunzioniAnagrafiche.TipoReparto.Montaggio))
             End If
             If MODULO_LAVORAZIONI Then
-                objCombo.Items.Add(New WebControls.ListItem(Language.Translate("lavorazioni"), REPARTI_TIPO.LAVORAZIONI))
+                objCombo.Items.Add(New WebControls.ListItem(Language.Translate("lavorazioni"), FunzioniAnagrafiche.TipoReparto.Lavorazione))
             End If
             If MODULO_MONTAGGIO Then
-                objCombo.Items.Add(New WebControls.ListItem(Language.Translate("montaggio"), REPARTI_TIPO.MONTAGGIO))
+                objCombo.Items.Add(New WebControls.ListItem(Language.Translate("montaggio"), FunzioniAnagrafiche.TipoReparto.Montaggio))
             End If
 
             objCombo.SelectedValue = (Request("tipireparto") & "").Trim()
@@ -405,13 +405,13 @@ Public Class GestioneOreCommesse
 
             Cella = New WebControls.TableCell
             Cella.CssClass = "BlueCell"
-            If FILTRO_REPARTI = REPARTI_TIPO.LAVORAZIONI & "," & REPARTI_TIPO.MONTAGGIO Then
+            If FILTRO_REPARTI = FunzioniAnagrafiche.TipoReparto.Lavorazione & "," & FunzioniAnagrafiche.TipoReparto.Montaggio Then
                 Cella.Text = Language.Translate("lavormont")
             End If
-            If FILTRO_REPARTI = REPARTI_TIPO.LAVORAZIONI Then
+            If FILTRO_REPARTI = FunzioniAnagrafiche.TipoReparto.Lavorazione Then
                 Cella.Text = Language.Translate("lavorazioni")
             End If
-            If FILTRO_REPARTI = REPARTI_TIPO.MONTAGGIO Then
+            If FILTRO_REPARTI = FunzioniAnagrafiche.TipoReparto.Montaggio Then
                 Cella.Text = Language.Translate("montaggio")
             End If
             Row.Cells.Add(Cella)
@@ -592,7 +592,7 @@ Public Class GestioneOreCommesse
             Cella.HorizontalAlign = WebControls.HorizontalAlign.Center
             Ril = New PopUpRicerca.PopupRicerca(Login, "RicercaCercaSede", "an_prz_sedi", Request("container2"), Login.DBAziendaString, Application, Request("container3"))
             Ril.FiltraStato = True
-            Ril.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Description
+            Ril.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Descrizione
             Ril.Width = WebControls.Unit.Percentage(90)
             Ril.CssClass = "popupricercainline"
             If (Request("cercasede") & "").Trim() <> "" Then Ril.Value = Request("cercasede")
@@ -604,7 +604,7 @@ Public Class GestioneOreCommesse
             Ril = New PopUpRicerca.PopupRicerca(Login, "RicercaCercaReparto", "an_prz_reparti", Request("container2"), Login.DBAziendaString, Application, Request("container3"))
             Ril.Filter = "TIPO IN ('" & (FILTRO_REPARTI.Replace(",", "','")) & "')"
             Ril.FiltraStato = True
-            Ril.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Description
+            Ril.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Descrizione
             Ril.Width = WebControls.Unit.Percentage(90)
             Ril.CssClass = "popupricercainline"
             If (Request("cercareparto") & "").Trim() <> "" Then Ril.Value = Request("cercareparto")
@@ -616,7 +616,7 @@ Public Class GestioneOreCommesse
             Ril = New PopUpRicerca.PopupRicerca(Login, "RicercaCercaCentroDiLavoro", "an_prz_impianti", Request("container2"), Login.DBAziendaString, Application, Request("container3"))
             Ril.Filter = "REPARTO IN (SELECT CODICE FROM an_prz_reparti WHERE " & Utility.SQL_DittaStato(True, False, "DITTA") & " AND TIPO IN ('" & (FILTRO_REPARTI.Replace(",", "','")) & "'))"
             Ril.FiltraStato = True
-            Ril.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Description
+            Ril.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Descrizione
             Ril.Width = WebControls.Unit.Percentage(90)
             Ril.CssClass = "popupricercainline"
             If (Request("cercacentrodilavoro") & "").Trim() <> "" Then Ril.Value = Request("cercacentrodilavoro")
@@ -628,7 +628,7 @@ Public Class GestioneOreCommesse
             Cella.HorizontalAlign = WebControls.HorizontalAlign.Center
             Ril = New PopUpRicerca.PopupRicerca(Login, "RicercaCercaDipendente", "pop_dipendenti", Request("container2"), Login.DBAziendaString, Application, Request("container3"), False, New Generic.Dictionary(Of String, String) From {{"STATO", "!A"}})
             Ril.DescriptionField = "CONCAT(NOME, ' ', COGNOME)"
-            Ril.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Description
+            Ril.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Descrizione
             Ril.Width = WebControls.Unit.Percentage(90)
             Ril.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             Ril.CssClass = "popupricercainline"
@@ -1051,7 +1051,7 @@ Public Class GestioneOreCommesse
 
             Cella.Controls.Add(ButtonMenu)
             Me.Controls.Add(Menu)
-            Menu.LinkToControl(ButtonMenu)
+            Menu.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra)
             Row.Cells.Add(Cella)
 
         Catch ex As Exception

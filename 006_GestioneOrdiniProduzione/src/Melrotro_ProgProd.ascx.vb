@@ -522,7 +522,7 @@ Partial Public Class Melrotro_ProgProd
             Dim oeventgest As New KeyboardManager(Login, actions, "windowinfoordine")
             Me.Controls.Add(oeventgest)
 
-            Dim kb2 As New KeyboardManager(Login, Nothing, "toolwindowinfoordine")
+            Dim kb2 As New KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowinfoordine")
             Me.Controls.Add(kb2)
 
             Dim DivToolWindow As New HtmlGenericControl("DIV")

@@ -456,7 +456,7 @@ Partial Public Class Melrotro_ProgProd
 
             ' The keyboard service is bound to "windowsuddividi", the same id the close scripts
             ' deactivate.
-            Dim KService As New ControlliGrafici.KeyboardManager(Login, Nothing, "windowsuddividi")
+            Dim KService As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowsuddividi")
             Me.Controls.Add(KService)
 
             Dim Container4 As New HtmlControls.HtmlGenericControl("DIV")

@@ -54,7 +54,7 @@ Partial Public Class OperazioniOrdine
             ' cercalineaproduzione gives '%%' and lists every plant. The product filter below uses
             ' exact equality on the same value.
             PopupImpianto.Filter = "LINEAPRODUZIONE LIKE'%" & EscapeFiltro(Request("cercalineaproduzione")) & "%'"
-            PopupImpianto.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Code
+            PopupImpianto.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice
             ' A blank or Nothing selection leaves the popup without a value.
             If (ImpiantoSel Is Nothing OrElse ImpiantoSel.Trim = "") = False Then
                 PopupImpianto.Value = ImpiantoSel
@@ -95,7 +95,7 @@ Partial Public Class OperazioniOrdine
             ' DescriptionField repeats the code, so the product code is shown as its own
             ' description.
             PopupProdotto.Filter = "LINEAPRODUZIONE='" & EscapeFiltro(Request("cercalineaproduzione")) & "' AND STATOORDINE IN('C','V','R')"
-            PopupProdotto.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Code
+            PopupProdotto.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice
             ' The selected product comes from the request, not from a parameter like the plant.
             If (Request("codiceprodotto") Is Nothing OrElse Request("codiceprodotto").Trim = "") = False Then
                 PopupProdotto.Value = Request("codiceprodotto")

@@ -296,7 +296,7 @@ Partial Public Class OperazioniOrdine
             ActionKeyList.EnterKey = Me.ClientID & "_ButtonCercaCarico"
             Dim KeyboardActionKey As New ControlliGrafici.KeyboardManager(Login, ActionKeyList, "windowinfoattr")
             Me.Controls.Add(KeyboardActionKey)
-            Dim KeyboardFunctionKey As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowinfoattr")
+            Dim KeyboardFunctionKey As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowinfoattr")
             Me.Controls.Add(KeyboardFunctionKey)
 
             Dim divContainer As New System.Web.UI.HtmlControls.HtmlGenericControl("DIV")

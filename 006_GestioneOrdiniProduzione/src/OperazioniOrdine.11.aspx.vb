@@ -233,7 +233,7 @@ Partial Public Class OperazioniOrdine
             Dim objPrint As New PWReport.PWReport(Login, ListaFunzioni, ListaParametri)
             ' The output name is built from the order key after Utility.ValidateString with
             ' MatchType.FileName, because the key comes straight from the request.
-            FilePath = objPrint.GeneraPDF(PWReport.PWReport.TipoStampa.StampaOrdineProduzione, "Produzione.rdlc", Login.Lingua, CInt(Login.NazioneAzienda), objName, "OrdPrz_" & Utility.ValidateString(ChiaveOrdine, MatchType.FileName), True, Parametri, "", "")
+            FilePath = objPrint.GeneraPDF(PWReport.PWReport.TipoStampa.OrdineProduzione, "Produzione.rdlc", Login.Lingua, CInt(Login.NazioneAzienda), objName, "OrdPrz_" & Utility.ValidateString(ChiaveOrdine, MatchType.FileName), True, Parametri, "", "")
 
             If FilePath.Trim = "" Then
 

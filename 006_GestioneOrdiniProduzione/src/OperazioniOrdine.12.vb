@@ -294,7 +294,7 @@ Partial Public Class OperazioniOrdine
             Dim ActionKeys As New KeyboardManager(Login, ListKeys, "windowscartireali")
             Me.Controls.Add(ActionKeys)
 
-            Dim FunctionKeys As New KeyboardManager(Login, Nothing, "toolwindowscartireali")
+            Dim FunctionKeys As New KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowscartireali")
             Me.Controls.Add(FunctionKeys)
 
             Dim Div1 As New HtmlGenericControl("DIV")

@@ -297,7 +297,7 @@ Partial Public Class OperazioniOrdine
             Dim myKeyboardAction As New ControlliGrafici.KeyboardManager(Login, myActionKeyList, "windowreportscartiprod")
             Me.Controls.Add(myKeyboardAction)
 
-            Dim myKeyboardFunction As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowreportscartiprod")
+            Dim myKeyboardFunction As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowreportscartiprod")
             Me.Controls.Add(myKeyboardFunction)
 
             Dim MyContainer As New System.Web.UI.HtmlControls.HtmlGenericControl("DIV")

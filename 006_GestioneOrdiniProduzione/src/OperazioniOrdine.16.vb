@@ -306,7 +306,7 @@ Partial Public Class OperazioniOrdine
             ActionList.EnterKey = Me.ClientID & "_ButtonConferma"
             Dim Tastiera As New KeyboardManager(Login, ActionList, "windowgestioneprelievocomponente")
             Me.Controls.Add(Tastiera)
-            Dim ToolTastiera As New KeyboardManager(Login, Nothing, "toolwindowgestioneprelievocomponente")
+            Dim ToolTastiera As New KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowgestioneprelievocomponente")
             Me.Controls.Add(ToolTastiera)
             '--- gestione tastiera
 

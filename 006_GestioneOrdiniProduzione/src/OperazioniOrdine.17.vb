@@ -342,7 +342,7 @@ Partial Public Class OperazioniOrdine
             Dim ActKeys As New ControlliGrafici.KeyboardManager(Login, KeyAct, "windowmovimentaquantita")
             Me.Controls.Add(ActKeys)
 
-            Dim ActFuncKeys As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowmovimentaquantita")
+            Dim ActFuncKeys As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowmovimentaquantita")
             Me.Controls.Add(ActFuncKeys)
 
             ' These two containers are where search popups opened from this control render.

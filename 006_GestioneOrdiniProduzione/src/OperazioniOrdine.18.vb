@@ -560,7 +560,7 @@ Partial Public Class OperazioniOrdine
             keylist.EnterKey = Me.ClientID & "_ButtonConferma"
             Dim KeyboardAction As New ControlliGrafici.KeyboardManager(Login, keylist, "windowmodificamovimentaquantita")
             Me.Controls.Add(KeyboardAction)
-            Dim KeyboardFunction As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowmodificamovimentaquantita")
+            Dim KeyboardFunction As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowmodificamovimentaquantita")
             Me.Controls.Add(KeyboardFunction)
 
             Dim Div5 As New System.Web.UI.HtmlControls.HtmlGenericControl("DIV")

@@ -97,7 +97,7 @@ Partial Public Class OperazioniOrdine
             End If
             If ListaParametri.ContainsKey("CONTROLLALOTTOPRODUZIONE") Then
                 If Boolean.Parse(ListaParametri("CONTROLLALOTTOPRODUZIONE")) = True Then
-                    Dim LottoInterno As FunzioniControlloQualita.LottoInterno = FunzioniControlloQualita.RecuperaTestataLottoDaLottoInterno(ConnessioneAzienda, OrdineProduzione.NumeroOrdine, OrdineProduzione.CodiceProdotto)
+                    Dim LottoInterno As FunzioniControlloQualita.TestataLotto = FunzioniControlloQualita.RecuperaTestataLottoDaLottoInterno(ConnessioneAzienda, OrdineProduzione.NumeroOrdine, OrdineProduzione.CodiceProdotto)
                     If LottoInterno.Chiave > 0 Then
                         Dim objPWW As New WebWindow.PWWindow(Login, Language, ListaFunzioni, "at_numertolottointernoesistente", Request, "", "", "", "", "", "")
                         Me.Controls.Add(objPWW)
@@ -113,7 +113,7 @@ Partial Public Class OperazioniOrdine
             If ControlloStampoAttiva = True Then
                 Dim CombinazionePresseStampiMescole As FunzioniOrdiniProduzione.CombinazionePresseStampiMescoleSuOrdine = FunzioniOrdiniProduzione.RecuperaCombinazionePresseStampiMescoleSuOrdine_DaChiaveOrdine(ConnessioneAzienda, Request("chiaveordine"))
                 If CombinazionePresseStampiMescole.Chiave > 0 Then
-                    Dim ProdottoCont As FunzioniProdotti.StrutturaProdotto = FunzioniProdotti.PrelevaProdotto(ConnessioneAzienda, OrdineProduzione.CodiceProdotto, False, False)
+                    Dim ProdottoCont As FunzioniProdotti.Prodotto = FunzioniProdotti.PrelevaProdotto(ConnessioneAzienda, OrdineProduzione.CodiceProdotto, False, False)
                     If (ProdottoCont.Codice & "").Trim = "" Then
                         Throw New Exception("er_PrelevaProdotto_" & OrdineProduzione.CodiceProdotto)
                     End If

@@ -42,7 +42,7 @@ Partial Public Class OperazioniOrdine
             ActionKeyList.EnterKey = Me.ClientID & "_ButtonConferma"
             Dim Manager_Action As New ControlliGrafici.KeyboardManager(Login, ActionKeyList, "windowreportxlsefficienzeproduzione")
             Me.Controls.Add(Manager_Action)
-            Dim Manager_Function As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowreportxlsefficienzeproduzione")
+            Dim Manager_Function As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowreportxlsefficienzeproduzione")
             Me.Controls.Add(Manager_Function)
 
             Dim Container As Htmlcontrols.HtmlGenericControl
@@ -167,7 +167,7 @@ Partial Public Class OperazioniOrdine
             RicercaLineaProduzione.Width = Unit.Percentage(80)
             ' In multiple selection mode the hidden field can hold several lines. That value is
             ' passed unchanged to the report as lineaproduzione.
-            RicercaLineaProduzione.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multi
+            RicercaLineaProduzione.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             If (Request("lineaproduzione") & "").Trim <> "" Then RicercaLineaProduzione.Value = Request("lineaproduzione")
             Cell.Controls.Add(RicercaLineaProduzione)
             Row.Cells.Add(Cell)
@@ -345,7 +345,7 @@ Partial Public Class OperazioniOrdine
             ActionKeyList.EnterKey = Me.ClientID & "_ButtonConferma"
             Dim Manager_Action As New ControlliGrafici.KeyboardManager(Login, ActionKeyList, "windowreportxlsordniproduzione")
             Me.Controls.Add(Manager_Action)
-            Dim Manager_Function As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowreportxlsordniproduzione")
+            Dim Manager_Function As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowreportxlsordniproduzione")
             Me.Controls.Add(Manager_Function)
 
             Dim Container As Htmlcontrols.HtmlGenericControl
@@ -466,7 +466,7 @@ Partial Public Class OperazioniOrdine
             Cell = New WebControls.TableCell
             Dim RicercaLineaProduzione As New PopUpRicerca.PopupRicerca(Login, "RicercaLineaProduzione", "an_prz_linee", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
             RicercaLineaProduzione.Width = Unit.Percentage(80)
-            RicercaLineaProduzione.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multi
+            RicercaLineaProduzione.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             If (Request("lineaproduzione") & "").Trim <> "" Then RicercaLineaProduzione.Value = Request("lineaproduzione")
             Cell.Controls.Add(RicercaLineaProduzione)
             Row.Cells.Add(Cell)

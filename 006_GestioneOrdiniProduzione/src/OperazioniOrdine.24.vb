@@ -266,7 +266,7 @@ Partial Public Class OperazioniOrdine
             RicercaLinea.Filter = "TIPOLINEA='P'"
             RicercaLinea.Width = Unit.Percentage(50)
             RicercaLinea.FiltraDitta = True
-            RicercaLinea.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.button
+            RicercaLinea.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             ' The lookup is prefilled only when lineaprod is present and not blank.
             If (Request.Item("lineaprod") & "").Trim <> "" Then RicercaLinea.Value = Request.Item("lineaprod")
 

@@ -155,7 +155,7 @@ Partial Public Class OperazioniOrdine
                         ' empty IN(), which SQL rejects.
                         RicercaLottoOrigine.Filter = "CHIAVE=0"
                     End If
-                    RicercaLottoOrigine.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.SoloCodice
+                    RicercaLottoOrigine.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice
                     CellaTabella.Controls.Add(RicercaLottoOrigine)
 
                     RigaTabella.Cells.Add(CellaTabella)

@@ -81,7 +81,7 @@ Partial Public Class OperazioniOrdine
             Dim KeyboardManagerW As New ControlliGrafici.KeyboardManager(Login, LocButtonAction, "windowimportxls")
             Me.Controls.Add(KeyboardManagerW)
 
-            Dim KeyboardManagerW1 As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowimportxls")
+            Dim KeyboardManagerW1 As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowimportxls")
             Me.Controls.Add(KeyboardManagerW1)
 
             Dim FloatDiv As New HtmlControls.HtmlGenericControl("DIV")

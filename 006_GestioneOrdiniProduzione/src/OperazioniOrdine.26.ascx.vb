@@ -482,7 +482,7 @@ Partial Public Class OperazioniOrdine
             {
                 .Width = Unit.Percentage(90),
                 .Value = If((Request("reparto") & "").Trim <> "", Request("reparto"), ""),
-                .SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multy
+                .SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             }
 
             CellInterna.Controls.Add(RicercaFase)
@@ -506,7 +506,7 @@ Partial Public Class OperazioniOrdine
             {
                 .Width = Unit.Percentage(90),
                 .Value = If((Request("reparto") & "").Trim <> "", Request("reparto"), ""),
-                .SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multy
+                .SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             }
 
             CellInterna.Controls.Add(RicercaFase)
@@ -534,7 +534,7 @@ Partial Public Class OperazioniOrdine
                 .CodeField = "CHIAVE",
                 .DescriptionField = "CONCAT(NUMEROORDINE, ' - ', CODICEPRODOTTO, ' - ', DESCPROD)",
                 .Value = If((Request("reparto") & "").Trim <> "", Request("reparto"), ""),
-                .VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.ValueDescription
+                .VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             }
 
             CellInterna.Controls.Add(RicercaFase)

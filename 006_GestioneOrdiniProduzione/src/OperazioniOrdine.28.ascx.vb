@@ -167,7 +167,7 @@ Partial Public Class OperazioniOrdine
                 AzioneRicarica &= "&confermato=preview"
                 ' The request value is JavaScript-encoded because it is embedded inside a
                 ' single-quoted literal in the onclick code.
-                ToolBarCrealistaprelievo1.AddButton("DeActivateActionKeyList('windowcrealistaprelievo');DeActivateFunctionKeyList('toolwindowcrealistaprelievo');AjaxExecute('" & AzioneRicarica & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowcrealistaprelievo');", "ButtonTick", TextConferma, KeyboardManager.KeyboardButtonsFunction.Ok)
+                ToolBarCrealistaprelievo1.AddButton("DeActivateActionKeyList('windowcrealistaprelievo');DeActivateFunctionKeyList('toolwindowcrealistaprelievo');AjaxExecute('" & AzioneRicarica & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowcrealistaprelievo');", "ButtonTick", TextConferma, KeyboardManager.KeyboardButtonsFunction.None)
 
             End If
             Window.Controls.Add(ToolBarCrealistaprelievo1)

@@ -385,7 +385,7 @@ Partial Public Class OperazioniOrdine
                                     'inserimento popup pallet id
                                     PPRPalletID = New PopUpRicerca.PopupRicerca(Login, "RicercaPalletID_" & VersLoop.Chiave & "_" & ConfiguraStampaLoop.Chiave & "_" & e, "dt_label_pallet", ClientID & "_Container4", Login.DBAziendaString, Application, ClientID & "_Container5", False, Nothing)
                                     PPRPalletID.Width = Unit.Percentage(90)
-                                    PPRPalletID.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Entrambi
+                                    PPRPalletID.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
                                     PPRPalletID.CodeField = "CHIAVE"
                                     PPRPalletID.DescriptionField = "CONCAT(CODICEPRODOTTO, '-',ROUND(QTA,2),'-',PALLETID)"
                                     If (Request("palletid_" & VersLoop.Chiave & "_" & ConfiguraStampaLoop.Chiave & "_" & e) & "").Trim <> "" Then
@@ -583,7 +583,7 @@ Partial Public Class OperazioniOrdine
                                         'inserimento popup pallet id
                                         PPRPalletID = New PopUpRicerca.PopupRicerca(Login, "RicercaPalletID_" & VersLoop.Chiave & "_" & ConfiguraStampaLoop.Chiave & "_" & e + 1, "dt_label_pallet", ClientID & "_Container4", Login.DBAziendaString, Application, ClientID & "_Container5", False, Nothing)
                                         PPRPalletID.Width = Unit.Percentage(90)
-                                        PPRPalletID.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Entrambi
+                                        PPRPalletID.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
                                         PPRPalletID.CodeField = "CHIAVE"
                                         PPRPalletID.DescriptionField = "CONCAT(CODICEPRODOTTO, '-',ROUND(QTA,2),'-',PALLETID)"
                                         If (Request("palletid_" & VersLoop.Chiave & "_" & ConfiguraStampaLoop.Chiave & "_" & e + 1) & "").Trim <> "" Then

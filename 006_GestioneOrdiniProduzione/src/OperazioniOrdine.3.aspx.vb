@@ -135,7 +135,7 @@ Partial Public Class OperazioniOrdine
                 ' default branch builds lot, label and barcode data.
                 Case "PWREPORT", "OLMOEC"
                     Dim myPwreport As New PWReport.PWReport(Login, ListaFunzioni, ListaParametri)
-                    PathFile = myPwreport.GeneraPDF(PWReport.PWReport.TipoStampa.DistintaOrdPrz, "DistintaOrdPrz.rdlc", Login.Lingua,
+                    PathFile = myPwreport.GeneraPDF(PWReport.PWReport.TipoStampa.DistintaOrdineProduzione, "DistintaOrdPrz.rdlc", Login.Lingua,
                                                     CInt(Login.NazioneAzienda), ChiaveOrdine, "DistintaOrdineProduzione_" & ChiaveOrdine,
                                                     True, Nothing)
                     If PathFile.Trim = "" Then Throw New Exception("er_Base_PWREPORT_GeneraReportPDFDistinta_" & ChiaveOrdine)
@@ -220,7 +220,7 @@ Partial Public Class OperazioniOrdine
                     DatiReport.Add("Barcode", StringaBarcode)
 
                     Dim myPwreport As New PWReport.PWReport(Login, ListaFunzioni, ListaParametri)
-                    PathFile = myPwreport.GeneraPDF(PWReport.PWReport.TipoStampa.DistintaOrdPrz, "DistintaOrdPrz.rdlc", Login.Lingua,
+                    PathFile = myPwreport.GeneraPDF(PWReport.PWReport.TipoStampa.DistintaOrdineProduzione, "DistintaOrdPrz.rdlc", Login.Lingua,
                                                     CInt(Login.NazioneAzienda), ChiaveOrdine, "DistintaOrdineProduzione_" & ChiaveOrdine,
                                                     True, DatiReport)
                     If PathFile.Trim = "" Then Throw New Exception("er_Base_GeneraReportPDFDistinta_" & ChiaveOrdine)
@@ -414,7 +414,7 @@ Partial Public Class OperazioniOrdine
             ' from _RicercaLineaProduzione_Hidden.
             RicercaReparto = New PopUpRicerca.PopupRicerca(Login, "RicercaLineaProduzione", "an_prz_linee", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5")
             RicercaReparto.Width = Unit.Percentage(80)
-            RicercaReparto.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.MultiSel
+            RicercaReparto.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             ' Boolean.Parse throws on a value other than True or False. The Catch then logs it and
             ' the window is left without this table.
             If ListaFunzioni.ContainsKey("LINEEAUTORIZREPORTALL") AndAlso Boolean.Parse(ListaFunzioni("LINEEAUTORIZREPORTALL")) = True Then

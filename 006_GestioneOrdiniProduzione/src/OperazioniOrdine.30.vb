@@ -467,7 +467,7 @@ Partial Public Class OperazioniOrdine
                                                                 ' are added before being appended. Product A1 with
                                                                 ' row counter 3 and label progressive 10 gives the
                                                                 ' file name "EtichProd_A1_13".
-                                                                nomeFilePDF = objReport.GeneraPDF(PWReport.PWReport.TipoStampa.ETICHETTA_ARTICOLO,
+                                                                nomeFilePDF = objReport.GeneraPDF(PWReport.PWReport.TipoStampa.EtichettaProdotto,
                                                                       objFormato.NomeFile,
                                                                          Login.Lingua,
                                                                          Login.NazioneAzienda,
@@ -793,7 +793,7 @@ Partial Public Class OperazioniOrdine
                                                                 hashparameters.Add("parametristampa", parametriAggiuntivi)
 
                                                                 Dim objReport As New PWReport.PWReport(Login, ListaFunzioni, ListaParametri)
-                                                                nomeFilePDF = objReport.GeneraPDF(PWReport.PWReport.TipoStampa.ETICHETTA_ARTICOLO,
+                                                                nomeFilePDF = objReport.GeneraPDF(PWReport.PWReport.TipoStampa.EtichettaProdotto,
                                                                       objFormato.NomeFile,
                                                                          Login.Lingua,
                                                                          Login.NazioneAzienda,

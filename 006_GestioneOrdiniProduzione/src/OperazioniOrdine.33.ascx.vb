@@ -317,7 +317,7 @@ Partial Public Class OperazioniOrdine
             listakeyEnter.EnterKey = Me.ClientID & "_ButtonConferma"
             Dim KeyBoardManager1 As New ControlliGrafici.KeyboardManager(Login, listakeyEnter, "windowverstemp")
             Me.Controls.Add(KeyBoardManager1)
-            Dim KeyBoardManager3 As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowverstemp")
+            Dim KeyBoardManager3 As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowverstemp")
             Me.Controls.Add(KeyBoardManager3)
 
             Dim ContainerDivEti As New System.Web.UI.HtmlControls.HtmlGenericControl("DIV")

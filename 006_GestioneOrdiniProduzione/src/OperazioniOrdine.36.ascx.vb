@@ -286,8 +286,8 @@ Partial Public Class OperazioniOrdine
     Private Sub GeneraWindowGestioneCoda_Tabella_ToolBar(ByRef Window As WebWindow.WebWindow)
         Try
 
-            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolwindowgestionecoda", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.No)
-            ToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.Window
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolwindowgestionecoda", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
+            ToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.Standard
 
             Dim TitleButton As String = ""
             Dim Url As String = ""

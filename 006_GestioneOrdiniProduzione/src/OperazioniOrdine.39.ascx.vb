@@ -137,7 +137,7 @@ Partial Public Class OperazioniOrdine
                             Cella.CssClass = "textTruncate"
                             PopUpStampante = New PopUpRicerca.PopupRicerca(Login, "RicercaStampante_" & EleToPrint.Chiave & "_" & ElementoStampa.Chiave & "_" & counter, "an_stampanti", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                             PopUpStampante.CodeField = "CHIAVE"
-                            PopUpStampante.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.FullText
+                            PopUpStampante.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
                             PopUpStampante.Width = Unit.Percentage(80)
 
                             If Trim(Request("stampante_" & EleToPrint.Chiave & "_" & ElementoStampa.Chiave & "_" & counter)) <> "" Then

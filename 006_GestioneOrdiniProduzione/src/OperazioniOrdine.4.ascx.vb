@@ -437,7 +437,7 @@ Partial Public Class OperazioniOrdine
         CellHeaderProgramma.Width = WebControls.Unit.Percentage(12)
         ' la ricerca impianto, per gestire meglio il default, se ho una linea di produzione, applico il filter sulla ricerca impianto con quella linea 
         Dim RicercaImpianto As New PopUpRicerca.PopupRicerca(Login, "RicercaImpianto" & Contatore, "an_prz_impianti", ClientID & "_Container4", Login.DBAziendaString, Me.Application, ClientID & "_Container5",False)
-        RicercaImpianto.VisualizzaValue = PopupRicerca.PopupRicerca.ModalitaVisualizza.DescrizioneEValore
+        RicercaImpianto.VisualizzaValue = PopupRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
         RicercaImpianto.Width = WebControls.Unit.Percentage(90)
         RicercaImpianto.HighLight = True
         RicercaImpianto.Filter= "LINEAPRODUZIONE LIKE'%" & OrdineProduzione.LineaProduzione & "%'"
@@ -486,7 +486,7 @@ Partial Public Class OperazioniOrdine
         CellHeaderProgramma = New WebControls.TableCell
         CellHeaderProgramma.Width = WebControls.Unit.Percentage(12)
         RicercaImpianto = New PopUpRicerca.PopupRicerca(Login, "RicercaTurno" & Contatore, "an_prz_turni", ClientID & "_Container4", Login.DBAziendaString, Me.Application, ClientID & "_Container5",False)
-        RicercaImpianto.VisualizzaValue = PopupRicerca.PopupRicerca.ModalitaVisualizza.DescrizioneEValore
+        RicercaImpianto.VisualizzaValue = PopupRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
         RicercaImpianto.Width = WebControls.Unit.Percentage(90)
         If (Request("turno" & Contatore) & "").Trim <> "" Then
           RicercaImpianto.Value = Request("turno" & Contatore)

@@ -77,7 +77,7 @@ Partial Public Class OperazioniOrdine
             Dim TipoDocumento As New PopUpRicerca.PopupRicerca(Login, "tipodocumento", "an_tipidoc", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
             TipoDocumento.Width = Unit.Percentage(98)
             TipoDocumento.NumeroMinimoCaratteriXAutocompletamentoValue = 1
-            TipoDocumento.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.One
+            TipoDocumento.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             TipoDocumento.Value = Request("tipodocumento")
             Cell2.Controls.Add(TipoDocumento)
             Row2.Cells.Add(Cell2)

@@ -140,7 +140,7 @@ Partial Public Class OperazioniOrdine
 
                             PopUpStampante = New PopUpRicerca.PopupRicerca(Login, "RicercaStampante_" & oEle.Chiave & "_" & oElc.Chiave & "_" & NumEtichetta, "an_stampanti", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing)
                             PopUpStampante.CodeField = "CHIAVE"
-                            PopUpStampante.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CHIAVE
+                            PopUpStampante.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice
                             PopUpStampante.Width = Unit.Percentage(80)
                             If (Request("stampante_" & oEle.Chiave & "_" & oElc.Chiave & "_" & NumEtichetta) & "").Trim <> "" Then
                                 PopUpStampante.Value = (Request("stampante_" & oEle.Chiave & "_" & oElc.Chiave & "_" & NumEtichetta) & "").Trim

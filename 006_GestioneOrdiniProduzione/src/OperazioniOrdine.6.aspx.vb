@@ -44,7 +44,7 @@ Partial Public Class OperazioniOrdine
 
             ' The id must match the name passed to DeActivateFunctionKeyList in the button
             ' scripts.
-            Dim ToolbarList As New ControlliGrafici.ToolBar(Login, "toolwindowanteprimalistaprelievo", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.No)
+            Dim ToolbarList As New ControlliGrafici.ToolBar(Login, "toolwindowanteprimalistaprelievo", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
             Dim Funzione As String = ""
             Dim UrlOperation As String = ""
 
@@ -83,7 +83,7 @@ Partial Public Class OperazioniOrdine
                 UrlOperation += "&confermato=true"
                 ' The action and function keys of the window are turned off before the request is
                 ' sent, and the result goes to container2.
-                ToolbarList.AddButton("DeActivateActionKeyList('windowanteprimalistaprelievo');DeActivateFunctionKeyList('toolwindowanteprimalistaprelievo');AjaxExecute('" & UrlOperation & "','" & JsText(Request("container2")) & "','POST','windowanteprimalistaprelievo');", "ButtonTick", Funzione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5, Nothing)
+                ToolbarList.AddButton("DeActivateActionKeyList('windowanteprimalistaprelievo');DeActivateFunctionKeyList('toolwindowanteprimalistaprelievo');AjaxExecute('" & UrlOperation & "','" & JsText(Request("container2")) & "','POST','windowanteprimalistaprelievo');", "ButtonTick", Funzione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
             End If
 
             ' The return URL is rebuilt from scratch and carries only the search filters. It
@@ -100,7 +100,7 @@ Partial Public Class OperazioniOrdine
             GeneraUrl(UrlOperation, True, True, False)
 
             If Language.ContainsKey("tornaaselezione") Then Funzione = Language("tornaaselezione") Else Funzione = "tornaaselezione"
-            ToolbarList.AddButton("DeActivateActionKeyList('windowanteprimalistaprelievo');DeActivateFunctionKeyList('toolwindowanteprimalistaprelievo');AjaxExecute('" & UrlOperation & "','" & JsText(Request("container2")) & "','POST','windowanteprimalistaprelievo');", "ButtonDesktop", Funzione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F10, Nothing)
+            ToolbarList.AddButton("DeActivateActionKeyList('windowanteprimalistaprelievo');DeActivateFunctionKeyList('toolwindowanteprimalistaprelievo');AjaxExecute('" & UrlOperation & "','" & JsText(Request("container2")) & "','POST','windowanteprimalistaprelievo');", "ButtonDesktop", Funzione, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F10Key, Nothing)
             Window.Controls.Add(ToolbarList)
 
         Catch ex As Exception

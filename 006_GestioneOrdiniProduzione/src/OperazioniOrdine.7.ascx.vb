@@ -163,10 +163,10 @@ Partial Public Class OperazioniOrdine
             Dim keyboard As ControlliGrafici.KeyboardManager
             ' The two keyboard managers use the same names that are deactivated on close and on
             ' confirm.
-            keyboard = New ControlliGrafici.KeyboardManager(Login, , "windowmodificarilevazione")
+            keyboard = New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowmodificarilevazione")
             Me.Controls.Add(keyboard)
             Dim keyboard2 As ControlliGrafici.KeyboardManager
-            keyboard2 = New ControlliGrafici.KeyboardManager(Login, , "toolwindowmodificarilevazione")
+            keyboard2 = New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowmodificarilevazione")
             Me.Controls.Add(keyboard2)
 
             Dim newdiv As HtmlGenericControl

@@ -38,7 +38,7 @@ Partial Public Class OperazioniOrdine
             Dim KBMngrAction As New ControlliGrafici.KeyboardManager(Login, KeyboardActions, "windowcambiaimpianto")
             Me.Controls.Add(KBMngrAction)
 
-            Dim KBMngrFunction As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowcambiaimpianto")
+            Dim KBMngrFunction As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowcambiaimpianto")
             Me.Controls.Add(KBMngrFunction)
 
             Dim Container4 As New HtmlGenericControl("DIV")
@@ -537,7 +537,7 @@ Partial Public Class OperazioniOrdine
             Dim KBMngrAction As New ControlliGrafici.KeyboardManager(Login, KeyboardActions, "windowordinisenzaimpianto")
             Me.Controls.Add(KBMngrAction)
 
-            Dim KBMngrFunction As New ControlliGrafici.KeyboardManager(Login, Nothing, "toolwindowordinisenzaimpianto")
+            Dim KBMngrFunction As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowordinisenzaimpianto")
             Me.Controls.Add(KBMngrFunction)
 
             Dim Container4 As New HtmlGenericControl("DIV")

@@ -460,7 +460,7 @@ Partial Public Class OperazioniOrdine
             ' becomes 'O''Neil'. An empty list still gives valid SQL, CODICE IN(''). Employees
             ' with an empty REPARTOPROD are always offered, whatever the plant authorisation.
             PopupRicercaDipendenti.Filter = "CODICE IN('" & String.Join("','", ElencoDipendenti.Select(Function(CodiceDip) (CodiceDip & "").Replace("'", "''")).ToArray()) & "') OR REPARTOPROD = ''"
-            PopupRicercaDipendenti.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multi
+            PopupRicercaDipendenti.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             If Request.Item("dipendenti").IsNotEmpty Then
                 PopupRicercaDipendenti.Value = Request.Item("dipendenti")
             ElseIf Rilevazione.NumDipendenti > 0 Then

@@ -169,7 +169,7 @@ Partial Public Class OperazioniOrdine
     Private Sub GeneraWindowAvanzamento(ByVal chiaveJob As Integer)
 
         Try
-            Dim job As PWKernel.FunzioniPegasoWeb.job = FunzioniPegasoWeb.RecuperajobMonitor(chiaveJob)
+            Dim job As PWKernel.FunzioniPegasoWeb.jobMonitor = FunzioniPegasoWeb.RecuperajobMonitor(chiaveJob)
             Dim pw As New WebWindow.ProgressWindow(Login, ListaFunzioni, "progwindow", Request("container2"), Request, Language)
             pw.Title = If(Language.ContainsKey(Request("operazioneorigine") & ""), Language(Request("operazioneorigine") & ""), Request("operazioneorigine") & "")
             pw.Progress = job.Avanzamento
@@ -374,7 +374,7 @@ Partial Public Class OperazioniOrdine
             cella1 = New TableCell
             Dim myLookup As New PopUpRicerca.PopupRicerca(Login, "RicercaEtichette", "an_formatifoglio", Me.ClientID & "_" & "Container4", Login.DBAziendaString, Application, Me.ClientID & "_" & "Container5", False, Nothing)
             myLookup.Width = Unit.Percentage(90)
-            myLookup.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiplo
+            myLookup.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             myLookup.WidthWindow = 800
             If (Request("etichette") & "").Trim() <> "" Then
                 myLookup.Value = Request("etichette")

@@ -186,7 +186,7 @@ Partial Public Class OperazioniOrdine
             If RilevazioneOrigine.Chiave <= 0 Then Throw New Exception("er_RecuperaRilevazioneOre")
             Dim ProgrammaOrigine As PWKernel.FunzioniOrdiniProduzione.ProgrammaProduzione = FunzioniOrdiniProduzione.RecuperaProgrammaProduzione(DBData, RilevazioneOrigine.ChiaveProgramma)
             If ProgrammaOrigine.Chiave <= 0 Then Throw New Exception("er_RecuperaProgrammaProduzione")
-            Dim rigaOrdineCorrente As PWKernel.FunzioniOrdiniProduzione.RigaOrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(DBData, RilevazioneOrigine.ChiaveOrdine, False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
+            Dim rigaOrdineCorrente As PWKernel.FunzioniOrdiniProduzione.OrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(DBData, RilevazioneOrigine.ChiaveOrdine, False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
             If rigaOrdineCorrente.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaOrdineProduzione")
 
             'calcolo quante quantità e quanti scarti è possibile distribuire (tutto quello che è stato rilevato a partire dalla lavorazione inseruiuta manualmente, che è associata al programma di origine)

@@ -129,7 +129,7 @@ Partial Public Class OperazioniOrdine
             ToolBar.AddButton("DeActivateActionKeyList('windowvisualizzacaricoprod');DeActivateFunctionKeyList('toolwindowvisualizzacaricoprod');AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windowvisualizzacaricoprod');", _
                               "ButtonRefresh", _
                               TestoTooLTip, _
-                              ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Invio, _
+                              ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, _
                               Nothing)
 
             Url = "app=" & Request("app")
@@ -144,7 +144,7 @@ Partial Public Class OperazioniOrdine
             Else
                 TestoTooLTip = "generapdf"
             End If
-            ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container3") & "','POST');", "ButtonFilePdf", TestoTooLTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container3") & "','POST');", "ButtonFilePdf", TestoTooLTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
 
             Url = "app=" & Request("app")
             Url &= "&page=" & Request("page")
@@ -158,7 +158,7 @@ Partial Public Class OperazioniOrdine
             Else
                 TestoTooLTip = "generaxls"
             End If
-            ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container3") & "','POST');", "ButtonFileXls", TestoTooLTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container3") & "','POST');", "ButtonFileXls", TestoTooLTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
 
 
             Window.Controls.Add(ToolBar)
@@ -293,7 +293,7 @@ Partial Public Class OperazioniOrdine
                 CampoImpianti.Value = String.Join(",", ImpiantiSel)
             End If
             CampoImpianti.Filter = ""
-            CampoImpianti.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.SingleNeutro
+            CampoImpianti.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
             '190611 aggiunto controllolineeautorizzteutte
             'verifico le autorizzazioni
             Dim lineeautorizzateTutte As Boolean = If(ListaFunzioni.ContainsKey("LINEEAUTORIZZATETUTTE") AndAlso Boolean.Parse(ListaFunzioni.Item("LINEEAUTORIZZATETUTTE") & ""), True, If(ListaFunzioni.ContainsKey("LINEEAUTORIZZATEVISUALIZZATUTTE"), Boolean.Parse(ListaFunzioni.Item("LINEEAUTORIZZATEVISUALIZZATUTTE") & ""), False))

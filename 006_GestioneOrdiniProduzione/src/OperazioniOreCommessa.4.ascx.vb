@@ -104,7 +104,7 @@ Partial Class OperazioniOreCommessa
                 ' Renaming it here means changing it there too.
                 DettagliCtrl = New PopUpRicerca.PopupRicerca(Login, "RicercaDip" & IndiceRiga, "an_hr_dipendenti", ClientID & "_Container4", Login.DBAziendaString, Application, ClientID & "_Container5")
                 DettagliCtrl.Width = Unit.Percentage(99)
-                DettagliCtrl.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.SoloDescrizione
+                DettagliCtrl.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Descrizione
                 DettagliCtrl.DescriptionField = "CONCAT(NOME, ' ', COGNOME)"
                 DettagliCtrl.Value = CStr(Request("dip" & IndiceRiga) & "").Trim
                 ' An employee qualifies when their production department has an allowed type, or
@@ -149,7 +149,7 @@ Partial Class OperazioniOreCommessa
                 TableCellCtrl = New TableCell
                 DettagliCtrl = New PopUpRicerca.PopupRicerca(Login, "RicercaImp" & IndiceRiga, "an_prz_impianti", ClientID & "_Container4", Login.DBAziendaString, Application, ClientID & "_Container5")
                 DettagliCtrl.Width = Unit.Percentage(99)
-                DettagliCtrl.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.SoloDescrizione
+                DettagliCtrl.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Descrizione
                 DettagliCtrl.Value = CStr(Request("imp" & IndiceRiga) & "").Trim
                 DettagliCtrl.Filter = "REPARTO IN ( SELECT CODICE FROM an_prz_reparti WHERE " & Utility.SQL_DittaStato(True, , "DITTA") & " AND TIPO IN ('" & TipiReparto.Replace(",", "','") & "'))"
                 DettagliCtrl.AutocompleteIfSingleEntry = True

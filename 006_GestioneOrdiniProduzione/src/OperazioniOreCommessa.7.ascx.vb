@@ -67,7 +67,7 @@ Partial Class OperazioniOreCommessa
             Dim CombolavoratoriDip As New PopUpRicerca.PopupRicerca(Login, "RicercaDipendente", "an_hr_dipendenti", ClientID & "_Container4", Login.DBAziendaString, Application, ClientID & "_Container5")
             CombolavoratoriDip.CodeField = "CODICE"
             CombolavoratoriDip.DescriptionField = "CONCAT(NOME, ' ', COGNOME)"
-            CombolavoratoriDip.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.valueperdescription
+            CombolavoratoriDip.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             CombolavoratoriDip.Width = Unit.Percentage(90)
             If (Request("dipendente") & "").Trim <> "" Then CombolavoratoriDip.Value = Request("dipendente")
             ' solo codici numerici dei tipi reparto

@@ -69,7 +69,7 @@ Partial Public Class OperazioniOreCommessa
                         ' the requested types. It also admits those whose REPARTIABILITATI comma
                         ' list names one. Both sides are wrapped in commas, so ",A1,B2," matches
                         ' "%,B2,%" but code "B" does not match.
-                        .VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Discriptions
+                        .VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Descrizione
                         '## SQL_DittaStato(mostrastessadittaein_commessa, mostrastessadittaein_commessadettaglio, campoditta, nomedb)
                         .Filter = "( REPARTOPROD IN (" & _
                                 "   SELECT CODICE FROM an_prz_reparti WHERE " & Utility.SQL_DittaStato(True, False, "DITTA", "") & " AND TIPO IN (" & tipiReparto & ")" & _
@@ -130,7 +130,7 @@ Partial Public Class OperazioniOreCommessa
                         .Width = Unit.Percentage(90)
                         .CodeField = "CODICE"
                         .DescriptionField = "DESCRIZIONE"
-                        .VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Discriptions
+                        .VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Descrizione
                         ' Here each type is quoted, so "1,2" becomes "'1','2'". The employee
                         ' filter above uses the bare list.
                         .Filter = "REPARTO IN (SELECT CODICE FROM an_prz_reparti WHERE " & Utility.SQL_DittaStato(True, False, "DITTA", "") & " AND TIPO IN ('" & tipiReparto.Replace(",", "','") & "'))"

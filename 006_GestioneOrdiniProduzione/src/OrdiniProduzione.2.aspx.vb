@@ -183,7 +183,7 @@ Partial Public Class SchedaOrdine
             Else
                 ToolTip = "azioni"
             End If
-            Dim CascadeMenu As New CascadeMenu(Login, "Menu_" & Componente.Chiave, Me.ClientID, True, False, ToolTip, 0)
+            Dim CascadeMenu As New ControlliGrafici.CascadeMenu(Login, "Menu_" & Componente.Chiave, Me.ClientID, True, False, ToolTip, 0)
             Dim Url As String = ""
             Dim Contenitore As String = CodificaScript(Request("container2"))
 
@@ -225,7 +225,7 @@ Partial Public Class SchedaOrdine
                                         Else
                                             ToolTip = "prelieviperproduzione"
                                         End If
-                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, Direzione.Sinistra)
+                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                                     Else
                                         Url = "app=" & Request("app")
                                         Url &= "&page=2"
@@ -237,7 +237,7 @@ Partial Public Class SchedaOrdine
                                         Else
                                             ToolTip = "prelieviperproduzione"
                                         End If
-                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, Direzione.Sinistra)
+                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                                     End If
                                 Else
                                     If ParametriControlloQualita.Tracciabilita Then
@@ -254,7 +254,7 @@ Partial Public Class SchedaOrdine
                                         Else
                                             ToolTip = "prelieviperproduzione"
                                         End If
-                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, Direzione.Sinistra)
+                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                                     End If
                                 End If
                                 If decimal.Parse(Componente.QuantitaPrelevata) = 0 AndAlso decimal.Parse(QuantitaImpegnata) = 0 Then
@@ -272,7 +272,7 @@ Partial Public Class SchedaOrdine
                                     Else
                                         ToolTip = "modificacomponentedistintaordine"
                                     End If
-                                    CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonModify", ToolTip, Direzione.Sinistra)
+                                    CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonModify", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
 
                                     Url = "app=" & Request("app")
                                     Url &= "&page=2"
@@ -284,7 +284,7 @@ Partial Public Class SchedaOrdine
                                     Else
                                         ToolTip = "eliminacomponentedistinta"
                                     End If
-                                    CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonDelete", ToolTip, Direzione.Sinistra)
+                                    CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonDelete", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                                 End If
                             Else
                                 If ParametriControlloQualita.Tracciabilita Then
@@ -300,7 +300,7 @@ Partial Public Class SchedaOrdine
                                     Else
                                         ToolTip = "prelieviperproduzione"
                                     End If
-                                    CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, Direzione.Sinistra)
+                                    CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                                 End If
                             End If
 
@@ -315,7 +315,7 @@ Partial Public Class SchedaOrdine
                                 Else
                                     ToolTip = "gestionecambiolottocomponentihtp"
                                 End If
-                                CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonSearchEdit", ToolTip, Direzione.Sinistra)
+                                CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonSearchEdit", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                             End If
 
                             If Not Componente.SaldaRigaDistinta Then
@@ -329,7 +329,7 @@ Partial Public Class SchedaOrdine
                                 Else
                                     ToolTip = "saldacomponentedistinta"
                                 End If
-                                CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonTick", ToolTip, Direzione.Sinistra)
+                                CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonTick", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                             Else
                                 Url = "app=" & Request("app")
                                 Url &= "&page=2"
@@ -341,7 +341,7 @@ Partial Public Class SchedaOrdine
                                 Else
                                     ToolTip = "riapricomponentedistinta"
                                 End If
-                                CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonRestore", ToolTip, Direzione.Sinistra)
+                                CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonRestore", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                             End If
                         Else
                             If Not Componente.SaldaRigaDistinta Then
@@ -359,7 +359,7 @@ Partial Public Class SchedaOrdine
                                         Else
                                             ToolTip = "prelieviperproduzione"
                                         End If
-                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, Direzione.Sinistra)
+                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                                     Else
                                         Url = "app=" & Request("app")
                                         Url &= "&page=2"
@@ -371,7 +371,7 @@ Partial Public Class SchedaOrdine
                                         Else
                                             ToolTip = "prelieviperproduzione"
                                         End If
-                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, Direzione.Sinistra)
+                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                                     End If
                                 Else
                                     If ParametriControlloQualita.Tracciabilita Then
@@ -388,7 +388,7 @@ Partial Public Class SchedaOrdine
                                         Else
                                             ToolTip = "prelieviperproduzione"
                                         End If
-                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, Direzione.Sinistra)
+                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                                     End If
                                 End If
                             Else
@@ -405,7 +405,7 @@ Partial Public Class SchedaOrdine
                                     Else
                                         ToolTip = "prelieviperproduzione"
                                     End If
-                                    CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, Direzione.Sinistra)
+                                    CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                                 End If
                             End If
                         End If
@@ -425,7 +425,7 @@ Partial Public Class SchedaOrdine
                         Else
                             ToolTip = "prelieviperproduzione"
                         End If
-                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, Direzione.Sinistra)
+                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                     End If
                 End If
 
@@ -438,7 +438,7 @@ Partial Public Class SchedaOrdine
                         Url &= "&azione=visualizzatavolaprodotto"
                         Url &= "&prodotto='+ encodeURIComponent('" & Utility.ValidateString(Componente.CodiceProdotto & "", MatchType.DirectString) & "') +'"
                         If Language.ContainsKey("visualtavoloprodotto") Then ToolTip = Language("visualtavoloprodotto") Else ToolTip = "visualtavoloprodotto"
-                        CascadeMenu.AddButton("AjaxExecute('" & Url & "','" & Contenitore & "','POST');", "ButtonFilePdf", ToolTip, Direzione.Sinistra)
+                        CascadeMenu.AddButton("AjaxExecute('" & Url & "','" & Contenitore & "','POST');", "ButtonFilePdf", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                     End If
                 End If
 
@@ -454,11 +454,11 @@ Partial Public Class SchedaOrdine
                     Url &= "&container2=" & Request("container2")
                     Url &= "&container3=" & Request("container3")
                     If Language.ContainsKey("tabparametriagg") Then ToolTip = Language("tabparametriagg") Else ToolTip = "tabparametriagg"
-                    CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonSearchEdit", ToolTip, Direzione.Sinistra)
+                    CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonSearchEdit", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                 End If
 
                 If mostra_pulsante = True Then
-                    CascadeMenu.LinkToControl(Button, MouseButtons.Left, Direzione.Destra, False)
+                    CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra, False)
                     Cell.Controls.Add(Button)
                     Me.Controls.Add(CascadeMenu)
                 End If

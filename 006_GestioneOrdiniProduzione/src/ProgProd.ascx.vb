@@ -39,7 +39,7 @@ Partial Public Class Melrotro_ProgProd
     Private Sub StampaTabella_ToolBar(ByRef DBData As System.Data.Odbc.OdbcConnection, ListaImpianti As ArrayList, PrimoGiorno As DateTime)
         Try
             Dim ToolBarTestata As New ControlliGrafici.ToolBar(Login, "toolprogramprod", False)
-            ToolBarTestata.Style = ControlliGrafici.ToolBar.ToolbarStyle.Grande
+            ToolBarTestata.Style = ControlliGrafici.ToolBar.ToolbarStyle.Standard
 
             Dim Testo As String
             Dim url As String
@@ -69,7 +69,7 @@ Partial Public Class Melrotro_ProgProd
                     url &= "&page=" & HttpUtility.UrlEncode(Request.Item("page"))
                     url &= "&azione=sincronizzadati"
                     GeneraUrl(url, True, True, True)
-                    ToolBarTestata.AddButton("AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');", ControlliGrafici.ToolBar.ButtonIcon.Save, Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6, Nothing)
+                    ToolBarTestata.AddButton("AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');", "ButtonSave", Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key, Nothing)
                 ElseIf (UsernameCorrentementeInUso & "").Trim <> "" AndAlso (UsernameCorrentementeInUso & "").Trim <> Login.SessionID AndAlso ListaFunzioni.ContainsKey("SINCRONIZZADATI") AndAlso Boolean.Parse(ListaFunzioni("SINCRONIZZADATI")) Then
                     url = "app=" & HttpUtility.UrlEncode(Request.Item("app"))
                     url &= "&page=2"
@@ -81,7 +81,7 @@ Partial Public Class Melrotro_ProgProd
                     Else
                         Testo = "attenzione"
                     End If
-                    ToolBarTestata.AddButton("AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');", ControlliGrafici.ToolBar.ButtonIcon.Error_, "<font class='RedCell'>" & Testo & "</font>", ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3, Nothing)
+                    ToolBarTestata.AddButton("AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');", "ButtonError", "<font class='RedCell'>" & Testo & "</font>", ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key, Nothing)
                 End If
             End If
 
@@ -106,7 +106,7 @@ Partial Public Class Melrotro_ProgProd
                     Else
                         Testo = "elementoinuso"
                     End If
-                    ToolBarTestata.AddButton("AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');", ControlliGrafici.ToolBar.ButtonIcon.Error_, "<font class='RedCell'>" & Testo & "</font>", ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3, Nothing)
+                    ToolBarTestata.AddButton("AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');", "ButtonError", "<font class='RedCell'>" & Testo & "</font>", ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key, Nothing)
 
                 Else
                     url = "app=" & HttpUtility.UrlEncode(Request.Item("app"))
@@ -120,7 +120,7 @@ Partial Public Class Melrotro_ProgProd
                     End If
                     ' Mode changes reload container1, while sync, warnings and saving target
                     ' container2.
-                    ToolBarTestata.AddButton("AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container1")) & "','POST');", ControlliGrafici.ToolBar.ButtonIcon.Modify, Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2, Nothing)
+                    ToolBarTestata.AddButton("AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container1")) & "','POST');", "ButtonModify", Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
                 End If
             Else
                 url = "app=" & HttpUtility.UrlEncode(Request.Item("app"))
@@ -132,7 +132,7 @@ Partial Public Class Melrotro_ProgProd
                 Else
                     Testo = "passaamodalitavisualizza"
                 End If
-                ToolBarTestata.AddButton("AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container1")) & "','POST');", ControlliGrafici.ToolBar.ButtonIcon.Refresh, Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5, Nothing)
+                ToolBarTestata.AddButton("AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container1")) & "','POST');", "ButtonRefresh", Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
 
                 ' The save button is built only when there are plants, because its request carries
                 ' one field per plant per day.
@@ -164,7 +164,7 @@ Partial Public Class Melrotro_ProgProd
                         Next
                     Next
                     GeneraUrl(url, True, True, True)
-                    ToolBarTestata.AddButton("AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');", ControlliGrafici.ToolBar.ButtonIcon.Save, Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6, Nothing)
+                    ToolBarTestata.AddButton("AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');", "ButtonSave", Testo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key, Nothing)
                 End If
             End If
 

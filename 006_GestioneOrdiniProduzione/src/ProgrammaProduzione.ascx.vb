@@ -728,7 +728,7 @@ Partial Public Class ProgrammazioneProduzione
                 ' A key of zero or less means the simulated load was not found. This is an error,
                 ' not a warning.
                 If CaricoProduzione.Chiave <= 0 Then Throw New Exception("er_CaricoProduzione_" & Request("chiavecarico"))
-                Dim CombinazionePresseStampiMescole As PWKernel.FunzioniOrdiniProduzione.CombinazionePresseStampiMescole = FunzioniOrdiniProduzione.RecuperaCombinazionePresseStampiMescoleSuOrdine_DaChiaveOrdine(DBData, CaricoProduzione.ChiaveOrdine)
+                Dim CombinazionePresseStampiMescole As PWKernel.FunzioniOrdiniProduzione.CombinazionePresseStampiMescoleSuOrdine = FunzioniOrdiniProduzione.RecuperaCombinazionePresseStampiMescoleSuOrdine_DaChiaveOrdine(DBData, CaricoProduzione.ChiaveOrdine)
                 ' A missing press, mould and compound combination is returned as an "at_" warning
                 ' code rather than thrown.
                 If CombinazionePresseStampiMescole.Chiave <= 0 Then

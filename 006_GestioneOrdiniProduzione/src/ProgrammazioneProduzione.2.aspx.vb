@@ -461,8 +461,8 @@ Partial Public Class ProgrammazioneProduzione
     ''' </summary>
     Private Sub StampaTabella_ToolBar(ByVal PrimoGiorno As DateTime)
         Try
-            Dim BarraStrumenti As New ControlliGrafici.ToolBar(Login, "toolprogramprod", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Disattiva)
-            BarraStrumenti.Style = ControlliGrafici.ToolBar.ToolbarStyle.Icone
+            Dim BarraStrumenti As New ControlliGrafici.ToolBar(Login, "toolprogramprod", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
+            BarraStrumenti.Style = ControlliGrafici.ToolBar.ToolbarStyle.Standard
 
             Dim Etichetta As String = ""
             Dim Url As String = ""
@@ -477,7 +477,7 @@ Partial Public Class ProgrammazioneProduzione
             Url &= "&page=" & TestoScript(Request("page"))
             Url &= "&azione=generasimulazioneprogprod"
             Call GeneraUrl(Url, True, True, True)
-            BarraStrumenti.AddButton("AjaxExecute('" & Url & "','" & TestoScript(Request("container2")) & "','POST');", "ButtonAccept", Etichetta, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3, Nothing)
+            BarraStrumenti.AddButton("AjaxExecute('" & Url & "','" & TestoScript(Request("container2")) & "','POST');", "ButtonAccept", Etichetta, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key, Nothing)
 
             'aggiorna simulazione
             If Language.ContainsKey("aggiornasimulazioneavanzprod") Then
@@ -489,7 +489,7 @@ Partial Public Class ProgrammazioneProduzione
             Url &= "&page=" & TestoScript(Request("page"))
             Url &= "&azione=aggiornasimulazioneavanzprod"
             Call GeneraUrl(Url, True, True, True)
-            BarraStrumenti.AddButton("AjaxExecute('" & Url & "','" & TestoScript(Request("container2")) & "','POST');", "ButtonRefresh", Etichetta, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3, Nothing)
+            BarraStrumenti.AddButton("AjaxExecute('" & Url & "','" & TestoScript(Request("container2")) & "','POST');", "ButtonRefresh", Etichetta, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key, Nothing)
 
             'conferma simulazione
             If Language.ContainsKey("confermasimulazioneprogprod") Then
@@ -511,7 +511,7 @@ Partial Public Class ProgrammazioneProduzione
                 Url &= "&" & NomeData & "='+j('#" & Me.ClientID & "_" & NomeData & "').sortable('toArray')+'"
             Next
             Call GeneraUrl(Url, True, True, True)
-            BarraStrumenti.AddButton("AjaxExecute('" & Url & "','" & TestoScript(Request("container2")) & "','POST');", "ButtonTick", Etichetta, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5, Nothing)
+            BarraStrumenti.AddButton("AjaxExecute('" & Url & "','" & TestoScript(Request("container2")) & "','POST');", "ButtonTick", Etichetta, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
 
             'apre nuova scheda
             If Language.ContainsKey("aprinuovaschedaxprogr") Then
@@ -521,7 +521,7 @@ Partial Public Class ProgrammazioneProduzione
             End If
             ' This link is a page address, not a JavaScript literal, so the app value is
             ' URI-escaped instead of script-encoded.
-            BarraStrumenti.AddButton(Utility.CreaScriptCambioTab("default.aspx?app=" & Uri.EscapeDataString(If(Request("app"), "")) & "&page=8", ""), "ButtonNext", Etichetta, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6, Nothing)
+            BarraStrumenti.AddButton(Utility.CreaScriptCambioTab("default.aspx?app=" & Uri.EscapeDataString(If(Request("app"), "")) & "&page=8", ""), "ButtonNext", Etichetta, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key, Nothing)
 
             'report pdf
             If Language.ContainsKey("reportpdf") Then
@@ -533,7 +533,7 @@ Partial Public Class ProgrammazioneProduzione
             Url &= "&page=" & TestoScript(Request("page"))
             Url &= "&azione=reportprogrammazioneproduzione"
             Call GeneraUrl(Url, True, True, True)
-            BarraStrumenti.AddButton("AjaxExecute('" & Url & "','" & TestoScript(Request("container2")) & "','POST');", "ButtonFilePdf", Etichetta, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7, Nothing)
+            BarraStrumenti.AddButton("AjaxExecute('" & Url & "','" & TestoScript(Request("container2")) & "','POST');", "ButtonFilePdf", Etichetta, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
 
             'torna a desktop
             Url = "app=" & TestoScript(Request("app"))
@@ -546,7 +546,7 @@ Partial Public Class ProgrammazioneProduzione
                 Etichetta = "tornaadesktop"
             End If
             ' The target is container1, so the result replaces the main module content.
-            BarraStrumenti.AddButton("AjaxExecute('" & Url & "','" & TestoScript(Request("container1")) & "','POST');", "ButtonDesktop", Etichetta, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11, Nothing)
+            BarraStrumenti.AddButton("AjaxExecute('" & Url & "','" & TestoScript(Request("container1")) & "','POST');", "ButtonDesktop", Etichetta, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11Key, Nothing)
 
             Me.Controls.Add(BarraStrumenti)
 

@@ -351,7 +351,7 @@ Partial Public Class ProgrammazioneProduzione
                 End If
             Next
             Dim Window As New WebWindow.ConfirmWindow(Login, "WindowProcessoBloccato")
-            Window.Icon = WebWindow.ConfirmWindow.IconType.Locked
+            Window.Icon = WebWindow.ConfirmWindow.IconType.Warning
             Window.Width = 300
             Window.Height = 100
             Window.Icon = WebWindow.ConfirmWindow.IconType.Information

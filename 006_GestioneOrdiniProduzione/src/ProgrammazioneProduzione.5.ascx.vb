@@ -534,7 +534,7 @@ Partial Public Class ProgrammazioneProduzione
                         FinestraInformazioni.Title = "attenzione"
                     End If
                 ElseIf Tipo = "errore" Then
-                    FinestraInformazioni.Icon = WebWindow.InfoWindow.IconType.Stop
+                    FinestraInformazioni.Icon = WebWindow.InfoWindow.IconType.[Error]
                     If Language.ContainsKey("errore") Then
                         FinestraInformazioni.Title = Language("errore")
                     Else

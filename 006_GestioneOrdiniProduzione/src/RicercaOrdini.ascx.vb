@@ -314,8 +314,8 @@ Public Class RicercaOrdini
     Private Sub StampaTabella_ToolBar(ByRef DBData As OdbcConnection)
         Try
             'CREA LA TOOLBAR PER LA TABELLA DELLA RICERCA ORDINI DI PRODUZIONE
-            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolricercaordprod")
-            ToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.CoolBar
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolricercaordprod", False)
+            ToolBar.Style = ControlliGrafici.ToolBar.ToolbarStyle.Standard
             Dim ScriptButtonPage As String = ""
             Dim NomePulsante As String = ""
             If Language.ContainsKey("reportproduzionegiornaliera") Then
@@ -328,7 +328,7 @@ Public Class RicercaOrdini
             ScriptButtonPage &= "&azione=generareportrilevazioniprod"
             GeneraUrl(ScriptButtonPage, True, True, True, True, True, True)
             ' F keys are bound through KeyboardManager together with the button.
-            ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonFilePdf", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2)
+            ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonFilePdf", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
             'Aggiunta pulsante visualizzacarico
             ScriptButtonPage = "app=" & JsEncode(Request("app"))
             ScriptButtonPage &= "&page=2"
@@ -339,7 +339,7 @@ Public Class RicercaOrdini
             Else
                 NomePulsante = "visualizzacaricoprod"
             End If
-            ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonAccept", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3)
+            ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonAccept", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key)
 
             'Tasto detto crea preuscita
             Dim ModuliMagazzino As Dictionary(Of String, String) = Utility.GetUserModules("GestioneMagazzino")
@@ -355,7 +355,7 @@ Public Class RicercaOrdini
                 Else
                     NomePulsante = "crealistaprelievo"
                 End If
-                ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonPackageDown", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5)
+                ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonPackageDown", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key)
             End If
 
             ' The temporary deposits button needs GESTISCIORDINE at parameter level, plus
@@ -381,7 +381,7 @@ Public Class RicercaOrdini
                         Else
                             NomePulsante = "at_versamentitemporanei"
                         End If
-                        ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonError", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7)    'Aggiunta pulsante Versamento Temporaneo
+                        ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonError", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)    'Aggiunta pulsante Versamento Temporaneo
                     End If
                 End If
             End If
@@ -409,7 +409,7 @@ Public Class RicercaOrdini
                             Else
                                 NomePulsante = "versamentomanuale"
                             End If
-                            ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonPackageDown", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6) 'Aggiunta pulsante Versamento Manuale
+                            ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonPackageDown", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key) 'Aggiunta pulsante Versamento Manuale
                         End If
                     End If
                 End If
@@ -434,7 +434,7 @@ Public Class RicercaOrdini
                         Else
                             NomePulsante = "inserisciordine"
                         End If
-                        ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonAdd", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7)
+                        ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonAdd", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
                     End If
                 End If
 
@@ -447,7 +447,7 @@ Public Class RicercaOrdini
                 ScriptButtonPage &= "&page=2"
                 ScriptButtonPage &= "&azione=generareportlineaprod"
                 GeneraUrl(ScriptButtonPage, True, True, True, True, True, True)
-                ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonFilePdf", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9)
+                ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonFilePdf", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9Key)
             End If
 
             ' Bulk mode. Select all and deselect all act on the checkboxes inside container1, and
@@ -460,13 +460,13 @@ Public Class RicercaOrdini
                 Else
                     NomePulsante = "selezionatutti"
                 End If
-                ToolBar.AddButton("CheckboxSelection(true,'" & JsEncode(Request("container1")) & "');", "ButtonCheck", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F10)
+                ToolBar.AddButton("CheckboxSelection(true,'" & JsEncode(Request("container1")) & "');", "ButtonCheck", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F10Key)
                 If Language.ContainsKey("deselezionatutti") Then
                     NomePulsante = Language("deselezionatutti")
                 Else
                     NomePulsante = "deselezionatutti"
                 End If
-                ToolBar.AddButton("CheckboxSelection(false,'" & JsEncode(Request("container1")) & "');", "ButtonUncheck", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11)
+                ToolBar.AddButton("CheckboxSelection(false,'" & JsEncode(Request("container1")) & "');", "ButtonUncheck", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11Key)
                 Dim FunctionToolBar As ControlliGrafici.ToolBar.OpzioniToolItem
                 FunctionToolBar = New ControlliGrafici.ToolBar.OpzioniToolItem
                 If Language.ContainsKey("versaordini") Then
@@ -530,13 +530,13 @@ Public Class RicercaOrdini
                 Else
                     NomePulsante = "selezionatutti"
                 End If
-                ToolBar.AddButton("CheckboxSelection(true,'" & JsEncode(Request("container1")) & "');", "ButtonCheck", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F10)
+                ToolBar.AddButton("CheckboxSelection(true,'" & JsEncode(Request("container1")) & "');", "ButtonCheck", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F10Key)
                 If Language.ContainsKey("deselezionatutti") Then
                     NomePulsante = Language("deselezionatutti")
                 Else
                     NomePulsante = "deselezionatutti"
                 End If
-                ToolBar.AddButton("CheckboxSelection(false,'" & JsEncode(Request("container1")) & "');", "ButtonUncheck", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11)
+                ToolBar.AddButton("CheckboxSelection(false,'" & JsEncode(Request("container1")) & "');", "ButtonUncheck", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11Key)
                 If Language.ContainsKey("stampaetichettetestata") Then
                     NomePulsante = Language("stampaetichettetestata")
                 Else
@@ -626,7 +626,7 @@ Public Class RicercaOrdini
             Else
                 NomePulsante = "tornaadesktop"
             End If
-            ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container1")) & "','POST');", "ButtonDesktop", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11)
+            ToolBar.AddButton("AjaxExecute('" & ScriptButtonPage & "','" & JsEncode(Request("container1")) & "','POST');", "ButtonDesktop", NomePulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11Key)
             'Aggiunta della drop per metodiche di ricerca e ricerca tastiera.
             StampaTabella_ToolBar_Caption(ToolBar, DBData)
             Me.Controls.Add(ToolBar)
@@ -2418,13 +2418,13 @@ Public Class RicercaOrdini
             Else
                 NomeBottoni = "visualizzaordine"
             End If
-            CascadeMenu.AddButton("window.location.href = 'default.aspx?" & InnerHtml & "&modalitascheda=visualizza';", "ButtonAccept", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.None)
+            CascadeMenu.AddButton("window.location.href = 'default.aspx?" & InnerHtml & "&modalitascheda=visualizza';", "ButtonAccept", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
             If Language.ContainsKey("visualizzaordineinnuovascheda") Then
                 NomeBottoni = Language("visualizzaordineinnuovascheda")
             Else
                 NomeBottoni = "visualizzaordineinnuovascheda"
             End If
-            CascadeMenu.AddButton(Utility.CreaScriptCambioTab("default.aspx?" & InnerHtml & "&modalitascheda=visualizza"), "ButtonAccept", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.None)
+            CascadeMenu.AddButton(Utility.CreaScriptCambioTab("default.aspx?" & InnerHtml & "&modalitascheda=visualizza"), "ButtonAccept", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
             '--------------------------------------------------------------------------------------------------------------
             '--------------------------------------------------------------------------------------------------------------
             If (ListaFunzioni.ContainsKey("LINEEAUTORIZZATETUTTE") AndAlso Boolean.Parse(ListaFunzioni("LINEEAUTORIZZATETUTTE"))) OrElse (ListaFunzioni.ContainsKey("LINEEAUTORIZZATE") AndAlso ListaFunzioni("LINEEAUTORIZZATE").Contains(CStr(RigheDati.Current("LINEAPRODUZIONE")))) Then
@@ -2435,13 +2435,13 @@ Public Class RicercaOrdini
                     Else
                         NomeBottoni = "modificaordine"
                     End If
-                    CascadeMenu.AddButton("window.location.href = 'default.aspx?" & InnerHtml & "&modalitascheda=modifica';", "ButtonModify", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.None)
+                    CascadeMenu.AddButton("window.location.href = 'default.aspx?" & InnerHtml & "&modalitascheda=modifica';", "ButtonModify", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                     If Language.ContainsKey("modificaordineinnuovascheda") Then
                         NomeBottoni = Language("modificaordineinnuovascheda")
                     Else
                         NomeBottoni = "modificaordineinnuovascheda"
                     End If
-                    CascadeMenu.AddButton(Utility.CreaScriptCambioTab("default.aspx?" & InnerHtml & "&modalitascheda=modifica"), "ButtonModify", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.None)
+                    CascadeMenu.AddButton(Utility.CreaScriptCambioTab("default.aspx?" & InnerHtml & "&modalitascheda=modifica"), "ButtonModify", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                 End If
             End If
 
@@ -2472,7 +2472,7 @@ Public Class RicercaOrdini
                                 Else
                                     NomeBottoni = "rilasciaordine"
                                 End If
-                                CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonGear", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.None)
+                                CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonGear", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                             End If
                         End If
                     End If
@@ -2491,7 +2491,7 @@ Public Class RicercaOrdini
                             Else
                                 NomeBottoni = "rilasciaordine"
                             End If
-                            CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonGear", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.None)
+                            CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonGear", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                         End If
                     End If
                 End If
@@ -2514,7 +2514,7 @@ Public Class RicercaOrdini
                         Else
                             NomeBottoni = "rilasciafasemassivo"
                         End If
-                        CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonGear", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.None)
+                        CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonGear", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                     End If
                 End If
             End If
@@ -2526,7 +2526,7 @@ Public Class RicercaOrdini
             InnerHtml &= "&azione=reportdistinta"
             InnerHtml &= "&chiaveordine=" & RigheDati.Current("CHIAVE")
             NomeBottoni = If(Language.ContainsKey("reportdistinta"), Language("reportdistinta"), "reportdistinta")
-            CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonFilePdf", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.None)
+            CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonFilePdf", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
             '--------------------------------------------------------------------------------------------------------------
             '--------------------------------------------------------------------------------------------------------------
 
@@ -2547,7 +2547,7 @@ Public Class RicercaOrdini
                     InnerHtml &= "&page=2"
                     InnerHtml &= "&azione=visualizzatavolaprodotto"
                     InnerHtml &= "&prodotto='+ encodeURIComponent('" & Utility.ValidateString((RigheDati.Current("CODICEPRODOTTO") & ""), TelnoVan.TelnoVan.MatchType.Stringa) & "') +'"
-                    CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonFilePdf", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.None)
+                    CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonFilePdf", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                     If Language.ContainsKey("distintaetavola") Then
                         NomeBottoni = Language("distintaetavola")
                     Else
@@ -2558,7 +2558,7 @@ Public Class RicercaOrdini
                     InnerHtml &= "&azione=distintaetavola"
                     InnerHtml &= "&chiaveordine=" & RigheDati.Current("CHIAVE")
                     InnerHtml &= "&prodotto='+ encodeURIComponent('" & Utility.ValidateString((RigheDati.Current("CODICEPRODOTTO") & ""), TelnoVan.TelnoVan.MatchType.Stringa) & "') +'"
-                    CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonFilePdf", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.None)
+                    CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonFilePdf", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
 
                 End If
             End If
@@ -2572,12 +2572,12 @@ Public Class RicercaOrdini
                 ' key.
                 InnerHtml &= "&keyordini=" & RigheDati.Current("CHIAVE")
                 NomeBottoni = If(Language.ContainsKey("stampaetichettetestata"), Language("stampaetichettetestata"), "stampaetichettetestata")
-                CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonPrinterShadow", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.DownRight)
+                CascadeMenu.AddButton("AjaxExecute('" & InnerHtml & "','" & JsEncode(Request("container2")) & "','POST');", "ButtonPrinterShadow", NomeBottoni, ControlliGrafici.CascadeMenu.Direzione.Destra)
             End If
 
             Colonna.Controls.Add(ButtonMenu)
             Me.Controls.Add(CascadeMenu)
-            CascadeMenu.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Right)
+            CascadeMenu.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra)
             Row.Cells.Add(Colonna)
 
         Catch ex As Exception

@@ -791,7 +791,7 @@ Public Class ST_ReportFattibilitaPerLinea
                 SettimanaClassificazioneCorrente = rigaOrdine("SETTIMANA")
                 Dim Mancanti As PWKernel.FunzioniLogistica.Mancante
                 Dim FunzioniLogistica As New PWKernel.FunzioniLogistica(Login)
-                Dim listaMancanti As ArrayList
+                Dim listaMancanti As List(Of PWKernel.FunzioniLogistica.Mancante)
                 ' Missing components are fetched by order key. Each one becomes its own small-font
                 ' row directly under its order, with gray separators inside the row.
                 listaMancanti = FunzioniLogistica.RecuperaListaMancantiOrdine(TelnoVan.TelnoVan.TipoOrdine.ProduzioneProdotti, 0, rigaOrdine("CHIAVE"))

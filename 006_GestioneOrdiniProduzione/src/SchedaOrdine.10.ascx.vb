@@ -266,7 +266,7 @@ Partial Public Class SchedaOrdine
                         ' icon appears.
                         If objDbGrid.Quantita > objDbGrid.QuantitaPrelevata Then
                             QuantitaRichiesta = objDbGrid.Quantita - objDbGrid.QuantitaPrelevata
-                            Dim Giacenza As PWKernel.FunzioniMagazzino.Giacenza = FunzioniMagazzino.RecuperaGiacenzaProdotto(DBData, objDbGrid.Magazzino, objDbGrid.CodiceProdotto, Nothing, Nothing, Nothing, False)
+                            Dim Giacenza As PWKernel.FunzioniMagazzino.GiacenzaProdottoAMagazzino = FunzioniMagazzino.RecuperaGiacenzaProdotto(DBData, objDbGrid.Magazzino, objDbGrid.CodiceProdotto, Nothing, Nothing, Nothing, False)
                             If Giacenza.Quantita < QuantitaRichiesta Then
                                 Dim buttonError As New HtmlControls.HtmlInputButton
                                 buttonError.Attributes.Add("class", "ButtonError")
@@ -295,7 +295,7 @@ Partial Public Class SchedaOrdine
                             ' quantity. After overpicking the requested amount is negative, and
                             ' the warning shows only when stock is below that negative value.
                             QuantitaRichiesta = objDbGrid.Quantita - objDbGrid.QuantitaPrelevata
-                            Dim Giacenza As PWKernel.FunzioniMagazzino.Giacenza = FunzioniMagazzino.RecuperaGiacenzaProdotto(DBData, objDbGrid.Magazzino, objDbGrid.CodiceProdotto, Nothing, Nothing, Nothing, False)
+                            Dim Giacenza As PWKernel.FunzioniMagazzino.GiacenzaProdottoAMagazzino = FunzioniMagazzino.RecuperaGiacenzaProdotto(DBData, objDbGrid.Magazzino, objDbGrid.CodiceProdotto, Nothing, Nothing, Nothing, False)
                             If Giacenza.Quantita < QuantitaRichiesta Then
                                 Dim buttonError As New HtmlControls.HtmlInputButton
                                 buttonError.Attributes.Add("class", "ButtonError")

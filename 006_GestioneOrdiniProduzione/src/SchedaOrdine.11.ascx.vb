@@ -193,7 +193,7 @@ Partial Public Class SchedaOrdine
 
     Private Sub StampaTabellaImballi_ToolBar(ByRef DBData As System.Data.Odbc.OdbcConnection, ByVal ListaImablliProd As System.Collections.ArrayList)
         Try
-            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolschedaordine_imballi", , ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolschedaordine_imballi", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
             Dim Titolo As String = ""
 
             If ModalitaScheda = TelnoVan.TelnoVan.ModalitaScheda.Modifica Then

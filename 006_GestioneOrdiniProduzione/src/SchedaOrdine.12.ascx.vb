@@ -262,7 +262,7 @@ Partial Public Class SchedaOrdine
 
               MenuCascata.AddButton("AjaxExecute('" & Url & "','" & TestoScript(Request("container2")) & "','POST');", "ButtonDelete", TooTip, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
-              MenuCascata.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.SinistroDestro, ControlliGrafici.CascadeMenu.Direzione.Sotto, False)
+              MenuCascata.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Sinistra, False)
 
               CellCascadeMenu.Controls.Add(ButtonMenu)
               Me.Controls.Add(MenuCascata)
@@ -493,7 +493,7 @@ Partial Public Class SchedaOrdine
 
   Private Sub StampaTabella_Allegati_ToolBar(ByVal GestisciAllegati As Boolean)
     Try
-      Dim ToolRicerca As New ControlliGrafici.ToolBar(Login, "ToolAllegati", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Si)
+      Dim ToolRicerca As New ControlliGrafici.ToolBar(Login, "ToolAllegati", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
 
       Dim Url As String = ""
       If (ModalitaScheda = TelnoVan.TelnoVan.ModalitaScheda.Inserimento AndAlso GestisciAllegati) Then
@@ -511,7 +511,7 @@ Partial Public Class SchedaOrdine
           ToolTip = "inserisciallegato"
         End If
 
-        ToolRicerca.AddButton("AjaxExecute('" & Url & "','" & TestoScript(Request("container2")) & "','POST');", "ButtonAdd", ToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5, Nothing)
+        ToolRicerca.AddButton("AjaxExecute('" & Url & "','" & TestoScript(Request("container2")) & "','POST');", "ButtonAdd", ToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
       End If
 
       Me.Controls.Add(ToolRicerca)

@@ -276,7 +276,7 @@ Partial Public Class SchedaOrdine
             Else
                 StrTemp = Language("htpmodificadettreport")
             End If
-            ToolBarItemCartellini.AddButton("AjaxExecute('" & UrlModifica & "','" & Request("container2") & "','POST');", "ButtonModify", StrTemp, KeyboardManager.KeyboardButtonsFunction.Modifica, Nothing)
+            ToolBarItemCartellini.AddButton("AjaxExecute('" & UrlModifica & "','" & Request("container2") & "','POST');", "ButtonModify", StrTemp, KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             ' Aggiungo il controllo alla pagina
             Me.Controls.Add(ToolBarItemCartellini)

@@ -65,7 +65,7 @@ Partial Public Class SchedaOrdine
 
                     GeneraUrl(Url, True, True, True, False)
                     CMenu.AddButton("AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonModify",
-                                    Language.Translate("modificaspecifica", ""), CascadeMenu.Direzione.BassoDestra)
+                                    Language.Translate("modificaspecifica", ""), CascadeMenu.Direzione.Destra)
 
                     ' The delete request carries only the specification key, not the phase key.
                     Url = "app=" & Uri.EscapeDataString(Request("app") & "")
@@ -76,9 +76,9 @@ Partial Public Class SchedaOrdine
                     Url &= "&specopen='+encodeURIComponent($('" & Me.ClientID & "_HiddenSpecOpen').value)+'"
                     GeneraUrl(Url, True, True, True, False)
                     CMenu.AddButton("AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonDelete",
-                                    Language.Translate("eliminaspecifica", ""), CascadeMenu.Direzione.BassoDestra)
+                                    Language.Translate("eliminaspecifica", ""), CascadeMenu.Direzione.Destra)
 
-                    CMenu.LinkToControl(Button, CascadeMenu.MouseButtons.Left, CascadeMenu.Direzione.BassoSinistra, False)
+                    CMenu.LinkToControl(Button, CascadeMenu.MouseButtons.LeftButton, CascadeMenu.Direzione.Sinistra, False)
 
                     Me.Controls.Add(CMenu)
                     Cella.Controls.Add(Button)

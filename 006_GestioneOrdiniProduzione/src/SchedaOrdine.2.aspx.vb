@@ -238,7 +238,7 @@ Partial Public Class SchedaOrdine
                 End If
 
                 ' The menu opens on a left click of the button and unfolds to the left.
-                CMB.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.Left, ControlliGrafici.CascadeMenu.Direzione.Sinistra, False)
+                CMB.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Sinistra, False)
 
                 ' The trigger button goes into the table cell, while the menu itself is added to
                 ' this user control's own Controls.

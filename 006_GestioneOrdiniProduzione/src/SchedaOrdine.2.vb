@@ -103,7 +103,7 @@ Partial Public Class SchedaOrdine
                 url &= "&chiaveofferta=" & Request("chiaveofferta")
                 Me.GeneraUrl(url, True, True, True, True)
                 If Language.ContainsKey("modifica") Then Label = Language("modifica") Else Label = "modifica"
-                MenuAll.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonModify", Label, CascadeMenu.Direzione.Verticale)
+                MenuAll.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonModify", Label, CascadeMenu.Direzione.Sinistra)
                 url = "app=" & Request("app")
                 url &= "&page=2"
                 url &= "&azione=eliminanotatestata"
@@ -111,9 +111,9 @@ Partial Public Class SchedaOrdine
                 url &= "&chiaveofferta=" & Request("chiaveofferta")
                 Me.GeneraUrl(url, True, True, True, True)
                 If Language.ContainsKey("elimina") Then Label = Language("elimina") Else Label = "elimina"
-                MenuAll.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonDelete", Label, CascadeMenu.Direzione.Orizzontale)
+                MenuAll.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonDelete", Label, CascadeMenu.Direzione.Sinistra)
 
-                MenuAll.LinkToControl(Button, CascadeMenu.MouseButtons.Left, CascadeMenu.Direzione.Verticale, False)
+                MenuAll.LinkToControl(Button, CascadeMenu.MouseButtons.LeftButton, CascadeMenu.Direzione.Sinistra, False)
                 Me.Controls.Add(MenuAll)
                 Cell.Controls.Add(Button)
             Else
@@ -152,7 +152,7 @@ Partial Public Class SchedaOrdine
 
     Private Sub StampaTabellaNote_ToolBar()
         Try
-            Dim ToolBar As New ToolBar(Login, "ToolNote", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Si)
+            Dim ToolBar As New ToolBar(Login, "ToolNote", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
             Dim url As String = ""
             Dim Label As String = ""
 
@@ -162,7 +162,7 @@ Partial Public Class SchedaOrdine
                 url &= "&azione=inseriscinotatestata"
                 Me.GeneraUrl(url, True, True, True, True)
                 If Language.ContainsKey("inseriscinota") Then Label = Language("inseriscinota") Else Label = "inseriscinota"
-                ToolBar.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonAdd", Label, KeyboardManager.KeyboardButtonsFunction.F4, Nothing)
+                ToolBar.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonAdd", Label, KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
             End If
 
             Me.Controls.Add(ToolBar)
@@ -252,16 +252,16 @@ Partial Public Class SchedaOrdine
                     Me.GeneraUrl(url, True, True, True, True)
                     url &= "&chiave=" & Utility.ValidateString(If(Nota.Chiave, ""), TelnoVan.TelnoVan.MatchType.NumericString)
                     If Language.ContainsKey("modificanota") Then Label = Language("modificanota") Else Label = "modificanota"
-                    MenuAll.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonModify", Label, CascadeMenu.Direzione.Verticale)
+                    MenuAll.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonModify", Label, CascadeMenu.Direzione.Sinistra)
                     url = "app=" & Request("app")
                     url &= "&page=2"
                     url &= "&azione=eliminanotatestata"
                     url &= "&chiave=" & Utility.ValidateString(If(Nota.Chiave, ""), TelnoVan.TelnoVan.MatchType.NumericString)
                     Me.GeneraUrl(url, True, True, True, True)
                     If Language.ContainsKey("eliminanota") Then Label = Language("eliminanota") Else Label = "eliminanota"
-                    MenuAll.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonDelete", Label, CascadeMenu.Direzione.Verticale)
+                    MenuAll.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonDelete", Label, CascadeMenu.Direzione.Sinistra)
 
-                    MenuAll.LinkToControl(Button, CascadeMenu.MouseButtons.Left, CascadeMenu.Direzione.Verticale, False)
+                    MenuAll.LinkToControl(Button, CascadeMenu.MouseButtons.LeftButton, CascadeMenu.Direzione.Sinistra, False)
                     Cell.Controls.Add(Button)
                     Me.Controls.Add(MenuAll)
                 End If
@@ -307,7 +307,7 @@ Partial Public Class SchedaOrdine
     Private Sub StampaTabellaPresseStampiMescole_ToolBar()
         Try
             Dim url As String = ""
-            Dim ToolBar As New ToolBar(Login, "ToolPresseStampiMescole", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Si)
+            Dim ToolBar As New ToolBar(Login, "ToolPresseStampiMescole", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
             Dim Label As String = ""
             Dim ChiaveCombinazione As Integer = FunzioniOrdiniProduzione.RecuperaCombinazionePresseStampiMescoleSuOrdine_DaChiaveOrdine(CStr(Ordine.Chiave)).Chiave
 
@@ -320,7 +320,7 @@ Partial Public Class SchedaOrdine
                         url &= "&azione=inseriscicombinazione"
                         Me.GeneraUrl(url, True, True, True, True)
                         If Language.ContainsKey("inseriscinuovacombinazione") Then Label = Language("inseriscinuovacombinazione") Else Label = "inseriscinuovacombinazione"
-                        ToolBar.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonAdd", Label, KeyboardManager.KeyboardButtonsFunction.F4, Nothing)
+                        ToolBar.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonAdd", Label, KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
                     End If
                 Else
                     ' Pulsante 1: Gestione note
@@ -330,7 +330,7 @@ Partial Public Class SchedaOrdine
                     url &= "&chiavecombinazione=" & ChiaveCombinazione
                     Me.GeneraUrl(url, True, True, True, True)
                     If Language.ContainsKey("gestionenote") Then Label = Language("gestionenote") Else Label = "gestionenote"
-                    ToolBar.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonNote", Label, KeyboardManager.KeyboardButtonsFunction.F4, Nothing)
+                    ToolBar.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonNote", Label, KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
 
                     url = "app=" & Request("app")
                     url &= "&page=7"
@@ -339,7 +339,7 @@ Partial Public Class SchedaOrdine
                     url &= "&provenienza=ordineproduzione"
                     Me.GeneraUrl(url, True, True, True, True)
                     If Language.ContainsKey("livellosegnalazioni") Then Label = Language("livellosegnalazioni") Else Label = "livellosegnalazioni"
-                    ToolBar.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonModify", Label, KeyboardManager.KeyboardButtonsFunction.F6, Nothing)
+                    ToolBar.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonModify", Label, KeyboardManager.KeyboardButtonsFunction.F6Key, Nothing)
 
                     If Ordine.StatoOrdine = PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.InAttesaDiNote OrElse
                                     Ordine.StatoOrdine = PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.InAttesaDiValidazione Then
@@ -350,7 +350,7 @@ Partial Public Class SchedaOrdine
                         url &= "&chiavecombinazione=" & ChiaveCombinazione
                         Me.GeneraUrl(url, True, True, True, True)
                         If Language.ContainsKey("eliminacombinazione") Then Label = Language("eliminacombinazione") Else Label = "eliminacombinazione"
-                        ToolBar.AddButton(ScriptAjaxExecute(url, Me.ClientID & "_ContainerTableDati"), "ButtonDelete", Label, KeyboardManager.KeyboardButtonsFunction.F5, Nothing)
+                        ToolBar.AddButton(ScriptAjaxExecute(url, Me.ClientID & "_ContainerTableDati"), "ButtonDelete", Label, KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
                     End If
 
                     url = "app=" & Request("app")
@@ -359,7 +359,7 @@ Partial Public Class SchedaOrdine
                     url &= "&chiavecombinazione=" & ChiaveCombinazione
                     Me.GeneraUrl(url, True, True, True, True)
                     If Language.ContainsKey("sostituisciparametridefault") Then Label = Language("sostituisciparametridefault") Else Label = "sostituisciparametridefault"
-                    ToolBar.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonModify", Label, KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+                    ToolBar.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonModify", Label, KeyboardManager.KeyboardButtonsFunction.None, Nothing)
                 End If
             Else    ' Modalità Visualizza
                 ' Pulsante 1: Gestione note
@@ -370,7 +370,7 @@ Partial Public Class SchedaOrdine
                 url &= "&chiavecombinazione=" & ChiaveCombinazione
                 Me.GeneraUrl(url, True, True, True, True)
                 If Language.ContainsKey("gestionenote") Then Label = Language("gestionenote") Else Label = "gestionenote"
-                ToolBar.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonNote", Label, KeyboardManager.KeyboardButtonsFunction.F4, Nothing)
+                ToolBar.AddButton(ScriptAjaxExecute(url, Request("container2")), "ButtonNote", Label, KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
             End If
 
             Me.Controls.Add(ToolBar)

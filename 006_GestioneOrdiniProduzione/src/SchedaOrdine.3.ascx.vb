@@ -54,7 +54,7 @@ Partial Class SchedaOrdine
                         If Language.ContainsKey("passaamodalitamodifica") Then Titolo = Language("passaamodalitamodifica") Else Titolo = "passaamodalitamodifica"
                         ' Mode switches and navigation reload the current page into container1.
                         ' Action buttons use page=2 and load into container2.
-                        ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container1") & "','POST');", "ButtonModify", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2, Nothing)
+                        ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container1") & "','POST');", "ButtonModify", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
                     Else
                         'il record è in lock
                         Url = "app=" & ParametroScript("app")
@@ -63,7 +63,7 @@ Partial Class SchedaOrdine
                         Url += "&usercode=" & RecordLock.UserCode
                         GeneraUrl(Url, True, True, True, False)
                         If Language.ContainsKey("elementoinuso") Then Titolo = Language("elementoinuso") Else Titolo = "elementoinuso"
-                        ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonError", "<font class='RedCell'>" + Titolo + "</font>", ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2, Nothing)
+                        ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonError", "<font class='RedCell'>" + Titolo + "</font>", ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
                     End If
                 End If
             Else
@@ -73,7 +73,7 @@ Partial Class SchedaOrdine
                 Url += "&azione=passamodalitavisualizza"
                 GeneraUrl(Url, True, True, True, False)
                 If Language.ContainsKey("passaamodalitavisualizza") Then Titolo = Language("passaamodalitavisualizza") Else Titolo = "passaamodalitavisualizza"
-                ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container1") & "','POST');", "ButtonRefresh", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container1") & "','POST');", "ButtonRefresh", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
             End If
 
             ' Priority, state changes, job unlinking, label printing and order copy exist only in
@@ -98,7 +98,7 @@ Partial Class SchedaOrdine
                     Url += "&setta=ordine"
                     GeneraUrl(Url, True, True, True, False)
                     If Language.ContainsKey("impostapriorita") Then Titolo = Language("impostapriorita") Else Titolo = "impostapriorita"
-                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonExclamationBlack", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonExclamationBlack", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
 
                     'Se non è in modalita velvoro conferma l'ordine
                     If Me.ListaParametri.ContainsKey("MODALITAELCO") = False OrElse Boolean.Parse(Me.ListaParametri("MODALITAELCO")) = False Then
@@ -112,7 +112,7 @@ Partial Class SchedaOrdine
                             Url += "&confermato=true"
                             GeneraUrl(Url, True, True, True, False)
                             If Language.ContainsKey("eliminaordineproduzione") Then Titolo = Language("eliminaordineproduzione") Else Titolo = "eliminaordineproduzione"
-                            ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7, Nothing)
+                            ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
                             'Conferma
                             Url = "app=" & ParametroScript("app")
                             Url += "&page=2"
@@ -120,7 +120,7 @@ Partial Class SchedaOrdine
                             Url += "&confermato=true"
                             GeneraUrl(Url, True, True, True, False)
                             If Language.ContainsKey("confermaordineproduzione") Then Titolo = Language("confermaordineproduzione") Else Titolo = "confermaordineproduzione"
-                            ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonAccept", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7, Nothing)
+                            ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonAccept", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
                         Else
                             ' Settled, completed and closed orders get neither delete nor settle.
                             ' Only open, non-draft orders reach the deposit count below.
@@ -137,7 +137,7 @@ Partial Class SchedaOrdine
                                     Url += "&confermato=true"
                                     GeneraUrl(Url, True, True, True, False)
                                     If Language.ContainsKey("eliminaordineproduzione") Then Titolo = Language("eliminaordineproduzione") Else Titolo = "eliminaordineproduzione"
-                                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7, Nothing)
+                                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
                                 Else
                                     Url = "app=" & ParametroScript("app")
                                     Url += "&page=2"
@@ -145,7 +145,7 @@ Partial Class SchedaOrdine
                                     Url += "&confermato=true"
                                     GeneraUrl(Url, True, True, True, False)
                                     If Language.ContainsKey("saldaordineproduzione") Then Titolo = Language("saldaordineproduzione") Else Titolo = "saldaordineproduzione"
-                                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonTick", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7, Nothing)
+                                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonTick", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
                                 End If
                             End If
                         End If
@@ -160,7 +160,7 @@ Partial Class SchedaOrdine
                         Url += "&confermato=true"
                         GeneraUrl(Url, True, True, True, False)
                         If Language.ContainsKey("riapriordineproduzione") Then Titolo = Language("riapriordineproduzione") Else Titolo = "riapriordineproduzione"
-                        ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonRestore", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7, Nothing)
+                        ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonRestore", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
                     End If
 
                     ' Unlinking the job needs job mode, job display, and an order that actually
@@ -345,7 +345,7 @@ Partial Class SchedaOrdine
                     ' ValidateString with MatchType.Numerico.
                     Url += "&prodotto='+ encodeURIComponent('" & Utility.ValidateString(Me.Ordine.CodiceProdotto & "", MatchType.Numerico) & "') +'"
                     If Language.ContainsKey("visualtavoloprodotto") Then Titolo = Language("visualtavoloprodotto") Else Titolo = "visualtavoloprodotto"
-                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonFilePdf", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F8, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonFilePdf", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F8Key, Nothing)
                 End If
             End If
 
@@ -378,7 +378,7 @@ Partial Class SchedaOrdine
             Url += "&azione=visualizzacaricoprod"
             GeneraUrl(Url, True, True, True, False)
             If Language.ContainsKey("visualizzacaricoprod") Then Titolo = Language("visualizzacaricoprod") Else Titolo = "visualizzacaricoprod"
-            ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonAccept", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonAccept", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9Key, Nothing)
 
             'Torna alla selezione
             Url = "app=" & ParametroScript("app")
@@ -386,14 +386,14 @@ Partial Class SchedaOrdine
             Url += "&azione=tornaaselezione"
             GeneraUrl(Url, True, True, True, False)
             If Language.ContainsKey("tornaaselezione") Then Titolo = Language("tornaaselezione") Else Titolo = "tornaaselezione"
-            ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container1") & "','POST');", "ButtonDesktop", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F10, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container1") & "','POST');", "ButtonDesktop", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F10Key, Nothing)
 
             Url = "app=" & ParametroScript("app")
             Url += "&page=" & ParametroScript("page")
             Url += "&azione=tornaadesktop"
             GeneraUrl(Url, True, True, True, False)
             If Language.ContainsKey("tornaadesktop") Then Titolo = Language("tornaadesktop") Else Titolo = "tornaadesktop"
-            ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container1") & "','POST');", "ButtonDesktop", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container1") & "','POST');", "ButtonDesktop", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11Key, Nothing)
 
             ' The toolbar is attached only after every button has been built.
             Me.Controls.Add(ToolBar)

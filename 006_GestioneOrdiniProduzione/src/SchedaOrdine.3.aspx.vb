@@ -75,7 +75,7 @@ Partial Public Class SchedaOrdine
             'Costruzione del toolbar
             '********************
 
-            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolschedaordine_seriali", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Si)
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolschedaordine_seriali", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
             Dim TestoTool As String = ""
             Dim Url As String = ""
             'Espandi tutti
@@ -90,7 +90,7 @@ Partial Public Class SchedaOrdine
             Else
                 TestoTool = "espanditutto"
             End If
-            ToolBar.AddButton("AjaxExecute('" & Url & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonHierarchy", TestoTool, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonHierarchy", TestoTool, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             'Chiudi tutti
             Url = "app=" & CodificaJs(Request.Item("app"))
@@ -102,7 +102,7 @@ Partial Public Class SchedaOrdine
             Else
                 TestoTool = "chiuditutto"
             End If
-            ToolBar.AddButton("AjaxExecute('" & Url & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonHierarchyDown", TestoTool, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonHierarchyDown", TestoTool, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             '*******************
             'Controlli del toolbar

@@ -312,7 +312,7 @@ Partial Public Class SchedaOrdine
     Private Sub StampaTabellaTestata_ToolBar(ByRef DBData As OdbcConnection)
         Try
 
-            Dim ToolBar As New ToolBar(Login, "toolschedaordine_testata", False, ToolBar.AttivaStutturaTastiFunzione.StrutturaTastieraGenerale)
+            Dim ToolBar As New ToolBar(Login, "toolschedaordine_testata", False, ToolBar.AttivaStutturaTastiFunzione.Attiva)
             Dim onclick As String = ""
             Dim FunzioneDaCaricare As String = ""
 
@@ -334,7 +334,7 @@ Partial Public Class SchedaOrdine
                         GeneraUrl(FunzioneDaCaricare, True, True, True, True)
                         ' The buttons post to container2 from the query string, so their result
                         ' replaces that container rather than this control's data div.
-                        ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(FunzioneDaCaricare) & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonModify", Language.Translate("modificaordine", ""), KeyboardManager.KeyboardButtonsFunction.Barra_Spaziatrice, Nothing)
+                        ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(FunzioneDaCaricare) & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonModify", Language.Translate("modificaordine", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
                     End If
 
 
@@ -355,20 +355,20 @@ Partial Public Class SchedaOrdine
                     ' "ordineproduzione" whatever the sales row is.
                     FunzioneDaCaricare &= "&tiporeferenza=" & If(ReferenzaRigaProd.Chiave > 0 OrElse RigaOrdineVendita.Chiave <= 0, "ordineproduzione", "ordinevendita")
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
-                    ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(FunzioneDaCaricare) & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonPackage", Language.Translate("gestiscireferenze", ""), KeyboardManager.KeyboardButtonsFunction.JOLLY, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(FunzioneDaCaricare) & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonPackage", Language.Translate("gestiscireferenze", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
 
                     FunzioneDaCaricare = "app=" & Request.QueryString("app")
                     FunzioneDaCaricare &= "&page=" & 2 '2 = SchedaOrdine
                     FunzioneDaCaricare &= "&azione=" & "modificadescrizioneprodotto"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
-                    ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(FunzioneDaCaricare) & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonModify", Language.Translate("modificadescrizioneprodotto", ""), KeyboardManager.KeyboardButtonsFunction.JOLLY, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(FunzioneDaCaricare) & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonModify", Language.Translate("modificadescrizioneprodotto", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
                     FunzioneDaCaricare = "app=" & Request.QueryString("app")
                     FunzioneDaCaricare &= "&page=" & 2 '2 = SchedaOrdine
                     FunzioneDaCaricare &= "&azione=" & "riallineadescrizioni"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
-                    ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(FunzioneDaCaricare) & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonRefresh", Language.Translate("riallineadescrizioni", ""), KeyboardManager.KeyboardButtonsFunction.JOLLY, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(FunzioneDaCaricare) & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonRefresh", Language.Translate("riallineadescrizioni", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
 
                 End If

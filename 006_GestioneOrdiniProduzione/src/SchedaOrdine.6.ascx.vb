@@ -216,7 +216,7 @@ Partial Public Class SchedaOrdine
             ' The toolbar is added to Controls before the scroll table, so it renders above it.
             StampaTabellaFasiProduzione_ToolBar(DBData)
 
-            Dim TabellaConScroll As New ControlliGrafici.ScrollTable(Login, Me.ClientID, "scrolltablefasiprod")
+            Dim TabellaConScroll As New ControlliGrafici.ScrollTable(Login, Me.ClientID, "scrolltablefasiprod", 90, False, 0, True, True)
             Me.Controls.Add(TabellaConScroll)
 
             Dim TabellaFasi As New Table
@@ -275,7 +275,7 @@ Partial Public Class SchedaOrdine
 
     Private Sub StampaTabellaFasiProduzione_ToolBar(ByRef DBData As System.Data.Odbc.OdbcConnection)
         Try
-            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolschedaordine_fasiprod", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Si)
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolschedaordine_fasiprod", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
             Dim sTitolo As String = ""
             Dim strUrl As String = ""
 
@@ -299,7 +299,7 @@ Partial Public Class SchedaOrdine
                             sTitolo = "aggiungifase"
                         End If
 
-                        ToolBar.AddButton("AjaxExecute('" & strUrl & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonAdd", sTitolo, KeyboardButtonsFunction.Add, Nothing)
+                        ToolBar.AddButton("AjaxExecute('" & strUrl & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonAdd", sTitolo, KeyboardButtonsFunction.None, Nothing)
                     End If
 
                     ' A missing or blank value means disabled. A non-blank value that is not a
@@ -334,7 +334,7 @@ Partial Public Class SchedaOrdine
                                 sTitolo = "rilasciafasemassivo"
                             End If
 
-                            ToolBar.AddButton("AjaxExecute('" & strUrl & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonGear", sTitolo, KeyboardButtonsFunction.ExecuteClickCurrentProject, Nothing)
+                            ToolBar.AddButton("AjaxExecute('" & strUrl & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonGear", sTitolo, KeyboardButtonsFunction.None, Nothing)
                         End If
                     End If
 
@@ -352,7 +352,7 @@ Partial Public Class SchedaOrdine
                             sTitolo = "gestiscivarianti"
                         End If
 
-                        ToolBar.AddButton("AjaxExecute('" & strUrl & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonModify", sTitolo, KeyboardButtonsFunction.Add, Nothing)
+                        ToolBar.AddButton("AjaxExecute('" & strUrl & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonModify", sTitolo, KeyboardButtonsFunction.None, Nothing)
                     End If
                 End If
 
@@ -363,7 +363,7 @@ Partial Public Class SchedaOrdine
                     strUrl = strUrl & "&page=2"
                     strUrl = strUrl & "&azione=saldafasimassivo"
                     GeneraUrl(strUrl, True, True, True, True)
-                    ToolBar.AddButton("AjaxExecute('" & strUrl & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonTick", Language.Translate("saldafasi"), KeyboardButtonsFunction.ExecuteClickCurrentProject, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & strUrl & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonTick", Language.Translate("saldafasi"), KeyboardButtonsFunction.None, Nothing)
                 End If
             End If
             ' These buttons click every expand or collapse button that carries a key attribute by
@@ -371,8 +371,8 @@ Partial Public Class SchedaOrdine
             If FunzioniOrdiniProduzione.ControllaPresenzaSpecifiche(DBData, Ordine.Chiave) Then
                 Dim script As String = "javascript:document.querySelectorAll('input.BtnShowSpec.ButtonPlus[key]').forEach((btn) => { btn.onclick(); });"
                 Dim scriptHide As String = "javascript:document.querySelectorAll('input.BtnShowSpec.ButtonMinus[key]').forEach((btn) => { btn.onclick(); });"
-                ToolBar.AddButton(script, "ButtonMathAdd", Language.Translate("mostratuttispec"), KeyboardButtonsFunction.ExecuteClickCurrentProject, Nothing)
-                ToolBar.AddButton(scriptHide, "ButtonMathSubtraction", Language.Translate("nascondituttispec"), KeyboardButtonsFunction.ExecuteClickCurrentProject, Nothing)
+                ToolBar.AddButton(script, "ButtonMathAdd", Language.Translate("mostratuttispec"), KeyboardButtonsFunction.None, Nothing)
+                ToolBar.AddButton(scriptHide, "ButtonMathSubtraction", Language.Translate("nascondituttispec"), KeyboardButtonsFunction.None, Nothing)
             End If
 
             ' This is reached only if nothing above threw.

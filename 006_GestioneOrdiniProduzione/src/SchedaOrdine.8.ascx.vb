@@ -175,7 +175,7 @@ Partial Public Class SchedaOrdine
                     End If
 
                     'Associo il menu al pulsante
-                    CascadeMenu.LinkToControl(ButtonMenu)
+                    CascadeMenu.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
 
                     ' The button is added even when no branch added an entry, as happens for an
                     ' open program with nothing to book, so the menu can be empty.

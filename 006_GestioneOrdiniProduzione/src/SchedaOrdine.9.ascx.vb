@@ -335,7 +335,7 @@ Partial Public Class SchedaOrdine
             ' The cell itself is added in every case, so each row keeps the same number of
             ' cells.
             If PulsanteAggiunto Then
-                CascadeMenu.LinkToControl(ButtonMenu)
+                CascadeMenu.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                 Cell.Controls.Add(ButtonMenu)
                 Me.Controls.Add(CascadeMenu)
             End If

@@ -156,7 +156,7 @@ Partial Public Class SchedaOrdine
     Private Sub StampaTabellaFasiProduzionePreviste_ToolBar()
         Try
 
-            Dim MyToolBar As New ToolBar(Login, "toolfasiprodprev", False, ToolBar.AttivaStutturaTastiFunzione.StandardPopup)
+            Dim MyToolBar As New ToolBar(Login, "toolfasiprodprev", False, ToolBar.AttivaStutturaTastiFunzione.Attiva)
 
             'aggiunta nuova riga
             If ModalitaScheda = TelnoVan.TelnoVan.ModalitaScheda.FullEdit Then
@@ -386,7 +386,7 @@ Partial Public Class SchedaOrdine
     Private Sub StampaTabellaDistinta_ToolBar(ByRef DBData As System.Data.Odbc.OdbcConnection, ByVal ListaDistinta As ArrayList)
         Try
 
-            Dim MyToolBar As New ToolBar(Login, "toolschedaordine_distinta", False, ToolBar.AttivaStutturaTastiFunzione.StandardPopup)
+            Dim MyToolBar As New ToolBar(Login, "toolschedaordine_distinta", False, ToolBar.AttivaStutturaTastiFunzione.Attiva)
             Dim buttonText As String = ""
             Dim Url As String = ""
 

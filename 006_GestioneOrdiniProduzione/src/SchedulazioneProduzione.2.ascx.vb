@@ -67,7 +67,7 @@ Partial Public Class SchedulazioneProduzione
                 Request.Item("container2"), Login.DBAziendaString,
                 Application, Request("container3"), False, Nothing)
             RicercaLinee.AutocompleteIfSingleEntry = True
-            RicercaLinee.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiplo
+            RicercaLinee.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             RicercaLinee.Width = Unit.Pixel(230)
             ' Line filtering is skipped only when LINEEAUTORIZZATETUTTE exists and parses as True.
             ' Boolean.Parse throws on any text other than True/False, and the Catch below then

@@ -303,7 +303,7 @@ Partial Public Class SchedulazioneProduzione
                     WindowInformazioni.Icon = WebWindow.InfoWindow.IconType.Warning
                     WindowInformazioni.Title = If(Language.ContainsKey("attenzione"), Language("attenzione"), "attenzione")
                 ElseIf Tipo = "errore" Then
-                    WindowInformazioni.Icon = WebWindow.InfoWindow.IconType.Cancel
+                    WindowInformazioni.Icon = WebWindow.InfoWindow.IconType.[Error]
                     WindowInformazioni.Title = If(Language.ContainsKey("errore"), Language("errore"), "errore")
                 End If
 

@@ -625,7 +625,7 @@ Partial Public Class SchedulazioneProduzione
             Me.Controls.Add(CMenu)
 
 
-            CMenu.LinkToControl(ButtonNull, CascadeMenu.MouseButtons.Sinistro, CascadeMenu.Direzione.Destra, False)
+            CMenu.LinkToControl(ButtonNull, CascadeMenu.MouseButtons.LeftButton, CascadeMenu.Direzione.Destra, False)
             CMenu.AddButton("ProdDividiSched();", "Icona Dividi", If(Language.ContainsKey("dividi"), Language("dividi"), "dividi"), CascadeMenu.Direzione.Destra)
             CMenu.AddButton("ProdRiallineaSched();", "Icona Riallinea", If(Language.ContainsKey("riallinea"), Language("riallinea"), "riallinea"), CascadeMenu.Direzione.Destra)
 

@@ -55,7 +55,7 @@ Partial Public Class SchedulazioneProduzione
     ''' </summary>
     Private Function StampaTabella_ToolBar() As Controlligrafici.Toolbar
         Try
-            Dim dynToolbar As New ControlliGrafici.ToolBar(Me.Login, "toolschedprod", False) With {.Style = ControlliGrafici.ToolBar.ToolbarStyle.BackGroundWhite}
+            Dim dynToolbar As New ControlliGrafici.ToolBar(Me.Login, "toolschedprod", False) With {.Style = ControlliGrafici.ToolBar.ToolbarStyle.Standard}
             Dim strTooltip As String = ""
             Dim strUrl As String = ""
 
@@ -99,7 +99,7 @@ Partial Public Class SchedulazioneProduzione
                     End If
                     ' Leaving edit mode passes two URLs: passamodalitavisualizza targeted at
                     ' container1, and controllamodifica targeted at container2.
-                    dynToolbar.AddButton("ProdSchedControllaEPassaVisualizza('" & ClientID & "', '" & strUrl & "&azione=passamodalitavisualizza', '" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "', '" & strUrl & "&azione=controllamodifica', '" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "')", "ButtonRefresh", strTooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.REFRESH)
+                    dynToolbar.AddButton("ProdSchedControllaEPassaVisualizza('" & ClientID & "', '" & strUrl & "&azione=passamodalitavisualizza', '" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "', '" & strUrl & "&azione=controllamodifica', '" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "')", "ButtonRefresh", strTooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None)
                 Else
                     ' Without AbilitaModifica, view mode gets no mode button at all.
                     If AbilitaModifica Then
@@ -113,7 +113,7 @@ Partial Public Class SchedulazioneProduzione
                             Else
                                 strTooltip = "passaamodalitamodifica"
                             End If
-                            dynToolbar.AddButton("AjaxExecute('" & strUrl & "&azione=passamodalitamodifica','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');", "ButtonModify", strTooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.REFRESH)
+                            dynToolbar.AddButton("AjaxExecute('" & strUrl & "&azione=passamodalitamodifica','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');", "ButtonModify", strTooltip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None)
                         Else
                             ' The record is locked by another session, so this button opens the
                             ' lock information for the holder's code instead of switching to edit
@@ -132,7 +132,7 @@ Partial Public Class SchedulazioneProduzione
                             Else
                                 strTooltip = "elementoinuso"
                             End If
-                            dynToolbar.AddButton("AjaxExecute('" & appoggio & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonError", "<font class='RedCell'>" & strTooltip & "</font>", ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.REFRESH)
+                            dynToolbar.AddButton("AjaxExecute('" & appoggio & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonError", "<font class='RedCell'>" & strTooltip & "</font>", ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None)
                         End If
                     End If
                 End If
@@ -146,7 +146,7 @@ Partial Public Class SchedulazioneProduzione
 
             GeneraUrl(strAppoggio, True, False)
 
-            dynToolbar.AddButton("AjaxExecute('" & strAppoggio & "', '" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "', 'POST');", "ButtonBook", If(Language.ContainsKey("legenda"), Language.Item("legenda"), "legenda"), KeyboardButtonsFunction.F4)
+            dynToolbar.AddButton("AjaxExecute('" & strAppoggio & "', '" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "', 'POST');", "ButtonBook", If(Language.ContainsKey("legenda"), Language.Item("legenda"), "legenda"), KeyboardButtonsFunction.F4Key)
 
             If ImpiantoSel.Codice.IsNotEmpty Then
                 funzione = strUrl
@@ -159,7 +159,7 @@ Partial Public Class SchedulazioneProduzione
                 Else
                     strTooltip = "ricarica"
                 End If
-                dynToolbar.AddButton("AjaxExecute('" & funzione & "&azione=caricatabella', '" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "', 'POST');", "ButtonRefresh", strTooltip, KeyboardButtonsFunction.F6)
+                dynToolbar.AddButton("AjaxExecute('" & funzione & "&azione=caricatabella', '" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "', 'POST');", "ButtonRefresh", strTooltip, KeyboardButtonsFunction.F6Key)
 
                 If ModalitaScheda = ModalitaScheda.Modifica Then
                     If Language.ContainsKey("conferma") Then
@@ -173,7 +173,7 @@ Partial Public Class SchedulazioneProduzione
                     ' the raw infoSched.
                     funzione += "&infosched='+ encodeURIComponent(RealJSONStringify(finalizzaDati(),JSONStringProdReplacer)) + '"
 
-                    dynToolbar.AddButton("AjaxExecute('" & funzione & "&azione=confermasched', '" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "', 'POST');", "ButtonTick", strTooltip, KeyboardButtonsFunction.F8)
+                    dynToolbar.AddButton("AjaxExecute('" & funzione & "&azione=confermasched', '" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "', 'POST');", "ButtonTick", strTooltip, KeyboardButtonsFunction.F8Key)
 
                     funzione = strUrl
 
@@ -183,7 +183,7 @@ Partial Public Class SchedulazioneProduzione
                     Else
                         strTooltip = "annulla"
                     End If
-                    dynToolbar.AddButton("AjaxExecute('" & funzione & "&azione=annullasched', '" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "', 'POST');", "ButtonRestore", strTooltip, KeyboardButtonsFunction.F10)
+                    dynToolbar.AddButton("AjaxExecute('" & funzione & "&azione=annullasched', '" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "', 'POST');", "ButtonRestore", strTooltip, KeyboardButtonsFunction.F10Key)
 
                     Dim moduli As Dictionary(Of String, String)
                     'se il controllo movimentazioni è abilitato, permetto la generazione di una lista prelievi
@@ -204,7 +204,7 @@ Partial Public Class SchedulazioneProduzione
                             Else
                                 strTooltip = "crealistaprelievo"
                             End If
-                            dynToolbar.AddButton("let info = JSON.parse(RealJSONStringify($('" & ClientID & "_ContSched').infoSched,JSONStringProdReplacer)); info.Programmati.forEach(e=>{ e.Durata = ProdSchedCalcolaDurataEffettiva(info,e.Inizio,e.Durata, false).totale;}); AjaxExecute('" & funzione & "&azione=salvacrealistaprelievo', '" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "', 'POST');", "ButtonPackageDown", strTooltip, KeyboardButtonsFunction.F11)
+                            dynToolbar.AddButton("let info = JSON.parse(RealJSONStringify($('" & ClientID & "_ContSched').infoSched,JSONStringProdReplacer)); info.Programmati.forEach(e=>{ e.Durata = ProdSchedCalcolaDurataEffettiva(info,e.Inizio,e.Durata, false).totale;}); AjaxExecute('" & funzione & "&azione=salvacrealistaprelievo', '" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "', 'POST');", "ButtonPackageDown", strTooltip, KeyboardButtonsFunction.F11Key)
                         End If
                     End If
                 End If
@@ -222,7 +222,7 @@ Partial Public Class SchedulazioneProduzione
                 strTooltip = "tornaadesktop"
             End If
 
-            dynToolbar.AddButton("AjaxExecute('" & strUrl & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');", "ButtonDesktop", strTooltip, KeyboardButtonsFunction.F12)
+            dynToolbar.AddButton("AjaxExecute('" & strUrl & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');", "ButtonDesktop", strTooltip, KeyboardButtonsFunction.F12Key)
 
             Return dynToolbar
         Catch ex As Exception

@@ -517,7 +517,7 @@ Partial Public Class SchedaOrdine
             NumeroAllegati = Utility.GetCodeValue(Login.DBAziendaString, "dt_ordprz_note", Ordine.Chiave, "CHIAVEORDINE", "COUNT(CHIAVE)", True, MyColl, "")
             ListaTab.Add("AjaxExecute('" & ParametriRequest & "&tab=note','" & Contenitore & "','POST');", NomeTab, TabSelezionata, "", "", (NumeroAllegati > 0))
 
-            Dim FaseProdStampaggio As FaseProduzione
+            Dim FaseProdStampaggio As FasediProduzione
             If ListaModuli.ContainsKey("VISUALIZZASTAMPIPRESSEMESCOLE") AndAlso Boolean.Parse(ListaModuli.Item("VISUALIZZASTAMPIPRESSEMESCOLE")) Then
                 ' The order key is read from the request's "chiaveordine", not from Ordine.Chiave.
                 ' A missing or non-numeric value makes CInt throw, and the tab bar returns
@@ -576,7 +576,7 @@ Partial Public Class SchedaOrdine
                 If Ordine.StatoOrdine = StatoOrdineProduzione.Saldato Then
                     ' This sums the label quantities for this order's key under the
                     ' production-order label type.
-                    Dim qStr As String = "SELECT SUM(QUANTITA) as QUANTITA FROM dt_label WHERE TIPORIFERIMENTO=" & TipoLabel.OrdineProduzione & " AND CHIAVETESTATARIFERIMENTO=" & Ordine.Chiave
+                    Dim qStr As String = "SELECT SUM(QUANTITA) as QUANTITA FROM dt_label WHERE TIPORIFERIMENTO=" & PWKernel.FunzioniEtichette.TipoRiferimento.ProduzioneInterna & " AND CHIAVETESTATARIFERIMENTO=" & Ordine.Chiave
                     Dim DbComm = New OdbcCommand(qStr, DBData)
                     Dim RisultatoQuery = DbComm.ExecuteScalar()
                     Dim QuantitaEtichette As Decimal = 0

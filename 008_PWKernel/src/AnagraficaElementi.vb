@@ -386,6 +386,7 @@ Partial Public Class FunzioniElementi
 		SoggettoPrivato = 0
 		PubblicaAmministrazione = 1
 		Esonerato = 2
+		NONSPEC = SoggettoPrivato : PA = PubblicaAmministrazione : Pr = SoggettoPrivato : Pubblica = PubblicaAmministrazione
 	End Enum
 
 	Enum OrigineElemento
@@ -555,6 +556,7 @@ Partial Public Class FunzioniElementi
 		Trimestrale = 3
 		Semestrale = 6
 		Annuale = 12
+		NonDefinita = Nessuno
 	End Enum
 
 	Public Enum TipoControllo
@@ -597,18 +599,21 @@ Partial Public Class FunzioniElementi
 		RedirectIndirizzoSpedizione = RecuperaDefault : Destinazione = RecuperaDefault : indirizzoArrivo = RecuperaDefault : UnSoloIndirizzoDiSpedizioneEDiFatturazione = RecuperaDefault : UnoSpecifico = RecuperaDefault : Terzo = RecuperaDefault
 		TipoOrdine = RecuperaDefault : PerRagioneSociale = RecuperaDefault : CollocatoreAziende = RecuperaDefault : AnagraficaCollegata = RecuperaDefault : IndirizzoElementoLegame = RecuperaDefault : RecuperaIndirizzoPrefPag = RecuperaDefault
 		PRN = RecuperaDefault
+		LegalePreferenziale = RecuperaDefault : indirizzo = RecuperaDefault : NonRecuperarli = NonRecuperare : indirizzo_nessuno = NonRecuperare
 	End Enum
 
 	Enum TipoLiquidazioniProvv
 		Nessuno = 0
 		Fatturato = 1
 		Pagato = 2
+		NonDefinito = Nessuno
 	End Enum
 
 	Enum FattCentralizzata
 		NonCentralizzata = 0
 		Centralizzata = 1
 		Singola = 2
+		NonSpecificata = NonCentralizzata : SI = Centralizzata
 	End Enum
 
 	Enum PesoVolume
@@ -620,6 +625,7 @@ Partial Public Class FunzioniElementi
 	Enum PrenotazioneSpedizione
 		Nessuna = 0
 		RichiestaPrenotazione = 1
+		NoPrenotazione = Nessuna
 	End Enum
 
 #End Region

@@ -374,7 +374,7 @@ Partial Public Class FunzioniAllestimentiVendita
                                             , ByVal AggiornaAvanzamentoTestataOrdineVendita As Boolean _
                                             , ByVal ChiaviRigheOrdineVendita As String _
                                             , ByVal TipoSped As String _
-                                            , ByVal AllAutoDaOrdinePerDDT As Boolean) As Integer
+                                            , Optional ByVal AllAutoDaOrdinePerDDT As Boolean = False) As Integer
         Try
             '
             ' istanzio l'oggetto funzioni per la gestione delle attività sugli ordini

@@ -158,7 +158,7 @@ Partial Public Class FunzioniAllestimentiVendita
     ''' ControllaBlocchi_ElementoFidoTR.
     ''' </summary>
     Public Sub ControllaBlocchi_ProdottoRigheAllestimento(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByRef HashControlli As Hashtable, ByVal FunzioneDaControllare As FunzioniPegasoWeb.BloccoMov_Funzione, _
-                                                         ByVal PosizioneRighe As PosizioneRiga, ByVal Prodotto As String, ByVal ChiaveRiga As Integer, ByVal ListaChiaviRighe As String, ByVal ChiaveTestata As Integer, ByVal Elemento As String)
+                                                         ByVal PosizioneRighe As PosizioneRiga, ByVal Prodotto As String, ByVal ChiaveRiga As Integer, ByVal ListaChiaviRighe As String, ByVal ChiaveTestata As Integer, Optional ByVal Elemento As String = "")
         Try
             Dim FunzioniPW As New FunzioniPegasoWeb(Login)
             Dim BlkAcc As Hashtable = CType(HashControlli.Item(TipoBloccoMov.Accettabile), Hashtable)

@@ -233,6 +233,8 @@ Partial Public Class FunzioniAnagrafiche
         NonGestito = 0
         Versamento = 1
         Spedizione = 2
+        ' codes N / S / V of SCARICOCOMPONENTE
+        Nessuno = NonGestito : NoScarico = NonGestito : Sempre = Spedizione : ScaricoComponente = Spedizione : Variabile = Versamento : ScaricoContenuto = Versamento
     End Enum
 
     Public Structure AssoggettamentoFiscale
@@ -357,6 +359,7 @@ Partial Public Class FunzioniAnagrafiche
         Normale = 0
         Urgente = 1
         Bloccante = 2
+        NonSpecificata = NonImpostata
     End Enum
     Public Structure Nazione
         Dim Codice As Integer
@@ -471,6 +474,13 @@ Partial Public Class FunzioniAnagrafiche
         FattEleSempl = 2
         Esterometro = 3
         FattEleEsterometro = 4
+    End Enum
+    ' flows of an_tipodoc_trasm.FLUSSO as the e-invoice callers name them
+    Public Enum TipiDiFlusso
+        Trasmitter = FlussoDocTrasm.FattEle
+    End Enum
+    Public Enum TipoFlussoTrasmissione
+        FatturePA = FlussoDocTrasm.FattEle
     End Enum
     Public Structure CausaleVendita
         Dim Codice As String
@@ -595,6 +605,7 @@ Partial Public Class FunzioniAnagrafiche
     Public Enum ModalitaVersamento
         Normale = 0
         ConPrenotazione = 1
+        Prenotazioni = ConPrenotazione
     End Enum
     Public Enum ModalitaOperativa
         PowerOff = 0
@@ -602,6 +613,8 @@ Partial Public Class FunzioniAnagrafiche
         Running = 2
         PowerOn = 3
         Pause = 4
+        [Off] = PowerOff : [Stop] = Stopped : Pausa = Pause : Play = Running
+        PlayQueue = Running : StopQueue = Stopped : PauseQueue = Pause : FermoMacchina = PowerOff : Manuale = PowerOn
     End Enum
     Public Structure ImpiantoProduzione
         Dim Stato As String

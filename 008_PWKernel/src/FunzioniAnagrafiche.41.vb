@@ -335,6 +335,7 @@ Partial Public Class FunzioniAnagrafiche
         Numerico = 0
         Alfanumerico = 1
         Tabellato = 2
+        Decimale = Numerico
     End Enum
 
 
@@ -383,6 +384,8 @@ Partial Public Class FunzioniAnagrafiche
         InAllarme = 2
         Stoppato = 3
         Pausa = 4
+        NonDefinito = Unavailable
+        Disponibile = Fermo
     End Enum
 
 
@@ -414,6 +417,9 @@ Partial Public Class FunzioniAnagrafiche
         Ereditato = 7
         TestoLibero = Descrittivo : Logico = Booleano : SiNo = Booleano : ValorePredefinito = SelezioneMultipla : ValoriPredefiniti = SelezioneMultipla : ValoreNumerico = Numerico : CicloLavorativo = 8 : MacchinaAusiliaria = 9 : TestoValoriPredefiniti = 10
         [Boolean] = Booleano
+        Booleana = Booleano : Numerica = Numerico : NumeroIntervallo = Numerico : ValoreUnico = Numerico : Testo = Descrittivo : TestualeLibero = Descrittivo : ValoreStringa = Descrittivo
+        ListaPredefinita = SelezioneMultipla : MultiValoreTestuale = SelezioneMultipla : TabellaTecnica = Tabellato : ClassiDato = Tabellato
+        NumeroIntero = 11 : NumeroDecimale = 12 : IntervalloOrdinato = 13 : ListaValori = 14 : Documento = 15 : Allegato = Documento
     End Enum
 
 
@@ -423,6 +429,7 @@ Partial Public Class FunzioniAnagrafiche
         Interno = 2
         Nessuna = NonGestito : Imballo = Esterno : L1 = Esterno : L2 = Interno
         NonEspresso = NonGestito : NonImpostato = NonGestito : Espresso = Esterno : Esatto = Esterno : Incluso = Interno : ImballoSecondario = Esterno : ContenutoImballoPrincipale = Interno
+        tci_ImballoSecondario = ImballoSecondario
     End Enum
 
     ''' <summary>
@@ -440,6 +447,7 @@ Partial Public Class FunzioniAnagrafiche
         Rexroth_Avvitatore = 6
         Risatti_MotorTester = 7
         Risatti_EOLCheck = 8
+        Stagna = 9
     End Enum
     Public Enum TipoRicavoSpesa
         Nessuno = 0

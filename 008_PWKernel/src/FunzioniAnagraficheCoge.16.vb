@@ -53,7 +53,7 @@ Partial Public Class FunzioniAnagraficheCoge
             ' "A,,B," gives "A","","B","", and these are filtered out next. Entries are not
             ' trimmed, so "A, B" keeps " B".
             Dim Join As String() = RigheDati.Current("INDICI").ToString().Split(","c)
-            Colonna.Indici = Join.Where(AddressOf StringIsNotNullOrWhiteSpace).ToList()
+            Colonna.Indici = Join.Where(AddressOf TelnoVan.Extensions.StringExtensions.StringIsNotNullOrWhiteSpace).ToList()
 
             Return Colonna
 

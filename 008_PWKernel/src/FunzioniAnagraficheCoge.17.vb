@@ -58,7 +58,7 @@ Partial Public Class FunzioniAnagraficheCoge
                 End If
                 If Not NumeroIndiciCentroDiCosto.ContainsKey(objRow.Current("INDICE")) Then
                     NumeroIndiciCentroDiCosto.Add(objRow.Current("INDICE"), 0)
-                    Media.Add(objRow.Current("INDICE"), New SaldoAnnualeIndice(objRow.Current("INDICE"), 0, Nothing))
+                    Media.Add(objRow.Current("INDICE"), New SaldoAnnualeIndice(objRow.Current("INDICE"), 0))
                 End If
                 ' Only a row with a NULL cost centre becomes the base. If several are read for one
                 ' index, the last one read is kept, while every row is still added to Valori.
@@ -213,7 +213,7 @@ Partial Public Class FunzioniAnagraficheCoge
                 Else
                     ' A base index with no loaded value counts as zero in every month.
                     If HashObjIndici(parm).Formula = "" Then
-                        Parametri.Add(parm, New SaldoAnnualeIndice(parm, 0, Nothing))
+                        Parametri.Add(parm, New SaldoAnnualeIndice(parm, 0))
                     Else
 
                         If Not HashExpIndici.ContainsKey(parm) Then
@@ -230,7 +230,7 @@ Partial Public Class FunzioniAnagraficheCoge
                 End If
             Next
 
-            Dim tmp As New SaldoAnnualeIndice(Indice, 0, Nothing)
+            Dim tmp As New SaldoAnnualeIndice(Indice, 0)
             For i = 0 To 11
                 Dim ParametriMese As New Dictionary(Of String, Decimal)
                 For Each parm In Exp.Parameters

@@ -11,6 +11,7 @@ Public Class FunzioniCommenti
         NoteInterne = Normali : NoteMovimento = Tutte : NoteTestata = Tutte : SOLOUNIVOCHE = Tutte : Secondarie = Normali : SoloDaFatturare = Tutte
         SoloNoteTestata = Tutte : SoloStampa = Tutte : SoloTestata = Tutte : TestataDocumento = Tutte : TestataFattura = Tutte : TutteIlmenoLette = Tutte
         TutteLeNote = Tutte : Utente = Normali
+        CommentiAltezzaRiga = Tutte
     End Enum
     Public Enum TipoNota
         Utente = 1
@@ -34,6 +35,7 @@ Public Class FunzioniCommenti
         RigaCarta = 44 : RigaCarta_Rif = 45 : RigaParlante = 46 : RigaPartitario = 47 : RiportaDDT = 48 : SchedaTecnica = 49
         SOTTOCORPO = 50 : STAMPADISTINTAPRELIEVOORDINIPRODUZIONE = 51
         AngolareRientrata = Commerciale : FinoAlQuinto = RiportataDaCausale
+        NotaDiCommessa = NotaCommesse : NotaDiRiga = 52 : NotaRigaFissa = 53 : NotaDiDettaglio = 54 : Sconto = 55
     End Enum
     Public Enum ModalitaRestituzioneNota
         Html = 0
@@ -55,6 +57,7 @@ Public Class FunzioniCommenti
         TESTO = TextBox : Testata = TextBox : TestoAsJson = TextBox : TestoCompleto = TextBox : TestoCriptato = TextBox : TestoOriginale = TextBox
         TestoSemplice = TextBox : TipoCommento = TextBox : Tutte = TextBox : Tutti = TextBox : Tutto = TextBox : UnaRigaPerOgniCampo = TextBox
         UnaRigaPerOgniNota = TextBox : UsaCampi = TextBox : VAUOTA = Nessuna : Visualizzazione = TextBox : mrn_Nessuna = Nessuna : soloindice = TextBox
+        Fattura = TextBox : LimitatoAllUltima = TextBox
     End Enum
     Public Enum StatoNota
         Aperta = 0

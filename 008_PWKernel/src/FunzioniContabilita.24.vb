@@ -272,7 +272,7 @@ Partial Public Class FunzioniContabilita
             Dim Fatture As New FunzioniFattureVendita(Login)
             Dim Elementi As New FunzioniElementi(Login)
             Dim hashAssFiscale As SortedList = FunzioniAnagrafiche.RecuperaHashAssoggettamentoFiscale(DbDataRead)
-            Dim hashCausali As Dictionary(Of String, FunzioniAnagrafiche.CausaleVendita) = FunzioniAnagrafiche.RecuperaHashCausaliVendita(DbDataRead)
+            Dim hashCausali As Dictionary(Of String, FunzioniAnagrafiche.CausaleVendita) = FunzioniAnagrafiche.RecuperaHashCausaliVendita(DbDataRead, "")
             Dim hashNazioni As SortedList = FunzioniAnagrafiche.RecuperaHashNazioni(DbDataRead)
             Dim hashElementi As New Hashtable
             Dim objAngraficaElem As FunzioniElementi.AnagraficaElementi = Nothing
@@ -296,7 +296,7 @@ Partial Public Class FunzioniContabilita
                     ' Progress is reported as "done-total". The total counts every comma-separated
                     ' entry, including blank and "null" ones, so "3,,7" reports a total of 3
                     ' although only two invoices are processed.
-                    If Not FunzPwWeb.aggJobMonitorState(DBsys, ChiaveTask, FunzioniPegasoWeb.jobsState.inCorso, counter & "-" & If(ListaChiaviFatt, "").Trim.Split(",").Count) Then
+                    If Not FunzPwWeb.aggJobMonitorState(DBsys, ChiaveTask, FunzioniPegasoWeb.jobsState.inCorso, counter & "-" & If(ListaChiaviFatt, "").Trim.Split(",").Count, "") Then
                         Errore = "er_aggJobMonitorState"
                         Throw New Exception("er_aggJobMonitorState")
                     End If
@@ -419,7 +419,7 @@ Partial Public Class FunzioniContabilita
                             DBDataTran.Commit()
                             counter += 1
                             If ChiaveTask > 0 Then
-                                If Not FunzPwWeb.aggJobMonitorState(DBsys, ChiaveTask, FunzioniPegasoWeb.jobsState.inCorso, counter & "-" & If(ListaChiaviFatt, "").Trim.Split(",").Count) Then
+                                If Not FunzPwWeb.aggJobMonitorState(DBsys, ChiaveTask, FunzioniPegasoWeb.jobsState.inCorso, counter & "-" & If(ListaChiaviFatt, "").Trim.Split(",").Count, "") Then
                                     Errore = "er_aggJobMonitorState"
                                     Throw New Exception("er_aggJobMonitorState")
                                 End If

@@ -73,7 +73,7 @@ Partial Public Class FunzioniContabilita
                     ' Progress is written as "processed-total". For "10,11,12" it starts at "0-3".
                     ' Split counts blank and "null" entries too, so "10,,12" also reports a total
                     ' of 3, and the processed count can never reach that total.
-                    If FunzioniPegasoWeb.aggJobMonitorState(DBSys, ChiaveTask, jobsState.inCorso, NumeroFattureElaborate & "-" & If(ListaChiaviFatt, "").Trim().Split(",").Count, "") = False Then
+                    If FunzioniPegasoWeb.aggJobMonitorState(DBSys, ChiaveTask, FunzioniPegasoWeb.jobsState.inCorso, NumeroFattureElaborate & "-" & If(ListaChiaviFatt, "").Trim().Split(",").Count, "") = False Then
                         Errore = "er_aggJobMonitorState"
                         Throw New Exception("er_aggJobMonitorState")
                     End If
@@ -399,7 +399,7 @@ Partial Public Class FunzioniContabilita
                             ' Monitor updates go through DBSys, outside Trans, so they are not
                             ' undone by a rollback of this invoice.
                             If ChiaveTask > 0 Then
-                                If FunzioniPegasoWeb.aggJobMonitorState(DBSys, ChiaveTask, jobsState.inCorso, NumeroFattureElaborate & "-" & If(ListaChiaviFatt, "").Trim().Split(",").Count, "") = False Then
+                                If FunzioniPegasoWeb.aggJobMonitorState(DBSys, ChiaveTask, FunzioniPegasoWeb.jobsState.inCorso, NumeroFattureElaborate & "-" & If(ListaChiaviFatt, "").Trim().Split(",").Count, "") = False Then
                                     Errore = "er_aggJobMonitorState"
                                     Throw New Exception("er_aggJobMonitorState")
                                 End If

@@ -36,4 +36,19 @@ Partial Public Class FunzioniContabilita
         DataInizioCompetenza = 2
     End Enum
 
+    ' Sets the amounts of one dt_coge_lg row (by its key) on the caller's transaction.
+    Public Function ModificaRecord(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Kreg As Integer, ByVal ImportoMov As Decimal, ByVal ImportoMovValAz As Decimal) As Boolean
+        Try
+            Dim Cmd As New OdbcCommand("UPDATE dt_coge_lg SET PWUTENTE=?,PWDATA=CURRENT_TIMESTAMP,PWPROGRAMMA=?,IMPORTOMOV=?,IMPORTOMOVVALAZ=? WHERE CHIAVE=?", DBdata, DBdataTran)
+            For Each V As Object In {Login.Utente & "", Login.ApplicazioneDelTab & "", Math.Round(ImportoMov, 2), Math.Round(ImportoMovValAz, 2), Kreg}
+                Cmd.Parameters.AddWithValue("?", V)
+            Next
+            If Cmd.ExecuteNonQuery <= 0 Then Throw New Exception("er_ModificaRecord_" & Kreg)
+            Return True
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+            Return False
+        End Try
+    End Function
+
 End Class

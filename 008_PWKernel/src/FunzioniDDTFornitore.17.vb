@@ -172,7 +172,7 @@ Partial Public Class FunzioniDDTFornitore
         Try
             ' The row is read first so that a missing key fails before any update runs. A key of 0
             ' or less in the result means the row was not found.
-            Dim RigaDDTFornitoreInTransito As DatiRigaDDTFornitore = RecuperaRigaDDTFornitoreInTransito(DBdata, DBdataTran, Chiave, True, FunzioniCommenti.ModalitaRestituzioneNota.Html)
+            Dim RigaDDTFornitoreInTransito As RigaDDTInTransito = RecuperaRigaDDTFornitoreInTransito(DBdata, DBdataTran, Chiave, True, FunzioniCommenti.ModalitaRestituzioneNota.Html)
             If RigaDDTFornitoreInTransito.Chiave <= 0 Then
                 Throw New Exception("er_RecuperaRigaDDTFornitoreInTransito")
             End If

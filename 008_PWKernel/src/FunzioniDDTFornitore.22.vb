@@ -317,7 +317,7 @@ Partial Public Class FunzioniDDTFornitore
                     ' The QC path is taken only when the product's subcontract-receipt setting is
                     ' not NonControllare and the causale is not one of the three return types.
                     ' Returns always take the direct path in the Else below.
-                    If objCQParamProd.ControlloQualita_RicezioneContoLavoro <> TipoControlloPredefinito.NonControllare _
+                    If objCQParamProd.ControlloQualita_RicezioneContoLavoro <> FunzioniControlloQualita.PianoIspezione.NoControllo _
                   AndAlso (objCausale.TipoCausale <> FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoCliente _
                            AndAlso objCausale.TipoCausale <> FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoFornitore _
                            AndAlso objCausale.TipoCausale <> FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoForFatt) Then
@@ -602,7 +602,7 @@ Partial Public Class FunzioniDDTFornitore
 
                     ' Purchase rows use ControlloQualita_RicezioneAcquisto and not the subcontract
                     ' setting. Returns again skip QC.
-                    If objCQParamProd.ControlloQualita_RicezioneAcquisto <> TipoControlloPredefinito.NonControllare _
+                    If objCQParamProd.ControlloQualita_RicezioneAcquisto <> FunzioniControlloQualita.PianoIspezione.NoControllo _
                         AndAlso (objCausale.TipoCausale <> FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoCliente _
                                   AndAlso objCausale.TipoCausale <> FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoFornitore _
                                   AndAlso objCausale.TipoCausale <> FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoForFatt) Then
@@ -816,7 +816,7 @@ Partial Public Class FunzioniDDTFornitore
                     End If
 
                     ' This branch also uses the purchase-receipt QC setting.
-                    If objCQParamProd.ControlloQualita_RicezioneAcquisto <> TipoControlloPredefinito.NonControllare _
+                    If objCQParamProd.ControlloQualita_RicezioneAcquisto <> FunzioniControlloQualita.PianoIspezione.NoControllo _
                         AndAlso (objCausale.TipoCausale <> FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoCliente _
                                   AndAlso objCausale.TipoCausale <> FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoFornitore _
                                   AndAlso objCausale.TipoCausale <> FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoForFatt) Then

@@ -204,7 +204,7 @@ Partial Public Class FunzioniDDTFornitore
     ''' several rows match, the last one wins. If none match, an empty RigaDDT is returned rather
     ''' than Nothing.
     ''' </summary>
-    Public Function RecuperaRigaDDTFornitore(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaDDT
+    Public Function RecuperaRigaDDTFornitore(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaDDT
         Try
             Dim app As New RigaDDT
             Dim QuerySelect As String = "SELECT * FROM dt_ddtfor_rows WHERE DITTA=? AND CHIAVE=" & Chiave

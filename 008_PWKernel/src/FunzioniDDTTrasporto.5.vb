@@ -537,7 +537,7 @@ Partial Public Class FunzioniDDTTrasporto
     ''' Reads one row by key, limited to the current company. If no row matches, a new empty RigaDDT
     ''' is returned. If several match, the last one wins.
     ''' </summary>
-    Public Function RecuperaRigaDDTTrasporto(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaDDT
+    Public Function RecuperaRigaDDTTrasporto(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaDDT
         Try
             Dim RigaDDT As New RigaDDT
 

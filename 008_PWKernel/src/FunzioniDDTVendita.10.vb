@@ -13,10 +13,10 @@ Partial Public Class FunzioniDDTVendita
                 (ByRef DBdata As Odbc.OdbcConnection,
                  ByVal Intestatario As String,
                  ByVal Causale As String,
-                 ByVal Magazzino As String,
-                 ByVal Valuta As String,
-                 ByVal RecuperaNote As Boolean,
-                 ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota,
+                 Optional ByVal Magazzino As String = "",
+                 Optional ByVal Valuta As String = "",
+                 Optional ByVal RecuperaNote As Boolean = False,
+                 Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html,
                  Optional ByVal FiltroTipoRiga As String = "") As ArrayList
 
         Try

@@ -302,7 +302,7 @@ Partial Public Class FunzioniDDTVendita
 
     End Function
 
-    Public Function RecuperaRigheDDTVendita(ByRef DBdata As OdbcConnection, ByVal ChiaveDDT As Integer, ByVal FiltroProdotto As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota, _
+    Public Function RecuperaRigheDDTVendita(ByRef DBdata As OdbcConnection, ByVal ChiaveDDT As Integer, Optional ByVal FiltroProdotto As String = "", Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html, _
                                             Optional ByVal FiltroTipoRiga As String = "", Optional ByVal DataConsegna As Integer = 0, Optional ByVal NumeroOrdine As String = "") As ArrayList
 
         Try
@@ -319,7 +319,7 @@ Partial Public Class FunzioniDDTVendita
     ''' Returns one filled row structure per line of the note, ordered as below. It returns
     ''' Nothing after any logged error.
     ''' </summary>
-    Public Function RecuperaRigheDDTVendita(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveDDT As Integer, ByVal FiltroProdotto As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota, _
+    Public Function RecuperaRigheDDTVendita(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveDDT As Integer, Optional ByVal FiltroProdotto As String = "", Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html, _
                                             Optional ByVal FiltroTipoRiga As String = "", Optional ByVal DataConsegna As Integer = 0, Optional ByVal NumeroOrdine As String = "") As ArrayList
 
         Dim sSQL As String

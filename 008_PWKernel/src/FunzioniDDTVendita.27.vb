@@ -447,7 +447,7 @@ Partial Public Class FunzioniDDTVendita
     ''' Uses only the first product packaging that is meant for sales and names a group, then stops.
     ''' When none qualifies, nothing is inserted and True is still returned.
     ''' </summary>
-    Public Function RicalcolaGruppoImballiRigaDDT(ByRef dbDataRead As OdbcConnection, ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveRigaDDT As Integer, ByVal AggiornaRigaDDT As Boolean, ByVal AggiornaDDT As Boolean) As Boolean
+    Public Function RicalcolaGruppoImballiRigaDDT(ByRef dbDataRead As OdbcConnection, ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveRigaDDT As Integer, ByVal AggiornaRigaDDT As Boolean, Optional ByVal AggiornaDDT As Boolean = False) As Boolean
 
         Try
 

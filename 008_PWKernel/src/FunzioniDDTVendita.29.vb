@@ -273,7 +273,7 @@ Partial Public Class FunzioniDDTVendita
     ''' <returns>True se la riga è stata ricalcolata</returns>
     ''' <remarks></remarks>
     Public Overloads Function RicalcolaGruppoImballiRigaDDTInTransito(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, _
-                                                                      ByVal ChiaveRigaDDT As Integer, ByVal AggiornaRigaInTransito As Boolean) As Boolean
+                                                                      ByVal ChiaveRigaDDT As Integer, Optional ByVal AggiornaRigaInTransito As Boolean = True) As Boolean
         Try
             Dim FunzioniPR As New FunzioniProdotti(Login)
             Dim FunzioniAN As New FunzioniAnagrafiche(Login)

@@ -140,8 +140,8 @@ Partial Public Class FunzioniDDTVendita
                                          ByVal FunzioneDaControllare As BloccoMov_Funzione, _
                                          ByVal PosizioneRighe As PosizioneRiga, _
                                          ByVal Elemento As String, _
-                                         ByVal ChiaveRiga As Integer, _
-                                         ByVal ChiaveTestata As Integer)
+                                         Optional ByVal ChiaveRiga As Integer = 0, _
+                                         Optional ByVal ChiaveTestata As Integer = 0)
         Try
             Dim FunzionePegasoWeb As New FunzioniPegasoWeb(Login)
             Dim FunzioniElement As New FunzioniElementi(Login)

@@ -8,7 +8,7 @@ Partial Public Class FunzioniDDTVendita
     'Seleziona i blocchi da eseguire in base al prodotto o alle chiavi righe
     Public Sub ControllaBlocchi_ProdottoRigheDDT(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByRef HashControlli As Hashtable, _
                                                  ByVal FunzioneDaControllare As FunzioniPegasoWeb.BloccoMov_Funzione, ByVal PosizioneRighe As PosizioneRiga, ByVal Prodotto As String, ByVal ChiaveRiga As Integer, _
-                                                 ByVal Elemento As String, ByVal Causale As String, ByVal Magazzino As String, ByVal Valuta As String, ByVal ListaChiaviRighe As String, ByVal ChiaveTestata As Integer)
+                                                 Optional ByVal Elemento As String = "", Optional ByVal Causale As String = "", Optional ByVal Magazzino As String = "", Optional ByVal Valuta As String = "", Optional ByVal ListaChiaviRighe As String = "", Optional ByVal ChiaveTestata As Integer = 0)
         Try
             Dim oFunzioniPW As New FunzioniPegasoWeb(Login)
             ' The caller must already hold a Hashtable under each of these three types. A
@@ -198,7 +198,7 @@ Partial Public Class FunzioniDDTVendita
     'Seleziona i blocchi da eseguire rispetto agli ordini
     Public Sub ControllaBlocchi_OrdinDDT(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByRef HashControlli As Hashtable, ByVal PosizioneRighe As PosizioneRiga, _
                                          ByVal ListaChiaviRigheOrdine As String, ByVal ChiaveTestataOrdine As Integer, ByVal Elemento As String, ByVal Causale As String, ByVal Magazzino As String, ByVal Valuta As String, _
-                                         ByVal ChiaveTestata As Integer, ByVal ListaChiaviRigheAllestimento As String)
+                                         Optional ByVal ChiaveTestata As Integer = 0, Optional ByVal ListaChiaviRigheAllestimento As String = "")
         Try
             Dim oFunzioniPW As New FunzioniPegasoWeb(Login)
             Dim oFunzioniAllestimentiVendita As New FunzioniAllestimentiVendita(Login)

@@ -386,6 +386,9 @@ Partial Public Class FunzioniDDTVendita
         NonIniziata = 0
         Parziale = 1
         Completata = 2
+        Niente = NonIniziata
+        NoFatturate = NonIniziata
+        NoFatturabili = 3
     End Enum
 
     Public Structure ReferenzaRiga

@@ -31,6 +31,7 @@ Partial Public Class FunzioniDocumentale
         NonSpecificata = 0
         Interna = 1
         Pubblica = 2
+        NessunFiltro = NonSpecificata : ClientiFornitori = Pubblica : PortalePubblico = Pubblica
     End Enum
 
     ''' <summary>
@@ -67,6 +68,8 @@ Partial Public Class FunzioniDocumentale
         Visualizzazione = 0
         Gestione = 1
         Tutto = 2
+        Inserimento = Gestione
+        doc_fatturevendita = Visualizzazione
     End Enum
 
     Structure TraceDownload
@@ -168,6 +171,9 @@ Partial Public Class FunzioniDocumentale
         PWArchivio = 4
         Absolute = Assoluto : PercorsoAssolutoConNome = Assoluto : FileSystem = Assoluto : fs = Assoluto : File = Assoluto : Locale = Assoluto : Relative = Relativo : PercorsoRelativo = Relativo : PercorsoRelativoConNome = Relativo
         DBase = Database : db = Database : CondivisoDB = Database : PWDB = PWArchivio : PWDBImmagini = PWArchivio : PWDBMedia = PWArchivio : BaseDatiPWArchivio = PWArchivio : CondivisoDBArchivio = PWArchivio : PWDMS = PWArchivio : PWDocArea = PWArchivio
+        CondivisoNoDB = Assoluto : PercorsoRitornato = Relativo : DirectoriesPath = PWArchivio
+        Nessuno = -1 : Temp = 5 : Tempo = Temp : TipoWebService = 6 : Link = 7
+        Generic = Database : PWStandard = PWArchivio
     End Enum
     ''' <summary>
     ''' Nessuno is 0 and is therefore the default for TipoArchSost.TipoDoc and
@@ -204,6 +210,7 @@ Partial Public Class FunzioniDocumentale
         InviatoAltraVersione = 7
         Eliminato = 0 : NonSpedito = NonInviato : Non_Inviato = NonInviato : NonInviabile = NonInviato : AreaTransito = InAreaTransito : InAreaDiTransito = InAreaTransito : CodaInvio = InCodaInvio : InCodaDiInvio = InCodaInvio : InviatoTransitato = Inviato
         InVersione = InAreaTransitoAltraVersione : InAreaDiTransitoVersione = InAreaTransitoAltraVersione : CodaInvioVersione = InCodaInvioAltraVersione : InCodaDiInvioVersione = InCodaInvioAltraVersione : InviatoVersione = InviatoAltraVersione
+        Inareatransitoversione = InAreaTransitoAltraVersione
     End Enum
     ''' <summary>
     ''' NonStampato is 0 and is the value of an unset field of this type.

@@ -53,7 +53,7 @@ Partial Public Class FunzioniFattureFornitore
             'Key = ContoStandard; Cespite; Costo_Mo_No
             'Value = Importo
 
-            Dim objGestElem As FunzioniElementi.Elemento = objFunzioniElementi.PrelevaAnagraficaElementi(DBdataRead, objFatFor.CodiceElemento, FunzioniElementi.ModalitaRecuperoindirizzi.NonRecuperare, False, True, False, False, False)
+            Dim objGestElem As FunzioniElementi.AnagraficaElementi = objFunzioniElementi.PrelevaAnagraficaElementi(DBdataRead, objFatFor.CodiceElemento, FunzioniElementi.ModalitaRecuperoindirizzi.NonRecuperare, False, True, False, False, False)
             ' An unknown supplier element aborts before any totals are built.
             If (objGestElem.Codice & "").Trim = "" Then
                 Throw New Exception("er_PrelevaAnagraficaElementi_" & objFatFor.CodiceElemento)

@@ -495,7 +495,7 @@ Partial Public Class FunzioniFattureFornitore
     End Function
 
 
-    Public Function InserisciScadenzaFatturaFornitore(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal ChiaveFattura As Integer, ByVal TipoPagamento As String, ByVal Importo As Decimal, ByVal DataScadenza As Integer, ByVal TipoRata As String, ByVal ordine As Integer, ByVal Nota As String, ByVal Segno As String) As Integer
+    Public Function InserisciScadenzaFatturaFornitore(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal ChiaveFattura As Integer, ByVal TipoPagamento As String, ByVal Importo As Decimal, ByVal DataScadenza As Integer, ByVal TipoRata As String, ByVal ordine As Integer, Optional ByVal Nota As String = "", Optional ByVal Segno As String = "") As Integer
 
         Try
 

@@ -466,7 +466,7 @@ Partial Public Class FunzioniFattureFornitore
     ''' <summary>
     ''' Gestisce il legame tra fattura e notifica
     ''' </summary>
-    Public Function LegaFatturaNotifica(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal ChiaveFattura As Integer, ChiaveNotifica As Integer, annullaLink As Boolean) As Boolean
+    Public Function LegaFatturaNotifica(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal ChiaveFattura As Integer, ChiaveNotifica As Integer, Optional annullaLink As Boolean = False) As Boolean
         Try
             '* Aggiorno il legame all'xml della notifica
             Dim Sql As String = "UPDATE dt_fatfor_head SET"

@@ -523,7 +523,7 @@ Partial Public Class FunzioniFattureFornitore
     ''' <param name="KFattDest">Fattura destinazione del costo, 0 = non filtrare per ID fattura</param>
     ''' <param name="KRigaDest">Riga destinazione del costo, 0 = non filtrare per ID riga</param>
     ''' <returns></returns>
-    Public Function ControllaPresenzaDistribuzione(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, KFattOri As Integer, KRigaOri As Integer, KFattDest As Integer, KRigaDest As Integer) As Boolean
+    Public Function ControllaPresenzaDistribuzione(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, KFattOri As Integer, KRigaOri As Integer, Optional KFattDest As Integer = 0, Optional KRigaDest As Integer = 0) As Boolean
         Try
             ' Only rows with no STATO are counted, so distributions with any state set are
             ' reported as absent.

@@ -546,7 +546,7 @@ Partial Public Class FunzioniFattureFornitore
     ''' Cancels every distribution found for the given origin and destination keys, all in the
     ''' caller's transaction.
     ''' </summary>
-    Public Function AnnullaDistribuzioneCosti(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal KFattOri As Integer, ByVal KRigaOri As Integer, ByVal KFattDest As Integer, ByVal KRigaDest As Integer) As Boolean
+    Public Function AnnullaDistribuzioneCosti(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal KFattOri As Integer, ByVal KRigaOri As Integer, Optional ByVal KFattDest As Integer = 0, Optional ByVal KRigaDest As Integer = 0) As Boolean
 
         Dim myException As Exception = Nothing
 

@@ -657,10 +657,10 @@ Partial Public Class FunzioniFattureFornitore
                                           ByVal Chiave As Integer, _
                                           ByVal aggFlagStampato As Boolean, _
                                           ByVal AzioneProvenienza As String, _
-                                          ByVal aggTariffaDogana As Boolean, _
-                                          ByVal CalcolaApprovazione As Boolean, _
-                                          ByVal AggTotali As Boolean, _
-                                          ByVal AggDatiCoan As Boolean) As Boolean
+                                          Optional ByVal aggTariffaDogana As Boolean = True, _
+                                          Optional ByVal CalcolaApprovazione As Boolean = True, _
+                                          Optional ByVal AggTotali As Boolean = True, _
+                                          Optional ByVal AggDatiCoan As Boolean = True) As Boolean
 
         Dim DBAzi As New OdbcConnection
 

@@ -134,8 +134,8 @@ Partial Public Class FunzioniFattureFornitore
     Public Function RecuperaRigaFatturaAccontoStornata(ByRef DBdata As OdbcConnection,
                                                        ByRef DBdataTran As OdbcTransaction,
                                                        ByVal Chiave As Integer,
-                                                       ByVal RecuperaNote As Boolean,
-                                                       ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaFatturaAccontoStornata
+                                                       Optional ByVal RecuperaNote As Boolean = False,
+                                                       Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaFatturaAccontoStornata
 
         Try
 

@@ -8,4 +8,9 @@ Partial Public Class FunzioniFattureFornitore
         DescrittivaProdotto = TipoRigaCicloAttivo.Descrittiva
     End Enum
 
+    ' Names of the supplier-invoice tables the delete helpers address.
+    Public NotInheritable Class DBTable
+        Public Const CoAnFattura As String = "dt_fatfor_coan", CespFattura As String = "dt_fatfor_cesp"
+    End Class
+
 End Class

@@ -206,4 +206,23 @@ Partial Public Class FunzioniFattureVendita
         NonVerificato = Nessuno
     End Enum
 
+    ' Values of the DATACOMPIVACOGE parameter: which date the VAT of the invoice takes in the ledger.
+    Public Enum DataCompetenzaIvaCoge
+        DataCompetenzaDocumento = 0
+        DataDocumento = 1
+        DataDiRegistrazione = 2
+    End Enum
+
+    ' Values of PAPR in an_enti_pfin: how a customer wants documents handled by external applications.
+    Public Enum ApplicazioniEsternePrivacy
+        Nessuna = 0
+        ModalitaFirmareDigitalmenteDocumenti = 1
+    End Enum
+
+    ' One row of dt_fatven_all: a document of the archive attached to the invoice.
+    Public Structure AllegatoFattura
+        Public Chiave, ChiaveFattura, CodiceDocumento As Integer
+        Public Descrizione, TipoDocumento As String
+    End Structure
+
 End Class

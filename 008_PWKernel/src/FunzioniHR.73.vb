@@ -1064,6 +1064,7 @@ Partial Public Class FunzioniHR
         Rilasciata
         NonApprovata
         Approvata
+        Richiesto = InAttesa : Inviato = Rilasciata : Rilasciato = Rilasciata : Approvato = Approvata : Rifiutato = NonApprovata
     End Enum
 
     Public Enum TipoPeriodo
@@ -1112,6 +1113,8 @@ Partial Public Class FunzioniHR
         [No] = 0
         Approva = 1
         SecondaApprovazione = 2
+        Nessuno = [No]
+        None = [No]
     End Enum
 
     Public Enum TipoContratto
@@ -1163,6 +1166,7 @@ Partial Public Class FunzioniHR
         Altro
         Straordinari
         Assenze
+        Giustificativi = Assenze
     End Enum
 
     Public Enum Closed

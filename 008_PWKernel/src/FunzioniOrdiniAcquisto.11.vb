@@ -99,12 +99,12 @@ Partial Public Class FunzioniOrdiniAcquisto
 
                 FunzListini = New FunzioniListini(Login)
 
-                Dim DatiValiditaListino As DatiDiValiditaListino
+                Dim DatiValiditaListino As FunzioniListini.Scaglione
 
                 'Si controlla se esiste un prezzo di listino in vigore alla data di validita calcolata.
                 DatiValiditaListino = FunzListini.RecuperaScaglioneValiditaAl(DBdata, DBdataTran, RigaOrdine.Prodotto, DataValiditaListino, _
                                                                               Quantita, TestOrdine.Valuta, "FORNITORE", Utility.TipoOrdine.ORDINE_DI_ACQUISTO, _
-                                                                              TestOrdine.Fornitore, "", False, Magazzino)
+                                                                              TestOrdine.Fornitore, "", False, Magazzino, RigaOrdine.UnitaMisura, 0)
 
 
                 ' No price bracket is in force at that date for this quantity, currency, supplier
@@ -123,7 +123,7 @@ Partial Public Class FunzioniOrdiniAcquisto
                     ' 99999999, so it never expires. Only Prezzo and the first three discounts are
                     ' copied, the next three values are passed as 0, and Sconto4 to Sconto9 are
                     ' not carried over.
-                    If Not FunzListini.InserisciRiga(DBdata, DBdataTran, ChiaveListino, RigaOrdine.Prodotto, CInt(Date.Now.ToString("yyyyMMdd")), CInt("99999999"), Prezzo, Sconto1, Sconto2, Sconto3, 0, 0, 0, "Creato Automaticamente", False) Then Throw New Exception("er_InserisciRiga")
+                    If Not FunzListini.InserisciRiga(DBdata, DBdataTran, ChiaveListino, RigaOrdine.Prodotto, CInt(Date.Now.ToString("yyyyMMdd")), CInt("99999999"), Prezzo, Sconto1, Sconto2, Sconto3, 0, 0, 0, "Creato Automaticamente", False, "", False, RigaOrdine.UnitaMisura) Then Throw New Exception("er_InserisciRiga")
 
                 End If
 

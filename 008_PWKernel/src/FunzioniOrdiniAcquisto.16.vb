@@ -115,7 +115,7 @@ Partial Public Class FunzioniOrdiniAcquisto
         End Try
     End Function
 
-    Public Function EliminaNotaRigaOrdine(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal NotaOrigine As FunzioniCommenti.Nota, ByVal ifAggiornaTestataOrdineAcquisto As Boolean) As Boolean
+    Public Function EliminaNotaRigaOrdine(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal NotaOrigine As FunzioniCommenti.Nota, Optional ByVal ifAggiornaTestataOrdineAcquisto As Boolean = False) As Boolean
         Try
             Dim FunComm As New FunzioniCommenti(Login)
             'Cancello le noteOrigine

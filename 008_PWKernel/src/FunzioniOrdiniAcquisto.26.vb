@@ -9,8 +9,8 @@ Partial Public Class FunzioniOrdiniAcquisto
     ''' empty list means no linked lines, and Nothing means the read failed and was logged.
     ''' </summary>
     Public Function RecuperaRigheOrdineAcquistoDaProgramma(ByRef DBdata As System.Data.Odbc.OdbcConnection, ByRef DBdataTran As System.Data.Odbc.OdbcTransaction, _
-                                                           ByVal ChiaveOrdPrgOri As Integer, ByVal ChiaveRigaPrgOri As Integer, ByVal RecuperaNote As Boolean, _
-                                                           ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As ArrayList
+                                                           ByVal ChiaveOrdPrgOri As Integer, ByVal ChiaveRigaPrgOri As Integer, Optional ByVal RecuperaNote As Boolean = False, _
+                                                           Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As ArrayList
         Try
             Dim Righe As New ArrayList
 

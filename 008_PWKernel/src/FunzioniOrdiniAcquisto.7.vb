@@ -170,7 +170,7 @@ Partial Public Class FunzioniOrdiniAcquisto
     ''' <param name="DBdataTran">La tansazione nel cui contesto dovrà essere chiamata la funzione</param>
     ''' <param name="Chiave">La chiave della riga ordine</param>
     ''' <returns>La riga ordine</returns>
-    Public Function RecuperaRigaOrdineAcquisto(ByRef DBdata As System.Data.Odbc.OdbcConnection, ByRef DBdataTran As System.Data.Odbc.OdbcTransaction, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaOrdineAcquisto
+    Public Function RecuperaRigaOrdineAcquisto(ByRef DBdata As System.Data.Odbc.OdbcConnection, ByRef DBdataTran As System.Data.Odbc.OdbcTransaction, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaOrdineAcquisto
         Try
             Dim RigaOrd As RigaOrdineAcquisto = Nothing
             ' Rows with a null or empty DITTA match every company, so lines shared across

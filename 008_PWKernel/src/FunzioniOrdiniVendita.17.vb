@@ -226,7 +226,7 @@ Partial Public Class FunzioniOrdiniVendita
             If DBdati.State <> ConnectionState.Closed Then DBdati.Close()
         End Try
     End Function
-    Public Function RecuperaRigaOrdineVendita(ByRef DBdata As Odbc.OdbcConnection, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaOrdine
+    Public Function RecuperaRigaOrdineVendita(ByRef DBdata As Odbc.OdbcConnection, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaOrdine
 
         Try
             Return RecuperaRigaOrdineVendita(DBdata, Nothing, Chiave, RecuperaNote, ModalitaRecuperaNote)

@@ -412,7 +412,7 @@ Partial Public Class FunzioniOrdiniVendita
   ''' dt_rich_leg e la dt_rich fra richiesta e ordine 
   '''</remarks>
   Public Function RecuperaRigaOrdineVenditaDaOrdineProduzione(ByRef DBdata As OdbcConnection, _
-                                                         ByVal ChiaveOrdineProduzione As Integer, ByVal RecuperaNote As Boolean) As RigaOrdine
+                                                         ByVal ChiaveOrdineProduzione As Integer, Optional ByVal RecuperaNote As Boolean = False) As RigaOrdine
     Try
       Return RecuperaRigaOrdineVenditaDaOrdineProduzione(DBdata, Nothing, ChiaveOrdineProduzione, RecuperaNote)
     Catch ex As Exception

@@ -23,6 +23,14 @@ Partial Public Class FunzioniOrdiniVendita
         Qta
         Prezzo
         QtaPrezzo
+        SenzaVariazione = Nessuno
+        IsOriginale = Nessuno
+        QuantitaModificata = Qta
+        Quantita = Qta
+        LineaAggiunta = 4
+        LineaCancellata = 5
+        DescrizioneProdotto = 6
+        Prodotto = 7
     End Enum
     Enum ModalitaOrdineInTransito
         Visualizza

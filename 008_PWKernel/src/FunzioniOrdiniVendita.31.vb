@@ -293,7 +293,7 @@ Partial Public Class FunzioniOrdiniVendita
     ''' </revision>
     ''' </revisionHistory>
     Public Function aggAvanzBolleRigaOrdVen(ByRef dbData As Odbc.OdbcConnection, ByRef dbDataTran As Odbc.OdbcTransaction, ByVal KRowOrd As Integer, _
-                                            ByVal aggAvanzBolleOrdVen As Boolean, ByVal AggAvanzProgramma As Boolean, Optional ByVal KRowOrdDaEscl As Integer = 0) As Boolean
+                                            ByVal aggAvanzBolleOrdVen As Boolean, Optional ByVal AggAvanzProgramma As Boolean = False, Optional ByVal KRowOrdDaEscl As Integer = 0) As Boolean
 
         ' Recomputes one line's progress in one of two ways. Program mode measures rows moved out
         ' of the program. Otherwise it measures shipping note rows. It then updates linked

@@ -21,7 +21,7 @@ Partial Public Class FunzioniOrdiniVendita
     ''' ChiaveRiga, ListaChiaviRighe, ChiaveTestata, ListaChiaviComposte. PosizioneRighe picks
     ''' in-transit rows (Transito) or saved order rows (Testata).
     ''' </summary>
-    Sub ControllaBlocchi_ProdottoRigheOrdine(ByRef DBData As Odbc.OdbcConnection, ByRef DBDataTran As Odbc.OdbcTransaction, ByRef HashControlli As Hashtable, ByVal FunzioneDaControllare As FunzioniPegasoWeb.BloccoMov_Funzione, ByVal PosizioneRighe As PosizioneRiga, ByVal Prodotto As String, ByVal ChiaveRiga As Integer, ByVal ListaChiaviRighe As String, ByVal ChiaveTestata As Integer, ByVal ListaChiaviComposte As String)
+    Sub ControllaBlocchi_ProdottoRigheOrdine(ByRef DBData As Odbc.OdbcConnection, ByRef DBDataTran As Odbc.OdbcTransaction, ByRef HashControlli As Hashtable, ByVal FunzioneDaControllare As FunzioniPegasoWeb.BloccoMov_Funzione, ByVal PosizioneRighe As PosizioneRiga, ByVal Prodotto As String, ByVal ChiaveRiga As Integer, ByVal ListaChiaviRighe As String, ByVal ChiaveTestata As Integer, Optional ByVal ListaChiaviComposte As String = "")
 
         Try
 

@@ -251,6 +251,8 @@ Partial Public Class FunzioniOrdiniVendita
         Parziale = 1
         Completata = 2
         Transito = 3
+        Completamente = Completata
+        Evaso = Completata
     End Enum
 
     Public Enum AzioneTransazione

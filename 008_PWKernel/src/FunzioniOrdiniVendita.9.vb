@@ -280,7 +280,7 @@ Partial Public Class FunzioniOrdiniVendita
     ''' Uses a connection the caller already opened and does not close it. Reads run with no
     ''' transaction.
     ''' </summary>
-    Public Function RecuperaRigheOrdineVenditeInTransito(ByRef DBdata As System.Data.Odbc.OdbcConnection, ByVal Cliente As String, ByVal CausaleVendita As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRestituzioneNote As PWKernel.FunzioniCommenti.ModalitaRestituzioneNota, ByVal ChiaveListino As Integer, _
+    Public Function RecuperaRigheOrdineVenditeInTransito(ByRef DBdata As System.Data.Odbc.OdbcConnection, ByVal Cliente As String, ByVal CausaleVendita As String, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRestituzioneNote As PWKernel.FunzioniCommenti.ModalitaRestituzioneNota = PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Html, Optional ByVal ChiaveListino As Integer = 0, _
                                                             Optional ByVal FiltroTipoRiga As String = "") As ArrayList
         Try
 

@@ -106,3 +106,27 @@ Partial Public Class FunzioniOrdiniVendita
     End Function
 
 End Class
+
+Partial Public Class FunzioniOrdiniVendita
+
+    'Tipi riga (TIPORIGA) delle righe articolo usati per filtrare le righe ordine (FunzioniDDTVendita.14, notifica evasioni parziali).
+    Public Enum TipoRiga
+        Codice = TipoRigaCicloAttivo.Prodotto
+        CicloAttivo = TipoRigaCicloAttivo.RigaProdotto
+    End Enum
+
+End Class
+
+Partial Public Class FunzioniOrdiniVendita
+
+    'Tipo di registrazione passato ai listini come TipoOrdine (FunzioniMagazzino.37).
+    Public Enum TipoRegistrazione
+        Ordine = TipoOrdine.Vendita
+    End Enum
+
+    'Tipi riga ordine usati come filtro TIPORIGA (FunzioniFattureVendita.8: righe di spesa).
+    Public Enum TipoRigaOrdine
+        RigaSpese = TipoRigaCicloAttivo.SpeseAccessorie
+    End Enum
+
+End Class

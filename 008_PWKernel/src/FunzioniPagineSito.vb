@@ -33,6 +33,7 @@ Public Class FunzioniPagineSito
     Public Enum Att_Temp As Integer
         Attuale = 0
         Temporaneo = 1
+        Nessuno = Attuale
     End Enum
 
     ''' <summary>

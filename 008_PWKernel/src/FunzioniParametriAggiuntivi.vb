@@ -12,6 +12,7 @@ Public Class FunzioniParametriAggiuntivi
         tpTestata = chiave
         ChiaveTabella = chiave
         peChiave = chiave
+        intKey = chiave : Elemento = codice : internalKey = codice : Seconda = codice
     End Enum
     Public Enum ModalitaGestione
         RecordSingolo = 0

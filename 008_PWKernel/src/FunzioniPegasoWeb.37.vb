@@ -84,6 +84,7 @@ Partial Public Class FunzioniPegasoWeb
 		ValoriOrdine = 15
 		EmissioneOrdine = OrdinDDT
 		FatturaVendita = DDTinFat
+		VenditaIT = FatVen : MovimentazioneMagazzino = FatVen
 	End Enum
 
 	''' <summary>
@@ -144,6 +145,7 @@ Partial Public Class FunzioniPegasoWeb
 		Media = 2
 		Alta = 3
 		MoltoAlta = 4
+		Nessuna = [Default]
 	End Enum
 
 	Public Structure ConfigFattEle
@@ -251,6 +253,14 @@ Partial Public Class FunzioniPegasoWeb
 		NessunAccesso = 80
 		NessunaAzienda = 81
 		NessunGruppo = 82
+		' names the login callers in 003 use
+		ErroreGenerico = Errore : NONE = Errore : Valido = Normale : UserOK = Normale : NONE_ERROR = Normale
+		KO_NoUser = NoUtente : USER_NON_TROVATO = NoUtente : UtenteInesistente = NoUtente : LoginNonValido = PasswordErrata : PASSWORD_ERRATA = PasswordErrata
+		UTENTE_BLOCCATO = UtenteBloccato : LoginFailed_UserLocked = UtenteBloccato : ABILITAZIONE_NON_ABILITATA = LoginNonAbilitato
+		PASSWORD_SCADUTA = PasswordScaduta : PasswordExpired = PasswordScaduta : KO_ScadenzaPasscode = PasswordScaduta
+		UTENTE_DISABILITATO_PER_ESTERNI = NonAbilitatoEsterno : LoginNonValidoEsterno = NonAbilitatoEsterno
+		UTENTE_DISABILITATO = NessunAccesso : UtenteNonValido = NessunAccesso : UTENTE_NON_MAPPATO = NessunaAzienda : LoginNonValidoEsterno1 = NessunaAzienda : TEAM_DISABILITATO = NessunGruppo : LoginNonValidoEsterno2 = NessunGruppo
+		EseguiRedirectLogonDll = 90 : WaitMFA = 91
 	End Enum
 
 	''' <summary>
@@ -386,6 +396,7 @@ Partial Public Class FunzioniPegasoWeb
 		Si = DaInviare
 		Forzato = DaInviare
 		NonInviata = NonInviare
+		NO = NonInviare
 	End Enum
 
 	Public Structure StrutturaAccesso
@@ -567,6 +578,7 @@ Partial Public Class FunzioniPegasoWeb
 		Nessuno = 0
 		Elemento = 1
 		Dipendente = 2
+		cliente = Elemento : Elementi = Elemento : dipendenti = Dipendente : eleDipendenti = Dipendente : DipendenteHR = Dipendente : Operatore = Dipendente : Utente = Dipendente
 	End Enum
 
 	Public Enum TipoInCausale As Integer
@@ -589,6 +601,7 @@ Partial Public Class FunzioniPegasoWeb
 		Generica = 0
 		Prj_Alert = 1
 		Standard = Generica
+		NOTIFICA = Generica
 	End Enum
 
 	Public Enum TipoProdotto As Integer
@@ -620,6 +633,7 @@ Partial Public Class FunzioniPegasoWeb
 		Srl = 5
 		Srls = 6
 		Sapa = 7
+		NonSpecificata = Nessuno
 	End Enum
 
 	Public Enum TipoUM As Integer
@@ -797,6 +811,7 @@ Partial Public Class FunzioniPegasoWeb
 		eseguitoInErroreGestito = Errore
 		Occupato = Locked
 		semaforoRosso = Locked
+		startStopLettura = inCorso : FineLavoro = Completato
 	End Enum
 
 	Public Enum jobsType As Integer

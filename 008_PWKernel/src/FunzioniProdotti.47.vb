@@ -512,6 +512,7 @@ Partial Public Class FunzioniProdotti
         NonImpostato = -1
         NonEU = 0
         EU = 1
+        NonGestita = NonImpostato : NonSpecificata = NonImpostato : [No] = NonEU : Si = EU
     End Enum
 
 
@@ -588,6 +589,7 @@ Partial Public Class FunzioniProdotti
         EDIcliente = 3
         EDIfornitore = 4
         EDIassociazione = 5
+        Fattura = Cliente : Vendita = Cliente : FatturazioneAttiva = Cliente : FATTURAZIONE_VENDITA = Cliente
     End Enum
 
 
@@ -602,6 +604,10 @@ Partial Public Class FunzioniProdotti
         Acquisto = 0
         ProduzioneInterna = 1
         ProduzioneEsterna = 2
+        DISTINTA_MATERIALI_PRODOTTO = ProduzioneInterna
+    End Enum
+    Public Enum enumTipoApprovigionamento
+        Acquisto = TipologiaApprovigionamentoProdotto.Acquisto
     End Enum
 
 

@@ -374,6 +374,7 @@ Partial Public Class FunzioniRapportini
 		InSede = 1
 		HelpDesk = 2
 		Istruzione = 3
+		NormaleInUrgenza = 4 : NormaleImmediata = 5 : AttivitaConclusa = 6
 	End Enum
 
 End Class

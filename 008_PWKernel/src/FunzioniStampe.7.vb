@@ -19,6 +19,8 @@ Partial Public Class FunzioniStampe
         StampaSenzaGenerare = Stampa : StampaGeneraInviaMail = Invia : StampaStampa = StampaInvia : StampaGeneraStampa = ArchiviaStampa
         ManualmenteDaStampa = Stampa : DopoSalvataggio = Invia : SalvataggioEStampa = StampaInvia : Modificato = ArchiviaStampa
         StampaSempre = Stampa : StampatoNessunaEtich = StampaInvia : StampaSempreSuStesso = ArchiviaStampa
+        NONABILITATA = Nessuno : NonStamp = Nessuno : AutoStampa = Stampa : ManGes = Manuale
+        Fatture = Stampa : Prefatture = Invia : Entrambe = StampaInvia : PrefatStampato = ArchiviaStampa
     End Enum
     Public Enum RicercaStampato
         All = -1

@@ -264,6 +264,7 @@ Partial Public Class FunzioniTicket
         AggCoinvolti = Coinvolgimento : CreazioneTicketProgetto = Inserimento : Cambiamento = CambioStato : Att_LineaGenerica = AzioneAutomatica
         Assegnamento = Assegnazione : TicketAssegnazione = Assegnazione : TicketCambioPriorita = CambioPriorita : TicketCambioStato = CambioStato : TicketChiusura = Chiusura
         AtApprovazione = ApprovazioneTicket : Approvato = ApprovazioneTicket : [Priorità] = CambioPriorita : TicketChiusuraVisionata = 30 : gpMaterialeIntegrativo = 31
+        CommentoUtente = Commento : InserimentoTicket = Inserimento : AttivaSubTicket = 32 : ChiusuraSospesoUtente = 33
     End Enum
 
 

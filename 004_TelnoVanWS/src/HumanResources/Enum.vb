@@ -63,5 +63,10 @@ Namespace HumanResources
         ''' Richieste  chiuse da approvare
         ''' </summary>
         ToApproveClosed = 6
+        All = AllMine
+        Approved = Closed
+        Approving = ToApproveOpen
+        Consumed = ToApproveClosed
+        ApprovedLogged = 7
     End Enum
 End Namespace

@@ -24,6 +24,9 @@ Namespace PrjApproval
         <System.Runtime.Serialization.EnumMember()> [SingleChoice] = 2
         <System.Runtime.Serialization.EnumMember()> [MultipleChoice] = 3
         <System.Runtime.Serialization.EnumMember()> [Text] = 4
+        [String] = [Text]
+        List = SingleChoice
+        CodeList = MultipleChoice
     End Enum
 
     ''' <summary>

@@ -49,6 +49,12 @@ Namespace Warehouse
         <Runtime.Serialization.EnumMember> Customer = 6
         <Runtime.Serialization.EnumMember> PalletCode = 7
         <Runtime.Serialization.EnumMember> BoxCode = 8
+        Job = SearchJobCode
+        Employee = SearchEmployeeCode
+        Stock = SiteWarehouseStock
+        ProductionOrder = ProductionOrderNumber
+        ArticleCodePallet = PalletCode
+        ArticleCodeBox = BoxCode
     End Enum
 
 

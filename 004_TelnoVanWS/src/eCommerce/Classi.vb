@@ -31,6 +31,23 @@ Namespace eCommerce
         <EnumMember> LeroyMerlin = 7
         <EnumMember> Ebay = 8
         <EnumMember> All = 99
+        <EnumMember> AddClient = 20
+        <EnumMember> AddClientDisabil = 21
+        <EnumMember> Aziende = 22
+        <EnumMember> Riparazione = 23
+        <EnumMember> Taratura = 24
+        <EnumMember> CATALOGO_CICLISMO = 30
+        <EnumMember> CATALOGO_MOUNTAINBIKE = 31
+        <EnumMember> CATALOGO_MOUNTAINBIKE_2 = 32
+        <EnumMember> CATALOGO_MOUNTAINBIKE_3 = 33
+        <EnumMember> CATALOGO_MOUNTAINBIKE_4 = 34
+        <EnumMember> CATALOGO_MOUNTAINBIKE_5 = 35
+        <EnumMember> _0_MERCAT = 40
+        <EnumMember> _1_GRES_CERAMIC = 41
+        <EnumMember> _2_ACCESSORI_BAGNO = 42
+        <EnumMember> _6_TERRACOTTA = 46
+        <EnumMember> _7_COMPLEMENTI = 47
+        <EnumMember> _8_GRUPPO_RUBINETERIA = 48
     End Enum
 
     Public Enum OrdCausalType
@@ -63,6 +80,13 @@ Namespace eCommerce
         <EnumMember> Internal = 8
         <EnumMember> Klarna = 9
         <EnumMember> DirectCredictCard = 10
+        Bonifico = BankTransfer
+        Finanziamento = Findomestic
+        <EnumMember> Credito = 11
+        <EnumMember> IDeal = 12
+        <EnumMember> STRIPE = 13
+        <EnumMember> Cassa = 14
+        <EnumMember> PaypalExpress = 15
     End Enum
 
     Public Enum ShippingProgress
@@ -70,6 +94,10 @@ Namespace eCommerce
         <EnumMember> SetUpped = 1
         <EnumMember> Shipped = 2
         <EnumMember> Invoiced = 3
+        Acquisito = [New]
+        Allestito = SetUpped
+        Bolletato = Shipped
+        Fatturato = Invoiced
     End Enum
 
 End Namespace

@@ -60,7 +60,7 @@ Partial Public Class FunzioniAnagraficheCoge
                 End If
                 If Not SommeMultiple.ContainsKey(Riga.Current("INDICE")) Then
                     SommeMultiple.Add(Riga.Current("INDICE"), 0)
-                    media.Add(Riga.Current("INDICE"), New SaldoAnnualeIndice(Riga.Current("INDICE"), 0, Nothing))
+                    media.Add(Riga.Current("INDICE"), New SaldoAnnualeIndice(Riga.Current("INDICE"), 0))
                 End If
                 ' Only a null cost centre counts as the baseline. If several such rows exist, the
                 ' last one read wins.
@@ -163,7 +163,7 @@ Partial Public Class FunzioniAnagraficheCoge
                 End If
                 If Not SommeMultiple.ContainsKey(Riga.Current("INDICE")) Then
                     SommeMultiple.Add(Riga.Current("INDICE"), 0)
-                    media.Add(Riga.Current("INDICE"), New SaldoAnnualeIndice(Riga.Current("INDICE"), 0, Nothing))
+                    media.Add(Riga.Current("INDICE"), New SaldoAnnualeIndice(Riga.Current("INDICE"), 0))
                 End If
                 If DBNull.Value.Equals(Riga.Current("CENTRODICOSTO")) Then 'Separo la riga senza centro di costo
                     media(Riga.Current("INDICE")) = RiempiStrutturaSaldoAnnualeIndice(Riga)

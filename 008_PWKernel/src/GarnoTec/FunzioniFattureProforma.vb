@@ -326,7 +326,7 @@ Partial Public Class FunzioniFattureProforma
             Dim ChiaveRigaInserita As Integer = 0
             Dim MadeIn As String = ""
             ' Non-product rows keep these defaults: an empty MadeIn and the NonImpostato origin.
-            Dim OriPrefEu As FunzioniProdotti.OriginePreferenziale = OriginePreferenziale.NonImpostato
+            Dim OriPrefEu As FunzioniProdotti.OriginePreferenziale = FunzioniProdotti.OriginePreferenziale.NonImpostato
 
             ' Only product rows are weighed and given origin data. Every other row type is
             ' inserted with weight 0.
