@@ -95,4 +95,32 @@ Partial Public Class FunzioniFattureProforma
         Return Risultato
     End Function
 
+    ' Releases the header locks of the session (or of the whole login) on dt_fatpro_head.
+    Public Function SbloccaRecordFattureProforma(ByVal SbloccaInteroLogin As Boolean, Optional ByVal SessionID As String = "SessionID") As Boolean
+        Return ProformaInTransazione(Function(Cn, Tr) Utility.UnLockDBRecord(Cn, Tr, "dt_fatpro_head", SbloccaInteroLogin, SessionID, True))
+    End Function
+
+    ' Releases the document counters the session (or the whole login) holds.
+    Public Function SbloccaContatore(ByVal SbloccaInteroLogin As Boolean, Optional ByVal SessionID As String = "SessionID") As Boolean
+        Return ProformaInTransazione(Function(Cn, Tr) New FunzioniPegasoWeb(Login).SbloccaContatore(SbloccaInteroLogin, SessionID, ""))
+    End Function
+
+    Private Function ProformaInTransazione(ByVal Azione As Func(Of OdbcConnection, OdbcTransaction, Boolean)) As Boolean
+        Dim Cn As New OdbcConnection(Login.DBAziendaString)
+        Dim Tr As OdbcTransaction = Nothing
+        Try
+            Cn.Open()
+            Tr = Cn.BeginTransaction
+            If Not Azione(Cn, Tr) Then Throw New Exception("er_ProformaInTransazione")
+            Tr.Commit()
+            Return True
+        Catch ex As Exception
+            If Tr IsNot Nothing Then Tr.Rollback()
+            Utility.LogRecord(ex, Login.Utente)
+            Return False
+        Finally
+            Cn.Close()
+        End Try
+    End Function
+
 End Class

@@ -424,7 +424,7 @@ Partial Public Class FunzioniInvioDocumenti
 
 
 #Region "Nuova gestione file Bartolini solo DDT"
-    Private Structure RigaBorderoLibera
+    Public Structure RigaBorderoLibera
         Dim Inuse As Boolean
         Dim PWUtente As String
         Dim Chiave As Integer

@@ -108,10 +108,10 @@ Partial Public Class TelnoVan
 		Public Sequenza As Integer
 	End Class
 
-	''' <summary>Forced profit values of a document row (forwarded unchanged to the profit computation).</summary>
-	Public Structure ProfittiForzati
-		Public Forzato As Boolean
-	End Structure
+	''' <summary>Which profit values of a document row were forced by hand; stored as a number in FORZATURE.</summary>
+	Public Enum ProfittiForzati
+		Nessuno = 0
+	End Enum
 
 	''' <summary>One result line of a background job (dt job monitor rows: CHIAVE, CHIAVEJOB, TIPO, CODICE, PARAMETRI, LIVELLO).</summary>
 	Public Class jobResultInfo
