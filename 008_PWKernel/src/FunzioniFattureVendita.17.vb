@@ -18,20 +18,20 @@ Partial Public Class FunzioniFattureVendita
     ''' </summary>
     Public Function ControlloFatturePerAppBolloVirt(ByVal Azione As String, _
                                                      ByVal ListaChiaviFatt As String, _
-                                                     ByVal FiltroEscludiGiaTrasferite As String, _
-                                                     ByVal DataFatturaDa As String, _
-                                                     ByVal DataFatturaA As String, _
-                                                     ByVal DataCompetenzaDa As String, _
-                                                     ByVal DataCompetenzaA As String, _
-                                                     ByVal NumeroFattDa As String, _
-                                                     ByVal NumeroFattA As String, _
-                                                     ByVal FiltroCodice As String, _
-                                                     ByVal FiltroCausale As String, _
-                                                     ByVal FiltroRegistro As String, _
-                                                     ByVal TipoStampaDoc As String, _
-                                                     ByVal Stampato As String, _
-                                                     ByVal Inviato As String, _
-                                                     ByVal Sezione As String) As TelnoVan.TelnoVan.stResult
+                                                     Optional ByVal FiltroEscludiGiaTrasferite As String = "", _
+                                                     Optional ByVal DataFatturaDa As String = "", _
+                                                     Optional ByVal DataFatturaA As String = "", _
+                                                     Optional ByVal DataCompetenzaDa As String = "", _
+                                                     Optional ByVal DataCompetenzaA As String = "", _
+                                                     Optional ByVal NumeroFattDa As String = "", _
+                                                     Optional ByVal NumeroFattA As String = "", _
+                                                     Optional ByVal FiltroCodice As String = "", _
+                                                     Optional ByVal FiltroCausale As String = "", _
+                                                     Optional ByVal FiltroRegistro As String = "", _
+                                                     Optional ByVal TipoStampaDoc As String = "", _
+                                                     Optional ByVal Stampato As String = "", _
+                                                     Optional ByVal Inviato As String = "", _
+                                                     Optional ByVal Sezione As String = "") As TelnoVan.TelnoVan.stResult
         Dim DBDati As New Odbc.OdbcConnection
 
         Try

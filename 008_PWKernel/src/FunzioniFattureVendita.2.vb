@@ -184,7 +184,7 @@ Partial Public Class FunzioniFattureVendita
         End Try
     End Function
 
-    Public Function RecuperaRigaFatturaVendita_InTransito(ByRef DBdata As Odbc.OdbcConnection, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaFatturaInTransito
+    Public Function RecuperaRigaFatturaVendita_InTransito(ByRef DBdata As Odbc.OdbcConnection, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaFatturaInTransito
         Try
             RecuperaRigaFatturaVendita_InTransito = RecuperaRigaFatturaVendita_InTransito(DBdata, Nothing, Chiave, RecuperaNote, ModalitaRecuperaNote)
         Catch Err As Exception
@@ -193,7 +193,7 @@ Partial Public Class FunzioniFattureVendita
         End Try
     End Function
 
-    Public Function RecuperaRigaFatturaVendita_InTransito(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaFatturaInTransito
+    Public Function RecuperaRigaFatturaVendita_InTransito(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaFatturaInTransito
         Try
             Dim Risultato As New RigaFatturaInTransito
 

@@ -225,4 +225,11 @@ Partial Public Class FunzioniFattureVendita
         Public Descrizione, TipoDocumento As String
     End Structure
 
+    ' One row of dt_fatven_indi: the holder, billing and shipping addresses frozen on the invoice.
+    Public Structure IndizzoFatturaVendita
+        Public ChiaveFattura, DataFattura, KInd_Int, KInd_Fatt, KInd_Sped, Naz_Int, Naz_Fatt, Naz_Sped As Integer
+        Public NumeroFattura, CodIntestatario, RagioneIntestatario, Desc_Int, Indi_Int, Civ_Int, Loc_Int, Prov_Int, Cap_Int As String
+        Public Desc_Fatt, Indi_Fatt, Civ_Fatt, Loc_Fatt, Prov_Fatt, Cap_Fatt, Desc_Sped, Indi_Sped, Civ_Sped, Loc_Sped, Prov_Sped, Cap_Sped As String
+    End Structure
+
 End Class

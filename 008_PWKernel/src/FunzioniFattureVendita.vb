@@ -89,7 +89,7 @@ Partial Public Class FunzioniFattureVendita
     ''' <summary>
     ''' Resetta i lock fatti dai documenti di testata inseriti
     ''' </summary>
-    Public Function SbloccaRecordFattureInTransito(SbloccaInteroLogin As Boolean, Optional SessionID As String = "SessionID") As Boolean
+    Public Function SbloccaRecordFattureInTransito(Optional SbloccaInteroLogin As Boolean = False, Optional SessionID As String = "SessionID") As Boolean
         Dim DBdata As New Odbc.OdbcConnection
         Dim DBdataTran As Odbc.OdbcTransaction = Nothing
         Try
@@ -291,7 +291,7 @@ Partial Public Class FunzioniFattureVendita
     ''' <summary>
     ''' Resetta i lock fatti dai documenti di testata inseriti
     ''' </summary>
-    Public Function SbloccaRecordFattureVendita(SbloccaInteroLogin As Boolean, Optional SessionID As String = Nothing) As Boolean
+    Public Function SbloccaRecordFattureVendita(Optional SbloccaInteroLogin As Boolean = False, Optional SessionID As String = Nothing) As Boolean
         Dim DBdata As New Odbc.OdbcConnection
         Dim DBdataTran As Odbc.OdbcTransaction = Nothing
         Try

@@ -153,7 +153,7 @@ Partial Public Class FunzioniFattureVendita
     ''' The connection belongs to the caller and is not closed here. No transaction is used.
     ''' </summary>
     Public Function RecuperaRigaFatturaVendita(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, _
-            ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaFattura
+            Optional ByVal RecuperaNote As Boolean = True, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaFattura
         Try
             Return Me.RecuperaRigaFatturaVendita(DBdata, Nothing, Chiave, RecuperaNote, ModalitaRecuperaNote)
 
@@ -164,7 +164,7 @@ Partial Public Class FunzioniFattureVendita
     End Function
 
     Public Function RecuperaRigaFatturaVendita(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, _
-            ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaFattura
+            ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = True, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaFattura
         Try
             Dim RigaFatturaVendita As New RigaFattura
             ' Chiave is an Integer, so the text added to the query can only be digits and an
