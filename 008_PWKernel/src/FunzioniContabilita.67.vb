@@ -966,7 +966,7 @@ Partial Public Class FunzioniContabilita
         Evtebex_LEMCO = 4
         Lorrenix_jGalileo = 5
         PegasoWeb = 6
-        AS400_ACG = 7 : Evtebex_MIRONO = 8
+        AS400_ACG = 7 : Evtebex_MIRONO = 8 : GALDANEX_BMACG = GALDANEX_IbmACG : MELLALIA_TEAMSYS = MELLALIA_TeamSystem : ELOS_TEAMSYS = MELLALIA_TeamSystem : LOMB_JGALILEO = Lorrenix_jGalileo
     End Enum
 
     ''' <summary>

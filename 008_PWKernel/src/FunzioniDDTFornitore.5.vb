@@ -55,7 +55,7 @@ Partial Public Class FunzioniDDTFornitore
 
                     ' recupero il Residuo Reso collegato a quella Riga Fornitore
                     ' Controllo se è collegato alla riga di quel DDT
-                    Dim objResiduoResoDaUscireReso As FunzioniResiComm.ResiduoResoDaUscire
+                    Dim objResiduoResoDaUscireReso As FunzioniResiComm.ResiduoRigaReso
                     objResiduoResoDaUscireReso = objFunzioniResiComm.RecuperaResiduoRigaReso(DBdata, DBdataTran, objRigaDDT.ChiaveRigaReso, objRigaDDT.Chiave)
                     ' The return residue is cleared only when the record found is linked to a
                     ' note, that is, a nonzero ChiaveDDTFor.

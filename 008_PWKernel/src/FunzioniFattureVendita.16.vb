@@ -198,7 +198,7 @@ Partial Public Class FunzioniFattureVendita
     ''' <param name="ChiaveFattura">Chiave della fattura da recuperare</param>
     ''' <returns>Arrai list delle righe</returns>
     ''' <remarks></remarks>
-    Public Function RecuperaRigheFatturaVenditaOrdinatePerProdottoPrezzoIvaSconto(ByRef DBdata As OdbcConnection, ByVal ChiaveFattura As Integer, ByVal FiltroProdotto As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota, Optional ByVal FiltroTipoRiga As String = "") As ArrayList
+    Public Function RecuperaRigheFatturaVenditaOrdinatePerProdottoPrezzoIvaSconto(ByRef DBdata As OdbcConnection, ByVal ChiaveFattura As Integer, Optional ByVal FiltroProdotto As String = "", Optional ByVal RecuperaNote As Boolean = True, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html, Optional ByVal FiltroTipoRiga As String = "") As ArrayList
 
         Try
 
@@ -217,7 +217,7 @@ Partial Public Class FunzioniFattureVendita
     ''' <param name="ChiaveFattura">Chiave della fattura da recuperare</param>
     ''' <returns>Arrai list delle righe</returns>
     ''' <remarks></remarks>
-    Public Function RecuperaRigheFatturaVenditaOrdinatePerProdottoPrezzoIvaSconto(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveFattura As Integer, ByVal FiltroProdotto As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota, Optional ByVal FiltroTipoRiga As String = "") As ArrayList
+    Public Function RecuperaRigheFatturaVenditaOrdinatePerProdottoPrezzoIvaSconto(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveFattura As Integer, Optional ByVal FiltroProdotto As String = "", Optional ByVal RecuperaNote As Boolean = True, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html, Optional ByVal FiltroTipoRiga As String = "") As ArrayList
         ' Same filters as the plain read, but the ordering cannot be chosen by the caller.
         Try
 

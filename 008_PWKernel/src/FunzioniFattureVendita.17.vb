@@ -507,7 +507,7 @@ Partial Public Class FunzioniFattureVendita
     ''' <param name="ObjTestataFattura">Testata fattura vendita che costituisce il filtro principale per le verifiche</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function VerificaPresenzaFattAccontoCollegabili(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal ObjTestataFattura As TestataFatturaVendita) As TelnoVan.TelnoVan.stResult
+    Public Function VerificaPresenzaFattAccontoCollegabili(ByRef DBdata As Odbc.OdbcConnection, Optional ByRef DBdataTran As Odbc.OdbcTransaction = Nothing, Optional ByVal ObjTestataFattura As TestataFatturaVendita = Nothing) As TelnoVan.TelnoVan.stResult
         ' Looks for other advance invoices of the same holder and company whose total is not fully
         ' linked yet. Returns FermaDoc on the first one found, PassaDoc if there are none.
         Try

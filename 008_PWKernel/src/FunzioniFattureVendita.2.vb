@@ -98,7 +98,7 @@ Partial Public Class FunzioniFattureVendita
         End Try
     End Function
 
-    Public Function RecuperaRigheFattureVenditaInTransito(ByRef DBdata As Odbc.OdbcConnection, ByVal Intestatario As String, ByVal Causale As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota, Optional ByVal FiltroTipoRiga As String = "") As ArrayList
+    Public Function RecuperaRigheFattureVenditaInTransito(ByRef DBdata As Odbc.OdbcConnection, ByVal Intestatario As String, ByVal Causale As String, Optional ByVal RecuperaNote As Boolean = True, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html, Optional ByVal FiltroTipoRiga As String = "") As ArrayList
         Try
             RecuperaRigheFattureVenditaInTransito = RecuperaRigheFattureVenditaInTransito(DBdata, Nothing, Intestatario, Causale, RecuperaNote, ModalitaRecuperaNote, FiltroTipoRiga)
         Catch Err As Exception
@@ -106,7 +106,7 @@ Partial Public Class FunzioniFattureVendita
             Return Nothing
         End Try
     End Function
-    Public Function RecuperaRigheFattureVenditaInTransito(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Intestatario As String, ByVal Causale As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota, Optional ByVal FiltroTipoRiga As String = "") As ArrayList
+    Public Function RecuperaRigheFattureVenditaInTransito(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Intestatario As String, ByVal Causale As String, Optional ByVal RecuperaNote As Boolean = True, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html, Optional ByVal FiltroTipoRiga As String = "") As ArrayList
         'da usare quando devo recuperare le righe dalle tabelle dt_fatven_tran delle fatture da tiket
         Try
             Dim ArrayRisultato As New ArrayList

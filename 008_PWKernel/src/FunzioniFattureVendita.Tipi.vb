@@ -232,4 +232,38 @@ Partial Public Class FunzioniFattureVendita
         Public Desc_Fatt, Indi_Fatt, Civ_Fatt, Loc_Fatt, Prov_Fatt, Cap_Fatt, Desc_Sped, Indi_Sped, Civ_Sped, Loc_Sped, Prov_Sped, Cap_Sped As String
     End Structure
 
+    ' Names the invoice screens use for the electronic-invoicing states of StatoFattElettronica.
+    Public Enum StatoFattVend_FattElettr
+        Nessuno = StatoFatturazioneElettronica.Nessuno
+        InCoda = StatoFatturazioneElettronica.InCoda
+        MandataASdi_DaInviare = StatoFatturazioneElettronica.InviatoSdi
+        Inviata = StatoFatturazioneElettronica.Inviato
+        InviataASdi_Confermato = StatoFatturazioneElettronica.InviatoConfermata
+        Confermata = StatoFatturazioneElettronica.Confermata
+        Esclusa = StatoFatturazioneElettronica.Esclusa
+        Scartata = StatoFatturazioneElettronica.Scartata
+        Anomalia = StatoFatturazioneElettronica.Anomalia
+    End Enum
+
+    ' Payment progress values as the screens name them (AvanzamentoPagamento).
+    Public Enum AvanzamentoPagamentoFatt
+        NonPagata = StatoPagamentoFattura.NonPagato
+        EmessaScadenza = StatoPagamentoFattura.EmessaScadenza
+    End Enum
+
+    ' FATTCENTRALIZ of the customer's financial data, as the mass-invoicing filters name it.
+    Public Enum FATTCENTRALIZ
+        NonSpecificata = FunzioniElementi.FattCentralizzata.NonSpecificata
+        Centralizzata = FunzioniElementi.FattCentralizzata.Centralizzata
+        Singola = FunzioniElementi.FattCentralizzata.Singola
+    End Enum
+
+    ' One entry of the electronic-invoice sending queue (dt_fattele_coda).
+    Public Structure FattElettronicaInCoda
+        Public ChiaveFatt As Integer
+        Public Sent As Boolean
+        Public Errore, ParametroErrore As String
+        Public PWData As Date
+    End Structure
+
 End Class

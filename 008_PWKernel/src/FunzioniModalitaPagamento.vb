@@ -25,7 +25,7 @@ Partial Public Class FunzioniModalitaPagamento
         ImpostoInTestata = 8
         SuImporto = 9
         SuTotale = Totale
-        SuImponibile = Imponibile
+        SuImponibile = Imponibile : PercFinRiga = Righe
     End Enum
 
     Public Enum ModalitaCalcDataScad

@@ -1,5 +1,10 @@
 Partial Public Class FunzioniOfferteVendita
 
+    Public Function RecuperaRigheOffertaVenditeInTransito(ByRef DBdata As OdbcConnection, ByVal Cliente As String, ByVal CausaleVendita As String, ByVal RecuperaNote As Boolean,
+                                                          ByVal ModalitaRestituzioneNote As FunzioniCommenti.ModalitaRestituzioneNota, ByVal ChiaveListino As Integer, Optional ByVal FiltroTipoRiga As String = "") As ArrayList
+        Return RecuperaRigheOffertaVenditeInTransito(DBdata, Nothing, Cliente, CausaleVendita, RecuperaNote, ModalitaRestituzioneNote, ChiaveListino, FiltroTipoRiga)
+    End Function
+
     'Righe di dt_offven_tran del cliente per causale e listino (FiltroTipoRiga: lista di TIPORIGA separati da virgola), con le note se richieste.
     Public Function RecuperaRigheOffertaVenditeInTransito(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Cliente As String, ByVal CausaleVendita As String, ByVal RecuperaNote As Boolean,
                                                           ByVal ModalitaRestituzioneNote As FunzioniCommenti.ModalitaRestituzioneNota, ByVal ChiaveListino As Integer, Optional ByVal FiltroTipoRiga As String = "") As ArrayList
