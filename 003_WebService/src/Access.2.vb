@@ -73,7 +73,7 @@ Partial Public Class Access
                 ItemCompanyDescription.EnableLoadingList = False
                 ItemCompanyDescription.MandatorySite = False
                 ItemCompanyDescription.WithdrawalPassword = ""
-                ItemCompanyDescription.RequireInventoryPhoto = TelnoVanWS.RequireInventoryPhoto._0_Nessuno_Implicit
+                ItemCompanyDescription.RequireInventoryPhoto = TelnoVanWS.Warehouse.RequireInventoryPhoto.No
                 ItemCompanyDescription.InventoryRequireUM = False
 
                 Dim DctWarehouse = UtilityAzienda.GetFunctions("GestioneMagazzino", "ABILITAZIONILETTORE", True, False)
@@ -121,7 +121,7 @@ Partial Public Class Access
                 End If
                 If DctParameters.ContainsKey("RICHIEDIFOTOINVENTARIO") AndAlso (DctParameters.Item("RICHIEDIFOTOINVENTARIO") & "").Trim() <> "" Then
                     ' Expects numeric text, which is converted to the enum value.
-                    ItemCompanyDescription.RequireInventoryPhoto = CType(DctParameters.Item("RICHIEDIFOTOINVENTARIO"), TelnoVanWS.RequireInventoryPhoto)
+                    ItemCompanyDescription.RequireInventoryPhoto = CType(DctParameters.Item("RICHIEDIFOTOINVENTARIO"), TelnoVanWS.Warehouse.RequireInventoryPhoto)
                 End If
                 ' The property is assigned only when the value parses as True, so the assignment
                 ' is always True. "False" leaves the False set above.

@@ -10,4 +10,5 @@ Public Enum CausalType
     <EnumMember()> CreditNote = 2
     <EnumMember()> BillOfSale = 3
     <EnumMember()> PassiveBillOfSale = 4
+    <EnumMember()> Expense = 5
 End Enum

@@ -701,7 +701,7 @@ Public Class FunzioniAccessiWS
     ''' </summary>
     ''' <param name="Nome"></param>
     ''' <returns></returns>
-    Public Function RecuperaConfigurazionePopupApp(Nome As String, ByRef Configurazione As PegasoMobile.ConfigurazionePopUp) As TelnoVan.TelnoVan.stResult
+    Public Function RecuperaConfigurazionePopupApp(Nome As String, ByRef Configurazione As TelnoVanWS.PegasoPortals.ConfigurazionePopUp) As TelnoVan.TelnoVan.stResult
         Dim DBSys1 As New OdbcConnection
         Try
             'Connessione al DB
@@ -711,9 +711,9 @@ Public Class FunzioniAccessiWS
             Dim SQLQuery As String = "SELECT * FROM an_mobile_popup WHERE CODICE = '" & Utility.ValidateString(Nome) & "' "
             Dim DBRows = Utility.GetIEnumerator(DBSys1, SQLQuery)
             If DBRows.MoveNext Then
-                Dim Res As New PegasoMobile.ConfigurazionePopUp With {
+                Dim Res As New TelnoVanWS.PegasoPortals.ConfigurazionePopUp With {
                     .Nome = DBRows.Current("CODICE"),
-                    .FiltriAggiuntivi = New List(Of PegasoMobile.PopUpFiltro)
+                    .FiltriAggiuntivi = New List(Of TelnoVanWS.PegasoPortals.PopUpFiltro)
                 }
 
                 SQLQuery = "SELECT * FROM an_mobile_popup_agg WHERE CODICE = '" & Utility.ValidateString(Nome) & "' "
@@ -722,7 +722,7 @@ Public Class FunzioniAccessiWS
                 While DBRows.MoveNext
                     Res.AbilitaFiltriAggiuntivi = True
 
-                    Res.FiltriAggiuntivi.Add(New PegasoMobile.PopUpFiltro With {
+                    Res.FiltriAggiuntivi.Add(New TelnoVanWS.PegasoPortals.PopUpFiltro With {
                         .NomeCampo = DBRows.Current("NOMECAMPO"),
                         .NomeConfigurazione = DBRows.Current("NOMECONF"),
                         .TipoFiltro = CInt(DBRows.Current("TIPOFILTRO")),
@@ -747,7 +747,7 @@ Public Class FunzioniAccessiWS
     End Function
 
 
-    Public Function RecuperaConfigurazionePopupAppCompleta(Nome As String, ByRef Configurazione As PegasoMobile.ConfigurazionePopUpCompleta) As TelnoVan.TelnoVan.stResult
+    Public Function RecuperaConfigurazionePopupAppCompleta(Nome As String, ByRef Configurazione As TelnoVanWS.PegasoPortals.ConfigurazionePopUpCompleta) As TelnoVan.TelnoVan.stResult
 
         Dim DBSys1 As New OdbcConnection
         Try
@@ -758,14 +758,14 @@ Public Class FunzioniAccessiWS
             Dim SQLQuery As String = "SELECT * FROM an_mobile_popup WHERE CODICE = '" & Utility.ValidateString(Nome) & "' "
             Dim DBRows = Utility.GetIEnumerator(DBSys1, SQLQuery)
             If DBRows.MoveNext Then
-                Dim Res As New PegasoMobile.ConfigurazionePopUpCompleta(DBRows.Current)
+                Dim Res As New TelnoVanWS.PegasoPortals.ConfigurazionePopUpCompleta(DBRows.Current)
 
                 SQLQuery = "SELECT * FROM an_mobile_popup_agg WHERE CODICE = '" & Utility.ValidateString(Nome) & "' "
                 DBRows = Utility.GetIEnumerator(DBSys1, SQLQuery)
 
                 While DBRows.MoveNext
                     Res.AbilitaFiltriAggiuntivi = True
-                    Res.FiltriAggiuntivi.Add(New PegasoMobile.PopUpFiltroCompleta(DBRows.Current))
+                    Res.FiltriAggiuntivi.Add(New TelnoVanWS.PegasoPortals.PopUpFiltroCompleta(DBRows.Current))
                 End While
 
                 Configurazione = Res
@@ -782,7 +782,7 @@ Public Class FunzioniAccessiWS
         End Try
     End Function
 
-    Public Function GeneraSqlPopUp(Conf As PegasoMobile.ConfigurazionePopUpCompleta, Dati As PegasoMobile.PopUpStatoDati, numRecord As Integer) As String
+    Public Function GeneraSqlPopUp(Conf As TelnoVanWS.PegasoPortals.ConfigurazionePopUpCompleta, Dati As TelnoVanWS.PegasoPortals.PopUpStatoDati, numRecord As Integer) As String
         Try
 
             ' cerco la ricerca completa 

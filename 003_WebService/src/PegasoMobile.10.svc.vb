@@ -25,7 +25,7 @@ Partial Public Class PegasoMobile
     ''' through one transaction on cnAzienda. On failure the payload is Nothing, the message is the
     ''' exception text, and the HTTP status is set from StatusException or the exception.
     ''' </summary>
-    Public Function ModifyPermit(key As String, obj As PermitUpdate) As GetResult(Of PermitInfo) Implements IHumanResourcesAPI.ModifyPermit
+    Public Function ModifyPermit(key As String, obj As HumanResources.PermitUpdate) As GetResult(Of PermitInfo) Implements IHumanResourcesAPI.ModifyPermit
         Dim ResultData As PermitInfo
         Dim StatusException As Net.HttpStatusCode = Net.HttpStatusCode.OK
 

@@ -466,7 +466,7 @@ Partial Public Class PegasoMobile
     ''' Ritorna elenco notifiche da ora di ultima sincronizzazione
     ''' </summary>
     ''' <param name="lastSync">timestamp ultima sincronizzazione</param>
-    Public Function getNotifications(ByVal lastSync As String) As GetResult(Of List(Of Notifica)) Implements IPegasoMobile.getNotifications
+    Public Function getNotifications(ByVal lastSync As String) As GetResult(Of List(Of TelnoVanWS.PegasoMobile.Notifica)) Implements IPegasoMobile.getNotifications
         Dim DBPW As New OdbcConnection
         Try
             FunzioniWS.InterceptRequest(ctx)

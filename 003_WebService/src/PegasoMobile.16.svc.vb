@@ -96,7 +96,7 @@ Partial Public Class PegasoMobile
         Throw New Exception("Project not found")
       End If
 
-      If Not controllaAbilitazioneTicket(TelnoVanWS.PegasoMobile.OperazioniMobile.ModificaStato, HashParams, GestisciTickets, DettaglioTicket, username, HashUtenti) Then
+      If Not controllaAbilitazioneTicket(TelnoVanWS.SelnovanMobile.OperazioniMobile.ModificaStato, HashParams, GestisciTickets, DettaglioTicket, username, HashUtenti) Then
         ErrorStatusCode = HttpStatusCode.Unauthorized
         Throw New Exception("Operation denied")
       End If
@@ -253,7 +253,7 @@ Partial Public Class PegasoMobile
         Throw New Exception("Project not found")
       End If
 
-      If Not controllaAbilitazioneTicket(TelnoVanWS.PegasoMobile.OperazioniMobile.Approvazione, HashParams, GestisciTickets, DettaglioTicket, username, HashUtenti) Then
+      If Not controllaAbilitazioneTicket(TelnoVanWS.SelnovanMobile.OperazioniMobile.Approvazione, HashParams, GestisciTickets, DettaglioTicket, username, HashUtenti) Then
         ErrorStatusCode = HttpStatusCode.Unauthorized
         Throw New Exception("Operation denied")
       End If
@@ -500,7 +500,7 @@ Partial Public Class PegasoMobile
         Throw New Exception("Project not found")
       End If
 
-      If Not controllaAbilitazioneTicket(TelnoVanWS.PegasoMobile.OperazioniMobile.ModificaStato, HashParams, GestisciTickets, DettaglioTicket, username, HashUtenti) Then
+      If Not controllaAbilitazioneTicket(TelnoVanWS.SelnovanMobile.OperazioniMobile.ModificaStato, HashParams, GestisciTickets, DettaglioTicket, username, HashUtenti) Then
         ErrorStatusCode = HttpStatusCode.Unauthorized
         Throw New Exception("Operation denied")
       End If

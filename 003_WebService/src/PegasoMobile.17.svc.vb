@@ -98,7 +98,7 @@ Partial Public Class PegasoMobile
                 Throw New Exception("Project not found")
             End If
 
-            If Not controllaAbilitazioneTicket(TelnoVanWS.PegasoMobile.OperazioniMobile.Lettura, zSetupPar, gestisciTicket, ticket, username, utentiPegasoWeb) Then
+            If Not controllaAbilitazioneTicket(TelnoVanWS.SelnovanMobile.OperazioniMobile.Lettura, zSetupPar, gestisciTicket, ticket, username, utentiPegasoWeb) Then
                 httpStatusCode = Net.HttpStatusCode.Unauthorized
                 Throw New Exception("Operation denied")
             End If
@@ -222,7 +222,7 @@ Partial Public Class PegasoMobile
                 Throw New Exception("Project not found")
             End If
 
-            If Not controllaAbilitazioneTicket(TelnoVanWS.PegasoMobile.OperazioniMobile.Lettura, zSetupPar, gestisciTicket, ticket, username, utentiPegasoWeb) Then
+            If Not controllaAbilitazioneTicket(TelnoVanWS.SelnovanMobile.OperazioniMobile.Lettura, zSetupPar, gestisciTicket, ticket, username, utentiPegasoWeb) Then
                 httpStatusCode = Net.HttpStatusCode.Unauthorized
                 Throw New Exception("Operation denied")
             End If

@@ -288,7 +288,7 @@ Partial Class PegasoMobile
 
     End Function
 
-    Public Function getPopUpConfiguration(name As String) As TelnoVanWS.GetResult(Of TelnoVanWS.PegasoMobile.ConfigurazionePopUp) _
+    Public Function getPopUpConfiguration(name As String) As TelnoVanWS.GetResult(Of TelnoVanWS.PegasoPortals.ConfigurazionePopUp) _
         Implements TelnoVanWS.PegasoMobile.IPegasoMobile.getPopUpConfiguration
 
         ' Dichiarazioni delle variabili
@@ -300,13 +300,13 @@ Partial Class PegasoMobile
 
             FunzioniWS.InterceptRequest(ctx)
 
-            Dim conf As New TelnoVanWS.PegasoMobile.ConfigurazionePopUp
+            Dim conf As New TelnoVanWS.PegasoPortals.ConfigurazionePopUp
             Select Case FunzioniWS.RecuperaConfigurazionePopupApp(name, conf)
                 Case TelnoVan.TelnoVan.stResult.Errore
                     retVal = HttpStatusCode.NotFound
-                    Return New GetResult(Of TelnoVanWS.PegasoMobile.ConfigurazionePopUp)(Nothing, "")
+                    Return New GetResult(Of TelnoVanWS.PegasoPortals.ConfigurazionePopUp)(Nothing, "")
                 Case TelnoVan.TelnoVan.stResult.Eseguito
-                    Return New GetResult(Of TelnoVanWS.PegasoMobile.ConfigurazionePopUp)(conf, "")
+                    Return New GetResult(Of TelnoVanWS.PegasoPortals.ConfigurazionePopUp)(conf, "")
                 Case Else
                     retVal = HttpStatusCode.InternalServerError
                     Throw New Exception("er_RecuperaConfigurazionePopupApp")
@@ -315,14 +315,14 @@ Partial Class PegasoMobile
         Catch ex As Exception
             Log(ex)
             ctx.OutgoingResponse.StatusCode = If(retVal = HttpStatusCode.OK, ex.StatusCode, retVal)
-            Return New GetResult(Of TelnoVanWS.PegasoMobile.ConfigurazionePopUp)(Nothing, ex.Message)
+            Return New GetResult(Of TelnoVanWS.PegasoPortals.ConfigurazionePopUp)(Nothing, ex.Message)
         Finally
             If DBMAsterData.State <> System.Data.ConnectionState.Closed Then DBMAsterData.Close()
         End Try
 
     End Function
 
-    Public Function getPopUpdata(data As TelnoVanWS.PegasoMobile.PopUpStatoDati) As TelnoVanWS.GetResult(Of List(Of GenericCodeValue(Of String))) _
+    Public Function getPopUpdata(data As TelnoVanWS.PegasoPortals.PopUpStatoDati) As TelnoVanWS.GetResult(Of List(Of GenericCodeValue(Of String))) _
         Implements TelnoVanWS.PegasoMobile.IPegasoMobile.getPopUpdata
         ' Dichiarazioni delle variabili
         Dim retVal As HttpStatusCode = HttpStatusCode.OK
@@ -342,7 +342,7 @@ Partial Class PegasoMobile
 
             DBMasterData.Close()
 
-            Dim conf As New TelnoVanWS.PegasoMobile.ConfigurazionePopUpCompleta
+            Dim conf As New TelnoVanWS.PegasoPortals.ConfigurazionePopUpCompleta
             Select Case FunzioniWS.RecuperaConfigurazionePopupAppCompleta(data.Configurazione, conf)
                 Case TelnoVan.TelnoVan.stResult.Errore
                     retVal = HttpStatusCode.NotFound

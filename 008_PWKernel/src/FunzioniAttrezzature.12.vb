@@ -450,6 +450,7 @@ Partial Public Class FunzioniAttrezzature
         BloccaUtilizzo = 0
         SbloccaUtilizzo = 1
         LasciaInvariato = 2
+        Si = BloccaUtilizzo
     End Enum
 
     ''' <summary>
@@ -524,6 +525,17 @@ Partial Public Class FunzioniAttrezzature
         InManutenzioneEsternaOrdinario = 15
         InManutenzioneEsternaStraordinario = 16
         NonDisponibile = 17
+        Libero = Disponibile : GIACENZA = Disponibile : STOCCATA = Disponibile : InUso = Disponibile : PresoInCaricoDaDepositoCAR = Disponibile : ProblemaDisponibilitaRisolto = Disponibile
+        AVVARIA = NonDisponibile : Bloccata = NonDisponibile : CONTAMINATA = NonDisponibile : Dismessa = NonDisponibile : FINEVITA = NonDisponibile : Guasta = NonDisponibile
+        ImpegnataPerCommessa = NonDisponibile : InAcquisto = NonDisponibile : InArrivo = NonDisponibile : InComodato = NonDisponibile : InConto = NonDisponibile : InPrestito = NonDisponibile
+        INSTALLAZIONE = NonDisponibile : NONATTIVO = NonDisponibile : OBSOLETO = NonDisponibile : ORDINATO = NonDisponibile : PressoFornitore = NonDisponibile : ProblemaDiProgrammazione = NonDisponibile
+        ProblemaDisponibilita = NonDisponibile : RilevatoRitardoAttrezzaggio = NonDisponibile : Rottamata = NonDisponibile : Rotto = NonDisponibile : SINISTRO = NonDisponibile : SMALTITO = NonDisponibile
+        Smarrita = NonDisponibile : StoricoReso = NonDisponibile : InAttesaRilevazione = NonDisponibile : ControlloInternoOrdinario = InControlloInternoOrdinario : ControlloInternoStraordinario = InControlloInternoStraordinario : ControlloEsternoOrdinario = InControlloEsternoOrdinario
+        ControlloEsternoStraordinario = InControlloEsternoStraordinario : DaCollaudare = NecessitaControlloInternoOrdinario : DaRevisionare = NecessitaControlloInternoOrdinario : DaTarare = NecessitaControlloInternoOrdinario : DaVerificare = NecessitaControlloInternoOrdinario : PERVERIFICA = NecessitaControlloInternoOrdinario
+        NecessitaVerificaDopoImpiegoInLavorazione = NecessitaControlloInternoOrdinario : NecessitaVerificaDopoMovimentazione = NecessitaControlloInternoOrdinario : NecessitaVerificaDopoMovimentazioneUscita = NecessitaControlloInternoOrdinario : InCollaudo = InControlloInternoOrdinario : InRevisione = InControlloInternoOrdinario : InTaratura = InControlloInternoOrdinario
+        InVerifica = InControlloInternoOrdinario : INMANUTENZIONE = InManutenzioneInternaOrdinario : InRiparazione = InManutenzioneInternaOrdinario : Manut_STRAORDINARIA = InManutenzioneInternaStraordinario : PERMANUTENZIONE = NecessitaManutenzioneInternaOrdinario : PERPULIZIA = NecessitaManutenzioneInternaOrdinario
+        inManutenzioneEsternoOrdinario = InManutenzioneEsternaOrdinario : inManutenzioneEsternoStraordinario = InManutenzioneEsternaStraordinario : inManutenzioneInternoOrdinario = InManutenzioneInternaOrdinario : inManutenzioneInternoStraordinario = InManutenzioneInternaStraordinario : NecessitaManutenzioneEsternoOrdinario = NecessitaManutenzioneEsternaOrdinario : NecessitaManutenzioneEsternoStraordinario = NecessitaManutenzioneEsternaStraordinario
+        NecessitaManutenzioneInternoOrdinario = NecessitaManutenzioneInternaOrdinario : NecessitaManutenzioneInternoStraordinario = NecessitaManutenzioneInternaStraordinario
     End Enum
 
     Public Enum TipoCicloContrManutenAttrezzatura As Integer
@@ -532,6 +544,7 @@ Partial Public Class FunzioniAttrezzature
         Utilizzo = 2
         InizioUtilizzo = 3
         FineUtilizzo = 4
+        Cambio_Combinazione_Pressa_Stampo = 5
     End Enum
 
     ''' <summary>

@@ -116,4 +116,37 @@ Partial Public Class FunzioniCalendario
         Return RecuperaGiornoCalendarioProduzioneDaData(DBdata, DBdataTran, Data, Impianto).Chiave > 0
     End Function
 
+    ''' <summary>Date (yyyyMMdd) of the working day with the given progressive number in the plant's calendar (empty: general); 0 when missing.</summary>
+    Public Function recuperaDataGiornoLavDaProgressivo(ByRef DBdata As Odbc.OdbcConnection, ByVal Progressivo As Integer, ByVal Impianto As String) As Integer
+        Try
+            Dim Cmd As New Odbc.OdbcCommand("SELECT MIN(DATA) FROM dt_calendar_prz WHERE (DITTA='' OR DITTA=?) AND IMPIANTO=? AND PROGRESSIVO=? AND TIPOGIORNO NOT IN ('F','V')", DBdata)
+            Cmd.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
+            Cmd.Parameters.AddWithValue("@IMPIANTO", Impianto & "")
+            Cmd.Parameters.AddWithValue("@PROGRESSIVO", Progressivo)
+            Dim Valore As Object = Cmd.ExecuteScalar()
+            Return If(Valore Is Nothing OrElse IsDBNull(Valore), 0, CInt(Valore))
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+            Return 0
+        End Try
+    End Function
+
+    ''' <summary>Pauses (dt_calendar_pause) of the plant, and the general ones, valid on some day between DataDa and DataA (yyyyMMdd; 0 validity end = open).</summary>
+    Public Function RecuperaPauseRangeGiorni(ByRef DBdata As Odbc.OdbcConnection, ByVal Impianto As String, ByVal DataDa As Integer, ByVal DataA As Integer) As List(Of Pausa)
+        Dim Lista As New List(Of Pausa)
+        Try
+            Dim Cmd As New Odbc.OdbcCommand("SELECT * FROM dt_calendar_pause WHERE (DITTA='' OR DITTA=?) AND (IMPIANTO='' OR IMPIANTO=?) AND VALIDITADA<=? AND (VALIDITAA=0 OR VALIDITAA>=?) ORDER BY ORAINIZIO", DBdata)
+            For Each V As Object In New Object() {Login.Azienda & "", Impianto & "", DataA, DataDa} : Cmd.Parameters.AddWithValue("@P", V) : Next
+            Dim Tab As New DataTable
+            Call New Odbc.OdbcDataAdapter(Cmd).Fill(Tab)
+            For Each R As DataRow In Tab.Rows
+                Lista.Add(New Pausa With {.Chiave = R("CHIAVE"), .Impianto = R("IMPIANTO") & "", .ValiditaDa = CInt(Val(R("VALIDITADA") & "")), .ValiditaA = CInt(Val(R("VALIDITAA") & "")),
+                                          .Descrizione = R("DESCRIZIONE") & "", .OraInizio = LeggiOra(R("ORAINIZIO")), .OraFine = LeggiOra(R("ORAFINE"))})
+            Next
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+        End Try
+        Return Lista
+    End Function
+
 End Class

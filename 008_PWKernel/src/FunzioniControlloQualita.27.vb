@@ -12,6 +12,9 @@ Partial Public Class FunzioniControlloQualita
         NessunOrdine
         Fittizio
         RicevutoDaCliente
+        InUscita = 6 : Interno = Produzione : LottoDiSemilavorato = Produzione : LottoWIP = Produzione : Produzione_Stocc = Produzione : SemilavoratoIN = Produzione
+        LottoDiAcquistoFornitore = Acquisto : LottoMateriaPrima = Acquisto : LottoPrimoAcquisto = Acquisto : Materiale = Acquisto : LOTTO_PRODUZIONE_FORNITORE = ContoLavoro : LottoContoLavoro = ContoLavoro
+        LottoDiAcquistoFornitoreContoLavoro = ContoLavoro : LottoDiProduzioneContoLavoroFornitore = ContoLavoro : Merci_in_Conto_Lavorazione_da_Conto_Lavoro = ContoLavoro : nd = NessunOrdine : Genericolotto = NessunOrdine
     End Enum
 
     ''' <summary>
@@ -37,6 +40,8 @@ Partial Public Class FunzioniControlloQualita
         Inventario
         OrdineTerzista
         OrdineAcquisto
+        Default_NessunRiferimento = Nessuno : NessunRiferimento = Nessuno : Ordine = ProduzioneInterna : Ordine_Produzione = ProduzioneInterna : OrdineCommessa = ProduzioneInterna : OrdineProduzione = ProduzioneInterna
+        ORIGINE_ORDINE_PRODUZIONE = ProduzioneInterna : RIGA_ORDINE_PRODUZIONE = ProduzioneInterna : OrdineLavorazione = OrdineTerzista : RigaDDT_Fornitore = DDTFornitore
     End Enum
 
     Public Enum TipoDestinazionePrelievo
@@ -56,6 +61,9 @@ Partial Public Class FunzioniControlloQualita
         ScaricoComponentiImpiegatiDaTerzistaInTransito
         PrelievoDaTerzista
         PrelievoDaTerzistaInTransito
+        ConsumoProduzione = DistintaOrdineProdPrelievo : ComponenteGALDANEX = DistintaOrdineProdPrelievo : DistintaOrdineProduzione = DistintaOrdineProdPrelievo : prelievo_diretto_da_ordine = DistintaOrdineProdPrelievo : prelievo_per_produzione = DistintaOrdineProdPrelievo : PrelievoPerProduzione = DistintaOrdineProdPrelievo
+        RigaComponenteDistintaOrdine = DistintaOrdineProdPrelievo : RigaComponenteDistintaOrdineReso = DistintaOrdineProdCarico : ProduzioneODLOck = DistintaOrdineProdImpegno : LottoDiProduzione = OrdineProduzioneMovimentazione : Produzione = OrdineProduzioneMovimentazione : DistintaMDOConto = ScaricoComponentiImpiegatiDaTerzista
+        SCARICO_C_LAVORO_DA_FASE_PRODUZIONE = ScaricoComponentiImpiegatiDaTerzista : PrelievoSemilavoratoFornitore = PrelievoDaTerzista : ScorteSottoLinea = DistintaOrdineProdTrasferimento : versoproduzione = DistintaOrdineProdTrasferimento
     End Enum
 
     ''' <summary>
@@ -118,6 +126,7 @@ Partial Public Class FunzioniControlloQualita
         Selezione
         Numerica
         Temporale
+        BooleanoOkNO = Booleana : CONFORMITA = Booleana : SiNo = Booleana : Numerico = Numerica : Numero = Numerica : Tempo = Temporale
     End Enum
 
     ''' <summary>
@@ -133,6 +142,10 @@ Partial Public Class FunzioniControlloQualita
         InizioProdPezziOra
         InizioProdCambioScatola
         InizioProdCambioScaPzH
+        CAMBIO_SCATOLA = CampioScatola : CambioScatola = CampioScatola : CICLO_PRODUZIONE = CicloProd : CicloProduzione = CicloProd : FINE_PRODUZIONE = FineProd : FineProduzione = FineProd
+        FrequenzaOraria = PezziOra : PEZZI_ORE = PezziOra : PezziOre = PezziOra : INIZIO_PRODUZIONE = InizioProd : InizioProduzione = InizioProd : INIZIO_PRODUZIONE_CAMBIO_SCATOLA = InizioProdCambioScatola
+        InizioProduzione_CambioScatola = InizioProdCambioScatola : INIZIO_PRODUZIONE_CAMBIO_SCATOLA_PEZZI_ORE = InizioProdCambioScaPzH : InizioProduzione_CambioScatola_PezziOre = InizioProdCambioScaPzH : InizioProdCambioScatolaFreqOraria = InizioProdCambioScaPzH : INIZIO_PRODUZIONE_PEZZI_ORE = InizioProdPezziOra : InizioProduzione_PezziOre = InizioProdPezziOra
+        InizioProdFreqOraria = InizioProdPezziOra
     End Enum
 
     ''' <summary>
@@ -156,6 +169,8 @@ Partial Public Class FunzioniControlloQualita
         Negativo = 2
         PositivoForzato = 3
         NegativoForzato = 4
+        OK = Positivo : OKppressoCampioni = Positivo : POSITIVO_OK_PRODUZIONE = Positivo : POSITIVO_SCATOLA = Positivo : POSITIVOCONDEROGA = PositivoForzato : NEGATIVO_OK_PRODUZIONE = Negativo
+        NEGATIVO_SCATOLA = Negativo : NegativoppressoCampioni = Negativo : NEGATIVOCONDEROGA = NegativoForzato
     End Enum
 
     ''' <summary>
@@ -278,6 +293,7 @@ Partial Public Class FunzioniControlloQualita
         FinaleProduzione
         Riqualifica
         RiceTerzista
+        CQ_CONTROLLIPROCESSO = inProduzione : Iniziale = 6
     End Enum
 
     ''' <summary>
@@ -292,6 +308,7 @@ Partial Public Class FunzioniControlloQualita
         Ridotto
         Rinforzato
         Discontinuo
+        nessuno = NoControllo : NonIspezionareMai = NoControllo
     End Enum
 
     Public Structure CapitolatoControllo

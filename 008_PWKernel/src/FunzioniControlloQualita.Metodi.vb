@@ -36,4 +36,29 @@ Partial Public Class FunzioniControlloQualita
         End Try
     End Function
 
+    ' Outcome of the pick-completion check as some callers name it.
+    Public Enum EsitoControlloPartite
+        OK = ResultContrComplPrelievi.PrelieviCompletati
+    End Enum
+
+    ' The serial number row (dt_lotti_sn) of a product; empty (Chiave 0) when missing or on error.
+    Public Function RecuperaTestataSerialeLottoDaProdottoSeriale(ByRef DBdata As OdbcConnection, ByVal CodiceProdotto As String, ByVal Seriale As String) As TestataSerialeLotto
+        Dim Testata As New TestataSerialeLotto
+        Try
+            Dim Cmd As New OdbcCommand("SELECT * FROM dt_lotti_sn WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND CODICEPRODOTTO=? AND SERIALE=? ORDER BY CHIAVE DESC", DBdata)
+            For Each V As Object In New Object() {Login.Azienda & "", CodiceProdotto & "", Seriale & ""} : Cmd.Parameters.AddWithValue("@P", V) : Next
+            Dim Tab As New DataTable
+            Call New OdbcDataAdapter(Cmd).Fill(Tab)
+            If Tab.Rows.Count = 0 Then Return Testata
+            Dim R As DataRow = Tab.Rows(0)
+            Testata.Chiave = R("CHIAVE") : Testata.Seriale = R("SERIALE") & "" : Testata.DataSeriale = CInt(Val(R("DATASERIALE") & ""))
+            Testata.TipoOrigine = CInt(Val(R("TIPOORIGINE") & "")) : Testata.ChiaveOrigine = CInt(Val(R("CHIAVEORIGINE") & "")) : Testata.CodiceProdotto = R("CODICEPRODOTTO") & ""
+            Testata.ChiaveTestataLotto = CInt(Val(R("CHIAVETESTATALOTTO") & "")) : Testata.StatoSeriale = CInt(Val(R("STATOSERIALE") & ""))
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+            Testata = New TestataSerialeLotto
+        End Try
+        Return Testata
+    End Function
+
 End Class

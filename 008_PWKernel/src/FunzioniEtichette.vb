@@ -45,6 +45,7 @@ Public Class FunzioniEtichette
         OrdineTerzista
         ResoComm 'il riferimento e' CHIAVE di dt_reso
         OrdineAcquisto
+        VERSAMENTO_PRODUZIONE = ProduzioneInterna
     End Enum
 
     ''' <summary>
@@ -88,6 +89,7 @@ Public Class FunzioniEtichette
         GALDANEX_KIT_INTERNA = 33
         GALDANEX_SAGOM_INT = 34
         GALDANEX_SAGOM_EST = 35
+        ETICHETTA_LOTTO = 36 : IngressoProduzione = 37
     End Enum
 
     ''' <summary>
@@ -2657,6 +2659,7 @@ Public Class FunzioniEtichette
         Nessuna = 0
         Inserisci = 1
         Usa = 2
+        NonDefinito = Nessuna : StampaConInserimento = Inserisci : StampaConUtilizzoOggettoEsistente = Usa : StampaSenzaInserimento = 3
     End Enum
     ''' <summary>
     ''' In-memory copy of a dt_label_pallet row. PwInDate holds the insert date as an eight-digit

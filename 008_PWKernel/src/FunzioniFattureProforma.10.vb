@@ -149,7 +149,7 @@ Partial Public Class FunzioniFattureProforma
                                                      ByVal ChiaveFattura As Integer, _
                                                      ByVal Nota As String, _
                                                      ByVal TipoNota As FunzioniCommenti.TipoNota, _
-                                                     ByVal RiportaSuFattura As Boolean) As Boolean
+                                                     Optional ByVal RiportaSuFattura As Boolean = True) As Boolean
         Try
             Dim LibCommenti As New FunzioniCommenti(Login)
             Dim Campi As New Hashtable

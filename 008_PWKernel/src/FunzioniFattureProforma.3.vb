@@ -7,7 +7,7 @@ Partial Public Class FunzioniFattureProforma
     ''' Opens both databases in separate transactions and commits them only when the archiving
     ''' overload returns a key above 0; on any failure both are rolled back and 0 is returned.
     ''' </summary>
-    Public Function ArchiviaDocFatturaProforma(ByVal ChiaveFattura As String, ByVal IndirizzoFileTemporaneo As String, ByVal InsInAreaTransitoInvioMail As Boolean, ByVal InsertAllegato As Boolean, ByVal OriginalUploadedFile As String) As Integer
+    Public Function ArchiviaDocFatturaProforma(ByVal ChiaveFattura As String, ByVal IndirizzoFileTemporaneo As String, Optional ByVal InsInAreaTransitoInvioMail As Boolean = False, Optional ByVal InsertAllegato As Boolean = False, Optional ByVal OriginalUploadedFile As String = "") As Integer
         Dim DBDati As New OdbcConnection
         Dim DBDatiTran As OdbcTransaction = Nothing
         Dim DBArchivio As New OdbcConnection

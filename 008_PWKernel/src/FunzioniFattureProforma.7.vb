@@ -234,7 +234,7 @@ Partial Public Class FunzioniFattureProforma
         End Try
     End Function
 
-    Public Function RecuperaRigaFatturaProforma(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaFatturaProforma
+    Public Function RecuperaRigaFatturaProforma(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = True, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaFatturaProforma
         Try
             Return RecuperaRigaFatturaProforma(DBdata, Nothing, Chiave, RecuperaNote, ModalitaRecuperaNote)
         Catch ex As Exception
@@ -243,7 +243,7 @@ Partial Public Class FunzioniFattureProforma
         End Try
     End Function
 
-    Public Function RecuperaRigaFatturaProforma(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaFatturaProforma
+    Public Function RecuperaRigaFatturaProforma(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = True, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaFatturaProforma
         Try
             Dim RigaRisultante As New RigaFatturaProforma
 
@@ -307,7 +307,7 @@ Partial Public Class FunzioniFattureProforma
         End Try
     End Function
 
-    Public Function RecuperaRigheFatturaProforma(ByRef DBdata As OdbcConnection, ByVal ChiaveFattura As Integer, ByVal FiltroProdotto As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota, Optional ByVal FiltroTipoRiga As String = "") As System.Collections.ArrayList
+    Public Function RecuperaRigheFatturaProforma(ByRef DBdata As OdbcConnection, ByVal ChiaveFattura As Integer, Optional ByVal FiltroProdotto As String = "", Optional ByVal RecuperaNote As Boolean = True, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html, Optional ByVal FiltroTipoRiga As String = "") As System.Collections.ArrayList
         Try
             Return RecuperaRigheFatturaProforma(DBdata, Nothing, ChiaveFattura, FiltroProdotto, RecuperaNote, ModalitaRecuperaNote, FiltroTipoRiga)
         Catch ex As Exception
@@ -316,7 +316,7 @@ Partial Public Class FunzioniFattureProforma
         End Try
     End Function
 
-    Public Function RecuperaRigheFatturaProforma(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveFattura As Integer, ByVal FiltroProdotto As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota, Optional ByVal FiltroTipoRiga As String = "") As System.Collections.ArrayList
+    Public Function RecuperaRigheFatturaProforma(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveFattura As Integer, Optional ByVal FiltroProdotto As String = "", Optional ByVal RecuperaNote As Boolean = True, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html, Optional ByVal FiltroTipoRiga As String = "") As System.Collections.ArrayList
         Try
             Dim ListaRigheRisultanti As New ArrayList
             Dim funzCommenti As New FunzioniCommenti(Login)

@@ -132,3 +132,47 @@ Partial Public Class FunzioniFattureVendita
     End Function
 
 End Class
+
+Partial Public Class FunzioniFattureVendita
+
+    ' Row entered from the invoice screen: own connections and transaction, then the full insert.
+    Public Function InserisciRigaFatturaVendita(ByVal ChiaveFattura As Integer, ByVal NumeroFattura As String, ByVal DataFattura As Integer, ByVal ChiaveRigaDDT As Integer, ByVal ChiaveDDT As Integer,
+                                                ByVal ChiaveRigaOrdine As Integer, ByVal ChiaveOrdine As Integer, ByVal CausaleVendita As String, ByVal Magazzino As String, ByVal Intestatario As String,
+                                                ByVal ClienteFatturazione As String, ByVal ClienteSpedizione As String, ByVal Valuta As String, ByVal DataConsegnaRichiesta As Integer, ByVal TipoProdotto As String,
+                                                ByVal TipoRiga As TipoRigaCicloAttivo, ByVal Prodotto As String, ByVal UnitaMisura As String, ByVal Quantita As Decimal, ByVal Prezzo As Decimal,
+                                                ByVal Sconto1 As Decimal, ByVal Sconto2 As Decimal, ByVal Sconto3 As Decimal, ByVal Sconto4 As Decimal, ByVal Sconto5 As Decimal, ByVal Sconto6 As Decimal,
+                                                ByVal Sconto7 As Decimal, ByVal Sconto8 As Decimal, ByVal Sconto9 As Decimal, ByVal ScontoNC As Decimal, ByVal Riferimenti As String, ByVal DataRiferimenti As Integer,
+                                                ByVal CodiceIva As String, ByVal Peso As Decimal, ByVal Colli As Decimal, ByVal Capozona As String, ByVal ProvvigioneCapozona As Decimal, ByVal Agente As String,
+                                                ByVal ProvvigioneAgente As Decimal, ByVal Negozio As String, ByVal ProvvigioneNegozio As Decimal, ByVal Nota As String, ByVal RiportaNotaSuFattura As Boolean,
+                                                ByVal Promozione As Integer, ByVal DistintaBase As String, ByVal Coupon As Integer, ByVal Omaggio As Boolean, ByVal AggiornaTestataFattura As Boolean,
+                                                Optional ByVal distintapref As Boolean = False, Optional ByVal distintapref2 As Boolean = False, Optional ByVal stampaDetDist As Boolean = False, Optional ByVal descBase As String = "",
+                                                Optional ByVal CodiceMegaConsorzio As String = "", Optional ByVal CodiceAssociazione As String = "", Optional ByVal CodiceAreaManager As String = "", Optional ByVal ScontoPag As Decimal = 0D,
+                                                Optional ByVal TipoSconto As FunzioniModalitaPagamento.tipoScontoPag = Nothing, Optional ByVal AggiornaScCliSeNec As Boolean = True, Optional ByVal CodiceCentrodicosto As String = "",
+                                                Optional ByVal CodiceVocedicosto As String = "", Optional ByVal CodiceContoStandard As String = "", Optional ByVal Cambio As Decimal = 1D, Optional ByVal Trasporto As Integer = 0,
+                                                Optional ByVal MegaConsorzio As String = "", Optional ByVal UMRif As String = "", Optional ByVal UMVend As String = "", Optional ByVal QtaVend As Decimal = 0D, Optional ByVal PrezVend As Decimal = 0D,
+                                                Optional ByVal ScontoOmaggio As Boolean = False, Optional ByVal MadeInOri As String = "", Optional ByVal OriPref As FunzioniProdotti.OriginePreferenziale = FunzioniProdotti.OriginePreferenziale.NonImpostato,
+                                                Optional ByVal CostoStandard As Decimal = 0D, Optional ByVal ControlloVarpryExSC As Boolean = True) As Integer
+        Dim Lettura As OdbcConnection = Nothing
+        Dim Chiave As Integer = -1
+        Try
+            Lettura = FvConnessione()
+            If Not FvInTransazione(Function(Cn, Tr)
+                                       Chiave = InserisciRigaFatturaVendita(Lettura, Cn, Tr, ChiaveFattura, NumeroFattura, DataFattura, ChiaveRigaDDT, ChiaveDDT, ChiaveRigaOrdine, ChiaveOrdine, CausaleVendita, Magazzino,
+                                           Intestatario, ClienteFatturazione, ClienteSpedizione, Valuta, DataConsegnaRichiesta, TipoProdotto, TipoRiga, Prodotto, UnitaMisura, Quantita, Prezzo, Sconto1, Sconto2, Sconto3,
+                                           Sconto4, Sconto5, Sconto6, Sconto7, Sconto8, Sconto9, ScontoNC, Riferimenti, DataRiferimenti, CodiceIva, Peso, Colli, Capozona, ProvvigioneCapozona, Agente, ProvvigioneAgente,
+                                           Negozio, ProvvigioneNegozio, Nota, RiportaNotaSuFattura, Promozione, DistintaBase, Coupon, Omaggio, AggiornaTestataFattura, True, False, distintapref, distintapref2,
+                                           TipoRiga = TipoRigaCicloAttivo.Prodotto, descBase, CodiceMegaConsorzio, CodiceAssociazione, CodiceAreaManager, ScontoPag, TipoSconto, AggiornaScCliSeNec, CodiceCentrodicosto,
+                                           CodiceVocedicosto, CodiceContoStandard, Cambio, 0, MegaConsorzio, "", If(UMVend = "", UnitaMisura, UMVend), If(QtaVend = 0, Quantita, QtaVend), If(PrezVend = 0, Prezzo, PrezVend),
+                                           False, MadeInOri, OriPref, 0D, True)
+                                       Return Chiave > 0
+                                   End Function) Then Return -1
+            Return Chiave
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+            Return -1
+        Finally
+            If Lettura IsNot Nothing Then Lettura.Close()
+        End Try
+    End Function
+
+End Class

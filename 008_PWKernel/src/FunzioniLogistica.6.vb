@@ -397,6 +397,7 @@ Partial Public Class FunzioniLogistica
         NessunMancante = 0
         MancantiSuOrdine = 1
         MancantiSuSettimana = 2
+        Mancanti = MancantiSuOrdine : Ordine = MancantiSuOrdine : Settimana = MancantiSuSettimana : MancantiSubOrdini = 3 : Quantita = 4 : QuantitaSettimane = 5
     End Enum
     ''' <summary>
     ''' Sbloccato always passes the check. Bloccato is never suggested. Riaperto is checked
@@ -417,6 +418,7 @@ Partial Public Class FunzioniLogistica
     Public Enum TipoComponenteImpegno As Integer
         Distinta = 0
         Imballo = 1
+        ComponenteDistintaBase = Distinta : Prodotto = 2 : Versato = 3
     End Enum
 #End Region
 End Class

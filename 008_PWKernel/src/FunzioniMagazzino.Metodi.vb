@@ -29,4 +29,17 @@ Partial Public Class FunzioniMagazzino
         End Try
     End Function
 
+    ' STATOLISTA values a list takes while it must not be exported.
+    Public Enum StatoExportLista
+        Bloccato = StatoListaMovimentazione.Sospeso
+        PreparazioneSemilavorato = 9
+    End Enum
+
+    ' The open inventory (not closed) with the latest date; empty (Chiave 0) when there is none.
+    Public Function RecuperaUltimoInvetarioAperto(ByRef DBdata As OdbcConnection) As Inventario
+        Dim Aperti As List(Of Inventario) = RecuperaInventariAperti(DBdata, Nothing)
+        If Aperti Is Nothing OrElse Aperti.Count = 0 Then Return New Inventario
+        Return Aperti.OrderByDescending(Function(I) I.DataInventario).ThenByDescending(Function(I) I.Chiave).First
+    End Function
+
 End Class

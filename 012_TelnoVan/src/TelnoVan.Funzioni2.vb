@@ -160,7 +160,7 @@ Partial Public Class TelnoVan
 		Return GetFunctions(Applicazione, Gruppo, UseUser)
 	End Function
 
-	Public Function GetParameters(ByRef DB As OdbcConnection, ByVal Applicazione As String, ByVal Gruppo As String, ByVal UseUser As Boolean) As Dictionary(Of String, String)
+	Public Function GetParameters(ByRef DB As OdbcConnection, ByVal Applicazione As String, Optional ByVal Gruppo As String = "", Optional ByVal UseUser As Boolean = True) As Dictionary(Of String, String)
 		Return GetFunctions(DB, Applicazione, Gruppo, UseUser)
 	End Function
 

@@ -11,6 +11,9 @@ Namespace SelnovanMobile
         Coinvolgi
         Approvazione
         CambioDate
+        ModificaStato = CambiaStato
+        Lettura
+        ModificaAttivitaTicket
     End Enum
 
     Public Enum tipoRigaNota
