@@ -114,7 +114,7 @@ Partial Public Class OperazioniFattureProforma
                     ' Validity is checked against today, passed as an eight-digit yyyyMMdd
                     ' integer, not against the invoice or delivery date. Edit mode passes the
                     ' row's currency. A blank sales unit is passed when none applies.
-                    Scaglione = FunzioniListini.RecuperaScaglioneValiditaAl(DBData, Nothing, RigaFatturaProforma.Prodotto, CInt(Date.Now.ToString("yyyyMMdd")), QuantitaVendita, RigaFatturaProforma.Valuta, AnagraficaMittente.Tipo, TipoOrdine.VENDITAIMMEDIATA, AnagraficaMittente.Codice, AnagraficaMittente.ClienteFatturazione, AnagraficaMittente.CategoriaAppartenenza, AnagraficaMittente.Consorzio, AnagraficaMittente.Associazione, "", False, ListinoVendita, , If(UMVendita.UM, "").Trim)
+                    Scaglione = FunzioniListini.RecuperaScaglioneValiditaAl(DBData, Nothing, RigaFatturaProforma.Prodotto, CInt(Date.Now.ToString("yyyyMMdd")), QuantitaVendita, RigaFatturaProforma.Valuta, AnagraficaMittente.Tipo, TipoOrdine.VENDITAIMMEDIATA, AnagraficaMittente.Codice, AnagraficaMittente.ClienteFatturazione, AnagraficaMittente.CategoriaAppartenenza, AnagraficaMittente.Consorzio, AnagraficaMittente.Associazione, "", False, ListinoVendita, , If(UMVendita.UM, "").Trim, 0)
                 End If
                 ' TipoRigaAttiva starts from the stored row, and a posted tiporiga overrides it
                 ' below.
@@ -174,7 +174,7 @@ Partial Public Class OperazioniFattureProforma
 
                         ' Same lookup as in edit mode, but here with the header currency and the
                         ' posted product code.
-                        Scaglione = FunzioniListini.RecuperaScaglioneValiditaAl(DBData, Nothing, Prodotto.Codice, CInt(Date.Now.ToString("yyyyMMdd")), QuantitaVendita, TestataFatturaProforma.Valuta, AnagraficaMittente.Tipo, TipoOrdine.VENDITAIMMEDIATA, AnagraficaMittente.Codice, AnagraficaMittente.ClienteFatturazione, AnagraficaMittente.CategoriaAppartenenza, AnagraficaMittente.Consorzio, AnagraficaMittente.Associazione, "", False, ListinoVendita, , If(UMVendita.UM, "").Trim)
+                        Scaglione = FunzioniListini.RecuperaScaglioneValiditaAl(DBData, Nothing, Prodotto.Codice, CInt(Date.Now.ToString("yyyyMMdd")), QuantitaVendita, TestataFatturaProforma.Valuta, AnagraficaMittente.Tipo, TipoOrdine.VENDITAIMMEDIATA, AnagraficaMittente.Codice, AnagraficaMittente.ClienteFatturazione, AnagraficaMittente.CategoriaAppartenenza, AnagraficaMittente.Consorzio, AnagraficaMittente.Associazione, "", False, ListinoVendita, , If(UMVendita.UM, "").Trim, 0)
                     End If
                 End If
             End If

@@ -33,10 +33,10 @@ Partial Public Class Access
 			Dim AuthorizationHeader As String = ""
 			'Verify mandatory input parameters
 			If Data Is Nothing OrElse Not Data.Valid Then
-				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.EX_InvalidData)
+				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.Generic.EX_InvalidData)
 			End If
 			If Data.OldPassword = Data.NewPassword Then
-				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.EX_NewOldPassword)
+				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.Generic.EX_NewOldPassword)
 			End If
 
 			Dim LoggedUsername As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(Me.ctx, "pw-user")
@@ -49,7 +49,7 @@ Partial Public Class Access
 			If Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.NONE, AuthorizationHeader) AndAlso
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.SSO, AuthorizationHeader) AndAlso
 			   TelnoVanWS.TelnoVanWS.ExtAuthSchemas.All(Function(Schema) Not TelnoVanWS.TelnoVanWS.CheckAuthentication(Schema, AuthorizationHeader)) Then
-				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Resources.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, AuthorizationHeader)
+				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, AuthorizationHeader)
 			End If
 
 			DBAuth.ConnectionString = PWLogin.DBString
@@ -107,11 +107,11 @@ Partial Public Class Access
 				' exist. A missing record fails first as a generic error.
 				If UserLocked Then
 					Me.ctx.OutgoingResponse.StatusCode = HttpStatusCode.Forbidden
-					Return New GetResult(Of Boolean)(False, Resources.IN_LockedUser)
+					Return New GetResult(Of Boolean)(False, Resources.Generic.IN_LockedUser)
 				End If
 			Else
 				Me.ctx.OutgoingResponse.StatusCode = HttpStatusCode.NotFound
-				Return New GetResult(Of Boolean)(False, Resources.IN_NoLogin)
+				Return New GetResult(Of Boolean)(False, Resources.Generic.IN_NoLogin)
 			End If
 
 			Dim UserSturct = FunzioniPegasoWeb.RecuperaUtente(DBAuth, PWLogin.Utente)
@@ -131,7 +131,7 @@ Partial Public Class Access
 			' The new password must reach at least the required level. Comparing it with
 			' Nessuna always passes unless CalcPwdComplexity can return a lower value.
 			If TelnoVan.TelnoVan.CalcPwdComplexity(Data.NewPassword) < Complexity Then
-				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.EX_PasswordComplexity)
+				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.Generic.EX_PasswordComplexity)
 			End If
 
 			' The transaction starts only after the checks that read without writing.
@@ -140,11 +140,11 @@ Partial Public Class Access
 			PwdTransaction = DBAuth.BeginTransaction()
 
 			If Not PWPassMan.VerifyPWD(DBAuth, PwdTransaction, Data.OldPassword.Trim(), UserSturct.Password, UserSturct.Codice) Then
-				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.EX_WrongOldPsw)
+				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.Generic.EX_WrongOldPsw)
 			End If
 
 			If Not PWPassMan.CheckPWDHistory(DBAuth, PwdTransaction, Data.NewPassword.Trim(), UserSturct.Codice) Then
-				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.EX_RecentPassword)
+				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.Generic.EX_RecentPassword)
 			End If
 
 			If Not FunzioniPegasoWeb.ModificaPasswordUtente(DBAuth, PwdTransaction, UserSturct.Codice, Data.NewPassword, Data.Token, Date.MinValue) Then
@@ -185,7 +185,7 @@ Partial Public Class Access
 			Dim AuthorizationHeader As String = ""
 			'Verify mandatory input parameters
 			If Data Is Nothing OrElse (Data.User.IsEmpty AndAlso Data.Mail.IsEmpty) Then
-				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.EX_InvalidData)
+				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.Generic.EX_InvalidData)
 			End If
 
 			AuthorizationHeader = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(Me.ctx, "Authorization")
@@ -195,12 +195,12 @@ Partial Public Class Access
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.SSO, AuthorizationHeader) AndAlso
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.BasicNoRole, AuthorizationHeader) AndAlso
 			   TelnoVanWS.TelnoVanWS.ExtAuthSchemas.All(Function(Schema) Not TelnoVanWS.TelnoVanWS.CheckAuthentication(Schema, AuthorizationHeader)) Then
-				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Resources.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, AuthorizationHeader)
+				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, AuthorizationHeader)
 			End If
 
 			' The reset URL is required before any database work, so a missing setting fails
 			' without opening a connection.
-			Dim UrlResetPass As String = Configuration.ConfigurationManager.AppSettings("URL_RESET_PASSWORD")
+			Dim UrlResetPass As String = System.Configuration.ConfigurationManager.AppSettings("URL_RESET_PASSWORD")
 			If UrlResetPass.IsEmpty Then Throw WSDescException.GenericError("Configurazione URL_RESET_PASSWORD mancante")
 
 			DBAuth.ConnectionString = PWLogin.DBString
@@ -268,7 +268,7 @@ Partial Public Class Access
 			Dim AuthorizationHeader As String = ""
 			'Verify mandatory input parameters
 			If Token Is Nothing OrElse Token.IsEmpty Then
-				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.EX_InvalidData)
+				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.Generic.EX_InvalidData)
 			End If
 
 			AuthorizationHeader = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(Me.ctx, "Authorization")
@@ -276,7 +276,7 @@ Partial Public Class Access
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.SSO, AuthorizationHeader) AndAlso
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.BasicNoRole, AuthorizationHeader) AndAlso
 			   TelnoVanWS.TelnoVanWS.ExtAuthSchemas.All(Function(Schema) Not TelnoVanWS.TelnoVanWS.CheckAuthentication(Schema, AuthorizationHeader)) Then
-				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Resources.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, AuthorizationHeader)
+				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, AuthorizationHeader)
 			End If
 
 			DBAuth.ConnectionString = PWLogin.DBString
@@ -298,12 +298,12 @@ Partial Public Class Access
 					Throw WSDescException.GenericError("er_RecuperaRichiestaResetPassword Token: '{0}'", Token)
 				Case TelnoVan.TelnoVan.stResult.NonPresente
 					Me.ctx.OutgoingResponse.StatusCode = HttpStatusCode.NotFound
-					Return New GetResult(Of TelnoVanWS.Access.ResetPasswordInfo)(Nothing, Resources.IN_NotFound)
+					Return New GetResult(Of TelnoVanWS.Access.ResetPasswordInfo)(Nothing, Resources.Generic.IN_NotFound)
 				Case Else
 					' The comparison is strict: a request whose expiry equals the current
 					' local time is still valid.
 					If RichiestaResetPass.DataScadenza < Date.Now Then
-						Throw WSDescException.NoLog(HttpStatusCode.Forbidden, Resources.EX_TokenExipred)
+						Throw WSDescException.NoLog(HttpStatusCode.Forbidden, Resources.Generic.EX_TokenExipred)
 					End If
 
 					Dim Info As New TelnoVanWS.Access.ResetPasswordInfo
@@ -354,7 +354,7 @@ Partial Public Class Access
 			Dim AuthorizationHeader As String = ""
 			'Verify mandatory input parameters
 			If Data Is Nothing OrElse Data.Token.IsEmpty OrElse Data.NewPassword.IsEmpty Then
-				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.EX_InvalidData)
+				Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.Generic.EX_InvalidData)
 			End If
 
 			AuthorizationHeader = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(Me.ctx, "Authorization")
@@ -362,7 +362,7 @@ Partial Public Class Access
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.SSO, AuthorizationHeader) AndAlso
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.BasicNoRole, AuthorizationHeader) AndAlso
 			   TelnoVanWS.TelnoVanWS.ExtAuthSchemas.All(Function(Schema) Not TelnoVanWS.TelnoVanWS.CheckAuthentication(Schema, AuthorizationHeader)) Then
-				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Resources.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, AuthorizationHeader)
+				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, AuthorizationHeader)
 			End If
 
 			DBAuth.ConnectionString = PWLogin.DBString
@@ -376,11 +376,11 @@ Partial Public Class Access
 					Throw WSDescException.GenericError("er_RecuperaRichiestaResetPassword Token: '{0}'", Data.Token)
 				Case TelnoVan.TelnoVan.stResult.NonPresente
 					Me.ctx.OutgoingResponse.StatusCode = HttpStatusCode.NotFound
-					Return New GetResult(Of Boolean)(False, Resources.IN_NotFound)
+					Return New GetResult(Of Boolean)(False, Resources.Generic.IN_NotFound)
 				Case Else
 					If RichiestaResetPass.DataScadenza < Date.Now Then
 						Me.ctx.OutgoingResponse.StatusCode = HttpStatusCode.Forbidden
-						Throw WSDescException.NoLog(HttpStatusCode.Forbidden, Resources.EX_TokenExipred)
+						Throw WSDescException.NoLog(HttpStatusCode.Forbidden, Resources.Generic.EX_TokenExipred)
 					End If
 					' The user comes from the stored reset request, not from any request
 					' header.
@@ -398,13 +398,13 @@ Partial Public Class Access
 					End If
 
 					If TelnoVan.TelnoVan.CalcPwdComplexity(Data.NewPassword) < Complexity Then
-						Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.EX_PasswordComplexity)
+						Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.Generic.EX_PasswordComplexity)
 					End If
 
 					' Only the history check runs here. There is no old-password verification
 					' on this path.
 					If Not PWPassMan.CheckPWDHistory(DBAuth, PwdTransaction, Data.NewPassword.Trim(), UserStruct.Codice) Then
-						Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.EX_RecentPassword)
+						Throw WSDescException.NoLog(HttpStatusCode.BadRequest, Resources.Generic.EX_RecentPassword)
 					End If
 
 					If Not FunzioniPegasoWeb.ModificaPasswordUtente(DBAuth, PwdTransaction, UserStruct.Codice, Data.NewPassword, Data.Token, Date.MinValue) Then
@@ -432,7 +432,7 @@ Partial Public Class Access
 	''' </summary>
 	Public Function ReloadSSOConf() As String
 		Try
-			ObnoNo.Utils.Init(Configuration.ConfigurationManager.AppSettings("ID_INSTALL"))
+			ObnoNo.Utils.Init(System.Configuration.ConfigurationManager.AppSettings("ID_INSTALL"))
 			Return "config reloaded successfully"
 		Catch ex As Exception
 			Me.Log(ex)
@@ -448,7 +448,7 @@ Partial Public Class Access
            ' that finds no request answers 401.
            If deviceIdV2.IsNotEmpty Then
                RichiestaV2 = FunzioniWS.RecuperaRichiestaAccesso(DBAuth, email, deviceIdV2, application)
-               If RichiestaV2 Is Nothing Then Throw New WSDescException(HttpStatusCode.Unauthorized, "er_RecuperaRichiestaAccesso Email: '{0}' Device: '{1}' App: '{2}'", Resources.EX_AccessRequestNotFound, TelnoVan.TelnoVan.LogLevel.Error, email, deviceIdV2, application)
+               If RichiestaV2 Is Nothing Then Throw New WSDescException(HttpStatusCode.Unauthorized, "er_RecuperaRichiestaAccesso Email: '{0}' Device: '{1}' App: '{2}'", Resources.Generic.EX_AccessRequestNotFound, TelnoVan.TelnoVan.LogLevel.Error, email, deviceIdV2, application)
                ' RichiestaOrigine itself must not be Nothing, since its items are read directly.
                ' Relinking happens only when the origin is complete and the V2 entry has a user
                ' but neither a device nor a request.

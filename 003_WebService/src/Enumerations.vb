@@ -38,3 +38,26 @@ Public Enum RowType
     <EnumMember> Classic = 1
     <EnumMember> FreeRow = 2
 End Enum
+
+''' <summary>States of dt_mobile_richieste.STATOAPPROVAZIONE still waiting (e-mail verification, manager).</summary>
+Public Enum stAccessRequest
+    InAttesaVerificaEmail = TelnoVan.TelnoVan.StatoApprovazioneDoc.InAttesa
+    InAttesaApprovazioneManager = TelnoVan.TelnoVan.StatoApprovazioneDoc.DaApprovare
+End Enum
+
+''' <summary>AdditionalOption.ConfirmExcess: 0 = no confirmation asked on excess quantities.</summary>
+Public Enum ConfirmifExcess
+    NotConfirm = 0
+End Enum
+
+''' <summary>STATOBASE of a record; no table in the schema carries it yet.</summary>
+Public Enum DBRecordState
+    Cancelled = 99
+End Enum
+
+''' <summary>dt_giustif_rich.STATOAPPROVAZIONE (FunzioniHR.Approvazione): released to the approver, approved, rejected.</summary>
+Public Enum RichiestaPermessoStatoApprovazione
+    DaApprovare = PWKernel.FunzioniHR.Approvazione.Rilasciata
+    NonChiuso = PWKernel.FunzioniHR.Approvazione.Approvata
+    NonConsuntivato = PWKernel.FunzioniHR.Approvazione.NonApprovata
+End Enum

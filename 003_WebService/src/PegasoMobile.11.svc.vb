@@ -356,7 +356,7 @@ Partial Public Class PegasoMobile
             Dim newNotaKey = inserisciNotaSpesa(DBAzienda, DBAziendaTran, note.header)
             If newNotaKey <= 0 Then Throw New Exception("er_inseriscinotaspesa")
 
-            output.header = New notaSpesa(output.header) With {.pwKey = newNotaKey}
+            output.header = New SelnovanMobile.notaSpesa(output.header) With {.pwKey = newNotaKey}
 
             'inserisce righe
             output.rows = New List(Of notaSpesaRow)
@@ -398,7 +398,7 @@ Partial Public Class PegasoMobile
         End Try
     End Function
 
-    Private Function inserisciNotaSpesa(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal header As notaSpesa) As Integer
+    Private Function inserisciNotaSpesa(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal header As SelnovanMobile.notaSpesa) As Integer
         Try
             Dim DBCommand = DBData.CreateCommand
             DBCommand.Transaction = DBDataTran
@@ -507,7 +507,7 @@ Partial Public Class PegasoMobile
                 End While
             End If
 
-            Dim res As List(Of Notifica) = listaNot.Select(Function(a) New Notifica With {.Sigla = a.Sigla,
+            Dim res As List(Of TelnoVanWS.PegasoMobile.Notifica) = listaNot.Select(Function(a) New TelnoVanWS.PegasoMobile.Notifica With {.Sigla = a.Sigla,
                                                                        .App = a.App,
                                                                        .AppColorHex = If(appHexMap.ContainsKey(a.App), appHexMap(a.App), ""),
                                                                        .DataOra = a.DataOra,
@@ -521,11 +521,11 @@ Partial Public Class PegasoMobile
                                                                        .Letta = a.Letta}).ToList
 
             DBPW.Close()
-            Return New GetResult(Of List(Of Notifica))(res, "")
+            Return New GetResult(Of List(Of TelnoVanWS.PegasoMobile.Notifica))(res, "")
         Catch ex As Exception
             Log(ex)
             ctx.OutgoingResponse.StatusCode = HttpStatusCode.BadRequest
-            Return New GetResult(Of List(Of Notifica))(Nothing, ex.Message)
+            Return New GetResult(Of List(Of TelnoVanWS.PegasoMobile.Notifica))(Nothing, ex.Message)
         Finally
             If DBPW.State <> ConnectionState.Closed Then DBPW.Close()
         End Try

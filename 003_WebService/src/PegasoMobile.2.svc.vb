@@ -123,7 +123,7 @@ Partial Public Class PegasoMobile
                 'il metodo va in errore se ce n'é più d'uno per codice
                 Dim OperatoriInseriti = Rapportino.Ore.Select(Function(o) o.Operatore).Union(If(obj.addedTimes?.Select(Function(t) t.employee.code), Enumerable.Empty(Of String)())).Distinct.ToList
 
-                If Not FunzioniRapportini.ModificaTestataRapportino(DBData, DBDataTran, obj.key, obj.date.ToInt, obj.customer, OperatoriInseriti, obj.note, obj.workOrder, obj.additionalNotes) Then Throw WSDescException.GenericError("er ModificaRapportino {0}", obj.key)
+                If Not FunzioniRapportini.ModificaTestataRapportino(DBData, DBDataTran, obj.key, TelnoVan.Extensions.DateTimeExtensions.ToInt(obj.date), obj.customer, OperatoriInseriti, obj.note, obj.workOrder, obj.additionalNotes) Then Throw WSDescException.GenericError("er ModificaRapportino {0}", obj.key)
             End If
 
             '*********************************************************
@@ -157,7 +157,7 @@ Partial Public Class PegasoMobile
                 For Each NewTime In obj.addedTimes
                     ' Durations are stored as minutes, and every new time takes the report date
                     ' from obj.date.
-                    If FunzioniRapportini.InserisciOraRapportino(DBData, DBDataTran, obj.key, obj.date.ToInt, NewTime.employee.code, NewTime.startTime, NewTime.endTime, NewTime.duration.TotalMinutes, NewTime.tripDuration.TotalMinutes, NewTime.tripLength, NewTime.note, NewTime.type, NewTime.urgent, NewTime.warranty, NewTime.project.Code, NewTime.freeExit, NewTime.activityEnded) <= 0 Then Throw WSDescException.GenericError("er InserisciOraRapportino {0}", obj.key)
+                    If FunzioniRapportini.InserisciOraRapportino(DBData, DBDataTran, obj.key, TelnoVan.Extensions.DateTimeExtensions.ToInt(obj.date), NewTime.employee.code, NewTime.startTime, NewTime.endTime, NewTime.duration.TotalMinutes, NewTime.tripDuration.TotalMinutes, NewTime.tripLength, NewTime.note, NewTime.type, NewTime.urgent, NewTime.warranty, NewTime.project.Code, NewTime.freeExit, NewTime.activityEnded) <= 0 Then Throw WSDescException.GenericError("er InserisciOraRapportino {0}", obj.key)
                 Next
             End If
 

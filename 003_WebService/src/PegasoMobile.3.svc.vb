@@ -150,7 +150,7 @@ Partial Public Class PegasoMobile
             If String.IsNullOrEmpty(Gruppo.Codice) Then Throw WSDescException.GenericError("er RecuperaTipoGruppoDoc {0}", Gruppo.Codice)
             ' The MIME type is derived only from the file name's extension. Modify passes an empty
             ' type instead, because no file is involved there.
-            Dim attachment_type As String = Web.MimeMapping.GetMimeMapping(display)
+            Dim attachment_type As String = System.Web.MimeMapping.GetMimeMapping(display)
 
             Dim objAllegatoFin As New AllegatoRapportino(DBAzienda, DBDoc, Login, New FunzioniPegasoWeb(Login), New FunzioniHR(Login), objAllegato, ObjProprieta, Gruppo.Descrizione, attachment_type, "", AzioniRapportino)
 
@@ -501,5 +501,14 @@ Partial Public Class PegasoMobile
         End Try
     End Function
 #End Region
+
+    ''' <summary>Writes an uploaded stream to a new file under Folder and returns its path.</summary>
+    Private Function CreateFile(Folder As String, Data As Stream) As String
+        Dim FilePath As String = Path.Combine(Folder, Guid.NewGuid().ToString("N"))
+        Using F As FileStream = File.Create(FilePath)
+            Data.CopyTo(F)
+        End Using
+        Return FilePath
+    End Function
 
 End Class

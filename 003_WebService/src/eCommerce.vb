@@ -27,6 +27,42 @@ Partial Public Class eCommerce
     ''' </summary>
     Private IsDebug As Boolean
 
+    ' Occasional-customer code and new-customer association per order type: appSettings
+    ' ECOMMERCE_CLIEDEF_<OrderType> and ECOMMERCE_ASSOC_<OrderType>.
+    Private hashClieDef As New Dictionary(Of TelnoVanWS.eCommerce.OrderType, String)
+    Private hashAssociazioni As New Dictionary(Of TelnoVanWS.eCommerce.OrderType, String)
+
+    Public Sub New()
+        Dim S As Specialized.NameValueCollection = System.Configuration.ConfigurationManager.AppSettings
+        Login = New TelnoVan.TelnoVan.StrutturaLogin
+        Utility = New TelnoVan.TelnoVan(Login)
+        Login = Utility.CaricaLoginWebConfig(S)
+        Utility = New TelnoVan.TelnoVan(Login)
+        FunzioniOrdiniVendita = New PWKernel.FunzioniOrdiniVendita(Login)
+        FunzioniElementi = New PWKernel.FunzioniElementi(Login)
+        FunzioniAnagrafiche = New PWKernel.FunzioniAnagrafiche(Login)
+        FunzioniProdotti = New PWKernel.FunzioniProdotti(Login)
+        FunzioniPegasoWeb = New PWKernel.FunzioniPegasoWeb(Login)
+        FunzioniAllestimentiVendita = New PWKernel.FunzioniAllestimentiVendita(Login)
+        FunzioniDDTVendita = New PWKernel.FunzioniDDTVendita(Login)
+        FunzioniFattureVendita = New PWKernel.FunzioniFattureVendita(Login)
+        FunzioniMagazzino = New PWKernel.FunzioniMagazzino(Login)
+        FunzioniParametriAggiuntivi = New PWKernel.FunzioniParametriAggiuntivi(Login)
+        FunzioniModalitaPagamento = New PWKernel.FunzioniModalitaPagamento(Login)
+        IsDebug = S("ECOMMERCE_DEBUG") = "1"
+        Username = S("ECOMMERCE_USER") : Password = S("ECOMMERCE_PASSWORD") : SharedSecret = S("ECOMMERCE_SHAREDSECRET")
+        UrlNuovoOrdineTrasgo = S("TRASGO_URL") : UserTrasgo = S("TRASGO_USER") : PassTrasgo = S("TRASGO_PASSWORD")
+        reverseHashClieDef = New Dictionary(Of String, TelnoVanWS.eCommerce.OrderType)
+        For Each T As TelnoVanWS.eCommerce.OrderType In [Enum].GetValues(GetType(TelnoVanWS.eCommerce.OrderType))
+            Dim C As String = S("ECOMMERCE_CLIEDEF_" & T.ToString)
+            If Not String.IsNullOrEmpty(C) Then
+                hashClieDef(T) = C
+                If Not reverseHashClieDef.ContainsKey(C) Then reverseHashClieDef(C) = T
+            End If
+            hashAssociazioni(T) = If(S("ECOMMERCE_ASSOC_" & T.ToString), "")
+        Next
+    End Sub
+
 
 #Region "Test Connection"
 #End Region

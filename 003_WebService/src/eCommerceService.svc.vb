@@ -222,7 +222,7 @@ Public Class eCommerceService
                 ' invariant, so parsing does not depend on server culture. An invalid date takes
                 ' the current year instead, and the number prefix can then differ from the invoice
                 ' year.
-                PrefissoDoc += Date.ParseExact(ObjFattura.Date, "yyyyMMdd", New Globalization.DateTimeFormatInfo).ToString("yy")
+                PrefissoDoc += Date.ParseExact(ObjFattura.Date, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("yy")
             Else
                 PrefissoDoc += Date.Today.ToString("yy")
             End If
@@ -256,7 +256,7 @@ Public Class eCommerceService
                 End If
 
                 If Utility.IsDate(ObjFattura.InvoiceReferenceDate) Then
-                    PrefissoDocRif += Date.ParseExact(ObjFattura.InvoiceReferenceDate, "yyyyMMdd", New Globalization.DateTimeFormatInfo).ToString("yy")
+                    PrefissoDocRif += Date.ParseExact(ObjFattura.InvoiceReferenceDate, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("yy")
                 Else
                     PrefissoDocRif += Date.Today.ToString("yy")
                 End If

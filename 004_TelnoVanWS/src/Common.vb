@@ -25,6 +25,11 @@ End Structure
 Public Structure GenericCodeValue(Of T)
     <DataMember(Name:="code")> Public Property Code As T
     <DataMember(Name:="value")> Public Property Value As String
+    Public Shared ReadOnly Property Empty As GenericCodeValue(Of T)
+        Get
+            Return New GenericCodeValue(Of T)
+        End Get
+    End Property
     Public Sub New(C As T, V As String)
         Code = C
         Value = V

@@ -146,7 +146,7 @@ Partial Public Class FunzioniCespiti
     ''' <summary>
     ''' Returns every link of the order, optionally narrowed by row key. Returns Nothing on error.
     ''' </summary>
-    Public Function RecuperaListaAttivitaOrdineDaChiaveOrdine(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal TipoCosto As TipoCosto, ByVal ChiaveOrdine As Integer, ByVal ChiaveRigaOrdine As String, ByVal UsaDitta As Boolean) As ArrayList
+    Public Function RecuperaListaAttivitaOrdineDaChiaveOrdine(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal TipoCosto As TipoCosto, ByVal ChiaveOrdine As Integer, Optional ByVal ChiaveRigaOrdine As String = "", Optional ByVal UsaDitta As Boolean = True) As ArrayList
         Try
             Dim SQLString = "SELECT * FROM an_prod_cesp_ord WHERE"
             SQLString = SQLString & " TIPOCOSTO='" & TipoCosto & "'"

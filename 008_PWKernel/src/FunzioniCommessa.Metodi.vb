@@ -207,4 +207,18 @@ Partial Public Class FunzioniCommessa
         End Try
     End Function
 
+    ' Sets the expected profit (dt_commes.GUADAGNOPREVISTO) of a job.
+    Public Function ModificaGuadagnoPrevistoCommessa(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal CodiceCommessa As String, ByVal GuadagnoPrevisto As Double) As Boolean
+        Try
+            Dim Cmd As New OdbcCommand("UPDATE dt_commes SET PWDATA=CURRENT_TIMESTAMP,PWUTENTE=?,GUADAGNOPREVISTO=? WHERE CODICE=?", DBData, DBDataTran)
+            Cmd.Parameters.AddWithValue("@PWUTENTE", Login.Utente & "")
+            Cmd.Parameters.AddWithValue("@GUADAGNO", Math.Round(GuadagnoPrevisto, 4))
+            Cmd.Parameters.AddWithValue("@CODICE", CodiceCommessa & "")
+            Return Cmd.ExecuteNonQuery() >= 1
+        Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
+            Return False
+        End Try
+    End Function
+
 End Class

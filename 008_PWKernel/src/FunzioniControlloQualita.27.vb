@@ -15,6 +15,7 @@ Partial Public Class FunzioniControlloQualita
         InUscita = 6 : Interno = Produzione : LottoDiSemilavorato = Produzione : LottoWIP = Produzione : Produzione_Stocc = Produzione : SemilavoratoIN = Produzione
         LottoDiAcquistoFornitore = Acquisto : LottoMateriaPrima = Acquisto : LottoPrimoAcquisto = Acquisto : Materiale = Acquisto : LOTTO_PRODUZIONE_FORNITORE = ContoLavoro : LottoContoLavoro = ContoLavoro
         LottoDiAcquistoFornitoreContoLavoro = ContoLavoro : LottoDiProduzioneContoLavoroFornitore = ContoLavoro : Merci_in_Conto_Lavorazione_da_Conto_Lavoro = ContoLavoro : nd = NessunOrdine : Genericolotto = NessunOrdine
+        ProdottoFinito = Produzione
     End Enum
 
     ''' <summary>
@@ -309,6 +310,7 @@ Partial Public Class FunzioniControlloQualita
         Rinforzato
         Discontinuo
         nessuno = NoControllo : NonIspezionareMai = NoControllo
+        TuttiICapi = 6
     End Enum
 
     Public Structure CapitolatoControllo

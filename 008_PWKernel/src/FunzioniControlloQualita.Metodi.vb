@@ -61,4 +61,24 @@ Partial Public Class FunzioniControlloQualita
         Return Testata
     End Function
 
+    ' Whether a quality control applies; compared with the PianoIspezione of the product parameters.
+    Public Enum TipoControlloAbilitato
+        NonAbilitato = PianoIspezione.NoControllo
+        Abilitato = PianoIspezione.Normale
+    End Enum
+
+    ' Corrective action of a lot control: stored as text (AZIONE), converts to and from String.
+    Public Structure TipoAzioneCorrettiva
+        Public Valore As String
+        Public Shared Widening Operator CType(ByVal Testo As String) As TipoAzioneCorrettiva
+            Return New TipoAzioneCorrettiva With {.Valore = Testo}
+        End Operator
+        Public Shared Widening Operator CType(ByVal Azione As TipoAzioneCorrettiva) As String
+            Return Azione.Valore
+        End Operator
+        Public Overrides Function ToString() As String
+            Return Valore & ""
+        End Function
+    End Structure
+
 End Class

@@ -180,7 +180,7 @@ Partial Public Class FunzioniDDTFornitore
                 ' receipt sampling is not TuttiICapi, and only for causes that are not returns.
                 ' Otherwise both lot keys stay 0, and both movements are written without a lot.
                 If stT_ProdConfigurazione.Chiave > 0 _
-                    AndAlso stT_ProdConfigurazione.ControlloQualita_RicezioneAcquisto <> FunzioniProdotti.TipoCampionamento.TuttiICapi _
+                    AndAlso stT_ProdConfigurazione.ControlloQualita_RicezioneAcquisto <> FunzioniControlloQualita.PianoIspezione.TuttiICapi _
                     AndAlso StructCausale.TipoCausale <> FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoCliente _
                     AndAlso StructCausale.TipoCausale <> FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoFornitore _
                     AndAlso StructCausale.TipoCausale <> FunzioniAnagrafiche.TipoCausaleAcquisto.RicezioneResoForFatt Then

@@ -44,8 +44,8 @@ Partial Public Class FunzioniFattureProforma
     Public Function CreaTestataFatturaProforma(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal NumeroFattura As String, ByVal DataFattura As Integer, ByVal CodiceIntestatario As String, ByVal IndirizzoAlternativo As String, ByVal CausaleVendita As String, ByVal ModalitaPagamento As String, ByVal Valuta As String,
                                               ByVal Cambio As Decimal, ByVal AspettoEsterioreDeiBeni1 As String, ByVal AspettoEsterioreDeiBeni2 As String,
                                               ByVal ModalitaConsegna As String, ByVal ModalitaSpedizione As String, ByVal Vettore As String, ByVal Vettore2 As String, ByVal ContattoRifFatturazione As Integer, ByVal ContattoRifSpedizione As Integer, ByVal EsenzioneIva As Integer, ByVal BancaAppoggio As String,
-                                              ByVal OrigineMerce As String, ByVal ScontoPagamento As Decimal, ByVal BancaCliente As String, ByVal TempiConsegna As String, ByVal KAllestimento As Integer, ByVal TrasfNoteFondoAll As Boolean, ByVal DataDecorrenzaPag As Integer, ByVal KOrdineVendita As Integer, ByVal KOffertaVendita As Integer,
-                                              ByVal TipoDDT As TelnoVan.TelnoVan.TipoDDT, ByVal ChiaveDDT As Integer) As Integer
+                                              ByVal OrigineMerce As String, ByVal ScontoPagamento As Decimal, ByVal BancaCliente As String, ByVal TempiConsegna As String, ByVal KAllestimento As Integer, ByVal TrasfNoteFondoAll As Boolean, ByVal DataDecorrenzaPag As Integer, Optional ByVal KOrdineVendita As Integer = 0, Optional ByVal KOffertaVendita As Integer = 0,
+                                              Optional ByVal TipoDDT As TelnoVan.TelnoVan.TipoDDT = 0, Optional ByVal ChiaveDDT As Integer = 0) As Integer
 
         Try
             Dim Parametri As Dictionary(Of String, String) = Utility.GetParameters("GestioneFattureVendita", "", True)

@@ -213,7 +213,7 @@ Partial Public Class FunzioniFattureProforma
         End Try
     End Function
 
-    Public Function RecuperaRigaFatturaProforma(ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaFatturaProforma
+    Public Function RecuperaRigaFatturaProforma(ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaFatturaProforma
         Dim DBData As New OdbcConnection
 
         Try

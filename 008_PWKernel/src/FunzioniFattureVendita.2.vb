@@ -193,7 +193,7 @@ Partial Public Class FunzioniFattureVendita
         End Try
     End Function
 
-    Public Function RecuperaRigaFatturaVendita_InTransito(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaFatturaInTransito
+    Public Function RecuperaRigaFatturaVendita_InTransito(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = True, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaFatturaInTransito
         Try
             Dim Risultato As New RigaFatturaInTransito
 

@@ -225,8 +225,8 @@ Partial Public Class FunzioniFattureVendita
                         ' Price validity is checked against today's date as a yyyyMMdd integer,
                         ' not against DataFattura.
                         scaglione = NFL.RecuperaScaglioneValiditaAl(DBdata, DBdataTran, Prodotto.Codice, Integer.Parse(Date.Now.ToString("yyyyMMdd")), objRiga.QuantitaRicevuta, Valuta, objClieSped.Tipo, 4, objClieSped.Codice, _
-                                                                            objClieSped.ClienteFatturazione, objClieSped.CategoriaAppartenenza, objClieFat.Consorzio, objClieFat.Associazione, , _
-                                                                            False, listino, , Prodotto.UnitaMisura)
+                                                                            objClieSped.ClienteFatturazione, objClieSped.CategoriaAppartenenza, objClieFat.Consorzio, objClieFat.Associazione, "", _
+                                                                            False, listino, , Prodotto.UnitaMisura, 0)
 
                         ListinoDett = NFL.CalcolaListinoDettagliato(scaglione)
 

@@ -74,7 +74,7 @@ Partial Public Class FunzioniListini
                                                 ByVal CategoriaElemento As String, ByVal CodiceConsorzio As String, _
                                                 ByVal CodiceAssociazione As String, ByVal codFaseLavorazione As String, _
                                                 ByVal RecuperaScontiCategorieProdotti As Boolean, ByVal ForzaCodiceListino As String, _
-                                                ByVal codMagazzino As String, ByVal UM As String, ByVal ChiaveListinoForzato As Integer) As Scaglione
+                                                Optional ByVal codMagazzino As String = "", Optional ByVal UM As String = "", Optional ByVal ChiaveListinoForzato As Integer = 0) As Scaglione
         Try
             Dim objFunzioniProdotto As New FunzioniProdotti(Login)
             Dim objProdotto As FunzioniProdotti.Prodotto = objFunzioniProdotto.PrelevaProdotto(DBdata, DBdataTran, codProdotto, False, False)

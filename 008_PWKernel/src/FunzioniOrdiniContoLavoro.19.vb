@@ -43,7 +43,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
     Public Function RecuperaDistintaRigaOrdineContoLavoro(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer) As DistintaRigaOrdineContoLavoro
         Try
             Dim Ritorno As DistintaRigaOrdineContoLavoro = Nothing
-            Dim sSQL As String = "SELECT * FROM dt_ordter_rows_dis WHERE DITTA=? AND CHIAVE=" & Chiave
+            Dim sSQL As String = "SELECT D.*, R.NUMEROORDINE, R.DATAORDINE FROM dt_ordter_rows_dis D LEFT JOIN dt_ordter_rows R ON R.CHIAVE=D.CHIAVERIGAORDINE WHERE D.DITTA=? AND D.CHIAVE=" & Chiave
             Dim DbCom As OdbcCommand = Nothing
             If DBdataTran Is Nothing Then
                 DbCom = New OdbcCommand(sSQL, DBdata)

@@ -7,8 +7,8 @@ Partial Public Class FunzioniOrdiniContoLavoro
     ''' failure is logged and returns False.
     ''' </summary>
     Public Function AggiornaQuantitaDistintaRigaOrdineContoLavoro(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal Chiave As Integer, _
-                                                                 ByVal QuantitaInviata As Double, ByVal QuantitaUtilizzata As Double, ByVal QuantitaRicevuta As Double, _
-                                                                 ByVal AggiornaAvanzamantoTrasportoTestata As Boolean) As Boolean
+                                                                 ByVal QuantitaInviata As Double, Optional ByVal QuantitaUtilizzata As Double = 0, Optional ByVal QuantitaRicevuta As Double = 0, _
+                                                                 Optional ByVal AggiornaAvanzamantoTrasportoTestata As Boolean = False) As Boolean
         Try
             Dim compDistintaOrdine As DistintaRigaOrdineContoLavoro = RecuperaDistintaRigaOrdineContoLavoro(DBdata, DBdataTran, Chiave)
 
@@ -30,8 +30,8 @@ Partial Public Class FunzioniOrdiniContoLavoro
 
     Public Function AggiornaQuantitaDistintaRigaOrdineContoLavoro(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, _
                                                                  ByVal compDistintaOrdine As DistintaRigaOrdineContoLavoro, _
-                                                                 ByVal QuantitaInviata As Double, ByVal QuantitaUtilizzata As Double, ByVal QuantitaRicevuta As Double, _
-                                                                 ByVal AggiornaAvanzamantoTrasportoTestata As Boolean) As Boolean
+                                                                 ByVal QuantitaInviata As Double, ByVal QuantitaUtilizzata As Double, Optional ByVal QuantitaRicevuta As Double = 0, _
+                                                                 Optional ByVal AggiornaAvanzamantoTrasportoTestata As Boolean = False) As Boolean
         Try
 
             ' The three quantities are deltas added to the totals carried by compDistintaOrdine,

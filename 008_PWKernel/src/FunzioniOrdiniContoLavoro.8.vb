@@ -199,9 +199,9 @@ Partial Public Class FunzioniOrdiniContoLavoro
     End Function
     Public Function RecuperaRigaOrdineContoLavoro(ByRef DBdata As OdbcConnection _
                                                   , ByVal Chiave As Integer _
-                                                  , ByVal RecuperaDistinteRiga As Boolean _
-                                                  , ByVal RecuperaNote As Boolean _
-                                                  , ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaOrdineContoLavoro
+                                                  , Optional ByVal RecuperaDistinteRiga As Boolean = False _
+                                                  , Optional ByVal RecuperaNote As Boolean = False _
+                                                  , Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaOrdineContoLavoro
 
         Try
             Return RecuperaRigaOrdineContoLavoro(DBdata, Nothing, Chiave, RecuperaDistinteRiga, RecuperaNote, ModalitaRecuperaNote)
@@ -213,9 +213,9 @@ Partial Public Class FunzioniOrdiniContoLavoro
     Public Function RecuperaRigaOrdineContoLavoro(ByRef DBdata As OdbcConnection _
                                                   , ByRef DBdataTran As OdbcTransaction _
                                                   , ByVal Chiave As Integer _
-                                                  , ByVal RecuperaDistinteRiga As Boolean _
-                                                  , ByVal RecuperaNote As Boolean _
-                                                  , ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaOrdineContoLavoro
+                                                  , Optional ByVal RecuperaDistinteRiga As Boolean = False _
+                                                  , Optional ByVal RecuperaNote As Boolean = False _
+                                                  , Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaOrdineContoLavoro
 
         Try
             Dim rigaOrdine As New RigaOrdineContoLavoro

@@ -149,7 +149,7 @@ Partial Public Class FunzioniOrdiniProduzione
                                                             ByVal QuantitaApprovvigionamento As Decimal, _
                                                             ByRef DataInizioApprovvigionamento As Integer, _
                                                             ByRef DataFineApprovvigionamento As Integer, _
-                                                            ByVal CalcolaAnticipo As Boolean) As Boolean
+                                                            Optional ByVal CalcolaAnticipo As Boolean = True) As Boolean
         Try
             'Recupero i dati di approvvigionamento del prodotto
             Dim FunzioniProdotti As New FunzioniProdotti(Login)

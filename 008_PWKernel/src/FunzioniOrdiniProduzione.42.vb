@@ -303,7 +303,7 @@ Partial Public Class FunzioniOrdiniProduzione
     ''' </summary>
     ''' <param name="ChiaveCombinazione">Chiave della combinazione</param>
     ''' <returns>Collection di note</returns>
-    Public Function RecuperaNoteCombinazionePresseStampiMescoleSuOrdine(ByRef DBdata As OdbcConnection, ByVal ChiaveCombinazione As Integer, ByVal ModalitaRestituzione As FunzioniCommenti.ModalitaRestituzioneNota) As ArrayList
+    Public Function RecuperaNoteCombinazionePresseStampiMescoleSuOrdine(ByRef DBdata As OdbcConnection, ByVal ChiaveCombinazione As Integer, Optional ByVal ModalitaRestituzione As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As ArrayList
         Try
             ' Passing Nothing as the transaction makes this read run outside any transaction.
             Return RecuperaNoteCombinazionePresseStampiMescoleSuOrdine(DBdata, Nothing, ChiaveCombinazione, ModalitaRestituzione)

@@ -55,7 +55,7 @@ Partial Public Class FunzioniOrdiniProduzione
     ''' <param name="SaldaRigaOrdine">Indica se la riga d'ordine viene forzata come saldata</param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function AggiornaAvanzamentoOrdineProduzione(ByRef dbDataRead As OdbcConnection, ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveOrdine As Integer, ByVal SaldaRigaOrdine As Boolean) As Boolean
+    Public Function AggiornaAvanzamentoOrdineProduzione(ByRef dbDataRead As OdbcConnection, ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveOrdine As Integer, Optional ByVal SaldaRigaOrdine As Boolean = False) As Boolean
 
         Try
             Dim App As New FunzioniAnagrafiche(Login)

@@ -16,7 +16,7 @@ Partial Public Class FunzioniPegasoWeb
                                               cicloAttPass As FunzioniAnagrafiche.TipoCausale, tipoCausale As String,
                                               CodCausCont As String, dataProtocollo As String, oldNumProtocollo As String, oldDataProtocollo As Integer,
                                               oldCausale As String, OldTipoCausale As String, OldCausCont As String, ByRef listConfNumDoc As ArrayList,
-                                              contatoreDefinitivo As Boolean, NoSblocco As Boolean, FattEle As FunzioniAnagraficheCoge.StatoPresenzaFattEle, NoIva As Boolean, CodContatoreProto As String) As String
+                                              contatoreDefinitivo As Boolean, NoSblocco As Boolean, Optional FattEle As FunzioniAnagraficheCoge.StatoPresenzaFattEle = FunzioniAnagraficheCoge.StatoPresenzaFattEle.NonImpostato, Optional NoIva As Boolean = False, Optional CodContatoreProto As String = "") As String
         Try
             Dim ObjAnagrafiche As New FunzioniAnagrafiche(Login)
             Dim codCausCont1 As String = ""

@@ -694,7 +694,7 @@ Partial Public Class FunzioniRichieste
     ''' <param name="LineaProduzione"></param>
     ''' <param name="DataEvasione"></param>
     ''' <returns></returns>
-    Public Function ModificaRichiesta(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal Chiave As Integer, ByVal UnitaMisura As String, ByVal Quantita As Double, ByVal Nota As String, ByVal LineaProduzione As String, ByVal DataEvasione As Integer) As Boolean
+    Public Function ModificaRichiesta(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal Chiave As Integer, ByVal UnitaMisura As String, ByVal Quantita As Double, Optional ByVal Nota As String = Nothing, Optional ByVal LineaProduzione As String = "", Optional ByVal DataEvasione As Integer = 0) As Boolean
 
         Try
 

@@ -403,9 +403,9 @@ Partial Public Class FunzioniRichieste
                                                                 ByRef DBDataTran As OdbcTransaction, _
                                                                 ByVal ChiaveRichiesta As Integer, _
                                                                 ByVal QuantitaDaSommare As Double, _
-                                                                ByVal DataArrivoEffettivo As Integer, _
-                                                                ByVal TipoOrdine As TelnoVan.TelnoVan.TipoOrdine, _
-                                                                ByVal ChiudiOrdineNonCompletato As Boolean, _
+                                                                Optional ByVal DataArrivoEffettivo As Integer = -1, _
+                                                                Optional ByVal TipoOrdine As TelnoVan.TelnoVan.TipoOrdine = TelnoVan.TelnoVan.TipoOrdine.Nessuno, _
+                                                                Optional ByVal ChiudiOrdineNonCompletato As Boolean = False, _
                                                                 Optional ByRef QtaEffMov As Decimal = -1D, _
                                                                 Optional ByVal DaTrasferimentoAnticipo As Boolean = False, _
                                                                 Optional ByRef PrenotaQtaCommessa As Boolean = False, _
@@ -416,6 +416,7 @@ Partial Public Class FunzioniRichieste
             RichiestaOrigine = RecuperaRichiesta(DBData, DBDataTran, ChiaveRichiesta, False, FunzioniCommenti.ModalitaRestituzioneNota.Html)
 
             If RichiestaOrigine.Chiave <= 0 Then Throw New Exception("er_RichiestaOrigine_" & ChiaveRichiesta)
+            If DataArrivoEffettivo < 0 Then DataArrivoEffettivo = RichiestaOrigine.DataArrivoEffettivo
 
 
             Dim QuantitaRicevuta As Double = RichiestaOrigine.QuantitaRicevuta

@@ -442,6 +442,7 @@ Uscita:
             aLegame.TipoFattura = CInt(RigheDati.Current("TIPOFATTURA"))
             aLegame.ChiaveRigaFattura = CInt(RigheDati.Current("CHIAVERIGAFATTURA"))
             aLegame.Competenza = CDbl(RigheDati.Current("COMPETENZA"))
+            If CType(RigheDati.Current, DataRow).Table.Columns.Contains("QUANTITASPOSTAM") Then aLegame.QuantitaSpostam = CDbl(Val(RigheDati.Current("QUANTITASPOSTAM") & ""))
 
             RiempiStrutturaRichiestaRigaOrdineLegame = aLegame
 

@@ -70,6 +70,8 @@ Partial Public Class FunzioniRichieste
         Public TipoFattura As TipoFattura
         Public ChiaveRigaFattura As Integer
         Public Competenza As Double
+        ''' <summary>Quantity moved from this link to another request (dt_rich_leg.QUANTITASPOSTAM).</summary>
+        Public QuantitaSpostam As Double
     End Structure
 
     ''' <summary>Delivery (DDT) progress of a request; same values as FunzioniDDTFornitore.AvanzamentoDDTFornitore.</summary>

@@ -29,7 +29,7 @@ Namespace Resources
         Friend Shared ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
             Get
                 If Object.ReferenceEquals(resourceMan, Nothing) Then
-                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("Resources.Generic", Global.System.Reflection.[Assembly].Load("App_GlobalResources"))
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("Resources.Generic", GetType(Generic).Assembly)
                     resourceMan = temp
                 End If
                 Return resourceMan

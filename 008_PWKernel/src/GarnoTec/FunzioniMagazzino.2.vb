@@ -509,7 +509,7 @@ Partial Public Class FunzioniMagazzino
                                                            ByVal ChiaveDDT As Integer,
                                                            ByVal TipoDDT As TelnoVan.TelnoVan.TipoDDT,
                                                            ByVal ChiaveRigaDDT As Integer,
-                                                           ByVal EliminaMovimentoOrigine As Boolean) As Boolean
+                                                           Optional ByVal EliminaMovimentoOrigine As Boolean = False) As Boolean
 
     Try
       Dim FunzioniCommessa As New FunzioniCommessa(Login)

@@ -179,8 +179,8 @@ Partial Public Class FunzioniOrdiniProduzione
 
     End Function
 
-    Public Function RecuperaSerialiRilevazione(ByRef DBdata As OdbcConnection, ByVal ChiaveOrdine As Integer, ByVal ChiaveFase As Integer,
-                                            ByVal ChiaveRilevazione As Integer, ByVal StatoRilevazione As StatoSerialiRilevazione, ByVal CodiceSeriale As String) As Generic.List(Of SerialeRilevazione)
+    Public Function RecuperaSerialiRilevazione(ByRef DBdata As OdbcConnection, ByVal ChiaveOrdine As Integer, Optional ByVal ChiaveFase As Integer = 0,
+                                            Optional ByVal ChiaveRilevazione As Integer = 0, Optional ByVal StatoRilevazione As StatoSerialiRilevazione = StatoSerialiRilevazione.NonImpostato, Optional ByVal CodiceSeriale As String = "") As Generic.List(Of SerialeRilevazione)
 
         Try
 

@@ -1,0 +1,18 @@
+Partial Public Class FunzioniOrdiniContoLavoro
+
+    Partial Public Structure DistintaRigaOrdineContoLavoro
+        ' Number and date of the order row the component belongs to (dt_ordter_rows), when read with it.
+        Dim NumeroOrdine As String
+        Dim DataOrdine As Integer
+    End Structure
+
+    ' The readers loop over DataRows: one row, seen through an enumerator standing on it.
+    Private Function RiempiStrutturaDistinteRigaOrdineContoLavoro(ByVal Riga As DataRow) As DistintaRigaOrdineContoLavoro
+        Dim E As IEnumerator = New DataRow() {Riga}.GetEnumerator
+        E.MoveNext()
+        Dim Distinta As DistintaRigaOrdineContoLavoro = RiempiStrutturaDistinteRigaOrdineContoLavoro(E)
+        If Riga.Table.Columns.Contains("NUMEROORDINE") Then Distinta.NumeroOrdine = Riga("NUMEROORDINE") & "" : Distinta.DataOrdine = CInt(Val(Riga("DATAORDINE") & ""))
+        Return Distinta
+    End Function
+
+End Class
