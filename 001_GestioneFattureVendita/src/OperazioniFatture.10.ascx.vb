@@ -174,7 +174,7 @@ Partial Public Class OperazioniFatture
                             End If
 
                             'recupero tutto ciò che riguarda le spese di trasporto corrente
-                            Dim RigaDDTVendita As PWKernel.FunzioniDDTVendita.RigaDDT = FunzioniDDTVendita.RecuperaRigaDDTVendita(DBData, DBDataTran, RigaInTransito.ChiaveRigaDDT)
+                            Dim RigaDDTVendita As PWKernel.FunzioniDDTVendita.RigaDDT = FunzioniDDTVendita.RecuperaRigaDDTVendita(DBData, DBDataTran, RigaInTransito.ChiaveRigaDDT, False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
                             TotRimborsoSpeseVA += RigaDDTVendita.VaTotVa - (RigaDDTVendita.VaTotVa * DDTRiga.ScontoPagamento / 100)
 
                         End If

@@ -71,7 +71,7 @@ Partial Public Class OperazioniFatture
 
       myTrans = Connessione1.BeginTransaction
 
-      Dim TestataFattura As PWKernel.FunzioniFattureVendita.StrutturaTestataFatturaVendita = _
+      Dim TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita = _
                                 FunzioniFattureVendita.RecuperaTestataFatturaVendita(Connessione, CInt(Request("chiavefattura")))
       ' A key of zero or less means the header was not found. The schedule is never touched for
       ' such an invoice.

@@ -108,7 +108,7 @@ Partial Public Class SchedaFattura
                 ' commercial-notes tab below counts only those. Both tabs are gated by
                 ' VISUALIZZATAB_NOTE, and both load the same caricatabellanote content.
                 WhereCondizione = New Collections.Specialized.StringCollection
-                WhereCondizione.Add("TIPONOTA <> " & PWKernel.PWCommon.TipoNota.NotaCommerciale)
+                WhereCondizione.Add("TIPONOTA <> " & PWKernel.FunzioniCommenti.TipoNota.Commerciale)
                 Dim NumeroNote As Integer = CInt(Utility.GetCodeValue(Login.DBAziendaString, "dt_fatven_head_note", TestataFatturaVendita.Chiave, "CHIAVEFATTURA", _
                                             "COUNT(CHIAVE)", True, WhereCondizione))
                 Stampa.Add("AjaxExecute('" & Url & "&tab=note','" & ValoreScript("container1") & "','POST');", Title, Selected, , , (NumeroNote > 0))
@@ -130,7 +130,7 @@ Partial Public Class SchedaFattura
                     Selected = False
                 End If
                 WhereCondizione = New Collections.Specialized.StringCollection
-                WhereCondizione.Add("TIPONOTA=" & PWKernel.PWCommon.TipoNota.NotaCommerciale)
+                WhereCondizione.Add("TIPONOTA=" & PWKernel.FunzioniCommenti.TipoNota.Commerciale)
                 NumeroNote = CInt(Utility.GetCodeValue(Login.DBAziendaString, "dt_fatven_head_note", TestataFatturaVendita.Chiave, "CHIAVEFATTURA", _
                                             "COUNT(CHIAVE)", True, WhereCondizione))
                 Stampa.Add("AjaxExecute('" & Url & "&tab=notecomm','" & ValoreScript("container1") & "','POST');", Title, Selected, , ToolTipText, (NumeroNote > 0))
@@ -159,7 +159,7 @@ Partial Public Class SchedaFattura
                 For Each Riga As FunzioniFattureVendita.RigaFattura In RigheCol
                     ' Lines with a DDT key are skipped and never flag the tab.
                     If Riga.ChiaveDDT <> 0 Then Continue For
-                    Dim Sql As String = "SELECT SUM(QUANTITA) as QUANTITA FROM dt_label WHERE TIPORIFERIMENTO=" & PWKernel.PWCommon.LabelTipoRiferimento.DocumentoFattVen & _
+                    Dim Sql As String = "SELECT SUM(QUANTITA) as QUANTITA FROM dt_label WHERE TIPORIFERIMENTO=" & PWKernel.FunzioniEtichette.TipoRiferimento.FatturaVendita & _
                                           " AND CHIAVERIGARIFERIMENTO=" & Riga.Chiave
                     Dim cmd As New OdbcCommand(Sql, DBData)
                     Dim oQuantita As Object = cmd.ExecuteScalar
@@ -268,7 +268,7 @@ Partial Public Class SchedaFattura
                         Url = "app=GestioneEtichette"
                         Url &= "&page=3"
                         Url &= "&azione=caricatabella"
-                        Url &= "&tiporiferimento=" & PWKernel.PWCommon.LabelTipoRiferimento.DocumentoFattVen
+                        Url &= "&tiporiferimento=" & PWKernel.FunzioniEtichette.TipoRiferimento.FatturaVendita
                         Url &= "&chiavetestatariferimento=" & TestataFatturaVendita.Chiave
                         Url &= "&container1=" & Me.ClientID & "_ContainerTableDati"
                         Url &= "&container2=" & ValoreUrl("container2")

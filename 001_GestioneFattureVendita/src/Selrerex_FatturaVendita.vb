@@ -1752,7 +1752,7 @@ Public Class Selrerex_FatturaVendita
                 ' Lot rows are printed only for lines linked to a DDT row. The picks are read for
                 ' that DDT row's key and warehouse.
                 If Ogg.ChiaveRigaDDT > 0 Then
-                    Dim RDDT As PWKernel.FunzioniDDTVendita.RigaDDT = FDDTV.RecuperaRigaDDTVendita(DBData, Ogg.ChiaveRigaDDT, False)
+                    Dim RDDT As PWKernel.FunzioniDDTVendita.RigaDDT = FDDTV.RecuperaRigaDDTVendita(DBData, Ogg.ChiaveRigaDDT, False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
 
                     ' A DDT row that cannot be read throws. The catch at the end of this method
                     ' then ends the whole table body here, so later lines, end notes, down

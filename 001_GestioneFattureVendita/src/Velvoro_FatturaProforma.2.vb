@@ -424,7 +424,7 @@ Partial Public Class Velvoro_FatturaProForma
                 Dim ScadDocFin As New FunzioniScadenziari(Login)
                 ' Fetched before the branch below, but read only when the pro-forma has no stored
                 ' due dates.
-                Dim ScadenzeFatturaTotale = ScadDocFin.PrelevaScadenzeFattura(DBData, , TestataFattura.Chiave)
+                Dim ScadenzeFatturaTotale = ScadDocFin.PrelevaScadenzeFattura(DBData, TestataFattura.Chiave, PWKernel.FunzioniScadenziari.TipoScadenziario.Cliente)
                 Dim ScadenzeFatturaRimanenze = FunzioniFattureProforma.RecuperaListaScadenzeFatturaProforma(DBData, TestataFattura.Chiave)
                 ' The source order is the pro-forma's own due dates first, then the scheduler's
                 ' dates for the same key, then dates computed from the payment terms. The first

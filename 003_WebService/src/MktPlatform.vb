@@ -375,7 +375,7 @@ Public Class MktPlatform
             ' empty STATO.
             Dim sSql As String = "INSERT INTO ws_fatfor_ric_queue(INUSE,USERINUSE,PRGINUSE,PWDATA,PWUTENTE,PWPROGRAMMA,DITTA,STATO,CHIAVE,AZIONE,JSON,IDDOCUMENTO,URLDOCUMENTO,DATAALLEGATO,ELABORATO,TENTATIVI,ELABORATOPDF,TENTATIVIPDF,CHIAVEFATTURA,DATARICEZIONE) " &
                 "VALUES (0, '', '', CURRENT_TIMESTAMP, '" & Login.Utente & "', '" & Login.ApplicazioneDelTab & "', '" & Login.Azienda & "', ''" &
-                        ", (SELECT COALESCE(MAX(CHIAVE)+1,1) FROM ws_fatfor_ric_queue AS NEWK)" &
+                        ", (SELECT COALESCE(MAX(CHIAVE)+1,1) FROM (SELECT CHIAVE FROM ws_fatfor_ric_queue) AS NEWK)" &
                         ", " & Azione &
                         ", '" & Utility.ValidateString(Json, TelnoVan.TelnoVan.MatchType.STRING_EXACT) & "'" &
                         ", '" & Utility.ValidateString(IDDocumento, TelnoVan.TelnoVan.MatchType.STRING_EXACT) & "'" &

@@ -405,7 +405,7 @@ Partial Public Class PegasoMobile
             DBCommand.CommandText = "INSERT INTO dt_notaspesa " &
                     "(id, number, date, description, paymentState, total, approvedTotal, paidTotal, user, userKey) " &
                     "VALUES ( " &
-                    "  (SELECT COALESCE(MAX(id)+1,1) FROM dt_notaspesa AS NEWK), " &
+                    "  (SELECT COALESCE(MAX(id)+1,1) FROM (SELECT id FROM dt_notaspesa) AS NEWK), " &
                     "  '" & Utility.ValidateString(header.number, TelnoVan.TelnoVan.MatchType.ALLOW_ONLY_ALPHANUMERIC_DOT_COMMA_AND_SPACE) & "', " &
                     "  " & header.date & ", " &
                     "  '" & Utility.ValidateString(header.description, TelnoVan.TelnoVan.MatchType.ALLOW_ONLY_ALPHANUMERIC_DOT_COMMA_AND_SPACE) & "', " &
@@ -434,7 +434,7 @@ Partial Public Class PegasoMobile
             DBCommand.CommandText = "INSERT INTO dt_notaspesa_rows " &
                     "(id, noteId, type, date, expenceType, description, location, quantity, price, currency, exchangeRate, value, userKey) " &
                     "VALUES ( " &
-                    "  (SELECT COALESCE(MAX(id)+1,1) FROM dt_notaspesa_rows AS NEWK), " &
+                    "  (SELECT COALESCE(MAX(id)+1,1) FROM (SELECT id FROM dt_notaspesa_rows) AS NEWK), " &
                     "  " & row.noteKey & ", " &
                     "  " & row.type & ", " &
                     "  " & row.date & ", " &
@@ -507,18 +507,8 @@ Partial Public Class PegasoMobile
                 End While
             End If
 
-            Dim res As List(Of TelnoVanWS.PegasoMobile.Notifica) = listaNot.Select(Function(a) New TelnoVanWS.PegasoMobile.Notifica With {.Sigla = a.Sigla,
-                                                                       .App = a.App,
-                                                                       .AppColorHex = If(appHexMap.ContainsKey(a.App), appHexMap(a.App), ""),
-                                                                       .DataOra = a.DataOra,
-                                                                       .Data = a.Data,
-                                                                       .Messaggio = a.Messaggio,
-                                                                       .Oggetto = a.Oggetto,
-                                                                       .Destinatario = a.Destinatario,
-                                                                       .Mittente = a.Mittente,
-                                                                       .Chiave = a.Chiave,
-                                                                       .ChiaveRecord = a.ChiaveRecord,
-                                                                       .Letta = a.Letta}).ToList
+            ' The 004 DTO maps each kernel notification, with the application's colour from appHexMap.
+            Dim res As List(Of TelnoVanWS.PegasoMobile.Notifica) = listaNot.Select(Function(a) New TelnoVanWS.PegasoMobile.Notifica(a, appHexMap)).ToList
 
             DBPW.Close()
             Return New GetResult(Of List(Of TelnoVanWS.PegasoMobile.Notifica))(res, "")

@@ -10,7 +10,7 @@ Imports TelnoVanWS.HumanResources
 
 Partial Public Class PegasoMobile
     Implements IPegasoMobile
-    Implements ActivityReport.IActivityReport
+    Implements TelnoVanWS.ActivityReport.IActivityReport
     Implements ComplaintPortal.ICommercialComplaintsAPI
     Implements HumanResources.IHumanResourcesAPI
 

@@ -86,7 +86,7 @@ Partial Public Class PegasoMobile
             Dim FP As New FunzioniPegasoWeb(Login)
 
 
-            Dim entità = PegasoMobile.RecuperaEntitaCollegate(Conn_DB)
+            Dim entità = Me.RecuperaEntitaCollegate(Conn_DB)
             If entità.Count <= 0 Then
                 Throw WSDescException.NoLog(HttpStatusCode.Forbidden, "Forbidden")
             End If
@@ -318,7 +318,7 @@ Partial Public Class PegasoMobile
                 Throw WSDescException.GenericError("404", "er_RecuperaReclamo_{0}", iKey)
             End If
 
-            Dim e = PegasoMobile.RecuperaEntitaCollegate(Conn_DB)
+            Dim e = Me.RecuperaEntitaCollegate(Conn_DB)
 
             ' Access is granted if the complaint's element appears in the elements of any linked
             ' company.

@@ -69,7 +69,7 @@ Partial Public Class Warehouse
             If Dictionary Is Nothing Then Dictionary = New Dictionary(Of String, String)
 
             'Testata della commessa
-            Dim TestataCommessa As PWKernel.FunzioniCommessa.TestataCommessa = PWKernel.FunzioniCommessa.RecuperaTestataCommessa(CnLocal, Trim(JobCorrection.JobCode), False)
+            Dim TestataCommessa As PWKernel.FunzioniCommessa.TestataCommessa = FunzioniCommessa.RecuperaTestataCommessa(CnLocal, Trim(JobCorrection.JobCode), False)
             If Trim(TestataCommessa.Codice) = "" Then
                 ' StrError is set before each throw so the Catch keeps the localized message
                 ' for the caller. The exception text only goes to the log.
@@ -85,14 +85,14 @@ Partial Public Class Warehouse
             End If
 
             'Prodotto
-            Dim Prodotto As PWKernel.FunzioniProdotti.Prodotto = PWKernel.FunzioniProdotti.PrelevaProdotto(CnLocal, JobCorrection.ProductCode, False, False)
+            Dim Prodotto As PWKernel.FunzioniProdotti.Prodotto = FunzioniProdotti.PrelevaProdotto(CnLocal, JobCorrection.ProductCode, False, False)
             If Trim(Prodotto.Codice) = "" Then
                 Result.StrError = If(Dictionary.ContainsKey("er_codiceprodotto"), Dictionary("er_codiceprodotto"), "er_codiceprodotto")
                 Throw New Exception("er_PrelevaProdotto_" & TestataCommessa.Codice)
             End If
 
             'Informazioni di controllo qualita' per il prodotto
-            Dim ParametriControlloQualita As PWKernel.FunzioniProdotti.ParametriControlloQualita = PWKernel.FunzioniProdotti.RecuperaParametriControlloQualitaDaCodiceProdotto(CnLocal, Prodotto.Codice)
+            Dim ParametriControlloQualita As PWKernel.FunzioniProdotti.ParametriControlloQualita = FunzioniProdotti.RecuperaParametriControlloQualitaDaCodiceProdotto(CnLocal, Prodotto.Codice)
 
             'Testata lotto codificato
             Dim TestataLotto As New PWKernel.FunzioniControlloQualita.TestataLotto
@@ -102,7 +102,7 @@ Partial Public Class Warehouse
             ' ignored.
             If ParametriControlloQualita.Chiave > 0 AndAlso
                 ParametriControlloQualita.Tracciabilita = True Then
-                TestataLotto = PWKernel.FunzioniControlloQualita.RecuperaTestataLottoDaLottoInterno(CnLocal, JobCorrection.LotNumber, Prodotto.Codice)
+                TestataLotto = FunzioniControlloQualita.RecuperaTestataLottoDaLottoInterno(CnLocal, JobCorrection.LotNumber, Prodotto.Codice)
                 If TestataLotto.Chiave <= 0 Then
                     'In caso di lotto vuoto, inserisco al volo un lotto in entrata.
                     'In caso di lotto esistente, lo recupero e verra' utilizzato
@@ -110,11 +110,11 @@ Partial Public Class Warehouse
                         ' Only a lot number made entirely of LunghezzaNumeroLotto zeros is
                         ' looked up as a purchase lot, or created. Any other unknown number is
                         ' rejected below.
-                        TestataLotto = PWKernel.FunzioniControlloQualita.RecuperaTestataLottoDaLottoEsterno(CnLocal, Prodotto.Codice, PWKernel.FunzioniControlloQualita.TipoLotto.RispostaDaAcquisto, JobCorrection.LotNumber, "")
+                        TestataLotto = FunzioniControlloQualita.RecuperaTestataLottoDaLottoEsterno(CnLocal, Prodotto.Codice, PWKernel.FunzioniControlloQualita.TipoLotto.RispostaDaAcquisto, JobCorrection.LotNumber, "")
                         If TestataLotto.Chiave <= 0 Then
                             ' The new lot is dated today as an eight-digit yyyyMMdd integer
                             ' and sized with the requested quantity.
-                            Dim ChiaveInserimentoLotto As Integer = PWKernel.FunzioniControlloQualita.InserisciTestataLotto(PWKernel.FunzioniControlloQualita.TipoLotto.RispostaDaAcquisto,
+                            Dim ChiaveInserimentoLotto As Integer = FunzioniControlloQualita.InserisciTestataLotto(PWKernel.FunzioniControlloQualita.TipoLotto.RispostaDaAcquisto,
                                                                                                                            "",
                                                                                                                            "",
                                                                                                                            Prodotto.Codice,
@@ -128,7 +128,7 @@ Partial Public Class Warehouse
                                                                                                                            "")
                             ' Reloaded by key. If the insert returned zero or less, Chiave
                             ' stays non-positive and the check below rejects it.
-                            TestataLotto = PWKernel.FunzioniControlloQualita.RecuperaTestataLotto(CnLocal, ChiaveInserimentoLotto)
+                            TestataLotto = FunzioniControlloQualita.RecuperaTestataLotto(CnLocal, ChiaveInserimentoLotto)
                         End If
                     End If
                 End If
@@ -153,9 +153,9 @@ Partial Public Class Warehouse
             ' The requested warehouse wins, and the MAGAZZINOPRINCIPALE company parameter is
             ' the fallback. With neither, Magazzino stays empty and is rejected below.
             If Trim(JobCorrection.Warehouse & "") <> "" Then
-                Magazzino = PWKernel.FunzioniMagazzino.RecuperaInformazioniMazzino(CnLocal, JobCorrection.Warehouse)
+                Magazzino = FunzioniMagazzino.RecuperaInformazioniMazzino(CnLocal, JobCorrection.Warehouse)
             ElseIf Login.ParametriAziendali.ContainsKey("MAGAZZINOPRINCIPALE") AndAlso (Login.ParametriAziendali("MAGAZZINOPRINCIPALE") & "") <> "" Then
-                Magazzino = PWKernel.FunzioniMagazzino.RecuperaInformazioniMazzino(CnLocal, Login.ParametriAziendali("MAGAZZINOPRINCIPALE"))
+                Magazzino = FunzioniMagazzino.RecuperaInformazioniMazzino(CnLocal, Login.ParametriAziendali("MAGAZZINOPRINCIPALE"))
             End If
             If Trim(Magazzino.Codice) = "" Then
                 Result.StrError = If(Dictionary.ContainsKey("er_codicemagazzino"), Dictionary("er_codicemagazzino"), "er_codicemagazzino")
@@ -167,7 +167,7 @@ Partial Public Class Warehouse
             ' A location is required and checked only for warehouses that manage locations.
             ' JobCorrection.Site is still passed to every movement.
             If Magazzino.Ubicazioni Then
-                Ubicazione = PWKernel.FunzioniMagazzino.RecuperaUbicazione(CnLocal, JobCorrection.Site)
+                Ubicazione = FunzioniMagazzino.RecuperaUbicazione(CnLocal, JobCorrection.Site)
                 If Trim(Ubicazione.Codice) = "" Then
                     Result.StrError = If(Dictionary.ContainsKey("er_codiceubicazione"), Dictionary("er_codiceubicazione"), "er_codiceubicazione")
                     Throw New Exception("er_RecuperaUbicazione_" & JobCorrection.Site)
@@ -176,7 +176,7 @@ Partial Public Class Warehouse
 
             Dim ImputazioneInCommessa As Boolean = False
 
-            Select Case PWKernel.FunzioniCommessa.CalcolaModalitaCaricamentoQtaInCommessa(TelnoVan.TelnoVan.TipoOrdine.Nessuno)
+            Select Case FunzioniCommessa.CalcolaModalitaCaricamentoQtaInCommessa(TelnoVan.TelnoVan.TipoOrdine.Nessuno)
                 Case PWKernel.FunzioniCommessa.ModalitaCaricoInCommessa.Aggiuntivi, PWKernel.FunzioniCommessa.ModalitaCaricoInCommessa.Anticipi
                     ImputazioneInCommessa = True
             End Select
@@ -194,7 +194,7 @@ Partial Public Class Warehouse
                     Dim Allocati As New Dictionary(Of Integer, Decimal)
 
                     'Retrieve movement reason
-                    CausaleMovimento = PWKernel.FunzioniMagazzino.RecuperaCausaleMovimentoDaComportamentoCausale(CnLocal, PWKernel.FunzioniMagazzino.ComportamentoCausale.PrelievoInCommessa)
+                    CausaleMovimento = FunzioniMagazzino.RecuperaCausaleMovimentoDaComportamentoCausale(CnLocal, PWKernel.FunzioniMagazzino.ComportamentoCausale.PrelievoInCommessa)
                     ' No StrError is set here, so the caller sees "Generic error". Nothing has
                     ' been written yet.
                     If Trim(CausaleMovimento.Codice) = "" Then Throw New Exception("er_RecuperaCausaleMovimentoDaComportamentoCausale_" & CStr(PWKernel.FunzioniMagazzino.ComportamentoCausale.PrelievoInCommessa))
@@ -529,7 +529,7 @@ Partial Public Class Warehouse
                         'Creo un movimento per ogni componente allocato
                         For Each Riga As KeyValuePair(Of Integer, Decimal) In Allocati
 
-                            Dim ChiaveMovimento As Integer = PWKernel.FunzioniMagazzino.InserisciMovimentoMagazzino(CnEsterna, TrEsterna,
+                            Dim ChiaveMovimento As Integer = FunzioniMagazzino.InserisciMovimentoMagazzino(CnEsterna, TrEsterna,
                                                                                                                     Magazzino.Codice, Prodotto.Codice, CausaleMovimento, Prodotto.UnitaMisura,
                                                                                                                     CDbl(Riga.Value), 0, CInt(Date.Now.ToString("yyyyMMdd")),
                                                                                                                     "", "", "0", CStr(Riga.Key), 0, 0, "", 0,
@@ -544,7 +544,7 @@ Partial Public Class Warehouse
                             If ChiaveMovimento <= 0 Then Throw New Exception("er_InserisciMovimentoMagazzino")
 
                             'Aggiornamento delle quantita' in commessa
-                            If Not PWKernel.FunzioniCommessa.AggiornaQuantitaDettaglioRigaCommessa(CnEsterna,
+                            If Not FunzioniCommessa.AggiornaQuantitaDettaglioRigaCommessa(CnEsterna,
                                                                                                    TrEsterna,
                                                                                                    Riga.Key,
                                                                                                    PWKernel.FunzioniCommessa.TipoQuantitaInCommessa.Commessa,
@@ -554,7 +554,7 @@ Partial Public Class Warehouse
 
                             ' The reserved quantity of the row is lowered by the same amount
                             ' just added to its job quantity.
-                            If Not PWKernel.FunzioniCommessa.AggiornaQuantitaDettaglioRigaCommessa(CnEsterna,
+                            If Not FunzioniCommessa.AggiornaQuantitaDettaglioRigaCommessa(CnEsterna,
                                                                                                    TrEsterna,
                                                                                                    Riga.Key,
                                                                                                    PWKernel.FunzioniCommessa.TipoQuantitaInCommessa.Prenotato,
@@ -567,7 +567,7 @@ Partial Public Class Warehouse
                     Else
 
                         'Recupero le informazioni sulle righe della commessa
-                        Dim RigheCommessa As ArrayList = PWKernel.FunzioniCommessa.RecuperaRigheCommessa(CnEsterna,
+                        Dim RigheCommessa As ArrayList = FunzioniCommessa.RecuperaRigheCommessa(CnEsterna,
                                                                                                          TrEsterna,
                                                                                                          TestataCommessa.Codice,
                                                                                                          False)
@@ -583,12 +583,12 @@ Partial Public Class Warehouse
                         Dim RigaCommessa As PWKernel.FunzioniCommessa.RigaCommessa = RigheCommessa(0)
 
                         'Routine per la verifica / inserimento / aggiornamento di un componente aggiuntivo
-                        Dim DettaglioAggiuntivi As PWKernel.FunzioniCommessa.DettaglioRigaCommessa = PWKernel.FunzioniCommessa.RecuperaDettaglioRigaCommessa(CnEsterna, TrEsterna, TestataCommessa.Codice, "", "AGGIUNTIVI")
+                        Dim DettaglioAggiuntivi As PWKernel.FunzioniCommessa.DettaglioRigaCommessa = FunzioniCommessa.RecuperaDettaglioRigaCommessa(CnEsterna, TrEsterna, TestataCommessa.Codice, "", "AGGIUNTIVI")
 
                         ' The AGGIUNTIVI container is created once per job and reused by later
                         ' corrections.
                         If DettaglioAggiuntivi.Chiave <= 0 Then
-                            Dim ChiaveRigoAggiuntivi As Integer = PWKernel.FunzioniCommessa.InserisciDettaglioRigaCommessa(CnEsterna,
+                            Dim ChiaveRigoAggiuntivi As Integer = FunzioniCommessa.InserisciDettaglioRigaCommessa(CnEsterna,
                                                                                                                            TrEsterna,
                                                                                                                            TestataCommessa.Codice,
                                                                                                                            CStr(RigaCommessa.Chiave),
@@ -602,20 +602,20 @@ Partial Public Class Warehouse
 
                             ' Reloaded by key so that CodiceCommessa and ChiaveRigaCommessa
                             ' are available for the product row below.
-                            DettaglioAggiuntivi = PWKernel.FunzioniCommessa.RecuperaDettaglioRigaCommessa(CnEsterna,
+                            DettaglioAggiuntivi = FunzioniCommessa.RecuperaDettaglioRigaCommessa(CnEsterna,
                                                                                                           TrEsterna,
                                                                                                           ChiaveRigoAggiuntivi)
                             If DettaglioAggiuntivi.Chiave <= 0 Then Throw New Exception("er_RecuperaDettaglioRigaCommessa_AGGIUNTIVI_" & CStr(ChiaveRigoAggiuntivi))
                         End If
 
-                        Dim DettaglioCedente As PWKernel.FunzioniCommessa.DettaglioRigaCommessa = PWKernel.FunzioniCommessa.RecuperaDettaglioRigaCommessa(CnEsterna,
+                        Dim DettaglioCedente As PWKernel.FunzioniCommessa.DettaglioRigaCommessa = FunzioniCommessa.RecuperaDettaglioRigaCommessa(CnEsterna,
                                                                                                                                                          TrEsterna,
                                                                                                                                                          DettaglioAggiuntivi.CodiceCommessa, CStr(DettaglioAggiuntivi.Chiave), Prodotto.Codice)
                         ' An existing row for this product under the container is reused as
                         ' is. Only when none exists is one inserted with the requested
                         ' quantity.
                         If DettaglioCedente.Chiave <= 0 Then
-                            Dim ChiaveNuovoAggiuntivo As Integer = PWKernel.FunzioniCommessa.InserisciDettaglioRigaCommessa(CnEsterna,
+                            Dim ChiaveNuovoAggiuntivo As Integer = FunzioniCommessa.InserisciDettaglioRigaCommessa(CnEsterna,
                                                                                                                             TrEsterna,
                                                                                                                             DettaglioAggiuntivi.CodiceCommessa,
                                                                                                                             CStr(DettaglioAggiuntivi.ChiaveRigaCommessa),
@@ -627,7 +627,7 @@ Partial Public Class Warehouse
                                                                                                                             "")
                             If ChiaveNuovoAggiuntivo <= 0 Then Throw New Exception("er_InserisciDettaglioAggiunitivi_" & CStr(DettaglioAggiuntivi.Chiave))
 
-                            DettaglioCedente = PWKernel.FunzioniCommessa.RecuperaDettaglioRigaCommessa(CnEsterna,
+                            DettaglioCedente = FunzioniCommessa.RecuperaDettaglioRigaCommessa(CnEsterna,
                                                                                                        TrEsterna,
                                                                                                        ChiaveNuovoAggiuntivo)
                             If DettaglioCedente.Chiave <= 0 Then
@@ -637,7 +637,7 @@ Partial Public Class Warehouse
 
                         ' The movement points at the row just found or created, and that row's
                         ' job quantity is raised by the same amount below.
-                        Dim MovimentoCarico As Integer = PWKernel.FunzioniMagazzino.InserisciMovimentoMagazzino(CnEsterna, TrEsterna,
+                        Dim MovimentoCarico As Integer = FunzioniMagazzino.InserisciMovimentoMagazzino(CnEsterna, TrEsterna,
                                                                                                                 Magazzino.Codice, Prodotto.Codice, CausaleMovimento, Prodotto.UnitaMisura,
                                                                                                                 CDbl(JobCorrection.Quantity), 0, CInt(Date.Now.ToString("yyyyMMdd")),
                                                                                                                 "", "", "0", CStr(DettaglioCedente.Chiave), 0, 0, "", 0,
@@ -649,7 +649,7 @@ Partial Public Class Warehouse
                         If MovimentoCarico <= 0 Then Throw New Exception("er_InserisciMovimentoMagazzino")
 
                         'Aggiornamento delle quantita' in commessa
-                        If Not PWKernel.FunzioniCommessa.AggiornaQuantitaDettaglioRigaCommessa(CnEsterna,
+                        If Not FunzioniCommessa.AggiornaQuantitaDettaglioRigaCommessa(CnEsterna,
                                                                                                TrEsterna,
                                                                                                DettaglioCedente.Chiave,
                                                                                                PWKernel.FunzioniCommessa.TipoQuantitaInCommessa.Commessa,
@@ -665,7 +665,7 @@ Partial Public Class Warehouse
                     Dim Allocati As New Dictionary(Of Integer, Decimal)
 
                     'Retrieve movement reason
-                    CausaleMovimento = PWKernel.FunzioniMagazzino.RecuperaCausaleMovimentoDaComportamentoCausale(CnLocal, PWKernel.FunzioniMagazzino.ComportamentoCausale.CaricoDaSpostamentoDaCommessa)
+                    CausaleMovimento = FunzioniMagazzino.RecuperaCausaleMovimentoDaComportamentoCausale(CnLocal, PWKernel.FunzioniMagazzino.ComportamentoCausale.CaricoDaSpostamentoDaCommessa)
                     ' Fails before anything is written. The caller sees "Generic error".
                     If Trim(CausaleMovimento.Codice) = "" Then Throw New Exception("er_RecuperaCausaleMovimentoDaComportamentoCausale_" & CStr(PWKernel.FunzioniMagazzino.ComportamentoCausale.CaricoDaSpostamentoDaCommessa))
 
@@ -776,7 +776,7 @@ Partial Public Class Warehouse
 
                             ' Each returned row gets its own movement, and its job quantity is
                             ' lowered by the same amount below.
-                            Dim ChiaveMovimento As Integer = PWKernel.FunzioniMagazzino.InserisciMovimentoMagazzino(CnEsterna, TrEsterna,
+                            Dim ChiaveMovimento As Integer = FunzioniMagazzino.InserisciMovimentoMagazzino(CnEsterna, TrEsterna,
                                                                                                                     Magazzino.Codice, Prodotto.Codice, CausaleMovimento, Prodotto.UnitaMisura,
                                                                                                                     CDbl(Riga.Value), 0, CInt(Date.Now.ToString("yyyyMMdd")),
                                                                                                                     "", "", "0", CStr(Riga.Key), 0, 0, "", 0,
@@ -788,7 +788,7 @@ Partial Public Class Warehouse
                             If ChiaveMovimento <= 0 Then Throw New Exception("er_InserisciMovimentoMagazzino")
 
                             'Aggiornamento delle quantita' in commessa
-                            If Not PWKernel.FunzioniCommessa.AggiornaQuantitaDettaglioRigaCommessa(CnEsterna,
+                            If Not FunzioniCommessa.AggiornaQuantitaDettaglioRigaCommessa(CnEsterna,
                                                                                                    TrEsterna,
                                                                                                    Riga.Key,
                                                                                                    PWKernel.FunzioniCommessa.TipoQuantitaInCommessa.Commessa,

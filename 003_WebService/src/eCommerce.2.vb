@@ -224,7 +224,7 @@ Partial Public Class eCommerce
             StrQuery &= "(0, '', '', CURRENT_TIMESTAMP, '', '', '" & Login.Azienda & "', '', "
             ' The key is the current highest CHIAVE plus one, or 1 when the table is empty.
             ' For example, a highest key of 41 gives 42.
-            StrQuery &= "(SELECT COALESCE(MAX(CHIAVE)+1,1) FROM ws_ordven_ric_queue AS NEWK),"
+            StrQuery &= "(SELECT COALESCE(MAX(CHIAVE)+1,1) FROM (SELECT CHIAVE FROM ws_ordven_ric_queue) AS NEWK),"
             StrQuery &= "CURRENT_TIMESTAMP,"
             StrQuery &= "'" & Utility.ValidateString((Metodo & "").Trim, MatchType.SQL) & "',"
             StrQuery &= "'" & Utility.ValidateString((NumeroOrdine & "").Trim, MatchType.SQL) & "',"

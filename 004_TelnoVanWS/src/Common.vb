@@ -4,6 +4,10 @@ Imports System.Net
 ''' <summary>A response envelope where error is True only when errorDescription holds at least one entry.</summary>
 <DataContract()>
 Public Structure GetResult(Of T)
+    Public Sub New(resultValue As T)
+        Me.New(resultValue, "")
+    End Sub
+
     Public Sub New(resultValue As T, errorDescriptionValue As String)
         Me.New(resultValue, If(String.IsNullOrEmpty(errorDescriptionValue), Nothing, New List(Of String) From {errorDescriptionValue}))
     End Sub

@@ -136,4 +136,21 @@ Partial Public Class FunzioniFattureVendita
         End Try
     End Function
 
+    ' Riga di prodotto con la sua distinta base esplosa in dt_fatven_rows_dis; testata ricalcolata.
+    Public Function InserisciDistintaEsplosa(ByRef dbDataRead As OdbcConnection, ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveFattura As Integer, ByVal NumeroFattura As String,
+                                             ByVal DataFattura As Integer, ByVal Causale As String, ByVal Magazzino As String, ByVal Intestatario As String, ByVal ClienteFatturazione As String, ByVal ClienteSpedizione As String,
+                                             ByVal Valuta As String, ByVal DataConsegnaRichiesta As Integer, ByVal TipoProdotto As String, ByVal Prodotto As String, ByVal UnitaMisura As String, ByVal Quantita As Decimal, ByVal Prezzo As Decimal,
+                                             ByVal Sconto1 As Decimal, ByVal Sconto2 As Decimal, ByVal Sconto3 As Decimal, ByVal Sconto4 As Decimal, ByVal Sconto5 As Decimal, ByVal Sconto6 As Decimal, ByVal Sconto7 As Decimal,
+                                             ByVal Sconto8 As Decimal, ByVal Sconto9 As Decimal, ByVal ScontoNC As Decimal, ByVal Riferimenti As String, ByVal DataRiferimenti As Integer, ByVal CodiceIva As String, ByVal Peso As Decimal,
+                                             ByVal Colli As Decimal, ByVal Capozona As String, ByVal ProvvigioneCapozona As Decimal, ByVal Agente As String, ByVal ProvvigioneAgente As Decimal, ByVal Negozio As String,
+                                             ByVal ProvvigioneNegozio As Decimal, ByVal Nota As String, ByVal Omaggio As Boolean, ByVal RiportaNotaSuFattura As Boolean, ByVal ComportamentoKit As Boolean, ByVal CalcolaReferenza As Boolean,
+                                             ByVal Consorzio As String, ByVal Associazione As String, ByVal AreaManager As String, ByVal KKit As Integer, ByVal ScontoPag As Decimal,
+                                             ByVal tipoScontoPag As FunzioniModalitaPagamento.tipoScontoPag, ByVal MegaCons As String) As Boolean
+        Return InserisciRigaFatturaVendita(dbDataRead, DBdata, DBdataTran, ChiaveFattura, NumeroFattura, DataFattura, 0, 0, 0, 0, Causale, Magazzino, Intestatario, ClienteFatturazione, ClienteSpedizione, Valuta,
+                                           DataConsegnaRichiesta, TipoProdotto, TipoRigaCicloAttivo.Prodotto, Prodotto, UnitaMisura, Quantita, Prezzo, Sconto1, Sconto2, Sconto3, Sconto4, Sconto5, Sconto6, Sconto7, Sconto8, Sconto9,
+                                           ScontoNC, Riferimenti, DataRiferimenti, CodiceIva, Peso, Colli, Capozona, ProvvigioneCapozona, Agente, ProvvigioneAgente, Negozio, ProvvigioneNegozio, Nota, RiportaNotaSuFattura,
+                                           0, Prodotto, 0, Omaggio, True, True, True, ComportamentoKit, True, CalcolaReferenza, "", Consorzio, Associazione, AreaManager, ScontoPag, tipoScontoPag,
+                                           KKit:=KKit, MegaCons:=MegaCons) > 0
+    End Function
+
 End Class

@@ -42,7 +42,7 @@ Partial Public Class FunzioniLegami
                 Dim riga As FunzioniOrdiniAcquisto.RigaOrdineAcquisto = _riga
                 'recupero ticket da righe ordine
                 stringaAtpr = "SELECT DISTINCT(CHIAVETICKET) FROM dt_ticket_att WHERE (STATO IS NULL OR STATO='') "
-                stringaAtpr = stringaAtpr & " AND TIPORIFERIMENTO=" & FunzioniTicket.TipoRiferimentoTicket.RigheOrdineAcquisto
+                stringaAtpr = stringaAtpr & " AND TIPORIFERIMENTO=" & FunzioniTicket.TipoRiferimentoAttivita.OrdineAcquisto
                 stringaAtpr = stringaAtpr & " AND DITTAORIGINE = ? "
                 ' A ticket matches on the order header or on this line. The query runs once per
                 ' line, so header tickets come back for every line, hence the duplicate check

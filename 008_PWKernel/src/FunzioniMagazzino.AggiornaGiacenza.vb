@@ -4,7 +4,7 @@ Partial Public Class FunzioniMagazzino
     ''' Adds Quantita to the dt_maga_gia column of TipoGiacenza (Scorta and reorderPoint are levels: set, not added),
     ''' creating the warehouse/product row when missing. Runs in the caller's transaction.
     ''' </summary>
-    Public Function AggiornaGiacenzaProdotto(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Magazzino As String, ByVal Prodotto As String, ByVal Quantita As Double, ByVal TipoGiacenza As TipologiaGiacenza, ByVal AggiornaDataUltimaMovimentazione As Boolean, Optional ByVal DataMovimento As Integer = 0) As Boolean
+    Public Function AggiornaGiacenzaProdotto(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Magazzino As String, ByVal Prodotto As String, ByVal Quantita As Double, ByVal TipoGiacenza As TipologiaGiacenza, Optional ByVal AggiornaDataUltimaMovimentazione As Boolean = False, Optional ByVal DataMovimento As Integer = 0) As Boolean
         Try
             Dim Colonna As String = {"QUANTITA", "QUANTITATRASPORTOINGRESSO", "QUANTITATRASPORTOUSCITA", "QUANTITAINALLESTIMENTO", "QUANTITAINLAVORAZIONE",
                 "QUANTITAINORDINEACQUISTO", "QUANTITAINORDINECONTOLAVORO", "QUANTITAIMPEGNATAPERCONTOLAVORO", "QUANTITAIMPEGNATAPERPRODUZIONE",

@@ -15,7 +15,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
     ''' derived from them. Other rows are measured by the delivery notes linked to them. When
     ''' aggAvanzBolleOrdTer is True, the order header is refreshed as well.
     ''' </summary>
-    Function aggAvanzBolleRigaOrdTer(ByRef dbData As OdbcConnection, ByRef dbDataTran As System.Data.Odbc.OdbcTransaction, ByVal kRigaOrdTer As Integer, ByVal aggAvanzBolleOrdTer As Boolean) As Boolean
+    Function aggAvanzBolleRigaOrdTer(ByRef dbData As OdbcConnection, ByRef dbDataTran As System.Data.Odbc.OdbcTransaction, ByVal kRigaOrdTer As Integer, Optional ByVal aggAvanzBolleOrdTer As Boolean = True) As Boolean
 
         Try
             Dim objRigaOrdTer As RigaOrdineContoLavoro = RecuperaRigaOrdineContoLavoro(dbData, dbDataTran, kRigaOrdTer, True, False, FunzioniCommenti.ModalitaRestituzioneNota.Html)

@@ -452,8 +452,8 @@ Partial Public Class FunzioniOrdiniProduzione
                                         ByVal CentroDiLavoroPrevisto As String, ByVal Attrezzatura As String, ByVal NumeroOperai As Decimal, ByVal NumeroMacchine As Decimal, _
                                         ByVal OperazioneEsterna As Boolean, ByVal LineaProduzione As String, ByVal Reparto As String, ByVal DataInizioPrevista As Integer, ByVal DataFinePrevista As Integer, _
                                         ByVal MagazzinoPrelievo As String, ByVal MagazzinoVersamento As String, ByVal SoggettaRilevazione As Boolean, _
-                                          ByVal TempoAttrezzaggioPrev As Decimal, ByVal TempoMacchinaPrev As Decimal, ByVal TempoManodoperaPrev As Decimal, ByVal TempoSovrapposizionePrev As Decimal, _
-                                        ByVal Istruzioni As String) As Integer
+                                          Optional ByVal TempoAttrezzaggioPrev As Decimal = 0, Optional ByVal TempoMacchinaPrev As Decimal = 0, Optional ByVal TempoManodoperaPrev As Decimal = 0, Optional ByVal TempoSovrapposizionePrev As Decimal = 0, _
+                                        Optional ByVal Istruzioni As String = "") As Integer
 
     Dim NuovaSequenza As Integer
     Dim sSQL As String

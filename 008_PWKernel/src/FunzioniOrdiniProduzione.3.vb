@@ -28,12 +28,12 @@ Partial Public Class FunzioniOrdiniProduzione
                                                   DataInizioProdPrevista As Integer, _
                                                   DataFineProdPrevista As Integer, _
                                                   CodiceCommessa As String, _
-                                                  Nota As String, TipoNota As TipoNotaRigaOrdineProduzione, _
-                                                  RiportaNotaSuOrdine As Boolean, _
-                                                  AggiornaQuantitaInOrdine As Boolean, _
-                                                  GeneraImpegniXProduz As Boolean, _
-                                                  GeneraOrdineConSingolaFase As Boolean, _
-                                                  RicalcolaAutoImballiOrdine As Boolean, _
+                                                  Optional Nota As String = "", Optional TipoNota As TipoNotaRigaOrdineProduzione = TipoNotaRigaOrdineProduzione.Utente, _
+                                                  Optional RiportaNotaSuOrdine As Boolean = False, _
+                                                  Optional AggiornaQuantitaInOrdine As Boolean = True, _
+                                                  Optional GeneraImpegniXProduz As Boolean = False, _
+                                                  Optional GeneraOrdineConSingolaFase As Boolean = False, _
+                                                  Optional RicalcolaAutoImballiOrdine As Boolean = False, _
                                                   Optional ChiaveComponente As Integer = 0, _
                                                   Optional GeneraCiclo As Boolean = True) As Integer
         ' Every failure below is caught, logged and turned into -1. The method never rolls back

@@ -130,7 +130,7 @@ Partial Public Class FunzioniPegasoWeb
     ''' Opens its own connection to the company database from Login. On any failure it logs and
     ''' returns Nothing, so Nothing means an error while an empty list means no configuration.
     ''' </summary>
-    Public Function recuperaConfCodici(ByVal gruppoNumeratore As String, ByVal codNumeratore As String, Optional ByVal WhereConditions As List(Of String) = Nothing) As ArrayList
+    Public Function recuperaConfCodici(ByVal gruppoNumeratore As String, Optional ByVal codNumeratore As String = "", Optional ByVal WhereConditions As List(Of String) = Nothing) As ArrayList
 
         Dim DBdata As New OdbcConnection
 

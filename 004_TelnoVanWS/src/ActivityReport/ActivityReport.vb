@@ -5,6 +5,41 @@ Imports TelnoVan.Extensions
 Namespace ActivityReport
 <DataContract>
 Public Class ActivityReport
+    ''' <summary>
+    ''' The report header; the first two time rows fill the first and second interval, all rows the total.
+    ''' Materials, privileges and project mode have no member here.
+    ''' </summary>
+    Public Sub New(Testata As FunzioniRapportini.TestataRapportino, Login As TelnoVan.TelnoVan.StrutturaLogin, Utility As TelnoVan.TelnoVan,
+                   DBData As Odbc.OdbcConnection, DBSys As Odbc.OdbcConnection, HashUtenti As Dictionary(Of String, FunzioniPegasoWeb.StrutturaUtente),
+                   FunzioniPegasoWeb As FunzioniPegasoWeb, Materiali As List(Of FunzioniRapportini.MaterialeRapportino), UtPrivilegi As Boolean, IsProjectConf As Boolean)
+        key = Testata.Chiave
+        If Testata.Data > 0 Then [date] = Date.ParseExact(CStr(Testata.Data), "yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
+        customer = New GenericCodeValue(Of String)(Testata.Cliente, Utility.GetCodeValue(DBData, "an_enti", Testata.Cliente & "", "CODICE", "RAGIONESOCIALE"))
+        sent = Testata.Inviato : note = Testata.Nota : number = Testata.Numero : offerKey = Testata.ChiaveOfferta
+        signed = Testata.Firmato : signedBy = Testata.Firmatario : signedAt = Testata.DataFirma
+        Dim Ore As List(Of FunzioniRapportini.OraRapportino) = If(Testata.Ore, New List(Of FunzioniRapportini.OraRapportino))
+        For Each O In Ore
+            totDuration += TimeSpan.FromMinutes(O.MinutiLavorati)
+        Next
+        If Ore.Count = 0 Then Return
+        Dim O1 = Ore(0)
+        [operator] = New GenericCodeValue(Of String)(O1.Operatore, Utility.GetCodeValue(DBData, "an_enti", O1.Operatore & "", "CODICE", "RAGIONESOCIALE"))
+        Dim PWUt As FunzioniPegasoWeb.StrutturaUtente = Nothing
+        If HashUtenti Is Nothing OrElse Not HashUtenti.TryGetValue(O1.Operatore, PWUt) Then
+            Dim L = FunzioniPegasoWeb.RecuperaUtenteDaElementoCollegato(DBSys, (O1.Operatore & "").Trim, FunzioniPegasoWeb.TipoEleCollegato.Dipendente)
+            If L IsNot Nothing AndAlso L.Count > 0 Then PWUt = CType(L(0), FunzioniPegasoWeb.StrutturaUtente)
+            HashUtenti?.Add(O1.Operatore, PWUt)
+        End If
+        employeeUser = New Utente(PWUt)
+        type = O1.Tipo : urgent = O1.Urgenza : warranty = O1.Garanzia : freeExit = O1.OmaggioUscita : activityEnded = O1.AttivConcl
+        offerRowKey = O1.ChiaveRigaOfferta
+        project = New GenericCodeValue(Of Integer)(O1.ChiaveTicket, If(O1.ChiaveTicket <= 0, "", Utility.GetCodeValue(DBData, "dt_ticket", O1.ChiaveTicket, "CHIAVE", "CONCAT(NUMERO,' - ' , OGGETTO)", True)))
+        startTime = New DartTimeOfDay(O1.OraInizio) : endTime = New DartTimeOfDay(O1.OraFine) : duration1 = TimeSpan.FromMinutes(O1.MinutiLavorati)
+        If Ore.Count > 1 Then
+            startTime2 = New DartTimeOfDay(Ore(1).OraInizio) : endTime2 = New DartTimeOfDay(Ore(1).OraFine) : duration2 = TimeSpan.FromMinutes(Ore(1).MinutiLavorati)
+        End If
+    End Sub
+
     <DataMember> Public key As Integer
     Public [date] As Date
     <DataMember(Name:="signedAt")> Public Property JSONsignedAt As String

@@ -34,5 +34,9 @@ Namespace SelnovanMobile
         <System.Runtime.Serialization.EnumMember()> ora = 6
         <System.Runtime.Serialization.EnumMember()> data = 7
         <System.Runtime.Serialization.EnumMember()> colore = 8
+        <System.Runtime.Serialization.EnumMember()> images = 9
+        <System.Runtime.Serialization.EnumMember()> time = 10
+        <System.Runtime.Serialization.EnumMember()> dinamico = 11
+        <System.Runtime.Serialization.EnumMember()> calc = 12
     End Enum
 End Namespace

@@ -51,7 +51,7 @@ Namespace SupportPortal
 
     <DataContract> Public Class CloseTicketData
         <DataMember> Public State As String
-        <DataMember> Public Note As String
+        <DataMember> Public Message As String
     End Class
 
     <DataContract> Public Class SupportActivity
