@@ -76,8 +76,8 @@ Partial Public Class PegasoMobile
             DBAtz.Open()
             DBAziendaDataTran = DBAziendaData.BeginTransaction
 
-            Dim Sicurezza As Dictionary(Of String, String) = Utility.GetFunctions(DBPw, ApplicationName:="HR_GestDipendenti", ListName:="", AddSubKeysInMainKey:=True) 'Dictionary(Of Sottokey, Value) Value = "" (Accessibile), Value = Not "" (NON Accessibile) Sempre case OFF
-            Dim Parametri As Dictionary(Of String, String) = Utility.GetParameters(DBPw, ApplicationName:="HR_GestDipendenti", ListName:="", AddDateInfo:=True) 'Dictionary(Of Param, Valore) Tutti i parametri con le relative chiavi Sempre case OFF
+            Dim Sicurezza As Dictionary(Of String, String) = Utility.GetFunctions(DBPw, "HR_GestDipendenti", "", True) 'Dictionary(Of Sottokey, Value) Value = "" (Accessibile), Value = Not "" (NON Accessibile) Sempre case OFF
+            Dim Parametri As Dictionary(Of String, String) = Utility.GetParameters(DBPw, "HR_GestDipendenti", "", True) 'Dictionary(Of Param, Valore) Tutti i parametri con le relative chiavi Sempre case OFF
 
             'Funzioni HR
             Dim FunzioniHR As FunzioniHR = New FunzioniHR(Login)

@@ -38,7 +38,7 @@ Partial Public Class FunzioniDDTFornitore
                 'prelevo dal magazzino in cui sono presenti le merci in conto lavorazione presso terzista
                 Dim ChiaveMovimento As Integer = objFunzioniMagazzino.InserisciMovimentoMagazzinoConComportamentoCausale(dbDataRead, dbData, dbDataTran, objMagaDestinazione, Prodotto, FunzioniMagazzino.ComportamentoCausale.PrelievoPerTerzista, _
                                                                                                                          UnitaMisura, Quantita, PrezzoInValutaAzienda, DataMov, eleAssociato, objDDT.Fornitore, _
-                                                                                                                         objDDT.Chiave, ChiaveRigaDDT, objDDT.NumeroDDT, objDDT.DataDDT, TelnoVan.TelnoVan.TipoDDT.DDTFornitore, 0, 0, "", 0, , 0, 0, , _
+                                                                                                                         objDDT.Chiave, ChiaveRigaDDT, objDDT.NumeroDDT, objDDT.DataDDT, TelnoVan.TelnoVan.TipoDDT.DDTFornitore, 0, 0, "", 0, TelnoVan.TelnoVan.TipoOrdine.Nessuno, 0, 0, TelnoVan.TelnoVan.TipoFattura.Immediata, _
                                                                                                                          "", 0, "", 0, 0, VoceDiCosto, ChiaveRigaDDT, objGiacLottoDest.Chiave, objGiacLottoDest.ChiaveTestataLotto, 0, "", "", UbicazioneDefault, 0)
                 If ChiaveMovimento <= 0 Then
                     Throw New Exception("er_InserisciMovimentoMagazzinoConComportamentoCausale_TriangolazioneDDT_" & objDDT.Chiave)
@@ -91,7 +91,7 @@ Partial Public Class FunzioniDDTFornitore
                 'posso effettuare il carico della merce 
                 Dim ChiaveMovimentoLavorazione2 As Integer = objFunzioniMagazzino.InserisciMovimentoMagazzinoConComportamentoCausale(dbDataRead, dbData, dbDataTran, magaFornitore, Prodotto, FunzioniMagazzino.ComportamentoCausale.CaricoComponentiATerzista, _
                                                                                                                                        UnitaMisura, Quantita, 0, DataMov, eleAssociato, objDDT.Fornitore, _
-                                                                                                                                       objDDT.Chiave, ChiaveRigaDDT, objDDT.NumeroDDT, objDDT.DataDDT, TelnoVan.TelnoVan.TipoDDT.DDTFornitore, 0, 0, "", 0, , 0, 0, , _
+                                                                                                                                       objDDT.Chiave, ChiaveRigaDDT, objDDT.NumeroDDT, objDDT.DataDDT, TelnoVan.TelnoVan.TipoDDT.DDTFornitore, 0, 0, "", 0, TelnoVan.TelnoVan.TipoOrdine.Nessuno, 0, 0, TelnoVan.TelnoVan.TipoFattura.Immediata, _
                                                                                                                                        "", 0, "", 0, 0, VoceDiCosto, ChiaveRigaDDT, ChiaveGiacLottoForinitore, objGiacLottoDest.ChiaveTestataLotto, 0, "", "", "", 0)
 
 

@@ -330,7 +330,7 @@ Partial Public Class FunzioniDDTTrasporto
                                         dbDataRead, DBdata, DBdataTran, MagazzinoInfo, CodiceProdotto, FunzioniMagazzino.ComportamentoCausale.PrelievoPerTerzista,
                                         UnitaMisura, Quantita, 0, DataDDT, TipoElemento, CodiceElemento,
                                         ChiaveDDT, ChiaveRigaDDT, NumeroDDT, DataDDT, TipoDDT.TrasportoVerticale, RigaOrdineContoLavoro.ChiaveOrdine, RigaOrdineContoLavoro.Chiave, RigaOrdineContoLavoro.NumeroOrdine,
-                                        RigaOrdineContoLavoro.DataOrdine, TipoOrdine.ContoLavoro, 0, 0, 0, 0,
+                                        RigaOrdineContoLavoro.DataOrdine, TipoOrdine.ContoLavoro, 0, 0, 0,
                                         "", 0, CodiceCommessa & "",
                                         0, ChiaveMovimentoMagazzinoComm, (Prodotto.VoceDiCosto & ""), 0, 0, 0, 0, "", RigaOrdineContoLavoro.Magazzino, MagazzinoInfo.UbicazioneDefaultTrasporto, RigaOrdineContoLavoro.ChiaveDettaglioRigaCommessa)
                                     If ChiaveMovimentoMagazzinoTer <= 0 Then Throw New Exception("er_InserisciMovimentoMagazzinoConComportamentoCausale")

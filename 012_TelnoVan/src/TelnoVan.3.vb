@@ -257,7 +257,7 @@ Partial Public Class TelnoVan
         Return Nothing
     End Function
 
-    Public Function GetFunctions(ByRef DB As OdbcConnection, ByVal Applicazione As String, ByVal GruppoFunzioni As String, ByVal UseUser As Boolean, Optional ByVal ExcludeDefaultApps As Boolean = False) As Dictionary(Of String, String)
+    Public Function GetFunctions(ByRef DB As OdbcConnection, ByVal Applicazione As String, Optional ByVal GruppoFunzioni As String = "", Optional ByVal UseUser As Boolean = True, Optional ByVal ExcludeDefaultApps As Boolean = False) As Dictionary(Of String, String)
         Try
             ' Company, group and user come from Login.
             Return GetFunctions(DB, Login.Azienda, Login.Gruppo, Login.Utente, Applicazione, GruppoFunzioni, UseUser, ExcludeDefaultApps)

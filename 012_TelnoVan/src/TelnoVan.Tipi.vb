@@ -1639,6 +1639,7 @@ Partial Public Class TelnoVan
 		ImmaginiDocumenti = Images
 		Physical = Generic
 		pathImageAziendaReport = Images
+		DOCUMENTALE_GENERIC = Documenti
 	End Enum
 
 	Public Enum TipoDDT
