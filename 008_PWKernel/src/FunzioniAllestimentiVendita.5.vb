@@ -355,7 +355,7 @@ Partial Public Class FunzioniAllestimentiVendita
     ''' Passes no transaction. In ADO.NET a command on a connection with a pending transaction must
     ''' be enlisted in it, so use this only on a connection without one.
     ''' </summary>
-    Public Function RecuperaRigaAllestimentoVendita(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaAllestimento
+    Public Function RecuperaRigaAllestimentoVendita(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaAllestimento
 
         Try
 

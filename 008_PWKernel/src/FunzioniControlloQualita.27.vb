@@ -41,7 +41,7 @@ Partial Public Class FunzioniControlloQualita
         Inventario
         OrdineTerzista
         OrdineAcquisto
-        Default_NessunRiferimento = Nessuno : NessunRiferimento = Nessuno : Ordine = ProduzioneInterna : Ordine_Produzione = ProduzioneInterna : OrdineCommessa = ProduzioneInterna : OrdineProduzione = ProduzioneInterna
+        Default_NessunRiferimento = Nessuno : NessunRiferimento = Nessuno : Ordine = ProduzioneInterna : Ordine_Produzione = ProduzioneInterna : OrdineCommessa = ProduzioneInterna : OrdineProduzione = ProduzioneInterna : ordine_di_acquisto = OrdineAcquisto
         ORIGINE_ORDINE_PRODUZIONE = ProduzioneInterna : RIGA_ORDINE_PRODUZIONE = ProduzioneInterna : OrdineLavorazione = OrdineTerzista : RigaDDT_Fornitore = DDTFornitore
     End Enum
 

@@ -90,6 +90,7 @@ Public Class FunzioniEtichette
         GALDANEX_SAGOM_INT = 34
         GALDANEX_SAGOM_EST = 35
         ETICHETTA_LOTTO = 36 : IngressoProduzione = 37
+        PRODOTTO = GALDANEX_GENERICA
     End Enum
 
     ''' <summary>

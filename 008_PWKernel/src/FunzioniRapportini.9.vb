@@ -279,12 +279,14 @@ Partial Public Class FunzioniRapportini
 		<ComponentModel.Description("None")> Nessuna = 0
 		<ComponentModel.Description("View")> Visualizza = 1 << 0
 		<ComponentModel.Description("Edit")> Modifica = 1 << 1
+		AllPermission = Visualizza Or Modifica : Visualize = Visualizza
 	End Enum
 
 	<Flags()> Public Enum AzioniMateriale As Integer
 		<ComponentModel.Description("None")> Nessuna = 0
 		<ComponentModel.Description("View")> Visualizza = 1 << 0
 		<ComponentModel.Description("Edit")> Modifica = 1 << 1
+		ModificaMateriale = Modifica : CancellaMateriale = Modifica
 	End Enum
 
 	<Flags()> Public Enum AzioniOraRapportino As Integer
@@ -311,6 +313,7 @@ Partial Public Class FunzioniRapportini
 		''' &lt;&lt; 11 is not in Tutti unless this value changes.
 		''' </summary>
 		<ComponentModel.Description("All")> Tutti = &H7FF
+		ModificaMateriale = AggiungiMateriali : InserisciMateriale = AggiungiMateriali : VisualizzaAllegati = Visualizza : VisualizzaModificaTuttiAlleg = AggiungiAllegati : Modificare = ModificaTestata : Modify = ModificaTestata : InserisciAllegato = AggiungiAllegati : EliminaAllegato = AggiungiAllegati : Invio = InviaMail : AggiungiOraRapportino = AggiungiOre
 	End Enum
 
 	Public Structure MaterialeRapportino

@@ -93,7 +93,7 @@ Partial Public Class FunzioniStampe
                                                  ByVal CodiceDoc As Integer, ByVal Tipologia As FunzioniStampe.Tipologia,
                                                  ByVal Quantita As Decimal, ByVal ChiaveOrigine As String,
                                                  ByVal KConfEtich As Integer, ByVal QtaEtich As Integer, ByVal KEtich As Integer, ByVal CodaStampa As String,
-                                                 ByVal IncrementaEtich As Boolean, ByVal ParametriStampa As String) As Boolean
+                                                 ByVal IncrementaEtich As Boolean, Optional ByVal ParametriStampa As String = "") As Boolean
         ' This overload never commits or rolls back: the caller owns the connection and the
         ' transaction and must act on a False return.
         Try
