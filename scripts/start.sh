@@ -17,15 +17,16 @@ bash scripts/db-start.sh
 # the site folder: markup and web.config of 017, the other parts' markup under their own folders, every built dll in bin/
 mkdir -p "$SITE/bin" "$ROOT/Storage" "$SITE/Temp" "$SITE/Images" "$SITE/MessaggiIstantanei" "$ROOT/LOG"
 (cd 017_PWNET/src && find . -type f ! -name '*.vb' ! -name '*.vbproj' ! -path './bin/*' ! -path './obj/*' -exec cp --parents {} "$SITE/" \;)
+cp -pu 017_PWNET/src/bin/"$CONFIG"/*.dll "$SITE/bin/"
 for part in 0*/src; do
   [ "$part" = 017_PWNET/src ] && continue
   for f in $(cd "$part" && find . -type f \( -name '*.aspx' -o -name '*.ascx' -o -name '*.svc' \) ! -path './bin/*' ! -path './obj/*'); do
     mkdir -p "$SITE/$(dirname "$f")"; cp "$part/$f" "$SITE/$f"
   done
   [ -d "$part/Applications" ] && cp -r "$part/Applications" "$SITE/"
-  cp -u "$part"/bin/"$CONFIG"/*.dll "$SITE/bin/" 2>/dev/null || true
+  cp -pu "$part"/bin/"$CONFIG"/*.dll "$SITE/bin/" 2>/dev/null || true
 done
-cp -u stubs/*/bin/"$CONFIG"/*.dll "$SITE/bin/" 2>/dev/null || true
+cp -pu stubs/*/bin/"$CONFIG"/*.dll "$SITE/bin/" 2>/dev/null || true
 # the code asks for pages in other cases than their files' (default.aspx, Fileviewer.aspx): links under those names
 for name in $(grep -rhoP '[A-Za-z_]+\.as[pc]x\b' --include=*.vb 0*/src | sort -u); do
   for f in $(cd "$SITE" && find . -iname "$name" -type f); do
@@ -53,6 +54,6 @@ EOF
 rm -f /etc/nginx/sites-enabled/default
 if pgrep -x nginx >/dev/null; then nginx -s reload; else nginx; fi
 for i in $(seq 1 60); do
-  curl -s -o /dev/null "http://127.0.0.1:$PORT/HomePage.aspx" && break; sleep 2
+  case "$(curl -s -o /dev/null -w '%{http_code}' "http://127.0.0.1:$PORT/HomePage.aspx")" in 000|502|503|504) sleep 2 ;; *) break ;; esac
 done
 echo "PWNET up: http://127.0.0.1:$PORT/HomePage.aspx"

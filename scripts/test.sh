@@ -6,7 +6,7 @@ set -uo pipefail
 cd "$(dirname "$0")/.."
 CONFIG="${PWNET_CONFIG:-Release}"
 export MONO_IOMAP=all
-ODBC="Driver={MariaDB Unicode};Server=127.0.0.1;Port=${PWNET_DB_PORT:-3306};Database=pwnet;Uid=pwnet;Pwd=pwnet;"
+ODBC="Driver={MariaDB Unicode};Server=127.0.0.1;Port=${PWNET_DB_PORT:-3306};Database=pwnet;Uid=pwnet;Pwd=pwnet;Option=2;"
 export PWNET_TEST_ODBC="${PWNET_TEST_ODBC:-$ODBC}"
 RUNNER="${NUGET_PACKAGES:-${HOME:-/root}/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 rc=0; passed=0; failed=0; skipped=0

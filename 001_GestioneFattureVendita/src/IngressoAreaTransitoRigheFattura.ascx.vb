@@ -702,9 +702,9 @@ Public Class IngressoAreaTransitoRigheFattura
             Dim OrderBy As String = "CLIENTEFATTURAZIONE,INTESTATARIO,INDIRIZZOALTERNATIVO,CAUSALE,VALUTA,MODALITAPAGAMENTO"
             Dim Where As String = ""
             Where += "SELECT DISTINCT INTESTATARIO,CLIENTEFATTURAZIONE,INDIRIZZOALTERNATIVO,CAUSALE,VALUTA,MODALITAPAGAMENTO FROM dt_ddtven_head"
-            Where += FiltroWhere & " AND NONFATTFORZATO<>" & PWKernel.FunzioniParagoniGenerici.YesNoType.Si & "  UNION "
+            Where += FiltroWhere & " AND NONFATTFORZATO<>" & PWKernel.FunzioniDDTVendita.ForzaturaFatturabile.NonFatturabile & "  UNION "
             Where += "SELECT DISTINCT INTESTATARIO,CLIENTEFATTURAZIONE,INDIRIZZOALTERNATIVO,CAUSALE,VALUTA,MODALITAPAGAMENTO FROM vl_ordven"
-            Where += FiltroWhere & " AND TIPORIGA IN (" & PWKernel.FunzioniParagoniGenerici.TipoRigaDocumenti.NormalePositivo & "," & PWKernel.FunzioniParagoniGenerici.TipoRigaDocumenti.NotaDiCredito & ")"
+            Where += FiltroWhere & " AND TIPORIGA IN (" & TelnoVan.TelnoVan.TipoRigaCicloAttivo.Normale & "," & TelnoVan.TelnoVan.TipoRigaCicloAttivo.NotaDiCredito & ")"
 
             'stringa dove verranno bufferizzate le istruzioni SQL
             Dim SQLCommand As String = ""

@@ -398,7 +398,7 @@ Partial Public Class OperazioniFatture
     Private Function EliminaLegameDocumentoManuale() As Boolean
         Try
             Dim FunzioniLegami As New PWKernel.FunzioniLegami(Login)
-            If FunzioniLegami.EliminaLegame(Login.DBAziendaString, "dt_legami", Request("chiavepadre"), Request("tipopadre"), PWKernel.FunzioniLegami.TipiLegami.nessuno, Request("chiavefiglio"), Request("tipofiglio"), PWKernel.FunzioniLegami.FiltroLegame.nessuno, True) > 0 Then
+            If FunzioniLegami.EliminaLegame(Login.DBAziendaString, "dt_legami", Request("chiavepadre"), Request("tipopadre"), PWKernel.FunzioniLegami.TipiLegami.Padre, Request("chiavefiglio"), Request("tipofiglio"), PWKernel.FunzioniLegami.FiltroLegame.Uguaglianza, True) > 0 Then
                 Return True
             Else
                 Return False

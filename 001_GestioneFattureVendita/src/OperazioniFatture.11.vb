@@ -1971,7 +1971,7 @@ Partial Public Class OperazioniFatture
             TabellaTestata.CellPadding = 1
             TabellaTestata.CellSpacing = 0
             '  'AGGIUNTA RIFERIMENTI FATTURE
-            Dim TipoDocTrasmDaFlusso As String = FunzioniAnagrafiche.RecuperaListaCodTipoDocTrasmDaFlusso(DBData, FunzioniFusso.FlussiDiLavoro.Vendite)
+            Dim TipoDocTrasmDaFlusso As String = FunzioniAnagrafiche.RecuperaListaCodTipoDocTrasmDaFlusso(DBData, FunzioniAnagrafiche.FlussoDocTrasm.FattEle & "," & FunzioniAnagrafiche.FlussoDocTrasm.FattEleEsterometro)
 
 
             If ObjCausale.TipoCausale <> FunzioniAnagrafiche.TipoCausaleVendita.FatturaAccreditoOmaggio Then

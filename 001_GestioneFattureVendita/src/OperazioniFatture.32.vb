@@ -292,7 +292,7 @@ Partial Public Class OperazioniFatture
                         ContoPadre = ContiContoPadre((Riga.ContoProdotto & "").Trim)
                     End If
 
-                    If ContoPadre.TipoConto = PWKernel.FunzioniAnagraficheCoge.TipoConto.Costo Then
+                    If ContoPadre.SezConto = PWKernel.FunzioniAnagraficheCoge.SezConto.Costi Then
                         If Not ListaCosti.Contains((Riga.ContoProdotto & "").Trim) Then
                             ListaCosti.Add((Riga.ContoProdotto & "").Trim)
                         End If

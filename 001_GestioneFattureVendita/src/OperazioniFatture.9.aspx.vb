@@ -142,7 +142,7 @@ Partial Public Class OperazioniFatture
                 ' Fetches only open rows of the listed orders with production product or expense
                 ' item evasion. These rows are added to the invoice rows, so they take part in
                 ' expense proportioning and the payment discount.
-                Dim oRigheOrd As ArrayList = FunzioniOrdiniVendita.RecuperaRigheOrdiniVenditaNonEvaseCompletamente(DBData, DBDataTran, IntestatarioLavoro, objCausaleVen.Codice, DestinazioneMerceLavoro, False, FunzioniCommenti.ModalitaRestituzioneNota.CostruisceRigaConTestoLibero0252, TipoEvasione.ProduzioneProdotto & "," & TipoEvasione.ProduzioneVoceDiSpesa, 0, 0, 0, "", Nothing, Nothing, ChiaviOrdini, False, 0, Nothing, Nothing)
+                Dim oRigheOrd As ArrayList = FunzioniOrdiniVendita.RecuperaRigheOrdiniVenditaNonEvaseCompletamente(DBData, DBDataTran, IntestatarioLavoro, objCausaleVen.Codice, DestinazioneMerceLavoro, False, FunzioniCommenti.ModalitaRestituzioneNota.CostruisceRigaConTestoLibero0252, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto & "," & TelnoVan.TelnoVan.TipoRigaCicloAttivo.VoceDiSpesa, 0, 0, 0, "", Nothing, Nothing, ChiaviOrdini, False, 0, Nothing, Nothing)
                 If oRigheOrd Is Nothing Then
                     Throw New Exception("ER_RecuperaRigheOrdiniVenditaNonEvaseCompletamente_" & IntestatarioLavoro)
                 End If
@@ -385,7 +385,7 @@ Partial Public Class OperazioniFatture
             If ChiaviOrdini.Trim() <> "" Then
                 ' Fetches only open rows of the listed orders. They join the invoice rows before
                 ' proportioning and the discount.
-                Dim oRigheOrd As ArrayList = FunzioniOrdiniVendita.RecuperaRigheOrdiniVenditaNonEvaseCompletamente(DBData, DBDataTran, IntestatarioLavoro, objCausaleVen.Codice, DestinazioneMerceLavoro, False, FunzioniCommenti.ModalitaRestituzioneNota.CostruisceRigaConTestoLibero0252, TipoEvasione.ProduzioneProdotto & "," & TipoEvasione.ProduzioneVoceDiSpesa, 0, 0, 0, "", Nothing, Nothing, ChiaviOrdini, False, 0, Nothing, Nothing)
+                Dim oRigheOrd As ArrayList = FunzioniOrdiniVendita.RecuperaRigheOrdiniVenditaNonEvaseCompletamente(DBData, DBDataTran, IntestatarioLavoro, objCausaleVen.Codice, DestinazioneMerceLavoro, False, FunzioniCommenti.ModalitaRestituzioneNota.CostruisceRigaConTestoLibero0252, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto & "," & TelnoVan.TelnoVan.TipoRigaCicloAttivo.VoceDiSpesa, 0, 0, 0, "", Nothing, Nothing, ChiaviOrdini, False, 0, Nothing, Nothing)
                 If oRigheOrd Is Nothing Then
                     Throw New Exception("Ee_RecuperaRigheOrdiniVenditaNonEvaseCompletamente_" & IntestatarioLavoro)
                 End If

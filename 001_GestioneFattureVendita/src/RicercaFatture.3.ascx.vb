@@ -74,7 +74,7 @@ Partial Public Class RicercaFatture
                 Url &= "&tipo=docselezionati"
 
                 Url &= "&chiavifatture='+ encodeURIComponent(CheckedDataToString('" & Request("container1") & "','chiavifatture')) + '"
-                Dim IntRaux As Integer = VerificaPresenzaConfigurazione(Tipologia.regolefatturazione, Login.Utente)
+                Dim IntRaux As Integer = FunzioniStampe.VerificaPresenzaConfigurazione(Tipologia.regolefatturazione, Login.Utente)
                 If IntRaux > 0 Then
                     If Login.ParametriAziendali.ContainsKey("MODALITASTAMPA") AndAlso (Login.ParametriAziendali("MODALITASTAMPA") & "").trim = "GALDANEX" Then
 

@@ -54,7 +54,7 @@ Partial Class SchedaFattura
             End If
 
             ' Used only to decide whether the print entry appears in the PDF menu.
-            Dim ArrStampe As ArrayList = FunzioniStampe.RecuperaConfigurazioni(DBData, 9, TestataFatturaVendita.Causale, , AnagraficaElemento.Nazione, TestataFatturaVendita.IntestatarioOriginale, Login.Utente)
+            Dim ArrStampe As ArrayList = FunzioniStampe.RecuperaConfigurazioni(DBData, 9, TestataFatturaVendita.Causale, "", AnagraficaElemento.Nazione, TestataFatturaVendita.IntestatarioOriginale, Login.Utente)
 
             Dim GestisciFatture As Boolean = False
 

@@ -38,7 +38,7 @@ Partial Public Class SchedaFattura
             Dim firstCell As TableCell = Nothing
 
             '#Preventivi vendita
-            Dim ListaLegamiPreventiviVendita As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "OFFERTAVENDITA")
+            Dim ListaLegamiPreventiviVendita As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "OFFERTAVENDITA")
             If ListaLegamiPreventiviVendita.Count > 0 Then
                 'AGGIUNGO LA RIGA TITOLO DELLA TABELLA INTERNA PROVVISORIA
                 firstRow = New TableRow
@@ -154,7 +154,7 @@ Partial Public Class SchedaFattura
 
                     tabDoc.Rows.Add(firstRow)
 
-                    Dim ListaLegamiDaPreventiviV As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", legame.Codice, "OFFERTAVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "COMMESSA")
+                    Dim ListaLegamiDaPreventiviV As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", legame.Codice, "OFFERTAVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "COMMESSA")
                     For Each L As PWKernel.FunzioniLegami.Legame In ListaLegamiDaPreventiviV
                         If (Not listaCommesseCodici.Contains(L.Codice)) Then
 
@@ -169,7 +169,7 @@ Partial Public Class SchedaFattura
                 Next
             End If
             'ORDINI DI VENDITA
-            Dim ListaLegamiOrdiniVendita As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "ORDINEVENDITA")
+            Dim ListaLegamiOrdiniVendita As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "ORDINEVENDITA")
             If ListaLegamiDaCommesse.Count > 0 OrElse ListaLegamiOrdiniVendita.Count > 0 Then
                 'AGGIUNGO LA RIGA TITOLO DELLA TABELLA INTERNA PROVVISORIA
                 firstRow = New TableRow
@@ -305,7 +305,7 @@ Partial Public Class SchedaFattura
 
                     tabDoc.Rows.Add(firstRow)
 
-                    Dim ListaLegamiDaOrdiniV As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", legame.Codice, "ORDINEVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "COMMESSA")
+                    Dim ListaLegamiDaOrdiniV As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", legame.Codice, "ORDINEVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "COMMESSA")
 
                     For Each L As PWKernel.FunzioniLegami.Legame In ListaLegamiDaOrdiniV
                         If (Not listaCommesseCodici.Contains(L.Codice)) Then
@@ -321,7 +321,7 @@ Partial Public Class SchedaFattura
                 Next
             End If
             'ALLESTIMENTI VENDITA
-            Dim ListaLegamiAllestimentiVendita As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "ALLESTIMENTOVENDITA")
+            Dim ListaLegamiAllestimentiVendita As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "ALLESTIMENTOVENDITA")
             If ListaLegamiAllestimentiVendita.Count > 0 Then
                 'AGGIUNGO LA RIGA TITOLO DELLA TABELLA INTERNA PROVVISORIA
                 firstRow = New TableRow
@@ -438,7 +438,7 @@ Partial Public Class SchedaFattura
 
                     tabDoc.Rows.Add(firstRow)
 
-                    Dim ListaLegamiDaAllestimentiV As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", legame.Codice, "ALLESTIMENTOVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "COMMESSA")
+                    Dim ListaLegamiDaAllestimentiV As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", legame.Codice, "ALLESTIMENTOVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "COMMESSA")
 
                     For Each L As PWKernel.FunzioniLegami.Legame In ListaLegamiDaAllestimentiV
                         If (Not listaCommesseCodici.Contains(L.Codice)) Then
@@ -456,7 +456,7 @@ Partial Public Class SchedaFattura
 
             'ddt Vendita
             Dim listaCodiciDDTVendita As New ArrayList
-            Dim ListaLegamiDDTVendita As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "DDTVENDITA")
+            Dim ListaLegamiDDTVendita As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "DDTVENDITA")
             If ListaLegamiDDTVendita.Count > 0 Then
                 'AGGIUNGO LA RIGA TITOLO DELLA TABELLA INTERNA PROVVISORIA
                 Dim GestDDTV As New FunzioniDDTVendita(Me.Login)
@@ -595,7 +595,7 @@ Partial Public Class SchedaFattura
                 For Each legame As FunzioniLegami.Legame In ListaLegamiDDTVendita
                     '###### COMMESSE
 
-                    Dim ListaLegamiDaDDTV As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", legame.Codice, "DDTVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "COMMESSA")
+                    Dim ListaLegamiDaDDTV As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", legame.Codice, "DDTVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "COMMESSA")
                     For Each L As PWKernel.FunzioniLegami.Legame In ListaLegamiDaDDTV
                         If (Not listaCommesseCodici.Contains(L.Codice)) Then
                             'aggiungo i legami commessa alla lista dei legami delle commesse
@@ -605,7 +605,7 @@ Partial Public Class SchedaFattura
                     Next
 
                     'packinglist
-                    Dim ListaLegamiDaDDTV2 As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", legame.Codice, "DDTVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "PACKINGLIST")
+                    Dim ListaLegamiDaDDTV2 As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", legame.Codice, "DDTVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "PACKINGLIST")
 
                     For Each L As PWKernel.FunzioniLegami.Legame In ListaLegamiDaDDTV2
                         If Not listaCodiciDDTVendita.Contains(L) Then
@@ -740,7 +740,7 @@ Partial Public Class SchedaFattura
             End If
             'LEGAMI COMMESSE VECCHIO
 
-            Dim ListaLegamiDirettiDaFatture As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "COMMESSA")
+            Dim ListaLegamiDirettiDaFatture As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "COMMESSA")
             If ListaTestateCommesse.Count > 0 OrElse ListaLegamiDirettiDaFatture.Count > 0 Then
                 'AGGIUNGO LA RIGA TITOLO DELLA TABELLA INTERNA PROVVISORIA
                 firstRow = New TableRow
@@ -885,7 +885,7 @@ Partial Public Class SchedaFattura
                 Next
             End If
             'AGGIUNGO LE NOTE DI CREDITO
-            Dim ListaLegamiFattureVend As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "FATTURAVENDITA")
+            Dim ListaLegamiFattureVend As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "FATTURAVENDITA")
 
             If ListaLegamiFattureVend.Count > 0 Then
                 'AGGIUNGO LA RIGA TITOLO DELLA TABELLA INTERNA PROVVISORIA
@@ -1027,7 +1027,7 @@ Partial Public Class SchedaFattura
 
             Dim stato As FunzioniFattureVendita.StatoFattElettronica = Nothing
 
-            Dim ListaLegamiFattureElettroniche As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "FATTURAELETTRONICA")
+            Dim ListaLegamiFattureElettroniche As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "FATTURAELETTRONICA")
             If ListaLegamiFattureElettroniche.Count > 0 Then
                 'AGGIUNGO LA RIGA TITOLO DELLA TABELLA INTERNA PROVVISORIA
                 firstRow = New TableRow
@@ -1127,7 +1127,7 @@ Partial Public Class SchedaFattura
 
 
             'premi
-            Dim ListaLegamiDirettiDaPremi As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legamipass", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Manuale, FunzioniLegami.FiltroLegame.OriginiDirette, "PREMIO")
+            Dim ListaLegamiDirettiDaPremi As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legamipass", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "PREMIO")
             If ListaLegamiDirettiDaPremi.Count > 0 Then
                 'AGGIUNGO LA RIGA TITOLO DELLA TABELLA INTERNA PROVVISORIA
                 firstRow = New TableRow
@@ -1217,7 +1217,7 @@ Partial Public Class SchedaFattura
             End If
 
             'LEGAMI RECLAMI
-            Dim ListaReclami As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "RECLAMO")
+            Dim ListaReclami As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "RECLAMO")
             If ListaReclami.Count > 0 Then
                 'AGGIUNGO LA RIGA TITOLO DELLA TABELLA INTERNA PROVVISORIA
                 firstRow = New TableRow
@@ -1318,7 +1318,7 @@ Partial Public Class SchedaFattura
             End If
 
             'AGGIUNGO I LEGAMI DIRETTI VERSO RESCOMM
-            Dim ListaLegamiResi As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Automatico, FunzioniLegami.FiltroLegame.OriginiDirette, "RESOCOMM")
+            Dim ListaLegamiResi As ArrayList = GestLeg.RecuperaLegame(DBData, "dt_legami", TestataFatturaVendita.Chiave, "FATTURAVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "RESOCOMM")
             If ListaLegamiResi.Count > 0 Then
 
                 firstRow = New TableRow

@@ -68,17 +68,17 @@ Partial Public Class SchedaFattura
                             ' leaves the quality-control cell empty.
                             ControlPrel = FunzioniControlloQualita.ControllaCompletamentoPrelievi(DBData, 2, RigaFattura.Chiave, RigaFattura.Magazzino, False)
 
-                            If ControlPrel = PWKernel.FunzioniControlloQualita.ResultContrComplPrelievi.PrelNOK Then
+                            If ControlPrel = PWKernel.FunzioniControlloQualita.ResultContrComplPrelievi.QuantitaNonSufficente Then
                                 ButtonEsenzione = New HtmlInputButton
                                 ButtonEsenzione.Attributes.Add("class", "ButtonError")
                                 tabella_Cell.Controls.Add(ButtonEsenzione)
                                 tabella_Cell.Attributes.Add("title", "Attenzione!!! Prelievo non completato")
-                            ElseIf ControlPrel = PWKernel.FunzioniControlloQualita.ResultContrComplPrelievi.ProdDoConNC Then
+                            ElseIf ControlPrel = PWKernel.FunzioniControlloQualita.ResultContrComplPrelievi.NecessitaControlloFinale Then
                                 ButtonEsenzione = New HtmlInputButton
                                 ButtonEsenzione.Attributes.Add("class", "ButtonError")
                                 tabella_Cell.Controls.Add(ButtonEsenzione)
                                 tabella_Cell.Attributes.Add("title", "Attenzione!!! Necessita controllo qualità finale")
-                            ElseIf ControlPrel = PWKernel.FunzioniControlloQualita.ResultContrComplPrelievi.PrelEProdDoCNC Then
+                            ElseIf ControlPrel = PWKernel.FunzioniControlloQualita.ResultContrComplPrelievi.QtaNonSuffENecContrFinale Then
                                 ButtonEsenzione = New HtmlInputButton
                                 ButtonEsenzione.Attributes.Add("class", "ButtonError")
                                 tabella_Cell.Controls.Add(ButtonEsenzione)

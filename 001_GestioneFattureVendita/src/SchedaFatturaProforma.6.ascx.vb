@@ -36,7 +36,7 @@ Partial Public Class SchedaFatturaProforma
             Dim UrlDelete As String = ""
 
             'Recupero dalla lista dei legami le offerte di vendita e gli ordini
-            Dim ListaOfferte As ArrayList = FunzioniLegami.RecuperaLegame(DBData, "dt_legami", TestataFatturaProforma.Chiave, "FATTURAPROFORMA", PWKernel.FunzioniLegami.TipiLegami.BidirezionaleSemplice, PWKernel.FunzioniLegami.FiltroLegame.FiltraSorgente, "OFFERTAVENDITA")
+            Dim ListaOfferte As ArrayList = FunzioniLegami.RecuperaLegame(DBData, "dt_legami", TestataFatturaProforma.Chiave, "FATTURAPROFORMA", PWKernel.FunzioniLegami.TipiLegami.Entrambi, PWKernel.FunzioniLegami.FiltroLegame.Uguaglianza, "OFFERTAVENDITA")
             If ListaOfferte.Count > 0 Then
                 Dim FunzioniOfferteVendita As New PWKernel.FunzioniOfferteVendita(Login)
                 Dim TestataOffertaVendita As PWKernel.FunzioniOfferteVendita.TestataOffertaVendita
@@ -160,7 +160,7 @@ Partial Public Class SchedaFatturaProforma
                 Next
             End If
 
-            Dim ListaOrdini As ArrayList = FunzioniLegami.RecuperaLegame(DBData, "dt_legami", TestataFatturaProforma.Chiave, "FATTURAPROFORMA", PWKernel.FunzioniLegami.TipiLegami.BidirezionaleSemplice, PWKernel.FunzioniLegami.FiltroLegame.FiltraSorgente, "ORDINEVENDITA")
+            Dim ListaOrdini As ArrayList = FunzioniLegami.RecuperaLegame(DBData, "dt_legami", TestataFatturaProforma.Chiave, "FATTURAPROFORMA", PWKernel.FunzioniLegami.TipiLegami.Entrambi, PWKernel.FunzioniLegami.FiltroLegame.Uguaglianza, "ORDINEVENDITA")
             If ListaOrdini.Count > 0 Then
                 'Riga di intestazione 
                 trCntrl = New WebControls.TableRow

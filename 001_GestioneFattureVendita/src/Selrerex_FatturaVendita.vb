@@ -1761,7 +1761,7 @@ Public Class Selrerex_FatturaVendita
                         Throw New Exception("er_RecuperaRigaDDTVendita_" & Ogg.ChiaveRigaDDT)
                     End If
 
-                    Dim Prelievi As ArrayList = FCQ.RecuperaPrelievi(DBData, PWKernel.FunzioniControlloQualita.TipoDestinazionePrelievo.RigheDDTVendita, RDDT.Chiave, RDDT.Magazzino)
+                    Dim Prelievi As ArrayList = FCQ.RecuperaPrelievi(DBData, PWKernel.FunzioniControlloQualita.TipoDestinazionePrelievo.RigaDDTVendita, RDDT.Chiave, RDDT.Magazzino, 0)
                     Dim DatoLotto As PWKernel.FunzioniControlloQualita.TestataLotto
                     DatoLotto = Nothing
 

@@ -123,7 +123,7 @@ Partial Public Class StampaFattura
                     Dim TestataOrdine As FunzioniOrdiniVendita.TestataOrdineVendita = FunzioneOrdiniVendita.RecuperaTestataOrdineVendita(DBData, Riga_Fattura.ChiaveOrdine)
 
                     ''recupero l'eventuale offerta
-                    Dim LegamiOrdineInOfferta As ArrayList = FunzioneLegami.RecuperaLegame(DBData, "dt_legami", TestataOrdine.Chiave, "ORDINEVENDITA", FunzioniLegami.TipiLegami.Diretto, FunzioniLegami.FiltroLegame.analitico, "OFFERTAVENDITA")
+                    Dim LegamiOrdineInOfferta As ArrayList = FunzioneLegami.RecuperaLegame(DBData, "dt_legami", TestataOrdine.Chiave, "ORDINEVENDITA", FunzioniLegami.TipiLegami.Entrambi, FunzioniLegami.FiltroLegame.Uguaglianza, "OFFERTAVENDITA")
                     If LegamiOrdineInOfferta.Count > 0 Then
                         ' When more than one offer is linked, each one overwrites DataOfferta, so
                         ' only the last one read is printed.

@@ -1431,7 +1431,7 @@ Public Class WELDAREL_FatturaVendita
             ' Only when that returns nothing, or there is no DDT row (ChiaveRigaDDT <= 0), are the
             ' pickings recorded directly on the invoice row used.
             If RigaFattura.ChiaveRigaDDT > 0 Then
-                ArrayPrelievi = FunzCQ.RecuperaPrelievi(DBData, PWKernel.FunzioniControlloQualita.TipoDestinazionePrelievo.DDTEmesso, RigaFattura.ChiaveRigaDDT, RigaFattura.Magazzino, 0)
+                ArrayPrelievi = FunzCQ.RecuperaPrelievi(DBData, PWKernel.FunzioniControlloQualita.TipoDestinazionePrelievo.RigaDDTVendita, RigaFattura.ChiaveRigaDDT, RigaFattura.Magazzino, 0)
                 ' A Nothing result, unlike an empty list, is treated as a failure. The exception
                 ' skips both the lot line and the row notes of this invoice row, but the other
                 ' rows still print.
@@ -1440,7 +1440,7 @@ Public Class WELDAREL_FatturaVendita
                 End If
             End If
             If ArrayPrelievi.Count = 0 Then
-                ArrayPrelievi = FunzCQ.RecuperaPrelievi(DBData, PWKernel.FunzioniControlloQualita.TipoDestinazionePrelievo.Fattura, RigaFattura.Chiave, RigaFattura.Magazzino, 0)
+                ArrayPrelievi = FunzCQ.RecuperaPrelievi(DBData, PWKernel.FunzioniControlloQualita.TipoDestinazionePrelievo.RigaFatturaVendita, RigaFattura.Chiave, RigaFattura.Magazzino, 0)
                 If ArrayPrelievi Is Nothing Then
                     ' The message carries ChiaveRigaDDT, not the invoice row key, even on the
                     ' invoice lookup path.

@@ -228,8 +228,8 @@ Partial Public Class PegasoMobile
     End Sub
 
 #Region "NoteSpeseMobile"
-    Public Function getNotes(ByVal User As String) As List(Of notaSpesa)
-        Dim result As New List(Of notaSpesa)
+    Public Function getNotes(ByVal User As String) As List(Of SelnovanMobile.notaSpesa)
+        Dim result As New List(Of SelnovanMobile.notaSpesa)
         Using DBAzienda As New OdbcConnection(Login.DBAziendaString)
             DBAzienda.Open()
             Using DBCommand = DBAzienda.CreateCommand()
@@ -239,7 +239,7 @@ Partial Public Class PegasoMobile
                 Dim DBTable As New DataTable
                 DBDA.Fill(DBTable)
                 For Each row As DataRow In DBTable.Rows
-                    result.Add(New notaSpesa With {
+                    result.Add(New SelnovanMobile.notaSpesa With {
                         .key = CInt(row("userKey")),
                         .number = CStr(row("number")),
                         .date = CInt(row("date")),

@@ -213,7 +213,7 @@ Partial Public Class PegasoMobile
                 & If((argument & "").Trim <> "", " AND ARGOMENTO = '" & Utility.ValidateString(argument, TelnoVan.TelnoVan.MatchType.String) & "'", "") _
                 & " AND ARGOMENTO IN ('" & String.Join("','", listaArgomenti.Select(Function(ObjArgmt) ObjArgmt.Codice).ToList) _
                 & "') AND ARGOMENTO NOT IN (SELECT CODICE FROM an_ticket_argo WHERE ISARGOGLOBALE > 0) AND TIPO IN ('" & String.Join("','", listaTipologie.Select(Function(ObjTpg) ObjTpg.Codice).ToList) & "') AND TIPO NOT IN (SELECT CODICE FROM an_ticket_tipologia WHERE ISTIPOGLOBALE > 0)" _
-                & If(closed, " AND STATOBASE = " & FunzioniTicket.eStatoBase.Chiuso, " AND STATOBASE NOT IN (" & FunzioniTicket.eStatoBase.Chiuso & "," & FunzioniTicket.eStatoBase.Sospeso & ")") _
+                & If(closed, " AND STATOBASE = " & FunzioniTicket.StatoBaseTicket.Chiuso, " AND STATOBASE NOT IN (" & FunzioniTicket.StatoBaseTicket.Chiuso & "," & FunzioniTicket.StatoBaseTicket.Sospeso & ")") _
                 & caricaFiltroUtenteProject(GestioneTicketVero, utenteConUnderscore) _
                 & If(assignedToMe, " AND (UTENTEASSEGNATO = '" & utenteConUnderscore & "' " & If(Login.Gruppo <> "", " OR GRUPPOASSEGNATO ='" & Login.Gruppo & "'", "") & ")", "") _
                 & If((query & "").Trim <> "", " AND (NUMERO LIKE '%" & queryWithUnderscore & "%' OR OGGETTO LIKE '%" & queryWithUnderscore & "%' OR DESCRIZIONE LIKE '" & queryWithUnderscore & "')", "")

@@ -186,7 +186,7 @@ Public Class PegasoPortals
     ' Restituisce le enitita collegate all'utente prensete sul database di sistema
     Private Function RecuperaEntitaCollegate(DBSys As OdbcConnection, DBData As OdbcConnection) As List(Of SupportEntity)
         Dim sqlQuery As String = "SELECT * FROM an_utenti_leel WHERE" & Utility.SQL_DittaStato(False, True, "DITTA")
-        sqlQuery &= " AND TIPOELEMENTO = " & PWKernel.FunzioniElementi.TipoElemento.Entita
+        sqlQuery &= " AND TIPOELEMENTO = " & PWKernel.FunzioniPegasoWeb.TipoEleCollegato.Entita
         sqlQuery &= " AND CODICEUTENTE = '" & Utility.ValidateString(Login.Utente) & "'"
         sqlQuery &= " ORDER BY DITTA" ' deve essere in ordine di azienda cosi ha priorità l'azienda con DITTA più grade, per la ditta TUTTE deve essere in fondo
 
@@ -1721,7 +1721,7 @@ Public Class PegasoPortals
                 Dim FDoc As New PWKernel.FunzioniDocumentale(Login)
 
                 ' Riapre il reclamo
-                If FT.CambiaStatoTicket(DBData, transaction, rec.Chiave, FT.StatiDefTicket().Riaperto, rec.Avanzamento, rec.TipoAvanzamento) < 0 Then Throw WSDescException.GenericError("er_RiapriTicket_{0}", rec.Chiave)
+                If FT.CambiaStatoTicket(DBData, transaction, rec.Chiave, FT.StatiDefTicket(rec.Argomento, rec.Tipo).Riaperto, rec.Avanzamento, rec.TipoAvanzamento) < 0 Then Throw WSDescException.GenericError("er_RiapriTicket_{0}", rec.Chiave)
 
                 transaction.Commit()
             Else

@@ -121,7 +121,7 @@ Partial Public Class Warehouse
             Dim outLista As New List(Of TelnoVanWS.Warehouse.Product)
             Dim ListaProdotti As ArrayList = FunzioniProdotti.RecuperaProdottiLike(cDb, Code)
             If ControlloParametro.ContainsKey("MODALITASECOM") AndAlso Boolean.Parse(ControlloParametro("MODALITASECOM")) Then
-                Dim outListaAggiuntiva As ArrayList = FunzioniProdotti.SECOM_RecuperaProdottiLike_ParametriAggiuntivi(cDb, Code)
+                Dim outListaAggiuntiva As ArrayList = FunzioniProdotti.PELTEZA_RecuperaProdottiLike_ParametriAggiuntivi(cDb, Code)
                 ' A failed additional search fails the whole call, even when the base search
                 ' already found products.
                 If outListaAggiuntiva Is Nothing Then Throw New Exception("er_RecuperaProdottiAggiuntiviLike_" & Code)

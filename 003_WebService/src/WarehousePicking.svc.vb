@@ -1507,7 +1507,7 @@ Public Class WarehousePicking
                                                                                           WithdrawalRows.DestinationWarehouse, WithdrawalRows.OriginSite.ToUpper(),
                                                                                           WithdrawalRows.DestinationSite.ToUpper, False, OrigineRiga.Picking,
                                                                                           WithdrawalRows.SerialLabelNumber, WithdrawalRows.UMWeight, WithdrawalRows.Weight,
-                                                                                          WithdrawalRows.Pallet, WithdrawalRows.Parcels, (WithdrawalRows.SerialCodeNumber & "").Trim, PickingList.User)
+                                                                                          WithdrawalRows.Pallet, WithdrawalRows.Parcels, (WithdrawalRows.SerialCodeNumber & "").Trim)
                                 ' Marks the withdrawal and the list; the loop then goes on
                                 ' with the next withdrawal.
                                 If IDPrelievo <= 0 Then

@@ -253,7 +253,7 @@ Public Function MoveSite(Item As ManualHandlingItem) As String Implements IWareh
             ' The same warehouse is passed as origin and destination, so only the location changes
             ' within one warehouse. The four hashtables are filled by this call and not read
             ' afterwards.
-            If FunzioniMagazzino.MovimentoTraUbicazioni(DBDataRead, DBData, DBDataTran, TestataLotto.Chiave, ProdottoCollegato.Codice, Item.Quantity, SiglaMagazzino, SiglaMagazzino, Item.OriginSite, Item.DestinationSite, Now.ToString("yyyyMMdd"), , , CausaleOrigineMovimentoMagazzino, CausaleDestinazioneMovimentoMagazzino, AggiornamentiOrigine, AggiornamentiDestinazione, RigheGiacenzaOrigine, RigheGiacenzaDestinazione) = False Then
+            If FunzioniMagazzino.MovimentoTraUbicazioni(DBDataRead, DBData, DBDataTran, TestataLotto.Chiave, ProdottoCollegato.Codice, Item.Quantity, SiglaMagazzino, SiglaMagazzino, Item.OriginSite, Item.DestinationSite, Now.ToString("yyyyMMdd"), 0, 0, CausaleOrigineMovimentoMagazzino, CausaleDestinazioneMovimentoMagazzino, AggiornamentiOrigine, AggiornamentiDestinazione, RigheGiacenzaOrigine, RigheGiacenzaDestinazione) = False Then
                 Throw New Exception("er_MovimentoTraUbicazioni_" & TestataLotto.Chiave)
             End If
 

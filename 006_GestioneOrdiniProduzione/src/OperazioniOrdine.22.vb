@@ -665,7 +665,7 @@ Partial Public Class OperazioniOrdine
                                                            Boolean.Parse(ListaParametri.Item("CONTROLLALISTEMOVAPERTE")), False)
 
                             If ControllaListeAperte Then
-                                Dim listeMov As List(Of Integer) =
+                                Dim listeMov As ArrayList =
                                    FunzioniMagazzino.RecuperaListeMovimentazioneOrdineProduzione(DBData, transazione, ordineProduzione.Chiave, True, True)
                                 ' Open movement lists block the closing. at_listeaperte is a
                                 ' language key, so the error window shows its translation.

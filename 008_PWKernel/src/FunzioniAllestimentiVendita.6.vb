@@ -123,8 +123,8 @@ Partial Public Class FunzioniAllestimentiVendita
         End Try
     End Function
     Public Function RecuperaRigheAllestimentoVendita(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveAllestimento As Integer, _
-                                                     ByVal RecuperaNote As Boolean, _
-                                                     ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota, _
+                                                     Optional ByVal RecuperaNote As Boolean = False, _
+                                                     Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.TextBox, _
                         Optional ByVal DataConsegna As Integer = 0, _
                         Optional ByVal FiltroTipoRiga As String = "", _
                         Optional ByVal OrdinamentoRighePerOrdineRiga As Boolean = False) As ArrayList

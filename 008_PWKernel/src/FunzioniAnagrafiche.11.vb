@@ -9,7 +9,7 @@ Partial Public Class FunzioniAnagrafiche
     ''' <remarks>La collezione restituita è una hashtable, la cui chiave è il codice linea, mentre il valore è una hashtable, la cui chiave è l'anno e il cui valore è una hashtable, cui chiave è il numero della settimana e cui valore è la struttura di caricolinea</remarks>
     Public Function RecuperaCarichiLinea(ByRef DBData As Odbc.OdbcConnection, _
                                         ByVal Codice As String, _
-                                        ByVal TipoLinee As TipoLinea) As Collections.Hashtable
+                                        Optional ByVal TipoLinee As TipoLinea = CType(-1, TipoLinea)) As Collections.Hashtable
         Try
 
             ' Passing Nothing as the transaction makes the query run on the connection outside any

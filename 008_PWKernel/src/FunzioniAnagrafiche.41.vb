@@ -419,7 +419,7 @@ Partial Public Class FunzioniAnagrafiche
         [Boolean] = Booleano
         Booleana = Booleano : Numerica = Numerico : NumeroIntervallo = Numerico : ValoreUnico = Numerico : Testo = Descrittivo : TestualeLibero = Descrittivo : ValoreStringa = Descrittivo
         ListaPredefinita = SelezioneMultipla : MultiValoreTestuale = SelezioneMultipla : TabellaTecnica = Tabellato : ClassiDato = Tabellato
-        NumeroIntero = 11 : NumeroDecimale = 12 : IntervalloOrdinato = 13 : ListaValori = 14 : Documento = 15 : Allegato = Documento
+        NumeroIntero = 11 : NumeroDecimale = 12 : IntervalloOrdinato = 13 : ListaValori = 14 : Documento = 15 : Allegato = Documento : [Select] = Tabellato
     End Enum
 
 

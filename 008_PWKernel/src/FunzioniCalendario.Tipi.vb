@@ -132,11 +132,11 @@ Partial Public Class FunzioniCalendario
     End Function
 
     ''' <summary>Pauses (dt_calendar_pause) of the plant, and the general ones, valid on some day between DataDa and DataA (yyyyMMdd; 0 validity end = open).</summary>
-    Public Function RecuperaPauseRangeGiorni(ByRef DBdata As Odbc.OdbcConnection, ByVal Impianto As String, ByVal DataDa As Integer, ByVal DataA As Integer) As List(Of Pausa)
+    Public Function RecuperaPauseRangeGiorni(ByRef DBdata As Odbc.OdbcConnection, ByVal Impianto As String, ByVal DataDa As Date, ByVal DataA As Date) As List(Of Pausa)
         Dim Lista As New List(Of Pausa)
         Try
             Dim Cmd As New Odbc.OdbcCommand("SELECT * FROM dt_calendar_pause WHERE (DITTA='' OR DITTA=?) AND (IMPIANTO='' OR IMPIANTO=?) AND VALIDITADA<=? AND (VALIDITAA=0 OR VALIDITAA>=?) ORDER BY ORAINIZIO", DBdata)
-            For Each V As Object In New Object() {Login.Azienda & "", Impianto & "", DataA, DataDa} : Cmd.Parameters.AddWithValue("@P", V) : Next
+            For Each V As Object In New Object() {Login.Azienda & "", Impianto & "", CInt(DataA.ToString("yyyyMMdd")), CInt(DataDa.ToString("yyyyMMdd"))} : Cmd.Parameters.AddWithValue("@P", V) : Next
             Dim Tab As New DataTable
             Call New Odbc.OdbcDataAdapter(Cmd).Fill(Tab)
             For Each R As DataRow In Tab.Rows

@@ -12,6 +12,7 @@ Partial Public Class FunzioniCommessa
         PrenotaOrdinato
         CaricaResiduo
         CaricaOrdinato
+        Aggiuntivi = CaricaResiduo : Anticipi = CaricaOrdinato
     End Enum
 
     Public Enum ModalitaPrelievoMagazzino

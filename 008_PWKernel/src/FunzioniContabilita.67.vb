@@ -879,6 +879,7 @@ Partial Public Class FunzioniContabilita
     ''' </summary>
     Public Enum ModRilevRitenuta
         Nessuno = -1
+        NonSpecificata = Nessuno
         Pagamento = 0
         RegFattura = 1
     End Enum

@@ -501,7 +501,7 @@ Partial Public Class FunzioniContabilita
 
     End Function
 
-    Public Function RecuperaCausaliTrasferibili(ByRef DBData As OdbcConnection, ByVal Ciclo As FunzioniAnagrafiche.TipoCausale, ByVal TipoCausale As Object, ByVal RegistroIva As String) As String
+    Public Function RecuperaCausaliTrasferibili(ByRef DBData As OdbcConnection, ByVal Ciclo As FunzioniAnagrafiche.TipoCausale, Optional ByVal TipoCausale As Object = -1, Optional ByVal RegistroIva As String = "") As String
 
         Try
 

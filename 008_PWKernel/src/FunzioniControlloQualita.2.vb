@@ -99,7 +99,7 @@ Partial Public Class FunzioniControlloQualita
     ''' </summary>
     Public Function InserisciTestataLotto(ByVal TipoLotto As TipoLotto, ByVal LottoEsterno As String, ByVal CodiceElemento As String, ByVal CodiceProdotto As String, ByVal MagazzinoOrigine As String, _
                                           ByVal DataLotto As Integer, ByVal DataScadenza As Integer, ByVal QuantitaOrigine As Decimal, _
-                                          ByVal TipoRiferimentoOrigine As TipoRiferimentoOrigineLotto, ByVal ChiaveRigaRiferimentoOrigine As Integer, ByVal ChiaveTestataRiferimentoOrigine As Integer, ByVal LottoInternoSuggerito As String) As Integer
+                                          ByVal TipoRiferimentoOrigine As TipoRiferimentoOrigineLotto, Optional ByVal ChiaveRigaRiferimentoOrigine As Integer = 0, Optional ByVal ChiaveTestataRiferimentoOrigine As Integer = 0, Optional ByVal LottoInternoSuggerito As String = "") As Integer
         Dim DBData As New OdbcConnection
         Dim DBDTran As OdbcTransaction = Nothing
         Try
@@ -130,7 +130,7 @@ Partial Public Class FunzioniControlloQualita
     Public Function InserisciTestataLotto(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal TipoLotto As TipoLotto, ByVal LottoEsterno As String, ByVal CodiceElemento As String, ByVal CodiceProdotto As String, ByVal MagazzinoOrigine As String, _
                                           ByVal DataLotto As Integer, ByVal DataScadenza As Integer, _
                                           ByVal QuantitaOrigine As Decimal, _
-                                          ByVal TipoRiferimentoOrigine As TipoRiferimentoOrigineLotto, ByVal ChiaveRigaRiferimentoOrigine As Integer, ByVal ChiaveTestataRiferimentoOrigine As Integer, ByVal LottoInternoSuggerito As String) As Integer
+                                          ByVal TipoRiferimentoOrigine As TipoRiferimentoOrigineLotto, Optional ByVal ChiaveRigaRiferimentoOrigine As Integer = 0, Optional ByVal ChiaveTestataRiferimentoOrigine As Integer = 0, Optional ByVal LottoInternoSuggerito As String = "") As Integer
         Try
             Dim strSQLString As String = ""
             Dim DbCommand As OdbcCommand = Nothing

@@ -16,6 +16,9 @@ Partial Public Class FunzioniControlloQualita
         LottoDiAcquistoFornitore = Acquisto : LottoMateriaPrima = Acquisto : LottoPrimoAcquisto = Acquisto : Materiale = Acquisto : LOTTO_PRODUZIONE_FORNITORE = ContoLavoro : LottoContoLavoro = ContoLavoro
         LottoDiAcquistoFornitoreContoLavoro = ContoLavoro : LottoDiProduzioneContoLavoroFornitore = ContoLavoro : Merci_in_Conto_Lavorazione_da_Conto_Lavoro = ContoLavoro : nd = NessunOrdine : Genericolotto = NessunOrdine
         ProdottoFinito = Produzione
+        Accettazione = Acquisto : ProduzioneMagazzino = Produzione : InterfogliaOrdine = Produzione : Nessuno = NessunOrdine : ProdottoFittizioManuale = Fittizio
+        LottononGestito = Fittizio : FittizioDaMoveSite = Fittizio : LOTTOFITTIZIO = Fittizio : DefaultVuoto = Fittizio : TL_Interno = Produzione : Cliente = RicevutoDaCliente : Fornitore = Acquisto : RispostaDaAcquisto = Acquisto
+        Padre = NessunOrdine : DefaultStringa = NessunOrdine : TL_Replicato = NessunOrdine : NonDeterminato = NessunOrdine : Carico = NessunOrdine : Neutro = NessunOrdine : Esistente = NessunOrdine
     End Enum
 
     ''' <summary>
@@ -43,6 +46,8 @@ Partial Public Class FunzioniControlloQualita
         OrdineAcquisto
         Default_NessunRiferimento = Nessuno : NessunRiferimento = Nessuno : Ordine = ProduzioneInterna : Ordine_Produzione = ProduzioneInterna : OrdineCommessa = ProduzioneInterna : OrdineProduzione = ProduzioneInterna : ordine_di_acquisto = OrdineAcquisto
         ORIGINE_ORDINE_PRODUZIONE = ProduzioneInterna : RIGA_ORDINE_PRODUZIONE = ProduzioneInterna : OrdineLavorazione = OrdineTerzista : RigaDDT_Fornitore = DDTFornitore
+        RigaVersamentoProduzione = ProduzioneInterna
+        Generico = Nessuno : Manuale = Nessuno : NumeroLibero = Nessuno : Documento = MovimentoMagazzino
     End Enum
 
     Public Enum TipoDestinazionePrelievo
@@ -65,6 +70,9 @@ Partial Public Class FunzioniControlloQualita
         ConsumoProduzione = DistintaOrdineProdPrelievo : ComponenteGALDANEX = DistintaOrdineProdPrelievo : DistintaOrdineProduzione = DistintaOrdineProdPrelievo : prelievo_diretto_da_ordine = DistintaOrdineProdPrelievo : prelievo_per_produzione = DistintaOrdineProdPrelievo : PrelievoPerProduzione = DistintaOrdineProdPrelievo
         RigaComponenteDistintaOrdine = DistintaOrdineProdPrelievo : RigaComponenteDistintaOrdineReso = DistintaOrdineProdCarico : ProduzioneODLOck = DistintaOrdineProdImpegno : LottoDiProduzione = OrdineProduzioneMovimentazione : Produzione = OrdineProduzioneMovimentazione : DistintaMDOConto = ScaricoComponentiImpiegatiDaTerzista
         SCARICO_C_LAVORO_DA_FASE_PRODUZIONE = ScaricoComponentiImpiegatiDaTerzista : PrelievoSemilavoratoFornitore = PrelievoDaTerzista : ScorteSottoLinea = DistintaOrdineProdTrasferimento : versoproduzione = DistintaOrdineProdTrasferimento
+        DDTVendita = RigaDDTVendita : ClienteDDT = RigaDDTVendita : RigaDocumentoMagazzinoVendita = RigaDDTVendita : FatturaVendita = RigaFatturaVendita : RigaFattura = RigaFatturaVendita : ClienteFattura = RigaFatturaVendita
+        Spedizione = RigaAllestimento : AllestimentoVendita = RigaAllestimento : ClienteAllestimento = RigaAllestimento
+        OrdineProduzione = DistintaOrdineProdPrelievo
     End Enum
 
     ''' <summary>
@@ -85,6 +93,7 @@ Partial Public Class FunzioniControlloQualita
         Buono = 1
         Scarto = 2
         Rilavorato = 3
+        Disponibile = Buono
     End Enum
 
     Public Enum ResultContrComplPrelievi
@@ -110,6 +119,7 @@ Partial Public Class FunzioniControlloQualita
         Dim ValoreNumerico As Decimal
         Dim ValoreText As String
         Dim Esito As EsitoRilevazioneCampione
+        Dim EsitoCommessa As EsitoRilevazioneCampione
         Dim Nota As String
         Dim DataOraCreazione As Date
         Dim DipendenteCreazione As String

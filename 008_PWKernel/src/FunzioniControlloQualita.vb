@@ -228,7 +228,7 @@ Partial Public Class FunzioniControlloQualita
         End Try
     End Function
 
-    Public Function RecuperaTestataLottoDaLottoEsterno(ByRef DBdata As OdbcConnection, ByVal CodiceProdotto As String, ByVal TipoLotto As Global.PWKernel.FunzioniControlloQualita.TipoLotto, ByVal LottoEsterno As String, ByVal CodiceElemento As String) As TestataLotto
+    Public Function RecuperaTestataLottoDaLottoEsterno(ByRef DBdata As OdbcConnection, ByVal CodiceProdotto As String, ByVal TipoLotto As Global.PWKernel.FunzioniControlloQualita.TipoLotto, ByVal LottoEsterno As String, Optional ByVal CodiceElemento As String = "") As TestataLotto
         Try
             Return RecuperaTestataLottoDaLottoEsterno(DBdata, Nothing, CodiceProdotto, TipoLotto, LottoEsterno, CodiceElemento)
         Catch ex As Exception
@@ -241,7 +241,7 @@ Partial Public Class FunzioniControlloQualita
     ''' Rows with a null or empty DITTA count for every company. Rows with any STATO value are
     ''' excluded.
     ''' </summary>
-    Public Function RecuperaTestataLottoDaLottoEsterno(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal CodiceProdotto As String, ByVal TipoLotto As Global.PWKernel.FunzioniControlloQualita.TipoLotto, ByVal LottoEsterno As String, Optional ByVal CodiceElemento As String = "") As TestataLotto
+    Public Function RecuperaTestataLottoDaLottoEsterno(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal CodiceProdotto As String, ByVal TipoLotto As Global.PWKernel.FunzioniControlloQualita.TipoLotto, Optional ByVal LottoEsterno As String = "", Optional ByVal CodiceElemento As String = "") As TestataLotto
         Try
             Dim Parametri As New List(Of String)
             ' ODBC parameters are positional. Each "?" must be added to Parametri in the same

@@ -162,7 +162,7 @@ Partial Public Class FunzioniDDTVendita
     ''' <summary>
     ''' The caller owns this connection and it is left open.
     ''' </summary>
-    Public Function RecuperaRigaDDTVendita(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaDDT
+    Public Function RecuperaRigaDDTVendita(ByRef DBdata As OdbcConnection, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaDDT
 
         Try
 
@@ -180,7 +180,7 @@ Partial Public Class FunzioniDDTVendita
     ''' An empty result returns a blank RigaDDT, not Nothing. If several rows match, the last one
     ''' read wins.
     ''' </summary>
-    Public Function RecuperaRigaDDTVendita(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As RigaDDT
+    Public Function RecuperaRigaDDTVendita(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html) As RigaDDT
 
         Try
 

@@ -329,7 +329,7 @@ Partial Public Class FunzioniElementi
   ''' order's header as the entry code. If the header has no positive Chiave or no
   ''' IntestatarioOriginale, an empty AnagraficaElementi is returned.
   ''' </summary>
-  Public Function PrelevaAnagraficaElementiDaOrdineProduzione(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ObjOrdine As FunzioniOrdiniProduzione.OrdineProduzione, ByVal RecuperoIndirizzi As ModalitaRecuperoindirizzi, ByVal RecuperoContatti As Boolean, ByVal RecuperoParametriFinanziari As Boolean, ByVal RecuperoDichiarazioniEsenzione As Boolean, Optional ByVal RecuperoFlussi As Boolean = False, Optional ByVal RecuperaEsenzioniCONAI As Boolean = False, Optional ByVal VediContiAnnullati As Boolean = False) As AnagraficaElementi
+  Public Function PrelevaAnagraficaElementiDaOrdineProduzione(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ObjOrdine As FunzioniOrdiniProduzione.OrdineProduzione, Optional ByVal RecuperoIndirizzi As ModalitaRecuperoindirizzi = ModalitaRecuperoindirizzi.NonRecuperare, Optional ByVal RecuperoContatti As Boolean = False, Optional ByVal RecuperoParametriFinanziari As Boolean = False, Optional ByVal RecuperoDichiarazioniEsenzione As Boolean = False, Optional ByVal RecuperoFlussi As Boolean = False, Optional ByVal RecuperaEsenzioniCONAI As Boolean = False, Optional ByVal VediContiAnnullati As Boolean = False) As AnagraficaElementi
 
     Try
 

@@ -153,7 +153,7 @@ Partial Public Class FunzioniElementi
                                       ByVal CategoriaAppartenenza As String,
                                       ByVal ClienteFatturazione As String, ByVal Capozona As String, ByVal Agente As String,
                                       ByVal Associazione As String, ByVal Consorzio As String, ByVal Negozio As String,
-                                      ByVal Sigla As String, ByVal AreaManager As String, ByVal Stato As String, ByVal ClasseISIC As String, ByVal Fascia As String) As Boolean
+                                      ByVal Sigla As String, ByVal AreaManager As String, ByVal Stato As String, Optional ByVal ClasseISIC As String = "", Optional ByVal Fascia As String = "") As Boolean
         Try
             If Not login.validLicense Then Throw New Exception("er_validLicence")
             Dim Sql As String
@@ -265,7 +265,7 @@ Partial Public Class FunzioniElementi
                                      ByVal Codice As String, ByVal Tipo As String, ByVal Ragione As String, ByVal PartitaIva As String,
                                      ByVal CodiceFiscale As String, ByVal Persona As String, ByVal Lingua As String,
                                      ByVal Nazione As Integer, ByVal Zona As String, ByVal Valuta As String,
-                                     ByVal CategoriaAppartenenza As String, ByVal Sigla As String, ByVal ClasseISIC As String, ByVal Fascia As String) As Boolean
+                                     ByVal CategoriaAppartenenza As String, ByVal Sigla As String, Optional ByVal ClasseISIC As String = Nothing, Optional ByVal Fascia As String = Nothing) As Boolean
         Try
 
             If Not login.validLicense Then Throw New Exception("er_validLicence")
@@ -284,8 +284,8 @@ Partial Public Class FunzioniElementi
             Sql &= " CATEGORIAAPPARTENENZA='" & Utility.ValidateString(CategoriaAppartenenza & "", TelnoVan.TelnoVan.MatchType.exact) & "',"
             Sql &= " SIGLA='" & Utility.ValidateString(Sigla & "", TelnoVan.TelnoVan.MatchType.exact) & "',"
             Sql &= " ZONA='" & Utility.ValidateString(Zona & "", TelnoVan.TelnoVan.MatchType.exact) & "',"
-            Sql &= " CLASSEISIC='" & Utility.ValidateString(ClasseISIC & "", TelnoVan.TelnoVan.MatchType.exact) & "',"
-            Sql &= " FASCIA='" & Utility.ValidateString(Fascia & "", TelnoVan.TelnoVan.MatchType.exact) & "',"
+            If ClasseISIC IsNot Nothing Then Sql &= " CLASSEISIC='" & Utility.ValidateString(ClasseISIC & "", TelnoVan.TelnoVan.MatchType.exact) & "',"
+            If Fascia IsNot Nothing Then Sql &= " FASCIA='" & Utility.ValidateString(Fascia & "", TelnoVan.TelnoVan.MatchType.exact) & "',"
             If Sql.EndsWith(",") Then Sql = Sql.Remove(Sql.Length - 1, 1)
             Sql &= " WHERE CODICE=? AND TIPO=?"
             Sql &= " AND (DITTA='" & login.Azienda & "' OR DITTA='' OR DITTA IS NULL)"

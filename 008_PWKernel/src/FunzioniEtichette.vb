@@ -46,6 +46,15 @@ Public Class FunzioniEtichette
         ResoComm 'il riferimento e' CHIAVE di dt_reso
         OrdineAcquisto
         VERSAMENTO_PRODUZIONE = ProduzioneInterna
+        FattureAcquisto = 12 : Preventivo = 13 : Ordini = 14 : BuonoCommessa = 15 : DDTTrasferimento = 16 : RigaPreventivoCliente = Preventivo : RigaOrdineVendita = Ordini : NessunRiferimento = Nessuno
+        Acquisto = DDTFornitore : RigaDDTFornitore = DDTFornitore : RigaDDTAcquisto = DDTFornitore : DettaglioDDTFornitore = DDTFornitore : RigaRipartizioneDDTFornitore = DDTFornitore : CaricoMagazzino = DDTFornitore
+        Allestimento = AllestimentiVendita : AllestimentoVendita = AllestimentiVendita : RigaAllestimentoVendita = AllestimentiVendita : RigaAllestimento = AllestimentiVendita : RigoAllestimento = AllestimentiVendita : Allestimenti = AllestimentiVendita : tr_RigaAllestimento = AllestimentiVendita
+        RigaDDTVendita = DDTVendita : DDT = DDTVendita : RigaDDT = DDTVendita : tr_RigaDDT = DDTVendita : DocumentoMagazzinoVendita = DDTVendita : RigaPackingList = PackingList
+        RigaFatturaVendita = FatturaVendita : FattureVendita = FatturaVendita : Fattura = FatturaVendita : RigaFattura = FatturaVendita : tr_RigaFattura = FatturaVendita : FatturaDifferita = FatturaVendita
+        VersamentoProduzione = ProduzioneInterna : RigaVersamentoOrdineProduzione = ProduzioneInterna : DichiarazioneDiProduzione = ProduzioneInterna : OrdineProduzione = ProduzioneInterna : RigaOrdineProduzione = ProduzioneInterna : OrdiniProduzione = ProduzioneInterna
+        MovimentoInventario = Inventario : RigaInventario = Inventario : InventarioMagazzino = Inventario : MovimentiDiInventario = Inventario : InventarioEsterno = Inventario
+        MovimentoMagazzino = MovimentiMagazzino : MovimentiDiMagazzino = MovimentiMagazzino : MovimentiInterni = MovimentiMagazzino : VariaMagazzino = MovimentiMagazzino
+        Prelievo = ProduzioneInterna
     End Enum
 
     ''' <summary>
@@ -91,6 +100,10 @@ Public Class FunzioniEtichette
         GALDANEX_SAGOM_EST = 35
         ETICHETTA_LOTTO = 36 : IngressoProduzione = 37
         PRODOTTO = GALDANEX_GENERICA
+        GALDANEX_JALBEREL_INTERNA = GALDANEX_TSAZIS_INTERNA : GALDANEX_JALBEREL_ESTERNA = GALDANEX_TSAZIS_ESTERNA : GALDANEX_JALBEREL_INDESTER = GALDANEX_TSAZIS_INDESTER : GALDANEX_JALBEREL_PESIESTER = GALDANEX_TSAZIS_PESIESTER
+        GALDANEX_GALRENIX_INTERNA = GALDANEX_LAVEL_INTERNA : GALDANEX_GALRENIX_ESTERNA = GALDANEX_LAVEL_ESTERNA : GALDANEX_SAGOM_INTERNA = GALDANEX_SAGOM_INT : GALDANEX_SAGOM_ESTERNA = GALDANEX_SAGOM_EST
+        TORDELIX_EST_DDTVEN = TORDELIX_DDTVen : TORDELIX_RitiroReso = RitiroMerceReso : EtichettaOrdineProd = Produzione : PF = PRODOTTO
+        EtichOrdProd = Produzione : LottoPerProdottoPerEtichetteDa1 = ETICHETTA_LOTTO
     End Enum
 
     ''' <summary>
@@ -1153,8 +1166,8 @@ Public Class FunzioniEtichette
     ''' transaction.
     ''' </summary>
     Public Function InserisciEtichetta(ByRef DBdata As System.Data.Odbc.OdbcConnection, ByRef DBdataTran As System.Data.Odbc.OdbcTransaction, _
-                                       ByVal TipoEtichetta As TipoEtichetta, ByVal CodiceProdotto As String, ByVal ChiaveTestataLotto As Integer, ByVal UM As String, ByVal Quantita As Decimal, _
-        ByVal TipoRiferimento As TipoRiferimento, ByVal ChiaveRigaRiferimento As Integer, ByVal ChiaveTestataRiferimento As Integer, ByVal Elemento As String, ByVal Periodo As String, ByVal ChiaveQR As String) As Integer
+                                       ByVal TipoEtichetta As TipoEtichetta, ByVal CodiceProdotto As String, ByVal ChiaveTestataLotto As Integer, Optional ByVal UM As String = "", Optional ByVal Quantita As Decimal = 0, _
+        Optional ByVal TipoRiferimento As TipoRiferimento = TipoRiferimento.Nessuno, Optional ByVal ChiaveRigaRiferimento As Integer = 0, Optional ByVal ChiaveTestataRiferimento As Integer = 0, Optional ByVal Elemento As String = "", Optional ByVal Periodo As String = "", Optional ByVal ChiaveQR As String = "") As Integer
 
         Try
 
@@ -2660,7 +2673,8 @@ Public Class FunzioniEtichette
         Nessuna = 0
         Inserisci = 1
         Usa = 2
-        NonDefinito = Nessuna : StampaConInserimento = Inserisci : StampaConUtilizzoOggettoEsistente = Usa : StampaSenzaInserimento = 3
+        Inserimento = Inserisci : NonDefinito = Nessuna : StampaConInserimento = Inserisci : StampaConUtilizzoOggettoEsistente = Usa : StampaSenzaInserimento = 3
+        Carica = Inserisci
     End Enum
     ''' <summary>
     ''' In-memory copy of a dt_label_pallet row. PwInDate holds the insert date as an eight-digit

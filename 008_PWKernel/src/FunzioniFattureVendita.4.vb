@@ -720,8 +720,8 @@ Partial Public Class FunzioniFattureVendita
                                               ByVal Cambio As Decimal,
                                               ByVal BolloVirtuale As Boolean,
                                               ByVal RifFattEle As String,
-                                              ByVal FattDaEmettere As Boolean,
-                                              ByVal DataFattDaEmettere As Integer) As Integer
+                                              Optional ByVal FattDaEmettere As Boolean = False,
+                                              Optional ByVal DataFattDaEmettere As Integer = 0) As Integer
 
         Try
 

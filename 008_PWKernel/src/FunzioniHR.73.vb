@@ -1065,6 +1065,7 @@ Partial Public Class FunzioniHR
         NonApprovata
         Approvata
         Richiesto = InAttesa : Inviato = Rilasciata : Rilasciato = Rilasciata : Approvato = Approvata : Rifiutato = NonApprovata
+        Requested = InAttesa : Approved = Approvata : Rejected = NonApprovata
     End Enum
 
     Public Enum TipoPeriodo

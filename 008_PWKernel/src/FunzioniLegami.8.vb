@@ -258,6 +258,7 @@ Partial Public Class FunzioniLegami
         IniziaCon = 1
         FinisceCon = 2
         Contiente = 3
+        TipoDocLegato = Uguaglianza
     End Enum
 
     ''' <summary>
@@ -279,6 +280,7 @@ Partial Public Class FunzioniLegami
         Padre = 0
         Figlio = 1
         Entrambi = 2
+        Contiene = Padre
     End Enum
 
 End Class

@@ -531,7 +531,7 @@ Partial Public Class FunzioniListini
 
     Public Function RecuperaAssoggettamentoIva(ByRef DBdata As OdbcConnection,
                                                ByVal CodiceElemento As String,
-                                               ByVal CodiceProdotto As String,
+                                               Optional ByVal CodiceProdotto As String = "",
                                                Optional ByVal VoceDiSpesa As String = "",
                                                Optional ByVal CodiceEsenzione As Integer = 0,
                                                Optional ByVal rigaOmaggio As Boolean = False,

@@ -140,8 +140,8 @@ Partial Public Class FunzioniMagazzino
         ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, _
         ByVal Numero As String, ByVal Data As Integer, ByVal Descrizione As String, ByVal Tipo As TipoListaMovimentazione, _
         ByVal MagazzinoOrigine As String, ByVal MagazzinoDestinazione As String, ByVal Magazziniere As String, ByVal ChiaviOrigine As String, _
-        ByVal Entita As String, ByVal CodiceConfLista As String, ByVal ListaOrigine As Integer, ByVal TipoChiaviOrigine As TipoListaChiaviOrigine, _
-        ByVal TipoRiaperturaListeDerivate As TipoRiaperturaLista, _
+        ByVal Entita As String, ByVal CodiceConfLista As String, Optional ByVal ListaOrigine As Integer = 0, Optional ByVal TipoChiaviOrigine As TipoListaChiaviOrigine = TipoListaChiaviOrigine.Nessuna, _
+        Optional ByVal TipoRiaperturaListeDerivate As TipoRiaperturaLista = TipoRiaperturaLista.NonRiaprire, _
         Optional ByVal ChiaveListaRicreazione As Integer = 0, _
         Optional ByVal StatoListaMovimentazione As StatoListaMovimentazione = StatoListaMovimentazione.Aperta _
     ) As Integer

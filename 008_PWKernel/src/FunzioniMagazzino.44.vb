@@ -276,7 +276,7 @@ Partial Public Class FunzioniMagazzino
                                ByVal UbicazioneOrigine As String, _
                                ByVal UbicazioneDestinazione As String, _
                                ByVal MagazzinoOrigine As String, _
-                               ByVal TipoListaChiaviOrigine As TipoListaChiaviOrigine) As Integer
+                               Optional ByVal TipoListaChiaviOrigine As TipoListaChiaviOrigine = TipoListaChiaviOrigine.Nessuna) As Integer
 
         Dim Chiave As Integer
 

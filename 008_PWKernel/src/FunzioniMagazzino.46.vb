@@ -370,17 +370,17 @@ Partial Public Class FunzioniMagazzino
                                        ByVal UbicazioneOrigine As String, _
                                        ByVal UbicazioneDestinazione As String,
                                        ByVal AggiornaQuantitaCompletataRiga As Boolean, _
-                                       ByVal OrigineRiga As OrigineRiga, _
-                                       ByVal SerialeEtichetta As String, _
-                                       ByVal UMPeso As String, _
-                                       ByVal Peso As Decimal, _
-                                       ByVal NumeroPallet As Integer, _
-                                       ByVal NumeroCollo As Integer, _
-                                       ByVal CodiceSerialeProdotto As String, _
-                                       ByVal ModificaManualeLettore As Boolean, _
-                                       ByVal ChiaveReclamo As Integer, _
-                                       ByVal CodicePallet As String, _
-                                       ByVal CodiceBox As String) As Integer
+                                       Optional ByVal OrigineRiga As OrigineRiga = OrigineRiga.PWeb, _
+                                       Optional ByVal SerialeEtichetta As String = "", _
+                                       Optional ByVal UMPeso As String = "", _
+                                       Optional ByVal Peso As Decimal = 0, _
+                                       Optional ByVal NumeroPallet As Integer = 0, _
+                                       Optional ByVal NumeroCollo As Integer = 0, _
+                                       Optional ByVal CodiceSerialeProdotto As String = "", _
+                                       Optional ByVal ModificaManualeLettore As Boolean = False, _
+                                       Optional ByVal ChiaveReclamo As Integer = 0, _
+                                       Optional ByVal CodicePallet As String = "", _
+                                       Optional ByVal CodiceBox As String = "") As Integer
         '
         Try
             'preparo la query

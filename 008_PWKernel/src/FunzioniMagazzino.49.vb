@@ -8,7 +8,7 @@ Partial Public Class FunzioniMagazzino
     ''' stock. It returns the new movement key, or -1 after logging when anything fails; a key of 0
     ''' is also treated as failure by callers.
     ''' </summary>
-    Public Function InserisciMovimentoUbicazioni(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal Magazzino As String, ByVal Ubicazione As String, ByVal Prodotto As String, ByVal ChiaveLotto As Integer, ByVal ChiaveTestataLotto As Integer, ByVal Quantita As Decimal, ByVal Segno As String, ByVal Causale As String, ByVal Data As Integer, ByVal ChiaveOrigine As Integer, ByVal ChiaveRigaOrigine As Integer, ByVal ChiaveMovMaga As Integer, ByVal ChiaveMovimentoCollegato As Integer, ByVal ObjGiacenzaOrigine As GiacenzaUbicazione) As Integer
+    Public Function InserisciMovimentoUbicazioni(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal Magazzino As String, ByVal Ubicazione As String, ByVal Prodotto As String, ByVal ChiaveLotto As Integer, ByVal ChiaveTestataLotto As Integer, ByVal Quantita As Decimal, ByVal Segno As String, ByVal Causale As String, ByVal Data As Integer, ByVal ChiaveOrigine As Integer, ByVal ChiaveRigaOrigine As Integer, ByVal ChiaveMovMaga As Integer, Optional ByVal ChiaveMovimentoCollegato As Integer = 0, Optional ByVal ObjGiacenzaOrigine As GiacenzaUbicazione = Nothing) As Integer
         Dim tmpCmd As Odbc.OdbcCommand
         Dim DBMovUbi As New Odbc.OdbcConnection
         Try

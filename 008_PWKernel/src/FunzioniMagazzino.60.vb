@@ -268,6 +268,8 @@ Partial Public Class FunzioniMagazzino
         TrasferimentoMagaScaricoConfermaPrebolla = 88
         companyPrenotaMagazzinoDiProduzione = 89 : prelievo_per_produzione = PrelievoPerProduzione : PrelievoDaMagazzinoPerProduzione = PrelievoPerProduzione : OutTrasferimentoProduzione = ScaricoPerTrasferimentoProd : RipristinoDalProduzione = RecuperoDaVersamentoProduzione : SCARICO_C_LAVORO_DA_FASE_PRODUZIONE = PrelievoPerTerzista
         MovimentoPrelievoDepositoDiTerzi = PrelievoPerTerzistaNoOrdine : CaricoInMagazzNeiRiordini = AcquistoConOrdine : carico_per_prelievo_da_questo_magazzino_prodotto_privo_di_tracciabilita = CaricoPerProduzione
+        CaricoManualeDaCorrezioneGiacenze = RettificaDiCarico : ScaricoManualeDaCorrezioneGiacenze = RettificaDiScarico : CaricoManualeDaCorrezioneGiacenze_Cespiti = RettificaCaricoCespite : ScaricoManualeDaCorrezioneGiacenze_Cespiti = RettificaScaricoCespite
+        PrelievoInCommessa = PrelievoDaCommessaManuale : CaricoDaSpostamentoDaCommessa = CaricoComponentiSuCommessaManuale : TrasferimentoTraUbicazione_Origine = TrasferimentoMagaScarico : TrasferimentoTraUbicazione_Destinazione = TrasferimentoMagaCarico
     End Enum
     Public Enum AvanzPrelievo
         Nessuno = 0
@@ -275,6 +277,7 @@ Partial Public Class FunzioniMagazzino
         ListaConfermata = 2
         AllVen_InCodaInvio = 3
         ListaChiusa = 4
+        sped = AllVen_InCodaInvio
     End Enum
     Public Enum ConfermaEccesso
         QtaResidua = 0

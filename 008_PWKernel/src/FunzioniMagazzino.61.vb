@@ -43,6 +43,7 @@ Partial Public Class FunzioniMagazzino
         Chiusa_consegnata = Chiusa
         PronaDaEvadere = InChiusura
         PARZIALMENTECHIUSA = Parziale
+        Chiusa_Versata = Chiusa : Versamento_Chiuso = Chiusa : MovimentiRilevati = Chiusa : ListaCompletataSemPreliev = Chiusa : ListaInWork = Parziale
     End Enum
     Public Enum TipoStatoListaMovimentazione
         Chiuso = StatoListaMovimentazione.Chiusa
@@ -52,6 +53,7 @@ Partial Public Class FunzioniMagazzino
         Chiuso = 0
         InCorso
         CalcoloInCorso
+        ST_Aperto = InCorso
     End Enum
     Public Enum StatoPrelievo
         Nessuno = 0
@@ -75,6 +77,7 @@ Partial Public Class FunzioniMagazzino
         Nessuno = -1
         Escludi
         Includi
+        Esclusione = Escludi : Inclusione = Includi
     End Enum
     Public Enum TipoListaMovimentazione
         ''' <summary>
@@ -103,6 +106,13 @@ Partial Public Class FunzioniMagazzino
         OrdineProduzione = PrelievoOrdPrz
         TrasportoTraMagazzini = PrelievoDDTTra
         PRELEVORDINEPRODUZIONE = PrelievoOrdPrz
+        TrasferimentoMerceIngresso = 17 : ImpegnoMerce = 18 : DisimpegnoMerce = 19 : AccorpamentoComponenti = 20 : PrelievoRival = 21 : Checklist = 22 : CaricoProduzione = 23 : RappresentanteCarico = 24 : ResoDeposito = 25
+        RMAInvioManutenzione = 26 : ProduzioneAcquisto = 27 : ProduzioneCC = 28 : ProduzioneContoVisione = 29 : LottoControlloQualita = 30 : VenditaFatturaDiretta = 31 : CaricoFatturaDiretta = 32 : ResoFornitore = 33
+        CaricoMerce = CaricoMagazzino : Carico = CaricoMagazzino : Caricamenti = CaricoMagazzino : RiceMerce = ControlloRicezione : CaricoOrdineFornitore = CaricoAcquisti : TrasferimentoMerceUscita = PrelievoDDTTra
+        Prelievo = PrelievoMagazzino : Prelievi = PrelievoMagazzino : PrelieviVelocizzati = PrelievoMagazzino : PrelievoProduzione = PrelievoOrdPrz : PrelievoDiProduzione = PrelievoOrdPrz : DocumentiVendita = PrelievoDDTVen
+        Reso = ResoCommerciale : Reso_Commerciale = ResoCommerciale : RitiriCommerciali = ResoCommerciale : ResoDaCliente = ResoCommerciale : Logistica_Esterna = Logistica : ListaLogistica = Logistica
+        Verifica = Checklist : Selezione = Checklist : Checklist_DaLetti = Checklist : CaricoCommessa = CaricoSuCommessa : CaricoTraversoSuCommessa = CaricoSuCommessa : PrelievoCommessa = PrelievoDaCommessa
+        CaricoProdottoFinito = CaricoProduzione : ProduzioneProduzione = CaricoProduzione : MovimentoDaReclamo = RicezioneReclamo : Carico_Ordine_di_Lavoro_Completato_da_Reperto = ComponentiReclamo
     End Enum
     Public Enum TipoListaChiaviOrigine
         ''' <summary>
@@ -138,6 +148,7 @@ Partial Public Class FunzioniMagazzino
         PWExe
         Device
         Modula
+        Manuale = PWeb : Picking = PWMobile
     End Enum
     Public Enum TipoFileInventario
         Trasgo = 0
@@ -209,6 +220,7 @@ Partial Public Class FunzioniMagazzino
         nessuno = -1
         interno = 0
         esterno = 1
+        NORMALE = interno : TUTTI = nessuno
     End Enum
 
     Public Enum origineScomposizione

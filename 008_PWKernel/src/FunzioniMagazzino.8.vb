@@ -5,7 +5,7 @@ Partial Public Class FunzioniMagazzino
 #Region "Giacenze di prodotti in ubicazioni"
   '*** tabella vl_movimenti_ubicazioni_magazzino
 
-  Public Function RecuperaGiacenzeProdottoUbicazione(ByRef DBdata As Odbc.OdbcConnection, ListaProdotti As String, FiltroMagazzino As String, FiltroChiaveTestataLotto As Integer, FiltroChiaveLotto As Integer, FiltroUbicazione As String, FiltroPresenzaUbicazione As TelnoVan.TelnoVan.BooleanFilter, soloDisponibili As Boolean, Optional Tracciabilita As Boolean = True, Optional FiltroGruppoMagazzino As String = "") As Hashtable
+  Public Function RecuperaGiacenzeProdottoUbicazione(ByRef DBdata As Odbc.OdbcConnection, ListaProdotti As String, FiltroMagazzino As String, FiltroChiaveTestataLotto As Integer, Optional FiltroChiaveLotto As Integer = 0, Optional FiltroUbicazione As String = "", Optional FiltroPresenzaUbicazione As TelnoVan.TelnoVan.BooleanFilter = TelnoVan.TelnoVan.BooleanFilter.Tutti, Optional soloDisponibili As Boolean = False, Optional Tracciabilita As Boolean = True, Optional FiltroGruppoMagazzino As String = "") As Hashtable
     Try
       Return RecuperaGiacenzeProdottoUbicazione(DBdata, Nothing, ListaProdotti, FiltroMagazzino, FiltroChiaveTestataLotto, FiltroChiaveLotto, FiltroUbicazione, FiltroPresenzaUbicazione, soloDisponibili, Tracciabilita, FiltroGruppoMagazzino)
     Catch ex As Exception
@@ -211,7 +211,7 @@ Partial Public Class FunzioniMagazzino
     End Try
   End Function
 
-  Public Function RecuperaListaGiacenzeDaUbicazione(ByRef DBdata As Odbc.OdbcConnection, ChiaveTestataLotto As String, Ubicazione As String, CodiceProdotto As String, Magazzino As String, QuantitaPositiva As Boolean, Optional ConsideraLotto As BooleanFilter = BooleanFilter.Tutti) As ArrayList
+  Public Function RecuperaListaGiacenzeDaUbicazione(ByRef DBdata As Odbc.OdbcConnection, ChiaveTestataLotto As String, Ubicazione As String, CodiceProdotto As String, Magazzino As String, Optional QuantitaPositiva As Boolean = False, Optional ConsideraLotto As BooleanFilter = BooleanFilter.Tutti) As ArrayList
     Try
       Return RecuperaListaGiacenzeDaUbicazione(DBdata, Nothing, ChiaveTestataLotto, Ubicazione, CodiceProdotto, Magazzino, QuantitaPositiva, ConsideraLotto)
     Catch ex As Exception

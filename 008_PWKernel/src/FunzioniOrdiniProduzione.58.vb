@@ -610,6 +610,7 @@ Partial Public Class FunzioniOrdiniProduzione
         Errore = 4
         Rilavorato = 5
         NonDefinito = NonImpostato : Confermato = Concluso : Scartato = 6
+        Rifiutato = Scartato : Anomalia = Errore : InLavorazione = InCorso
     End Enum
 
     Public Enum TipoDatePreviste

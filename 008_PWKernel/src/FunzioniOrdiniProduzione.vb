@@ -173,7 +173,7 @@ Partial Public Class FunzioniOrdiniProduzione
             If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
-    Public Function RecuperaRigaOrdineProduzioneDaNumeroOrdine(ByRef DBdata As OdbcConnection, ByVal NumeroOrdine As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As OrdineProduzione
+    Public Function RecuperaRigaOrdineProduzioneDaNumeroOrdine(ByRef DBdata As OdbcConnection, ByVal NumeroOrdine As String, ByVal RecuperaNote As Boolean, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.TextBox) As OrdineProduzione
         Try
             Return RecuperaRigaOrdineProduzioneDaNumeroOrdine(DBdata, Nothing, NumeroOrdine, RecuperaNote, ModalitaRecuperaNote)
         Catch ex As Exception

@@ -403,7 +403,7 @@ Partial Public Class FunzioniOrdiniVendita
 #End Region
 
 #Region "Metodi Pubblici"
-    Public Function RecuperaRigheOrdineVendita(ByRef DBdata As OdbcConnection, ByVal ChiaveOrdine As Integer, ByVal FiltroProdotto As String, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota, Optional ByVal FiltroTipoRiga As String = "", Optional ByVal CercaAvanzAllestimento As String = "", Optional ByVal CercaAvanzBollettazione As String = "", Optional ByVal CercaAvanzFatturazione As String = "", Optional ByVal DataXApprDa As Integer = 0, Optional ByVal DataXApprA As Integer = 0) As ArrayList
+    Public Function RecuperaRigheOrdineVendita(ByRef DBdata As OdbcConnection, ByVal ChiaveOrdine As Integer, Optional ByVal FiltroProdotto As String = "", Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Html, Optional ByVal FiltroTipoRiga As String = "", Optional ByVal CercaAvanzAllestimento As String = "", Optional ByVal CercaAvanzBollettazione As String = "", Optional ByVal CercaAvanzFatturazione As String = "", Optional ByVal DataXApprDa As Integer = 0, Optional ByVal DataXApprA As Integer = 0) As ArrayList
         '----------------------
         Try
             ' Reads outside any transaction. Returns Nothing on failure instead of throwing.

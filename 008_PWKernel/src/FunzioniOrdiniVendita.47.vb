@@ -253,6 +253,7 @@ Partial Public Class FunzioniOrdiniVendita
         Transito = 3
         Completamente = Completata
         Evaso = Completata
+        Completo = Completata
     End Enum
 
     Public Enum AzioneTransazione

@@ -578,7 +578,7 @@ Partial Public Class FunzioniPegasoWeb
 		Nessuno = 0
 		Elemento = 1
 		Dipendente = 2
-		cliente = Elemento : Elementi = Elemento : dipendenti = Dipendente : eleDipendenti = Dipendente : DipendenteHR = Dipendente : Operatore = Dipendente : Utente = Dipendente
+		cliente = Elemento : Elementi = Elemento : dipendenti = Dipendente : eleDipendenti = Dipendente : DipendenteHR = Dipendente : Operatore = Dipendente : Utente = Dipendente : Entita = Elemento
 	End Enum
 
 	Public Enum TipoInCausale As Integer

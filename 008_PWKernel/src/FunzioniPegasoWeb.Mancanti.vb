@@ -34,4 +34,11 @@ Partial Public Class FunzioniPegasoWeb
             .ScontoPagamento = CInt(If(ValoreCampo(Reader, "SCONTOPAG"), 0)) <> 0, .Causale = ValoreCampo(Reader, "CAUSALE") & ""}
     End Function
 
+    ''' <summary>The user structure of one row, for callers that walk the rows with For Each.</summary>
+    Private Function RiempiStrutturaUtente(ByVal Riga As DataRow) As StrutturaUtente
+        Dim Righe As IEnumerator = New DataRow() {Riga}.GetEnumerator()
+        Righe.MoveNext()
+        Return RiempiStrutturaUtente(Righe)
+    End Function
+
 End Class

@@ -195,7 +195,7 @@ Partial Public Class FunzioniProdotti
     End Function
 
     Public Function RecuperaUMProdottoDaProdUM(ByRef DBData As Odbc.OdbcConnection, ByVal CodProdotto As String, _
-                                                ByVal UM As String, ByVal filtraStato As Boolean, Optional ByVal ChiaveDaEscludere As Integer = 0) As UMProdotto
+                                                ByVal UM As String, Optional ByVal filtraStato As Boolean = True, Optional ByVal ChiaveDaEscludere As Integer = 0) As UMProdotto
         Try
             Return RecuperaUMProdottoDaProdUM(DBData, Nothing, CodProdotto, UM, filtraStato, ChiaveDaEscludere)
         Catch ex As Exception
@@ -211,7 +211,7 @@ Partial Public Class FunzioniProdotti
     ''' <param name="filtraStato">Recupera o meno i record annullati(STATO=A)</param>
 
     Public Function RecuperaUMProdottoDaProdUM(ByRef DBData As Odbc.OdbcConnection, ByRef DBDataTran As Odbc.OdbcTransaction, _
-                                               ByVal CodProdotto As String, ByVal UM As String, ByVal filtraStato As Boolean, Optional ByVal ChiaveDaEscludere As Integer = 0) As UMProdotto
+                                               ByVal CodProdotto As String, ByVal UM As String, Optional ByVal filtraStato As Boolean = True, Optional ByVal ChiaveDaEscludere As Integer = 0) As UMProdotto
 
 
         Try

@@ -430,7 +430,7 @@ Partial Public Class FunzioniRapportini
     Public Function RecuperaAzioniOraRapportino(ByVal DBSys As OdbcConnection, ByVal DBData As OdbcConnection, ByVal FunzioniHR As FunzioniHR, ByVal FunzioniPegasoWeb As FunzioniPegasoWeb, ByVal Rapportino As TestataRapportino, ByVal OraRapportino As OraRapportino, ByVal Utente As String, ByVal DipendenteUtente As String, ByVal ListaSottopostiDipendente As List(Of String), ByVal AzioniPadre As AzioniRapportino, ByVal UtPrivilegi As Boolean) As AzioniOraRapportino
         Try
             If Not AzioniPadre.HasFlag(AzioniRapportino.Visualizza) Then Return AzioniOraRapportino.Nessuna
-            If AzioniPadre.HasFlag(AzioniRapportino.ModificaTestata) Then Return AzioniOraRapportino.Visualizza Or AzioniOraRapportino.Modifica
+            If AzioniPadre.HasFlag(AzioniRapportino.ModificaTestata) Then Return AzioniOraRapportino.Visualizza Or AzioniOraRapportino.Modifica Or AzioniOraRapportino.Eliminare
             ' A report or hour row linked to a quote is view-only for anyone without
             ' ModificaTestata.
             If Rapportino.ChiaveOfferta > 0 OrElse OraRapportino.ChiaveRigaOfferta > 0 Then Return AzioniOraRapportino.Visualizza 'solo visualizzazione
@@ -456,7 +456,7 @@ Partial Public Class FunzioniRapportini
                 End If
             End If
 
-            If Creatore Then Permessi = Permessi Or AzioniOraRapportino.Modifica
+            If Creatore Then Permessi = Permessi Or AzioniOraRapportino.Modifica Or AzioniOraRapportino.Eliminare
 
             Return Permessi
         Catch ex As Exception

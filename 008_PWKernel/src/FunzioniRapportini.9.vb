@@ -293,6 +293,7 @@ Partial Public Class FunzioniRapportini
 		<ComponentModel.Description("None")> Nessuna = 0
 		<ComponentModel.Description("View")> Visualizza = 1 << 0
 		<ComponentModel.Description("Edit")> Modifica = 1 << 1
+		<ComponentModel.Description("Delete")> Eliminare = 1 << 2
 	End Enum
 
 	<Flags()> Public Enum AzioniRapportino As Integer

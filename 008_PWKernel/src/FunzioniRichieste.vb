@@ -415,7 +415,7 @@ Partial Public Class FunzioniRichieste
     ''' Open requests here are those whose STATO is NULL or empty. The other list readers only match
     ''' STATO='', so a NULL STATO is returned by this method alone.
     ''' </summary>
-    Public Function RecuperaRichiesteDaChiaveRigaOrdineRichiesta(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal TipoOrdine As TelnoVan.TelnoVan.TipoOrdine, ByVal ChiaveRigaOrdine As Integer, ByVal RecuperaNote As Boolean, ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota) As ArrayList
+    Public Function RecuperaRichiesteDaChiaveRigaOrdineRichiesta(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal TipoOrdine As TelnoVan.TelnoVan.TipoOrdine, ByVal ChiaveRigaOrdine As Integer, Optional ByVal RecuperaNote As Boolean = False, Optional ByVal ModalitaRecuperaNote As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.Nessuna) As ArrayList
 
         Try
             Dim Lista As New ArrayList

@@ -24,7 +24,7 @@ Partial Public Class FunzioniStampe
     ''' a key above zero.
     ''' </summary>
     Public Function CostruisciParametriStampa(ByRef DBSys As OdbcConnection, ByRef DBData As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ObjOrdPrz As OrdineProduzione, ByVal ObjVersamento As VersamentoProduzione, ByVal ObjRigaDDTFor As FunzioniDDTFornitore.RigaDDT, ByVal ObjRigaOrdTer As FunzioniOrdiniContoLavoro.RigaOrdineContoLavoro, ByVal ObjRigaOrdAcq As FunzioniOrdiniAcquisto.RigaOrdineAcquisto, _
-                            ByVal ObjProdotto As FunzioniProdotti.Prodotto, ByVal QtaToPrint As Decimal, ByVal KLotto As Integer, ByVal AzPID As FunzioniEtichette.AzionePalletID, ByVal KPalletID As String, ByVal UsaFittizio As Boolean, ByVal Provenienza As String, ByVal EtichetteStampate As Integer, ByVal ValoreIniziale As Integer, ByRef ParametriStampa As String, ByVal Settimana As Integer, ByVal Impianto As String, ByVal Note As String, ByVal ObjElementoReferenza As FunzioniElementi.AnagraficaElementi) As Boolean
+                            ByVal ObjProdotto As FunzioniProdotti.Prodotto, ByVal QtaToPrint As Decimal, ByVal KLotto As Integer, ByVal AzPID As FunzioniEtichette.AzionePalletID, ByVal KPalletID As String, ByVal UsaFittizio As Boolean, ByVal Provenienza As String, ByVal EtichetteStampate As Integer, ByVal ValoreIniziale As Integer, ByRef ParametriStampa As String, Optional ByVal Settimana As Integer = 0, Optional ByVal Impianto As String = "", Optional ByVal Note As String = "", Optional ByVal ObjElementoReferenza As FunzioniElementi.AnagraficaElementi = Nothing) As Boolean
 
         ' A separate connection to the company database serves lookups outside the DBData
         ' transaction. It is closed in Finally on every path.

@@ -68,10 +68,10 @@ Partial Public Class FunzioniStampe
         EtichettatraceProduzione = Produzione : EtichettatricePrimaria = Produzione : ETICHETTE_VERSAMENTI_PRODUZIONE = Produzione : ETICHETTE_LOTTO_PRODUZIONE_FORNITORE = Produzione : DatiRiferimentoEtich = Produzione
         OrdineProduzione = OrdProduz : ORDINE_DI_PRODUZIONE = OrdProduz : FoglioDiLavoroOrdini = OrdProduz : TipoDocumento = OrdProduz : OrdineTerzista = OrdTerz : ORDINE_TERZISTA = OrdTerz : Terzista = OrdTerz
         OrdineAcquisto = OrdAcq : ORDINE_DI_ACQUISTO = OrdAcq : ALLESTIMENTO = DocAllestimento : DDT_CLIENTE_ENTRATA = DocDDTVen : DocOrdCli = DocOrdTer : Documento_Ordine_Ricezione = DocOrdTer : Ubicazione = Ubicazioni
-        DocFattVen = DocFatturaVen : DocFatVen = DocFatturaVen : Documento_Fatture = DocFatturaVen : Fattura = DocFatturaVen : FatturaVendita = DocFatturaVen : FattureVendita = DocFatturaVen : documenti = DocFatturaVen : Archivia = DocFatturaVen : FTPDest = DocFatturaVen
+        DocFattVen = DocFatturaVen : DocFatVen = DocFatturaVen : Documento_Fatture = DocFatturaVen : Fattura = DocFatturaVen : FatturaVendita = DocFatturaVen : FattureVendita = DocFatturaVen : documenti = DocFatturaVen : Archivia = DocFatturaVen : FTPDest = DocFatturaVen : BatchFatture = DocFatturaVen : RegoleFatturazione = DocFatturaVen
         EtichettaVettore = EtichVettore : ETICHETTA_VETTORE = EtichVettore : etichetteVettori = EtichVettore : EtichettaPklist = EtichPkList : ETICHETTA_PACKING_LIST = EtichPkList : PKL = EtichPkList : MultiPrinting = EtichPkList
         TRASPORTO_MERCI = TrasportoMerci : CespiteAmmortizzabile = Cespite : ASS_DICH_VENDITA = Cespite : DOCUMENTO_GENERICO_RESO = PrelDDTVen : prelevddtven = PrelDDTVen : PrelievoPallet = PrelDDTVen
-        ETICHETTA_OSPITE = EtichettaOspite : RECLAMO = EtichettaReclamo : TAVOLA_PRODOTTO = TavolaProdotto : StampaTavole = TavolaProdotto : DISTINTA_ORDINE_PRODUZIONE = DistintaOrdineProduzione : RC_DISTINTA = DistintaOrdineProduzione
+        ETICHETTA_OSPITE = EtichettaOspite : RECLAMO = EtichettaReclamo : TAVOLA_PRODOTTO = TavolaProdotto : StampaTavole = TavolaProdotto : DISTINTA_ORDINE_PRODUZIONE = DistintaOrdineProduzione : RC_DISTINTA = DistintaOrdineProduzione : PrzP = DistintaOrdineProduzione
     End Enum
     Public Enum enumModalitaCopie
         Nessuno = 0

@@ -242,7 +242,7 @@ Partial Public Class FunzioniTicket
         End Try
     End Function
 
-    Public Function RecuperaListaTicketDerivati(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ChiaveTicketPadre As Integer, SoloAperti As Boolean, Optional RecuperaObsoleti As Boolean = False) As List(Of Ticket)
+    Public Function RecuperaListaTicketDerivati(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ChiaveTicketPadre As Integer, Optional SoloAperti As Boolean = False, Optional RecuperaObsoleti As Boolean = False) As List(Of Ticket)
         Try
             Dim Tickets As New List(Of Ticket)
 

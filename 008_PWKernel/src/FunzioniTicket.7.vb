@@ -15,10 +15,10 @@ Partial Public Class FunzioniTicket
                                                   ByVal Approvato As approvazioneProject,
                                                   ByVal UsaDittaPerCespiti As Boolean,
                                                   ByVal Language As Dictionary(Of String, String),
-                                                  ByVal CodiceOspite As String,
-                                                  ByVal GruppoAccesso As String,
-                                                  ByVal EntitaCollegate As List(Of Tuple(Of String, String)),
-                                                  ByVal Extra As LinkApprovalExtra,
+                                                  Optional ByVal CodiceOspite As String = "",
+                                                  Optional ByVal GruppoAccesso As String = "",
+                                                  Optional ByVal EntitaCollegate As List(Of Tuple(Of String, String)) = Nothing,
+                                                  Optional ByVal Extra As LinkApprovalExtra = Nothing,
                                                   Optional ByVal NotaUtente As String = "") As Boolean
         ' Applies an approve, reject or pending decision to ticket Chiave and to what the ticket
         ' governs. It returns True only when every step succeeds. Any exception is logged and

@@ -160,6 +160,7 @@ Public Class FunzioniWS
         Public Enum DestinatarioApprovazione As Integer
             Manager = 0
             Utente = 1
+            AZIENDA = 2
         End Enum
 
         Public Sub New()

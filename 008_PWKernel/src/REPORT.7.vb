@@ -63,8 +63,8 @@ Partial Public Class Report
 #Region "modelli GALDANEX"
     Public Function GALDANEX_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, _
                                     ByVal Titolo1 As String, ByVal Titolo2 As String, _
-                                    ByVal Sottotitolo1 As String, ByVal Sottotitolo2 As String, _
-                                    ByVal StampaCertificato As Boolean) As Section.IHeader
+                                    ByVal Sottotitolo1 As String, Optional ByVal Sottotitolo2 As String = "", _
+                                    Optional ByVal StampaCertificato As Boolean = False) As Section.IHeader
 
         Try
 

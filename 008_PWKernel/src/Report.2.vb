@@ -315,7 +315,7 @@ Partial Public Class Report
     '''<param name="Sottotitolo2">Sottotitolo di secondo livello dell'intestazione</param>
     '''<returns>Return a IHeader Intestazione del report</returns>
     '''<remarks></remarks>
-    Public Function Mellevia_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, ByVal Titolo2 As String, ByVal Sottotitolo1 As String, ByVal Sottotitolo2 As String) As IHeader
+    Public Function Mellevia_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, Optional ByVal Titolo2 As String = "", Optional ByVal Sottotitolo1 As String = "", Optional ByVal Sottotitolo2 As String = "") As IHeader
         ' Parameter order here is DBsys, Section, then both titles before both subtitles. This
         ' differs from the _V methods (Section first) and from VelvoroEtrade_Header_O (Titolo1,
         ' Sottotitolo1, Sottotitolo2), so positional callers must follow this order.
@@ -503,7 +503,7 @@ Partial Public Class Report
     '''<param name="Sottotitolo2">Sottotitolo di secondo livello dell'intestazione</param>
     '''<returns>Return a IHeader Intestazione del report</returns>
     '''<remarks></remarks>
-    Public Function MelleviaEC_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, ByVal Titolo2 As String, ByVal Sottotitolo1 As String, ByVal Sottotitolo2 As String) As IHeader
+    Public Function MelleviaEC_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, Optional ByVal Titolo2 As String = "", Optional ByVal Sottotitolo1 As String = "", Optional ByVal Sottotitolo2 As String = "") As IHeader
         ' Parameter order is DBsys, Section, Titolo1, Titolo2, Sottotitolo1, Sottotitolo2, the
         ' same as Mellevia_Header_O but not the order of the documentation above.
         Try

@@ -18,9 +18,9 @@ Partial Public Class Report
     Public Function Dordavio_Header_O(ByRef DBsys As OdbcConnection,
                                       ByRef Section As ISection,
                                       ByVal Titolo1 As String,
-                                      ByVal Titolo2 As String,
-                                      ByVal Sottotitolo1 As String,
-                                      ByVal Sottotitolo2 As String) As IHeader
+                                      Optional ByVal Titolo2 As String = "",
+                                      Optional ByVal Sottotitolo1 As String = "",
+                                      Optional ByVal Sottotitolo2 As String = "") As IHeader
 
 
         Try

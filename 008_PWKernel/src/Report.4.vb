@@ -22,7 +22,7 @@ Partial Public Class Report
     ''' company data, places an optional logo and fixed-position text blocks, and returns the
     ''' header. On any exception it logs and returns Nothing.
     ''' </summary>
-    Public Function Jalvevio_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, ByVal Sottotitolo1 As String) As IHeader
+    Public Function Jalvevio_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, Optional ByVal Sottotitolo1 As String = "") As IHeader
         Try
             Dim Style1 As New Style(New Siberix.Graphics.Font("Arial", 16, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim Style2 As New Style(New Siberix.Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
@@ -213,7 +213,7 @@ Partial Public Class Report
 
     End Function
 
-    Public Function TAM_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, ByVal Titolo2 As String, ByVal Sottotitolo1 As String, ByVal Sottotitolo2 As String) As IHeader
+    Public Function TAM_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, Optional ByVal Titolo2 As String = "", Optional ByVal Sottotitolo1 As String = "", Optional ByVal Sottotitolo2 As String = "") As IHeader
         Try
             Dim Style1 As New Style(New Siberix.Graphics.Font("Arial", 8, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim Style2 As New Style(New Siberix.Graphics.Font("Arial", 7), Siberix.Graphics.Brushes.Black)
@@ -449,7 +449,7 @@ Partial Public Class Report
 
     End Function
 
-    Public Function Germ_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, ByVal Titolo2 As String, ByVal Sottotitolo1 As String, ByVal Sottotitolo2 As String) As IHeader
+    Public Function Germ_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, Optional ByVal Titolo2 As String = "", Optional ByVal Sottotitolo1 As String = "", Optional ByVal Sottotitolo2 As String = "") As IHeader
         Try
             Dim Style1 As New Style(New Siberix.Graphics.Font("Verdana", 7, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim Style2 As New Style(New Siberix.Graphics.Font("Verdana", 6), Siberix.Graphics.Brushes.Black)

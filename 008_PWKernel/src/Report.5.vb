@@ -115,7 +115,7 @@ Partial Public Class Report
     ''' the capital is in a block of its own, and the address, contacts and registration data sit
     ''' below. Returns Nothing after logging on failure.
     ''' </summary>
-    Public Function Vall_Header_V(ByRef Section As ISection, ByRef DBSys As OdbcConnection, ByVal Titolo1 As String) As IHeader
+    Public Function Vall_Header_V(ByRef Section As ISection, ByRef DBSys As OdbcConnection, Optional ByVal Titolo1 As String = "") As IHeader
         Try
             Dim OFntT1 As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Verdana", 13, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim OFnt As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Verdana", 8), Siberix.Graphics.Brushes.Black)
@@ -312,7 +312,7 @@ Partial Public Class Report
     ''' The height stays at 50 whatever is passed. Both subtitles start at y 28 and 23, inside the
     ''' band, unlike Vall_Header_O where the subtitle sits at y 60.
     ''' </summary>
-    Public Function Garrorel_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, ByVal Titolo2 As String, ByVal Sottotitolo1 As String, ByVal Sottotitolo2 As String) As IHeader
+    Public Function Garrorel_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, Optional ByVal Titolo2 As String = "", Optional ByVal Sottotitolo1 As String = "", Optional ByVal Sottotitolo2 As String = "") As IHeader
         Try
             Dim OFntT As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 7, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim OFnt As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 6), Siberix.Graphics.Brushes.Black)
@@ -470,7 +470,7 @@ Partial Public Class Report
     ''' Builds a 40-unit repeating header with the optional PNG logo, an optional title and subtitle
     ''' at x 125, and the letterhead split over blocks at x 500 and x 720.
     ''' </summary>
-    Public Function WELDAREL_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, ByVal Sottotitolo1 As String) As IHeader
+    Public Function WELDAREL_Header_O(ByRef DBsys As OdbcConnection, ByRef Section As ISection, ByVal Titolo1 As String, Optional ByVal Sottotitolo1 As String = "") As IHeader
         Try
             Dim OFntT As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 16, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim OFnt As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)

@@ -587,7 +587,7 @@ Partial Public Class Report
     ''' 20. It also shows the registered address before the operating one.
     ''' </summary>
     Public Function Selrerex_Header_V_SX_NEW(ByRef Section As ISection, ByRef DBSys As OdbcConnection, _
-                                     ByVal Titolo1 As String, _
+                                     Optional ByVal Titolo1 As String = "", _
                                      Optional ByVal SpacingTopAggiuntivo As Integer = 0) As Section.IHeader
         Dim Header As IHeader
         Dim StyleTitolo As New Siberix.Report.Text.Style(New Font("Arial", 9, Siberix.Graphics.FontStyle.Bold), Brushes.DarkBlue)

@@ -581,7 +581,7 @@ Partial Public Class Report
     ''' <summary>
     ''' This overload passes Nothing as the last argument and leaves the rest to the full overload.
     ''' </summary>
-    Public Function VelvoroEtrade_Header_O(ByRef DBdata As OdbcConnection, ByRef DBsys As OdbcConnection, ByRef Section As Section.ISection, Titolo1 As String, Sottotitolo1 As String) As Section.IHeader
+    Public Function VelvoroEtrade_Header_O(ByRef DBdata As OdbcConnection, ByRef DBsys As OdbcConnection, ByRef Section As Section.ISection, Titolo1 As String, Optional Sottotitolo1 As String = "") As Section.IHeader
         Return VelvoroEtrade_Header_O(DBdata, DBsys, Section, Titolo1, Sottotitolo1, Nothing)
     End Function
 

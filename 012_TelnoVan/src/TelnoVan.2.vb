@@ -98,7 +98,7 @@ Partial Public Class TelnoVan
     ''' Opens and closes its own connection from Login.DBString. Returns Nothing on error, which
     ''' callers can tell apart from an empty list.
     ''' </summary>
-    Public Function RecuperaListaFunzioni(ByVal Programma As String, ByVal GruppoFunzioni As String, ByVal Livello As Integer) As ArrayList
+    Public Function RecuperaListaFunzioni(ByVal Programma As String, Optional ByVal GruppoFunzioni As String = Nothing, Optional ByVal Livello As Integer = 0) As ArrayList
         Dim DB As New OdbcConnection
         Try
             'Apro la connessione

@@ -398,6 +398,7 @@ Partial Public Class PWReport
     Rapportino = 97
     ElencoCespiti = 98
     Listino = 99
+    StampaRapportinoLavorazione = Rapportino : StampaRappFirmato = Rapportino : Etichetta = EtichettaProdotto : PROLABEL = EtichettaProdotto
   End Enum
 
   ''' <summary>

@@ -177,7 +177,7 @@ Public Class ConfStampa
 
     Private Sub StampaCorpo_ToolBar()
         Try
-            Dim Toolbar As New ToolBar(Login, "MainToolBar", False, ToolBar.AttivaStutturaTastiFunzione.Nessuno)
+            Dim Toolbar As New ToolBar(Login, "MainToolBar", False, ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
 
             Dim tooltip As String = ""
             If Language.ContainsKey("tornaadesktop") Then
@@ -185,7 +185,7 @@ Public Class ConfStampa
             Else
                 tooltip = "tornaadesktop"
             End If
-            Toolbar.AddButton("window.location.href = 'default.aspx?app=" & ParametroUrl(Request("app")) & "&page=4'", "ButtonDesktop", tooltip, KeyboardManager.KeyboardButtonsFunction.ShowDesktopFunction, Nothing)
+            Toolbar.AddButton("window.location.href = 'default.aspx?app=" & ParametroUrl(Request("app")) & "&page=4'", "ButtonDesktop", tooltip, KeyboardManager.KeyboardButtonsFunction.F12Key, Nothing)
 
             Me.Controls.Add(Toolbar)
         Catch ex As Exception
@@ -582,7 +582,7 @@ Public Class ConfStampa
             ' row button.
             Me.Controls.Add(Menu)
 
-            Menu.LinkToControl(IconMenu)
+            Menu.LinkToControl(IconMenu, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra)
             Cella.Controls.Add(IconMenu)
             Row.Cells.Add(Cella)
         Catch ex As Exception

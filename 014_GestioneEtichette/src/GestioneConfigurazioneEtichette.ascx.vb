@@ -216,7 +216,7 @@ Public Class GestioneConfigurazioneEtichette
 
         Try
 
-            Dim ToolBar1 As New ControlliGrafici.ToolBar(Login, "MainToolBar", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.No)
+            Dim ToolBar1 As New ControlliGrafici.ToolBar(Login, "MainToolBar", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
 
             Dim Titolo As String = ""
 
@@ -224,14 +224,14 @@ Public Class GestioneConfigurazioneEtichette
 
             Dim v_url As String = "app=" & ParametroScript("app") & "&page=2" & "&azione=aggiungiconfig"
             Call GeneraUrl(v_url, True, True, True, True)
-            ToolBar1.AddButton("AjaxExecute('" & v_url & "','" & ParametroScript("container2") & "', 'POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Enter, Nothing)
+            ToolBar1.AddButton("AjaxExecute('" & v_url & "','" & ParametroScript("container2") & "', 'POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
 
             Titolo = If(Language.ContainsKey("configurastampante"), Language.Item("configurastampante"), "configurastampante")
 
             v_url = "app=" & ParametroScript("app") & "&page=2" & "&azione=configurastampante"
             Call GeneraUrl(v_url, True, True, True, True)
-            ToolBar1.AddButton("AjaxExecute('" & v_url & "','" & ParametroScript("container2") & "', 'POST')", "ButtonGear", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Enter, Nothing)
+            ToolBar1.AddButton("AjaxExecute('" & v_url & "','" & ParametroScript("container2") & "', 'POST')", "ButtonGear", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             '''' IMPORTAZIONE RIGHE TEMPORANEE ' '''
             Dim v_sql As String = "SELECT COUNT(*) from tm_config_xstampa  "
@@ -247,7 +247,7 @@ Public Class GestioneConfigurazioneEtichette
                 Else
                     Titolo = "visualizzarighetemp"
                 End If
-                ToolBar1.AddButton(v_url, "ButtonError", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Shift, Nothing)
+                ToolBar1.AddButton(v_url, "ButtonError", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
             End If
 
 
@@ -286,10 +286,10 @@ Public Class GestioneConfigurazioneEtichette
             Else
                 Titolo = "excel"
             End If
-            ToolBar1.AddButton("", "ButtonFileXls", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5, MenuAddAlienDocument)
+            ToolBar1.AddButton("", "ButtonFileXls", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, MenuAddAlienDocument)
             ' TORNA A DESKTOP
             Titolo = If(Language.ContainsKey("tornaadesktop"), Language.Item("tornaadesktop"), "tornaadesktop")
-            ToolBar1.AddButton("window.location.href = 'default.aspx?app=" & ParametroScript("app") & "&page=4'", "ButtonDesktop", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11, Nothing)
+            ToolBar1.AddButton("window.location.href = 'default.aspx?app=" & ParametroScript("app") & "&page=4'", "ButtonDesktop", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11Key, Nothing)
 
             Me.Controls.Add(ToolBar1)
 
@@ -597,7 +597,7 @@ Public Class GestioneConfigurazioneEtichette
                     CercaPopUp.HeightWindow = 500
                     CercaPopUp.WidthWindow = 700
                     CercaPopUp.DescriptionField = "DESCRIZIONE"
-                    CercaPopUp.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Completa
+                    CercaPopUp.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
 
                     If (Request("cercacausale") & "").Trim() <> "" Then
                         CercaPopUp.Value = If(Request("cercacausale") Is Nothing, "", Request("cercacausale"))
@@ -621,7 +621,7 @@ Public Class GestioneConfigurazioneEtichette
             CercaPopUp.Width = Unit.Percentage(98)
             CercaPopUp.HeightWindow = 500
             CercaPopUp.WidthWindow = 700
-            CercaPopUp.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.DescrizioneOnly
+            CercaPopUp.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Descrizione
             CercaPopUp.FiltraDitta = False
             If (Request("cercanazione") & "").Trim() <> "" Then
                 CercaPopUp.Value = If(Request("cercanazione") Is Nothing, "", Request("cercanazione"))
@@ -639,7 +639,7 @@ Public Class GestioneConfigurazioneEtichette
             CercaPopUp.HeightWindow = 500
             CercaPopUp.WidthWindow = 700
             CercaPopUp.DescriptionField = "RAGIONE"
-            CercaPopUp.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Completa
+            CercaPopUp.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             If (Request("cercaelemento") & "").Trim() <> "" Then
                 CercaPopUp.Value = If(Request("cercaelemento") Is Nothing, "", Request("cercaelemento"))
             End If
@@ -656,7 +656,7 @@ Public Class GestioneConfigurazioneEtichette
                 CercaPopUp.HeightWindow = 500
                 CercaPopUp.WidthWindow = 1200
                 CercaPopUp.CodeField = "CODICE"
-                CercaPopUp.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Completa
+                CercaPopUp.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
                 If (Request("cercaprodotto") & "").Trim() <> "" Then
                     CercaPopUp.Value = If(Request("cercaprodotto") Is Nothing, "", Request("cercaprodotto"))
                 End If
@@ -670,7 +670,7 @@ Public Class GestioneConfigurazioneEtichette
             CercaPopUp = New PopUpRicerca.PopupRicerca(Login, "RicercaFormato", "an_formatifoglio", Request("container2"), Login.DBAziendaString, Application, Request("container3"), False, Nothing)
             CercaPopUp.Width = Unit.Percentage(98)
             CercaPopUp.CodeField = "CODICE"
-            CercaPopUp.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.DescrizioneOnly
+            CercaPopUp.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Descrizione
             If (Request("cercaformato") & "").Trim() <> "" Then
                 CercaPopUp.Value = Request("cercaformato")
             End If
@@ -685,7 +685,7 @@ Public Class GestioneConfigurazioneEtichette
             CercaPopUp.HeightWindow = 500
             CercaPopUp.WidthWindow = 1200
             CercaPopUp.CodeField = "CHIAVE"
-            CercaPopUp.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Completa
+            CercaPopUp.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             If (Request("cercastampante") & "").Trim() <> "" Then
                 CercaPopUp.Value = If(Request("cercastampante") Is Nothing, "", Request("cercastampante"))
             End If
@@ -1333,7 +1333,7 @@ Public Class GestioneConfigurazioneEtichette
                 End If
             End If
             Me.Controls.Add(Menu)
-            Menu.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.btnLeft, ControlliGrafici.CascadeMenu.Direzione.Sinistra, False)
+            Menu.LinkToControl(ButtonMenu, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Sinistra, False)
 
             Cell.Controls.Add(ButtonMenu)
 

@@ -84,7 +84,7 @@ Public Class GestioneEtichette
     End Sub
     Private Sub InserisciToolBar()
         Try
-            Dim ToolBar As ControlliGrafici.ToolBar = New ControlliGrafici.ToolBar(Login, "MainToolBar", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.No)
+            Dim ToolBar As ControlliGrafici.ToolBar = New ControlliGrafici.ToolBar(Login, "MainToolBar", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
             Me.Controls.Add(ToolBar)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -234,11 +234,11 @@ Public Class GestioneEtichette
             ' The Url and the container2 value are passed through JavaScriptStringEncode so that
             ' quotes cannot break the single-quoted arguments of the AjaxExecute call. The request
             ' is posted into container2.
-            CascadeMenu.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST')", "ButtonBarcode", Descrizione, ControlliGrafici.CascadeMenu.Direzione.Destro)
+            CascadeMenu.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST')", "ButtonBarcode", Descrizione, ControlliGrafici.CascadeMenu.Direzione.Destra)
             ' The menu is added to the control itself, not to the cell. It reaches the row only
             ' through LinkToControl on the button placed in the cell.
             Me.Controls.Add(CascadeMenu)
-            CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.Sinistro, ControlliGrafici.CascadeMenu.Direzione.Sinistro, False)
+            CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Sinistra, False)
             Cell.Controls.Add(Button)
             Row.Cells.Add(Cell)
         Catch ex As Exception
@@ -366,9 +366,9 @@ Public Class GestioneEtichette
             If ModalitaScheda = TelnoVan.TelnoVan.ModalitaScheda.Visualizzazione AndAlso Sbagliato = False Then Url += "&sololettura=true" 'Modalità sola lettura
             GeneraUrl(Url, True)
             If Language.ContainsKey("gestioneetichette") Then Descrizione = Language("gestioneetichette") Else Descrizione = "gestioneetichette"
-            CascadeMenu.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST')", "ButtonBarcode", Descrizione, ControlliGrafici.CascadeMenu.Direzione.Destro)
+            CascadeMenu.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST')", "ButtonBarcode", Descrizione, ControlliGrafici.CascadeMenu.Direzione.Destra)
             Me.Controls.Add(CascadeMenu)
-            CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.Sinistro, ControlliGrafici.CascadeMenu.Direzione.Sinistro, False)
+            CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Sinistra, False)
             Cell.Controls.Add(Button)
             Row.Cells.Add(Cell)
         Catch ex As Exception
@@ -470,9 +470,9 @@ Public Class GestioneEtichette
                 If ModalitaScheda = TelnoVan.TelnoVan.ModalitaScheda.Visualizzazione Then Url += "&sololettura=true" 'Modalità sola lettura
                 GeneraUrl(Url, True)
                 If Language.ContainsKey("gestioneetichette") Then Descrizione = Language("gestioneetichette") Else Descrizione = "gestioneetichette"
-                CascadeMenu.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST')", "ButtonBarcode", Descrizione, ControlliGrafici.CascadeMenu.Direzione.Destro)
+                CascadeMenu.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST')", "ButtonBarcode", Descrizione, ControlliGrafici.CascadeMenu.Direzione.Destra)
                 Me.Controls.Add(CascadeMenu)
-                CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.Sinistro, ControlliGrafici.CascadeMenu.Direzione.Sinistro, False)
+                CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Sinistra, False)
                 Cell.Controls.Add(Button)
             End If
             Row.Cells.Add(Cell)
@@ -577,9 +577,9 @@ Public Class GestioneEtichette
             If ModalitaScheda = TelnoVan.TelnoVan.ModalitaScheda.Visualizzazione Then Url += "&sololettura=true" 'Modalità sola lettura
             GeneraUrl(Url, True)
             If Language.ContainsKey("gestioneetichette") Then Descrizione = Language("gestioneetichette") Else Descrizione = "gestioneetichette"
-            CascadeMenu.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST')", "ButtonBarcode", Descrizione, ControlliGrafici.CascadeMenu.Direzione.Destro)
+            CascadeMenu.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST')", "ButtonBarcode", Descrizione, ControlliGrafici.CascadeMenu.Direzione.Destra)
             Me.Controls.Add(CascadeMenu)
-            CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.Sinistro, ControlliGrafici.CascadeMenu.Direzione.Sinistro, False)
+            CascadeMenu.LinkToControl(Button, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Sinistra, False)
             Cell.Controls.Add(Button)
             Row.Cells.Add(Cell)
         Catch ex As Exception

@@ -442,7 +442,7 @@ Partial Public Class OperazioniEtichette
             Popup.Width = WebControls.Unit.Percentage(90)
             Popup.CodeField = "CHIAVE"
             Popup.DescriptionField = "DESCRIZIONE"
-            Popup.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.TestoPiuCodice
+            Popup.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             ' Quotes in the product code are doubled to stay inside the SQL literal. Lots of type
             ' X are never offered.
             Popup.Filter = "CODICEPRODOTTO='" & (Request("codprodotto") & "").Trim.Replace("'", "''") & "' AND TIPOLOTTO<>'X'"

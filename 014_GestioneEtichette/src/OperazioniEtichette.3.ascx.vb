@@ -383,7 +383,7 @@ Partial Public Class OperazioniEtichette
                             ' the SQL literal: O'B becomes 'O''B'. Request("prodotto") is not
                             ' empty here because of the check above.
                             PopUpRicercaProdotto.Filter = "CODICEPRODOTTO='" + Request("prodotto").Replace("'", "''") + "' AND QUANTITADISPONIBILE>0"
-                            PopUpRicercaProdotto.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.ContieneCodiceDescrizione
+                            PopUpRicercaProdotto.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
                             PopUpRicercaProdotto.Width = System.Web.UI.WebControls.Unit.Percentage(95)
                             PopUpRicercaProdotto.Value = Request("chiavelotto")
                             ParametriAggiuntiviUrl = "app=" + System.Web.HttpUtility.UrlEncode(Request("app"))

@@ -679,7 +679,7 @@ Partial Public Class OperazioniEtichette
                 Else
                     Titolo = "eliminaimportazionetemp"
                 End If
-                Tool.AddButton(Script, "ButtonDelete", Titolo, KeyboardManager.KeyboardButtonsFunction.Delete)
+                Tool.AddButton(Script, "ButtonDelete", Titolo, KeyboardManager.KeyboardButtonsFunction.None)
             End If
             ' The toolbar is added even when it has no buttons.
             Me.Controls.Add(Tool)

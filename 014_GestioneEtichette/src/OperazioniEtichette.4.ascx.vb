@@ -263,7 +263,7 @@ Partial Public Class OperazioniEtichette
                         PopUp.Title = "attenzione"
                     End If
                 ElseIf Tipo = "errore" Then
-                    PopUp.Icon = WebWindow.InfoWindow.IconType.Problem
+                    PopUp.Icon = WebWindow.InfoWindow.IconType.[Error]
                     If Language.ContainsKey("errore") Then
                         PopUp.Title = Language("errore")
                     Else

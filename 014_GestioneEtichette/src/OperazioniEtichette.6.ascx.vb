@@ -149,7 +149,7 @@ Partial Class OperazioniEtichette
 
     Private Sub GeneraWindowEtichettePerRigaDocumento_ToolBar(ByRef Window As WebWindow.WebWindow)
         Try
-            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "ToolEtichette", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Sempre)
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "ToolEtichette", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Attiva)
 
 
             If (Request("modalita") = "normale" OrElse Request("modalita") = "") Then
@@ -162,7 +162,7 @@ Partial Class OperazioniEtichette
 
                 GeneraUrl_EtichettePerRigaDocumento(Url, True, False)
 
-                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("passaastampa"), KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("passaastampa"), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             ElseIf Request("modalita") = "stampa" Then
                 Dim Url As String
@@ -173,7 +173,7 @@ Partial Class OperazioniEtichette
 
                 GeneraUrl_EtichettePerRigaDocumento(Url, True, False)
 
-                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonDesktop", Language("passaanormale"), KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonDesktop", Language("passaanormale"), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
                 Url = "app=" & Request("app")
                 Url &= "&page=" & Request("page")
@@ -182,7 +182,7 @@ Partial Class OperazioniEtichette
 
                 GeneraUrl_EtichettePerRigaDocumento(Url, True, True)
 
-                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("stampatutto"), KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("stampatutto"), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
 
                 Url = "app=" & Request("app")
@@ -193,7 +193,7 @@ Partial Class OperazioniEtichette
 
                 GeneraUrl_EtichettePerRigaDocumento(Url, True, True)
 
-                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("stampaselezionati"), KeyboardManager.KeyboardButtonsFunction.Nessuno, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("stampaselezionati"), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
             End If
 
 

@@ -206,7 +206,7 @@ Partial Public Class OperazioniEtichette
                                     Dim param As New Hashtable
                                     param.Add("parametristampa", parametristampa)
                                     Dim Report As New PWReport.PWReport(Login, ListaFunzioni, ListaParametri)
-                                    allegatoprinting = Report.GeneraPDF(PWReport.PWReport.TipoStampa.VisualizzazioneEtichettaProdotto, formato.NomeFile, Login.Lingua, Login.NazioneAzienda, TaaEtich, "EtichProd_" & prodotto.Codice & "_" & contatoreprogressivo + CntEtich, False, param, "", "")
+                                    allegatoprinting = Report.GeneraPDF(PWReport.PWReport.TipoStampa.EtichettaProdotto, formato.NomeFile, Login.Lingua, Login.NazioneAzienda, TaaEtich, "EtichProd_" & prodotto.Codice & "_" & contatoreprogressivo + CntEtich, False, param, "", "")
                                     If Trim(allegatoprinting & "") = "" Then Throw New Exception("er_GeneraPDF_EtichProd")
                             End Select
                             ' Both branches above throw on an empty file, so this test always
@@ -275,7 +275,7 @@ Partial Public Class OperazioniEtichette
 
     Private Sub GeneraWindowConfigStampanti_Toolbar(ByRef Window As WebWindow.WebWindow)
         Try
-            Dim ToolBarButtonsList As New ToolBar(Login, "toolwindowconfigstampanti", True, ToolBar.AttivaStutturaTastiFunzione.No)
+            Dim ToolBarButtonsList As New ToolBar(Login, "toolwindowconfigstampanti", True, ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
             Dim nomeWindowTool As String = ""
             If Language.ContainsKey("aggiungistampante") Then nomeWindowTool = Language.Item("aggiungistampante") Else nomeWindowTool = "aggiungistampante"
             Dim UrlParameters As String = "app=" & Request("app")
@@ -285,7 +285,7 @@ Partial Public Class OperazioniEtichette
             ' JavaScriptStringEncode keeps the URL and container ID from breaking out of the
             ' single-quoted script arguments. The button disables the window's keys before posting
             ' to container2.
-            ToolBarButtonsList.AddButton("DeActivateActionKeyList('windowconfigstampanti');DeActivateFunctionKeyList('toolwindowconfigstampanti');AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlParameters) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST','windowconfigstampanti');", "ButtonAdd", nomeWindowTool, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2, Nothing)
+            ToolBarButtonsList.AddButton("DeActivateActionKeyList('windowconfigstampanti');DeActivateFunctionKeyList('toolwindowconfigstampanti');AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlParameters) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST','windowconfigstampanti');", "ButtonAdd", nomeWindowTool, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
             Window.Controls.Add(ToolBarButtonsList)
 
         Catch ex As Exception

@@ -203,7 +203,7 @@ Partial Public Class OperazioniEtichette
 
                         Dim ListaLottiPrelievo As Hashtable = New Hashtable
 
-                        For Each TempPrelievo As FunzioniControlloQualita.Prelievo In ListaPrelieviAllestimento
+                        For Each TempPrelievo As PWKernel.FunzioniControlloQualita.Prelievo In ListaPrelieviAllestimento
                             ' Picks of the same lot are added together, so each lot gets one
                             ' running total. For example, picks lot 7 for 3, lot 7 for 2 and lot 9
                             ' for 4 give 7 for 5 and 9 for 4. The sum relies on late binding over
@@ -346,7 +346,7 @@ Partial Public Class OperazioniEtichette
 
                         Dim ListaLottiPrelievo As Hashtable = New Hashtable
 
-                        For Each TempPrelievo As FunzioniControlloQualita.Prelievo In ListaPrelieviDDT
+                        For Each TempPrelievo As PWKernel.FunzioniControlloQualita.Prelievo In ListaPrelieviDDT
                             If ListaLottiPrelievo.ContainsKey(TempPrelievo.ChiaveTestataLotto) Then
                                 ListaLottiPrelievo(TempPrelievo.ChiaveTestataLotto) += TempPrelievo.Quantita
                             Else
@@ -481,7 +481,7 @@ Partial Public Class OperazioniEtichette
 
                         Dim ListaLottiPrelievo As Hashtable = New Hashtable
 
-                        For Each TempPrelievo As FunzioniControlloQualita.Prelievo In ListaPrelieviFattura
+                        For Each TempPrelievo As PWKernel.FunzioniControlloQualita.Prelievo In ListaPrelieviFattura
                             If ListaLottiPrelievo.ContainsKey(TempPrelievo.ChiaveTestataLotto) Then
                                 ListaLottiPrelievo(TempPrelievo.ChiaveTestataLotto) += TempPrelievo.Quantita
                             Else

@@ -110,7 +110,7 @@ Partial Public Class OperazioniEtichette
 
         Try
 
-            Dim ToolBarHeader As New ControlliGrafici.ToolBar(Login, "toolwindowetichettemultiple", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Nascosta)
+            Dim ToolBarHeader As New ControlliGrafici.ToolBar(Login, "toolwindowetichettemultiple", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
             Me.Controls.Add(ToolBarHeader)
 
             'Aggiunta tasto Checkall

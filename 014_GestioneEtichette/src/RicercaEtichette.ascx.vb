@@ -262,7 +262,7 @@ Public Class RicercaEtichette
     Private Sub InserisciToolBar()
         Try
             ' Untranslated keys fall back to the key itself as the button title.
-            Dim Toolbar As New ToolBar(Login, "MainToolBar", False, ToolBar.AttivaStutturaTastiFunzione.NO)
+            Dim Toolbar As New ToolBar(Login, "MainToolBar", False, ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
 
             Dim Titolo As String = ""
             If Language.ContainsKey("nuovaetichetta") Then
@@ -280,13 +280,13 @@ Public Class RicercaEtichette
             GeneraUrl(UrlChiamata, True, True, True, True)
             UrlChiamata += "','" + ValoreScript("container2") + "','POST');"
 
-            Toolbar.AddButton(UrlChiamata, "ButtonAdd", Titolo, KeyboardManager.KeyboardButtonsFunction.Edit, Nothing)
+            Toolbar.AddButton(UrlChiamata, "ButtonAdd", Titolo, KeyboardManager.KeyboardButtonsFunction.None, Nothing)
             If Language.ContainsKey("tornaadesktop") Then
                 Titolo = Language("tornaadesktop")
             Else
                 Titolo = "tornaadesktop"
             End If
-            Toolbar.AddButton("window.location.href = 'default.aspx?app=" + ValoreScript("app") + "&page=4'", "ButtonDesktop", Titolo, KeyboardManager.KeyboardButtonsFunction.Desktop, Nothing)
+            Toolbar.AddButton("window.location.href = 'default.aspx?app=" + ValoreScript("app") + "&page=4'", "ButtonDesktop", Titolo, KeyboardManager.KeyboardButtonsFunction.F12Key, Nothing)
 
             Controls.Add(Toolbar)
 
@@ -449,7 +449,7 @@ Public Class RicercaEtichette
             ' The lot is chosen and shown by its CHIAVE code, which is the value filtered against
             ' CHIAVETESTATALOTTO.
             findlotto.CodeField = "CHIAVE"
-            findlotto.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CODE
+            findlotto.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.Codice
             If If(Request("findlotto"), "").Trim <> "" Then
                 findlotto.Value = If(Request("findlotto"), "")
             End If
@@ -1037,7 +1037,7 @@ Public Class RicercaEtichette
                 Titolo = "stampaetichetta"
             End If
 
-            MenuButtonMenu.AddButton(ScriptBtnElimina, "ButtonFilePdf", Titolo, CascadeMenu.Direzione.TopRight)
+            MenuButtonMenu.AddButton(ScriptBtnElimina, "ButtonFilePdf", Titolo, CascadeMenu.Direzione.Destra)
 
 
             ' Delete is offered only while the available quantity still equals the label quantity.
@@ -1057,14 +1057,14 @@ Public Class RicercaEtichette
                     Titolo = "eliminaetichetta"
                 End If
 
-                MenuButtonMenu.AddButton("AjaxExecute('" & ScriptBtnElimina & "','" + ValoreScript("container2") + "','POST');", "ButtonDelete", Titolo, CascadeMenu.Direzione.TopRight)
+                MenuButtonMenu.AddButton("AjaxExecute('" & ScriptBtnElimina & "','" + ValoreScript("container2") + "','POST');", "ButtonDelete", Titolo, CascadeMenu.Direzione.Destra)
             End If
 
             ' The menu is added to the control, not to the cell, and then linked to the row button
             ' for a left click.
             Me.Controls.Add(MenuButtonMenu)
 
-            MenuButtonMenu.LinkToControl(ButtonInfo, CascadeMenu.MouseButtons.Left, CascadeMenu.Direzione.BottomRight, False)
+            MenuButtonMenu.LinkToControl(ButtonInfo, CascadeMenu.MouseButtons.LeftButton, CascadeMenu.Direzione.Destra, False)
 
             Colonna.Controls.Add(ButtonInfo)
             Row.Cells.Add(Colonna)

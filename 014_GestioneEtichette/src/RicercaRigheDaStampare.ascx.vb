@@ -231,13 +231,13 @@ Public Class RicercaRigheDaStampare
         Try
 
             'Stampo la ToolBar
-            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolrighedastampare", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.Disattivato)
+            Dim ToolBar As New ControlliGrafici.ToolBar(Login, "toolrighedastampare", False, ControlliGrafici.ToolBar.AttivaStutturaTastiFunzione.NonAttivare)
 
             'Stampo Bottone Torna al Menu    
             Dim TornaMenu As String = ""
             If Language.ContainsKey("tornaadesktop") Then TornaMenu = Language("tornaadesktop") Else TornaMenu = "tornaadesktop"
             ' Returns to page 4 of the same app.
-            ToolBar.AddButton("window.location.href = 'default.aspx?app=" & TestoJs(Request("app")) & "&page=4'", "ButtonDesktop", TornaMenu, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.Desktop, Nothing)
+            ToolBar.AddButton("window.location.href = 'default.aspx?app=" & TestoJs(Request("app")) & "&page=4'", "ButtonDesktop", TornaMenu, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F12Key, Nothing)
 
             'Inserisco la caption della pagina
             StampaTabella_ToolBar_Caption(ToolBar)

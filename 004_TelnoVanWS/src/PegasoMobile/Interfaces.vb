@@ -131,7 +131,7 @@ End Structure
                    ByVal ObjArg As PWKernel.FunzioniTicket.Argomento, ByVal ColoreArgomento As String, ByVal IconaArgomento As String, ByVal ObjTplg As PWKernel.FunzioniTicket.Tipologia,
                    ByVal DizUtenti As Dictionary(Of String, PWKernel.FunzioniPegasoWeb.StrutturaUtente),
                    ByVal DizGruppi As Dictionary(Of String, PWKernel.FunzioniPegasoWeb.StrutturaGruppo),
-                   ByVal ListaAttivita As List(Of PWKernel.FunzioniTicket.AttivitaTicket))
+                   Optional ByVal ListaAttivita As List(Of PWKernel.FunzioniTicket.AttivitaTicket) = Nothing)
         key = ObjTicket.Chiave
         parentKey = ObjTicket.TicketOrigine
         parentObject = OggettoTicketPadre

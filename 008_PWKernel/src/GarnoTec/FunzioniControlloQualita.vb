@@ -268,7 +268,7 @@ Partial Public Class FunzioniControlloQualita
   ''' <summary>
   ''' Uses the caller's connection with no transaction and leaves it open.
   ''' </summary>
-  Public Function RecuperaPrelievi(ByRef DBdata As OdbcConnection, ByVal TipoDestinazione As TipoDestinazionePrelievo, ByVal ChiaveDestinazione As Integer, ByVal Magazzino As String, ByVal ChiaveRiferimentoDestinazione As Integer) As ArrayList
+  Public Function RecuperaPrelievi(ByRef DBdata As OdbcConnection, ByVal TipoDestinazione As TipoDestinazionePrelievo, ByVal ChiaveDestinazione As Integer, ByVal Magazzino As String, Optional ByVal ChiaveRiferimentoDestinazione As Integer = 0) As ArrayList
     Try
       Dim Prelievi As ArrayList = RecuperaPrelievi(DBdata, Nothing, TipoDestinazione, ChiaveDestinazione, Magazzino, ChiaveRiferimentoDestinazione)
       Return Prelievi
