@@ -85,7 +85,9 @@ Public Class Login
             If CType(Request("user") & "", String).Trim <> "" Then Login.Username = Login.Utente
             Login.TipoLogin = TelnoVan.TelnoVan.TipologiaLogin.VS
             Dim Risultato As TelnoVan.TelnoVan.StrutturaLogin = Nothing
-            ModificaPwd = FunzioniPegasoWeb.GetLogin(Login, Request.UserHostAddress, Risultato) = PWKernel.FunzioniPegasoWeb.EsitoLogin.PasswordScaduta
+            Dim Esito As PWKernel.FunzioniPegasoWeb.EsitoLogin = FunzioniPegasoWeb.GetLogin(Login, Request.UserHostAddress, Risultato)
+            ModificaPwd = Esito = PWKernel.FunzioniPegasoWeb.EsitoLogin.PasswordScaduta
+            If Esito <> PWKernel.FunzioniPegasoWeb.EsitoLogin.Normale AndAlso Not ModificaPwd Then ErrorMessage = "er_login"
             Session("PWLOGIN") = If(Risultato, Login)
 
             'Eseguo il login solo se ho un App da aprire all'avvio 
