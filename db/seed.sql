@@ -12,6 +12,7 @@ INSERT IGNORE INTO an_utenti (CODICE, UTENTE, NOME, COGNOME, PASSWORD, DATAPASSW
   VALUES ('pwnet', 'pwnet', 'Utente', 'PWNET', 'HMOJ77EozTCOmUXJhxF3y8QAdxtRuPZnz56FKl3RZgA=', 20240101, 'IT', 0, 'it-IT');
 INSERT IGNORE INTO an_utenti_pwhist (ID, CODICE, UTENTE, PASSWORD, DATAPASSWORD)
   VALUES (1, 'pwnet', 'pwnet', 'HMOJ77EozTCOmUXJhxF3y8QAdxtRuPZnz56FKl3RZgA=', 20240101);
+INSERT IGNORE INTO an_grupaziende (CODICE, DESCRIZIONE) VALUES ('GRP01', 'Gruppo aziende di prova');
 INSERT IGNORE INTO an_gruppi (CODICE, DESCRIZIONE, GRUPPOAZIENDE) VALUES ('AMMINISTRAZIONE', 'Amministrazione', 'GRP01');
 INSERT IGNORE INTO pw_accessi (CHIAVE, UTENTE, AZIENDA, GRUPPO, PROGRAMMA, TIMEOUT, PAGINA, PREDEFINITO, STATO)
   VALUES (1, 'pwnet', '01', 'AMMINISTRAZIONE', 'DESKTOP', 500, 1, 1, '');
@@ -66,3 +67,8 @@ INSERT INTO an_app_conf (PROGRAMMA, PAGINA, TITLE, TITLETAB, ASCX) VALUES
   ('GestioneEtichette', 6, 'Configurazione etichette', 'Configurazione', 'Applications/GestioneEtichette/GestioneConfigurazioneEtichette.ascx'),
   ('GestioneEtichette', 7, 'Configurazione stampanti', 'Stampanti', 'Applications/GestioneEtichette/ConfStampa.ascx');
 INSERT IGNORE INTO an_etichette (CODICE, DESCRIZIONE, NECESSITAPRODOTTO, SOGGETTOALOTTO, NECESSITAINTESTATARIO, NECESSITAPERIODO, MULTIPLA) VALUES (0, 'Etichetta generica', 'true', 'false', 'false', 'false', 0);
+-- 003 WebService: the mobile app the Access service logs in by default (no approval flow)
+INSERT IGNORE INTO pw_app_info (CODICE, DESCRIZIONE, TIPOFLUSSO) VALUES ('PEGASOAPP', 'Pegaso App', 0);
+-- the company's base unit of measure (the mobile access and handheld options require it) and that unit
+INSERT IGNORE INTO an_aziende_param (DITTA, CODICE, VALORE) VALUES ('01', 'UMNUMERICA', 'NR');
+INSERT INTO an_unitmisura (CODICE, DESCRIZIONE, DITTA) SELECT 'NR', 'Numero', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_unitmisura WHERE CODICE = 'NR');

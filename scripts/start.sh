@@ -10,7 +10,8 @@ need=""
 for p in mono-complete mariadb-server unixodbc odbc-mariadb nginx-light mono-fastcgi-server4 fonts-dejavu-core; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
-[ -z "$need" ] || { apt-get update -q && apt-get install -y -q $need; } >/tmp/pwnet-start-apt.log 2>&1
+[ -z "$need" ] || { apt-get update -q && apt-get install -y -q $need; } >/tmp/pwnet-start-apt.log 2>&1 \
+  || { echo "apt-get install$need failed:" >&2; tail -20 /tmp/pwnet-start-apt.log >&2; exit 1; }
 bash scripts/db-start.sh
 [ "${PWNET_NOBUILD:-}" = 1 ] || dotnet build PWNET.sln -c "$CONFIG" -nologo -v q -clp:ErrorsOnly
 
@@ -37,14 +38,17 @@ done
 # fastcgi-mono-server4 serves the ASP.NET application; nginx passes every request to it
 pkill -f "fastcgi-mono-server4.*$SITE" 2>/dev/null || true
 nohup fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:9000 /printlog=False >"$ROOT/LOG/fastcgi.log" 2>&1 &
+# Mono's WCF host dies on a POST/PUT/DELETE with no body unless its content type is a raw one
+sed 's/\$content_type/$pwnet_ct/' /etc/nginx/fastcgi_params >/etc/nginx/pwnet_fastcgi_params
 cat >/etc/nginx/sites-enabled/pwnet <<EOF
+map "\$request_method:\$content_length" \$pwnet_ct { "~^(POST|PUT|DELETE|PATCH):0?\$" application/octet-stream; default \$content_type; }
 server {
   listen 127.0.0.1:$PORT;
   root $SITE;
   location / {
     index HomePage.aspx;
     fastcgi_pass 127.0.0.1:9000;
-    include /etc/nginx/fastcgi_params;
+    include /etc/nginx/pwnet_fastcgi_params;
     fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
     fastcgi_param PATH_INFO "";
     fastcgi_index HomePage.aspx;
@@ -52,8 +56,9 @@ server {
 }
 EOF
 rm -f /etc/nginx/sites-enabled/default
-if pgrep -x nginx >/dev/null; then nginx -s reload; else nginx; fi
+if pgrep -x nginx >/dev/null; then nginx -s reload; else nginx; fi 2>>"$ROOT/LOG/nginx.log"
 for i in $(seq 1 60); do
   case "$(curl -s -o /dev/null -w '%{http_code}' "http://127.0.0.1:$PORT/HomePage.aspx")" in 000|502|503|504) sleep 2 ;; *) break ;; esac
 done
+[ "$(curl -s -o /dev/null -w '%{http_code}' "http://127.0.0.1:$PORT/HomePage.aspx")" = 200 ] || { echo "PWNET did not answer; see $ROOT/LOG/fastcgi.log" >&2; exit 1; }
 echo "PWNET up: http://127.0.0.1:$PORT/HomePage.aspx"

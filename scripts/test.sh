@@ -18,6 +18,9 @@ if ! dotnet build PWNET.sln -c "$CONFIG" -nologo -v q -clp:ErrorsOnly; then
   echo "BUILD FAILED"; rc=1
 fi
 
+# the HTTP tests (tests/PWNET.Tests) run against the started site
+PWNET_NOBUILD=1 PWNET_CONFIG="$CONFIG" bash scripts/start.sh >/tmp/pwnet-start.log 2>&1 || { echo "site did not start:"; tail -20 /tmp/pwnet-start.log; rc=1; }
+
 OUT="$(mktemp)"
 for proj in tests/*.Tests/*.Tests.vbproj; do
   name="$(basename "$proj" .vbproj)"

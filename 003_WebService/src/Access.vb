@@ -11,6 +11,7 @@ Imports System.Net.Http.Headers
 Imports System.Configuration
 Imports System.Data.Odbc
 
+<ServiceBehavior(InstanceContextMode:=InstanceContextMode.PerCall)>
 Partial Public Class Access
     Implements TelnoVanWS.Access.IAccess
 

@@ -12,6 +12,7 @@ Imports System.Text
 ''' WCF endpoint for the marketplace. It receives invoices and their attachments, validates them
 ''' and queues valid ones in ws_fatfor_ric_queue.
 ''' </summary>
+<System.ServiceModel.ServiceBehavior(InstanceContextMode:=System.ServiceModel.InstanceContextMode.PerCall)>
 Public Class MktPlatform
     Implements TelnoVanWS.MktPlatform.IMktPlatform
 

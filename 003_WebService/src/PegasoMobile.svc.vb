@@ -12,7 +12,7 @@ Imports TelnoVanWS.ComplaintPortal
 Imports TelnoVanWS.HumanResources
 Imports TelnoVanWS.PegasoMobile
 
-<ServiceBehavior(ConcurrencyMode:=ConcurrencyMode.Single)>
+<ServiceBehavior(ConcurrencyMode:=ConcurrencyMode.Single, InstanceContextMode:=InstanceContextMode.PerCall)>
 Partial Public Class PegasoMobile
     Implements IActivityReport, ICommercialComplaintsAPI, IHumanResourcesAPI, IPegasoMobile
 

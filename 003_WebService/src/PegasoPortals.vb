@@ -14,6 +14,7 @@ Imports TelnoVanWS
 Imports TelnoVanWS.SupportPortal
 Imports TelnoVanWS.ServiceModelExt
 
+<System.ServiceModel.ServiceBehavior(InstanceContextMode:=System.ServiceModel.InstanceContextMode.PerCall)>
 Public Class PegasoPortals
     Implements TelnoVanWS.PegasoPortals.IPegasoPortals
     Implements TelnoVanWS.SupportPortal.ISupportAPI

@@ -7,7 +7,7 @@ Imports TelnoVanWS
 ''' Implement the webservice for project approval 
 ''' </summary>
 ''' <remarks></remarks>
-<System.ServiceModel.ServiceBehavior(AddressFilterMode:=System.ServiceModel.AddressFilterMode.Any)>
+<System.ServiceModel.ServiceBehavior(AddressFilterMode:=System.ServiceModel.AddressFilterMode.Any, InstanceContextMode:=System.ServiceModel.InstanceContextMode.PerCall)>
 Public Class PrjApproval
     Implements TelnoVanWS.PrjApproval.IPrjApproval
 

@@ -11,6 +11,7 @@ Imports TelnoVanWS.TelnoVanWS
 Imports PWKernel.FunzioniParametriAggiuntivi
 Imports TelnoVan.TelnoVan
 
+<System.ServiceModel.ServiceBehavior(InstanceContextMode:=System.ServiceModel.InstanceContextMode.PerCall)>
 Public Class ProductionOrder
     Implements IProductionOrder
 

@@ -17,6 +17,7 @@ Imports WebService.ExceptionMessages
 Imports WebService.Resources
 Imports System.Net.Http.Headers
 
+<System.ServiceModel.ServiceBehavior(InstanceContextMode:=System.ServiceModel.InstanceContextMode.PerCall)>
 Public Class Spooler
     Implements ISpooler
 

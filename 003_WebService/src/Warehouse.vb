@@ -8,7 +8,7 @@ Imports System.ServiceModel.Activation
 ''' <summary>
 ''' Elenco di metodi e funzioni da esporrre come servizio WCF
 ''' </summary>
-<ServiceModel.ServiceBehavior(AddressFilterMode:=ServiceModel.AddressFilterMode.Any)>
+<ServiceModel.ServiceBehavior(AddressFilterMode:=ServiceModel.AddressFilterMode.Any, InstanceContextMode:=ServiceModel.InstanceContextMode.PerCall)>
 Partial Public Class Warehouse
     Implements TelnoVanWS.Warehouse.IWarehouse 'in questo modo sono costretto a implementare tutti i metodi richiesti dell'interfaccia 
 

@@ -6,6 +6,7 @@ Imports System.Data.Odbc
 Imports TelnoVan.TelnoVan
 Imports Newtonsoft.Json
 
+<System.ServiceModel.ServiceBehavior(InstanceContextMode:=System.ServiceModel.InstanceContextMode.PerCall)>
 Partial Public Class eCommerce
     Implements TelnoVanWS.eCommerce.IeCommerce
 

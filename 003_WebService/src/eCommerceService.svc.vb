@@ -3,6 +3,7 @@ Imports System.ServiceModel.Web
 Imports System.Configuration
 Imports System.IO
 Imports System.Web
+<System.ServiceModel.ServiceBehavior(InstanceContextMode:=System.ServiceModel.InstanceContextMode.PerCall)>
 Public Class eCommerceService
     Implements IeCommerceService
 

@@ -90,6 +90,7 @@ Public Class FileViewer
             Response.Clear()
 
             Response.WriteFile(nomefile)
+            Response.Flush() : Response.SuppressContent = True ' Mono's End does not stop the page: nothing after the file
 
             Response.End()
 

@@ -1,0 +1,63 @@
+Imports System.Reflection
+Imports TelnoVan.TelnoVan
+
+' What the parts' tests share: a login on the test database, SQL with parameters, screens run through Init/Load/PreRender.
+Friend Module Ambiente
+    Public ReadOnly Repo As String = TrovaRepo()
+
+    Private Function TrovaRepo() As String
+        For Each D In {Environment.CurrentDirectory, AppDomain.CurrentDomain.BaseDirectory, "/work/main"}
+            Dim C = New DirectoryInfo(D)
+            While C IsNot Nothing AndAlso Not File.Exists(Path.Combine(C.FullName, "PWNET.sln")) : C = C.Parent : End While
+            If C IsNot Nothing Then Return C.FullName
+        Next
+        Return Environment.CurrentDirectory
+    End Function
+
+    ' The test's own login (validLicense only here); the screens' dictionaries copied under the site root of Host.
+    Function Login() As StrutturaLogin
+        Static Copiati As Boolean
+        If Not Copiati Then
+            For Each A In Directory.GetDirectories(Repo, "Applications", SearchOption.AllDirectories).Where(Function(x) x.Contains("src"))
+                For Each F In Directory.GetFiles(A, "*", SearchOption.AllDirectories)
+                    Dim Dest = Path.Combine(Host.Root, "Applications", F.Substring(A.Length + 1)) : Directory.CreateDirectory(Path.GetDirectoryName(Dest)) : File.Copy(F, Dest, True)
+                Next
+            Next
+            Copiati = True
+        End If
+        Dim S = TestDb.ConnString
+        Return New StrutturaLogin With {.Utente = "pwnet", .Lingua = "IT", .Azienda = "01", .GruppoAzienda = "GRP01", .Gruppo = "AMMINISTRAZIONE", .IDLogin = "L1", .SessionID = "L1_0",
+            .DBString = S, .DBAziendaString = S, .DBArchivioString = S, .DBGlobalString = S, .DBAzienda2String = S, .DBType = DBType.MySqlServer, .RootPath = Host.Root,
+            .TempPath = Path.Combine(Host.Root, "Temp"), .CultureInfo = "it-IT", .ValutaAzienda = "EUR", .NAZIONE = "IT", .ParametriAziendali = New Hashtable, .validLicense = True}
+    End Function
+
+    Function Sql(Testo As String, ParamArray Valori As Object()) As Object
+        Using C As New OdbcConnection(TestDb.ConnString)
+            C.Open()
+            Dim Cmd As New OdbcCommand(Testo, C)
+            For Each V In Valori : Cmd.Parameters.AddWithValue("", V) : Next
+            If Testo.TrimStart.StartsWith("SELECT", StringComparison.OrdinalIgnoreCase) Then Return Cmd.ExecuteScalar()
+            Return Cmd.ExecuteNonQuery()
+        End Using
+    End Function
+
+    Function Log() As String
+        Dim D = Path.Combine(Host.Root, "LOG")
+        If Not Directory.Exists(D) Then Return ""
+        Return String.Join(vbLf, Directory.GetFiles(D).SelectMany(Function(f) File.ReadAllLines(f)).Reverse().Take(6).Select(Function(l) Left(l, 400)))
+    End Function
+
+    ' A screen (UserControl) of a part serving Default.aspx?Query with the login in the session: Init, Load, PreRender, rendering.
+    Function Schermo(C As Control, Query As String) As String
+        Dim P = Host.Pagina(Of Host.Sito)("Default.aspx", Query)
+        P.Session("PWLOGIN") = Login()
+        P.Controls.Add(C)
+        For Each M In {"InitRecursive", "LoadRecursive", "PreRenderRecursiveInternal"}
+            Dim Mi = GetType(Control).GetMethod(M, BindingFlags.NonPublic Or BindingFlags.Instance)
+            Mi.Invoke(C, If(Mi.GetParameters.Length = 1, {CObj(Nothing)}, Nothing))
+        Next
+        Dim S As New StringWriter
+        C.RenderControl(New HtmlTextWriter(S))
+        Return S.ToString
+    End Function
+End Module
