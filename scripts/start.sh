@@ -7,7 +7,7 @@ cd "$(dirname "$0")/.."
 PORT="${PWNET_PORT:-8080}"; ROOT="${PWNET_ROOT:-/srv/pwnet}"; CONFIG="${PWNET_CONFIG:-Release}"; SITE="$ROOT/PWNET"
 export MONO_IOMAP=all DEBIAN_FRONTEND=noninteractive
 need=""
-for p in mono-complete mariadb-server unixodbc odbc-mariadb nginx-light mono-fastcgi-server4 fonts-dejavu-core; do
+for p in mono-complete mariadb-server unixodbc odbc-mariadb nginx-light mono-fastcgi-server4 fonts-dejavu-core curl; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 [ -z "$need" ] || { apt-get update -q && apt-get install -y -q $need; } >/tmp/pwnet-start-apt.log 2>&1 \
@@ -57,8 +57,7 @@ server {
 EOF
 rm -f /etc/nginx/sites-enabled/default
 if pgrep -x nginx >/dev/null; then nginx -s reload; else nginx; fi 2>>"$ROOT/LOG/nginx.log"
-for i in $(seq 1 60); do
-  case "$(curl -s -o /dev/null -w '%{http_code}' "http://127.0.0.1:$PORT/HomePage.aspx")" in 000|502|503|504) sleep 2 ;; *) break ;; esac
-done
-[ "$(curl -s -o /dev/null -w '%{http_code}' "http://127.0.0.1:$PORT/HomePage.aspx")" = 200 ] || { echo "PWNET did not answer; see $ROOT/LOG/fastcgi.log" >&2; exit 1; }
+up() { [ "$(curl -s -o /dev/null -w '%{http_code}' "http://127.0.0.1:$PORT/HomePage.aspx")" = 200 ]; }
+for i in $(seq 1 60); do up && break; sleep 2; done
+up || { echo "PWNET did not answer; see $ROOT/LOG/fastcgi.log" >&2; exit 1; }
 echo "PWNET up: http://127.0.0.1:$PORT/HomePage.aspx"

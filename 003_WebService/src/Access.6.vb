@@ -114,7 +114,7 @@ Partial Public Class Access
 				Return New GetResult(Of Boolean)(False, Resources.Generic.IN_NoLogin)
 			End If
 
-			Dim UserSturct = FunzioniPegasoWeb.RecuperaUtente(DBAuth, PWLogin.Utente)
+			Dim UserSturct = FunzioniPegasoWeb.RecuperaUtente(DBAuth, LoginData.Utente)
 			Dim Complexity As PWKernel.FunzioniPegasoWeb.Complessita = UserSturct.PassComplex
 
 			' A user-level complexity of Nessuna means "inherit": the company group's setting

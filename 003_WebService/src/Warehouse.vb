@@ -47,8 +47,9 @@ Partial Public Class Warehouse
 
     Private Sub InizializzaValori()
         Try
-            Username = "Warehouse"
-            SharedSecret = "<SHARED_SECRET>"
+            Dim Cred = TelnoVanWS.TelnoVanWS.AuthCred(TelnoVanWS.TelnoVanWS.AuthSchema.Warehouse)
+            Username = Cred.Username
+            SharedSecret = If(Cred.Password = "", Guid.NewGuid().ToString(), Cred.Password)
             Login = New TelnoVan.TelnoVan.StrutturaLogin
             Utility = New TelnoVan.TelnoVan(Login)
 

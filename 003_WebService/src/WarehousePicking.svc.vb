@@ -59,9 +59,10 @@ Public Class WarehousePicking
         Dim StrCodiceAzienda As String
         Try
             'Inizializza le rotine di login
-            Me.Username = "Warehouse"
+            Dim Cred = TelnoVanWS.TelnoVanWS.AuthCred(TelnoVanWS.TelnoVanWS.AuthSchema.Warehouse)
+            Me.Username = Cred.Username
             ' Together with Username this forms the single credential the service accepts.
-            Me.SharedSecret = "<SHARED_SECRET>"
+            Me.SharedSecret = If(Cred.Password = "", Guid.NewGuid().ToString(), Cred.Password)
             Me.Login = New TelnoVan.TelnoVan.StrutturaLogin()
             ' A Utility bound to the empty login exists before the company is known, so the
             ' Catch blocks below can log.

@@ -40,7 +40,7 @@ Namespace PegasoMobile
 
         ' A project key is sent only for notifications from GestioneTicket (matched ignoring case)
         ' with a positive KOrigine. Every other notification sends 0.
-        prjKey = If(ObjNotifica.KOrigine > 0 AndAlso ObjNotifica.ProgrammaOrigine.Equals("GestioneTicket", StringComparison.InvariantCultureIgnoreCase), ObjNotifica.KOrigine, 0)
+        prjKey = If(Val(ObjNotifica.KOrigine) > 0 AndAlso ObjNotifica.ProgrammaOrigine.Equals("GestioneTicket", StringComparison.InvariantCultureIgnoreCase), ObjNotifica.KOrigine, 0)
     End Sub
 End Structure
 

@@ -121,7 +121,7 @@ Namespace PegasoPortals
             ' The project key is exposed only for ticket notifications with a positive origin key,
             ' compared without regard to case. Every other notification sends 0, so clients can
             ' treat 0 as "no linked project".
-            prjKey = If(ObjNotifica.KOrigine > 0 AndAlso ObjNotifica.ProgrammaOrigine.Equals("GestioneTicket", StringComparison.InvariantCultureIgnoreCase), ObjNotifica.KOrigine, 0)
+            prjKey = If(Val(ObjNotifica.KOrigine) > 0 AndAlso ObjNotifica.ProgrammaOrigine.Equals("GestioneTicket", StringComparison.InvariantCultureIgnoreCase), ObjNotifica.KOrigine, 0)
 
         End Sub
 
