@@ -1,0 +1,55 @@
+' One job per service over HTTP; each test makes and removes its own rows
+Public Class ServicesTests
+    <Fact>
+    Public Sub PegasoMobileNotifications()
+        Dim K = 900000 + New Random().Next(99999)
+        Sql("INSERT INTO pw_notifiche (DITTA, CHIAVE, PROGRAMMAORIGINE, TITOLONOTIFICA, DESCNOTIFICA, UTENTENOTIFICA, DATAORANOTIFICA, DATAORANOTIFICAORIGINALE, DATACREAZIONE, USERCREAZIONE, MOSTRATA) VALUES ('01', ?, 'PWNET', 'tsvc', 'Notifica dei test', 'pwnet', CURRENT_TIMESTAMP, CURRENT_TIMESTAMP, CURRENT_TIMESTAMP, 'pwnet', 1)", K)
+        Try
+            Dim R = Send("GET", "PegasoMobile.svc/getNotifications?lastSync=", Nothing, "Authorization", "Bearer " & MobileToken("t-pm1"), "pw-device", "t-pm1", "pw-user", "pwnet")
+            Assert.Equal(HttpStatusCode.OK, R.Status)
+            Assert.Contains("""key"":" & K & ",", R.Body)
+        Finally
+            Sql("DELETE FROM pw_notifiche WHERE CHIAVE = ?", K)
+            Sql("DELETE FROM pw_accessi_mobile WHERE DEVICE = 't-pm1'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub WarehouseProductLookup()
+        Dim H = {"Authorization", Basic("warehouse", "warehouse-pw"), "Company", "01", "UserCode", "pwnet", "Language", "IT"}
+        Sql("DELETE FROM an_prod WHERE CODICE = 'TSVCWH1'")
+        Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('TSVCWH1', 'Prodotto dei test', 'NR', '01', CURRENT_TIMESTAMP)")
+        Try
+            Dim R = Send("GET", "Warehouse.svc/GetProduct?ProductCode=TSVCWH1", Nothing, H)
+            Assert.Equal(HttpStatusCode.OK, R.Status)
+            Assert.Equal("Prodotto dei test", JsonValue(R.Body, "Description"))
+            H(1) = Basic("warehouse", "no")
+            Assert.NotEqual(HttpStatusCode.OK, Send("GET", "Warehouse.svc/GetProduct?ProductCode=TSVCWH1", Nothing, H).Status)
+        Finally
+            Sql("DELETE FROM an_prod WHERE CODICE = 'TSVCWH1'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SpoolerQueueDocument()
+        Dim H = {"Authorization", Basic("basic", "basic-pw"), "pw-company", "01"}
+        Dim F = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(F, "documento da stampare")
+        Sql("INSERT INTO an_stampanti (DESCRIZIONE, CODASTAMPA, DITTA) VALUES ('tsvc', 'TSVCQ', '01')")
+        Sql("INSERT INTO dt_arch_xstampa (PERCORSODOCUMENTO, STAMPANTE, CODASTAMPA, DITTA, PARAMETRISTAMPA) VALUES (?, 'P1', 'TSVCQ', '01', '')", F)
+        Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_arch_xstampa WHERE CODASTAMPA = 'TSVCQ'"))
+        Try
+            Assert.Equal("true", JsonValue(Send("GET", "Spooler.svc/TestConnection", Nothing, H).Body, "result"))
+            Assert.Contains("""TSVCQ""", Send("GET", "Spooler.svc/PrintingQueue", Nothing, H).Body)
+            Dim D = Send("GET", "Spooler.svc/PrintingQueue/" & K, Nothing, H)
+            Assert.Equal(HttpStatusCode.OK, D.Status)
+            Assert.Equal("documento da stampare", D.Body)
+            Assert.Equal(HttpStatusCode.OK, Send("DELETE", "Spooler.svc/PrintingQueue/" & K, Nothing, H).Status)
+            Assert.Equal(0, CInt(Sql("SELECT COUNT(*) FROM dt_arch_xstampa WHERE CHIAVE = ?", K)))
+        Finally
+            Sql("DELETE FROM dt_arch_xstampa WHERE CODASTAMPA = 'TSVCQ'")
+            Sql("DELETE FROM an_stampanti WHERE CODASTAMPA = 'TSVCQ'")
+            IO.File.Delete(F)
+        End Try
+    End Sub
+End Class
