@@ -193,10 +193,10 @@ Partial Public Class TelnoVan
 				' list Nothing, so one bad program voids the result.
 				If (Applicazione.Applicazione & "").Trim = "" Then Throw New Exception("er_RecuperaModuloApplicazione_" & rec.Current.Item("PROGRAMMA"))
 
-				' tutti keeps every module, mobile keeps only Mobile = True, and pwnet keeps
+				' tutti keeps every module, mobile keeps only Mobile = True, and pwnet (or mostraNononMobile) keeps
 				' only Mobile = False.
 				If ((ifMobile = filtraMobile.tutti OrElse ifMobile = filtraMobile.mobile) AndAlso Applicazione.Mobile = True) OrElse _
-				 ((ifMobile = filtraMobile.tutti OrElse ifMobile = filtraMobile.pwnet) AndAlso Applicazione.Mobile = False) Then
+				 ((ifMobile = filtraMobile.tutti OrElse ifMobile = filtraMobile.pwnet OrElse ifMobile = filtraMobile.mostraNononMobile) AndAlso Applicazione.Mobile = False) Then
 
 					Dim lCat As Boolean = False
 					' Nothing means no topic filter. An empty string keeps only modules

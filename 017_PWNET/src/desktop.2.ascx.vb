@@ -28,7 +28,7 @@ Partial Public Class Desktop
             myTable.Width = Unit.Percentage(100)
 
             Dim myRow As New TableRow
-            Dim myCell As New TableHeaderCell
+            Dim myCell As TableCell = New TableHeaderCell
             myCell.CssClass = "HeaderTitle Header"
             myCell.ColumnSpan = 2
             myCell.Style.Item("border-top-width") = "0px !important"
