@@ -615,7 +615,8 @@ Partial Public Class RicercaFatture
                     End If
                 End If
 
-                StampaTabella_Dati_CascadeMenu(hr, Riga, UtenteAgenteAutorizzatoForzato, rCausale, StrCodiciCausaliTrasferibili, listaCausaliFE, rCausaleContabile)
+                Dim RigaCorrente As IEnumerator = {Riga}.GetEnumerator() : RigaCorrente.MoveNext()
+                StampaTabella_Dati_CascadeMenu(hr, RigaCorrente, UtenteAgenteAutorizzatoForzato, rCausale, StrCodiciCausaliTrasferibili, listaCausaliFE, rCausaleContabile)
 
                 TabEL.Rows.Add(hr)
 

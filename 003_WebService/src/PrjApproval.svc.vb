@@ -21,7 +21,7 @@ Public Class PrjApproval
     Private ListaParametriCespiti As Dictionary(Of String, String)
     Private Language As Dictionary(Of String, String)
 
-    Private Sub New()
+    Public Sub New()
         InizializzaValori()
     End Sub
 

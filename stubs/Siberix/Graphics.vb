@@ -44,6 +44,11 @@ Namespace Siberix.Graphics
         Public Sub New(name As String, size As Double, Optional style As FontStyle = FontStyle.Regular)
             Me.Name = name : Me.Size = size : Me.Style = style
         End Sub
+        ''' <summary>A font read from a .ttf file (the path is kept; the PDF shows the text in the stand-in's font).</summary>
+        Public Sub New(name As String, size As Double, file As String)
+            Me.New(name, size) : Me.File = file
+        End Sub
+        Public Property File As String
     End Class
 
     Public Class Color

@@ -20,7 +20,9 @@ Friend Module Ambiente
         If Not Copiati Then
             For Each A In Directory.GetDirectories(Repo, "Applications", SearchOption.AllDirectories).Where(Function(x) x.Contains("src"))
                 For Each F In Directory.GetFiles(A, "*", SearchOption.AllDirectories)
-                    Dim Dest = Path.Combine(Host.Root, "Applications", F.Substring(A.Length + 1)) : Directory.CreateDirectory(Path.GetDirectoryName(Dest)) : File.Copy(F, Dest, True)
+                    For Each Dest In {Path.Combine(Host.Root, "Applications", F.Substring(A.Length + 1)), Path.Combine(Host.Root, "PWNET", "Applications", F.Substring(A.Length + 1))}
+                        Directory.CreateDirectory(Path.GetDirectoryName(Dest)) : File.Copy(F, Dest, True)
+                    Next
                 Next
             Next
             Copiati = True
@@ -41,16 +43,31 @@ Friend Module Ambiente
         End Using
     End Function
 
+    ' The text of the newest PDF written under the site root since Dopo.
+    Function TestoPdf(Dopo As Date) As String
+        Dim F = Directory.GetFiles(Host.Root, "*.pdf", SearchOption.AllDirectories).Select(Function(x) New FileInfo(x)).Where(Function(x) x.LastWriteTime >= Dopo).OrderBy(Function(x) x.LastWriteTime).LastOrDefault
+        If F Is Nothing Then Return ""
+        Using D = UglyToad.PdfPig.PdfDocument.Open(F.FullName)
+            Return String.Join(" ", D.GetPages().Select(Function(p) p.Text))
+        End Using
+    End Function
+
+    ' The company header the printed layouts put on each page (removed by the caller with Sql(TogliAzienda)).
+    Public Const TogliAzienda = "DELETE FROM an_aziende_int WHERE CODICE='01' AND RAGIONESOCIALE='Azienda Prova Spa'"
+    Sub IntestazioneAzienda()
+        Sql("INSERT IGNORE INTO an_aziende_int (CODICE, RAGIONESOCIALE, RECAPITO1, PARTITAIVA) VALUES ('01', 'Azienda Prova Spa', 'Via Roma 1, Milano', 'IT01234567890')")
+    End Sub
+
     Function Log() As String
         Dim D = Path.Combine(Host.Root, "LOG")
         If Not Directory.Exists(D) Then Return ""
-        Return String.Join(vbLf, Directory.GetFiles(D).SelectMany(Function(f) File.ReadAllLines(f)).Reverse().Take(6).Select(Function(l) Left(l, 400)))
+        Return String.Join(vbLf, Directory.GetFiles(D).SelectMany(Function(f) File.ReadAllLines(f)).Reverse().Take(6).Select(Function(l) Left(l, 3000)))
     End Function
 
     ' A screen (UserControl) of a part serving Default.aspx?Query with the login in the session: Init, Load, PreRender, rendering.
-    Function Schermo(C As Control, Query As String) As String
+    Function Schermo(C As Control, Query As String, Optional L As StrutturaLogin = Nothing) As String
         Dim P = Host.Pagina(Of Host.Sito)("Default.aspx", Query)
-        P.Session("PWLOGIN") = Login()
+        P.Session("PWLOGIN") = If(L, Login())
         P.Controls.Add(C)
         For Each M In {"InitRecursive", "LoadRecursive", "PreRenderRecursiveInternal"}
             Dim Mi = GetType(Control).GetMethod(M, BindingFlags.NonPublic Or BindingFlags.Instance)

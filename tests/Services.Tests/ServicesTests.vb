@@ -41,6 +41,7 @@ Public Class ServicesTests
         Try
             Assert.Equal("true", JsonValue(Send("GET", "Spooler.svc/TestConnection", Nothing, H).Body, "result"))
             Assert.Contains("""TSVCQ""", Send("GET", "Spooler.svc/PrintingQueue", Nothing, H).Body)
+            Assert.Contains("""Key"":" & K & ",", Send("GET", "Spooler.svc/PrintingQueue?queue=TSVCQ&max_items=5", Nothing, H).Body)
             Dim D = Send("GET", "Spooler.svc/PrintingQueue/" & K, Nothing, H)
             Assert.Equal(HttpStatusCode.OK, D.Status)
             Assert.Equal("documento da stampare", D.Body)
@@ -51,5 +52,35 @@ Public Class ServicesTests
             Sql("DELETE FROM an_stampanti WHERE CODASTAMPA = 'TSVCQ'")
             IO.File.Delete(F)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub MktPlatformRejectsInvalidInvoice()
+        Dim Inv = "{""DocumentID"":""TSVCMK1"",""Number"":"""",""Date"":0,""Causal"":"""",""Currency"":"""",""ActivityName"":"""",""Document"":"""",""Bank"":{""BankName"":"""",""IBAN"":"""",""SwiftCode"":""""},""Rows"":[]," &
+            """Supplier"":{""BusinessName"":"""",""VATCode"":"""",""FiscalCode"":"""",""PersonType"":"""",""Nation"":"""",""Currency"":"""",""Address"":{""Address"":"""",""Number"":"""",""City"":"""",""Province"":"""",""Nation"":"""",""Zip"":""""}}}"
+        Try
+            Assert.Equal(HttpStatusCode.Unauthorized, Send("POST", "MktPlatform.svc/SendInvoice", Inv, "Authorization", Basic("mktplatform", "no")).Status)
+            Dim R = Send("POST", "MktPlatform.svc/SendInvoice", Inv, "Authorization", Basic("mktplatform", "mktplatform-pw"))
+            Assert.Equal(HttpStatusCode.BadRequest, R.Status)
+            Assert.Contains("Supplier VAT Code not set", R.Body)
+            Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM ws_request_mk WHERE JSON LIKE '%TSVCMK1%' AND ERROREPW LIKE 'er_Invoice_not_valid%'")))
+        Finally
+            Sql("DELETE FROM ws_request_mk WHERE JSON LIKE '%TSVCMK1%'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PrjApprovalAnswersEveryCall()
+        Dim Key As String
+        Using A = Security.Cryptography.Aes.Create()
+            A.Key = Security.Cryptography.SHA256.Create().ComputeHash(Text.Encoding.UTF8.GetBytes("<AES_PASSWORD>"))
+            Dim D = Text.Encoding.UTF8.GetBytes("k=999999&c=01&u=pwnet")
+            Key = Convert.ToBase64String(A.IV.Concat(A.CreateEncryptor().TransformFinalBlock(D, 0, D.Length)).ToArray()).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
+        End Using
+        For i = 1 To 2 ' a ticket that is not there: an empty project, and the host keeps answering
+            Dim R = Send("GET", "PrjApproval.svc/GetProject?r=" & Key, Nothing, "Authorization", Basic("loginpassword", "loginpassword-pw"))
+            Assert.Equal(HttpStatusCode.OK, R.Status)
+            Assert.Equal("0", JsonValue(R.Body, "Key"))
+        Next
     End Sub
 End Class

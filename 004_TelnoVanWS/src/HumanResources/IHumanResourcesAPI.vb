@@ -28,7 +28,7 @@ Namespace HumanResources
         ''' Ottiene  configurazione per permessi dell'utente
         ''' </summary>
         ''' <returns>Configurazione </returns>
-        <OperationContract()>
+        <OperationContract(), UriRoute>
         <WebInvoke(Method:="GET", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Bare, UriTemplate:="permits/configuration")>
         Function GetConfiguration() As GetResult(Of PermitConfiguration)
 
@@ -64,7 +64,7 @@ Namespace HumanResources
         ''' </summary>
         ''' <param name="obj">STRUTTURA CON LA CODA DRI PERMESSI DA UPDATE E LA GESTIONE DEL FLUSSO ARGOMENTI</param>
         ''' <returns>LISTA CON LE CHIAVI CHE HANNO AVUTO UN MODIFICA</returns>
-        <OperationContract()>
+        <OperationContract(), UriRoute>
         <WebInvoke(Method:="PUT", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.Bare, UriTemplate:="permits/approval")>
         Function ChangeMultiApproval(obj As MultiPermitApproval) As GetResult(Of List(Of Integer))
 

@@ -36,7 +36,7 @@ Namespace Spooler
         Function GetAvailableQueues() As GetResult(Of List(Of String))
 
         ' Recupera documenti contenuti della coda
-        <OperationContract()>
+        <OperationContract(), UriRoute>
         <WebInvoke(Method:="GET",
             RequestFormat:=WebMessageFormat.Json,
             ResponseFormat:=WebMessageFormat.Json,

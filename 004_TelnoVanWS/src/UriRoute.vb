@@ -1,0 +1,53 @@
+Imports System.ServiceModel.Channels
+Imports System.ServiceModel.Description
+Imports System.ServiceModel.Dispatcher
+Imports System.ServiceModel.Web
+
+''' <summary>Picks the operation as .NET does where Mono's UriTemplateTable takes the first template whose path matches
+''' (query ignored, literal segments not preferred): of the verb's matching templates, the one with the longest literal
+''' path, then with the most query variables the request carries. Set on the operations that need it.</summary>
+<AttributeUsage(AttributeTargets.Method)>
+Public Class UriRouteAttribute
+    Inherits Attribute
+    Implements IOperationBehavior
+
+    Private Class Selector
+        Implements IDispatchOperationSelector
+        Public Inner As IDispatchOperationSelector, Base As Uri, Ops As New List(Of Tuple(Of String, UriTemplate, String))
+
+        Public Function SelectOperation(ByRef message As Message) As String Implements IDispatchOperationSelector.SelectOperation
+            Dim Name = Inner.SelectOperation(message), Best = -1, H As Object = Nothing
+            If message.Headers.To Is Nothing OrElse Not message.Properties.TryGetValue(HttpRequestMessageProperty.Name, H) Then Return Name
+            Dim Verb = CType(H, HttpRequestMessageProperty).Method
+            For Each O In Ops
+                Dim M = If(O.Item1.Equals(Verb, StringComparison.OrdinalIgnoreCase), O.Item2.Match(Base, message.Headers.To), Nothing)
+                If M Is Nothing Then Continue For
+                Dim S = Regex.Replace(O.Item2.ToString().Split("?"c)(0), "\{[^}]*\}", "").Length * 100
+                For Each Q In O.Item2.QueryValueVariableNames
+                    If M.BoundVariables(Q) IsNot Nothing Then S += 1
+                Next
+                If S > Best Then Best = S : Name = O.Item3
+            Next
+            Return Name
+        End Function
+    End Class
+
+    Public Sub ApplyDispatchBehavior(od As OperationDescription, o As DispatchOperation) Implements IOperationBehavior.ApplyDispatchBehavior
+        Dim d = o.Parent
+        If TypeOf d.OperationSelector Is Selector Then Return
+        Dim S As New Selector With {.Inner = d.OperationSelector, .Base = d.EndpointDispatcher.EndpointAddress.Uri}
+        For Each Op In od.DeclaringContract.Operations
+            Dim G = Op.Behaviors.Find(Of WebGetAttribute)(), I = Op.Behaviors.Find(Of WebInvokeAttribute)()
+            Dim T = If(G IsNot Nothing, G.UriTemplate, I?.UriTemplate)
+            If T IsNot Nothing Then S.Ops.Add(Tuple.Create(If(G IsNot Nothing, "GET", If(I.Method, "POST")), New UriTemplate(T), Op.Name))
+        Next
+        d.OperationSelector = S
+    End Sub
+
+    Public Sub AddBindingParameters(od As OperationDescription, p As BindingParameterCollection) Implements IOperationBehavior.AddBindingParameters
+    End Sub
+    Public Sub ApplyClientBehavior(od As OperationDescription, o As ClientOperation) Implements IOperationBehavior.ApplyClientBehavior
+    End Sub
+    Public Sub Validate(od As OperationDescription) Implements IOperationBehavior.Validate
+    End Sub
+End Class
