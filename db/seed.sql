@@ -72,3 +72,10 @@ INSERT IGNORE INTO pw_app_info (CODICE, DESCRIZIONE, TIPOFLUSSO) VALUES ('PEGASO
 -- the company's base unit of measure (the mobile access and handheld options require it) and that unit
 INSERT IGNORE INTO an_aziende_param (DITTA, CODICE, VALORE) VALUES ('01', 'UMNUMERICA', 'NR');
 INSERT INTO an_unitmisura (CODICE, DESCRIZIONE, DITTA) SELECT 'NR', 'Numero', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_unitmisura WHERE CODICE = 'NR');
+-- ticket/project states (STATOBASE 1 draft, 2 waiting, 3 in progress, 4 closed) and the generic default states row
+INSERT INTO an_ticket_stati (CODICE, DESCRIZIONE, COLORE, STATOBASE, ORDINE, ESITO) SELECT * FROM (SELECT 'DEF' C, 'Definizione' D, '#C0C0C0' K, 1 B, 1 O, 0 E UNION ALL SELECT 'NUO', 'Nuovo', '#FFFFFF', 3, 2, 0 UNION ALL SELECT 'ASS', 'Assegnato', '#FFFF99', 3, 3, 0
+  UNION ALL SELECT 'INC', 'In corso', '#99CCFF', 3, 4, 0 UNION ALL SELECT 'PAU', 'In attesa', '#FFCC99', 2, 5, 0 UNION ALL SELECT 'CHI', 'Chiuso', '#99FF99', 4, 6, 0
+  UNION ALL SELECT 'CPO', 'Chiuso positivo', '#00CC00', 4, 7, 1 UNION ALL SELECT 'CNE', 'Chiuso negativo', '#FF6666', 4, 8, 2 UNION ALL SELECT 'RIA', 'Riaperto', '#99CCFF', 3, 9, 0) s
+  WHERE NOT EXISTS (SELECT 1 FROM an_ticket_stati);
+INSERT INTO an_ticket_stati_default (ARGOMENTO, TIPO, DEFINIZIONE, NUOVO, ASSEGNATO, PAUSA, INCORSO, CHIUSO, CHIUSOESITOPOS, CHIUSOESITONEG, RIAPERTO)
+  SELECT '', '', 'DEF', 'NUO', 'ASS', 'PAU', 'INC', 'CHI', 'CPO', 'CNE', 'RIA' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_ticket_stati_default);

@@ -35,7 +35,7 @@ Partial Public Class FunzioniPegasoWeb
     End Function
 
     ''' <summary>The user structure of one row, for callers that walk the rows with For Each.</summary>
-    Private Function RiempiStrutturaUtente(ByVal Riga As DataRow) As StrutturaUtente
+    Public Function RiempiStrutturaUtente(ByVal Riga As DataRow) As StrutturaUtente
         Dim Righe As IEnumerator = New DataRow() {Riga}.GetEnumerator()
         Righe.MoveNext()
         Return RiempiStrutturaUtente(Righe)

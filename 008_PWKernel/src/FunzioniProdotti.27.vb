@@ -46,7 +46,7 @@ Partial Public Class FunzioniProdotti
             ' Logs the user, program and product code first, then the SQL text under er_StrSql as
             ' a separate record.
             Utility.LogRecord(ex, Login.Utente & " " & Login.ApplicazioneDelTab & "CodProd_" & CodiceProdotto)
-            Utility.LogRecord("er_StrSql", MioStrSql, Login.Utente, "PWNET")
+            Utility.LogRecord("er_StrSql", MioStrSql, TelnoVan.TelnoVan.LogLevel.Error, Login.Utente)
             Return Nothing
         End Try
 

@@ -9,43 +9,43 @@ Friend Module RigheDaDataRow
 End Module
 
 Partial Public Class FunzioniMagazzino
-    Private Function RiempiStrutturaMovimentoMagazzino(ByVal Righe As IEnumerator) As PWKernel.FunzioniMagazzino.MovimentoMagazzino
+    Public Function RiempiStrutturaMovimentoMagazzino(ByVal Righe As IEnumerator) As PWKernel.FunzioniMagazzino.MovimentoMagazzino
         Return RiempiStrutturaMovimentoMagazzino(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
-    Private Function RiempiStrutturaMagazzino(ByVal Riga As DataRow) As PWKernel.FunzioniMagazzino.Magazzino
+    Public Function RiempiStrutturaMagazzino(ByVal Riga As DataRow) As PWKernel.FunzioniMagazzino.Magazzino
         Return RiempiStrutturaMagazzino(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaMovimentoMagazzino(ByVal Riga As DataRow) As PWKernel.FunzioniMagazzino.MovimentoMagazzino
+    Public Function RiempiStrutturaMovimentoMagazzino(ByVal Riga As DataRow) As PWKernel.FunzioniMagazzino.MovimentoMagazzino
         Return RiempiStrutturaMovimentoMagazzino(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaListaMovimentazione(ByVal Riga As DataRow) As PWKernel.FunzioniMagazzino.ListaMovimentazione
+    Public Function RiempiStrutturaListaMovimentazione(ByVal Riga As DataRow) As PWKernel.FunzioniMagazzino.ListaMovimentazione
         Return RiempiStrutturaListaMovimentazione(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaRigaListaMovimentazione(ByVal Righe As IEnumerator) As PWKernel.FunzioniMagazzino.RigaListaMovimentazione
+    Public Function RiempiStrutturaRigaListaMovimentazione(ByVal Righe As IEnumerator) As PWKernel.FunzioniMagazzino.RigaListaMovimentazione
         Return RiempiStrutturaRigaListaMovimentazione(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
-    Private Function RiempiStrutturaGiacenzaUbicazione(ByVal Righe As IEnumerator) As PWKernel.FunzioniMagazzino.GiacenzaUbicazione
+    Public Function RiempiStrutturaGiacenzaUbicazione(ByVal Righe As IEnumerator) As PWKernel.FunzioniMagazzino.GiacenzaUbicazione
         Return RiempiStrutturaGiacenzaUbicazione(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
-    Private Function RiempiStrutturaGiacenzaUbicazione(ByVal Riga As DataRow) As PWKernel.FunzioniMagazzino.GiacenzaUbicazione
+    Public Function RiempiStrutturaGiacenzaUbicazione(ByVal Riga As DataRow) As PWKernel.FunzioniMagazzino.GiacenzaUbicazione
         Return RiempiStrutturaGiacenzaUbicazione(RigheDaDataRow.RigaCorrente(Riga))
     End Function
     Public Function RiempiStrutturaUbicazioneSuggeritaProdotto(ByVal Righe As IEnumerator) As PWKernel.FunzioniMagazzino.UbicazioneSuggeritaProdotto
         Return RiempiStrutturaUbicazioneSuggeritaProdotto(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
-    Private Function RiempiStrutturaListaMovimentazione(ByVal Righe As IEnumerator) As PWKernel.FunzioniMagazzino.ListaMovimentazione
+    Public Function RiempiStrutturaListaMovimentazione(ByVal Righe As IEnumerator) As PWKernel.FunzioniMagazzino.ListaMovimentazione
         Return RiempiStrutturaListaMovimentazione(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
 End Class
 
 Partial Public Class FunzioniAllestimentiVendita
-    Private Function RiempiStrutturaRigaAllestimentoInTranisto(ByVal Riga As DataRow) As PWKernel.FunzioniAllestimentiVendita.RigaAllestimentoInTransito
+    Public Function RiempiStrutturaRigaAllestimentoInTranisto(ByVal Riga As DataRow) As PWKernel.FunzioniAllestimentiVendita.RigaAllestimentoInTransito
         Return RiempiStrutturaRigaAllestimentoInTranisto(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaTestataAllestimentoVendita(ByVal Righe As IEnumerator) As PWKernel.FunzioniAllestimentiVendita.TestataAllestimentoVendita
+    Public Function RiempiStrutturaTestataAllestimentoVendita(ByVal Righe As IEnumerator) As PWKernel.FunzioniAllestimentiVendita.TestataAllestimentoVendita
         Return RiempiStrutturaTestataAllestimentoVendita(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
-    Private Function RiempiStrutturaRigaAllestimento(ByVal Righe As IEnumerator, ByVal ArrayNote As System.Collections.ArrayList) As PWKernel.FunzioniAllestimentiVendita.RigaAllestimento
+    Public Function RiempiStrutturaRigaAllestimento(ByVal Righe As IEnumerator, ByVal ArrayNote As System.Collections.ArrayList) As PWKernel.FunzioniAllestimentiVendita.RigaAllestimento
         Return RiempiStrutturaRigaAllestimento(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)), ArrayNote)
     End Function
 End Class
@@ -57,31 +57,31 @@ Partial Public Class FunzioniOrdiniVendita
     Public Function RiempiStrutturaRigaOrdine(ByVal Riga As DataRow, ByVal ArrayNote As System.Collections.ArrayList) As PWKernel.FunzioniOrdiniVendita.RigaOrdine
         Return RiempiStrutturaRigaOrdine(RigheDaDataRow.RigaCorrente(Riga), ArrayNote)
     End Function
-    Private Function RiempiStrutturaRigaOrdineInTransito(ByVal Riga As DataRow, ByVal ArrayNote As System.Collections.ArrayList) As PWKernel.FunzioniOrdiniVendita.RigaOrdineInTransito
+    Public Function RiempiStrutturaRigaOrdineInTransito(ByVal Riga As DataRow, ByVal ArrayNote As System.Collections.ArrayList) As PWKernel.FunzioniOrdiniVendita.RigaOrdineInTransito
         Return RiempiStrutturaRigaOrdineInTransito(RigheDaDataRow.RigaCorrente(Riga), ArrayNote)
     End Function
 End Class
 
 Partial Public Class FunzioniAnagrafiche
-    Private Function RiempiStrutturaImpiantoProduzione(ByVal Riga As DataRow) As PWKernel.FunzioniAnagrafiche.ImpiantoProduzione
+    Public Function RiempiStrutturaImpiantoProduzione(ByVal Riga As DataRow) As PWKernel.FunzioniAnagrafiche.ImpiantoProduzione
         Return RiempiStrutturaImpiantoProduzione(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
 
 Partial Public Class FunzioniAnagraficheCoge
-    Private Function RiempiStrutturaContoRiepilogo(ByVal Riga As DataRow) As PWKernel.FunzioniAnagraficheCoge.ContoRiepilogo
+    Public Function RiempiStrutturaContoRiepilogo(ByVal Riga As DataRow) As PWKernel.FunzioniAnagraficheCoge.ContoRiepilogo
         Return RiempiStrutturaContoRiepilogo(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
 
 Partial Public Class FunzioniAttrezzature
-    Private Function RiempiStrutturaContrManutenAttrezzatura(ByVal Riga As DataRow) As PWKernel.FunzioniAttrezzature.ContrManutenAttrezzatura
+    Public Function RiempiStrutturaContrManutenAttrezzatura(ByVal Riga As DataRow) As PWKernel.FunzioniAttrezzature.ContrManutenAttrezzatura
         Return RiempiStrutturaContrManutenAttrezzatura(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
 
 Partial Public Class FunzioniCashflow
-    Private Function RiempiStrutturaRecordCashflow(ByVal Righe As IEnumerator) As PWKernel.FunzioniCashflow.RecordCashflow
+    Public Function RiempiStrutturaRecordCashflow(ByVal Righe As IEnumerator) As PWKernel.FunzioniCashflow.RecordCashflow
         Return RiempiStrutturaRecordCashflow(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
 End Class
@@ -93,25 +93,25 @@ Partial Public Class FunzioniContabilita
 End Class
 
 Partial Public Class FunzioniControlloQualita
-    Private Function RiempiStrutturaRilevazioneBarcodeXPrelievo(ByVal Riga As DataRow) As PWKernel.FunzioniControlloQualita.RilevazioneBarcodeXPrelievo
+    Public Function RiempiStrutturaRilevazioneBarcodeXPrelievo(ByVal Riga As DataRow) As PWKernel.FunzioniControlloQualita.RilevazioneBarcodeXPrelievo
         Return RiempiStrutturaRilevazioneBarcodeXPrelievo(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaCapitolatoControllo(ByVal Riga As DataRow) As PWKernel.FunzioniControlloQualita.CapitolatoControllo
+    Public Function RiempiStrutturaCapitolatoControllo(ByVal Riga As DataRow) As PWKernel.FunzioniControlloQualita.CapitolatoControllo
         Return RiempiStrutturaCapitolatoControllo(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaRilevazioneCampioneControlloQualitaLotti(ByVal Riga As DataRow) As PWKernel.FunzioniControlloQualita.RilevazioneCampioneControlloQualitaLotti
+    Public Function RiempiStrutturaRilevazioneCampioneControlloQualitaLotti(ByVal Riga As DataRow) As PWKernel.FunzioniControlloQualita.RilevazioneCampioneControlloQualitaLotti
         Return RiempiStrutturaRilevazioneCampioneControlloQualitaLotti(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
 
 Partial Public Class FunzioniDDTFornitore
-    Private Function RiempiStrutturaRigaDDTInTransito(ByVal Riga As DataRow, ByVal ArrayNote As System.Collections.ArrayList) As PWKernel.FunzioniDDTFornitore.RigaDDTInTransito
+    Public Function RiempiStrutturaRigaDDTInTransito(ByVal Riga As DataRow, ByVal ArrayNote As System.Collections.ArrayList) As PWKernel.FunzioniDDTFornitore.RigaDDTInTransito
         Return RiempiStrutturaRigaDDTInTransito(RigheDaDataRow.RigaCorrente(Riga), ArrayNote)
     End Function
     Public Function RiempiStrutturaRigaDDT(ByVal Righe As IEnumerator, ByVal ArrayNote As System.Collections.ArrayList) As PWKernel.FunzioniDDTFornitore.RigaDDT
         Return RiempiStrutturaRigaDDT(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)), ArrayNote)
     End Function
-    Private Function RiempiStrutturaCollegamentiPrebolleDDT(ByVal Righe As IEnumerator) As PWKernel.FunzioniDDTFornitore.CollegamentiPrebolleDDT
+    Public Function RiempiStrutturaCollegamentiPrebolleDDT(ByVal Righe As IEnumerator) As PWKernel.FunzioniDDTFornitore.CollegamentiPrebolleDDT
         Return RiempiStrutturaCollegamentiPrebolleDDT(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
     Public Function RiempiStrutturaRigaDDT(ByVal Riga As DataRow, ByVal ArrayNote As System.Collections.ArrayList) As PWKernel.FunzioniDDTFornitore.RigaDDT
@@ -120,7 +120,7 @@ Partial Public Class FunzioniDDTFornitore
 End Class
 
 Partial Public Class FunzioniDDTTrasporto
-    Private Function RiempiStrutturaRigaDDT(ByVal Riga As DataRow, ByVal ArrayNote As System.Collections.ArrayList) As PWKernel.FunzioniDDTTrasporto.RigaDDT
+    Public Function RiempiStrutturaRigaDDT(ByVal Riga As DataRow, ByVal ArrayNote As System.Collections.ArrayList) As PWKernel.FunzioniDDTTrasporto.RigaDDT
         Return RiempiStrutturaRigaDDT(RigheDaDataRow.RigaCorrente(Riga), ArrayNote)
     End Function
 End Class
@@ -138,7 +138,7 @@ Partial Public Class FunzioniDistintaBase
     Public Function RiempiStrutturaDistintaBase(ByVal Riga As DataRow) As PWKernel.FunzioniDistintaBase.DistintaBase
         Return RiempiStrutturaDistintaBase(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaDefinizioneDistintaBaseAlternativa(ByVal Riga As DataRow, ByVal Alternativa As Boolean) As PWKernel.FunzioniDistintaBase.DefinizioneDistintaBaseAlternativa
+    Public Function RiempiStrutturaDefinizioneDistintaBaseAlternativa(ByVal Riga As DataRow, ByVal Alternativa As Boolean) As PWKernel.FunzioniDistintaBase.DefinizioneDistintaBaseAlternativa
         Return RiempiStrutturaDefinizioneDistintaBaseAlternativa(RigheDaDataRow.RigaCorrente(Riga), Alternativa)
     End Function
 End Class
@@ -168,22 +168,22 @@ Partial Public Class FunzioniFattureFornitore
     Public Function RiempiStrutturaSuddIvaFattEleSuppl(ByVal Riga As DataRow) As PWKernel.FunzioniFattureFornitore.SuddIvaFattEleSuppl
         Return RiempiStrutturaSuddIvaFattEleSuppl(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaRateoRiscontoFatFor(ByVal Riga As DataRow) As PWKernel.FunzioniFattureFornitore.RateoRiscontoFatFor
+    Public Function RiempiStrutturaRateoRiscontoFatFor(ByVal Riga As DataRow) As PWKernel.FunzioniFattureFornitore.RateoRiscontoFatFor
         Return RiempiStrutturaRateoRiscontoFatFor(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
 
 Partial Public Class FunzioniFattureVendita
-    Private Function RiempiStrutturaEsenzioneConai(ByVal Riga As DataRow) As PWKernel.FunzioniFattureVendita.EsenzioneConaiFTVE
+    Public Function RiempiStrutturaEsenzioneConai(ByVal Riga As DataRow) As PWKernel.FunzioniFattureVendita.EsenzioneConaiFTVE
         Return RiempiStrutturaEsenzioneConai(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
 
 Partial Public Class FunzioniHR
-    Private Function RiempiStrutturaFestivitaTurni(ByVal Righe As IEnumerator) As PWKernel.FunzioniHR.FestivitaTurni
+    Public Function RiempiStrutturaFestivitaTurni(ByVal Righe As IEnumerator) As PWKernel.FunzioniHR.FestivitaTurni
         Return RiempiStrutturaFestivitaTurni(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
-    Private Function RiempiStrutturaCorsoDipendente(ByVal Riga As DataRow) As PWKernel.FunzioniHR.CorsoDipendente
+    Public Function RiempiStrutturaCorsoDipendente(ByVal Riga As DataRow) As PWKernel.FunzioniHR.CorsoDipendente
         Return RiempiStrutturaCorsoDipendente(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
@@ -195,34 +195,34 @@ Partial Public Class FunzioniListini
 End Class
 
 Partial Public Class FunzioniLogistica
-    Private Function RiempiStrutturaTestataCalendarioLineaCommerciale(ByVal Righe As IEnumerator) As PWKernel.FunzioniLogistica.TestataCalendarioLineaCommerciale
+    Public Function RiempiStrutturaTestataCalendarioLineaCommerciale(ByVal Righe As IEnumerator) As PWKernel.FunzioniLogistica.TestataCalendarioLineaCommerciale
         Return RiempiStrutturaTestataCalendarioLineaCommerciale(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
-    Private Function RiempiStrutturaRigaCalendarioLineaCommerciale(ByVal Righe As IEnumerator) As PWKernel.FunzioniLogistica.RigaCalendarioLineaCommerciale
+    Public Function RiempiStrutturaRigaCalendarioLineaCommerciale(ByVal Righe As IEnumerator) As PWKernel.FunzioniLogistica.RigaCalendarioLineaCommerciale
         Return RiempiStrutturaRigaCalendarioLineaCommerciale(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
 End Class
 
 Partial Public Class FunzioniOrdiniAcquisto
-    Private Function RiempiStrutturaRateoRiscontoOrdAcq(ByVal Riga As DataRow) As PWKernel.FunzioniOrdiniAcquisto.RateoRiscontoOrdAcq
+    Public Function RiempiStrutturaRateoRiscontoOrdAcq(ByVal Riga As DataRow) As PWKernel.FunzioniOrdiniAcquisto.RateoRiscontoOrdAcq
         Return RiempiStrutturaRateoRiscontoOrdAcq(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaTestataOrdineAcquisto(ByVal Righe As IEnumerator) As PWKernel.FunzioniOrdiniAcquisto.TestataOrdineAcquisto
+    Public Function RiempiStrutturaTestataOrdineAcquisto(ByVal Righe As IEnumerator) As PWKernel.FunzioniOrdiniAcquisto.TestataOrdineAcquisto
         Return RiempiStrutturaTestataOrdineAcquisto(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
 End Class
 
 Partial Public Class FunzioniOrdiniContoLavoro
-    Private Function RiempiStrutturaTestataOrdineContoLavoro(ByVal Righe As IEnumerator) As PWKernel.FunzioniOrdiniContoLavoro.TestataOrdineContoLavoro
+    Public Function RiempiStrutturaTestataOrdineContoLavoro(ByVal Righe As IEnumerator) As PWKernel.FunzioniOrdiniContoLavoro.TestataOrdineContoLavoro
         Return RiempiStrutturaTestataOrdineContoLavoro(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
-    Private Function RiempiStrutturaReferenzaRiga(ByVal Riga As DataRow) As PWKernel.FunzioniOrdiniContoLavoro.ReferenzaRiga
+    Public Function RiempiStrutturaReferenzaRiga(ByVal Riga As DataRow) As PWKernel.FunzioniOrdiniContoLavoro.ReferenzaRiga
         Return RiempiStrutturaReferenzaRiga(RigheDaDataRow.RigaCorrente(Riga))
     End Function
     Public Function RiempiStrutturaRigaOrdineContoLavoro(ByVal Riga As DataRow, ByVal DistinteRiga As System.Collections.ArrayList, ByVal ArrayNote As System.Collections.ArrayList) As PWKernel.FunzioniOrdiniContoLavoro.RigaOrdineContoLavoro
         Return RiempiStrutturaRigaOrdineContoLavoro(RigheDaDataRow.RigaCorrente(Riga), DistinteRiga, ArrayNote)
     End Function
-    Private Function RiempiStrutturaTestataOrdineContoLavoro(ByVal Riga As DataRow) As PWKernel.FunzioniOrdiniContoLavoro.TestataOrdineContoLavoro
+    Public Function RiempiStrutturaTestataOrdineContoLavoro(ByVal Riga As DataRow) As PWKernel.FunzioniOrdiniContoLavoro.TestataOrdineContoLavoro
         Return RiempiStrutturaTestataOrdineContoLavoro(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
@@ -234,13 +234,13 @@ Partial Public Class FunzioniOrdiniProduzione
     Public Function RiempiStrutturaRigaOrdineProduzione(ByVal Riga As DataRow, ByVal ArrayNote As System.Collections.ArrayList) As PWKernel.FunzioniOrdiniProduzione.OrdineProduzione
         Return RiempiStrutturaRigaOrdineProduzione(RigheDaDataRow.RigaCorrente(Riga), ArrayNote)
     End Function
-    Private Function RiempiStrutturaVersamentoProduzione(ByVal Riga As DataRow) As PWKernel.FunzioniOrdiniProduzione.VersamentoProduzione
+    Public Function RiempiStrutturaVersamentoProduzione(ByVal Riga As DataRow) As PWKernel.FunzioniOrdiniProduzione.VersamentoProduzione
         Return RiempiStrutturaVersamentoProduzione(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaDifettosita(ByVal Righe As IEnumerator) As PWKernel.FunzioniOrdiniProduzione.Difettosita
+    Public Function RiempiStrutturaDifettosita(ByVal Righe As IEnumerator) As PWKernel.FunzioniOrdiniProduzione.Difettosita
         Return RiempiStrutturaDifettosita(RigheDaDataRow.RigaCorrente(CType(Righe.Current, DataRow)))
     End Function
-    Private Function RiempiStrutturaCaricoProduzione(ByVal Riga As DataRow, ByVal DataInizioProgr As Integer, ByVal DataFineProgr As Integer, ByVal DataInizioFase As Integer, ByVal DataFineFase As Integer) As PWKernel.FunzioniOrdiniProduzione.CaricoProduzione
+    Public Function RiempiStrutturaCaricoProduzione(ByVal Riga As DataRow, ByVal DataInizioProgr As Integer, ByVal DataFineProgr As Integer, ByVal DataInizioFase As Integer, ByVal DataFineFase As Integer) As PWKernel.FunzioniOrdiniProduzione.CaricoProduzione
         Return RiempiStrutturaCaricoProduzione(RigheDaDataRow.RigaCorrente(Riga), DataInizioProgr, DataFineProgr, DataInizioFase, DataFineFase)
     End Function
     Public Function RiempiStrutturaProgrammaProduzione(ByVal Righe As IEnumerator) As PWKernel.FunzioniOrdiniProduzione.ProgrammaProduzione
@@ -249,22 +249,22 @@ Partial Public Class FunzioniOrdiniProduzione
     Public Function RiempiStrutturaRilevazioneOre(ByVal Riga As DataRow) As PWKernel.FunzioniOrdiniProduzione.RilevazioneOre
         Return RiempiStrutturaRilevazioneOre(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaCombinazionePresseStampiMescoleSuOrdine(ByVal Riga As DataRow) As PWKernel.FunzioniOrdiniProduzione.CombinazionePresseStampiMescoleSuOrdine
+    Public Function RiempiStrutturaCombinazionePresseStampiMescoleSuOrdine(ByVal Riga As DataRow) As PWKernel.FunzioniOrdiniProduzione.CombinazionePresseStampiMescoleSuOrdine
         Return RiempiStrutturaCombinazionePresseStampiMescoleSuOrdine(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaCombinazionePresseStampiMescole_Parametro(ByVal Riga As DataRow) As PWKernel.FunzioniOrdiniProduzione.CombinazionePresseStampiMescole_Parametro
+    Public Function RiempiStrutturaCombinazionePresseStampiMescole_Parametro(ByVal Riga As DataRow) As PWKernel.FunzioniOrdiniProduzione.CombinazionePresseStampiMescole_Parametro
         Return RiempiStrutturaCombinazionePresseStampiMescole_Parametro(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
 
 Partial Public Class FunzioniPackingList
-    Private Function RiempiStrutturaDettaglioRigaPackingList(ByVal Riga As DataRow) As PWKernel.FunzioniPackingList.DettaglioRigaPackingList
+    Public Function RiempiStrutturaDettaglioRigaPackingList(ByVal Riga As DataRow) As PWKernel.FunzioniPackingList.DettaglioRigaPackingList
         Return RiempiStrutturaDettaglioRigaPackingList(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
 
 Partial Public Class FunzioniPegasoWeb
-    Private Function RiempiStrutturaAccesso(ByVal Riga As DataRow) As PWKernel.FunzioniPegasoWeb.StrutturaAccesso
+    Public Function RiempiStrutturaAccesso(ByVal Riga As DataRow) As PWKernel.FunzioniPegasoWeb.StrutturaAccesso
         Return RiempiStrutturaAccesso(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
@@ -273,10 +273,10 @@ Partial Public Class FunzioniProdotti
     Public Function RiempiStrutturaProdotto(ByVal Riga As DataRow, ByVal DescrizioniInLingua As System.Collections.ArrayList, ByVal DescrizioniBreviInLingua As System.Collections.ArrayList) As PWKernel.FunzioniProdotti.Prodotto
         Return RiempiStrutturaProdotto(RigheDaDataRow.RigaCorrente(Riga), DescrizioniInLingua, DescrizioniBreviInLingua)
     End Function
-    Private Function RiempiStrutturaApprovigionamentoProdotto(ByVal Riga As DataRow) As PWKernel.FunzioniProdotti.ApprovigionamentoProdotto
+    Public Function RiempiStrutturaApprovigionamentoProdotto(ByVal Riga As DataRow) As PWKernel.FunzioniProdotti.ApprovigionamentoProdotto
         Return RiempiStrutturaApprovigionamentoProdotto(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaImballoProdotto(ByVal Riga As DataRow) As PWKernel.FunzioniProdotti.ImballoProdotto
+    Public Function RiempiStrutturaImballoProdotto(ByVal Riga As DataRow) As PWKernel.FunzioniProdotti.ImballoProdotto
         Return RiempiStrutturaImballoProdotto(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
@@ -291,25 +291,25 @@ Partial Public Class FunzioniReclami
 End Class
 
 Partial Public Class FunzioniScadenziari
-    Private Function RiempiStrutturaScadenza(ByVal Riga As DataRow) As PWKernel.FunzioniScadenziari.Scadenza
+    Public Function RiempiStrutturaScadenza(ByVal Riga As DataRow) As PWKernel.FunzioniScadenziari.Scadenza
         Return RiempiStrutturaScadenza(RigheDaDataRow.RigaCorrente(Riga))
     End Function
-    Private Function RiempiStrutturaConfAvvisoPagamento(ByVal Riga As DataRow, ByVal ListaTesti As System.Collections.ArrayList) As PWKernel.FunzioniScadenziari.ConfAvvisoPagamento
+    Public Function RiempiStrutturaConfAvvisoPagamento(ByVal Riga As DataRow, ByVal ListaTesti As System.Collections.ArrayList) As PWKernel.FunzioniScadenziari.ConfAvvisoPagamento
         Return RiempiStrutturaConfAvvisoPagamento(RigheDaDataRow.RigaCorrente(Riga), ListaTesti)
     End Function
-    Private Function RiempiStrutturaTestataPagamento(ByVal Riga As DataRow) As PWKernel.FunzioniScadenziari.TestataPagamento
+    Public Function RiempiStrutturaTestataPagamento(ByVal Riga As DataRow) As PWKernel.FunzioniScadenziari.TestataPagamento
         Return RiempiStrutturaTestataPagamento(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
 
 Partial Public Class FunzioniGestioneAccessiHR
-    Private Function RiempiStrutturaAnagraficaOspite(ByVal Riga As DataRow) As PWKernel.FunzioniGestioneAccessiHR.AnagraficaOspite
+    Public Function RiempiStrutturaAnagraficaOspite(ByVal Riga As DataRow) As PWKernel.FunzioniGestioneAccessiHR.AnagraficaOspite
         Return RiempiStrutturaAnagraficaOspite(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class
 
 Partial Public Class FunzioniResiComm
-    Private Function RiempiStrutturaResiduoRigaReso(ByVal Riga As DataRow) As PWKernel.FunzioniResiComm.ResiduoRigaReso
+    Public Function RiempiStrutturaResiduoRigaReso(ByVal Riga As DataRow) As PWKernel.FunzioniResiComm.ResiduoRigaReso
         Return RiempiStrutturaResiduoRigaReso(RigheDaDataRow.RigaCorrente(Riga))
     End Function
 End Class

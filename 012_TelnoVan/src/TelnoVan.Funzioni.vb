@@ -20,10 +20,6 @@ Partial Public Class TelnoVan
 		End Try
 	End Sub
 
-	Public Sub LogRecord(ByVal Source As String, ByVal Message As String, ByVal User As String, ByVal Programma As String)
-		LogRecord(Source & " " & Programma, Message, LogLevel.Info, User)
-	End Sub
-
 	Public Sub LogRecord(ByVal Source As String, ByVal Message As String, ByVal Level As LogLevel)
 		LogRecord(Source, Message, Level, If(Login Is Nothing, "", Login.Utente))
 	End Sub

@@ -69,14 +69,37 @@ Public Class ServicesTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub PrjApprovalAnswersEveryCall()
-        Dim Key As String
+    Private Function PrjKey(K As Integer) As String
         Using A = Security.Cryptography.Aes.Create()
             A.Key = Security.Cryptography.SHA256.Create().ComputeHash(Text.Encoding.UTF8.GetBytes("<AES_PASSWORD>"))
-            Dim D = Text.Encoding.UTF8.GetBytes("k=999999&c=01&u=pwnet")
-            Key = Convert.ToBase64String(A.IV.Concat(A.CreateEncryptor().TransformFinalBlock(D, 0, D.Length)).ToArray()).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
+            Dim D = Text.Encoding.UTF8.GetBytes("k=" & K & "&c=01&u=pwnet")
+            Return Convert.ToBase64String(A.IV.Concat(A.CreateEncryptor().TransformFinalBlock(D, 0, D.Length)).ToArray()).TrimEnd("="c).Replace("+"c, "-"c).Replace("/"c, "_"c)
         End Using
+    End Function
+
+    <Fact>
+    Public Sub PrjApprovalReadsProject()
+        Sql("INSERT INTO an_ticket_argo (CODICE, DESCRIZIONE, DITTA) VALUES ('TSVCA', 'Argomento dei test', '01')")
+        Sql("INSERT INTO an_ticket_tipologia (CODICE, DESCRIZIONE, DITTA) VALUES ('TSVCT', 'Tipo dei test', '01')")
+        Sql("INSERT INTO dt_ticket (DITTA, NUMERO, STATOTICKET, ARGOMENTO, TIPO, OGGETTO, DESCRIZIONE, DATAIMMISSIONE, UTENTEIMMISSIONE, UTENTEASSEGNATO, UTENTICOINVOLTI) VALUES ('01', 'TSVCP1', 'INC', 'TSVCA', 'TSVCT', 'Progetto dei test', 'descrizione', NOW(), 'pwnet', 'pwnet', 'pwnet')")
+        Try
+            Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ticket WHERE NUMERO = 'TSVCP1'"))
+            Dim R = Send("GET", "PrjApproval.svc/GetProject?r=" & PrjKey(K), Nothing, "Authorization", Basic("loginpassword", "loginpassword-pw"))
+            Assert.Equal(HttpStatusCode.OK, R.Status)
+            Assert.Equal(K.ToString, JsonValue(R.Body, "Key"))
+            Assert.Equal("TSVCP1", JsonValue(R.Body, "Number"))
+            Assert.Equal("Progetto dei test", JsonValue(R.Body, "Subject"))
+            Assert.Equal("true", JsonValue(R.Body, "IsUserAllowed"))
+        Finally
+            Sql("DELETE FROM dt_ticket WHERE NUMERO = 'TSVCP1'")
+            Sql("DELETE FROM an_ticket_argo WHERE CODICE = 'TSVCA'")
+            Sql("DELETE FROM an_ticket_tipologia WHERE CODICE = 'TSVCT'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PrjApprovalAnswersEveryCall()
+        Dim Key = PrjKey(999999)
         For i = 1 To 2 ' a ticket that is not there: an empty project, and the host keeps answering
             Dim R = Send("GET", "PrjApproval.svc/GetProject?r=" & Key, Nothing, "Authorization", Basic("loginpassword", "loginpassword-pw"))
             Assert.Equal(HttpStatusCode.OK, R.Status)
