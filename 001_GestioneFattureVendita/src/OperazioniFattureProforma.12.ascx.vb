@@ -277,10 +277,10 @@ Partial Public Class OperazioniFattureProforma
                 HashControlli = FunzioniFattureProforma.ControllaBlocchiProforma((Request.Item("azione") & "").Trim, Intestatario, (Request.Item("prodotto") & "").Trim, ChiaveRigaOrdine, ChiaveFattura, (Request.Item("tiporiga") & "").Trim)
                 ' Complete blocks are tested first, so they win over order or dynamic blocks found
                 ' for the same action.
-                If HashControlli.Item(TipoBloccoMov.Completo).Count > 0 Then
+                If HashControlli.Item(TipoBloccoMov.Definitivo).Count > 0 OrElse HashControlli.Item(TipoBloccoMov.Errore).Count > 0 Then
                     Errore = "er_controllablocchi"
                     Return Errore
-                ElseIf HashControlli.Item(TipoBloccoMov.Ordine).Count > 0 OrElse HashControlli.Item(TipoBloccoMov.Dinamico).Count > 0 Then
+                ElseIf HashControlli.Item(TipoBloccoMov.Forzato).Count > 0 OrElse HashControlli.Item(TipoBloccoMov.Avvertimento).Count > 0 Then
                     Errore = "controlla"
                     Return Errore
                 End If

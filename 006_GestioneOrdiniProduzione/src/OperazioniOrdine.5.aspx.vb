@@ -556,9 +556,9 @@ Partial Public Class OperazioniOrdine
                 ' confermatoblk=true. Every key must be present in the table: a missing one yields
                 ' Nothing, and .Count on it throws. The exception is caught below as
                 ' "er_controllablocchi".
-                If HashControlli(TelnoVan.TelnoVan.TipoBloccoMov.Ordine).Count > 0 Then
+                If HashControlli(TelnoVan.TelnoVan.TipoBloccoMov.Errore).Count > 0 OrElse HashControlli(TelnoVan.TelnoVan.TipoBloccoMov.ERR).Count > 0 Then
                     Return "er_controllablocchi"
-                ElseIf (HashControlli(TelnoVan.TelnoVan.TipoBloccoMov.AreeDiMagazzino).Count > 0) OrElse (HashControlli(TelnoVan.TelnoVan.TipoBloccoMov.Reparti).Count > 0) Then
+                ElseIf HashControlli(TelnoVan.TelnoVan.TipoBloccoMov.Avviso).Count > 0 Then
                     Return "controlla"
                 End If
             End If

@@ -133,8 +133,9 @@ Partial Public Class FunzioniMagazzino
     End Function
 
 
-    Private Function RiempiStrutturaCausaleMovimenoMagazzino(ByVal RigheDati As System.Collections.IEnumerator) As CausaliMovimentoMagazzino
+    Private Function RiempiStrutturaCausaleMovimenoMagazzino(ByVal RigheDati As Object) As CausaliMovimentoMagazzino
         Try
+            If TypeOf RigheDati Is DataRow Then RigheDati = {RigheDati}.GetEnumerator() : RigheDati.MoveNext() ' the callers hand over one DataRow
             Dim Ritorno As New CausaliMovimentoMagazzino
             Ritorno.Codice = RigheDati.Current("CODICE")
             Ritorno.Descrizione = RigheDati.Current("DESCRIZIONE")

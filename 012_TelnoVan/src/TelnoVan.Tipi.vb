@@ -1389,7 +1389,7 @@ Partial Public Class TelnoVan
 		BloccoErrore = Bloccante
 		BloccoAttenzione = Segnalazione
 		Generale = 29
-		ERR = Bloccante
+		ERR = 80
 		Accettabile = 30
 		BloccoNonChiudibile = 31
 		ModificaValori = 32

@@ -44,9 +44,10 @@ Namespace Siberix.Graphics
         Public Sub New(name As String, size As Double, Optional style As FontStyle = FontStyle.Regular)
             Me.Name = name : Me.Size = size : Me.Style = style
         End Sub
-        ''' <summary>A font read from a .ttf file (the path is kept; the PDF shows the text in the stand-in's font).</summary>
-        Public Sub New(name As String, size As Double, file As String)
-            Me.New(name, size) : Me.File = file
+        ''' <summary>A style given as a number, or a font read from a .ttf file (the path is kept; the PDF shows the text in the stand-in's font).</summary>
+        Public Sub New(name As String, size As Double, styleOrFile As Object)
+            Me.New(name, size)
+            If TypeOf styleOrFile Is String Then File = CStr(styleOrFile) Else Style = CType(styleOrFile, FontStyle)
         End Sub
         Public Property File As String
     End Class

@@ -249,7 +249,10 @@ Namespace Siberix.Report
                     Catch ex As Exception
                     End Try
                 Next
-                GlobalFontSettings.FontResolver = New DejaVuFontResolver
+                Try
+                    GlobalFontSettings.FontResolver = New DejaVuFontResolver
+                Catch ex As InvalidOperationException ' fonts already in use in this process: PDFsharp keeps the resolver it has
+                End Try
             End SyncLock
         End Sub
 

@@ -43,15 +43,6 @@ Friend Module Ambiente
         End Using
     End Function
 
-    ' The text of the newest PDF written under the site root since Dopo.
-    Function TestoPdf(Dopo As Date) As String
-        Dim F = Directory.GetFiles(Host.Root, "*.pdf", SearchOption.AllDirectories).Select(Function(x) New FileInfo(x)).Where(Function(x) x.LastWriteTime >= Dopo).OrderBy(Function(x) x.LastWriteTime).LastOrDefault
-        If F Is Nothing Then Return ""
-        Using D = UglyToad.PdfPig.PdfDocument.Open(F.FullName)
-            Return String.Join(" ", D.GetPages().Select(Function(p) p.Text))
-        End Using
-    End Function
-
     ' The company header the printed layouts put on each page (removed by the caller with Sql(TogliAzienda)).
     Public Const TogliAzienda = "DELETE FROM an_aziende_int WHERE CODICE='01' AND RAGIONESOCIALE='Azienda Prova Spa'"
     Sub IntestazioneAzienda()
@@ -61,7 +52,7 @@ Friend Module Ambiente
     Function Log() As String
         Dim D = Path.Combine(Host.Root, "LOG")
         If Not Directory.Exists(D) Then Return ""
-        Return String.Join(vbLf, Directory.GetFiles(D).SelectMany(Function(f) File.ReadAllLines(f)).Reverse().Take(6).Select(Function(l) Left(l, 3000)))
+        Return String.Join(vbLf, Directory.GetFiles(D).SelectMany(Function(f) File.ReadAllLines(f)).Reverse().Take(8).Select(Function(l) Left(l, 600)))
     End Function
 
     ' A screen (UserControl) of a part serving Default.aspx?Query with the login in the session: Init, Load, PreRender, rendering.

@@ -2,6 +2,11 @@ Imports TelnoVan.TelnoVan
 
 ' 001 sales invoices: the jobs of GestioneFattureVendita through its screens and the kernel they call.
 Public Class FattureTests
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Sql("DELETE FROM an_causaliven WHERE CODICE='FV' AND DESCRIZIONE='Fattura vendita'")
+    End Sub
     Private Const App = "app=GestioneFattureVendita&page="
 
     Friend Shared Function NuovaFattura(Numero As String) As Integer
@@ -55,6 +60,20 @@ Public Class FattureTests
             Assert.True(Testo.Contains("TST-0003") AndAlso Testo.Contains("Officine Prova Srl"), Testo & Log())
         Finally
             Sql("DELETE FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", K) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", K) : Sql("DELETE FROM an_enti WHERE CODICE='CLTST1'") : Sql(TogliAzienda)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DueDateIsAddedToTheInvoice()
+        Dim K = NuovaFattura("TST-S01")
+        Sql("INSERT IGNORE INTO an_modpag (CODICE, DESCRIZIONE, DITTA) VALUES ('TSTBB', 'Bonifico prova', '01')")
+        Try
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=inserisciscadenzafat&confermato=true&chiavefattura=" & K & "&datascadenza=20240430&importo=60&codmodpag=TSTBB")
+            Assert.True(CDec(Sql("SELECT COALESCE(SUM(IMPORTO), 0) FROM dt_fatven_scad WHERE CHIAVEFATTURA=?", K)) = 60D, Html & Log())
+            Assert.Contains("Attenzione: importo", Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=inserisciscadenzafat&confermato=true&chiavefattura=" & K & "&datascadenza=20240530&importo=50&codmodpag=TSTBB"))
+            Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM dt_fatven_scad WHERE CHIAVEFATTURA=?", K)))
+        Finally
+            Sql("DELETE FROM dt_fatven_scad WHERE CHIAVEFATTURA=?", K) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", K) : Sql("DELETE FROM an_modpag WHERE CODICE='TSTBB'")
         End Try
     End Sub
 End Class
