@@ -441,7 +441,7 @@ Partial Public Class OperazioniOrdine
             ' gives 40.
             Dim Sequenza As Integer = 10
             Dim Valore As Object = Utility.GetCodeValue(Login.DBAziendaString, "dt_ordprz_dis", Ordine.Chiave, "CHIAVEORDINE", "MAX(SEQUENZA)", True, Nothing, "")
-            If Valore IsNot DBNull.Value Then Sequenza = Integer.Parse(Valore) + 10
+            If Valore IsNot DBNull.Value AndAlso (Valore & "") <> "" Then Sequenza = Integer.Parse(Valore) + 10
 
             Dim Recupero As Boolean = False
             ' Recupero stays False when the parameter is absent.

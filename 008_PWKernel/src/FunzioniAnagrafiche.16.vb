@@ -32,6 +32,7 @@ Partial Public Class FunzioniAnagrafiche
             ' is added once only, because of the duplicate check below.
             Dim arrayTipoCausaleVendita As Array = [Enum].GetValues(GetType(TipoCausaleVendita))
             For Each tipocausale As Integer In arrayTipoCausaleVendita
+                If Not TIPI_CAUSALI_VENDITA.ContainsKey(tipocausale) Then Continue For
                 Dim listacausaliventite As String = RecuperaCausaliVenditaDaTipo(DBData, DBDataTran, CType(tipocausale, TipoCausaleVendita))
                 If (If(listacausaliventite, "")).Trim() <> "" Then
                     For Each siglaCausale In listacausaliventite.Split(",")

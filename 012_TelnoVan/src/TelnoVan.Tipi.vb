@@ -1959,22 +1959,22 @@ Partial Public Class TelnoVan
 
 	Public Enum DateColType
 		[Integer] = 0
-		IntLike = 1
 		NotSet = 2
 		DateTime = 3
-		SmallDateFormat = 4
-		ColonnaData = 5
 		Time = 6
-		PWDate = 7
-		Int = 8
-		AnnoMeseGiorno = 9
-		[Date] = 10
-		Column = 11
-		DateTimeCol = 12
-		Numeric = 13
-		yyyymmdd = 14
-		ColumnDateTime = 15
-		DateCol = 16
+		IntLike = [Integer]
+		PWDate = [Integer]
+		Int = [Integer]
+		AnnoMeseGiorno = [Integer]
+		Numeric = [Integer]
+		yyyymmdd = [Integer]
+		SmallDateFormat = DateTime
+		ColonnaData = DateTime
+		[Date] = DateTime
+		Column = DateTime
+		DateTimeCol = DateTime
+		ColumnDateTime = DateTime
+		DateCol = DateTime
 	End Enum
 
 	Public Enum StatoConfermaCosti

@@ -1,0 +1,175 @@
+' 006 production-order jobs through OperazioniOrdine and the planning screens; each test removes its own orders.
+Public Class OrdiniJobsTests
+    Implements IDisposable
+    Private Const Op = "app=GestioneOrdiniProduzione&page=2&azione="
+    Private ReadOnly Base As New OrdiniTests
+
+    Sub New()
+        Sql("INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIODEF, DITTA) VALUES ('FSTK', 'Stoccaggio prova', 1, '01')")
+        Sql("INSERT IGNORE INTO an_prz_turni (CODICE, DESCRIZIONE, DITTA) VALUES ('TTST', 'Turno prova', '01')")
+        Sql("INSERT IGNORE INTO an_prod (CODICE, DESCRIZIONE, UM, UMTECNICA, RAPPORTOUM, DITTA, PWDATA) VALUES ('CMP-OJ1', 'Vite prova', 'PZ', 'PZ', 1, '01', NOW())")
+        Sql("INSERT IGNORE INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) VALUES ('MAGTR', 'Transito prova', '01')")
+        Sql("INSERT IGNORE INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, AGGMOVIMENTIDISPONIBILI, DITTA) VALUES ('TSTPR', 'Prelievo prova', '-', '-', '-', '01'), ('TSTCR', 'Carico prova', '+', '+', '+', '01')")
+        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (29, 'TSTPR', '01'), (7, 'TSTCR', '01')")
+        Sql("UPDATE an_prod SET UMTECNICA='PZ', RAPPORTOUM=1 WHERE CODICE='PRD-OP1'")
+        Sql("UPDATE an_prod_app SET CONFERMATO='true' WHERE CODICEPRODOTTO='PRD-OP1'")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each T In {"dt_ordprz_vers", "dt_ordprz_ril", "dt_ordprz_prog", "dt_ordprz_prog_gg", "dt_ordprz_simu_gg", "dt_ordprz_fasi", "dt_ordprz_dis", "dt_ordprz_fspv", "dt_ordprz_imb"}
+            Sql("DELETE FROM " & T & " WHERE CHIAVEORDINE IN (SELECT CHIAVE FROM dt_ordprz WHERE NUMEROORDINE LIKE '9900%')")
+        Next
+        Sql("DELETE FROM dt_ordprz WHERE NUMEROORDINE LIKE '9900%'")
+        Sql("DELETE FROM pw_contatori WHERE CODICE='ORDINEPRODUZIONE' AND NUMERO>=990000")
+        Sql("DELETE FROM an_prz_fasi WHERE CODICE='FSTK'") : Sql("DELETE FROM an_prz_turni WHERE CODICE='TTST'")
+        Sql("DELETE FROM an_prod WHERE CODICE='CMP-OJ1'") : Sql("DELETE FROM an_magazzini WHERE CODICE='MAGTR'") : Sql("DELETE FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1'") : Sql("DELETE FROM dt_maga_gia WHERE PRODOTTO='CMP-OJ1'") : Sql("DELETE FROM dt_maga_movxprel WHERE PRODOTTO='CMP-OJ1'")
+        Sql("DELETE FROM an_causalimaga WHERE CODICE IN ('TSTPR', 'TSTCR')") : Sql("DELETE FROM an_causalimaga_default WHERE CAUSALE IN ('TSTPR', 'TSTCR')")
+        Base.Dispose()
+    End Sub
+
+    Private Shared Function Chiave(Numero As String) As Integer
+        Return CInt(Sql("SELECT COALESCE(MAX(CHIAVE), 0) FROM dt_ordprz WHERE NUMEROORDINE=?", Numero))
+    End Function
+
+    <Fact>
+    Public Sub OrderIsCreatedFromTheScreen()
+        Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "inserisciordine&confermato=true&numeroordine=990001&dataordine=20240315&prodotto=PRD-OP1&magazzino=MAGT1&quantita=40&lineaproduzione=LTST&dataconsegnarichiesta=20240405")
+        Assert.True(Chiave("990001") > 0, Msg(Html) & Log())
+    End Sub
+
+    Private Shared Function Crea(Numero As String) As Integer
+        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "inserisciordine&confermato=true&numeroordine=" & Numero & "&dataordine=20240315&prodotto=PRD-OP1&magazzino=MAGT1&quantita=40&lineaproduzione=LTST&dataconsegnarichiesta=20240405")
+        Return Chiave(Numero)
+    End Function
+
+    Private Shared Function Msg(Html As String) As String
+        Dim I = Html.IndexOf("class=""Message""")
+        Return If(I < 0, Right(Html, 300), Mid(Html, I + 1, 300))
+    End Function
+
+    Private Shared Function Stato(K As Integer) As String
+        Return CStr(Sql("SELECT STATOORDINE FROM dt_ordprz WHERE CHIAVE=?", K))
+    End Function
+
+    <Fact>
+    Public Sub OrderIsCopied()
+        Dim K = Crea("990002")
+        Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "copiaordine&confermato=true&ordineorigine=" & K & "&numeroordine=990003&dataordine=20240316&prodotto=PRD-OP1&magazzino=MAGT1&quantita=25&lineaproduzione=LTST&dataconsegnarichiesta=20240410&copiafasi=true")
+        Assert.True(Chiave("990003") > 0, Msg(Html) & Log())
+        Assert.Equal(25D, CDec(Sql("SELECT QUANTITA FROM dt_ordprz WHERE CHIAVE=?", Chiave("990003"))))
+    End Sub
+
+    <Fact>
+    Public Sub OrderIsEdited()
+        Dim K = Crea("990004")
+        Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "modificaordine&confermato=true&chiaveordine=" & K & "&magazzino=MAGT1&quantita=55&lineaproduzione=LTST&dataconsegnarichiesta=20240420")
+        Assert.True(CDec(Sql("SELECT QUANTITA FROM dt_ordprz WHERE CHIAVE=?", K)) = 55D, Msg(Html) & Log())
+    End Sub
+
+    <Fact>
+    Public Sub OrderIsConfirmed()
+        Dim K = Crea("990005")
+        Dim Prima = Stato(K)
+        Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "confermaordineproduzione&chiaveordine=" & K)
+        Assert.True(Stato(K) <> Prima, Prima & Msg(Html) & Log())
+    End Sub
+
+    <Fact>
+    Public Sub OrderIsClosedAndReopened()
+        Dim K = Crea("990006")
+        Dim Prima = Stato(K)
+        Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "saldaordineproduzione&confermato=true&chiaveordine=" & K)
+        Dim Saldato = Stato(K)
+        Assert.True(Saldato <> Prima, Prima & Msg(Html) & Log())
+        Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "riapriordineproduzione&confermato=true&chiaveordine=" & K)
+        Assert.True(Stato(K) <> Saldato, Saldato & Msg(Html) & Log())
+    End Sub
+
+    <Fact>
+    Public Sub OrderIsDeleted()
+        Dim K = Crea("990007")
+        Assert.True(K > 0)
+        Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "eliminaordineproduzione&confermato=true&chiaveordine=" & K)
+        Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz WHERE CHIAVE=? AND (STATO IS NULL OR STATO='')", K)) = 0, Msg(Html) & Log())
+    End Sub
+
+    Private Shared Function AggiungiFase(K As Integer) As Integer
+        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "aggiungifaseproduzione&confermato=true&chiaveordine=" & K & "&codicefase=FTST&quantita=40&datainizio=20240320&datafine=20240322&sequenza=20&impiantoprevisto=PRESSA1&soggettarilevazione=true&operazioneesterna=false&magazzinoprelievo=MAGT1&magazzinoversamento=MAGT1")
+        Return CInt(Sql("SELECT COALESCE(MAX(CHIAVE), 0) FROM dt_ordprz_fasi WHERE CHIAVEORDINE=? AND CODICEFASE='FTST'", K))
+    End Function
+
+    <Fact>
+    Public Sub PhaseIsAddedToTheOrder()
+        Dim K = Crea("990008")
+        Assert.True(AggiungiFase(K) > 0, Log())
+    End Sub
+
+    Private Shared Function Rilascia(K As Integer, F As Integer, Impianto As String) As String
+        Return Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "rilasciaordine&confermato=true&chiaveordine=" & K & "&chiavefase=" & F & "&numeroimpianti=1&impianto1=" & Impianto & "&quantita1=40&datainizioprod1=" & Today.ToString("yyyyMMdd") & "&datafineprod1=" & Today.AddDays(1).ToString("yyyyMMdd") & "&numpersone1=1&turno1=TTST")
+    End Function
+
+    <Fact>
+    Public Sub OrderPhaseIsReleasedOnAMachine()
+        Dim K = Crea("990009")
+        Dim F = AggiungiFase(K)
+        Dim Html = Rilascia(K, F, "PRESSA1")
+        Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_prog WHERE CHIAVEFASE=? AND IMPIANTO='PRESSA1'", F)) > 0, Msg(Html) & Log())
+    End Sub
+
+    <Fact>
+    Public Sub ReleasedProgramShowsInTheMachineQueue()
+        Sql("INSERT IGNORE INTO an_prz_impianti (CODICE, DESCRIZIONE, ABILITAMES, DITTA) VALUES ('PRESSAMES', 'Pressa MES prova', 1, '01')")
+        Sql("INSERT INTO dt_prz_imp_conf (CODICETASK, CODICEIMPIANTO, DITTA) VALUES ('TMES', 'PRESSAMES', '01')")
+        Try
+            Dim K = Crea("990012")
+            Dim Html = Rilascia(K, AggiungiFase(K), "PRESSAMES")
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_prz_imp_queue WHERE CODIMP='PRESSAMES' AND KORD=?", K)) > 0, Msg(Html) & Log())
+            Html = Schermo(New GestioneOrdiniProduzione.GestioneMES, "app=GestioneOrdiniProduzione&page=10&azione=caricatabella")
+            Assert.True(Html.Contains("PRESSAMES") AndAlso Html.Contains("990012"), Right(Html, 500) & Log())
+        Finally
+            Sql("DELETE FROM dt_prz_imp_queue WHERE CODIMP='PRESSAMES'") : Sql("DELETE FROM an_prz_impianti WHERE CODICE='PRESSAMES'") : Sql("DELETE FROM dt_prz_imp_conf WHERE CODICEIMPIANTO='PRESSAMES'")
+        End Try
+    End Sub
+
+    Private Shared Function AggiungiComponente(K As Integer) As Integer
+        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "aggiungicomponentedistintaordine&confermato=true&chiaveordine=" & K & "&componente=CMP-OJ1&coefficiente=2&magazzino=MAGT1&fase=&recupero=false")
+        Return CInt(Sql("SELECT COALESCE(MAX(CHIAVE), 0) FROM dt_ordprz_dis WHERE CHIAVEORDINE=? AND CODICEPRODOTTO='CMP-OJ1'", K))
+    End Function
+
+    <Fact>
+    Public Sub ComponentIsAddedToTheBillOfMaterials()
+        Dim K = Crea("990010")
+        Assert.True(AggiungiComponente(K) > 0, Log())
+        Assert.Equal(80D, CDec(Sql("SELECT QUANTITA FROM dt_ordprz_dis WHERE CHIAVEORDINE=? AND CODICEPRODOTTO='CMP-OJ1'", K)))
+    End Sub
+
+    <Fact>
+    Public Sub ComponentIsPickedForProduction()
+        Dim D = AggiungiComponente(Crea("990011"))
+        Dim L = Login() : L.ParametriAziendali("MAGAZZINOTRANSITOPRODUZIONE") = "MAGTR"
+        Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "inserisciprelievocomponente&chiavecomponente=" & D & "&magazzinoorigine=MAGT1&quantita=10", L)
+        Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1' AND MAGAZZINO='MAGTR'")) > 0, Msg(Html) & Log())
+    End Sub
+
+    <Fact>
+    Public Sub PlanningSimulationCopiesTheDailyLoads()
+        Dim K = Crea("990013")
+        Rilascia(K, AggiungiFase(K), "PRESSA1")
+        Dim Html = Schermo(New GestioneOrdiniProduzione.ProgrammazioneProduzione, "app=GestioneOrdiniProduzione&page=8&azione=generasimulazioneprogprod&confermato=true")
+        Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_simu")) = 1, Msg(Html) & Log())
+        Assert.Equal(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_prog_gg WHERE CHIAVEORDINE=?", K)), CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_simu_gg WHERE CHIAVEORDINE=?", K)))
+        Sql("DELETE FROM dt_ordprz_simu")
+    End Sub
+
+    <Fact>
+    Public Sub HoursAreListedPerJobOrder()
+        Sql("INSERT IGNORE INTO an_prz_reparti (CODICE, DESCRIZIONE, TIPO, DITTA) VALUES ('RTST', 'Reparto prova', 2, '01')")
+        Sql("INSERT INTO dt_ordprz_ril (CODICECOMMESSA, CODICEDIPENDENTE, REPARTO, CENTRODILAVORO, DATAORAINIZIO, DATAORAFINE, TOTALEORE, STATO, DITTA) VALUES ('CTST-1', 'D1', 'RTST', '', '2024-03-20 08:00:00', '2024-03-20 12:30:00', 4.5, '', '01')")
+        Try
+            Dim Html = Schermo(New GestioneOrdiniProduzione.GestioneOreCommesse, "app=GestioneOrdiniProduzione&page=12&azione=caricatabella&tipireparto=2&cercadatada=20240320&cercadataa=20240320&cercacodicecommessa=CTST-1")
+            Assert.True(Html.Contains("CTST-1"), Right(Html, 600) & Log())
+        Finally
+            Sql("DELETE FROM dt_ordprz_ril WHERE CODICECOMMESSA='CTST-1'") : Sql("DELETE FROM an_prz_reparti WHERE CODICE='RTST'")
+        End Try
+    End Sub
+End Class
