@@ -164,9 +164,9 @@ Partial Public Class SchedulazioneProduzione
 
         'Controllo se esiste lista collegata all'ordine
         Select Case FunzioniMagazzino.ControllaEsistenzaListeMovimentazioneOrdineProduzione(DBData, Nothing, InfoEff.ChiaveOrdine, True, True)
-            Case 0 : InfoEff.ListaCollegata = False
-            Case 1 : InfoEff.ListaCollegata = True
-            Case 2 : Throw New Exception("er_ControllaEsistenzaListeMovimentazioneOrdineProduzione_" & InfoEff.ChiaveOrdine)
+            Case TelnoVan.TelnoVan.stResult.NessunElemento : InfoEff.ListaCollegata = False
+            Case TelnoVan.TelnoVan.stResult.EsistenElementi : InfoEff.ListaCollegata = True
+            Case TelnoVan.TelnoVan.stResult.Errore : Throw New Exception("er_ControllaEsistenzaListeMovimentazioneOrdineProduzione_" & InfoEff.ChiaveOrdine)
         End Select
 
         'Recupero i mancanti al netto degli ordini di produzione

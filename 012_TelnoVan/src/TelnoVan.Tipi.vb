@@ -1902,13 +1902,13 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum DatePart
-		Month = 0
+		Month = MESE
 		Giorno = 1
 		Secondo = 2
 		Ora = 3
 		Minuto = 4
-		Year = 5
-		Minute = 6
+		Year = Anno
+		Minute = Minuto
 		Anno = 7
 		MESE = 8
 		Settimana = 9
@@ -1916,8 +1916,8 @@ Partial Public Class TelnoVan
 		Quadrimestre = 11
 		Bimestre = 12
 		Trimestre = 13
-		Second = 14
-		Day = 15
+		Second = Secondo
+		Day = Giorno
 		No_Period = 16
 	End Enum
 

@@ -96,7 +96,7 @@ Public Class EtichetteJobsTests
             Pagina2("azione=reportxls")
             Dim F = Directory.GetFiles(Host.Root, "*.xls*", SearchOption.AllDirectories).Where(Function(x) File.GetLastWriteTime(x) >= Inizio).ToList
             Assert.True(F.Count > 0, Log())
-            Using X As New OfficeOpenXml.ExcelPackage(New FileInfo(F(0)))
+            Using X As New OfficeOpenXml.ExcelPackage(New FileInfo(F.OrderByDescending(Function(p) File.GetLastWriteTimeUtc(p)).First))
                 Assert.Contains(X.Workbook.Worksheets.First.Cells.Select(Function(c) c.Text), Function(t) t = "PRT-XLS1")
             End Using
             Pagina2("azione=generatemplateimport")
