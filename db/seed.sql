@@ -79,3 +79,5 @@ INSERT INTO an_ticket_stati (CODICE, DESCRIZIONE, COLORE, STATOBASE, ORDINE, ESI
   WHERE NOT EXISTS (SELECT 1 FROM an_ticket_stati);
 INSERT INTO an_ticket_stati_default (ARGOMENTO, TIPO, DEFINIZIONE, NUOVO, ASSEGNATO, PAUSA, INCORSO, CHIUSO, CHIUSOESITOPOS, CHIUSOESITONEG, RIAPERTO)
   SELECT '', '', 'DEF', 'NUO', 'ASS', 'PAU', 'INC', 'CHI', 'CPO', 'CNE', 'RIA' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_ticket_stati_default);
+-- the company's nation as the numeric nation code the kernel reads (82: Italy), as for the customers
+UPDATE an_aziende SET NAZIONE = '82' WHERE CODICE = '01' AND NAZIONE = 'IT';

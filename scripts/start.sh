@@ -53,6 +53,13 @@ server {
     fastcgi_param PATH_INFO "";
     fastcgi_index HomePage.aspx;
   }
+  # a service's URI ending in / (complaints/?query=) goes to the service as it is, not to an index page
+  location ~ \.svc/ {
+    fastcgi_pass 127.0.0.1:9000;
+    include /etc/nginx/pwnet_fastcgi_params;
+    fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+    fastcgi_param PATH_INFO "";
+  }
 }
 EOF
 rm -f /etc/nginx/sites-enabled/default

@@ -30,30 +30,30 @@ Partial Public Class OperazioniFatture
 			' Dates take precedence: the number range is read only when neither date is valid, so
 			' sending both dates and numbers filters by date alone. Values not supplied stay 0 or
 			' empty.
-			If Utility.IsDate(Convert.ToString(Request("datafatturada")).Trim) OrElse Utility.IsDate(Convert.ToString(Request("datafatturaa")).Trim) Then
-				If Utility.IsDate(Convert.ToString(Request("datafatturada")).Trim) Then
+			If Utility.IsDate((Request("datafatturada") & "").Trim) OrElse Utility.IsDate((Request("datafatturaa") & "").Trim) Then
+				If Utility.IsDate((Request("datafatturada") & "").Trim) Then
 					DataFatturaDa = Request("datafatturada")
 				End If
-				If Utility.IsDate(Convert.ToString(Request("datafatturaa")).Trim) Then
+				If Utility.IsDate((Request("datafatturaa") & "").Trim) Then
 					DataFatturaA = Request("datafatturaa")
 				End If
 			Else
-				If Convert.ToString(Request("numeroda")).Trim <> "" Then
+				If (Request("numeroda") & "").Trim <> "" Then
 					NumeroDa = Request("numeroda")
 				End If
-				If Convert.ToString(Request("numeroa")).Trim <> "" Then
+				If (Request("numeroa") & "").Trim <> "" Then
 					NumeroA = Request("numeroa")
 				End If
 			End If
-			Dim Agente As String = Convert.ToString(Request("agente")).Trim
-			Dim ListaChiaviFatture As String = Convert.ToString(Request("listachiavifatt")).Trim
+			Dim Agente As String = (Request("agente") & "").Trim
+			Dim ListaChiaviFatture As String = (Request("listachiavifatt") & "").Trim
             Dim IfStampaFatture As Boolean = False
-            If Convert.ToString(Request("ifstampafatture")).Trim <> "" Then
+            If (Request("ifstampafatture") & "").Trim <> "" Then
                 ' Boolean.Parse accepts only "true" or "false" (case-insensitive). Any other value
                 ' throws here, before the loop, so nothing is confirmed.
-                IfStampaFatture = Boolean.Parse(Convert.ToString(Request("ifstampafatture")).Trim)
+                IfStampaFatture = Boolean.Parse((Request("ifstampafatture") & "").Trim)
             End If
-			If Utility.IsDate(Convert.ToString(Request("datanuovafattura")).Trim) Then
+			If Utility.IsDate((Request("datanuovafattura") & "").Trim) Then
 				DataNuovaFattura = Request("datanuovafattura")
 			End If
 
@@ -84,14 +84,14 @@ Partial Public Class OperazioniFatture
 			Connessione.Close()
 			' The redirect target depends on whether the request came from a single invoice card
 			' or from the search page. The error path below makes the same choice.
-			If Convert.ToString(Request("chiavefattura")).Trim <> "" Then
+			If (Request("chiavefattura") & "").Trim <> "" Then
 				VaiSchedaFattura("ok_confermaprefatture")
 			Else
 				VaiRicercaFattura("ok_confermaprefatture", "")
 			End If
 		Catch ex As Exception
 			Utility.LogRecord(ex, Login.Utente)
-			If Convert.ToString(Request("chiavefattura")).Trim <> "" Then
+			If (Request("chiavefattura") & "").Trim <> "" Then
 				VaiSchedaFattura("er_confermaprefatture")
 			Else
 				VaiRicercaFattura("er_confermaprefatture", "")

@@ -95,7 +95,7 @@ Partial Public Class PegasoMobile
             ' every row of vl_reclami under those parents. Paging therefore counts parent keys,
             ' not returned rows.
             Dim SQL As String = "SELECT * FROM vl_reclami WHERE KRECLAMOPADRE IN ("
-            SQL &= "SELECT KRECLAMOPADRE FROM dt_reclami"
+            SQL &= "SELECT KRECLAMOPADRE FROM (SELECT KRECLAMOPADRE FROM dt_reclami" ' MariaDB takes no LIMIT in an IN subquery: the page goes through a derived table
 
             ' Only rows with a null or empty STATO are listed.
             Dim WhereCond As String = " WHERE (STATO IS NULL OR STATO='') "
@@ -164,7 +164,7 @@ Partial Public Class PegasoMobile
             ' subquery.
             SQL &= Utility.SQL_Paginate(0, nElements)
             ' This closes the IN ( opened in the SELECT above.
-            SQL &= ")"
+            SQL &= ") P)"
 
             SQL &= " ORDER BY  DATARECLAMO DESC,NUMERORECLAMO DESC,CHIAVE DESC" ' Questo order by rimette apposto gli elementi (dopo il deinnestamento nelle righe precedenti)
 

@@ -56,8 +56,16 @@ Public Class PegasoPortals
 
         FunzioniWS = New FunzioniAccessiWS(Login)
         ctx = WebOperationContext.Current
+        initTableLookUp()
 
 
+    End Sub
+
+    ' Tabelle di ricerca di getCodeValueList, come in PegasoMobile
+    Private Sub initTableLookUp()
+        tableLookUp = New Dictionary(Of String, Dictionary(Of String, TableDefinition))
+        tableLookUp.Add("NotaSpese", New Dictionary(Of String, TableDefinition))
+        tableLookUp("NotaSpese").Add("TipoSpesa", New TableDefinition With {.DBConnString = Login.DBAziendaString, .TableName = "an_notespesa_tipo", .CodeField = "CODICE", .DescriptionField = "DESCRIZIONE"})
     End Sub
 
     Public Function getCodeValueList(searchQuery As String) As TelnoVanWS.PegasoPortals.searchResult Implements TelnoVanWS.PegasoPortals.IPegasoPortals.getCodeValueList

@@ -50,7 +50,7 @@ Partial Public Class Warehouse
             Dim RecuperoInventario As FunzioniMagazzino.Inventario = FunzioniMagazzino.RecuperaInventario(DBConn, Inventory.Key)
             ' A key of zero or less means the inventory was not found.
             If RecuperoInventario.Chiave <= 0 Then Throw New Exception("er_RecuperaInventario_" & Inventory.Key)
-            If RecuperoInventario.StatoInventario = FunzioniMagazzino.StatoInventario.ST_Aperto Then Throw New Exception("er_NoInventarioAperto_" & Inventory.Key)
+            If RecuperoInventario.StatoInventario <> FunzioniMagazzino.StatoInventario.ST_Aperto Then Throw New Exception("er_NoInventarioAperto_" & Inventory.Key)
 
             'Recupero il Magazzino
             Dim RecuperoMagazzino As FunzioniMagazzino.Magazzino = FunzioniMagazzino.RecuperaInformazioniMazzino(DBConn, Inventory.Warehouse)
@@ -428,8 +428,8 @@ Partial Public Class Warehouse
             ' When handling rows are present, any correction rows in the same call are ignored.
             If MovementsList.ManualHandlingRows IsNot Nothing Then
                 For Each Handling In MovementsList.ManualHandlingRows
-                    ' An empty result from MoveSite counts as a failure for that row.
-                    If MoveSite(Handling) = "" Then
+                    ' A non-empty result from MoveSite (its error code) counts as a failure for that row.
+                    If MoveSite(Handling) <> "" Then
                         ErrorCode &= Handling.CodeID & ","
                     End If
                 Next
@@ -441,7 +441,7 @@ Partial Public Class Warehouse
             ElseIf MovementsList.ManualCorrectionRows IsNot Nothing Then
                 For Each Correction In MovementsList.ManualCorrectionRows
 
-                    If CorrectionSite(Correction.LotNumber, Correction.ProductCode, Correction.Quantity, Correction.OriginSite, MovementsList.User, Correction.WarehouseStockCorrection, Correction.Warehouse) = "" Then
+                    If CorrectionSite(Correction.LotNumber, Correction.ProductCode, Correction.Quantity, Correction.OriginSite, MovementsList.User, Correction.WarehouseStockCorrection, Correction.Warehouse) <> "" Then
                         ErrorCode &= Correction.CodeID & ","
                     End If
                 Next

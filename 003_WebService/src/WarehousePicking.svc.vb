@@ -1537,7 +1537,7 @@ Public Class WarehousePicking
                     ' If it fails, the whole method ends in the outer Catch.
                     RowsList.Add(currRow)
                     'Aggiorna il campo QUANTITACOMPLETATA
-                    If FunzioniMagazzino.AggiornaQuantitaCompletataRigaListaMovimentazione(DBData, DBDataTran, currRow.Key, False, Date.Now) = False Then
+                    If FunzioniMagazzino.AggiornaQuantitaCompletataRigaListaMovimentazione(DBData, DBDataTran, IDRigaListaMagazzinoOrigineByRow, False, Date.Now) = False Then
                         Throw New Exception("er_AggiornaQuantitaCompletataRigaListaMovimentazione_" & currRow.Key)
                     End If
                 Next

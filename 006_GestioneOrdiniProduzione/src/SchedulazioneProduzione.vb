@@ -326,8 +326,8 @@ Partial Public Class SchedulazioneProduzione
             Dim strMarks As New System.Web.UI.HtmlControls.HtmlGenericControl("datalist") With {.ID = "AvanzMarks", .InnerHtml = "<option value=""12"">12 h</option> <option value=""24"">1 gg</option> <option value=""48"">2 gg</option>" &
                 "<option value=""72"">3 gg</option><option value=""96"">4 gg</option>"}
             th.Controls.Add(strMarks)
-            Dim DropSpan As System.Web.UI.HtmlControls.HtmlInputGenericControl
-            DropSpan = New System.Web.UI.HtmlControls.HtmlInputGenericControl("range")
+            Dim DropSpan As System.Web.UI.HtmlControls.HtmlInputText
+            DropSpan = New System.Web.UI.HtmlControls.HtmlInputText("range")
             DropSpan.ID = "DropSpan"
             DropSpan.Style("width") = "200px"
             DropSpan.Style("vertical-align") = "bottom"

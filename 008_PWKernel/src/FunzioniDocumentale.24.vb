@@ -172,7 +172,7 @@ Partial Public Class FunzioniDocumentale
         Absolute = Assoluto : PercorsoAssolutoConNome = Assoluto : FileSystem = Assoluto : fs = Assoluto : File = Assoluto : Locale = Assoluto : Relative = Relativo : PercorsoRelativo = Relativo : PercorsoRelativoConNome = Relativo
         DBase = Database : db = Database : CondivisoDB = Database : PWDB = PWArchivio : PWDBImmagini = PWArchivio : PWDBMedia = PWArchivio : BaseDatiPWArchivio = PWArchivio : CondivisoDBArchivio = PWArchivio : PWDMS = PWArchivio : PWDocArea = PWArchivio
         CondivisoNoDB = Assoluto : PercorsoRitornato = Relativo : DirectoriesPath = PWArchivio
-        Nessuno = -1 : Temp = 5 : Tempo = Temp : TipoWebService = 6 : Link = 7
+        Nessuno = -1 : Temp = Database : Tempo = Temp : TipoWebService = 6 : Link = 7
         Generic = Database : PWStandard = PWArchivio
     End Enum
     ''' <summary>

@@ -9,10 +9,12 @@ Partial Public Class FunzioniFattureProforma
 
     ' Fills each field from the dt_fatpro_head column of the same name; absent or null columns keep the default.
     Private Function RiempiStrutturaTestataFatturaProforma(ByVal Riga As DataRow) As TestataFatturaProforma
-        Dim Testata As Object = New TestataFatturaProforma
+        Dim Testata As ValueType = New TestataFatturaProforma
         For Each Campo As Reflection.FieldInfo In GetType(TestataFatturaProforma).GetFields()
-            If Not Riga.Table.Columns.Contains(Campo.Name) OrElse IsDBNull(Riga(Campo.Name)) Then Continue For
-            Dim Valore As Object = Riga(Campo.Name)
+            ' IntestatarioOriginale is the INTESTATARIO column, as the header insert writes it.
+            Dim Colonna As String = If(Campo.Name = "IntestatarioOriginale", "INTESTATARIO", Campo.Name)
+            If Not Riga.Table.Columns.Contains(Colonna) OrElse IsDBNull(Riga(Colonna)) Then Continue For
+            Dim Valore As Object = Riga(Colonna)
             If Campo.FieldType.IsEnum Then
                 Valore = [Enum].ToObject(Campo.FieldType, CInt(Valore))
             ElseIf Campo.FieldType Is GetType(Boolean) AndAlso TypeOf Valore Is String Then

@@ -16,13 +16,8 @@ Partial Public Class FunzioniFattureVendita
             RigaFattura.IndirizzoAlternativo = CStr(RigheDati.Current.Item("INDIRIZZOALTERNATIVO"))
             RigaFattura.Valuta = CStr(RigheDati.Current.Item("VALUTA"))
             RigaFattura.CausaleVendita = CStr(RigheDati.Current.Item("CAUSALE"))
-            Select Case RigheDati.Current.Item("TIPORIGA")
-                Case "1" : RigaFattura.TipoRiga = TipoRigaCicloAttivo.DatiFornitore
-                Case "2" : RigaFattura.TipoRiga = TipoRigaCicloAttivo.DescrittivaIniziale
-                Case "3" : RigaFattura.TipoRiga = TipoRigaCicloAttivo.DescrittivaFinale
-                Case "4" : RigaFattura.TipoRiga = TipoRigaCicloAttivo.Prodotto
-                Case "5" : RigaFattura.TipoRiga = TipoRigaCicloAttivo.Saldo
-            End Select
+            ' TIPORIGA holds the TipoRigaCicloAttivo value as the staging insert writes it.
+            RigaFattura.TipoRiga = CInt(RigheDati.Current.Item("TIPORIGA"))
             RigaFattura.Magazzino = CStr(RigheDati.Current.Item("MAGAZZINO"))
             RigaFattura.Prodotto = CStr(RigheDati.Current.Item("CODICEARTICOLO"))
             RigaFattura.DescrizioneProdotto = CStr(RigheDati.Current.Item("DESCRIZIONEARTICOLO"))

@@ -356,7 +356,7 @@ Partial Public Class FunzioniFattureVendita
       ' The pro-forma flag is cleared only after the header carries the final number and date.
       Dim criteri As New Specialized.StringCollection
       criteri.Add("CHIAVE=" & ObjFatVen.Chiave)
-      If Utility.SetFlag(DBData, DBDataTran, "dt_fatven_head", 0, "PREFATTURA", criteri) <> stResult.Vero Then Throw New Exception("er_SetFlagPREFATTURA_0_" & ObjFatVen.Chiave)
+      If Utility.SetFlag(DBData, DBDataTran, "dt_fatven_head", 0, "PREFATTURA", criteri) <> 1 Then Throw New Exception("er_SetFlagPREFATTURA_0_" & ObjFatVen.Chiave)
 
       ' The counter is moved to the number actually assigned, so the next invoice gets a later
       ' number. This runs in the caller's transaction, so a rollback undoes it together with the

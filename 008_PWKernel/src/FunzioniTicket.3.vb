@@ -159,7 +159,7 @@ Partial Public Class FunzioniTicket
             strSQL += "0,"
             strSQL += Utility.Convert_BooleanToInt(Milestone) & ","
             strSQL += TipoAvanzamento & ","
-            strSQL += Utility.Convert_BooleanToInt(ConteggioOreManuale)
+            strSQL &= Utility.Convert_BooleanToInt(ConteggioOreManuale)
             strSQL += ",0,0,'')"
             Dim DBCmd As OdbcCommand = Nothing
             If DBdataTran Is Nothing Then

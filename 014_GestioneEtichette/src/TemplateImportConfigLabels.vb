@@ -27,6 +27,8 @@ Public Class TemplateImportConfigLabels
             ' creo workbook e worksheet 
             Dim percorso As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.HTTPErrore, "GENERIC", "", "", 0, "") + "ImportConfigLabels.xlsx"
             Dim fileXls As FileInfo = New FileInfo(percorso)
+            ' An earlier template on this path would be opened (and its "Config" sheet added twice): it is written anew.
+            If fileXls.Exists Then fileXls.Delete()
             ' The package is bound to the fixed file name under the CreatePath folder, and Save
             ' writes to that same file on every call.
             Using excel As ExcelPackage = New ExcelPackage(fileXls)

@@ -62,7 +62,8 @@ Namespace Siberix.Report
                     If i = pages.Count - 1 OrElse fRep Then DrawRegion(g, s.Footer, left, ph - m.Bottom - fh, width)
                     Dim pn = s.PageNumbering
                     If pn IsNot Nothing AndAlso Not (pn.SkipFirst AndAlso i = 0) Then
-                        Dim t = String.Format(If(pn.Template, "{0}"), firstNo + i + 1, firstNo + pages.Count)
+                        ' layouts write the page count as {1} or as {2}
+                        Dim t = String.Format(If(pn.Template, "{0}"), firstNo + i + 1, firstNo + pages.Count, firstNo + pages.Count)
                         Dim f = GetFont(pn.Style)
                         g.DrawString(t, f, GetBrush(pn.Style), left + width - g.MeasureString(t, f).Width, ph - m.Bottom - fh + pn.OffsetY, XStringFormats.TopLeft)
                     End If

@@ -32,12 +32,12 @@ Namespace ComplaintPortal
             Public Sub New(Utility As TelnoVan.TelnoVan, Login As TelnoVan.TelnoVan.StrutturaLogin, Lingua As String)
                 Me.Utility = Utility : Me.Lingua = Lingua : FL = New FunzioniLingue(Login)
             End Sub
-            Public Function Desc(DB As Odbc.OdbcConnection, Table As String, Code As String, Optional Translated As Boolean = True) As GenericCodeValue(Of String)
+            Public Function Desc(DB As Odbc.OdbcConnection, Table As String, Code As String, Optional Translated As Boolean = True, Optional CodeField As String = "CODICE") As GenericCodeValue(Of String)
                 Dim k = Table & "|" & Code
                 If Not Cache.ContainsKey(k) Then
                     Dim d = ""
                     If Translated AndAlso Not String.IsNullOrEmpty(Code) Then d = (FL.RecuperaSingoloValore(DB, Table & "_desc", Code, Lingua, False) & "").Trim()
-                    If d = "" AndAlso Not String.IsNullOrEmpty(Code) Then d = (Utility.GetCodeValue(DB, Table, Code, "CODICE", "DESCRIZIONE") & "").Trim()
+                    If d = "" AndAlso Not String.IsNullOrEmpty(Code) Then d = (Utility.GetCodeValue(DB, Table, Code, CodeField, "DESCRIZIONE") & "").Trim()
                     Cache(k) = d
                 End If
                 Return New GenericCodeValue(Of String)(Code, Cache(k))
@@ -58,7 +58,7 @@ Namespace ComplaintPortal
             State = CType(CInt(c.StatoReclamo), ComplaintState)
             Dim sk = "StatoReclamo_" & c.StatoReclamo.ToString()
             StateDescription = If(Dizionario IsNot Nothing AndAlso Dizionario.ContainsKey(sk), Dizionario(sk), c.StatoReclamo.ToString())
-            Type = hash.Desc(DBData, "an_reclami_tipo", CStr(c.TipologiaReclamo))
+            Type = hash.Desc(DBData, "an_reclami_tipo", CStr(c.TipologiaReclamo), CodeField:="CHIAVE")
             Category = hash.Desc(DBData, "an_reclami_catdifetti", c.CategoriaDifetto)
             Reason = hash.Desc(DBData, "an_reclami_motivi", c.Motivo)
             SubReason = hash.Desc(DBData, "an_reclami_casist", c.Casistica)

@@ -11,7 +11,8 @@ Namespace Warehouse
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function GetEntityBusinessName(EntityCode As String) As String
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function GetAssetInfo(AssetCode As String, AssetLot As String) As GetResult(Of AssetInfo)
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function CheckDDTNumber(DDTNumber As Integer) As Boolean
-        <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.WrappedRequest)> Function CorrectionSite(IntLotNumber As String, ProductCode As String, Quantity As Decimal, OriginSite As String, EmployeeCode As String, WarehouseStockCorrection As Boolean, Warehouse As String) As String
+        ' Mono reads one body parameter only (a wrapped body of several fails): CorrectionSite and LockPickingList take theirs in the query string.
+        <OperationContract, WebInvoke(Method:="POST", UriTemplate:="CorrectionSite?IntLotNumber={IntLotNumber}&ProductCode={ProductCode}&Quantity={Quantity}&OriginSite={OriginSite}&EmployeeCode={EmployeeCode}&WarehouseStockCorrection={WarehouseStockCorrection}&Warehouse={Warehouse}", ResponseFormat:=WebMessageFormat.Json)> Function CorrectionSite(IntLotNumber As String, ProductCode As String, Quantity As Decimal, OriginSite As String, EmployeeCode As String, WarehouseStockCorrection As Boolean, Warehouse As String) As String
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.WrappedRequest)> Function GenerateTag(ProductCode As String, LotNumber As String, TagFormat As Integer, Quantity As Decimal, TagNumber As Integer, EntityCode As String) As Boolean
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function CheckLotProduct(ProductCode As String, LotNumber As String) As Boolean
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function CheckSiteCode(ConfigurationCode As String, SiteCode As String) As Boolean
@@ -49,6 +50,6 @@ Namespace Warehouse
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function MoveSite(Item As ManualHandlingItem) As String
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function CreatePickingList(PickingList As PickingList) As Boolean
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function CreatePickingList_STR(SerializedPickingList As String) As Boolean
-        <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.WrappedRequest)> Function LockPickingList(ListKey As Integer, EmployeeCode As String) As Boolean
+        <OperationContract, WebInvoke(Method:="POST", UriTemplate:="LockPickingList?ListKey={ListKey}&EmployeeCode={EmployeeCode}", ResponseFormat:=WebMessageFormat.Json)> Function LockPickingList(ListKey As Integer, EmployeeCode As String) As Boolean
     End Interface
 End Namespace
