@@ -147,7 +147,7 @@ Partial Public Class OperazioniOrdine
             Riga = New Web.UI.WebControls.TableRow
             Riga.CssClass = "HeaderRow"
 
-            Dim Cella As New Web.UI.WebControls.TableHeaderCell
+            Dim Cella As Web.UI.WebControls.TableCell = New Web.UI.WebControls.TableHeaderCell
 
             ' The layout spans 11 columns. Full-width cells use ColumnSpan 11 and must be kept in
             ' step with the number of cells in the detail rows.

@@ -57,7 +57,7 @@ Partial Public Class OperazioniOrdine
 
             Dim Riga As New TableRow
 
-            Dim Cella As New TableHeaderCell
+            Dim Cella As TableCell = New TableHeaderCell
             Cella.ColumnSpan = 2
             ' When a translation is missing, the key itself is shown. The same pattern is used for
             ' every label below.

@@ -105,11 +105,13 @@ Public Class OrdiniAltriJobsTests
     Public Sub PickingListPrintsTheOrderComponents()
         Dim K = Crea("990087")
         Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "aggiungicomponentedistintaordine&confermato=true&chiaveordine=" & K & "&componente=CMP-OJ1&coefficiente=2&magazzino=MAGT1&fase=&recupero=false")
+        ' The stock column reads the component's stock in its warehouse (vl_maga_gia; the row the order's commitment made): the row prints unit PZ, 2 per piece, 80 to pick, 57 in stock.
+        Sql("UPDATE dt_maga_gia SET QUANTITA=57 WHERE MAGAZZINO='MAGT1' AND PRODOTTO='CMP-OJ1'")
         IntestazioneAzienda()
         Try
             Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "distintaprelievopdf&chiaveordine=" & K)
             Dim Testo = TestoPdf(Inizio)
-            Assert.True(Testo.Contains("990087") AndAlso Testo.Contains("CMP-OJ1") AndAlso Testo.Contains("Vite prova"), Testo & Log())
+            Assert.True(Testo.Contains("990087") AndAlso Testo.Contains("CMP-OJ1") AndAlso Testo.Contains("Vite prova PZ28057"), Testo & Log())
         Finally
             Sql(TogliAzienda)
         End Try
