@@ -83,7 +83,7 @@ Public Class CYVINOR_FatturaProforma
 
             DBAzienda.Close()
 
-            Return NomeRisorsa
+            Return Utility.CryptData(NomeFile)
 
         Catch Ex As Exception
             Utility.LogRecord(Ex, Login.Utente)

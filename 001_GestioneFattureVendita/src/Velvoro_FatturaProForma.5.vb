@@ -67,11 +67,11 @@ Partial Public Class Velvoro_FatturaProForma
 
             '---------------------------------------------------------------------------------
             'ripetizione dati richiesta 2113
-            PDF_Body_Dati_RigheDoc_Dati(DBData, CellRigheDoc, ObjFatPro, ElencoRigheFatturaPro, TelnoVan.TelnoVan.TipoRigaCicloAttivo.RigaDescrittiva, Cliente, ElencoIva)
+            PDF_Body_Dati_RigheDoc_Dati(DBData, CellRigheDoc, ObjFatPro, ElencoRigheFatturaPro, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Testo, Cliente, ElencoIva)
 
             '---------------------------------------------------------------------------------
             'Articoli
-            PDF_Body_Dati_RigheDoc_Dati(DBData, CellRigheDoc, ObjFatPro, ElencoRigheFatturaPro, TelnoVan.TelnoVan.TipoRigaCicloAttivo.RigaOrdinaria, Cliente, ElencoIva)
+            PDF_Body_Dati_RigheDoc_Dati(DBData, CellRigheDoc, ObjFatPro, ElencoRigheFatturaPro, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto, Cliente, ElencoIva)
 
             PDF_Body_Dati_RigaVuota(CellRigheDoc)
 

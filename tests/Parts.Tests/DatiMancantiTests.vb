@@ -52,7 +52,7 @@ Public Class DatiMancantiTests
         FattureTests.NuovaRiga(K, "ART-RV1", "Dado prova", 4) : Sql("UPDATE dt_fatven_rows SET NUMEROFATTURA='TST-R01', DATAFATTURA=20240315 WHERE CHIAVEFATTURA=?", K)
         Try
             Dim Html = Schermo(New GestioneFattureVendita.RicercaRigheFattura, "app=GestioneFattureVendita&page=7&azione=caricatabella&cercanumerofattura=TST-R01")
-            Assert.True(Html.Contains(">Dado prova<") AndAlso Html.Contains("chiavefattura=" & K & "&amp;provenienza=ricercaxrighe"), Log())
+            Assert.True(Html.Contains(">ART-RV1 - Dado prova<") AndAlso Html.Contains("chiavefattura=" & K & "&amp;provenienza=ricercaxrighe"), Log())
         Finally
             Sql("DELETE FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", K) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", K) : Sql("DELETE FROM an_causaliven WHERE CODICE='FV' AND DESCRIZIONE='Fattura vendita'")
         End Try
@@ -63,7 +63,7 @@ Public Class DatiMancantiTests
         Return GetType(FattureAltriJobsTests).GetMethod(Nome, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Valori)
     End Function
 
-    ' An expense row (row type 11) entered on a pro-forma's row window takes the expense item's description.
+    ' An expense row (row type 2) entered on a pro-forma's row window takes the expense item's description.
     <Fact>
     Public Sub ExpenseRowIsAddedToAProforma()
         Dim L = Altri("LoginAltri")
@@ -71,7 +71,7 @@ Public Class DatiMancantiTests
             Altri("PreparaRigaDDT")
             Sql("INSERT INTO an_vocidispesa (CODICE, DESCRIZIONE, ASSOGGETTAMENTOIVAVENDITA, DITTA) VALUES ('TRDM', 'Trasporto prova', 'A22', '01')")
             Dim K = CInt(Altri("NuovaProforma", L, "PFA-0204"))
-            Dim Html = Schermo(New OperazioniProforma, "app=GestioneFattureVendita&page=10&azione=inseriscirigaliberaproforma&confermato=true&confermatoblk=true&chiavefattura=" & K & "&tiporiga=11&prodotto=TRDM&prezzo=25&iva=A22", L)
+            Dim Html = Schermo(New OperazioniProforma, "app=GestioneFattureVendita&page=10&azione=inseriscirigaliberaproforma&confermato=true&confermatoblk=true&chiavefattura=" & K & "&tiporiga=2&prodotto=TRDM&prezzo=25&iva=A22", L)
             Assert.True(CStr(Sql("SELECT CONCAT(DESCRIZIONEARTICOLO, '|', PREZZO) FROM dt_fatpro_rows WHERE CHIAVEFATTURA=?", K) & "") = "Trasporto prova|25.000000", Html & Log())
         Finally
             Altri("Pulisci") : Sql("DELETE FROM an_vocidispesa WHERE CODICE='TRDM'")

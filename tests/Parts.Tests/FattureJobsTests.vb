@@ -72,7 +72,7 @@ Public Class FattureJobsTests
             Dim Kf = FatturaDaDDT(L, PreparaDDT())
             Dim Kr = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", Kf))
             Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, "app=GestioneFattureVendita&page=3&azione=modificariga&confermato=true&confermatolotto=true&chiavefattura=" & Kf & "&chiaveriga=" & Kr &
-                "&tiporiga=0&prodotto=ART-DJ1&quantita=4&quantitavendita=4&prezzo=12&iva=J22&umvend=PZ&um=PZ&sconto1=0&sconto2=0&sconto3=0&sconto4=0&sconto5=0&sconto6=0&sconto7=0&sconto8=0&sconto9=0&scontonc=0", L)
+                "&tiporiga=1&prodotto=ART-DJ1&quantita=4&quantitavendita=4&prezzo=12&iva=J22&umvend=PZ&um=PZ&sconto1=0&sconto2=0&sconto3=0&sconto4=0&sconto5=0&sconto6=0&sconto7=0&sconto8=0&sconto9=0&scontonc=0", L)
             Assert.True(CDec(Sql("SELECT QUANTITA * PREZZO FROM dt_fatven_rows WHERE CHIAVE=?", Kr)) = 48D, Html & Log())
         Finally
             Pulisci()

@@ -15,9 +15,9 @@ Public Class FattureTests
         Return CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA=?", Numero))
     End Function
 
-    ' A row worth 100 (Qta x Prezzo) in EUR, consistent in all its value columns.
+    ' A product row (TIPORIGA 1) worth 100 (Qta x Prezzo) in EUR, consistent in all its value columns.
     Friend Shared Sub NuovaRiga(K As Integer, Articolo As String, Descrizione As String, Qta As Decimal)
-        Sql("INSERT INTO dt_fatven_rows (CHIAVEFATTURA, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, UMVEN, QUANTITA, QTAVEN, PREZZO, PRZVEN, PREZZOVALAZIENDA, PREZZOVENVA, VATOT, VATOTVA, CAMBIO, VALUTA, CAUSALE, DITTA, RIFERIMENTICLIENTE) VALUES (?, ?, ?, 'PZ', 'PZ', ?, ?, ?, ?, ?, ?, 100, 100, 1, 'EUR', 'FV', '01', '')", K, Articolo, Descrizione, Qta, Qta, 100 / Qta, 100 / Qta, 100 / Qta, 100 / Qta)
+        Sql("INSERT INTO dt_fatven_rows (CHIAVEFATTURA, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, UMVEN, QUANTITA, QTAVEN, PREZZO, PRZVEN, PREZZOVALAZIENDA, PREZZOVENVA, VATOT, VATOTVA, CAMBIO, VALUTA, CAUSALE, DITTA, RIFERIMENTICLIENTE, TIPORIGA) VALUES (?, ?, ?, 'PZ', 'PZ', ?, ?, ?, ?, ?, ?, 100, 100, 1, 'EUR', 'FV', '01', '', 1)", K, Articolo, Descrizione, Qta, Qta, 100 / Qta, 100 / Qta, 100 / Qta, 100 / Qta)
     End Sub
 
     <Fact>

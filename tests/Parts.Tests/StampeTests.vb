@@ -20,7 +20,7 @@ Public Class StampeTests
         Sql("DELETE FROM an_causaliven WHERE CODICE='FV' AND DESCRIZIONE='Fattura vendita'")
     End Sub
     ' The barcodes ZXing finds in the images of the newest PDF written since Dopo.
-    Private Shared Function BarcodePdf(Dopo As Date) As List(Of String)
+    Friend Shared Function BarcodePdf(Dopo As Date) As List(Of String)
         Dim F = Directory.GetFiles(Host.Root, "*.pdf", SearchOption.AllDirectories).Where(Function(x) File.GetLastWriteTime(x) >= Dopo).OrderBy(Function(x) File.GetLastWriteTime(x)).Last
         Dim Letti As New List(Of String)
         Using D = UglyToad.PdfPig.PdfDocument.Open(F)
