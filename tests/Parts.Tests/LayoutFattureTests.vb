@@ -51,7 +51,7 @@ Public Class LayoutFattureTests
         Return Errori
     End Function
 
-    ' Left out: the invoice layouts SB, LT, MELLEVIA, OLMOEC, BRATALOR, ZALTAREN, MITETRO, GALDANEX, WELNOLIO, BELNEZA print the product only for
+    ' Left out: the invoice layouts SB, MELLEVIA, OLMOEC, BRATALOR, ZALTAREN, MITETRO, WELNOLIO, BELNEZA print the product only for
     ' their own row type, which the kernel's invoice row reader never gives (it maps TIPORIGA 1-5, else Prodotto); ZA01 (both) appends an EAN
     ' check digit to numeric product codes; PELSAVIASPAGNA prints with a Spanish dictionary (application.es) the installation does not hold.
     <Fact>
@@ -64,7 +64,7 @@ Public Class LayoutFattureTests
         Try
             Dim K = CInt(Altri("FatturaDaTransito", L, Altri("PreparaRigaDDT"), "FTA-0401", ""))
             Dim Errori = Stampa(L, {"BASE", "MELVERIX", "TAM", "WELDAREL", "DORDAVIO", "GERM", "GARROREL", "VALL", "BWAY", "BWEU", "BWIN", "BWSV", "BWDH", "GUMM",
-                "DORVAVIA", "EVNELIN", "PELSAVIA", "DALLEVAN", "CYVINOR", "AIR", "CHRI", "CHDE", "PWREPORT"}.ToDictionary(Function(m) m, Function(m) TipoRigaCicloAttivo.Prodotto),
+                "DORVAVIA", "EVNELIN", "PELSAVIA", "DALLEVAN", "CYVINOR", "AIR", "CHRI", "CHDE", "PWREPORT", "LT", "GALDANEX"}.ToDictionary(Function(m) m, Function(m) TipoRigaCicloAttivo.Prodotto),
                 "Operazioni", App & "3&azione=anteprimapdf&confermato=true&confermato3=true&chiavefattura=" & K, "dt_fatven_rows", K, "FTA-0401")
             Dim Kp = CInt(Altri("NuovaProforma", L, "PFA-0402"))
             Sql("INSERT INTO dt_fatpro_rows (CHIAVEFATTURA, NUMEROFATTURA, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, UMVEN, QUANTITA, QTAVEN, PREZZO, PRZVEN, PREZZOVALAZIENDA, PREZZOVENVA, VATOT, VATOTVA, CAMBIO, VALUTA, CAUSALE, CODICEIVA, INTESTATARIO, CLIENTEFATTURAZIONE, DITTA, RIFERIMENTICLIENTE) VALUES (?, 'PFA-0402', 'ART-DA1', 'Vite transito', 'PZ', 'PZ', 3, 3, 10, 10, 10, 10, 30, 30, 1, 'EUR', 'FA', 'A22', 'CLTSTA', 'CLTSTA', '01', '')", Kp)
