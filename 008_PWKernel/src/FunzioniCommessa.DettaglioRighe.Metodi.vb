@@ -3,7 +3,7 @@ Partial Public Class FunzioniCommessa
     ''' <summary>Fills a DettaglioRigaCommessa from a dt_commes_detail row (DataRow or enumerator on one): each field from the column of its name.</summary>
     Private Function RiempiStrutturaDettaglioRigaCommessa(ByVal Dati As Object) As DettaglioRigaCommessa
         Dim Riga As DataRow = If(TypeOf Dati Is DataRow, Dati, Dati.Current)
-        Dim Box As Object = New DettaglioRigaCommessa
+        Dim Box As ValueType = New DettaglioRigaCommessa
         For Each F As Reflection.FieldInfo In GetType(DettaglioRigaCommessa).GetFields()
             Dim Col As String = F.Name.ToUpper.Replace("DACONFERMARE", "DACONF")
             If Col = "UNITAMISURA" AndAlso Not Riga.Table.Columns.Contains(Col) Then Col = "UM"

@@ -144,9 +144,9 @@ Partial Public Class TelnoVan
 		JavaScript = 17
 		[Date] = 18
 		Time = 19
-		SimpliString = 20
+		SimpliString = 22
 		Xml = 21
-		FattEle = 22
+		FattEle = 20
 		PegasoToXML_AutoScout = 23
 		XML_AutoScoutToPegaso = 24
 		ASCII = 25

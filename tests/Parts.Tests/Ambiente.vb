@@ -59,6 +59,8 @@ Friend Module Ambiente
     Function Schermo(C As Control, Query As String, Optional L As StrutturaLogin = Nothing) As String
         Dim P = Host.Pagina(Of Host.Sito)("Default.aspx", Query)
         P.Session("PWLOGIN") = If(L, Login())
+        ' As the site's markup serves the screens (AutoEventWireup false): the code's Handles Me.Load runs once.
+        If TypeOf C Is TemplateControl Then GetType(TemplateControl).GetProperty("AutoEventWireup", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(C, False)
         P.Controls.Add(C)
         For Each M In {"InitRecursive", "LoadRecursive", "PreRenderRecursiveInternal"}
             Dim Mi = GetType(Control).GetMethod(M, BindingFlags.NonPublic Or BindingFlags.Instance)

@@ -89,7 +89,7 @@ Public Class FattureAltriJobsTests
             Dim F = Directory.GetFiles(Host.Root, "*.xml", SearchOption.AllDirectories).Select(Function(x) New FileInfo(x)).Where(Function(x) x.LastWriteTime >= Inizio).OrderBy(Function(x) x.LastWriteTime).LastOrDefault
             Assert.True(F IsNot Nothing AndAlso Html.Contains("mime=xml"), Html & Log())
             Dim Xml = File.ReadAllText(F.FullName)
-            Assert.True(Xml.Contains("<IdCodice>01234567897</IdCodice>") AndAlso Xml.Contains("<Descrizione>Vite transito</Descrizione>") AndAlso Xml.Contains("<ImportoTotaleDocumento>36.60</ImportoTotaleDocumento>"), Xml)
+            Assert.True(Xml.Contains("<IdCodice>01234567897</IdCodice>") AndAlso Xml.Contains("<Descrizione>Vite transito</Descrizione>") AndAlso Xml.Contains("<ImportoTotaleDocumento>36.60</ImportoTotaleDocumento>") AndAlso Xml.Contains("<Numero>FTA/0102</Numero>"), Xml)
         Finally
             Pulisci()
             Sql(TogliAzienda) : Sql("DELETE FROM pw_conf_fattele WHERE CAUSALE='FA'") : Sql("DELETE FROM an_enti_pfin WHERE CODICE=97001") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97001")

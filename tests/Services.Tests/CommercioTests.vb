@@ -49,7 +49,7 @@ Public Class CommercioTests
         Sql("DELETE FROM an_enti WHERE CODICE = 'ECOCC'")
         Sql("DELETE FROM an_modpag WHERE CODICE IN ('CC', 'PP')")
         Sql("DELETE FROM an_prod WHERE CODICE = 'TSECO1'")
-        Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, CLIENTEFATTURAZIONE, DITTA) VALUES ('ECOCC', 0, 'Cliente occasionale web', 'ECOCC', '01')")
+        Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, CLIENTEFATTURAZIONE, DITTA) VALUES ('ECOCC', 'CLIENTE', 'Cliente occasionale web', 'ECOCC', '01')")
         Sql("INSERT INTO an_modpag (CODICE, DESCRIZIONE, DITTA) VALUES ('CC', 'Carta di credito', '01'), ('PP', 'PayPal', '01')")
         Sql("INSERT INTO an_nazioni (CODICE, DESCRIZIONE, PREFISSONAZIONE2, DITTA) VALUES ('986', 'Nazione web', 'ZW', '01')")
         Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('TSECO1', 'Casco', 'NR', '01', NOW())")
@@ -84,7 +84,7 @@ Public Class CommercioTests
     Public Sub ProductionOrderStartedOnUsersMachine()
         Sql("INSERT INTO an_utenti (CODICE, UTENTE, NOME, COGNOME) VALUES ('tsecpo', 'tsecpo', 'Operatore', 'Linea')")
         Sql("INSERT INTO an_utenti_leel (CODICEUTENTE, DITTA, TIPOELEMENTO, CODICEELEMENTO) VALUES ('tsecpo', '01', 1, 'TSPOE')")
-        Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, DITTA) VALUES ('TSPOE', 0, 'Operatore linea', '01')")
+        Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, DITTA) VALUES ('TSPOE', 'DIPENDENTE', 'Operatore linea', '01')")
         Sql("INSERT INTO an_prz_impianti_daut (CODICECENTRODILAVORO, CODICEDIPENDENTE, DITTA) VALUES ('TSPOI', 'TSPOE', '01')")
         Sql("INSERT INTO an_prz_impianti (CODICE, DESCRIZIONE, FASEASSEGNATA, LINEAPRODUZIONE, DITTA) VALUES ('TSPOI', 'Banco avvitatura', 'TSPOF', 'TSPOL', '01')")
         Sql("INSERT INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIO, DITTA) VALUES ('TSPOF', 'Avvitatura', 1, '01')")
@@ -141,7 +141,7 @@ Public Class CommercioTests
     <Fact>
     Public Sub SupportTicketCreatedForUsersEntity()
         Sql("INSERT INTO an_utenti_leel (CODICEUTENTE, DITTA, TIPOELEMENTO, CODICEELEMENTO) VALUES ('pwnet', '01', 1, 'TSSPE')")
-        Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, DITTA) VALUES ('TSSPE', 0, 'Cliente assistenza', '01')")
+        Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, DITTA) VALUES ('TSSPE', 'CLIENTE', 'Cliente assistenza', '01')")
         Sql("INSERT INTO an_ticket_argo (CODICE, DESCRIZIONE, DITTA) VALUES ('TSSPA', 'Assistenza', '01')")
         Sql("INSERT INTO an_ticket_tipologia (CODICE, DESCRIZIONE, DITTA) VALUES ('TSSPT', 'Guasto', '01')")
         ' the portal's topic/type (ticket settings), its numbering TK + 5 digits, the public document type of attachments

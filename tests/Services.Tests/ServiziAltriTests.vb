@@ -61,7 +61,7 @@ Public Class ServiziAltriTests
     Public Sub ProductionDetectionEndedLoadsTheWarehouse()
         Sql("INSERT INTO an_utenti (CODICE, UTENTE, NOME, COGNOME) VALUES ('tsapo', 'tsapo', 'Operatore', 'Linea')")
         Sql("INSERT INTO an_utenti_leel (CODICEUTENTE, DITTA, TIPOELEMENTO, CODICEELEMENTO) VALUES ('tsapo', '01', 1, 'TSAOE')")
-        Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, DITTA) VALUES ('TSAOE', 0, 'Operatore linea', '01')")
+        Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, DITTA) VALUES ('TSAOE', 'DIPENDENTE', 'Operatore linea', '01')")
         Sql("INSERT INTO an_prz_impianti_daut (CODICECENTRODILAVORO, CODICEDIPENDENTE, DITTA) VALUES ('TSAOI', 'TSAOE', '01')")
         Sql("INSERT INTO an_prz_impianti (CODICE, DESCRIZIONE, FASEASSEGNATA, LINEAPRODUZIONE, DITTA) VALUES ('TSAOI', 'Banco avvitatura', 'TSAOF', 'TSAOL', '01')")
         Sql("INSERT INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIO, DITTA) VALUES ('TSAOF', 'Avvitatura', 1, '01')")
@@ -107,7 +107,7 @@ Public Class ServiziAltriTests
     <Fact>
     Public Sub ECommerceClientOrderList()
         Sql("INSERT INTO an_nazioni (CODICE, DESCRIZIONE, PREFISSONAZIONE2, DITTA) VALUES ('985', 'Nazione web', 'ZV', '01')")
-        Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, CLIENTEFATTURAZIONE, DITTA) VALUES ('E000098701', 0, 'Cliente web', 'E000098701', '01')")
+        Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, CLIENTEFATTURAZIONE, DITTA) VALUES ('E000098701', 'CLIENTE', 'Cliente web', 'E000098701', '01')")
         Sql("INSERT INTO dt_ordven_head (NUMEROORDINE, DATAORDINE, INTESTATARIO, CLIENTEFATTURAZIONE, IDESTERNO, DITTA) VALUES ('TSAOV1', 20261214, 'E000098701', 'E000098701', 'W98701', '01')")
         Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordven_head WHERE NUMEROORDINE = 'TSAOV1'"))
         Sql("INSERT INTO dt_ordven_rows (CHIAVEORDINE, CODICEARTICOLO, DESCRIZIONEARTICOLO, QUANTITA, PREZZO, PROMOZIONE, DITTA) VALUES (?, 'TSAOA', 'Casco', 2, 35, '0', '01')", K)
