@@ -29,7 +29,7 @@ Namespace PegasoMobile
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function getUsers(exclude As String) As GetResult(Of List(Of Utente))
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function getStatuses(currentState As String, closeOnly As Boolean, changeOnly As Boolean) As GetResult(Of List(Of Stato))
         <OperationContract, WebInvoke(Method:="POST", ResponseFormat:=WebMessageFormat.Json)> Function uploadProjectAttachment(requestStream As IO.Stream) As GetResult(Of Boolean)
-        <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json, BodyStyle:=WebMessageBodyStyle.WrappedRequest)> Function updateProjectAttachment(key As Integer, attachmentData As Allegato) As GetResult(Of Boolean)
+        <OperationContract, WebInvoke(Method:="POST", UriTemplate:="updateProjectAttachment?key={key}", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function updateProjectAttachment(key As Integer, attachmentData As Allegato) As GetResult(Of Boolean)
         <OperationContract, WebInvoke(Method:="POST", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function deleteProjectAttachment(key As Integer) As GetResult(Of Boolean)
         <OperationContract, WebGet(ResponseFormat:=WebMessageFormat.Json)> Function getProjectAttachments(Key As Integer) As GetResult(Of List(Of Allegato))
         <OperationContract, WebGet> Function getProjectAttachment(key As Integer) As IO.Stream
