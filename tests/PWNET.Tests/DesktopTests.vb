@@ -1,6 +1,3 @@
-Imports System.Text.RegularExpressions
-Imports TelnoVan.TelnoVan
-
 ' The desktop (017 PWNET.Desktop) hosted as Default.aspx hosts it, behind the licence: a test login (validLicense, Ambiente)
 ' of a user of its own, with one tab, one application and its access; one test per job of the dashboard.
 Public Class DesktopTests

@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports TelnoVan.TelnoVan
-
 ' What the parts' tests share: a login on the test database, SQL with parameters, screens run through Init/Load/PreRender.
 Friend Module Ambiente
     Public ReadOnly Repo As String = TrovaRepo()
@@ -29,7 +26,7 @@ Friend Module Ambiente
         End If
         Dim S = TestDb.ConnString
         Return New StrutturaLogin With {.Utente = "pwnet", .Lingua = "IT", .Azienda = "01", .GruppoAzienda = "GRP01", .Gruppo = "AMMINISTRAZIONE", .IDLogin = "L1", .SessionID = "L1_0",
-            .DBString = S, .DBAziendaString = S, .DBArchivioString = S, .DBGlobalString = S, .DBAzienda2String = S, .DBType = DBType.MySqlServer, .RootPath = Host.Root,
+            .DBString = S, .DBAziendaString = S, .DBArchivioString = S, .DBGlobalString = S, .DBAzienda2String = S, .DBType = TelnoVan.TelnoVan.DBType.MySqlServer, .RootPath = Host.Root,
             .TempPath = Path.Combine(Host.Root, "Temp"), .CultureInfo = "it-IT", .ValutaAzienda = "EUR", .NAZIONE = "IT", .ParametriAziendali = New Hashtable, .validLicense = True}
     End Function
 

@@ -1,5 +1,3 @@
-Imports TelnoVan.TelnoVan
-
 ' an_enti.TIPO holds the entity kind as text: the supplier lookup by VAT number (the one the supplier e-invoice pass runs,
 ' FunzioniFattureFornitore.AggiornaStatoNotificaConFornitoriPresenti) finds only suppliers, never a customer with that number.
 Public Class EntiTipoTests

@@ -1,5 +1,3 @@
-Imports TelnoVan.TelnoVan
-
 ' 014 labels: the other jobs of the page-2 dispatcher (Excel import, configuration states, printer redirections, job progress).
 Public Class EtichetteAltriJobsTests
     Private Shared Function Pagina2(Query As String) As String

@@ -1,5 +1,3 @@
-Imports TelnoVan.TelnoVan
-
 ' 014 labels: the jobs of the page-2 dispatcher and of the screens 5 and 6, each on its own data.
 Public Class EtichetteJobsTests
     Private Shared Function Pagina2(Query As String) As String

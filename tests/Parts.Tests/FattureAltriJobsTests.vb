@@ -1,5 +1,3 @@
-Imports TelnoVan.TelnoVan
-
 ' 001 jobs beyond the invoice card: the staging area, pro-formas, the e-invoice XML, confirming pre-invoices.
 Public Class FattureAltriJobsTests
     Private Const App = "app=GestioneFattureVendita&page="

@@ -1,5 +1,3 @@
-Imports TelnoVan.TelnoVan
-
 ' 001 jobs beyond search/card/PDF: invoice from a delivery note, editing, deleting, pro-formas.
 Public Class FattureJobsTests
     Private Shared Sub Pulisci()

@@ -1,5 +1,3 @@
-Imports TelnoVan.TelnoVan
-
 ' 001 invoice rows taken from sales-order rows (page 3 inseriscirighe): the order row's invoicing progress follows.
 Public Class FattureOrdiniTests
     Private Shared Sub Pulisci()

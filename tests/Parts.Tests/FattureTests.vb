@@ -1,5 +1,3 @@
-Imports TelnoVan.TelnoVan
-
 ' 001 sales invoices: the jobs of GestioneFattureVendita through its screens and the kernel they call.
 Public Class FattureTests
     Implements IDisposable

@@ -1,5 +1,3 @@
-Imports TelnoVan.TelnoVan
-
 ' 014 label layouts: every label type StampaEtichetta dispatches on, printed through the screen's azione stampaetichetta.
 Public Class LayoutEtichetteTests
     Implements IDisposable

@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports TelnoVan.TelnoVan
-
 ' 001 print layouts: every MODALITASTAMPA value GeneraPdfFattura (invoices) and the pro-forma preview dispatch on
 ' writes, through the screen's anteprimapdf, a PDF holding the document's number and its row's product.
 Public Class LayoutFattureTests

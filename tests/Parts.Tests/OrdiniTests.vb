@@ -1,5 +1,3 @@
-Imports TelnoVan.TelnoVan
-
 ' 006 production orders: search, card, creation and confirmation, shop-floor recordings, output declarations.
 Public Class OrdiniTests
     Implements IDisposable

@@ -1,6 +1,3 @@
-Imports System.Text.RegularExpressions
-Imports TelnoVan.TelnoVan
-
 ' The document store (FileManager stand-in) as the kernel's FunzioniDocumentale drives it.
 Public Class StandInTests
     <Fact>

@@ -1,5 +1,3 @@
-Imports TelnoVan.TelnoVan
-
 ' The PDFs the layouts write (PdfPig reads them back; kept out of Ambiente.vb, which tests/PWNET.Tests links too).
 Friend Module Pdf
     ' The text of the newest PDF written under the site root since Dopo.

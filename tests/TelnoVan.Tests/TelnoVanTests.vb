@@ -1,7 +1,3 @@
-Imports System.Data.Odbc
-Imports System.IO
-Imports TelnoVan
-
 Public Class TelnoVanTests
     Private Shared Function Utility() As TelnoVan.TelnoVan
         Return New TelnoVan.TelnoVan(Accesso())

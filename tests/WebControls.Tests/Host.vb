@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports TelnoVan.TelnoVan
-
 ' Hosts controls outside IIS: a worker request over a temp site folder, a Page bound to it, PreRender and rendering.
 Friend Module Host
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "wctest_" & Guid.NewGuid.ToString("N"))

@@ -1,8 +1,3 @@
-Imports System.Text.RegularExpressions
-Imports System.Xml
-Imports System.Web.UI.WebControls
-Imports TelnoVan.TelnoVan
-
 Public Class SelezionaDataTests
     Private Shared Function Data(Optional Prepara As Action(Of SelezionaData.SelezionaData) = Nothing) As String
         Host.Dizionario("Applications/SelezionaData/Dictionary", "calendar", "Calendario")
