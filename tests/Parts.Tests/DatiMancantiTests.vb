@@ -6,15 +6,6 @@ Public Class DatiMancantiTests
     Private Const Op = "app=GestioneOrdiniProduzione&page=2&azione="
     Private ReadOnly Base As New OrdiniJobsTests
 
-    ' The screens as their markup serves them (AutoEventWireup false): Page_Load once per request.
-    Private Class OperazioniProforma : Inherits GestioneFattureVendita.OperazioniFattureProforma
-        Protected Overrides ReadOnly Property SupportAutoEvents As Boolean = False
-    End Class
-
-    Private Class OperazioniFatture : Inherits GestioneFattureVendita.OperazioniFatture
-        Protected Overrides ReadOnly Property SupportAutoEvents As Boolean = False
-    End Class
-
     Public Sub Dispose() Implements IDisposable.Dispose
         Sql("DELETE FROM dt_label_pallet WHERE PALLETID='PLT-DM1'") : Sql("DELETE FROM dt_ordprz_detreport WHERE LINEAPRODUZIONE='LTST'")
         Base.Dispose()
@@ -71,7 +62,7 @@ Public Class DatiMancantiTests
             Altri("PreparaRigaDDT")
             Sql("INSERT INTO an_vocidispesa (CODICE, DESCRIZIONE, ASSOGGETTAMENTOIVAVENDITA, DITTA) VALUES ('TRDM', 'Trasporto prova', 'A22', '01')")
             Dim K = CInt(Altri("NuovaProforma", L, "PFA-0204"))
-            Dim Html = Schermo(New OperazioniProforma, "app=GestioneFattureVendita&page=10&azione=inseriscirigaliberaproforma&confermato=true&confermatoblk=true&chiavefattura=" & K & "&tiporiga=2&prodotto=TRDM&prezzo=25&iva=A22", L)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, "app=GestioneFattureVendita&page=10&azione=inseriscirigaliberaproforma&confermato=true&confermatoblk=true&chiavefattura=" & K & "&tiporiga=2&prodotto=TRDM&prezzo=25&iva=A22", L)
             Assert.True(CStr(Sql("SELECT CONCAT(DESCRIZIONEARTICOLO, '|', PREZZO) FROM dt_fatpro_rows WHERE CHIAVEFATTURA=?", K) & "") = "Trasporto prova|25.000000", Html & Log())
         Finally
             Altri("Pulisci") : Sql("DELETE FROM an_vocidispesa WHERE CODICE='TRDM'")
@@ -84,7 +75,7 @@ Public Class DatiMancantiTests
         Dim L = Altri("LoginAltri")
         Try
             Altri("PreparaRigaDDT")
-            Dim Html = Schermo(New OperazioniFatture, "app=GestioneFattureVendita&page=3&azione=fatturazionedimassa&confermato=windowelenco&datada=20240301&dataa=20240331", L)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, "app=GestioneFattureVendita&page=3&azione=fatturazionedimassa&confermato=windowelenco&datada=20240301&dataa=20240331", L)
             Assert.True(Html.Contains("Cliente Altri Srl"), Html & Log())
         Finally
             Altri("Pulisci")

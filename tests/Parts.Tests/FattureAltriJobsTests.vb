@@ -2,14 +2,6 @@
 Public Class FattureAltriJobsTests
     Private Const App = "app=GestioneFattureVendita&page="
 
-    ' The screens as their markup serves them (AutoEventWireup false): Page_Load once per request.
-    Private Class Operazioni : Inherits GestioneFattureVendita.OperazioniFatture
-        Protected Overrides ReadOnly Property SupportAutoEvents As Boolean = False
-    End Class
-    Private Class OperazioniProforma : Inherits GestioneFattureVendita.OperazioniFattureProforma
-        Protected Overrides ReadOnly Property SupportAutoEvents As Boolean = False
-    End Class
-
     Private Shared Sub Pulisci()
         Sql("DELETE r FROM dt_fatven_rows r JOIN dt_fatven_head h ON h.CHIAVE=r.CHIAVEFATTURA WHERE h.INTESTATARIO='CLTSTA'") : Sql("DELETE FROM dt_fatven_head WHERE INTESTATARIO='CLTSTA'") : Sql("DELETE FROM dt_fatven_tran WHERE INTESTATARIO='CLTSTA'") : Sql("DELETE r FROM dt_fatpro_rows r JOIN dt_fatpro_head h ON h.CHIAVE=r.CHIAVEFATTURA WHERE h.INTESTATARIO='CLTSTA'") : Sql("DELETE FROM dt_fatpro_head WHERE INTESTATARIO='CLTSTA'")
         Sql("DELETE FROM dt_ddtven_rows WHERE NUMERODDT='DDTA/1'") : Sql("DELETE FROM dt_ddtven_head WHERE NUMERODDT='DDTA/1'") : Sql("DELETE FROM an_enti WHERE CODICE='CLTSTA'") : Sql("DELETE FROM an_enti_indi WHERE ELEMENTO='CLTSTA'") : Sql("DELETE FROM an_causaliven WHERE CODICE='FA'") : Sql("DELETE FROM an_causalicont WHERE CODICE='FA'")
@@ -38,7 +30,7 @@ Public Class FattureAltriJobsTests
 
     ' A pro-forma made through its header window (the blocks' confirmation re-posts with confermatoblk=true); returns its key.
     Private Shared Function NuovaProforma(L As StrutturaLogin, Numero As String) As Integer
-        Schermo(New OperazioniProforma, App & "10&azione=creafatturaproforma&confermato=true&confermatoblk=true&intestatario=CLTSTA&numerofattura=" & Numero & "&datafattura=20240316&causale=FA&valuta=EUR&cambio=1&modalitapagamento=TSTAB&datadecorrenza=0", L)
+        Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=creafatturaproforma&confermato=true&confermatoblk=true&intestatario=CLTSTA&numerofattura=" & Numero & "&datafattura=20240316&causale=FA&valuta=EUR&cambio=1&modalitapagamento=TSTAB&datadecorrenza=0", L)
         Dim K = Sql("SELECT MAX(CHIAVE) FROM dt_fatpro_head WHERE NUMEROFATTURA=? AND INTESTATARIO='CLTSTA'", Numero)
         Return If(IsDBNull(K), 0, CInt(K))
     End Function
@@ -50,8 +42,8 @@ Public Class FattureAltriJobsTests
 
     ' Staged rows (page 3 inseriscirigheintransito from the delivery note row) turned into invoice Numero by the screen; returns its key.
     Private Shared Function FatturaDaTransito(L As StrutturaLogin, Kr As Integer, Numero As String, Optional Extra As String = "") As Integer
-        Schermo(New Operazioni, App & "3&azione=inseriscirigheintransito&confermatomese=true&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR&chiavirigheddt=" & Kr, L)
-        Schermo(New Operazioni, App & "3&azione=trasformarighefatturaintransito&confermato=true&intestatario=CLTSTA&cliefatt=CLTSTA&rifcliesped=CLTSTA&causale=FA&valuta=EUR&numerofattura=" & Numero & "&datafattura=20240315&modalitapagamento=TSTAB&cambio=1&datadecorrenza=0" & Extra, L)
+        Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=inseriscirigheintransito&confermatomese=true&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR&chiavirigheddt=" & Kr, L)
+        Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=trasformarighefatturaintransito&confermato=true&intestatario=CLTSTA&cliefatt=CLTSTA&rifcliesped=CLTSTA&causale=FA&valuta=EUR&numerofattura=" & Numero & "&datafattura=20240315&modalitapagamento=TSTAB&cambio=1&datadecorrenza=0" & Extra, L)
         Dim K = Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA=?", Numero)
         Return If(IsDBNull(K), 0, CInt(K))
     End Function
@@ -60,11 +52,11 @@ Public Class FattureAltriJobsTests
     Public Sub StagedRowsBecomeAnInvoice()
         Try
             Dim L = LoginAltri(), Kr = PreparaRigaDDT()
-            Dim Html = Schermo(New Operazioni, App & "3&azione=inseriscirigheintransito&confermatomese=true&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR&chiavirigheddt=" & Kr, L)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=inseriscirigheintransito&confermatomese=true&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR&chiavirigheddt=" & Kr, L)
             Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatven_tran WHERE INTESTATARIO='CLTSTA' AND STATO=''")) = 1, Html & Log())
             Html = Schermo(New GestioneFattureVendita.AreaTransitoRigheFattura, App & "4&azione=caricatabella&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR", L)
             Assert.True(Html.Contains("ART-DA1 - Vite transito"), Html & Log())
-            Html = Schermo(New Operazioni, App & "3&azione=trasformarighefatturaintransito&confermato=true&intestatario=CLTSTA&cliefatt=CLTSTA&rifcliesped=CLTSTA&causale=FA&valuta=EUR&numerofattura=FTA/0101&datafattura=20240315&modalitapagamento=TSTAB&cambio=1&datadecorrenza=0", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=trasformarighefatturaintransito&confermato=true&intestatario=CLTSTA&cliefatt=CLTSTA&rifcliesped=CLTSTA&causale=FA&valuta=EUR&numerofattura=FTA/0101&datafattura=20240315&modalitapagamento=TSTAB&cambio=1&datadecorrenza=0", L)
             Dim Kf = Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA='FTA/0101'")
             Assert.True(Not IsDBNull(Kf), Html & Log())
             Assert.Equal(30D, CDec(Sql("SELECT SUM(QUANTITA * PREZZO) FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", Kf)))
@@ -83,7 +75,7 @@ Public Class FattureAltriJobsTests
             Sql("UPDATE an_aziende SET PARTITAIVA='01234567890', CODICEFISCALE='01234567890', INDIRIZZO='Via Roma 1', CAP='20100', CITTA='Milano', PROVINCIA='MI', REGIMEFISCALE='RF01' WHERE CODICE='01'")
             Sql("INSERT INTO an_enti_pfin (CODICE, TIPOELEMENTO, ELEMENTO, PAPR, CODDESTFATEL, NOTE, DITTA) VALUES (97001, 'CLIENTE', 'CLTSTA', 0, 'ABC1234', '', '01')") : Sql("INSERT INTO an_enti_blk (CODICE, TIPOELEMENTO, ELEMENTO, NOTABLK, NOTAIMP, NOTABLKAUTO, DITTA) VALUES (97001, 'CLIENTE', 'CLTSTA', '', '', '', '01')")
             Dim Inizio = Now.AddSeconds(-1)
-            Dim Html = Schermo(New Operazioni, App & "3&azione=anteprimaxml&confermato3=true&chiavefattura=" & K, L)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=anteprimaxml&confermato3=true&chiavefattura=" & K, L)
             Dim F = Directory.GetFiles(Host.Root, "*.xml", SearchOption.AllDirectories).Select(Function(x) New FileInfo(x)).Where(Function(x) x.LastWriteTime >= Inizio).OrderBy(Function(x) x.LastWriteTime).LastOrDefault
             Assert.True(F IsNot Nothing AndAlso Html.Contains("mime=xml"), Html & Log())
             Dim Xml = File.ReadAllText(F.FullName)
@@ -110,7 +102,7 @@ Public Class FattureAltriJobsTests
         Try
             Dim L = LoginAltri() : PreparaRigaDDT()
             Dim K = NuovaProforma(L, "PFA-0202")
-            Dim Html = Schermo(New OperazioniProforma, App & "10&azione=modificatestataproforma&confermato=true&chiavefattura=" & K & "&intestatario=CLTSTA&numerofattura=PFA-0202&datafattura=20240318&causale=FA&valuta=EUR&cambio=1&modalitapagamento=TSTAB&datadecorrenza=0&tempiconsegna=Entro 10 giorni", L)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=modificatestataproforma&confermato=true&chiavefattura=" & K & "&intestatario=CLTSTA&numerofattura=PFA-0202&datafattura=20240318&causale=FA&valuta=EUR&cambio=1&modalitapagamento=TSTAB&datadecorrenza=0&tempiconsegna=Entro 10 giorni", L)
             Assert.True(CStr(Sql("SELECT TEMPICONSEGNA FROM dt_fatpro_head WHERE CHIAVE=?", K)) = "Entro 10 giorni", Html & Log())
             Html = Schermo(New GestioneFattureVendita.SchedaFatturaProforma, App & "9&azione=caricatabellatestata&chiavefattura=" & K, L)
             Assert.True(Html.Contains("PFA-0202") AndAlso Html.Contains("18/03/2024"), Html & Log())
@@ -128,7 +120,7 @@ Public Class FattureAltriJobsTests
             Dim Html = Schermo(New GestioneFattureVendita.RicercaFattureProforma, App & "8&azione=showtable&findnumerofattura=PFA-0203", L)
             Assert.True(Html.Contains("PFA-0203") AndAlso Html.Contains("chiavefattura=" & K), Html & Log())
             Dim Inizio = Now.AddSeconds(-1)
-            Schermo(New OperazioniProforma, App & "10&azione=anteprimapdf&confermato=true&chiavefattura=" & K, L)
+            Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=anteprimapdf&confermato=true&chiavefattura=" & K, L)
             Dim Testo = TestoPdf(Inizio)
             Assert.True(Testo.Contains("PFA-0203") AndAlso Testo.Contains("Cliente Altri Srl"), Testo & Log())
         Finally
@@ -143,7 +135,7 @@ Public Class FattureAltriJobsTests
             Dim L = LoginAltri()
             Dim K = FatturaDaTransito(L, PreparaRigaDDT(), "0301", "&prefattura=true&sezione=prefatture")
             Assert.True(K > 0 AndAlso CInt(Sql("SELECT PREFATTURA FROM dt_fatven_head WHERE CHIAVE=?", K)) = 1, Log())
-            Dim Html = Schermo(New Operazioni, App & "3&azione=confermaprefatture&confermato=true&listachiavifatt=" & K & "&datanuovafattura=20240320", L)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=confermaprefatture&confermato=true&listachiavifatt=" & K & "&datanuovafattura=20240320", L)
             Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatven_head WHERE CHIAVE=? AND DATAFATTURA=20240320 AND NUMEROFATTURA LIKE 'FTA/%' AND PREFATTURA=0", K)) = 1, Html & Log())
         Finally
             Pulisci()

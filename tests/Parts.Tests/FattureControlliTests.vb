@@ -2,11 +2,6 @@
 Public Class FattureControlliTests
     Private Const App = "app=GestioneFattureVendita&page="
 
-    ' The screen as its markup serves it (AutoEventWireup false): Page_Load once per request.
-    Private Class Operazioni : Inherits GestioneFattureVendita.OperazioniFatture
-        Protected Overrides ReadOnly Property SupportAutoEvents As Boolean = False
-    End Class
-
     Private Shared Sub Pulisci()
         Sql("DELETE r FROM dt_fatven_rows r JOIN dt_fatven_head h ON h.CHIAVE=r.CHIAVEFATTURA WHERE h.INTESTATARIO='CLTSTH'") : Sql("DELETE FROM dt_fatven_head WHERE INTESTATARIO='CLTSTH'") : Sql("DELETE FROM dt_fatven_tran WHERE INTESTATARIO='CLTSTH'")
         Sql("DELETE FROM dt_ddtven_rows WHERE NUMERODDT='DDTH/1'") : Sql("DELETE FROM dt_ddtven_head WHERE NUMERODDT='DDTH/1'") : Sql("DELETE FROM an_enti WHERE CODICE='CLTSTH'") : Sql("DELETE FROM an_enti_indi WHERE ELEMENTO='CLTSTH'") : Sql("DELETE FROM an_causaliven WHERE CODICE='FH'") : Sql("DELETE FROM an_causalicont WHERE CODICE='FH'")
@@ -34,8 +29,8 @@ Public Class FattureControlliTests
             Sql("INSERT INTO dt_ddtven_rows (CHIAVEDDT, NUMERODDT, DATADDT, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, UMVEN, QUANTITA, QTAVEN, PREZZO, PRZVEN, CAMBIO, VALUTA, CAUSALE, CODICEIVA, ELEMENTO, CLIENTEFATTURAZIONE, AVANZAMENTOFATTURAZIONE, TIPORIGA, DITTA) VALUES (?, 'DDTH/1', 20240310, 'ART-DH1', 'Vite controlli', 'PZ', 'PZ', 3, 3, 10, 10, 1, 'EUR', 'FH', 'H22', 'CLTSTH', 'CLTSTH', 'N', 1, '01')", Kd)
             Dim Kr = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ddtven_rows WHERE CHIAVEDDT=?", Kd))
             Dim L = Login() : L.NazioneAzienda = "977" : L.IVAAzienda = "H22"
-            Schermo(New Operazioni, App & "3&azione=inseriscirigheintransito&confermatomese=true&intestatario=CLTSTH&cliefatt=CLTSTH&causale=FH&valuta=EUR&chiavirigheddt=" & Kr, L)
-            Dim Html = Schermo(New Operazioni, App & "3&azione=trasformarighefatturaintransito&confermato=true&intestatario=CLTSTH&cliefatt=CLTSTH&rifcliesped=CLTSTH&causale=FH&valuta=EUR&numerofattura=FTH/0101&datafattura=20240315&modalitapagamento=TSTHB&cambio=1&datadecorrenza=0", L)
+            Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=inseriscirigheintransito&confermatomese=true&intestatario=CLTSTH&cliefatt=CLTSTH&causale=FH&valuta=EUR&chiavirigheddt=" & Kr, L)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=trasformarighefatturaintransito&confermato=true&intestatario=CLTSTH&cliefatt=CLTSTH&rifcliesped=CLTSTH&causale=FH&valuta=EUR&numerofattura=FTH/0101&datafattura=20240315&modalitapagamento=TSTHB&cambio=1&datadecorrenza=0", L)
             Assert.True(Not IsDBNull(Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA='FTH/0101'")), Html & Log())
             Assert.Equal("C", CStr(Sql("SELECT AVANZAMENTOFATTURAZIONE FROM dt_ddtven_rows WHERE CHIAVE=?", Kr)))
         Finally

@@ -8,7 +8,8 @@ Public Class LayoutFattureTests
         Return GetType(FattureAltriJobsTests).GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
     End Function
     Private Shared Function Screen(Nome As String) As Control
-        Return CType(Activator.CreateInstance(GetType(FattureAltriJobsTests).GetNestedType(Nome, BindingFlags.NonPublic)), Control)
+        If Nome = "Operazioni" Then Return New GestioneFattureVendita.OperazioniFatture
+        Return New GestioneFattureVendita.OperazioniFattureProforma
     End Function
 
     ' The PDF the preview opens (fileviewer.aspx?file=<encrypted path>&mime=pdf), as text.

@@ -1,10 +1,6 @@
 ' The row kinds of sales documents as the program numbers them (TipoRigaCicloAttivo): a product row is 1, the value that
 ' the row windows post for "classica" and that the readers filtering TIPORIGA=1 look for.
 Public Class TipoRigaTests
-    Private Class OperazioniProforma : Inherits GestioneFattureVendita.OperazioniFattureProforma
-        Protected Overrides ReadOnly Property SupportAutoEvents As Boolean = False
-    End Class
-
     Private Shared Function Altri(Nome As String, ParamArray Valori As Object()) As Object
         Return GetType(FattureAltriJobsTests).GetMethod(Nome, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, Valori)
     End Function
@@ -16,7 +12,7 @@ Public Class TipoRigaTests
         Try
             Altri("PreparaRigaDDT")
             Dim K = CInt(Altri("NuovaProforma", L, "PFA-0205"))
-            Dim Html = Schermo(New OperazioniProforma, "app=GestioneFattureVendita&page=10&azione=inseriscirigaliberaproforma&confermato=true&confermatoblk=true&chiavefattura=" & K & "&tiporiga=1&prodotto=ART-DA1&quantita=2&prezzo=10&iva=A22", L)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, "app=GestioneFattureVendita&page=10&azione=inseriscirigaliberaproforma&confermato=true&confermatoblk=true&chiavefattura=" & K & "&tiporiga=1&prodotto=ART-DA1&quantita=2&prezzo=10&iva=A22", L)
             Html = Schermo(New GestioneFattureVendita.RicercaRigheFatturaProforma, "app=GestioneFattureVendita&page=11&azione=caricatabella&cercanumerofattura=PFA-0205", L)
             Assert.True(Html.Contains("ART-DA1 - Vite transito") AndAlso Html.Contains("codice=ART-DA1"), Html & Log())
         Finally
