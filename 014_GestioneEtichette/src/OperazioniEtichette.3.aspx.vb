@@ -51,12 +51,12 @@ Partial Public Class OperazioniEtichette
             ' and nothing is logged.
             Select Case Request("tiporigariferimento")
                 Case 1
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.Ordini, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.DDTFornitore, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
 
                 Case 2
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.OrdiniProduzione, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.AllestimentiVendita, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
 
@@ -65,23 +65,23 @@ Partial Public Class OperazioniEtichette
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 4
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.FatturaDifferita, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.PackingList, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 5
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.BuonoCommessa, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.FatturaVendita, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 6
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.MovimentiInterni, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.ProduzioneInterna, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 7
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.DichiarazioneDiProduzione, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.Inventario, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 8
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.Inventario, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_InSospeso_DaRiferimento(TipoRiferimento.MovimentiMagazzino, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 4
@@ -144,12 +144,12 @@ Partial Public Class OperazioniEtichette
 
             Select Case Request("tiporigariferimento")
                 Case 1
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.Ordini, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.DDTFornitore, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
 
                 Case 2
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.OrdiniProduzione, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.AllestimentiVendita, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
 
@@ -158,23 +158,23 @@ Partial Public Class OperazioniEtichette
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 4
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.FatturaDifferita, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.PackingList, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 5
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.BuonoCommessa, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.FatturaVendita, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 6
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.MovimentiInterni, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.ProduzioneInterna, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 7
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.DichiarazioneDiProduzione, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.Inventario, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 8
-                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.Inventario, rigariferimento, tabattuale) Then
+                    If Not FunzioniEtichette.EliminaEtichetteTipo_DaRiferimento(TipoRiferimento.MovimentiMagazzino, rigariferimento, tabattuale) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 4
@@ -252,12 +252,12 @@ Partial Public Class OperazioniEtichette
             ' type. Other values delete nothing and log nothing.
             Select Case Request("tiporigariferimento")
                 Case 1
-                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.Ordini, rigariferimento) Then
+                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.DDTFornitore, rigariferimento) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
 
                 Case 2
-                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.OrdiniProduzione, rigariferimento) Then
+                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.AllestimentiVendita, rigariferimento) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
 
@@ -266,23 +266,23 @@ Partial Public Class OperazioniEtichette
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 4
-                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.FatturaDifferita, rigariferimento) Then
+                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.PackingList, rigariferimento) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 5
-                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.BuonoCommessa, rigariferimento) Then
+                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.FatturaVendita, rigariferimento) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 6
-                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.MovimentiInterni, rigariferimento) Then
+                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.ProduzioneInterna, rigariferimento) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 7
-                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.DichiarazioneDiProduzione, rigariferimento) Then
+                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.Inventario, rigariferimento) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 8
-                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.Inventario, rigariferimento) Then
+                    If Not FunzioniEtichette.EliminaEtichette_InSospeso_DaRiferimento(TipoRiferimento.MovimentiMagazzino, rigariferimento) Then
                         Throw New Exception("er_EliminaEtichette_InSospeso_DaRiferimento")
                     End If
                 Case 4

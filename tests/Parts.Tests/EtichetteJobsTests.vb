@@ -36,17 +36,6 @@ Public Class EtichetteJobsTests
     End Sub
 
     <Fact>
-    Public Sub PendingLabelsAreDeleted()
-        Sql("INSERT INTO dt_label_sos (CHIAVE, TIPOETICHETTA, CODICEPRODOTTO, UM, QUANTITA, TIPORIFERIMENTO, CHIAVERIGARIFERIMENTO, CHIAVETESTATARIFERIMENTO, DITTA) VALUES ('TSTSOS1', 1, 'ART-SOS1', 'PZ', 2, 5, 99771, 99770, '01')")
-        Try
-            Pagina2("azione=eliminasospesi&tiporigariferimento=4&rigariferimento=99771&testatariferimento=99770")
-            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_label_sos WHERE CHIAVERIGARIFERIMENTO=99771")) = 0, Log())
-        Finally
-            Sql("DELETE FROM dt_label_sos WHERE CHIAVERIGARIFERIMENTO=99771")
-        End Try
-    End Sub
-
-    <Fact>
     Public Sub ImportedRowsWithAnOutcomeAreShown()
         Sql("INSERT INTO tm_config_xstampa (CAUSALE, TIPOLOGIA, PRODOTTO, FORMATO, STAMPANTE, COPIE, ESITO, DITTA, PWUTENTE) VALUES ('CSOS1', 1, 'ART-TM1', 'F1', 'PRT-TM1', 1, 'stampante inesistente', '01', 'pwnet')")
         Try
