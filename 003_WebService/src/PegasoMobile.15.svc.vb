@@ -312,7 +312,7 @@ Partial Public Class PegasoMobile
             End If
 
             If Not ff.AssegnaECoinvolgiSuTicket(DB, tr, CStr(lTicket.Chiave), assign.assignedUser, "", lTicket.UtentiCoinvolti.Split(","c),
-                                                lStatoPrj, False, Nothing, "", Nothing, Nothing) Then
+                                                lStatoPrj, False, New String() {}, "", Nothing, Nothing) Then
                 oStatusCode = HttpStatusCode.InternalServerError
                 Throw New Exception("Error on project assign operation")
             End If
