@@ -1064,7 +1064,7 @@ Partial Public Class FunzioniHR
         Rilasciata
         NonApprovata
         Approvata
-        Richiesto = InAttesa : Inviato = Rilasciata : Rilasciato = Rilasciata : Approvato = Approvata : Rifiutato = NonApprovata
+        Richiesto = InAttesa : Inviato = Rilasciata : Rilasciato = InAttesa : Approvato = Approvata : Rifiutato = NonApprovata
         Requested = InAttesa : Approved = Approvata : Rejected = NonApprovata
     End Enum
 
