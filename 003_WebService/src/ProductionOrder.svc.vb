@@ -647,7 +647,7 @@ Public Class ProductionOrder
             dbDataTran.Commit()
             dbDataTran = dbData.BeginTransaction()
 
-            Dim ChiaveVersamento As Integer = FunzioniOrdiniProduzione.InserisciVersamentoProduzione(dbData, dbDataTran, ObjRil.Chiave, QtaVersata, 0, QtaDifettosita, New Hashtable(), New Hashtable(), True, True, True, False, False, Nothing)
+            Dim ChiaveVersamento As Integer = FunzioniOrdiniProduzione.InserisciVersamentoProduzione(dbData, dbDataTran, ObjRil.Chiave, QtaVersata - QtaDifettosita, 0, QtaDifettosita, New Hashtable(), New Hashtable(), True, True, True, False, False, Nothing)
             If ChiaveVersamento <= 0 Then
                 Throw New Exception("er_InserisciVersamentoProduzione")
             End If
