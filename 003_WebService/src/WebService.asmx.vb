@@ -415,8 +415,8 @@ Public Function MoveSite(Item As ManualHandlingItem) As String Implements IWareh
                                   0,
                                   RigaPickingList.LotKey,
                                   False,
-                                  RigaPickingList.OriginWarehouse,
-                                  RigaPickingList.DestinationWarehouse,
+                                  RigaPickingList.OriginSiteCode,
+                                  RigaPickingList.DestinationSiteCode,
                                   RigaPickingList.OriginWarehouse
                                   )
                 If (ChiaveNuovaRiga <= 0) Then
