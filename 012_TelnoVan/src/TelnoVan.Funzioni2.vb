@@ -15,11 +15,11 @@ Partial Public Class TelnoVan
 	''' <summary>
 	''' Reads the dictionary file Percorso\Nome.lingua (e.g. Dictionary\application.it): an XML file whose root holds one
 	''' element per key, &lt;item key="k"&gt;value&lt;/item&gt; or &lt;k&gt;value&lt;/k&gt; (a value attribute wins over the text).
-	''' Nothing when the file is missing or unreadable.
+	''' Empty when the file is missing (callers fall back to the key), Nothing when it is unreadable.
 	''' </summary>
 	Public Function GetDictionary(ByVal Lingua As String, ByVal Percorso As String, Optional ByVal Nome As String = "application") As Dictionary(Of String, String)
 		Dim File_ As String = Path.Combine(PercorsoLocale(Percorso), Nome & "." & (Lingua & "").Trim.ToLower)
-		If Not File.Exists(File_) Then Return Nothing
+		If Not File.Exists(File_) Then Return New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 		Return GetDictionary(File_)
 	End Function
 
@@ -42,11 +42,11 @@ Partial Public Class TelnoVan
 		End Try
 	End Function
 
-	''' <summary>First dictionary found among Lingue, in order; LinguaTrovata receives its language.</summary>
+	''' <summary>First dictionary with words among Lingue, in order; LinguaTrovata receives its language.</summary>
 	Public Function GetDictionaryWithFallBack(ByVal Lingue As String(), ByVal Percorso As String, ByRef LinguaTrovata As String, Optional ByVal Nome As String = "application") As Dictionary(Of String, String)
 		For Each L As String In Lingue
 			Dim Diz As Dictionary(Of String, String) = GetDictionary(L, Percorso, Nome)
-			If Diz IsNot Nothing Then
+			If Diz IsNot Nothing AndAlso Diz.Count > 0 Then
 				LinguaTrovata = L
 				Return Diz
 			End If

@@ -55,7 +55,7 @@ Public Class TelnoVanTests
         Dim D = Utility().GetDictionary("IT", Cartella, "application")
         Assert.Equal("Ciao", D("saluto"))
         Assert.Equal("Fatture", D("TITOLO"))
-        Assert.Null(Utility().GetDictionary("en", Cartella, "application"))
+        Assert.Empty(Utility().GetDictionary("en", Cartella, "application"))
         Directory.Delete(Cartella, True)
     End Sub
 
