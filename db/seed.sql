@@ -81,3 +81,5 @@ INSERT INTO an_ticket_stati_default (ARGOMENTO, TIPO, DEFINIZIONE, NUOVO, ASSEGN
   SELECT '', '', 'DEF', 'NUO', 'ASS', 'PAU', 'INC', 'CHI', 'CPO', 'CNE', 'RIA' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_ticket_stati_default);
 -- the company's nation as the numeric nation code the kernel reads (82: Italy), as for the customers
 UPDATE an_aziende SET NAZIONE = '82' WHERE CODICE = '01' AND NAZIONE = 'IT';
+-- 003 MktPlatform: the supplier person types (natural person, legal person, private person with a tax code)
+INSERT IGNORE INTO an_enti_pfg (CODICE, DESCRIZIONE) VALUES ('F', 'Persona fisica'), ('G', 'Persona giuridica'), ('P', 'Privato con codice fiscale');
