@@ -77,7 +77,7 @@ Partial Public Class AssegnaParametriMacchine
 
             GeneraUrl(url, True, True, True, True)
 
-            Script.InnerHtml = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container1") & "") & "','POST');"
+            Script.InnerHtml = "AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request("container1") & "") & "','POST');"
             Me.Controls.Add(Script)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)

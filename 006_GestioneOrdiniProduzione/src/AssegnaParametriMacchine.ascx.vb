@@ -122,9 +122,9 @@ Partial Public Class AssegnaParametriMacchine
 
                         Call GeneraUrl(url, True, True, True, True)
                         Dim myScript As New HtmlControls.HtmlGenericControl("Script")
-                        ' JavaScriptStringEncode is needed because both the URL and the container
-                        ' name go inside single-quoted JavaScript literals.
-                        myScript.InnerHtml = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
+                        ' The URL goes in as GeneraUrl builds it (its '+ ... +' pieces close the
+                        ' literal); the container name is encoded for the single-quoted literal.
+                        myScript.InnerHtml = "AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
                         Me.Controls.Add(myScript)
                     Else
                         Call GeneraWindowAbbinamento_Parametri()
@@ -143,7 +143,7 @@ Partial Public Class AssegnaParametriMacchine
                             url &= "&chiavecombinazione=" & Request("chiavecombinazione")
                             Call GeneraUrl(url, True, True, True, True)
                             Dim myScript As New HtmlControls.HtmlGenericControl("Script")
-                            myScript.InnerHtml = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
+                            myScript.InnerHtml = "AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
                             Me.Controls.Add(myScript)
                         Else
                             Call GeneraWindowAbbinamento_Parametri()
