@@ -240,10 +240,9 @@ Partial Public Class AssegnaParametriMacchine
                         If (Request("valorenumerico1") IsNot Nothing AndAlso Request("valorenumerico1") <> "") Then
                             CasellaTesto.Text = Request("valorenumerico1")
                         ElseIf (Request("azione") IsNot Nothing AndAlso Request("azione") = "modificaparametro") Then
-                            ' Stored numbers are shown rounded to NumeroDecimali. For example,
-                            ' 12.3456 with 2 decimals shows as 12.35. The tolerance below is
-                            ' rounded to the specification's own Decimali instead.
-                            CasellaTesto.Text = Math.Round(ParametroTrovato.ValoreNumerico1, NumeroDecimali)
+                            ' Stored numbers are shown rounded to the parameter's own Decimali, as
+                            ' the tolerance below. For example, 12.3456 with 2 decimals shows as 12.35.
+                            CasellaTesto.Text = Math.Round(ParametroTrovato.ValoreNumerico1, ParametroTrovato.Decimali)
                         End If
 
                         cella.Controls.Add(CasellaTesto)
@@ -264,7 +263,7 @@ Partial Public Class AssegnaParametriMacchine
                             If (Request("valorenumerico2") IsNot Nothing AndAlso Request("valorenumerico2") <> "") Then
                                 CasellaTesto2.Text = Request("valorenumerico2")
                             ElseIf (Request("azione") IsNot Nothing AndAlso Request("azione") = "modificaparametro") Then
-                                CasellaTesto2.Text = Math.Round(ParametroTrovato.ValoreNumerico2, NumeroDecimali)
+                                CasellaTesto2.Text = Math.Round(ParametroTrovato.ValoreNumerico2, ParametroTrovato.Decimali)
                             End If
 
                             cella.Controls.Add(CasellaTesto2)
