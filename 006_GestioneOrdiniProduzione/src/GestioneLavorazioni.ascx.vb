@@ -923,9 +923,9 @@ Public Class GestioneLavorazioni
 
             ' This must use the same test as the first product-code step, so that IElencoChiavi
             ' has been filled whenever it is used. With no matching orders the list is empty and
-            ' the clause becomes IN ('').
+            ' the clause becomes IN (NULL), which matches nothing.
             If String.Concat(Request("cercacodice")) <> "" Then
-                ElencoRighe &= " AND CHIAVEORDINE IN ('" & IElencoChiavi.Replace(",", "','") & "')"
+                ElencoRighe &= " AND CHIAVEORDINE IN (" & If(IElencoChiavi = "", "NULL", "'" & IElencoChiavi.Replace(",", "','") & "'") & ")"
             End If
 
             If String.Concat(Request("cercacentrodilavoro")).Trim <> "" Then
@@ -952,7 +952,7 @@ Public Class GestioneLavorazioni
             If Utility.IsDate(Request("cercadataa")) Then
                 ' The bound is shifted to the day after the chosen date, which widens the range by
                 ' one day at its end.
-                ElencoRighe &= " AND DATAORAFINE<=" & Date.ParseExact(Request("cercadataa"), "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).AddDays(1).ToString("yyyyMMdd")
+                ElencoRighe &= " AND (DATAORAFINE IS NULL OR DATAORAFINE<=" & Date.ParseExact(Request("cercadataa"), "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).AddDays(1).ToString("yyyyMMdd") & ")"
             Else
                 ' senza una data valida non visualizzo nulla
                 If String.Concat(Request("tab")) <> "anomalie" Then
@@ -960,11 +960,11 @@ Public Class GestioneLavorazioni
                 End If
             End If
 
-            ' Anomalies are entries still open (DATAORAFINE=0) or whose start is after their end.
+            ' Anomalies are entries still open (DATAORAFINE NULL, as the kernel stores it, or 0) or whose start is after their end.
             ' This filter is added on top of the date range whenever valid dates are sent.
             If String.Concat(Request("tab")) = "anomalie" Then
                 ' aggiungo solo quelli rimasti aperti o con le date incoerenti
-                ElencoRighe &= " AND (DATAORAFINE=0 OR DATAORAINIZIO>DATAORAFINE)"
+                ElencoRighe &= " AND (DATAORAFINE IS NULL OR DATAORAFINE=0 OR DATAORAINIZIO>DATAORAFINE)"
 
             End If
 

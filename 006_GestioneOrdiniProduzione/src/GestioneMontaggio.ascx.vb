@@ -793,15 +793,15 @@ Public Class GestioneMontaggio
                 ' The upper bound is moved one day on so that records ending during the "to" day
                 ' still match. A "to" value on the last day of a month becomes the first of the
                 ' next month.
-                Query = Query & " AND DATAORAFINE<=" & System.DateTime.ParseExact(Request("cercadataa"), "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).AddDays(1).ToString("yyyyMMdd")
+                Query = Query & " AND (DATAORAFINE IS NULL OR DATAORAFINE<=" & System.DateTime.ParseExact(Request("cercadataa"), "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).AddDays(1).ToString("yyyyMMdd") & ")"
             Else
                 If (Request("tab") & "") <> "anomalie" Then RecordNonTrovato = "at_vuotodata"
             End If
 
             If (Request("tab") & "") = "anomalie" Then
-                ' Anomalies are records with no end (DATAORAFINE=0) or ending before they start.
-                ' The date filters above still apply when their values are valid.
-                Query = Query & " AND (DATAORAFINE=0 OR DATAORAINIZIO>DATAORAFINE)"
+                ' Anomalies are records with no end (DATAORAFINE NULL, as the kernel stores it, or 0)
+                ' or ending before they start. The date filters above still apply when their values are valid.
+                Query = Query & " AND (DATAORAFINE IS NULL OR DATAORAFINE=0 OR DATAORAINIZIO>DATAORAFINE)"
             End If
 
             ' Ordinamento comes from the request but only selects one of four fixed ORDER BY
@@ -1018,7 +1018,7 @@ Public Class GestioneMontaggio
         Try
             Dim Script As System.Web.UI.HtmlControls.HtmlGenericControl = New System.Web.UI.HtmlControls.HtmlGenericControl("SCRIPT")
             ' A full navigation back to page 1, not an Ajax swap.
-            Script.InnerHtml = "window.location.href = 'default.aspx?app=" & CodificaValoreUrl(Request("app")) & "&page=1&fporzato=true'"
+            Script.InnerHtml = "window.location.href = 'default.aspx?app=" & CodificaValoreUrl(Request("app")) & "&page=1&forzato=true'"
             Me.Controls.Add(Script)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
