@@ -1453,8 +1453,9 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum ModalitaScheda
-		Modifica = 0
-		Visualizza = 1
+		' Visualizza 0 and Modifica 1, as the callers compare the values (a release to Visualizza "<> 0" fails, ModalitaScheda = 1 edits)
+		Visualizza = 0
+		Modifica = 1
 		Visualizzazione = 2
 		Inserimento = 3
 		View = 4
