@@ -1034,7 +1034,7 @@ Public Class Login
                 If CType(titolo & "", String).Trim() <> "" AndAlso CType(desc & "", String).Trim() <> "" Then
                     'devo passare parametri....
                     Dim Script As New System.Web.UI.HtmlControls.HtmlGenericControl("SCRIPT")
-                    Script.InnerHtml = "ControllaAvanzamentoProcessi_ScriviProcesso('" & System.Web.HttpUtility.JavaScriptStringEncode(Request("containermessaggi")) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(titolo) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(desc) & "');"
+                    Script.InnerHtml = "ControllaAvanzamentoProcessi_ScriviProcesso('" & System.Web.HttpUtility.JavaScriptStringEncode(Request("containeravanzamentoprocessi")) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(titolo) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(desc) & "');"
                     Me.Controls.Add(Script)
                 End If
             End If
