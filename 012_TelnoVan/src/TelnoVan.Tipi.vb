@@ -1968,9 +1968,9 @@ Partial Public Class TelnoVan
 		AnnoMeseGiorno = [Integer]
 		Numeric = [Integer]
 		yyyymmdd = [Integer]
+		[Date] = [Integer]
 		SmallDateFormat = DateTime
 		ColonnaData = DateTime
-		[Date] = DateTime
 		Column = DateTime
 		DateTimeCol = DateTime
 		ColumnDateTime = DateTime
