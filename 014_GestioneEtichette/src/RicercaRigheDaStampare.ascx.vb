@@ -71,6 +71,8 @@ Public Class RicercaRigheDaStampare
             ListaFunzioni = Utility.GetFunctions(Request("app"), "", True, False)
             'Recupera Lista dei parametri, permette di recuperare tutti i parametri associate all'applicazione
             ListaParametri = Utility.GetParameters(Request("app"), "", True)
+            NumeroDecimaliQuantita = 2
+            If ListaParametri.ContainsKey("NUMERODECIMALIQUANTITA") AndAlso (ListaParametri("NUMERODECIMALIQUANTITA") & "").Trim <> "" Then NumeroDecimaliQuantita = Integer.Parse(ListaParametri("NUMERODECIMALIQUANTITA"))
 
 
         Catch ex As Exception
