@@ -432,7 +432,8 @@ Partial Public Class OperazioniEtichette
             Next
             For Each ButtonAdd_obj As DictionaryEntry In Dynamicids
                 Dim ButtonAdd_itm As System.Web.UI.HtmlControls.HtmlInputButton = ButtonAdd_obj.Value
-                Dim Action As String = S.Replace("&numetichtostamp_" & ButtonAdd_obj.Key.ToString.Split("-")(0) & "=" & ButtonAdd_obj.Key.ToString.Split("-")(1), "&numetichtostamp_" & ButtonAdd_obj.Key.ToString.Split("-")(0) & "=" & CDbl(ButtonAdd_obj.Key.ToString.Split("-")(1)) + 1)
+                Dim Chiave As String = ButtonAdd_obj.Key.ToString.Remove(ButtonAdd_obj.Key.ToString.LastIndexOf("-")), Indice As String = ButtonAdd_obj.Key.ToString.Substring(ButtonAdd_obj.Key.ToString.LastIndexOf("-") + 1)
+                Dim Action As String = S.Replace("&numetichtostamp_" & Chiave & "=" & Indice, "&numetichtostamp_" & Chiave & "=" & CDbl(Indice) + 1)
                 ButtonAdd_itm.Attributes.Add("onclick", "DeActivateActionKeyList('windowlistastamp');DeActivateFunctionKeyList('toolwindowlistastamp');AjaxExecute('" & Str & Action & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowlistastamp');")
 
             Next

@@ -301,7 +301,9 @@ Partial Public Class OperazioniEtichette
             'Generazione dei button
             For Each Button As Collections.DictionaryEntry In ListButton
                 Dim itmButton As System.Web.UI.HtmlControls.HtmlInputButton = Button.Value
-                Dim ParamUrlDeleteRow_itm As String = ParamUrlDeleteRow.Replace("&numetichtostamp_" & Button.Key.ToString.Split("-")(0) & "=" & Button.Key.ToString.Split("-")(1), "&numetichtostamp_" & Button.Key.ToString.Split("-")(0) & "=" & CDbl(Button.Key.ToString.Split("-")(1)) + 1)
+                ' The key is product_lot_configuration-row: split at the last "-", which a product code such as H4-P1 may also hold.
+                Dim Chiave As String = Button.Key.ToString.Remove(Button.Key.ToString.LastIndexOf("-")), Indice As String = Button.Key.ToString.Substring(Button.Key.ToString.LastIndexOf("-") + 1)
+                Dim ParamUrlDeleteRow_itm As String = ParamUrlDeleteRow.Replace("&numetichtostamp_" & Chiave & "=" & Indice, "&numetichtostamp_" & Chiave & "=" & CDbl(Indice) + 1)
                 itmButton.Attributes.Add("onclick", "DeActivateActionKeyList('windowlistastamp');DeActivateFunctionKeyList('toolwindowlistastamp');AjaxExecute('" & ParamUrl & ParamUrlDeleteRow_itm & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowlistastamp');")
             Next
 
