@@ -433,9 +433,9 @@ Public Class ConfStampa
                 Filtro += " AND PRODOTTO=?"
                 Parametri.Add(Request("findprodotto"))
             End If
-            If Not Request("findelemento") & "" = "" Then
+            If Not Request("findentita") & "" = "" Then
                 Filtro += " AND ELEMENTO=?"
-                Parametri.Add(Request("findelemento"))
+                Parametri.Add(Request("findentita"))
             End If
             If Not Request("findutente") & "" = "" Then
                 Filtro += " AND UTENTE=?"
