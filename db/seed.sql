@@ -51,12 +51,13 @@ INSERT INTO an_app_conf (PROGRAMMA, PAGINA, TITLE, TITLETAB, ASCX) VALUES
   ('GestioneFattureVendita', 9, 'Scheda fattura proforma', 'Scheda proforma', 'Applications/GestioneFattureVendita/SchedaFatturaProforma.ascx'),
   ('GestioneFattureVendita', 10, 'Operazioni fattura proforma', 'Fatture proforma', 'Applications/GestioneFattureVendita/OperazioniFattureProforma.ascx'),
   ('GestioneFattureVendita', 11, 'Ricerca righe fattura proforma', 'Ricerca righe proforma', 'Applications/GestioneFattureVendita/RicercaRigheFatturaProforma.ascx');
--- 011 PopUpRicerca search popup and 019 RicercaAvanzataCodice code check, reached through ExecuteAjax (app=..., page 1)
+-- 011 PopUpRicerca search popup, 019 RicercaAvanzataCodice code check and 020 SelezionaData date picker, reached through ExecuteAjax (app=..., page 1)
 INSERT INTO an_app_conf (PROGRAMMA, PAGINA, TITLE, TITLETAB, ASCX)
   SELECT * FROM (SELECT 'PopupRicerca' P, 1 N, 'Ricerca' T, 'Ricerca' TT, 'Applications/PopUpRicerca/Popup.ascx' A UNION ALL
-    SELECT 'RicercaAvanzataCodice', 1, 'Ricerca avanzata codice', 'Ricerca avanzata codice', 'Applications/RicercaAvanzataCodice/OperazioniRicercaAvanzataCodice.ascx') R
+    SELECT 'RicercaAvanzataCodice', 1, 'Ricerca avanzata codice', 'Ricerca avanzata codice', 'Applications/RicercaAvanzataCodice/OperazioniRicercaAvanzataCodice.ascx' UNION ALL
+    SELECT 'SelezionaData', 1, 'Seleziona data', 'Seleziona data', 'Applications/SelezionaData/DatePicker.ascx') R
   WHERE NOT EXISTS (SELECT 1 FROM an_app_conf C WHERE C.PROGRAMMA = R.P AND C.PAGINA = R.N AND COALESCE(C.ASCX,'') <> '');
--- 014 GestioneEtichette: one page configuration row per screen (GestioneEtichette and ConfStampa have no page in any URL: 3 and 7 here); one generic label type
+-- 014 GestioneEtichette: one page configuration row per screen (GestioneEtichette and ConfStampa have no page in any URL: 3 and 7 here); the generic label type and type 1, which page 5's print writes
 DELETE FROM an_app_conf WHERE PROGRAMMA = 'GestioneEtichette';
 INSERT INTO an_app_conf (PROGRAMMA, PAGINA, TITLE, TITLETAB, ASCX) VALUES
   ('GestioneEtichette', 1, 'Ricerca etichette', 'Etichette', 'Applications/GestioneEtichette/RicercaEtichette.ascx'),
@@ -66,7 +67,15 @@ INSERT INTO an_app_conf (PROGRAMMA, PAGINA, TITLE, TITLETAB, ASCX) VALUES
   ('GestioneEtichette', 5, 'Righe da stampare', 'Righe da stampare', 'Applications/GestioneEtichette/RicercaRigheDaStampare.ascx'),
   ('GestioneEtichette', 6, 'Configurazione etichette', 'Configurazione', 'Applications/GestioneEtichette/GestioneConfigurazioneEtichette.ascx'),
   ('GestioneEtichette', 7, 'Configurazione stampanti', 'Stampanti', 'Applications/GestioneEtichette/ConfStampa.ascx');
-INSERT IGNORE INTO an_etichette (CODICE, DESCRIZIONE, NECESSITAPRODOTTO, SOGGETTOALOTTO, NECESSITAINTESTATARIO, NECESSITAPERIODO, MULTIPLA) VALUES (0, 'Etichetta generica', 'true', 'false', 'false', 'false', 0);
+INSERT IGNORE INTO an_etichette (CODICE, DESCRIZIONE, NECESSITAPRODOTTO, SOGGETTOALOTTO, NECESSITAINTESTATARIO, NECESSITAPERIODO, MULTIPLA) VALUES (0, 'Etichetta generica', 'true', 'false', 'false', 'false', 0),
+  (1, 'Etichetta neutra', 'true', 'false', 'false', 'false', 0);
+-- 014 page 6's Excel export of the label configurations (report configetichette: title row ORDINE 0, then one column per field of pw_config_xstampa)
+INSERT IGNORE INTO pw_report_xls (CHIAVELINGUA, NOMEREPORT, CAMPO, DESCRIZIONE, TIPO, ORDINE) VALUES (1400, 'configetichette', '', 'Configurazioni etichette', '', 0),
+  (1401, 'configetichette', 'TIPOLOGIA', 'Tipologia', 'special', 1), (1402, 'configetichette', 'CAUSALE', 'Causale', 'testo', 2), (1403, 'configetichette', 'PRODOTTO', 'Prodotto', 'testo', 3),
+  (1404, 'configetichette', 'ELEMENTO', 'Elemento', 'testo', 4), (1405, 'configetichette', 'FORMATO', 'Formato', 'testo', 5), (1406, 'configetichette', 'STAMPANTE', 'Stampante', 'testo', 6),
+  (1407, 'configetichette', 'COPIE', 'Copie', 'testo', 7), (1408, 'configetichette', 'STATO', 'Stato', 'special', 8);
+INSERT IGNORE INTO pw_report_xls_desc (CODICE, LINGUA, VALORE) VALUES (1400, 'IT', 'ConfigurazioniEtichette'), (1400, 'EN', 'LabelConfigurations'), (1401, 'EN', 'Type'), (1402, 'EN', 'Reason'),
+  (1403, 'EN', 'Product'), (1404, 'EN', 'Element'), (1405, 'EN', 'Format'), (1406, 'EN', 'Printer'), (1407, 'EN', 'Copies'), (1408, 'EN', 'State');
 -- 003 WebService: the mobile app the Access service logs in by default (no approval flow)
 INSERT IGNORE INTO pw_app_info (CODICE, DESCRIZIONE, TIPOFLUSSO) VALUES ('PEGASOAPP', 'Pegaso App', 0);
 -- the company's base unit of measure (the mobile access and handheld options require it) and that unit

@@ -87,8 +87,6 @@ Public Class EtichetteJobsTests
     <Fact>
     Public Sub ConfigurationsExportToExcelAndTheImportTemplateIsWritten()
         Sql("INSERT INTO pw_config_xstampa (CAUSALE, TIPOLOGIA, PRODOTTO, FORMATO, STAMPANTE, COPIE, DITTA, STATO) VALUES ('CXLS1', 1, 'ART-XLS1', 'FX1', 'PRT-XLS1', 1, '01', '')")
-        Sql("INSERT INTO pw_report_xls (CHIAVELINGUA, NOMEREPORT, CAMPO, DESCRIZIONE, TIPO, ORDINE) VALUES (993, 'configetichette', '', 'Configurazioni', '', 0), (994, 'configetichette', 'STAMPANTE', 'Stampante', 'testo', 1), (995, 'configetichette', 'PRODOTTO', 'Prodotto', 'testo', 2)")
-        Sql("INSERT INTO pw_report_xls_desc (CODICE, LINGUA, VALORE) VALUES (993, 'IT', 'ConfigEtichette')")
         Dim Inizio = Now.AddSeconds(-1)
         Try
             Pagina2("azione=reportxls")
@@ -100,7 +98,7 @@ Public Class EtichetteJobsTests
             Pagina2("azione=generatemplateimport")
             Assert.Contains(Directory.GetFiles(Host.Root, "*.xlsx", SearchOption.AllDirectories), Function(x) x.EndsWith("ImportConfigLabels.xlsx") AndAlso File.GetLastWriteTime(x) >= Inizio)
         Finally
-            Sql("DELETE FROM pw_config_xstampa WHERE STAMPANTE='PRT-XLS1'") : Sql("DELETE FROM pw_report_xls WHERE NOMEREPORT='configetichette' AND CHIAVELINGUA BETWEEN 993 AND 995") : Sql("DELETE FROM pw_report_xls_desc WHERE CODICE=993")
+            Sql("DELETE FROM pw_config_xstampa WHERE STAMPANTE='PRT-XLS1'")
         End Try
     End Sub
 End Class
