@@ -37,7 +37,7 @@ Public Class FileUploadEngine
                     Response.Headers.Set("VND.raldefen.file-guid", FromSavePathName)
                 End If
 
-                Dim PathStorage As String = Utility.CreatePath(TypePath.Generic, "GENERIC", "", "", 0, "") & FromSavePathName
+                Dim PathStorage As String = Utility.CreatePath(TypePath.Temp, "GENERIC", "", "", 0, "") & FromSavePathName
                 PathStorage = PathStorage.Replace(Session.SessionID, Request("sessionid"))
                 Dim NomeFileSTR As String = ""
 

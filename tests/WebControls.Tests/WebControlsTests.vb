@@ -209,7 +209,7 @@ Public Class FileUploadTests
         Dim Corpo = Text.Encoding.UTF8.GetBytes("--" & B & vbCrLf & "Content-Disposition: form-data; name=""file""; filename=""a.txt""" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & "contenuto" & vbCrLf & "--" & B & "--" & vbCrLf)
         Dim P = Host.Pagina(Of Motore)("Applications/FileUpload/FileUploadEngine.aspx", "id=Up&pwfactory=" & Ditta & "&sessionid=S1&savepathname=" & HttpUtility.UrlEncode(Nome), Corpo, "multipart/form-data; boundary=" & B)
         P.Carica()
-        Dim Cartella = New TelnoVan.TelnoVan(New StrutturaLogin With {.Azienda = Ditta}).CreatePath(TypePath.Generic, "GENERIC")
+        Dim Cartella = New TelnoVan.TelnoVan(New StrutturaLogin With {.Azienda = Ditta}).CreatePath(TypePath.Temp, "GENERIC")
         Try
             Assert.Equal("contenuto", File.ReadAllText(Cartella & "caricato.txt"))
         Finally
