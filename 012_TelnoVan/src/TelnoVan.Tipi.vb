@@ -1822,9 +1822,9 @@ Partial Public Class TelnoVan
 		Indifferente = 6
 		Vero = 7
 		NO = 8
-		SoloVero = 9
+		SoloVero = SI
 		FiltroNegativo = 10
-		BoolTrue = 11
+		BoolTrue = SI
 		None = 12
 		Falso = 13
 		Y = 14
