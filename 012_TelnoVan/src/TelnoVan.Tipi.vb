@@ -1249,7 +1249,7 @@ Partial Public Class TelnoVan
 		Trasferimento = 15
 		OrdineContoTerzi = 16
 		NON_FISCALE_ENTE = 17
-		OrdineDiProduzione = 18
+		OrdineDiProduzione = Produzione
 		OrdineContoLavorazione = 19
 		AcquistoFornitore = 20
 		RichiestaMateriali = 21
