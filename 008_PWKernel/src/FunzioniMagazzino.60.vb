@@ -266,8 +266,8 @@ Partial Public Class FunzioniMagazzino
         AssegnazioneDPI = 86
         ScaricoImballiVersProduzioneEst = 87
         TrasferimentoMagaScaricoConfermaPrebolla = 88
-        companyPrenotaMagazzinoDiProduzione = 89 : prelievo_per_produzione = PrelievoPerProduzione : PrelievoDaMagazzinoPerProduzione = PrelievoPerProduzione : OutTrasferimentoProduzione = ScaricoPerTrasferimentoProd : RipristinoDalProduzione = RecuperoDaVersamentoProduzione : SCARICO_C_LAVORO_DA_FASE_PRODUZIONE = PrelievoPerTerzista
-        MovimentoPrelievoDepositoDiTerzi = PrelievoPerTerzistaNoOrdine : CaricoInMagazzNeiRiordini = AcquistoConOrdine : carico_per_prelievo_da_questo_magazzino_prodotto_privo_di_tracciabilita = CaricoPerProduzione
+        companyPrenotaMagazzinoDiProduzione = CaricoPerTrasferimentoProd : prelievo_per_produzione = PrelievoPerProduzione : PrelievoDaMagazzinoPerProduzione = PrelievoPerProduzione : OutTrasferimentoProduzione = ScaricoPerTrasferimentoProd : RipristinoDalProduzione = RecuperoDaVersamentoProduzione : SCARICO_C_LAVORO_DA_FASE_PRODUZIONE = PrelievoPerTerzista
+        MovimentoPrelievoDepositoDiTerzi = PrelievoPerTerzistaNoOrdine : CaricoInMagazzNeiRiordini = CaricoPerTrasferimentoProd : carico_per_prelievo_da_questo_magazzino_prodotto_privo_di_tracciabilita = CaricoPerProduzione
         CaricoManualeDaCorrezioneGiacenze = RettificaDiCarico : ScaricoManualeDaCorrezioneGiacenze = RettificaDiScarico : CaricoManualeDaCorrezioneGiacenze_Cespiti = RettificaCaricoCespite : ScaricoManualeDaCorrezioneGiacenze_Cespiti = RettificaScaricoCespite
         PrelievoInCommessa = PrelievoDaCommessaManuale : CaricoDaSpostamentoDaCommessa = CaricoComponentiSuCommessaManuale : TrasferimentoTraUbicazione_Origine = TrasferimentoMagaScarico : TrasferimentoTraUbicazione_Destinazione = TrasferimentoMagaCarico
     End Enum

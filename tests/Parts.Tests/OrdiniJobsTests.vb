@@ -10,7 +10,7 @@ Public Class OrdiniJobsTests
         Sql("INSERT IGNORE INTO an_prod (CODICE, DESCRIZIONE, UM, UMTECNICA, RAPPORTOUM, DITTA, PWDATA) VALUES ('CMP-OJ1', 'Vite prova', 'PZ', 'PZ', 1, '01', NOW())")
         Sql("INSERT IGNORE INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) VALUES ('MAGTR', 'Transito prova', '01')")
         Sql("INSERT IGNORE INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, AGGMOVIMENTIDISPONIBILI, DITTA) VALUES ('TSTPR', 'Prelievo prova', '-', '-', '-', '01'), ('TSTCR', 'Carico prova', '+', '+', '+', '01')")
-        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (29, 'TSTPR', '01'), (7, 'TSTCR', '01')")
+        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (29, 'TSTPR', '01'), (30, 'TSTCR', '01')")
         Sql("UPDATE an_prod SET UMTECNICA='PZ', RAPPORTOUM=1 WHERE CODICE='PRD-OP1'")
         Sql("UPDATE an_prod_app SET CONFERMATO='true' WHERE CODICEPRODOTTO='PRD-OP1'")
     End Sub
