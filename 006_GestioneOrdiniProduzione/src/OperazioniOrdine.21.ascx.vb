@@ -60,7 +60,7 @@ Partial Public Class OperazioniOrdine
 
             Dim Riga As New Web.UI.WebControls.TableRow
             Riga.CssClass = "HeaderRow"
-            Dim Cella As New Web.UI.WebControls.TableHeaderCell
+            Dim Cella As Web.UI.WebControls.TableCell = New Web.UI.WebControls.TableHeaderCell
             Cella.ColumnSpan = 12
             Cella.Width = Web.UI.WebControls.Unit.Percentage(100)
             If (Request("azione") & "").trim = "modificacomponentedistintaordine" Then

@@ -975,7 +975,7 @@ Public Class ST_ReportProgrammazioneProduzione
 
                 'Salvo le ore per settimana
                 If CaricoProd.TipoRiga = TipoRigaCaricoProduzione.Impegnato Then
-                    ' Impegnato rows count as done hours and every other type as remaining.
+                    ' Impegnato (recorded, OR) rows count as done hours and every other type as remaining.
                     ' Weekly totals take every day shown, including days of adjacent months,
                     ' while month totals take only days of the selected month. If the 1st is a
                     ' Wednesday, Monday's and Tuesday's load enter the first week's total but
