@@ -1249,7 +1249,7 @@ Partial Public Class TelnoVan
 		Trasferimento = 15
 		OrdineContoTerzi = 16
 		NON_FISCALE_ENTE = 17
-		OrdineDiProduzione = 18
+		OrdineDiProduzione = Produzione
 		OrdineContoLavorazione = 19
 		AcquistoFornitore = 20
 		RichiestaMateriali = 21
@@ -1823,9 +1823,9 @@ Partial Public Class TelnoVan
 		Indifferente = 6
 		Vero = 7
 		NO = 8
-		SoloVero = 9
+		SoloVero = SI
 		FiltroNegativo = 10
-		BoolTrue = 11
+		BoolTrue = SI
 		None = 12
 		Falso = 13
 		Y = 14
