@@ -26,7 +26,7 @@ for proj in tests/*.Tests/*.Tests.vbproj; do
   name="$(basename "$proj" .vbproj)"
   dll="$(dirname "$proj")/bin/$CONFIG/$name.dll"
   if [ ! -f "$dll" ]; then echo "$name: not built"; failed=$((failed+1)); rc=1; continue; fi
-  timeout 1800 mono "$RUNNER" "$dll" -parallel none 2>&1 | tee "$OUT"
+  timeout 1800 mono "$RUNNER" "$dll" -parallel none -noappdomain 2>&1 | tee "$OUT"
   r=${PIPESTATUS[0]}
   line="$(grep -E "^ +$name +Total: [0-9]+" "$OUT" | tail -1)"
   if [ -z "$line" ]; then echo "$name: runner crashed (exit $r)"; failed=$((failed+1)); rc=1; continue; fi
