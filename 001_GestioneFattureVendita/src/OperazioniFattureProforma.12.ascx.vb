@@ -251,8 +251,8 @@ Partial Public Class OperazioniFattureProforma
 #End Region
 
     ''' <summary>
-    ''' Returns "" when the action may go ahead, "controlla" when there are only order or dynamic
-    ''' blocks the user can confirm, and "er_controllablocchi" for a complete block or any
+    ''' Returns "" when the action may go ahead, "controlla" when there are only warnings the
+    ''' user can confirm, and "er_controllablocchi" for a complete block or any
     ''' exception. HashControlli is only replaced when the checks actually run, otherwise the
     ''' caller's value is left as it was.
     ''' </summary>
@@ -280,7 +280,7 @@ Partial Public Class OperazioniFattureProforma
                 If HashControlli.Item(TipoBloccoMov.Definitivo).Count > 0 OrElse HashControlli.Item(TipoBloccoMov.Errore).Count > 0 Then
                     Errore = "er_controllablocchi"
                     Return Errore
-                ElseIf HashControlli.Item(TipoBloccoMov.Forzato).Count > 0 OrElse HashControlli.Item(TipoBloccoMov.Avvertimento).Count > 0 Then
+                ElseIf HashControlli.Item(TipoBloccoMov.Avvertimento).Count > 0 Then
                     Errore = "controlla"
                     Return Errore
                 End If

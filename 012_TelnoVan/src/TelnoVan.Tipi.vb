@@ -1385,7 +1385,7 @@ Partial Public Class TelnoVan
 		NonModificabibile = 25
 		NonDefinito = 26
 		Variabile = 27
-		BloccoForzaAttenzione = 28
+		BloccoForzaAttenzione = Forzato
 		BloccoErrore = Bloccante
 		BloccoAttenzione = Segnalazione
 		Generale = 29

@@ -62,7 +62,7 @@ Public Class DatiMancantiTests
             Altri("PreparaRigaDDT")
             Sql("INSERT INTO an_vocidispesa (CODICE, DESCRIZIONE, ASSOGGETTAMENTOIVAVENDITA, DITTA) VALUES ('TRDM', 'Trasporto prova', 'A22', '01')")
             Dim K = CInt(Altri("NuovaProforma", L, "PFA-0204"))
-            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, "app=GestioneFattureVendita&page=10&azione=inseriscirigaliberaproforma&confermato=true&confermatoblk=true&chiavefattura=" & K & "&tiporiga=2&prodotto=TRDM&prezzo=25&iva=A22", L)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, "app=GestioneFattureVendita&page=10&azione=inseriscirigaliberaproforma&confermato=true&chiavefattura=" & K & "&tiporiga=2&prodotto=TRDM&prezzo=25&iva=A22", L)
             Assert.True(CStr(Sql("SELECT CONCAT(DESCRIZIONEARTICOLO, '|', PREZZO) FROM dt_fatpro_rows WHERE CHIAVEFATTURA=?", K) & "") = "Trasporto prova|25.000000", Html & Log())
         Finally
             Altri("Pulisci") : Sql("DELETE FROM an_vocidispesa WHERE CODICE='TRDM'")

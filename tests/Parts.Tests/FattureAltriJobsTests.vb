@@ -28,9 +28,9 @@ Public Class FattureAltriJobsTests
         Return CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ddtven_rows WHERE CHIAVEDDT=?", Kd))
     End Function
 
-    ' A pro-forma made through its header window (the blocks' confirmation re-posts with confermatoblk=true); returns its key.
+    ' A pro-forma made through its header window's OK; returns its key.
     Private Shared Function NuovaProforma(L As StrutturaLogin, Numero As String) As Integer
-        Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=creafatturaproforma&confermato=true&confermatoblk=true&intestatario=CLTSTA&numerofattura=" & Numero & "&datafattura=20240316&causale=FA&valuta=EUR&cambio=1&modalitapagamento=TSTAB&datadecorrenza=0", L)
+        Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=creafatturaproforma&confermato=true&intestatario=CLTSTA&numerofattura=" & Numero & "&datafattura=20240316&causale=FA&valuta=EUR&cambio=1&modalitapagamento=TSTAB&datadecorrenza=0", L)
         Dim K = Sql("SELECT MAX(CHIAVE) FROM dt_fatpro_head WHERE NUMEROFATTURA=? AND INTESTATARIO='CLTSTA'", Numero)
         Return If(IsDBNull(K), 0, CInt(K))
     End Function
