@@ -1370,7 +1370,7 @@ Public Class BrataLor_FatturaVendita
                 Testo.Style = Style
                 Select Case RigaFattura.TipoRiga
                     Case TipoRigaCicloAttivo.Ricambio
-                        Dim Prodotto As Prodotto = FunzioniProdotti.PrelevaProdotto(DBData, RigaFattura.Prodotto)
+                        Dim Prodotto As Prodotto = FunzioniProdotti.PrelevaProdotto(DBData, RigaFattura.Prodotto, True)
                         ' A missing product throws, and the catch of this method ends the whole
                         ' loop. The remaining lines, the closing notes and the advance-payment
                         ' rows are not printed, though the VAT table built so far is still used.

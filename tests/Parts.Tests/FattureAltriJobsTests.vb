@@ -72,6 +72,7 @@ Public Class FattureAltriJobsTests
             Dim L = LoginAltri() : IntestazioneAzienda()
             Dim K = FatturaDaTransito(L, PreparaRigaDDT(), "FTA/0102")
             Sql("INSERT INTO pw_conf_fattele (LOCEST, CAUSALE, ELEMENTO, DITTA) VALUES (0, 'FA', '', '01')")
+            Sql("INSERT INTO an_unitmisura (CODICE, DESCRIZIONE, DITTA) VALUES ('PZ', 'Pezzi altri', '01')")
             Sql("UPDATE an_aziende SET PARTITAIVA='01234567890', CODICEFISCALE='01234567890', INDIRIZZO='Via Roma 1', CAP='20100', CITTA='Milano', PROVINCIA='MI', REGIMEFISCALE='RF01' WHERE CODICE='01'")
             Sql("INSERT INTO an_enti_pfin (CODICE, TIPOELEMENTO, ELEMENTO, PAPR, CODDESTFATEL, NOTE, DITTA) VALUES (97001, 'CLIENTE', 'CLTSTA', 0, 'ABC1234', '', '01')") : Sql("INSERT INTO an_enti_blk (CODICE, TIPOELEMENTO, ELEMENTO, NOTABLK, NOTAIMP, NOTABLKAUTO, DITTA) VALUES (97001, 'CLIENTE', 'CLTSTA', '', '', '', '01')")
             Dim Inizio = Now.AddSeconds(-1)
@@ -80,9 +81,10 @@ Public Class FattureAltriJobsTests
             Assert.True(F IsNot Nothing AndAlso Html.Contains("mime=xml"), Html & Log())
             Dim Xml = File.ReadAllText(F.FullName)
             Assert.True(Xml.Contains("<IdCodice>01234567897</IdCodice>") AndAlso Xml.Contains("<Descrizione>Vite transito</Descrizione>") AndAlso Xml.Contains("<ImportoTotaleDocumento>36.60</ImportoTotaleDocumento>") AndAlso Xml.Contains("<Numero>FTA/0102</Numero>"), Xml)
+            Assert.True(Regex.IsMatch(Xml, "<Quantita>3(\.0+)?</Quantita>") AndAlso Xml.Contains("<UnitaMisura>PZ</UnitaMisura>"), Xml) ' the product row's quantity and unit
         Finally
             Pulisci()
-            Sql(TogliAzienda) : Sql("DELETE FROM pw_conf_fattele WHERE CAUSALE='FA'") : Sql("DELETE FROM an_enti_pfin WHERE CODICE=97001") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97001")
+            Sql(TogliAzienda) : Sql("DELETE FROM pw_conf_fattele WHERE CAUSALE='FA'") : Sql("DELETE FROM an_enti_pfin WHERE CODICE=97001") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97001") : Sql("DELETE FROM an_unitmisura WHERE CODICE='PZ' AND DESCRIZIONE='Pezzi altri'")
             Sql("UPDATE an_aziende SET PARTITAIVA='', CODICEFISCALE='', INDIRIZZO='', CAP='', CITTA='', PROVINCIA='', REGIMEFISCALE='' WHERE CODICE='01'")
         End Try
     End Sub

@@ -12,7 +12,7 @@ Public Class LayoutFattureTests
         Return New GestioneFattureVendita.OperazioniFattureProforma
     End Function
 
-    ' The PDF the preview opens (fileviewer.aspx?file=<encrypted path>&mime=pdf), as text.
+    ' The PDF the preview opens (fileviewer.aspx?file=<encrypted path>&mime=pdf), as text: each page's text, then its words apart (adjacent cells' numbers).
     Private Shared Function Anteprima(L As StrutturaLogin, Nome As String, Query As String) As String
         Dim M = Text.RegularExpressions.Regex.Match(Schermo(Screen(Nome), Query, L), "file=([^&']+)&mime=pdf")
         If Not M.Success Then Return ""
@@ -20,7 +20,7 @@ Public Class LayoutFattureTests
         If Not File.Exists(F) Then F = Path.Combine(L.RootPath, F.TrimStart("\"c, "/"c))
         If Not File.Exists(F) Then Return "(no file " & F & ")"
         Using D = UglyToad.PdfPig.PdfDocument.Open(F)
-            Return String.Join(" ", D.GetPages().Select(Function(p) p.Text))
+            Return String.Join(" ", D.GetPages().Select(Function(p) p.Text & " " & String.Join(" ", p.GetWords().Select(Function(w) w.Text))))
         End Using
     End Function
 
@@ -32,26 +32,23 @@ Public Class LayoutFattureTests
         Return String.Join(" / ", Righe.Skip(CInt(Da)).Select(Function(l) Left(l, 400)))
     End Function
 
-    ' Each layout with the row type it prints as a product row (code - description); the document's rows take that type.
-    Private Shared Function Stampa(L As StrutturaLogin, Layout As Dictionary(Of String, TipoRigaCicloAttivo), Nome As String, Query As String, Righe As String, K As Integer, Numero As String) As List(Of String)
+    ' Each layout prints the document's product row (a row of the kind the program writes) with its code and its quantity 7.
+    Private Shared Function Stampa(L As StrutturaLogin, Layout As String(), Nome As String, Query As String, Numero As String) As List(Of String)
         Dim Errori As New List(Of String)
-        For Each Modo In Layout.Keys
+        For Each Modo In Layout
             L.ParametriAziendali("MODALITASTAMPA") = Modo
-            Sql("UPDATE " & Righe & " SET TIPORIGA=? WHERE CHIAVEFATTURA=?", CInt(Layout(Modo)), K)
             Dim Testo = "", Da = Nuove(-1)
             Try
                 Testo = Anteprima(L, Nome, Query)
             Catch ex As Exception
                 Testo = ex.ToString
             End Try
-            If Not (Testo.Contains(Numero) AndAlso (Testo.Contains("ART-DA1") OrElse Testo.Contains("Vite transito"))) Then Errori.Add(Modo & ": " & If(Testo = "", "no PDF", If(Testo.Contains(Numero), "no product", "no number")) & " | " & Nuove(Da))
+            If Not (Testo.Contains(Numero) AndAlso Testo.Contains("ART-DA1") AndAlso Regex.IsMatch(Testo, "(?<![\d.,])7([.,]0+)?(?![\d.,])")) Then Errori.Add(Modo & ": " & If(Testo = "", "no PDF", If(Testo.Contains(Numero), "no product code or quantity", "no number")) & " | " & Nuove(Da))
         Next
         Return Errori
     End Function
 
-    ' Left out: the invoice layouts SB, MELLEVIA, OLMOEC, BRATALOR, ZALTAREN, MITETRO, WELNOLIO, BELNEZA print the product only for
-    ' their own row type, which the kernel's invoice row reader never gives (it maps TIPORIGA 1-5, else Prodotto); ZA01 (both) appends an EAN
-    ' check digit to numeric product codes; PELSAVIASPAGNA prints with a Spanish dictionary (application.es) the installation does not hold.
+    ' Left out: ZA01 (both) appends an EAN check digit to numeric product codes.
     <Fact>
     Public Sub EveryLayoutPrintsTheInvoiceAndTheProforma()
         Dim L = CType(Altri("LoginAltri"), StrutturaLogin) : IntestazioneAzienda()
@@ -60,17 +57,16 @@ Public Class LayoutFattureTests
         For Each M In {"FattureVendita", "FattureProforma"} : File.WriteAllText(Path.Combine(Modelli, M & ".rdlc"), "<Report/>") : Next
         Sql("INSERT INTO an_registriiva (CODICE, DESCRIZIONE, DITTA) VALUES ('VA', 'Vendite altri lavori', '01')")
         Try
-            Dim K = CInt(Altri("FatturaDaTransito", L, Altri("PreparaRigaDDT"), "FTA-0401", ""))
-            Dim Errori = Stampa(L, {"BASE", "MELVERIX", "TAM", "WELDAREL", "DORDAVIO", "GERM", "GARROREL", "VALL", "BWAY", "BWEU", "BWIN", "BWSV", "BWDH", "GUMM",
-                "DORVAVIA", "EVNELIN", "PELSAVIA", "DALLEVAN", "CYVINOR", "AIR", "CHRI", "CHDE", "PWREPORT", "LT", "GALDANEX"}.ToDictionary(Function(m) m, Function(m) TipoRigaCicloAttivo.Prodotto),
-                "Operazioni", App & "3&azione=anteprimapdf&confermato=true&confermato3=true&chiavefattura=" & K, "dt_fatven_rows", K, "FTA-0401")
+            ' The delivery note row invoiced and the pro-forma's row entered on its row window ("classica", tiporiga=1): 7 pieces.
+            Dim Kr = CInt(Altri("PreparaRigaDDT")) : Sql("UPDATE dt_ddtven_rows SET QUANTITA=7, QTAVEN=7 WHERE CHIAVE=?", Kr)
+            Dim K = CInt(Altri("FatturaDaTransito", L, Kr, "FTA-0401", ""))
+            Dim Errori = Stampa(L, {"BASE", "SB", "LT", "MELLEVIA", "OLMOEC", "BRATALOR", "ZALTAREN", "MITETRO", "GALDANEX", "MELVERIX", "TAM", "WELDAREL", "DORDAVIO", "WELNOLIO", "GERM", "GARROREL", "VALL",
+                "BWAY", "BWEU", "BWIN", "BWSV", "BWDH", "BELNEZA", "GUMM", "DORVAVIA", "EVNELIN", "PELSAVIA", "DALLEVAN", "CYVINOR", "PELSAVIASPAGNA", "AIR", "CHRI", "CHDE", "PWREPORT"},
+                "Operazioni", App & "3&azione=anteprimapdf&confermato=true&confermato3=true&chiavefattura=" & K, "FTA-0401")
             Dim Kp = CInt(Altri("NuovaProforma", L, "PFA-0402"))
-            Sql("INSERT INTO dt_fatpro_rows (CHIAVEFATTURA, NUMEROFATTURA, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, UMVEN, QUANTITA, QTAVEN, PREZZO, PRZVEN, PREZZOVALAZIENDA, PREZZOVENVA, VATOT, VATOTVA, CAMBIO, VALUTA, CAUSALE, CODICEIVA, INTESTATARIO, CLIENTEFATTURAZIONE, DITTA, RIFERIMENTICLIENTE) VALUES (?, 'PFA-0402', 'ART-DA1', 'Vite transito', 'PZ', 'PZ', 3, 3, 10, 10, 10, 10, 30, 30, 1, 'EUR', 'FA', 'A22', 'CLTSTA', 'CLTSTA', '01', '')", Kp)
-            Errori.AddRange(Stampa(L, New Dictionary(Of String, TipoRigaCicloAttivo) From {{"BASE", TipoRigaCicloAttivo.ServizioABrevePeriodo}, {"CYVINOR", TipoRigaCicloAttivo.Prodotto}, {"GALDANEX", TipoRigaCicloAttivo.Prodotto},
-                {"ZALTAREN", TipoRigaCicloAttivo.Prodotto}, {"ABACOSISTEMI", TipoRigaCicloAttivo.RCA_Normale}, {"MELLEVIA", TipoRigaCicloAttivo.Articolo}, {"OLMOEC", TipoRigaCicloAttivo.Articolo}, {"LT", TipoRigaCicloAttivo.Prodotto_fatturazione},
-                {"TAM", TipoRigaCicloAttivo.Standard}, {"VELVORO", TipoRigaCicloAttivo.Prodotto}, {"ELCOCINA", TipoRigaCicloAttivo.Prodotto}, {"BWAY", TipoRigaCicloAttivo.Prodotto},
-                {"CHRI", TipoRigaCicloAttivo.Prodotto}, {"CHDE", TipoRigaCicloAttivo.Prodotto}, {"PWREPORT", TipoRigaCicloAttivo.Prodotto}},
-                "OperazioniProforma", App & "10&azione=anteprimapdf&confermato=true&chiavefattura=" & Kp, "dt_fatpro_rows", Kp, "PFA-0402").Select(Function(x) "proforma " & x))
+            Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=inseriscirigaliberaproforma&confermato=true&chiavefattura=" & Kp & "&tiporiga=1&prodotto=ART-DA1&quantita=7&prezzo=10&iva=A22", L)
+            Errori.AddRange(Stampa(L, {"BASE", "CYVINOR", "GALDANEX", "ZALTAREN", "ABACOSISTEMI", "MELLEVIA", "OLMOEC", "LT", "TAM", "VELVORO", "ELCOCINA", "BWAY", "CHRI", "CHDE", "PWREPORT"},
+                "OperazioniProforma", App & "10&azione=anteprimapdf&confermato=true&chiavefattura=" & Kp, "PFA-0402").Select(Function(x) "proforma " & x))
             Assert.True(Errori.Count = 0, String.Join(vbLf, Errori))
         Finally
             Altri("Pulisci")
