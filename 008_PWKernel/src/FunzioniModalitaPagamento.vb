@@ -166,7 +166,7 @@ Partial Public Class FunzioniModalitaPagamento
     End Function
 
 #Region " Calcolo scadenze "
-    ' Due dates of Totale (gross, Imposte included) from DataDoc (yyyyMMdd). RataDa/RataA (1-based,
+    ' Due dates of Totale (taxable) plus Imposte from DataDoc (yyyyMMdd). RataDa/RataA (1-based,
     ' 0 = no limit) keep only those instalments. Nothing on error.
     Public Function CalcoloScadenze(ByVal DataDoc As Integer, ByVal CodModPag As String, ByVal Totale As Decimal, ByVal Imposte As Decimal, ByVal ParFin As FunzioniElementi.ParametriFinanziari, Optional ByVal RataDa As Integer = 0, Optional ByVal RataA As Integer = 0) As ArrayList
         Dim DBdata As New OdbcConnection(Login.DBAziendaString)
@@ -213,7 +213,7 @@ Partial Public Class FunzioniModalitaPagamento
                     Sost = {ModPag.MeseDaSost1, ModPag.GgDaSost1, ModPag.MeseSost1, ModPag.GgSost1, ModPag.MeseDaSost2, ModPag.GgDaSost2, ModPag.MeseSost2, ModPag.GgSost2, ModPag.MeseDaSost3, ModPag.GgDaSost3, ModPag.MeseSost3, ModPag.GgSost3}
                 End If
                 ' VAT split: all in the first instalment, or the first instalment is VAT only.
-                Dim Imponibile As Decimal = Totale - Imposte
+                Dim Imponibile As Decimal = Totale
                 Dim SoloIva As Boolean = ModPag.DivisioneIva = DistribuzioneIva.Prima_Rata_Solo_Iva AndAlso N > 1
                 Dim NImp As Integer = If(SoloIva, N - 1, N)
                 Dim RestoImp As Decimal = Imponibile, RestoIva As Decimal = Imposte
