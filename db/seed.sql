@@ -79,5 +79,11 @@ INSERT INTO an_ticket_stati (CODICE, DESCRIZIONE, COLORE, STATOBASE, ORDINE, ESI
   WHERE NOT EXISTS (SELECT 1 FROM an_ticket_stati);
 INSERT INTO an_ticket_stati_default (ARGOMENTO, TIPO, DEFINIZIONE, NUOVO, ASSEGNATO, PAUSA, INCORSO, CHIUSO, CHIUSOESITOPOS, CHIUSOESITONEG, RIAPERTO)
   SELECT '', '', 'DEF', 'NUO', 'ASS', 'PAU', 'INC', 'CHI', 'CPO', 'CNE', 'RIA' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_ticket_stati_default);
--- the company's nation as the numeric nation code the kernel reads (82: Italy), as for the customers
+-- the company's nation as the numeric nation code the kernel reads (82: Italy), as for the customers, and that nation
 UPDATE an_aziende SET NAZIONE = '82' WHERE CODICE = '01' AND NAZIONE = 'IT';
+INSERT INTO an_nazioni (CODICE, DESCRIZIONE, CODICEVALUTA, CODICELINGUA, ISO3166, PREFISSONAZIONE2, UE)
+  SELECT '82', 'Italia', 'EUR', 'IT', 'IT', 'IT', 1 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_nazioni WHERE CODICE = '82');
+-- the company's print mode (the invoice and 006 prints print with the base layouts for BASE), its letterhead, its document archive (made by scripts/start.sh)
+INSERT IGNORE INTO an_aziende_param (DITTA, CODICE, VALORE) VALUES ('01', 'MODALITASTAMPA', 'BASE');
+INSERT IGNORE INTO an_aziende_int (CODICE, RAGIONESOCIALE, RECAPITO1, PARTITAIVA) VALUES ('01', 'Azienda di prova', 'Via Roma 1, 20100 Milano', '01234567890');
+UPDATE an_aziende SET PWARCHIVIOPATH = '/srv/pwnet/Archivio' WHERE CODICE = '01' AND PWARCHIVIOPATH = '';

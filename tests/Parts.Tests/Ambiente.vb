@@ -25,9 +25,15 @@ Friend Module Ambiente
             Copiati = True
         End If
         Dim S = TestDb.ConnString
-        Return New StrutturaLogin With {.Utente = "pwnet", .Lingua = "IT", .Azienda = "01", .GruppoAzienda = "GRP01", .Gruppo = "AMMINISTRAZIONE", .IDLogin = "L1", .SessionID = "L1_0",
+        Dim L = New StrutturaLogin With {.Utente = "pwnet", .Lingua = "IT", .Azienda = "01", .GruppoAzienda = "GRP01", .Gruppo = "AMMINISTRAZIONE", .IDLogin = "L1", .SessionID = "L1_0",
             .DBString = S, .DBAziendaString = S, .DBArchivioString = S, .DBGlobalString = S, .DBAzienda2String = S, .DBType = TelnoVan.TelnoVan.DBType.MySqlServer, .RootPath = Host.Root,
-            .TempPath = Path.Combine(Host.Root, "Temp"), .CultureInfo = "it-IT", .ValutaAzienda = "EUR", .NAZIONE = "IT", .ParametriAziendali = New Hashtable, .validLicense = True}
+            .TempPath = Path.Combine(Host.Root, "Temp"), .CultureInfo = "it-IT", .ValutaAzienda = "EUR", .NAZIONE = "IT", .validLicense = True}
+        ' The company's nation and parameters as the program reads them at login (the seed's 82 and MODALITASTAMPA).
+        Using C As New OdbcConnection(S)
+            C.Open() : L.ParametriAziendali = New PWKernel.FunzioniPegasoWeb(L).CreaHashParametriAziendali(C, L.Azienda)
+        End Using
+        L.NazioneAzienda = CStr(Sql("SELECT NAZIONE FROM an_aziende WHERE CODICE=?", L.Azienda))
+        Return L
     End Function
 
     Function Sql(Testo As String, ParamArray Valori As Object()) As Object
@@ -39,12 +45,6 @@ Friend Module Ambiente
             Return Cmd.ExecuteNonQuery()
         End Using
     End Function
-
-    ' The company header the printed layouts put on each page (removed by the caller with Sql(TogliAzienda)).
-    Public Const TogliAzienda = "DELETE FROM an_aziende_int WHERE CODICE='01' AND RAGIONESOCIALE='Azienda Prova Spa'"
-    Sub IntestazioneAzienda()
-        Sql("INSERT IGNORE INTO an_aziende_int (CODICE, RAGIONESOCIALE, RECAPITO1, PARTITAIVA) VALUES ('01', 'Azienda Prova Spa', 'Via Roma 1, Milano', 'IT01234567890')")
-    End Sub
 
     Function Log() As String
         Dim D = Path.Combine(Host.Root, "LOG")

@@ -5,7 +5,7 @@ Public Class FattureAltriJobsTests
     Private Shared Sub Pulisci()
         Sql("DELETE r FROM dt_fatven_rows r JOIN dt_fatven_head h ON h.CHIAVE=r.CHIAVEFATTURA WHERE h.INTESTATARIO='CLTSTA'") : Sql("DELETE FROM dt_fatven_head WHERE INTESTATARIO='CLTSTA'") : Sql("DELETE FROM dt_fatven_tran WHERE INTESTATARIO='CLTSTA'") : Sql("DELETE r FROM dt_fatpro_rows r JOIN dt_fatpro_head h ON h.CHIAVE=r.CHIAVEFATTURA WHERE h.INTESTATARIO='CLTSTA'") : Sql("DELETE FROM dt_fatpro_head WHERE INTESTATARIO='CLTSTA'")
         Sql("DELETE FROM dt_ddtven_rows WHERE NUMERODDT='DDTA/1'") : Sql("DELETE FROM dt_ddtven_head WHERE NUMERODDT='DDTA/1'") : Sql("DELETE FROM an_enti WHERE CODICE='CLTSTA'") : Sql("DELETE FROM an_enti_indi WHERE ELEMENTO='CLTSTA'") : Sql("DELETE FROM an_causaliven WHERE CODICE='FA'") : Sql("DELETE FROM an_causalicont WHERE CODICE='FA'")
-        Sql("DELETE FROM pw_causcont WHERE CODCAUSALE='FA'") : Sql("DELETE FROM pw_caustpdoc WHERE CODCAUSALE='FA'") : Sql("DELETE FROM an_prod WHERE CODICE='ART-DA1'") : Sql("DELETE FROM an_nazioni WHERE CODICE='82' AND DESCRIZIONE='Italia altri'") : Sql("DELETE FROM an_assogiva WHERE CODICE='A22'") : Sql("DELETE FROM pw_confcodici WHERE CODICE IN ('NFA','NPA','NRA')") : Sql("DELETE FROM pw_contatori WHERE CODICE IN ('CNTFTA','CNTPFA','CNTPRA')") : Sql("DELETE FROM an_modpag WHERE CODICE='TSTAB'")
+        Sql("DELETE FROM pw_causcont WHERE CODCAUSALE='FA'") : Sql("DELETE FROM pw_caustpdoc WHERE CODCAUSALE='FA'") : Sql("DELETE FROM an_prod WHERE CODICE='ART-DA1'") : Sql("DELETE FROM an_assogiva WHERE CODICE='A22'") : Sql("DELETE FROM pw_confcodici WHERE CODICE IN ('NFA','NPA','NRA')") : Sql("DELETE FROM pw_contatori WHERE CODICE IN ('CNTFTA','CNTPFA','CNTPRA')") : Sql("DELETE FROM an_modpag WHERE CODICE='TSTAB'")
     End Sub
 
     ' The sales setup an invoice needs (causale, numbering, VAT, nation, payment mode, customer) and a delivery note row of 3 x 10; returns the row's key.
@@ -19,7 +19,6 @@ Public Class FattureAltriJobsTests
         Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('ART-DA1', 'Vite transito', 'PZ', '01', NOW())")
         Sql("INSERT INTO an_assogiva (CODICE, DESCRIZIONE, ALIQUOTA, CODXOMAGGIO, NATURA, DITTA) VALUES ('A22', 'Iva 22 altri', 22, '', '', '01')")
         Sql("INSERT INTO an_modpag (CODICE, DESCRIZIONE, CODTRASM, DITTA) VALUES ('TSTAB', 'Bonifico altri', 'MP05', '01')")
-        Sql("INSERT INTO an_nazioni (CODICE, DESCRIZIONE, CODICEVALUTA, CODICELINGUA, ISO3166, PREFISSONAZIONE2, UE, PWDATA) VALUES ('82', 'Italia altri', 'EUR', 'IT', 'IT', 'IT', 1, NOW())")
         Sql("INSERT INTO an_enti (CODICE, RAGIONE, RAGIONESOCIALE, TIPO, CLIENTEFATTURAZIONE, NAZIONE, PARTITAIVA, DITTA) VALUES ('CLTSTA', 'Cliente Altri Srl', 'Cliente Altri Srl', 'CLIENTE', 'CLTSTA', 82, '01234567897', '01')")
         Sql("INSERT INTO an_enti_indi (CODICE, ELEMENTO, DESCRIZIONE, INDIRIZZO, CIVICO, CAP, LOCALITA, PROVINCIA, NAZIONE, PREDEFINITO, NOTA, DITTA) VALUES ('1', 'CLTSTA', 'Sede', 'Via Milano', '5', '10100', 'Torino', 'TO', '82', 'S', '', '01')")
         Sql("INSERT INTO dt_ddtven_head (NUMERODDT, DATADDT, ANNO, INTESTATARIO, CLIENTEFATTURAZIONE, CAUSALE, VALUTA, AVANZAMENTOFATTURAZIONE, DITTA) VALUES ('DDTA/1', 20240310, 2024, 'CLTSTA', 'CLTSTA', 'FA', 'EUR', 'N', '01')")
@@ -36,7 +35,7 @@ Public Class FattureAltriJobsTests
     End Function
 
     Private Shared Function LoginAltri() As StrutturaLogin
-        Dim L = Login() : L.NazioneAzienda = "82" : L.IVAAzienda = "A22"
+        Dim L = Login() : L.IVAAzienda = "A22"
         Return L
     End Function
 
@@ -69,7 +68,7 @@ Public Class FattureAltriJobsTests
     <Fact>
     Public Sub EInvoiceXmlIsWritten()
         Try
-            Dim L = LoginAltri() : IntestazioneAzienda()
+            Dim L = LoginAltri()
             Dim K = FatturaDaTransito(L, PreparaRigaDDT(), "FTA/0102")
             Sql("INSERT INTO pw_conf_fattele (LOCEST, CAUSALE, ELEMENTO, DITTA) VALUES (0, 'FA', '', '01')")
             Sql("UPDATE an_aziende SET PARTITAIVA='01234567890', CODICEFISCALE='01234567890', INDIRIZZO='Via Roma 1', CAP='20100', CITTA='Milano', PROVINCIA='MI', REGIMEFISCALE='RF01' WHERE CODICE='01'")
@@ -82,7 +81,7 @@ Public Class FattureAltriJobsTests
             Assert.True(Xml.Contains("<IdCodice>01234567897</IdCodice>") AndAlso Xml.Contains("<Descrizione>Vite transito</Descrizione>") AndAlso Xml.Contains("<ImportoTotaleDocumento>36.60</ImportoTotaleDocumento>") AndAlso Xml.Contains("<Numero>FTA/0102</Numero>"), Xml)
         Finally
             Pulisci()
-            Sql(TogliAzienda) : Sql("DELETE FROM pw_conf_fattele WHERE CAUSALE='FA'") : Sql("DELETE FROM an_enti_pfin WHERE CODICE=97001") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97001")
+            Sql("DELETE FROM pw_conf_fattele WHERE CAUSALE='FA'") : Sql("DELETE FROM an_enti_pfin WHERE CODICE=97001") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97001")
             Sql("UPDATE an_aziende SET PARTITAIVA='', CODICEFISCALE='', INDIRIZZO='', CAP='', CITTA='', PROVINCIA='', REGIMEFISCALE='' WHERE CODICE='01'")
         End Try
     End Sub
@@ -113,7 +112,7 @@ Public Class FattureAltriJobsTests
 
     <Fact>
     Public Sub ProformaIsFoundAndPrinted()
-        Dim L = LoginAltri() : L.ParametriAziendali("MODALITASTAMPA") = "BASE" : IntestazioneAzienda()
+        Dim L = LoginAltri()
         Try
             PreparaRigaDDT()
             Dim K = NuovaProforma(L, "PFA-0203")
@@ -125,7 +124,6 @@ Public Class FattureAltriJobsTests
             Assert.True(Testo.Contains("PFA-0203") AndAlso Testo.Contains("Cliente Altri Srl"), Testo & Log())
         Finally
             Pulisci()
-            Sql(TogliAzienda)
         End Try
     End Sub
 

@@ -50,14 +50,14 @@ Public Class FattureTests
         Dim K = NuovaFattura("TST-0003")
         Sql("INSERT IGNORE INTO an_enti (CODICE, RAGIONE, RAGIONESOCIALE, TIPO, CLIENTEFATTURAZIONE, DITTA) VALUES ('CLTST1', 'Officine Prova Srl', 'Officine Prova Srl', 'CLIENTE', 'CLTST1', '01')")
         NuovaRiga(K, "ART-FV3", "Bullone M8", 2)
-        Dim L = Login() : L.ParametriAziendali("MODALITASTAMPA") = "BASE" : IntestazioneAzienda()
+        Dim L = Login()
         Dim Inizio = Now.AddSeconds(-1)
         Try
             Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=anteprimapdf&confermato=true&confermato3=true&chiavefattura=" & K, L)
             Dim Testo = TestoPdf(Inizio)
             Assert.True(Testo.Contains("TST-0003") AndAlso Testo.Contains("Officine Prova Srl"), Testo & Log())
         Finally
-            Sql("DELETE FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", K) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", K) : Sql("DELETE FROM an_enti WHERE CODICE='CLTST1'") : Sql(TogliAzienda)
+            Sql("DELETE FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", K) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", K) : Sql("DELETE FROM an_enti WHERE CODICE='CLTST1'")
         End Try
     End Sub
 

@@ -18,7 +18,6 @@ Public Class LayoutEtichetteTests
         Sql("INSERT INTO an_enti (CODICE, RAGIONE, RAGIONESOCIALE, TIPO, DITTA) VALUES ('CLTLY1', 'Cliente Etichette Srl', 'Cliente Etichette Srl', 'CLIENTE', '01')")
         Sql("INSERT INTO an_prod_ref (CODICEPRODOTTO, CODICEELEMENTO, CODICEREFERENZAPRODOTTO, DESCRIZIONEREFERENZAPRODOTTO, VALIDITADA, VALIDITAA, TIPOREFERENZA, DESCRIZIONEAGGIUNTIVA, DITTA, PWDATA) VALUES ('ART-LY1', 'CLTLY1', 'REF445566', 'Anello cliente', '0', '99991231', '0', '', '01', NOW())")
         ' The shipment labels print a delivery note (26, 29) or a return (30) of the customer, under the company's header.
-        IntestazioneAzienda()
         Sql("INSERT INTO dt_ddtven_head (NUMERODDT, DATADDT, INTESTATARIO, CLIENTEFATTURAZIONE, CAUSALE, DITTA) VALUES ('DDT-LY1', 20240315, 'CLTLY1', 'CLTLY1', 'FV', '01')")
         Dim KD = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ddtven_head WHERE NUMERODDT='DDT-LY1'"))
         Sql("INSERT INTO dt_resi_head (CHIAVE, DATA, CLIENTE, CLIENTEFATTURAZIONE, NUMERO, DATAORARITIRO, DITTA) SELECT COALESCE(MAX(CHIAVE) + 1, 1), 20240315, 'CLTLY1', 'CLTLY1', 'RS-LY1', NOW(), '01' FROM dt_resi_head")
@@ -47,7 +46,7 @@ Public Class LayoutEtichetteTests
             Assert.True(Mancano.Count = 0, String.Join(vbLf & "----" & vbLf, Mancano))
         Finally
             Sql("DELETE FROM dt_label WHERE CODICEPRODOTTO='ART-LY1'") : Sql("DELETE FROM dt_lotti_head WHERE CHIAVE=?", KL) : Sql("DELETE FROM an_prod WHERE CODICE='ART-LY1'")
-            Sql("DELETE FROM an_enti WHERE CODICE='CLTLY1'") : Sql("DELETE FROM an_prod_ref WHERE CODICEPRODOTTO='ART-LY1'") : Sql(TogliAzienda)
+            Sql("DELETE FROM an_enti WHERE CODICE='CLTLY1'") : Sql("DELETE FROM an_prod_ref WHERE CODICEPRODOTTO='ART-LY1'")
             Sql("DELETE FROM dt_ddtven_head WHERE CHIAVE=?", KD) : Sql("DELETE FROM dt_resi_head WHERE CHIAVE=?", KS)
             Sql("DELETE FROM dt_fatven_rows_ref WHERE CHIAVEFATTURA=?", KF) : Sql("DELETE FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", KF) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", KF)
         End Try

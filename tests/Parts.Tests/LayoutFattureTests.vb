@@ -54,10 +54,8 @@ Public Class LayoutFattureTests
     ' check digit to numeric product codes; PELSAVIASPAGNA prints with a Spanish dictionary (application.es) the installation does not hold.
     <Fact>
     Public Sub EveryLayoutPrintsTheInvoiceAndTheProforma()
-        Dim L = CType(Altri("LoginAltri"), StrutturaLogin) : IntestazioneAzienda()
-        ' The installation's PWReport models (the stand-in renders without a layout) and the VAT register the causale names.
-        Dim Modelli = Path.Combine(Host.Root, "PWNET", "Applications", "PWReport", "Reports") : Directory.CreateDirectory(Modelli)
-        For Each M In {"FattureVendita", "FattureProforma"} : File.WriteAllText(Path.Combine(Modelli, M & ".rdlc"), "<Report/>") : Next
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        ' The VAT register the causale names.
         Sql("INSERT INTO an_registriiva (CODICE, DESCRIZIONE, DITTA) VALUES ('VA', 'Vendite altri lavori', '01')")
         Try
             Dim K = CInt(Altri("FatturaDaTransito", L, Altri("PreparaRigaDDT"), "FTA-0401", ""))
@@ -74,7 +72,7 @@ Public Class LayoutFattureTests
             Assert.True(Errori.Count = 0, String.Join(vbLf, Errori))
         Finally
             Altri("Pulisci")
-            Sql(TogliAzienda) : Sql("DELETE FROM an_registriiva WHERE CODICE='VA' AND DESCRIZIONE='Vendite altri lavori'")
+            Sql("DELETE FROM an_registriiva WHERE CODICE='VA' AND DESCRIZIONE='Vendite altri lavori'")
         End Try
     End Sub
 End Class

@@ -30,12 +30,6 @@ Public Class OrdiniAltriJobsTests
         Return Directory.GetFiles(Host.Root, "*." & Estensione, SearchOption.AllDirectories).Where(Function(f) File.GetLastWriteTime(f) >= Inizio).OrderBy(Function(f) File.GetLastWriteTime(f)).LastOrDefault
     End Function
 
-    ' The layout files of PWReport are the customer's own: the test supplies an empty one.
-    Private Shared Sub Modello(Nome As String)
-        Dim D = Path.Combine(Host.Root, "PWNET", "Applications", "PWReport", "Reports") : Directory.CreateDirectory(D)
-        File.WriteAllText(Path.Combine(D, Nome & ".rdlc"), "<Report/>")
-    End Sub
-
     <Fact>
     Public Sub SchedulingShowsTodayInTheCalendar()
         Sql("INSERT INTO dt_calendar_prz (DATA, IMPIANTO, ORELAVORATIVE, TIPOGIORNO, ORAINIZIO, ORAFINE, PWPROGRAMMA, DITTA) VALUES (?, '', 8, 'L', '08:00:00', '16:00:00', 'TEST006', '01')", CInt(Today.ToString("yyyyMMdd")))
@@ -46,9 +40,7 @@ Public Class OrdiniAltriJobsTests
     <Fact>
     Public Sub OrderPrintsToPdf()
         Dim O = Ordine("990081")
-        Modello("Produzione")
-        Dim L = Login() : L.ParametriAziendali("MODALITASTAMPA") = "STANDARD"
-        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "stampapdf&chiaveordine=" & O(0), L)
+        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "stampapdf&chiaveordine=" & O(0))
         Dim Testo = TestoPdf(Inizio)
         Assert.True(Testo.Contains("990081") AndAlso Testo.Contains("Supporto motore") AndAlso Testo.Contains("FTST"), Testo & Log())
     End Sub
@@ -57,7 +49,6 @@ Public Class OrdiniAltriJobsTests
     Public Sub BillOfMaterialsPrintsToPdf()
         Dim O = Ordine("990082")
         Sql("INSERT INTO dt_ordprz_dis (CHIAVEORDINE, CODICEPRODOTTO, DESCRIZIONEPRODOTTO, MAGAZZINO, COEFFICIENTE, UM, QUANTITA, DITTA) VALUES (?, 'CMP-OJ1', 'Vite prova', 'MAGT1', 2, 'PZ', 80, '01')", O(0))
-        Modello("DistintaOrdPrz")
         Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "reportdistinta&chiaveordine=" & O(0))
         Dim Testo = TestoPdf(Inizio)
         Assert.True(Testo.Contains("990082") AndAlso Testo.Contains("CMP-OJ1") AndAlso Testo.Contains("Vite prova"), Testo & Log())
@@ -107,14 +98,9 @@ Public Class OrdiniAltriJobsTests
         Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "aggiungicomponentedistintaordine&confermato=true&chiaveordine=" & K & "&componente=CMP-OJ1&coefficiente=2&magazzino=MAGT1&fase=&recupero=false")
         ' The stock column reads the component's stock in its warehouse (vl_maga_gia; the row the order's commitment made): the row prints unit PZ, 2 per piece, 80 to pick, 57 in stock.
         Sql("UPDATE dt_maga_gia SET QUANTITA=57 WHERE MAGAZZINO='MAGT1' AND PRODOTTO='CMP-OJ1'")
-        IntestazioneAzienda()
-        Try
-            Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "distintaprelievopdf&chiaveordine=" & K)
-            Dim Testo = TestoPdf(Inizio)
-            Assert.True(Testo.Contains("990087") AndAlso Testo.Contains("CMP-OJ1") AndAlso Testo.Contains("Vite prova PZ28057"), Testo & Log())
-        Finally
-            Sql(TogliAzienda)
-        End Try
+        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "distintaprelievopdf&chiaveordine=" & K)
+        Dim Testo = TestoPdf(Inizio)
+        Assert.True(Testo.Contains("990087") AndAlso Testo.Contains("CMP-OJ1") AndAlso Testo.Contains("Vite prova PZ28057"), Testo & Log())
     End Sub
 
     <Fact>

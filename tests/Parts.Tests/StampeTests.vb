@@ -59,17 +59,14 @@ Public Class StampeTests
         Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ddtven_head WHERE NUMERODDT='DDT-T77'"))
         Sql("INSERT INTO dt_ddtven_rows (CHIAVEDDT, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, QUANTITA, DITTA) VALUES (?, 'ART-DD1', 'Molla a spirale', 'PZ', 12, '01')", K)
         Sql("INSERT INTO an_enti (CODICE, RAGIONE, RAGIONESOCIALE, TIPO, DITTA) VALUES ('CLTST2', 'Ferramenta Test Snc', 'Ferramenta Test Snc', 'CLIENTE', '01')")
-        IntestazioneAzienda()
-        Dim Modelli = Path.Combine(Host.Root, "PWNET", "Applications", "PWReport", "Reports") : Directory.CreateDirectory(Modelli)
-        File.WriteAllText(Path.Combine(Modelli, "DDTVendita.rdlc"), "<Report/>")
         Dim Inizio = Now.AddSeconds(-1)
         Try
             Dim R As New PWReport.PWReport(Login(), New Dictionary(Of String, String), New Dictionary(Of String, String))
             Dim F = R.GeneraPDF(PWReport.PWReport.TipoStampa.DDTVendita, "DDTVendita.rdlc", "it", 0, K, "DDT_T77", False, Nothing)
             Dim Testo = TestoPdf(Inizio)
-            Assert.True(F <> "" AndAlso Testo.Contains("DDT-T77") AndAlso Testo.Contains("Molla a spirale") AndAlso Testo.Contains("Ferramenta Test Snc") AndAlso Testo.Contains("Azienda Prova Spa"), Testo & Log())
+            Assert.True(F <> "" AndAlso Testo.Contains("DDT-T77") AndAlso Testo.Contains("Molla a spirale") AndAlso Testo.Contains("Ferramenta Test Snc") AndAlso Testo.Contains("Azienda di prova"), Testo & Log())
         Finally
-            Sql("DELETE FROM dt_ddtven_rows WHERE CHIAVEDDT=?", K) : Sql("DELETE FROM dt_ddtven_head WHERE CHIAVE=?", K) : Sql("DELETE FROM an_enti WHERE CODICE='CLTST2'") : Sql(TogliAzienda)
+            Sql("DELETE FROM dt_ddtven_rows WHERE CHIAVEDDT=?", K) : Sql("DELETE FROM dt_ddtven_head WHERE CHIAVE=?", K) : Sql("DELETE FROM an_enti WHERE CODICE='CLTST2'")
         End Try
     End Sub
 
