@@ -87,3 +87,7 @@ INSERT INTO an_nazioni (CODICE, DESCRIZIONE, CODICEVALUTA, CODICELINGUA, ISO3166
 INSERT IGNORE INTO an_aziende_param (DITTA, CODICE, VALORE) VALUES ('01', 'MODALITASTAMPA', 'BASE');
 INSERT IGNORE INTO an_aziende_int (CODICE, RAGIONESOCIALE, RECAPITO1, PARTITAIVA) VALUES ('01', 'Azienda di prova', 'Via Roma 1, 20100 Milano', '01234567890');
 UPDATE an_aziende SET PWARCHIVIOPATH = '/srv/pwnet/Archivio' WHERE CODICE = '01' AND PWARCHIVIOPATH = '';
+-- activity reports: the configuration of every operator (OPERATORE empty) and the mail template it names by default (RAPP)
+INSERT INTO an_rapportini_conf (OPERATORE, DESCRIZIONE) SELECT '', 'Predefinita' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_rapportini_conf WHERE OPERATORE = '');
+INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL, CORPOMAIL)
+  SELECT 'RAPP', 'Rapportino di intervento', 'IT', 0, 'Rapportino di intervento', 'In allegato il rapportino di intervento.' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'RAPP');

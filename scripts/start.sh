@@ -38,10 +38,13 @@ done
 # fastcgi-mono-server4 serves the ASP.NET application; nginx passes every request to it
 pkill -f "fastcgi-mono-server4.*$SITE" 2>/dev/null || true
 nohup fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:9000 /printlog=False >"$ROOT/LOG/fastcgi.log" 2>&1 &
-# Mono's WCF host dies on a POST/PUT/DELETE with no body unless its content type is a raw one
-sed 's/\$content_type/$pwnet_ct/' /etc/nginx/fastcgi_params >/etc/nginx/pwnet_fastcgi_params
+# Mono's WCF host dies on a POST/PUT/DELETE with no body unless its content type is a raw one; it answers no PATCH,
+# which goes to it as a POST carrying the verb in X-HTTP-Method-Override (004's UriRoute selector reads it)
+sed 's/\$content_type/$pwnet_ct/; s/\$request_method/$pwnet_method/' /etc/nginx/fastcgi_params >/etc/nginx/pwnet_fastcgi_params
 cat >/etc/nginx/sites-enabled/pwnet <<EOF
 map "\$request_method:\$content_length" \$pwnet_ct { "~^(POST|PUT|DELETE|PATCH):0?\$" application/octet-stream; default \$content_type; }
+map \$request_method \$pwnet_method { PATCH POST; default \$request_method; }
+map \$request_method \$pwnet_override { PATCH PATCH; default ""; }
 server {
   listen 127.0.0.1:$PORT;
   root $SITE;
@@ -59,6 +62,7 @@ server {
     include /etc/nginx/pwnet_fastcgi_params;
     fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
     fastcgi_param PATH_INFO "";
+    fastcgi_param HTTP_X_HTTP_METHOD_OVERRIDE \$pwnet_override if_not_empty;
   }
 }
 EOF

@@ -32,7 +32,7 @@ Partial Public Class PegasoMobile
     ''' Stores a file uploaded as a multipart body as a new attachment of the report. The report's
     ''' rights must include InserisciAllegato.
     ''' </summary>
-    Public Function CreateReportAttachment(ByVal StrReportKey As String) As GetResult(Of AllegatoRapportino) Implements IActivityReport.CreateReportAttachment
+    Public Function CreateReportAttachment(ByVal StrReportKey As String, ByVal data As Stream) As GetResult(Of AllegatoRapportino) Implements IActivityReport.CreateReportAttachment
         Dim DBAzienda As OdbcConnection = New OdbcConnection
         Dim TBAzienda As OdbcTransaction = Nothing
         Dim DBGecom As OdbcConnection = New OdbcConnection
@@ -97,7 +97,7 @@ Partial Public Class PegasoMobile
             ' The body is parsed as multipart data. Each uploaded file is written under strPath by
             ' CreateFile before anything is inserted. The collection maps the "file" field to the
             ' saved path and the text fields to their values.
-            Dim files As NameValueCollection = TelnoVanWS.TelnoVanWS.ParseFiles(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Stream)(), ctx.IncomingRequest.ContentType, Function(name, stream) CreateFile(strPath, stream))
+            Dim files As NameValueCollection = TelnoVanWS.TelnoVanWS.ParseFiles(data, ctx.IncomingRequest.ContentType, Function(name, stream) CreateFile(strPath, name, stream))
 
             Dim strFile As String = files.Item("file")
 
@@ -502,9 +502,9 @@ Partial Public Class PegasoMobile
     End Function
 #End Region
 
-    ''' <summary>Writes an uploaded stream to a new file under Folder and returns its path.</summary>
-    Private Function CreateFile(Folder As String, Data As Stream) As String
-        Dim FilePath As String = Path.Combine(Folder, Guid.NewGuid().ToString("N"))
+    ''' <summary>Writes an uploaded stream to a new file under Folder, with the extension of the uploaded file's Name, and returns its path.</summary>
+    Private Function CreateFile(Folder As String, Name As String, Data As Stream) As String
+        Dim FilePath As String = Path.Combine(Folder, Guid.NewGuid().ToString("N") & Path.GetExtension(Name))
         Using F As FileStream = File.Create(FilePath)
             Data.CopyTo(F)
         End Using

@@ -16,6 +16,12 @@ Public Class UriRouteAttribute
         Public Inner As IDispatchOperationSelector, Base As Uri, Ops As New List(Of Tuple(Of String, UriTemplate, String))
 
         Public Function SelectOperation(ByRef message As Message) As String Implements IDispatchOperationSelector.SelectOperation
+            Dim P As Object = Nothing
+            ' Mono's host answers no PATCH: nginx hands it over as a POST with the verb in X-HTTP-Method-Override (scripts/start.sh).
+            If message.Properties.TryGetValue(HttpRequestMessageProperty.Name, P) Then
+                Dim R = CType(P, HttpRequestMessageProperty), V = R.Headers("X-HTTP-Method-Override")
+                If R.Method = "POST" AndAlso Not String.IsNullOrEmpty(V) Then R.Method = V
+            End If
             Dim Name = Inner.SelectOperation(message), Best = -1, H As Object = Nothing
             If message.Headers.To Is Nothing OrElse Not message.Properties.TryGetValue(HttpRequestMessageProperty.Name, H) Then Return Name
             Dim Verb = CType(H, HttpRequestMessageProperty).Method

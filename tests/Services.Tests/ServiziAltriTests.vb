@@ -150,7 +150,7 @@ Public Class ServiziAltriTests
             Assert.Equal(HttpStatusCode.OK, R.Status)
             Assert.Equal("TSAD3", JsonValue(R.Body, "personInCharge"))
             Dim K = JsonValue(R.Body, "key")
-            ' the employee releases it (PATCH .../approval: Mono's WCF serves no PATCH, mono/mono#20611)
+            ' the employee releases it (his own PATCH .../approval, PermessiRapportiniTests; here pwnet is the manager)
             Sql("UPDATE dt_giustif_rich SET STATOAPPROVAZIONE = 2 WHERE CHIAVE = ?", CInt(K))
             R = Send("PUT", "PegasoMobile.svc/HR/permits/" & K & "/approval", "{""approved"":true,""note"":""Buone ferie""}", H)
             Assert.Equal("true", JsonValue(R.Body, "result"))

@@ -77,7 +77,7 @@ Public Class WarehouseEtichetteTests
             Assert.Equal(HttpStatusCode.OK, R.Status)
             Assert.Equal("Guaina", Sql("SELECT GROUP_CONCAT(MATERIALEINSERITO) FROM dt_rapportini_mat WHERE CHIAVERAPPORTINO = ?", K))
             Assert.Contains("""note"":""Manutenzione straordinaria""", R.Body)
-            ' sending it by mail needs at least one address (the sending itself needs the customer's Rapportino layout and archive)
+            ' sending it by mail needs at least one address (the sending itself: PermessiRapportiniTests)
             R = Send("POST", "PegasoMobile.svc/reports/SendReportEmail?StrReportKey=" & K, "{""extra"":[]}", M)
             Assert.Equal(HttpStatusCode.BadRequest, R.Status)
             Assert.Contains("Select at least one email address", R.Body)
