@@ -88,7 +88,7 @@ INSERT INTO an_ticket_stati (CODICE, DESCRIZIONE, COLORE, STATOBASE, ORDINE, ESI
   WHERE NOT EXISTS (SELECT 1 FROM an_ticket_stati);
 INSERT INTO an_ticket_stati_default (ARGOMENTO, TIPO, DEFINIZIONE, NUOVO, ASSEGNATO, PAUSA, INCORSO, CHIUSO, CHIUSOESITOPOS, CHIUSOESITONEG, RIAPERTO)
   SELECT '', '', 'DEF', 'NUO', 'ASS', 'PAU', 'INC', 'CHI', 'CPO', 'CNE', 'RIA' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_ticket_stati_default);
--- the company's nation as the numeric nation code the kernel reads (82: Italy), as for the customers
+-- the company's nation as the numeric nation code the kernel reads (82: Italy), as for the customers, and that nation
 UPDATE an_aziende SET NAZIONE = '82' WHERE CODICE = '01' AND NAZIONE = 'IT';
 -- 003 MktPlatform: the supplier person types (natural person, legal person, private person with a tax code)
 INSERT IGNORE INTO an_enti_pfg (CODICE, DESCRIZIONE) VALUES ('F', 'Persona fisica'), ('G', 'Persona giuridica'), ('P', 'Privato con codice fiscale');
@@ -96,3 +96,12 @@ INSERT IGNORE INTO an_enti_pfg (CODICE, DESCRIZIONE) VALUES ('F', 'Persona fisic
 INSERT INTO pw_causcont (CICLO, CODCAUSALE, TIPOCAUSALE, RECL, DITTA) SELECT 0, '', '', 'RECL', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_causcont WHERE RECL <> '');
 INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE)
   VALUES ('01', 'DOC', 'RECL', 1, 'Reclami', 'V', 3, 'RC/', ''), ('01', 'DOC', 'RECL', 2, 'Reclami', 'NY', 5, 'CNTRECL', '');
+INSERT INTO an_nazioni (CODICE, DESCRIZIONE, CODICEVALUTA, CODICELINGUA, ISO3166, PREFISSONAZIONE2, UE)
+  SELECT '82', 'Italia', 'EUR', 'IT', 'IT', 'IT', 1 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_nazioni WHERE CODICE = '82');
+-- the company's print mode (the invoice and 006 prints print with the base layouts for BASE), its letterhead
+INSERT IGNORE INTO an_aziende_param (DITTA, CODICE, VALORE) VALUES ('01', 'MODALITASTAMPA', 'BASE');
+INSERT IGNORE INTO an_aziende_int (CODICE, RAGIONESOCIALE, RECAPITO1, PARTITAIVA) VALUES ('01', 'Azienda di prova', 'Via Roma 1, 20100 Milano', '01234567890');
+-- activity reports: the configuration of every operator (OPERATORE empty) and the mail template it names by default (RAPP)
+INSERT INTO an_rapportini_conf (OPERATORE, DESCRIZIONE) SELECT '', 'Predefinita' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_rapportini_conf WHERE OPERATORE = '');
+INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL, CORPOMAIL)
+  SELECT 'RAPP', 'Rapportino di intervento', 'IT', 0, 'Rapportino di intervento', 'In allegato il rapportino di intervento.' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'RAPP');
