@@ -402,7 +402,7 @@ Partial Public Class AssegnaParametriMacchine
 
                 If Language.ContainsKey("inserisciabbinamento") Then stringaAAC = Language("inserisciabbinamento") Else stringaAAC = "inserisciabbinamento"
                 ' The insert form opens in container2, so the table in container1 stays in place.
-                toolbar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(urlComandi) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", stringaAAC, 4)
+                toolbar.AddButton("AjaxExecute('" & urlComandi & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", stringaAAC, 4)
             End If
 
             'Controllo se non sia all'interno della gestione prodotti
@@ -638,20 +638,20 @@ Partial Public Class AssegnaParametriMacchine
 
                     ' The sort request reloads container1, which holds the whole table, so the
                     ' header, body and pager are rebuilt together.
-                    OrderingButton.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(urlordinamento) & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');")
+                    OrderingButton.Attributes.Add("onclick", "AjaxExecute('" & urlordinamento & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');")
                     OrderingButton.Attributes.Add("class", "ButtonActiveUpArrow")
                 ElseIf Ord_Verso.ToLower = "decrescente" Then
                     urlordinamento &= "&orddettaglio=" & Colonna
                     urlordinamento &= "&ordverso=crescente"
 
-                    OrderingButton.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(urlordinamento) & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');")
+                    OrderingButton.Attributes.Add("onclick", "AjaxExecute('" & urlordinamento & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');")
                     OrderingButton.Attributes.Add("class", "ButtonActiveDownArrow")
                 End If
             Else
                 ' An inactive column always starts with a descending sort on its first click.
                 urlordinamento &= "&orddettaglio=" & Colonna
                 urlordinamento &= "&ordverso=decrescente"
-                OrderingButton.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(urlordinamento) & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');")
+                OrderingButton.Attributes.Add("onclick", "AjaxExecute('" & urlordinamento & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');")
                 OrderingButton.Attributes.Add("class", "ButtonNotActiveDownArrow")
             End If
 
