@@ -1,4 +1,4 @@
-' 006 screens: machine parameters after a Conferma (page 7), open recordings on the anomalies tabs (pages 3, 4), the code search of page 4,
+' 006 screens: machine parameters after a Conferma and a column sort (page 7), open recordings on the anomalies tabs (pages 3, 4), the code search of page 4,
 ' page 3's way back to the desktop, the weekly programming by department (page 9) and the production-efficiency Excel report.
 Public Class OrdiniSchermiTests
     Implements IDisposable
@@ -38,6 +38,19 @@ Public Class OrdiniSchermiTests
         Dim Html = Schermo(New GestioneOrdiniProduzione.AssegnaParametriMacchine, App & "7&azione=inserisciabbinamento&confermato=true&prodotto=PRD-OP1&stampo=STM-PM1&pressa=PRESSA1&mescola=MSC-PM1&container1=c1&container2=c2&container3=c3")
         Dim Lista = Schermo(New GestioneOrdiniProduzione.AssegnaParametriMacchine, UrlDelloScript(Html, "c1"))
         Assert.True(Lista.Contains("STM-PM1") AndAlso Lista.Contains("MSC-PM1"), Right(Lista, 600) & Log())
+    End Sub
+
+    ' A column's sort button, its onclick as the browser decodes it and with the values of the page's hidden search fields,
+    ' reloads the list with the search.
+    <Fact>
+    Public Sub MachineParametersSortKeepsTheSearch()
+        For Each P In {"PRD-OP1", "CMP-OJ1"}
+            Schermo(New GestioneOrdiniProduzione.AssegnaParametriMacchine, App & "7&azione=inserisciabbinamento&confermato=true&prodotto=" & P & "&stampo=STM-PM1&pressa=PRESSA1&mescola=MSC-PM1")
+        Next
+        Dim Html = Schermo(New GestioneOrdiniProduzione.AssegnaParametriMacchine, App & "7&azione=caricatabella&cercaprodotto=PRD-OP1&container1=c1&container2=c2&container3=c3")
+        Dim Pagina = Regex.Replace(HttpUtility.HtmlDecode(Html), "\$\('(\w+)'\)\.value", Function(H) "'" & Regex.Match(Html, "id=""" & H.Groups(1).Value & """[^>]*value=""([^""]*)""").Groups(1).Value & "'")
+        Dim Lista = Schermo(New GestioneOrdiniProduzione.AssegnaParametriMacchine, UrlDelloScript(Pagina, "c1"))
+        Assert.True(Lista.Contains("STM-PM1") AndAlso Not Lista.Contains("CMP-OJ1"), Right(Lista, 600) & Log())
     End Sub
 
     <Fact>
