@@ -1473,11 +1473,11 @@ Partial Public Class TelnoVan
 		InserimentoFatturaDDT = 17
 		GestioneMD = 18
 		Errore = 19
-		Edit = 20
+		Edit = Modifica
 		Lista = 21
 		FullEdit = 22
 		Undefined = 23
-		Edit_Lock = 24
+		Edit_Lock = Modifica
 		ModificaFattura = 25
 		ModificaQuantita = 26
 		Lettura = 27
