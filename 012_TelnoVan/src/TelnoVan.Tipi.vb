@@ -1095,9 +1095,9 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum stResult
-		ok = 0
-		er = 1
-		no = 2
+		ok = 1
+		er = 2
+		no = 0
 		warning = 3
 		Errore = er
 		KO = er
@@ -1144,7 +1144,7 @@ Partial Public Class TelnoVan
 		NOK = er
 		stNO = no
 		stSI = ok
-		FermaDoc = er
+		FermaDoc = ok
 		ErroreImprevisto = er
 		Corretto = ok
 		ErroreInConnessioneInDbDati = er
@@ -1158,7 +1158,7 @@ Partial Public Class TelnoVan
 		Succeeded = ok
 		errTrue = er
 		errFalse = er
-		PassaDoc = ok
+		PassaDoc = no
 		Found = ok
 		stOK = ok
 		Esito_OK = ok
