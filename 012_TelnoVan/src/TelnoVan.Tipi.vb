@@ -1399,7 +1399,7 @@ Partial Public Class TelnoVan
 		Forzato = 34
 		Avvertimento = Segnalazione
 		Attenzione = Segnalazione
-		BloccoElaborazione = 35
+		BloccoElaborazione = NonDefinito
 		Non_Definito = 36
 		Bloccato_Visibile = 37
 		Bloccato_Automatico = 38
@@ -1407,8 +1407,8 @@ Partial Public Class TelnoVan
 		Tutti = 40
 		ElementoPlafond = 41
 		ElementoPlafondFido = 42
-		FatVen = 43
-		PrimaNota = 44
+		FatVen = Errore
+		PrimaNota = NonDefinito
 		BloccoWarning = Segnalazione
 		BloccoBack = 45
 		blocco_info = Segnalazione
@@ -1431,7 +1431,7 @@ Partial Public Class TelnoVan
 		NonControllare = 59
 		Testata = 60
 		NoBlock = 61
-		Info = Segnalazione
+		Info = 81
 		Amministrativo = 62
 		Contabile = 63
 		No = 64
