@@ -583,10 +583,10 @@ Partial Public Class FunzioniElementi
 		RecuperaTutti = -1
 		RecuperaPrimo = 2
 		RecuperaDefault = 3
-		NoRecupero = NonRecuperare : NessunIndirizzo = NonRecuperare : Nessuna = NonRecuperare : Nessuno = NonRecuperare : NessunoIndirizzo = NonRecuperare : NessunoSolo = NonRecuperare
-		NoIndirizzi = NonRecuperare : NoRecuperaIndirizzo = NonRecuperare : None = NonRecuperare : LeggiSenzaIndirizzi = NonRecuperare : AnagraficaSenzaIndirizzi = NonRecuperare : RecuperaNoIndirizzo = NonRecuperare
+		NoRecupero = NonRecuperare : NessunIndirizzo = NonRecuperare : Nessuna = NonRecuperare : NessunoIndirizzo = NonRecuperare : NessunoSolo = NonRecuperare
+		NoIndirizzi = NonRecuperare : NoRecuperaIndirizzo = NonRecuperare : LeggiSenzaIndirizzi = NonRecuperare : AnagraficaSenzaIndirizzi = NonRecuperare : RecuperaNoIndirizzo = NonRecuperare
 		Vuoto = NonRecuperare : mri_Nessuno = NonRecuperare : NON_GESTIRE_DESTINAZIONE_MERCE = NonRecuperare
-		Tutti = RecuperaTutti : TuttiBusiness = RecuperaTutti : TuttiEccetto = RecuperaTutti : TuttiGliIndirizzi = RecuperaTutti : LeggiTuttiIndirizzi = RecuperaTutti : TotaleCompleto = RecuperaTutti
+		Nessuno = RecuperaTutti : None = RecuperaTutti : Tutti = RecuperaTutti : TuttiBusiness = RecuperaTutti : TuttiEccetto = RecuperaTutti : TuttiGliIndirizzi = RecuperaTutti : LeggiTuttiIndirizzi = RecuperaTutti : TotaleCompleto = RecuperaTutti
 		tuttiIPrincipali = RecuperaTutti : AnagraficaConIndirizziLegali = RecuperaTutti : Predefiniti = RecuperaTutti : SoloPrincipali = RecuperaTutti
 		PrimoIndirizzo = RecuperaPrimo : PrimoIndirizzoAvanzato = RecuperaPrimo : PrimoIndirizzoTrovato = RecuperaPrimo : PrimoAttivoSenzaScelta = RecuperaPrimo : PrimaSpedizioneDelGruppo = RecuperaPrimo : IndirizzoPrimaSede = RecuperaPrimo
 		Qualsiasi = RecuperaPrimo
