@@ -40,66 +40,65 @@ Partial Public Class OperazioniFattureProforma
 
             Dim Quantita As Decimal = 0
             If If(Request("quantita"), "").Trim <> "" Then
-                ' Every dot becomes a comma before parsing with FormatoDecimali, so a value
-                ' written with a dot is read as if it were typed with a comma. An empty field
-                ' leaves the value at 0. Text that still fails to parse throws and rolls back
-                ' the save.
-                Quantita = Decimal.Parse(Request("quantita").Replace(".", ","), FormatoDecimali)
+                ' Commas become dots before parsing with FormatoDecimali, as on insert. An empty
+                ' field leaves the value at 0. Text that still fails to parse throws and rolls
+                ' back the save.
+                Quantita = Decimal.Parse(Request("quantita").Replace(",", "."), FormatoDecimali)
             End If
 
             Dim Prezzo As Decimal = 0
             If If(Request("prezzo"), "").Trim <> "" Then
-                Prezzo = Decimal.Parse(Request("prezzo").Replace(".", ","), FormatoDecimali)
+                Prezzo = Decimal.Parse(Request("prezzo").Replace(",", "."), FormatoDecimali)
             End If
 
             Dim Sconto1 As Decimal = 0
             If If(Request("sconto1"), "").Trim <> "" Then
-                Sconto1 = Decimal.Parse(Request("sconto1").Replace(".", ","), FormatoDecimali)
+                Sconto1 = Decimal.Parse(Request("sconto1").Replace(",", "."), FormatoDecimali)
             End If
 
             Dim Sconto2 As Decimal = 0
             If If(Request("sconto2"), "").Trim <> "" Then
-                Sconto2 = Decimal.Parse(Request("sconto2").Replace(".", ","), FormatoDecimali)
+                Sconto2 = Decimal.Parse(Request("sconto2").Replace(",", "."), FormatoDecimali)
             End If
 
             Dim Sconto3 As Decimal = 0
             If If(Request("sconto3"), "").Trim <> "" Then
-                Sconto3 = Decimal.Parse(Request("sconto3").Replace(".", ","), FormatoDecimali)
+                Sconto3 = Decimal.Parse(Request("sconto3").Replace(",", "."), FormatoDecimali)
             End If
 
             Dim Sconto4 As Decimal = 0
             If If(Request("sconto4"), "").Trim <> "" Then
-                Sconto4 = Decimal.Parse(Request("sconto4").Replace(".", ","), FormatoDecimali)
+                Sconto4 = Decimal.Parse(Request("sconto4").Replace(",", "."), FormatoDecimali)
             End If
 
             Dim Sconto5 As Decimal = 0
             If If(Request("sconto5"), "").Trim <> "" Then
-                Sconto5 = Decimal.Parse(Request("sconto5").Replace(".", ","), FormatoDecimali)
+                Sconto5 = Decimal.Parse(Request("sconto5").Replace(",", "."), FormatoDecimali)
             End If
 
             Dim Sconto6 As Decimal = 0
             If If(Request("sconto6"), "").Trim <> "" Then
-                Sconto6 = Decimal.Parse(Request("sconto6").Replace(".", ","), FormatoDecimali)
+                Sconto6 = Decimal.Parse(Request("sconto6").Replace(",", "."), FormatoDecimali)
             End If
 
             Dim Sconto7 As Decimal = 0
             If If(Request("sconto7"), "").Trim <> "" Then
-                Sconto7 = Decimal.Parse(Request("sconto7").Replace(".", ","), FormatoDecimali)
+                Sconto7 = Decimal.Parse(Request("sconto7").Replace(",", "."), FormatoDecimali)
             End If
 
             Dim Sconto8 As Decimal = 0
             If If(Request("sconto8"), "").Trim <> "" Then
-                Sconto8 = Decimal.Parse(Request("sconto8").Replace(".", ","), FormatoDecimali)
+                Sconto8 = Decimal.Parse(Request("sconto8").Replace(",", "."), FormatoDecimali)
             End If
 
             Dim Sconto9 As Decimal = 0
             If If(Request("sconto9"), "").Trim <> "" Then
-                Sconto9 = Decimal.Parse(Request("sconto9").Replace(".", ","), FormatoDecimali)
+                Sconto9 = Decimal.Parse(Request("sconto9").Replace(",", "."), FormatoDecimali)
             End If
 
             Dim ScontoNC As Decimal = 0
             If If(Request("scontonc"), "").Trim <> "" Then
-                ScontoNC = Decimal.Parse(Request("scontonc").Replace(".", ","), FormatoDecimali)
+                ScontoNC = Decimal.Parse(Request("scontonc").Replace(",", "."), FormatoDecimali)
             End If
 
             '#Unit Of Measure
