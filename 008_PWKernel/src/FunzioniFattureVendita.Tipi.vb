@@ -1,8 +1,9 @@
 Partial Public Class FunzioniFattureVendita
 
     Public Structure TestataFatturaVendita
-        Public Chiave, DataFattura, IndirizzoClieFatt, DataCreazione, IndirizzoClieSped, DataConsegna, EsenzioneIva, ContattoRifFatturazione, ContattoRiFSpedizione, ContattoRifIntestatario, IndirizzoIntestatario, DataDecorrenzaPag, DataCompetenza, DataDDTRiferimento, Anno, DataFattDaEmettere As Integer
+        Public Chiave, DataFattura, IndirizzoClieFatt, IndirizzoClieSped, DataConsegna, EsenzioneIva, ContattoRifFatturazione, ContattoRiFSpedizione, ContattoRifIntestatario, IndirizzoIntestatario, DataDecorrenzaPag, DataCompetenza, DataDDTRiferimento, Anno, DataFattDaEmettere As Integer
         Public NumeroFattura, IntestatarioOriginale, ClienteFatturazione, RifClieSped, Valuta, UserCreazione, Causale, ModalitaPagamento, AspettoEsterioreDeiBeni1, AspettoEsterioreDeiBeni2, ModalitaConsegna, ModalitaSpedizione, Vettore, Vettore2, RiferimentiFatture, ContoCliente, RegistroIVA, BancaAppoggio, OrigineMerce, BancaCliente, PIVACodFisc, Origine, NumeroDDTRiferimento, MotivazioneDoc, IdSdi, CodContatore, FornitoreAutofattura, RifFattEle, StrChiaviOrdine As String
+        Public DataCreazione As Date
         Public Stampato, AllineamentoScadenze, SentContabilita, PreFattura, InviatoFlussoEDI, BolloVirtuale, EseguitoSuddCoan, FattDaEmettere As Boolean
         Public Inviato As FunzioniDocumentale.StatoInvioDocumento
         Public PesoDerivato, PesoNetto, PesoLordo, Colli, Pallet, PesoPallet, Totale, TotaleAcconti, TotaleImposte, Cambio, TotaleValAzienda, TotaleImpSplit, ScontoPagamento, vaScontoPag, TotaleOmaggi, ImportoBollo, TotRitenuta, TotEsenzione As Decimal
