@@ -318,7 +318,7 @@ Partial Public Class OperazioniFattureProforma
         Try
             Dim ReportXlsRigheFatture As New ReportXlsRigheProforma(Login, Language, ListaParametri, ListaFunzioni)
             Dim PathFile As String = ""
-            PathFile = ReportXlsRigheFatture.GeneraXls(Request.Item("orddettaglio"), Request.Item("ordverso"), Request.Item("cercanumerofattura"), Request.Item("cercacausale"), Request.Item("findintestatario"), Request.Item("findcliefatt"), Request.Item("cercaprodotto"), Request.Item("cercadatafatturada"), Request.Item("cercadatafatturada"))
+            PathFile = ReportXlsRigheFatture.GeneraXls(Request.Item("orddettaglio"), Request.Item("ordverso"), Request.Item("cercanumerofattura"), Request.Item("cercacausale"), Request.Item("findintestatario"), Request.Item("findcliefatt"), Request.Item("cercaprodotto"), Request.Item("cercadatafatturada"), Request.Item("cercadatafatturaa"))
             If (PathFile & "").Trim = "" Then
                 Throw New Exception("er_GeneraXls_ReportXlsRigheFattureProforma")
             End If
