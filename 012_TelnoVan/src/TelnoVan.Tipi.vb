@@ -1095,9 +1095,9 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum stResult
-		ok = 0
-		er = 1
-		no = 2
+		ok = 1
+		er = 2
+		no = 0
 		warning = 3
 		Errore = er
 		KO = er
@@ -1144,7 +1144,7 @@ Partial Public Class TelnoVan
 		NOK = er
 		stNO = no
 		stSI = ok
-		FermaDoc = er
+		FermaDoc = ok
 		ErroreImprevisto = er
 		Corretto = ok
 		ErroreInConnessioneInDbDati = er
@@ -1158,7 +1158,7 @@ Partial Public Class TelnoVan
 		Succeeded = ok
 		errTrue = er
 		errFalse = er
-		PassaDoc = ok
+		PassaDoc = no
 		Found = ok
 		stOK = ok
 		Esito_OK = ok
@@ -1399,7 +1399,7 @@ Partial Public Class TelnoVan
 		Forzato = 34
 		Avvertimento = Segnalazione
 		Attenzione = Segnalazione
-		BloccoElaborazione = 35
+		BloccoElaborazione = NonDefinito
 		Non_Definito = 36
 		Bloccato_Visibile = 37
 		Bloccato_Automatico = 38
@@ -1407,8 +1407,8 @@ Partial Public Class TelnoVan
 		Tutti = 40
 		ElementoPlafond = 41
 		ElementoPlafondFido = 42
-		FatVen = 43
-		PrimaNota = 44
+		FatVen = Errore
+		PrimaNota = NonDefinito
 		BloccoWarning = Segnalazione
 		BloccoBack = 45
 		blocco_info = Segnalazione
@@ -1431,7 +1431,7 @@ Partial Public Class TelnoVan
 		NonControllare = 59
 		Testata = 60
 		NoBlock = 61
-		Info = Segnalazione
+		Info = 81
 		Amministrativo = 62
 		Contabile = 63
 		No = 64
@@ -1474,11 +1474,11 @@ Partial Public Class TelnoVan
 		InserimentoFatturaDDT = 17
 		GestioneMD = 18
 		Errore = 19
-		Edit = 20
+		Edit = Modifica
 		Lista = 21
 		FullEdit = 22
 		Undefined = 23
-		Edit_Lock = 24
+		Edit_Lock = Modifica
 		ModificaFattura = 25
 		ModificaQuantita = 26
 		Lettura = 27
