@@ -77,9 +77,8 @@ Public Class FattureSchermiTests
     <Fact>
     Public Sub PreviewButtonsWriteXmlAndPdf()
         Try
-            Dim L = LoginU() : L.ParametriAziendali("MODALITASTAMPA") = "BASE" : IntestazioneAzienda()
+            Dim L = LoginU()
             Dim K = Fattura(L, "chiavirigheddt=" & Prepara(), "FTU-0102")
-            Sql("INSERT INTO an_nazioni (CODICE, DESCRIZIONE, CODICEVALUTA, CODICELINGUA, ISO3166, PREFISSONAZIONE2, UE, PWDATA) SELECT '82', 'Italia schermi', 'EUR', 'IT', 'IT', 'IT', 1, NOW() FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_nazioni WHERE CODICE='82')")
             Sql("INSERT INTO pw_conf_fattele (LOCEST, CAUSALE, ELEMENTO, DITTA) VALUES (0, 'FU', '', '01')")
             Sql("UPDATE an_aziende SET PARTITAIVA='01234567890', CODICEFISCALE='01234567890', INDIRIZZO='Via Roma 1', CAP='20100', CITTA='Milano', PROVINCIA='MI', REGIMEFISCALE='RF01' WHERE CODICE='01'")
             Sql("INSERT INTO an_enti_pfin (CODICE, TIPOELEMENTO, ELEMENTO, PAPR, CODDESTFATEL, NOTE, DITTA) VALUES (97011, 'CLIENTE', 'CLTSTU', 0, 'ABC1234', '', '01')") : Sql("INSERT INTO an_enti_blk (CODICE, TIPOELEMENTO, ELEMENTO, NOTABLK, NOTAIMP, NOTABLKAUTO, DITTA) VALUES (97011, 'CLIENTE', 'CLTSTU', '', '', '', '01')")
@@ -92,7 +91,7 @@ Public Class FattureSchermiTests
             Assert.True(TestoPdf(Inizio).Contains("FTU-0102"), Html & Log())
         Finally
             Pulisci()
-            Sql(TogliAzienda) : Sql("DELETE FROM an_nazioni WHERE CODICE='82' AND DESCRIZIONE='Italia schermi'") : Sql("DELETE FROM pw_conf_fattele WHERE CAUSALE='FU'") : Sql("DELETE FROM an_enti_pfin WHERE CODICE=97011") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97011")
+            Sql("DELETE FROM pw_conf_fattele WHERE CAUSALE='FU'") : Sql("DELETE FROM an_enti_pfin WHERE CODICE=97011") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97011")
             Sql("UPDATE an_aziende SET PARTITAIVA='', CODICEFISCALE='', INDIRIZZO='', CAP='', CITTA='', PROVINCIA='', REGIMEFISCALE='' WHERE CODICE='01'")
         End Try
     End Sub
