@@ -1027,6 +1027,7 @@ CREATE TABLE IF NOT EXISTS an_vocidispesa (CODICE VARCHAR(100) NOT NULL PRIMARY 
 -- account checks): the entity row and, from its an_enti_pfin row, the standard account, centralised invoicing and obsolescence date
 CREATE OR REPLACE VIEW vl_enti_pfin AS SELECT e.*, p.CONTOSTANDARD, p.FATTCENTRALIZ, p.DATAOBSOLESCENZA FROM an_enti e LEFT JOIN an_enti_pfin p ON p.ELEMENTO = e.CODICE;
 -- 001 pro-forma rows search (RicercaRigheFatturaProforma, ReportXlsRigheProforma): the rows, with their header's holder (INTESTATARIO) they filter on
+ALTER TABLE dt_fatpro_rows DROP COLUMN IF EXISTS INTESTATARIO;
 CREATE OR REPLACE VIEW vl_fatpro AS SELECT r.*, h.INTESTATARIO FROM dt_fatpro_rows r JOIN dt_fatpro_head h ON h.CHIAVE = r.CHIAVEFATTURA;
 -- shipping and delivery modes (FunzioniAnagrafiche.RiempiStrutturaModSpedizione / RiempiStrutturaModConsegna): read by 001's mass invoicing list
 CREATE TABLE IF NOT EXISTS an_modsped (CODICE VARCHAR(100) NOT NULL PRIMARY KEY, DESCRIZIONE VARCHAR(255) DEFAULT '', MAGAZZINODEFAULT VARCHAR(100) DEFAULT '', MODOTRASPORTO VARCHAR(100) DEFAULT '',

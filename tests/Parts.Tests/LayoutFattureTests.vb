@@ -62,7 +62,7 @@ Public Class LayoutFattureTests
                 "BWAY", "BWEU", "BWIN", "BWSV", "BWDH", "BELNEZA", "GUMM", "DORVAVIA", "EVNELIN", "PELSAVIA", "DALLEVAN", "CYVINOR", "PELSAVIASPAGNA", "AIR", "CHRI", "CHDE", "PWREPORT"},
                 "Operazioni", App & "3&azione=anteprimapdf&confermato=true&confermato3=true&chiavefattura=" & K, "FTA-0401")
             Dim Kp = CInt(Altri("NuovaProforma", L, "PFA-0402"))
-            Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=inseriscirigaliberaproforma&confermato=true&chiavefattura=" & Kp & "&tiporiga=1&prodotto=ART-DA1&quantita=7&prezzo=10&iva=A22", L)
+            Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=inseriscirigaliberaproforma&confermato=true&chiavefattura=" & Kp & "&tiporiga=1&prodotto=ART-DA1&quantita=7&quantitavendita=7&prezzo=10&iva=A22", L)
             Errori.AddRange(Stampa(L, {"BASE", "CYVINOR", "GALDANEX", "ZALTAREN", "ABACOSISTEMI", "MELLEVIA", "OLMOEC", "LT", "TAM", "VELVORO", "ELCOCINA", "BWAY", "CHRI", "CHDE", "PWREPORT"},
                 "OperazioniProforma", App & "10&azione=anteprimapdf&confermato=true&chiavefattura=" & Kp, "PFA-0402").Select(Function(x) "proforma " & x))
             Assert.True(Errori.Count = 0, String.Join(vbLf, Errori))

@@ -65,7 +65,7 @@ Public Class ProformaFlussoTests
             Altri("PreparaRigaDDT")
             Operazioni(L, Testata("PFA-0604"))
             Dim K = Chiave("PFA-0604")
-            Dim Html = Operazioni(L, "azione=inseriscirigaliberaproforma&confermato=true&chiavefattura=" & K & "&tiporiga=1&prodotto=ART-DA1&quantita=7&prezzo=10&iva=A22")
+            Dim Html = Operazioni(L, "azione=inseriscirigaliberaproforma&confermato=true&chiavefattura=" & K & "&tiporiga=1&prodotto=ART-DA1&quantita=7&quantitavendita=7&prezzo=10&iva=A22")
             Html = Schermo(New GestioneFattureVendita.SchedaFatturaProforma, App & "9&azione=caricatabellarighe&chiavefattura=" & K, L)
             Assert.True(Html.Contains("ART-DA1 - Vite transito") AndAlso Html.Contains(">PZ<") AndAlso Regex.IsMatch(Html, ">7[.,]00<"), Html & Log())
         Finally

@@ -12,7 +12,7 @@ Public Class TipoRigaTests
         Try
             Altri("PreparaRigaDDT")
             Dim K = CInt(Altri("NuovaProforma", L, "PFA-0205"))
-            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, "app=GestioneFattureVendita&page=10&azione=inseriscirigaliberaproforma&confermato=true&chiavefattura=" & K & "&tiporiga=1&prodotto=ART-DA1&quantita=2&prezzo=10&iva=A22", L)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, "app=GestioneFattureVendita&page=10&azione=inseriscirigaliberaproforma&confermato=true&chiavefattura=" & K & "&tiporiga=1&prodotto=ART-DA1&quantita=2&quantitavendita=2&prezzo=10&iva=A22", L)
             Html = Schermo(New GestioneFattureVendita.RicercaRigheFatturaProforma, "app=GestioneFattureVendita&page=11&azione=caricatabella&cercanumerofattura=PFA-0205", L)
             Assert.True(Html.Contains("ART-DA1 - Vite transito") AndAlso Html.Contains("codice=ART-DA1"), Html & Log())
         Finally
