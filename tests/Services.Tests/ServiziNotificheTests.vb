@@ -46,4 +46,27 @@ Public Class ServiziNotificheTests
             Sql("DELETE FROM pw_accessi_mod WHERE UTENTE = 'pwnet' AND PROGRAMMA = 'GestioneReclami'")
         End Try
     End Sub
+
+    <Fact>
+    Public Sub SupplierInvoiceSentAgainReplacesThePendingCopy()
+        Sql("INSERT INTO an_nazioni (CODICE, DESCRIZIONE, ISO3166, CODICEVALUTA, DITTA) VALUES ('986', 'Nazione reinvii', 'ZG', 'ZGE', '01')")
+        Sql("INSERT INTO an_coan_ccost (CODICE, DESCRIZIONE, CODICEMKT, DITTA) VALUES ('TSRNCC', 'Marketing', 'MK-TSRN', '01')")
+        Dim Inv = "{""DocumentID"":""TSRNMK1"",""Number"":""F-2026-9"",""Date"":20261214,""Causal"":"""",""Currency"":""ZGE"",""ExpenseDate"":20261214,""ExpertDate"":20261214,""ActivityName"":""Fiera"",""PaymentDueDate"":20270114,""Document"":""""," &
+            """Bank"":{""BankName"":""Banca reinvii"",""IBAN"":""ZG00TSRN0001"",""SwiftCode"":""ZGBKZGXX""}," &
+            """Supplier"":{""BusinessName"":""Stand Reinvii"",""VATCode"":""ZG7654321"",""FiscalCode"":"""",""PersonType"":""G"",""Nation"":""ZG"",""Currency"":""ZGE"",""Address"":{""Address"":""Via del molo"",""Number"":""5"",""City"":""Porto"",""Province"":"""",""Nation"":""ZG"",""Zip"":""2000""}}," &
+            """Rows"":[{""ProductCode"":""S0115"",""ProductDesc"":""Stand"",""RowType"":1,""UnitOfMeasure"":""NR"",""Quantity"":1,""Price"":500,""CreditNote"":0,""FreeSample"":false,""VATCode"":""999"",""CostCenter"":""MK-TSRN"",""CostCenterDescription"":"""",""CostItem"":""MKT"",""Notes"":[]}]}"
+        Try
+            Assert.Equal(HttpStatusCode.OK, Send("POST", "MktPlatform.svc/SendInvoice", Inv, "Authorization", Basic("mktplatform", "mktplatform-pw")).Status)
+            Dim R = Send("POST", "MktPlatform.svc/SendInvoice", Inv.Replace("""Price"":500", """Price"":550"), "Authorization", Basic("mktplatform", "mktplatform-pw"))
+            Assert.Equal(HttpStatusCode.OK, R.Status)
+            Assert.Equal("true", JsonValue(R.Body, "result"))
+            Assert.Equal("A", Sql("SELECT STATO FROM ws_fatfor_ric_queue WHERE IDDOCUMENTO = 'TSRNMK1' AND JSON LIKE '%500%'"))
+            Assert.Contains("550", CStr(Sql("SELECT JSON FROM ws_fatfor_ric_queue WHERE IDDOCUMENTO = 'TSRNMK1' AND AZIONE = 0 AND STATO = ''")))
+        Finally
+            Sql("DELETE FROM ws_fatfor_ric_queue WHERE IDDOCUMENTO = 'TSRNMK1'")
+            Sql("DELETE FROM ws_request_mk WHERE JSON LIKE '%TSRNMK1%'")
+            Sql("DELETE FROM an_coan_ccost WHERE CODICE = 'TSRNCC'")
+            Sql("DELETE FROM an_nazioni WHERE CODICE = '986'")
+        End Try
+    End Sub
 End Class
