@@ -1515,7 +1515,7 @@ Partial Public Class TelnoVan
 		DIR_GENERIC_DATA = Generic
 		DirectoryPWGenerico = Generic
 		Img = Images
-		GENERICO = Generic
+		GENERICO = Temp
 		ImgComponent = Images
 		DirectoryGenericFiles = Generic
 		homeAbsolutePath = RootPath
