@@ -134,7 +134,7 @@ Partial Public Class FunzioniOrdiniProduzione
             Collwhere.Add("CHIAVE=" & ChiaveOrdine)
             RecordLock = Utility.IsDBRecordLock(DBdata, DBdataTran, Collwhere, "dt_ordprz")
             If RecordLock.isLock = False Then
-                If Utility.DBRecordLock(DBdata, DBdataTran, "dt_ordprz", Collwhere, , "SessionID") = False Then Throw New Exception(Utility.TranslateKey("Errore", Login.Lingua, FnTraduzioni) & ": er_BloccaRecord")
+                If Utility.DBRecordLock(DBdata, DBdataTran, "dt_ordprz", Collwhere, True, "SessionID") = False Then Throw New Exception(Utility.TranslateKey("Errore", Login.Lingua, FnTraduzioni) & ": er_BloccaRecord")
             End If
 
             BloccaRecordOrdineProduzione = True

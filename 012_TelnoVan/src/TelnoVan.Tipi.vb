@@ -1457,9 +1457,9 @@ Partial Public Class TelnoVan
 		Visualizza = 0
 		Modifica = 1
 		Visualizzazione = 2
-		Inserimento = 3
+		Inserimento = Modifica
 		View = 4
-		Modify = 5
+		Modify = Modifica
 		Mobile = 6
 		None = 7
 		[ReadOnly] = 8
