@@ -49,9 +49,9 @@ Partial Public Class AssegnaParametriMacchine
             Tcell = New TableCell
             Tcell.CssClass = "BlueCell"
             If Request("azione") = "copiaabbinamento" Then
-                Tcell.Text = Language.Translate("abbinaparametrimacchine", "")
-            Else
                 Tcell.Text = Language.Translate("copiaabbinamento", "")
+            Else
+                Tcell.Text = Language.Translate("abbinaparametrimacchine", "")
             End If
             TRow.Cells.Add(Tcell)
 
