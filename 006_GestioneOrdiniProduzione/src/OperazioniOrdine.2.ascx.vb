@@ -80,6 +80,8 @@ Partial Public Class OperazioniOrdine
         Try
             ConnessioneAzienda.ConnectionString = Login.DBAziendaString
             ConnessioneAzienda.Open()
+            ConnessioneUtente.ConnectionString = Login.DBArchivioString
+            ConnessioneUtente.Open()
 
             Dim ControlloOdM As Boolean = False
             Dim OrdineProduzione As FunzioniOrdiniProduzione.OrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(ConnessioneAzienda, Request("chiaveordine"), False, FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
@@ -158,7 +160,7 @@ Partial Public Class OperazioniOrdine
                                     End If
                                     If (PDFStampa & "").Trim <> "" Then
                                         If ConfigurazioneStampaAssociata.AutoStampa = FunzioniStampe.EnumAutoStampa.Si Or ConfigurazioneStampaAssociata.AutoStampa = FunzioniStampe.EnumAutoStampa.DaConfermaAutomatica Then
-                                            Dim ChiaveDocumentoIntero As Integer = FunzioniOrdiniProduzione.ArchiviaDocOrdineProduzione(ConnessioneAzienda, TransazioneAzienda, ConnessioneUtente, TransazioneUtente, Request("chiaveordine"), PDFStampa, "FOGLIODILAVORO")
+                                            Dim ChiaveDocumentoIntero As Integer = FunzioniOrdiniProduzione.ArchiviaDocOrdineProduzione(ConnessioneAzienda, TransazioneAzienda, ConnessioneUtente, TransazioneUtente, Request("chiaveordine"), Utility.DecryptData(PDFStampa), "FOGLIODILAVORO")
                                             If ChiaveDocumentoIntero <= 0 Then
                                                 Throw New Exception("er_ArchiviaOrdineProd_" & Request("chiaveordine"))
                                             End If
@@ -201,6 +203,7 @@ Partial Public Class OperazioniOrdine
             If ConnessioneAzienda.State <> ConnectionState.Closed Then
                 ConnessioneAzienda.Close()
             End If
+            If ConnessioneUtente.State <> ConnectionState.Closed Then ConnessioneUtente.Close()
         End Try
     End Sub
     Private Sub GeneraWindowReportRilevazioniProd()

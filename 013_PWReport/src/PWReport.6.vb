@@ -148,7 +148,7 @@ Partial Public Class PWReport
       Dim PathLogo As String = GetCompanyLogoPath()
       ListaParam.Add(New ReportParameter("Logo", If(PathLogo, "").Trim))
 
-      If HashFiltriAgg.Contains("Barcode") Then
+      If Not HashFiltriAgg Is Nothing AndAlso HashFiltriAgg.Contains("Barcode") Then
         Dim NumOdp As String = HashFiltriAgg.Item("Barcode")
         Dim QRCode As New OnBarcode.Barcode.QRCode
         QRCode.Data = NumOdp
