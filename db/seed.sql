@@ -101,6 +101,11 @@ INSERT INTO an_nazioni (CODICE, DESCRIZIONE, CODICEVALUTA, CODICELINGUA, ISO3166
 -- the company's print mode (the invoice and 006 prints print with the base layouts for BASE), its letterhead
 INSERT IGNORE INTO an_aziende_param (DITTA, CODICE, VALORE) VALUES ('01', 'MODALITASTAMPA', 'BASE');
 INSERT IGNORE INTO an_aziende_int (CODICE, RAGIONESOCIALE, RECAPITO1, PARTITAIVA) VALUES ('01', 'Azienda di prova', 'Via Roma 1, 20100 Milano', '01234567890');
+-- the company's main warehouse (MAGAZZINOPRINCIPALE) and its address, the complaint label's arrival address
+INSERT INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) SELECT 'SEDE', 'Magazzino sede', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_magazzini WHERE CODICE = 'SEDE');
+INSERT IGNORE INTO an_aziende_param (DITTA, CODICE, VALORE) VALUES ('01', 'MAGAZZINOPRINCIPALE', 'SEDE');
+INSERT IGNORE INTO an_maga_indi (CODICE, CODICEMAGAZZINO, DESCRIZIONE, INDIRIZZO, CIVICO, LOCALITA, PROVINCIA, CAP, NAZIONE, PREDEFINITO, NOTA, DITTA)
+  VALUES (1, 'SEDE', 'Sede', 'Via Roma', '1', 'Milano', 'MI', '20100', '82', 'S', '', '01');
 -- activity reports: the configuration of every operator (OPERATORE empty) and the mail template it names by default (RAPP)
 INSERT INTO an_rapportini_conf (OPERATORE, DESCRIZIONE) SELECT '', 'Predefinita' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_rapportini_conf WHERE OPERATORE = '');
 INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL, CORPOMAIL)

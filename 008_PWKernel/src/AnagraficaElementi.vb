@@ -599,7 +599,7 @@ Partial Public Class FunzioniElementi
 		RedirectIndirizzoSpedizione = RecuperaDefault : Destinazione = RecuperaDefault : indirizzoArrivo = RecuperaDefault : UnSoloIndirizzoDiSpedizioneEDiFatturazione = RecuperaDefault : UnoSpecifico = RecuperaDefault : Terzo = RecuperaDefault
 		TipoOrdine = RecuperaDefault : PerRagioneSociale = RecuperaDefault : CollocatoreAziende = RecuperaDefault : AnagraficaCollegata = RecuperaDefault : IndirizzoElementoLegame = RecuperaDefault : RecuperaIndirizzoPrefPag = RecuperaDefault
 		PRN = RecuperaDefault
-		LegalePreferenziale = RecuperaDefault : indirizzo = RecuperaDefault : NonRecuperarli = NonRecuperare : indirizzo_nessuno = NonRecuperare
+		LegalePreferenziale = RecuperaDefault : indirizzo = RecuperaDefault : NonRecuperarli = NonRecuperare : indirizzo_nessuno = RecuperaTutti
 	End Enum
 
 	Enum TipoLiquidazioniProvv
