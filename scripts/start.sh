@@ -16,7 +16,7 @@ bash scripts/db-start.sh
 [ "${PWNET_NOBUILD:-}" = 1 ] || dotnet build PWNET.sln -c "$CONFIG" -nologo -v q -clp:ErrorsOnly
 
 # the site folder: markup and web.config of 017, the other parts' markup under their own folders, every built dll in bin/
-mkdir -p "$SITE/bin" "$ROOT/Storage" "$ROOT/Archivio" "$SITE/Temp" "$SITE/Images" "$SITE/MessaggiIstantanei" "$ROOT/LOG"
+mkdir -p "$SITE/bin" "$SITE/Storage" "$ROOT/Archivio" "$SITE/Temp" "$SITE/Images" "$SITE/MessaggiIstantanei" "$ROOT/LOG"
 (cd 017_PWNET/src && find . -type f ! -name '*.vb' ! -name '*.vbproj' ! -path './bin/*' ! -path './obj/*' -exec cp --parents {} "$SITE/" \;)
 cp -pu 017_PWNET/src/bin/"$CONFIG"/*.dll "$SITE/bin/"
 for part in 0*/src; do

@@ -267,7 +267,7 @@ Partial Public Class OperazioniOrdine
                 ' backslashes become slashes before AliasWeb is prefixed. Example: RootPath C:\srv
                 ' and decrypted C:\srv\PWNET\tmp\r.xlsx give AliasWeb & "/tmp/r.xlsx". Replace is
                 ' case-sensitive, so the prefix must match exactly or the full disk path is kept.
-                Script.InnerHtml = "window.open('" & Login.AliasWeb & Utility.DecryptData(PathReportScartiProd).Replace(Login.RootPath & "\PWNET", "").Replace("\", "/").Replace("\", "/") & "','Download');"
+                Script.InnerHtml = "window.open('" & Login.AliasWeb & Utility.DecryptData(PathReportScartiProd).Replace(IO.Path.Combine(Login.RootPath, "PWNET"), "").Replace("\", "/").Replace("\", "/") & "','Download');"
                 Me.Controls.Add(Script)
             End If
         Catch ex As Exception
@@ -301,7 +301,7 @@ Partial Public Class OperazioniOrdine
                 PathReportScartiProd = Report.GeneraReportExcel(Request("anno"), Request("mese").Trim, Request("settimana").Trim, Request("giorno").Trim, Request("impianto"), "", Request("modoclick").Trim)
                 If PathReportScartiProd.Trim = "" Then Throw New Exception("er_GeneraReportExcel")
                 Dim Script As New HtmlGenericControl("SCRIPT")
-                Script.InnerHtml = "window.open('" & Login.AliasWeb & Utility.DecryptData(PathReportScartiProd).Replace(Login.RootPath & "\PWNET", "").Replace("\", "/").Replace("\", "/") & "','Download');"
+                Script.InnerHtml = "window.open('" & Login.AliasWeb & Utility.DecryptData(PathReportScartiProd).Replace(IO.Path.Combine(Login.RootPath, "PWNET"), "").Replace("\", "/").Replace("\", "/") & "','Download');"
                 Me.Controls.Add(Script)
             End If
         Catch ex As Exception
@@ -336,7 +336,7 @@ Partial Public Class OperazioniOrdine
                 Dim PathReportScartiProd As String = Report.GeneraReportExcel(Request("anno"), "", "", "", "", Request("linea"), "")
                 If PathReportScartiProd.Trim = "" Then Throw New Exception("er_GeneraReportExcel")
                 Dim Script As New HtmlGenericControl("SCRIPT")
-                Script.InnerHtml = "window.open('" & Login.AliasWeb & Utility.DecryptData(PathReportScartiProd).Replace(Login.RootPath & "\PWNET", "").Replace("\", "/").Replace("\", "/") & "','Download');"
+                Script.InnerHtml = "window.open('" & Login.AliasWeb & Utility.DecryptData(PathReportScartiProd).Replace(IO.Path.Combine(Login.RootPath, "PWNET"), "").Replace("\", "/").Replace("\", "/") & "','Download');"
                 Me.Controls.Add(Script)
             End If
         Catch ex As Exception
@@ -366,7 +366,7 @@ Partial Public Class OperazioniOrdine
                 Dim PathReportScartiProd As String = Report.GeneraReportExcel(Request("anno"), "", "", "", "", Request("linea"), "")
                 If PathReportScartiProd.Trim = "" Then Throw New Exception("er_GeneraReportExcel")
                 Dim Script As New HtmlGenericControl("SCRIPT")
-                Script.InnerHtml = "window.open('" & Login.AliasWeb & Utility.DecryptData(PathReportScartiProd).Replace(Login.RootPath & "\PWNET", "").Replace("\", "/").Replace("\", "/") & "','Download');"
+                Script.InnerHtml = "window.open('" & Login.AliasWeb & Utility.DecryptData(PathReportScartiProd).Replace(IO.Path.Combine(Login.RootPath, "PWNET"), "").Replace("\", "/").Replace("\", "/") & "','Download');"
                 Me.Controls.Add(Script)
             End If
         Catch ex As Exception

@@ -77,7 +77,7 @@ Partial Public Class OperazioniOrdine
             ' The local path becomes a web address: with RootPath "D:\web",
             ' "D:\web\PWNET\stampe\a.xls" becomes AliasWeb & "/stampe/a.xls".
             myScript.InnerHtml = "window.open('" & Login.AliasWeb &
-                 myFileFinal.Replace(Login.RootPath & "\PWNET", "").Replace("\", "/").Replace("\", "/") & "','Download');"
+                 myFileFinal.Replace(IO.Path.Combine(Login.RootPath, "PWNET"), "").Replace("\", "/").Replace("\", "/") & "','Download');"
 
             Me.Controls.Add(myScript)
 

@@ -285,7 +285,7 @@ Partial Public Class OperazioniOrdine
                 ' removed, backslashes become slashes and AliasWeb is prefixed, so
                 ' RootPath\PWNET\dir\file.xlsx becomes AliasWeb/dir/file.xlsx. The fixed target
                 ' name 'Download' reuses the same browser window on each run.
-                Script.InnerHtml = "window.open('" & Login.AliasWeb & risultato.Replace(Login.RootPath & "\PWNET", "").Replace("\", "/").Replace("\", "/") & "','Download');"
+                Script.InnerHtml = "window.open('" & Login.AliasWeb & risultato.Replace(IO.Path.Combine(Login.RootPath, "PWNET"), "").Replace("\", "/").Replace("\", "/") & "','Download');"
                 Me.Controls.Add(Script)
 
             End If
@@ -310,7 +310,7 @@ Partial Public Class OperazioniOrdine
                 End If
 
                 Dim Script As New Htmlcontrols.HtmlGenericControl("SCRIPT")
-                Script.InnerHtml = "window.open('" & Login.AliasWeb & risultato.Replace(Login.RootPath & "\PWNET", "").Replace("\", "/").Replace("\", "/") & "','Download');"
+                Script.InnerHtml = "window.open('" & Login.AliasWeb & risultato.Replace(IO.Path.Combine(Login.RootPath, "PWNET"), "").Replace("\", "/").Replace("\", "/") & "','Download');"
                 Me.Controls.Add(Script)
 
             End If

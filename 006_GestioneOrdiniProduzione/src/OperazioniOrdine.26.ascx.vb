@@ -332,7 +332,7 @@ Partial Public Class OperazioniOrdine
             ' backslashes become slashes, and AliasWeb is prepended. With RootPath "C:\Web", the
             ' file "C:\Web\PWNET\temp\r.xlsx" becomes AliasWeb & "/temp/r.xlsx". Naming the
             ' browser window 'Download' makes later downloads reuse the same window.
-            script.InnerHtml = "window.open('" & Login.AliasWeb & Download.Replace(Login.RootPath & "\PWNET", "").Replace("\", "/").Replace("\", "/") & "','Download');"
+            script.InnerHtml = "window.open('" & Login.AliasWeb & Download.Replace(IO.Path.Combine(Login.RootPath, "PWNET"), "").Replace("\", "/").Replace("\", "/") & "','Download');"
             Me.Controls.Add(script)
 
         Catch ex As Exception

@@ -52,9 +52,9 @@ Friend Module Ambiente
         Return String.Join(vbLf, Directory.GetFiles(D).SelectMany(Function(f) File.ReadAllLines(f)).Reverse().Take(8).Select(Function(l) Left(l, 600)))
     End Function
 
-    ' A screen (UserControl) of a part serving Default.aspx?Query with the login in the session: Init, Load, PreRender, rendering.
-    Function Schermo(C As Control, Query As String, Optional L As StrutturaLogin = Nothing) As String
-        Dim P = Host.Pagina(Of Host.Sito)("Default.aspx", Query)
+    ' A screen (UserControl) of a part serving Default.aspx?Query (or Query posted as the form, as AjaxExecute's POST sends it) with the login in the session: Init, Load, PreRender, rendering.
+    Function Schermo(C As Control, Query As String, Optional L As StrutturaLogin = Nothing, Optional Post As Boolean = False) As String
+        Dim P = If(Post, Host.Pagina(Of Host.Sito)("Default.aspx", "", Text.Encoding.UTF8.GetBytes(Query), "application/x-www-form-urlencoded"), Host.Pagina(Of Host.Sito)("Default.aspx", Query))
         P.Session("PWLOGIN") = If(L, Login())
         ' As the site's markup serves the screens (AutoEventWireup false): the code's Handles Me.Load runs once.
         If TypeOf C Is TemplateControl Then GetType(TemplateControl).GetProperty("AutoEventWireup", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(C, False)
