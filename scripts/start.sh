@@ -7,7 +7,7 @@ cd "$(dirname "$0")/.."
 PORT="${PWNET_PORT:-8080}"; ROOT="${PWNET_ROOT:-/srv/pwnet}"; CONFIG="${PWNET_CONFIG:-Release}"; SITE="$ROOT/PWNET"
 export MONO_IOMAP=all DEBIAN_FRONTEND=noninteractive
 need=""
-for p in mono-complete mariadb-server unixodbc odbc-mariadb nginx-light mono-fastcgi-server4 fonts-dejavu-core curl; do
+for p in mono-complete mariadb-server unixodbc odbc-mariadb nginx-light mono-fastcgi-server4 fonts-dejavu-core curl libjs-dropzone; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 [ -z "$need" ] || { apt-get update -q && apt-get install -y -q $need; } >/tmp/pwnet-start-apt.log 2>&1 \
@@ -28,6 +28,9 @@ for part in 0*/src; do
   cp -pu "$part"/bin/"$CONFIG"/*.dll "$SITE/bin/" 2>/dev/null || true
 done
 cp -pu stubs/*/bin/"$CONFIG"/*.dll "$SITE/bin/" 2>/dev/null || true
+# 009's upload page links Script/dropzone.js and Style/dropzone.css: Debian's libjs-dropzone
+mkdir -p "$SITE/Script" "$SITE/Style"
+cp /usr/share/nodejs/dropzone/dist/dropzone.js "$SITE/Script/"; cp /usr/share/nodejs/dropzone/dist/dropzone.css "$SITE/Style/"
 # the code asks for pages in other cases than their files' (default.aspx, Fileviewer.aspx): links under those names
 for name in $(grep -rhoP '[A-Za-z_]+\.as[pc]x\b' --include=*.vb 0*/src | sort -u); do
   for f in $(cd "$SITE" && find . -iname "$name" -type f); do
