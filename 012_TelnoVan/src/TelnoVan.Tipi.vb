@@ -1535,9 +1535,9 @@ Partial Public Class TelnoVan
 		TemporaryFolder = Temp
 		Images_GENERIC = Images
 		CartellaCondivisa = Generic
-		AbsoluteWebPath = RootPath
+		AbsoluteWebPath = Temp
 		DefaultPhysicalPathTemp = Temp
-		FatturePATH = Documenti
+		FatturePATH = Temp
 		Publish = Documenti
 		PhysicalAziende = Generic
 		login = Generic
