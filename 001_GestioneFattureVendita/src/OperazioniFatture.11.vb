@@ -224,7 +224,7 @@ Partial Public Class OperazioniFatture
             url += "&page=" + TestoStringaJs(CStr(Request("page")))
             url += "&azione=" + TestoStringaJs(CStr(Request("azione")))
             If If(Request("azione"), "").Trim <> "fatturazionecentralizzata" OrElse FatturazioneDaElenco <> "multipla" Then
-                url += "&numerofattura=" + TestoStringaJs(numfattura_temp)
+                url += "&numerofattura=" + numfattura_temp
             End If
             url += "&oldnumerofattura=" + TestoStringaJs(NumeroFattura)
             url &= "&olddatafattura=" & DataFattura

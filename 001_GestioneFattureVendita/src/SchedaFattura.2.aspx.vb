@@ -931,7 +931,7 @@ Partial Class SchedaFattura
     End Sub
 
     Private Shared Function ScriptAjaxExecute(ByVal Url As String, ByVal Container As String) As String
-        Return "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Container) & "','POST');"
+        Return "AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Container) & "','POST');"
     End Function
 
 #End Region

@@ -184,7 +184,7 @@ Partial Public Class SchedaFattura
 				url = url & "&tab=" & TabDefault
 			End If
 
-			newScript.InnerHtml = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(url) & "','" & Me.ClientID & "_Container1','POST');"
+			newScript.InnerHtml = "AjaxExecute('" & url & "','" & Me.ClientID & "_Container1','POST');"
 			Me.Controls.Add(newScript)
 		Catch ex As Exception
 			Utility.LogRecord(ex, Login.Utente)

@@ -386,9 +386,9 @@ Partial Public Class SchedaFattura
 
                     ' Both the URL and the container2 request value are placed inside
                     ' single-quoted JavaScript literals in the click handler.
-                    ' JavaScriptStringEncode keeps a quote or backslash in either value from
-                    ' ending the literal early.
-                    Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonModify", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
+                    ' The URL's GeneraUrl fragments run there; JavaScriptStringEncode keeps a
+                    ' quote or backslash in the container from ending the literal early.
+                    Tool.AddButton("AjaxExecute('" & strJsApp & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonModify", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
 
                     '---------------------------------------------------------------------
                     ' Legaordini

@@ -1,0 +1,143 @@
+' 001 windows through their buttons: the onclick the screen renders, run by a script engine (Jint) as a browser runs it,
+' and what it sends posted to the screen: the staging window, the card's header edit and copy, the pro-forma rows reload and row window.
+Friend Module Browser
+    ' The script that the element whose id ends with Chiave or whose class names it runs on click (or change), or with Chiave "script"
+    ' the page's own script, holding Contiene, in Html; the page's inputs keep their values, Valori sets those whose id ends with a key.
+    ' Returns the query it sends.
+    Function Clic(Html As String, Chiave As String, Optional Contiene As String = "", Optional Valori As Dictionary(Of String, String) = Nothing) As String
+        Dim Campi As New Dictionary(Of String, String), Spunte As New HashSet(Of String), Script As String = Nothing
+        For Each T As Match In Regex.Matches(Html, "<(\w+)\b([^>]*)>")
+            Dim A = Regex.Matches(T.Groups(2).Value, "([\w-]+)\s*=\s*""([^""]*)""").Cast(Of Match).GroupBy(Function(x) x.Groups(1).Value.ToLower).ToDictionary(Function(g) g.Key, Function(g) HttpUtility.HtmlDecode(g.First.Groups(2).Value))
+            Dim Id = If(A.ContainsKey("id"), A("id"), ""), Tag = T.Groups(1).Value.ToLower, Fine = T.Index + T.Length
+            Dim Evento = If(Tag = "script", Html.Substring(Fine, Html.IndexOf("</script>", Fine, StringComparison.OrdinalIgnoreCase) - Fine), If(A.ContainsKey("onclick"), A("onclick"), If(A.ContainsKey("onchange"), A("onchange"), Nothing)))
+            If Script Is Nothing AndAlso Evento IsNot Nothing AndAlso Evento.Contains(Contiene) AndAlso (Chiave = Tag OrElse
+                (Id <> "" AndAlso Id.EndsWith(Chiave)) OrElse If(A.ContainsKey("class"), A("class"), "").Split(" "c).Contains(Chiave)) Then Script = Evento
+            If Id = "" Then Continue For
+            If Tag = "input" Then
+                Campi(Id) = If(A.ContainsKey("value"), A("value"), "")
+                If A.ContainsKey("checked") Then Spunte.Add(Id)
+            ElseIf Tag = "textarea" Then
+                Campi(Id) = HttpUtility.HtmlDecode(Html.Substring(Fine, Html.IndexOf("</textarea>", Fine) - Fine))
+            ElseIf Tag = "select" Then
+                Dim O = Regex.Matches(Html.Substring(Fine, Html.IndexOf("</select>", Fine) - Fine), "<option\b([^>]*)>").Cast(Of Match)
+                Dim S = If(O.FirstOrDefault(Function(x) x.Groups(1).Value.Contains("selected")), O.FirstOrDefault)
+                Campi(Id) = If(S Is Nothing, "", HttpUtility.HtmlDecode(Regex.Match(S.Groups(1).Value, "value=""([^""]*)""").Groups(1).Value))
+            End If
+        Next
+        Assert.True(Script IsNot Nothing, "no button " & Chiave & " in " & Html)
+        Dim Inviati As New List(Of String)
+        Dim E As New Jint.Engine()
+        E.SetValue("campo", New Func(Of String, Object)(Function(Id)
+                                                             Dim K = If(Valori, New Dictionary(Of String, String)).Keys.FirstOrDefault(Function(x) Id.EndsWith(x))
+                                                             Return If(K IsNot Nothing, Valori(K), If(Campi.ContainsKey(Id), Campi(Id), Nothing))
+                                                         End Function))
+        E.SetValue("spunta", New Func(Of String, Boolean)(Function(Id) Spunte.Contains(Id)))
+        E.SetValue("invia", New Action(Of String)(Sub(U) Inviati.Add(U)))
+        E.Execute("var window = this, navigator = { userAgent: '' }; var document = { addEventListener: function () { }, getElementById: function (id) { var v = campo(id); return v == null ? null : { id: id, value: v, checked: spunta(id), style: {} }; } };")
+        E.Execute(File.ReadAllText(Path.Combine(Repo, "017_PWNET", "src", "Script", "pwnet.js")))
+        E.Execute("AjaxExecute = function (p) { invia(p); }; window.open = function (u) { invia(u); }; var location = window.location = { set href(u) { invia(u); } };")
+        Try
+            E.Execute("(function () {" & Script & vbLf & "})();")
+        Catch Ex As Jint.Runtime.JavaScriptException
+            Assert.Fail(Ex.Message & " in " & Script)
+        End Try
+        Assert.True(Inviati.Count > 0, "nothing sent by " & Script)
+        Dim Q = Inviati.Last
+        Return Q.Substring(Q.IndexOf("?"c) + 1)
+    End Function
+End Module
+
+Public Class FattureFinestreTests
+    Private Const App = "app=GestioneFattureVendita&page="
+
+    Private Shared Sub Pulisci()
+        Sql("DELETE r FROM dt_fatven_rows r JOIN dt_fatven_head h ON h.CHIAVE=r.CHIAVEFATTURA WHERE h.INTESTATARIO='CLTSTW'") : Sql("DELETE FROM dt_fatven_head WHERE INTESTATARIO='CLTSTW'") : Sql("DELETE FROM dt_fatven_tran WHERE INTESTATARIO='CLTSTW'")
+        Sql("DELETE r FROM dt_fatpro_rows r JOIN dt_fatpro_head h ON h.CHIAVE=r.CHIAVEFATTURA WHERE h.INTESTATARIO='CLTSTW'") : Sql("DELETE FROM dt_fatpro_head WHERE INTESTATARIO='CLTSTW'")
+        Sql("DELETE FROM dt_ddtven_rows WHERE NUMERODDT='DDTW/1'") : Sql("DELETE FROM dt_ddtven_head WHERE NUMERODDT='DDTW/1'")
+        Sql("DELETE FROM an_enti WHERE CODICE='CLTSTW'") : Sql("DELETE FROM an_enti_indi WHERE ELEMENTO='CLTSTW'") : Sql("DELETE FROM an_causaliven WHERE CODICE='FW'") : Sql("DELETE FROM an_causalicont WHERE CODICE='FW'") : Sql("DELETE FROM pw_causcont WHERE CODCAUSALE='FW'") : Sql("DELETE FROM pw_caustpdoc WHERE CODCAUSALE='FW'")
+        Sql("DELETE FROM an_prod WHERE CODICE='ART-DW1'") : Sql("DELETE FROM an_assogiva WHERE CODICE='W22'") : Sql("DELETE FROM pw_confcodici WHERE CODICE IN ('NFW','NPW','NRW')") : Sql("DELETE FROM pw_contatori WHERE CODICE IN ('CNTFTW','CNTPFW','CNTPRW')") : Sql("DELETE FROM an_modpag WHERE CODICE IN ('TSTWB','TSTWC')") : Sql("DELETE FROM an_magazzini WHERE CODICE='MAGW1'")
+        Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE IN ('GESTISCIFATTURE','GESTISCIFATTUREPROFORMA')")
+    End Sub
+
+    ' The sales setup (causale, a numbering whose counter the user types, VAT, payment mode, customer with an address) and a delivery
+    ' note row of 3 x 10 staged for invoicing; returns the login.
+    Private Shared Function Prepara() As StrutturaLogin
+        Pulisci()
+        Sql("INSERT INTO an_causaliven (CODICE, DESCRIZIONE, TIPOCAUSALE, CAUSALEFISCALE, TIPODOCTRASM, DITTA) VALUES ('FW', 'Fattura finestre', 'V', 'FW', 'TD01', '01')")
+        Sql("INSERT INTO an_causalicont (CODICE, CODREGIVA, DESCRIZIONE, TIPO, DITTA) VALUES ('FW', 'VW', 'Vendite finestre', '1', '01')")
+        Sql("INSERT INTO pw_causcont (CICLO, CODCAUSALE, TIPOCAUSALE, FATVEN, FATPRO, PREFAT, DITTA) VALUES (0, 'FW', '', 'NFW', 'NPW', 'NRW', '01')")
+        Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE) VALUES ('01', 'DOC', 'NFW', 1, 'Fatture finestre', 'V', 4, 'FTW/', ''), ('01', 'DOC', 'NFW', 2, 'Fatture finestre', 'NY', 4, 'CNTFTW', ''), ('01', 'DOC', 'NPW', 1, 'Proforma finestre', 'V', 4, 'PFW-', ''), ('01', 'DOC', 'NPW', 2, 'Proforma finestre', 'NY', 4, 'CNTPFW', ''), ('01', 'DOC', 'NRW', 1, 'Prefatture finestre', 'NY', 4, 'CNTPRW', '')")
+        Sql("INSERT INTO pw_caustpdoc (CICLO, CODCAUSALE, FATVEN, FATPRO, DITTA) VALUES (0, 'FW', 'FTW', 'PFW', '01')")
+        Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('ART-DW1', 'Vite finestre', 'PZ', '01', NOW())") : Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) VALUES ('MAGW1', 'Magazzino finestre', '01')")
+        Sql("INSERT INTO an_assogiva (CODICE, DESCRIZIONE, ALIQUOTA, CODXOMAGGIO, NATURA, DITTA) VALUES ('W22', 'Iva 22 finestre', 22, '', '', '01')")
+        Sql("INSERT INTO an_modpag (CODICE, DESCRIZIONE, CODTRASM, DITTA) VALUES ('TSTWB', 'Bonifico finestre', 'MP05', '01'), ('TSTWC', 'Contanti finestre', 'MP01', '01')")
+        Sql("INSERT INTO an_enti (CODICE, RAGIONE, RAGIONESOCIALE, TIPO, CLIENTEFATTURAZIONE, NAZIONE, PARTITAIVA, DITTA) VALUES ('CLTSTW', 'Cliente Finestre Srl', 'Cliente Finestre Srl', 'CLIENTE', 'CLTSTW', 82, '01234567897', '01')")
+        Sql("INSERT INTO an_enti_indi (CODICE, ELEMENTO, DESCRIZIONE, INDIRIZZO, CIVICO, CAP, LOCALITA, PROVINCIA, NAZIONE, PREDEFINITO, NOTA, DITTA) VALUES ('1', 'CLTSTW', 'Sede', 'Via Finestre', '9', '10100', 'Torino', 'TO', '82', 'S', '', '01')")
+        Sql("INSERT INTO dt_ddtven_head (NUMERODDT, DATADDT, ANNO, INTESTATARIO, CLIENTEFATTURAZIONE, CAUSALE, VALUTA, MODALITAPAGAMENTO, AVANZAMENTOFATTURAZIONE, DITTA) VALUES ('DDTW/1', 20240310, 2024, 'CLTSTW', 'CLTSTW', 'FW', 'EUR', 'TSTWB', 'N', '01')")
+        Dim Kd = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ddtven_head WHERE NUMERODDT='DDTW/1'"))
+        Sql("INSERT INTO dt_ddtven_rows (CHIAVEDDT, NUMERODDT, DATADDT, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, UMVEN, QUANTITA, QTAVEN, PREZZO, PRZVEN, CAMBIO, VALUTA, CAUSALE, CODICEIVA, ELEMENTO, CLIENTEFATTURAZIONE, MAGAZZINO, AVANZAMENTOFATTURAZIONE, TIPORIGA, DITTA) VALUES (?, 'DDTW/1', 20240310, 'ART-DW1', 'Vite finestre', 'PZ', 'PZ', 3, 3, 10, 10, 1, 'EUR', 'FW', 'W22', 'CLTSTW', 'CLTSTW', 'MAGW1', 'N', 1, '01')", Kd)
+        Dim L = Login() : L.IVAAzienda = "W22"
+        Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=inseriscirigheintransito&confermatomese=true&intestatario=CLTSTW&cliefatt=CLTSTW&causale=FW&valuta=EUR&chiavirigheddt=" & CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ddtven_rows WHERE CHIAVEDDT=?", Kd)), L)
+        Return L
+    End Function
+
+    ' The staging window's Conferma with the counter typed in; returns the invoice's key.
+    Private Shared Function Fattura(L As StrutturaLogin, Contatore As String) As Integer
+        Dim Q = App & "3&azione=trasformarighefatturaintransito&intestatario=CLTSTW&cliefatt=CLTSTW&causale=FW&valuta=EUR"
+        Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Q, L)
+        Dim Post = Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_concod2", Contatore}})
+        Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Post, L)
+        Dim K = Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE INTESTATARIO='CLTSTW'")
+        Assert.True(Not IsDBNull(K), Post & vbLf & Html & Log())
+        Return CInt(K)
+    End Function
+
+    <Fact>
+    Public Sub StagingConfermaMakesTheInvoiceWithTheTypedNumber()
+        Try
+            Dim K = Fattura(Prepara(), "0042")
+            Assert.Equal("FTW/0042", CStr(Sql("SELECT NUMEROFATTURA FROM dt_fatven_head WHERE CHIAVE=?", K)))
+        Finally
+            Pulisci()
+        End Try
+    End Sub
+
+    ' The invoice card (page 6) of K as its script loads it, put in edit mode from its toolbar, with its header tab.
+    Private Shared Function Scheda(L As StrutturaLogin, K As Integer) As String
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true')")
+        Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&chiavefattura=" & K & "&tab=testata", L)
+        Html = Schermo(New GestioneFattureVendita.SchedaFattura, Clic(Html, "script", "azione=caricatabella"), L)
+        Html = Schermo(New GestioneFattureVendita.SchedaFattura, Clic(Html, "ButtonModify", "azione=passamodalitamodifica"), L)
+        Return Html & Schermo(New GestioneFattureVendita.SchedaFattura, Clic(Html, "script", "azione=caricatabellatestata"), L)
+    End Function
+
+    <Fact>
+    Public Sub HeaderEditKeepsTheNumberAndSavesTheChange()
+        Try
+            Dim L = Prepara(), K = Fattura(L, "0043")
+            Dim Post = Clic(Scheda(L, K), "ButtonModify", "azione=modificatestata")
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Post, L)
+            Post = Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_RicercaModalitaPagamento_Hidden", "TSTWC"}})
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Post, L)
+            Assert.True(CStr(Sql("SELECT MODALITAPAGAMENTO FROM dt_fatven_head WHERE CHIAVE=?", K)) = "TSTWC", Post & vbLf & Html & Log())
+            Assert.Equal("FTW/0043", CStr(Sql("SELECT NUMEROFATTURA FROM dt_fatven_head WHERE CHIAVE=?", K)))
+        Finally
+            Pulisci()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CopyWindowMakesTheCopy()
+        Try
+            Dim L = Prepara(), K = Fattura(L, "0044")
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Scheda(L, K), "ButtonCopy"), L)
+            Dim Post = Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_concod2", "0045"}})
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Post, L)
+            Dim Kc = Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA='FTW/0045'")
+            Assert.True(Not IsDBNull(Kc), Post & vbLf & Html & Log())
+            Assert.Equal(30D, CDec(Sql("SELECT SUM(QUANTITA * PREZZO) FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", Kc)))
+        Finally
+            Pulisci()
+        End Try
+    End Sub
+End Class
