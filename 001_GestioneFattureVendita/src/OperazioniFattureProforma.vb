@@ -631,7 +631,7 @@ Partial Public Class OperazioniFattureProforma
             If Request("azione") & "" = "modificariga" Then
                 GeneraUrl(UrlParameters, True, False)
             Else
-                GeneraUrl(UrlParameters, True)
+                GeneraUrl(UrlParameters, True, False, True)
             End If
 
             Dim TableRiga As New Table

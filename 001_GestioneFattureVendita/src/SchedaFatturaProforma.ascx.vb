@@ -42,10 +42,10 @@ Partial Public Class SchedaFatturaProforma
     End Sub
 
     Private Function ComponiChiamataAjax(ByVal Url As String, ByVal Container As String) As String
-        ' Appending "" turns a missing value into an empty string. JavaScriptStringEncode escapes
-        ' quotes and backslashes, so request values cannot close the single-quoted literals of the
-        ' generated call.
-        Return "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url & "") & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Container & "") & "','POST');"
+        ' Appending "" turns a missing value into an empty string. The URL's GeneraUrl fragments
+        ' run in the browser; JavaScriptStringEncode keeps the container's quotes and backslashes
+        ' from closing its single-quoted literal.
+        Return "AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Container & "") & "','POST');"
     End Function
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load

@@ -6,7 +6,7 @@ Friend Module Browser
     ' Returns the query it sends.
     Function Clic(Html As String, Chiave As String, Optional Contiene As String = "", Optional Valori As Dictionary(Of String, String) = Nothing) As String
         Dim Campi As New Dictionary(Of String, String), Spunte As New HashSet(Of String), Script As String = Nothing
-        For Each T As Match In Regex.Matches(Html, "<(\w+)\b([^>]*)>")
+        For Each T As Match In Regex.Matches(Html, "<(\w+)\b((?:[^>""']|""[^""]*""|'[^']*')*)>")
             Dim A = Regex.Matches(T.Groups(2).Value, "([\w-]+)\s*=\s*""([^""]*)""").Cast(Of Match).GroupBy(Function(x) x.Groups(1).Value.ToLower).ToDictionary(Function(g) g.Key, Function(g) HttpUtility.HtmlDecode(g.First.Groups(2).Value))
             Dim Id = If(A.ContainsKey("id"), A("id"), ""), Tag = T.Groups(1).Value.ToLower, Fine = T.Index + T.Length
             Dim Evento = If(Tag = "script", Html.Substring(Fine, Html.IndexOf("</script>", Fine, StringComparison.OrdinalIgnoreCase) - Fine), If(A.ContainsKey("onclick"), A("onclick"), If(A.ContainsKey("onchange"), A("onchange"), Nothing)))
@@ -55,7 +55,7 @@ Public Class FattureFinestreTests
         Sql("DELETE r FROM dt_fatpro_rows r JOIN dt_fatpro_head h ON h.CHIAVE=r.CHIAVEFATTURA WHERE h.INTESTATARIO='CLTSTW'") : Sql("DELETE FROM dt_fatpro_head WHERE INTESTATARIO='CLTSTW'")
         Sql("DELETE FROM dt_ddtven_rows WHERE NUMERODDT='DDTW/1'") : Sql("DELETE FROM dt_ddtven_head WHERE NUMERODDT='DDTW/1'")
         Sql("DELETE FROM an_enti WHERE CODICE='CLTSTW'") : Sql("DELETE FROM an_enti_indi WHERE ELEMENTO='CLTSTW'") : Sql("DELETE FROM an_causaliven WHERE CODICE='FW'") : Sql("DELETE FROM an_causalicont WHERE CODICE='FW'") : Sql("DELETE FROM pw_causcont WHERE CODCAUSALE='FW'") : Sql("DELETE FROM pw_caustpdoc WHERE CODCAUSALE='FW'")
-        Sql("DELETE FROM an_prod WHERE CODICE='ART-DW1'") : Sql("DELETE FROM an_assogiva WHERE CODICE='W22'") : Sql("DELETE FROM pw_confcodici WHERE CODICE IN ('NFW','NPW','NRW')") : Sql("DELETE FROM pw_contatori WHERE CODICE IN ('CNTFTW','CNTPFW','CNTPRW')") : Sql("DELETE FROM an_modpag WHERE CODICE IN ('TSTWB','TSTWC')") : Sql("DELETE FROM an_magazzini WHERE CODICE='MAGW1'")
+        Sql("DELETE FROM an_prod WHERE CODICE='ART-DW1'") : Sql("DELETE FROM an_vocidispesa WHERE CODICE='TRW'") : Sql("DELETE FROM an_assogiva WHERE CODICE='W22'") : Sql("DELETE FROM pw_confcodici WHERE CODICE IN ('NFW','NPW','NRW')") : Sql("DELETE FROM pw_contatori WHERE CODICE IN ('CNTFTW','CNTPFW','CNTPRW')") : Sql("DELETE FROM an_modpag WHERE CODICE IN ('TSTWB','TSTWC')") : Sql("DELETE FROM an_magazzini WHERE CODICE='MAGW1'")
         Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE IN ('GESTISCIFATTURE','GESTISCIFATTUREPROFORMA')")
     End Sub
 
@@ -70,6 +70,7 @@ Public Class FattureFinestreTests
         Sql("INSERT INTO pw_caustpdoc (CICLO, CODCAUSALE, FATVEN, FATPRO, DITTA) VALUES (0, 'FW', 'FTW', 'PFW', '01')")
         Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('ART-DW1', 'Vite finestre', 'PZ', '01', NOW())") : Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) VALUES ('MAGW1', 'Magazzino finestre', '01')")
         Sql("INSERT INTO an_assogiva (CODICE, DESCRIZIONE, ALIQUOTA, CODXOMAGGIO, NATURA, DITTA) VALUES ('W22', 'Iva 22 finestre', 22, '', '', '01')")
+        Sql("INSERT INTO an_vocidispesa (CODICE, DESCRIZIONE, ASSOGGETTAMENTOIVAVENDITA, DITTA) VALUES ('TRW', 'Trasporto finestre', 'W22', '01')")
         Sql("INSERT INTO an_modpag (CODICE, DESCRIZIONE, CODTRASM, DITTA) VALUES ('TSTWB', 'Bonifico finestre', 'MP05', '01'), ('TSTWC', 'Contanti finestre', 'MP01', '01')")
         Sql("INSERT INTO an_enti (CODICE, RAGIONE, RAGIONESOCIALE, TIPO, CLIENTEFATTURAZIONE, NAZIONE, PARTITAIVA, DITTA) VALUES ('CLTSTW', 'Cliente Finestre Srl', 'Cliente Finestre Srl', 'CLIENTE', 'CLTSTW', 82, '01234567897', '01')")
         Sql("INSERT INTO an_enti_indi (CODICE, ELEMENTO, DESCRIZIONE, INDIRIZZO, CIVICO, CAP, LOCALITA, PROVINCIA, NAZIONE, PREDEFINITO, NOTA, DITTA) VALUES ('1', 'CLTSTW', 'Sede', 'Via Finestre', '9', '10100', 'Torino', 'TO', '82', 'S', '', '01')")
@@ -136,6 +137,58 @@ Public Class FattureFinestreTests
             Dim Kc = Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA='FTW/0045'")
             Assert.True(Not IsDBNull(Kc), Post & vbLf & Html & Log())
             Assert.Equal(30D, CDec(Sql("SELECT SUM(QUANTITA * PREZZO) FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", Kc)))
+        Finally
+            Pulisci()
+        End Try
+    End Sub
+
+    ' A pro-forma (its header posted as its window posts it, which leaves it in edit mode for the session); returns its key.
+    Private Shared Function Proforma(L As StrutturaLogin) As Integer
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTUREPROFORMA', 'true')")
+        Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=creafatturaproforma&confermato=true&intestatario=CLTSTW&numerofattura=PFW-0001&datafattura=20240316&causale=FW&valuta=EUR&cambio=1&modalitapagamento=TSTWB&datadecorrenza=0", L)
+        Return CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatpro_head WHERE INTESTATARIO='CLTSTW'"))
+    End Function
+
+    ' The free-row window of kind Tipo that the rows toolbar's insert opens on pro-forma K; Riga types in a product (or expense), quantity 2,
+    ' price 5 and the VAT.
+    Private Shared Function Riga(Prodotto As String) As Dictionary(Of String, String)
+        Return New Dictionary(Of String, String) From {{"_RicercaProdotto_Hidden", Prodotto}, {"_TextModificaQuantita", "2"}, {"_TextModificaPrezzo", "5"}, {"_RicercaIva_Hidden", "W22"}}
+    End Function
+    Private Shared Function FinestraRiga(L As StrutturaLogin, K As Integer, Tipo As Integer) As String
+        Return Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=inseriscirigaliberaproforma&tiporiga=" & Tipo & "&chiavefattura=" & K, L)
+    End Function
+
+    <Fact>
+    Public Sub FreeRowWindowRepricesForItsProforma()
+        Try
+            Dim L = Prepara(), K = Proforma(L)
+            ' The product row window: a quantity change posts the window again, which needs its pro-forma.
+            Dim Post = Clic(FinestraRiga(L, K, 1), "_TextModificaQuantita", "confermato=cambioqt", Riga("ART-DW1"))
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, Post, L)
+            Assert.True(Regex.IsMatch(Html, "id=""\w+_TextModificaQuantita""[^>]*value=""2""|value=""2""[^>]*id=""\w+_TextModificaQuantita"""), Post & vbLf & Html & Log())
+        Finally
+            Pulisci()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ProformaRowsReloadListsItsRows()
+        Try
+            Dim L = Prepara(), K = Proforma(L)
+            ' The pro-forma list row menu's modify opens the card in edit mode, as its script loads it.
+            Dim Html = Schermo(New GestioneFattureVendita.RicercaFattureProforma, App & "8&azione=showtable&findnumerofattura=PFW-0001", L)
+            Html = Schermo(New GestioneFattureVendita.SchedaFatturaProforma, Clic(Html, "TextCell", "modalitascheda=modifica"), L)
+            Html = Schermo(New GestioneFattureVendita.SchedaFatturaProforma, Clic(Html, "script", "azione=passamodalitamodifica"), L)
+            ' An amount row from the window of the rows toolbar's insert.
+            Dim Post = Clic(FinestraRiga(L, K, 2), "ButtonConferma", "confermato=true", Riga("TRW"))
+            Dim Esito = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, Post, L)
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatpro_rows WHERE CHIAVEFATTURA=?", K)) = 1, Post & vbLf & Esito & Log())
+            ' Back to view mode from the card's toolbar: its rows tab, and the rows toolbar's reload, list the row.
+            Html = Schermo(New GestioneFattureVendita.SchedaFatturaProforma, Clic(Html, "ButtonRefresh", "azione=passamodalitavisualizza"), L)
+            Html = Schermo(New GestioneFattureVendita.SchedaFatturaProforma, Clic(Html, "script", "azione=caricatabellarighe"), L)
+            Assert.True(Html.Contains("Num righe : 1"), Html & Log())
+            Html = Schermo(New GestioneFattureVendita.SchedaFatturaProforma, Clic(Html, "DropModalita", "azione=caricatabellarighe"), L)
+            Assert.True(Html.Contains("Num righe : 1"), Html & Log())
         Finally
             Pulisci()
         End Try
