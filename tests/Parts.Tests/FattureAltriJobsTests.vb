@@ -55,7 +55,9 @@ Public Class FattureAltriJobsTests
             Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatven_tran WHERE INTESTATARIO='CLTSTA' AND STATO=''")) = 1, Html & Log())
             Html = Schermo(New GestioneFattureVendita.AreaTransitoRigheFattura, App & "4&azione=caricatabella&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR", L)
             Assert.True(Html.Contains("ART-DA1 - Vite transito"), Html & Log())
-            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=trasformarighefatturaintransito&confermato=true&intestatario=CLTSTA&cliefatt=CLTSTA&rifcliesped=CLTSTA&causale=FA&valuta=EUR&numerofattura=FTA/0101&datafattura=20240315&modalitapagamento=TSTAB&cambio=1&datadecorrenza=0", L)
+            ' The staging window's Conferma, with the number's counter typed in.
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=trasformarighefatturaintransito&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_concod2", "0101"}, {"_RicercaModalitaPagamento_Hidden", "TSTAB"}}), L)
             Dim Kf = Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA='FTA/0101'")
             Assert.True(Not IsDBNull(Kf), Html & Log())
             Assert.Equal(30D, CDec(Sql("SELECT SUM(QUANTITA * PREZZO) FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", Kf)))

@@ -30,7 +30,9 @@ Public Class FattureControlliTests
             Dim Kr = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ddtven_rows WHERE CHIAVEDDT=?", Kd))
             Dim L = Login() : L.NazioneAzienda = "977" : L.IVAAzienda = "H22"
             Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=inseriscirigheintransito&confermatomese=true&intestatario=CLTSTH&cliefatt=CLTSTH&causale=FH&valuta=EUR&chiavirigheddt=" & Kr, L)
-            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=trasformarighefatturaintransito&confermato=true&intestatario=CLTSTH&cliefatt=CLTSTH&rifcliesped=CLTSTH&causale=FH&valuta=EUR&numerofattura=FTH/0101&datafattura=20240315&modalitapagamento=TSTHB&cambio=1&datadecorrenza=0", L)
+            ' The staging window's Conferma, with the number's counter typed in.
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=trasformarighefatturaintransito&intestatario=CLTSTH&cliefatt=CLTSTH&causale=FH&valuta=EUR", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_concod2", "0101"}, {"_RicercaModalitaPagamento_Hidden", "TSTHB"}}), L)
             Assert.True(Not IsDBNull(Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA='FTH/0101'")), Html & Log())
             Assert.Equal("C", CStr(Sql("SELECT AVANZAMENTOFATTURAZIONE FROM dt_ddtven_rows WHERE CHIAVE=?", Kr)))
         Finally

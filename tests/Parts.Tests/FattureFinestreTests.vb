@@ -142,24 +142,25 @@ Public Class FattureFinestreTests
         End Try
     End Sub
 
-    ' A pro-forma (its header posted as its window posts it, which leaves it in edit mode for the session); returns its key.
+    ' A pro-forma (its header posted as its window posts it); returns its key.
     Private Shared Function Proforma(L As StrutturaLogin) As Integer
         Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTUREPROFORMA', 'true')")
         Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=creafatturaproforma&confermato=true&intestatario=CLTSTW&numerofattura=PFW-0001&datafattura=20240316&causale=FW&valuta=EUR&cambio=1&modalitapagamento=TSTWB&datadecorrenza=0", L)
         Return CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatpro_head WHERE INTESTATARIO='CLTSTW'"))
     End Function
 
-    ' The free-row window of kind Tipo that the rows toolbar's insert opens on pro-forma K; Riga types in a product (or expense), quantity 2,
-    ' price 5 and the VAT.
+    ' What the user types in the row window: a product (or expense), quantity 2, price 5 and the VAT.
     Private Shared Function Riga(Prodotto As String) As Dictionary(Of String, String)
         Return New Dictionary(Of String, String) From {{"_RicercaProdotto_Hidden", Prodotto}, {"_TextModificaQuantita", "2"}, {"_TextModificaPrezzo", "5"}, {"_RicercaIva_Hidden", "W22"}}
     End Function
+
+    ' The free-row window of kind Tipo that the rows toolbar's insert opens on pro-forma K.
     Private Shared Function FinestraRiga(L As StrutturaLogin, K As Integer, Tipo As Integer) As String
         Return Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=inseriscirigaliberaproforma&tiporiga=" & Tipo & "&chiavefattura=" & K, L)
     End Function
 
     <Fact>
-    Public Sub FreeRowWindowRepricesForItsProforma()
+    Public Sub FreeRowWindowQuantityChangeKeepsItsProforma()
         Try
             Dim L = Prepara(), K = Proforma(L)
             ' The product row window: a quantity change posts the window again, which needs its pro-forma.

@@ -3,7 +3,7 @@ Public Class FattureJobsTests
     Private Shared Sub Pulisci()
         Sql("DELETE r FROM dt_fatven_rows r JOIN dt_fatven_head h ON h.CHIAVE=r.CHIAVEFATTURA WHERE h.NUMEROFATTURA LIKE 'TSTJ/%'") : Sql("DELETE FROM dt_fatven_head WHERE NUMEROFATTURA LIKE 'TSTJ/%'")
         Sql("DELETE FROM dt_ddtven_rows WHERE NUMERODDT='DDTJ/1'") : Sql("DELETE FROM dt_ddtven_head WHERE NUMERODDT='DDTJ/1'") : Sql("DELETE FROM an_enti WHERE CODICE='CLTSTJ'") : Sql("DELETE FROM an_causaliven WHERE CODICE='FJ'") : Sql("DELETE FROM an_causalicont WHERE CODICE='FJ'")
-        Sql("DELETE FROM pw_causcont WHERE CODCAUSALE='FJ'") : Sql("DELETE FROM pw_caustpdoc WHERE CODCAUSALE='FJ'") : Sql("DELETE FROM an_prod WHERE CODICE='ART-DJ1'") : Sql("DELETE FROM an_nazioni WHERE CODICE='979'") : Sql("DELETE FROM an_assogiva WHERE CODICE='J22'") : Sql("DELETE FROM pw_confcodici WHERE CODICE='NFJ'") : Sql("DELETE FROM an_modpag WHERE CODICE='TSTJB'")
+        Sql("DELETE FROM pw_causcont WHERE CODCAUSALE='FJ'") : Sql("DELETE FROM pw_caustpdoc WHERE CODCAUSALE='FJ'") : Sql("DELETE FROM an_prod WHERE CODICE='ART-DJ1'") : Sql("DELETE FROM an_nazioni WHERE CODICE='979'") : Sql("DELETE FROM an_assogiva WHERE CODICE='J22'") : Sql("DELETE FROM pw_confcodici WHERE CODICE='NFJ'") : Sql("DELETE FROM pw_contatori WHERE CODICE='CNTFTJ'") : Sql("DELETE FROM an_modpag WHERE CODICE='TSTJB'")
     End Sub
 
     ' The sales setup a real invoice needs (causale, numbering, VAT code, nation, payment mode), a delivery note of 3 x 10 and the invoice made from it by the kernel.
@@ -22,7 +22,7 @@ Public Class FattureJobsTests
         Sql("INSERT IGNORE INTO an_causaliven (CODICE, DESCRIZIONE, TIPOCAUSALE, CAUSALEFISCALE, DITTA) VALUES ('FJ', 'Fattura lavori', 'V', 'FJ', '01')")
         Sql("INSERT INTO an_causalicont (CODICE, CODREGIVA, DESCRIZIONE, TIPO, DITTA) VALUES ('FJ', 'VJ', 'Vendite lavori', '1', '01')")
         Sql("INSERT INTO pw_causcont (CICLO, CODCAUSALE, TIPOCAUSALE, FATVEN, DITTA) VALUES (0, 'FJ', '', 'NFJ', '01')")
-        Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, VALORI, CONDIZIONE) VALUES ('01', 'DOC', 'NFJ', 1, 'Fatture lavori', 'CONTATORE', '', '')")
+        Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE) VALUES ('01', 'DOC', 'NFJ', 1, 'Fatture lavori', 'V', 5, 'TSTJ/', ''), ('01', 'DOC', 'NFJ', 2, 'Fatture lavori', 'NY', 4, 'CNTFTJ', '')")
         Sql("INSERT INTO pw_caustpdoc (CICLO, CODCAUSALE, FATVEN, DITTA) VALUES (0, 'FJ', 'FTJ', '01')")
         Sql("INSERT IGNORE INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('ART-DJ1', 'Vite DDT', 'PZ', '01', NOW())")
         Sql("INSERT INTO an_assogiva (CODICE, DESCRIZIONE, ALIQUOTA, CODXOMAGGIO, NATURA, DITTA) VALUES ('J22', 'Iva 22 prova', 22, '', '', '01')")
@@ -54,8 +54,10 @@ Public Class FattureJobsTests
             Dim L = Login() : L.NazioneAzienda = "979"
             Dim Kf = FatturaDaDDT(L, PreparaDDT())
             Assert.True(Kf > 0, Log())
-            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, "app=GestioneFattureVendita&page=3&azione=modificatestata&confermato=true&confermatobollo=false&chiavefattura=" & Kf &
-                "&numerofattura=TSTJ/0001&datafattura=20240320&intestatario=CLTSTJ&cliefatt=CLTSTJ&causale=FJ&valuta=EUR&modalitapagamento=TSTJB&cambio=1&datadecorrenza=0&datacompetenza=20240320&riferimentifatture=RIF-J7", L)
+            ' The header window's Conferma with the date and the references changed.
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, "app=GestioneFattureVendita&page=3&azione=modificatestata&chiavefattura=" & Kf, L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {
+                {"_SelDataFattura_Giorno", "20"}, {"_RicercaRiferimentiFatture_Hidden", "RIF-J7"}}), L)
             Assert.True(CStr(Sql("SELECT RIFERIMENTIFATTURE FROM dt_fatven_head WHERE CHIAVE=?", Kf)) = "RIF-J7", Html & Log())
             Assert.Equal(20240320, CInt(Sql("SELECT DATAFATTURA FROM dt_fatven_head WHERE CHIAVE=?", Kf)))
         Finally

@@ -18,7 +18,7 @@ Public Class FattureSchermiTests
         Sql("INSERT INTO an_causaliven (CODICE, DESCRIZIONE, TIPOCAUSALE, CAUSALEFISCALE, TIPODOCTRASM, DITTA) VALUES ('FU', 'Fattura schermi', 'V', 'FU', 'TD01', '01')")
         Sql("INSERT INTO an_causalicont (CODICE, CODREGIVA, DESCRIZIONE, TIPO, DITTA) VALUES ('FU', 'VU', 'Vendite schermi', '1', '01')")
         Sql("INSERT INTO pw_causcont (CICLO, CODCAUSALE, TIPOCAUSALE, FATVEN, FATPRO, PREFAT, DITTA) VALUES (0, 'FU', '', 'NFU', 'NPU', 'NRU', '01')")
-        Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE) VALUES ('01', 'DOC', 'NFU', 1, 'Fatture schermi', 'V', 4, 'FTU/', ''), ('01', 'DOC', 'NFU', 2, 'Fatture schermi', 'NY', 4, 'CNTFTU', ''), ('01', 'DOC', 'NPU', 1, 'Proforma schermi', 'V', 4, 'PFU-', ''), ('01', 'DOC', 'NPU', 2, 'Proforma schermi', 'NY', 4, 'CNTPFU', ''), ('01', 'DOC', 'NRU', 1, 'Prefatture schermi', 'NY', 4, 'CNTPRU', '')")
+        Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE) VALUES ('01', 'DOC', 'NFU', 1, 'Fatture schermi', 'V', 4, 'FTU-', ''), ('01', 'DOC', 'NFU', 2, 'Fatture schermi', 'NY', 4, 'CNTFTU', ''), ('01', 'DOC', 'NPU', 1, 'Proforma schermi', 'V', 4, 'PFU-', ''), ('01', 'DOC', 'NPU', 2, 'Proforma schermi', 'NY', 4, 'CNTPFU', ''), ('01', 'DOC', 'NRU', 1, 'Prefatture schermi', 'NY', 4, 'CNTPRU', '')")
         Sql("INSERT INTO pw_caustpdoc (CICLO, CODCAUSALE, FATVEN, FATPRO, DITTA) VALUES (0, 'FU', 'FTU', 'PFU', '01')")
         Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('ART-DU1', 'Vite schermi', 'PZ', '01', NOW())") : Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) VALUES ('MAGU1', 'Magazzino schermi', '01')")
         Sql("INSERT INTO an_assogiva (CODICE, DESCRIZIONE, ALIQUOTA, CODXOMAGGIO, NATURA, DITTA) VALUES ('U22', 'Iva 22 schermi', 22, '', '', '01')")
@@ -37,13 +37,12 @@ Public Class FattureSchermiTests
         Return L
     End Function
 
-    ' The header fields the invoice header window posts for this customer.
-    Private Const Testata = "&intestatario=CLTSTU&cliefatt=CLTSTU&rifcliesped=CLTSTU&causale=FU&valuta=EUR&modalitapagamento=TSTUB&cambio=1&datadecorrenza=0"
-
-    ' Staged rows (page 3 inseriscirigheintransito) turned into invoice Numero by the staging window's confirm; returns its key.
+    ' Staged rows (page 3 inseriscirigheintransito) turned into invoice Numero (FTU- and the counter typed in) by the staging window's
+    ' Conferma; returns its key.
     Private Shared Function Fattura(L As StrutturaLogin, Righe As String, Numero As String) As Integer
         Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=inseriscirigheintransito&confermatomese=true&intestatario=CLTSTU&cliefatt=CLTSTU&causale=FU&valuta=EUR&" & Righe, L)
-        Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=trasformarighefatturaintransito&confermato=true" & Testata & "&numerofattura=" & Numero & "&datafattura=20240315", L)
+        Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=trasformarighefatturaintransito&intestatario=CLTSTU&cliefatt=CLTSTU&causale=FU&valuta=EUR", L)
+        Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_concod2", Numero.Substring(4)}}), L)
         Dim K = Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA=?", Numero)
         Return If(IsDBNull(K), 0, CInt(K))
     End Function
@@ -60,7 +59,7 @@ Public Class FattureSchermiTests
     <Fact>
     Public Sub CardsInEditModeOfferRowEdit()
         Try
-            Dim L = LoginU(), K = Fattura(L, "chiavirigheddt=" & Prepara(), "FTU/0101"), Kp = Proforma(L, "PFU-0101", 20240316)
+            Dim L = LoginU(), K = Fattura(L, "chiavirigheddt=" & Prepara(), "FTU-0101"), Kp = Proforma(L, "PFU-0101", 20240316)
             Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true'), ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTUREPROFORMA', 'true')")
             Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=passamodalitamodifica&chiavefattura=" & K, L)
             Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellarighe&chiavefattura=" & K, L)
@@ -99,9 +98,9 @@ Public Class FattureSchermiTests
     <Fact>
     Public Sub HeaderEditWindowOpens()
         Try
-            Dim L = LoginU(), K = Fattura(L, "chiavirigheddt=" & Prepara(), "FTU/0103")
+            Dim L = LoginU(), K = Fattura(L, "chiavirigheddt=" & Prepara(), "FTU-0103")
             Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=modificatestata&chiavefattura=" & K, L)
-            Assert.True(Html.Contains("FTU/0103") AndAlso Html.Contains("Via Schermi"), Html & Log())
+            Assert.True(Html.Contains("FTU-0103") AndAlso Html.Contains("Via Schermi"), Html & Log())
         Finally
             Pulisci()
         End Try
@@ -131,9 +130,10 @@ Public Class FattureSchermiTests
             Q &= "&combinazione=" & C.Groups(1).Value & "&tipoconferma=singola"
             Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Q & "&confermato=windowdati", L)
             Assert.True(Html.Contains("Via Schermi"), Html & Log())
-            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Q & "&confermato=true" & Testata & "&numerofattura=FTU/0104&datafattura=20240315", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_concod2", "0104"}}), L)
             Dim Kf = Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE INTESTATARIO='CLTSTU'")
             Assert.True(Not IsDBNull(Kf), Html & Log())
+            Assert.Equal("FTU-0104", CStr(Sql("SELECT GROUP_CONCAT(NUMEROFATTURA) FROM dt_fatven_head WHERE INTESTATARIO='CLTSTU'")))
             Assert.Equal(30D, CDec(Sql("SELECT SUM(QUANTITA * PREZZO) FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", Kf)))
         Finally
             Pulisci()
@@ -152,7 +152,7 @@ Public Class FattureSchermiTests
             Dim Kr = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordven_rows WHERE CHIAVEORDINE=?", Ko))
             Dim Html = Schermo(New GestioneFattureVendita.IngressoAreaTransitoRigheFattura, App & "2&azione=showtable&findcliefatt=CLTSTU", L)
             Assert.True(Html.Contains("CLTSTU"), Html & Log())
-            Dim Kf = Fattura(L, "chiavirigheordine=" & Kr, "FTU/0105")
+            Dim Kf = Fattura(L, "chiavirigheordine=" & Kr, "FTU-0105")
             Assert.True(Kf > 0, Log())
             Assert.Equal(40D, CDec(Sql("SELECT SUM(QUANTITA * PREZZO) FROM dt_fatven_rows WHERE CHIAVEFATTURA=? AND CHIAVERIGAORDINE=?", Kf, Kr)))
         Finally
@@ -163,7 +163,7 @@ Public Class FattureSchermiTests
     <Fact>
     Public Sub CardShowsTheCreationTime()
         Try
-            Dim L = LoginU(), K = Fattura(L, "chiavirigheddt=" & Prepara(), "FTU/0106")
+            Dim L = LoginU(), K = Fattura(L, "chiavirigheddt=" & Prepara(), "FTU-0106")
             Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellatestata&chiavefattura=" & K, L)
             Assert.Matches(Now.ToString("dd/MM/yyyy") & " \d\d:\d\d:\d\d", Html)
         Finally
