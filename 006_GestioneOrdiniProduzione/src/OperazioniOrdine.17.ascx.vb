@@ -257,10 +257,9 @@ Partial Public Class OperazioniOrdine
             Dim Report As New VELVORO_ReportScartiProd(Login, Language, ListaParametri)
             Dim PathReportScartiProd As String = ""
             If Utility.IsYear(Request("anno")) AndAlso Request("impianto").Trim <> "" Then
-                ' The plant Excel report also forwards mese, settimana, giorno and modoclick. All
-                ' four must be present in the request, since Trim on a missing value throws and
-                ' the report is skipped.
-                PathReportScartiProd = Report.GeneraReportExcel(Request("anno"), Request("mese").Trim, Request("settimana").Trim, Request("giorno").Trim, Request("impianto"), "", Request("modoclick").Trim)
+                ' The plant Excel report also forwards mese, settimana, giorno and modoclick. The
+                ' window's button sends none of them: the report then covers the whole year.
+                PathReportScartiProd = Report.GeneraReportExcel(Request("anno"), Request("mese"), Request("settimana"), Request("giorno"), Request("impianto"), "", Request("modoclick"))
                 If PathReportScartiProd.Trim = "" Then Throw New Exception("er_GeneraReportExcel")
                 Dim Script As New HtmlGenericControl("SCRIPT")
                 ' The returned path is decrypted, the RootPath\PWNET prefix is cut, and
@@ -298,7 +297,7 @@ Partial Public Class OperazioniOrdine
             Dim Report As New ReportScartiProd(Login, Language, ListaParametri)
             Dim PathReportScartiProd As String = ""
             If Utility.IsYear(Request("anno")) AndAlso Request("impianto").Trim <> "" Then
-                PathReportScartiProd = Report.GeneraReportExcel(Request("anno"), Request("mese").Trim, Request("settimana").Trim, Request("giorno").Trim, Request("impianto"), "", Request("modoclick").Trim)
+                PathReportScartiProd = Report.GeneraReportExcel(Request("anno"), Request("mese"), Request("settimana"), Request("giorno"), Request("impianto"), "", Request("modoclick"))
                 If PathReportScartiProd.Trim = "" Then Throw New Exception("er_GeneraReportExcel")
                 Dim Script As New HtmlGenericControl("SCRIPT")
                 Script.InnerHtml = "window.open('" & Login.AliasWeb & Utility.DecryptData(PathReportScartiProd).Replace(IO.Path.Combine(Login.RootPath, "PWNET"), "").Replace("\", "/").Replace("\", "/") & "','Download');"

@@ -26,6 +26,22 @@ Public Class OrdiniLinkDownloadTests
         Return L
     End Function
 
+    ' The link that the export's answer opens answers on the site with the bytes of the file the export wrote below it.
+    Private Shared Sub Apre(Html As String, L As StrutturaLogin, Richiesta As String, Errori As List(Of String))
+        Dim Link = Regex.Match(Html, "window\.open\('([^']*)','Download'\)").Groups(1).Value
+        Dim F = Path.Combine(Sede, If(Link.StartsWith(L.AliasWeb), Link.Substring(L.AliasWeb.Length), Link).TrimStart("/"c))
+        If Link = "" OrElse Not File.Exists(F) Then Errori.Add(Richiesta & ": " & If(Link = "", "no link " & Log(), "no file below the site for " & Link)) : Return
+        Try
+            Using W As New Net.WebClient
+                If Not W.DownloadData(Link).SequenceEqual(File.ReadAllBytes(F)) Then Errori.Add(Richiesta & ": " & Link & " answers other bytes")
+            End Using
+        Catch ex As Net.WebException
+            Errori.Add(Richiesta & ": " & Link & " " & ex.Message)
+        Finally
+            File.Delete(F)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ExportLinksOpenTheirFilesFromTheSite()
         For Each T In {"st_ordprz_scarti", "velvoro_st_ordprz"}
@@ -44,19 +60,27 @@ Public Class OrdiniLinkDownloadTests
                                "reportxlsefficienzeproduzione&confermato=true&datainizio=20240301&datafine=20240331&reparto=&lineaproduzione=LSC27",
                                "velvoro_reportxlsefficienzeproduzione&confermato=true&datainizio=20240301&datafine=20240331&reparto=&lineaproduzione=LSC27",
                                "reportpalletid&confermato=true&datainizio=" & Oggi & "&datafine=" & Oggi, "elcoreportxlsdocumentocarichiterzista&chiavedocumento=99027"}
-            Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & Richiesta, L, True)
-            Dim Link = Regex.Match(Html, "window\.open\('([^']*)','Download'\)").Groups(1).Value
-            Dim F = Path.Combine(Sede, If(Link.StartsWith(L.AliasWeb), Link.Substring(L.AliasWeb.Length), Link).TrimStart("/"c))
-            If Link = "" OrElse Not File.Exists(F) Then Errori.Add(Richiesta & ": " & If(Link = "", "no link " & Log(), "no file below the site for " & Link)) : Continue For
-            Try
-                Using W As New Net.WebClient
-                    If Not W.DownloadData(Link).SequenceEqual(File.ReadAllBytes(F)) Then Errori.Add(Richiesta & ": " & Link & " answers other bytes")
-                End Using
-            Catch ex As Net.WebException
-                Errori.Add(Richiesta & ": " & Link & " " & ex.Message)
-            Finally
-                File.Delete(F)
-            End Try
+            Apre(Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & Richiesta, L, True), L, Richiesta, Errori)
+        Next
+        Assert.True(Errori.Count = 0, String.Join(vbLf, Errori))
+    End Sub
+
+    ' A plant's scrap report in Excel as a user asks it: the window that the desktop's icon opens (container2 C2), the year typed
+    ' in its box and the plant picked in its search field, then its Excel button, whose onclick reads them from those fields.
+    <Fact>
+    Public Sub PlantScrapExcelButtonsOpenTheirFilesFromTheSite()
+        For Each T In {"st_ordprz_scarti", "velvoro_st_ordprz"}
+            Sql("INSERT INTO " & T & " (DATA, ANNO, SETTIMANA, CENTRODILAVORO, LINEAPRODUZIONE, QUANTITAPRODOTTA, QUANTITACONTROLLATA, QUANTITASCARTI, QUANTITARECUPERATA, QUANTITANONRECUPERATA, DITTA) VALUES ('2024-03-12', 2024, 11, 'PRESSA1', 'LSC27', 15000, 15000, 45, 20, 25, '01')")
+        Next
+        Dim L = LoginSito(), Errori As New List(Of String), Campi = New Dictionary(Of String, String) From {{"_TextAnno", "2024"}, {"_RicercaImpianto_Hidden", "PRESSA1"}}
+        For Each Azione In {"generareportscartiprodimpianto", "velvoro_generareportscartiprodimpianto"}
+            Dim Finestra = HttpUtility.HtmlDecode(Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & Azione & "&container1=C1&container3=C3", L, True))
+            Dim Clic = Regex.Match(Regex.Match(Finestra, "<input[^>]*value=""Genera excel""[^>]*>").Value, "AjaxExecute\('(.*?)','C2','POST'").Groups(1).Value
+            Dim Url = Regex.Replace(Clic, "'\+ ?encodeURIComponent\(\$\('([^']*)'\)\.value\) ?\+'", Function(m) If(Finestra.Contains("id=""" & m.Groups(1).Value & """"),
+                                    HttpUtility.UrlEncode(Campi.FirstOrDefault(Function(c) m.Groups(1).Value.EndsWith(c.Key)).Value), "{no field " & m.Groups(1).Value & "}"))
+            Url = Regex.Unescape(Regex.Replace(Url, "'\+ ?encodeURIComponent\('([^']*)'\) ?\+'", Function(m) HttpUtility.UrlEncode(Regex.Unescape(m.Groups(1).Value))))
+            Assert.True(Url.Contains("&confermato=excel") AndAlso Not Url.Contains("{no field"), Azione & ": " & If(Url, "") & Log())
+            Apre(Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Url, L, True), L, Azione, Errori)
         Next
         Assert.True(Errori.Count = 0, String.Join(vbLf, Errori))
     End Sub
