@@ -375,7 +375,7 @@ Partial Public Class eCommerce
           If CodProvTmp.Trim <> "" AndAlso CodiceNazioneFatt = 82 Then
             ' The province is replaced by its an_province code, looked up by code or description;
             ' nothing found fails the call. For other nations the province is stored as sent.
-            Dim CmdSql As New Odbc.OdbcCommand("SELECT CODICE FROM an_province WHERE CODICE = '" & Utility.ValidateString(CodProvTmp.Trim.ToUpper, 4) & "' UNION SELECT CODICE FROM an_province WHERE DESCRIZIONE LIKE '%" & Utility.ValidateString(CodProvTmp.Trim.ToUpper, 4) & "%'", DBData)
+            Dim CmdSql As New Odbc.OdbcCommand("SELECT CODICE FROM an_province WHERE CODICE = '" & Utility.ValidateString(CodProvTmp.Trim.ToUpper, 4) & "' UNION SELECT CODICE FROM an_province WHERE DESCRIZIONE LIKE '%" & Utility.ValidateString(CodProvTmp.Trim.ToUpper, 4) & "%'", DBData, DBDataTran)
             CodProvTmp = CmdSql.ExecuteScalar & ""
 
             If CodProvTmp = "" Then
@@ -406,7 +406,7 @@ Partial Public Class eCommerce
 
           'Questo controllo deve essere su Italia
           If CodProvTmp <> "" AndAlso CodiceNazioneSped = 82 Then
-            Dim CmdSql As New Odbc.OdbcCommand("SELECT CODICE FROM an_province WHERE CODICE = '" & Utility.ValidateString(CodProvTmp.Trim.ToUpper, 4) & "' UNION SELECT CODICE FROM an_province WHERE DESCRIZIONE LIKE '%" & Utility.ValidateString(CodProvTmp.Trim.ToUpper, 4) & "%'", DBData)
+            Dim CmdSql As New Odbc.OdbcCommand("SELECT CODICE FROM an_province WHERE CODICE = '" & Utility.ValidateString(CodProvTmp.Trim.ToUpper, 4) & "' UNION SELECT CODICE FROM an_province WHERE DESCRIZIONE LIKE '%" & Utility.ValidateString(CodProvTmp.Trim.ToUpper, 4) & "%'", DBData, DBDataTran)
             CodProvTmp = CmdSql.ExecuteScalar & ""
 
             If CodProvTmp = "" Then
