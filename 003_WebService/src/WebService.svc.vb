@@ -549,7 +549,7 @@ Partial Public Class PegasoMobile
             Me.ctx.OutgoingResponse.ContentLength = Stream.Length
             Me.ctx.OutgoingResponse.ContentType = MimeMapping.GetMimeMapping(fileName)
             Me.ctx.OutgoingResponse.Headers.Add("content-disposition", "inline;filename=" & fileName)
-            Dim FileBytes As Byte() = New Byte(Stream.Length) {}
+            Dim FileBytes As Byte() = New Byte(Stream.Length - 1) {}
             Dim readByte As Long, posStart As Long = 0, numBytesToRead As Long = 1
             While numBytesToRead > 0
                 readByte = Stream.Read(FileBytes, posStart, Stream.Length - posStart)
