@@ -1,7 +1,7 @@
 ' The web shop (eCommerce.svc), the MES devices (ProductionOrder.svc) and the portals (Portali.svc) over HTTP; each test makes and removes its own rows
 Public Class CommercioTests
     ''' <summary>Crypt1/Crypt2 as the shop sends them: the UTC timestamp AES-encrypted with the first 16 characters of ECOMMERCE_PASSWORD and ECOMMERCE_SHAREDSECRET (web.config).</summary>
-    Private Function ShopHeaders() As String()
+    Friend Shared Function ShopHeaders() As String()
         Dim Ts = DateTime.UtcNow.ToString("yyyy-MM-dd'T'HH:mm:ss.fff'Z'", Globalization.CultureInfo.InvariantCulture)
         Dim Crypt = Function(Pwd As String)
                         Using A = Security.Cryptography.Aes.Create()

@@ -39,7 +39,7 @@ Public Class PermessiRapportiniTests
     End Sub
 
     ' An activity report of customer TSPC1 made by the app (operator TSPD3, pwnet's employee): its key.
-    Private Shared Function Rapportino(H As String()) As Integer
+    Friend Shared Function Rapportino(H As String()) As Integer
         Sql("INSERT INTO an_enti (CODICE, RAGIONE, RAGIONESOCIALE, TIPO, DITTA) VALUES ('TSPC1', 'Cliente rapportini', 'Cliente rapportini', 'CLIENTE', '01')")
         Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, VALORI, CONDIZIONE) VALUES ('01', 'RAPP', 'RAPP', 1, 'Rapportini', 'V', 'RTSP1', '')")
         Sql("INSERT INTO an_hr_dipendenti (CODICE, NOME, COGNOME, DITTA) VALUES ('TSPD3', 'Mario', 'Rossi', '01')")
@@ -51,7 +51,7 @@ Public Class PermessiRapportiniTests
         Return CInt(JsonValue(R.Body, "key"))
     End Function
 
-    Private Shared Sub Pulisci(K As Integer, Dev As String)
+    Friend Shared Sub Pulisci(K As Integer, Dev As String)
         Sql("DELETE FROM dt_arch_mailxinv_doc WHERE CHIAVEMAIL IN (SELECT CHIAVE FROM dt_arch_mailxinv WHERE CODICEINTESTATARIO = 'TSPC1')")
         Sql("DELETE FROM dt_arch_mailxinv WHERE CODICEINTESTATARIO = 'TSPC1'")
         Sql("DELETE FROM dt_arch WHERE CODICE IN (SELECT CODICEDOCUMENTO FROM dt_rapportini_all WHERE CHIAVERAPPORTINO = ?) OR (TIPORIFERIMENTO IN ('RAPP', 'RAPPORTINO') AND ELEINTESTATARIO = 'TSPC1')", K)
