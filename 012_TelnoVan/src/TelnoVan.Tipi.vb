@@ -1458,9 +1458,9 @@ Partial Public Class TelnoVan
 		Modifica = 1
 		Visualizzazione = 2
 		Inserimento = Modifica
-		View = 4
+		View = Visualizza
 		Modify = Modifica
-		Mobile = 6
+		Mobile = Modifica
 		None = 7
 		[ReadOnly] = 8
 		viewing = 9
@@ -1472,18 +1472,18 @@ Partial Public Class TelnoVan
 		Update = 15
 		editing = 16
 		InserimentoFatturaDDT = 17
-		GestioneMD = 18
+		GestioneMD = Modifica
 		Errore = 19
 		Edit = Modifica
 		Lista = 21
-		FullEdit = 22
+		FullEdit = Modifica
 		Undefined = 23
 		Edit_Lock = Modifica
 		ModificaFattura = 25
 		ModificaQuantita = 26
 		Lettura = 27
-		VediScheda = 28
-		InterrogazioneGestionale = 29
+		VediScheda = Modifica
+		InterrogazioneGestionale = Modifica
 	End Enum
 
 	Public Enum TypePath
