@@ -1317,7 +1317,7 @@ Partial Public Class TelnoVan
 		AcquistoTerzista = 83
 		AcquistoContoLavoro = 84
 		AcquistoContoDeposito = 85
-		clientePap = 86
+		clientePap = Produzione
 		Cessione = 87
 		Prelievo = 88
 		Commessa = 89
