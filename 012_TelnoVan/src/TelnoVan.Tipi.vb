@@ -1456,7 +1456,7 @@ Partial Public Class TelnoVan
 		' Visualizza 0 and Modifica 1, as the callers compare the values (a release to Visualizza "<> 0" fails, ModalitaScheda = 1 edits)
 		Visualizza = 0
 		Modifica = 1
-		Visualizzazione = 2
+		Visualizzazione = Visualizza
 		Inserimento = Modifica
 		View = Visualizza
 		Modify = Modifica
@@ -1464,7 +1464,7 @@ Partial Public Class TelnoVan
 		None = 7
 		[ReadOnly] = 8
 		viewing = 9
-		Consultazione = 10
+		Consultazione = Modifica
 		Interrogazione = 11
 		opzioniRichiestaVisualizza = 12
 		solalettura = 13
@@ -1479,7 +1479,7 @@ Partial Public Class TelnoVan
 		FullEdit = Modifica
 		Undefined = 23
 		Edit_Lock = Modifica
-		ModificaFattura = 25
+		ModificaFattura = Modifica
 		ModificaQuantita = 26
 		Lettura = 27
 		VediScheda = Modifica

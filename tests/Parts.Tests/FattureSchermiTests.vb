@@ -48,11 +48,13 @@ Public Class FattureSchermiTests
         Return If(IsDBNull(K), 0, CInt(K))
     End Function
 
-    ' A pro-forma made through its header window, with one product row of 2 x 5 from its row window (both past the blocks' confirmation); returns its key.
+    ' A pro-forma made through its header window, with one product row of 2 x 5 from its card in edit mode (the user's right
+    ' to manage pro-formas given; both past the blocks' confirmation); returns its key.
     Private Shared Function Proforma(L As StrutturaLogin, Numero As String, Data As Integer) As Integer
         Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=creafatturaproforma&confermato=true&intestatario=CLTSTU&numerofattura=" & Numero & "&datafattura=" & Data & "&causale=FU&valuta=EUR&cambio=1&modalitapagamento=TSTUB&datadecorrenza=0", L)
         Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatpro_head WHERE NUMEROFATTURA=? AND INTESTATARIO='CLTSTU'", Numero))
-        Dim Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=inseriscirigaliberaproforma&confermato=true&chiavefattura=" & K & "&tiporiga=1&prodotto=ART-DU1&quantita=2&quantitavendita=2&prezzo=5&iva=U22", L)
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTUREPROFORMA', 'true')")
+        Dim Html = ProformaSchedaModificaTests.RigaProdotto(L, K, "ART-DU1", "2", "5", "U22")
         Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatpro_rows WHERE CHIAVEFATTURA=?", K)) = 1, Html & Log())
         Return K
     End Function
@@ -112,7 +114,9 @@ Public Class FattureSchermiTests
         Try
             Dim L = LoginU() : Prepara()
             Dim K = Proforma(L, "PFU-0201", 20240316), Kr = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatpro_rows WHERE CHIAVEFATTURA=?", K))
-            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=modificarigaproforma&confermato=true&chiavefattura=" & K & "&chiaveriga=" & Kr & "&tiporiga=1&prodotto=ART-DU1&quantita=2&quantitavendita=2&prezzo=3.10&iva=U22&sconto1=0", L)
+            ' The row's edit button in the card's rows (edit mode), then its window's Conferma with the new price typed.
+            Dim Finestra = ProformaSchedaModificaTests.Operazioni(L, Clic(ProformaSchedaModificaTests.Scheda(L, ProformaSchedaModificaTests.RigheInModifica(L, K)), {"azione=modificarigaproforma&", "chiaveriga=" & Kr & "&"}))
+            Dim Html = Finestra & ProformaSchedaModificaTests.Operazioni(L, Clic(Finestra, {"azione=modificarigaproforma&", "confermato=true"}, New Dictionary(Of String, String) From {{"TextModificaPrezzo", "3.10"}}))
             Assert.True(CDec(Sql("SELECT PREZZO FROM dt_fatpro_rows WHERE CHIAVE=?", Kr)) = 3.1D, Html & Log())
         Finally
             Pulisci()

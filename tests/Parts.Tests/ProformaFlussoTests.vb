@@ -1,5 +1,5 @@
-' 001 pro-formas through the windows page 10 draws: the blocks' confirm window for a customer with a warning, a row taken
-' from a sales order, and the card (page 9) showing a product row.
+' 001 pro-formas through the windows page 10 draws: the blocks' confirm window for a customer with a warning and a row taken
+' from a sales order (a product row from the card's row window: ProformaSchedaModificaTests).
 Public Class ProformaFlussoTests
     Private Const App = "app=GestioneFattureVendita&page="
 
@@ -54,22 +54,6 @@ Public Class ProformaFlussoTests
             Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatpro_rows WHERE CHIAVEFATTURA=? AND CODICEARTICOLO='ART-DA1'", K)) = 1, Html & Log())
         Finally
             Altri("Pulisci") : Sql("DELETE FROM dt_ordven_rows WHERE NUMEROORDINE='ORDPF/1'") : Sql("DELETE FROM dt_ordven_head WHERE NUMEROORDINE='ORDPF/1'")
-        End Try
-    End Sub
-
-    ' A product row entered on the row window ("classica", tiporiga=1) shows on the card with its code, description, unit and quantity.
-    <Fact>
-    Public Sub ProformaCardShowsItsProductRow()
-        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
-        Try
-            Altri("PreparaRigaDDT")
-            Operazioni(L, Testata("PFA-0604"))
-            Dim K = Chiave("PFA-0604")
-            Dim Html = Operazioni(L, "azione=inseriscirigaliberaproforma&confermato=true&chiavefattura=" & K & "&tiporiga=1&prodotto=ART-DA1&quantita=7&quantitavendita=7&prezzo=10&iva=A22")
-            Html = Schermo(New GestioneFattureVendita.SchedaFatturaProforma, App & "9&azione=caricatabellarighe&chiavefattura=" & K, L)
-            Assert.True(Html.Contains("ART-DA1 - Vite transito") AndAlso Html.Contains(">PZ<") AndAlso Regex.IsMatch(Html, ">7[.,]00<"), Html & Log())
-        Finally
-            Altri("Pulisci")
         End Try
     End Sub
 End Class

@@ -41,8 +41,8 @@ Friend Module Pulsanti
     End Sub
 
     Private Function Espressione(E As String, H As String, Campi As Dictionary(Of String, String)) As String
-        Dim M = Regex.Match(E, "^encodeURIComponent\((.*)\)$")
-        If M.Success Then Return HttpUtility.UrlEncode(Espressione(M.Groups(1).Value.Trim, H, Campi))
+        Dim M = Regex.Match(E, "^(encodeURIComponent|escape)\((.*)\)$")
+        If M.Success Then Return HttpUtility.UrlEncode(Espressione(M.Groups(2).Value.Trim, H, Campi))
         M = Regex.Match(E, "^\$\('([^']*)'\)\.(value|checked)$")
         If M.Success Then Return Campo(M.Groups(1).Value, H, Campi, M.Groups(2).Value = "checked")
         M = Regex.Match(E, "^PadLeftNumber\((.*),\s*(\d+)\)$")

@@ -1,0 +1,53 @@
+' 001 pro-forma card (page 9) as a user reaches it: opened in view mode, its edit button takes the edit mode, the rows toolbar
+' offers "inserisci riga", and the row window's Conferma adds the product row with what the user fills in.
+Public Class ProformaSchedaModificaTests
+    Private Const App = "app=GestioneFattureVendita&page="
+
+    ' The setup of FattureAltriJobsTests (customer CLTSTA, causale FA, numbering, VAT A22, payment mode, product ART-DA1), called as it is.
+    Private Shared Function Altri(Nome As String, ParamArray Valori As Object()) As Object
+        Return GetType(FattureAltriJobsTests).GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
+    End Function
+
+    Friend Shared Function Scheda(L As StrutturaLogin, Query As String) As String
+        Return Schermo(New GestioneFattureVendita.SchedaFatturaProforma, Query, L)
+    End Function
+    Friend Shared Function Operazioni(L As StrutturaLogin, Query As String) As String
+        Return Schermo(New GestioneFattureVendita.OperazioniFattureProforma, Query, L)
+    End Function
+
+    ' Pro-forma K's card, switched to edit mode by its toolbar's button unless this session already holds it there, then its
+    ' rows tab: the URL of the rows panel.
+    Friend Shared Function RigheInModifica(L As StrutturaLogin, K As Integer) As String
+        Dim Html = Scheda(L, App & "9&azione=caricatabella&container1=C1&container2=C2&container3=C3&chiavefattura=" & K)
+        Dim Modifica = Clic(Html, {"azione=passamodalitamodifica&"})
+        If Modifica <> "" Then Html = Scheda(L, Modifica)
+        Html = Scheda(L, Clic(Scheda(L, Clic(Html, {"tab=righe"})), {"azione=caricatabella&"}))
+        Return Clic(Html, {"azione=caricatabellarighe&"})
+    End Function
+
+    ' A product row added from pro-forma K's card in edit mode: the rows toolbar's "inserisci riga", then the row window's
+    ' Conferma with product, quantity, price and VAT filled in. The confirmation's HTML.
+    Friend Shared Function RigaProdotto(L As StrutturaLogin, K As Integer, Prodotto As String, Quantita As String, Prezzo As String, Iva As String) As String
+        Dim Finestra = Operazioni(L, Clic(Scheda(L, RigheInModifica(L, K)), {"azione=inseriscirigaliberaproforma&"}))
+        Dim Campi As New Dictionary(Of String, String) From {{"RicercaProdotto_Hidden", Prodotto}, {"TextModificaQuantita", Quantita}, {"TextModificaPrezzo", Prezzo}, {"RicercaIva_Hidden", Iva}}
+        Return Finestra & Operazioni(L, Clic(Finestra, {"azione=inseriscirigaliberaproforma&", "confermato=true"}, Campi))
+    End Function
+
+    <Fact>
+    Public Sub RowWindowOfTheCardInEditModeAddsAProductRow()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTUREPROFORMA', 'true')")
+        Try
+            Altri("PreparaRigaDDT")
+            Dim K = CInt(Altri("NuovaProforma", L, "PFA-0801"))
+            Dim Html = Scheda(L, App & "9&azione=caricatabella&container1=C1&container2=C2&container3=C3&chiavefattura=" & K)
+            Assert.True(Clic(Html, {"azione=passamodalitamodifica&"}) <> "", Html & Log())
+            Html = RigaProdotto(L, K, "ART-DA1", "7", "10", "A22")
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatpro_rows WHERE CHIAVEFATTURA=? AND CODICEARTICOLO='ART-DA1' AND QUANTITA=7 AND PREZZO=10", K)) = 1, Html & Log())
+            Html = Scheda(L, RigheInModifica(L, K))
+            Assert.True(Html.Contains("ART-DA1 - Vite transito") AndAlso Html.Contains(">PZ<") AndAlso Regex.IsMatch(Html, ">7[.,]00<"), Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTUREPROFORMA'")
+        End Try
+    End Sub
+End Class
