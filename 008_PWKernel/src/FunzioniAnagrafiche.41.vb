@@ -272,7 +272,7 @@ Partial Public Class FunzioniAnagrafiche
         Nota = NotaAccredito : NotaCredito = NotaAccredito : NotaDiCredito = NotaAccredito : Note_Credito = NotaAccredito : NotaCreditoClienti = NotaAccredito : Accredito = NotaAccredito
         Fattura = Vendita : Fatture = Vendita : FatturaAlCliente = Vendita : FatturaDifferita = Vendita : FatturaAcconto = Acconto : OrdineAcconto = Acconto : ResoVendita = Reso
         Avere = NotaAccredito : NotaCreditoSenzaFattura = NotaAccredito : FatturaAccreditoOmaggio = Omaggio : Utente_SottosCorrentePassivo = AutoFattura : CorrispettiviConFattura = RicevutaFiscale : CorrispettiviSenzaFattura = RicevutaFiscale : FatturaItaliaOnCloud = 11 : SoloMerce = 12
-        AccreditoFornituraAutomatica = NotaAccredito : cassa = NotaAccredito : TuttiTipi = Nessuno : com_quotaz = ProgrammaVendite
+        AccreditoFornituraAutomatica = NotaAccredito : cassa = NotaAccredito : TuttiTipi = Vendita : com_quotaz = ProgrammaVendite
     End Enum
 
     Public Structure TipoDocTrasm

@@ -173,7 +173,7 @@ Partial Public Class FunzioniFattureVendita
     Public Enum StatoFatturazioneElettronica
         Nessuno = 0
         DaInviare
-        NonInviata
+        NonInviata = Nessuno
         NondaInviare
         NonInviabile
         NonGestita
@@ -191,7 +191,7 @@ Partial Public Class FunzioniFattureVendita
         Anomalia
         InErrore
         ErroreIdentificativo
-        DocumentoNonConsegnato
+        DocumentoNonConsegnato = Nessuno
         AnnullamentoDocumento
         DaFatturaInt
         CONSERVATO

@@ -691,25 +691,25 @@ Partial Public Class TelnoVan
 		Descrittiva = Commento
 		Servizio = 6
 		Sconto = 7
-		Nota = 8
+		Nota = Commento
 		Merce = Prodotto
 		Omaggio = 10
 		VoceDiSpesa = 2
 		RigaProdotto = Prodotto
 		Standard = Prodotto
 		Descrizione = Commento
-		RigaCommento = 15
+		RigaCommento = Commento
 		Descrittivo = 16
 		Testo = 17
 		POS = 18
 		RigaSconto = 19
 		ProdottoInMagazzino = 20
-		Gruppo = 21
+		Gruppo = VoceDiSpesa
 		RigaManodopera = 22
 		Prodotti = 23
 		Cliente = 24
 		DistintaBase = 25
-		Righe_dati_fatture_vendita = 26
+		Righe_dati_fatture_vendita = Prodotto
 		Commento_TableAssociated = 27
 		Allegato = 28
 		RigaMateriale = 29
@@ -729,7 +729,7 @@ Partial Public Class TelnoVan
 		Prodotto_nuovo = 43
 		RCA_Normale = Prodotto
 		TestoDistinta = 45
-		RigaServizio = 46
+		RigaServizio = SoloValoreConClassificazioneLibera
 		TestoLibero = 47
 		RigaOrdine = 48
 		Libera = 49
@@ -784,7 +784,7 @@ Partial Public Class TelnoVan
 		Promozione = 98
 		Kit = 99
 		DETTAGLIO = 100
-		SpeseTrasporto = 101
+		SpeseTrasporto = SoloValoreConClassificazioneLibera
 		ImportoFisso = 102
 		ScontoMerce = 103
 		ProdottoServizio = 104
@@ -878,7 +878,7 @@ Partial Public Class TelnoVan
 		CommentoEditoFuoriOfferta = 192
 		Obsoleta = 193
 		ConsegnaComPeriodica = 194
-		Confezione = Prodotto
+		Confezione = ValoreConClassificazioneLibera
 		DettaglioCosto = 196
 		AccontoStorico = ValoreConClassificazioneLibera
 		Preventivo = Prodotto
@@ -1347,7 +1347,7 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum TipoBloccoMov
-		Bloccante = 0
+		Bloccante = Bloccato_Esplicito
 		Segnalazione = 1
 		FunzioneSingola = 2
 		Errore = Bloccante
