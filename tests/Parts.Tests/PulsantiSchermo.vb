@@ -5,7 +5,7 @@ Friend Module PulsantiSchermo
         Dim Testo = HttpUtility.HtmlDecode(Html)
         Dim M = Regex.Matches(Testo, "AjaxExecute\('(app=(?:(?!AjaxExecute\(')[^\n])*?)','").Cast(Of Match).FirstOrDefault(Function(x) x.Groups(1).Value.Contains(Contiene))
         If M Is Nothing Then Return ""
-        Return Regex.Replace(M.Groups(1).Value, "'\s*\+(.*?)\+\s*'", Function(p) Valuta(Testo, p.Groups(1).Value, Digitati))
+        Return Regex.Replace(M.Groups(1).Value, "'\s*\+(.*?)\+\s*'", Function(p) Valuta(Html, p.Groups(1).Value, Digitati))
     End Function
 
     ' One '+ ... +' piece: the values it reads, joined (PadLeftNumber pads to its width), URL-encoded unless it is a bare $('id').value.
@@ -27,13 +27,19 @@ Friend Module PulsantiSchermo
                 If Id.EndsWith("_" & D.Key) Then Return D.Value
             Next
         End If
-        Dim Tag = Regex.Match(Html, "<(input|textarea|select)\b[^>]*\bid=""" & Regex.Escape(Id) & """[^>]*>(?:(.*?)</(?:textarea|select)>)?", RegexOptions.Singleline)
+        ' The tag whose id is Id (attribute values may hold ">"), and for a textarea or select its content.
+        Const Attributi = "(?:[^>""]|""[^""]*"")*"
+        Dim Tag = Regex.Match(Html, "<(input|textarea|select)\b" & Attributi & "\bid=""" & Regex.Escape(Id) & """" & Attributi & ">")
         If Not Tag.Success Then Return ""
-        If Spunta Then Return If(Tag.Value.Contains("checked"), "true", "false")
-        Select Case Tag.Groups(1).Value
-            Case "textarea" : Return Tag.Groups(2).Value
-            Case "select" : Return Regex.Match(Tag.Groups(2).Value, "<option[^>]*selected[^>]*value=""([^""]*)""|<option[^>]*value=""([^""]*)""[^>]*selected").Groups.Cast(Of Group).Skip(1).FirstOrDefault(Function(g) g.Success)?.Value
-        End Select
-        Return Regex.Match(Tag.Value, "\bvalue=""([^""]*)""").Groups(1).Value
+        If Spunta Then Return If(Regex.IsMatch(Regex.Replace(Tag.Value, """[^""]*""", ""), "\bchecked\b"), "true", "false")
+        If Tag.Groups(1).Value <> "input" Then
+            Dim Contenuto = Html.Substring(Tag.Index + Tag.Length)
+            Contenuto = Contenuto.Substring(0, Math.Max(0, Contenuto.IndexOf("</" & Tag.Groups(1).Value, StringComparison.Ordinal)))
+            If Tag.Groups(1).Value = "textarea" Then Return HttpUtility.HtmlDecode(Contenuto.Trim)
+            Dim Scelta = Regex.Match(Contenuto, "<option\b[^>]*\bselected\b[^>]*>")
+            If Not Scelta.Success Then Scelta = Regex.Match(Contenuto, "<option\b[^>]*>")
+            Return HttpUtility.HtmlDecode(Regex.Match(Scelta.Value, "\bvalue=""([^""]*)""").Groups(1).Value)
+        End If
+        Return HttpUtility.HtmlDecode(Regex.Match(Tag.Value, "\bvalue=""([^""]*)""").Groups(1).Value)
     End Function
 End Module

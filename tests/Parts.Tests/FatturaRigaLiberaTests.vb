@@ -1,0 +1,30 @@
+' 001 invoice free rows: with free rows enabled (RIGHELIBERE), the row window's kind list offers "classicalibera" (5); its window
+' takes the row's text in the description box (the free row of the Classica window, RigaManodopera) and its Conferma adds the row.
+Public Class FatturaRigaLiberaTests
+    Private Const App = "app=GestioneFattureVendita&page="
+
+    ' The setup of FattureAltriJobsTests (customer CLTSTA, causale, numbering, VAT A22, delivery note row of 3 x 10), called as it is.
+    Private Shared Function Altri(Nome As String, ParamArray Valori As Object()) As Object
+        Return GetType(FattureAltriJobsTests).GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
+    End Function
+
+    <Fact>
+    Public Sub FreeRowIsAddedFromTheCardsRowWindow()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2812", ""))
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true'), ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'RIGHELIBERE', 'true')")
+            Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=passamodalitamodifica&chiavefattura=" & K & "&container2=C2", L)
+            Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellarighe&chiavefattura=" & K & "&container2=C2", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Invio(Html, "azione=inseriscirigalibera"), L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Invio(Html, "_DropTipoRiga", New Dictionary(Of String, String) From {{"DropTipoRiga", "5"}}), L)
+            Dim Digitati As New Dictionary(Of String, String) From {{"TextProdotto", "Montaggio in cantiere"}, {"TextModificaQuantita", "2"}, {"TextModificaPrezzo", "15"}}
+            Dim Conferma = Invio(Html, "confermato=true", Digitati)
+            Assert.True(Conferma.Contains("tiporiga=5") AndAlso Conferma.Contains("prodotto=Montaggio"), Conferma & vbLf & Html)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Conferma, L)
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatven_rows WHERE CHIAVEFATTURA=? AND TIPORIGA=5 AND DESCRIZIONEARTICOLO='Montaggio in cantiere'", K)) = 1, Conferma & vbLf & Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE IN ('GESTISCIFATTURE', 'RIGHELIBERE')")
+        End Try
+    End Sub
+End Class
