@@ -895,8 +895,8 @@ Partial Public Class TelnoVan
 		NoteStraordinarie = 209
 		Bolli = 210
 		MA_attivita = 211
-		TipoRigaCommento = 212
-		TipoRigaDescrittivo = 213
+		TipoRigaCommento = Commento
+		TipoRigaDescrittivo = Commento
 		RigaMerceSconto = 214
 		Etichetta = 215
 		ProdottoNonForzato = 216
@@ -918,7 +918,7 @@ Partial Public Class TelnoVan
 		TrasferimentoTransitorio = 232
 		Attivo = 233
 		Fees = 234
-		Servizi = 235
+		Servizi = VoceDiSpesa
 		RifiutoIDM = 236
 		iAbbuono = 237
 		iSconto = 238
@@ -936,9 +936,9 @@ Partial Public Class TelnoVan
 		SpeseDiTrasporto = 250
 		Nota1 = 251
 		Nota2 = 252
-		Info = 253
-		riga_commento = 254
-		riga_descrittiva = 255
+		Info = ValoreConClassificazioneLibera
+		riga_commento = Commento
+		riga_descrittiva = Commento
 		Tara = 256
 		Cauzione = 257
 		RigaVendita = Prodotto
@@ -946,7 +946,7 @@ Partial Public Class TelnoVan
 		RigaFatturaDifferita = SoloValoreConClassificazioneLibera
 		RigaOrdineCliente = Commento
 		RigaOrdineFornitore = ValoreConClassificazioneLibera
-		Note = 263
+		Note = Commento
 		Raggruppamento = 264
 		RaggruppamentoBolla = 265
 		RigaImponibile = 266
@@ -968,7 +968,7 @@ Partial Public Class TelnoVan
 		RigaNonAValore = 282
 		ArticoloCliente = 283
 		Locale = 284
-		RigaCommentoEvidenziato = 285
+		RigaCommentoEvidenziato = Commento
 		Corrispettivo = 286
 		CONTOLAVORO = 287
 		Sottoscorta = 288
@@ -1007,7 +1007,7 @@ Partial Public Class TelnoVan
 		DescrittivaFinale = 321
 		Saldo = 322
 		Forfettaria = 323
-		DescrittivaIntestazioneArticolo = 324
+		DescrittivaIntestazioneArticolo = Commento
 		COMMESSACLIENTE = 325
 		RV_LIBERA = 326
 		RigaClassica = 327
@@ -2013,11 +2013,11 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum TipoRiga
-		Descrizione = 0
-		Classificatore = 1
-		ClassificatoreLibero = 2
-		SoloVal = 3
-		SoloValLib = 4
+		Descrizione = TipoRigaCicloAttivo.Commento
+		Classificatore = TipoRigaCicloAttivo.Prodotto
+		ClassificatoreLibero = TipoRigaCicloAttivo.ValoreConClassificazioneLibera
+		SoloVal = TipoRigaCicloAttivo.VoceDiSpesa
+		SoloValLib = TipoRigaCicloAttivo.SoloValoreConClassificazioneLibera
 		GetSQLString = 5
 		Normale = 6
 		Inserito_da_altra_gestione = 7
@@ -2254,11 +2254,11 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum GETDDTTR_TipoRiga
-		Descrizione = 0
-		Classificazione = 1
-		ClassificazioneLibera = 2
-		SoloValore = 3
-		SoloValoreLibero = 4
+		Descrizione = TipoRigaCicloAttivo.Commento
+		Classificazione = TipoRigaCicloAttivo.Prodotto
+		ClassificazioneLibera = TipoRigaCicloAttivo.ValoreConClassificazioneLibera
+		SoloValore = TipoRigaCicloAttivo.VoceDiSpesa
+		SoloValoreLibero = TipoRigaCicloAttivo.SoloValoreConClassificazioneLibera
 	End Enum
 
 	Public Enum OrderPrioritaScadenza
