@@ -710,13 +710,13 @@ Partial Public Class TelnoVan
 		Cliente = 24
 		DistintaBase = 25
 		Righe_dati_fatture_vendita = Prodotto
-		Commento_TableAssociated = 27
+		Commento_TableAssociated = Commento
 		Allegato = 28
 		RigaMateriale = 29
 		Spesa = 30
 		Nessuno = 31
 		VENPRODOTTOANONIMO = 32
-		LineaText = 33
+		LineaText = Commento
 		RigaNormale = Prodotto
 		Articoli = 35
 		SpeseAccessorie = 36
@@ -742,7 +742,7 @@ Partial Public Class TelnoVan
 		Ricavo = Commento
 		Prodotto_ordine_PreparazionePalletMovimenta = ValoreConClassificazioneLibera
 		SoloRiferimenti = Commento
-		Riferimento_Ordine = 59
+		Riferimento_Ordine = Commento
 		CORPO = 60
 		Classico = Prodotto
 		ValoreConClassificazioneLibera = 5
@@ -751,7 +751,7 @@ Partial Public Class TelnoVan
 		RCA_DescrizioneAvanzamento = ValoreConClassificazioneLibera
 		RigaDDT = 66
 		ProdottoVario = 67
-		Altro = 68
+		Altro = Commento
 		Trasporto = 69
 		RigaFatturaVendita = 70
 		ProdottoMagazzino = Prodotto
@@ -766,8 +766,8 @@ Partial Public Class TelnoVan
 		AcquistoTerzisti = 80
 		VOCE_DI_SPESA = 81
 		Corpo_movimento = Prodotto
-		RigaNota = 83
-		YRiga = 84
+		RigaNota = Commento
+		YRiga = Commento
 		FoglioMovimentoDiario = 85
 		PrelevaMagazzino = Prodotto
 		ArticoloVero = Prodotto
@@ -793,7 +793,7 @@ Partial Public Class TelnoVan
 		Supplemento = 107
 		ArticoloGestioneMagazzino = Prodotto
 		RinnovoOneroso = Commento
-		Titolo = 110
+		Titolo = Commento
 		NotaRipetibile = 111
 		RigaDescrizione = 112
 		RigaDaOrdine = 113
@@ -809,7 +809,7 @@ Partial Public Class TelnoVan
 		TempoListino = 123
 		Servizio_generico = 124
 		StampaVuota = ValoreConClassificazioneLibera
-		RigaSpeciale = 126
+		RigaSpeciale = Commento
 		RCA_Sconto = Commento
 		RigaOC = 128
 		DatiAperti = 129
@@ -872,7 +872,7 @@ Partial Public Class TelnoVan
 		RigaStampaDDT = 186
 		ArticoloNonCodificato = 187
 		Riga_vuota = 188
-		ContoServizio = 189
+		ContoServizio = Commento
 		ProdottoServizioOro = 190
 		RigaLibera = 191
 		CommentoEditoFuoriOfferta = 192
