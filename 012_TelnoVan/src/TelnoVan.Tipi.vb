@@ -691,32 +691,32 @@ Partial Public Class TelnoVan
 		Descrittiva = Commento
 		Servizio = 6
 		Sconto = 7
-		Nota = 8
+		Nota = Commento
 		Merce = Prodotto
 		Omaggio = 10
 		VoceDiSpesa = 2
 		RigaProdotto = Prodotto
 		Standard = Prodotto
 		Descrizione = Commento
-		RigaCommento = 15
-		Descrittivo = 16
-		Testo = 17
+		RigaCommento = Commento
+		Descrittivo = Commento
+		Testo = Commento
 		POS = 18
 		RigaSconto = 19
-		ProdottoInMagazzino = 20
-		Gruppo = 21
-		RigaManodopera = 22
+		ProdottoInMagazzino = Prodotto
+		Gruppo = VoceDiSpesa
+		RigaManodopera = ValoreConClassificazioneLibera
 		Prodotti = 23
 		Cliente = 24
 		DistintaBase = 25
-		Righe_dati_fatture_vendita = 26
-		Commento_TableAssociated = 27
+		Righe_dati_fatture_vendita = Prodotto
+		Commento_TableAssociated = Commento
 		Allegato = 28
 		RigaMateriale = 29
 		Spesa = 30
 		Nessuno = 31
 		VENPRODOTTOANONIMO = 32
-		LineaText = 33
+		LineaText = Commento
 		RigaNormale = Prodotto
 		Articoli = 35
 		SpeseAccessorie = 36
@@ -728,9 +728,9 @@ Partial Public Class TelnoVan
 		Prodotto_fatturazione = Prodotto
 		Prodotto_nuovo = 43
 		RCA_Normale = Prodotto
-		TestoDistinta = 45
-		RigaServizio = 46
-		TestoLibero = 47
+		TestoDistinta = Commento
+		RigaServizio = SoloValoreConClassificazioneLibera
+		TestoLibero = Commento
 		RigaOrdine = 48
 		Libera = 49
 		SottoTotale = 50
@@ -738,11 +738,11 @@ Partial Public Class TelnoVan
 		Materiale = 52
 		BloccoSpedizione = Commento
 		ServizioScadenzaAnnuale = ValoreConClassificazioneLibera
-		RigaDescrittiva = 55
+		RigaDescrittiva = VoceDiSpesa
 		Ricavo = Commento
 		Prodotto_ordine_PreparazionePalletMovimenta = ValoreConClassificazioneLibera
 		SoloRiferimenti = Commento
-		Riferimento_Ordine = 59
+		Riferimento_Ordine = Commento
 		CORPO = 60
 		Classico = Prodotto
 		ValoreConClassificazioneLibera = 5
@@ -751,10 +751,10 @@ Partial Public Class TelnoVan
 		RCA_DescrizioneAvanzamento = ValoreConClassificazioneLibera
 		RigaDDT = 66
 		ProdottoVario = 67
-		Altro = 68
+		Altro = Commento
 		Trasporto = 69
 		RigaFatturaVendita = 70
-		ProdottoMagazzino = 71
+		ProdottoMagazzino = Prodotto
 		ACQUISTO = 72
 		RigaDDP = 73
 		Riga = 74
@@ -766,8 +766,8 @@ Partial Public Class TelnoVan
 		AcquistoTerzisti = 80
 		VOCE_DI_SPESA = 81
 		Corpo_movimento = Prodotto
-		RigaNota = 83
-		YRiga = 84
+		RigaNota = Commento
+		YRiga = Commento
 		FoglioMovimentoDiario = 85
 		PrelevaMagazzino = Prodotto
 		ArticoloVero = Prodotto
@@ -784,7 +784,7 @@ Partial Public Class TelnoVan
 		Promozione = 98
 		Kit = 99
 		DETTAGLIO = 100
-		SpeseTrasporto = 101
+		SpeseTrasporto = SoloValoreConClassificazioneLibera
 		ImportoFisso = 102
 		ScontoMerce = 103
 		ProdottoServizio = 104
@@ -793,23 +793,23 @@ Partial Public Class TelnoVan
 		Supplemento = 107
 		ArticoloGestioneMagazzino = Prodotto
 		RinnovoOneroso = Commento
-		Titolo = 110
+		Titolo = Commento
 		NotaRipetibile = 111
 		RigaDescrizione = 112
 		RigaDaOrdine = 113
 		Spesa_Vendita = ValoreConClassificazioneLibera
 		Prodotto_ordine_PreparazionePallet = Commento
-		Commessa = 116
+		Commessa = Commento
 		Elemento = 117
 		ArticoloLibero = 118
 		VenditaAlVolo = ValoreConClassificazioneLibera
-		StandardEliminato = 120
-		CommentoIniziale = 121
-		CommentoFinale = 122
+		StandardEliminato = Prodotto
+		CommentoIniziale = Commento
+		CommentoFinale = ValoreConClassificazioneLibera
 		TempoListino = 123
 		Servizio_generico = 124
 		StampaVuota = ValoreConClassificazioneLibera
-		RigaSpeciale = 126
+		RigaSpeciale = Commento
 		RCA_Sconto = Commento
 		RigaOC = 128
 		DatiAperti = 129
@@ -866,20 +866,20 @@ Partial Public Class TelnoVan
 		LavoroEsterno = ValoreConClassificazioneLibera
 		RigaDescrizioneAllestimento = 181
 		RigaTestata = 182
-		RigaProdottoTesto = 183
-		RigaProdottoTestoPiede = 184
-		ProdottoVarianteNota = 185
+		RigaProdottoTesto = VoceDiSpesa
+		RigaProdottoTestoPiede = SoloValoreConClassificazioneLibera
+		ProdottoVarianteNota = ValoreConClassificazioneLibera
 		RigaStampaDDT = 186
 		ArticoloNonCodificato = 187
 		Riga_vuota = 188
-		ContoServizio = 189
+		ContoServizio = Commento
 		ProdottoServizioOro = 190
 		RigaLibera = 191
 		CommentoEditoFuoriOfferta = 192
-		Obsoleta = 193
+		Obsoleta = VoceDiSpesa
 		ConsegnaComPeriodica = 194
-		Confezione = Prodotto
-		DettaglioCosto = 196
+		Confezione = ValoreConClassificazioneLibera
+		DettaglioCosto = ValoreConClassificazioneLibera
 		AccontoStorico = ValoreConClassificazioneLibera
 		Preventivo = Prodotto
 		ComponenteKit = 199
@@ -887,7 +887,7 @@ Partial Public Class TelnoVan
 		WagesCost = 201
 		RigaOrdinaria = 202
 		NumerazionePaginaInizio = 203
-		TR_Prodotto = 204
+		TR_Prodotto = Prodotto
 		TR_MagVSLav = 205
 		RigaGenerica = ValoreConClassificazioneLibera
 		CorrispettivoDDT = 207
@@ -895,8 +895,8 @@ Partial Public Class TelnoVan
 		NoteStraordinarie = 209
 		Bolli = 210
 		MA_attivita = 211
-		TipoRigaCommento = 212
-		TipoRigaDescrittivo = 213
+		TipoRigaCommento = Commento
+		TipoRigaDescrittivo = Commento
 		RigaMerceSconto = 214
 		Etichetta = 215
 		ProdottoNonForzato = 216
@@ -918,7 +918,7 @@ Partial Public Class TelnoVan
 		TrasferimentoTransitorio = 232
 		Attivo = 233
 		Fees = 234
-		Servizi = 235
+		Servizi = VoceDiSpesa
 		RifiutoIDM = 236
 		iAbbuono = 237
 		iSconto = 238
@@ -936,9 +936,9 @@ Partial Public Class TelnoVan
 		SpeseDiTrasporto = 250
 		Nota1 = 251
 		Nota2 = 252
-		Info = 253
-		riga_commento = 254
-		riga_descrittiva = 255
+		Info = ValoreConClassificazioneLibera
+		riga_commento = Commento
+		riga_descrittiva = Commento
 		Tara = 256
 		Cauzione = 257
 		RigaVendita = Prodotto
@@ -946,7 +946,7 @@ Partial Public Class TelnoVan
 		RigaFatturaDifferita = SoloValoreConClassificazioneLibera
 		RigaOrdineCliente = Commento
 		RigaOrdineFornitore = ValoreConClassificazioneLibera
-		Note = 263
+		Note = Commento
 		Raggruppamento = 264
 		RaggruppamentoBolla = 265
 		RigaImponibile = 266
@@ -968,7 +968,7 @@ Partial Public Class TelnoVan
 		RigaNonAValore = 282
 		ArticoloCliente = 283
 		Locale = 284
-		RigaCommentoEvidenziato = 285
+		RigaCommentoEvidenziato = Commento
 		Corrispettivo = 286
 		CONTOLAVORO = 287
 		Sottoscorta = 288
@@ -1007,7 +1007,7 @@ Partial Public Class TelnoVan
 		DescrittivaFinale = 321
 		Saldo = 322
 		Forfettaria = 323
-		DescrittivaIntestazioneArticolo = 324
+		DescrittivaIntestazioneArticolo = Commento
 		COMMESSACLIENTE = 325
 		RV_LIBERA = 326
 		RigaClassica = 327
@@ -1017,21 +1017,21 @@ Partial Public Class TelnoVan
 		Sconto_calcolato_su_imponibile = 331
 		ArticoloOrdini = VoceDiSpesa
 		SpeseAccessorieCMR = 333
-		RIGA_PRODOTTO = 334
+		RIGA_PRODOTTO = Prodotto
 		QuantitaLibera = ValoreConClassificazioneLibera
 		VoceDiRicavo = SoloValoreConClassificazioneLibera
 		PezzoLibero = Commento
-		RigaStandard = 338
+		RigaStandard = Prodotto
 		RigaSottocategoria2 = 339
 		ProdottoConCommessa = 340
 		NotaNonRipetibile = 341
-		RigaAcconto = 342
+		RigaAcconto = SoloValoreConClassificazioneLibera
 		Splitter = 343
 		ARTNOPRO = 344
 		Conto = 345
 		OperazioneCliente = 346
 		OpertazioneTerzisti = 347
-		Solo_Descrizione = 348
+		Solo_Descrizione = Commento
 		NoteImputazione = 349
 		Forfait = 350
 		Extra = 351
@@ -1041,10 +1041,10 @@ Partial Public Class TelnoVan
 		PrevisioneFuturaVendita = ValoreConClassificazioneLibera
 		Prodotto_fatturazione_PreparazionePallet = VoceDiSpesa
 		Prodotto_ordine = SoloValoreConClassificazioneLibera
-		Protocollo = 358
+		Protocollo = SoloValoreConClassificazioneLibera
 		Accantonamento = VoceDiSpesa
-		CommentoPredefinito = 360
-		CommentoLibero = 361
+		CommentoPredefinito = Commento
+		CommentoLibero = Commento
 		COLREG = 362
 		DESART = 363
 		Prodotti_cliente = 364
@@ -1071,16 +1071,16 @@ Partial Public Class TelnoVan
 		TestoMagazzino = 385
 		Diverso = 386
 		NotaLibera = 387
-		Codicefree = 388
-		Valoref = 389
-		Valorer = 390
+		Codicefree = ValoreConClassificazioneLibera
+		Valoref = VoceDiSpesa
+		Valorer = SoloValoreConClassificazioneLibera
 		Comment = 391
 		SpeseFull = 392
 		RCA_ComponenteFantasma = VoceDiSpesa
 		RCA_Commento = SoloValoreConClassificazioneLibera
 		TR_AddebitoAbbuono = 395
-		TR_NotaLibera = 396
-		TR_VoceDiSpesa = 397
+		TR_NotaLibera = Commento
+		TR_VoceDiSpesa = VoceDiSpesa
 		CorrispettivoOrdine = 398
 		ProdottoGestioneScarichiAResiduo = 399
 		ContoVisione = 400
@@ -1347,7 +1347,7 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum TipoBloccoMov
-		Bloccante = 0
+		Bloccante = Bloccato_Esplicito
 		Segnalazione = 1
 		FunzioneSingola = 2
 		Errore = Bloccante
@@ -2013,11 +2013,11 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum TipoRiga
-		Descrizione = 0
-		Classificatore = 1
-		ClassificatoreLibero = 2
-		SoloVal = 3
-		SoloValLib = 4
+		Descrizione = TipoRigaCicloAttivo.Commento
+		Classificatore = TipoRigaCicloAttivo.Prodotto
+		ClassificatoreLibero = TipoRigaCicloAttivo.ValoreConClassificazioneLibera
+		SoloVal = TipoRigaCicloAttivo.VoceDiSpesa
+		SoloValLib = TipoRigaCicloAttivo.SoloValoreConClassificazioneLibera
 		GetSQLString = 5
 		Normale = 6
 		Inserito_da_altra_gestione = 7
@@ -2254,11 +2254,11 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum GETDDTTR_TipoRiga
-		Descrizione = 0
-		Classificazione = 1
-		ClassificazioneLibera = 2
-		SoloValore = 3
-		SoloValoreLibero = 4
+		Descrizione = TipoRigaCicloAttivo.Commento
+		Classificazione = TipoRigaCicloAttivo.Prodotto
+		ClassificazioneLibera = TipoRigaCicloAttivo.ValoreConClassificazioneLibera
+		SoloValore = TipoRigaCicloAttivo.VoceDiSpesa
+		SoloValoreLibero = TipoRigaCicloAttivo.SoloValoreConClassificazioneLibera
 	End Enum
 
 	Public Enum OrderPrioritaScadenza
