@@ -110,3 +110,13 @@ INSERT IGNORE INTO an_maga_indi (CODICE, CODICEMAGAZZINO, DESCRIZIONE, INDIRIZZO
 INSERT INTO an_rapportini_conf (OPERATORE, DESCRIZIONE) SELECT '', 'Predefinita' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_rapportini_conf WHERE OPERATORE = '');
 INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL, CORPOMAIL)
   SELECT 'RAPP', 'Rapportino di intervento', 'IT', 0, 'Rapportino di intervento', 'In allegato il rapportino di intervento.' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'RAPP');
+-- the access request's confirmation mail (PW_CONFERMA_MAIL, in Italian and in the English it falls back to): %provenienza% is the app,
+-- %nome% the requester, %linkConferma% the link that confirms the address; sent from the site's sender through its SMTP server (web.config)
+INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL, CORPOMAIL, MAILSENDER, SMTP, SMTPPORT)
+  SELECT 'PW_CONFERMA_MAIL', 'Conferma indirizzo e-mail', 'IT', 0, '%provenienza%: conferma il tuo indirizzo e-mail',
+  '<p>Ciao %nome%,</p><p>hai chiesto l''accesso a %provenienza%. Conferma il tuo indirizzo e-mail aprendo questo collegamento:</p><p><a href="%linkConferma%">%linkConferma%</a></p>',
+  'pwnet@localhost', '127.0.0.1', 25 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'PW_CONFERMA_MAIL' AND LINGUA = 'IT');
+INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL, CORPOMAIL, MAILSENDER, SMTP, SMTPPORT)
+  SELECT 'PW_CONFERMA_MAIL', 'E-mail address confirmation', 'EN', 0, '%provenienza%: confirm your e-mail address',
+  '<p>Hello %nome%,</p><p>you asked for access to %provenienza%. Confirm your e-mail address by opening this link:</p><p><a href="%linkConferma%">%linkConferma%</a></p>',
+  'pwnet@localhost', '127.0.0.1', 25 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'PW_CONFERMA_MAIL' AND LINGUA = 'EN');

@@ -1,0 +1,56 @@
+' Access.svc/requireAccess from a real address (not the demo one) over HTTP on the started site: the request is stored and its
+' confirmation mail, written from the shipped PW_CONFERMA_MAIL template, goes to the SMTP server the template names
+' (127.0.0.1, port 25), here the test's own receiver
+Public Class ConfermaAccessoMailTests
+    <Fact>
+    Public Sub AccessRequestFromARealAddressMailsItsConfirmationLink()
+        Sql("INSERT INTO pw_app_info (CODICE, DESCRIZIONE, TIPOFLUSSO) VALUES ('TSTPORM', 'Portale clienti', 2)")
+        Dim H = {"Authorization", Basic("standalone", "standalone-pw"), "pw-email", "mario.rossi@example.com", "pw-device", "t-tbm", "pw-application", "TSTPORM"}
+        Dim Server As New Sockets.TcpListener(IPAddress.Loopback, 25)
+        Server.Start()
+        Try
+            Dim Posta = Task.Run(Function() Ricevi(Server))
+            Dim R = Send("POST", "Access.svc/requireAccess", "{""name"":""Mario"",""surname"":""Rossi"",""email"":""mario.rossi@example.com"",""deviceId"":""t-tbm"",""model"":""Tablet"",""brand"":""Prova"",""application"":""TSTPORM""}", H)
+            Assert.True(R.Status = HttpStatusCode.OK, R.Body)
+            Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM dt_mobile_richieste WHERE EMAILUTENTE = 'mario.rossi@example.com' AND IDDISPOSITIVO = 't-tbm' AND APPLICAZIONE = 'TSTPORM'")))
+            Assert.True(Posta.Wait(TimeSpan.FromSeconds(30)), "no mail reached the SMTP server")
+            ' the link carries the token stored for the address, which the verification decodes
+            Dim Token = CStr(Sql("SELECT TOKEN FROM an_mobile_utenti WHERE EMAIL = 'mario.rossi@example.com'"))
+            Assert.Contains("RCPT TO:<mario.rossi@example.com>", Posta.Result)
+            Assert.Contains("Subject: Portale clienti: ", Posta.Result)
+            Assert.Contains("Mario,", Posta.Result)
+            Assert.Contains("/verify?token=" & Token & "&int=", Posta.Result)
+            R = Send("GET", "Access.svc/accessRequest", Nothing, H)
+            Assert.Equal("MAIL_CONFIRM", JsonValue(R.Body, "status"))
+        Finally
+            Server.Stop()
+            Sql("DELETE FROM dt_mobile_richieste WHERE APPLICAZIONE = 'TSTPORM'")
+            Sql("DELETE FROM an_mobile_utenti WHERE EMAIL = 'mario.rossi@example.com'")
+            Sql("DELETE FROM an_mobile_dispositivi WHERE ID = 't-tbm'")
+            Sql("DELETE FROM pw_app_info WHERE CODICE = 'TSTPORM'")
+        End Try
+    End Sub
+
+    ''' <summary>Takes one SMTP session on the listener, answering as a mail server does; returns what the client wrote.</summary>
+    Private Shared Function Ricevi(Server As Sockets.TcpListener) As String
+        Using C = Server.AcceptTcpClient(), S = C.GetStream(), L As New IO.StreamReader(S), W As New IO.StreamWriter(S) With {.AutoFlush = True, .NewLine = vbCrLf}
+            Dim Testo As New Text.StringBuilder, Dati = False
+            W.WriteLine("220 test")
+            Do
+                Dim Riga = L.ReadLine()
+                If Riga Is Nothing Then Exit Do
+                Testo.AppendLine(Riga)
+                If Dati Then
+                    If Riga = "." Then Dati = False : W.WriteLine("250 OK")
+                ElseIf Riga.StartsWith("DATA", StringComparison.OrdinalIgnoreCase) Then
+                    Dati = True : W.WriteLine("354 Go on")
+                ElseIf Riga.StartsWith("QUIT", StringComparison.OrdinalIgnoreCase) Then
+                    W.WriteLine("221 Bye") : Exit Do
+                Else
+                    W.WriteLine("250 OK")
+                End If
+            Loop
+            Return Testo.ToString()
+        End Using
+    End Function
+End Class
