@@ -146,7 +146,7 @@ Partial Public Class OperazioniFatture
                 ' to the container named in the current request's container2.
                 UrlEliminaScadenza = UrlEliminaScadenza & "&chiavescadenza=" & Scadenza.Chiave
                 Call GeneraUrl(UrlEliminaScadenza, False, False, True)
-                ButtonElimina.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(UrlEliminaScadenza) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');")
+                ButtonElimina.Attributes.Add("onclick", "AjaxExecute('" & UrlEliminaScadenza & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');")
                 Cella.Controls.Add(ButtonElimina)
 
                 Riga.Cells.Add(Cella)
@@ -184,7 +184,7 @@ Partial Public Class OperazioniFatture
                 Else
                     Descrizione = "inserisciscadenzafat"
                 End If
-                ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(UrlRinominaCartella) & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", Descrizione, , Nothing)
+                ToolBar.AddButton("AjaxExecute('" & UrlRinominaCartella & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", Descrizione, , Nothing)
 
                 Window.Controls.Add(ToolBar)
             End If
@@ -265,7 +265,7 @@ Partial Public Class OperazioniFatture
             ' The keyboard list names must equal the ids given to the window ("windowscadenzefat")
             ' and to its toolbar ("toolwindowscadenzefat"), otherwise the deactivation has nothing
             ' to act on.
-            ButtonCont.Attributes.Add("onclick", "DeActivateActionKeyList('windowscadenzefat');DeActivateFunctionKeyList('toolwindowscadenzefat');AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST','windowscadenzefat')")
+            ButtonCont.Attributes.Add("onclick", "DeActivateActionKeyList('windowscadenzefat');DeActivateFunctionKeyList('toolwindowscadenzefat');AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST','windowscadenzefat')")
             Cella.Controls.Add(ButtonCont)
 
             Riga.Cells.Add(Cella)

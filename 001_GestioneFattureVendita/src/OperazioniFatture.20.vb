@@ -126,9 +126,10 @@ Partial Public Class OperazioniFatture
             ParString &= "&page=" & Request("page")
             ParString &= "&azione=gestionescadenzefat"
             GeneraUrl(ParString, False, False, True)
-            ' Both values are JavaScript-encoded because they sit inside single-quoted literals.
+            ' The URL's GeneraUrl fragments run in the browser; the container is JavaScript-encoded
+            ' because it sits inside a single-quoted literal.
             ' The script reloads the schedule window after switching off its key lists.
-            Scr.InnerHtml = "DeActivateActionKeyList('windowscadenzefat');DeActivateFunctionKeyList('toolwindowscadenzefat');AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(ParString) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2")) & "") & "','POST','windowscadenzefat')"
+            Scr.InnerHtml = "DeActivateActionKeyList('windowscadenzefat');DeActivateFunctionKeyList('toolwindowscadenzefat');AjaxExecute('" & ParString & "','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2")) & "") & "','POST','windowscadenzefat')"
             Me.Controls.Add(Scr)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -162,7 +163,7 @@ Partial Public Class OperazioniFatture
             ParString &= "&page=" & Request("page")
             ParString &= "&azione=gestionescadenzefat"
             GeneraUrl(ParString, False, False, True)
-            Scr.InnerHtml = "DeActivateActionKeyList('windowscadenzefat');DeActivateFunctionKeyList('toolwindowscadenzefat');AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(ParString) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2")) & "") & "','POST','windowscadenzefat')"
+            Scr.InnerHtml = "DeActivateActionKeyList('windowscadenzefat');DeActivateFunctionKeyList('toolwindowscadenzefat');AjaxExecute('" & ParString & "','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2")) & "") & "','POST','windowscadenzefat')"
             Me.Controls.Add(Scr)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -190,7 +191,7 @@ Partial Public Class OperazioniFatture
             GeneraUrl(ParString, False, False, True)
             ' Unlike insert and delete, this only reloads the container and does not switch off
             ' the window key lists.
-            Scr.InnerHtml = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(ParString) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2")) & "") & "','POST')"
+            Scr.InnerHtml = "AjaxExecute('" & ParString & "','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2")) & "") & "','POST')"
             Me.Controls.Add(Scr)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)

@@ -131,7 +131,7 @@ Partial Public Class OperazioniFatture
 
             windowordini.OnCloseWindow = "DeActivateActionKeyList('windowordini');" &
                                        "DeActivateFunctionKeyList('toolwindowordini');" &
-                                       "AjaxExecute('" & Web.HttpUtility.JavaScriptStringEncode(url) & "','" & Web.HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
+                                       "AjaxExecute('" & url & "','" & Web.HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
             Me.Controls.Add(windowordini)
 
 
@@ -288,7 +288,7 @@ Partial Public Class OperazioniFatture
                 url += "&azione=eliminalegameordine"
                 url += "&chiaveordine=" & TestataOrdine.Chiave
                 GeneraUrl(url, False, False, True)
-                ButtonDelete.Attributes.Add("onclick", "AjaxExecute('" & Web.HttpUtility.JavaScriptStringEncode(url) & "','" & Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
+                ButtonDelete.Attributes.Add("onclick", "AjaxExecute('" & url & "','" & Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
 
 
                 Cella.Controls.Add(ButtonDelete)
@@ -321,7 +321,7 @@ Partial Public Class OperazioniFatture
             Else
                 descrizioneBottone = "inseriscilegameordine"
             End If
-            ToolBar.AddButton("AjaxExecute('" & Web.HttpUtility.JavaScriptStringEncode(url) & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", descrizioneBottone)
+            ToolBar.AddButton("AjaxExecute('" & url & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", descrizioneBottone)
 
             Window.Controls.Add(ToolBar)
         Catch ex As Exception

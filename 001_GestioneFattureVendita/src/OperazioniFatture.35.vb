@@ -87,9 +87,9 @@ Partial Public Class OperazioniFatture
             wUrl &= "&azione=gestionelegamiordine"
             wUrl &= "&informazioni=" & Informazioni
             GeneraUrl(wUrl, False, False, True)
-            ' JavaScriptStringEncode stops quotes or backslashes in the URL or container name from
-            ' closing the quoted JavaScript string literal early.
-            ValoreScript.InnerHtml = "DeActivateActionKeyList('windowordini');DeActivateFunctionKeyList('toolwindowordini');AjaxExecute('" & HttpUtility.JavaScriptStringEncode(wUrl) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowordini')"
+            ' The URL's GeneraUrl fragments run in the browser; JavaScriptStringEncode stops quotes or
+            ' backslashes in the container name from closing the quoted JavaScript string literal early.
+            ValoreScript.InnerHtml = "DeActivateActionKeyList('windowordini');DeActivateFunctionKeyList('toolwindowordini');AjaxExecute('" & wUrl & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowordini')"
             Controls.Add(ValoreScript)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -104,7 +104,7 @@ Partial Public Class OperazioniFatture
             wUrl &= "&azione=inseriscilegameordine"
             wUrl &= "&informazioni=" & Informazioni
             GeneraUrl(wUrl, False, False, True)
-            ValoreScript.InnerHtml = "DeActivateActionKeyList('windowinseriscilegameordine');DeActivateFunctionKeyList('toolwindowinseriscilegameordine');AjaxExecute('" & HttpUtility.JavaScriptStringEncode(wUrl) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowinseriscilegameordine')"
+            ValoreScript.InnerHtml = "DeActivateActionKeyList('windowinseriscilegameordine');DeActivateFunctionKeyList('toolwindowinseriscilegameordine');AjaxExecute('" & wUrl & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowinseriscilegameordine')"
             Controls.Add(ValoreScript)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)

@@ -176,7 +176,7 @@ Partial Public Class OperazioniFatture
             Dim Url As String = "app=" & Request("app") & "&page=" & Request("page") & "&azione=gestioneacconti"
             GeneraUrl(Url, False, False, True)
             Dim Script As New HtmlGenericControl("SCRIPT")
-            Script.InnerHtml = "DeActivateActionKeyList('windowacconti');DeActivateFunctionKeyList('toolwindowacconti');AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST','windowacconti');"
+            Script.InnerHtml = "DeActivateActionKeyList('windowacconti');DeActivateFunctionKeyList('toolwindowacconti');AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST','windowacconti');"
             Me.Controls.Add(Script)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)

@@ -154,7 +154,7 @@ Partial Public Class OperazioniFatture
             ' When the window closes, its key lists are deactivated and the table in
             ' container1 is reloaded with azione=caricatabella. The names must match the
             ' window ID (122) and the toolbar ID (270).
-            Window.OnCloseWindow = "DeActivateActionKeyList('windowacconti');DeActivateFunctionKeyList('toolwindowacconti');AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
+            Window.OnCloseWindow = "DeActivateActionKeyList('windowacconti');DeActivateFunctionKeyList('toolwindowacconti');AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
             Me.Controls.Add(Window)
 
             ' The keyboard manager is bound to the same window ID that OnCloseWindow
@@ -283,7 +283,7 @@ Partial Public Class OperazioniFatture
                 GeneraUrl(Url, False, False, True)
                 ' Deleting posts the advance key and reloads the result into container2, the
                 ' area hosting this window.
-                Button.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
+                Button.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
                 Cell.Controls.Add(Button)
                 Row.Cells.Add(Cell)
 
@@ -320,7 +320,7 @@ Partial Public Class OperazioniFatture
                 Else
                     TestoButton = "insertaccontoscad"
                 End If
-                ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", TestoButton, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11Key, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", TestoButton, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11Key, Nothing)
 
                 Url = "app=" & Request("app")
                 Url &= "&page=" & Request("page")
@@ -331,7 +331,7 @@ Partial Public Class OperazioniFatture
                 Else
                     TestoButton = "insertaccontofatt"
                 End If
-                ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", TestoButton, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11Key, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", TestoButton, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F11Key, Nothing)
 
             End If
 

@@ -353,7 +353,7 @@ Partial Public Class SchedaFattura
                 Dim InputbutTonCerca As New HtmlInputButton
                 InputbutTonCerca.ID = "ButtonCerca"
                 InputbutTonCerca.Attributes.Add("class", "ButtonSearch")
-                InputbutTonCerca.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryString) & "','" & Me.ClientID & "_ContainerTableDati','POST');")
+                InputbutTonCerca.Attributes.Add("onclick", "AjaxExecute('" & QueryString & "','" & Me.ClientID & "_ContainerTableDati','POST');")
                 .Controls.Add(InputbutTonCerca)
             End With
             RigaInfoMsg.Cells.Add(CelInfoMsgBottoni)

@@ -409,7 +409,7 @@ Partial Public Class SchedaFattura
 
                         ' This button and the down payment button both use F6. They never appear
                         ' together, because one needs FatturaDifferita and the other excludes it.
-                        Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonCopy", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key, Nothing)
+                        Tool.AddButton("AjaxExecute('" & strJsApp & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonCopy", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key, Nothing)
 
                     End If
 
@@ -432,7 +432,7 @@ Partial Public Class SchedaFattura
                                 strName = "gestioneacconti"
                             End If
 
-                            Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonCoins", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key, Nothing)
+                            Tool.AddButton("AjaxExecute('" & strJsApp & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonCoins", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key, Nothing)
 
                         End If
 
@@ -451,7 +451,7 @@ Partial Public Class SchedaFattura
                             strName = "gestionescadenzefat"
                         End If
 
-                        Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonClock", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
+                        Tool.AddButton("AjaxExecute('" & strJsApp & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonClock", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
 
                     End If
 
@@ -473,7 +473,7 @@ Partial Public Class SchedaFattura
                             strName = "gestionefornautofatt"
                         End If
 
-                        Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonUser", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F8Key, Nothing)
+                        Tool.AddButton("AjaxExecute('" & strJsApp & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonUser", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F8Key, Nothing)
 
                     End If
 
@@ -507,7 +507,7 @@ Partial Public Class SchedaFattura
                                 strName = "gestionerateorisconto"
                             End If
 
-                            Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonCalendar", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9Key, Nothing)
+                            Tool.AddButton("AjaxExecute('" & strJsApp & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonCalendar", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9Key, Nothing)
                         End If
                     End If
 
@@ -531,7 +531,7 @@ Partial Public Class SchedaFattura
                         strName = "aggiornatestatafattura"
                     End If
 
-                    Tool.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(strJsApp) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonRefresh", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F10Key, Nothing)
+                    Tool.AddButton("AjaxExecute('" & strJsApp & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonRefresh", strName, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F10Key, Nothing)
 
                 End If
             End If

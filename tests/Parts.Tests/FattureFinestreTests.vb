@@ -33,7 +33,13 @@ Friend Module Browser
                                                          End Function))
         E.SetValue("spunta", New Func(Of String, Boolean)(Function(Id) Spunte.Contains(Id)))
         E.SetValue("invia", New Action(Of String)(Sub(U) Inviati.Add(U)))
-        E.Execute("var window = this, navigator = { userAgent: '' }; var document = { addEventListener: function () { }, getElementById: function (id) { var v = campo(id); return v == null ? null : { id: id, value: v, checked: spunta(id), style: {} }; } };")
+        E.Execute("var window = this, navigator = { userAgent: '' }, finestre = {}; var document = { addEventListener: function () { }, getElementById: function (id) { var v = campo(id); return v == null ? finestre[id] || null : { id: id, value: v, checked: spunta(id), style: {} }; } };")
+        ' The page's open windows; as in a browser, the id of an input or of a window names it as a global.
+        Dim Finestre = Regex.Matches(Html, "new Window\('(\w+)'").Cast(Of Match).Select(Function(x) x.Groups(1).Value).ToList
+        For Each Id In Finestre : E.Execute("finestre['" & Id & "'] = { id: '" & Id & "', win: { close: function () { }, destroy: function () { } } };") : Next
+        For Each Id In Campi.Keys.Concat(Finestre).Distinct.Where(Function(x) Regex.IsMatch(x, "^[A-Za-z_]\w*$"))
+            E.Execute("var " & Id & " = document.getElementById('" & Id & "');")
+        Next
         E.Execute(File.ReadAllText(Path.Combine(Repo, "017_PWNET", "src", "Script", "pwnet.js")))
         E.Execute("AjaxExecute = function (p) { invia(p); }; window.open = function (u) { invia(u); }; var location = window.location = { set href(u) { invia(u); } };")
         Try
