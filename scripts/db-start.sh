@@ -1,7 +1,7 @@
 #!/usr/bin/env bash
 # Starts MariaDB on 127.0.0.1 (if not already up), creates database/user pwnet and loads db/schema.sql and db/seed.sql.
 # Env: PWNET_DB_PORT (3306), PWNET_DB_DATADIR (/var/lib/mysql), PWNET_DB_SOCKET (/run/mysqld/mysqld.sock),
-#      PWNET_DB_RESET=1 drops database pwnet first. Idempotent.
+#      PWNET_DB_RESET=1 drops database pwnet (and empties the archive folder of PWNET_ROOT) first. Idempotent.
 set -euo pipefail
 ROOT="$(cd "$(dirname "$0")/.." && pwd)"
 PORT="${PWNET_DB_PORT:-3306}"
@@ -28,7 +28,8 @@ if ! up; then
   up || { echo "MariaDB did not start; see $LOG" >&2; tail -20 "$LOG" >&2; exit 1; }
 fi
 
-[ "${PWNET_DB_RESET:-0}" = 1 ] && sql -e "DROP DATABASE IF EXISTS pwnet"
+# a reset drops the archive's records: its files go too, else the restarted document numbers meet them (er_FILE_EXIST)
+[ "${PWNET_DB_RESET:-0}" = 1 ] && sql -e "DROP DATABASE IF EXISTS pwnet" && rm -rf "${PWNET_ROOT:-/srv/pwnet}/Archivio"/*
 sql <<SQL
 CREATE DATABASE IF NOT EXISTS pwnet CHARACTER SET utf8mb4 COLLATE utf8mb4_general_ci;
 CREATE USER IF NOT EXISTS 'pwnet'@'127.0.0.1' IDENTIFIED BY 'pwnet';
