@@ -78,6 +78,8 @@ INSERT IGNORE INTO pw_report_xls_desc (CODICE, LINGUA, VALORE) VALUES (1400, 'IT
   (1403, 'EN', 'Product'), (1404, 'EN', 'Element'), (1405, 'EN', 'Format'), (1406, 'EN', 'Printer'), (1407, 'EN', 'Copies'), (1408, 'EN', 'State');
 -- 003 WebService: the mobile app the Access service logs in by default (no approval flow)
 INSERT IGNORE INTO pw_app_info (CODICE, DESCRIZIONE, TIPOFLUSSO) VALUES ('PEGASOAPP', 'Pegaso App', 0);
+-- the links of the access mails open the site's Access service (its port as start.sh's PWNET_PORT); their tokens' password is a local value
+INSERT INTO pw_mobile_config (URLCONFERMAMOBILE, PWDCONFERMAMOBILE, MAXATTEMPTS) SELECT 'http://127.0.0.1:8080/Access.svc', 'pwnet-conferma-locale', 3 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_mobile_config);
 -- the company's base unit of measure (the mobile access and handheld options require it) and that unit
 INSERT IGNORE INTO an_aziende_param (DITTA, CODICE, VALORE) VALUES ('01', 'UMNUMERICA', 'NR');
 INSERT INTO an_unitmisura (CODICE, DESCRIZIONE, DITTA) SELECT 'NR', 'Numero', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_unitmisura WHERE CODICE = 'NR');
@@ -120,3 +122,12 @@ INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL,
   SELECT 'PW_CONFERMA_MAIL', 'E-mail address confirmation', 'EN', 0, '%provenienza%: confirm your e-mail address',
   '<p>Hello %nome%,</p><p>you asked for access to %provenienza%. Confirm your e-mail address by opening this link:</p><p><a href="%linkConferma%">%linkConferma%</a></p>',
   'pwnet@localhost', '127.0.0.1', 25 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'PW_CONFERMA_MAIL' AND LINGUA = 'EN');
+-- a customer portal's answer once the address is confirmed, when the VAT number the request names (%DISP%) is no customer's (PW_NO_CORRISP_PORTALE)
+INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL, CORPOMAIL, MAILSENDER, SMTP, SMTPPORT)
+  SELECT 'PW_NO_CORRISP_PORTALE', 'Richiesta portale senza cliente', 'IT', 0, '%provenienza%: richiesta di accesso non accolta',
+  '<p>La partita IVA %DISP% della tua richiesta di accesso a %provenienza% non corrisponde a nessun nostro cliente: la richiesta viene respinta.</p>',
+  'pwnet@localhost', '127.0.0.1', 25 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'PW_NO_CORRISP_PORTALE' AND LINGUA = 'IT');
+INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL, CORPOMAIL, MAILSENDER, SMTP, SMTPPORT)
+  SELECT 'PW_NO_CORRISP_PORTALE', 'Portal request without customer', 'EN', 0, '%provenienza%: access request not granted',
+  '<p>The VAT number %DISP% of your access request to %provenienza% matches none of our customers: the request was not granted.</p>',
+  'pwnet@localhost', '127.0.0.1', 25 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'PW_NO_CORRISP_PORTALE' AND LINGUA = 'EN');

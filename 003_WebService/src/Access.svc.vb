@@ -98,7 +98,7 @@ Partial Public Class Access
     ''' </summary>
     ''' <param name="token">token cifrato</param>
     ''' <returns>risultato della verifica: success in caso di verifica 'application/json;charset=utf-8'</returns>
-    Public Function verifyEmail(token As String) As GetResult(Of Boolean)
+    Public Function verifyEmail(token As String) As GetResult(Of Boolean) Implements IAccess.verifyEmail
         Dim DBAuth As New System.Data.Odbc.OdbcConnection()
         Dim DBTran As OdbcTransaction = Nothing
         Dim DBAuthTran As OdbcTransaction = Nothing

@@ -1,9 +1,9 @@
 ' Access.svc/requireAccess from a real address (not the demo one) over HTTP on the started site: the request is stored and its
 ' confirmation mail, written from the shipped PW_CONFERMA_MAIL template, goes to the SMTP server the template names
-' (127.0.0.1, port 25), here the test's own receiver
+' (127.0.0.1, port 25), here the test's own receiver; the mailed link, opened on the site, confirms the address
 Public Class ConfermaAccessoMailTests
     <Fact>
-    Public Sub AccessRequestFromARealAddressMailsItsConfirmationLink()
+    Public Sub AccessRequestFromARealAddressMailsTheLinkThatConfirmsIt()
         Sql("INSERT INTO pw_app_info (CODICE, DESCRIZIONE, TIPOFLUSSO) VALUES ('TSTPORM', 'Portale clienti', 2)")
         Dim H = {"Authorization", Basic("standalone", "standalone-pw"), "pw-email", "mario.rossi@example.com", "pw-device", "t-tbm", "pw-application", "TSTPORM"}
         Dim Server As New Sockets.TcpListener(IPAddress.Loopback, 25)
@@ -22,6 +22,19 @@ Public Class ConfermaAccessoMailTests
             Assert.Contains("/verify?token=" & Token & "&int=", Posta.Result)
             R = Send("GET", "Access.svc/accessRequest", Nothing, H)
             Assert.Equal("MAIL_CONFIRM", JsonValue(R.Body, "status"))
+            Assert.Equal("2", JsonValue(R.Body, "attemptsLeft"))
+            ' the link, opened with the system app's credentials its operation asks for, confirms the address; the portal then finds
+            ' no customer of the VAT number the request names (its device), refuses the request and mails why
+            Dim Link = Text.RegularExpressions.Regex.Match(Posta.Result, "href=""(?<u>[^""]+)""").Groups("u").Value
+            Assert.StartsWith(Base & "Access.svc/verify?token=", Link)
+            Posta = Task.Run(Function() Ricevi(Server))
+            R = Send("GET", Link.Substring(Base.Length), Nothing, "Authorization", Basic("sysauth", "sysauth-pw"))
+            Assert.True(R.Status = HttpStatusCode.OK, R.Body)
+            Assert.Equal(1, CInt(Sql("SELECT VERIFICATO FROM an_mobile_utenti WHERE EMAIL = 'mario.rossi@example.com'")))
+            Assert.True(Posta.Wait(TimeSpan.FromSeconds(30)), "no answer mail reached the SMTP server")
+            Assert.Contains("La partita IVA t-tbm", Posta.Result)
+            R = Send("GET", "Access.svc/accessRequest", Nothing, H)
+            Assert.Equal("DENIED", JsonValue(R.Body, "status"))
         Finally
             Server.Stop()
             Sql("DELETE FROM dt_mobile_richieste WHERE APPLICAZIONE = 'TSTPORM'")
