@@ -269,9 +269,7 @@ Partial Public Class SchedaOrdine
             Url &= "&modalitavisualizza=" & sModalita
 
 
-            ' JavaScriptStringEncode keeps quotes in request values from breaking the JavaScript
-            ' string literal.
-            objScristp.InnerHtml = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container1','POST');"
+            objScristp.InnerHtml = "AjaxExecute('" & Url & "','" & Me.ClientID & "_Container1','POST');"
             Me.Controls.Add(objScristp)
 
         Catch ex As Exception

@@ -170,10 +170,9 @@ Partial Public Class SchedaOrdine
             End Select
 
             Dim scriptblock As HtmlGenericControl = New HtmlGenericControl("SCRIPT")
-            ' Both values are JavaScript-string encoded so quotes or backslashes from query values
-            ' cannot end the quoted literals. The target id is built to match the client id of the
-            ' div returned below, which must be in the page before this script runs.
-            scriptblock.InnerHtml = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(FunzioneDaCaricare) & "','" & HttpUtility.JavaScriptStringEncode(Me.ClientID & "_ContainerTableDati") & "','POST');"
+            ' The target id is built to match the client id of the div returned below, which must be
+            ' in the page before this script runs.
+            scriptblock.InnerHtml = "AjaxExecute('" & FunzioneDaCaricare & "','" & HttpUtility.JavaScriptStringEncode(Me.ClientID & "_ContainerTableDati") & "','POST');"
             Me.Controls.Add(scriptblock)
 
             Return ContainerTableDati

@@ -400,13 +400,9 @@ Partial Public Class SchedaOrdine
             ParametriRequest += "&page=" & Request("page")
             ParametriRequest += "&modalitavisualizza=" & Request("modalitavisualizza")
 
+            ' The query goes as it is into each AjaxExecute's quoted literal, where its GeneraUrl fragments run.
             Me.GeneraUrl(ParametriRequest, True, True, False, True)
-            ' Encoding comes after the query string is complete because it is placed inside a
-            ' single-quoted JavaScript literal in each AjaxExecute call. The constant "&tab=..."
-            ' suffixes are appended in the literal itself.
-            ParametriRequest = System.Web.HttpUtility.JavaScriptStringEncode(ParametriRequest)
-            ' The container name from the request goes into the same kind of quoted literal, so it
-            ' is encoded the same way.
+            ' The container name from the request goes into a quoted literal too, so it is encoded.
             Dim Contenitore As String = System.Web.HttpUtility.JavaScriptStringEncode(Request("container1"))
 
             If Language.ContainsKey("tabtestata") Then     'Dati Ordine

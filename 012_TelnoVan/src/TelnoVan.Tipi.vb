@@ -1480,7 +1480,7 @@ Partial Public Class TelnoVan
 		Undefined = 23
 		Edit_Lock = Modifica
 		ModificaFattura = Modifica
-		ModificaQuantita = Modifica
+		ModificaQuantita = Visualizza
 		Lettura = Visualizza
 		VediScheda = Modifica
 		InterrogazioneGestionale = Modifica

@@ -22,7 +22,7 @@ Public Class FatturaCardVociTests
         Try
             Dim K = FatturaInModifica(L, "FTA/2808")
             Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellarighe&chiavefattura=" & K & "&container2=C2", L)
-            Assert.True(Invio(Html, "azione=ricalcolaprezzilistinoriga") <> "" AndAlso Invio(Html, "azione=gestiscireferenze") <> "", Html & Log())
+            Assert.True(Clic(Html, {"azione=ricalcolaprezzilistinoriga"}) <> "" AndAlso Clic(Html, {"azione=gestiscireferenze"}) <> "", Html & Log())
         Finally
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
         End Try
@@ -37,7 +37,7 @@ Public Class FatturaCardVociTests
             Sql("UPDATE an_aziende SET PARTITAIVA='01234567890', CODICEFISCALE='01234567890', INDIRIZZO='Via Roma 1', CAP='20100', CITTA='Milano', PROVINCIA='MI', REGIMEFISCALE='RF01' WHERE CODICE='01'")
             Sql("INSERT INTO an_enti_pfin (CODICE, TIPOELEMENTO, ELEMENTO, PAPR, CODDESTFATEL, NOTE, DITTA) VALUES (97281, 'CLIENTE', 'CLTSTA', 0, 'ABC1234', '', '01')") : Sql("INSERT INTO an_enti_blk (CODICE, TIPOELEMENTO, ELEMENTO, NOTABLK, NOTAIMP, NOTABLKAUTO, DITTA) VALUES (97281, 'CLIENTE', 'CLTSTA', '', '', '', '01')")
             Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabella&chiavefattura=" & K & "&container2=C2", L)
-            Dim Xml = Invio(Html, "azione=xmlsemplificato")
+            Dim Xml = Clic(Html, {"azione=xmlsemplificato"})
             Assert.True(Xml <> "", Html & Log())
             Dim Inizio = Now.AddSeconds(-1)
             Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Xml, L)

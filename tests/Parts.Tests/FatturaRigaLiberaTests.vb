@@ -16,10 +16,10 @@ Public Class FatturaRigaLiberaTests
             Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true'), ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'RIGHELIBERE', 'true')")
             Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=passamodalitamodifica&chiavefattura=" & K & "&container2=C2", L)
             Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellarighe&chiavefattura=" & K & "&container2=C2", L)
-            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Invio(Html, "azione=inseriscirigalibera"), L)
-            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Invio(Html, "_DropTipoRiga", New Dictionary(Of String, String) From {{"DropTipoRiga", "5"}}), L)
-            Dim Digitati As New Dictionary(Of String, String) From {{"TextProdotto", "Montaggio in cantiere"}, {"TextModificaQuantita", "2"}, {"TextModificaPrezzo", "15"}}
-            Dim Conferma = Invio(Html, "confermato=true", Digitati)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=inseriscirigalibera"}), L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "_DropTipoRiga", "", New Dictionary(Of String, String) From {{"_DropTipoRiga", "5"}}), L)
+            Dim Digitati As New Dictionary(Of String, String) From {{"_TextProdotto", "Montaggio in cantiere"}, {"_TextModificaQuantita", "2"}, {"_TextModificaPrezzo", "15"}}
+            Dim Conferma = Clic(Html, {"confermato=true"}, Digitati)
             Assert.True(Conferma.Contains("tiporiga=5") AndAlso Conferma.Contains("prodotto=Montaggio"), Conferma & vbLf & Html)
             Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Conferma, L)
             Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatven_rows WHERE CHIAVEFATTURA=? AND TIPORIGA=5 AND DESCRIZIONEARTICOLO='Montaggio in cantiere'", K)) = 1, Conferma & vbLf & Html & Log())

@@ -1,58 +1,5 @@
 ' 001 windows through their buttons: the onclick the screen renders, run by a script engine (Jint) as a browser runs it,
 ' and what it sends posted to the screen: the staging window, the card's header edit and copy, the pro-forma rows reload and row window.
-Friend Module Browser
-    ' The script that the element whose id ends with Chiave or whose class names it runs on click (or change), or with Chiave "script"
-    ' the page's own script, holding Contiene, in Html; the page's inputs keep their values, Valori sets those whose id ends with a key.
-    ' Returns the query it sends.
-    Function Clic(Html As String, Chiave As String, Optional Contiene As String = "", Optional Valori As Dictionary(Of String, String) = Nothing) As String
-        Dim Campi As New Dictionary(Of String, String), Spunte As New HashSet(Of String), Script As String = Nothing
-        For Each T As Match In Regex.Matches(Html, "<(\w+)\b((?:[^>""']|""[^""]*""|'[^']*')*)>")
-            Dim A = Regex.Matches(T.Groups(2).Value, "([\w-]+)\s*=\s*""([^""]*)""").Cast(Of Match).GroupBy(Function(x) x.Groups(1).Value.ToLower).ToDictionary(Function(g) g.Key, Function(g) HttpUtility.HtmlDecode(g.First.Groups(2).Value))
-            Dim Id = If(A.ContainsKey("id"), A("id"), ""), Tag = T.Groups(1).Value.ToLower, Fine = T.Index + T.Length
-            Dim Evento = If(Tag = "script", Html.Substring(Fine, Html.IndexOf("</script>", Fine, StringComparison.OrdinalIgnoreCase) - Fine), If(A.ContainsKey("onclick"), A("onclick"), If(A.ContainsKey("onchange"), A("onchange"), Nothing)))
-            If Script Is Nothing AndAlso Evento IsNot Nothing AndAlso Evento.Contains(Contiene) AndAlso (Chiave = Tag OrElse
-                (Id <> "" AndAlso Id.EndsWith(Chiave)) OrElse If(A.ContainsKey("class"), A("class"), "").Split(" "c).Contains(Chiave)) Then Script = Evento
-            If Id = "" Then Continue For
-            If Tag = "input" Then
-                Campi(Id) = If(A.ContainsKey("value"), A("value"), "")
-                If A.ContainsKey("checked") Then Spunte.Add(Id)
-            ElseIf Tag = "textarea" Then
-                Campi(Id) = HttpUtility.HtmlDecode(Html.Substring(Fine, Html.IndexOf("</textarea>", Fine) - Fine))
-            ElseIf Tag = "select" Then
-                Dim O = Regex.Matches(Html.Substring(Fine, Html.IndexOf("</select>", Fine) - Fine), "<option\b([^>]*)>").Cast(Of Match)
-                Dim S = If(O.FirstOrDefault(Function(x) x.Groups(1).Value.Contains("selected")), O.FirstOrDefault)
-                Campi(Id) = If(S Is Nothing, "", HttpUtility.HtmlDecode(Regex.Match(S.Groups(1).Value, "value=""([^""]*)""").Groups(1).Value))
-            End If
-        Next
-        Assert.True(Script IsNot Nothing, "no button " & Chiave & " in " & Html)
-        Dim Inviati As New List(Of String)
-        Dim E As New Jint.Engine()
-        E.SetValue("campo", New Func(Of String, Object)(Function(Id)
-                                                             Dim K = If(Valori, New Dictionary(Of String, String)).Keys.FirstOrDefault(Function(x) Id.EndsWith(x))
-                                                             Return If(K IsNot Nothing, Valori(K), If(Campi.ContainsKey(Id), Campi(Id), Nothing))
-                                                         End Function))
-        E.SetValue("spunta", New Func(Of String, Boolean)(Function(Id) Spunte.Contains(Id)))
-        E.SetValue("invia", New Action(Of String)(Sub(U) Inviati.Add(U)))
-        E.Execute("var window = this, navigator = { userAgent: '' }, finestre = {}; var document = { addEventListener: function () { }, getElementById: function (id) { var v = campo(id); return v == null ? finestre[id] || null : { id: id, value: v, checked: spunta(id), style: {} }; } };")
-        ' The page's open windows; as in a browser, the id of an input or of a window names it as a global.
-        Dim Finestre = Regex.Matches(Html, "new Window\('(\w+)'").Cast(Of Match).Select(Function(x) x.Groups(1).Value).ToList
-        For Each Id In Finestre : E.Execute("finestre['" & Id & "'] = { id: '" & Id & "', win: { close: function () { }, destroy: function () { } } };") : Next
-        For Each Id In Campi.Keys.Concat(Finestre).Distinct.Where(Function(x) Regex.IsMatch(x, "^[A-Za-z_]\w*$"))
-            E.Execute("var " & Id & " = document.getElementById('" & Id & "');")
-        Next
-        E.Execute(File.ReadAllText(Path.Combine(Repo, "017_PWNET", "src", "Script", "pwnet.js")))
-        E.Execute("AjaxExecute = function (p) { invia(p); }; window.open = function (u) { invia(u); }; var location = window.location = { set href(u) { invia(u); } };")
-        Try
-            E.Execute("(function () {" & Script & vbLf & "})();")
-        Catch Ex As Jint.Runtime.JavaScriptException
-            Assert.Fail(Ex.Message & " in " & Script)
-        End Try
-        Assert.True(Inviati.Count > 0, "nothing sent by " & Script)
-        Dim Q = Inviati.Last
-        Return Q.Substring(Q.IndexOf("?"c) + 1)
-    End Function
-End Module
-
 Public Class FattureFinestreTests
     Private Const App = "app=GestioneFattureVendita&page="
 

@@ -1,8 +1,6 @@
 ' 001 pro-forma description rows: the row window switched to "descrittiva" (kind 4, what the card and the window post for a
 ' description row) takes a text with no price and no VAT code, and its Conferma adds the row.
 Public Class ProformaRigaDescrittivaTests
-    Private Const App = "app=GestioneFattureVendita&page="
-
     ' The setup of FattureAltriJobsTests (customer CLTSTA, causale, numbering, VAT, payment mode), called as it is.
     Private Shared Function Altri(Nome As String, ParamArray Valori As Object()) As Object
         Return GetType(FattureAltriJobsTests).GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
@@ -15,13 +13,13 @@ Public Class ProformaRigaDescrittivaTests
             Altri("PreparaRigaDDT")
             Dim K = CInt(Altri("NuovaProforma", L, "PFA-2801"))
             Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTUREPROFORMA', 'true')")
-            Schermo(New GestioneFattureVendita.SchedaFatturaProforma, App & "9&azione=passamodalitamodifica&chiavefattura=" & K, L)
-            ' The row window as the card's add button opens it, then its kind list set to "descrittiva" (4).
-            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=inseriscirigaliberaproforma&tiporiga=1&chiavefattura=" & K & "&container2=C2", L)
-            Dim Cambio = Invio(Html, "_DropTipoRiga", New Dictionary(Of String, String) From {{"DropTipoRiga", "4"}})
+            ' The row window as the rows toolbar's "inserisci riga" of the card in edit mode opens it, then its kind list set to
+            ' "descrittiva" (4).
+            Dim Html = ProformaSchedaModificaTests.FinestraRiga(L, K)
+            Dim Cambio = Clic(Html, "_DropTipoRiga", "", New Dictionary(Of String, String) From {{"_DropTipoRiga", "4"}})
             Assert.True(Cambio.Contains("tiporiga=4"), Html)
             Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, Cambio, L)
-            Dim Conferma = Invio(Html, "confermato=true", New Dictionary(Of String, String) From {{"TextProdotto", "Consegna in due colli"}})
+            Dim Conferma = Clic(Html, {"confermato=true"}, New Dictionary(Of String, String) From {{"_TextProdotto", "Consegna in due colli"}})
             Assert.True(Conferma <> "" AndAlso Not Conferma.Contains("prezzo="), Right(Html, 3000) & Log())
             Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, Conferma, L)
             Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatpro_rows WHERE CHIAVEFATTURA=? AND TIPORIGA=4 AND DESCRIZIONEARTICOLO='Consegna in due colli'", K)) = 1, Html & Log())

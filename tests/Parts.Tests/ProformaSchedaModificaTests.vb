@@ -1,5 +1,5 @@
 ' 001 pro-forma card (page 9) as a user reaches it: opened in view mode, its edit button takes the edit mode, the rows toolbar
-' offers "inserisci riga", and the row window's Conferma adds the product row with what the user fills in.
+' offers "inserisci riga", and the row window's Conferma adds the product row, or a free row, with what the user fills in.
 Public Class ProformaSchedaModificaTests
     Private Const App = "app=GestioneFattureVendita&page="
 
@@ -25,10 +25,15 @@ Public Class ProformaSchedaModificaTests
         Return Clic(Html, {"azione=caricatabellarighe&"})
     End Function
 
+    ' The row window that the rows toolbar's "inserisci riga" of pro-forma K's card in edit mode opens.
+    Friend Shared Function FinestraRiga(L As StrutturaLogin, K As Integer) As String
+        Return Operazioni(L, Clic(Scheda(L, RigheInModifica(L, K)), {"azione=inseriscirigaliberaproforma&"}))
+    End Function
+
     ' A product row added from pro-forma K's card in edit mode: the rows toolbar's "inserisci riga", then the row window's
     ' Conferma with product, quantity, price and VAT filled in. The confirmation's HTML.
     Friend Shared Function RigaProdotto(L As StrutturaLogin, K As Integer, Prodotto As String, Quantita As String, Prezzo As String, Iva As String) As String
-        Dim Finestra = Operazioni(L, Clic(Scheda(L, RigheInModifica(L, K)), {"azione=inseriscirigaliberaproforma&"}))
+        Dim Finestra = FinestraRiga(L, K)
         Dim Campi As New Dictionary(Of String, String) From {{"RicercaProdotto_Hidden", Prodotto}, {"TextModificaQuantita", Quantita}, {"TextModificaPrezzo", Prezzo}, {"RicercaIva_Hidden", Iva}}
         Return Finestra & Operazioni(L, Clic(Finestra, {"azione=inseriscirigaliberaproforma&", "confermato=true"}, Campi))
     End Function
@@ -48,6 +53,24 @@ Public Class ProformaSchedaModificaTests
             Assert.True(Html.Contains("ART-DA1 - Vite transito") AndAlso Html.Contains(">PZ<") AndAlso Regex.IsMatch(Html, ">7[.,]00<"), Html & Log())
         Finally
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTUREPROFORMA'")
+        End Try
+    End Sub
+
+    ' With free rows enabled (RIGHELIBERE) the row window's kind list offers "classicalibera" (5): its window takes the row's
+    ' text, quantity, price and VAT, and its Conferma stores the free row on the pro-forma.
+    <Fact>
+    Public Sub RowWindowOfTheCardAddsAFreeRow()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTUREPROFORMA', 'true'), ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'RIGHELIBERE', 'true')")
+        Try
+            Altri("PreparaRigaDDT")
+            Dim K = CInt(Altri("NuovaProforma", L, "PFA-0802"))
+            Dim Finestra = Operazioni(L, Clic(FinestraRiga(L, K), "_DropTipoRiga", "", New Dictionary(Of String, String) From {{"_DropTipoRiga", "5"}}))
+            Dim Campi As New Dictionary(Of String, String) From {{"_TextProdotto", "Montaggio in cantiere"}, {"_TextModificaQuantita", "2"}, {"_TextModificaPrezzo", "15"}, {"_RicercaIva_Hidden", "A22"}}
+            Dim Html = Operazioni(L, Clic(Finestra, {"azione=inseriscirigaliberaproforma&", "confermato=true"}, Campi))
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatpro_rows WHERE CHIAVEFATTURA=? AND TIPORIGA=5 AND DESCRIZIONEARTICOLO='Montaggio in cantiere' AND QUANTITA=2 AND PREZZO=15", K)) = 1, Finestra & Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE IN ('GESTISCIFATTUREPROFORMA', 'RIGHELIBERE')")
         End Try
     End Sub
 End Class
