@@ -47,9 +47,9 @@ Partial Public Class SchedaFattura
                 Else
                     InputButtonInserisci.Attributes.Add("title", "inserisciriga")
                 End If
-                ' The query string and container id are JavaScript-string-encoded because they sit
-                ' inside single-quoted literals in the onclick attribute.
-                InputButtonInserisci.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryStringInserisci) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
+                ' The query string's GeneraUrl fragments run in the browser; the container id is
+                ' JavaScript-string-encoded because it sits inside a single-quoted literal.
+                InputButtonInserisci.Attributes.Add("onclick", "AjaxExecute('" & QueryStringInserisci & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
                 Cell.Controls.Add(InputButtonInserisci)
 
             End If
@@ -149,7 +149,7 @@ Partial Public Class SchedaFattura
                     QueryStringModifica &= "&descrizione=" & DocumentProperty.Descrizione
                     QueryStringModifica &= "&tipodocumento=" & DocumentProperty.TipoDocumento
                     GeneraUrl(QueryStringModifica, True, True, True, True)
-                    Dim QueryStringModifica2 As String = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryStringModifica) & "', '" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "', 'POST');"
+                    Dim QueryStringModifica2 As String = "AjaxExecute('" & QueryStringModifica & "', '" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "', 'POST');"
 
                     ''''''''''''''''''''''''''''''''''''''''''''''
                     ' ELIMINA
@@ -159,7 +159,7 @@ Partial Public Class SchedaFattura
                     QueryStringElimina &= "&chiave=" & CStr(Allegato.Chiave)
                     QueryStringElimina &= "&codicedocumento=" & CStr(DocumentProperty.Codice)
                     GeneraUrl(QueryStringElimina, True, True, True, True)
-                    Dim QueryStringElimina2 As String = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryStringElimina) & "', '" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "', 'POST');"
+                    Dim QueryStringElimina2 As String = "AjaxExecute('" & QueryStringElimina & "', '" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "', 'POST');"
 
                     ''''''''''''''''''''''''''''''''''''''''''''''
                     ' VISUALIZZA
@@ -399,7 +399,7 @@ Partial Public Class SchedaFattura
                 Else
                     ToolTipInserisci = "inserisciallegato"
                 End If
-                ToolBarAllegati.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryString) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", ToolTipInserisci)
+                ToolBarAllegati.AddButton("AjaxExecute('" & QueryString & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", ToolTipInserisci)
 
                 ' ARCHIVIA DOCUMENTO DELEGATO FIRMATO
                 QueryString = "app=" & Request("app")
@@ -413,7 +413,7 @@ Partial Public Class SchedaFattura
                 End If
                 ' This button is also bound to the Delega keyboard function, while the insert
                 ' button above has no key.
-                ToolBarAllegati.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryString) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", ToolTipInserisci, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
+                ToolBarAllegati.AddButton("AjaxExecute('" & QueryString & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", ToolTipInserisci, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
 
             End If
 
