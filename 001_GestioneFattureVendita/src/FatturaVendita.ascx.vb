@@ -144,10 +144,10 @@ Partial Public Class OperazioniFatture
                         ' this is the key of the group that just ended.
                         Url &= "&chiavegruppoimballi=" & LastChiaveGruppoImballi
                         GeneraUrl(Url, False, False, True)
-                        ' The URL is escaped for use inside the single-quoted JavaScript literal.
-                        ' The response is loaded into this control's Container4, the same
-                        ' container the packaging-group window is built on.
-                        myButton.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');")
+                        ' The URL's GeneraUrl fragments run in the browser. The response is
+                        ' loaded into this control's Container4, the same container the
+                        ' packaging-group window is built on.
+                        myButton.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & Me.ClientID & "_Container4','POST');")
                         myCell.Controls.Add(myButton)
 
                         myRow.Cells.Add(myCell)
@@ -212,7 +212,7 @@ Partial Public Class OperazioniFatture
                         Url &= "&chiaveriga=" & Request("chiaveriga")
                         Url &= "&chiavecomponenteimballo=" & ImballoRigaFattura.Chiave
                         GeneraUrl(Url, False, False, True)
-                        myButton.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');")
+                        myButton.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & Me.ClientID & "_Container4','POST');")
                         myCell.Controls.Add(myButton)
 
                         myButton = New HtmlInputButton()
@@ -226,7 +226,7 @@ Partial Public Class OperazioniFatture
                         Url &= "&chiaveriga=" & Request("chiaveriga")
                         Url &= "&chiavecomponenteimballo=" & ImballoRigaFattura.Chiave
                         GeneraUrl(Url, False, False, True)
-                        myButton.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');")
+                        myButton.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & Me.ClientID & "_Container4','POST');")
                         myCell.Controls.Add(myButton)
                     End If
                     myRow.Cells.Add(myCell)
@@ -279,7 +279,7 @@ Partial Public Class OperazioniFatture
                         Url &= "&chiavecomponenteimballo=" & ImballoRigaFattura.Chiave
                         Url &= "&chiavegruppoimballi=" & ImballoRigaFattura.ChiaveImballo
                         GeneraUrl(Url, False, False, True)
-                        myButton.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');")
+                        myButton.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & Me.ClientID & "_Container4','POST');")
                         myCell.Controls.Add(myButton)
 
                         myButton = New HtmlInputButton()
@@ -292,7 +292,7 @@ Partial Public Class OperazioniFatture
                         Url &= "&chiavecomponenteimballo=" & ImballoRigaFattura.Chiave
                         Url &= "&chiavegruppoimballi=" & ImballoRigaFattura.ChiaveImballo
                         GeneraUrl(Url, False, False, True)
-                        myButton.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');")
+                        myButton.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & Me.ClientID & "_Container4','POST');")
                         myCell.Controls.Add(myButton)
                     End If
 
@@ -352,7 +352,7 @@ Partial Public Class OperazioniFatture
                     Url &= "&chiaveriga=" & Request("chiaveriga")
                     Url &= "&chiavegruppoimballi=" & LastChiaveGruppoImballi
                     GeneraUrl(Url, False, False, True)
-                    myButton.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');")
+                    myButton.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & Me.ClientID & "_Container4','POST');")
                     myCell.Controls.Add(myButton)
 
                     myRow.Cells.Add(myCell)

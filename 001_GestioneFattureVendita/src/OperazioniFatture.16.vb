@@ -749,10 +749,11 @@ Partial Public Class OperazioniFatture
 
             Me.GeneraUrl(Url, False, False, True)
 
-            ' The values are JavaScript-encoded because they sit inside single-quoted literals of
-            ' the inline script. Closing the window first releases its keyboard bindings, then
-            ' posts chiudigestisciimballi for the same line.
-            WindowImballiRiga.OnCloseWindow = "DeActivateActionKeyList('windowimballiriga');DeActivateFunctionKeyList('toolwindowimballiriga');AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(If(Request("container2"), "")) & "','POST');"
+            ' The URL's GeneraUrl fragments run in the browser; the container is JavaScript-encoded
+            ' because it sits inside a single-quoted literal of the inline script. Closing the
+            ' window first releases its keyboard bindings, then posts chiudigestisciimballi for
+            ' the same line.
+            WindowImballiRiga.OnCloseWindow = "DeActivateActionKeyList('windowimballiriga');DeActivateFunctionKeyList('toolwindowimballiriga');AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(If(Request("container2"), "")) & "','POST');"
 
             Me.Controls.Add(WindowImballiRiga)
 
@@ -812,9 +813,8 @@ Partial Public Class OperazioniFatture
                     Titolo = "nuovogruppoimballi"
                 End If
 
-                ' The URL is JavaScript-encoded because it sits inside a single-quoted literal of
-                ' the inline handler.
-                ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
+                ' The URL's GeneraUrl fragments run in the browser.
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
             End If
 
             Window.Controls.Add(ToolBar)

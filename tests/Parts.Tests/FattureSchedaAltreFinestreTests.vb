@@ -1,5 +1,5 @@
 ' 001 invoice card's tabs and windows through their buttons (the onclick the screen renders, run by Jint): the attachments tab's edit and
-' delete, the rows tab's order rows.
+' delete, the rows tab's order rows and a row's packaging window.
 Partial Public Class FattureFinestreTests
     ' The card of K (in edit mode) on its tab Tab, as its tab bar loads it and the tab's table script fills it.
     Private Shared Function SchedaTab(L As StrutturaLogin, K As Integer, Tab As String) As String
@@ -35,18 +35,54 @@ Partial Public Class FattureFinestreTests
         End Try
     End Sub
 
+    ' An open order of the customer with a row of 2 x 10 of Vite ordine finestre, added to the invoice K from its rows tab, where it is
+    ' offered below the invoice's rows; returns what its add sends back (the card's reload).
+    Private Shared Function RigaDaOrdine(L As StrutturaLogin, K As Integer) As String
+        Sql("INSERT INTO dt_ordven_head (NUMEROORDINE, DATAORDINE, INTESTATARIO, CLIENTEFATTURAZIONE, CAUSALE, MODALITAPAGAMENTO, VALUTA, AVANZAMENTOFATTURAZIONE, DITTA) VALUES ('ORW/1', 20240301, 'CLTSTW', 'CLTSTW', 'FW', 'TSTWB', 'EUR', 'N', '01')")
+        Sql("INSERT INTO dt_ordven_rows (CHIAVEORDINE, NUMEROORDINE, DATAORDINE, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, UMVEN, QUANTITA, QTAVEN, PREZZO, PRZVEN, CAMBIO, VALUTA, CAUSALE, CODICEIVA, SALDATO, TIPORIGA, MAGAZZINO, DITTA) VALUES (?, 'ORW/1', 20240301, 'ART-DW1', 'Vite ordine finestre', 'PZ', 'PZ', 2, 2, 10, 10, 1, 'EUR', 'FW', 'W22', 'false', 1, 'MAGW1', '01')", CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordven_head WHERE NUMEROORDINE='ORW/1'")))
+        Dim Html = Passo(L, SchedaTab(L, K, "righe"), "ButtonAdd", "azione=inseriscirighe")
+        Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatven_rows WHERE CHIAVEFATTURA=? AND DESCRIZIONEARTICOLO='Vite ordine finestre'", K)) = 1, Html & Log())
+        Return Html
+    End Function
+
     <Fact>
     Public Sub RowsTabAddsAnOpenOrderRowToTheInvoice()
         Try
             Dim L = Prepara(), K = Fattura(L, "0062")
-            Sql("INSERT INTO dt_ordven_head (NUMEROORDINE, DATAORDINE, INTESTATARIO, CLIENTEFATTURAZIONE, CAUSALE, MODALITAPAGAMENTO, VALUTA, AVANZAMENTOFATTURAZIONE, DITTA) VALUES ('ORW/1', 20240301, 'CLTSTW', 'CLTSTW', 'FW', 'TSTWB', 'EUR', 'N', '01')")
-            Sql("INSERT INTO dt_ordven_rows (CHIAVEORDINE, NUMEROORDINE, DATAORDINE, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, UMVEN, QUANTITA, QTAVEN, PREZZO, PRZVEN, CAMBIO, VALUTA, CAUSALE, CODICEIVA, SALDATO, TIPORIGA, MAGAZZINO, DITTA) VALUES (?, 'ORW/1', 20240301, 'ART-DW1', 'Vite ordine finestre', 'PZ', 'PZ', 2, 2, 10, 10, 1, 'EUR', 'FW', 'W22', 'false', 1, 'MAGW1', '01')", CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordven_head WHERE NUMEROORDINE='ORW/1'")))
-            ' The open order's row is offered below the invoice's rows; its add inserts it and reloads the card.
-            Dim Html = Passo(L, SchedaTab(L, K, "righe"), "ButtonAdd", "azione=inseriscirighe")
-            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatven_rows WHERE CHIAVEFATTURA=? AND DESCRIZIONEARTICOLO='Vite ordine finestre'", K)) = 1, Html & Log())
+            Dim Html = RigaDaOrdine(L, K)
             Assert.Contains("ok_inseriscirighe", Html)
             Assert.Contains("Vite ordine finestre", Ricarica(L, Html, "righe"))
         Finally
+            Sql("DELETE FROM dt_ordven_rows WHERE NUMEROORDINE='ORW/1'")
+            PulisciScheda()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PackagingWindowSavesAPackagingGroupOfTheRow()
+        Try
+            Dim L = Prepara(), K = Fattura(L, "0063")
+            ' The packaging group the product is packed in (master data), managed where the company enables it.
+            Sql("INSERT INTO an_imballi (CODICE, DESCRIZIONE, CAPACITA, DITTA) VALUES ('GIW', 'Scatola finestre', 10, '01')")
+            Sql("INSERT INTO an_prod_imb (CHIAVE, CODICEPRODOTTO, GRUPPOIMBALLO, MODALITAUTILIZZO, NOTA, DITTA) VALUES (9031, 'ART-DW1', 'GIW', '0', '', '01')")
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIIMBALLI', 'true')")
+            ' The row taken from the order manages its packaging: the window's new group opens the group window, whose Conferma saves it.
+            Dim Html = Passo(L, Ricarica(L, RigaDaOrdine(L, K), "righe"), "TextCell", "azione=gestisciimballi")
+            Dim Post = Browser.Clic(Passo(L, Html, "ButtonAdd", "azione=inseriscigruppoimballi"), "ButtonBlue", "confermato=true", New Dictionary(Of String, String) From {{"_RicercaGruppoImballi_Hidden", "GIW"}, {"_TextQuantitaAssegnata", "2"}})
+            Dim Dopo = Invia(L, Post)
+            Dim Kr = CInt(Sql("SELECT CHIAVE FROM dt_fatven_rows WHERE CHIAVEFATTURA=? AND DESCRIZIONEARTICOLO='Vite ordine finestre'", K))
+            Assert.True(CStr(Sql("SELECT CONCAT(CODICEGRUPPOIMBALLI, '/', FORMAT(QUANTITAASSEGNATA, 0), '/', FORMAT(QUANTITAIMBALLI, 0)) FROM dt_fatven_rows_imb WHERE CHIAVERIGAFATTURA=?", Kr)) = "GIW/2/1", Post & vbLf & Dopo & Log())
+            ' The window it reloads lists the group, whose delete removes it, and closes back to the card.
+            Html = Passo(L, Dopo, "script", "azione=gestisciimballi")
+            Assert.Contains("GIW - Scatola finestre", Html)
+            Assert.Contains("azione=chiudigestisciimballi", Chiudi(Html))
+            Html = Passo(L, Passo(L, Html, "ButtonDelete", "azione=eliminagruppoimballi"), "script", "azione=gestisciimballi")
+            Assert.Equal(0, CInt(Sql("SELECT COUNT(*) FROM dt_fatven_rows_imb WHERE CHIAVERIGAFATTURA=?", Kr)))
+            Assert.DoesNotContain("GIW - Scatola finestre", Html)
+        Finally
+            Sql("DELETE i FROM dt_fatven_rows_imb i JOIN dt_fatven_head h ON h.CHIAVE=i.CHIAVEFATTURA WHERE h.INTESTATARIO='CLTSTW'")
+            Sql("DELETE FROM an_imballi WHERE CODICE='GIW'") : Sql("DELETE FROM an_prod_imb WHERE CHIAVE=9031")
+            Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIIMBALLI'")
             Sql("DELETE FROM dt_ordven_rows WHERE NUMEROORDINE='ORW/1'")
             PulisciScheda()
         End Try
