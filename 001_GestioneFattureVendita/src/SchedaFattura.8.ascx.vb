@@ -565,7 +565,7 @@ Partial Public Class SchedaFattura
                 Else
                     ToolTipInserisci = "aggiungilegamemanuale"
                 End If
-                ToolBarTastiAssociaCalcola.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryString) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", ToolTipInserisci)
+                ToolBarTastiAssociaCalcola.AddButton("AjaxExecute('" & QueryString & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonAdd", ToolTipInserisci)
 
             End If
 
@@ -580,7 +580,7 @@ Partial Public Class SchedaFattura
                 ToolTipInserisci = "calcolalegami"
             End If
             ' Calculate is bound to the Crea keyboard function.
-            ToolBarTastiAssociaCalcola.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryString) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonRefresh", ToolTipInserisci, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
+            ToolBarTastiAssociaCalcola.AddButton("AjaxExecute('" & QueryString & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonRefresh", ToolTipInserisci, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
 
 
             ' Cambio Modalità Visualizzazione
@@ -623,9 +623,9 @@ Partial Public Class SchedaFattura
             QueryString &= "&tab=" & Request("tab")
             GeneraUrl(QueryString, True, True, True, True)
             ' The selected mode is read in the browser at change time and appended after the
-            ' encoded literal. The lookup uses Me.ClientID plus "_DropModalita", so it depends on
+            ' URL, whose GeneraUrl fragments run there too. The lookup uses Me.ClientID plus "_DropModalita", so it depends on
             ' the ID set on the dropdown above.
-            DropModalita.Attributes.Add("onchange", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryString) & "&modalitavisualizza='+ $('" & Me.ClientID & "_DropModalita').value,'" & Me.ClientID & "_ContainerTableDati','POST');")
+            DropModalita.Attributes.Add("onchange", "AjaxExecute('" & QueryString & "&modalitavisualizza='+ $('" & Me.ClientID & "_DropModalita').value,'" & Me.ClientID & "_ContainerTableDati','POST');")
 
             ' Cambiamento Stato 
             ToolBarTastiAssociaCalcola.Caption = DropModalita

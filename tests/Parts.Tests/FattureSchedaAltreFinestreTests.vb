@@ -1,5 +1,5 @@
 ' 001 invoice card's tabs and windows through their buttons (the onclick the screen renders, run by Jint): the attachments tab's edit and
-' delete, the rows tab's order rows and a row's packaging window.
+' delete, the rows tab's order rows, a row's packaging window and the linked-documents tab.
 Partial Public Class FattureFinestreTests
     ' The card of K (in edit mode) on its tab Tab, as its tab bar loads it and the tab's table script fills it.
     Private Shared Function SchedaTab(L As StrutturaLogin, K As Integer, Tab As String) As String
@@ -84,6 +84,42 @@ Partial Public Class FattureFinestreTests
             Sql("DELETE FROM an_imballi WHERE CODICE='GIW'") : Sql("DELETE FROM an_prod_imb WHERE CHIAVE=9031")
             Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIIMBALLI'")
             Sql("DELETE FROM dt_ordven_rows WHERE NUMEROORDINE='ORW/1'")
+            PulisciScheda()
+        End Try
+    End Sub
+    ' What choosing the row of Codice in the search popup Popup of the field Campo of Html sends: its accept run with the site's search
+    ' script (ricerca.js), the field then holding the row's code.
+    Private Shared Function Scegli(Html As String, Popup As String, Campo As String, Codice As String) As String
+        Dim Accetta = HttpUtility.HtmlDecode(Regex.Match(Popup, "ButtonAccept"" OnClick=""([^""]*_" & Campo & "_Hidden&#39;\)\.value=&#39;" & Codice & "&#39;;[^""]*)""").Groups(1).Value)
+        Dim Ricerca = File.ReadAllText(Path.Combine(Repo, "017_PWNET", "src", "Script", "ricerca.js"))
+        Return Browser.Clic(Html & "<a id=""Scelta"" onclick=""" & HttpUtility.HtmlAttributeEncode(Ricerca & vbLf & Accetta) & """></a>", "Scelta", "", New Dictionary(Of String, String) From {{"_" & Campo & "_Hidden", Codice}})
+    End Function
+
+    <Fact>
+    Public Sub LinkedDocumentsTabCalculatesAndAssociatesLinks()
+        Try
+            Dim L = Prepara(), K = Fattura(L, "0064")
+            Sql("INSERT INTO dt_ordven_head (NUMEROORDINE, DATAORDINE, INTESTATARIO, CLIENTEFATTURAZIONE, CAUSALE, VALUTA, DITTA) VALUES ('ORW/1', 20240301, 'CLTSTW', 'CLTSTW', 'FW', 'EUR', '01')")
+            Dim Ko = CStr(Sql("SELECT MAX(CHIAVE) FROM dt_ordven_head WHERE NUMEROORDINE='ORW/1'")), Kd = CStr(Sql("SELECT MAX(CHIAVE) FROM dt_ddtven_head WHERE NUMERODDT='DDTW/1'"))
+            Dim Html = SchedaTab(L, K, "documentilegati")
+            ' Calcola links the invoice to the delivery note its rows come from and reloads the card, whose tab lists it.
+            Dim Dopo = Passo(L, Html, "ButtonRefresh", "azione=calcolalegami")
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_legami WHERE PADRE=? AND TIPOPADRE='FATTURAVENDITA' AND FIGLIO=? AND TIPOFIGLIO='DDTVENDITA' AND MANUALE='false'", CStr(K), Kd)) = 1, Dopo & Log())
+            Assert.Contains("DDTW/1", Ricarica(L, Dopo, "documentilegati"))
+            ' Associa opens the link window: the order chosen by its type and then in its search's popup is linked by its Conferma.
+            Dim Finestra = Passo(L, Passo(L, Html, "ButtonAdd", "azione=legadocumentomanuale"), "DropTipoDocumento", "azione=legadocumentomanuale", New Dictionary(Of String, String) From {{"_DropTipoDocumento", "ordinevendita"}})
+            Dim Popup = Schermo(New PopUpRicerca.PopupGenerico, Browser.Clic(Finestra, "RicercaDocumento_ButtonSearch", "app=PopupRicerca"), L)
+            Finestra = Invia(L, Scegli(Finestra, Popup, "RicercaDocumento", Ko))
+            Dopo = Passo(L, Finestra, "ButtonConferma", "confermato=true")
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_legami WHERE PADRE=? AND TIPOPADRE='ORDINEVENDITA' AND FIGLIO=? AND TIPOFIGLIO='FATTURAVENDITA' AND MANUALE='true'", Ko, CStr(K))) = 1, Finestra & vbLf & Dopo & Log())
+            Html = Ricarica(L, Dopo, "documentilegati")
+            Assert.Contains("ORW/1", Html)
+            ' The view-mode dropdown reloads the tab in the mode chosen.
+            Html = Passo(L, Html, "DropModalita", "azione=caricatabelladocumentilegati")
+            Assert.Contains("ORW/1", Html)
+            Assert.Contains("azione=calcolalegami", Html)
+        Finally
+            Sql("DELETE l FROM dt_legami l JOIN dt_fatven_head h ON l.PADRE=h.CHIAVE OR l.FIGLIO=h.CHIAVE WHERE h.INTESTATARIO='CLTSTW'")
             PulisciScheda()
         End Try
     End Sub
