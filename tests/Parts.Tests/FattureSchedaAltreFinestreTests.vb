@@ -1,5 +1,5 @@
 ' 001 invoice card's tabs and windows through their buttons (the onclick the screen renders, run by Jint): the attachments tab's edit and
-' delete, the rows tab's order rows, a row's packaging window and the linked-documents tab.
+' delete, the rows tab's order rows, a row's packaging window, the linked-documents tab and the accruals window's save.
 Partial Public Class FattureFinestreTests
     ' The card of K (in edit mode) on its tab Tab, as its tab bar loads it and the tab's table script fills it.
     Private Shared Function SchedaTab(L As StrutturaLogin, K As Integer, Tab As String) As String
@@ -120,6 +120,33 @@ Partial Public Class FattureFinestreTests
             Assert.Contains("azione=calcolalegami", Html)
         Finally
             Sql("DELETE l FROM dt_legami l JOIN dt_fatven_head h ON l.PADRE=h.CHIAVE OR l.FIGLIO=h.CHIAVE WHERE h.INTESTATARIO='CLTSTW'")
+            PulisciScheda()
+        End Try
+    End Sub
+    <Fact>
+    Public Sub AccrualsWindowSavesTheTypedAccruals()
+        Try
+            Sql("INSERT INTO pw_accessi_mod (AZIENDA, PROGRAMMA, GRUPPO, UTENTE, MODULO, ABILITATO) VALUES ('01', 'Coge', 'AMMINISTRAZIONE', '', 'RATEIRISCONTI', 'true')")
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIRATEIRISCONTI', 'true')")
+            ' The account the product is booked on (master data: a chart-of-accounts row, of the costs section the accruals ask for).
+            Sql("INSERT INTO an_contige (CODICE, DESCRIZIONE, TIPOCONTO, SEZCONTO, DITTA) VALUES ('CTW', 'Conto finestre', 1, 0, '01')")
+            Dim L = Prepara(), K = Fattura(L, "0065")
+            ' The row's account set from the rows tab's accounting window, which the company enables (the card in view mode offers it).
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'MODIFICACOGERIGA', 'true'), ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'ABILITACONTOSTANDARD', 'true')")
+            Dim Kr = CStr(Sql("SELECT CHIAVE FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", K))
+            Dim Righe = Passo(L, Passo(L, Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&chiavefattura=" & K & "&tab=righe", L), "script", "azione=caricatabella&"), "script", "azione=caricatabellarighe")
+            Dim Conti = Passo(L, Passo(L, Righe, "", "azione=gestiscicontabilita"), "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_GestContoStandard_" & Kr & "_Hidden", "CTW"}})
+            Assert.True(CStr(Sql("SELECT CONTOPRODOTTO FROM dt_fatven_rows WHERE CHIAVE=?", Kr)) = "CTW", Conti & Log())
+            Dim Html = Passo(L, Scheda(L, K), "ButtonCalendar", "azione=gestionerateorisconto")
+            ' The account's row of the window, typed as a deferral of 12 from January to December, saved by its Conferma.
+            Dim Post = Browser.Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_DropRateoRisconto_1", "1"}, {"_TextImporto_1", "12"}, {"_TextDesc_1", "Risconto finestre"},
+                {"_SelDataCompIni_1_Anno", "2024"}, {"_SelDataCompIni_1_Mese", "1"}, {"_SelDataCompIni_1_Giorno", "1"}, {"_SelDataCompFine_1_Anno", "2024"}, {"_SelDataCompFine_1_Mese", "12"}, {"_SelDataCompFine_1_Giorno", "31"}})
+            Dim Dopo = Invia(L, Post)
+            Assert.True(Sql("SELECT GROUP_CONCAT(CONCAT(TIPO, '/', CONTO, '/', DATAINICOMP, '-', DATAFINECOMP, '/', FORMAT(IMPORTO, 2), '/', DESCRIZIONE)) FROM dt_fatven_ratris WHERE KFATTURA=?", K) & "" = "1/CTW/20240101-20241231/12.00/Risconto finestre", Html & vbLf & Post & vbLf & Dopo & Log())
+            ' The card it reloads lists it in its header.
+            Assert.Contains("CTW - Conto finestre", Ricarica(L, Dopo, "testata"))
+        Finally
+            Sql("DELETE FROM an_contige WHERE CODICE='CTW'") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE IN ('MODIFICACOGERIGA', 'ABILITACONTOSTANDARD')")
             PulisciScheda()
         End Try
     End Sub
