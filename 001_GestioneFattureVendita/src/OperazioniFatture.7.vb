@@ -143,7 +143,7 @@ Partial Public Class OperazioniFatture
                 If (Request("ricalcolaconticont") & "").Trim = "true" Then
                     ' A transit line passes its own CausaleVendita, because no invoice header is
                     ' loaded in this mode.
-                    If Not FunzioniPegasoWeb.CalcolaContiCont(DBData, TipoCausale.Acquisto, Request("tiporiga"), ContoCodice, CentroDiCostoCodice, VoceCodice, (Request("prodotto") & "").Trim, RigaInTransito.Magazzino, RigaInTransito.CausaleVendita, CheckOmaggio, False, RecuperoAnagraficaTest.Codice) Then Throw New Exception("er_CalcolaContiCont_modificarigaintransito")
+                    If Not FunzioniPegasoWeb.CalcolaContiCont(DBData, TipoCausale.Vendita, Request("tiporiga"), ContoCodice, CentroDiCostoCodice, VoceCodice, (Request("prodotto") & "").Trim, RigaInTransito.Magazzino, RigaInTransito.CausaleVendita, CheckOmaggio, False, RecuperoAnagraficaTest.Codice) Then Throw New Exception("er_CalcolaContiCont_modificarigaintransito")
                 Else
                     'Centro di costo
                     If Not (Request("centrodicosto") & "").Trim = "" Then
@@ -170,7 +170,7 @@ Partial Public Class OperazioniFatture
             ElseIf Request("azione") & "" = "modificariga" OrElse Request("azione") & "" = "dettaglioriga" Then
                 If (Request("ricalcolaconticont") & "").Trim = "true" Then
                     ' A saved line passes the header Causale of the invoice it belongs to.
-                    If Not FunzioniPegasoWeb.CalcolaContiCont(DBData, TipoCausale.Acquisto, Request("tiporiga"), ContoCodice, CentroDiCostoCodice, VoceCodice, (Request("prodotto") & "").Trim, RigaFattura.Magazzino, TestataFatturaAssociata.Causale, CheckOmaggio, False, RecuperoAnagraficaTest.Codice) Then Throw New Exception("er_CalcolaContiCont_modificarigaintransito")
+                    If Not FunzioniPegasoWeb.CalcolaContiCont(DBData, TipoCausale.Vendita, Request("tiporiga"), ContoCodice, CentroDiCostoCodice, VoceCodice, (Request("prodotto") & "").Trim, RigaFattura.Magazzino, TestataFatturaAssociata.Causale, CheckOmaggio, False, RecuperoAnagraficaTest.Codice) Then Throw New Exception("er_CalcolaContiCont_modificarigaintransito")
 
                 Else
                     'Centro di costo
@@ -227,10 +227,10 @@ Partial Public Class OperazioniFatture
                     ' product.
                     If (Request("tiporiga") & "").Trim = TipoRigaCicloAttivo.Gruppo Then
                         If Not (Request("prodotto") & "").Trim = "" Then
-                            If Not FunzioniPegasoWeb.CalcolaContiCont(DBData, TipoCausale.Acquisto, Request("tiporiga"), ContoCodice, CentroDiCostoCodice, VoceCodice, (Request("prodotto") & "").Trim, (Request("magazzino") & "").Trim, TestataFatturaAssociata.Causale, CheckOmaggio, False, RecuperoAnagraficaTest.Codice) Then Throw New Exception("er_CalcolaContiCont_InsRigaFAtturaSoloValore")
+                            If Not FunzioniPegasoWeb.CalcolaContiCont(DBData, TipoCausale.Vendita, Request("tiporiga"), ContoCodice, CentroDiCostoCodice, VoceCodice, (Request("prodotto") & "").Trim, (Request("magazzino") & "").Trim, TestataFatturaAssociata.Causale, CheckOmaggio, False, RecuperoAnagraficaTest.Codice) Then Throw New Exception("er_CalcolaContiCont_InsRigaFAtturaSoloValore")
                         End If
                     Else
-                        If Not FunzioniPegasoWeb.CalcolaContiCont(DBData, TipoCausale.Acquisto, Request("tiporiga"), ContoCodice, CentroDiCostoCodice, VoceCodice, (Request("prodotto") & "").Trim, (Request("magazzino") & "").Trim, TestataFatturaAssociata.Causale, CheckOmaggio, False, RecuperoAnagraficaTest.Codice) Then Throw New Exception("er_CalcolaContiCont_InsRigaFAtturaSoloValore")
+                        If Not FunzioniPegasoWeb.CalcolaContiCont(DBData, TipoCausale.Vendita, Request("tiporiga"), ContoCodice, CentroDiCostoCodice, VoceCodice, (Request("prodotto") & "").Trim, (Request("magazzino") & "").Trim, TestataFatturaAssociata.Causale, CheckOmaggio, False, RecuperoAnagraficaTest.Codice) Then Throw New Exception("er_CalcolaContiCont_InsRigaFAtturaSoloValore")
                     End If
                 End If
             End If

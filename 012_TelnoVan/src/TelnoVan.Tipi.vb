@@ -713,7 +713,7 @@ Partial Public Class TelnoVan
 		Commento_TableAssociated = Commento
 		Allegato = 28
 		RigaMateriale = 29
-		Spesa = 30
+		Spesa = VoceDiSpesa
 		Nessuno = 31
 		VENPRODOTTOANONIMO = 32
 		LineaText = Commento
@@ -966,7 +966,7 @@ Partial Public Class TelnoVan
 		RigaOrdineContoLavoroSommarioIVAVario = 280
 		RigaArticoloInMagazzino = 281
 		RigaNonAValore = 282
-		ArticoloCliente = 283
+		ArticoloCliente = Prodotto
 		Locale = 284
 		RigaCommentoEvidenziato = Commento
 		Corrispettivo = 286

@@ -32,7 +32,8 @@ Friend Module Browser
                 Campi(Id) = If(A.ContainsKey("value"), A("value"), "")
                 If A.ContainsKey("checked") Then Spunte.Add(Id)
             ElseIf Tag = "textarea" Then
-                Campi(Id) = HttpUtility.HtmlDecode(Html.Substring(Fine, Html.IndexOf("</textarea>", Fine) - Fine))
+                ' As a browser does, the line break right after the start tag is no part of the value.
+                Campi(Id) = Regex.Replace(HttpUtility.HtmlDecode(Html.Substring(Fine, Html.IndexOf("</textarea>", Fine) - Fine)), "^\r?\n", "")
             ElseIf Tag = "select" Then
                 Dim O = Regex.Matches(Html.Substring(Fine, Html.IndexOf("</select>", Fine) - Fine), "<option\b([^>]*)>").Cast(Of Match)
                 Dim S = If(O.FirstOrDefault(Function(x) x.Groups(1).Value.Contains("selected")), O.FirstOrDefault)

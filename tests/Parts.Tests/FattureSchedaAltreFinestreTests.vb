@@ -128,16 +128,21 @@ Partial Public Class FattureFinestreTests
         Try
             Sql("INSERT INTO pw_accessi_mod (AZIENDA, PROGRAMMA, GRUPPO, UTENTE, MODULO, ABILITATO) VALUES ('01', 'Coge', 'AMMINISTRAZIONE', '', 'RATEIRISCONTI', 'true')")
             Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIRATEIRISCONTI', 'true')")
-            ' The account the product is booked on (master data: a chart-of-accounts row, of the costs section the accruals ask for).
+            ' The account the product is booked on (master data: a chart-of-accounts row, of the costs section the accruals ask for, named as the product's sales account).
             Sql("INSERT INTO an_contige (CODICE, DESCRIZIONE, TIPOCONTO, SEZCONTO, DITTA) VALUES ('CTW', 'Conto finestre', 1, 0, '01')")
             Dim L = Prepara(), K = Fattura(L, "0065")
-            ' The row's account set from the rows tab's accounting window, which the company enables (the card in view mode offers it).
-            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'MODIFICACOGERIGA', 'true'), ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'ABILITACONTOSTANDARD', 'true')")
-            Dim Kr = CStr(Sql("SELECT CHIAVE FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", K))
-            Dim Righe = Passo(L, Passo(L, Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&chiavefattura=" & K & "&tab=righe", L), "script", "azione=caricatabella&"), "script", "azione=caricatabellarighe")
-            Dim Conti = Passo(L, Passo(L, Righe, "", "azione=gestiscicontabilita"), "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_GestContoStandard_" & Kr & "_Hidden", "CTW"}})
-            Assert.True(CStr(Sql("SELECT CONTOPRODOTTO FROM dt_fatven_rows WHERE CHIAVE=?", Kr)) = "CTW", Conti & Log())
-            Dim Html = Passo(L, Scheda(L, K), "ButtonCalendar", "azione=gestionerateorisconto")
+            Sql("UPDATE an_prod SET CONTOSTANDARDVENDITE='CTW' WHERE CODICE='ART-DW1'") : Sql("UPDATE an_causaliven SET MAGADEFAULT='MAGW1' WHERE CODICE='FW'")
+            ' The card in edit mode: the rows tab's add opens the row window (on the causale's warehouse), where the product chosen in its
+            ' search popup recalculates the row's accounts; its Conferma adds the product row booked on the product's account.
+            Dim Finestra = Passo(L, SchedaTab(L, K, "righe"), "", "azione=inseriscirigalibera")
+            Dim Popup = Schermo(New PopUpRicerca.PopupGenerico, Browser.Clic(Finestra, "RicercaProdotto_ButtonSearch", "app=PopupRicerca"), L)
+            Finestra = Invia(L, Scegli(Finestra, Popup, "RicercaProdotto", "ART-DW1"))
+            Dim Aggiunta = Passo(L, Finestra, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_TextModificaQuantita", "1"}, {"_TextModificaPrezzo", "20"}})
+            Assert.True(CStr(Sql("SELECT GROUP_CONCAT(CONTOPRODOTTO) FROM dt_fatven_rows WHERE CHIAVEFATTURA=? AND CONTOPRODOTTO<>''", K)) = "CTW", Finestra & vbLf & Aggiunta & Log())
+            ' The card it reloads (on the rows tab), whose header tab offers the accruals window.
+            Dim Html = Passo(L, Aggiunta, "script", "azione=caricatabella&")
+            Html = Passo(L, Html & Passo(L, Html, "script", "azione=caricatabellarighe"), "TabBarTab", "tab=testata")
+            Html = Passo(L, Ricarica(L, Html, "testata"), "ButtonCalendar", "azione=gestionerateorisconto")
             ' The account's row of the window, typed as a deferral of 12 from January to December, saved by its Conferma.
             Dim Post = Browser.Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_DropRateoRisconto_1", "1"}, {"_TextImporto_1", "12"}, {"_TextDesc_1", "Risconto finestre"},
                 {"_SelDataCompIni_1_Anno", "2024"}, {"_SelDataCompIni_1_Mese", "1"}, {"_SelDataCompIni_1_Giorno", "1"}, {"_SelDataCompFine_1_Anno", "2024"}, {"_SelDataCompFine_1_Mese", "12"}, {"_SelDataCompFine_1_Giorno", "31"}})
@@ -146,7 +151,23 @@ Partial Public Class FattureFinestreTests
             ' The card it reloads lists it in its header.
             Assert.Contains("CTW - Conto finestre", Ricarica(L, Dopo, "testata"))
         Finally
-            Sql("DELETE FROM an_contige WHERE CODICE='CTW'") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE IN ('MODIFICACOGERIGA', 'ABILITACONTOSTANDARD')")
+            Sql("DELETE FROM an_contige WHERE CODICE='CTW'")
+            PulisciScheda()
+        End Try
+    End Sub
+
+    ' The card's expense row (kind 2, Solo valore): the expense item chosen in the row window's search popup gives the row its sales account.
+    <Fact>
+    Public Sub ExpenseRowIsBookedOnItsExpenseItemsAccount()
+        Try
+            Dim L = Prepara(), K = Fattura(L, "0066")
+            Sql("UPDATE an_vocidispesa SET CONTOSTANDARDVENDITE='CTWS' WHERE CODICE='TRW'")
+            Dim Finestra = Passo(L, Passo(L, SchedaTab(L, K, "righe"), "", "azione=inseriscirigalibera"), "_DropTipoRiga", "", New Dictionary(Of String, String) From {{"_DropTipoRiga", "2"}})
+            Dim Popup = Schermo(New PopUpRicerca.PopupGenerico, Browser.Clic(Finestra, "RicercaProdotto_ButtonSearch", "app=PopupRicerca"), L)
+            Finestra = Invia(L, Scegli(Finestra, Popup, "RicercaProdotto", "TRW"))
+            Dim Aggiunta = Passo(L, Finestra, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_TextModificaPrezzo", "15"}})
+            Assert.True(CStr(Sql("SELECT CONCAT(TIPORIGA, '/', CONTOPRODOTTO, '/', FORMAT(VATOT, 2)) FROM dt_fatven_rows WHERE CHIAVEFATTURA=? AND CODICEARTICOLO='TRW'", K)) = "2/CTWS/15.00", Finestra & vbLf & Aggiunta & Log())
+        Finally
             PulisciScheda()
         End Try
     End Sub
