@@ -16,7 +16,7 @@ Public Class OrdiniJobsTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        For Each T In {"dt_ordprz_vers", "dt_ordprz_ril", "dt_ordprz_prog", "dt_ordprz_prog_gg", "dt_ordprz_simu_gg", "dt_ordprz_fasi", "dt_ordprz_dis", "dt_ordprz_fspv", "dt_ordprz_imb"}
+        For Each T In {"dt_ordprz_vers", "dt_ordprz_dif", "dt_ordprz_ril", "dt_ordprz_prog", "dt_ordprz_prog_gg", "dt_ordprz_simu_gg", "dt_ordprz_fasi", "dt_ordprz_dis", "dt_ordprz_fspv", "dt_ordprz_imb"}
             Sql("DELETE FROM " & T & " WHERE CHIAVEORDINE IN (SELECT CHIAVE FROM dt_ordprz WHERE NUMEROORDINE LIKE '9900%')")
         Next
         Sql("DELETE FROM dt_ordprz WHERE NUMEROORDINE LIKE '9900%'")

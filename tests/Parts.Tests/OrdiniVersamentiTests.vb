@@ -14,7 +14,6 @@ Public Class OrdiniVersamentiTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Sql("DELETE FROM dt_ordprz_dif WHERE CHIAVEORDINE IN (SELECT CHIAVE FROM dt_ordprz WHERE NUMEROORDINE LIKE '99002%')")
         Sql("DELETE FROM dt_calendar_prz WHERE PWPROGRAMMA='TEST006'") : Sql("DELETE FROM dt_ordprz_simu") : Sql("DELETE FROM an_prod_fam WHERE CODICE='FTSTX'")
         Base.Dispose()
     End Sub
