@@ -153,9 +153,10 @@ Partial Public Class FunzioniFattureVendita
         ConEsito = EsitoCompletato
         Pagato = EsitoCompletato
         OK = EsitoCompletato
-        InZucca
-        NoPresaInCaricoDocumentoFirmato
-        NoPresaInCaricoFileAllegato
+        ' "in zucca": no outcome yet (the card's third case), what a new invoice's X is read as
+        InZucca = SenzaEsito
+        NoPresaInCaricoDocumentoFirmato = 3
+        NoPresaInCaricoFileAllegato = 4
     End Enum
 
     Public Enum RaggrupaRighe

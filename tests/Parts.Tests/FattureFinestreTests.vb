@@ -148,3 +148,22 @@ Public Class FattureFinestreTests
         End Try
     End Sub
 End Class
+
+' A pre-invoice (no payment outcome yet) on the card in edit mode: the header toolbar's confirm and its window's Conferma.
+Partial Public Class FattureFinestreTests
+    <Fact>
+    Public Sub PreInvoiceCardConfirmsThePreInvoice()
+        Try
+            Dim L = Prepara()
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=trasformarighefatturaintransito&intestatario=CLTSTW&cliefatt=CLTSTW&causale=FW&valuta=EUR&prefattura=true&sezione=prefatture", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_concod2", "0007"}}), L)
+            Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE INTESTATARIO='CLTSTW' AND PREFATTURA=1"))
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Scheda(L, K), "ButtonAccept", "azione=confermaprefatture"), L)
+            Dim Post = Clic(Html, "ButtonBlue", "confermato=true")
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Post, L)
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatven_head WHERE CHIAVE=? AND PREFATTURA=0 AND NUMEROFATTURA LIKE 'FTW/%'", K)) = 1, Post & vbLf & Html & Log())
+        Finally
+            Pulisci()
+        End Try
+    End Sub
+End Class
