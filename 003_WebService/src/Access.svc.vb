@@ -26,7 +26,7 @@ Partial Public Class Access
     ''' </summary>
     ''' <param name="resend">indirizzo email e applicazione a cui reinviare la mail di verifica</param>
     ''' <returns></returns>
-    Public Function resendVerification(resend As FunzioniWS.AccessRequest) As GetResult(Of Boolean)
+    Public Function resendVerification(resend As FunzioniWS.AccessRequest) As GetResult(Of Boolean) Implements IAccess.resendVerification
         Dim DBAuth As New System.Data.Odbc.OdbcConnection()
         Dim DBAuthTran As System.Data.Odbc.OdbcTransaction = Nothing
         Try

@@ -1,6 +1,6 @@
 ' Access.svc/requireAccess from a real address (not the demo one) over HTTP on the started site: the request is stored and its
 ' confirmation mail, written from the shipped PW_CONFERMA_MAIL template, goes to the SMTP server the template names
-' (127.0.0.1, port 25), here the test's own receiver; the mailed link, opened on the site, confirms the address
+' (127.0.0.1, port 25), here the test's own receiver, and again on a resend; the mailed link, opened on the site, confirms the address
 Public Class ConfermaAccessoMailTests
     <Fact>
     Public Sub AccessRequestFromARealAddressMailsTheLinkThatConfirmsIt()
@@ -23,6 +23,13 @@ Public Class ConfermaAccessoMailTests
             R = Send("GET", "Access.svc/accessRequest", Nothing, H)
             Assert.Equal("MAIL_CONFIRM", JsonValue(R.Body, "status"))
             Assert.Equal("2", JsonValue(R.Body, "attemptsLeft"))
+            ' a resend (from the external apps, whose credentials it asks for) mails the link again, with the token stored for the address
+            Posta = Task.Run(Function() Ricevi(Server))
+            R = Send("POST", "Access.svc/resendVerification", "{""application"":""TSTPORM""}", "Authorization", Basic("xauth", "xauth-pw"), "pw-email", "mario.rossi@example.com", "pw-device", "t-tbm")
+            Assert.True(R.Status = HttpStatusCode.OK, R.Body)
+            Assert.True(Posta.Wait(TimeSpan.FromSeconds(30)), "no resent mail reached the SMTP server")
+            Token = CStr(Sql("SELECT TOKEN FROM an_mobile_utenti WHERE EMAIL = 'mario.rossi@example.com'"))
+            Assert.Contains("/verify?token=" & Token & "&int=", Posta.Result)
             ' the link, opened with the system app's credentials its operation asks for, confirms the address; the portal then finds
             ' no customer of the VAT number the request names (its device), refuses the request and mails why
             Dim Link = Text.RegularExpressions.Regex.Match(Posta.Result, "href=""(?<u>[^""]+)""").Groups("u").Value

@@ -31,6 +31,7 @@ Namespace Access
         <OperationContract, WebGet(UriTemplate:="accessRequest", ResponseFormat:=WebMessageFormat.Json)> Function getAccessRequest() As GetResult(Of AccessRequestStatus)
         <OperationContract, WebInvoke(Method:="POST", UriTemplate:="requireAccess", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function requireAccess(accessData As PWKernel.FunzioniWS.AccessRequest) As GetResult(Of Boolean)
         <OperationContract, WebGet(UriTemplate:="verify?token={token}", ResponseFormat:=WebMessageFormat.Json)> Function verifyEmail(token As String) As GetResult(Of Boolean)
+        <OperationContract, WebInvoke(Method:="POST", UriTemplate:="resendVerification", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function resendVerification(resend As PWKernel.FunzioniWS.AccessRequest) As GetResult(Of Boolean)
         <OperationContract, WebInvoke(Method:="POST", UriTemplate:="requireNewAccess", ResponseFormat:=WebMessageFormat.Json)> Function requireNewAccess() As GetResult(Of Boolean)
         <OperationContract, WebInvoke(Method:="POST", UriTemplate:="changeAccessUser", ResponseFormat:=WebMessageFormat.Json)> Function changeAccessUser() As GetResult(Of Boolean)
         <OperationContract, WebInvoke(Method:="POST", UriTemplate:="requireApproval", RequestFormat:=WebMessageFormat.Json, ResponseFormat:=WebMessageFormat.Json)> Function requireApproval(approvalData As PWKernel.FunzioniWS.ApprovalData) As GetResult(Of Boolean)
