@@ -415,7 +415,7 @@ Partial Public Class OperazioniOrdine
                         GeneraUrl(url_del, True, True, True)
 
 
-                        bottonedel.Attributes.Add("onclick", "DeActivateActionKeyList('windowversameti');DeActivateFunctionKeyList('toolwindowversameti');AjaxExecute('" & Web.HttpUtility.JavaScriptStringEncode(url_del) & "','" & Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowversameti');")
+                        bottonedel.Attributes.Add("onclick", "DeActivateActionKeyList('windowversameti');DeActivateFunctionKeyList('toolwindowversameti');AjaxExecute('" & url_del & "','" & Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowversameti');")
 
                         Cella.Controls.Add(bottonedel)
                     End If
@@ -525,7 +525,7 @@ Partial Public Class OperazioniOrdine
                             GeneraUrl(url_del, True, True, True)
 
 
-                            bottonedel.Attributes.Add("onclick", "DeActivateActionKeyList('windowversameti');DeActivateFunctionKeyList('toolwindowversameti');AjaxExecute('" & Web.HttpUtility.JavaScriptStringEncode(url_del) & "','" & Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowversameti');")
+                            bottonedel.Attributes.Add("onclick", "DeActivateActionKeyList('windowversameti');DeActivateFunctionKeyList('toolwindowversameti');AjaxExecute('" & url_del & "','" & Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowversameti');")
 
                             Cella.Controls.Add(bottonedel)
                         End If

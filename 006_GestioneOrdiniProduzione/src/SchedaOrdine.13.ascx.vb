@@ -359,11 +359,10 @@ Partial Public Class SchedaOrdine
                 UrlElimina &= "&chiavecombinazione=" & CombinazioneSuOrdine
                 UrlElimina &= "&chiave=" & Parametro.Chiave
                 GeneraUrl(UrlElimina, True, True, True, True)
-                ' JavaScriptStringEncode keeps quotes or backslashes in the query values from
-                ' breaking the single-quoted script literal. The request targets the element whose
-                ' id is this control's ClientID plus "_ContainerTableDati", so that element must
-                ' exist on the page.
-                BottoneElimina.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlElimina) & "','" & Me.ClientID & "_ContainerTableDati','POST');")
+                ' The query goes as it is into the single-quoted script literal, where its GeneraUrl
+                ' fragments run. The request targets the element whose id is this control's ClientID
+                ' plus "_ContainerTableDati", so that element must exist on the page.
+                BottoneElimina.Attributes.Add("onclick", "AjaxExecute('" & UrlElimina & "','" & Me.ClientID & "_ContainerTableDati','POST');")
                 Cella.Controls.Add(BottoneElimina)
                 Riga.Cells.Add(Cella)
 
@@ -380,9 +379,9 @@ Partial Public Class SchedaOrdine
                 UrlModifica &= "&chiave=" & Parametro.Chiave
 
                 GeneraUrl(UrlModifica, True, True, True, True)
-                BottoneModifica.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlModifica) & "','" & Me.ClientID & "_ContainerTableDati','POST');")
+                BottoneModifica.Attributes.Add("onclick", "AjaxExecute('" & UrlModifica & "','" & Me.ClientID & "_ContainerTableDati','POST');")
                 ' A double-click on the row sends the same edit request as the modify button.
-                Riga.Attributes.Add("ondblclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlModifica) & "','" & Me.ClientID & "_ContainerTableDati','POST');")
+                Riga.Attributes.Add("ondblclick", "AjaxExecute('" & UrlModifica & "','" & Me.ClientID & "_ContainerTableDati','POST');")
                 Cella.Controls.Add(BottoneModifica)
                 Riga.Cells.Add(Cella)
 

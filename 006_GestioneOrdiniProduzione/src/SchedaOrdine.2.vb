@@ -379,7 +379,8 @@ Partial Public Class SchedaOrdine
         End Try
     End Sub
 
+    ' The query goes as it is into the quoted literal, where its GeneraUrl fragments run; the container is encoded.
     Private Function ScriptAjaxExecute(ByVal Url As String, ByVal Container As String) As String
-        Return "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Container) & "','POST');"
+        Return "AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Container) & "','POST');"
     End Function
 End Class

@@ -332,8 +332,9 @@ Partial Public Class SchedaOrdine
                         FunzioneDaCaricare &= "&azione=" & "modificaordine"
                         GeneraUrl(FunzioneDaCaricare, True, True, True, True)
                         ' The buttons post to container2 from the query string, so their result
-                        ' replaces that container rather than this control's data div.
-                        ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(FunzioneDaCaricare) & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonModify", Language.Translate("modificaordine", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+                        ' replaces that container rather than this control's data div. Each query goes
+                        ' as it is into the quoted literal, where its GeneraUrl fragments run.
+                        ToolBar.AddButton("AjaxExecute('" & FunzioneDaCaricare & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonModify", Language.Translate("modificaordine", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
                     End If
 
 
@@ -354,20 +355,20 @@ Partial Public Class SchedaOrdine
                     ' "ordineproduzione" whatever the sales row is.
                     FunzioneDaCaricare &= "&tiporeferenza=" & If(ReferenzaRigaProd.Chiave > 0 OrElse RigaOrdineVendita.Chiave <= 0, "ordineproduzione", "ordinevendita")
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
-                    ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(FunzioneDaCaricare) & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonPackage", Language.Translate("gestiscireferenze", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & FunzioneDaCaricare & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonPackage", Language.Translate("gestiscireferenze", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
 
                     FunzioneDaCaricare = "app=" & Request.QueryString("app")
                     FunzioneDaCaricare &= "&page=" & 2 '2 = SchedaOrdine
                     FunzioneDaCaricare &= "&azione=" & "modificadescrizioneprodotto"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
-                    ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(FunzioneDaCaricare) & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonModify", Language.Translate("modificadescrizioneprodotto", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & FunzioneDaCaricare & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonModify", Language.Translate("modificadescrizioneprodotto", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
                     FunzioneDaCaricare = "app=" & Request.QueryString("app")
                     FunzioneDaCaricare &= "&page=" & 2 '2 = SchedaOrdine
                     FunzioneDaCaricare &= "&azione=" & "riallineadescrizioni"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
-                    ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(FunzioneDaCaricare) & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonRefresh", Language.Translate("riallineadescrizioni", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & FunzioneDaCaricare & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonRefresh", Language.Translate("riallineadescrizioni", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
 
                 End If

@@ -2,7 +2,7 @@
 ' menu offers its edit, delete and output declaration, and the declaration window's Conferma deposits the pieces; the bill of
 ' materials' toolbar offers adding a component, whose window's Conferma adds it, then picking and deleting components; the
 ' recording window's defect search proposes a defect, which its Conferma records and the card names; a deposit deleted
-' from the recording's deposits window gives back the pieces in process.
+' from the recording's deposits window gives back the pieces in process and the card it reloads opens on its details.
 Public Class OrdiniSchedaModificaTests
     Implements IDisposable
     Private Const App = "app=GestioneOrdiniProduzione&page="
@@ -83,7 +83,7 @@ Public Class OrdiniSchedaModificaTests
             Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneOrdiniProduzione', 'ABILITACORREZIONI', 'true')")
             Dim Finestra = Operazioni(Clic(Scheda(Dettagli), {"azione=modificaversamenti&", "chiaverilevazione=" & R & "&"}))
             Dim Html = Operazioni(Clic(Finestra, {"azione=eliminaversamento&"}))
-            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_vers WHERE CHIAVERILEVAZIONE=?", R)) = 0, Finestra & Html & Log())
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_vers WHERE CHIAVERILEVAZIONE=?", R)) = 0 AndAlso Clic(Html, "script").Contains("tab=dettagli&"), Finestra & Html & Log())
             Assert.Equal(InLavorazione, CDec(Versamenti("Giacenza", "QUANTITAINLAVORAZIONE")))
         Finally
             Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE='ABILITACORREZIONI'")
@@ -107,7 +107,7 @@ Public Class OrdiniSchedaModificaTests
             Html = Scheda(Clic(Scheda(Dettagli), {"azione=visualizzadifettosita&"}))
             Assert.True(Html.Contains("DBAVA - Bava sullo stampo"), Html & Log())
         Finally
-            Sql("DELETE FROM an_prz_difetti WHERE CODICE IN ('DBAVA', 'DRIGA')")
+            Sql("DELETE FROM dt_ordprz_dif WHERE CODICEDIFETTOSITA IN ('DBAVA', 'DRIGA')") : Sql("DELETE FROM an_prz_difetti WHERE CODICE IN ('DBAVA', 'DRIGA')")
         End Try
     End Sub
 End Class
