@@ -310,9 +310,9 @@ Partial Public Class OperazioniOrdine
 
             GeneraUrl(Url, True, True, False)
 
-            ' On close the page 6 table of the same order is reloaded into container1. Both values
-            ' are JavaScript-encoded because they sit inside single-quoted script arguments.
-            WindowCreaVersamento.OnCloseWindow += "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
+            ' On close the page 6 table of the same order is reloaded into container1. The query goes
+            ' as it is into the quoted literal, where its GeneraUrl fragments run; the container is encoded.
+            WindowCreaVersamento.OnCloseWindow += "AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
 
             Me.Controls.Add(WindowCreaVersamento)
 

@@ -11,6 +11,7 @@ Public Class OrdiniSchedaPulsantiTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Sql("DELETE FROM dt_ordprz_ref WHERE CODEREFPROD='REF-PUL'") : Sql("DELETE FROM dt_ordprz_note WHERE NOTA='Nota pulsanti'")
         Sql("DELETE FROM dt_ordprz_prstme_note WHERE NOTA='Controllare le bave'") : Sql("DELETE FROM pw_accessi_mod WHERE MODULO='VISUALIZZASTAMPIPRESSEMESCOLE'")
+        Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE='ABILITACORREZIONI'")
         If Macchine IsNot Nothing Then Macchine.Dispose()
         Base.Dispose()
     End Sub
@@ -69,6 +70,19 @@ Public Class OrdiniSchedaPulsantiTests
         Dim Finestra = Operazioni(Clic(Tab("990085", "note"), {"azione=inseriscinotatestata&"}))
         Dim Html = Operazioni(Clic(Finestra, {"azione=inseriscinotatestata&", "confermato=true"}, New Dictionary(Of String, String) From {{"_TextNota", "Nota pulsanti"}}))
         Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_note WHERE CHIAVEORDINE=? AND NOTA='Nota pulsanti'", Ordine("990085"))) = 1, Finestra & Html & Log())
+    End Sub
+
+    ' With corrections enabled, a declared recording's deposits window, closed, reloads the card, whose script loads its details tab.
+    <Fact>
+    Public Sub DepositsWindowClosedReloadsTheCard()
+        Dim KR = CType(Da(Of OrdiniSchedaModificaTests)("OrdineRilevato", "990097"), Integer()), R = KR(1)
+        Dim Dettagli = CStr(Da(Of OrdiniSchedaModificaTests)("TabInModifica", KR(0), "dettagli"))
+        Operazioni(Clic(Operazioni(Clic(Scheda(Dettagli), {"azione=versaquantita&", "chiaverilevazione=" & R & "&"})), {"azione=versaquantita&", "confermato=true"}))
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneOrdiniProduzione', 'ABILITACORREZIONI', 'true')")
+        Dim Finestra = Operazioni(Clic(Scheda(Dettagli), {"azione=modificaversamenti&", "chiaverilevazione=" & R & "&"}))
+        Dim Chiudi = Regex.Match(Finestra, "new Window\('windowversameti'.*?onClose: function\(\) \{(.*?)win\.unsetAlertOnClose").Groups(1).Value
+        Dim Html = Scheda(Clic(Finestra & "<a id=""Chiudi"" onclick=""" & HttpUtility.HtmlAttributeEncode(Chiudi) & """></a>", "Chiudi"))
+        Assert.True(Clic(Html, {"azione=caricatabelladettagli&"}) <> "", Finestra & Html & Log())
     End Sub
 
     ' Order Numero with a moulding phase (the storage phase FSTK marked so) and the module that shows the presses tab, with the
