@@ -1,6 +1,6 @@
 ' 006 production-order card (page 6) in edit mode: the buttons that open its windows post their queries as values (their
 ' GeneraUrl fragments run in the browser), so the windows' own buttons run and do their job: the header toolbar's order edit,
-' references, product description and descriptions' realignment; the notes tab's new note; the
+' references, product description and descriptions' realignment; the notes tab's new note, its edit and delete; the
 ' presses-moulds-compounds tab's press of a new combination, combination delete, notes, alert level, default parameters, and its
 ' parameters' edit and delete.
 Public Class OrdiniSchedaPulsantiTests
@@ -9,7 +9,7 @@ Public Class OrdiniSchedaPulsantiTests
     Private Macchine As ParametriMacchineTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Sql("DELETE FROM dt_ordprz_ref WHERE CODEREFPROD='REF-PUL'") : Sql("DELETE FROM dt_ordprz_note WHERE NOTA='Nota pulsanti'")
+        Sql("DELETE FROM dt_ordprz_ref WHERE CODEREFPROD='REF-PUL'") : Sql("DELETE FROM dt_ordprz_note WHERE NOTA LIKE 'Nota pulsanti%'")
         Sql("DELETE FROM dt_ordprz_prstme_note WHERE NOTA='Controllare le bave'") : Sql("DELETE FROM pw_accessi_mod WHERE MODULO='VISUALIZZASTAMPIPRESSEMESCOLE'")
         Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE='ABILITACORREZIONI'")
         If Macchine IsNot Nothing Then Macchine.Dispose()
@@ -65,11 +65,21 @@ Public Class OrdiniSchedaPulsantiTests
         Assert.True(CStr(Sql("SELECT DESCPROD FROM dt_ordprz WHERE CHIAVE=?", K)) = Descrizione AndAlso Clic(Html, "script").Contains("tab=testata&"), Html & Log())
     End Sub
 
+    ' A note added from the notes tab's toolbar; the card it reloads draws the note, whose menu changes it and deletes it.
     <Fact>
-    Public Sub NotesTabAddsANote()
+    Public Sub NotesTabAddsChangesAndDeletesANote()
         Dim Finestra = Operazioni(Clic(Tab("990085", "note"), {"azione=inseriscinotatestata&"}))
         Dim Html = Operazioni(Clic(Finestra, {"azione=inseriscinotatestata&", "confermato=true"}, New Dictionary(Of String, String) From {{"_TextNota", "Nota pulsanti"}}))
-        Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_note WHERE CHIAVEORDINE=? AND NOTA='Nota pulsanti'", Ordine("990085"))) = 1, Finestra & Html & Log())
+        Dim Conta = "SELECT COUNT(*) FROM dt_ordprz_note WHERE CHIAVEORDINE=? AND NOTA=?"
+        Assert.True(CInt(Sql(Conta, Ordine("990085"), "Nota pulsanti")) = 1, Finestra & Html & Log())
+        Html = Scheda(Clic(Scheda(Clic(Html, "script")), {"azione=caricatabellanote&"}))
+        Finestra = Operazioni(Clic(Html, {"azione=modificanotatestata&"}))
+        Html = Operazioni(Clic(Finestra, {"azione=modificanotatestata&", "confermato=true"}, New Dictionary(Of String, String) From {{"_TextNota", "Nota pulsanti rivista"}}))
+        Assert.True(CInt(Sql(Conta, Ordine("990085"), "Nota pulsanti rivista")) = 1, Finestra & Html & Log())
+        Html = Scheda(Clic(Scheda(Clic(Html, "script")), {"azione=caricatabellanote&"}))
+        Finestra = Operazioni(Clic(Html, {"azione=eliminanotatestata&"}))
+        Html = Operazioni(Clic(Finestra, {"azione=eliminanotatestata&", "confermato=true"}))
+        Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_note WHERE CHIAVEORDINE=?", Ordine("990085"))) = 0, Finestra & Html & Log())
     End Sub
 
     ' With corrections enabled, a declared recording's deposits window, closed, reloads the card, whose script loads its details tab.
