@@ -12,6 +12,7 @@ Public Class OrdiniSchedaPulsantiTests
         Sql("DELETE FROM dt_ordprz_ref WHERE CODEREFPROD='REF-PUL'") : Sql("DELETE FROM dt_ordprz_note WHERE NOTA LIKE 'Nota pulsanti%'")
         Sql("DELETE FROM dt_ordprz_prstme_note WHERE NOTA='Controllare le bave'") : Sql("DELETE FROM pw_accessi_mod WHERE MODULO='VISUALIZZASTAMPIPRESSEMESCOLE'")
         Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE='ABILITACORREZIONI'")
+        Sql("DELETE FROM an_prod_detsta WHERE CODICEPRODOTTO='STM-PM1'") : Sql("DELETE FROM an_tipostampo WHERE CODICE='TSPM'")
         If Macchine IsNot Nothing Then Macchine.Dispose()
         Base.Dispose()
     End Sub
@@ -148,9 +149,14 @@ Public Class OrdiniSchedaPulsantiTests
         Assert.True(CDec(Sql("SELECT COALESCE(MAX(VALORENUMERICO1), 0) FROM dt_stamppresmesc_para WHERE CODICEPARAMETRO='PTEMP'")) = 195D, Finestra & Html & Log())
     End Sub
 
+    ' The tab's summary names the combination's mould details (type, number), then a parameter is changed.
     <Fact>
     Public Sub PressesTabChangesAParameter()
-        Dim Html = Scheda(Clic(Presse("990090"), {"azione2=modificaparametro&"}))
+        Sql("INSERT INTO an_tipostampo (CODICE, DESCRIZIONE) VALUES ('TSPM', 'Stampo a iniezione')")
+        Sql("INSERT INTO an_prod_detsta (CHIAVE, CODICEPRODOTTO, NUMEROSTAMPO, TIPOSTAMPO, NUMEROPOSIZIONI) VALUES (1, 'STM-PM1', 'N-77', 'TSPM', 4)")
+        Dim Html = Presse("990090")
+        Assert.True(Html.Contains("Stampo a iniezione") AndAlso Html.Contains("N-77"), Html & Log())
+        Html = Scheda(Clic(Html, {"azione2=modificaparametro&"}))
         Html = Scheda(Clic(Html, {"azione2=modificaparametro&", "confermato2=true"}, New Dictionary(Of String, String) From {{"_TextValore1", "190"}}))
         Assert.True(CDec(Sql("SELECT VALORENUMERICO1 FROM dt_ordprz_prstme_para WHERE CODICEPARAMETRO='PTEMP' AND CHIAVECOMBINAZIONE IN (SELECT CHIAVE FROM dt_ordprz_prstme WHERE CHIAVEORDINE=?)", Ordine("990090"))) = 190D, Html & Log())
     End Sub
