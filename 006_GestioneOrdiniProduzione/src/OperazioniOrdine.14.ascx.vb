@@ -272,9 +272,8 @@ Partial Public Class OperazioniOrdine
 
             GeneraUrl(Url, True, True, True)
 
-            ' JavaScriptStringEncode keeps quotes in request values from ending the single-quoted
-            ' JavaScript literals.
-            QuestionWindow.ActionOnYes = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url & "&forzaversafaseprec=true") & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');"
+            ' The query goes as it is into the quoted literal, where its GeneraUrl fragments run.
+            QuestionWindow.ActionOnYes = "AjaxExecute('" & Url & "&forzaversafaseprec=true','" & HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');"
 
             Me.Controls.Add(QuestionWindow)
         Catch ex As Exception
@@ -314,7 +313,8 @@ Partial Public Class OperazioniOrdine
 
             GeneraUrl(Url, True, True, False)
 
-            ActionWindow.OnCloseWindow += "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container1")) & "','POST');"
+            ' The query goes as it is into the quoted literal, where its GeneraUrl fragments run.
+            ActionWindow.OnCloseWindow += "AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container1")) & "','POST');"
             Me.Controls.Add(ActionWindow)
 
             Dim ActionKeys As KeyboardButtonsListAction = Nothing

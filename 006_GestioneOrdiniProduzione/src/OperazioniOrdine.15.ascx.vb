@@ -306,7 +306,7 @@ Partial Public Class OperazioniOrdine
             ObjInputControl.Value = "torna"
         End If
 
-        ObjInputControl.Attributes.Add("onclick", "DeActivateActionKeyList('windowqtaagg');DeActivateFunctionKeyList('windowqtaagg');AjaxExecute('" & HttpUtility.JavaScriptStringEncode(StUrl) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowqtaagg');")
+        ObjInputControl.Attributes.Add("onclick", "DeActivateActionKeyList('windowqtaagg');DeActivateFunctionKeyList('windowqtaagg');AjaxExecute('" & StUrl & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowqtaagg');")
         ObjTableCell.Controls.Add(ObjInputControl)
 
         '' bottone di Conferma
@@ -434,7 +434,7 @@ Partial Public Class OperazioniOrdine
             url &= "&quantitanonrecuperata=" & Request("quantitanonrecuperata")
 
             GeneraUrl(url, True, True, True)
-            ObjHTMLElement.InnerHtml = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
+            ObjHTMLElement.InnerHtml = "AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
 
             Me.Controls.Add(ObjHTMLElement)
 

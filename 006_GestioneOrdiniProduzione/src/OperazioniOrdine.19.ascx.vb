@@ -346,7 +346,7 @@ Partial Public Class OperazioniOrdine
             GeneraUrl(Str, True, True, False)
 
             'close action
-            wdWindow.OnCloseWindow += "DeActivateActionKeyList('windowprelievoperproduzioneconbarcode');DeActivateFunctionKeyList('toolwindowprelievoperproduzioneconbarcode');AjaxExecute('" + System.Web.HttpUtility.JavaScriptStringEncode(Str & "&confermato=chiusuraprelievi") + "','" + System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") + "','POST');"
+            wdWindow.OnCloseWindow += "DeActivateActionKeyList('windowprelievoperproduzioneconbarcode');DeActivateFunctionKeyList('toolwindowprelievoperproduzioneconbarcode');AjaxExecute('" + Str + "&confermato=chiusuraprelievi','" + System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") + "','POST');"
 
             'focus
             wdWindow.AttivaFocus = Me.ClientID & "_TextBarCode"

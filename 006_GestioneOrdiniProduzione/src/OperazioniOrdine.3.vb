@@ -236,9 +236,8 @@ Partial Public Class OperazioniOrdine
             If (Request("provenienza") & "").Trim <> "" AndAlso (Request("provenienza") & "").Trim = "GestioneCommessa" Then
                 Script.InnerHtml = Utility.CreaScriptCambioTab("default.aspx?" & Url & "&modalitascheda=visualizza", "")
             Else
-                ' JavaScriptStringEncode keeps the URL from breaking out of the single-quoted
-                ' JavaScript string.
-                Script.InnerHtml = "window.location.href='default.aspx?" & HttpUtility.JavaScriptStringEncode(Url & "&modalitascheda=modifica") & "';"
+                ' The query goes as it is into the quoted literal, where its GeneraUrl fragments run.
+                Script.InnerHtml = "window.location.href='default.aspx?" & Url & "&modalitascheda=modifica';"
             End If
             Me.Controls.Add(Script)
         Catch ex As Exception
@@ -303,7 +302,7 @@ Partial Public Class OperazioniOrdine
             Url &= "&chiaveordine=" & chiaveordine
             Url &= "&tab=dettagli"
             GeneraUrl(Url, False, False, False)
-            Script.InnerHtml = "window.location.href='default.aspx?" & HttpUtility.JavaScriptStringEncode(Url & "&modalitascheda=modifica") & "';"
+            Script.InnerHtml = "window.location.href='default.aspx?" & Url & "&modalitascheda=modifica';"
             Me.Controls.Add(Script)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -486,7 +485,7 @@ Partial Public Class OperazioniOrdine
                 Url &= "&chiaveordine=" & RigaInserita
                 Url &= "&tab=dettagli"
                 GeneraUrl(Url, False, False, False)
-                Script.InnerHtml = "window.location.href='default.aspx?" & HttpUtility.JavaScriptStringEncode(Url & "&modalitascheda=modifica") & "';"
+                Script.InnerHtml = "window.location.href='default.aspx?" & Url & "&modalitascheda=modifica';"
                 Me.Controls.Add(Script)
             Else
                 VaiSchedaOrdine("")
@@ -535,8 +534,8 @@ Partial Public Class OperazioniOrdine
                 Url &= "&chiavefase=" & Fase.Chiave
                 GeneraUrl(Url, False, True, False)
                 ' Posts the release action for that phase to page 2 and renders the result
-                ' into container2.
-                Script.InnerHtml = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
+                ' into container2; the query goes as it is, its GeneraUrl fragments run.
+                Script.InnerHtml = "AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
                 Me.Controls.Add(Script)
             End If
         Catch ex As Exception
@@ -569,7 +568,7 @@ Partial Public Class OperazioniOrdine
                 ' The names passed to DeActivateActionKeyList and DeActivateFunctionKeyList
                 ' must match the ids given to the two KeyboardManager instances below.
                 Window.OnCloseWindow &= "DeActivateActionKeyList('windowrilasciaordine');DeActivateFunctionKeyList('toolwindowrilasciaordine');" & _
-                "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container1") & "") & "','POST');"
+                "AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container1") & "") & "','POST');"
             Else
                 Dim Url As String = "app=" & Request("app")
                 Url &= "&page=" & 6
@@ -577,7 +576,7 @@ Partial Public Class OperazioniOrdine
                 Url &= "&chiaveordine=" & Request("chiaveordine")
                 GeneraUrl(Url, True, True, False)
                 Window.OnCloseWindow &= "DeActivateActionKeyList('windowrilasciaordine');DeActivateFunctionKeyList('toolwindowrilasciaordine');" & _
-                "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container1") & "") & "','POST');"
+                "AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container1") & "") & "','POST');"
             End If
 
             Me.Controls.Add(Window)

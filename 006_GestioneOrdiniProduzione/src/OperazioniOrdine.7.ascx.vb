@@ -151,7 +151,6 @@ Partial Public Class OperazioniOrdine
                 UrlChiudi &= "&chiaverilevazione=" & Request.Item("chiaverilevazione")
 
                 Me.GeneraUrl(UrlChiudi, True, True, False)
-                UrlChiudi = HttpUtility.JavaScriptStringEncode(UrlChiudi)
 
                 ' This is appended after the key-list deactivation, so both run when the window
                 ' closes.
@@ -254,11 +253,8 @@ Partial Public Class OperazioniOrdine
             '21/12/2022 #8321
             url &= "&azioneorigine=" & Request.Item("azioneorigine")
 
+            ' The query goes as it is into the quoted literal, where its GeneraUrl fragments run.
             Me.GeneraUrl(url, True, True, False)
-            ' Escaping happens here, before the lines below append client-side fragments. Each
-            ' fragment closes the string with ' + expr + ' and reopens it, and escaping afterwards
-            ' would turn those quotes into literal text.
-            url = HttpUtility.JavaScriptStringEncode(url)
 
             'AGGIUNGO TUTTI I DATI DELLA PAGINA
             url &= "&datarilevazioneini=' + PadLeftNumber($('" & Me.ClientID & "_SelDataRilevazioneIni_Anno').value, 4) + PadLeftNumber($('" & Me.ClientID & "_SelDataRilevazioneIni_Mese').value, 2) + PadLeftNumber($('" & Me.ClientID & "_SelDataRilevazioneIni_Giorno').value, 2) +'"

@@ -371,9 +371,9 @@ Partial Public Class OperazioniOrdine
             Parametri &= "&chiaverilevazione=" & chiaveril
             Parametri &= "&chiaveordine=" & programma.ChiaveOrdine
             Me.GeneraUrl(Parametri, True, True, False)
-            ' Both values are JavaScript-encoded because they sit inside single-quoted string
-            ' literals in the generated script.
-            ScriptGenerate.InnerHtml = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Parametri) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
+            ' The query goes as it is into the quoted literal, where its GeneraUrl fragments run;
+            ' the container is encoded.
+            ScriptGenerate.InnerHtml = "AjaxExecute('" & Parametri & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
             Me.Controls.Add(ScriptGenerate)
 
 

@@ -40,11 +40,11 @@ Public Class OrdiniSchedaModificaTests
     End Function
 
     ' Order Numero with its storage phase subject to recordings (as the phase window posts it) and a recording of 40 pieces on
-    ' it: the order's and the recording's keys.
-    Private Shared Function OrdineRilevato(Numero As String) As Integer()
+    ' it, Scarti of them defective: the order's and the recording's keys.
+    Private Shared Function OrdineRilevato(Numero As String, Optional Scarti As Integer = 0) As Integer()
         Dim K = CInt(Versamenti("Ordine", Numero)), F = CInt(Versamenti("Fase", K, "FSTK")), Oggi = Today.ToString("yyyyMMdd")
         Operazioni(App & "2&azione=modificafaseproduzione&confermato=true&chiaveordine=" & K & "&chiavefase=" & F & "&codicefase=FSTK&quantita=100&datainizio=" & Oggi & "&datafine=" & Oggi & "&sequenza=20&impiantoprevisto=PRESSA1&soggettarilevazione=true&operazioneesterna=false&magazzinoprelievo=&magazzinoversamento=MAGT1&istruzioni=")
-        Return {K, CInt(Versamenti("Rilevazione", K, F, 40, 0))}
+        Return {K, CInt(Versamenti("Rilevazione", K, F, 40, Scarti))}
     End Function
 
     <Fact>

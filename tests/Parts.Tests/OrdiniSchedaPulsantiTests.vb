@@ -2,7 +2,8 @@
 ' GeneraUrl fragments run in the browser), so the windows' own buttons run and do their job: the header toolbar's order edit,
 ' references, product description and descriptions' realignment; the notes tab's new note, its edit and delete; the
 ' presses-moulds-compounds tab's press of a new combination, combination delete, notes, alert level, default parameters, and its
-' parameters' edit and delete.
+' parameters' edit and delete. The windows that reload the card or the list do it with their GeneraUrl fragments run: the deposits,
+' additional quantities, forced deposit, order (new, copy, line change), recording, release and barcode picking windows.
 Public Class OrdiniSchedaPulsantiTests
     Implements IDisposable
     Private ReadOnly Base As New OrdiniSchedaModificaTests
@@ -11,7 +12,8 @@ Public Class OrdiniSchedaPulsantiTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Sql("DELETE FROM dt_ordprz_ref WHERE CODEREFPROD='REF-PUL'") : Sql("DELETE FROM dt_ordprz_note WHERE NOTA LIKE 'Nota pulsanti%'")
         Sql("DELETE FROM dt_ordprz_prstme_note WHERE NOTA='Controllare le bave'") : Sql("DELETE FROM pw_accessi_mod WHERE MODULO='VISUALIZZASTAMPIPRESSEMESCOLE'")
-        Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE='ABILITACORREZIONI'")
+        Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE IN ('ABILITACORREZIONI', 'ABILITAQTAAGG', 'ABILITACOPIAORDINE', 'PROGRAMMAPRODSINGOLAGIORNATA', 'ABILITAPRELIEVOBARCODE')")
+        Sql("DELETE FROM an_prz_linee WHERE CODICE='LTS2'")
         Sql("DELETE FROM an_prod_detsta WHERE CODICEPRODOTTO='STM-PM1'") : Sql("DELETE FROM an_tipostampo WHERE CODICE='TSPM'")
         If Macchine IsNot Nothing Then Macchine.Dispose()
         Base.Dispose()
@@ -30,7 +32,10 @@ Public Class OrdiniSchedaPulsantiTests
 
     ' Order Numero (100 pieces on the storage phase) and its card's tab Nome in edit mode, as the card draws it.
     Private Shared Function Tab(Numero As String, Nome As String) As String
-        Return Scheda(CStr(Da(Of OrdiniSchedaModificaTests)("TabInModifica", CInt(Da(Of OrdiniVersamentiTests)("Ordine", Numero)), Nome)))
+        Return Tab(CInt(Da(Of OrdiniVersamentiTests)("Ordine", Numero)), Nome)
+    End Function
+    Private Shared Function Tab(K As Integer, Nome As String) As String
+        Return Scheda(CStr(Da(Of OrdiniSchedaModificaTests)("TabInModifica", K, Nome)))
     End Function
     Private Shared Function Ordine(Numero As String) As Integer
         Return CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordprz WHERE NUMEROORDINE=?", Numero))
@@ -83,17 +88,117 @@ Public Class OrdiniSchedaPulsantiTests
         Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_note WHERE CHIAVEORDINE=?", Ordine("990085"))) = 0, Finestra & Html & Log())
     End Sub
 
+    ' What the close of window Id, drawn in Html, sends: its onClose script run as a click.
+    Private Shared Function Chiudi(Html As String, Id As String) As String
+        Dim Script = Regex.Match(Html, "new Window\('" & Id & "'.*?onClose: function\(\) \{(.*?)(win\.unsetAlertOnClose|RemoveAjaxContainerChild)").Groups(1).Value
+        Return Clic(Html & "<a id=""Chiusura_" & Id & """ onclick=""" & HttpUtility.HtmlAttributeEncode(Script) & """></a>", "Chiusura_" & Id)
+    End Function
+    Private Shared Sub Abilita(Funzione As String)
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneOrdiniProduzione', ?, 'true')", Funzione)
+    End Sub
+    ' Order Numero with its storage phase subject to recordings and a recording of 40 pieces (Scarti of them defective), and the
+    ' query of its card's details tab in edit mode: the recording's key.
+    Private Shared Function Rilevato(Numero As String, Scarti As Integer, ByRef Dettagli As String) As Integer
+        Dim KR = CType(Da(Of OrdiniSchedaModificaTests)("OrdineRilevato", Numero, Scarti), Integer())
+        Dettagli = CStr(Da(Of OrdiniSchedaModificaTests)("TabInModifica", KR(0), "dettagli"))
+        Return KR(1)
+    End Function
+
     ' With corrections enabled, a declared recording's deposits window, closed, reloads the card, whose script loads its details tab.
     <Fact>
     Public Sub DepositsWindowClosedReloadsTheCard()
-        Dim KR = CType(Da(Of OrdiniSchedaModificaTests)("OrdineRilevato", "990097"), Integer()), R = KR(1)
-        Dim Dettagli = CStr(Da(Of OrdiniSchedaModificaTests)("TabInModifica", KR(0), "dettagli"))
+        Dim Dettagli = "", R = Rilevato("990097", 0, Dettagli)
         Operazioni(Clic(Operazioni(Clic(Scheda(Dettagli), {"azione=versaquantita&", "chiaverilevazione=" & R & "&"})), {"azione=versaquantita&", "confermato=true"}))
-        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneOrdiniProduzione', 'ABILITACORREZIONI', 'true')")
+        Abilita("ABILITACORREZIONI")
         Dim Finestra = Operazioni(Clic(Scheda(Dettagli), {"azione=modificaversamenti&", "chiaverilevazione=" & R & "&"}))
-        Dim Chiudi = Regex.Match(Finestra, "new Window\('windowversameti'.*?onClose: function\(\) \{(.*?)win\.unsetAlertOnClose").Groups(1).Value
-        Dim Html = Scheda(Clic(Finestra & "<a id=""Chiudi"" onclick=""" & HttpUtility.HtmlAttributeEncode(Chiudi) & """></a>", "Chiudi"))
+        Dim Html = Scheda(Chiudi(Finestra, "windowversameti"))
         Assert.True(Clic(Html, {"azione=caricatabelladettagli&"}) <> "", Finestra & Html & Log())
+    End Sub
+
+    ' With additional quantities on, the declaration of a recording with defects goes through their window: closed, it reloads the
+    ' card; its back button gives the declaration window again, whose Conferma runs; its Conferma deposits the pieces and the card
+    ' it reloads loads its details tab.
+    <Fact>
+    Public Sub AdditionalQuantitiesWindowDepositsThePieces()
+        Abilita("ABILITAQTAAGG")
+        Dim Dettagli = "", R = Rilevato("990071", 5, Dettagli)
+        Dim Versa = Operazioni(Clic(Scheda(Dettagli), {"azione=versaquantita&", "chiaverilevazione=" & R & "&"}))
+        Dim Finestra = Operazioni(Clic(Versa, {"azione=richiediqtaagg&"}, New Dictionary(Of String, String) From {{"_TextQuantitaVersata", "30"}}))
+        Assert.True(Clic(Scheda(Chiudi(Finestra, "windowqtaagg")), {"azione=caricatabelladettagli&"}) <> "", Finestra & Log())
+        Assert.True(Clic(Operazioni(Clic(Finestra, {"azione=versaquantita&"})), {"azione=richiediqtaagg&"}) <> "", Finestra & Log())
+        Dim Html = Operazioni(Clic(Operazioni(Clic(Finestra, {"azione=richiediqtaagg&", "confermato=true"})), "script"))
+        Assert.True(CDec(Sql("SELECT COALESCE(SUM(QUANTITA), 0) FROM dt_ordprz_vers WHERE CHIAVERILEVAZIONE=?", R)) = 30D, Html & Log())
+        Assert.True(Clic(Scheda(Clic(Html, "script")), {"azione=caricatabelladettagli&"}) <> "", Html & Log())
+    End Sub
+
+    ' With an earlier phase subject to recordings and nothing deposited on it, a declaration asks whether to force it; yes deposits
+    ' the pieces and the card it reloads loads its details tab.
+    <Fact>
+    Public Sub ForcedDepositPastThePreviousPhase()
+        Dim Dettagli = "", R = Rilevato("990072", 0, Dettagli), K = Ordine("990072"), Oggi = Today.ToString("yyyyMMdd")
+        Operazioni("app=GestioneOrdiniProduzione&page=2&azione=aggiungifaseproduzione&confermato=true&chiaveordine=" & K & "&codicefase=FTST&quantita=100&datainizio=" & Oggi & "&datafine=" & Oggi & "&sequenza=10&impiantoprevisto=PRESSA1&soggettarilevazione=true&operazioneesterna=false&magazzinoprelievo=&magazzinoversamento=&istruzioni=")
+        Dim F = CInt(Da(Of OrdiniVersamentiTests)("Fase", K, "FSTK"))
+        Dim Card = Scheda(Clic(Scheda(Dettagli), {"azione=aprivisualizzafase&", "chiavefase=" & F & "&"}, New Dictionary(Of String, String) From {{"_HiddenFasiAperte", ""}, {"_HiddenSpecOpen", ""}}))
+        Dim Domanda = Operazioni(Clic(Operazioni(Clic(Card, {"azione=versaquantita&", "chiaverilevazione=" & R & "&"})), {"azione=versaquantita&", "confermato=true"}))
+        Dim Html = Operazioni(Clic(Domanda, {"forzaversafaseprec=true"}))
+        Assert.True(CDec(Sql("SELECT COALESCE(SUM(QUANTITA), 0) FROM dt_ordprz_vers WHERE CHIAVERILEVAZIONE=?", R)) = 40D, Domanda & Html & Log())
+        Assert.True(Clic(Scheda(Clic(Html, "script")), {"azione=caricatabelladettagli&"}) <> "", Html & Log())
+    End Sub
+
+    ' The order window's outcomes open the order's card, whose script passes it to edit mode: a new order; its copy from the card's
+    ' toolbar; the copy moved to another line from the header's order edit, which makes it anew.
+    <Fact>
+    Public Sub OrderWindowOpensTheOrderInEditMode()
+        Abilita("ABILITACOPIAORDINE")
+        Sql("INSERT INTO an_prz_linee (CODICE, DESCRIZIONE, DITTA) VALUES ('LTS2', 'Linea due', '01')")
+        Dim Apri = Function(Html As String) Scheda(Clic(Scheda(Clic(Html, "script")), {"azione=passamodalitamodifica&"}))
+        Dim Card = Apri(Operazioni("app=GestioneOrdiniProduzione&page=2&azione=inserisciordine&confermato=true&numeroordine=990073&dataordine=20240315&prodotto=PRD-OP1&magazzino=MAGT1&quantita=100&lineaproduzione=LTST&dataconsegnarichiesta=20240405&container1=C1&container2=C2&container3=C3"))
+        Dim Finestra = Operazioni(Clic(Card, {"azione=copiaordine&"}))
+        Card = Apri(Operazioni(Clic(Finestra, {"azione=copiaordine&", "confermato=true"}, New Dictionary(Of String, String) From {{"_TextNumeroOrdine", "990074"}, {"_SelDataConsegnaRichiesta_Giorno", "05"}, {"_SelDataConsegnaRichiesta_Mese", "04"}, {"_SelDataConsegnaRichiesta_Anno", "2027"}})))
+        Assert.True(Ordine("990074") > 0 AndAlso Clic(Card, {"azione=copiaordine&"}) <> "", Finestra & Card & Log())
+        Dim Testata = Scheda(Clic(Scheda(Clic(Scheda(Clic(Card, {"tab=testata&"})), {"azione=caricatabella&"})), {"azione=caricatabellatestata&"}))
+        Finestra = Operazioni(Clic(Testata, {"azione=modificaordine&"}))
+        Card = Apri(Operazioni(Clic(Finestra, {"azione=modificaordine&", "confermato=true"}, New Dictionary(Of String, String) From {{"_RicercaLineaProduzione_Hidden", "LTS2"}})))
+        Assert.True(CStr(Sql("SELECT LINEAPRODUZIONE FROM dt_ordprz WHERE CHIAVE=?", Ordine("990074"))) = "LTS2" AndAlso Clic(Card, {"azione=copiaordine&"}) <> "", Finestra & Card & Log())
+    End Sub
+
+    ' A recording's window: its Conferma saves it and reloads the card; a new recording, added from the program's row, opens it, and
+    ' closed it removes the recording and reloads the card.
+    <Fact>
+    Public Sub RecordingWindowReloadsTheCard()
+        Dim Dettagli = "", R = Rilevato("990077", 0, Dettagli)
+        Dim Html = Operazioni(Clic(Operazioni(Clic(Scheda(Dettagli), {"azione=modificarilevazione&", "chiaverilevazione=" & R & "&"})), {"azione=modificarilevazione&", "confermato=true"}))
+        Assert.True(Html.Contains("ok_modificarilevazione") AndAlso Clic(Scheda(Clic(Html, "script")), {"azione=caricatabelladettagli&"}) <> "", Html & Log())
+        Dim Finestra = Operazioni(Clic(Operazioni(Clic(Scheda(Dettagli), {"azione=inseriscirilevazione&"}, New Dictionary(Of String, String) From {{"_HiddenFasiAperte", ""}, {"_HiddenSpecOpen", ""}})), "script"))
+        Html = Operazioni(Chiudi(Finestra, "windowmodificarilevazione"))
+        Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_ril WHERE CHIAVEORDINE=?", Ordine("990077"))) = 1, Finestra & Html & Log())
+        Assert.True(Clic(Scheda(Clic(Html, "script")), {"azione=caricatabelladettagli&"}) <> "", Html & Log())
+    End Sub
+
+    ' The release window, opened from the card's phase, closed reloads the card; opened from the list's row (single-day planning),
+    ' closed reloads the list with its search.
+    <Fact>
+    Public Sub ReleaseWindowClosedReloadsWhereItCameFrom()
+        Dim Dettagli = "", R = Rilevato("990078", 0, Dettagli), K = Ordine("990078")
+        Dim Finestra = Operazioni(Clic(Scheda(Dettagli), {"azione=rilasciaordine&"}))
+        Assert.True(Clic(Scheda(Chiudi(Finestra, "windowrilasciaordine")), {"azione=caricatabelladettagli&"}) <> "", Finestra & Log())
+        Abilita("PROGRAMMAPRODSINGOLAGIORNATA")
+        Dim Elenco = Function(Query As String) Schermo(New GestioneOrdiniProduzione.RicercaOrdini, Query, CType(Da(Of OrdiniVersamentiTests)("Transito"), StrutturaLogin))
+        Dim Html = Elenco("app=GestioneOrdiniProduzione&page=5&azione=caricatabella&cercalineaproduzione=LTST&container1=C1&container2=C2&container3=C3")
+        Finestra = Operazioni(Clic(Operazioni(Clic(Html, {"azione=rilasciaordinedaelenco&", "chiaveordine=" & K & "&"})), "script"))
+        Html = Elenco(Chiudi(Finestra, "windowrilasciaordine"))
+        Assert.True(Clic(Html, {"azione=rilasciaordinedaelenco&", "chiaveordine=" & K & "&"}) <> "", Finestra & Html & Log())
+    End Sub
+
+    ' With barcode picking on, the bill of materials' barcode picking window, closed, reloads the card on its bill of materials.
+    <Fact>
+    Public Sub BarcodePickingWindowClosedReloadsTheCard()
+        Abilita("ABILITAPRELIEVOBARCODE")
+        Dim K = CInt(Da(Of OrdiniVersamentiTests)("Ordine", "990080"))
+        Da(Of OrdiniVersamentiTests)("Componente", K)
+        Dim Finestra = Operazioni(Clic(Tab(K, "distinta"), {"azione=prelievoperproduzioneconbarcode&"}))
+        Dim Html = Operazioni(Chiudi(Finestra, "windowprelievoperproduzioneconbarcode"))
+        Assert.True(Clic(Scheda(Clic(Html, "script")), {"azione=caricatabelladistinta&"}) <> "", Finestra & Html & Log())
     End Sub
 
     ' Order Numero with a moulding phase (the storage phase FSTK marked so) and the module that shows the presses tab, with the
