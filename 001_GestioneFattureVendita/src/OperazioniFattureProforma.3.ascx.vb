@@ -117,7 +117,7 @@ Partial Public Class OperazioniFattureProforma
     ''' AjaxExecute('...'). Values from the request go through CodificaJs so they cannot end that
     ''' string. If an exception is thrown, Url keeps whatever was appended before it.
     ''' </summary>
-    Private Sub GeneraUrl(ByRef Url As String, ByVal UsaTipoRiga As Boolean, Optional ByVal ChiaveFatturaInTransito As Boolean = True, Optional ByVal ChiaveFattura As Boolean = True)
+    Private Sub GeneraUrl(ByRef Url As String, ByVal UsaTipoRiga As Boolean, Optional ByVal ChiaveFatturaInTransito As Boolean = False, Optional ByVal ChiaveFattura As Boolean = True)
 
         Try
 

@@ -1,4 +1,4 @@
-' A screen's button as the browser runs it: its script run by Jint with the project's own pwnet.js.
+' A screen's button as the browser runs it: its script run by Jint with the site's own scripts (Script/*.js, which every page loads).
 Friend Module Browser
     ' The script that the element whose id ends with Chiave or whose class names it runs on click (or change), or with Chiave "script"
     ' the page's own script, holding Contiene, in Html; the page's inputs keep their values, Valori sets those whose id ends with a key.
@@ -47,7 +47,7 @@ Friend Module Browser
         Return Nothing
     End Function
 
-    ' What Script sends, run with pwnet.js on a page whose inputs hold Campi (Spunte checked), Valori set by the end of their id.
+    ' What Script sends, run with the site's scripts on a page whose inputs hold Campi (Spunte checked), Valori set by the end of their id.
     Private Function Esegui(Html As String, Script As String, Campi As Dictionary(Of String, String), Spunte As HashSet(Of String), Valori As Dictionary(Of String, String)) As List(Of String)
         Dim Inviati As New List(Of String)
         Dim E As New Jint.Engine()
@@ -64,7 +64,7 @@ Friend Module Browser
         For Each Id In Campi.Keys.Concat(Finestre).Distinct.Where(Function(x) Regex.IsMatch(x, "^[A-Za-z_]\w*$"))
             E.Execute("var " & Id & " = document.getElementById('" & Id & "');")
         Next
-        E.Execute(File.ReadAllText(Path.Combine(Repo, "017_PWNET", "src", "Script", "pwnet.js")))
+        For Each F In Directory.GetFiles(Path.Combine(Repo, "017_PWNET", "src", "Script"), "*.js").OrderBy(Function(x) x) : E.Execute(File.ReadAllText(F)) : Next
         E.Execute("AjaxExecute = function (p) { invia(p); }; window.open = function (u) { invia(u); }; var location = window.location = { set href(u) { invia(u); } };")
         Try
             E.Execute("(function () {" & Script & vbLf & "})();")
@@ -72,5 +72,11 @@ Friend Module Browser
             Assert.Fail(Ex.Message & " in " & Script)
         End Try
         Return Inviati.Select(Function(Q) Q.Substring(Q.IndexOf("?"c) + 1)).ToList
+    End Function
+
+    ' What closing window Id (or the first window) drawn in Html sends: its onClose script run as a click, with the win its script made.
+    Function Chiudi(Html As String, Optional Id As String = "\w+") As String
+        Dim Script = Regex.Match(Html, "new Window\('" & Id & "'.*?onClose: function\(\) \{(.*?)\},?\}\);").Groups(1).Value
+        Return Clic(Html & "<a id=""Chiusura"" onclick=""" & HttpUtility.HtmlAttributeEncode("var win = { unsetAlertOnClose: function () { } }; " & Script) & """></a>", "Chiusura")
     End Function
 End Module

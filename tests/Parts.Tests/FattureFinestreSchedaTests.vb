@@ -10,12 +10,6 @@ Partial Public Class FattureFinestreTests
         Return Invia(L, Clic(Html, Chiave, Contiene, Valori), Form)
     End Function
 
-    ' What closing the window in Html posts: its onClose, with the win its script made.
-    Private Shared Function Chiudi(Html As String) As String
-        Dim Corpo = Regex.Match(Html, "onClose: function\(\) \{(.*?)\},?\}\);").Groups(1).Value
-        Return Clic("<a id=""Chiudi"" onclick=""" & HttpUtility.HtmlAttributeEncode("var win = { unsetAlertOnClose: function () { } }; " & Corpo) & """></a>", "Chiudi")
-    End Function
-
     Private Shared Sub PulisciScheda()
         Sql("DELETE s FROM dt_fatven_scad s JOIN dt_fatven_head h ON h.CHIAVE=s.CHIAVEFATTURA WHERE h.INTESTATARIO='CLTSTW'") : Sql("DELETE a FROM dt_fatven_acco a JOIN dt_fatven_head h ON h.CHIAVE=a.CHIAVEFATTURA WHERE h.INTESTATARIO='CLTSTW'")
         Sql("DELETE r FROM dt_fatven_ratris r JOIN dt_fatven_head h ON h.CHIAVE=r.KFATTURA WHERE h.INTESTATARIO='CLTSTW'") : Sql("DELETE a FROM dt_fatven_all a JOIN dt_fatven_head h ON h.CHIAVE=a.CHIAVEFATTURA WHERE h.INTESTATARIO='CLTSTW'")

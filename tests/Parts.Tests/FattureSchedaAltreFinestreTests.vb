@@ -87,12 +87,11 @@ Partial Public Class FattureFinestreTests
             PulisciScheda()
         End Try
     End Sub
-    ' What choosing the row of Codice in the search popup Popup of the field Campo of Html sends: its accept run with the site's search
-    ' script (ricerca.js), the field then holding the row's code.
+    ' What choosing the row of Codice in the search popup Popup of the field Campo of Html sends: its accept run on the page, the field
+    ' then holding the row's code.
     Private Shared Function Scegli(Html As String, Popup As String, Campo As String, Codice As String) As String
         Dim Accetta = HttpUtility.HtmlDecode(Regex.Match(Popup, "ButtonAccept"" OnClick=""([^""]*_" & Campo & "_Hidden&#39;\)\.value=&#39;" & Codice & "&#39;;[^""]*)""").Groups(1).Value)
-        Dim Ricerca = File.ReadAllText(Path.Combine(Repo, "017_PWNET", "src", "Script", "ricerca.js"))
-        Return Browser.Clic(Html & "<a id=""Scelta"" onclick=""" & HttpUtility.HtmlAttributeEncode(Ricerca & vbLf & Accetta) & """></a>", "Scelta", "", New Dictionary(Of String, String) From {{"_" & Campo & "_Hidden", Codice}})
+        Return Browser.Clic(Html & "<a id=""Scelta"" onclick=""" & HttpUtility.HtmlAttributeEncode(Accetta) & """></a>", "Scelta", "", New Dictionary(Of String, String) From {{"_" & Campo & "_Hidden", Codice}})
     End Function
 
     <Fact>

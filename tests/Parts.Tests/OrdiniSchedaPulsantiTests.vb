@@ -88,11 +88,6 @@ Public Class OrdiniSchedaPulsantiTests
         Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_note WHERE CHIAVEORDINE=?", Ordine("990085"))) = 0, Finestra & Html & Log())
     End Sub
 
-    ' What the close of window Id, drawn in Html, sends: its onClose script run as a click.
-    Private Shared Function Chiudi(Html As String, Id As String) As String
-        Dim Script = Regex.Match(Html, "new Window\('" & Id & "'.*?onClose: function\(\) \{(.*?)(win\.unsetAlertOnClose|RemoveAjaxContainerChild)").Groups(1).Value
-        Return Clic(Html & "<a id=""Chiusura_" & Id & """ onclick=""" & HttpUtility.HtmlAttributeEncode(Script) & """></a>", "Chiusura_" & Id)
-    End Function
     Private Shared Sub Abilita(Funzione As String)
         Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneOrdiniProduzione', ?, 'true')", Funzione)
     End Sub
@@ -275,8 +270,8 @@ Public Class OrdiniSchedaPulsantiTests
         Dim Ricerca = Regex.Replace(Regex.Match(HttpUtility.HtmlDecode(Html), "AutoCompleteText\('[^']*RicercaParametro','[^']*','(.*?)',500").Groups(1).Value, "'\+encodeURIComponent\('([^']*)'\)\+'", "$1")
         Dim Proposte = HttpUtility.HtmlDecode(Schermo(New PopUpRicerca.PopupGenerico, "app=PopupRicerca&page=1&azione=autocomplete&valtext=PTEMP" & Ricerca))
         Dim Scelta As New Dictionary(Of String, String) From {{"_RicercaParametro_Hidden", "PTEMP"}, {"_TextValore1", "181"}, {"_TextTolleranza", "2"}}
-        ' The proposal's accept, run on the tab with the site's search script.
-        Dim Accetta = File.ReadAllText(Path.Combine(Repo, "017_PWNET", "src", "Script", "ricerca.js")) & vbLf & Regex.Match(Proposte, "(\$\('[^']*RicercaParametro_Text'\)\.value=[^""]*)""").Groups(1).Value
+        ' The proposal's accept, run on the tab.
+        Dim Accetta = Regex.Match(Proposte, "(\$\('[^']*RicercaParametro_Text'\)\.value=[^""]*)""").Groups(1).Value
         Html = Scheda(Clic(Html & "<a id=""Scelta"" onclick=""" & HttpUtility.HtmlAttributeEncode(Accetta) & """></a>", "Scelta", "", Scelta))
         Html = Scheda(Clic(Html, {"azione2=inserisciparametro&"}, Scelta))
         Assert.True(CInt(Sql(Conta, Ordine("990093"))) = 1, Proposte & Html & Log())
