@@ -384,17 +384,49 @@ Partial Public Class PegasoMobile
         End Try
     End Function
     Public Function updateNote(ByVal note As notaSpesaSync) As Boolean Implements IPegasoMobile.updateNote
-        Try
-            Return True
-        Catch ex As Exception
-            Return False
-        End Try
+        Return salvaNotaSpesa(note, True)
     End Function
     Public Function deleteNote(ByVal note As notaSpesaSync) As Boolean Implements IPegasoMobile.deleteNote
+        Return salvaNotaSpesa(note, False)
+    End Function
+
+    ''' <summary>
+    ''' Toglie le righe della nota (legate come le scrive createNote: noteId = chiave della nota
+    ''' nell'app, userKey), poi aggiorna la testata e inserisce le righe inviate, o elimina la nota.
+    ''' Una nota sconosciuta risponde False.
+    ''' </summary>
+    Private Function salvaNotaSpesa(ByVal note As notaSpesaSync, ByVal Aggiorna As Boolean) As Boolean
+        Dim DBAzienda As New OdbcConnection
+        Dim DBAziendaTran As OdbcTransaction = Nothing
         Try
+            FunzioniWS.InterceptRequest(ctx)
+            DBAzienda.ConnectionString = Login.DBAziendaString
+            DBAzienda.Open()
+            DBAziendaTran = DBAzienda.BeginTransaction
+            Dim h = note.header
+            Dim DBCommand = New OdbcCommand("DELETE FROM dt_notaspesa_rows WHERE noteId = (SELECT userKey FROM dt_notaspesa WHERE id = ?)", DBAzienda, DBAziendaTran)
+            DBCommand.Parameters.AddWithValue("@id", If(h.pwKey, 0))
+            DBCommand.ExecuteNonQuery()
+            DBCommand = New OdbcCommand("DELETE FROM dt_notaspesa WHERE id = ?", DBAzienda, DBAziendaTran)
+            If Aggiorna Then
+                DBCommand.CommandText = "UPDATE dt_notaspesa SET number = ?, date = ?, description = ?, total = ?, user = ?, userKey = ? WHERE id = ?"
+                For Each v As Object In {h.number & "", h.date, h.description & "", h.total, h.user & "", h.key}
+                    DBCommand.Parameters.AddWithValue("@v", v)
+                Next
+            End If
+            DBCommand.Parameters.AddWithValue("@id", If(h.pwKey, 0))
+            If DBCommand.ExecuteNonQuery() <> 1 Then Throw New Exception("er_notaspesa_" & h.pwKey)
+            For Each r In If(Aggiorna AndAlso note.rows IsNot Nothing, note.rows, New List(Of notaSpesaRow))
+                If inserisciRigaNotaSpesa(DBAzienda, DBAziendaTran, r) <= 0 Then Throw New Exception("er_inserisciriganotaspesa")
+            Next
+            DBAziendaTran.Commit()
             Return True
         Catch ex As Exception
+            Log(ex)
+            If DBAziendaTran IsNot Nothing Then DBAziendaTran.Rollback()
             Return False
+        Finally
+            If DBAzienda.State <> ConnectionState.Closed Then DBAzienda.Close()
         End Try
     End Function
 

@@ -1065,7 +1065,7 @@ Partial Public Class FunzioniHR
         NonApprovata
         Approvata
         Richiesto = InAttesa : Inviato = Rilasciata : Rilasciato = InAttesa : Approvato = Approvata : Rifiutato = NonApprovata
-        Requested = InAttesa : Approved = Approvata : Rejected = NonApprovata
+        Requested = Rilasciata : Approved = Approvata : Rejected = NonApprovata
     End Enum
 
     Public Enum TipoPeriodo

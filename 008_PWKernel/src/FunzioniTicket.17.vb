@@ -406,10 +406,10 @@ Partial Public Class FunzioniTicket
             ' ''Archiviare il file
             Dim DocCls As New FunzioniDocumentale(Login)
             Dim OrigUploadedClean As String = If(OriginalUploadedFile, "")
-            ' The extension keeps its dot and the file name drops the folder path. For example,
-            ' "C:\dir\report.pdf" gives ".pdf" and "report.pdf".
+            ' The extension keeps its dot and the file name drops the folder path, with the system's
+            ' separator. For example, "/dir/report.pdf" gives ".pdf" and "report.pdf".
             Dim Estensione As String = OrigUploadedClean.Substring(OrigUploadedClean.LastIndexOf("."), OrigUploadedClean.Length - OrigUploadedClean.LastIndexOf("."))
-            Dim NomeFile As String = OrigUploadedClean.ToString.Substring(OrigUploadedClean.LastIndexOf("\") + 1)
+            Dim NomeFile As String = IO.Path.GetFileName(OrigUploadedClean)
             ' The temporary file path arrives encrypted and is decrypted before it is handed to
             ' SalvaFile.
             Dim FileTemporaneoDecript As String = Utility.DecryptData(FileTemporaneo)

@@ -2191,8 +2191,8 @@ Partial Public Class TelnoVan
 
 	Public Enum LengthVal
 		[Char] = 0
-		Clear = 1
 		Bytes = 2
+		Clear = [Char]
 	End Enum
 
 	Public Enum StatoRecord
