@@ -57,7 +57,11 @@ Friend Module Browser
                                                          End Function))
         E.SetValue("spunta", New Func(Of String, Boolean)(Function(Id) Spunte.Contains(Id)))
         E.SetValue("invia", New Action(Of String)(Sub(U) Inviati.Add(U)))
-        E.Execute("var window = this, navigator = { userAgent: '' }, finestre = {}; var document = { addEventListener: function () { }, getElementById: function (id) { var v = campo(id); return v == null ? finestre[id] || null : { id: id, value: v, checked: spunta(id), style: {} }; } };")
+        ' The page's other elements with an id: each one object, that keeps what scripts set on it and takes children (as a div).
+        Dim Ids = New HashSet(Of String)(Regex.Matches(Html, "\bid=""([^""]+)""").Cast(Of Match).Select(Function(x) x.Groups(1).Value))
+        E.SetValue("haid", New Func(Of String, Boolean)(Function(Id) Ids.Contains(Id)))
+        E.Execute("var window = this, navigator = { userAgent: '' }, finestre = {}, elementi = {}; function elemento(t) { return { tagName: t, style: {}, appendChild: function () { } }; }" &
+                  "var document = { addEventListener: function () { }, createElement: elemento, getElementById: function (id) { var v = campo(id); return v == null ? finestre[id] || elementi[id] || (haid(id) ? (elementi[id] = elemento('div')) : null) : { id: id, value: v, checked: spunta(id), style: {} }; } };")
         ' The page's open windows; as in a browser, the id of an input or of a window names it as a global.
         Dim Finestre = Regex.Matches(Html, "new Window\('(\w+)'").Cast(Of Match).Select(Function(x) x.Groups(1).Value).ToList
         For Each Id In Finestre : E.Execute("finestre['" & Id & "'] = { id: '" & Id & "', win: { close: function () { }, destroy: function () { } } };") : Next
