@@ -171,10 +171,9 @@ Partial Public Class OperazioniFattureProforma
             ' GeneraUrl receives UrlControl ByRef or returns nothing used here. The string passed
             ' to AjaxExecute is whatever UrlControl holds after this call.
             GeneraUrl(UrlControl, False, False, True)
-            ' Both values are inserted into single-quoted JavaScript literals, so they are
-            ' JavaScript-encoded after URL escaping. A quote in "container2" would otherwise end
-            ' the literal early.
-            Scriptblock.InnerHtml = "DeActivateActionKeyList('windowimballiriga');DeActivateFunctionKeyList('toolwindowimballiriga');AjaxExecute('" & HttpUtility.JavaScriptStringEncode(UrlControl) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST','windowimballiriga');"
+            ' Both values are inserted into single-quoted JavaScript literals: "container2" is
+            ' JavaScript-encoded, the URL goes as it is, where its GeneraUrl fragments run.
+            Scriptblock.InnerHtml = "DeActivateActionKeyList('windowimballiriga');DeActivateFunctionKeyList('toolwindowimballiriga');AjaxExecute('" & UrlControl & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST','windowimballiriga');"
             Me.Controls.Add(Scriptblock)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)

@@ -389,11 +389,13 @@ Partial Public Class OperazioniFatture
             ParString &= "&negozio=" & Request("negozio")
             ParString &= "&provvigionenegozio=" & Request("provvigionenegozio")
             ParString &= "&magazzino=" & Request("magazzino")
+            ' The values above are encoded; GeneraUrl's fragments, added after, run in the quoted literal.
+            ParString = System.Web.HttpUtility.JavaScriptStringEncode(ParString)
             GeneraUrl(ParString, True, True, True)
             ' The earlier lot answer is carried forward, so the user is not asked about the lot
             ' again after this question.
-            Window.ActionOnYes = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(ParString & "&confermato=true&confermadistintaesplosa=true&confermatolotto=" & Request("confermatolotto")) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2")) & "") & "','POST');"
-            Window.ActionOnNo = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(ParString & "&confermato=true&confermadistintaesplosa=false&confermatolotto=" & Request("confermatolotto")) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2")) & "") & "','POST');"
+            Window.ActionOnYes = "AjaxExecute('" & ParString & "&confermato=true&confermadistintaesplosa=true&confermatolotto=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("confermatolotto") & "") & "','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2")) & "") & "','POST');"
+            Window.ActionOnNo = "AjaxExecute('" & ParString & "&confermato=true&confermadistintaesplosa=false&confermatolotto=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("confermatolotto") & "") & "','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2")) & "") & "','POST');"
             Me.Controls.Add(Window)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)

@@ -391,8 +391,8 @@ Partial Public Class OperazioniFatture
                 Case "applicapromozioneintransito"
                     GeneraUrl(url, True, True, False)
             End Select
-            ' Both values are encoded to sit inside single-quoted JavaScript literals.
-            ButtonConferma.Attributes.Add("onclick", "DeActivateActionKeyList('windowapplicapromozione');DeActivateFunctionKeyList('toolwindowapplicapromozione');AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowapplicapromozione');")
+            ' The container is encoded; the URL sits as it is in the literal, where its fragments run.
+            ButtonConferma.Attributes.Add("onclick", "DeActivateActionKeyList('windowapplicapromozione');DeActivateFunctionKeyList('toolwindowapplicapromozione');AjaxExecute('" & url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowapplicapromozione');")
             ' urlCheck and urlUnCheck start empty and are attached only after the body builder has
             ' had them.
             ButtonCheckPromo.Attributes.Add("onclick", urlCheck)

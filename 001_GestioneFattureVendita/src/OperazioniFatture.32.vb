@@ -28,9 +28,9 @@ Partial Public Class OperazioniFatture
             ButtonConferma.ID = "ButtonConferma"
             ButtonConferma.Attributes.Add("class", "ButtonGray")
             ' Confirm re-posts the same Url with confermato=true into the container named by
-            ' container2. Both values are JavaScript-encoded because they sit inside
-            ' single-quoted literals.
-            ButtonConferma.Attributes.Add("onclick", "DeActivateActionKeyList('windowsistcontaanal');DeActivateFunctionKeyList('toolwindowsistcontaanal');AjaxExecute('" + System.Web.HttpUtility.JavaScriptStringEncode(Url) + "&confermato=true','" + System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) + "','POST','windowsistcontaanal');")
+            ' container2. The container is JavaScript-encoded; the Url goes as it is into the
+            ' single-quoted literal, where its GeneraUrl fragments run.
+            ButtonConferma.Attributes.Add("onclick", "DeActivateActionKeyList('windowsistcontaanal');DeActivateFunctionKeyList('toolwindowsistcontaanal');AjaxExecute('" + Url + "&confermato=true','" + System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) + "','POST','windowsistcontaanal');")
             ButtonConferma.Value = Language.Translate("conferma", "")
             Cella.Controls.Add(ButtonConferma)
 

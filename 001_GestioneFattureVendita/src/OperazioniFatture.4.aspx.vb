@@ -483,13 +483,13 @@ Partial Class OperazioniFatture
             Pars &= "&azione=" & Request("azione")
             GeneraUrl(Pars, True, False, True)
 
-            ' Values are JavaScript-encoded so that quotes in the container id or the URL cannot
-            ' break out of the string literals in the generated handlers.
+            ' The container is JavaScript-encoded; the query goes as it is into the quoted
+            ' literal, where its GeneraUrl fragments run.
             Dim ContainerScript As String = System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "")
             ' Both answers post back to the same action and differ only in "confermato", so the
             ' handler for that action must check the flag before deleting anything.
-            Win.ActionOnYes = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Pars & "&confermato=true") & "','" & ContainerScript & "','POST');"
-            Win.ActionOnNo = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Pars & "&confermato=false") & "','" & ContainerScript & "','POST');"
+            Win.ActionOnYes = "AjaxExecute('" & Pars & "&confermato=true','" & ContainerScript & "','POST');"
+            Win.ActionOnNo = "AjaxExecute('" & Pars & "&confermato=false','" & ContainerScript & "','POST');"
 
             Me.Controls.Add(Win)
         Catch ex As Exception

@@ -41,9 +41,9 @@ Partial Public Class OperazioniFatture
             ' The note key is validated as a Long before it goes into the callback.
             strParameters += "&chiave=" & Utility.ValidateString(Request("chiavenota") & "", TelnoVan.TelnoVan.MatchType.Long)
 
-            ' Both values end up inside single-quoted JavaScript literals. Encoding escapes quotes
-            ' and backslashes so the values cannot close the literal.
-            Dim jsParameters As String = System.Web.HttpUtility.JavaScriptStringEncode(strParameters)
+            ' Both values end up inside single-quoted JavaScript literals: the container is encoded,
+            ' the query goes as it is, where its GeneraUrl fragments run.
+            Dim jsParameters As String = strParameters
             Dim jsContainer As String = System.Web.HttpUtility.JavaScriptStringEncode(Request("container2"))
 
             ' Both answers post the same parameters and differ only in confermato.

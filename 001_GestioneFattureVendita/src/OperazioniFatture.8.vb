@@ -404,7 +404,7 @@ Partial Public Class OperazioniFatture
             url += "&page=6"
             url += "&azione=caricatabella"
             GeneraUrl(url, , , True)
-            Finestra.ActionOnNo = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
+            Finestra.ActionOnNo = "AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
 
             Me.Controls.Add(Finestra)
 
@@ -442,7 +442,7 @@ Partial Public Class OperazioniFatture
             url += "&page=6"
             url += "&azione=caricatabella"
             GeneraUrl(url, , , True)
-            Finestra.ActionOnNo = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
+            Finestra.ActionOnNo = "AjaxExecute('" & url & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
 
             Me.Controls.Add(Finestra)
 

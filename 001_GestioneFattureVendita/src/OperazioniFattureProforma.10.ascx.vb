@@ -63,9 +63,9 @@ Partial Public Class OperazioniFattureProforma
                 Dim Upload As New FileUpload.FileUpload(Login, "UpLoad", Me.ID, TempFileNoPath)
                 Upload.Width = 300
 
-                ' Every value here is embedded in a single-quoted JavaScript literal, so it is
-                ' encoded first.
-                Dim UrlAllegati As String = EncodeJs(Url)
+                ' Every value here is embedded in a single-quoted JavaScript literal: Url as it is,
+                ' where its GeneraUrl fragments run, the values added here encoded.
+                Dim UrlAllegati As String = Url
                 ' The absolute temporary path goes into the client URL only in encrypted form.
                 UrlAllegati &= "&tempfile=" & EncodeJs(Utility.CryptData(TempFile))
                 ' The quote-plus pieces close the JavaScript string literal, so the client-side
@@ -88,7 +88,7 @@ Partial Public Class OperazioniFattureProforma
                 Dim Upload As New FileUpload.FileUpload(Login, "UpLoad", Me.ID, TempFileNoPath)
                 Upload.Width = 300
 
-                Dim UrlAllegati As String = EncodeJs(Url)
+                Dim UrlAllegati As String = Url
                 UrlAllegati &= "&tempfile=" & EncodeJs(Utility.CryptData(TempFile))
                 UrlAllegati &= "&originaluploadedfile='+ encodeURIComponent(OriginalUploadedFile)+'"
                 Upload.OnUpload = "DeActivateActionKeyList('windowuploaddocumento');DeActivateFunctionKeyList('toolwindowuploaddocumento');AjaxExecute('" & UrlAllegati & "','" & EncodeJs(Request("container2")) & "','POST','windowuploaddocumento')"
@@ -127,9 +127,6 @@ Partial Public Class OperazioniFattureProforma
                 Dim Bottone As New HtmlControls.HtmlInputButton
                 Bottone.ID = "ButtonConferma"
                 Bottone.Attributes.Add("class", "ButtonBlue")
-                ' From here Url holds the JavaScript-encoded form, so it must not be encoded a
-                ' second time.
-                Url = EncodeJs(Url)
                 ' tempfile is passed on as received in the request, already encrypted by the
                 ' upload step, and is not encrypted again.
                 Url &= "&tempfile=" & EncodeJs(Request("tempfile"))
@@ -208,7 +205,7 @@ Partial Public Class OperazioniFattureProforma
             GeneraUrl(Url, True, True, True)
 
             Dim ScriptReload As New HtmlControls.HtmlGenericControl("SCRIPT")
-            ScriptReload.InnerHtml = "AjaxExecute('" & EncodeJs(Url) & "','" & EncodeJs(Request("container2")) & "','POST');"
+            ScriptReload.InnerHtml = "AjaxExecute('" & Url & "','" & EncodeJs(Request("container2")) & "','POST');"
             Me.Controls.Add(ScriptReload)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -364,7 +361,7 @@ Partial Public Class OperazioniFattureProforma
 
                 'Se chiudo la finestra delle scadenze, ricarico l'eventuale tabella di inserimento
                 'dettaglio fatture
-                Window.OnCloseWindow = "DeActivateActionKeyList('windowscadenzefat');DeActivateFunctionKeyList('toolwindowscadenzefat');AjaxExecute('" & EncodeJs(Url) & "','" & EncodeJs(Request("container1")) & "','POST');"
+                Window.OnCloseWindow = "DeActivateActionKeyList('windowscadenzefat');DeActivateFunctionKeyList('toolwindowscadenzefat');AjaxExecute('" & Url & "','" & EncodeJs(Request("container1")) & "','POST');"
             End If
 
             ' The close action is set before the window is added, so a matching total reloads the
@@ -480,7 +477,7 @@ Partial Public Class OperazioniFattureProforma
                 ' GeneraUrl handles.
                 UrlDelete &= "&chiavescadenza=" & Item.Chiave
                 GeneraUrl(UrlDelete, False, False, True)
-                ButtonDelete.Attributes.Add("onclick", "AjaxExecute('" & EncodeJs(UrlDelete) & "','" & EncodeJs(Request("container2")) & "','POST');")
+                ButtonDelete.Attributes.Add("onclick", "AjaxExecute('" & UrlDelete & "','" & EncodeJs(Request("container2")) & "','POST');")
                 Cella.Controls.Add(ButtonDelete)
                 Riga.Cells.Add(Cella)
 
@@ -509,7 +506,7 @@ Partial Public Class OperazioniFattureProforma
                 Titolo = "inserisciscadenzafat"
             End If
 
-            ToolBar.AddButton("AjaxExecute('" & EncodeJs(Url) & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", Titolo)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & Me.ClientID & "_Container4','POST');", "ButtonAdd", Titolo)
 
             Window.Controls.Add(ToolBar)
         Catch ex As Exception

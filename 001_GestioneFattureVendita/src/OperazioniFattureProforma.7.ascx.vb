@@ -429,7 +429,7 @@ Partial Public Class OperazioniFattureProforma
             ' confermato set.
             ParameterList &= "&azione=" & Request("azione")
             GeneraUrl(ParameterList, True, False, True)
-            Dim ParametriScript As String = System.Web.HttpUtility.JavaScriptStringEncode(ParameterList)
+            Dim ParametriScript As String = ParameterList
             Dim ContenitoreScript As String = System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "")
             Window.ActionOnYes = "AjaxExecute('" & ParametriScript & "&confermato=true','" & ContenitoreScript & "','POST');"
             Window.ActionOnNo = "AjaxExecute('" & ParametriScript & "&confermato=false','" & ContenitoreScript & "','POST');"

@@ -71,7 +71,7 @@ Partial Class OperazioniFattureProforma
                 PaginaDiRitorno &= "&azione=caricatabella"
                 Call GeneraUrl(PaginaDiRitorno, True, False, True)
             End If
-            WindowNoteRiga.OnCloseWindow &= "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(PaginaDiRitorno) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
+            WindowNoteRiga.OnCloseWindow &= "AjaxExecute('" & PaginaDiRitorno & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
 
             Me.Controls.Add(WindowNoteRiga)
 
@@ -325,7 +325,7 @@ Partial Class OperazioniFattureProforma
                         chiamata &= "&chiavenota=" & Nota.Chiave
                         ButtonAzioneRiga.Attributes.Add("onclick", "DeActivateActionKeyList('windownoteriga');" &
                                                                "DeActivateFunctionKeyList('toolwindownoteriga');" &
-                                                               "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(chiamata) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windownoteriga');")
+                                                               "AjaxExecute('" & chiamata & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windownoteriga');")
                         DatiCell.Controls.Add(ButtonAzioneRiga)
 
                         ButtonAzioneRiga = New HtmlInputButton
@@ -340,7 +340,7 @@ Partial Class OperazioniFattureProforma
                         chiamata &= "&chiavenota=" & Nota.Chiave
                         ButtonAzioneRiga.Attributes.Add("onclick", "DeActivateActionKeyList('windownoteriga');" &
                                                                "DeActivateFunctionKeyList('toolwindownoteriga');" &
-                                                               "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(chiamata) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windownoteriga');")
+                                                               "AjaxExecute('" & chiamata & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windownoteriga');")
                         DatiCell.Controls.Add(ButtonAzioneRiga)
 
                     End If

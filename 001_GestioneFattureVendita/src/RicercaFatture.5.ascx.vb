@@ -503,10 +503,10 @@ Partial Public Class RicercaFatture
 
             GeneraUrl(HREF, True, True, False, False, True)
             ' One script is shared by every filter dropdown and the search button. It posts the
-            ' showtable action into the container named by container1. JavaScriptStringEncode lets
-            ' both values sit inside the single-quoted literals. Text boxes and pickers have no
+            ' showtable action into the container named by container1; the URL sits as it is in the
+            ' single-quoted literal, where its GeneraUrl fragments run. Text boxes and pickers have no
             ' handler, so their values apply only through the search button.
-            Dim AjaxScript As String = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(HREF & "") & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container1") & "") & "','POST');"
+            Dim AjaxScript As String = "AjaxExecute('" & HREF & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container1") & "") & "','POST');"
             If (Request.Item("sezione") & "").Trim() <> "prefatture" Then
                 If ListaModuliScadenziari.ContainsKey("SCADENZIARIOCLIENTI") AndAlso Boolean.Parse(ListaModuliScadenziari.Item("SCADENZIARIOCLIENTI")) Then
                     'StatoPagamento 

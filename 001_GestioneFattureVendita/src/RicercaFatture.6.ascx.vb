@@ -35,19 +35,19 @@ Partial Public Class RicercaFatture
                 If Ord_Verso.ToLower = "crescente" Then
                     Updt &= "&orddettaglio=" & Colonna
                     Updt &= "&ordverso=decrescente"
-                    MyButton.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Updt) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container1") & "") & "','POST');")
+                    MyButton.Attributes.Add("onclick", "AjaxExecute('" & Updt & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container1") & "") & "','POST');")
                     MyButton.Attributes.Add("class", "ButtonActiveUpArrow")
                 ElseIf Ord_Verso.ToLower = "decrescente" Then
                     Updt &= "&orddettaglio=" & Colonna
                     Updt &= "&ordverso=crescente"
-                    MyButton.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Updt) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container1") & "") & "','POST');")
+                    MyButton.Attributes.Add("onclick", "AjaxExecute('" & Updt & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container1") & "") & "','POST');")
                     MyButton.Attributes.Add("class", "ButtonActiveDownArrow")
                 End If
             Else
                 ' A column not currently sorted starts descending.
                 Updt &= "&orddettaglio=" & Colonna
                 Updt &= "&ordverso=decrescente"
-                MyButton.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Updt) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container1") & "") & "','POST');")
+                MyButton.Attributes.Add("onclick", "AjaxExecute('" & Updt & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container1") & "") & "','POST');")
                 MyButton.Attributes.Add("class", "ButtonNotActiveDownArrow")
             End If
 

@@ -119,7 +119,7 @@ Partial Public Class RicercaFatture
 
                 ' Doppio click per trasmissione a modalità Visualizza o Modifica scheda
                 If ListaFunzioni.ContainsKey("PASSAASCHEDAINMODALITA") = True AndAlso ListaFunzioni.Item("PASSAASCHEDAINMODALITA") = "VISUALIZZA" Then
-                    C2.Attributes.Add("ondblclick", "window.location.href = 'default.aspx?" & System.Web.HttpUtility.JavaScriptStringEncode(Link) & "&modalitascheda=visualizza';")
+                    C2.Attributes.Add("ondblclick", "window.location.href = 'default.aspx?" & Link & "&modalitascheda=visualizza';")
                     flagClick = True
                 ElseIf ListaFunzioni.ContainsKey("PASSAASCHEDAINMODALITA") = True AndAlso ListaFunzioni.Item("PASSAASCHEDAINMODALITA") = "VISUALIZZAINNUOVASCHEDA" Then
                     C2.Attributes.Add("ondblclick", Utility.CreaScriptCambioTab("default.aspx?" & Link & "&modalitascheda=visualizza"))
@@ -129,7 +129,7 @@ Partial Public Class RicercaFatture
                     If CBool(Not Riga.Item("INUSE")) OrElse (CBool(Riga.Item("INUSE")) AndAlso Riga.Item("USERINUSE") & "" = Login.SessionID) Then
                         ' Doppio click per trasmissione a modalità Visualizza o Modifica scheda
                         If ListaFunzioni.ContainsKey("PASSAASCHEDAINMODALITA") = True AndAlso ListaFunzioni.Item("PASSAASCHEDAINMODALITA") = "MODIFICA" Then
-                            C2.Attributes.Add("ondblclick", "window.location.href = 'default.aspx?" & System.Web.HttpUtility.JavaScriptStringEncode(Link) & "&modalitascheda=modifica';")
+                            C2.Attributes.Add("ondblclick", "window.location.href = 'default.aspx?" & Link & "&modalitascheda=modifica';")
                             flagClick = True
                         ElseIf ListaFunzioni.ContainsKey("PASSAASCHEDAINMODALITA") = True AndAlso ListaFunzioni.Item("PASSAASCHEDAINMODALITA") = "MODIFICAINNUOVASCHEDA" Then
                             C2.Attributes.Add("ondblclick", Utility.CreaScriptCambioTab("default.aspx?" & Link & "&modalitascheda=modifica"))
@@ -138,7 +138,7 @@ Partial Public Class RicercaFatture
                     End If
                 End If
                 If Not flagClick Then
-                    C2.Attributes.Add("ondblclick", "window.location.href='default.aspx?" & System.Web.HttpUtility.JavaScriptStringEncode(Link) & "&modalitascheda=visualizza';")
+                    C2.Attributes.Add("ondblclick", "window.location.href='default.aspx?" & Link & "&modalitascheda=visualizza';")
                 End If
 
                 hr.Cells.Add(C2)

@@ -296,7 +296,7 @@ Partial Public Class SchedaFattura
                         querystring &= "&tipofiglio=FATTURAVENDITA"
                         GeneraUrl(querystring, True, True, True, True)
 
-                        btnDeleteCodiceRigaOrdine.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(querystring) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
+                        btnDeleteCodiceRigaOrdine.Attributes.Add("onclick", "AjaxExecute('" & querystring & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
                         firstCell.Controls.Add(btnDeleteCodiceRigaOrdine)
                     End If
 
@@ -583,7 +583,7 @@ Partial Public Class SchedaFattura
                         querystring &= "&tipofiglio=FATTURAVENDITA"
                         GeneraUrl(querystring, True, True, True, True)
 
-                        btnDeleteCodiceRigaOrdine.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(querystring) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
+                        btnDeleteCodiceRigaOrdine.Attributes.Add("onclick", "AjaxExecute('" & querystring & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
                         firstCell.Controls.Add(btnDeleteCodiceRigaOrdine)
                     End If
 
@@ -876,7 +876,7 @@ Partial Public Class SchedaFattura
                             querystring &= "&tipofiglio=COMMESSA"
                             GeneraUrl(querystring, True, True, True, True)
 
-                            btnDeleteCodiceRigaOrdine.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(querystring) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
+                            btnDeleteCodiceRigaOrdine.Attributes.Add("onclick", "AjaxExecute('" & querystring & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
                             firstCell.Controls.Add(btnDeleteCodiceRigaOrdine)
                         End If
                         firstRow.Cells.Add(firstCell)
@@ -1012,7 +1012,7 @@ Partial Public Class SchedaFattura
                         querystring &= "&tipofiglio=FATTURAVENDITA"
                         GeneraUrl(querystring, True, True, True, True)
 
-                        btnDeleteCodiceRigaOrdine.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(querystring) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
+                        btnDeleteCodiceRigaOrdine.Attributes.Add("onclick", "AjaxExecute('" & querystring & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
                         firstCell.Controls.Add(btnDeleteCodiceRigaOrdine)
                     End If
 
@@ -1116,7 +1116,7 @@ Partial Public Class SchedaFattura
                         querystring &= "&tipofiglio=FATTURAVENDITA"
                         GeneraUrl(querystring, True, True, True, True)
 
-                        btnDeleteCodiceRigaOrdine.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(querystring) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
+                        btnDeleteCodiceRigaOrdine.Attributes.Add("onclick", "AjaxExecute('" & querystring & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
                         firstCell.Controls.Add(btnDeleteCodiceRigaOrdine)
                     End If
                     firstRow.Cells.Add(firstCell)
@@ -1408,7 +1408,7 @@ Partial Public Class SchedaFattura
                         querystring &= "&chiavefiglio=" & legame.Codice
                         querystring &= "&tipofiglio=RESOCOMM"
                         GeneraUrl(querystring, True, True, True, True)
-                        btnDeleteCodiceRigaOrdine.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(querystring) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
+                        btnDeleteCodiceRigaOrdine.Attributes.Add("onclick", "AjaxExecute('" & querystring & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
                         firstCell.Controls.Add(btnDeleteCodiceRigaOrdine)
                     End If
                     firstRow.Cells.Add(firstCell)

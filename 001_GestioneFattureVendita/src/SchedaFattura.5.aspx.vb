@@ -179,7 +179,7 @@ Partial Public Class SchedaFattura
                             UrlBottoneEliminaRighe &= "&azione=eliminarighedachiaveddt"
                             UrlBottoneEliminaRighe &= "&chiaveddt=" & ChiaveDDt
                             GeneraUrl(UrlBottoneEliminaRighe, True, True, True, True)
-                            BottoneEliminaRighe.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlBottoneEliminaRighe) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');")
+                            BottoneEliminaRighe.Attributes.Add("onclick", "AjaxExecute('" & UrlBottoneEliminaRighe & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');")
                             TableCell1.Controls.Add(BottoneEliminaRighe)
 
                         ElseIf DatiTestata.AvanzamentoFatturazione = Avanzamento.NoFatturabili Then
@@ -225,7 +225,7 @@ Partial Public Class SchedaFattura
                                     UrlBottoneAggiungiRighe &= "&azione=aggiungirighedachiaveddt"
                                     UrlBottoneAggiungiRighe &= "&chiaveddt=" & ChiaveDDt
                                     GeneraUrl(UrlBottoneAggiungiRighe, True, True, True, True)
-                                    BottoneAggiungiRighe.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlBottoneAggiungiRighe) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');")
+                                    BottoneAggiungiRighe.Attributes.Add("onclick", "AjaxExecute('" & UrlBottoneAggiungiRighe & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');")
                                     TableCell1.Controls.Add(BottoneAggiungiRighe)
                                 End If
                             Else

@@ -168,7 +168,7 @@ Partial Public Class SchedaFattura
                     QueryStringVisualizza &= "&azione=visualizzaallegato"
                     QueryStringVisualizza &= "&chiaveallegato=" & CStr(Allegato.Chiave)
                     GeneraUrl(QueryStringVisualizza, True, True, False, True)
-                    Dim QueryStringVisualizza2 As String = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(QueryStringVisualizza) & "', '" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "', 'POST');"
+                    Dim QueryStringVisualizza2 As String = "AjaxExecute('" & QueryStringVisualizza & "', '" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "', 'POST');"
 
                     ' GENERA BLOCCO
                     CellaTabellaDati.Controls.Add( _

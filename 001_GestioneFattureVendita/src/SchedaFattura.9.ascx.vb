@@ -142,7 +142,7 @@ Partial Public Class SchedaFattura
                     titleButtonModifica = "modifica"
                 End If
 
-                MenuAll.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonModify", titleButtonModifica, ControlliGrafici.CascadeMenu.Direzione.Destra)
+                MenuAll.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonModify", titleButtonModifica, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
                 'EliminaRiga
                 'Parametri fissi 
@@ -162,7 +162,7 @@ Partial Public Class SchedaFattura
                     titleButtonElimina = "elimina"
                 End If
 
-                MenuAll.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonDelete", titleButtonElimina, ControlliGrafici.CascadeMenu.Direzione.Destra)
+                MenuAll.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonDelete", titleButtonElimina, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
                 MenuAll.LinkToControl(buttonDownload, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra, False)
                 Controls.Add(MenuAll)
@@ -331,7 +331,7 @@ Partial Public Class SchedaFattura
                     End If
 
 
-                    toolBarNote.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonAdd", ButtonTitle, KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
+                    toolBarNote.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonAdd", ButtonTitle, KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
 
                 End If
             End If
