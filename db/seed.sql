@@ -131,3 +131,31 @@ INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL,
   SELECT 'PW_NO_CORRISP_PORTALE', 'Portal request without customer', 'EN', 0, '%provenienza%: access request not granted',
   '<p>The VAT number %DISP% of your access request to %provenienza% matches none of our customers: the request was not granted.</p>',
   'pwnet@localhost', '127.0.0.1', 25 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'PW_NO_CORRISP_PORTALE' AND LINGUA = 'EN');
+-- issue 34: the 'system' user whose login (FunzioniPegasoWeb.CaricaLoginSystem) the services' automatic jobs run under: no password, and no
+-- sign-in reaches it (the logins skip CODICE 'system'); the licence check does not exempt it (only the support user 'assistenza' is exempted)
+INSERT IGNORE INTO an_utenti (CODICE, UTENTE, NOME, COGNOME, PASSWORD, DATAPASSWORD, LINGUA, GIORNIVALIDITAPASSWORD, CULTUREINFO, GRUPPOAZIENDE)
+  VALUES ('system', 'system', 'Utente', 'di sistema', '', 0, 'IT', 0, 'it-IT', 'GRP01');
+-- the ticket model (dt_ticket_save, key 1) that a confirmed portal or dashboard access request opens for the company (GestionePegasoWeb
+-- MODELLOTICKETAUTH / MODTICKETAUTHDASH), its topic, its type and its numbering (AC/ + 5 digits)
+INSERT IGNORE INTO an_ticket_argo (CHIAVE, CODICE, DESCRIZIONE, DITTA) VALUES (34, 'ACCPORT', 'Accessi ai portali', '01');
+INSERT IGNORE INTO an_ticket_tipologia (CHIAVE, CODICE, DESCRIZIONE, DITTA) VALUES (34, 'RICHACC', 'Richiesta di accesso', '01');
+INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE) VALUES
+  ('01', 'TICKET', 'A_ACCPORT', 1, 'Prefisso', 'V', 3, 'AC/', ''), ('01', 'TICKET', 'A_ACCPORT', 2, 'Numero', 'N', 5, 'CNTACCPORT', '');
+INSERT IGNORE INTO dt_ticket_save (CHIAVE, NUMERO, STATOTICKET, ARGOMENTO, TIPO, OGGETTO, DESCRIZIONE, DESCRIZIONEMODELLO, UTENTEIMMISSIONE, DITTA)
+  VALUES (1, '', 'NUO', 'ACCPORT', 'RICHACC', 'Richiesta di accesso al portale', 'Richiesta di accesso: verificare il richiedente e approvare o respingere.', 'Richiesta di accesso', 'system', '01');
+INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE)
+  SELECT '01', '', '', 'GestionePegasoWeb', '', F, '1' FROM (SELECT 'MODELLOTICKETAUTH' F UNION ALL SELECT 'MODTICKETAUTHDASH') P
+  WHERE NOT EXISTS (SELECT 1 FROM pw_accessi_fun A WHERE A.PROGRAMMA = 'GestionePegasoWeb' AND A.FUNZIONE = P.F);
+-- the acknowledgement of a confirmed portal or dashboard access request (PW_PRESA_CARICO_PORTALE, in Italian and in English):
+-- %provenienza% is the app, %DISP% the device (a portal's VAT number), %DISPMOD% / %DISPBRAND% its model and brand
+INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL, CORPOMAIL, MAILSENDER, SMTP, SMTPPORT)
+  SELECT 'PW_PRESA_CARICO_PORTALE', 'Richiesta di accesso presa in carico', 'IT', 0, '%provenienza%: richiesta di accesso presa in carico',
+  '<p>La tua richiesta di accesso a %provenienza% per %DISP% (%DISPBRAND% %DISPMOD%) è stata presa in carico: riceverai una e-mail quando sarà approvata.</p>',
+  'pwnet@localhost', '127.0.0.1', 25 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'PW_PRESA_CARICO_PORTALE' AND LINGUA = 'IT');
+INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL, CORPOMAIL, MAILSENDER, SMTP, SMTPPORT)
+  SELECT 'PW_PRESA_CARICO_PORTALE', 'Access request taken in charge', 'EN', 0, '%provenienza%: access request taken in charge',
+  '<p>Your access request to %provenienza% for %DISP% (%DISPBRAND% %DISPMOD%) has been taken in charge: you will receive an e-mail once it is approved.</p>',
+  'pwnet@localhost', '127.0.0.1', 25 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'PW_PRESA_CARICO_PORTALE' AND LINGUA = 'EN');
+-- the company's VAT code (an_aziende.IVA: the rows of a customer with none of its own take it), a seeded 22% code
+INSERT INTO an_assogiva (CODICE, DESCRIZIONE, ALIQUOTA, CODXOMAGGIO, NATURA, DITTA) SELECT '22', 'Iva 22%', 22, '', '', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_assogiva WHERE CODICE = '22');
+UPDATE an_aziende SET IVA = '22' WHERE CODICE = '01' AND COALESCE(IVA, '') = '';
