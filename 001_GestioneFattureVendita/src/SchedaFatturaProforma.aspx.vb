@@ -245,10 +245,9 @@ Partial Public Class SchedaFatturaProforma
                 Else
                     TestoToolTip = "modificatestata"
                 End If
-                ' Both the command and the container2 request value are JavaScript-encoded because
-                ' they are placed inside single-quoted literals of the onclick script. Unencoded
-                ' quotes in the request would break the script.
-                OperationToolBar.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlCommand) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonModify", TestoToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
+                ' The command goes into the single-quoted literal as GeneraUrl builds it (its values
+                ' already encoded, its fragments run in the browser); container2 is encoded here.
+                OperationToolBar.AddButton("AjaxExecute('" & UrlCommand & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonModify", TestoToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
                 ' The command string is rebuilt from scratch for each button, so no parameters
                 ' leak from the previous one.
                 UrlCommand = "app=" & Request("app")
@@ -263,7 +262,7 @@ Partial Public Class SchedaFatturaProforma
                 End If
                 ' This button and the due-date button both use the ChiamaProgramma keyboard
                 ' function, while header editing uses ModificaDati.
-                OperationToolBar.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlCommand) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonPageEdit", TestoToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key, Nothing)
+                OperationToolBar.AddButton("AjaxExecute('" & UrlCommand & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonPageEdit", TestoToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key, Nothing)
 
                 UrlCommand = "app=" & Request("app")
                 UrlCommand &= "&page=10"
@@ -275,7 +274,7 @@ Partial Public Class SchedaFatturaProforma
                 Else
                     TestoToolTip = "gestionescadenzefat"
                 End If
-                OperationToolBar.AddButton("AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(UrlCommand) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonClock", TestoToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
+                OperationToolBar.AddButton("AjaxExecute('" & UrlCommand & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonClock", TestoToolTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
 
             End If
 
