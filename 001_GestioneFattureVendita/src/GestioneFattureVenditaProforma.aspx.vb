@@ -123,7 +123,7 @@ Partial Public Class SchedaFatturaProforma
                 Else
                     TestoMenu = "modifica"
                 End If
-                MenuInserisci.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonModify", TestoMenu, ControlliGrafici.CascadeMenu.Direzione.Destra)
+                MenuInserisci.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonModify", TestoMenu, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
                 Url = "app=" & Request("app")
                 Url += "&page=10"
@@ -136,7 +136,7 @@ Partial Public Class SchedaFatturaProforma
                 Else
                     TestoMenu = "elimina"
                 End If
-                MenuInserisci.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonDelete", TestoMenu, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
+                MenuInserisci.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonDelete", TestoMenu, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                 MenuInserisci.LinkToControl(ButtonDownload, ControlliGrafici.CascadeMenu.MouseButtons.LeftButton, ControlliGrafici.CascadeMenu.Direzione.Destra, False)
                 Me.Controls.Add(MenuInserisci)
 
@@ -299,7 +299,7 @@ Partial Public Class SchedaFatturaProforma
                     End If
                 End If
 
-                ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonAdd", TestoMenu, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');", "ButtonAdd", TestoMenu, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)
 
             End If
 

@@ -61,4 +61,29 @@ Public Class TabelleSeedJobsTests
             Da(Of FattureAltriJobsTests)("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTUREPROFORMA'")
         End Try
     End Sub
+
+    ' The pro-forma card in edit mode, its notes tab: the toolbar's new note window's Conferma stores the note with its creation time,
+    ' and the tab shows it.
+    <Fact>
+    Public Sub ProformaNoteShowsInTheNotesTab()
+        Dim L = CType(Da(Of FattureAltriJobsTests)("LoginAltri"), StrutturaLogin)
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTUREPROFORMA', 'true'), ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCINOTE', 'true'), ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'VISUALIZZATAB_NOTE', 'true')")
+        Try
+            Da(Of FattureAltriJobsTests)("PreparaRigaDDT")
+            Dim K = CInt(Da(Of FattureAltriJobsTests)("NuovaProforma", L, "PFA-3402"))
+            Dim Tab = Function()
+                          Dim H = ProformaSchedaModificaTests.Scheda(L, App & "9&azione=caricatabella&container1=C1&container2=C2&container3=C3&chiavefattura=" & K)
+                          Dim Modifica = Clic(H, {"azione=passamodalitamodifica&"})
+                          If Modifica <> "" Then H = ProformaSchedaModificaTests.Scheda(L, Modifica)
+                          H = ProformaSchedaModificaTests.Scheda(L, Clic(ProformaSchedaModificaTests.Scheda(L, Clic(H, {"tab=note"})), {"azione=caricatabella&"}))
+                          Return ProformaSchedaModificaTests.Scheda(L, Clic(H, {"azione=caricatabellanote&"}))
+                      End Function
+            Dim Finestra = ProformaSchedaModificaTests.Operazioni(L, Clic(Tab(), {"azione=inseriscinotatestataproforma&"}))
+            ProformaSchedaModificaTests.Operazioni(L, Clic(Finestra, {"azione=inseriscinotatestataproforma&", "confermato=true"}, New Dictionary(Of String, String) From {{"_TextNota", "Consegna al magazzino B"}}))
+            Dim Html = Tab()
+            Assert.True(Html.Contains("Consegna al magazzino B"), Regex.Replace(Finestra & Html, "<[^>]+>", " ") & Log())
+        Finally
+            Da(Of FattureAltriJobsTests)("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE IN ('GESTISCIFATTUREPROFORMA', 'GESTISCINOTE', 'VISUALIZZATAB_NOTE')")
+        End Try
+    End Sub
 End Class
