@@ -83,7 +83,40 @@ Public Class TabelleSeedJobsTests
             Dim Html = Tab()
             Assert.True(Html.Contains("Consegna al magazzino B"), Regex.Replace(Finestra & Html, "<[^>]+>", " ") & Log())
         Finally
-            Da(Of FattureAltriJobsTests)("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE IN ('GESTISCIFATTUREPROFORMA', 'GESTISCINOTE', 'VISUALIZZATAB_NOTE')")
+            Da(Of FattureAltriJobsTests)("Pulisci") : Sql("DELETE FROM dt_fatpro_head_note WHERE NOTA='Consegna al magazzino B'")
+            Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE IN ('GESTISCIFATTUREPROFORMA', 'GESTISCINOTE', 'VISUALIZZATAB_NOTE')")
         End Try
+    End Sub
+
+    ' With barcode picking on, the card's bill of materials opens the barcode picking window: a label of the component's lot, scanned,
+    ' is stored as a pending scan the window lists; Conferma books it as a picking; the window opened again closes without error.
+    <Fact>
+    Public Sub BarcodeScanIsStoredConfirmedAndTheWindowClosed()
+        Using New OrdiniSchedaModificaTests
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneOrdiniProduzione', 'ABILITAPRELIEVOBARCODE', 'true')")
+            Sql("INSERT INTO dt_lotti_head (TIPOLOTTO, LOTTOINTERNO, CODICEPRODOTTO, DITTA) VALUES ('P', 'LTB34', 'CMP-OJ1', '01')")
+            Dim Lotto = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_lotti_head WHERE LOTTOINTERNO='LTB34'"))
+            Sql("INSERT INTO dt_lotti_giac (CHIAVETESTATALOTTO, TIPOLOTTO, LOTTOINTERNO, CODICEPRODOTTO, MAGAZZINO, QUANTITADISPONIBILE, DITTA) VALUES (?, 'P', 'LTB34', 'CMP-OJ1', 'MAGT1', 50, '01')", Lotto)
+            Sql("INSERT INTO dt_label (CHIAVE, CODICEPRODOTTO, CHIAVETESTATALOTTO, UM, QUANTITA, QUANTITADISPONIBILE, DITTA) VALUES (99341, 'CMP-OJ1', ?, 'PZ', 10, 10, '01')", Lotto)
+            Try
+                Dim L = CType(Da(Of OrdiniVersamentiTests)("Transito"), StrutturaLogin)
+                Dim Operazioni = Function(Q As String) Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Q, L)
+                Dim K = CInt(Da(Of OrdiniVersamentiTests)("Ordine", "990034"))
+                Dim D = CInt(Da(Of OrdiniVersamentiTests)("Componente", K))
+                Dim Tab = CStr(Da(Of OrdiniSchedaModificaTests)("TabInModifica", K, "distinta"))
+                Dim Distinta = Function() Schermo(New GestioneOrdiniProduzione.SchedaOrdine, Tab, L)
+                Dim Finestra = Operazioni(Clic(Distinta(), {"azione=prelievoperproduzioneconbarcode&"}))
+                Finestra = Operazioni(Clic(Finestra, "_TextBarCode", "", New Dictionary(Of String, String) From {{"_TextBarCode", "99341"}}))
+                Assert.True(CStr(Sql("SELECT GROUP_CONCAT(CONCAT(STATO, ':', QUANTITAPRELEVATA)) FROM dt_lotti_prel_ril WHERE CHIAVEDESTINAZIONE=? AND CHIAVEETICHETTA=99341", D)) = "S:10.000000" AndAlso Finestra.Contains("LTB34"), Regex.Replace(Finestra, "<[^>]+>", " ") & Log())
+                Operazioni(Clic(Finestra, "_ButtonConferma"))
+                Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_lotti_prel_ril WHERE CHIAVEDESTINAZIONE=? AND STATO='' AND CHIAVEPRELIEVO > 0", D)) = 1, Log())
+                Dim Html = Operazioni(Chiudi(Operazioni(Clic(Distinta(), {"azione=prelievoperproduzioneconbarcode&"})), "windowprelievoperproduzioneconbarcode"))
+                Assert.True(Not Html.Contains("er_chiusura") AndAlso Clic(Html, "script") <> "", Html & Log())
+            Finally
+                Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE='ABILITAPRELIEVOBARCODE'")
+                Sql("DELETE FROM dt_lotti_prel_ril WHERE CHIAVEETICHETTA=99341") : Sql("DELETE FROM dt_lotti_prel WHERE CODICEPRODOTTO='CMP-OJ1'") : Sql("DELETE FROM dt_label WHERE CHIAVE=99341")
+                Sql("DELETE FROM dt_lotti_giac WHERE CODICEPRODOTTO='CMP-OJ1'") : Sql("DELETE FROM dt_lotti_head WHERE LOTTOINTERNO='LTB34'")
+            End Try
+        End Using
     End Sub
 End Class
