@@ -52,7 +52,7 @@ Public Class ConfermaAccessoMailTests
     End Sub
 
     ''' <summary>Takes one SMTP session on the listener, answering as a mail server does; returns what the client wrote.</summary>
-    Private Shared Function Ricevi(Server As Sockets.TcpListener) As String
+    Friend Shared Function Ricevi(Server As Sockets.TcpListener) As String
         Using C = Server.AcceptTcpClient(), S = C.GetStream(), L As New IO.StreamReader(S), W As New IO.StreamWriter(S) With {.AutoFlush = True, .NewLine = vbCrLf}
             Dim Testo As New Text.StringBuilder, Dati = False
             W.WriteLine("220 test")
