@@ -50,4 +50,23 @@ Public Class TabelleSeedServiziTests
             Sql("DELETE FROM dt_lotti_head WHERE CHIAVE = ?", L)
         End Try
     End Sub
+
+    ' A profiled web customer (code 34, invoicing) sent with a customer order of the registration kind: the customer is created with
+    ' its financial parameters, its standard account the company's default for customers (pw_contstd_ele) followed by its code.
+    <Fact>
+    Public Sub ProfiledCustomerCreatedWithTheDefaultStandardAccount()
+        Sql("INSERT INTO pw_contstd_ele (TIPOELEMENTO, NAZIONE, LOCAEST, UE, CONTOSTANDARD, DITTA) VALUES ('CLIENTE', '', 0, 0, '1234', '01')")
+        Dim Addr = "{""Code"":1,""Address"":""Via Po 3"",""City"":""Torino"",""Province"":"""",""ZipCode"":""10100"",""Phone"":"""",""Nation"":""IT"",""DeliveryNotes"":""""}"
+        Dim Order = "{""DocumentID"":""W34"",""OrdNumber"":""TSEC34"",""OrdDate"":20261214,""OrdType"":21,""OrdOrig"":0,""OrdCausalType"":0,""References"":"""",""ReferencesDate"":0,""PaymentType"":0," &
+            """Nominee"":{""Code"":""34"",""Name"":""Luca"",""Surname"":""Bianchi"",""TAX_VATNumber"":"""",""Email"":""l@example.com"",""Invoicing"":1,""RecipientCode"":""0000000"",""PecEmail"":"""",""InvoiceAddress"":" & Addr & ",""ShippingAddress"":" & Addr & "}," &
+            """Rows"":[]}"
+        Try
+            Dim R = Send("POST", "eCommerce.svc/SendClientOrder", Order, CommercioTests.ShopHeaders())
+            Assert.True(CStr(Sql("SELECT MAX(CONTOSTANDARD) FROM vl_enti_pfin WHERE CODICE = 'E000000034'") & "") = "1234E000000034", R.Body)
+        Finally
+            For Each T In {"an_enti_indi WHERE ELEMENTO", "an_enti_pfin WHERE ELEMENTO", "an_enti_blk WHERE ELEMENTO", "an_enti WHERE CODICE"} : Sql("DELETE FROM " & T & " = 'E000000034'") : Next
+            Sql("DELETE FROM pw_contstd_ele WHERE CONTOSTANDARD = '1234'")
+            Sql("DELETE FROM ws_request_ec WHERE JSON LIKE '%TSEC34%'")
+        End Try
+    End Sub
 End Class
