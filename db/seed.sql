@@ -137,8 +137,8 @@ INSERT IGNORE INTO an_utenti (CODICE, UTENTE, NOME, COGNOME, PASSWORD, DATAPASSW
   VALUES ('system', 'system', 'Utente', 'di sistema', '', 0, 'IT', 0, 'it-IT', 'GRP01');
 -- the ticket model (dt_ticket_save, key 1) that a confirmed portal or dashboard access request opens for the company (GestionePegasoWeb
 -- MODELLOTICKETAUTH / MODTICKETAUTHDASH), its topic, its type and its numbering (AC/ + 5 digits)
-INSERT IGNORE INTO an_ticket_argo (CHIAVE, CODICE, DESCRIZIONE, DITTA) VALUES (34, 'ACCPORT', 'Accessi ai portali', '01');
-INSERT IGNORE INTO an_ticket_tipologia (CHIAVE, CODICE, DESCRIZIONE, DITTA) VALUES (34, 'RICHACC', 'Richiesta di accesso', '01');
+INSERT INTO an_ticket_argo (CODICE, DESCRIZIONE, DITTA) SELECT 'ACCPORT', 'Accessi ai portali', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_ticket_argo WHERE CODICE = 'ACCPORT');
+INSERT INTO an_ticket_tipologia (CODICE, DESCRIZIONE, DITTA) SELECT 'RICHACC', 'Richiesta di accesso', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_ticket_tipologia WHERE CODICE = 'RICHACC');
 INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE) VALUES
   ('01', 'TICKET', 'A_ACCPORT', 1, 'Prefisso', 'V', 3, 'AC/', ''), ('01', 'TICKET', 'A_ACCPORT', 2, 'Numero', 'N', 5, 'CNTACCPORT', '');
 INSERT IGNORE INTO dt_ticket_save (CHIAVE, NUMERO, STATOTICKET, ARGOMENTO, TIPO, OGGETTO, DESCRIZIONE, DESCRIZIONEMODELLO, UTENTEIMMISSIONE, DITTA)
