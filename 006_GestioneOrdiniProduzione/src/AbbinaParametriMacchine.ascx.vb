@@ -195,7 +195,7 @@ Partial Public Class AssegnaParametriMacchine
                 StampaPDFMessage = "stampapdf"
             End If
 
-            ToolBar.AddButton("AjaxExecute('" & HttpUtility.JavaScriptStringEncode(StampaPDFUrl) & "','" & HttpUtility.JavaScriptStringEncode(Request("container3") & "") & "','POST');", "ButtonFilePdf", StampaPDFMessage, KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & StampaPDFUrl & "','" & HttpUtility.JavaScriptStringEncode(Request("container3") & "") & "','POST');", "ButtonFilePdf", StampaPDFMessage, KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             Window.Controls.Add(ToolBar)
 
@@ -363,7 +363,7 @@ Partial Public Class AssegnaParametriMacchine
                 urlDelete = urlDelete + "&chiavecombinazione=" + ChiaveCombinazione
                 urlDelete = urlDelete + "&chiave=" + CombinazioneParam.Chiave
                 GeneraUrl(urlDelete, True, True, True, True)
-                IconDelete.Attributes.Add("onclick", "DeActivateActionKeyList('windowabbinamentoparametri');DeActivateFunctionKeyList('toolwindowabbinamentoparametri');AjaxExecute('" + HttpUtility.JavaScriptStringEncode(urlDelete) + "','" + HttpUtility.JavaScriptStringEncode(Request("container2") & "") + "','POST','windowabbinamentoparametri');")
+                IconDelete.Attributes.Add("onclick", "DeActivateActionKeyList('windowabbinamentoparametri');DeActivateFunctionKeyList('toolwindowabbinamentoparametri');AjaxExecute('" + urlDelete + "','" + HttpUtility.JavaScriptStringEncode(Request("container2") & "") + "','POST','windowabbinamentoparametri');")
                 Tcell.Controls.Add(IconDelete)
                 TRow.Cells.Add(Tcell)
 
@@ -379,8 +379,8 @@ Partial Public Class AssegnaParametriMacchine
                 url = url + "&chiavecombinazione=" + ChiaveCombinazione
                 url = url + "&chiave=" + CombinazioneParam.Chiave
                 GeneraUrl(url, True, True, True, True)
-                IconModify.Attributes.Add("onclick", "DeActivateActionKeyList('windowabbinamentoparametri');DeActivateFunctionKeyList('toolwindowabbinamentoparametri');AjaxExecute('" + HttpUtility.JavaScriptStringEncode(url) + "','" + HttpUtility.JavaScriptStringEncode(Request("container2") & "") + "','POST','windowabbinamentoparametri');")
-                TRow.Attributes.Add("ondblclick", "DeActivateActionKeyList('windowabbinamentoparametri');DeActivateFunctionKeyList('toolwindowabbinamentoparametri');AjaxExecute('" + HttpUtility.JavaScriptStringEncode(url) + "','" + HttpUtility.JavaScriptStringEncode(Request("container2") & "") + "','POST','windowabbinamentoparametri');")
+                IconModify.Attributes.Add("onclick", "DeActivateActionKeyList('windowabbinamentoparametri');DeActivateFunctionKeyList('toolwindowabbinamentoparametri');AjaxExecute('" + url + "','" + HttpUtility.JavaScriptStringEncode(Request("container2") & "") + "','POST','windowabbinamentoparametri');")
+                TRow.Attributes.Add("ondblclick", "DeActivateActionKeyList('windowabbinamentoparametri');DeActivateFunctionKeyList('toolwindowabbinamentoparametri');AjaxExecute('" + url + "','" + HttpUtility.JavaScriptStringEncode(Request("container2") & "") + "','POST','windowabbinamentoparametri');")
                 Tcell.Controls.Add(IconModify)
                 TRow.Cells.Add(Tcell)
 

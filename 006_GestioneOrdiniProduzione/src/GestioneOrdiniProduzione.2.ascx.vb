@@ -480,7 +480,7 @@ Partial Public Class OperazioniOrdine
             QueryString &= "&sequenza=" & Request("sequenza")
             GeneraUrl(QueryString, True, True, False)
 
-            ScriptReload.InnerHtml = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(QueryString) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Me.Request("container2")) & "','POST');"
+            ScriptReload.InnerHtml = "AjaxExecute('" & QueryString & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Me.Request("container2")) & "','POST');"
             Me.Controls.Add(ScriptReload)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)

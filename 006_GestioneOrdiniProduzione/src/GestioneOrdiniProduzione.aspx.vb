@@ -240,7 +240,7 @@ Partial Public Class OperazioniOrdine
             End If
 
             'creo il pulsante
-            _Toolbar.AddButton("DeActivateActionKeyList('windowordinicontolavorodafase');DeActivateFunctionKeyList('toolwindowordinicontolavorodafase');AjaxExecute('" + System.Web.HttpUtility.JavaScriptStringEncode(Actions & "") + "','" + System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") + "','POST','windowordinicontolavorodafase');", "ButtonProductDeposit", Value, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.NONE, Nothing)
+            _Toolbar.AddButton("DeActivateActionKeyList('windowordinicontolavorodafase');DeActivateFunctionKeyList('toolwindowordinicontolavorodafase');AjaxExecute('" + Actions + "','" + System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") + "','POST','windowordinicontolavorodafase');", "ButtonProductDeposit", Value, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.NONE, Nothing)
 
             Window.Controls.Add(_Toolbar)
         Catch ex As Exception

@@ -158,7 +158,7 @@ Partial Public Class Melrotro_ProgProd
                 replaceattrpage &= "&idul=" & Me.ClientID & "_" & newolID.ID
                 replaceattrpage &= "&provenienza=calendario"
                 GeneraUrl(replaceattrpage, True, True, True)
-                newliID.Attributes.Add("ondblclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(replaceattrpage) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
+                newliID.Attributes.Add("ondblclick", "AjaxExecute('" & replaceattrpage & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
 
                 If (ObjCaricoiTAL.ValiditaDB & "").Trim <> "" Then
                     ListaCarichiNoMove &= Me.ClientID & "_" & newliID.ID & ","

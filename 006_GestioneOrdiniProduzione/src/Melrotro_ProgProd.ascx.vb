@@ -423,7 +423,7 @@ Partial Public Class Melrotro_ProgProd
                     url &= "&idul=" & Request("idul")
 
                     GeneraUrl(url, True, True, True)
-                    scriptelm.InnerHtml &= "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
+                    scriptelm.InnerHtml &= "AjaxExecute('" & url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
                     Me.Controls.Add(scriptelm)
 
                 ElseIf (Request("vaia") & "").Trim = "suddividiordine" Then
@@ -441,7 +441,7 @@ Partial Public Class Melrotro_ProgProd
                     url &= "&idul=" & Request("idul")
 
                     GeneraUrl(url, True, True, True)
-                    scriptelm.InnerHtml &= "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
+                    scriptelm.InnerHtml &= "AjaxExecute('" & url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
                     Me.Controls.Add(scriptelm)
 
                 End If

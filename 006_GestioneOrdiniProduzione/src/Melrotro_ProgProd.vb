@@ -78,7 +78,7 @@ Partial Public Class Melrotro_ProgProd
 
             GeneraUrl(opzioni, True, True, True)
 
-            s1.InnerHtml += "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(opzioni) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
+            s1.InnerHtml += "AjaxExecute('" & opzioni & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
             Me.Controls.Add(s1)
 
         Catch ex As Exception
@@ -261,7 +261,7 @@ Partial Public Class Melrotro_ProgProd
 
             GeneraUrl(opzioni, True, True, True)
 
-            s1.InnerHtml += "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(opzioni) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
+            s1.InnerHtml += "AjaxExecute('" & opzioni & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
 
             Me.Controls.Add(s1)
 

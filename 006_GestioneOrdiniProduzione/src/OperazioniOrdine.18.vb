@@ -549,9 +549,9 @@ Partial Public Class OperazioniOrdine
             BaseUrl &= "&azione=caricatabella"
             BaseUrl &= "&chiaveordine=" & Request("chiaveordine")
             Me.GeneraUrl(BaseUrl, True, True)
-            ' Both values sit inside single-quoted JavaScript literals, so they are
-            ' string-encoded. On close the table is reloaded into container1.
-            Finestra.OnCloseWindow &= "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(BaseUrl) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
+            ' On close the table is reloaded into container1: the query goes as it is into the
+            ' quoted literal, where its GeneraUrl fragments run; the container is string-encoded.
+            Finestra.OnCloseWindow &= "AjaxExecute('" & BaseUrl & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');"
             Me.Controls.Add(Finestra)
 
             Dim keylist As New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction()

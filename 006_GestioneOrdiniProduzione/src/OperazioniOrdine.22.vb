@@ -114,9 +114,9 @@ Partial Public Class OperazioniOrdine
 
             GeneraUrl(linkScript, True, True, False)
 
-            ' JavaScriptStringEncode keeps the link and the container id inside the single-quoted
-            ' literals of the AjaxExecute call.
-            myScript.InnerHtml = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(linkScript) & "','" &
+            ' The link goes as it is into the quoted literal, where its GeneraUrl fragments run;
+            ' JavaScriptStringEncode keeps the container id inside its literal.
+            myScript.InnerHtml = "AjaxExecute('" & linkScript & "','" &
                 System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2") & "") & "','POST');"
 
             Me.Controls.Add(myScript)

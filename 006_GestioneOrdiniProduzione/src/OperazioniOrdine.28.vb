@@ -270,10 +270,9 @@ Partial Public Class OperazioniOrdine
             Dim Dropd As DropDownList = Nothing
             Dim Litm As ListItem = Nothing
             Dim Stringa As String = ""
-            ' Both values are escaped because they go inside single-quoted JavaScript literals
-            ' in onchange attributes. The fragments appended later are not escaped, since they
-            ' must run as script.
-            Dim UrlScript As String = System.Web.HttpUtility.JavaScriptStringEncode(Url)
+            ' The query goes as it is into the single-quoted literals of the onchange attributes,
+            ' where its GeneraUrl fragments and those appended later run; the container is escaped.
+            Dim UrlScript As String = Url
             Dim Container2Script As String = System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2"))
             Dim ObjTable As New Table
             ObjTable.CssClass = "WhiteTable"

@@ -53,9 +53,9 @@ Partial Public Class OperazioniOrdine
             UrlAjax &= "&format=xls"
             UrlAjax &= "&operazioneorigine=" & Request("azione")
             GeneraUrl(UrlAjax, False, False, False)
-            ' The URL sits inside a single-quoted JavaScript literal, so it is encoded for that
-            ' context here.
-            MyScript.InnerHtml &= "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(UrlAjax) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST',null,false);"
+            ' The URL goes as it is into the single-quoted JavaScript literal, where its GeneraUrl
+            ' fragments run.
+            MyScript.InnerHtml &= "AjaxExecute('" & UrlAjax & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST',null,false);"
             Me.Controls.Add(MyScript)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -554,7 +554,7 @@ Partial Public Class OperazioniOrdine
             UrlAjax &= "&format=xls"
             UrlAjax &= "&operazioneorigine=" & Request("azione")
             GeneraUrl(UrlAjax, False, False, False)
-            MyScript.InnerHtml &= "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(UrlAjax) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST',null,false);"
+            MyScript.InnerHtml &= "AjaxExecute('" & UrlAjax & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST',null,false);"
             Me.Controls.Add(MyScript)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)

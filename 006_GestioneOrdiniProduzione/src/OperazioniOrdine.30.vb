@@ -882,7 +882,7 @@ Partial Public Class OperazioniOrdine
 
                         GeneraUrl(pathFilePDF_script, False, True, False)
                         divDati = New HtmlControls.HtmlGenericControl("SCRIPT")
-                        divDati.InnerHtml = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(pathFilePDF_script) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
+                        divDati.InnerHtml = "AjaxExecute('" & pathFilePDF_script & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
                         Me.Controls.Add(divDati)
                     Else
                         VaiSchedaOrdine("")

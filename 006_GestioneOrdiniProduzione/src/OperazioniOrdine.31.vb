@@ -428,7 +428,7 @@ Partial Public Class OperazioniOrdine
                 GeneraUrl(Url, False, False, False)
 
                 Dim MyScript2 As New System.Web.UI.HtmlControls.HtmlGenericControl("script")
-                MyScript2.InnerHtml = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url & "") & "', '" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "', 'POST');"
+                MyScript2.InnerHtml = "AjaxExecute('" & Url & "', '" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "', 'POST');"
                 Me.Controls.Add(MyScript2)
             Else
                 VaiGestioneMES("ok_modificacoda")
@@ -447,7 +447,7 @@ Partial Public Class OperazioniOrdine
                 GeneraUrl(Url, False, False, False)
 
                 Dim MyScript2 As New System.Web.UI.HtmlControls.HtmlGenericControl("script")
-                MyScript2.InnerHtml = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url & "") & "', '" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "', 'POST');"
+                MyScript2.InnerHtml = "AjaxExecute('" & Url & "', '" & HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "', 'POST');"
                 Me.Controls.Add(MyScript2)
             Else
                 VaiGestioneMES("er_modificacoda")

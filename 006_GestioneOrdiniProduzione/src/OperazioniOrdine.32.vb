@@ -479,10 +479,10 @@ Partial Public Class OperazioniOrdine
             ' The confirm button turns off the window's action and function keys, then posts Url
             ' with "&confermato=true" appended into the container named by Request("container2").
             ' Url must already contain a query string. For example, "page.aspx?op=1" becomes
-            ' "page.aspx?op=1&confermato=true". Both values go through JavaScriptStringEncode, so
-            ' they stay inside their single-quoted script literals, and a missing container2
-            ' becomes an empty string.
-            ButtonAction.Attributes.Add("onclick", "DeActivateActionKeyList('" & "windowvarfasi" & "');DeActivateFunctionKeyList('toolwindowvarfasi');AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "&confermato=true','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','" & "windowvarfasi" & "');")
+            ' "page.aspx?op=1&confermato=true". Url goes as it is into its single-quoted literal,
+            ' where its fragments run; container2 goes through JavaScriptStringEncode, and a
+            ' missing one becomes an empty string.
+            ButtonAction.Attributes.Add("onclick", "DeActivateActionKeyList('" & "windowvarfasi" & "');DeActivateFunctionKeyList('toolwindowvarfasi');AjaxExecute('" & Url & "&confermato=true','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','" & "windowvarfasi" & "');")
             If Language.ContainsKey("conferma") Then
                 ButtonAction.Value = Language("conferma")
             Else

@@ -318,16 +318,16 @@ Partial Public Class OperazioniOrdine
                 UrlAzione &= "&modwindow=visualizza"
                 ClasseButton = "ButtonRefresh"
             End If
-            ' Both values go inside single-quoted JavaScript string literals in the onclick.
-            ' They are encoded so that quotes and backslashes cannot end the literal early.
+            ' The query goes as it is into the quoted literal of the onclick, where its GeneraUrl
+            ' fragments run; the container is encoded so that quotes cannot end the literal early.
             Dim Container2Script As String = Global.System.Web.HttpUtility.JavaScriptStringEncode(Request("container2"))
-            ToolBar.AddButton("DeActivateActionKeyList('windowgestionecoda');DeActivateFunctionKeyList('toolwindowgestionecoda');AjaxExecute('" & Global.System.Web.HttpUtility.JavaScriptStringEncode(Url & UrlAzione) & "','" & Container2Script & "','POST','windowgestionecoda');", ClasseButton, TitleButton, Nothing, Nothing)
+            ToolBar.AddButton("DeActivateActionKeyList('windowgestionecoda');DeActivateFunctionKeyList('toolwindowgestionecoda');AjaxExecute('" & Url & UrlAzione & "','" & Container2Script & "','POST','windowgestionecoda');", ClasseButton, TitleButton, Nothing, Nothing)
 
 
             ' The button that deletes completed orders exists only in modifica mode.
             If If(Request("modwindow"), "").Trim = "modifica" Then
                 If Language.ContainsKey("eliminacompletati") Then TitleButton = Language("eliminacompletati") Else TitleButton = "eliminacompletati"
-                ToolBar.AddButton("DeActivateActionKeyList('windowgestionecoda');DeActivateFunctionKeyList('toolwindowgestionecoda');AjaxExecute('" & Global.System.Web.HttpUtility.JavaScriptStringEncode(Url & "&azione=eliminacompletati&fromwindow=true") & "','" & Container2Script & "','POST','windowgestionecoda');", "ButtonDelete", TitleButton, Nothing, Nothing)
+                ToolBar.AddButton("DeActivateActionKeyList('windowgestionecoda');DeActivateFunctionKeyList('toolwindowgestionecoda');AjaxExecute('" & Url & "&azione=eliminacompletati&fromwindow=true','" & Container2Script & "','POST','windowgestionecoda');", "ButtonDelete", TitleButton, Nothing, Nothing)
             End If
 
             Window.Controls.Add(ToolBar)

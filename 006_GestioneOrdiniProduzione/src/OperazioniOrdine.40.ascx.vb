@@ -145,7 +145,7 @@ Partial Public Class OperazioniOrdine
                 Url &= "&azione=" & Request("azionenext")
                 Url &= "&keyordini=" & Request("keyordini")
                 GeneraUrl(Url, True, True, False)
-                sc.InnerHtml = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Url) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
+                sc.InnerHtml = "AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
                 Me.Controls.Add(sc)
             Else
                 VaiRicercaOrdine("")
@@ -251,11 +251,9 @@ Partial Public Class OperazioniOrdine
             Url &= "&page=" & Request("page")
             Url &= "&azione=" & Request("azione")
             Url &= "&keyordini=" & Request("keyordini")
+            ' The query goes as it is into the handlers' quoted literals, where its GeneraUrl
+            ' fragments and the dropdowns' ones appended after run.
             GeneraUrl(Url, True, True, False)
-            ' Encoded here, before the dropdown handlers append their fragments. Those fragments
-            ' close the JavaScript string literal to splice in encodeURIComponent of the dropdown
-            ' value, and encoding after them would escape those quotes.
-            Url = HttpUtility.JavaScriptStringEncode(Url)
 
             ' Url is passed ByRef and comes back with both find parameters appended, so the
             ' handlers later built from it also post the current format and printer. ObjOrdinePrz

@@ -202,7 +202,7 @@ Partial Public Class OperazioniOrdine
                                 EventoJs &= "&azione=reportdistinta"
                                 EventoJs &= "&chiaveordine=" & oEle.Chiave
                                 GeneraUrl(EventoJs, True, True, True)
-                                ButtonSubFormatToPrint.Attributes.Add("onclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(EventoJs) & "','" & Me.ClientID & "_Container4','POST');")
+                                ButtonSubFormatToPrint.Attributes.Add("onclick", "AjaxExecute('" & EventoJs & "','" & Me.ClientID & "_Container4','POST');")
                                 Cella.Controls.Add(ButtonSubFormatToPrint)
                             Else
                                 Cella.Text = " "

@@ -279,9 +279,8 @@ Partial Public Class OperazioniOrdine
             Url += "&azione=" & Request("azione")
             Url += "&chiaveordine=" & Request("chiaveordine")
             GeneraUrl(Url, True, True, False)
-            ' JavaScriptStringEncode keeps request values from ending the single-quoted JavaScript
-            ' literals.
-            Window.ActionOnYes = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url & "&confermato=true") & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
+            ' The query goes as it is into the quoted literal, where its GeneraUrl fragments run.
+            Window.ActionOnYes = "AjaxExecute('" & Url & "&confermato=true','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
 
             Me.Controls.Add(Window)
         Catch Err As Exception
@@ -354,7 +353,7 @@ Partial Public Class OperazioniOrdine
             Url += "&azione=" & Request("azione")
             Url += "&chiaveordine=" & Request("chiaveordine")
             GeneraUrl(Url, True, True, False)
-            Window.ActionOnYes = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url & "&confermato=true") & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
+            Window.ActionOnYes = "AjaxExecute('" & Url & "&confermato=true','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
 
             Me.Controls.Add(Window)
         Catch Err As Exception

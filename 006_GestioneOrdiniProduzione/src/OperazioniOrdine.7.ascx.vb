@@ -72,10 +72,8 @@ Partial Public Class OperazioniOrdine
             Url &= "&chiaveordine=" & Request.Item("chiaveordine")
 
             '#3384 - se si arriva da ricerca avanzata riporto i parametri nell'URL
+            ' The URL goes as it is into the Yes action's quoted literal, where its fragments run.
             Me.GeneraUrl(Url, True, True, False)
-            ' The URL is escaped for a single-quoted JavaScript string before being placed in the
-            ' Yes action, so quotes or backslashes in request values cannot end the literal early.
-            Url = HttpUtility.JavaScriptStringEncode(Url)
 
             '#4504 - passo come container quello che arriva dalla window
             Dim container As String

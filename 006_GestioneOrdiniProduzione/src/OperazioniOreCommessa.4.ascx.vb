@@ -142,7 +142,7 @@ Partial Class OperazioniOreCommessa
                 ' Changing the employee reloads the window through AJAX with cambiodip=N. That way
                 ' only row N has its work centre reset to the new default. The key lists are
                 ' turned off before the window is replaced.
-                DettagliCtrl.OnChangeValue = "DeActivateActionKeyList('windowlavorazione');DeActivateFunctionKeyList('toolwindowlavorazione');AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url & "&cambiodip=" & IndiceRiga) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2") & "")) & "','POST','windowlavorazione');"
+                DettagliCtrl.OnChangeValue = "DeActivateActionKeyList('windowlavorazione');DeActivateFunctionKeyList('toolwindowlavorazione');AjaxExecute('" & Url & "&cambiodip=" & IndiceRiga & "','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2") & "")) & "','POST','windowlavorazione');"
                 TableCellCtrl.Controls.Add(DettagliCtrl)
                 TableRow.Cells.Add(TableCellCtrl)
 
@@ -303,9 +303,9 @@ Partial Class OperazioniOreCommessa
                 PulsanteCtrl = New HtmlInputButton
                 PulsanteCtrl.Attributes.Add("class", "ButtonAdd")
                 ' The add-row button posts azione2=aggiungiriga back to the same URL.
-                ' JavaScriptStringEncode keeps the URL and container id from breaking out of the
-                ' quoted script strings.
-                PulsanteCtrl.Attributes.Add("onclick", "DeActivateActionKeyList('windowlavorazione');DeActivateFunctionKeyList('toolwindowlavorazione');AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url & "&azione2=aggiungiriga") & "','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2") & "")) & "','POST','windowlavorazione');")
+                ' The URL goes as it is into its quoted script string, where its GeneraUrl fragments
+                ' run; JavaScriptStringEncode keeps the container id inside its own.
+                PulsanteCtrl.Attributes.Add("onclick", "DeActivateActionKeyList('windowlavorazione');DeActivateFunctionKeyList('toolwindowlavorazione');AjaxExecute('" & Url & "&azione2=aggiungiriga','" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Request("container2") & "")) & "','POST','windowlavorazione');")
                 TableCellCtrl.Controls.Add(PulsanteCtrl)
                 TableRow.Cells.Add(TableCellCtrl)
                 PulsanteCtrl = New HtmlInputButton

@@ -237,7 +237,7 @@ Partial Public Class SchedaOrdine
                                         Else
                                             ToolTip = "prelieviperproduzione"
                                         End If
-                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
+                                        CascadeMenu.AddButton("AjaxExecute('" & Url & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                                     End If
                                 Else
                                     If ParametriControlloQualita.Tracciabilita Then
@@ -272,7 +272,7 @@ Partial Public Class SchedaOrdine
                                     Else
                                         ToolTip = "modificacomponentedistintaordine"
                                     End If
-                                    CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonModify", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
+                                    CascadeMenu.AddButton("AjaxExecute('" & Url & "','" & Contenitore & "','POST');", "ButtonModify", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
 
                                     Url = "app=" & Request("app")
                                     Url &= "&page=2"
@@ -284,7 +284,7 @@ Partial Public Class SchedaOrdine
                                     Else
                                         ToolTip = "eliminacomponentedistinta"
                                     End If
-                                    CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonDelete", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
+                                    CascadeMenu.AddButton("AjaxExecute('" & Url & "','" & Contenitore & "','POST');", "ButtonDelete", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                                 End If
                             Else
                                 If ParametriControlloQualita.Tracciabilita Then
@@ -315,7 +315,7 @@ Partial Public Class SchedaOrdine
                                 Else
                                     ToolTip = "gestionecambiolottocomponentihtp"
                                 End If
-                                CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonSearchEdit", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
+                                CascadeMenu.AddButton("AjaxExecute('" & Url & "','" & Contenitore & "','POST');", "ButtonSearchEdit", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                             End If
 
                             If Not Componente.SaldaRigaDistinta Then
@@ -329,7 +329,7 @@ Partial Public Class SchedaOrdine
                                 Else
                                     ToolTip = "saldacomponentedistinta"
                                 End If
-                                CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonTick", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
+                                CascadeMenu.AddButton("AjaxExecute('" & Url & "','" & Contenitore & "','POST');", "ButtonTick", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                             Else
                                 Url = "app=" & Request("app")
                                 Url &= "&page=2"
@@ -341,7 +341,7 @@ Partial Public Class SchedaOrdine
                                 Else
                                     ToolTip = "riapricomponentedistinta"
                                 End If
-                                CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonRestore", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
+                                CascadeMenu.AddButton("AjaxExecute('" & Url & "','" & Contenitore & "','POST');", "ButtonRestore", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                             End If
                         Else
                             If Not Componente.SaldaRigaDistinta Then
@@ -371,7 +371,7 @@ Partial Public Class SchedaOrdine
                                         Else
                                             ToolTip = "prelieviperproduzione"
                                         End If
-                                        CascadeMenu.AddButton("AjaxExecute('" & CodificaScript(Url) & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
+                                        CascadeMenu.AddButton("AjaxExecute('" & Url & "','" & Contenitore & "','POST');", "ButtonPackageUp", ToolTip, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
                                     End If
                                 Else
                                     If ParametriControlloQualita.Tracciabilita Then

@@ -107,9 +107,9 @@ Partial Public Class ProgrammazioneProduzione
             CurrUrl = CurrUrl & "&page=" & Uri.EscapeDataString(Request.Item("page") & "")
             CurrUrl &= "&azione=caricatabella"
             GeneraUrl(CurrUrl, True, True, True)
-            ' The URL and container are JavaScript-encoded because they sit inside single-quoted
-            ' literals. Changing the plant reloads the table into container1.
-            myPopUpRicerca.OnChangeValue = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(CurrUrl) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container1")) & "','POST');"
+            ' The URL goes as it is into its single-quoted literal, where its GeneraUrl fragment runs;
+            ' the container is JavaScript-encoded. Changing the plant reloads the table into container1.
+            myPopUpRicerca.OnChangeValue = "AjaxExecute('" & CurrUrl & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container1")) & "','POST');"
 
             myRowCell.Controls.Add(myPopUpRicerca)
             myRow.Cells.Add(myRowCell)
@@ -163,7 +163,7 @@ Partial Public Class ProgrammazioneProduzione
                 CurrUrl = CurrUrl & "&giorno=" & DataSelezionata.AddMonths(-1).Day
             End If
             GeneraUrl(CurrUrl, True, False, True)
-            myButton.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(CurrUrl) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container1")) & "','POST',null,false);")
+            myButton.Attributes.Add("onclick", "AjaxExecute('" & CurrUrl & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container1")) & "','POST',null,false);")
 
             myRowCell.Controls.Add(myButton)
 
@@ -201,7 +201,7 @@ Partial Public Class ProgrammazioneProduzione
                 CurrUrl = CurrUrl & "&giorno=" & DataSelezionata.AddMonths(1).Day
             End If
             GeneraUrl(CurrUrl, True, False, True)
-            myButton.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(CurrUrl) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container1")) & "','POST',null,false);")
+            myButton.Attributes.Add("onclick", "AjaxExecute('" & CurrUrl & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container1")) & "','POST',null,false);")
 
             myRowCell.Controls.Add(myButton)
 
@@ -295,7 +295,7 @@ Partial Public Class ProgrammazioneProduzione
                 GeneraUrl(CurrUrl, True, True, True)
                 ' The expired-schedule details load into container2, not container1 like the
                 ' calendar reloads.
-                Dim js As String = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(CurrUrl) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');"
+                Dim js As String = "AjaxExecute('" & CurrUrl & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');"
 
                 myRow = New TableRow
                 myRowCell = New TableCell

@@ -120,9 +120,9 @@ Partial Public Class ProgrammazioneProduzione
                 Url = Url & "&datainizio=" & DataGiorno.ToString("yyyyMMdd")
                 Url = Url & "&datafine=" & DataGiorno.ToString("yyyyMMdd")
                 GeneraUrl(Url, True, True, True)
-                ' Both arguments are JavaScript-string-encoded because they sit inside single
-                ' quotes in the handler.
-                CellaNumero.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');")
+                ' The URL goes as it is into its single quotes in the handler, where its GeneraUrl
+                ' fragment runs; the container is JavaScript-string-encoded.
+                CellaNumero.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');")
             End If
             Riga.Cells.Add(CellaNumero)
 
@@ -262,7 +262,7 @@ Partial Public Class ProgrammazioneProduzione
                 Url = Url & "&azione=" & "modifcacaricoprodsim"
                 Url = Url & "&chiavecarico=" & Carico.Chiave
                 GeneraUrl(Url, True, True, True)
-                LiCarico.Attributes.Add("ondblclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');")
+                LiCarico.Attributes.Add("ondblclick", "AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');")
                 UlDrag.Controls.Add(LiCarico)
                 ' The date part and the seconds are dropped; only hour and minute carry over to
                 ' the next load.
@@ -360,8 +360,8 @@ Partial Public Class ProgrammazioneProduzione
             Url = Url & "&azione=" & Request("azione")
             GeneraUrl(Url, True, True, True)
             ' Yes re-posts the same azione with confermato=true; No and closing the window do
-            ' nothing. The Url is encoded before the suffix is appended.
-            QuestionWindow.ActionOnYes = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "&confermato=true','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
+            ' nothing. The Url goes as it is, with the suffix appended.
+            QuestionWindow.ActionOnYes = "AjaxExecute('" & Url & "&confermato=true','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
             QuestionWindow.ActionOnNo = ""
             QuestionWindow.OnCloseWindow = ""
             Me.Controls.Add(QuestionWindow)
@@ -436,7 +436,7 @@ Partial Public Class ProgrammazioneProduzione
             Url = Url & "&page=" & Request("page")
             Url = Url & "&azione=" & Request("azione")
             GeneraUrl(Url, True, True, True)
-            QuestionWindow.ActionOnYes = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "&confermato=true','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
+            QuestionWindow.ActionOnYes = "AjaxExecute('" & Url & "&confermato=true','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');"
             QuestionWindow.ActionOnNo = ""
             QuestionWindow.OnCloseWindow = ""
             Me.Controls.Add(QuestionWindow)

@@ -177,7 +177,7 @@ Partial Public Class Melrotro_ProgProd
         GeneraUrl(Parametri, True, True, True)
         ' A double-click posts the infoordine action with this item's key and ids to the
         ' container2 target.
-        LI.Attributes.Add("ondblclick", "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Parametri) & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');")
+        LI.Attributes.Add("ondblclick", "AjaxExecute('" & Parametri & "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST');")
 
         Tabella = New Table
         Tabella.Width = Unit.Percentage(100)

@@ -144,9 +144,9 @@ Partial Public Class SchedaOrdine
                     Url = Url & "&azione=" & "visualizzapause"
                     Url = Url & "&chiaverilevazione=" & rilevazione.Chiave
                     Me.GeneraUrl(Url, True, True, False, True)
-                    ' Both values are encoded because they sit inside single-quoted JavaScript
-                    ' strings in the onclick attribute.
-                    Bottone.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
+                    ' The query goes as it is into its single-quoted string in the onclick, where
+                    ' its GeneraUrl fragments run; the container is encoded.
+                    Bottone.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');")
                     ' If no translation exists, the key itself is used as the tooltip.
                     If Language.ContainsKey("visualizzapause") = True Then
                         Bottone.Attributes.Add("title", Language("visualizzapause"))
@@ -212,7 +212,7 @@ Partial Public Class SchedaOrdine
                 Me.GeneraUrl(Url, True, True, False, True)
                 ' The target id joins this control's ClientID with the program key, so each
                 ' program's defect details load into their own container.
-                BottoneDiffettosita.Attributes.Add("onclick", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url) & "','" & Me.ClientID & "_ContainerDifettosita_" & ProgrammaProd.Chiave & "' ,'POST');")
+                BottoneDiffettosita.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & Me.ClientID & "_ContainerDifettosita_" & ProgrammaProd.Chiave & "' ,'POST');")
                 If Language.ContainsKey("infodifettosita") = True Then
                     BottoneDiffettosita.Attributes.Add("title", Language("infodifettosita"))
                 Else

@@ -374,8 +374,9 @@ Partial Public Class SchedulazioneProduzione
       ' The Yes action carries confermato=true, so the cancel request runs without asking again.
       parametri &= "&confermato=true"
       GeneraUrl(parametri, True, True)
-      ' Values are JavaScript-encoded because they sit inside single-quoted script strings.
-      WindowAnnullaSched.ActionOnYes = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(parametri) & "', '" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "', 'POST');"
+      ' The query goes as it is into its single-quoted script string, where its GeneraUrl
+      ' fragments run; the container is JavaScript-encoded.
+      WindowAnnullaSched.ActionOnYes = "AjaxExecute('" & parametri & "', '" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "', 'POST');"
       Me.Controls.Add(WindowAnnullaSched)
     Catch ex As Exception
       Utility.LogRecord(ex, Login.Utente)

@@ -613,10 +613,10 @@ Partial Public Class OperazioniOrdine
                 Values &= "&cercagiorno=" & Request("cercagiorno")
                 Values &= "&stampatoetich=" & 0
                 GeneraUrl(Values, True, True, False)
-                ' Both values sit inside single-quoted JavaScript literals, so they are
-                ' JavaScript-encoded. The window's action and function keys are disabled
-                ' before the Ajax post starts.
-                Bottone.Attributes.Add("onclick", "DeActivateActionKeyList('windowvisualizzacaricoprod');DeActivateFunctionKeyList('toolwindowvisualizzacaricoprod');AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Values) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowvisualizzacaricoprod');")
+                ' The query goes as it is into its single-quoted literal, where its GeneraUrl
+                ' fragments run; the container is JavaScript-encoded. The window's action and
+                ' function keys are disabled before the Ajax post starts.
+                Bottone.Attributes.Add("onclick", "DeActivateActionKeyList('windowvisualizzacaricoprod');DeActivateFunctionKeyList('toolwindowvisualizzacaricoprod');AjaxExecute('" & Values & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowvisualizzacaricoprod');")
                 Cell.Controls.Add(Bottone)
             Else
                 Cell.Text = "&nbsp;"

@@ -150,13 +150,13 @@ Partial Public Class OperazioniOrdine
         Cella.Controls.Add(Input)
 
         ' When copying, a product change posts the window back to Url into container2 so the
-        ' copy options below are rebuilt. Both values are JS-encoded because they sit inside
-        ' single-quoted script literals.
+        ' copy options below are rebuilt. Url goes as it is into its single-quoted literal, where
+        ' its fragments run; the container is JS-encoded.
         If (Request.Item("azione") & "").Trim = "copiaordine" Then
           '' Operazione specifica anzichè cancellare il documento
           Input.OnChangeValue = "DeActivateActionKeyList('windowdatitestataordine');" +
                                 "DeActivateFunctionKeyList('toolwindowdatitestataordine');" +
-                                "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url & "") & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2") & "") & "','POST','windowdatitestataordine');"
+                                "AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2") & "") & "','POST','windowdatitestataordine');"
         End If
       ElseIf OrdineProduzione.Chiave > 0 Then
         Cella.Text = OrdineProduzione.CodiceProdotto & " - " & OrdineProduzione.DescProd
