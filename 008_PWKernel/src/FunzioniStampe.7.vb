@@ -63,8 +63,8 @@ Partial Public Class FunzioniStampe
         TavolaProdotto = 18
         DistintaOrdineProduzione = 19
         Vuoto = Generico
-        Generica = Generico : NESSUNO = Generico : Etichetta = Generico : EtichettaInfinity = Generico : DDTFornitore = DDTFor : Ddt_Fornitore = DDTFor : DDT_FORNITORE_IN_ENTRATA = DDTFor
-        ProduzioneInterna = Produzione : PRODUZIONE_INTERNA = Produzione : Etichette = Produzione : EtichettaProdotto = Produzione : EtichettaTestata = Produzione : EtichettaVersamento = Produzione : ProvaElettrica = Produzione
+        Generica = Generico : NESSUNO = Generico : EtichettaInfinity = Generico : DDTFornitore = DDTFor : Ddt_Fornitore = DDTFor : DDT_FORNITORE_IN_ENTRATA = DDTFor
+        ProduzioneInterna = Produzione : PRODUZIONE_INTERNA = Produzione : Etichetta = Produzione : Etichette = Produzione : EtichettaProdotto = Produzione : EtichettaTestata = Produzione : EtichettaVersamento = Produzione : ProvaElettrica = Produzione
         EtichettatraceProduzione = Produzione : EtichettatricePrimaria = Produzione : ETICHETTE_VERSAMENTI_PRODUZIONE = Produzione : ETICHETTE_LOTTO_PRODUZIONE_FORNITORE = Produzione : DatiRiferimentoEtich = Produzione
         OrdineProduzione = OrdProduz : ORDINE_DI_PRODUZIONE = OrdProduz : FoglioDiLavoroOrdini = OrdProduz : TipoDocumento = OrdProduz : OrdineTerzista = OrdTerz : ORDINE_TERZISTA = OrdTerz : Terzista = OrdTerz
         OrdineAcquisto = OrdAcq : ORDINE_DI_ACQUISTO = OrdAcq : ALLESTIMENTO = DocAllestimento : DDT_CLIENTE_ENTRATA = DocDDTVen : DocOrdCli = DocOrdTer : Documento_Ordine_Ricezione = DocOrdTer : Ubicazione = Ubicazioni

@@ -44,13 +44,13 @@ Public Class ScriptFrammenti006Tests
         Assert.True(CInt(Sql("SELECT ORDINE FROM dt_prz_imp_queue WHERE KPRGPRZ=?", P)) = 7, Finestra & Html & Log())
     End Sub
 
-    ' Two generic label configurations (the window's rows read those), on formats of a label program that queues its jobs; the
+    ' A generic and a production label configuration (the window lists both), on formats of a label program that queues its jobs; the
     ' list's label print opens the window, a format chosen reloads it on that format, and its Conferma queues the label on it.
     <Fact>
     Public Sub LabelWindowConfirmsAfterAFormatChange()
         For Each F In {"FMT33A", "FMT33B"}
             Sql("INSERT INTO an_formatifoglio (CODICE, DESCRIZIONE, SOFTWARE, DITTA) VALUES (?, 'Etichetta ordine', 6, '01')", F)
-            Schermo(New GestioneEtichette.OperazioniEtichette, "app=GestioneEtichette&page=2&container2=C2&azione=aggiungiconfig&confermato=true&tipologia=0&stampante=PRT-F33&copie=1&formato=" & F)
+            Schermo(New GestioneEtichette.OperazioniEtichette, "app=GestioneEtichette&page=2&container2=C2&azione=aggiungiconfig&confermato=true&tipologia=" & If(F = "FMT33B", 2, 0) & "&stampante=PRT-F33&copie=1&formato=" & F)
         Next
         Dim K = Ordine("990034")
         Dim Elenco = Schermo(New GestioneOrdiniProduzione.RicercaOrdini, "app=GestioneOrdiniProduzione&page=5&azione=caricatabella&cercalineaproduzione=LTST&cercanumeroordine=990034&modalitaetich=stampaetich&container1=C1&container2=C2&container3=C3")
