@@ -41,6 +41,9 @@ done
 # fastcgi-mono-server4 serves the ASP.NET application; nginx passes every request to it
 pkill -f "fastcgi-mono-server4.*$SITE" 2>/dev/null || true
 nohup fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:9000 /printlog=False >"$ROOT/LOG/fastcgi.log" 2>&1 &
+# the logistics warehouse's order intake that eCommerce.svc posts to (TRASGO_URL of web.config): stubs/Trasgo's stand-in
+pkill -f "Trasgo.exe $SITE/web.config" 2>/dev/null && sleep 1 || true
+nohup mono stubs/Trasgo/bin/"$CONFIG"/Trasgo.exe "$SITE/web.config" >"$ROOT/LOG/trasgo.log" 2>&1 &
 # Mono's WCF host dies on a POST/PUT/DELETE with no body unless its content type is a raw one; it answers no PATCH,
 # which goes to it as a POST carrying the verb in X-HTTP-Method-Override (004's UriRoute selector reads it)
 sed 's/\$content_type/$pwnet_ct/; s/\$request_method/$pwnet_method/' /etc/nginx/fastcgi_params >/etc/nginx/pwnet_fastcgi_params

@@ -54,13 +54,15 @@ Partial Public Class eCommerce
         Username = S("ECOMMERCE_USER") : Password = S("ECOMMERCE_PASSWORD") : SharedSecret = S("ECOMMERCE_SHAREDSECRET")
         UrlNuovoOrdineTrasgo = S("TRASGO_URL") : UserTrasgo = S("TRASGO_USER") : PassTrasgo = S("TRASGO_PASSWORD")
         reverseHashClieDef = New Dictionary(Of String, TelnoVanWS.eCommerce.OrderType)
-        For Each T As TelnoVanWS.eCommerce.OrderType In [Enum].GetValues(GetType(TelnoVanWS.eCommerce.OrderType))
-            Dim C As String = S("ECOMMERCE_CLIEDEF_" & T.ToString)
+        ' every name of a type is read: the rebuilt names that alias a type (AddClientDisabil) and its own
+        For Each N As String In [Enum].GetNames(GetType(TelnoVanWS.eCommerce.OrderType))
+            Dim T As TelnoVanWS.eCommerce.OrderType = [Enum].Parse(GetType(TelnoVanWS.eCommerce.OrderType), N)
+            Dim C As String = S("ECOMMERCE_CLIEDEF_" & N)
             If Not String.IsNullOrEmpty(C) Then
                 hashClieDef(T) = C
                 If Not reverseHashClieDef.ContainsKey(C) Then reverseHashClieDef(C) = T
             End If
-            hashAssociazioni(T) = If(S("ECOMMERCE_ASSOC_" & T.ToString), "")
+            If S("ECOMMERCE_ASSOC_" & N) IsNot Nothing OrElse Not hashAssociazioni.ContainsKey(T) Then hashAssociazioni(T) = If(S("ECOMMERCE_ASSOC_" & N), "")
         Next
     End Sub
 

@@ -815,7 +815,7 @@ Public Class eCommerceService
                 Next
             End If
 
-            If Not CheckParametriFinanziari(DBData, DBDataTran, Fatturazione, NuovoEle, ObjElement, CodEntita, ObjAnagraElemEsistente.AttributiFinanziari) Then Throw New Exception("er_CheckParametriFinanziari")
+            If Not CheckParametriFinanziari(DBData, DBDataTran, Fatturazione, NuovoEle, ObjElement, CodEntita, ObjAnagraElemEsistente.AttributiFinanziari, ObjNazione.Codice) Then Throw New Exception("er_CheckParametriFinanziari")
             ' The element's address is always added, and its key is returned through KIndirizzo.
             If Not CheckIndirizzo(DBData, DBDataTran, ListaNazioni, Fatturazione, ObjElement, CodEntita, ObjElement.Address, KIndirizzo) Then Throw New Exception("er_CheckIndirizzo")
 
@@ -908,7 +908,7 @@ Public Class eCommerceService
     ''' Returns True without any change when IsFatturazione is False. New elements, or elements with
     ''' no financial settings (Codice &lt;= 0), get a default record.
     ''' </summary>
-    Private Function CheckParametriFinanziari(ByRef DBData As Odbc.OdbcConnection, ByRef DBDataTran As Odbc.OdbcTransaction, ByVal IsNewElement As Boolean, ByVal IsFatturazione As Boolean, ByVal ObjElement As Element, ByVal CodiceElemento As String, ByVal ParFin As PWKernel.FunzioniElementi.ParametriFinanziari) As Boolean
+    Private Function CheckParametriFinanziari(ByRef DBData As Odbc.OdbcConnection, ByRef DBDataTran As Odbc.OdbcTransaction, ByVal IsNewElement As Boolean, ByVal IsFatturazione As Boolean, ByVal ObjElement As Element, ByVal CodiceElemento As String, ByVal ParFin As PWKernel.FunzioniElementi.ParametriFinanziari, ByVal Nazione As Integer) As Boolean
 
         If Not IsFatturazione Then Return True
         Try
@@ -924,7 +924,7 @@ Public Class eCommerceService
                 Dim cc_categcosr As String = ""
                 Dim cc_magriman As String = ""
                 Dim sottocatcc As String = ""
-                FunzioniElementi.CalcolaContiRiepilogoElemento(DBData, DBDataTran, ObjElement.Nation, String.Concat(TipoEnt, "").Trim, cc_categricr, cc_categcosr, cc_magriman, sottocatcc)
+                FunzioniElementi.CalcolaContiRiepilogoElemento(DBData, DBDataTran, Nazione, String.Concat(TipoEnt, "").Trim, cc_categricr, cc_categcosr, cc_magriman, sottocatcc)
 
                 If FunzioniElementi.InserisciParametroFinanziario(DBData, DBDataTran, TipoEnt, CodiceElemento, "", PWKernel.FunzioniModalitaPagamento.ModalitaCalcDataScad.DefModPag, "", "", "", -1, "", "", "", "", "", "", "", Nothing, False, Nothing, False, Nothing, False, cc_categricr, "", "", False, vobloccomov, vobloccomov, vobloccomov,
                                                                       vobloccomov, vobloccomov, vobloccomov, vobloccomov, vobloccomov, vobloccomov, vobloccomov, vobloccomov, vobloccomov, vobloccomov, vobloccomov, Nothing, Nothing, "", "", "", "", PWKernel.FunzioniElementi.FattCentralizzata.NonSpecificata, "", Nothing, "", 0, PWKernel.FunzioniElementi.TipoLiquidazioniProvv.NonDefinito, "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", False, False, PWKernel.FunzioniElementi.PaPr.NONSPEC,

@@ -57,3 +57,49 @@ Public Class UriRouteAttribute
     Public Sub Validate(od As OperationDescription) Implements IOperationBehavior.Validate
     End Sub
 End Class
+
+''' <summary>Answers as .NET's web host does where Mono's fault path fails (web.config's "webFaults", beside webHttp): a request
+''' the operation cannot read (a null structure, an empty JSON body, a non-numeric query value) answers 400, where Mono's SOAP
+''' fault writer throws on the web encoder's empty namespace and ends the site's process; a fault carrying its status
+''' (003's WebFaultException) answers that status with its detail as JSON, where Mono sends every fault as 500.</summary>
+Public Class WebFaultsBehavior
+    Inherits System.ServiceModel.Configuration.BehaviorExtensionElement
+    Implements IEndpointBehavior, IErrorHandler
+    ' Mono's listener asks the handlers' HandleError before ProvideFault only for a request that failed before its operation ran
+    <ThreadStatic> Private Shared Unread As Exception
+
+    Public Sub ApplyDispatchBehavior(e As ServiceEndpoint, d As EndpointDispatcher) Implements IEndpointBehavior.ApplyDispatchBehavior
+        d.ChannelDispatcher.ErrorHandlers.Add(Me)
+    End Sub
+
+    Public Function HandleError(e As Exception) As Boolean Implements IErrorHandler.HandleError
+        Unread = e
+        Return False
+    End Function
+
+    Public Sub ProvideFault(e As Exception, v As MessageVersion, ByRef fault As Message) Implements IErrorHandler.ProvideFault
+        Dim Status As Object = If(e Is Unread, Net.HttpStatusCode.BadRequest, e.GetType().GetProperty("StatusCode")?.GetValue(e))
+        If Status Is Nothing Then Return
+        Dim Detail As Object = If(e Is Unread, e.Message, e.GetType().GetProperty("Detail")?.GetValue(e))
+        fault = Message.CreateMessage(v, Nothing, Detail, New Runtime.Serialization.Json.DataContractJsonSerializer(If(Detail?.GetType(), GetType(String))))
+        fault.Properties.Add(WebBodyFormatMessageProperty.Name, New WebBodyFormatMessageProperty(WebContentFormat.Json))
+        Dim H As New HttpResponseMessageProperty With {.StatusCode = Status}
+        H.Headers("Content-Type") = "application/json; charset=utf-8"
+        fault.Properties.Add(HttpResponseMessageProperty.Name, H)
+    End Sub
+
+    Public Overrides ReadOnly Property BehaviorType As Type
+        Get
+            Return GetType(WebFaultsBehavior)
+        End Get
+    End Property
+    Protected Overrides Function CreateBehavior() As Object
+        Return New WebFaultsBehavior
+    End Function
+    Public Sub AddBindingParameters(e As ServiceEndpoint, p As BindingParameterCollection) Implements IEndpointBehavior.AddBindingParameters
+    End Sub
+    Public Sub ApplyClientBehavior(e As ServiceEndpoint, c As ClientRuntime) Implements IEndpointBehavior.ApplyClientBehavior
+    End Sub
+    Public Sub Validate(e As ServiceEndpoint) Implements IEndpointBehavior.Validate
+    End Sub
+End Class

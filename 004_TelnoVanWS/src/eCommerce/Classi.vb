@@ -31,8 +31,9 @@ Namespace eCommerce
         <EnumMember> LeroyMerlin = 7
         <EnumMember> Ebay = 8
         <EnumMember> All = 99
-        <EnumMember> AddClient = 20
-        <EnumMember> AddClientDisabil = 21
+        ' the profiled customers' kinds of CheckClient: the main catalogue's (codes C + the ELEMENTO structure), the next one's (E + web code)
+        <EnumMember> AddClient = CATALOGO_CICLISMO
+        <EnumMember> AddClientDisabil = CATALOGO_MOUNTAINBIKE
         <EnumMember> Aziende = 22
         <EnumMember> Riparazione = 23
         <EnumMember> Taratura = 24
