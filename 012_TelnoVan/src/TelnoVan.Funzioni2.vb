@@ -514,8 +514,8 @@ Partial Public Class TelnoVan
 		Return IsPartitaIva(DB, Nothing, PartitaIva, Nazione)
 	End Function
 
-	''' <summary>Italian fiscal code check (16 characters with check letter, or 11-digit VAT form); other nations: non-empty.</summary>
-	Public Function IsCodeFiscale(ByRef DB As OdbcConnection, ByRef DBTran As OdbcTransaction, ByVal CodiceFiscale As String, ByVal Nazione As Object, Optional ByVal Persona As Boolean = True) As Boolean
+	''' <summary>Italian fiscal code check (16 characters with check letter, or 11-digit VAT form); other nations: non-empty. Persona: the person kind (F, G, P) the caller names.</summary>
+	Public Function IsCodeFiscale(ByRef DB As OdbcConnection, ByRef DBTran As OdbcTransaction, ByVal CodiceFiscale As String, ByVal Nazione As Object, Optional ByVal Persona As String = "") As Boolean
 		Dim C As String = (CodiceFiscale & "").Trim.ToUpper
 		If Not NazioneItalia(Nazione) Then Return C <> ""
 		If C.Length = 11 Then Return IsPartitaIva(DB, DBTran, C, Nazione)
