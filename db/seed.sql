@@ -131,3 +131,21 @@ INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL,
   SELECT 'PW_NO_CORRISP_PORTALE', 'Portal request without customer', 'EN', 0, '%provenienza%: access request not granted',
   '<p>The VAT number %DISP% of your access request to %provenienza% matches none of our customers: the request was not granted.</p>',
   'pwnet@localhost', '127.0.0.1', 25 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'PW_NO_CORRISP_PORTALE' AND LINGUA = 'EN');
+-- issue 37: the product's barcode slots BindBarcodeToProduct fills (an_prod_pa additional parameters), the counter of a picking list
+-- with no configuration, the company and group the access requests and the dashboard approval give new users, the 001 invoice rows export layout
+INSERT INTO pw_pa_conf (NOMETABELLA, CAMPO, TIPO, LUNGHEZZA, LISTAVALORI, CONDIZIONI, ORDINE, OPZIONI, DITTA)
+  SELECT 'an_prod_pa', 'BARCODENUOVO1', 's', '50', '', '', 1, '', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_pa_conf WHERE NOMETABELLA = 'an_prod_pa' AND CAMPO = 'BARCODENUOVO1');
+INSERT INTO pw_pa_conf (NOMETABELLA, CAMPO, TIPO, LUNGHEZZA, LISTAVALORI, CONDIZIONI, ORDINE, OPZIONI, DITTA)
+  SELECT 'an_prod_pa', 'BARCODENUOVOMASTERBOX1', 's', '50', '', '', 2, '', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_pa_conf WHERE NOMETABELLA = 'an_prod_pa' AND CAMPO = 'BARCODENUOVOMASTERBOX1');
+INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE) VALUES ('01', 'LISTEMAGAZZINO', '', 1, 'Liste di magazzino', 'SN', 0, 'CNTLISTEMAG', '');
+INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE)
+  SELECT '01', '', '', 'GestionePegasoWeb', '', F, V FROM (SELECT 'AZIENDAACCESSOUTENTE' F, '01' V UNION ALL SELECT 'GRUPPOACCESSOUTENTE', 'AMMINISTRAZIONE') p
+  WHERE NOT EXISTS (SELECT 1 FROM pw_accessi_fun a WHERE a.PROGRAMMA = 'GestionePegasoWeb' AND a.FUNZIONE = p.F);
+INSERT IGNORE INTO pw_report_xls (CHIAVELINGUA, NOMEREPORT, CAMPO, DESCRIZIONE, TIPO, ORDINE) VALUES (1420, 'righefattven', '', 'Righe fatture', '', 0),
+  (1421, 'righefattven', 'NUMEROFATTURA', 'Numero fattura', 'testo', 1), (1422, 'righefattven', 'DATAFATTURA', 'Data fattura', 'ddmmyyyy', 2), (1423, 'righefattven', 'CAUSALE', 'Causale', 'testo', 3),
+  (1424, 'righefattven', 'CLIENTEFATTURAZIONE', 'Cliente', 'testo', 4), (1425, 'righefattven', 'CODICEARTICOLO', 'Articolo', 'testo', 5), (1426, 'righefattven', 'DESCRIZIONEARTICOLO', 'Descrizione', 'testo', 6),
+  (1427, 'righefattven', 'UM', 'UM', 'testo', 7), (1428, 'righefattven', 'QUANTITA', 'Quantità', 'valore,2', 8), (1429, 'righefattven', 'PREZZO', 'Prezzo', 'valore,2', 9),
+  (1430, 'righefattven', 'VATOT', 'Totale', 'valore,2', 10), (1431, 'righefattven', 'ORIPREFEU', 'Origine preferenziale', 'special', 11), (1432, 'righefattven', 'NOTE', 'Note', 'note', 12);
+INSERT IGNORE INTO pw_report_xls_desc (CODICE, LINGUA, VALORE) VALUES (1420, 'IT', 'RigheFatture'), (1420, 'EN', 'InvoiceRows'), (1421, 'EN', 'Invoice number'), (1422, 'EN', 'Invoice date'),
+  (1423, 'EN', 'Reason'), (1424, 'EN', 'Customer'), (1425, 'EN', 'Product'), (1426, 'EN', 'Description'), (1427, 'EN', 'UM'), (1428, 'EN', 'Quantity'), (1429, 'EN', 'Price'), (1430, 'EN', 'Total'),
+  (1431, 'EN', 'Preferential origin'), (1432, 'EN', 'Notes');

@@ -306,6 +306,9 @@ Partial Public Class FunzioniGestioneAccessiHR
     Public Function RiempiStrutturaAnagraficaOspite(ByVal Riga As DataRow) As PWKernel.FunzioniGestioneAccessiHR.AnagraficaOspite
         Return RiempiStrutturaAnagraficaOspite(RigheDaDataRow.RigaCorrente(Riga))
     End Function
+    Public Function RiempiStrutturaRegistroOspiti(ByVal Riga As DataRow) As PWKernel.FunzioniGestioneAccessiHR.RegistroAccessiOspiti
+        Return RiempiStrutturaRegistroOspiti(RigheDaDataRow.RigaCorrente(Riga))
+    End Function
 End Class
 
 Partial Public Class FunzioniResiComm

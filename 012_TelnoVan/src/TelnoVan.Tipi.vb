@@ -1206,7 +1206,7 @@ Partial Public Class TelnoVan
 		ProblemiConITabelle = er
 		NotEsiste = no
 		resOK = ok
-		errNoItemSel = er
+		errNoItemSel = 4
 		Modifica = ok
 		Inserimento = ok
 		notnull_OK = no
@@ -1739,7 +1739,7 @@ Partial Public Class TelnoVan
 		NumericoDecimale = 21
 		CheckBox = 22
 		URL = 23
-		ElencoTabella = 24
+		ElencoTabella = RicercaSingola
 		Lista = 26
 		Numeric = 27
 		Numerico2 = 29
@@ -1754,9 +1754,9 @@ Partial Public Class TelnoVan
 		OLE = 40
 		OleWEB = 41
 		Ora = 42
-		Custom = 43
-		Utenti = 44
-		Enumerativo = 45
+		Custom = RicercaMixed
+		Utenti = RicercaMultipla
+		Enumerativo = SceltaMultipla
 		[Integer] = 46
 		[Decimal] = 47
 		SceltaMultipla = 48

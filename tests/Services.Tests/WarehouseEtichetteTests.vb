@@ -17,7 +17,6 @@ Public Class WarehouseEtichetteTests
         Sql("DELETE FROM dt_label WHERE CODICEPRODOTTO = 'TSET1'")
         Sql("DELETE FROM pw_config_xstampa WHERE FORMATO = 'TSETF'")
         Sql("DELETE FROM an_formatifoglio WHERE CODICE = 'TSETF'")
-        Sql("DELETE FROM pw_pa_conf WHERE NOMETABELLA = 'an_prod_pa' AND CAMPO IN ('BARCODENUOVO1', 'BARCODENUOVOMASTERBOX1')")
         Sql("DELETE FROM an_prod_pa WHERE CODICE = 'TSET1'")
         Sql("DELETE FROM an_prod WHERE CODICE = 'TSET1'")
     End Sub
@@ -42,7 +41,7 @@ Public Class WarehouseEtichetteTests
 
     <Fact>
     Public Sub BindBarcodeToProductFillsFreeColumn()
-        Sql("INSERT INTO pw_pa_conf (NOMETABELLA, CAMPO, TIPO, LUNGHEZZA, LISTAVALORI, CONDIZIONI, ORDINE, OPZIONI, DITTA) VALUES ('an_prod_pa', 'BARCODENUOVO1', 'tx', '50', '', '', 1, '', '01'), ('an_prod_pa', 'BARCODENUOVOMASTERBOX1', 'tx', '50', '', '', 2, '', '01')")
+        ' the barcode slots are the seed's (pw_pa_conf)
         Sql("INSERT INTO an_prod_pa (CODICE, NUMRIGAVALORE, DITTA) VALUES ('TSET1', 1, '01')")
         Assert.Equal("""""", Send("POST", "Warehouse.svc/BindBarcodeToProduct?ProductCode=TSET1&Barcode=8000000000017&IsMasterBox=false", Nothing, H).Body)
         Assert.Equal("""""", Send("POST", "Warehouse.svc/BindBarcodeToProduct?ProductCode=TSET1&Barcode=8000000000024&IsMasterBox=true", Nothing, H).Body)
