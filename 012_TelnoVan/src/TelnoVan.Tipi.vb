@@ -1301,7 +1301,7 @@ Partial Public Class TelnoVan
 		ProdottoFinito = 67
 		ODF = 68
 		ORDINE = 69
-		ImpegniXProduz = 70
+		ImpegniXProduz = Produzione
 		Generico = 71
 		NonGestito = 72
 		DaAcquistoNonEvaso = Acquisto
