@@ -1,5 +1,5 @@
 ' Screens that stopped on the shipped schema and seed (issue 37): a job-hours row added on 006 page 13, Play on a MES plant with no
-' order flagged for manual play (006 page 2 as page 10's button posts), the invoice rows exported by 001 page 7's Excel button.
+' order flagged for manual play (page 10's Play button and its confirm), the invoice rows exported by 001 page 7's Excel button.
 Public Class Issue37SchermiTests
     Private Const Prod = "app=GestioneOrdiniProduzione&page="
 
@@ -28,19 +28,21 @@ Public Class Issue37SchermiTests
         End Try
     End Sub
 
-    ' A stopped plant with a ready order in its queue, none flagged for manual play: Play sets the plant playing.
+    ' A stopped MES plant with a ready order in its queue, none flagged for manual play: page 10's Play, confirmed, sets the plant playing.
     <Fact>
     Public Sub PlayWithNothingWaitingStartsTheQueue()
+        Sql("INSERT INTO an_prz_impianti (CODICE, DESCRIZIONE, ABILITAMES, DITTA) VALUES ('TI37IMP', 'Pressa MES', '1', '01')")
         Sql("INSERT INTO dt_prz_imp_conf (CODICEIMPIANTO, LANCIAXCOMANDO, DITTA) VALUES ('TI37IMP', 0, '01')")
         Sql("INSERT INTO dt_prz_imp_state (CODICE, STATOOPER, STATODISP, MODOPER, DITTA) VALUES ('TI37IMP', 0, '', ?, '01')", CInt(PWKernel.FunzioniAnagrafiche.ModalitaOperativa.StopQueue))
         Sql("INSERT INTO dt_prz_imp_queue (CODIMP, KPRGPRZ, PRODSTATE, INSTIME, PLAYMANUALE, ORDINE, DITTA) VALUES ('TI37IMP', 1, 0, NOW(), '0', 1, '01')")
         Try
-            Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Prod & "2&azione=cambiamodoperqueue&codimp=TI37IMP&newmodoper=play&container2=c2", Nothing, True)
+            Dim Html = Schermo(New GestioneOrdiniProduzione.GestioneMES, Prod & "10&azione=caricatabella&container2=c2", Nothing, True)
+            Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Clic(Html, {"newmodoper=play"}), Nothing, True)
             Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Clic(Html, "WindowQuestion_Ok"), Nothing, True)
             Assert.True(Html.Contains("ok_playqueue"), Right(Html, 400) & Log())
             Assert.Equal(CInt(PWKernel.FunzioniAnagrafiche.ModalitaOperativa.PlayQueue), CInt(Sql("SELECT MODOPER FROM dt_prz_imp_state WHERE CODICE = 'TI37IMP'")))
         Finally
-            Sql("DELETE FROM dt_prz_imp_queue WHERE CODIMP = 'TI37IMP'") : Sql("DELETE FROM dt_prz_imp_state WHERE CODICE = 'TI37IMP'") : Sql("DELETE FROM dt_prz_imp_conf WHERE CODICEIMPIANTO = 'TI37IMP'")
+            Sql("DELETE FROM dt_prz_imp_queue WHERE CODIMP = 'TI37IMP'") : Sql("DELETE FROM dt_prz_imp_state WHERE CODICE = 'TI37IMP'") : Sql("DELETE FROM dt_prz_imp_conf WHERE CODICEIMPIANTO = 'TI37IMP'") : Sql("DELETE FROM an_prz_impianti WHERE CODICE = 'TI37IMP'")
         End Try
     End Sub
 
