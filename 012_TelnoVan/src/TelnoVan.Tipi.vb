@@ -1206,7 +1206,7 @@ Partial Public Class TelnoVan
 		ProblemiConITabelle = er
 		NotEsiste = no
 		resOK = ok
-		errNoItemSel = 4
+		errNoItemSel = no
 		Modifica = ok
 		Inserimento = ok
 		notnull_OK = no

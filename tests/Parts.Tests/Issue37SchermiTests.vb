@@ -28,7 +28,7 @@ Public Class Issue37SchermiTests
         End Try
     End Sub
 
-    ' A stopped MES plant with a ready order in its queue, none flagged for manual play: page 10's Play, confirmed, sets the plant playing.
+    ' A stopped MES plant with a ready order in its queue, none flagged for manual play: page 10's Play, confirmed, sets the plant playing and flags that order for manual play.
     <Fact>
     Public Sub PlayWithNothingWaitingStartsTheQueue()
         Sql("INSERT INTO an_prz_impianti (CODICE, DESCRIZIONE, ABILITAMES, DITTA) VALUES ('TI37IMP', 'Pressa MES', '1', '01')")
@@ -41,6 +41,7 @@ Public Class Issue37SchermiTests
             Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Clic(Html, "WindowQuestion_Ok"), Nothing, True)
             Assert.True(Html.Contains("ok_playqueue"), Right(Html, 400) & Log())
             Assert.Equal(CInt(PWKernel.FunzioniAnagrafiche.ModalitaOperativa.PlayQueue), CInt(Sql("SELECT MODOPER FROM dt_prz_imp_state WHERE CODICE = 'TI37IMP'")))
+            Assert.Equal(1, CInt(Sql("SELECT PLAYMANUALE FROM dt_prz_imp_queue WHERE CODIMP = 'TI37IMP'")))
         Finally
             Sql("DELETE FROM dt_prz_imp_queue WHERE CODIMP = 'TI37IMP'") : Sql("DELETE FROM dt_prz_imp_state WHERE CODICE = 'TI37IMP'") : Sql("DELETE FROM dt_prz_imp_conf WHERE CODICEIMPIANTO = 'TI37IMP'") : Sql("DELETE FROM an_prz_impianti WHERE CODICE = 'TI37IMP'")
         End Try

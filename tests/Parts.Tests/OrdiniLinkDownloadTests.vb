@@ -21,7 +21,7 @@ Public Class OrdiniLinkDownloadTests
     ' The login Default.aspx builds: web.config's ROOTPATH and STORAGE, the site's Temp, the site's address.
     Private Shared Function LoginSito() As StrutturaLogin
         Dim L = Login()
-        Dim Config = XDocument.Load(Path.Combine(Sede, "web.config")).Descendants("add").ToDictionary(Function(x) CStr(x.Attribute("key")), Function(x) CStr(x.Attribute("value")))
+        Dim Config = XDocument.Load(Path.Combine(Sede, "web.config")).Descendants("add").Where(Function(x) x.Attribute("key") IsNot Nothing).ToDictionary(Function(x) CStr(x.Attribute("key")), Function(x) CStr(x.Attribute("value")))
         L.RootPath = Config("ROOTPATH") : L.Storage = Config("STORAGE") : L.TempPath = Path.Combine(Sede, "Temp") : L.AliasWeb = Sito.TrimEnd("/"c)
         Return L
     End Function

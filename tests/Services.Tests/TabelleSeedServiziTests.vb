@@ -57,7 +57,7 @@ Public Class TabelleSeedServiziTests
     Public Sub ProfiledCustomerCreatedWithTheDefaultStandardAccount()
         Sql("INSERT INTO pw_contstd_ele (TIPOELEMENTO, NAZIONE, LOCAEST, UE, CONTOSTANDARD, DITTA) VALUES ('CLIENTE', '', 0, 0, '1234', '01')")
         Dim Addr = "{""Code"":1,""Address"":""Via Po 3"",""City"":""Torino"",""Province"":"""",""ZipCode"":""10100"",""Phone"":"""",""Nation"":""IT"",""DeliveryNotes"":""""}"
-        Dim Order = "{""DocumentID"":""W34"",""OrdNumber"":""TSEC34"",""OrdDate"":20261214,""OrdType"":21,""OrdOrig"":0,""OrdCausalType"":0,""References"":"""",""ReferencesDate"":0,""PaymentType"":0," &
+        Dim Order = "{""DocumentID"":""W34"",""OrdNumber"":""TSEC34"",""OrdDate"":20261214,""OrdType"":31,""OrdOrig"":0,""OrdCausalType"":0,""References"":"""",""ReferencesDate"":0,""PaymentType"":0," &
             """Nominee"":{""Code"":""34"",""Name"":""Luca"",""Surname"":""Bianchi"",""TAX_VATNumber"":"""",""Email"":""l@example.com"",""Invoicing"":1,""RecipientCode"":""0000000"",""PecEmail"":"""",""InvoiceAddress"":" & Addr & ",""ShippingAddress"":" & Addr & "}," &
             """Rows"":[]}"
         Try
