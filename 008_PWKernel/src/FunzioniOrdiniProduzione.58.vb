@@ -588,7 +588,7 @@ Partial Public Class FunzioniOrdiniProduzione
         Previsione = 9
         Annullato = 10 : Anomalia = 11 : SmaltimentoImpianto = 12 : Cancellato = Annullato : Eliminato = Annullato : APERTO = NonIniziato
         Bozza = NonIniziato : dacreare = NonIniziato : NonConfermato = NonIniziato : InAttesaDiNote = NonIniziato : InAttesaDiValidazione = NonIniziato : Predisposto = NonIniziato
-        PRONTO = NonIniziato : Autorizzato = Confermato : PIANIFICATO = Confermato : PianificatoManuale = Confermato : Schedulato = Confermato : Riprogrammato = Confermato
+        PRONTO = NonIniziato : Autorizzato = Confermato : PIANIFICATO = Confermato : PianificatoManuale = InProduzione : Schedulato = Confermato : Riprogrammato = Confermato
         CREATOPROGRAMMADAPIANIFICARE = Confermato : Lanciato = Rilasciato : Avviato = Incorso : AvviatoSulCosto = Incorso : Iniziato = Incorso : InLavorazione = Incorso
         INPAUSA = Pausa : SOSP = Pausa : SOSPESO = Pausa : Interrotto = Pausa : InterruzioneLavoro = Pausa : Bloccato = Pausa
         Parziale = InProduzione : CHIUSA_PARZIALMENTE = InProduzione : ImpegnatoVersato = InProduzione : RecuperoOrdine = InProduzione : Infaseprodprincipale = InFasePrincipale : InFaseProduzionePrincipale = InFasePrincipale

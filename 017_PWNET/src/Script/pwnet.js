@@ -109,7 +109,7 @@ function ControllaAvanzamentoProcessi_ScriviProcesso(c, titolo, desc) { Controll
 // fields and tables
 function PadLeftNumber(v, n) { v = String(v == null ? '' : v); while (v.length < n) v = '0' + v; return v; }
 function CheckTextBoxValue(el, t) {
-  var re = { number: /[^0-9]/g, decimal: /[^0-9.,\-]/g, hour: /[^0-9]/g, minute: /[^0-9]/g }[t];
+  var re = { number: /[^0-9]/g, decimal: /[^0-9.,\-]/g, hour: /[^0-9]/g, minute: /[^0-9]/g, day: /[^0-9]/g, month: /[^0-9]/g, year: /[^0-9]/g }[t];
   if (re) el.value = el.value.replace(re, '');
   if ((t == 'hour' && +el.value > 23) || (t == 'minute' && +el.value > 59)) el.value = '';
 }

@@ -8,7 +8,7 @@ function IniziaGestioneSchedulazione(id, cont, ore, info, coeff, modifica, ultim
   var c = $(id + '_' + cont); if (!c) return;
   c.infoSched = info;
   ProdSched = { id: id, c: id + '_' + cont, ore: +ore || 24, coeff: coeff, modifica: modifica, ultimo: ultimo };
-  ProdSchedDisegna();
+  ProdSchedDisegna(); ProdSchedDisegnaDaProg();
 }
 function ProdSchedInfo() { var c = $(ProdSched.c); return c ? c.infoSched : null; }
 function RealJSONStringify(o, r) { return JSON.stringify(o, r); }
@@ -48,7 +48,7 @@ function ProdSchedDisegna() {
     h += '<div class="ProdSchedProg' + (p.InCorso ? ' InCorso' : '') + (p.Modificabile ? '' : ' NonModificabile') + '" dt-key="' + p.ChiaveOrdine + '"'
       + ' title="' + ProdSchedTesto(p.NumeroOrdine + ' - ' + p.Prodotto + ' (' + p.Quantita + ')\n' + (r.totaletempo || 'totaletempo') + ': ' + ProdSchedOre(d.totale) + '\n' + (r.pausa || 'pausa') + ': ' + ProdSchedOre(d.pause)) + '"'
       + ' style="position:absolute;box-sizing:border-box;overflow:hidden;white-space:nowrap;height:20px;top:' + (i * 24 + 2) + 'px;left:' + (p.Inizio / tot * 100) + '%;width:' + (d.totale / tot * 100) + '%;background:' + (p.InCorso ? '#fc6' : '#9cf') + ';border:1px solid #369;font-size:11px"'
-      + (ProdSched.modifica && p.Modificabile ? ' draggable="true" ondragstart="event.dataTransfer.setData(\'text\', \'' + p.II + '\');"' : '') + '>'
+      + (ProdSched.modifica && p.Modificabile ? ' draggable="true" ondragstart="event.dataTransfer.setData(\'text\', \'' + p.II + '\');"' : '') + (ProdSched.modifica ? ' oncontextmenu="return ProdSchedSeleziona(\'' + p.II + '\', event);"' : '') + '>'
       + ProdSchedTesto(p.NumeroOrdine + ' ' + p.Prodotto) + '</div>';
   }
   b.innerHTML = h;
@@ -61,7 +61,8 @@ function ProdSchedLascia(ev) {
 }
 // programme ii (ChiaveFase_ChiaveProgramma) starts at minute inizio of the days shown
 function ProdSchedSposta(ii, inizio) {
-  var info = ProdSchedInfo(), i, p;
+  var info = ProdSchedInfo(), i, p, d = ProdSchedTrova(info.DaProgrammare, ii);
+  if (!ProdSchedTrova(info.Programmati, ii) && d) { ProdSchedPosiziona(info, d, inizio); return; }
   for (i = 0; i < info.Programmati.length; i++) {
     p = info.Programmati[i]; if (p.II != ii || !p.Modificabile) continue;
     p.Inizio = Math.max(0, Math.min(Math.round(inizio), info.Giorni.length * 1440 - 15)); info.Modificato = true;
@@ -91,3 +92,113 @@ function ProdSchedControllaEAggiorna(id, url, cont, urlControlla, contControlla)
   if (c && c.infoSched && c.infoSched.Modificato) AjaxExecute(urlControlla, contControlla, 'POST'); else AjaxExecute(url, cont, 'POST');
 }
 function ProdSchedControllaEPassaVisualizza(id, url, cont, urlControlla, contControlla) { ProdSchedControllaEAggiorna(id, url, cont, urlControlla, contControlla); }
+// the to-schedule column (DaProgrammare): a card (TemplateInfoDaProg) for each entry with a quantity left, dragged on the chart in
+// edit mode (or its add icon: after the last programme); left = the phase's total less what is programmed (QtaPerFase by KUnicaQta)
+function ProdSchedTrova(l, ii) { for (var i = 0; i < (l || []).length; i++) if ((l[i].II || l[i].ChiaveFase + '_' + l[i].ChiaveProgramma) == ii) return l[i]; return null; }
+function ProdSchedResiduo(info, p) { var q = (info.QtaPerFase || {})[p.KUnicaQta]; return q ? q.QtaTotale - q.QtaGiaProg - q.QtaProgSched : p.Quantita; }
+function ProdSchedImposta(d, sel, attr, v) { var e = d.querySelector(sel); if (e) { if (attr) e.setAttribute(attr, v); else if ('value' in e && e.tagName == 'INPUT') e.value = v; else e.textContent = v; } }
+function ProdSchedDisegnaDaProg() {
+  var info = ProdSchedInfo(), c = $(ProdSched.id + '_ProdScrollContDaProg'), t = document.getElementById('TemplateInfoDaProg'), f = $(ProdSched.id + '_TextFiltro');
+  if (!info || !c || !t || !t.content) return;
+  c.innerHTML = '';
+  (info.DaProgrammare || []).forEach(function (p) {
+    var r = ProdSchedResiduo(info, p), d = document.createElement('div'), ii = p.ChiaveFase + '_' + p.ChiaveProgramma;
+    if (r <= 0) return;
+    d.className = 'ProdDaProg'; d.setAttribute('dt-ii', ii); d.appendChild(document.importNode(t.content, true));
+    d.setAttribute('dt-testo', [p.NumeroOrdine, p.Prodotto, p.NumeroOrdVen, p.ClienteOrdVen].join(' ').toLowerCase());
+    ProdSchedImposta(d, '.ProdIconaOrd', 'dt-ord', p.ChiaveOrdine); ProdSchedImposta(d, '.ContOrd', 'dt-key', p.ChiaveOrdine); ProdSchedImposta(d, '.InfoAttr', 'dt-attr', p.Attrezzo || '');
+    ProdSchedImposta(d, '.ContOrd', '', p.NumeroOrdine); ProdSchedImposta(d, '.ContProd', '', p.Prodotto); ProdSchedImposta(d, '.QtaOrd', '', r); ProdSchedImposta(d, '.InputQta', '', r);
+    ProdSchedImposta(d, '.ContDtOrd', '', p.DataConsRich ? String(p.DataConsRich).substr(8, 2) + '/' + String(p.DataConsRich).substr(5, 2) : '');
+    if (ProdSched.modifica) {
+      d.draggable = true; d.ondragstart = function (ev) { ev.dataTransfer.setData('text', ii); };
+      var a = d.querySelector('.ButtonAdd'); if (a) a.onclick = function () { ProdSchedSposta(ii, ProdSchedDopoUltimo(info)); };
+    }
+    c.appendChild(d);
+  });
+  if (f) ProdFiltraDaProg(f.value);
+}
+// where the add icon places an entry: after the last programme, from the start of work today at the earliest (as the server's proposals)
+function ProdSchedDopoUltimo(info) {
+  var t = new Date(), oggi = t.getFullYear() * 10000 + (t.getMonth() + 1) * 100 + t.getDate(), v = 0, k;
+  for (k = 0; k < info.Giorni.length; k++) if (info.Giorni[k].Data == oggi) v = k * 1440 + info.Giorni[k].Inizio;
+  info.Programmati.forEach(function (x) { v = Math.max(v, ProdSchedFine(info, x)); });
+  return v;
+}
+// the filter box: the cards whose order, product or customer hold the text
+function ProdFiltraDaProg(v) {
+  var c = $(ProdSched.id + '_ProdScrollContDaProg'), e = c && c.querySelectorAll ? c.querySelectorAll('.ProdDaProg') : [], k;
+  v = String(v || '').toLowerCase();
+  for (k = 0; k < e.length; k++) e[k].style.display = e[k].getAttribute('dt-testo').indexOf(v) >= 0 ? '' : 'none';
+}
+// a new programme of entry p (a negative key, as the server's proposals: inserted at Conferma), of quantity q, durata working minutes
+function ProdSchedNuovo(info, p, q, durata) {
+  var n = JSON.parse(JSON.stringify(p)), k = Math.min.apply(null, [0].concat(info.Programmati.map(function (x) { return x.ChiaveProgramma; }))) - 1;
+  n.ChiaveProgramma = k; n.II = n.ChiaveFase + '_' + k; n.Quantita = q; n.Durata = durata; n.QuantitaProgOrigine = 0; n.AltreDate = [];
+  n.Avanzamento = 0; n.InCorso = false; n.Modificabile = true; n.QuantitaProdotta = 0; n.MinutiProd = 0; n.ListaCollegata = false;
+  return n;
+}
+// entry p of the to-schedule column placed at minute inizio: its quantity (the card's box, else what is left), its duration as the
+// server proposes one (unit time / operators * quantity / efficiency in quarters of an hour, 60 with no unit time, less the setup)
+function ProdSchedPosiziona(info, p, inizio) {
+  var r = ProdSchedResiduo(info, p), c = $(ProdSched.id + '_ProdScrollContDaProg'), b = c && c.querySelector ? c.querySelector('[dt-ii="' + p.ChiaveFase + '_' + p.ChiaveProgramma + '"] .InputQta') : null;
+  var q = b && +String(b.value).replace(',', '.') > 0 ? +String(b.value).replace(',', '.') : r, d = 60;
+  if (q <= 0 || !ProdSched.modifica) return;
+  if (p.TempoUnitario > 0) d = Math.round(Math.max(p.TempoUnitario / p.NumeroOperai * q / p.Efficienza * 60, 15) / 15) * 15;
+  if (p.TempoAttrezzaggio > 0) d = Math.max(15, d - p.TempoAttrezzaggio);
+  var n = ProdSchedNuovo(info, p, q, d);
+  n.Inizio = Math.max(0, Math.min(Math.round(inizio), info.Giorni.length * 1440 - 15));
+  info.Programmati.push(n); info.Modificato = true;
+  if (info.QtaPerFase && info.QtaPerFase[p.KUnicaQta]) info.QtaPerFase[p.KUnicaQta].QtaProgSched += q;
+  ProdSchedDisegna(); ProdSchedDisegnaDaProg();
+}
+// the day's efficiency box: that day's efficiency (an entry from that day; the next day shown keeps the one it had)
+function ProdSchedEff(info, data) { var v = 100; (info.Effi || []).forEach(function (e) { if (e.DataDa <= data) v = e.Eff; }); return v; }
+function ProdSchedAggiornaEfficienza(cont, data, val) {
+  var c = $(cont), info = c ? c.infoSched : null, e, i, x;
+  if (!info || String(val) === '' || isNaN(+val)) return;
+  e = info.Effi = info.Effi || [];
+  for (i = 0; i < info.Giorni.length - 1; i++) if (info.Giorni[i].Data == data && !e.some(function (y) { return y.DataDa == info.Giorni[i + 1].Data; })) e.push({ Chiave: 0, DataDa: info.Giorni[i + 1].Data, Eff: ProdSchedEff(info, info.Giorni[i + 1].Data) });
+  x = e.filter(function (y) { return y.DataDa == data; })[0];
+  if (x) x.Eff = +val; else e.push({ Chiave: 0, DataDa: +data, Eff: +val });
+  e.sort(function (a, b) { return a.DataDa - b.DataDa; }); info.Modificato = true;
+  ProdSchedDisegna();
+}
+// the menu (Dividi, Riallinea) of the programme right-clicked on the chart: the page's hidden button opens it, at the mouse
+function ProdSchedSeleziona(ii, ev) {
+  var b = $(ProdSched.id + '_ButtonNull'), m = $(ProdSched.id + '_Menu');
+  ProdSched.sel = ii; if (b) b.click();
+  if (m && ev) { m.style.left = ev.clientX + 'px'; m.style.top = ev.clientY + 'px'; }
+  return false;
+}
+function ProdSchedFine(info, p) { return p.Inizio + Math.round(ProdSchedCalcolaDurataEffettiva(info, p.Inizio, p.Durata, p.CalcolaAttrezzaggio ? p.TempoAttrezzaggio : 0).totale); }
+// Dividi: the programme in two halves of its quantity and duration, the second a new programme right after the first (no new setup)
+function ProdDividiSched() {
+  var info = ProdSchedInfo(), p = info ? ProdSchedTrova(info.Programmati, ProdSched.sel) : null, q, n;
+  if (!p || !p.Modificabile || p.InCorso || (q = Math.floor(p.Quantita / 2)) <= 0) return;
+  n = ProdSchedNuovo(info, p, q, p.Durata * q / p.Quantita);
+  p.Quantita -= q; p.Durata -= n.Durata;
+  n.CalcolaAttrezzaggio = false; n.Inizio = Math.min(ProdSchedFine(info, p), info.Giorni.length * 1440 - 15);
+  info.Programmati.push(n); info.Modificato = true;
+  ProdSchedDisegna();
+}
+// Riallinea: from the programme chosen (else the first) on, each programme that can move starts where the one before it ends
+function ProdRiallineaSched() {
+  var info = ProdSchedInfo(), l, fine = null, k, p;
+  if (!info) return;
+  l = info.Programmati.slice().sort(function (a, b) { return a.Inizio - b.Inizio; });
+  for (k = 0; k < l.length; k++) {
+    p = l[k];
+    if (fine === null && ProdSched.sel && p.II != ProdSched.sel) continue;
+    if (fine !== null && p.Modificabile && !p.InCorso && p.Inizio != fine) { p.Inizio = fine; info.Modificato = true; }
+    fine = ProdSchedFine(info, p);
+  }
+  ProdSchedDisegna();
+}
+// the hours slider: the value goes to the closest of its marks (datalist), whose label is shown
+function ProdSchedSegno(el) {
+  var l = el.list || $(el.getAttribute('list')), o = l ? l.getElementsByTagName('option') : [], b = null, k;
+  for (k = 0; k < o.length; k++) if (b === null || Math.abs(o[k].value - el.value) < Math.abs(b.value - el.value)) b = o[k];
+  return b;
+}
+function snapRangeToClosestValue(el) { var b = ProdSchedSegno(el); if (b) el.value = b.value; }
+function GetRangeClosestValueDesc(el) { var b = ProdSchedSegno(el); return b ? b.textContent : el.value + ' h'; }
