@@ -37,7 +37,7 @@ function ProdSchedOre(min) { min = Math.round(min); return Math.floor(min / 60) 
 function ProdSchedDisegna() {
   var info = ProdSchedInfo(), m = $(ProdSched.id + '_ProdScrollContMain'), b = $(ProdSched.id + '_ProdSchedBarre'), h = '', i, p, d, r = (window.Resources && Resources.Dictionary) || {};
   if (!info || !m || !info.Giorni || !info.Giorni.length) return;
-  var tot = info.Giorni.length * 1440, alto = info.Programmati.length * 24 + 4, t = (m.querySelector && m.querySelector('.ProdIntermedioMain')) || m, bg = m.querySelector ? m.querySelector('.TabellaBG') : null;
+  var ril = Object.keys(info.Rilevazioni || {}), tot = info.Giorni.length * 1440, alto = (info.Programmati.length + ril.length) * 24 + 4, t = (m.querySelector && m.querySelector('.ProdIntermedioMain')) || m, bg = m.querySelector ? m.querySelector('.TabellaBG') : null;
   if (!b) { b = document.createElement('div'); b.id = ProdSched.id + '_ProdSchedBarre'; t.appendChild(b); }
   t.style.position = 'relative'; t.style.minHeight = alto + 'px'; if (bg) bg.style.height = alto + 'px';
   b.style.position = 'absolute'; b.style.top = '0'; b.style.left = '0'; b.style.width = '100%'; b.style.height = alto + 'px';
@@ -51,7 +51,14 @@ function ProdSchedDisegna() {
       + (ProdSched.modifica && p.Modificabile ? ' draggable="true" ondragstart="event.dataTransfer.setData(\'text\', \'' + p.II + '\');"' : '') + (ProdSched.modifica ? ' oncontextmenu="return ProdSchedSeleziona(\'' + p.II + '\', event);"' : '') + '>'
       + ProdSchedTesto(p.NumeroOrdine + ' ' + p.Prodotto) + '</div>';
   }
-  b.innerHTML = h;
+  // below them a row for each phase's recordings not tied to the programmes shown (grey, fixed)
+  ril.forEach(function (k, j) {
+    info.Rilevazioni[k].Dati.forEach(function (x) {
+      h += '<div class="ProdSchedRil" title="' + ProdSchedTesto(info.Rilevazioni[k].NumeroOrdine + ' - ' + info.Rilevazioni[k].Prodotto + ' (' + x.Quantita + ')') + '" style="position:absolute;box-sizing:border-box;height:20px;top:'
+        + ((info.Programmati.length + j) * 24 + 2) + 'px;left:' + (x.Inizio / tot * 100) + '%;width:' + (x.Durata / tot * 100) + '%;background:#ccc;border:1px solid #888"></div>';
+    });
+  });
+  b.innerHTML = h; ProdSchedDisegnaProg();
 }
 // the hour under the dropped programme, in quarters of an hour
 function ProdSchedLascia(ev) {
@@ -97,18 +104,68 @@ function ProdSchedControllaEPassaVisualizza(id, url, cont, urlControlla, contCon
 function ProdSchedTrova(l, ii) { for (var i = 0; i < (l || []).length; i++) if ((l[i].II || l[i].ChiaveFase + '_' + l[i].ChiaveProgramma) == ii) return l[i]; return null; }
 function ProdSchedResiduo(info, p) { var q = (info.QtaPerFase || {})[p.KUnicaQta]; return q ? q.QtaTotale - q.QtaGiaProg - q.QtaProgSched : p.Quantita; }
 function ProdSchedImposta(d, sel, attr, v) { var e = d.querySelector(sel); if (e) { if (attr) e.setAttribute(attr, v); else if ('value' in e && e.tagName == 'INPUT') e.value = v; else e.textContent = v; } }
+// a card of template t for entry p: its order (links), product, delivery date, quantity box and the quantity beside it
+function ProdSchedScheda(t, p, classe, ii, qta, qtaOrd) {
+  var d = document.createElement('div');
+  d.className = classe; d.setAttribute('dt-ii', ii); d.appendChild(document.importNode(t.content, true));
+  ProdSchedImposta(d, '.ProdIconaOrd', 'dt-ord', p.ChiaveOrdine); ProdSchedImposta(d, '.ContOrd', 'dt-key', p.ChiaveOrdine); ProdSchedImposta(d, '.CartelloAttenzione', 'dt-key', p.ChiaveOrdine);
+  ProdSchedImposta(d, '.InfoAttr', 'dt-attr', p.Attrezzo || ''); ProdSchedImposta(d, '.ContOrd', '', p.NumeroOrdine); ProdSchedImposta(d, '.ContProd', '', p.Prodotto);
+  ProdSchedImposta(d, '.QtaOrd', '', qtaOrd); ProdSchedImposta(d, '.InputQta', '', qta);
+  ProdSchedImposta(d, '.ContDtOrd', '', p.DataConsRich ? String(p.DataConsRich).substr(8, 2) + '/' + String(p.DataConsRich).substr(5, 2) : '');
+  return d;
+}
+// the programmes' column (TemplateInfoProg), a card each in the chart's order (then TemplateInfoRil for the recordings' rows): in edit mode its quantity box changes the quantity
+// (and the duration with it), its delete icon takes it off the chart (a stored one is deleted at Conferma and its quantity goes back
+// to schedule; a proposal of a past programme closes that programme)
+function ProdSchedDisegnaProg() {
+  var info = ProdSchedInfo(), c = $(ProdSched.id + '_ProdScrollContSX'), t = document.getElementById('TemplateInfoProg');
+  if (!info || !c || !t || !t.content) return;
+  c.innerHTML = '';
+  info.Programmati.forEach(function (p) {
+    var d = ProdSchedScheda(t, p, 'ProdProg', p.II, p.Quantita, p.QuantitaTot), q = d.querySelector('.InputQta'), x = d.querySelector('.ButtonDelete'), l = d.querySelector('.CartelloAttenzione');
+    if (l && !p.ListaCollegata) l.style.display = 'none';
+    if (q) q.disabled = !ProdSched.modifica || !p.Modificabile || p.InCorso;
+    if (q && !q.disabled) q.onchange = function () { ProdSchedQuantita(info, p, +String(q.value).replace(',', '.')); };
+    if (x) x.style.display = ProdSched.modifica && p.Modificabile && !p.InCorso ? '' : 'none';
+    if (x) x.onclick = function () { ProdSchedElimina(info, p); };
+    c.appendChild(d);
+  });
+  t = document.getElementById('TemplateInfoRil');
+  if (t && t.content) Object.keys(info.Rilevazioni || {}).forEach(function (k) {
+    var r = info.Rilevazioni[k];
+    c.appendChild(ProdSchedScheda(t, r, 'ProdRil', k, '', r.Dati.reduce(function (a, x) { return a + x.Quantita; }, 0)));
+  });
+}
+function ProdSchedQuantita(info, p, q) {
+  var f = (info.QtaPerFase || {})[p.KUnicaQta];
+  if (!(q > 0)) return;
+  if (f) f.QtaProgSched += q - p.Quantita;
+  p.Durata = p.Durata * q / p.Quantita; p.Quantita = q; info.Modificato = true;
+  ProdSchedDaRiprogrammare(info, p); ProdSchedDisegna(); ProdSchedDisegnaDaProg();
+}
+// what a programme gives back goes to the to-schedule column under its key 0, as the server puts it there
+function ProdSchedDaRiprogrammare(info, p) {
+  var n;
+  if (info.DaProgrammare.some(function (x) { return x.KUnicaQta == p.KUnicaQta; })) return;
+  n = JSON.parse(JSON.stringify(p)); n.ChiaveProgramma = 0; n.II = n.ChiaveFase + '_0'; info.DaProgrammare.push(n);
+}
+function ProdSchedElimina(info, p) {
+  var f = (info.QtaPerFase || {})[p.KUnicaQta];
+  info.Programmati.splice(info.Programmati.indexOf(p), 1); info.Modificato = true;
+  if (f) f.QtaProgSched -= p.Quantita;
+  if (p.ChiaveProgramma > 0) info.ProgrammiEliminati.push(p.ChiaveProgramma);
+  else if (info.ProgrammiRiprogProposti.indexOf(p.ChiaveProgrammaOrigine) >= 0) info.ProgrammiRiprogPropostiEliminati.push(p.ChiaveProgrammaOrigine);
+  ProdSchedDaRiprogrammare(info, p); ProdSchedDisegna(); ProdSchedDisegnaDaProg();
+}
 function ProdSchedDisegnaDaProg() {
   var info = ProdSchedInfo(), c = $(ProdSched.id + '_ProdScrollContDaProg'), t = document.getElementById('TemplateInfoDaProg'), f = $(ProdSched.id + '_TextFiltro');
   if (!info || !c || !t || !t.content) return;
   c.innerHTML = '';
   (info.DaProgrammare || []).forEach(function (p) {
-    var r = ProdSchedResiduo(info, p), d = document.createElement('div'), ii = p.ChiaveFase + '_' + p.ChiaveProgramma;
+    var r = ProdSchedResiduo(info, p), ii = p.ChiaveFase + '_' + p.ChiaveProgramma, d;
     if (r <= 0) return;
-    d.className = 'ProdDaProg'; d.setAttribute('dt-ii', ii); d.appendChild(document.importNode(t.content, true));
+    d = ProdSchedScheda(t, p, 'ProdDaProg', ii, r, r);
     d.setAttribute('dt-testo', [p.NumeroOrdine, p.Prodotto, p.NumeroOrdVen, p.ClienteOrdVen].join(' ').toLowerCase());
-    ProdSchedImposta(d, '.ProdIconaOrd', 'dt-ord', p.ChiaveOrdine); ProdSchedImposta(d, '.ContOrd', 'dt-key', p.ChiaveOrdine); ProdSchedImposta(d, '.InfoAttr', 'dt-attr', p.Attrezzo || '');
-    ProdSchedImposta(d, '.ContOrd', '', p.NumeroOrdine); ProdSchedImposta(d, '.ContProd', '', p.Prodotto); ProdSchedImposta(d, '.QtaOrd', '', r); ProdSchedImposta(d, '.InputQta', '', r);
-    ProdSchedImposta(d, '.ContDtOrd', '', p.DataConsRich ? String(p.DataConsRich).substr(8, 2) + '/' + String(p.DataConsRich).substr(5, 2) : '');
     if (ProdSched.modifica) {
       d.draggable = true; d.ondragstart = function (ev) { ev.dataTransfer.setData('text', ii); };
       var a = d.querySelector('.ButtonAdd'); if (a) a.onclick = function () { ProdSchedSposta(ii, ProdSchedDopoUltimo(info)); };
