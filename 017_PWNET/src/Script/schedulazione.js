@@ -114,9 +114,9 @@ function ProdSchedScheda(t, p, classe, ii, qta, qtaOrd) {
   ProdSchedImposta(d, '.ContDtOrd', '', p.DataConsRich ? String(p.DataConsRich).substr(8, 2) + '/' + String(p.DataConsRich).substr(5, 2) : '');
   return d;
 }
-// the programmes' column (TemplateInfoProg), a card each in the chart's order (then TemplateInfoRil for the recordings' rows): in edit mode its quantity box changes the quantity
-// (and the duration with it), its delete icon takes it off the chart (a stored one is deleted at Conferma and its quantity goes back
-// to schedule; a proposal of a past programme closes that programme)
+// the programmes' column (TemplateInfoProg), a card each in the chart's order, then TemplateInfoRil for the recordings' rows: in edit
+// mode a card's quantity box changes the quantity (and the duration with it), its delete icon takes it off the chart (a stored one is
+// deleted at Conferma and its quantity goes back to schedule; a proposal of a past programme closes that programme)
 function ProdSchedDisegnaProg() {
   var info = ProdSchedInfo(), c = $(ProdSched.id + '_ProdScrollContSX'), t = document.getElementById('TemplateInfoProg');
   if (!info || !c || !t || !t.content) return;
