@@ -155,8 +155,8 @@ Partial Public Class FunzioniFattureVendita
         OK = EsitoCompletato
         ' "in zucca": no outcome yet (the card's third case), what a new invoice's X is read as
         InZucca = SenzaEsito
-        NoPresaInCaricoDocumentoFirmato = 3
-        NoPresaInCaricoFileAllegato = 4
+        NoPresaInCaricoDocumentoFirmato = 4
+        NoPresaInCaricoFileAllegato = 5
     End Enum
 
     Public Enum RaggrupaRighe
@@ -175,7 +175,7 @@ Partial Public Class FunzioniFattureVendita
         Nessuno = 0
         DaInviare
         NonInviata = Nessuno
-        NondaInviare
+        NondaInviare = 3
         NonInviabile
         NonGestita
         Esclusa
@@ -193,7 +193,7 @@ Partial Public Class FunzioniFattureVendita
         InErrore
         ErroreIdentificativo
         DocumentoNonConsegnato = Nessuno
-        AnnullamentoDocumento
+        AnnullamentoDocumento = 21
         DaFatturaInt
         CONSERVATO
         CONSERVAZIONE_ERRORE

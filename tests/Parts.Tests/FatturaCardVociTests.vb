@@ -49,4 +49,22 @@ Public Class FatturaCardVociTests
             Sql("UPDATE an_aziende SET PARTITAIVA='', CODICEFISCALE='', INDIRIZZO='', CAP='', CITTA='', PROVINCIA='', REGIMEFISCALE='' WHERE CODICE='01'")
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ExcludedInvoiceStaysExcludedAndEditable()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Dim K = FatturaInModifica(L, "FTA/2835")
+            Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabella&chiavefattura=" & K & "&container2=C2", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=escludifattele"}), L, True)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "WindowQuestion_Ok"), L, True)
+            Assert.True(CInt(Sql("SELECT STATOFATTELETTRONICA FROM dt_fatven_head WHERE CHIAVE=?", K)) = PWKernel.FunzioniFattureVendita.StatoFatturazioneElettronica.AnnullamentoDocumento AndAlso Html.Contains("ok_escludifattele"), Html & Log())
+            Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabella&chiavefattura=" & K & "&container2=C2", L)
+            Assert.True(Clic(Html, {"azione=fattelettronica"}) = "", Html)
+            Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellarighe&chiavefattura=" & K & "&container2=C2", L)
+            Assert.True(Clic(Html, {"azione=inseriscirigalibera"}) <> "", Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
+        End Try
+    End Sub
 End Class

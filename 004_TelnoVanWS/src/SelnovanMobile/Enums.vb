@@ -11,9 +11,9 @@ Namespace SelnovanMobile
         Coinvolgi
         Approvazione
         CambioDate
-        ModificaStato = CambiaStato
         Lettura
         ModificaAttivitaTicket
+        ModificaStato = CambiaStato
     End Enum
 
     Public Enum tipoRigaNota
