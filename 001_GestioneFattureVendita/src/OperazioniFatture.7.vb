@@ -521,7 +521,7 @@ Partial Public Class OperazioniFatture
             If Request("azione") & "" = "inseriscirigalibera" Then
                 If (Request("tiporiga") & "").Trim = TipoRigaCicloAttivo.Gruppo OrElse (Request("tiporiga") & "").Trim = "" Then
                     App = App & "&prodotto='+ encodeURIComponent($('" & Me.ClientID & "_RicercaProdotto_Hidden').value)+'"
-                ElseIf (Request("tiporiga") & "").Trim = TipoRigaCicloAttivo.Testo Then
+                ElseIf (Request("tiporiga") & "").Trim = TipoRigaCicloAttivo.SoloValoreConClassificazioneLibera Then
                     App = App & "&prodotto='+ encodeURIComponent($('" & Me.ClientID & "_TextProdotto').value)+'"
                 End If
 

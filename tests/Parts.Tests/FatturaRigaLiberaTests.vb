@@ -1,5 +1,6 @@
 ' 001 invoice free rows: with free rows enabled (RIGHELIBERE), the row window's kind list offers "classicalibera" (5); its window
-' takes the row's text in the description box (the free row of the Classica window, RigaManodopera) and its Conferma adds the row.
+' takes the row's text in the description box (the free row of the Classica window, RigaManodopera) and its Conferma adds the row;
+' so does "Solo valore libera" (3), the free amount-only row of the Solo valore window.
 Public Class FatturaRigaLiberaTests
     Private Const App = "app=GestioneFattureVendita&page="
 
@@ -23,6 +24,24 @@ Public Class FatturaRigaLiberaTests
             Assert.True(Conferma.Contains("tiporiga=5") AndAlso Conferma.Contains("prodotto=Montaggio"), Conferma & vbLf & Html)
             Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Conferma, L)
             Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatven_rows WHERE CHIAVEFATTURA=? AND TIPORIGA=5 AND DESCRIZIONEARTICOLO='Montaggio in cantiere'", K)) = 1, Conferma & vbLf & Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE IN ('GESTISCIFATTURE', 'RIGHELIBERE')")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FreeAmountRowIsAddedFromTheCardsRowWindow()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2835", ""))
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true'), ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'RIGHELIBERE', 'true')")
+            Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=passamodalitamodifica&chiavefattura=" & K & "&container2=C2", L)
+            Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellarighe&chiavefattura=" & K & "&container2=C2", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=inseriscirigalibera"}), L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "_DropTipoRiga", "", New Dictionary(Of String, String) From {{"_DropTipoRiga", "3"}}), L)
+            Dim Conferma = Clic(Html, {"confermato=true"}, New Dictionary(Of String, String) From {{"_TextProdotto", "Contributo trasporto"}, {"_TextModificaPrezzo", "12"}})
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Conferma, L)
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatven_rows WHERE CHIAVEFATTURA=? AND TIPORIGA=3 AND DESCRIZIONEARTICOLO='Contributo trasporto'", K)) = 1, Conferma & vbLf & Html & Log())
         Finally
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE IN ('GESTISCIFATTURE', 'RIGHELIBERE')")
         End Try
