@@ -103,7 +103,7 @@ Partial Public Class SchedaFattura
             Dim JsAjax As String = ""
             Dim UrlAjax As String = ""
 
-            If Me.ModalitaScheda = ModalitaScheda.ModificaQuantita Then
+            If Me.ModalitaScheda = ModalitaScheda.ModificaQuantita OrElse (Request("azione") & "") = "impostaesenzconai" Then
                 If (Request("azione") & "") = "ordinarighefattura" Then
                     UrlAjax = "app=" & Request("app")
                     UrlAjax &= "&page=" & Request("page")

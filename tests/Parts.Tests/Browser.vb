@@ -57,7 +57,10 @@ Friend Module Browser
                                                          End Function))
         E.SetValue("spunta", New Func(Of String, Boolean)(Function(Id) Spunte.Contains(Id)))
         E.SetValue("invia", New Action(Of String)(Sub(U) Inviati.Add(U)))
-        E.Execute("var window = this, navigator = { userAgent: '' }, finestre = {}; var document = { addEventListener: function () { }, getElementById: function (id) { var v = campo(id); return v == null ? finestre[id] || null : { id: id, value: v, checked: spunta(id), style: {} }; } };")
+        E.SetValue("caselle", New Func(Of String, String)(Function(Id) Caselle(Html, Id)))
+        ' An element that holds checkboxes (a table of rows to tick) lists them, with their attributes, to querySelectorAll.
+        E.Execute("function contenitore(id) { var c = caselle(id); return c == null ? null : { id: id, style: {}, querySelectorAll: function () { return JSON.parse(c).map(function (a) { return { checked: a.checked != null, getAttribute: function (k) { return a[k.toLowerCase()]; } }; }); } }; }")
+        E.Execute("var window = this, navigator = { userAgent: '' }, finestre = {}; var document = { addEventListener: function () { }, getElementById: function (id) { var v = campo(id); return v == null ? finestre[id] || contenitore(id) : { id: id, value: v, checked: spunta(id), style: {} }; } };")
         ' The page's open windows; as in a browser, the id of an input or of a window names it as a global.
         Dim Finestre = Regex.Matches(Html, "new Window\('(\w+)'").Cast(Of Match).Select(Function(x) x.Groups(1).Value).ToList
         For Each Id In Finestre : E.Execute("finestre['" & Id & "'] = { id: '" & Id & "', win: { close: function () { }, destroy: function () { } } };") : Next
@@ -72,6 +75,19 @@ Friend Module Browser
             Assert.Fail(Ex.Message & " in " & Script)
         End Try
         Return Inviati.Select(Function(Q) Q.Substring(Q.IndexOf("?"c) + 1)).ToList
+    End Function
+
+    ' The checkboxes inside element Id of Html, as JSON of their attributes (names in lower case); Nothing if it holds none.
+    Private Function Caselle(Html As String, Id As String) As String
+        Dim M = Regex.Match(Html, "<(\w+)\b[^>]*\bid=""" & Regex.Escape(Id) & """")
+        If Not M.Success Then Return Nothing
+        Dim Livello = 0, Fine = Html.Length
+        For Each T As Match In Regex.Matches(Html.Substring(M.Index), "<(/?)" & M.Groups(1).Value & "\b", RegexOptions.IgnoreCase)
+            Livello += If(T.Groups(1).Value = "", 1, -1)
+            If Livello = 0 Then Fine = M.Index + T.Index : Exit For
+        Next
+        Dim Scatole = Regex.Matches(Html.Substring(M.Index, Fine - M.Index), "<input\b[^>]*type=""checkbox""[^>]*>", RegexOptions.IgnoreCase).Cast(Of Match).Select(Function(x) "{" & String.Join(",", Regex.Matches(x.Value, "([\w-]+)\s*=\s*""([^""]*)""").Cast(Of Match).Select(Function(a) HttpUtility.JavaScriptStringEncode(a.Groups(1).Value.ToLower, True) & ":" & HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlDecode(a.Groups(2).Value), True))) & "}").ToList
+        Return If(Scatole.Count = 0, Nothing, "[" & String.Join(",", Scatole) & "]")
     End Function
 
     ' What closing window Id (or the first window) drawn in Html sends: its onClose script run as a click, with the win its script made.
