@@ -70,7 +70,7 @@ Partial Public Class OperazioniOrdine
             Table.CellSpacing = 0
             Dim Riga As New System.Web.UI.WebControls.TableRow
             Riga.CssClass = "HeaderRow"
-            Dim Cella As New System.Web.UI.WebControls.TableHeaderCell
+            Dim Cella As System.Web.UI.WebControls.TableCell = New System.Web.UI.WebControls.TableHeaderCell
             Cella.Width = Unit.Percentage(38)
             ' A missing translation key falls back to showing the key itself. The same pattern
             ' repeats for every header cell.
@@ -184,8 +184,8 @@ Partial Public Class OperazioniOrdine
                             ListaCondizioni.Add("TIPOORDINE='P'")
                             ListaCondizioni.Add("CHIAVEORDINE=" & RigaDistinta.ChiaveOrdine)
                             Dim MovimentiMagazzino As Object = Utility.GetCodeValue(DBData, "dt_maga_mov", RigaDistinta.CodiceProdotto, "PRODOTTO", "SUM(QUANTITA)", True, ListaCondizioni, "", -1)
-                            ' A Nothing or DBNull total leaves the movement quantity at zero.
-                            If MovimentiMagazzino IsNot Nothing AndAlso Not MovimentiMagazzino Is DBNull.Value Then QuantitaPrelievata = Decimal.Parse(MovimentiMagazzino)
+                            ' A Nothing, DBNull or empty total leaves the movement quantity at zero.
+                            If MovimentiMagazzino IsNot Nothing AndAlso Not MovimentiMagazzino Is DBNull.Value AndAlso CStr(MovimentiMagazzino) <> "" Then QuantitaPrelievata = Decimal.Parse(MovimentiMagazzino)
                             QuantitaPrelievata -= RigaDistinta.QuantitaPrelevata
                         End If
 

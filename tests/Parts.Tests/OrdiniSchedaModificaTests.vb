@@ -1,6 +1,7 @@
 ' 006 production-order card (page 6) in edit mode, reached from its view mode's button as a user reaches it: a recording's
 ' menu offers its edit, delete and output declaration, and the declaration window's Conferma deposits the pieces; the bill of
-' materials' toolbar offers adding a component, whose window's Conferma adds it, then picking and deleting components; the
+' materials' toolbar offers adding a component, whose window's Conferma adds it, then picking and deleting components, and its
+' picking window opens on the order's quantity and picks; the
 ' recording window's defect search proposes a defect, which its Conferma records and the card names; a deposit deleted
 ' from the recording's deposits window gives back the pieces in process and the card it reloads opens on its details.
 Public Class OrdiniSchedaModificaTests
@@ -68,6 +69,20 @@ Public Class OrdiniSchedaModificaTests
         Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_dis WHERE CHIAVEORDINE=? AND CODICEPRODOTTO='CMP-OJ1'", K)) = 1, Finestra & Html & Log())
         Html = Scheda(Distinta)
         Assert.True(Clic(Html, {"azione=prelievoperproduzione&"}) <> "" AndAlso Clic(Html, {"azione=eliminacomponentidistintamassivo&"}) <> "", Html & Log())
+    End Sub
+
+    ' The bill of materials' "Preleva componenti per produzione" opens its window on the order's quantity; its Conferma picks
+    ' the component's quantity for it through the production transit warehouse (the default causali of the pick's behaviours,
+    ' 12 read by the window, 32 and 29 written by the pick, are configuration).
+    <Fact>
+    Public Sub PickingWindowOpensOnTheOrdersQuantityAndPicks()
+        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (12, 'TSTPR', '01'), (32, 'TSTCR', '01')")
+        Dim K = CInt(Versamenti("Ordine", "990065"))
+        Versamenti("Componente", K)
+        Dim Finestra = Operazioni(Clic(Scheda(TabInModifica(K, "distinta")), {"azione=prelievoperproduzione&"}))
+        Assert.True(Regex.IsMatch(Finestra, "value=""100"" name=""\w+\$TextPrelievoPer"""), Finestra & Log())
+        Dim Html = Operazioni(Clic(Finestra, {"azione=prelievoperproduzione&", "confermato=true"}))
+        Assert.True(CDec(Sql("SELECT COALESCE(SUM(QUANTITA), 0) FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1' AND MAGAZZINO='MAGTR' AND CAUSALE='TSTPR' AND CHIAVEORDINE=?", K)) = 200D, Finestra & Html & Log())
     End Sub
 
     ' The deposit causale takes the pieces out of process (AGGQUANTITAINLAVORAZIONE -); with corrections enabled a declared
