@@ -107,7 +107,8 @@ Public Class FileUpload
             'se esiste un evento js lo aggiungo come control
             If EventoUpload.Trim <> "" Then
                 Dim EventoJS As HtmlControls.HtmlInputButton = New HtmlControls.HtmlInputButton()
-                EventoJS.ID = ControlName & "_EVENTOUPLOAD"
+                EventoJS.ID = ControlloID & "_EVENTOUPLOAD"
+                EventoJS.ClientIDMode = ClientIDMode.Static
                 EventoJS.Attributes.Add("OnClick", EventoUpload)
                 EventoJS.Style.Add("Display", "none")
                 Me.Controls.Add(EventoJS)

@@ -1,6 +1,7 @@
 ' 009's upload page as a window frames it, on the site scripts/start.sh lays (PWNET_URL, PWNET_ROOT): the scripts it links answer, and
 ' the file its form posts as Dropzone posts it (the form's own fields and "file") is the one the window, told by the control's event, hands to
-' its confirmation, which archives it with the uploaded bytes.
+' its confirmation, which archives it with the uploaded bytes (the button the page clicks is the one its id names, in every window that
+' frames it).
 Public Class CaricamentoFileTests
     Private Shared ReadOnly Sito As String = If(Environment.GetEnvironmentVariable("PWNET_URL"), "http://127.0.0.1:8080/")
 
@@ -39,7 +40,8 @@ Public Class CaricamentoFileTests
             W.Headers(Net.HttpRequestHeader.ContentType) = "multipart/form-data; boundary=" & Confine
             W.UploadData(New Uri(Cornice, HttpUtility.HtmlDecode(Modulo.Groups(1).Value)), Corpo.ToArray)
         End Using
-        Return Chiamata(Regex.Match(Html, "id=""[^""]*_EVENTOUPLOAD""[^>]*").Value, Nome)
+        ' The button AjaxClass.js clicks: the page's id (the query's) with _EVENTOUPLOAD.
+        Return Chiamata(Regex.Match(Html, "id=""" & Regex.Escape(HttpUtility.ParseQueryString(Cornice.Query)("id") & "_EVENTOUPLOAD") & """[^>]*").Value, Nome)
     End Function
 
     ' The first AjaxExecute of an onclick as the browser builds it: OriginalUploadedFile is the chosen file's name, the window's fields hold
@@ -108,6 +110,24 @@ Public Class CaricamentoFileTests
         Finally
             Sql("DELETE FROM dt_arch_filt WHERE CODICEDOCUMENTO IN (SELECT CODICE FROM dt_arch WHERE TIPO='CONTRATTO')") : Sql("DELETE FROM dt_arch WHERE TIPO='CONTRATTO'")
             Sql("DELETE FROM dt_fatven_all WHERE TIPODOCUMENTO='CONTRATTO'") : Sql("DELETE FROM an_tipidoc WHERE CODICE='CONTRATTO'") : Altri("Pulisci")
+        End Try
+    End Sub
+
+    ' 014: the label import window (page 2 importaxls), framed with no id of its own: the upload's event brings the window back with the
+    ' uploaded workbook to import.
+    <Fact>
+    Public Sub LabelImportUploadFiresItsEvent()
+        Dim L = LoginSito(Login()), Temp = ""
+        Dim Dati = File.ReadAllBytes(New GestioneEtichette.TemplateImportConfigLabels(L).GeneraXls)
+        Dim Finestra = Function(Q As String) HttpUtility.HtmlDecode(Schermo(New GestioneEtichette.OperazioniEtichette, Q, L))
+        Try
+            Dim Evento = Carica(Finestra("app=GestioneEtichette&page=2&container1=C1&container2=C2&azione=importaxls"), "Etichette.xlsx", Dati)
+            Assert.True(Evento.Contains("&tempfile="), Evento & Log())
+            Temp = New TelnoVan.TelnoVan(L).DecryptData(HttpUtility.UrlDecode(Regex.Match(Evento, "&tempfile=([^&]*)").Groups(1).Value))
+            Assert.Equal(Dati, File.ReadAllBytes(Temp))
+            Assert.Contains("_ButtonConferma", Finestra(Evento))
+        Finally
+            If Temp <> "" Then File.Delete(Temp)
         End Try
     End Sub
 End Class
