@@ -27,6 +27,7 @@
 <item key="dm_proporzionavaloresufatt">El valor de la línea está prorrateado en la factura. ¿Modificarla de todos modos?</item>
 <item key="dm_ricalcolaprezzilistino">¿Recalcular los precios de las líneas según la tarifa?</item>
 <item key="dm_rigeneradoc">¿Regenerar el documento?</item>
+<item key="dm_scontopagamento">El descuento por pago es distinto del de la forma de pago del cliente. ¿Continuar?</item>
 <item key="dm_slegapromozione">¿Desvincular la línea de la promoción?</item>
 <item key="esenzionedisponibile">Declaración de exención disponible para el cliente</item>
 <item key="exportcompleto">Exportación completada</item>
