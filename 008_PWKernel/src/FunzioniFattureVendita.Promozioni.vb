@@ -10,9 +10,12 @@ Partial Public Class FunzioniFattureVendita
                                    ByVal Capozona As String, ByVal PCap As Decimal, ByVal Agente As String, ByVal PAg As Decimal, ByVal Negozio As String, ByVal PNeg As Decimal,
                                    ByVal Promozione As Integer, ByVal DistintaBase As String, ByVal Coupon As Integer, ByVal Omaggio As Boolean, ByVal Descrizione As String, ByVal KKit As Integer, ByVal Commessa As String,
                                    ByVal UMVen As String, ByVal QtaVen As Decimal, ByVal PrzVen As Decimal, ByVal PropValore As Decimal, ByVal Note As IEnumerable(Of KeyValuePair(Of String, Integer))) As Integer
+        ' The row's accounts as the delivery note's invoice computes them (left empty where they cannot be worked out).
+        Dim Conto As String = "", CdC As String = "", VdC As String = ""
+        Call New FunzioniPegasoWeb(Login).CalcolaContiCont(DB, Tran, FunzioniAnagrafiche.TipoCausale.Vendita, TipoRiga, Conto, CdC, VdC, Prodotto, Magazzino, Causale, False, False, Intestatario)
         Dim K As Integer = InserisciRigaFatturaVenditaInTransito_Dati(DB, Tran, KRigaDDT, KDDT, Causale, Magazzino, Intestatario, ClieFatt, Intestatario, "", Valuta, DataCons, TipoProdotto, TipoRiga, Prodotto, UM,
                                                                      Quantita, Prezzo, S(1), S(2), S(3), S(4), S(5), S(6), S(7), S(8), S(9), S(0), Riferimenti, DataRif, KOrd, KRigaOrd, CodiceIva, Peso, Colli,
-                                                                     Capozona, PCap, Agente, PAg, Negozio, PNeg, Promozione, DistintaBase, Coupon, Omaggio, Descrizione, "", "", "", KKit, Commessa,
+                                                                     Capozona, PCap, Agente, PAg, Negozio, PNeg, Promozione, DistintaBase, Coupon, Omaggio, Descrizione, CdC, VdC, Conto, KKit, Commessa,
                                                                      If(UMVen = "", UM, UMVen), If(QtaVen = 0, Quantita, QtaVen), If(PrzVen = 0, Prezzo, PrzVen), "", FunzioniProdotti.OriginePreferenziale.NonImpostato, PropValore)
         If K <= 0 Then Return -1
         If Note IsNot Nothing Then
