@@ -1,7 +1,7 @@
 Namespace SelnovanMobile
 
     ''' <summary>
-    ''' No explicit values, so members number 0 to 5 in declaration order; inserting or reordering
+    ''' No explicit values, so members number 0 to 6 in declaration order (the aliases come last); inserting or reordering
     ''' one changes every later integer.
     ''' </summary>
     Public Enum OperazioniMobile
@@ -12,8 +12,8 @@ Namespace SelnovanMobile
         Approvazione
         CambioDate
         Lettura
-        ModificaAttivitaTicket
         ModificaStato = CambiaStato
+        ModificaAttivitaTicket = Approvazione
     End Enum
 
     Public Enum tipoRigaNota
