@@ -36,7 +36,7 @@ Public Class CommercioTests
         Finally
             Sql("DELETE FROM an_prod WHERE CODICE = 'TSECP1'")
             Sql("DELETE FROM an_prod_pa WHERE CODICE = 'TSECP1'")
-            Sql("DELETE FROM pw_pa_conf WHERE NOMETABELLA = 'an_prod_pa'")
+            Sql("DELETE FROM pw_pa_conf WHERE NOMETABELLA = 'an_prod_pa' AND CAMPO = 'DISCONTINUO'")
             Sql("DELETE FROM an_prod_fam WHERE CODICE = 'TSECF'")
             Sql("DELETE FROM an_prod_stgr WHERE CODICE = 'TSECS'")
             Sql("DELETE FROM an_tarifdogana WHERE CODICE = 'TSECT'")

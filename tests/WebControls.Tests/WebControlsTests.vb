@@ -191,7 +191,7 @@ Public Class FileUploadTests
         Assert.StartsWith("http://127.0.0.1/Applications/Ordini/applications/fileupload/fileuploadengine.aspx?id=Win_Up&width=100&savepathname=", Src)
         Assert.Equal("doc\a.pdf", New TelnoVan.TelnoVan(Host.Accesso()).DecryptData(Regex.Match(Src, "savepathname=([^&]*)").Groups(1).Value))
         Assert.EndsWith("&pwfactory=01&loginid=L1&sessionid=S1&mobile=false&acceptedFiles=pdf%2Cjpg", Src)
-        Assert.Matches("id=""Up_EVENTOUPLOAD""[^>]*OnClick=""Fatto\(\);""|OnClick=""Fatto\(\);""[^>]*id=""Up_EVENTOUPLOAD""", Html)
+        Assert.Matches("id=""Win_Up_EVENTOUPLOAD""[^>]*OnClick=""Fatto\(\);""|OnClick=""Fatto\(\);""[^>]*id=""Win_Up_EVENTOUPLOAD""", Html)
     End Sub
 
     Private Class Motore : Inherits Global.FileUpload.FileUploadEngine
