@@ -28,9 +28,9 @@ for part in 0*/src; do
   cp -pu "$part"/bin/"$CONFIG"/*.dll "$SITE/bin/" 2>/dev/null || true
 done
 cp -pu stubs/*/bin/"$CONFIG"/*.dll "$SITE/bin/" 2>/dev/null || true
-# 009's upload page links Script/dropzone.js and Style/dropzone.css: Debian's libjs-dropzone
-mkdir -p "$SITE/Script" "$SITE/Style"
-cp /usr/share/nodejs/dropzone/dist/dropzone.js "$SITE/Script/"; cp /usr/share/nodejs/dropzone/dist/dropzone.css "$SITE/Style/"
+# 009's upload page links Script/dropzone.js and Style/dropzone.css: Debian's libjs-dropzone; Style is the style folder
+mkdir -p "$SITE/Script"; [ -L "$SITE/Style" ] || rm -rf "$SITE/Style"; ln -sfn style "$SITE/Style"
+cp /usr/share/nodejs/dropzone/dist/dropzone.js "$SITE/Script/"; cp /usr/share/nodejs/dropzone/dist/dropzone.css "$SITE/style/"
 # the code asks for pages in other cases than their files' (default.aspx, Fileviewer.aspx): links under those names
 for name in $(grep -rhoP '[A-Za-z_]+\.as[pc]x\b' --include=*.vb 0*/src | sort -u); do
   for f in $(cd "$SITE" && find . -iname "$name" -type f); do

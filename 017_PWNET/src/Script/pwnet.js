@@ -10,6 +10,7 @@ function $(id) {
   return e;
 }
 function $H(o) { return { o: o || {}, set: function (k, v) { this.o[k] = v; }, get: function (k) { return this.o[k]; } }; }
+function j(s) { return document.querySelector(s); } // the pages' jQuery alias, for the one element a selector names
 function GetBrowser() { var u = navigator.userAgent; return /Firefox/.test(u) ? 'FF' : (/Trident|MSIE/.test(u) ? 'IE' : 'NN'); }
 function RunScripts(el) {
   var s = el.getElementsByTagName('script'), c = [];
@@ -126,6 +127,7 @@ function CalcPwdComplexity(p, x, id, levels) {
 }
 // menus (CascadeMenu) and scroll tables
 function VisualizzaMenu(menu, ctl) { var m = $(menu), c = $(ctl); if (!m) return; if (m.style.display == 'block') { m.style.display = 'none'; return; } var r = c ? c.getBoundingClientRect() : { left: 0, bottom: 0 }; m.style.position = 'fixed'; m.style.left = r.left + 'px'; m.style.top = r.bottom + 'px'; m.style.display = 'block'; }
+function VisualizzaMenuMouse(menu, ev) { var m = $(menu); if (!m) return; if (m.style.display == 'block') { m.style.display = 'none'; return; } m.style.position = 'fixed'; m.style.left = ev.clientX + 'px'; m.style.top = ev.clientY + 'px'; m.style.display = 'block'; }
 function CambiaStato(id, s) { var m = $(id); if (m) m.setAttribute('stato', s); }
 function VisualStato(id) { var m = $(id); if (m && m.getAttribute('stato') == 'out') m.style.display = 'none'; }
 function CancellaFigli(id, js) { var m = $(id); if (m) m.style.display = 'none'; if (js) (0, eval)(js); }

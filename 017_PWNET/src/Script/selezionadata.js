@@ -15,3 +15,5 @@ function PosizioneContainerDataPicker(id, cont, scroll, vert, oriz) {
   d.style.top = (vert == 'True' ? t.offsetTop : t.offsetTop + t.offsetHeight) + 'px';
   d.style.display = '';
 }
+// a calendar day clicked: its day, month and year (unpadded) into the selector's fields
+function SelectCalendarDay(id, cell, y, m, d) { $(id + '_Giorno').value = d; $(id + '_Mese').value = m; $(id + '_Anno').value = y; }

@@ -1,0 +1,42 @@
+' Web sweep: client jobs of the date selector (020) and of the document block (010) run with the site's scripts on a page whose
+' elements keep what the scripts set on them.
+Public Class WebSweepTests
+    ' Script run in a page whose elements (made on first use) keep their values and styles; returns the engine to read them back.
+    Private Shared Function Pagina(Script As String) As Jint.Engine
+        Dim E As New Jint.Engine()
+        E.Execute("var window = this, elementi = {}, document = { addEventListener: function () { }, getElementById: function (id) { return elementi[id] || (elementi[id] = { id: id, value: '', style: {} }); } };")
+        For Each F In Directory.GetFiles(Path.Combine(Repo, "017_PWNET", "src", "Script"), "*.js") : E.Execute(File.ReadAllText(F)) : Next
+        E.Execute(Script)
+        Return E
+    End Function
+
+    <Fact>
+    Public Sub CalendarDayFillsTheDateFields()
+        Dim Campo As New SelezionaData.SelezionaData(Login(), "Dt", "DP")
+        Campo.Year = 2024 : Campo.Month = 3 : Campo.Day = 5
+        Dim Calendario = HttpUtility.HtmlDecode(Schermo(New SelezionaData.DatePicker, Clic(Schermo(Campo, ""), "_Picker"), Post:=True))
+        Dim Giorno = Regex.Match(Calendario, "OnClick=""(SelectCalendarDay\('Dt', this, '2024', '3', '12'\);[^""]*)""").Groups(1).Value
+        Assert.True(Giorno <> "", Calendario)
+        Dim E = Pagina(Giorno)
+        Assert.Equal("12/3/2024", E.Evaluate("elementi.Dt_Giorno.value + '/' + elementi.Dt_Mese.value + '/' + elementi.Dt_Anno.value").ToString())
+        Assert.Equal("none", E.Evaluate("elementi.DP.style.display").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub DocumentBlockMenuOpensAtTheMouse()
+        Host.Pagina(Of Host.Sito)()
+        Dim Doc As New PWKernel.FunzioniDocumentale.DocumentProperty With {.Codice = 78, .Descrizione = "Disegno tecnico", .TipoDocumento = "DIS", .Data = 20240301}
+        Dim Blocco As New UIRenderer.BloccoDocumento(Login(), "Sch", ModalitaScheda.Modifica, New Dictionary(Of String, String))
+        Using Db As New OdbcConnection(TestDb.ConnString)
+            Db.Open()
+            ' in its card, whose client id is the ContainerID the block was given
+            Dim Scheda As New UserControl With {.ID = "Sch"}
+            Scheda.Controls.Add(Blocco.GeneraBlocco(Db, Doc, "Modifica(78);", "Elimina(78);", "Apri(78);"))
+            Dim Html = Host.Render(Scheda)
+            Assert.Contains("id=""Sch_MenuAll_78""", Html)
+            Dim Apri = HttpUtility.HtmlDecode(Regex.Match(Html, "onclick=""(VisualizzaMenuMouse\([^""]*)""").Groups(1).Value)
+            Dim E = Pagina("var event = { clientX: 40, clientY: 60 }; " & Apri)
+            Assert.Equal("block|40px|60px", E.Evaluate("[elementi.Sch_MenuAll_78.style.display, elementi.Sch_MenuAll_78.style.left, elementi.Sch_MenuAll_78.style.top].join('|')").ToString())
+        End Using
+    End Sub
+End Class
