@@ -39,4 +39,16 @@ Public Class WebSweepTests
             Assert.Equal("block|40px|60px", E.Evaluate("[elementi.Sch_MenuAll_78.style.display, elementi.Sch_MenuAll_78.style.left, elementi.Sch_MenuAll_78.style.top].join('|')").ToString())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ResultWindowOpensOnItsErrors()
+        Dim P = Host.Pagina(Of Host.Sito)()
+        P.Session("PWLOGIN") = Login()
+        Dim Righe As New List(Of jobResultInfo) From {New jobResultInfo With {.Tipo = jobResultType.Err, .Codice = "er_prova"}, New jobResultInfo With {.Tipo = jobResultType.Info, .Codice = "info_prova"}}
+        Dim Html = Host.Render(New WebWindow.ResultWindow(Login(), New Dictionary(Of String, String), "Ops", "windowresult", "C2", P.Request, New Dictionary(Of String, String)) With {.JobResultInfo = Righe}, P)
+        Dim Script = Regex.Match(Html, "<script>(document\.querySelectorAll\('\.ButtonToggle'\).*?)</script>", RegexOptions.IgnoreCase Or RegexOptions.Singleline).Groups(1).Value
+        Assert.True(Script <> "", Html)
+        Dim E = Pagina("var cliccati = []; document.querySelectorAll = function () { return []; }; document.querySelector = function (s) { return { click: function () { cliccati.push(s); } }; }; " & Script)
+        Assert.Equal(".ButtonToggle[data-target=""0""]", E.Evaluate("cliccati.join()").ToString())
+    End Sub
 End Class
