@@ -51,4 +51,15 @@ Public Class WebSweepTests
         Dim E = Pagina("var cliccati = []; document.querySelectorAll = function () { return []; }; document.querySelector = function (s) { return { click: function () { cliccati.push(s); } }; }; " & Script)
         Assert.Equal(".ButtonToggle[data-target=""0""]", E.Evaluate("cliccati.join()").ToString())
     End Sub
+
+    ' The invoice list's print of the selected invoices posts their keys once encoded, as the comma list the print splits.
+    <Fact>
+    Public Sub SelectedInvoicesPostTheirKeys()
+        Dim Html = HttpUtility.HtmlDecode(Schermo(New GestioneFattureVendita.RicercaFatture, "app=GestioneFattureVendita&page=5&azione=showtable&modalita=inviodocumenti&container1=C1&container2=C2&container3=C3"))
+        Dim Stampa = Regex.Match(Html, "onclick=""(AjaxExecute\('[^""]*tipo=docselezionati[^""]*)""").Groups(1).Value
+        Assert.True(Stampa <> "", Html)
+        Dim Spunta = "function (k, v) { return { checked: v, getAttribute: function () { return k; } }; }"
+        Dim E = Pagina("var inviato, spunta = " & Spunta & "; AjaxExecute = function (q) { inviato = q; }; document.getElementById('C1').querySelectorAll = function () { return [spunta('11', true), spunta('12', false), spunta('13', true)]; }; " & Stampa)
+        Assert.EndsWith("&chiavifatture=11%2C13", E.Evaluate("inviato").ToString())
+    End Sub
 End Class

@@ -118,7 +118,7 @@ function CheckboxSelection(v, tid) { var t = $(tid); if (!t) return; var c = t.q
 function CheckedDataToString(tid, attr) {
   var t = $(tid), r = []; if (!t) return '';
   var c = t.querySelectorAll('input[type=checkbox]'); for (var i = 0; i < c.length; i++) if (c[i].checked && c[i].getAttribute(attr)) r.push(c[i].getAttribute(attr));
-  return encodeURIComponent(r.join(','));
+  return r.join(',');
 }
 function CalcPwdComplexity(p, x, id, levels) {
   var s = 0; if (p.length >= 8) s++; if (/[0-9]/.test(p)) s++; if (/[a-z]/.test(p) && /[A-Z]/.test(p)) s++; if (/[^A-Za-z0-9]/.test(p)) s++;
