@@ -62,4 +62,21 @@ Public Class WebSweepTests
         Dim E = Pagina("var inviato, spunta = " & Spunta & "; AjaxExecute = function (q) { inviato = q; }; document.getElementById('C1').querySelectorAll = function () { return [spunta('11', true), spunta('12', false), spunta('13', true)]; }; " & Stampa)
         Assert.EndsWith("&chiavifatture=11%2C13", E.Evaluate("inviato").ToString())
     End Sub
+
+    ' 006 page 13's job hours window (several rows, INSERISCIMULTILAVORAZIONI): a row's delete empties its employee, plant, date, hours and notes.
+    <Fact>
+    Public Sub JobHoursRowIsEmptied()
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneOrdiniProduzione', 'INSERISCIMULTILAVORAZIONI', 'true')")
+        Try
+            Dim Html = HttpUtility.HtmlDecode(Schermo(New GestioneOrdiniProduzione.OperazioniOreCommessa, "app=GestioneOrdiniProduzione&page=13&azione=inseriscilavorazione&container1=c1&container2=c2"))
+            Dim Elimina = Regex.Match(Html, "onclick=""(PulisciPopUp\([^""]*_RicercaDip1'\)[^""]*)""").Groups(1).Value
+            Assert.True(Elimina <> "", Html & Log())
+            Dim Campi = {"RicercaDip1_Text", "RicercaDip1_Hidden", "RicercaImp1_Hidden", "SelData1_Giorno", "SelData1_Mese", "SelData1_Anno", "TextOre1", "TextNote1"}
+            Dim Riga = Regex.Match(Elimina, "PulisciPopUp\('(\w+)_RicercaDip1'\)").Groups(1).Value & "_"
+            Dim E = Pagina(String.Join("", Campi.Select(Function(c) "$('" & Riga & c & "').value = 'x';")) & Elimina)
+            Assert.Equal("", String.Join("", Campi.Select(Function(c) E.Evaluate("elementi['" & Riga & c & "'].value").ToString())))
+        Finally
+            Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE='INSERISCIMULTILAVORAZIONI'")
+        End Try
+    End Sub
 End Class

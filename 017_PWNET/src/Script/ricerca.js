@@ -60,3 +60,5 @@ function AggiornaHiddenFinale(g, n, id, ev, ctl) {
     if (ev) (0, eval)(ev);
   }
 }
+// a search field emptied (its text and its code)
+function PulisciPopUp(id) { if ($(id + '_Text')) $(id + '_Text').value = ''; if ($(id + '_Hidden')) $(id + '_Hidden').value = ''; }

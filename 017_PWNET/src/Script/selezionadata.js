@@ -17,3 +17,5 @@ function PosizioneContainerDataPicker(id, cont, scroll, vert, oriz) {
 }
 // a calendar day clicked: its day, month and year (unpadded) into the selector's fields
 function SelectCalendarDay(id, cell, y, m, d) { $(id + '_Giorno').value = d; $(id + '_Mese').value = m; $(id + '_Anno').value = y; }
+// the selector <ctl>_<id> emptied
+function PulisciSelData(ctl, id) { ['_Giorno', '_Mese', '_Anno'].forEach(function (p) { if ($(ctl + '_' + id + p)) $(ctl + '_' + id + p).value = ''; }); }
