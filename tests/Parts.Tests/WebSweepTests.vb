@@ -79,4 +79,27 @@ Public Class WebSweepTests
             Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE='INSERISCIMULTILAVORAZIONI'")
         End Try
     End Sub
+
+    ' 006's picking list preview from a programme: its Conferma posts the checked products to pick and the unchecked ones to leave out.
+    <Fact>
+    Public Sub PickingListPreviewPostsCheckedAndExcludedProducts()
+        Dim Base As New OrdiniJobsTests
+        Try
+            Sql("INSERT INTO an_unitmisura (CODICE, DESCRIZIONE, DITTA) VALUES ('PZ', 'Pezzi lista', '01')")
+            Dim K = OrdiniTests.NuovoOrdine("990098")
+            Sql("INSERT INTO dt_ordprz_fasi (CHIAVEORDINE, CODICEFASE, CODICEPRODOTTO, UM, QUANTITA, LINEAPRODUZIONE, SEQUENZA, DITTA) VALUES (?, 'FTST', 'PRD-OP1', 'PZ', 40, 'LTST', 10, '01')", K)
+            Sql("INSERT INTO dt_ordprz_prog (CHIAVEORDINE, CHIAVEFASE, CODICEPRODOTTO, UM, QUANTITA, LINEAPRODUZIONE, IMPIANTO, NUMEROOPERAI, DATAINIZIO, DATAFINE, DITTA) SELECT ?, MAX(CHIAVE), 'PRD-OP1', 'PZ', 40, 'LTST', 'PRESSA1', 1, NOW(), NOW(), '01' FROM dt_ordprz_fasi WHERE CHIAVEORDINE=?", K, K)
+            Sql("INSERT INTO dt_ordprz_dis (CHIAVEORDINE, CODICEPRODOTTO, DESCRIZIONEPRODOTTO, MAGAZZINO, COEFFICIENTE, UM, QUANTITA, RECUPERO, DITTA) VALUES (?, 'CMP-OJ1', 'Vite prova', 'MAGT1', 2, 'PZ', 80, 0, '01')", K)
+            Dim Programma = Sql("SELECT MAX(CHIAVE) FROM dt_ordprz_prog WHERE CHIAVEORDINE=?", K)
+            Dim Html = HttpUtility.HtmlDecode(Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, "app=GestioneOrdiniProduzione&page=2&azione=crealistaprelievo&confermato=preview&container1=C1&container2=C2&programmi=" & Programma))
+            Dim Conferma = Regex.Match(Html, "onclick=""([^""]*escludiprod=[^""]*)""", RegexOptions.IgnoreCase).Groups(1).Value
+            Assert.True(Conferma <> "", Html & Log())
+            Dim Tabella = Regex.Match(Conferma, "UnCheckedDataToString\('(\w+)'").Groups(1).Value
+            Dim E = Pagina("var inviato, spunta = function (k, v) { return { checked: v, getAttribute: function () { return k; } }; }; AjaxExecute = function (q) { inviato = q; }; " &
+                           "document.getElementById('" & Tabella & "').querySelectorAll = function () { return [spunta('0-CMP-OJ1', true), spunta('0-CMP-OJ2', false)]; }; " & Conferma)
+            Assert.Contains("&prodotti=0-CMP-OJ1&escludiprod=0-CMP-OJ2&", E.Evaluate("inviato").ToString())
+        Finally
+            Sql("DELETE FROM an_unitmisura WHERE DESCRIZIONE='Pezzi lista'") : Base.Dispose()
+        End Try
+    End Sub
 End Class

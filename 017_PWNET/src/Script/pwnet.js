@@ -120,6 +120,7 @@ function CheckedDataToString(tid, attr) {
   var c = t.querySelectorAll('input[type=checkbox]'); for (var i = 0; i < c.length; i++) if (c[i].checked && c[i].getAttribute(attr)) r.push(c[i].getAttribute(attr));
   return r.join(',');
 }
+function UnCheckedDataToString(tid, attr) { var t = $(tid), r = []; if (!t) return ''; var c = t.querySelectorAll('input[type=checkbox]'); for (var i = 0; i < c.length; i++) if (!c[i].checked && c[i].getAttribute(attr)) r.push(c[i].getAttribute(attr)); return r.join(','); }
 function CalcPwdComplexity(p, x, id, levels) {
   var s = 0; if (p.length >= 8) s++; if (/[0-9]/.test(p)) s++; if (/[a-z]/.test(p) && /[A-Z]/.test(p)) s++; if (/[^A-Za-z0-9]/.test(p)) s++;
   var b = $(id); if (!b) return; b.value = s; b.setAttribute('value', s); b.style.width = (s * 25) + '%';
