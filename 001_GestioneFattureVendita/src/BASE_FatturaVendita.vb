@@ -83,7 +83,7 @@ Public Class Base_FatturaVendita
             Dim NomeStampa As String
             ' The file name is built from the invoice number and date only, so printing the same
             ' invoice again yields the same path.
-            NomeStampa = "FTV_" & ObjTestataFattura.NumeroFattura.Trim & "_" & If(CStr(ObjTestataFattura.DataFattura), "").Trim & ".pdf"
+            NomeStampa = "FTV_" & Me.Utility.ValidateString(ObjTestataFattura.NumeroFattura.Trim, TelnoVan.TelnoVan.MatchType.NomeFile) & "_" & If(CStr(ObjTestataFattura.DataFattura), "").Trim & ".pdf"
 
             Dim PathAndFile As String = Me.Utility.CreatePath(TelnoVan.TelnoVan.TypePath.DirectoryTemporanea, "GENERIC", "", "", 0, "") & NomeStampa
 

@@ -1,0 +1,44 @@
+' 001 sweep: invoice jobs seen failing, tried through the card's own buttons.
+Public Class Fatture001SweepTests
+    Private Const App = "app=GestioneFattureVendita&page="
+
+    ' The setup of FattureAltriJobsTests (customer CLTSTA, causale FA, numbering FTA/, VAT, delivery note row of 3 x 10), called as it is.
+    Private Shared Function Altri(Nome As String, ParamArray Valori As Object()) As Object
+        Return GetType(FattureAltriJobsTests).GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
+    End Function
+
+    <Fact>
+    Public Sub InvoiceNumberedWithSlashPrintsItsPdf()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2901", ""))
+            Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabella&chiavefattura=" & K & "&container2=C2", L)
+            Dim Inizio = Now.AddSeconds(-1)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=anteprimapdf"}), L)
+            Assert.True(TestoPdf(Inizio).Contains("FTA/2901"), Html & Log())
+        Finally
+            Altri("Pulisci")
+        End Try
+    End Sub
+    ' A document type entered through the kernel's InserisciTipoDoc (the one the causale's pw_caustpdoc row names for invoices) files
+    ' the invoice archived by the card's archive button.
+    <Fact>
+    Public Sub DocumentTypeEnteredFilesTheArchivedInvoice()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        L.PWArchivioPath = CStr(Sql("SELECT PWARCHIVIOPATH FROM an_aziende WHERE CODICE=?", L.Azienda))
+        Directory.CreateDirectory(L.PWArchivioPath)
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2902", ""))
+            Dim O = PWKernel.FunzioniDocumentale.GestioneInformazioni.Opzionale
+            Assert.True(New PWKernel.FunzioniDocumentale(L).InserisciTipoDoc("FTA", "Fatture altri lavori", "", False, False, "", False, "", False, "", False, "", "", "", "", O, O, O, O, O, O, O, "", PWKernel.FunzioniDocumentale.Pubblicazione.NonSpecificata), Log())
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true')")
+            Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=passamodalitamodifica&chiavefattura=" & K & "&container2=C2", L)
+            Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabella&chiavefattura=" & K & "&container2=C2", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=archiviapdf&"}), L)
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_arch WHERE TIPORIFERIMENTO='FATTURAVENDITA' AND RIFERIMENTO=? AND TIPO='FTA'", CStr(K))) = 1, Html & Log())
+        Finally
+            Sql("DELETE FROM dt_arch_filt WHERE CODICEDOCUMENTO IN (SELECT CODICE FROM dt_arch WHERE TIPO='FTA')") : Sql("DELETE FROM dt_arch WHERE TIPO='FTA'") : Sql("DELETE FROM an_tipidoc WHERE CODICE='FTA'")
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
+        End Try
+    End Sub
+End Class
