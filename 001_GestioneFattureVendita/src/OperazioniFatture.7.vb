@@ -468,28 +468,28 @@ Partial Public Class OperazioniFatture
                     Case TipoRigaCicloAttivo.Prodotto
                         If Not (ProdottoControl & "").Trim = "" Then
                             If Not (Request("chiavefattura") & "") = "" Then
-                                AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, TestataFatturaVendita.ClienteFatturazione, ProdottoControl & "", "", 0, CheckOmaggio, TipoCausale.Acquisto)
+                                AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, TestataFatturaVendita.ClienteFatturazione, ProdottoControl & "", "", 0, CheckOmaggio, TipoCausale.Vendita)
                             Else
-                                AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, Request("cliente"), ProdottoControl, "", 0, CheckOmaggio, TipoCausale.Acquisto)
+                                AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, Request("cliente"), ProdottoControl, "", 0, CheckOmaggio, TipoCausale.Vendita)
                             End If
                         Else
                             If Not (Request("chiavefattura") & "") = "" Then
-                                AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, TestataFatturaVendita.ClienteFatturazione, "", "", 0, CheckOmaggio, TipoCausale.Acquisto)
+                                AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, TestataFatturaVendita.ClienteFatturazione, "", "", 0, CheckOmaggio, TipoCausale.Vendita)
                             Else
-                                AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, Request("cliente"), "", "", 0, CheckOmaggio, TipoCausale.Acquisto)
+                                AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, Request("cliente"), "", "", 0, CheckOmaggio, TipoCausale.Vendita)
                             End If
                         End If
                     Case TipoRigaCicloAttivo.Gruppo
                         If Not (Request("chiavefattura") & "") = "" Then
-                            AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, TestataFatturaVendita.ClienteFatturazione, "", ProdottoControl, 0, CheckOmaggio, TipoCausale.Acquisto)
+                            AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, TestataFatturaVendita.ClienteFatturazione, "", ProdottoControl, 0, CheckOmaggio, TipoCausale.Vendita)
                         Else
-                            AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, Request("cliente"), "", ProdottoControl, 0, CheckOmaggio, TipoCausale.Acquisto)
+                            AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, Request("cliente"), "", ProdottoControl, 0, CheckOmaggio, TipoCausale.Vendita)
                         End If
                     Case Else
                         If Not (Request("chiavefattura") & "") = "" Then
-                            AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, TestataFatturaVendita.ClienteFatturazione, "", "", 0, CheckOmaggio, TipoCausale.Acquisto)
+                            AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, TestataFatturaVendita.ClienteFatturazione, "", "", 0, CheckOmaggio, TipoCausale.Vendita)
                         Else
-                            AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, Request("cliente"), "", "", 0, CheckOmaggio, TipoCausale.Acquisto)
+                            AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, Request("cliente"), "", "", 0, CheckOmaggio, TipoCausale.Vendita)
                         End If
                 End Select
 
@@ -779,12 +779,12 @@ Partial Public Class OperazioniFatture
                             End If
                             ' New free lines pass the header EsenzioneIva, while the recalculation
                             ' lookup above always passes 0.
-                            AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, TestataFatturaAssociata.ClienteFatturazione, "", ProdottoControl, TestataFatturaAssociata.EsenzioneIva, CheckOmaggio, TipoCausale.Acquisto)
+                            AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, TestataFatturaAssociata.ClienteFatturazione, "", ProdottoControl, TestataFatturaAssociata.EsenzioneIva, CheckOmaggio, TipoCausale.Vendita)
                             .Value = AssoggettamentoFiscaleRiga.Codice
                         Else
                             ' Without a known action the lookup runs with no customer, product or
                             ' group, giving the fallback assignment for the omaggio flag alone.
-                            AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, "", "", "", 0, CheckOmaggio, TipoCausale.Acquisto)
+                            AssoggettamentoFiscaleRiga = FunzioniListini.RecuperaAssoggettamentoIva(DBData, "", "", "", 0, CheckOmaggio, TipoCausale.Vendita)
                             .Value = AssoggettamentoFiscaleRiga.Codice
                         End If
                     Else

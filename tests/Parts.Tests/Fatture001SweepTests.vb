@@ -41,4 +41,25 @@ Public Class Fatture001SweepTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
         End Try
     End Sub
+    ' The amount-only row window (kind 2): choosing an expense item recomputes the row's VAT from the item's sales VAT, not its purchase one.
+    <Fact>
+    Public Sub AmountRowTakesTheExpenseItemsSalesVat()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2903", ""))
+            Sql("INSERT INTO an_assogiva (CODICE, DESCRIZIONE, ALIQUOTA, CODXOMAGGIO, NATURA, DITTA) VALUES ('A10S', 'Iva 10 acquisti sweep', 10, '', '', '01')")
+            Sql("INSERT INTO an_vocidispesa (CODICE, DESCRIZIONE, ASSOGGETTAMENTOIVA, ASSOGGETTAMENTOIVAVENDITA, DITTA) VALUES ('SPSWEEP', 'Trasporto sweep', 'A10S', 'A22', '01')")
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true')")
+            Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=passamodalitamodifica&chiavefattura=" & K & "&container2=C2", L)
+            Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellarighe&chiavefattura=" & K & "&container2=C2", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=inseriscirigalibera"}), L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "_DropTipoRiga", "", New Dictionary(Of String, String) From {{"_DropTipoRiga", "2"}}), L)
+            Dim Q = Clic(Html, {"ricalcolaiva=true"}, New Dictionary(Of String, String) From {{"_RicercaProdotto_Hidden", "SPSWEEP"}})
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Q, L)
+            Assert.True(Regex.IsMatch(Html, "id=""[^""]*_RicercaIva_Hidden""[^>]*value=""A22""|value=""A22""[^>]*id=""[^""]*_RicercaIva_Hidden"""), Q & vbLf & Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
+            Sql("DELETE FROM an_vocidispesa WHERE CODICE='SPSWEEP'") : Sql("DELETE FROM an_assogiva WHERE CODICE='A10S'")
+        End Try
+    End Sub
 End Class
