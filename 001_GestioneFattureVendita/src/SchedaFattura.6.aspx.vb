@@ -123,12 +123,12 @@ Partial Public Class SchedaFattura
                         Dim LinkNuovaScheda As String = "app=GestioneProdotti&page=3&codice='+ encodeURIComponent('" & Utility.ValidateString(If(RigaFattura.Prodotto, ""), TelnoVan.TelnoVan.MatchType.SoloLettereENumeri) & "') + '"
                         tabella_Cell.Attributes.Add("ondblclick", Utility.CreaScriptCambioTab("default.aspx?" & LinkNuovaScheda & "&modalitascheda=visualizza", ""))
 
+                    Case TelnoVan.TelnoVan.TipoRigaCicloAttivo.Protocollo, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Commessa, TelnoVan.TelnoVan.TipoRigaCicloAttivo.DettaglioCosto
+                        TestoDescrizione = RigaFattura.DescrizioneProdotto
+
                     Case TelnoVan.TelnoVan.TipoRigaCicloAttivo.Nota
                         TestoDescrizione = RigaFattura.Prodotto & " - " & RigaFattura.DescrizioneProdotto
 
-
-                    Case TelnoVan.TelnoVan.TipoRigaCicloAttivo.Protocollo, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Commessa, TelnoVan.TelnoVan.TipoRigaCicloAttivo.DettaglioCosto
-                        TestoDescrizione = RigaFattura.DescrizioneProdotto
 
                     Case Else
                         ' Other line types show a description only when they carry a kit code.

@@ -62,4 +62,22 @@ Public Class Fatture001SweepTests
             Sql("DELETE FROM an_vocidispesa WHERE CODICE='SPSWEEP'") : Sql("DELETE FROM an_assogiva WHERE CODICE='A10S'")
         End Try
     End Sub
+    ' A description row added through the card's row window (kind 4) is shown on the card by its text alone.
+    <Fact>
+    Public Sub DescriptionRowShowsItsTextOnTheCard()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2904", ""))
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true')")
+            Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=passamodalitamodifica&chiavefattura=" & K & "&container2=C2", L)
+            Dim Righe = App & "6&azione=caricatabellarighe&chiavefattura=" & K & "&container2=C2"
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Schermo(New GestioneFattureVendita.SchedaFattura, Righe, L), {"azione=inseriscirigalibera"}), L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "_DropTipoRiga", "", New Dictionary(Of String, String) From {{"_DropTipoRiga", "4"}}), L)
+            Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"confermato=true"}, New Dictionary(Of String, String) From {{"_TextProdotto", "Merce resa franco destino"}}), L)
+            Html = Schermo(New GestioneFattureVendita.SchedaFattura, Righe, L)
+            Assert.True(Html.Contains(">Merce resa franco destino<"), Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
+        End Try
+    End Sub
 End Class
