@@ -20,8 +20,8 @@ Partial Public Class OperazioniFatture
             'Recupero la riga originale
             Dim objRiga As PWKernel.FunzioniFattureVendita.RigaFattura = FunzioniFattureVendita.RecuperaRigaFatturaVendita(cn, Request("chiaveriga"), False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
             ' A key of 0 or less means the row was not found, and this is treated as an error
-            ' rather than a validation message.
-            If objRiga.Chiave <= 0 Then
+            ' rather than a validation message (a staged row is not an invoice row).
+            If objRiga.Chiave <= 0 AndAlso If(Request("azione"), "").Trim <> "modificarigaintransito" Then
                 Throw New Exception("er_RigaOrigine_" & Request("chiaveriga"))
             End If
 

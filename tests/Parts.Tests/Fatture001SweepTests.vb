@@ -80,4 +80,20 @@ Public Class Fatture001SweepTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
         End Try
     End Sub
+    ' A staged row edited from the staging area's row window (its Conferma) keeps the cost centre chosen there.
+    <Fact>
+    Public Sub StagedRowKeepsItsCostCentre()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Dim Kr = CInt(Altri("PreparaRigaDDT"))
+            Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=inseriscirigheintransito&confermatomese=true&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR&chiavirigheddt=" & Kr, L)
+            Dim Html = Schermo(New GestioneFattureVendita.AreaTransitoRigheFattura, App & "4&azione=caricatabella&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=modificarigaintransito&"}), L, True)
+            Dim Q = Clic(Html, {"confermato=true"}, New Dictionary(Of String, String) From {{"_RicercaCentroDiCosto_Hidden", "CC01"}})
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Q, L, True)
+            Assert.True(CStr(Sql("SELECT CENTRODICOSTO FROM dt_fatven_tran WHERE INTESTATARIO='CLTSTA'")) = "CC01", Q & vbLf & Html & Log())
+        Finally
+            Altri("Pulisci")
+        End Try
+    End Sub
 End Class
