@@ -96,4 +96,21 @@ Public Class Fatture001SweepTests
             Altri("Pulisci")
         End Try
     End Sub
+    ' The invoice card's row window: its cost item search lists the cost items entered.
+    <Fact>
+    Public Sub RowWindowListsTheCostItems()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2906", ""))
+            Sql("INSERT INTO an_coan_vcost (CODICE, DESCRIZIONE, DITTA) VALUES ('VCSWEEP', 'Manutenzioni sweep', '01')")
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true')")
+            Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=passamodalitamodifica&chiavefattura=" & K & "&container2=C2", L)
+            Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellarighe&chiavefattura=" & K & "&container2=C2", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=inseriscirigalibera"}), L, True)
+            Dim Popup = Schermo(New PopUpRicerca.PopupGenerico, Clic(Html, "RicercaVoceDiCosto_ButtonSearch", "app=PopupRicerca"), L, True)
+            Assert.True(Popup.Contains("VCSWEEP") AndAlso Popup.Contains("Manutenzioni sweep"), Popup & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'") : Sql("DELETE FROM an_coan_vcost WHERE CODICE='VCSWEEP'")
+        End Try
+    End Sub
 End Class
