@@ -113,4 +113,23 @@ Public Class Fatture001SweepTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'") : Sql("DELETE FROM an_coan_vcost WHERE CODICE='VCSWEEP'")
         End Try
     End Sub
+    ' The card's "ricalcola prezzi listino" and its confirmation reprice a product row from the customer's price list.
+    <Fact>
+    Public Sub RepriceTakesTheCustomersListPrice()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2907", ""))
+            Sql("INSERT INTO dt_listin_head (CHIAVE, CODICE, DESCRIZIONE, TIPOELEMENTO, CODICEELEMENTO, VALUTA, DITTA) VALUES (97291, 'LSWEEP', 'Listino sweep', 'CLIENTE', 'CLTSTA', 'EUR', '01')")
+            Sql("INSERT INTO dt_listin_rows (CHIAVE, CHIAVELISTINO, PRODOTTO, VALIDITADA, VALIDITAA, UNITAMISURA, PREZZOUNITARIO, DITTA) VALUES (97291, 97291, 'ART-DA1', 20000101, 29991231, 'PZ', 12, '01')")
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true')")
+            Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=passamodalitamodifica&chiavefattura=" & K & "&container2=C2", L)
+            Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellarighe&chiavefattura=" & K & "&container2=C2", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=ricalcolaprezzilistino&"}), L, True)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"confermato=true"}), L, True)
+            Assert.True(CDec(Sql("SELECT PREZZO FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", K)) = 12D, Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
+            Sql("DELETE FROM dt_listin_rows WHERE CHIAVE=97291") : Sql("DELETE FROM dt_listin_head WHERE CHIAVE=97291")
+        End Try
+    End Sub
 End Class
