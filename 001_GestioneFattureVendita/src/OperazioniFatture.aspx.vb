@@ -336,11 +336,11 @@ Partial Public Class OperazioniFatture
 			Window.OnCloseWindow = "DeActivateActionKeyList('windownuoverighefattura');DeActivateFunctionKeyList('toolwindownuoverighefattura');"
 			' Focus goes to the first of holder, reason and warehouse that is still empty. When
 			' all three are filled, no focus is set.
-			If Convert.ToString(Request("intestatario")).Trim = "" Then
+			If (Request("intestatario") & "").Trim = "" Then
 				Window.AttivaFocus = Me.ClientID & "_RicercaIntestatario_Text"
-			ElseIf Convert.ToString(Request("causale")).Trim = "" Then
+			ElseIf (Request("causale") & "").Trim = "" Then
 				Window.AttivaFocus = Me.ClientID & "_RicercaCausale_Text"
-			ElseIf Convert.ToString(Request("magazzino")).Trim = "" Then
+			ElseIf (Request("magazzino") & "").Trim = "" Then
 				Window.AttivaFocus = Me.ClientID & "_RicercaMagazzino_Text"
 			End If
 			Me.Controls.Add(Window)

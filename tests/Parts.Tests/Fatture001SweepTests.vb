@@ -132,4 +132,24 @@ Public Class Fatture001SweepTests
             Sql("DELETE FROM dt_listin_rows WHERE CHIAVE=97291") : Sql("DELETE FROM dt_listin_head WHERE CHIAVE=97291")
         End Try
     End Sub
+    ' The search page's "new invoice" window: choosing the customer proposes the customer's default sales causale, and its Conferma
+    ' (currency chosen) opens the staging area of that customer and causale.
+    <Fact>
+    Public Sub NewInvoiceWindowProposesTheCustomersCausale()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Altri("PreparaRigaDDT")
+            Sql("INSERT INTO pw_causven_def (LOCAEST, NAZIONE, CAUSALE, CLIENTE, DITTA) VALUES (0, '', 'FA', 'CLTSTA', '01')")
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true')")
+            Dim Html = Schermo(New GestioneFattureVendita.RicercaFatture, App & "5&azione=showtable&container1=C1&container2=C2", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=nuoverighefatturaintransito&"}), L, True)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"cambioelemento=true"}, New Dictionary(Of String, String) From {{"_RicercaIntestatario_Hidden", "CLTSTA"}}), L, True)
+            Dim Q = Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_RicercaValuta_Hidden", "EUR"}})
+            Assert.True(Q.Contains("intestatario=CLTSTA") AndAlso Q.Contains("causale=FA"), Q & vbLf & Html & Log())
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Q, L, True)
+            Assert.True(Html.Contains("page=4") AndAlso Html.Contains("encodeURIComponent('CLTSTA')"), Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'") : Sql("DELETE FROM pw_causven_def WHERE CLIENTE='CLTSTA'")
+        End Try
+    End Sub
 End Class
