@@ -152,4 +152,24 @@ Public Class Fatture001SweepTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'") : Sql("DELETE FROM pw_causven_def WHERE CLIENTE='CLTSTA'")
         End Try
     End Sub
+    ' The pro-forma search page's Excel export lists the pro-formas found, in the layout the installation ships (testatefattprof).
+    <Fact>
+    Public Sub ProformaListIsExportedToExcel()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Altri("PreparaRigaDDT")
+            Altri("NuovaProforma", L, "PFA-2908")
+            Dim Html = Schermo(New GestioneFattureVendita.RicercaFattureProforma, App & "8&azione=showtable&container1=C1&container2=C2", L)
+            Dim Inizio = Now.AddSeconds(-1)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, Clic(Html, {"azione=generaxlstestateproforma&"}), L, True)
+            Dim F = Directory.GetFiles(Host.Root, "*.xlsx", SearchOption.AllDirectories).Select(Function(x) New FileInfo(x)).Where(Function(x) x.LastWriteTime >= Inizio).FirstOrDefault
+            Assert.True(F IsNot Nothing, Html & Log())
+            Using X As New OfficeOpenXml.ExcelPackage(F)
+                Dim S = X.Workbook.Worksheets(1)
+                Assert.True(Enumerable.Range(2, S.Dimension.End.Row - 1).Any(Function(r) S.Cells(r, 1).Text = "PFA-2908"), Html)
+            End Using
+        Finally
+            Altri("Pulisci")
+        End Try
+    End Sub
 End Class
