@@ -443,7 +443,7 @@ Partial Public Class OperazioniFattureProforma
             Dim SelDataFattura As New SelezionaData.SelezionaData(Login, "SelDataFattura", Me.ClientID & "_Container5")
             SelDataFattura.Width = Unit.Percentage(30)
             SelDataFattura.HighLight = True
-            If IsDate(DataFattura) Then SelDataFattura.Parse(DataFattura)
+            If Utility.IsDate(DataFattura) Then SelDataFattura.Parse(DataFattura)
             ' A year change reposts with cambiodata=true, so the rate is recomputed for the new
             ' date.
             SelDataFattura.OnChangeYear = "DeActivateActionKeyList('windowtestata');DeActivateFunctionKeyList('toolwindowtestata');AjaxExecute('" & ParamContainer & "&cambiodata=true','" & ContainerRisposta & "','POST','windowtestata');"

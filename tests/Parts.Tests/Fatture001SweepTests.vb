@@ -172,4 +172,22 @@ Public Class Fatture001SweepTests
             Altri("Pulisci")
         End Try
     End Sub
+    ' The pro-forma header window (card in edit mode, header tab) shows the pro-forma's date, so its Conferma saves what was changed.
+    <Fact>
+    Public Sub ProformaHeaderWindowKeepsItsDate()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Altri("PreparaRigaDDT")
+            Dim K = CInt(Altri("NuovaProforma", L, "PFA-2909"))
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTUREPROFORMA', 'true')")
+            Schermo(New GestioneFattureVendita.SchedaFatturaProforma, App & "9&azione=passamodalitamodifica&chiavefattura=" & K & "&container2=C2", L)
+            Dim Html = Schermo(New GestioneFattureVendita.SchedaFatturaProforma, App & "9&azione=caricatabellatestata&chiavefattura=" & K & "&container2=C2", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, Clic(Html, {"azione=modificatestataproforma&"}), L, True)
+            Dim Q = Clic(Html, {"confermato=true"}, New Dictionary(Of String, String) From {{"_TextColli", "4"}})
+            Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, Q, L, True)
+            Assert.True(CDec(Sql("SELECT COLLI FROM dt_fatpro_head WHERE CHIAVE=?", K)) = 4D AndAlso CInt(Sql("SELECT DATAFATTURA FROM dt_fatpro_head WHERE CHIAVE=?", K)) = 20240316, Q & vbLf & Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTUREPROFORMA'")
+        End Try
+    End Sub
 End Class
