@@ -83,12 +83,12 @@ Partial Public Class SchedaFatturaProforma
                         Dim link As String = "app=GestioneProdotti&page=3&" & _
                                              "codice='+ encodeURIComponent('" & Utility.ValidateString(RigaFatturaProforma.Prodotto & "", MatchType.Stringa) & "') + '"
                         tablecell.Attributes.Add("ondblclick", Utility.CreaScriptCambioTab("default.aspx?" & link & "&modalitascheda=visualizza", ""))
-                    Case TipoRigaCicloAttivo.Descrittiva
-                        tablecell.Text = Server.HtmlEncode(RigaFatturaProforma.Prodotto & " - " & RigaFatturaProforma.DescrizioneProdotto)
                     Case TipoRigaCicloAttivo.Blanck, TipoRigaCicloAttivo.Allegato, TipoRigaCicloAttivo.Commento
 
                         tablecell.Text = Server.HtmlEncode(RigaFatturaProforma.DescrizioneProdotto & "")
 
+                    Case TipoRigaCicloAttivo.Descrittiva
+                        tablecell.Text = Server.HtmlEncode(RigaFatturaProforma.Prodotto & " - " & RigaFatturaProforma.DescrizioneProdotto)
                 End Select
                 ' The cell text is HTML-encoded above. Decoding it here keeps the tooltip from
                 ' showing entities such as &amp;.

@@ -190,4 +190,21 @@ Public Class Fatture001SweepTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTUREPROFORMA'")
         End Try
     End Sub
+    ' The same on the pro-forma card: a description row added through its row window is shown by its text alone.
+    <Fact>
+    Public Sub ProformaDescriptionRowShowsItsTextOnTheCard()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Altri("PreparaRigaDDT")
+            Dim K = CInt(Altri("NuovaProforma", L, "PFA-2910"))
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTUREPROFORMA', 'true')")
+            Dim Html = ProformaSchedaModificaTests.FinestraRiga(L, K)
+            Html = ProformaSchedaModificaTests.Operazioni(L, Clic(Html, "_DropTipoRiga", "", New Dictionary(Of String, String) From {{"_DropTipoRiga", "4"}}))
+            ProformaSchedaModificaTests.Operazioni(L, Clic(Html, {"confermato=true"}, New Dictionary(Of String, String) From {{"_TextProdotto", "Consegna in due colli"}}))
+            Html = ProformaSchedaModificaTests.Scheda(L, ProformaSchedaModificaTests.RigheInModifica(L, K))
+            Assert.True(Html.Contains(">Consegna in due colli<"), Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTUREPROFORMA'")
+        End Try
+    End Sub
 End Class
