@@ -7,6 +7,7 @@ Public Class Fatture001SweepTests
         Return GetType(FattureAltriJobsTests).GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
     End Function
 
+    ' An invoice numbered with a slash (numbering FTA/): the card's PDF preview writes its PDF.
     <Fact>
     Public Sub InvoiceNumberedWithSlashPrintsItsPdf()
         Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
@@ -20,6 +21,7 @@ Public Class Fatture001SweepTests
             Altri("Pulisci")
         End Try
     End Sub
+
     ' A document type entered through the kernel's InserisciTipoDoc (the one the causale's pw_caustpdoc row names for invoices) files
     ' the invoice archived by the card's archive button.
     <Fact>
@@ -41,6 +43,7 @@ Public Class Fatture001SweepTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
         End Try
     End Sub
+
     ' The amount-only row window (kind 2): choosing an expense item recomputes the row's VAT from the item's sales VAT, not its purchase one.
     <Fact>
     Public Sub AmountRowTakesTheExpenseItemsSalesVat()
@@ -62,6 +65,7 @@ Public Class Fatture001SweepTests
             Sql("DELETE FROM an_vocidispesa WHERE CODICE='SPSWEEP'") : Sql("DELETE FROM an_assogiva WHERE CODICE='A10S'")
         End Try
     End Sub
+
     ' A description row added through the card's row window (kind 4) is shown on the card by its text alone.
     <Fact>
     Public Sub DescriptionRowShowsItsTextOnTheCard()
@@ -80,6 +84,7 @@ Public Class Fatture001SweepTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
         End Try
     End Sub
+
     ' A staged row edited from the staging area's row window (its Conferma) keeps the cost centre chosen there.
     <Fact>
     Public Sub StagedRowKeepsItsCostCentre()
@@ -96,6 +101,7 @@ Public Class Fatture001SweepTests
             Altri("Pulisci")
         End Try
     End Sub
+
     ' The invoice card's row window: its cost item search lists the cost items entered.
     <Fact>
     Public Sub RowWindowListsTheCostItems()
@@ -113,6 +119,7 @@ Public Class Fatture001SweepTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'") : Sql("DELETE FROM an_coan_vcost WHERE CODICE='VCSWEEP'")
         End Try
     End Sub
+
     ' The card's "ricalcola prezzi listino" and its confirmation reprice a product row from the customer's price list.
     <Fact>
     Public Sub RepriceTakesTheCustomersListPrice()
@@ -132,6 +139,7 @@ Public Class Fatture001SweepTests
             Sql("DELETE FROM dt_listin_rows WHERE CHIAVE=97291") : Sql("DELETE FROM dt_listin_head WHERE CHIAVE=97291")
         End Try
     End Sub
+
     ' The search page's "new invoice" window: choosing the customer proposes the customer's default sales causale, and its Conferma
     ' (currency chosen) opens the staging area of that customer and causale.
     <Fact>
@@ -152,6 +160,7 @@ Public Class Fatture001SweepTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'") : Sql("DELETE FROM pw_causven_def WHERE CLIENTE='CLTSTA'")
         End Try
     End Sub
+
     ' The pro-forma search page's Excel export lists the pro-formas found, in the layout the installation ships (testatefattprof).
     <Fact>
     Public Sub ProformaListIsExportedToExcel()
@@ -172,6 +181,7 @@ Public Class Fatture001SweepTests
             Altri("Pulisci")
         End Try
     End Sub
+
     ' The pro-forma header window (card in edit mode, header tab) shows the pro-forma's date, so its Conferma saves what was changed.
     <Fact>
     Public Sub ProformaHeaderWindowKeepsItsDate()
@@ -190,6 +200,7 @@ Public Class Fatture001SweepTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTUREPROFORMA'")
         End Try
     End Sub
+
     ' The same on the pro-forma card: a description row added through its row window is shown by its text alone.
     <Fact>
     Public Sub ProformaDescriptionRowShowsItsTextOnTheCard()
