@@ -1356,7 +1356,7 @@ Public Class FunzioniWS
             ' Only Manager and Utente pick a recipient. Any other stored value leaves Destinatario
             ' empty.
             Select Case ObjRichiesta.utenteApprovazione
-                Case MobileRequest.DestinatarioApprovazione.Manager
+                Case MobileRequest.DestinatarioApprovazione.Manager, MobileRequest.DestinatarioApprovazione.AZIENDA
                     Subject = ObjUtente.cognome & " " & ObjUtente.nome & " - Richiesta accesso Pegaso"
                     Sezione = "<p>&Egrave; stato richiesto un nuovo accesso all'applicazione <b>Pegaso</b>,</p>"
                     Destinatario = managerEmail

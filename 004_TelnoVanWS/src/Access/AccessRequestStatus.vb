@@ -46,7 +46,7 @@ Namespace Access
             APPROVED_REQUEST = accessApproved
             USER_LOCKED = userLocked
             DEVICE_LOCKED = deviceLocked
-            WAITING_APPROVAL_COMPANY = 10
+            WAITING_APPROVAL_COMPANY = waitingManagerApproval
         End Enum
 
         ''' <summary>

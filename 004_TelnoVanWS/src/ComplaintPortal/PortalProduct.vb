@@ -3,6 +3,7 @@ Imports Newtonsoft.Json
 Imports TelnoVan.Extensions
 
 Namespace ComplaintPortal
+<DataContract()>
 Public Class PortalProduct
     <JsonProperty("key")>
     <DataMember(Name:="key")>
@@ -17,11 +18,13 @@ Public Class PortalProduct
     <DataMember(Name:="clientReferenceDesc")>
     Public ClientReferenceDesc As String
     ''' <summary>
-    ''' Output only: there is no setter, so an incoming desc is not stored.
+    ''' Output only: the setter (which the data contract serializer asks for) stores nothing, so an incoming desc is dropped.
     ''' </summary>
     <JsonProperty("desc")>
     <DataMember(Name:="desc")>
-    Public ReadOnly Property FullDescription As String
+    Public Property FullDescription As String
+        Set(value As String)
+        End Set
         Get
             ' E.g. key A1, description Bolt, reference C9 and reference description Nut give A1 -
             ' Bolt, a line break, then C9 - Nut. The reference description shows only when the
