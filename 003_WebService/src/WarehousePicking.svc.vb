@@ -251,6 +251,13 @@ Public Class WarehousePicking
 
             'Deserializza l'oggetto e controlla che non ci siano errori
             If Not Json_ReadToObject(SerializedPickingList, PickingListObj) Then Throw New Exception("er_ReadToObject_JSON " & SerializedPickingList)
+            PickingListObj.ErrorType = ErrorTypeList.NoError
+            If Parameters.ContainsKey("MODALITASECOM") AndAlso Boolean.Parse(Parameters("MODALITASECOM")) Then
+                If Not Pelteza_SendPickingList_OBJ(DBData, DBDataTran, PickingListObj) Then Throw New Exception("er_SendPickingList_OBJ_" & PickingListObj.Description)
+            ElseIf Not SendPickingList_OBJ(DBData, DBDataTran, PickingListObj, Nothing, Nothing) Then
+                Throw New Exception("er_SendPickingList_OBJ_" & PickingListObj.Description)
+            End If
+            If PickingListObj.ErrorType <> ErrorTypeList.NoError Then Throw New Exception("er_SendPickingList_OBJ_" & PickingListObj.Key)
 
             'Esegue il commit e chiude la connessione al database
             DBDataTran.Commit()

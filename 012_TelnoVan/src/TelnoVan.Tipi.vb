@@ -1122,7 +1122,7 @@ Partial Public Class TelnoVan
 		er_generico = er
 		[False] = no
 		SI = ok
-		er_Nessun_Esito = no
+		er_Nessun_Esito = er
 		noResult = no
 		NoData = no
 		Eseguito = ok
@@ -1130,7 +1130,7 @@ Partial Public Class TelnoVan
 		NonCompletata = no
 		Abortita = er
 		Failed = er
-		no_Esito = ok
+		no_Esito = no
 		fatal = er
 		Died = er
 		bug = er

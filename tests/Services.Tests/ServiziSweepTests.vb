@@ -59,4 +59,60 @@ Public Class ServiziSweepTests
             Sql("DELETE FROM pw_accessi_mobile WHERE DEVICE = 't-sw2'")
         End Try
     End Sub
+
+    ' A password reset request on file (as forgottenPassword stores it): its link's token reads the request back under the contract's
+    ' names, the new password posted with it replaces the user's, and an unknown token is not found.
+    <Fact>
+    Public Sub PasswordResetThroughItsToken()
+        Dim H = {"Authorization", Basic("basicnorole", "basicnorole-pw")}
+        Sql("INSERT INTO an_utenti (CODICE, UTENTE, NOME, COGNOME, PASSWORD, DATAPASSWORD, LINGUA, GIORNIVALIDITAPASSWORD, GRUPPOAZIENDE, EMAIL) SELECT 'tswrst', 'tswrst', 'Rita', 'Reset', PASSWORD, DATAPASSWORD, LINGUA, 0, 'GRP01', 'rita@example.com' FROM an_utenti WHERE CODICE = 'pwnet'")
+        Sql("INSERT INTO pw_user_pswreset (UTENTE, MAIL, PROVENIENZA, TOKEN, DATASCADENZA, DATACREAZIONE, SEQUENZA) VALUES ('tswrst', 'rita@example.com', 'PEGASOAPP', 'tswtok1', NOW() + INTERVAL 1 HOUR, NOW(), 0)")
+        Try
+            Assert.Equal(HttpStatusCode.NotFound, Send("GET", "Access.svc/resetPasswordInfo?token=tswnone", Nothing, H).Status)
+            Dim R = Send("GET", "Access.svc/resetPasswordInfo?token=tswtok1", Nothing, H)
+            Assert.True(R.Status = HttpStatusCode.OK, R.Body)
+            Assert.Equal("tswrst", JsonValue(R.Body, "code"))
+            Assert.Equal("PEGASOAPP", JsonValue(R.Body, "origin"))
+            Assert.Equal(HttpStatusCode.NotFound, Send("POST", "Access.svc/resetPassword", "{""token"":""tswnone"",""newPassword"":""Nuova#Pw2026x""}", H).Status)
+            R = Send("POST", "Access.svc/resetPassword", "{""token"":""tswtok1"",""newPassword"":""Nuova#Pw2026x""}", H)
+            Assert.True(R.Status = HttpStatusCode.OK, R.Body)
+            Assert.NotEqual(Sql("SELECT PASSWORD FROM an_utenti WHERE CODICE = 'pwnet'"), Sql("SELECT PASSWORD FROM an_utenti WHERE CODICE = 'tswrst'"))
+        Finally
+            Sql("DELETE FROM pw_user_pswreset WHERE UTENTE = 'tswrst'")
+            Sql("DELETE FROM an_utenti_pwhist WHERE CODICE = 'tswrst'")
+            Sql("DELETE FROM an_utenti WHERE CODICE = 'tswrst'")
+        End Try
+    End Sub
+
+    ' The handheld's picking list sent serialized (WarehousePicking.svc SendPickingList_STR) is stored as the plain one is.
+    <Fact>
+    Public Sub HandheldSendsSerializedPickingList()
+        Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('TSWSP1', 'Prodotto sweep', 'NR', '01', CURRENT_TIMESTAMP)")
+        Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, LETTORE, UBICAZIONI, DITTA) VALUES ('TSWSM', 'Magazzino sweep', '1', 'false', '01')")
+        Sql("INSERT INTO an_maga_ubi (CODICE, DESCRIZIONE, DITTA) VALUES ('TSWSU1', 'Ubicazione 1', '01'), ('TSWSU2', 'Ubicazione 2', '01')")
+        Sql("INSERT INTO dt_maga_ubi_gia (MAGAZZINO, UBICAZIONE, PRODOTTO, QUANTITA, DITTA) VALUES ('TSWSM', 'TSWSU1', 'TSWSP1', 7, '01')")
+        Sql("INSERT INTO dt_maga_list_preset (CODICE, DESCRIZIONE, MAGAZZINOORIGINE, MAGAZZINODESTINAZIONE, CODICECONTATORE, DITTA) VALUES ('TSWSC', 'Liste sweep', 'TSWSM', 'TSWSM', 'TSWSC', '01')")
+        Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, VALORI, CONDIZIONE) VALUES ('01', 'LISTEMAGAZZINO', 'TSWSC', 1, 'Liste sweep', 'SN', 'TSWSC', '')")
+        Dim Lista = "{\""Key\"":0,\""Description\"":\""Lista serializzata\"",\""Type\"":0,\""OriginWarehouse\"":\""TSWSM\"",\""DestinationWarehouse\"":\""TSWSM\"",\""User\"":\""pwnet\"",\""Entity\"":\""\"",\""ConfigurationCode\"":\""TSWSC\""," &
+            "\""RowsList\"":[{\""Key\"":0,\""ProductCode\"":\""TSWSP1\"",\""UnitOfMeasure\"":\""NR\"",\""Quantity\"":2,\""CompletedQuantity\"":2,\""OriginWarehouse\"":\""TSWSM\"",\""DestinationWarehouse\"":\""TSWSM\""," &
+            "\""WithdrawalsList\"":[{\""WDate\"":\""20261214\"",\""Quantity\"":2,\""OriginSite\"":\""TSWSU1\"",\""DestinationSite\"":\""TSWSU2\"",\""LotNumber\"":\""\""}]}]}"
+        Try
+            Dim R = Send("POST", "WarehousePicking.svc/SendPickingList_STR", """" & Lista & """", "Authorization", Basic("warehouse", "warehouse-pw"), "Company", "01")
+            Assert.Equal("0", JsonValue(R.Body, "ErrorType"))
+            Assert.Equal(2D, CDec(Sql("SELECT r.QUANTITACOMPLETATA FROM dt_maga_list_rows r JOIN dt_maga_list l ON l.CHIAVE = r.CHIAVELISTA WHERE l.CODICELISTACONF = 'TSWSC' AND r.CODICEPRODOTTO = 'TSWSP1'")))
+        Finally
+            Dim Liste = "SELECT CHIAVE FROM dt_maga_list WHERE CODICELISTACONF = 'TSWSC'"
+            Sql("DELETE FROM dt_maga_list_prel WHERE CHIAVERIGALISTA IN (SELECT CHIAVE FROM dt_maga_list_rows WHERE CHIAVELISTA IN (" & Liste & "))")
+            Sql("DELETE FROM dt_maga_list_rows WHERE CHIAVELISTA IN (" & Liste & ")")
+            Sql("DELETE FROM dt_maga_list WHERE CODICELISTACONF = 'TSWSC'")
+            For Each T In {"dt_maga_ubi_gia", "dt_maga_ubi_mov"} : Sql("DELETE FROM " & T & " WHERE PRODOTTO = 'TSWSP1'") : Next
+            Sql("DELETE FROM dt_lotti_giac WHERE CODICEPRODOTTO = 'TSWSP1'")
+            Sql("DELETE FROM an_prod WHERE CODICE = 'TSWSP1'")
+            Sql("DELETE FROM an_magazzini WHERE CODICE = 'TSWSM'")
+            Sql("DELETE FROM an_maga_ubi WHERE CODICE LIKE 'TSWSU%'")
+            Sql("DELETE FROM dt_maga_list_preset WHERE CODICE = 'TSWSC'")
+            Sql("DELETE FROM pw_confcodici WHERE GRUPPO = 'LISTEMAGAZZINO' AND CODICE = 'TSWSC'")
+            Sql("DELETE FROM pw_contatori WHERE CODICE = 'TSWSC'")
+        End Try
+    End Sub
 End Class

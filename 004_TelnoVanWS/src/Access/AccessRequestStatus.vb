@@ -221,6 +221,7 @@ Namespace Access
         End Property
     End Class
 
+    <DataContract()> _
     Public Class ResetPasswordEmailData
         <Runtime.Serialization.DataMember(Name:="user")> Public User As String
         <Runtime.Serialization.DataMember(Name:="mail")> Public Mail As String
@@ -228,12 +229,14 @@ Namespace Access
         <Runtime.Serialization.DataMember(Name:="userID")> Public UserID As String
     End Class
 
+    <DataContract()> _
     Public Class ResetPasswordInfo
         <Runtime.Serialization.DataMember(Name:="user")> Public User As GenericCodeValue(Of String)
         <Runtime.Serialization.DataMember(Name:="string")> Public Mail As String
         <Runtime.Serialization.DataMember(Name:="origin")> Public Origin As String
     End Class
 
+    <DataContract()> _
     Public Class ResetPasswordData
         <Runtime.Serialization.DataMember(Name:="token")> Public Token As String
         <Runtime.Serialization.DataMember(Name:="newPassword")> Public NewPassword As String
