@@ -404,14 +404,14 @@ Partial Public Class PegasoMobile
                 End If
             End If
 
-            ' All, Toapprove and Approved limit rows to the logged employee's own requests.
+            ' All, Mine and Approved limit rows to the logged employee's own requests.
             ' ApprovedLogged, Approving and Consumed show requests where the user is responsible
             ' or the employee is a subordinate, unless the user is in LISTAUTENTIHR.
             Select Case Type
                 Case HumanResources.PermitInfoType.All
                     SqlQueryAppo = SqlQueryAppo & " AND DIPENDENTE = '" & codice_dipendente_loggato & "'"
 
-                Case HumanResources.PermitInfoType.Toapprove
+                Case HumanResources.PermitInfoType.Mine
                     SqlQueryAppo = SqlQueryAppo & " AND DIPENDENTE = '" & codice_dipendente_loggato & "'"
                     SqlQueryAppo = SqlQueryAppo & " AND STATOAPPROVAZIONE NOT IN (" & CInt(RichiestaPermessoStatoApprovazione.NonChiuso) & "," & CInt(RichiestaPermessoStatoApprovazione.NonConsuntivato) & ")"
                 Case HumanResources.PermitInfoType.Approved

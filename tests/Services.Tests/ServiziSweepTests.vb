@@ -115,4 +115,31 @@ Public Class ServiziSweepTests
             Sql("DELETE FROM pw_contatori WHERE CODICE = 'TSWSC'")
         End Try
     End Sub
+
+    ' The app's permit lists by type: 1 the employee's own open requests, 3 the requests of the employees the user approves for.
+    <Fact>
+    Public Sub PermitListsOfTheEmployeeAndOfTheManager()
+        Sql("INSERT INTO an_hr_dipendenti (CODICE, NOME, COGNOME, RESPONSABILE, APPROVAZIONEPERMESSI, DITTA) VALUES ('TSWD1', 'Anna', 'Capo', '', 1, '01'), ('TSWD2', 'Luca', 'Sotto', 'TSWD1', 0, '01')")
+        Sql("INSERT INTO an_utenti_leel (CODICEUTENTE, DITTA, TIPOELEMENTO, CODICEELEMENTO) VALUES ('pwnet', '01', 2, 'TSWD1')")
+        Sql("INSERT INTO an_hr_giustif (CODICE, DESCRIZIONE, RICHIESTAAPPROVAZIONE, DITTA) VALUES ('TSWG', 'Permesso', 1, '01')")
+        Sql("INSERT INTO dt_giustif_rich (CHIAVE, DIPENDENTE, DATARICHIESTA, CODGIUSTIF, DATAINIZIO, DATAFINE, NOTA, RESPONSABILE, STATOAPPROVAZIONE, DITTA) VALUES " &
+            "(991951, 'TSWD1', 20261214, 'TSWG', '2026-12-21 08:00:00', '2026-12-21 12:00:00', 'Mia', '', 1, '01'), (991952, 'TSWD2', 20261214, 'TSWG', '2026-12-22 08:00:00', '2026-12-22 12:00:00', 'Del collaboratore', 'TSWD1', 2, '01')")
+        Try
+            Dim H = {"Authorization", "Bearer " & MobileToken("t-sw3"), "pw-device", "t-sw3", "pw-user", "pwnet"}
+            Dim R = Send("GET", "PegasoMobile.svc/HR/permits?query=&type=1", Nothing, H)
+            Assert.True(R.Status = HttpStatusCode.OK, R.Body)
+            Assert.Contains("""key"":991951", R.Body)
+            Assert.DoesNotContain("""key"":991952", R.Body)
+            R = Send("GET", "PegasoMobile.svc/HR/permits?query=&type=3", Nothing, H)
+            Assert.True(R.Status = HttpStatusCode.OK, R.Body)
+            Assert.Contains("""key"":991952", R.Body)
+            Assert.DoesNotContain("""key"":991951", R.Body)
+        Finally
+            Sql("DELETE FROM dt_giustif_rich WHERE CHIAVE IN (991951, 991952)")
+            Sql("DELETE FROM an_hr_giustif WHERE CODICE = 'TSWG'")
+            Sql("DELETE FROM an_utenti_leel WHERE CODICEUTENTE = 'pwnet' AND CODICEELEMENTO = 'TSWD1'")
+            Sql("DELETE FROM an_hr_dipendenti WHERE CODICE IN ('TSWD1', 'TSWD2')")
+            Sql("DELETE FROM pw_accessi_mobile WHERE DEVICE = 't-sw3'")
+        End Try
+    End Sub
 End Class

@@ -67,6 +67,6 @@ Namespace HumanResources
         Approved = Closed
         Approving = ToApproveOpen
         Consumed = ToApproveClosed
-        ApprovedLogged = 7
+        ApprovedLogged = ToApprove
     End Enum
 End Namespace
