@@ -1791,26 +1791,26 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum StatoApprovazioneDoc
-		Approvata = 0
-		ApprInAttesa = 1
-		Rifiutata = 2
-		DaApprovare = 3
-		ApprApprovato = 4
-		InAttesa = 5
-		Approvato = 6
-		NonApprovato = 7
-		NonDefinito = 8
-		Errore = 9
-		NonRichiesto = 10
-		NonInApprovazione = 11
-		RIFIUTATO = 12
-		ApprNonApprovato = 13
-		ApprovazioneInAttesa = 14
-		NormaleConfermata = 15
-		NormaleDaConfermare = 16
-		Vuoto = 17
-		InApprovazione = 18
-		InAttesaApprovazione = 19
+		NonDefinito
+		InAttesa
+		Approvato
+		NonApprovato
+		Errore = -1
+		NonRichiesto = NonDefinito
+		NonInApprovazione = NonDefinito
+		Vuoto = NonDefinito
+		NormaleConfermata = NonDefinito
+		DaApprovare = InAttesa
+		ApprInAttesa = InAttesa
+		ApprovazioneInAttesa = InAttesa
+		InApprovazione = InAttesa
+		InAttesaApprovazione = InAttesa
+		NormaleDaConfermare = InAttesa
+		Approvata = Approvato
+		ApprApprovato = Approvato
+		Rifiutata = NonApprovato
+		RIFIUTATO = NonApprovato
+		ApprNonApprovato = NonApprovato
 	End Enum
 
 	Public Enum BooleanFilter
