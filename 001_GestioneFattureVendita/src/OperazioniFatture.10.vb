@@ -377,7 +377,7 @@ Partial Public Class OperazioniFatture
                 ' "toolwindowtestata".
                 WindowPath.OnCloseWindow &= "DeActivateActionKeyList('windowtestata');DeActivateFunctionKeyList('toolwindowtestata');"
 
-                ' Se FTDaEmettere è selezionato, disattivo "DataFattDaEmettere".
+                ' Se FTDaEmettere non è selezionato, disattivo "DataFattDaEmettere" (richiesta solo per le fatture da emettere).
                 Dim Script As New HtmlGenericControl("SCRIPT")
                 ' The element IDs are built from ClientID, so they track the control's naming
                 ' container.

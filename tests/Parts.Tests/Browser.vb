@@ -60,11 +60,11 @@ Friend Module Browser
         E.SetValue("caselle", New Func(Of String, String)(Function(Id) Caselle(Html, Id)))
         ' An element that holds checkboxes (a table of rows to tick) lists them, with their attributes, to querySelectorAll.
         E.Execute("function contenitore(id, el) { var c = caselle(id); if (c != null) el.querySelectorAll = function (s) { return !/checkbox/.test(s) ? [] : JSON.parse(c).map(function (a) { return { checked: a.checked != null, getAttribute: function (k) { return a[k.toLowerCase()]; } }; }); }; return el; }")
-        ' The page's other elements with an id: each one object, that keeps what scripts set on it and takes children (as a div).
+        ' The page's inputs and other elements with an id: each one object, that keeps what scripts set on it and takes children (as a div).
         Dim Ids = New HashSet(Of String)(Regex.Matches(Html, "\bid=""([^""]+)""").Cast(Of Match).Select(Function(x) x.Groups(1).Value))
         E.SetValue("haid", New Func(Of String, Boolean)(Function(Id) Ids.Contains(Id)))
         E.Execute("var window = this, navigator = { userAgent: '' }, finestre = {}, elementi = {}; function elemento(t) { return { tagName: t, style: {}, appendChild: function () { } }; }" &
-                  "var document = { addEventListener: function () { }, createElement: elemento, getElementById: function (id) { var v = campo(id); return v == null ? finestre[id] || elementi[id] || (haid(id) || caselle(id) != null ? (elementi[id] = contenitore(id, elemento('div'))) : null) : { id: id, value: v, checked: spunta(id), style: {} }; } };")
+                  "var document = { addEventListener: function () { }, createElement: elemento, getElementById: function (id) { var v = campo(id); return v == null ? finestre[id] || elementi[id] || (haid(id) || caselle(id) != null ? (elementi[id] = contenitore(id, elemento('div'))) : null) : elementi[id] || (elementi[id] = { id: id, value: v, checked: spunta(id), style: {} }); } };")
         ' The page's open windows; as in a browser, the id of an input or of a window names it as a global.
         Dim Finestre = Regex.Matches(Html, "new Window\('(\w+)'").Cast(Of Match).Select(Function(x) x.Groups(1).Value).ToList
         For Each Id In Finestre : E.Execute("finestre['" & Id & "'] = { id: '" & Id & "', win: { close: function () { }, destroy: function () { } } };") : Next

@@ -138,3 +138,55 @@ function VisualStato(id) { var m = $(id); if (m && m.getAttribute('stato') == 'o
 function CancellaFigli(id, js) { var m = $(id); if (m) m.style.display = 'none'; if (js) (0, eval)(js); }
 function ScrollaContainer(id, h) { var c = $(id); if (c) { c.style.overflowY = 'auto'; if (+h > 0) c.style.maxHeight = h + 'px'; } }
 function ToogleNode(el) { var n = el.parentNode && el.parentNode.nextSibling; if (n && n.style) n.style.display = n.style.display == 'none' ? '' : 'none'; }
+// numbers typed with a comma or a dot; a number shown with d decimals
+function NumeroTesto(v) { var n = parseFloat(String(v == null ? '' : v).replace(',', '.')); return isNaN(n) ? 0 : n; }
+function TestoNumero(n, d) { return (+n).toFixed(d); }
+function DisabilitaPopUp(id, off) { ['_Text', '_ButtonSearch', '_ButtonClear'].forEach(function (p) { if ($(id + p)) $(id + p).disabled = off; }); }
+// 001 cost-centre split (window windowsistcontaanal): rows <ctl>_TextVal_<account>_<n> (n = 0..last), popups GestCentroDiCosto/GestVoceDiCosto_<account>_<n>
+function CopiaPopUpValue(ctl, da, a) { ['_Text', '_Hidden', '_HiddenDescription'].forEach(function (p) { var s = $(ctl + '_' + da + p), t = $(ctl + '_' + a + p); if (s && t) t.value = s.value; }); }
+function SommaRighe(ctl, txt, last) { var s = 0; for (var i = 0; i <= last; i++) if ($(ctl + '_' + txt + '_' + i)) s += NumeroTesto($(ctl + '_' + txt + '_' + i).value); return s; }
+// the row added after row r gets what is left of the account's total
+function CompilaResiduoDaText(ctl, r, tot, txt, cell) { var t = $(ctl + '_' + txt + '_' + (r + 1)); if (t) t.value = TestoNumero(tot - SommaRighe(ctl, txt, r), 2); }
+// the account's hidden field says whether its rows add up to its total (its total cell in red when not)
+function ControllaTotaleCombinazione(ctl, last, hid, txt, cell, tot) {
+  var ok = Math.abs(SommaRighe(ctl, txt, last) - tot) < 0.000001, c = $(ctl + '_' + cell);
+  if ($(hid)) $(hid).value = ok ? 'true' : 'false';
+  if (c) c.style.color = ok ? '' : 'red';
+}
+// Conferma only once every account adds up
+function ControllaCombinazioni(ctl, hids) { var ok = true; hids.split(',').forEach(function (h) { if (h && $(h) && $(h).value != 'true') ok = false; }); if ($(ctl + '_ButtonConferma')) $(ctl + '_ButtonConferma').disabled = !ok; }
+// 001 row price: the price less discounts 1-9 into cell (times the sale UM factor um, when given); with a list value, whether
+// the price less all discounts (NC too) keeps to it: green or red label, hidden 'true'/'false'
+function CalcolaValoreRiga(pr, s1, s2, s3, s4, s5, s6, s7, s8, s9, snc, cell, d, listino, verde, rosso, hid, um) {
+  var v = NumeroTesto($(pr) ? $(pr).value : 0);
+  [s1, s2, s3, s4, s5, s6, s7, s8, s9].forEach(function (s) { if ($(s)) v -= v * NumeroTesto($(s).value) / 100; });
+  if ($(cell)) $(cell).innerHTML = TestoNumero(v * (um == null ? 1 : NumeroTesto(um)), d);
+  if (!listino || !$(verde) || !$(rosso)) return;
+  var ok = TestoNumero(v - v * NumeroTesto($(snc) ? $(snc).value : 0) / 100, d) == TestoNumero(listino, d);
+  $(verde).style.display = ok ? '' : 'none'; $(rosso).style.display = ok ? 'none' : '';
+  if ($(hid)) $(hid).value = ok ? 'true' : 'false';
+}
+// checkboxes of one table ticked one at a time
+function CheckboxAsRadio(el, tid) { var t = $(tid); if (!t || !el.checked) return; var c = t.querySelectorAll('input[type=checkbox]'); for (var i = 0; i < c.length; i++) if (c[i] != el && c[i].id != el.id) c[i].checked = false; }
+// 020 date selector <ctl>_<id> enabled (on) or not
+function EnableDisableSelData(ctl, id, on) { ['_Giorno', '_Mese', '_Anno', '_BtnClear', '_BtnCurrDate', '_Picker'].forEach(function (p) { if ($(ctl + '_' + id + p)) $(ctl + '_' + id + p).disabled = !on; }); }
+// 006 windows
+function DestroyWindow(id) { if ($(id) && $(id).win) $(id).win.destroy(); }
+// quantity / capacity into cell
+function CalcolaRapporto(cap, q, cell, d) { var n = NumeroTesto($(q).value); if ($(cell) && n) $(cell).innerHTML = TestoNumero(NumeroTesto(cap) / n, d); }
+// theoretical weight: unit weight (kg) times the quantity
+function CalcoloPesoTeoricoOrdProd(peso, q, p, d) { if ($(p)) $(p).value = TestoNumero(NumeroTesto(peso) * NumeroTesto($(q).value), d); }
+function SommaValoreText(a, b, cell) { if ($(cell)) $(cell).innerHTML = NumeroTesto($(a).value) + NumeroTesto($(b).value); }
+// decimal hours as HH:mm into <ctl>_<cell>
+function calcHHmmFromHour(ctl, txt, cell) { var h = NumeroTesto($(ctl + '_' + txt).value), c = $(ctl + '_' + cell); if (c) c.innerHTML = PadLeftNumber(Math.floor(h), 2) + ':' + PadLeftNumber(Math.floor((h * 60) % 60), 2); }
+// the open rows of a variants window: hidden field holds "1,2,3"
+function CostruisciHiddenRighe(hid, on, r) { var h = $(hid); if (!h) return; var l = (h.value || '').split(',').filter(function (x) { return x != '' && x != r; }); if (on) l.push(r); h.value = l.join(','); }
+// the pallet search of a label row: open only when its action is 'use'
+function AttivaPopUpPalletID(drop, pop) { var off = $(drop).value != 'use'; DisabilitaPopUp(pop, off); if (off) PulisciPopUp(pop); }
+// a recording's quantity (field <id>, found by the end of its id), rounded to its decimals and confirmed by the operator with the product's data; emptied if not
+function ControlloQuantitaRilevata(id, desc, d1, um, gen, d2, d3, jde, dec, desc2) {
+  var t = $(id) || document.querySelector('[id$="_' + id + '"]'); if (!t || t.value === '') return;
+  t.value = TestoNumero(NumeroTesto(t.value), +dec);
+  var p = [gen, jde, desc, desc2].filter(function (x) { return x; }).join(' - ');
+  if (!confirm(p + ': ' + t.value + ' ' + um + ' ?')) t.value = '';
+}

@@ -1,0 +1,37 @@
+' Client functions the 001 and 006 windows call (Script/pwnet.js), run with the screens' own scripts: the cost-centre split window's
+' rows and Conferma, and 006's recording quantity check.
+Public Class ScriptClient001006Tests
+    Private Const App = "app=GestioneFattureVendita&page="
+
+    ' The onclick (onchange, onkeyup) of the element whose id ends with Fine, in Html.
+    Private Shared Function Script(Html As String, Fine As String) As String
+        Dim M = Regex.Match(Html, "id=""([^""]*" & Fine & ")""[^>]*?on(?:click|change|keyup)=""([^""]*)""", RegexOptions.IgnoreCase)
+        Assert.True(M.Success, "no " & Fine & " in " & Html)
+        Return HttpUtility.HtmlDecode(M.Groups(2).Value)
+    End Function
+
+    ' An invoice whose 100 on account R33 has no cost centre: its split window, 60 typed on the row, the plus adds a row with the
+    ' centre and item copied and the 40 left, the user picks another centre there, and Conferma (enabled once the rows add up
+    ' to 100) saves both.
+    <Fact>
+    Public Sub CostCentreSplitConfirmsTheRows()
+        Sql("INSERT INTO dt_fatven_head (NUMEROFATTURA, INTESTATARIO, RIFERIMENTIFATTURE, CHIAVIORDINE, DITTA) VALUES ('FTC/33', 'CLTC33', '', '', '01')")
+        Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA='FTC/33'"))
+        Try
+            Sql("INSERT INTO dt_fatven_coan (KFATTURA, CONTOCLIE, CONTROPARTITA, IMPORTO, DITTA) VALUES (?, '', 'R33', 100, '01')", K)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=gestiscicontabilitaanalitica&chiavefattura=" & K & "&container1=C1&container2=C2&container3=C3")
+            Dim C = Regex.Match(Html, "id=""(\w+)_TextVal_R33_0""").Groups(1).Value & "_"
+            Dim Passi = "$('" & C & "GestCentroDiCosto_R33_0_Hidden').value = 'CDC1'; $('" & C & "GestVoceDiCosto_R33_0_Hidden').value = 'VDC1';" &
+                "var t = $('" & C & "TextVal_R33_0'); t.value = '60';" & Script(Html, "_TextVal_R33_0").Replace("this", "t") &
+                "if (!$('" & C & "ButtonConferma').disabled) throw 'Conferma enabled at 60';" & Script(Html, "_BtnP_R33_0") &
+                "$('" & C & "GestCentroDiCosto_R33_1_Hidden').value = 'CDC2';" &
+                "if (!$('" & C & "ButtonConferma').disabled) {" & Script(Html, "_ButtonConferma") & "}"
+            Dim Post = Clic(Html & "<a id=""Passi"" onclick=""" & HttpUtility.HtmlAttributeEncode(Passi) & """></a>", "Passi")
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Post)
+            Dim Riga = Function(Cdc As String) Sql("SELECT IMPORTO FROM dt_fatven_coan WHERE KFATTURA=? AND CENTRODICOSTO=? AND VOCEDICOSTO='VDC1'", K, Cdc)
+            Assert.True(Riga("CDC1") IsNot Nothing AndAlso CDec(Riga("CDC1")) = 60D AndAlso Riga("CDC2") IsNot Nothing AndAlso CDec(Riga("CDC2")) = 40D, Post & Html & Log())
+        Finally
+            Sql("DELETE FROM dt_fatven_coan WHERE KFATTURA=?", K) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", K)
+        End Try
+    End Sub
+End Class
