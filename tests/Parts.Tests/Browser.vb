@@ -63,8 +63,10 @@ Friend Module Browser
         ' The page's inputs and other elements with an id: each one object, that keeps what scripts set on it and takes children (as a div).
         Dim Ids = New HashSet(Of String)(Regex.Matches(Html, "\bid=""([^""]+)""").Cast(Of Match).Select(Function(x) x.Groups(1).Value))
         E.SetValue("haid", New Func(Of String, Boolean)(Function(Id) Ids.Contains(Id)))
+        ' The element an [id$="..."] selector names: the first id that ends so.
+        E.SetValue("finisce", New Func(Of String, String)(Function(Fine) Campi.Keys.Concat(Ids).FirstOrDefault(Function(x) x.EndsWith(Fine))))
         E.Execute("var window = this, navigator = { userAgent: '' }, finestre = {}, elementi = {}; function elemento(t) { return { tagName: t, style: {}, appendChild: function () { } }; }" &
-                  "var document = { addEventListener: function () { }, createElement: elemento, getElementById: function (id) { var v = campo(id); return v == null ? finestre[id] || elementi[id] || (haid(id) || caselle(id) != null ? (elementi[id] = contenitore(id, elemento('div'))) : null) : elementi[id] || (elementi[id] = { id: id, value: v, checked: spunta(id), style: {} }); } };")
+                  "var document = { addEventListener: function () { }, createElement: elemento, querySelector: function (s) { var m = /^\[id\$=""([^""]+)""\]$/.exec(s), id = m ? finisce(m[1]) : null; return id ? document.getElementById(id) : null; }, getElementById: function (id) { var v = campo(id); return v == null ? finestre[id] || elementi[id] || (haid(id) || caselle(id) != null ? (elementi[id] = contenitore(id, elemento('div'))) : null) : elementi[id] || (elementi[id] = { id: id, value: v, checked: spunta(id), style: {} }); } };")
         ' The page's open windows; as in a browser, the id of an input or of a window names it as a global.
         Dim Finestre = Regex.Matches(Html, "new Window\('(\w+)'").Cast(Of Match).Select(Function(x) x.Groups(1).Value).ToList
         For Each Id In Finestre : E.Execute("finestre['" & Id & "'] = { id: '" & Id & "', win: { close: function () { }, destroy: function () { } } };") : Next

@@ -1,11 +1,24 @@
 ' Client functions the 001 and 006 windows call (Script/pwnet.js), run with the screens' own scripts: the cost-centre split window's
 ' rows and Conferma, and 006's recording quantity check.
 Public Class ScriptClient001006Tests
+    Implements IDisposable
     Private Const App = "app=GestioneFattureVendita&page="
+    Private ReadOnly Base As New OrdiniSchedaModificaTests
 
-    ' The onclick (onchange, onkeyup) of the element whose id ends with Fine, in Html.
-    Private Shared Function Script(Html As String, Fine As String) As String
-        Dim M = Regex.Match(Html, "id=""([^""]*" & Fine & ")""[^>]*?on(?:click|change|keyup)=""([^""]*)""", RegexOptions.IgnoreCase)
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Base.Dispose()
+    End Sub
+    Private Shared Function Da(Of T)(Nome As String, ParamArray Valori As Object()) As Object
+        Return GetType(T).GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
+    End Function
+    Private Shared Function Operazioni(Query As String) As String
+        Return CStr(Da(Of OrdiniSchedaModificaTests)("Operazioni", Query))
+    End Function
+
+    ' The onclick (onchange, onkeyup) of the element whose id ends with Fine, or the onclick holding Fine, in Html.
+    Private Shared Function Script(Html As String, Fine As String, Optional Evento As String = "click|change|keyup") As String
+        Dim M = Regex.Match(Html, "id=""([^""]*" & Fine & ")""[^>]*?on(?:" & Evento & ")=""([^""]*)""", RegexOptions.IgnoreCase)
+        If Not M.Success Then M = Regex.Match(Html, "on(click)=""([^""]*" & Regex.Escape(HttpUtility.HtmlAttributeEncode(Fine)) & "[^""]*)""", RegexOptions.IgnoreCase)
         Assert.True(M.Success, "no " & Fine & " in " & Html)
         Return HttpUtility.HtmlDecode(M.Groups(2).Value)
     End Function
@@ -33,5 +46,19 @@ Public Class ScriptClient001006Tests
         Finally
             Sql("DELETE FROM dt_fatven_coan WHERE KFATTURA=?", K) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", K)
         End Try
+    End Sub
+
+    ' A recording's window: the quantity typed is checked with the operator before its Conferma saves it.
+    <Fact>
+    Public Sub RecordingQuantityIsConfirmedAndSaved()
+        Dim KR = CType(Da(Of OrdiniSchedaModificaTests)("OrdineRilevato", "990135", 0), Integer())
+        Dim Dettagli = CStr(Da(Of OrdiniSchedaModificaTests)("TabInModifica", KR(0), "dettagli"))
+        Dim Finestra = Operazioni(Clic(CStr(Da(Of OrdiniSchedaModificaTests)("Scheda", Dettagli)), {"azione=modificarilevazione&", "chiaverilevazione=" & KR(1) & "&"}))
+        Dim C = Regex.Match(Finestra, "id=""(\w+)_TextQuantita""").Groups(1).Value & "_"
+        Dim Passi = "var chiesto = ''; confirm = function (m) { chiesto = m; return true; }; var t = $('" & C & "TextQuantita'); t.value = '45';" &
+            Script(Finestra, "_TextQuantita", "change").Replace("this", "t") & "if (chiesto.indexOf('45') >= 0) {" & Script(Finestra, "confermato=true") & "}"
+        Dim Post = Clic(Finestra & "<a id=""Passi"" onclick=""" & HttpUtility.HtmlAttributeEncode(Passi) & """></a>", "Passi")
+        Dim Html = Operazioni(Post)
+        Assert.True(CDec(Sql("SELECT QUANTITA FROM dt_ordprz_ril WHERE CHIAVE=?", KR(1))) = 45D, Post & Html & Log())
     End Sub
 End Class
