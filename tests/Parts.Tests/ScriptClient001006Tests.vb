@@ -51,7 +51,7 @@ Public Class ScriptClient001006Tests
     ' A recording's window: the quantity typed is checked with the operator before its Conferma saves it.
     <Fact>
     Public Sub RecordingQuantityIsConfirmedAndSaved()
-        Dim KR = CType(Da(Of OrdiniSchedaModificaTests)("OrdineRilevato", "990135", 0), Integer())
+        Dim KR = CType(Da(Of OrdiniSchedaModificaTests)("OrdineRilevato", "990043", 0), Integer())
         Dim Dettagli = CStr(Da(Of OrdiniSchedaModificaTests)("TabInModifica", KR(0), "dettagli"))
         Dim Finestra = Operazioni(Clic(CStr(Da(Of OrdiniSchedaModificaTests)("Scheda", Dettagli)), {"azione=modificarilevazione&", "chiaverilevazione=" & KR(1) & "&"}))
         Dim C = Regex.Match(Finestra, "id=""(\w+)_TextQuantita""").Groups(1).Value & "_"

@@ -10,7 +10,12 @@ function $(id) {
   return e;
 }
 function $H(o) { return { o: o || {}, set: function (k, v) { this.o[k] = v; }, get: function (k) { return this.o[k]; } }; }
-function j(s) { return document.querySelector(s); } // the pages' jQuery alias, for the one element a selector names
+// the pages' jQuery alias, for the one element a selector names: its keyup handler added, an event triggered
+function j(s) {
+  var e = document.querySelector(s);
+  if (e) { e.keyup = function (f) { e.addEventListener('keyup', f); return e; }; e.trigger = function (n) { e.dispatchEvent(new Event(n)); return e; }; }
+  return e;
+}
 function GetBrowser() { var u = navigator.userAgent; return /Firefox/.test(u) ? 'FF' : (/Trident|MSIE/.test(u) ? 'IE' : 'NN'); }
 function RunScripts(el) {
   var s = el.getElementsByTagName('script'), c = [];
@@ -189,4 +194,13 @@ function ControlloQuantitaRilevata(id, desc, d1, um, gen, d2, d3, jde, dec, desc
   t.value = TestoNumero(NumeroTesto(t.value), +dec);
   var p = [gen, jde, desc, desc2].filter(function (x) { return x; }).join(' - ');
   if (!confirm(p + ': ' + t.value + ' ' + um + ' ?')) t.value = '';
+}
+// a quantity in the other unit: divided or multiplied by the unit's coefficient
+function dividiValori(da, k, a, d) { if ($(a)) $(a).value = TestoNumero(NumeroTesto($(da).value) / k, d); }
+function moltiplicaValori(da, k, a, d) { if ($(a)) $(a).value = TestoNumero(NumeroTesto($(da).value) * k, d); }
+// lots' drop-downs <prefix>0, 1, ...: a lot chosen in one is not offered by the others
+function ChangeDropDownList(pre, id) {
+  var l = [], i, k;
+  for (i = 0; $(pre + i); i++) l.push($(pre + i));
+  l.forEach(function (d) { for (k = 0; k < d.options.length; k++) { var v = d.options[k].value; d.options[k].disabled = v != '-1' && l.some(function (x) { return x != d && x.value == v; }); } });
 }
