@@ -204,3 +204,9 @@ function ChangeDropDownList(pre, id) {
   for (i = 0; $(pre + i); i++) l.push($(pre + i));
   l.forEach(function (d) { for (k = 0; k < d.options.length; k++) { var v = d.options[k].value; d.options[k].disabled = v != '-1' && l.some(function (x) { return x != d && x.value == v; }); } });
 }
+// 006 planning board: a programme's new quantity on its item (attribute qta, the quantity at the end of its description, its last cell)
+function CambiaDescULSingolo(id, q) {
+  var l = $(id); if (!l) return;
+  l.setAttribute('qta', q); if (l.getAttribute('descordine')) l.setAttribute('descordine', l.getAttribute('descordine').replace(/-[^-]*$/, '-' + q));
+  var c = l.getElementsByTagName('td'); if (c.length) c[c.length - 1].innerHTML = q;
+}
