@@ -152,8 +152,8 @@ Partial Public Class OperazioniFatture
                         TextVal.CssClass = "InputWhiteRight"
                         TextVal.Attributes.Add("style", "box-sizing: border-box;")
                         TextVal.Width = Unit.Percentage(100)
-                        If (Request("val_" & CoanFattura.Chiave) & "").Trim <> "" Then
-                            TextVal.Text = (Request("val_" & CoanFattura.Chiave) & "").Trim
+                        If (Request("val_" & Costante) & "").Trim <> "" Then
+                            TextVal.Text = (Request("val_" & Costante) & "").Trim
                         Else
                             ' Math.Round rounds half to even, so 0.125 shows as 0.12. CStr uses
                             ' the current culture's decimal separator.

@@ -48,6 +48,22 @@ Public Class ScriptClient001006Tests
         End Try
     End Sub
 
+    ' Rows that do not add up to the account's total: the window comes back with the amounts typed.
+    <Fact>
+    Public Sub CostCentreSplitShortKeepsTheAmountTyped()
+        Sql("INSERT INTO dt_fatven_head (NUMEROFATTURA, INTESTATARIO, RIFERIMENTIFATTURE, CHIAVIORDINE, DITTA) VALUES ('FTC/34', 'CLTC33', '', '', '01')")
+        Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA='FTC/34'"))
+        Try
+            Sql("INSERT INTO dt_fatven_coan (KFATTURA, CONTOCLIE, CONTROPARTITA, IMPORTO, DITTA) VALUES (?, '', 'R33', 100, '01')", K)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=gestiscicontabilitaanalitica&chiavefattura=" & K & "&container1=C1&container2=C2&container3=C3")
+            Dim Post = Clic(Html, "ButtonConferma", "", New Dictionary(Of String, String) From {{"_TextVal_R33_0", "60"}, {"_GestCentroDiCosto_R33_0_Hidden", "CDC1"}, {"_GestVoceDiCosto_R33_0_Hidden", "VDC1"}})
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Post)
+            Assert.True(Regex.IsMatch(Html, "value=""60""[^>]*id=""\w+_TextVal_R33_0"""), Post & Html & Log())
+        Finally
+            Sql("DELETE FROM dt_fatven_coan WHERE KFATTURA=?", K) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", K)
+        End Try
+    End Sub
+
     ' A recording's window: the quantity typed is checked with the operator before its Conferma saves it.
     <Fact>
     Public Sub RecordingQuantityIsConfirmedAndSaved()
