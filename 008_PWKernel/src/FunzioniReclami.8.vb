@@ -292,7 +292,7 @@ Partial Public Class FunzioniReclami
             Sql += " SET PWDATA=CURRENT_TIMESTAMP,"
             Sql += " PWUTENTE='" & Login.Utente & "',"
             Sql += " PWPROGRAMMA='" & Login.ApplicazioneDelTab & "',"
-            Sql += " QUANTITA=" & QtaRic.ToSql(6)
+            Sql += " QTA=" & QtaRic.ToSql(6)
             Sql += " WHERE CHIAVE=" & ObjRigaRientroOri.Chiave
 
             If UsaDittaNuovo = True Then
