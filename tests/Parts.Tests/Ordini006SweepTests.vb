@@ -18,4 +18,22 @@ Public Class Ordini006SweepTests
             Sql("DELETE FROM dt_reclami_ddtfor WHERE CHIAVERECLAMO=?", R) : Sql("DELETE FROM dt_reclami WHERE CHIAVE=?", R) : Sql("DELETE FROM an_reclami_tipo WHERE CHIAVE=99006")
         End Try
     End Sub
+
+    ' The plant's calendar parameters for the year (7 working hours every weekday, from 6:30): page 8's production day window,
+    ' opened from a day of the month, proposes them for that day.
+    <Fact>
+    Public Sub ProductionDayWindowProposesThePlantHours()
+        Dim Base As New OrdiniTests, Anno = Today.Year
+        Dim Giorni = {"LUN", "MAR", "MER", "GIO", "VEN", "SAB", "DOM"}
+        Sql("INSERT INTO dt_calendar_para (CHIAVE, ANNO, IMPIANTO, " & String.Join(", ", Giorni.Select(Function(g) "ORELAVORATIVE" & g & ", ORAINIZIO" & g)) & ", DITTA) VALUES (99006, ?, 'PRESSA1', " & String.Join(", ", Giorni.Select(Function(g) "7, '06:30:00'")) & ", '01')", Anno)
+        Try
+            Dim Pagina = Function(Query As String) Schermo(New GestioneOrdiniProduzione.ProgrammazioneProduzione, Query)
+            Dim Html = Pagina("app=GestioneOrdiniProduzione&page=8&azione=caricatabella&impiantoprod=PRESSA1&anno=" & Anno & "&mese=" & Today.Month & "&container1=C1&container2=C2&container3=C3")
+            Dim Giorno = Clic(Html, {"azione=impostagiornataproduzione&", "datainizio=" & Anno})
+            Html = Pagina(Giorno)
+            Assert.True(Regex.IsMatch(Html, "value=""7""[^>]*TextOreLavorative""|TextOreLavorative""[^>]*value=""7"""), Giorno & Html & Log())
+        Finally
+            Sql("DELETE FROM dt_calendar_para WHERE CHIAVE=99006") : Base.Dispose()
+        End Try
+    End Sub
 End Class
