@@ -388,9 +388,7 @@ Partial Public Class OperazioniOrdine
             Window.Width = 1100
             Window.Height = 300
             GeneraWindowPrelievoPerProduzione_Tabella(Window)
-            ' If provenienza is absent, Trim throws after the table is built, so the window is
-            ' never added to the page.
-            If Request("provenienza").Trim = "ricercaordine" Then
+            If (Request("provenienza") & "").Trim = "ricercaordine" Then
                 Dim Url As String = "app=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("app"))
                 Url &= "&page=5"
                 Url &= "&azione=caricatabella"
@@ -453,7 +451,7 @@ Partial Public Class OperazioniOrdine
             Dim PrelievoPer As Decimal = Ordine.Quantita
             ' Parsing uses the current culture, so "12,5" reads as 12.5 under an Italian culture.
             ' A non-numeric value throws, and no table is added.
-            If Request("prelievoper").Trim <> "" Then PrelievoPer = Double.Parse(Request("prelievoper"))
+            If (Request("prelievoper") & "").Trim <> "" Then PrelievoPer = Double.Parse(Request("prelievoper"))
 
             Dim Table As New WebControls.Table
             Table.CssClass = "InTable"

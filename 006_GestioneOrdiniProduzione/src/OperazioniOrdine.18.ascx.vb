@@ -70,7 +70,7 @@ Partial Public Class OperazioniOrdine
             Table.CellSpacing = 0
             Dim Riga As New System.Web.UI.WebControls.TableRow
             Riga.CssClass = "HeaderRow"
-            Dim Cella As New System.Web.UI.WebControls.TableHeaderCell
+            Dim Cella As System.Web.UI.WebControls.TableCell = New System.Web.UI.WebControls.TableHeaderCell
             Cella.Width = Unit.Percentage(38)
             ' A missing translation key falls back to showing the key itself. The same pattern
             ' repeats for every header cell.

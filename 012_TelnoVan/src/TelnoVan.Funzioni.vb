@@ -42,7 +42,7 @@ Partial Public Class TelnoVan
 	''' <summary>
 	''' Value of ValueField in the row of Table whose CodeField is Code, with the extra Filters, the
 	''' company filter (Ditta, on DITTA), STATO when Stato is given and ANNO when Anno is above 0.
-	''' Nothing when no row matches.
+	''' Nothing when no row matches (and, as a string, when the value is NULL: a SUM over no rows).
 	''' </summary>
 	Public Function GetCodeValue(ByRef DB As OdbcConnection, ByVal Table As String, ByVal Code As String, Optional ByVal CodeField As String = "CODICE", Optional ByVal ValueField As String = "DESCRIZIONE", Optional ByVal ReturnString As Boolean = True, Optional ByVal Filters As StringCollection = Nothing, Optional ByVal Stato As String = "", Optional ByVal Anno As Integer = -1) As Object
 		Return GetCodeValue(DB, Nothing, Table, Code, CodeField, ValueField, ReturnString, Filters, Stato, Anno)
@@ -76,7 +76,7 @@ Partial Public Class TelnoVan
 			Cmd.CommandText = SQL
 			Dim Valore As Object = Cmd.ExecuteScalar()
 			If Valore Is Nothing Then Return Nothing
-			If ReturnString Then Return Valore & ""
+			If ReturnString Then Return If(Valore Is DBNull.Value, Nothing, Valore & "")
 			Return Valore
 		Catch ex As Exception
 			LogRecord(ex, If(Login Is Nothing, "", Login.Utente))

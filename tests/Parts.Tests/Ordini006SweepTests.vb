@@ -36,4 +36,24 @@ Public Class Ordini006SweepTests
             Sql("DELETE FROM dt_calendar_para WHERE CHIAVE=99006") : Base.Dispose()
         End Try
     End Sub
+
+    ' The card's bill of materials in edit mode: its picking-for-production button opens the window, which proposes the component's
+    ' need (coefficient 2 on 100 pieces); its Conferma books the component into its warehouse and out of the transit warehouse (the
+    ' company's default causali for behaviours 12 and 32 are configuration).
+    <Fact>
+    Public Sub ProductionPickingWindowBooksTheComponent()
+        Dim Base As New OrdiniSchedaModificaTests
+        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (12, 'TSTCR', '01'), (32, 'TSTCR', '01')")
+        Try
+            Dim Da = Function(Tipo As Type, Nome As String, Valori As Object()) Tipo.GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
+            Dim K = CInt(Da(GetType(OrdiniVersamentiTests), "Ordine", {"990098"}))
+            Da(GetType(OrdiniVersamentiTests), "Componente", {K})
+            Dim Html = CStr(Da(GetType(OrdiniSchedaModificaTests), "Scheda", {Da(GetType(OrdiniSchedaModificaTests), "TabInModifica", {K, "distinta"})}))
+            Dim Finestra = CStr(Da(GetType(OrdiniSchedaModificaTests), "Operazioni", {Clic(Html, {"azione=prelievoperproduzione&"})}))
+            Html = CStr(Da(GetType(OrdiniSchedaModificaTests), "Operazioni", {Clic(Finestra, "ButtonConferma")}))
+            Assert.True(CDec(Sql("SELECT COALESCE(SUM(QUANTITA), 0) FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1' AND MAGAZZINO='MAGTR' AND CHIAVEORDINE=?", K)) = 200D, Finestra & Html & Log())
+        Finally
+            Sql("DELETE FROM an_causalimaga_default WHERE CODICE IN (12, 32)") : Base.Dispose()
+        End Try
+    End Sub
 End Class
