@@ -1,4 +1,4 @@
-' 006 sweep: jobs of the production-order screens and of the kernel functions they reach that stopped on a slip.
+' 006 sweep: jobs of the production-order screens, and of the kernel functions they reach, that stopped on a slip or a missing table.
 Public Class Ordini006SweepTests
 
     ' A supplier DDT return row of a complaint (dt_reclami_ddtfor, 5 pieces), its quantity changed to 8: the row and the
