@@ -56,4 +56,25 @@ Public Class Ordini006SweepTests
             Sql("DELETE FROM an_causalimaga_default WHERE CODICE IN (12, 32)") : Base.Dispose()
         End Try
     End Sub
+
+    ' A traced component (quality parameters with traceability) with a lot in the transit warehouse: the picking window lists the lot
+    ' with its available quantity.
+    <Fact>
+    Public Sub ProductionPickingWindowListsTheTracedLots()
+        Dim Base As New OrdiniSchedaModificaTests
+        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (12, 'TSTCR', '01')")
+        Sql("INSERT INTO an_prod_coqu (CHIAVE, CODICEPRODOTTO, GESTISCITRACCIABILITA, DITTA) VALUES (99006, 'CMP-OJ1', 1, '01')")
+        Sql("INSERT INTO dt_lotti_giac (TIPOLOTTO, LOTTOINTERNO, LOTTOESTERNO, CODICEPRODOTTO, MAGAZZINO, QUANTITADISPONIBILE, DITTA) VALUES ('A', 'LI006', 'LOTTO-SW006', 'CMP-OJ1', 'MAGTR', 150, '01')")
+        Try
+            Dim Da = Function(Tipo As Type, Nome As String, Valori As Object()) Tipo.GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
+            Dim K = CInt(Da(GetType(OrdiniVersamentiTests), "Ordine", {"990099"}))
+            Da(GetType(OrdiniVersamentiTests), "Componente", {K})
+            Dim Html = CStr(Da(GetType(OrdiniSchedaModificaTests), "Scheda", {Da(GetType(OrdiniSchedaModificaTests), "TabInModifica", {K, "distinta"})}))
+            Dim Finestra = CStr(Da(GetType(OrdiniSchedaModificaTests), "Operazioni", {Clic(Html, {"azione=prelievoperproduzione&"})}))
+            Assert.True(Finestra.Contains("LOTTO-SW006") AndAlso Finestra.Contains("150"), Finestra & Log())
+        Finally
+            Sql("DELETE FROM dt_lotti_giac WHERE LOTTOINTERNO='LI006'") : Sql("DELETE FROM an_prod_coqu WHERE CHIAVE=99006")
+            Sql("DELETE FROM an_causalimaga_default WHERE CODICE=12") : Base.Dispose()
+        End Try
+    End Sub
 End Class
