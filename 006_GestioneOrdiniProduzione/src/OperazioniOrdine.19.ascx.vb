@@ -294,9 +294,8 @@ Partial Public Class OperazioniOrdine
             ' The script posts to container2.
             If (ChiaviPrelievi & "").Trim <> "" Then
                 Dim Script As HtmlGenericControl = New HtmlGenericControl("SCRIPT")
-                ' Both values are JavaScript-encoded so a quote cannot end the string literal
-                ' inside the script.
-                Script.InnerHtml = "AjaxExecute('" + System.Web.HttpUtility.JavaScriptStringEncode(strUrl) + "','" + System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") + "','POST');"
+                ' The URL's GeneraUrl fragments run in the browser; the container is encoded.
+                Script.InnerHtml = "AjaxExecute('" + strUrl + "','" + System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") + "','POST');"
                 Me.Controls.Add(Script)
             End If
 

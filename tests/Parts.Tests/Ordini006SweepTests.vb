@@ -58,11 +58,12 @@ Public Class Ordini006SweepTests
     End Sub
 
     ' A traced component (quality parameters with traceability) with a lot in the transit warehouse: the picking window lists the lot
-    ' with its available quantity.
+    ' with its available quantity; its Conferma records the lot's picking and hands the pickings over to the label sequence window
+    ' with values (its GeneraUrl fragments run).
     <Fact>
-    Public Sub ProductionPickingWindowListsTheTracedLots()
+    Public Sub ProductionPickingBooksTheTracedLot()
         Dim Base As New OrdiniSchedaModificaTests
-        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (12, 'TSTCR', '01')")
+        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (12, 'TSTCR', '01'), (32, 'TSTCR', '01')")
         Sql("INSERT INTO an_prod_coqu (CHIAVE, CODICEPRODOTTO, GESTISCITRACCIABILITA, DITTA) VALUES (99006, 'CMP-OJ1', 1, '01')")
         Sql("INSERT INTO dt_lotti_giac (TIPOLOTTO, LOTTOINTERNO, LOTTOESTERNO, CODICEPRODOTTO, MAGAZZINO, QUANTITADISPONIBILE, DITTA) VALUES ('A', 'LI006', 'LOTTO-SW006', 'CMP-OJ1', 'MAGTR', 150, '01')")
         Try
@@ -72,9 +73,13 @@ Public Class Ordini006SweepTests
             Dim Html = CStr(Da(GetType(OrdiniSchedaModificaTests), "Scheda", {Da(GetType(OrdiniSchedaModificaTests), "TabInModifica", {K, "distinta"})}))
             Dim Finestra = CStr(Da(GetType(OrdiniSchedaModificaTests), "Operazioni", {Clic(Html, {"azione=prelievoperproduzione&"})}))
             Assert.True(Finestra.Contains("LOTTO-SW006") AndAlso Finestra.Contains("150"), Finestra & Log())
+            Html = CStr(Da(GetType(OrdiniSchedaModificaTests), "Operazioni", {Clic(Finestra, "ButtonConferma")}))
+            Assert.True(CDec(Sql("SELECT COALESCE(SUM(QUANTITA), 0) FROM dt_lotti_prel WHERE CHIAVEDESTINAZIONE IN (SELECT CHIAVE FROM dt_ordprz_dis WHERE CHIAVEORDINE=?)", K)) = 150D, Html & Log())
+            Dim Sequenza = Clic(Html, {"azione=gestioneprelievisequenza&"})
+            Assert.True(Sequenza.Contains("&origine=&") AndAlso Not Sequenza.Contains("encodeURIComponent"), Sequenza & Html)
         Finally
-            Sql("DELETE FROM dt_lotti_giac WHERE LOTTOINTERNO='LI006'") : Sql("DELETE FROM an_prod_coqu WHERE CHIAVE=99006")
-            Sql("DELETE FROM an_causalimaga_default WHERE CODICE=12") : Base.Dispose()
+            Sql("DELETE FROM dt_lotti_prel WHERE CHIAVEDESTINAZIONE IN (SELECT CHIAVE FROM dt_ordprz_dis WHERE CODICEPRODOTTO='CMP-OJ1')") : Sql("DELETE FROM dt_lotti_giac WHERE LOTTOINTERNO='LI006'") : Sql("DELETE FROM an_prod_coqu WHERE CHIAVE=99006")
+            Sql("DELETE FROM an_causalimaga_default WHERE CODICE IN (12, 32)") : Base.Dispose()
         End Try
     End Sub
 End Class
