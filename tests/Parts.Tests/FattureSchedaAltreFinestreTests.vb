@@ -89,7 +89,7 @@ Partial Public Class FattureFinestreTests
     End Sub
     ' What choosing the row of Codice in the search popup Popup of the field Campo of Html sends: its accept run on the page, the field
     ' then holding the row's code.
-    Private Shared Function Scegli(Html As String, Popup As String, Campo As String, Codice As String) As String
+    Friend Shared Function Scegli(Html As String, Popup As String, Campo As String, Codice As String) As String
         Dim Accetta = HttpUtility.HtmlDecode(Regex.Match(Popup, "ButtonAccept"" OnClick=""([^""]*_" & Campo & "_Hidden&#39;\)\.value=&#39;" & Codice & "&#39;;[^""]*)""").Groups(1).Value)
         Return Browser.Clic(Html & "<a id=""Scelta"" onclick=""" & HttpUtility.HtmlAttributeEncode(Accetta) & """></a>", "Scelta", "", New Dictionary(Of String, String) From {{"_" & Campo & "_Hidden", Codice}})
     End Function
