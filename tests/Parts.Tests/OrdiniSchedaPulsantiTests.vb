@@ -78,14 +78,15 @@ Public Class OrdiniSchedaPulsantiTests
         Dim Html = Operazioni(Clic(Finestra, {"azione=inseriscinotatestata&", "confermato=true"}, New Dictionary(Of String, String) From {{"_TextNota", "Nota pulsanti"}}))
         Dim Conta = "SELECT COUNT(*) FROM dt_ordprz_note WHERE CHIAVEORDINE=? AND NOTA=?"
         Assert.True(CInt(Sql(Conta, Ordine("990085"), "Nota pulsanti")) = 1, Finestra & Html & Log())
+        Dim K = CStr(Sql("SELECT CHIAVE FROM dt_ordprz_note WHERE CHIAVEORDINE=? AND NOTA=?", Ordine("990085"), "Nota pulsanti")) ' the order may hold other jobs' notes
         Html = Scheda(Clic(Scheda(Clic(Html, "script")), {"azione=caricatabellanote&"}))
-        Finestra = Operazioni(Clic(Html, {"azione=modificanotatestata&"}))
+        Finestra = Operazioni(Clic(Html, {"azione=modificanotatestata&", "chiavenota=" & K & "&"}))
         Html = Operazioni(Clic(Finestra, {"azione=modificanotatestata&", "confermato=true"}, New Dictionary(Of String, String) From {{"_TextNota", "Nota pulsanti rivista"}}))
         Assert.True(CInt(Sql(Conta, Ordine("990085"), "Nota pulsanti rivista")) = 1, Finestra & Html & Log())
         Html = Scheda(Clic(Scheda(Clic(Html, "script")), {"azione=caricatabellanote&"}))
-        Finestra = Operazioni(Clic(Html, {"azione=eliminanotatestata&"}))
+        Finestra = Operazioni(Clic(Html, {"azione=eliminanotatestata&", "chiavenota=" & K & "&"}))
         Html = Operazioni(Clic(Finestra, {"azione=eliminanotatestata&", "confermato=true"}))
-        Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_note WHERE CHIAVEORDINE=?", Ordine("990085"))) = 0, Finestra & Html & Log())
+        Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_note WHERE CHIAVE=?", K)) = 0, Finestra & Html & Log())
     End Sub
 
     Private Shared Sub Abilita(Funzione As String)
