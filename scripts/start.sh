@@ -7,7 +7,7 @@ cd "$(dirname "$0")/.."
 PORT="${PWNET_PORT:-8080}"; ROOT="${PWNET_ROOT:-/srv/pwnet}"; CONFIG="${PWNET_CONFIG:-Release}"; SITE="$ROOT/PWNET"
 export MONO_IOMAP=all DEBIAN_FRONTEND=noninteractive
 need=""
-for p in mono-complete mariadb-server unixodbc odbc-mariadb nginx-light mono-fastcgi-server4 fonts-dejavu-core curl libjs-dropzone; do
+for p in mono-complete mariadb-server unixodbc odbc-mariadb nginx-light mono-fastcgi-server4 fonts-dejavu-core curl libjs-dropzone libjs-jquery libjs-jquery-ui; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 [ -z "$need" ] || { apt-get update -q && apt-get install -y -q $need; } >/tmp/pwnet-start-apt.log 2>&1 \
@@ -31,6 +31,10 @@ cp -pu stubs/*/bin/"$CONFIG"/*.dll "$SITE/bin/" 2>/dev/null || true
 # 009's upload page links Script/dropzone.js and Style/dropzone.css: Debian's libjs-dropzone; Style is the style folder
 mkdir -p "$SITE/Script"; [ -L "$SITE/Style" ] || rm -rf "$SITE/Style"; ln -sfn style "$SITE/Style"
 cp /usr/share/nodejs/dropzone/dist/dropzone.js "$SITE/Script/"; cp /usr/share/nodejs/dropzone/dist/dropzone.css "$SITE/style/"
+# the pages' jQuery alias j, with jQuery UI for page 9's sortable board: Debian's libjs-jquery and libjs-jquery-ui in one file, as the
+# pages link Script/*.js in the folder's own order; $ stays pwnet.js's, and ui.item.context (gone in jQuery 3) is the item's element
+{ cat /usr/share/javascript/jquery/jquery.js /usr/share/javascript/jquery-ui/jquery-ui.js
+  echo "var j = jQuery.noConflict(); Object.defineProperty(j.fn, 'context', { get: function () { return this[0]; } });"; } >"$SITE/Script/jquery.js"
 # the code asks for pages in other cases than their files' (default.aspx, Fileviewer.aspx): links under those names
 for name in $(grep -rhoP '[A-Za-z_]+\.as[pc]x\b' --include=*.vb 0*/src | sort -u); do
   for f in $(cd "$SITE" && find . -iname "$name" -type f); do

@@ -10,12 +10,13 @@ function $(id) {
   return e;
 }
 function $H(o) { return { o: o || {}, set: function (k, v) { this.o[k] = v; }, get: function (k) { return this.o[k]; } }; }
-// the pages' jQuery alias, for the one element a selector names: its keyup handler added, an event triggered
-function j(s) {
+// the pages' jQuery alias: Debian's jQuery with jQuery UI (Script/jquery.js, laid by start.sh); without it, for the one element
+// a selector names: its keyup handler added, an event triggered
+var j = typeof jQuery == 'function' ? jQuery : function (s) {
   var e = document.querySelector(s);
   if (e) { e.keyup = function (f) { e.addEventListener('keyup', f); return e; }; e.trigger = function (n) { e.dispatchEvent(new Event(n)); return e; }; }
   return e;
-}
+};
 function GetBrowser() { var u = navigator.userAgent; return /Firefox/.test(u) ? 'FF' : (/Trident|MSIE/.test(u) ? 'IE' : 'NN'); }
 function RunScripts(el) {
   var s = el.getElementsByTagName('script'), c = [];
@@ -209,4 +210,27 @@ function CambiaDescULSingolo(id, q) {
   var l = $(id); if (!l) return;
   l.setAttribute('qta', q); if (l.getAttribute('descordine')) l.setAttribute('descordine', l.getAttribute('descordine').replace(/-[^-]*$/, '-' + q));
   var c = l.getElementsByTagName('td'); if (c.length) c[c.length - 1].innerHTML = q;
+}
+// a list dragged on (sortable's receive) or from (stop): its hidden field, at its place among campi as the list among liste, takes
+// the keys of its items (id ..._Carico<key>-<sequence>) in their order, which the save button posts
+function SpostaProgrammazioneOrdine(ul, li, liste, campi) {
+  var c = $(campi.split(',')[liste.split(',').indexOf(ul)]), l = $(ul); if (!c || !l) return;
+  c.value = Array.prototype.filter.call(l.getElementsByTagName('li'), function (x) { return /_Carico/.test(x.id); }).map(function (x) { return x.id.replace(/^.*_Carico/, ''); }).join(',');
+}
+// a programme dropped on the suspended list shows its cells (order, date, product, quantity), on a day its product and quantity
+function CambiaDescUL(dove, li, sospesi, giorni) {
+  var l = $(li); if (!l) return;
+  var d = (l.getAttribute('descordine') || '').split('-'), p = l.getAttribute('prodotto') || '', q = l.getAttribute('qta') || '';
+  if (dove != 'sospesi') { l.textContent = ' ' + p + ' Qta: ' + q; return; }
+  l.innerHTML = '<table width="100%"><tr><td width="15%"></td><td width="20%" align="center"></td><td width="45%" style="padding-left:10px"></td><td width="20%" align="right"></td></tr></table>';
+  var c = l.getElementsByTagName('td'); [d[0], d[1], p, q].forEach(function (v, i) { c[i].textContent = v || ''; });
+}
+// false for a programme that may not move (its id among fermi) or a day list (..._<plant>_Data<yyyyMMdd>) of a plant that
+// its allowed plants (impiantiaut, when given) leave out or its excluded plants (impiantiescl) name
+function ControllaValiditaSpostamento(ul, li, fermi) {
+  if ((',' + fermi + ',').indexOf(',' + li + ',') >= 0) return false;
+  var l = $(li), pre = '_' + (ul || '').replace(/_Data\d{8}$/, ''); if (!l || pre == '_' + ul) return true;
+  var su = function (a) { return (l.getAttribute(a) || '').split(/[\s,;]+/).filter(function (x) { return x; }); };
+  var ha = function (a) { return su(a).some(function (x) { return pre.endsWith('_' + x); }); };
+  return (su('impiantiaut').length == 0 || ha('impiantiaut')) && !ha('impiantiescl');
 }
