@@ -172,7 +172,7 @@ Public Class Fatture001SweepTests
             Dim Html = Schermo(New GestioneFattureVendita.RicercaFattureProforma, App & "8&azione=showtable&container1=C1&container2=C2", L)
             Dim Inizio = Now.AddSeconds(-1)
             Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, Clic(Html, {"azione=generaxlstestateproforma&"}), L, True)
-            Dim F = Directory.GetFiles(Host.Root, "*.xlsx", SearchOption.AllDirectories).Select(Function(x) New FileInfo(x)).Where(Function(x) x.LastWriteTime >= Inizio).FirstOrDefault
+            Dim F = Directory.GetFiles(Host.Root, "*.xlsx", SearchOption.AllDirectories).Select(Function(x) New FileInfo(x)).Where(Function(x) x.LastWriteTime >= Inizio).OrderByDescending(Function(x) x.LastWriteTime).FirstOrDefault
             Assert.True(F IsNot Nothing, Html & Log())
             Using X As New OfficeOpenXml.ExcelPackage(F)
                 Dim S = X.Workbook.Worksheets(1)
