@@ -324,7 +324,7 @@ Partial Public Class TelnoVan
 		Start = SQL
 		NullType = SQL
 		StartString = SQL
-		[Decimal] = DecimalComma
+		[Decimal] = DecimalToHour
 		EqualMatch = SQL
 		EsattoMaxima = SQL
 		NoSimboli = SQL

@@ -1,0 +1,31 @@
+' Leftovers of the 006 sweeps, tried through the screens' own posts.
+Public Class Avanzi006Tests
+
+    ' 006 page 13's week window (by job), run in the login's culture (it-IT) as the site runs it: Monday's 7,5 hours of plant
+    ' PRESSA1 (OrdiniTests' base data) are saved as 7 hours 30 minutes.
+    <Fact>
+    Public Sub WeekHoursAreSaved()
+        Dim Base As New OrdiniTests, Cultura = Threading.Thread.CurrentThread.CurrentCulture
+        Sql("INSERT INTO dt_commes (CODICE, DESCRIZIONE, AVANZAMENTO, DITTA) VALUES ('TAV6S', 'Commessa settimana', 'P', '01')")
+        Sql("INSERT INTO dt_commes_rows (CODICECOMMESSA, CODICEPRODOTTO, QUANTITA, DITTA, PWDATA) VALUES ('TAV6S', 'PRD-OP1', 1, '01', NOW())")
+        Sql("INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIODEF, DITTA) VALUES ('FSAV6', 'Stoccaggio', 1, '01')")
+        Sql("UPDATE an_prz_impianti SET FASEASSEGNATA = 'FTST', LINEAPRODUZIONE = 'LTST' WHERE CODICE = 'PRESSA1'")
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture("it-IT")
+            Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOreCommessa, "app=GestioneOrdiniProduzione&page=13&azione=inseriscilavorazionesettimana&modalita=xcommessa&commessa=TAV6S&container1=c1&container2=c2")
+            Dim Q = Clic(Html, "ButtonConferma", "", New Dictionary(Of String, String) From {{"TextSettimana", "10"}, {"RicercaCommessa_Hidden", "TAV6S"}, {"RicercaImpianto_1_Hidden", "PRESSA1"}, {"TextOreLunedi_1", "7,5"}})
+            Html = Schermo(New GestioneOrdiniProduzione.OperazioniOreCommessa, Q, Nothing, True)
+            Assert.True(Html.Contains("ok_inseriscilavorazionisettimana"), Q & vbLf & Right(Html, 400) & Log())
+            Assert.Equal(7.5D, CDec(Sql("SELECT SUM(TOTALEORE) FROM dt_ordprz_ril WHERE CODICECOMMESSA = 'TAV6S' AND CENTRODILAVORO = 'PRESSA1'")))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Cultura
+            For Each T In {"dt_ordprz_ril", "dt_ordprz_fasi", "dt_ordprz_dis"}
+                Sql("DELETE FROM " & T & " WHERE CHIAVEORDINE IN (SELECT CHIAVE FROM dt_ordprz WHERE CODICECOMMESSA = 'TAV6S')")
+            Next
+            Sql("DELETE FROM dt_ordprz_ril WHERE CODICECOMMESSA = 'TAV6S'") : Sql("DELETE FROM dt_ordprz WHERE CODICECOMMESSA = 'TAV6S'")
+            Sql("DELETE FROM dt_rich_leg WHERE CHIAVERICHIESTA IN (SELECT CHIAVE FROM dt_rich WHERE CODICECOMMESSA = 'TAV6S')") : Sql("DELETE FROM dt_rich WHERE CODICECOMMESSA = 'TAV6S'")
+            Sql("DELETE FROM dt_commes_rows WHERE CODICECOMMESSA = 'TAV6S'") : Sql("DELETE FROM dt_commes WHERE CODICE = 'TAV6S'")
+            Sql("DELETE FROM an_prz_fasi WHERE CODICE = 'FSAV6'") : Base.Dispose()
+        End Try
+    End Sub
+End Class
