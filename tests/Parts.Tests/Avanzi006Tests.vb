@@ -28,4 +28,20 @@ Public Class Avanzi006Tests
             Sql("DELETE FROM an_prz_fasi WHERE CODICE = 'FSAV6'") : Base.Dispose()
         End Try
     End Sub
+
+    ' 001's cost-centre split window of an invoice whose 100 are on general account R33A: the account's header row names it with its
+    ' description.
+    <Fact>
+    Public Sub CostCentreSplitNamesTheAccount()
+        Sql("INSERT INTO an_contige (CODICE, DESCRIZIONE, DITTA) VALUES ('R33A', 'Ricavi avanzi', '01')")
+        Sql("INSERT INTO dt_fatven_head (NUMEROFATTURA, INTESTATARIO, RIFERIMENTIFATTURE, CHIAVIORDINE, DITTA) VALUES ('FTA/33', 'CLTC33', '', '', '01')")
+        Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA='FTA/33'"))
+        Try
+            Sql("INSERT INTO dt_fatven_coan (KFATTURA, CONTOCLIE, CONTROPARTITA, IMPORTO, DITTA) VALUES (?, '', 'R33A', 100, '01')", K)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, "app=GestioneFattureVendita&page=3&azione=gestiscicontabilitaanalitica&chiavefattura=" & K & "&container1=C1&container2=C2&container3=C3")
+            Assert.True(Html.Contains("R33A - Ricavi avanzi"), Html & Log())
+        Finally
+            Sql("DELETE FROM dt_fatven_coan WHERE KFATTURA=?", K) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", K) : Sql("DELETE FROM an_contige WHERE CODICE='R33A'")
+        End Try
+    End Sub
 End Class
