@@ -238,10 +238,8 @@ Partial Public Class OperazioniOreCommessa
                         ' Zero hours create no record, so entering 0 clears the day once the old
                         ' records are deleted.
                         If Double.Parse(Request("orelunedi_" & idx.ToString)) > 0 Then
-                            ' Formatted with "N", which gives two decimals. The split below needs
-                            ' a "." in this text; without one, index 1 throws and the whole save
-                            ' rolls back. For example, "7.50" gives 7 and 50, and the second part
-                            ' is hundredths of an hour, not minutes.
+                            ' Formatted with "N" (two decimals, the login culture's comma), which
+                            ' MatchType.Decimal turns into hours.minutes: "7,50" gives 7 and 30.
                             Dim ore As String = Utility.ValidateString(Decimal.Parse(Request("orelunedi_" & idx.ToString)).ToString("N"), TelnoVan.TelnoVan.MatchType.Decimal)
                             Dim idRilevazione As Integer = FunzioniOrdiniProduzione.InserisciRilevazioneOreCYVINOR(TempConfigAzienda, ConfigAzienda, ConfigTrans, CInt(dataInizioSettimana.ToString("yyyyMMdd")), 0, 0, CInt(dataInizioSettimana.ToString("yyyyMMdd")), CInt(ore.Split("."c)(0)), CInt(ore.Split("."c)(1)), dipendente, commessa, stazione, centrodilavoro, note, True, True, True)
                             ' A non-positive id is treated as a failure, so the week is rolled
