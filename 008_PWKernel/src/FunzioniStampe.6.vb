@@ -240,9 +240,10 @@ Partial Public Class FunzioniStampe
             Dim DTTemp As New DataTable
             AdpTemp.Fill(DTTemp)
             ' CHIAVE is expected to be unique. If it were not, the last row read would win.
-            For Each DRow In DTTemp.Rows
-                ConfigStampa = RiempiStrutturaConfigurazioneStampante(DRow)
-            Next
+            Dim RigheDati As IEnumerator = DTTemp.Rows.GetEnumerator
+            While RigheDati.MoveNext
+                ConfigStampa = RiempiStrutturaConfigurazioneStampante(RigheDati)
+            End While
             Return ConfigStampa
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)

@@ -1,0 +1,27 @@
+' 014 sweep: jobs of the label screens that stopped on a slip or a missing table.
+Public Class Etichette014SweepTests
+    ' Page 7's edit of a printer redirection (its menu's modificaconfigstamp) opens the window on the stored printers.
+    <Fact>
+    Public Sub PrinterRedirectionEditWindowShowsItsPrinters()
+        Sql("INSERT INTO pw_config_xstampa_prt (CHIAVE, UTENTE, STAMPANTEORI, STAMPANTE, DITTA, STATO) VALUES (99141, 'pwnet', 'PRT-ORI14', 'PRT-DST14', '01', '')")
+        Try
+            Dim Html = Schermo(New GestioneEtichette.OperazioniEtichette, "app=GestioneEtichette&page=2&container1=C1&container2=C2&azione=modificaconfigstamp&chiave=99141")
+            Assert.True(Html.Contains("PRT-ORI14") AndAlso Html.Contains("PRT-DST14"), Html & Log())
+        Finally
+            Sql("DELETE FROM pw_config_xstampa_prt WHERE CHIAVE=99141")
+        End Try
+    End Sub
+
+    ' Page 6's list names the purchase causale of a configuration for supplier notes (type 1) with its description.
+    <Fact>
+    Public Sub ConfigurationListNamesThePurchaseCausale()
+        Sql("INSERT INTO an_causaliacq (CODICE, DESCRIZIONE, DITTA) VALUES ('CA14', 'Acquisto merce', '01')")
+        Sql("INSERT INTO pw_config_xstampa (CHIAVE, CAUSALE, TIPOLOGIA, FORMATO, STAMPANTE, COPIE, DITTA, STATO) VALUES (99142, 'CA14', 1, 'FA14', 'PRT-A14', 1, '01', '')")
+        Try
+            Dim Lista = Schermo(New GestioneEtichette.GestioneConfigurazioneEtichette, "app=GestioneEtichette&page=6&azione=caricatabella&container1=C1&container2=C2&container3=C3")
+            Assert.True(Lista.Contains("CA14 - Acquisto merce"), Lista & Log())
+        Finally
+            Sql("DELETE FROM pw_config_xstampa WHERE CHIAVE=99142") : Sql("DELETE FROM an_causaliacq WHERE CODICE='CA14'")
+        End Try
+    End Sub
+End Class
