@@ -49,13 +49,14 @@ Partial Public Class OperazioniEtichette
             ConnSqlString &= "&tracciabile=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("tracciabile"))
             ConnSqlString &= "&codprodotto=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("codprodotto"))
             ConnSqlString &= "&checkfittizio=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("checkfittizio"))
-            ConnSqlString &= "&codiceelemento='+encodeURIComponent($('" & Me.ClientID & "_RicercaElemento_Hidden').value)+'"
             GeneraUrl(ConnSqlString, True, True, True, False)
 
             Dim ConfiguraizoneDaChiave As PWKernel.FunzioniStampe.ConfigurazioneStampa = FunzioniStampe.RecuperaConfigurazioneDaChiave(DBData, (Request("chiaveriga") & "").Trim)
             If ConfiguraizoneDaChiave.Chiave <= 0 Then
                 Throw New Exception("ER_RecuperaConfigurazioneDaChiave_" & Request("chiaveriga"))
             End If
+            ' The element's search box stands in the window's header only when the configuration asks for an element.
+            If ConfiguraizoneDaChiave.RichiediElemento Then ConnSqlString &= "&codiceelemento='+encodeURIComponent($('" & Me.ClientID & "_RicercaElemento_Hidden').value)+'"
             Dim TotaleEtichette As Integer = 0
             Dim QuantitaEtichetta As Decimal = 0
             Dim QuantitaTotale As Decimal = 0
