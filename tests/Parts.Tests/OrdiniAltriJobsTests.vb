@@ -25,11 +25,6 @@ Public Class OrdiniAltriJobsTests
         Return CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordprz WHERE NUMEROORDINE=?", Numero))
     End Function
 
-    ' The newest file of this kind written under the site root since the test began.
-    Private Function Scritto(Estensione As String) As String
-        Return Directory.GetFiles(Host.Root, "*." & Estensione, SearchOption.AllDirectories).Where(Function(f) File.GetLastWriteTime(f) >= Inizio).OrderBy(Function(f) File.GetLastWriteTime(f)).LastOrDefault
-    End Function
-
     <Fact>
     Public Sub SchedulingShowsTodayInTheCalendar()
         Sql("INSERT INTO dt_calendar_prz (DATA, IMPIANTO, ORELAVORATIVE, TIPOGIORNO, ORAINIZIO, ORAFINE, PWPROGRAMMA, DITTA) VALUES (?, '', 8, 'L', '08:00:00', '16:00:00', 'TEST006', '01')", CInt(Today.ToString("yyyyMMdd")))
@@ -65,9 +60,12 @@ Public Class OrdiniAltriJobsTests
     <Fact>
     Public Sub WeeklyLoadOfAPressExportsToExcel()
         Ordine("990084")
-        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "stampacaricoprodxls&cercagiorno=" & Today.ToString("yyyyMMdd") & "&cercaimpianto=PRESSA1")
-        Dim F = Scritto("xlsx")
-        Assert.True(F IsNot Nothing, Log())
+        ' Programmes other classes left on the press for orders since removed would fail the whole export (one unreadable order, no file).
+        Sql("DELETE FROM dt_ordprz_prog WHERE IMPIANTO='PRESSA1' AND CHIAVEORDINE NOT IN (SELECT CHIAVE FROM dt_ordprz)")
+        ' The file the export's answer opens (fileviewer.aspx?file=<encrypted path>), not the newest one written.
+        Dim M = Text.RegularExpressions.Regex.Match(Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "stampacaricoprodxls&cercagiorno=" & Today.ToString("yyyyMMdd") & "&cercaimpianto=PRESSA1"), "file=([^&']+)&mime=xlsx")
+        Assert.True(M.Success, Log())
+        Dim F = New TelnoVan.TelnoVan(Login()).DecryptData(M.Groups(1).Value)
         Using X As New OfficeOpenXml.ExcelPackage(New FileInfo(F))
             Dim S = X.Workbook.Worksheets(1)
             Dim Riga = Enumerable.Range(2, S.Dimension.End.Row - 1).First(Function(r) S.Cells(r, 6).Text = "990084")
