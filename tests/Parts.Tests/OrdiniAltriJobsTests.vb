@@ -76,6 +76,7 @@ Public Class OrdiniAltriJobsTests
     <Fact>
     Public Sub WeeklyLoadOfAPressPrintsToPdf()
         Ordine("990085")
+        Sql("DELETE FROM dt_ordprz_prog WHERE IMPIANTO='PRESSA1' AND CHIAVEORDINE NOT IN (SELECT CHIAVE FROM dt_ordprz)") ' as in the Excel export
         Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "stampacaricoprod&cercagiorno=" & Today.ToString("yyyyMMdd") & "&cercaimpianto=PRESSA1")
         Dim Testo = TestoPdf(Inizio)
         Assert.True(Testo.Contains("PRESSA1 - Pressa prova") AndAlso Testo.Contains("990085") AndAlso Testo.Contains("Pagina 1 di 1"), Testo & Log())
