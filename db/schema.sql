@@ -1320,7 +1320,7 @@ CREATE TABLE IF NOT EXISTS dt_ddtfor_head (CHIAVE INT NOT NULL PRIMARY KEY, NUME
   NONFATTFORZATO INT DEFAULT 0, DATAACCETTAZIONE INT DEFAULT 0, MAGAACCETTAZIONE VARCHAR(100) DEFAULT '', AVANZPRELIEVO INT DEFAULT 0, NUMEROSPEDIZIONE VARCHAR(100) DEFAULT '', IDTRASPORTO VARCHAR(100) DEFAULT '',
   COLLI DECIMAL(18,6) DEFAULT 0, PALLET DECIMAL(18,6) DEFAULT 0, COLLISFUSI DECIMAL(18,6) DEFAULT 0, STATOSEGNCONFR INT DEFAULT 0,
   STATO VARCHAR(1) DEFAULT '', DITTA VARCHAR(10) DEFAULT '', INUSE BIT(1) DEFAULT 0, USERINUSE VARCHAR(100) DEFAULT '', PRGINUSE VARCHAR(50) DEFAULT '', PWDATA DATETIME NULL, PWUTENTE VARCHAR(50) DEFAULT '', PWPROGRAMMA VARCHAR(50) DEFAULT '');
--- issue 38: a complaint's costs, draft comments, supplier return delivery notes and mails (FunzioniReclami, deleted with the complaint);
+-- a complaint's costs, draft comments, supplier return delivery notes and mails (FunzioniReclami, deleted with the complaint);
 -- the activity reports' configuration per customer and operator (FunzioniRapportini.RecuperaConfRappPrj); an entity's document forwarding
 -- rules (FunzioniElementi.RegoleInvioDoc), read through vl_enti_rinv with the entity's billing customer, area manager, agent, association, consortium and shop
 CREATE TABLE IF NOT EXISTS dt_reclami_cost (CHIAVE INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CHIAVERECLAMO INT DEFAULT 0, COSTOFISSO DECIMAL(18,6) DEFAULT 0, COSTOMATERIEPRIME DECIMAL(18,6) DEFAULT 0,
@@ -1344,11 +1344,11 @@ CREATE TABLE IF NOT EXISTS an_enti_rinv (CHIAVE INT NOT NULL AUTO_INCREMENT PRIM
 CREATE OR REPLACE VIEW vl_enti_rinv AS SELECT e.CODICE AS CODICEELEMENTO, e.DITTA, e.CLIENTEFATTURAZIONE, e.CAPOZONA, e.AGENTE, e.ASSOCIAZIONE, e.CONSORZIO, e.NEGOZIO,
   r.CODICEELEMENTO AS CODICEELEMENTOREGOLE, r.INOLTROINTESTATARIO, r.INOLTROCLIENTEFATTURAZIONE, r.INOLTROCAPOZONA, r.INOLTROAGENTE, r.INOLTROASSOCIAZIONE, r.INOLTROCONSORZIO, r.INOLTRONEGOZIO, r.INOLTRODEFAULTLIVELLIINF
   FROM an_enti e LEFT JOIN an_enti_rinv r ON r.CODICEELEMENTO = e.CODICE AND (r.DITTA = e.DITTA OR r.DITTA = '');
--- issue 37.10: the locks of the production scheduling's plants (page 11's edit mode: FunzioniOrdiniProduzione locks, reads and frees a plant here)
+-- the locks of the production scheduling's plants (page 11's edit mode: FunzioniOrdiniProduzione locks, reads and frees a plant here)
 CREATE TABLE IF NOT EXISTS dt_impianti_blks (CHIAVE INT AUTO_INCREMENT PRIMARY KEY, IMPIANTO VARCHAR(50) DEFAULT '',
   STATO VARCHAR(1) DEFAULT '', DITTA VARCHAR(10) DEFAULT '', INUSE BIT(1) DEFAULT 0, USERINUSE VARCHAR(100) DEFAULT '', PRGINUSE VARCHAR(50) DEFAULT '', PWDATA DATETIME NULL, PWUTENTE VARCHAR(50) DEFAULT '', PWPROGRAMMA VARCHAR(50) DEFAULT '');
 
--- issue 34: the production deposits imported for confirmation (006 order search toolbar, the temporary deposits window), the barcode
+-- the production deposits imported for confirmation (006 order search toolbar, the temporary deposits window), the barcode
 -- scans of a picking (008 FunzioniControlloQualita), the ticket models and their tables (a portal/dashboard access request opens a ticket
 -- from the model its parameter names), the default standard accounts of new elements (FunzioniElementi.RecuperaContoStandardDefault)
 CREATE TABLE IF NOT EXISTS tm_import_vers (CHIAVE INT NOT NULL AUTO_INCREMENT PRIMARY KEY, CHIAVEORDINE INT DEFAULT 0, DATAINIZIO VARCHAR(8) DEFAULT '', DATAFINE VARCHAR(8) DEFAULT '',
@@ -1367,10 +1367,10 @@ CREATE TABLE IF NOT EXISTS dt_ticket_pa LIKE pw_pa_conf;
 ALTER TABLE dt_ticket_pa ADD COLUMN IF NOT EXISTS VALOREAGG VARCHAR(100) DEFAULT '', ADD COLUMN IF NOT EXISTS LINK VARCHAR(255) DEFAULT '';
 CREATE TABLE IF NOT EXISTS pw_contstd_ele (CHIAVE INT NOT NULL AUTO_INCREMENT PRIMARY KEY, TIPOELEMENTO VARCHAR(50) DEFAULT '', NAZIONE VARCHAR(50) DEFAULT '', LOCAEST INT DEFAULT 0, UE INT DEFAULT 0,
   CONTOSTANDARD VARCHAR(100) DEFAULT '', STATO VARCHAR(1) DEFAULT '', DITTA VARCHAR(10) DEFAULT '', INUSE BIT(1) DEFAULT 0, USERINUSE VARCHAR(100) DEFAULT '', PRGINUSE VARCHAR(50) DEFAULT '', PWDATA DATETIME NULL DEFAULT CURRENT_TIMESTAMP, PWUTENTE VARCHAR(50) DEFAULT '', PWPROGRAMMA VARCHAR(50) DEFAULT '');
--- issue 36: eCommerce shipping details received for a sales preparation, queued until its DDT, labels and invoice are made (one row a preparation)
+-- eCommerce shipping details received for a sales preparation, queued until its DDT, labels and invoice are made (one row a preparation)
 CREATE TABLE IF NOT EXISTS ws_allven_ric_queue (CHIAVE INT NOT NULL PRIMARY KEY, DATARIC DATETIME NULL, JSON LONGTEXT, CHIAVEDDT INT DEFAULT 0, ETICHETTE INT DEFAULT 0, CHIAVEFATTURA INT DEFAULT 0, MAILDDT INT DEFAULT 0, MAILFAT INT DEFAULT 0,
   DITTA VARCHAR(10) DEFAULT '', STATO VARCHAR(1) DEFAULT '', INUSE BIT(1) DEFAULT 0, USERINUSE VARCHAR(100) DEFAULT '', PRGINUSE VARCHAR(50) DEFAULT '', PWDATA DATETIME NULL, PWUTENTE VARCHAR(50) DEFAULT '', PWPROGRAMMA VARCHAR(50) DEFAULT '');
--- issue 37: the users granted a program (vl_accessi_mod, PegasoMobile getUsers), the guests' badges, guests and their entry register (Warehouse setBadged),
+-- the users granted a program (vl_accessi_mod, PegasoMobile getUsers), the guests' badges, guests and their entry register (Warehouse setBadged),
 -- the supplier e-invoice notifications and the invoice's approval ticket (PrjApproval ApproveProject)
 CREATE OR REPLACE VIEW vl_accessi_mod AS SELECT m.*, '' AS STATO FROM pw_accessi_mod m;
 CREATE TABLE IF NOT EXISTS an_accessi_osp_badge (CODICE VARCHAR(100) NOT NULL PRIMARY KEY, CODICEHEX VARCHAR(100) DEFAULT '', DESCRIZIONE VARCHAR(255) DEFAULT '', DATAINSERIMENTO INT DEFAULT 0, CODICEOSPITE VARCHAR(100) DEFAULT '',

@@ -131,7 +131,7 @@ INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL,
   SELECT 'PW_NO_CORRISP_PORTALE', 'Portal request without customer', 'EN', 0, '%provenienza%: access request not granted',
   '<p>The VAT number %DISP% of your access request to %provenienza% matches none of our customers: the request was not granted.</p>',
   'pwnet@localhost', '127.0.0.1', 25 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'PW_NO_CORRISP_PORTALE' AND LINGUA = 'EN');
--- issue 34: the 'system' user whose login (FunzioniPegasoWeb.CaricaLoginSystem) the services' automatic jobs run under: no password, and no
+-- the 'system' user whose login (FunzioniPegasoWeb.CaricaLoginSystem) the services' automatic jobs run under: no password, and no
 -- sign-in reaches it (the logins skip CODICE 'system'); the licence check does not exempt it (only the support user 'assistenza' is exempted)
 INSERT IGNORE INTO an_utenti (CODICE, UTENTE, NOME, COGNOME, PASSWORD, DATAPASSWORD, LINGUA, GIORNIVALIDITAPASSWORD, CULTUREINFO, GRUPPOAZIENDE)
   VALUES ('system', 'system', 'Utente', 'di sistema', '', 0, 'IT', 0, 'it-IT', 'GRP01');
@@ -159,7 +159,7 @@ INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL,
 -- the company's VAT code (an_aziende.IVA: the rows of a customer with none of its own take it), a seeded 22% code
 INSERT INTO an_assogiva (CODICE, DESCRIZIONE, ALIQUOTA, CODXOMAGGIO, NATURA, DITTA) SELECT '22', 'Iva 22%', 22, '', '', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_assogiva WHERE CODICE = '22');
 UPDATE an_aziende SET IVA = '22' WHERE CODICE = '01' AND COALESCE(IVA, '') = '';
--- issue 37: the product's barcode slots BindBarcodeToProduct fills (an_prod_pa additional parameters), the counter of a picking list
+-- the product's barcode slots BindBarcodeToProduct fills (an_prod_pa additional parameters), the counter of a picking list
 -- with no configuration, the company and group the access requests and the dashboard approval give new users, the 001 invoice rows export layout
 INSERT INTO pw_pa_conf (NOMETABELLA, CAMPO, TIPO, LUNGHEZZA, LISTAVALORI, CONDIZIONI, ORDINE, OPZIONI, DITTA)
   SELECT 'an_prod_pa', 'BARCODENUOVO1', 's', '50', '', '', 1, '', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_pa_conf WHERE NOMETABELLA = 'an_prod_pa' AND CAMPO = 'BARCODENUOVO1');

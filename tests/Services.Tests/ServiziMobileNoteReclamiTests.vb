@@ -1,4 +1,4 @@
-' Issue 38 over HTTP on the started site: expense note update and delete, permits approved together, a complaint deleted,
+' Over HTTP on the started site: expense note update and delete, permits approved together, a complaint deleted,
 ' the activity report configuration, a portal ticket's attachment, a customer's forwarding address.
 Public Class ServiziMobileNoteReclamiTests
     Private Shared Function Mobile(Dev As String) As String()

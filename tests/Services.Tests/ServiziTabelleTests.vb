@@ -1,4 +1,4 @@
-' The 003 operations that read the tables and views of issue 26, over HTTP on the started site: the complaint portal's documents
+' The 003 operations that read the tables and views they name, over HTTP on the started site: the complaint portal's documents
 ' and products, the app's pop-ups and push tokens, marketplace attachments and provinces, a guest web order, serial numbers,
 ' a portal app's access request, the warehouse sites, picking and open supplier orders, a report attachment downloaded whole;
 ' each test makes and removes its own rows

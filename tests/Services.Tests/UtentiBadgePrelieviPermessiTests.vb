@@ -1,6 +1,6 @@
-' Services that stopped on the shipped schema and seed (issue 37), over HTTP: users listed, a guest's badge registered, a new picking list
+' Services that stopped on the shipped schema and seed, over HTTP: users listed, a guest's badge registered, a new picking list
 ' numbered by the seeded counter, the dashboard's permissions with their kinds, a project shown to its approver. Each test removes its data.
-Public Class Issue37ServiziTests
+Public Class UtentiBadgePrelieviPermessiTests
     Private ReadOnly H As String() = {"Authorization", Basic("warehouse", "warehouse-pw"), "Company", "01", "UserCode", "pwnet", "Language", "IT"}
 
     <Fact>

@@ -1,6 +1,6 @@
-' Screens that stopped on the shipped schema and seed (issue 37): a job-hours row added on 006 page 13, Play on a MES plant with no
+' Screens that stopped on the shipped schema and seed: a job-hours row added on 006 page 13, Play on a MES plant with no
 ' order flagged for manual play (page 10's Play button and its confirm), the invoice rows exported by 001 page 7's Excel button.
-Public Class Issue37SchermiTests
+Public Class OreCommessaMesEsportazioneTests
     Private Const Prod = "app=GestioneOrdiniProduzione&page="
 
     ' A job with a row of product PRD-OP1 (OrdiniTests' base data), hours of plant PRESSA1 (phase FTST, line LTST) entered in the window's fields.

@@ -1,6 +1,6 @@
 ' Warehouse.svc on jobs (dt_commes with the columns the kernel reads and writes), over HTTP: a manual withdrawal charged to a job
 ' and the handheld's job search. Each test starts from its own job, product, warehouse and causale, removed afterwards.
-Public Class Issue37CommesseTests
+Public Class CommesseMagazzinoTests
     Implements IDisposable
 
     Private ReadOnly H As String() = {"Authorization", Basic("warehouse", "warehouse-pw"), "Company", "01", "UserCode", "pwnet", "Language", "IT"}
