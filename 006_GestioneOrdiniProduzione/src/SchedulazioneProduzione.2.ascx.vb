@@ -305,7 +305,7 @@ Partial Public Class SchedulazioneProduzione
                 .CssClass = "InputWhiteRight InputCoef"}
             Qta.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'decimal');")
             Qta.Style.Item("width") = "4ch"
-            If CoeffDispUtente = CoeffUtente.Efficienza Then
+            If CoeffDispUtente = CoeffUtente.NumOperai Then
                 Qta.Text = ImpiantoSel.NumeroOperai.ToString("0.0")
             Else
                 Qta.Text = "100"

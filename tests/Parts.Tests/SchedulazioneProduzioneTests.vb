@@ -22,7 +22,7 @@ Public Class SchedulazioneProduzioneTests
 
     ' An order whose phase (of 40 pieces, Programmata of them programmed) is programmed on the press today from 08:00 to 12:00
     ' (state C: scheduled, not started): the phase's and the programme's keys.
-    Private Shared Function Programma(Optional Programmata As Integer = 40) As Integer()
+    Friend Shared Function Programma(Optional Programmata As Integer = 40) As Integer()
         Dim K = OrdiniTests.NuovoOrdine("990371")
         Sql("INSERT INTO dt_ordprz_fasi (CHIAVEORDINE, CODICEFASE, CODICEPRODOTTO, UM, QUANTITA, QUANTITAPROGRAMMATA, LINEAPRODUZIONE, SEQUENZA, STATOFASE, TEMPOMACCHINAPREV, DATAINIZIOPREVISTA, DATAFINEPREVISTA, DITTA) VALUES (?, 'FTST', 'PRD-OP1', 'PZ', 40, ?, 'LTST', 10, 'R', '4', ?, ?, '01')", K, Programmata, CInt(Today.ToString("yyyyMMdd")), CInt(Today.ToString("yyyyMMdd")))
         Dim KF = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordprz_fasi WHERE CHIAVEORDINE=?", K))
@@ -63,7 +63,7 @@ Public Class SchedulazioneProduzioneTests
     End Sub
 
     ' The plant chosen, the page drawn in view mode; its edit button locks the plant and draws the page in edit mode (with Conferma).
-    Private Function Modifica() As String
+    Friend Function Modifica() As String
         Dim Html = Schermo(New GestioneOrdiniProduzione.SchedulazioneProduzione, App & "&azione=caricatabella&cercaimpianto=PRESSA1")
         Dim Query = Clic(Html, {"azione=passamodalitamodifica&"})
         Assert.True(Query <> "", Html & Log())
@@ -73,7 +73,7 @@ Public Class SchedulazioneProduzioneTests
     End Function
 
     ' The chart started by the page's own script, Azione run on it, then Conferma posted as its button posts it.
-    Private Sub Conferma(Html As String, Azione As String)
+    Friend Sub Conferma(Html As String, Azione As String)
         Dim Pagina = Regex.Match(Html, "<script>((?:(?!</script>).)*IniziaGestioneSchedulazione\(.*?)</script>", RegexOptions.Singleline).Groups(1).Value
         Dim Tasto = HttpUtility.HtmlDecode(Regex.Match(Html, "onclick=""([^""]*azione=confermasched[^""]*)""").Groups(1).Value)
         Dim Query = Clic(Html & "<a id=""Prova"" onclick=""" & HttpUtility.HtmlAttributeEncode(Pagina & ";" & Azione & Tasto) & """></a>", "Prova")

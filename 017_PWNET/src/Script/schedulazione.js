@@ -50,15 +50,19 @@ function ProdSchedDisegna() {
       + ' style="position:absolute;box-sizing:border-box;overflow:hidden;white-space:nowrap;height:20px;top:' + (i * 24 + 2) + 'px;left:' + (p.Inizio / tot * 100) + '%;width:' + (d.totale / tot * 100) + '%;background:' + (p.InCorso ? '#fc6' : '#9cf') + ';border:1px solid #369;font-size:11px"'
       + (ProdSched.modifica && p.Modificabile ? ' draggable="true" ondragstart="event.dataTransfer.setData(\'text\', \'' + p.II + '\');"' : '') + (ProdSched.modifica ? ' oncontextmenu="return ProdSchedSeleziona(\'' + p.II + '\', event);"' : '') + '>'
       + ProdSchedTesto(p.NumeroOrdine + ' ' + p.Prodotto) + '</div>';
+    // in its row, grey as the recordings below, the programme's recordings outside its planned interval (AltreDate)
+    (p.AltreDate || []).forEach(function (x) { h += ProdSchedBarraRil(p, x, i, tot); });
   }
   // below them a row for each phase's recordings not tied to the programmes shown (grey, fixed)
   ril.forEach(function (k, j) {
-    info.Rilevazioni[k].Dati.forEach(function (x) {
-      h += '<div class="ProdSchedRil" title="' + ProdSchedTesto(info.Rilevazioni[k].NumeroOrdine + ' - ' + info.Rilevazioni[k].Prodotto + ' (' + x.Quantita + ')') + '" style="position:absolute;box-sizing:border-box;height:20px;top:'
-        + ((info.Programmati.length + j) * 24 + 2) + 'px;left:' + (x.Inizio / tot * 100) + '%;width:' + (x.Durata / tot * 100) + '%;background:#ccc;border:1px solid #888"></div>';
-    });
+    info.Rilevazioni[k].Dati.forEach(function (x) { h += ProdSchedBarraRil(info.Rilevazioni[k], x, info.Programmati.length + j, tot); });
   });
   b.innerHTML = h; ProdSchedDisegnaProg();
+}
+// recording x (Inizio, Durata, Quantita) of order r as a grey bar in row riga of the chart
+function ProdSchedBarraRil(r, x, riga, tot) {
+  return '<div class="ProdSchedRil" title="' + ProdSchedTesto(r.NumeroOrdine + ' - ' + r.Prodotto + ' (' + x.Quantita + ')') + '" style="position:absolute;box-sizing:border-box;height:20px;top:'
+    + (riga * 24 + 2) + 'px;left:' + (x.Inizio / tot * 100) + '%;width:' + (x.Durata / tot * 100) + '%;background:#ccc;border:1px solid #888"></div>';
 }
 // the hour under the dropped programme, in quarters of an hour
 function ProdSchedLascia(ev) {
@@ -115,17 +119,20 @@ function ProdSchedScheda(t, p, classe, ii, qta, qtaOrd) {
   return d;
 }
 // the programmes' column (TemplateInfoProg), a card each in the chart's order, then TemplateInfoRil for the recordings' rows: in edit
-// mode a card's quantity box changes the quantity (and the duration with it), its delete icon takes it off the chart (a stored one is
-// deleted at Conferma and its quantity goes back to schedule; a proposal of a past programme closes that programme)
+// mode a card's quantity box changes the quantity (and the duration with it), its coefficient box the same, its delete icon takes
+// it off the chart (a stored one is deleted at Conferma and its quantity goes back to schedule; a proposal of a past programme closes
+// that programme)
 function ProdSchedDisegnaProg() {
   var info = ProdSchedInfo(), c = $(ProdSched.id + '_ProdScrollContSX'), t = document.getElementById('TemplateInfoProg');
   if (!info || !c || !t || !t.content) return;
   c.innerHTML = '';
   info.Programmati.forEach(function (p) {
-    var d = ProdSchedScheda(t, p, 'ProdProg', p.II, p.Quantita, p.QuantitaTot), q = d.querySelector('.InputQta'), x = d.querySelector('.ButtonDelete'), l = d.querySelector('.CartelloAttenzione');
+    var d = ProdSchedScheda(t, p, 'ProdProg', p.II, p.Quantita, p.QuantitaTot), q = d.querySelector('.InputQta'), k = d.querySelector('.InputCoef'), x = d.querySelector('.ButtonDelete'), l = d.querySelector('.CartelloAttenzione');
     if (l && !p.ListaCollegata) l.style.display = 'none';
     if (q) q.disabled = !ProdSched.modifica || !p.Modificabile || p.InCorso;
     if (q && !q.disabled) q.onchange = function () { ProdSchedQuantita(info, p, +String(q.value).replace(',', '.')); };
+    if (k) { k.value = ProdSchedCoeff(p); k.disabled = !ProdSched.modifica || !p.Modificabile || p.InCorso; }
+    if (k && !k.disabled) k.onchange = function () { ProdSchedCoefficiente(info, p, +String(k.value).replace(',', '.')); };
     if (x) x.style.display = ProdSched.modifica && p.Modificabile && !p.InCorso ? '' : 'none';
     if (x) x.onclick = function () { ProdSchedElimina(info, p); };
     c.appendChild(d);
@@ -142,6 +149,15 @@ function ProdSchedQuantita(info, p, q) {
   if (f) f.QtaProgSched += q - p.Quantita;
   p.Durata = p.Durata * q / p.Quantita; p.Quantita = q; info.Modificato = true;
   ProdSchedDaRiprogrammare(info, p); ProdSchedDisegna(); ProdSchedDisegnaDaProg();
+}
+// the coefficient box (the page's kind, ProdSched.coeff): the programme's operators, or its efficiency in % (Efficienza 1 = 100%);
+// the server reckons a duration as unit time / operators * quantity / efficiency, so a new value v scales it by the old one over v
+function ProdSchedCoeff(p) { return ProdSched.coeff == 'effi' ? p.Efficienza * 100 : p.NumeroOperai; }
+function ProdSchedImpostaCoeff(p, v) { if (ProdSched.coeff == 'effi') p.Efficienza = v / 100; else p.NumeroOperai = v; }
+function ProdSchedCoefficiente(info, p, v) {
+  if (!(v > 0)) return;
+  p.Durata = p.Durata * ProdSchedCoeff(p) / v; ProdSchedImpostaCoeff(p, v); info.Modificato = true;
+  ProdSchedDisegna();
 }
 // what a programme gives back goes to the to-schedule column under its key 0, as the server puts it there
 function ProdSchedDaRiprogrammare(info, p) {
@@ -194,15 +210,18 @@ function ProdSchedNuovo(info, p, q, durata) {
   n.Avanzamento = 0; n.InCorso = false; n.Modificabile = true; n.QuantitaProdotta = 0; n.MinutiProd = 0; n.ListaCollegata = false;
   return n;
 }
-// entry p of the to-schedule column placed at minute inizio: its quantity (the card's box, else what is left), its duration as the
-// server proposes one (unit time / operators * quantity / efficiency in quarters of an hour, 60 with no unit time, less the setup)
+// entry p of the to-schedule column placed at minute inizio: its quantity (the card's box, else what is left), its coefficient (the
+// card's box, else the entry's), its duration as the server proposes one (unit time / operators * quantity / efficiency in quarters
+// of an hour, 60 with no unit time, less the setup)
 function ProdSchedPosiziona(info, p, inizio) {
-  var r = ProdSchedResiduo(info, p), c = $(ProdSched.id + '_ProdScrollContDaProg'), b = c && c.querySelector ? c.querySelector('[dt-ii="' + p.ChiaveFase + '_' + p.ChiaveProgramma + '"] .InputQta') : null;
-  var q = b && +String(b.value).replace(',', '.') > 0 ? +String(b.value).replace(',', '.') : r, d = 60;
+  var r = ProdSchedResiduo(info, p), c = $(ProdSched.id + '_ProdScrollContDaProg'), s = '[dt-ii="' + p.ChiaveFase + '_' + p.ChiaveProgramma + '"] ', b = c && c.querySelector ? c.querySelector(s + '.InputQta') : null, k = b ? c.querySelector(s + '.InputCoef') : null;
+  var q = b && +String(b.value).replace(',', '.') > 0 ? +String(b.value).replace(',', '.') : r, d = 60, v = k ? +String(k.value).replace(',', '.') : 0;
   if (q <= 0 || !ProdSched.modifica) return;
-  if (p.TempoUnitario > 0) d = Math.round(Math.max(p.TempoUnitario / p.NumeroOperai * q / p.Efficienza * 60, 15) / 15) * 15;
-  if (p.TempoAttrezzaggio > 0) d = Math.max(15, d - p.TempoAttrezzaggio);
   var n = ProdSchedNuovo(info, p, q, d);
+  if (v > 0) ProdSchedImpostaCoeff(n, v);
+  if (p.TempoUnitario > 0) d = Math.round(Math.max(p.TempoUnitario / n.NumeroOperai * q / n.Efficienza * 60, 15) / 15) * 15;
+  if (p.TempoAttrezzaggio > 0) d = Math.max(15, d - p.TempoAttrezzaggio);
+  n.Durata = d;
   n.Inizio = Math.max(0, Math.min(Math.round(inizio), info.Giorni.length * 1440 - 15));
   info.Programmati.push(n); info.Modificato = true;
   if (info.QtaPerFase && info.QtaPerFase[p.KUnicaQta]) info.QtaPerFase[p.KUnicaQta].QtaProgSched += q;
