@@ -140,9 +140,9 @@ Public Class FattureFinestreTests
             ' Back to view mode from the card's toolbar: its rows tab, and the rows toolbar's reload, list the row.
             Html = Schermo(New GestioneFattureVendita.SchedaFatturaProforma, Clic(Html, "ButtonRefresh", "azione=passamodalitavisualizza"), L)
             Html = Schermo(New GestioneFattureVendita.SchedaFatturaProforma, Clic(Html, "script", "azione=caricatabellarighe"), L)
-            Assert.True(Html.Contains("Num righe : 1"), Html & Log())
+            Assert.True(Html.Contains("Num. righe : 1"), Html & Log())
             Html = Schermo(New GestioneFattureVendita.SchedaFatturaProforma, Clic(Html, "DropModalita", "azione=caricatabellarighe"), L)
-            Assert.True(Html.Contains("Num righe : 1"), Html & Log())
+            Assert.True(Html.Contains("Num. righe : 1"), Html & Log())
         Finally
             Pulisci()
         End Try
