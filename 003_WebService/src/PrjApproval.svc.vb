@@ -131,7 +131,7 @@ Public Class PrjApproval
 
             ' recupero la data dell'ultima approvazione 
             DataLastAppr = DateTime.MinValue
-            If Not ObjTicket.Approvato = TelnoVanWS.PrjApproval.ApprovedState.NotApproved Then
+            If Not ObjTicket.Approvato = TelnoVanWS.PrjApproval.ApprovedState.Pending Then
                 Dim Lista As ArrayList = FunzioniTicket.RecuperaListaAttivitaTicket(DBAziendaData, ObjTicket.Chiave)
                 If Lista Is Nothing Then Throw New Exception("er_RecuperaListaAttivitaTicket_" & ObjTicket.Chiave)
                 For Each AttTicket As PWKernel.FunzioniTicket.AttivitaTicket In Lista
@@ -515,10 +515,10 @@ Public Class PrjApproval
 
 
             ' 2) verifico se è da approvare
-            If Not ObjTicket.Approvato = TelnoVanWS.PrjApproval.ApprovedState.NotApproved Then Throw New Exception("er_ProjectGiaEsitato_" & ObjTicket.Chiave)
+            If Not ObjTicket.Approvato = TelnoVanWS.PrjApproval.ApprovedState.Pending Then Throw New Exception("er_ProjectGiaEsitato_" & ObjTicket.Chiave)
 
             ' 3) invocazione metodo per cambio stato in approvato ( prevede funzionalità per generazione investimento )
-            If Not ApprovePrj.Result = TelnoVanWS.PrjApproval.ApprovedState.NotApproved Then
+            If Not ApprovePrj.Result = TelnoVanWS.PrjApproval.ApprovedState.Pending Then
 
                 CodLinguaGestione = Login.Lingua
                 If ListaParametri.ContainsKey("FORZALINGUAGESTIONE") Then

@@ -7,6 +7,7 @@ Partial Public Class FunzioniCommessa
         For Each F As Reflection.FieldInfo In GetType(DettaglioRigaCommessa).GetFields()
             Dim Col As String = F.Name.ToUpper.Replace("DACONFERMARE", "DACONF")
             If Col = "UNITAMISURA" AndAlso Not Riga.Table.Columns.Contains(Col) Then Col = "UM"
+            If Col = "PRODOTTO" Then Col = "CODICEPRODOTTO"
             If Not Riga.Table.Columns.Contains(Col) OrElse IsDBNull(Riga(Col)) Then Continue For
             Try
                 Dim V As Object = Riga(Col)
@@ -60,7 +61,7 @@ Partial Public Class FunzioniCommessa
     ''' <summary>The detail of Prodotto under ChiavePadre ("" for the top level) in the job.</summary>
     Public Function RecuperaDettaglioRigaCommessa(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal CodiceCommessa As String, ByVal ChiavePadre As String, ByVal Prodotto As String) As DettaglioRigaCommessa
         Try
-            Dim Lista As ArrayList = LeggiDettagliRigaCommessa(DBdata, DBdataTran, "CODICECOMMESSA=? AND COALESCE(CHIAVEPADRE,'')=? AND PRODOTTO=?", CodiceCommessa & "", ChiavePadre & "", Prodotto & "")
+            Dim Lista As ArrayList = LeggiDettagliRigaCommessa(DBdata, DBdataTran, "CODICECOMMESSA=? AND COALESCE(NULLIF(CHIAVEPADRE,0),'')=? AND CODICEPRODOTTO=?", CodiceCommessa & "", ChiavePadre & "", Prodotto & "")
             Return If(Lista.Count > 0, CType(Lista(0), DettaglioRigaCommessa), Nothing)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -75,7 +76,7 @@ Partial Public Class FunzioniCommessa
     ''' <summary>The details under ChiavePadre ("" for the top level) of a job row; with Ricorsivo also all their descendants.</summary>
     Public Function RecuperaDettagliRigaCommessa(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal CodiceCommessa As String, ByVal ChiaveRigaCommessa As Integer, ByVal ChiavePadre As String, ByVal Ricorsivo As Boolean) As ArrayList
         Try
-            Dim Lista As ArrayList = LeggiDettagliRigaCommessa(DBdata, DBdataTran, "CODICECOMMESSA=? AND CHIAVERIGACOMMESSA=? AND COALESCE(CHIAVEPADRE,'')=?", CodiceCommessa & "", ChiaveRigaCommessa, ChiavePadre & "")
+            Dim Lista As ArrayList = LeggiDettagliRigaCommessa(DBdata, DBdataTran, "CODICECOMMESSA=? AND CHIAVERIGACOMMESSA=? AND COALESCE(NULLIF(CHIAVEPADRE,0),'')=?", CodiceCommessa & "", ChiaveRigaCommessa, ChiavePadre & "")
             If Ricorsivo Then
                 For Each D As DettaglioRigaCommessa In Lista.Clone
                     Dim Figli As ArrayList = RecuperaDettagliRigaCommessa(DBdata, DBdataTran, CodiceCommessa, ChiaveRigaCommessa, CStr(D.Chiave), True)
@@ -90,18 +91,19 @@ Partial Public Class FunzioniCommessa
         End Try
     End Function
 
-    ''' <summary>Inserts a detail row and returns its key (0 on error).</summary>
+    ''' <summary>Inserts a detail row and returns its key (0 on error); CODICECOMPLETO is the codes from the job down to the product joined by "-" (JOB-AGGIUNTIVI-PRODUCT).</summary>
     Public Function InserisciDettaglioRigaCommessa(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal CodiceCommessa As String, ByVal ChiaveRigaCommessa As Integer, ByVal ChiavePadre As String,
                                                    ByVal Prodotto As String, ByVal Quantita As Double, ByVal Stazione As Boolean, ByVal Recupero As Boolean, ByVal Matricola As String) As Integer
         Try
             Dim Cmd As New OdbcCommand("SELECT COALESCE(MAX(CHIAVE),0)+1 FROM dt_commes_detail", DBdata, DBdataTran)
             Dim Chiave As Integer = CInt(Cmd.ExecuteScalar())
-            Dim Livello As Integer = 0
-            If (ChiavePadre & "").Trim <> "" AndAlso IsNumeric(ChiavePadre) Then Livello = RecuperaDettaglioRigaCommessa(DBdata, DBdataTran, CInt(ChiavePadre)).Livello + 1
-            Cmd = New OdbcCommand("INSERT INTO dt_commes_detail (INUSE,USERINUSE,PRGINUSE,PWDATA,PWUTENTE,PWPROGRAMMA,DITTA,STATO,CHIAVE,CODICECOMMESSA,CHIAVERIGACOMMESSA,CHIAVEPADRE,PRODOTTO,QUANTITA,STAZIONE,RECUPERO,MATRICOLA,LIVELLO)" &
-                                  " VALUES (0,'','',CURRENT_TIMESTAMP,?,?,?,'',?,?,?,?,?,?,?,?,?,?)", DBdata, DBdataTran)
+            Dim Padre As DettaglioRigaCommessa = If(IsNumeric(ChiavePadre) AndAlso Val(ChiavePadre) > 0, RecuperaDettaglioRigaCommessa(DBdata, DBdataTran, CInt(ChiavePadre)), Nothing)
+            Dim Livello As Integer = If(Padre.Chiave > 0, Padre.Livello + 1, 0)
+            Dim CodiceCompleto As String = If(Padre.Chiave > 0, Padre.CodiceCompleto, CodiceCommessa & "") & "-" & Prodotto
+            Cmd = New OdbcCommand("INSERT INTO dt_commes_detail (INUSE,USERINUSE,PRGINUSE,PWDATA,PWUTENTE,PWPROGRAMMA,DITTA,STATO,CHIAVE,CODICECOMMESSA,CHIAVERIGACOMMESSA,CHIAVEPADRE,CODICEPRODOTTO,QUANTITA,STAZIONE,RECUPERO,MATRICOLA,LIVELLO,CODICECOMPLETO)" &
+                                  " VALUES (0,'','',CURRENT_TIMESTAMP,?,?,?,'',?,?,?,?,?,?,?,?,?,?,?)", DBdata, DBdataTran)
             For Each V As Object In New Object() {Login.Utente & "", Login.ApplicazioneDelTab & "", Login.Azienda & "", Chiave, CodiceCommessa & "", ChiaveRigaCommessa, ChiavePadre & "",
-                                                  Prodotto & "", Math.Round(Quantita, 6), If(Stazione, 1, 0), If(Recupero, 1, 0), Matricola & "", Livello}
+                                                  Prodotto & "", Math.Round(Quantita, 6), If(Stazione, 1, 0), If(Recupero, 1, 0), Matricola & "", Livello, CodiceCompleto}
                 Cmd.Parameters.AddWithValue("@P", V)
             Next
             If Cmd.ExecuteNonQuery() <> 1 Then Throw New Exception("er_InserisciDettaglioRigaCommessa_" & CodiceCommessa)
@@ -113,7 +115,7 @@ Partial Public Class FunzioniCommessa
     End Function
 
     Public Function ModificaDettaglioRigaCommessa(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer, ByVal Prodotto As String, ByVal Quantita As Double, ByVal Recupero As Boolean) As Boolean
-        Return EseguiSuDettaglio(DBdata, DBdataTran, "PRODOTTO=?,QUANTITA=?,RECUPERO=? WHERE CHIAVE=?", Prodotto & "", Math.Round(Quantita, 6), If(Recupero, 1, 0), Chiave) = 1
+        Return EseguiSuDettaglio(DBdata, DBdataTran, "CODICEPRODOTTO=?,QUANTITA=?,RECUPERO=? WHERE CHIAVE=?", Prodotto & "", Math.Round(Quantita, 6), If(Recupero, 1, 0), Chiave) = 1
     End Function
 
     Public Function AggiornaQuantitaDettaglioRigaCommessa(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Dettaglio As DettaglioRigaCommessa, ByVal Tipo As TipoQuantitaInCommessa, ByVal Quantita As Double) As Boolean

@@ -39,7 +39,7 @@ Public Class Issue37CommesseTests
         Assert.Equal(HttpStatusCode.OK, R.Status)
         Assert.Equal("true", JsonValue(R.Body, "Success"))
         Assert.Equal(3D, CDec(Sql("SELECT QUANTITA FROM dt_maga_mov WHERE PRODOTTO = 'TI37Q' AND CAUSALE = 'TI37S' AND CODICECOMMESSA = 'TI37J1'")))
-        Assert.Equal(3D, CDec(Sql("SELECT QUANTITAINCOMMESSA FROM dt_commes_detail WHERE CODICECOMMESSA = 'TI37J1' AND PRODOTTO = 'TI37Q'")))
+        Assert.Equal(3D, CDec(Sql("SELECT QUANTITAINCOMMESSA FROM dt_commes_detail WHERE CODICECOMMESSA = 'TI37J1' AND CODICEPRODOTTO = 'TI37Q'")))
         ' a job that is not there is refused with its message
         Assert.Equal("false", JsonValue(Send("POST", "Warehouse.svc/JobManualCorrection", "{""CodeID"":1,""JobCode"":""TI37JX"",""ProductCode"":""TI37Q"",""LotNumber"":"""",""Quantity"":3,""Site"":"""",""Warehouse"":""TI37N"",""OperationType"":2}", H).Body, "Success"))
     End Sub
