@@ -237,7 +237,7 @@ Public Class GestioneLavorazioni
 
                 ' Inserisci una nuova lavorazione 
                 Url = "app=" & ParametroScript("app")
-                Url &= "&page=2"
+                Url &= "&page=13"
                 Url &= "&azione=inseriscilavorazione"
                 ' The '+...+' pieces close the JavaScript string, so the hidden field values are
                 ' read when the button is clicked, not when the page is rendered.
@@ -257,7 +257,7 @@ Public Class GestioneLavorazioni
 
                 ' Inserisci un blocco di lavori
                 Url = "app=" & ParametroScript("app")
-                Url &= "&page=2"
+                Url &= "&page=13"
                 Url &= "&azione=inseriscibloccolavorazione"
                 Url &= "&commessa='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaCodiceCommessa_Hidden').value)+'"
                 Url &= "&centrodilavoro='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaCentroDiLavoro_Hidden').value)+'"
@@ -278,7 +278,7 @@ Public Class GestioneLavorazioni
                 newObject = New ControlliGrafici.ToolBar.OpzioniToolItem
                 newObject.Icona = "Progetto"
                 Url = "app=" & ParametroScript("app")
-                Url &= "&page=2"
+                Url &= "&page=13"
                 Url &= "&azione=inseriscilavorazionesettimana"
                 Url &= "&modalita=xcommessa"
                 Url &= "&commessa='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaCodiceCommessa_Hidden').value)+'"
@@ -296,7 +296,7 @@ Public Class GestioneLavorazioni
                 newObject = New ControlliGrafici.ToolBar.OpzioniToolItem
                 newObject.Icona = "Elementi"
                 Url = "app=" & ParametroScript("app")
-                Url &= "&page=2"
+                Url &= "&page=13"
                 Url &= "&azione=inseriscilavorazionesettimana"
                 Url &= "&modalita=xdipendente"
                 Url &= "&commessa='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaCodiceCommessa_Hidden').value)+'"
@@ -1133,7 +1133,7 @@ Public Class GestioneLavorazioni
             MenuGruppo = New ControlliGrafici.CascadeMenu(Login, "Menu_" & RigheDati.Current("CHIAVE"), Me.ClientID, True, False, Descrizione, 0)
             ' Modifica della lavorazione
             Url = "app=" & ParametroScript("app")
-            Url &= "&page=2"
+            Url &= "&page=13"
             Url &= "&azione=modificalavorazione"
             ' CHIAVE is validated on the server, then encoded again in the browser when the menu
             ' item is clicked.
@@ -1149,7 +1149,7 @@ Public Class GestioneLavorazioni
 
             ' Eliminazione di una lavorazione (lo fa solo su quelle che vede di sua competenza) 
             Url = "app=" & ParametroScript("app")
-            Url &= "&page=2"
+            Url &= "&page=13"
             Url &= "&azione=eliminalavorazione"
             Url &= "&chiaverilevazione='+encodeURIComponent('" & Utility.ValidateString(RigheDati.Current("CHIAVE"), TelnoVan.TelnoVan.MatchType.Generico) & "')+'"
             GeneraUrl(Url, True, True, True, Ordinamento, VersoOrdinamento)
@@ -1276,6 +1276,7 @@ Public Class GestioneLavorazioni
             Url &= "&container2=" & ParametroScript("container2")
             ' Url Contenitore 3
             Url &= "&container3=" & ParametroScript("container3")
+            Url &= "&tipireparto=" & FunzioniAnagrafiche.TipoReparto.Lavorazione
             ' Tab
             If Tab Then
                 Url &= "&tab=" & ParametroScript("tab")

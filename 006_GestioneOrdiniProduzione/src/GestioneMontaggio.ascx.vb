@@ -82,7 +82,7 @@ Public Class GestioneMontaggio
     End Sub
 
     ''' <summary>
-    ''' Builds three empty divs. Container1 receives the table, Container2 the edit forms (page=2),
+    ''' Builds three empty divs. Container1 receives the table, Container2 the edit forms (page=13),
     ''' and Container3 is handed to the popups and date pickers. The script then loads the table
     ''' into Container1.
     ''' </summary>
@@ -201,8 +201,8 @@ Public Class GestioneMontaggio
             If ListaParametri.ContainsKey("GESTISCIMONTAGGIO") AndAlso CBool(ListaParametri("GESTISCIMONTAGGIO")) AndAlso _
                 ListaFunzioni.ContainsKey("GESTISCIMONTAGGIO") AndAlso CBool(ListaFunzioni("GESTISCIMONTAGGIO")) Then
                 Url = "app=" & CodificaValoreUrl(Request("app"))
-                Url = Url & "&page=2"
-                Url = Url & "&azione=inseriscimontaggio"
+                Url = Url & "&page=13"
+                Url = Url & "&azione=inseriscilavorazione"
                 ' Current filter values are read in the browser at click time, so the new-record
                 ' form starts from them.
                 Url = Url & "&commessa='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaCodiceCommessa_Hidden').value)+'"
@@ -219,8 +219,8 @@ Public Class GestioneMontaggio
                 ToolBar.AddButton("AjaxExecute('" & Url & "','" & CodificaTestoScript(Request("container2")) & "','POST')", "ButtonAdd", LabelPulsante, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
 
                 Url = "app=" & CodificaValoreUrl(Request("app"))
-                Url = Url & "&page=2"
-                Url = Url & "&azione=inseriscibloccomontaggio"
+                Url = Url & "&page=13"
+                Url = Url & "&azione=inseriscibloccolavorazione"
                 Url = Url & "&commessa='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaCodiceCommessa_Hidden').value)+'"
                 Url = Url & "&dipendente='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaDipendente_Hidden').value)+'"
                 Url = Url & "&stazione='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaStazione_Hidden').value)+'"
@@ -970,8 +970,8 @@ Public Class GestioneMontaggio
 
                 Dim Url As String
                 Url = "app=" & CodificaValoreUrl(Request("app"))
-                Url = Url & "&page=2"
-                Url = Url & "&azione=modificamontaggio"
+                Url = Url & "&page=13"
+                Url = Url & "&azione=modificalavorazione"
                 ' CHIAVE is reduced to digits before it is placed in the script.
                 Url = Url & "&chiaverilevazione='+encodeURIComponent('" & Utility.ValidateString(CStr(RigheDati.Current("CHIAVE")), TelnoVan.TelnoVan.MatchType.Numeric) & "')+'"
                 GeneraUrl(Url, True, True, True, Ordinamento, VersoOrdinamento)
@@ -985,8 +985,8 @@ Public Class GestioneMontaggio
                 CascadeMenu.AddButton("AjaxExecute('" & Url & "','" & CodificaTestoScript(Request("container2")) & "','POST');", "ButtonModify", Label, ControlliGrafici.CascadeMenu.Direzione.Sinistra)
 
                 Url = "app=" & CodificaValoreUrl(Request("app"))
-                Url = Url & "&page=2"
-                Url = Url & "&azione=eliminamontaggio"
+                Url = Url & "&page=13"
+                Url = Url & "&azione=eliminalavorazione"
                 Url = Url & "&chiaverilevazione='+encodeURIComponent('" & Utility.ValidateString(CStr(RigheDati.Current("CHIAVE")), TelnoVan.TelnoVan.MatchType.Numeric) & "')+'"
                 GeneraUrl(Url, True, True, True, Ordinamento, VersoOrdinamento)
 
@@ -1111,6 +1111,7 @@ Public Class GestioneMontaggio
             Url = Url & "&container1=" & CodificaValoreUrl(Request("container1"))
             Url = Url & "&container2=" & CodificaValoreUrl(Request("container2"))
             Url = Url & "&container3=" & CodificaValoreUrl(Request("container3"))
+            Url = Url & "&tipireparto=" & FunzioniAnagrafiche.TipoReparto.Montaggio
 
             If Tab Then
                 Url = Url & "&tab=" & CodificaValoreUrl(Request("tab"))
