@@ -184,3 +184,17 @@ INSERT IGNORE INTO pw_report_xls (CHIAVELINGUA, NOMEREPORT, CAMPO, DESCRIZIONE, 
   (1447, 'testatefattprof', 'NOTE', 'Note', 'note', 7);
 INSERT IGNORE INTO pw_report_xls_desc (CODICE, LINGUA, VALORE) VALUES (1440, 'IT', 'FattureProforma'), (1440, 'EN', 'ProformaInvoices'), (1441, 'EN', 'Invoice number'), (1442, 'EN', 'Invoice date'),
   (1443, 'EN', 'Reason'), (1444, 'EN', 'Customer'), (1445, 'EN', 'Currency'), (1446, 'EN', 'Total'), (1447, 'EN', 'Notes');
+-- the password-reset mail (PW_RESET_PSW_MAIL, in Italian and in the English it falls back to) that Access.svc/forgottenPassword sends:
+-- %provenienza% is the app, %linkResetPassword% the reset page (web.config URL_RESET_PASSWORD) with the request's token (t=);
+-- sent from the site's sender through its SMTP server (web.config)
+INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL, CORPOMAIL, MAILSENDER, SMTP, SMTPPORT)
+  SELECT 'PW_RESET_PSW_MAIL', 'Reimpostazione password', 'IT', 0, '%provenienza%: reimposta la tua password',
+  '<p>Hai chiesto di reimpostare la password di %provenienza%. Scegli la nuova password aprendo questo collegamento entro due ore:</p><p><a href="%linkResetPassword%">%linkResetPassword%</a></p><p>Se non l''hai chiesto tu, ignora questa e-mail.</p>',
+  'pwnet@localhost', '127.0.0.1', 25 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'PW_RESET_PSW_MAIL' AND LINGUA = 'IT');
+INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL, CORPOMAIL, MAILSENDER, SMTP, SMTPPORT)
+  SELECT 'PW_RESET_PSW_MAIL', 'Password reset', 'EN', 0, '%provenienza%: reset your password',
+  '<p>You asked to reset your %provenienza% password. Choose the new password by opening this link within two hours:</p><p><a href="%linkResetPassword%">%linkResetPassword%</a></p><p>If you did not ask for it, ignore this e-mail.</p>',
+  'pwnet@localhost', '127.0.0.1', 25 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'PW_RESET_PSW_MAIL' AND LINGUA = 'EN');
+-- the company's generic customer code structure (pw_confcodici GRUPPO 'ELEMENTO', CODICE ''), which a profiled web-shop customer's
+-- new code follows (eCommerce.svc): 'C' and a five-digit running number, one more than the highest such code on file (NM)
+INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE) VALUES ('01', 'ELEMENTO', '', 1, 'Numero', 'NM', 5, '', '');

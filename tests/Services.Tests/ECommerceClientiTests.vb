@@ -29,9 +29,7 @@ Public Class ECommerceClientiTests
     <Fact>
     Public Sub ProfiledCustomerOrderGetsItsCodeAndIsQueued()
         Dati()
-        ' the customers' code structure of the installation: C and a running number of five digits
-        Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, TABELLA, DATABASE, RICERCACODICE, RICERCADESCRIZIONE, CONDIZIONE, STATO, ELEMENTI, LUNGHEZZAFISSA, SIGLA) VALUES " &
-            "('01', 'ELEMENTO', 'CLIENTE', 1, 'Numero', 'NM', 5, '', '', '', '', '', '', '', '', '', '')")
+        ' coded on the seed's generic customer code structure: C and a running number of five digits
         Dim Codice As String = ""
         Try
             Dim R = Send("POST", "eCommerce.svc/SendClientOrder", Ordine("TSECL01", 30, 5501, 1), CommercioTests.ShopHeaders())
@@ -40,7 +38,6 @@ Public Class ECommerceClientiTests
             Assert.Matches("^C\d{5}$", Codice)
             Assert.Equal("Anna Bianchi", Sql("SELECT RAGIONE FROM an_enti WHERE CODICE = ?", Codice))
         Finally
-            Sql("DELETE FROM pw_confcodici WHERE GRUPPO = 'ELEMENTO' AND CODICE = 'CLIENTE'")
             Pulisci("TSECL01", Codice)
         End Try
     End Sub
