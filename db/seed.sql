@@ -196,5 +196,5 @@ INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL,
   '<p>You asked to reset your %provenienza% password. Choose the new password by opening this link within two hours:</p><p><a href="%linkResetPassword%">%linkResetPassword%</a></p><p>If you did not ask for it, ignore this e-mail.</p>',
   'pwnet@localhost', '127.0.0.1', 25 FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_modmail_conf WHERE CODICE = 'PW_RESET_PSW_MAIL' AND LINGUA = 'EN');
 -- the company's generic customer code structure (pw_confcodici GRUPPO 'ELEMENTO', CODICE ''), which a profiled web-shop customer's
--- new code follows (eCommerce.svc): 'C' and a five-digit running number, one more than the highest such code on file (NM)
+-- new code follows (eCommerce.svc): after the service's 'C', a five-digit running number one above the highest such code on file (NM)
 INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE) VALUES ('01', 'ELEMENTO', '', 1, 'Numero', 'NM', 5, '', '');
