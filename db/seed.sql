@@ -184,3 +184,5 @@ INSERT IGNORE INTO pw_report_xls (CHIAVELINGUA, NOMEREPORT, CAMPO, DESCRIZIONE, 
   (1447, 'testatefattprof', 'NOTE', 'Note', 'note', 7);
 INSERT IGNORE INTO pw_report_xls_desc (CODICE, LINGUA, VALORE) VALUES (1440, 'IT', 'FattureProforma'), (1440, 'EN', 'ProformaInvoices'), (1441, 'EN', 'Invoice number'), (1442, 'EN', 'Invoice date'),
   (1443, 'EN', 'Reason'), (1444, 'EN', 'Customer'), (1445, 'EN', 'Currency'), (1446, 'EN', 'Total'), (1447, 'EN', 'Notes');
+-- the company's default storage phase, which a production order's cycle ends with (an_prz_fasi STOCCAGGIODEF, FunzioniAnagrafiche)
+INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIODEF, DITTA) VALUES ('STOCCAGGIO', 'Stoccaggio', 1, '01');

@@ -177,8 +177,7 @@ Partial Public Class FunzioniFattureVendita
         NonInviata = Nessuno
         NondaInviare = 3
         NonInviabile
-        NonGestita
-        Esclusa
+        Esclusa = 6
         InCoda
         InTransitoVersoSdi
         Inviato
@@ -193,8 +192,7 @@ Partial Public Class FunzioniFattureVendita
         InErrore
         ErroreIdentificativo
         DocumentoNonConsegnato = Nessuno
-        AnnullamentoDocumento = 21
-        DaFatturaInt
+        DaFatturaInt = 22
         CONSERVATO
         CONSERVAZIONE_ERRORE
         CONSERVAZIONE_IN_ATTESA_DI_CONFERMA
@@ -206,6 +204,10 @@ Partial Public Class FunzioniFattureVendita
         Rifiutato = Rifiutata
         null = Nessuno
         NonVerificato = Nessuno
+        ' An invoice excluded on its card (EscludiFattEle stores AnnullamentoDocumento) is excluded as every reader of
+        ' Esclusa takes it (no XML, the grey icon, the search's filter); the card offers it inclusion as NonGestita.
+        AnnullamentoDocumento = Esclusa
+        NonGestita = Esclusa
     End Enum
 
     ' Values of the DATACOMPIVACOGE parameter: which date the VAT of the invoice takes in the ledger.

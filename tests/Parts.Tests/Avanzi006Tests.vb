@@ -8,7 +8,6 @@ Public Class Avanzi006Tests
         Dim Base As New OrdiniTests, Cultura = Threading.Thread.CurrentThread.CurrentCulture
         Sql("INSERT INTO dt_commes (CODICE, DESCRIZIONE, AVANZAMENTO, DITTA) VALUES ('TAV6S', 'Commessa settimana', 'P', '01')")
         Sql("INSERT INTO dt_commes_rows (CODICECOMMESSA, CODICEPRODOTTO, QUANTITA, DITTA, PWDATA) VALUES ('TAV6S', 'PRD-OP1', 1, '01', NOW())")
-        Sql("INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIODEF, DITTA) VALUES ('FSAV6', 'Stoccaggio', 1, '01')")
         Sql("UPDATE an_prz_impianti SET FASEASSEGNATA = 'FTST', LINEAPRODUZIONE = 'LTST' WHERE CODICE = 'PRESSA1'")
         Try
             Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture("it-IT")
@@ -25,7 +24,7 @@ Public Class Avanzi006Tests
             Sql("DELETE FROM dt_ordprz_ril WHERE CODICECOMMESSA = 'TAV6S'") : Sql("DELETE FROM dt_ordprz WHERE CODICECOMMESSA = 'TAV6S'")
             Sql("DELETE FROM dt_rich_leg WHERE CHIAVERICHIESTA IN (SELECT CHIAVE FROM dt_rich WHERE CODICECOMMESSA = 'TAV6S')") : Sql("DELETE FROM dt_rich WHERE CODICECOMMESSA = 'TAV6S'")
             Sql("DELETE FROM dt_commes_rows WHERE CODICECOMMESSA = 'TAV6S'") : Sql("DELETE FROM dt_commes WHERE CODICE = 'TAV6S'")
-            Sql("DELETE FROM an_prz_fasi WHERE CODICE = 'FSAV6'") : Base.Dispose()
+            Base.Dispose()
         End Try
     End Sub
 

@@ -9,7 +9,6 @@ Public Class Issue37SchermiTests
         Dim Base As New OrdiniTests
         Sql("INSERT INTO dt_commes (CODICE, DESCRIZIONE, AVANZAMENTO, DITTA) VALUES ('TI37H', 'Commessa ore', 'P', '01')")
         Sql("INSERT INTO dt_commes_rows (CODICECOMMESSA, CODICEPRODOTTO, QUANTITA, DITTA, PWDATA) VALUES ('TI37H', 'PRD-OP1', 1, '01', NOW())")
-        Sql("INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIODEF, DITTA) VALUES ('FS37', 'Stoccaggio', 1, '01')")
         Sql("UPDATE an_prz_impianti SET FASEASSEGNATA = 'FTST', LINEAPRODUZIONE = 'LTST' WHERE CODICE = 'PRESSA1'")
         Try
             Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOreCommessa, Prod & "13&azione=inseriscilavorazione&container1=c1&container2=c2")
@@ -24,7 +23,7 @@ Public Class Issue37SchermiTests
             Sql("DELETE FROM dt_ordprz_ril WHERE CODICECOMMESSA = 'TI37H'") : Sql("DELETE FROM dt_ordprz WHERE CODICECOMMESSA = 'TI37H'")
             Sql("DELETE FROM dt_rich_leg WHERE CHIAVERICHIESTA IN (SELECT CHIAVE FROM dt_rich WHERE CODICECOMMESSA = 'TI37H')") : Sql("DELETE FROM dt_rich WHERE CODICECOMMESSA = 'TI37H'")
             Sql("DELETE FROM dt_commes_rows WHERE CODICECOMMESSA = 'TI37H'") : Sql("DELETE FROM dt_commes WHERE CODICE = 'TI37H'")
-            Sql("DELETE FROM an_prz_fasi WHERE CODICE = 'FS37'") : Base.Dispose()
+            Base.Dispose()
         End Try
     End Sub
 

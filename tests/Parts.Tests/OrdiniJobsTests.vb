@@ -4,8 +4,10 @@ Public Class OrdiniJobsTests
     Private Const Op = "app=GestioneOrdiniProduzione&page=2&azione="
     Private ReadOnly Base As New OrdiniTests
 
+    ' FSTK is the default storage phase while these tests run, the only one as the phase screen leaves it (the seed's gets it back).
     Sub New()
         Sql("INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIODEF, DITTA) VALUES ('FSTK', 'Stoccaggio prova', 1, '01')")
+        Sql("UPDATE an_prz_fasi SET STOCCAGGIODEF=0 WHERE CODICE='STOCCAGGIO'")
         Sql("INSERT IGNORE INTO an_prz_turni (CODICE, DESCRIZIONE, DITTA) VALUES ('TTST', 'Turno prova', '01')")
         Sql("INSERT IGNORE INTO an_prod (CODICE, DESCRIZIONE, UM, UMTECNICA, RAPPORTOUM, DITTA, PWDATA) VALUES ('CMP-OJ1', 'Vite prova', 'PZ', 'PZ', 1, '01', NOW())")
         Sql("INSERT IGNORE INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) VALUES ('MAGTR', 'Transito prova', '01')")
@@ -21,7 +23,7 @@ Public Class OrdiniJobsTests
         Next
         Sql("DELETE FROM dt_ordprz WHERE NUMEROORDINE LIKE '9900%'")
         Sql("DELETE FROM pw_contatori WHERE CODICE='ORDINEPRODUZIONE' AND NUMERO>=990000")
-        Sql("DELETE FROM an_prz_fasi WHERE CODICE='FSTK'") : Sql("DELETE FROM an_prz_turni WHERE CODICE='TTST'")
+        Sql("DELETE FROM an_prz_fasi WHERE CODICE='FSTK'") : Sql("UPDATE an_prz_fasi SET STOCCAGGIODEF=1 WHERE CODICE='STOCCAGGIO'") : Sql("DELETE FROM an_prz_turni WHERE CODICE='TTST'")
         Sql("DELETE FROM an_prod WHERE CODICE='CMP-OJ1'") : Sql("DELETE FROM an_magazzini WHERE CODICE='MAGTR'") : Sql("DELETE FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1'") : Sql("DELETE FROM dt_maga_gia WHERE PRODOTTO='CMP-OJ1'") : Sql("DELETE FROM dt_maga_movxprel WHERE PRODOTTO='CMP-OJ1'")
         Sql("DELETE FROM an_causalimaga WHERE CODICE IN ('TSTPR', 'TSTCR')") : Sql("DELETE FROM an_causalimaga_default WHERE CAUSALE IN ('TSTPR', 'TSTCR')")
         Base.Dispose()
