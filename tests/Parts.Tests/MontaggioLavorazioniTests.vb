@@ -22,7 +22,7 @@ Public Class MontaggioLavorazioniTests
         Sql("DELETE FROM dt_ordprz_ril WHERE CODICECOMMESSA LIKE 'TMGX%'") : Sql("DELETE FROM dt_ordprz WHERE CODICECOMMESSA = 'TMGX'")
         Sql("DELETE FROM dt_rich_leg WHERE CHIAVERICHIESTA IN (SELECT CHIAVE FROM dt_rich WHERE CODICECOMMESSA = 'TMGX')") : Sql("DELETE FROM dt_rich WHERE CODICECOMMESSA = 'TMGX'")
         Sql("DELETE FROM dt_commes_rows WHERE CODICECOMMESSA = 'TMGX'") : Sql("DELETE FROM dt_commes WHERE CODICE = 'TMGX'")
-        Sql("DELETE FROM an_prz_fasi WHERE CODICE = 'FSMGX'") : Sql("DELETE FROM an_prz_reparti WHERE CODICE IN ('RMG3', 'RLV2')")
+        Sql("DELETE FROM an_prz_reparti WHERE CODICE IN ('RMG3', 'RLV2')")
         Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE IN ('GESTISCIMONTAGGIO', 'GESTISCILAVORAZIONI', 'CENTRODILAVOROLAVORAZIONE')")
         Base.Dispose()
     End Sub
@@ -33,12 +33,11 @@ Public Class MontaggioLavorazioniTests
     End Function
 
     ' Page 3's insert button, on a job with a row of PRD-OP1: 2,5 hours of PRESSA1 (assembly department) entered in page 13's window
-    ' are saved, and the assembly list shows them. The storage phase FSMGX is the job's own (the seed ships none).
+    ' are saved, and the assembly list shows them.
     <Fact>
     Public Sub AssemblyScreenInsertsHours()
         Sql("INSERT INTO dt_commes (CODICE, DESCRIZIONE, AVANZAMENTO, DITTA) VALUES ('TMGX', 'Commessa montaggio', 'P', '01')")
         Sql("INSERT INTO dt_commes_rows (CODICECOMMESSA, CODICEPRODOTTO, QUANTITA, DITTA, PWDATA) VALUES ('TMGX', 'PRD-OP1', 1, '01', NOW())")
-        Sql("INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIODEF, DITTA) VALUES ('FSMGX', 'Stoccaggio', 1, '01')")
         Sql("UPDATE an_prz_impianti SET FASEASSEGNATA = 'FTST', LINEAPRODUZIONE = 'LTST', REPARTO = 'RMG3' WHERE CODICE = 'PRESSA1'")
         Dim Html = Schermo(New GestioneOrdiniProduzione.GestioneMontaggio, App & "3&azione=caricatabella&container1=c1&container2=c2&container3=c3&tab=situazione&cercadatada=" & Oggi & "&cercadataa=" & Oggi)
         Dim Q = Clic(Html, {"azione=inseriscilavorazione&"})
