@@ -65,10 +65,10 @@ Partial Public Class TelnoVan
           strRet = ValidateSQL(Value, Login.DBType)
         Case MatchType.DecimalToHour
           ' The digits after the comma are read as hundredths of an hour and turned into minutes,
-          ' since 3/5 = 60/100: "2,50" gives "2.30", "1,75" gives "1.45", "3" gives "3.00". A
+          ' since 3/5 = 60/100: "2,50" gives "2.30", "1,75" gives "1.45"; "3" (no comma) is read as DecimalDot and stays "3". A
           ' single fraction digit is padded on the left, so "2,5" reads as 05. Non-numeric parts
           ' throw and end in "".
-          If Value.IndexOf(",") < 0 Then Value = Value & ",0"
+          If Value.IndexOf(",") < 0 Then Return ValidateString(Value, MatchType.DecimalDot)
           Dim arrValue() As String = Value.Split(",")
           strRet = arrValue(0) & "." & Math.Round(3 * Integer.Parse(arrValue(1).PadLeft(2, "0")) / 5, 0).ToString("00")
         Case MatchType.HourToDecimal

@@ -1232,8 +1232,8 @@ Partial Class OperazioniEtichette
                 Cel.ColumnSpan = 2
                 Cel.HorizontalAlign = HorizontalAlign.Right
                 ' The add-labels button appears only for generated labels whose total differs
-                ' from the line quantity. It reads the new-quantity box and the lot hidden
-                ' field, which exist only when the insert row below is rendered.
+                ' from the line quantity. It sends no new-row quantity or lot: AggiungiEtichette
+                ' reads neither, and print mode draws no insert row below.
                 If QuantitaRigaRiferimento <> QuantitaGenerata Then
                     If ListaEtichette.Count > 0 Then
 
@@ -1243,9 +1243,6 @@ Partial Class OperazioniEtichette
                         LinkPressione &= "&page=" & JsPage
                         LinkPressione &= "&azione=" & JsAzione
                         LinkPressione &= "&azione2=aggiungietichette"
-                        LinkPressione &= "&quantita='+ $('" & Me.ClientID & "_TextNuovaEtichetta').value +'"
-                        'Devo individuare il lotto da inserire
-                        If ColonnaLotto Then LinkPressione &= "&lotto='+ $('" & Me.ClientID & "_RicercaLotto_Hidden').value +'"
 
                         GeneraUrl_EtichettePerRigaDocumento(LinkPressione, False, True)
                         LinkPressione &= "&tabattuale=" & TabAttuale
