@@ -29,7 +29,7 @@ if ! up; then
 fi
 
 # a reset drops the archive's records: its files go too, else the restarted document numbers meet them (er_FILE_EXIST)
-[ "${PWNET_DB_RESET:-0}" = 1 ] && sql -e "DROP DATABASE IF EXISTS pwnet" && rm -rf "${PWNET_ROOT:-/srv/pwnet}/Archivio"/*
+[ "${PWNET_DB_RESET:-0}" = 1 ] && sql -e "DROP DATABASE IF EXISTS pwnet; DROP DATABASE IF EXISTS lannetia_fil" && rm -rf "${PWNET_ROOT:-/srv/pwnet}/Archivio"/*
 sql <<SQL
 CREATE DATABASE IF NOT EXISTS pwnet CHARACTER SET utf8mb4 COLLATE utf8mb4_general_ci;
 CREATE USER IF NOT EXISTS 'pwnet'@'127.0.0.1' IDENTIFIED BY 'pwnet';
@@ -40,6 +40,7 @@ FLUSH PRIVILEGES;
 SQL
 sql pwnet <"$ROOT/db/schema.sql"
 sql pwnet <"$ROOT/db/seed.sql"
+sql <"$ROOT/db/lannetia.sql"
 
 # ODBC driver under the name the connection strings use
 if ! odbcinst -q -d -n "MariaDB Unicode" >/dev/null 2>&1; then
