@@ -40,7 +40,8 @@ FLUSH PRIVILEGES;
 SQL
 sql pwnet <"$ROOT/db/schema.sql"
 sql pwnet <"$ROOT/db/seed.sql"
-sql <"$ROOT/db/lannetia.sql"
+# the production system's libraries that 006 page 9 names through the second connection: stubs/Lannetia's stand-in
+sql <"$ROOT/stubs/Lannetia/lannetia.sql"
 
 # ODBC driver under the name the connection strings use
 if ! odbcinst -q -d -n "MariaDB Unicode" >/dev/null 2>&1; then

@@ -1,3 +1,4 @@
+-- Stand-in for the production system's libraries (its AS400 files and programs, an outside server not among the 20 parts).
 -- The production libraries that 006's weekly programming (page 9) reaches through the company's second connection (an_aziende.DB2),
 -- naming them before the table: lannetia_fil.pdpro00f, the programme file the board's save writes and its synchronisation reads back
 -- into pdpro00f (PDATT 'A': the programme is closed); lannetia_objv3.PDPRO00C, the pre-cleaning program the save calls for the department.
