@@ -267,7 +267,7 @@ Partial Public Class FunzioniMagazzino
         ScaricoImballiVersProduzioneEst = 87
         TrasferimentoMagaScaricoConfermaPrebolla = 88
         companyPrenotaMagazzinoDiProduzione = CaricoPerTrasferimentoProd : prelievo_per_produzione = PrelievoPerProduzione : PrelievoDaMagazzinoPerProduzione = PrelievoPerProduzione : OutTrasferimentoProduzione = ScaricoPerTrasferimentoProd : RipristinoDalProduzione = RecuperoDaVersamentoProduzione : SCARICO_C_LAVORO_DA_FASE_PRODUZIONE = PrelievoPerTerzista
-        MovimentoPrelievoDepositoDiTerzi = PrelievoPerTerzistaNoOrdine : CaricoInMagazzNeiRiordini = CaricoPerTrasferimentoProd : carico_per_prelievo_da_questo_magazzino_prodotto_privo_di_tracciabilita = CaricoPerProduzione
+        MovimentoPrelievoDepositoDiTerzi = PrelievoPerProduzione : CaricoInMagazzNeiRiordini = CaricoPerTrasferimentoProd : carico_per_prelievo_da_questo_magazzino_prodotto_privo_di_tracciabilita = CaricoPerProduzione
         CaricoManualeDaCorrezioneGiacenze = RettificaDiCarico : ScaricoManualeDaCorrezioneGiacenze = RettificaDiScarico : CaricoManualeDaCorrezioneGiacenze_Cespiti = RettificaCaricoCespite : ScaricoManualeDaCorrezioneGiacenze_Cespiti = RettificaScaricoCespite
         PrelievoInCommessa = PrelievoDaCommessaManuale : CaricoDaSpostamentoDaCommessa = CaricoComponentiSuCommessaManuale : TrasferimentoTraUbicazione_Origine = TrasferimentoMagaScarico : TrasferimentoTraUbicazione_Destinazione = TrasferimentoMagaCarico
     End Enum

@@ -1266,7 +1266,7 @@ Partial Public Class TelnoVan
 		Terzista = 32
 		OrdineAcquisti = 33
 		OrdineVendite = 34
-		ODP = 35
+		ODP = Produzione
 		ContoLavoroAAA = 36
 		OrdineCassa = Produzione
 		Indefinito = 38

@@ -73,10 +73,10 @@ Public Class OrdiniSchedaModificaTests
 
     ' The bill of materials' "Preleva componenti per produzione" opens its window on the order's quantity; its Conferma picks
     ' the component's quantity for it through the production transit warehouse (the default causali of the pick's behaviours,
-    ' 12 read by the window, 32 and 29 written by the pick, are configuration).
+    ' 29 read by the window, 32 and 29 written by the pick, are configuration).
     <Fact>
     Public Sub PickingWindowOpensOnTheOrdersQuantityAndPicks()
-        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (12, 'TSTPR', '01'), (32, 'TSTCR', '01')")
+        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (32, 'TSTCR', '01')")
         Dim K = CInt(Versamenti("Ordine", "990065"))
         Versamenti("Componente", K)
         Dim Finestra = Operazioni(Clic(Scheda(TabInModifica(K, "distinta")), {"azione=prelievoperproduzione&"}))
