@@ -202,3 +202,7 @@ INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TI
   ('01', 'ELEMENTO', '', 0, 'Numero', 'NM', 5, '', '');
 -- the company's default storage phase, which a production order's cycle ends with (an_prz_fasi STOCCAGGIODEF, FunzioniAnagrafiche)
 INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIODEF, DITTA) VALUES ('STOCCAGGIO', 'Stoccaggio', 1, '01');
+-- the product's carton weight and sizes (an_prod_pa CARTON_*), shown on the handhelds' showroom card
+INSERT INTO pw_pa_conf (NOMETABELLA, CAMPO, TIPO, LUNGHEZZA, LISTAVALORI, CONDIZIONI, ORDINE, OPZIONI, DITTA)
+  SELECT 'an_prod_pa', C.CAMPO, 'd', '18', '', '', C.ORDINE, '', '01' FROM (SELECT 'CARTON_NETTO' AS CAMPO, 3 AS ORDINE UNION ALL SELECT 'CARTON_L', 4 UNION ALL SELECT 'CARTON_W', 5 UNION ALL SELECT 'CARTON_H', 6) C
+  WHERE NOT EXISTS (SELECT 1 FROM pw_pa_conf P WHERE P.NOMETABELLA = 'an_prod_pa' AND P.CAMPO = C.CAMPO);

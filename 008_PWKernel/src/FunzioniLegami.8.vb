@@ -280,7 +280,8 @@ Partial Public Class FunzioniLegami
         Padre = 0
         Figlio = 1
         Entrambi = 2
-        Contiene = Padre
+        ' The links the kernel writes put the later document in PADRE, so a document's own later documents have it as FIGLIO.
+        Contiene = Figlio
     End Enum
 
 End Class
