@@ -243,7 +243,7 @@ Partial Public Class Warehouse
                 ' Attachments whose file is not on disk are dropped without error. Images then has
                 ' fewer entries than there are attachments.
                 If File.Exists(Path) Then
-                    Dim img = Image.FromFile(Path, True)
+                    Dim img = Image.FromStream(New MemoryStream(File.ReadAllBytes(Path)), True) ' through the managed file API, which maps the \ separators under Mono
                     Dim converter As New ImageConverter()
                     ' Each image is sent as a base64 string of the bytes produced by
                     ' ImageConverter.
@@ -261,7 +261,7 @@ Partial Public Class Warehouse
 
                 If If(logo, "").Trim <> "" AndAlso File.Exists(Login.RootPath & "\" & logo) Then
                     Path = Login.RootPath & "\" & logo
-                    Dim img = Image.FromFile(Path, True)
+                    Dim img = Image.FromStream(New MemoryStream(File.ReadAllBytes(Path)), True)
                     Dim converter As New ImageConverter()
                     Dim read As Byte() = CType(converter.ConvertTo(img, GetType(Byte())), Byte())
                     ShowRoomInfo.Images.Add(Convert.ToBase64String(read))

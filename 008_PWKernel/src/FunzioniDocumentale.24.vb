@@ -169,7 +169,7 @@ Partial Public Class FunzioniDocumentale
         Arxivar = 2
         Database = 3
         PWArchivio = 4
-        Absolute = Assoluto : PercorsoAssolutoConNome = Assoluto : FileSystem = Assoluto : fs = Assoluto : File = Assoluto : Locale = Assoluto : Relative = Relativo : PercorsoRelativo = Relativo : PercorsoRelativoConNome = Relativo
+        Absolute = Assoluto : PercorsoAssolutoConNome = Assoluto : FileSystem = Assoluto : fs = Relativo : File = Assoluto : Locale = Assoluto : Relative = Relativo : PercorsoRelativo = Relativo : PercorsoRelativoConNome = Relativo
         DBase = Database : db = Database : CondivisoDB = Database : PWDB = PWArchivio : PWDBImmagini = PWArchivio : PWDBMedia = PWArchivio : BaseDatiPWArchivio = PWArchivio : CondivisoDBArchivio = PWArchivio : PWDMS = PWArchivio : PWDocArea = PWArchivio
         CondivisoNoDB = Assoluto : PercorsoRitornato = Relativo : DirectoriesPath = PWArchivio
         Nessuno = -1 : Temp = Database : Tempo = Temp : TipoWebService = 6 : Link = 7
