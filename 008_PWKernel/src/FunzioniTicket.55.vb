@@ -50,7 +50,7 @@ Partial Public Class FunzioniTicket
         InAttesa = 2
         InCorso = 3
         Chiuso = 4
-        Aperto = Bozza : InProgress = InCorso : StatoBaseTicketChiuso = Chiuso : AChiusura = Chiuso : AApertura = InCorso : Sospeso = InAttesa
+        Aperto = Bozza : InProgress = InCorso : StatoBaseTicketChiuso = Chiuso : AChiusura = InAttesa : AApertura = InCorso : Sospeso = InAttesa
 
     End Enum
 
