@@ -273,14 +273,16 @@ Partial Public Class FunzioniOrdiniProduzione
                 End If
             End If
 
-            If Not AggiornaAvanzamentoProgrammaProduzione_Dati(DBdata, DBdataTran, ChiaveProgramma, QuantitaProdotta, QuantitaControllata, QuantitaScartata, QuantitaRecuperata, QuantitaNonRecuperata, QuantitaVersata, TotaleOre, TotOrePausaOr, TotOrePausaSt, StatoProgramma) Then Throw New Exception("et_AggiornaAvanzamentoProgrammaProduzione_Dati")
+            ' Hours set by hand on the programme (OREFORZATE) stay as they were set instead of the recordings' sum.
+            If ProgProdVdr.OreForzate Then TotaleOre = ProgProdVdr.TotaleOre : TotOrePausaOr = ProgProdVdr.TotOrePausaOr : TotOrePausaSt = ProgProdVdr.TotOrePausaSt
+            If Not AggiornaAvanzamentoProgrammaProduzione_Dati(DBdata, DBdataTran, ChiaveProgramma, QuantitaProdotta, QuantitaControllata, QuantitaScartata, QuantitaRecuperata, QuantitaNonRecuperata, QuantitaVersata, TotaleOre, TotOrePausaOr, TotOrePausaSt, StatoProgramma, ProgProdVdr.OreForzate) Then Throw New Exception("et_AggiornaAvanzamentoProgrammaProduzione_Dati")
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return False
         End Try
     End Function
-    Private Function AggiornaAvanzamentoProgrammaProduzione_Dati(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveProgramma As Integer, ByVal QuantitaProdotta As Decimal, ByVal QuantitaControllata As Decimal, ByVal QuantitaScartata As Decimal, ByVal QuantitaRecuperata As Decimal, ByVal QuantitaNonRecuperata As Decimal, ByVal QuantitaVersata As Decimal, ByVal TotaleOre As Decimal, ByVal TotOrePausaOr As Decimal, ByVal TotOrePausaSt As Decimal, ByVal StatoProgramma As StatoOrdineProduzione) As Boolean
+    Private Function AggiornaAvanzamentoProgrammaProduzione_Dati(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveProgramma As Integer, ByVal QuantitaProdotta As Decimal, ByVal QuantitaControllata As Decimal, ByVal QuantitaScartata As Decimal, ByVal QuantitaRecuperata As Decimal, ByVal QuantitaNonRecuperata As Decimal, ByVal QuantitaVersata As Decimal, ByVal TotaleOre As Decimal, ByVal TotOrePausaOr As Decimal, ByVal TotOrePausaSt As Decimal, ByVal StatoProgramma As StatoOrdineProduzione, Optional ByVal OreForzate As Boolean = False) As Boolean
         Try
             Dim UpdateString As String = "UPDATE dt_ordprz_prog"
             UpdateString &= " SET PWDATA=CURRENT_TIMESTAMP,"
@@ -310,7 +312,7 @@ Partial Public Class FunzioniOrdiniProduzione
             End Select
             ' Every recalculation clears the forced-hours flag and overwrites the hours with the
             ' summed ones. This discards values set by ImpostaOreProgramma.
-            UpdateString &= " OREFORZATE=0"
+            UpdateString &= " OREFORZATE=" & If(OreForzate, 1, 0)
             UpdateString &= " WHERE CHIAVE=" & ChiaveProgramma
             Dim UpdateCommand As New OdbcCommand(UpdateString, DBdata, DBdataTran)
             UpdateCommand.Parameters.AddWithValue("@PWUTENTE", If(Login.Utente, ""))
