@@ -35,7 +35,7 @@ Partial Public Class OperazioniOrdine
             TrnPw = CnPW.BeginTransaction
 
             Dim StatoImpianto As PWKernel.FunzioniAnagrafiche.StatoImpianto = FunzioniAnagrafiche.RecuperaStatoImpianto(CnPW, TrnPw, Request("codimp").Trim)
-            Dim ConfigImpiantoAuto As PWKernel.FunzioniAnagrafiche.ConfigImpiantoAuto = FunzioniAnagrafiche.RecuperaConfigImpiantoAutoDaImpianto(CnPW2, StatoImpianto.Codice)
+            Dim ConfigImpiantoAuto As PWKernel.FunzioniAnagrafiche.ConfigImpiantoAuto = FunzioniAnagrafiche.RecuperaConfigImpiantoAutoDaImpianto(CnPW2, Request("codimp").Trim)
             ' An empty CodiceImpianto means the plant has no auto configuration. Throwing
             ' sends the flow to the rollback and the er_ message.
             If ConfigImpiantoAuto.CodiceImpianto.Trim = "" Then Throw New Exception("er_RecuperaConfigImpiantoAutoDaImpianto_" & StatoImpianto.Codice)
@@ -58,7 +58,7 @@ Partial Public Class OperazioniOrdine
 
             ' When the plant has no state row yet, one is inserted as Disponibile inside the
             ' same transaction. This gives AggiornaModOperativa a row to update.
-            If StatoImpianto.Codice.Trim = "" Then
+            If (StatoImpianto.Codice & "").Trim = "" Then
                 If Not FunzioniAnagrafiche.InserisciStatoImpianto(CnPW, TrnPw, Request("codimp").Trim, StatoOperativo.Disponibile, "") Then Throw New Exception("er_InserisciStatoImpianto_" & Request("codimp").Trim)
                 StatoImpianto.Codice = Request("codimp").Trim
             End If
