@@ -310,8 +310,7 @@ Partial Public Class FunzioniOrdiniProduzione
                 ' Any state not listed is stored as 'C'.
                 Case Else : UpdateString &= " STATOPROGRAMMA='C',"
             End Select
-            ' Every recalculation clears the forced-hours flag and overwrites the hours with the
-            ' summed ones. This discards values set by ImpostaOreProgramma.
+            ' The forced-hours flag stays only on a programme whose hours were set by ImpostaOreProgramma.
             UpdateString &= " OREFORZATE=" & If(OreForzate, 1, 0)
             UpdateString &= " WHERE CHIAVE=" & ChiaveProgramma
             Dim UpdateCommand As New OdbcCommand(UpdateString, DBdata, DBdataTran)
