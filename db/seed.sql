@@ -202,3 +202,6 @@ INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TI
   ('01', 'ELEMENTO', '', 0, 'Numero', 'NM', 5, '', '');
 -- the company's default storage phase, which a production order's cycle ends with (an_prz_fasi STOCCAGGIODEF, FunzioniAnagrafiche)
 INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIODEF, DITTA) VALUES ('STOCCAGGIO', 'Stoccaggio', 1, '01');
+-- the company's default storage phase is a storage phase (STOCCAGGIO): the deposits on it are the order's storage deposits
+-- (the production order card's labels tab and the lists of storage phases read STOCCAGGIO=1)
+UPDATE an_prz_fasi SET STOCCAGGIO = 1 WHERE CODICE = 'STOCCAGGIO' AND DITTA = '01';

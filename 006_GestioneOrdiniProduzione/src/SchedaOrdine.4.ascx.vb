@@ -30,7 +30,7 @@ Partial Public Class SchedaOrdine
 
     ''' <summary>
     ''' Returns an empty data div and adds a script that fills it by AJAX for the tab named in the
-    ''' query string. DBData must be open for the quality-control case. Ordine must already be
+    ''' request (query string or the form AjaxExecute posts). DBData must be open for the quality-control case. Ordine must already be
     ''' loaded for the quality-control, label and extra-parameter tabs. Any exception is logged and
     ''' Nothing is returned.
     ''' </summary>
@@ -44,50 +44,50 @@ Partial Public Class SchedaOrdine
             Dim FunzioneDaCaricare As String = ""
             ' Appending "" turns a missing tab parameter into an empty string, so no case matches.
             ' FunzioneDaCaricare then stays empty, and the script is still emitted with it.
-            Select Case Request.QueryString("tab") & ""
+            Select Case Request("tab") & ""
                 Case "testata"
-                    FunzioneDaCaricare = "app=" & Request.QueryString("app")
-                    FunzioneDaCaricare &= "&page=" & Request.QueryString("page")
+                    FunzioneDaCaricare = "app=" & Request("app")
+                    FunzioneDaCaricare &= "&page=" & Request("page")
                     FunzioneDaCaricare &= "&azione=caricatabellatestata"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
                 Case "dettagli"
-                    FunzioneDaCaricare = "app=" & Request.QueryString("app")
-                    FunzioneDaCaricare &= "&page=" & Request.QueryString("page")
+                    FunzioneDaCaricare = "app=" & Request("app")
+                    FunzioneDaCaricare &= "&page=" & Request("page")
                     FunzioneDaCaricare &= "&azione=caricatabelladettagli"
-                    FunzioneDaCaricare &= "&fasiaperte=" & Request.QueryString("fasiaperte")
-                    FunzioneDaCaricare &= "&specopen=" & (Request.QueryString("specopen") & "").Trim()
-                    FunzioneDaCaricare &= "&fasiaperte=" & (Request.QueryString("fasiaperte") & "").Trim()
+                    FunzioneDaCaricare &= "&fasiaperte=" & Request("fasiaperte")
+                    FunzioneDaCaricare &= "&specopen=" & (Request("specopen") & "").Trim()
+                    FunzioneDaCaricare &= "&fasiaperte=" & (Request("fasiaperte") & "").Trim()
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
                 Case "descfasiprod"
-                    FunzioneDaCaricare = "app=" & Request.QueryString("app")
-                    FunzioneDaCaricare &= "&page=" & Request.QueryString("page")
+                    FunzioneDaCaricare = "app=" & Request("app")
+                    FunzioneDaCaricare &= "&page=" & Request("page")
                     FunzioneDaCaricare &= "&azione=caricatabelladescfasiprod"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
                 Case "distinta"
-                    FunzioneDaCaricare = "app=" & Request.QueryString("app")
-                    FunzioneDaCaricare &= "&page=" & Request.QueryString("page")
+                    FunzioneDaCaricare = "app=" & Request("app")
+                    FunzioneDaCaricare &= "&page=" & Request("page")
                     FunzioneDaCaricare &= "&azione=caricatabelladistinta"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
                 Case "seriali"
-                    FunzioneDaCaricare = "app=" & Request.QueryString("app")
-                    FunzioneDaCaricare &= "&page=" & Request.QueryString("page")
+                    FunzioneDaCaricare = "app=" & Request("app")
+                    FunzioneDaCaricare &= "&page=" & Request("page")
                     FunzioneDaCaricare &= "&azione=caricatabellaseriali"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
                 Case "imballi"
-                    FunzioneDaCaricare = "app=" & Request.QueryString("app")
-                    FunzioneDaCaricare &= "&page=" & Request.QueryString("page")
+                    FunzioneDaCaricare = "app=" & Request("app")
+                    FunzioneDaCaricare &= "&page=" & Request("page")
                     FunzioneDaCaricare &= "&azione=caricatabellaimballi"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
                 Case "allegati"
-                    FunzioneDaCaricare = "app=" & Request.QueryString("app")
-                    FunzioneDaCaricare &= "&page=" & Request.QueryString("page")
+                    FunzioneDaCaricare = "app=" & Request("app")
+                    FunzioneDaCaricare &= "&page=" & Request("page")
                     FunzioneDaCaricare &= "&azione=caricatabellaallegati"
-                    FunzioneDaCaricare &= "&tipodocumento=" & Request.QueryString("tipodocumento")
-                    FunzioneDaCaricare &= "&tipoimmagine=" & Request.QueryString("tipoimmagine")
+                    FunzioneDaCaricare &= "&tipodocumento=" & Request("tipodocumento")
+                    FunzioneDaCaricare &= "&tipoimmagine=" & Request("tipoimmagine")
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
                 Case "note"
-                    FunzioneDaCaricare = "app=" & Request.QueryString("app")
-                    FunzioneDaCaricare &= "&page=" & Request.QueryString("page")
+                    FunzioneDaCaricare = "app=" & Request("app")
+                    FunzioneDaCaricare &= "&page=" & Request("page")
                     FunzioneDaCaricare &= "&azione=caricatabellanote"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
                 Case "controlloqualita"
@@ -131,18 +131,18 @@ Partial Public Class SchedaOrdine
                     ' renders its table here. container2 and container3 are passed through
                     ' unchanged from this request.
                     FunzioneDaCaricare &= "&container1=" & ClientID & "_ContainerTableDati"
-                    FunzioneDaCaricare &= "&container2=" & Request.QueryString("container2")
-                    FunzioneDaCaricare &= "&container3=" & Request.QueryString("container3")
-                    FunzioneDaCaricare &= "&origine=" & Request.QueryString("app")
+                    FunzioneDaCaricare &= "&container2=" & Request("container2")
+                    FunzioneDaCaricare &= "&container3=" & Request("container3")
+                    FunzioneDaCaricare &= "&origine=" & Request("app")
                     GeneraUrl(FunzioneDaCaricare, False, True, True, True)
                 Case "stampipressemescole"
-                    FunzioneDaCaricare = "app=" & Request.QueryString("app")
-                    FunzioneDaCaricare &= "&page=" & Request.QueryString("page")
+                    FunzioneDaCaricare = "app=" & Request("app")
+                    FunzioneDaCaricare &= "&page=" & Request("page")
                     FunzioneDaCaricare &= "&azione=caricatabellastampipressemescole"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
                 Case "reportordine"
-                    FunzioneDaCaricare = "app=" & Request.QueryString("app")
-                    FunzioneDaCaricare &= "&page=" & Request.QueryString("page")
+                    FunzioneDaCaricare = "app=" & Request("app")
+                    FunzioneDaCaricare &= "&page=" & Request("page")
                     FunzioneDaCaricare &= "&azione=caricatabellareportordine"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
                 Case "etichette"
@@ -154,8 +154,8 @@ Partial Public Class SchedaOrdine
                     FunzioneDaCaricare &= "&tiporiferimento=" & FunzioniEtichette.TipoRiferimentoEtichette.RiferimentoOrdineProduzione
                     FunzioneDaCaricare &= "&chiavetestatariferimento=" & Ordine.Chiave
                     FunzioneDaCaricare &= "&container1=" & Me.ClientID & "_ContainerTableDati"
-                    FunzioneDaCaricare &= "&container2=" & Request.QueryString("container2")
-                    FunzioneDaCaricare &= "&container3=" & Request.QueryString("container3")
+                    FunzioneDaCaricare &= "&container2=" & Request("container2")
+                    FunzioneDaCaricare &= "&container3=" & Request("container3")
                     GeneraUrl(FunzioneDaCaricare, False, True, True, True)
                 Case "parametriagg"
                     FunzioneDaCaricare = "app=GestioneAnagrafiche"
@@ -165,8 +165,8 @@ Partial Public Class SchedaOrdine
                     FunzioneDaCaricare &= "&chiaveordine=" & Ordine.Chiave
                     FunzioneDaCaricare &= "&modalitascheda=" & "modifica"
                     FunzioneDaCaricare &= "&container1=" & Me.ClientID & "_ContainerTableDati"
-                    FunzioneDaCaricare &= "&container2=" & Request.QueryString("container2")
-                    FunzioneDaCaricare &= "&container3=" & Request.QueryString("container3")
+                    FunzioneDaCaricare &= "&container2=" & Request("container2")
+                    FunzioneDaCaricare &= "&container3=" & Request("container3")
             End Select
 
             Dim scriptblock As HtmlGenericControl = New HtmlGenericControl("SCRIPT")
@@ -327,14 +327,14 @@ Partial Public Class SchedaOrdine
                     ' reference and description buttons below are still added.
                     If ListaParametri.ContainsKey("MODALITAELCO") AndAlso Boolean.Parse(ListaParametri("MODALITAELCO")) Then
                     Else
-                        FunzioneDaCaricare = "app=" & Request.QueryString("app")
+                        FunzioneDaCaricare = "app=" & Request("app")
                         FunzioneDaCaricare &= "&page=" & 2 '2 = SchedaOrdine
                         FunzioneDaCaricare &= "&azione=" & "modificaordine"
                         GeneraUrl(FunzioneDaCaricare, True, True, True, True)
-                        ' The buttons post to container2 from the query string, so their result
+                        ' The buttons post to container2 from the request, so their result
                         ' replaces that container rather than this control's data div. Each query goes
                         ' as it is into the quoted literal, where its GeneraUrl fragments run.
-                        ToolBar.AddButton("AjaxExecute('" & FunzioneDaCaricare & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonModify", Language.Translate("modificaordine", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+                        ToolBar.AddButton("AjaxExecute('" & FunzioneDaCaricare & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonModify", Language.Translate("modificaordine", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
                     End If
 
 
@@ -343,7 +343,7 @@ Partial Public Class SchedaOrdine
                     Dim ReferenzaRigaProd = FunzioniOrdiniProduzione.RecuperaReferenzaRiga(DBData, Ordine.Chiave)
                     Dim RigaOrdineVendita = FunzioniOrdiniVendita.RecuperaRigaOrdineVenditaDaOrdineProduzione(DBData, Ordine.Chiave, False)
 
-                    FunzioneDaCaricare = "app=" & Request.QueryString("app")
+                    FunzioneDaCaricare = "app=" & Request("app")
                     FunzioneDaCaricare &= "&page=" & 2 '2 = SchedaOrdine
                     FunzioneDaCaricare &= "&azione=" & "gestiscireferenze"
                     ' A key of 0 or below is sent as is when no sales order row is linked.
@@ -355,20 +355,20 @@ Partial Public Class SchedaOrdine
                     ' "ordineproduzione" whatever the sales row is.
                     FunzioneDaCaricare &= "&tiporeferenza=" & If(ReferenzaRigaProd.Chiave > 0 OrElse RigaOrdineVendita.Chiave <= 0, "ordineproduzione", "ordinevendita")
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
-                    ToolBar.AddButton("AjaxExecute('" & FunzioneDaCaricare & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonPackage", Language.Translate("gestiscireferenze", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & FunzioneDaCaricare & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonPackage", Language.Translate("gestiscireferenze", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
 
-                    FunzioneDaCaricare = "app=" & Request.QueryString("app")
+                    FunzioneDaCaricare = "app=" & Request("app")
                     FunzioneDaCaricare &= "&page=" & 2 '2 = SchedaOrdine
                     FunzioneDaCaricare &= "&azione=" & "modificadescrizioneprodotto"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
-                    ToolBar.AddButton("AjaxExecute('" & FunzioneDaCaricare & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonModify", Language.Translate("modificadescrizioneprodotto", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & FunzioneDaCaricare & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonModify", Language.Translate("modificadescrizioneprodotto", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
-                    FunzioneDaCaricare = "app=" & Request.QueryString("app")
+                    FunzioneDaCaricare = "app=" & Request("app")
                     FunzioneDaCaricare &= "&page=" & 2 '2 = SchedaOrdine
                     FunzioneDaCaricare &= "&azione=" & "riallineadescrizioni"
                     GeneraUrl(FunzioneDaCaricare, True, True, True, True)
-                    ToolBar.AddButton("AjaxExecute('" & FunzioneDaCaricare & "','" & HttpUtility.JavaScriptStringEncode(Request.QueryString("container2")) & "','POST');", "ButtonRefresh", Language.Translate("riallineadescrizioni", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+                    ToolBar.AddButton("AjaxExecute('" & FunzioneDaCaricare & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonRefresh", Language.Translate("riallineadescrizioni", ""), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
 
                 End If
