@@ -200,8 +200,9 @@ INSERT INTO pw_modmail_conf (CODICE, DESCRIZIONE, LINGUA, ATT_TEMP, OGGETTOMAIL,
 -- eCommerceService.svc numbers a new invoiced customer from the structure's ORDINE 0 row in the same way, after its 'R'
 INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE) VALUES ('01', 'ELEMENTO', '', 1, 'Numero', 'NM', 5, '', ''),
   ('01', 'ELEMENTO', '', 0, 'Numero', 'NM', 5, '', '');
--- the company's default storage phase, which a production order's cycle ends with (an_prz_fasi STOCCAGGIODEF, FunzioniAnagrafiche)
-INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIODEF, DITTA) VALUES ('STOCCAGGIO', 'Stoccaggio', 1, '01');
+-- the company's default storage phase, which a production order's cycle ends with (an_prz_fasi STOCCAGGIODEF, FunzioniAnagrafiche);
+-- a storage phase (STOCCAGGIO), whose deposits the order card's labels tab and the lists of storage phases read
+INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIO, STOCCAGGIODEF, DITTA) VALUES ('STOCCAGGIO', 'Stoccaggio', 1, 1, '01');
 -- the product's carton weight and sizes (an_prod_pa CARTON_*), shown on the handhelds' showroom card
 INSERT INTO pw_pa_conf (NOMETABELLA, CAMPO, TIPO, LUNGHEZZA, LISTAVALORI, CONDIZIONI, ORDINE, OPZIONI, DITTA)
   SELECT 'an_prod_pa', C.CAMPO, 'd', '18', '', '', C.ORDINE, '', '01' FROM (SELECT 'CARTON_NETTO' AS CAMPO, 3 AS ORDINE UNION ALL SELECT 'CARTON_L', 4 UNION ALL SELECT 'CARTON_W', 5 UNION ALL SELECT 'CARTON_H', 6) C
