@@ -58,8 +58,8 @@ Friend Module Browser
         E.SetValue("spunta", New Func(Of String, Boolean)(Function(Id) Spunte.Contains(Id)))
         E.SetValue("invia", New Action(Of String)(Sub(U) Inviati.Add(U)))
         E.SetValue("caselle", New Func(Of String, String)(Function(Id) Caselle(Html, Id)))
-        ' An element that holds checkboxes (a table of rows to tick) lists them, with their attributes, to querySelectorAll.
-        E.Execute("function contenitore(id, el) { var c = caselle(id); if (c != null) el.querySelectorAll = function (s) { return !/checkbox/.test(s) ? [] : JSON.parse(c).map(function (a) { return { checked: a.checked != null, getAttribute: function (k) { return a[k.toLowerCase()]; } }; }); }; return el; }")
+        ' An element that holds checkboxes or radio buttons (a table of rows to tick, a choice of modes) lists those of the kinds named to querySelectorAll.
+        E.Execute("function contenitore(id, el) { var c = caselle(id); el.querySelectorAll = function (s) { return c == null ? [] : JSON.parse(c).filter(function (a) { return s.indexOf('type=' + a.type) >= 0; }).map(function (a) { return { checked: a.checked != null, getAttribute: function (k) { return a[k.toLowerCase()]; } }; }); }; return el; }")
         ' The page's inputs and other elements with an id: each one object, that keeps what scripts set on it and takes children (as a div).
         Dim Ids = New HashSet(Of String)(Regex.Matches(Html, "\bid=""([^""]+)""").Cast(Of Match).Select(Function(x) x.Groups(1).Value))
         E.SetValue("haid", New Func(Of String, Boolean)(Function(Id) Ids.Contains(Id)))
@@ -83,7 +83,7 @@ Friend Module Browser
         Return Inviati.Select(Function(Q) Q.Substring(Q.IndexOf("?"c) + 1)).ToList
     End Function
 
-    ' The checkboxes inside element Id of Html, as JSON of their attributes (names in lower case); Nothing if it holds none.
+    ' The checkboxes and radio buttons inside element Id of Html, as JSON of their attributes (names in lower case); Nothing if it holds none.
     Private Function Caselle(Html As String, Id As String) As String
         Dim M = Regex.Match(Html, "<(\w+)\b[^>]*\bid=""" & Regex.Escape(Id) & """")
         If Not M.Success Then Return Nothing
@@ -92,7 +92,7 @@ Friend Module Browser
             Livello += If(T.Groups(1).Value = "", 1, -1)
             If Livello = 0 Then Fine = M.Index + T.Index : Exit For
         Next
-        Dim Scatole = Regex.Matches(Html.Substring(M.Index, Fine - M.Index), "<input\b[^>]*type=""checkbox""[^>]*>", RegexOptions.IgnoreCase).Cast(Of Match).Select(Function(x) "{" & String.Join(",", Regex.Matches(x.Value, "([\w-]+)\s*=\s*""([^""]*)""").Cast(Of Match).Select(Function(a) HttpUtility.JavaScriptStringEncode(a.Groups(1).Value.ToLower, True) & ":" & HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlDecode(a.Groups(2).Value), True))) & "}").ToList
+        Dim Scatole = Regex.Matches(Html.Substring(M.Index, Fine - M.Index), "<input\b[^>]*type=""(?:checkbox|radio)""[^>]*>", RegexOptions.IgnoreCase).Cast(Of Match).Select(Function(x) "{" & String.Join(",", Regex.Matches(x.Value, "([\w-]+)\s*=\s*""([^""]*)""").Cast(Of Match).Select(Function(a) HttpUtility.JavaScriptStringEncode(a.Groups(1).Value.ToLower, True) & ":" & HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlDecode(a.Groups(2).Value), True))) & "}").ToList
         Return If(Scatole.Count = 0, Nothing, "[" & String.Join(",", Scatole) & "]")
     End Function
 

@@ -123,7 +123,7 @@ function CheckTextBoxValue(el, t) {
 function CheckboxSelection(v, tid) { var t = $(tid); if (!t) return; var c = t.querySelectorAll('input[type=checkbox]'); for (var i = 0; i < c.length; i++) c[i].checked = v; }
 function CheckedDataToString(tid, attr) {
   var t = $(tid), r = []; if (!t) return '';
-  var c = t.querySelectorAll('input[type=checkbox]'); for (var i = 0; i < c.length; i++) if (c[i].checked && c[i].getAttribute(attr)) r.push(c[i].getAttribute(attr));
+  var c = t.querySelectorAll('input[type=checkbox],input[type=radio]'); for (var i = 0; i < c.length; i++) if (c[i].checked && c[i].getAttribute(attr)) r.push(c[i].getAttribute(attr));
   return r.join(',');
 }
 function UnCheckedDataToString(tid, attr) {
