@@ -202,3 +202,15 @@ INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TI
   ('01', 'ELEMENTO', '', 0, 'Numero', 'NM', 5, '', '');
 -- the company's default storage phase, which a production order's cycle ends with (an_prz_fasi STOCCAGGIODEF, FunzioniAnagrafiche)
 INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIODEF, DITTA) VALUES ('STOCCAGGIO', 'Stoccaggio', 1, '01');
+-- the e-invoice transmission document types (SDI TipoDocumento) by flow: 1 e-invoice, 2 simplified e-invoice, 4 the e-invoiced integrations
+-- that replaced the foreign-transactions return; the sales causali offered for e-invoicing and the e-invoice windows read them by flow
+INSERT IGNORE INTO an_tipodoc_trasm (CODICE, DESCRIZIONE, FLUSSO) VALUES ('TD01', 'Fattura', 1), ('TD02', 'Acconto/anticipo su fattura', 1),
+  ('TD03', 'Acconto/anticipo su parcella', 1), ('TD04', 'Nota di credito', 1), ('TD05', 'Nota di debito', 1), ('TD06', 'Parcella', 1),
+  ('TD07', 'Fattura semplificata', 2), ('TD08', 'Nota di credito semplificata', 2), ('TD09', 'Nota di debito semplificata', 2),
+  ('TD16', 'Integrazione fattura reverse charge interno', 4), ('TD17', 'Integrazione/autofattura per acquisto servizi dall''estero', 4),
+  ('TD18', 'Integrazione per acquisto di beni intracomunitari', 4), ('TD19', 'Integrazione/autofattura per acquisto di beni ex art. 17 c.2 DPR 633/72', 4),
+  ('TD20', 'Autofattura per regolarizzazione e integrazione delle fatture', 1), ('TD21', 'Autofattura per splafonamento', 1),
+  ('TD22', 'Estrazione beni da Deposito IVA', 1), ('TD23', 'Estrazione beni da Deposito IVA con versamento dell''IVA', 1),
+  ('TD24', 'Fattura differita di cui all''art. 21, comma 4, lett. a)', 1), ('TD25', 'Fattura differita di cui all''art. 21, comma 4, terzo periodo lett. b)', 1),
+  ('TD26', 'Cessione di beni ammortizzabili e per passaggi interni', 1), ('TD27', 'Fattura per autoconsumo o per cessioni gratuite senza rivalsa', 1),
+  ('TD28', 'Acquisti da San Marino con IVA (fattura cartacea)', 4);

@@ -199,7 +199,6 @@ Partial Public Class FunzioniFattureVendita
         COMMESSA_ANNULLO_CONSERVAZIONE
         Nessuna = Nessuno
         NonDefinita = Nessuno
-        VUOTO = Nessuno
         Non_Inviata = NonInviata
         Rifiutato = Rifiutata
         null = Nessuno
@@ -208,6 +207,8 @@ Partial Public Class FunzioniFattureVendita
         ' Esclusa takes it (no XML, the grey icon, the search's filter); the card offers it inclusion as NonGestita.
         AnnullamentoDocumento = Esclusa
         NonGestita = Esclusa
+        ' The e-invoicing mode of the invoice list offers no box to tick for an invoice without an e-invoice (VUOTO): one excluded from it.
+        VUOTO = Esclusa
     End Enum
 
     ' Values of the DATACOMPIVACOGE parameter: which date the VAT of the invoice takes in the ledger.
@@ -262,7 +263,7 @@ Partial Public Class FunzioniFattureVendita
         Singola = FunzioniElementi.FattCentralizzata.Singola
     End Enum
 
-    ' One entry of the electronic-invoice sending queue (dt_fattele_coda).
+    ' One entry of the electronic-invoice sending queue (dt_fattele_queue).
     Public Structure FattElettronicaInCoda
         Public ChiaveFatt As Integer
         Public Sent As Boolean
