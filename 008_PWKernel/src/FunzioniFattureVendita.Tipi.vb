@@ -171,26 +171,28 @@ Partial Public Class FunzioniFattureVendita
         Si = Raggruppa
     End Enum
 
+    ' The stored numbers the invoice list's icons and the sent-invoice filters of the deletion and the archiving name:
+    ' 0 not sent, 1 sent, 2 sent to SDI, 3 anomaly, 4 refused, 5 confirmed, 6 queued, 7 in transit to SDI, -1 excluded.
     Public Enum StatoFatturazioneElettronica
         Nessuno = 0
-        DaInviare
-        NonInviata = Nessuno
-        NondaInviare = 3
+        Inviato = 1
+        InviatoSdi = 2
+        Anomalia = 3
+        Rifiutata = 4
+        Confermata = 5
+        InCoda = 6
+        InTransitoVersoSdi = 7
+        Esclusa = -1
+        DaInviare = 8
+        NondaInviare
         NonInviabile
-        Esclusa = 6
-        InCoda
-        InTransitoVersoSdi
-        Inviato
-        InviatoSdi
         InviatoTransitato
         InviatoConfermata
-        Confermata
         Verificato
         Scartata
-        Rifiutata
-        Anomalia
         InErrore
         ErroreIdentificativo
+        NonInviata = Nessuno
         DocumentoNonConsegnato = Nessuno
         DaFatturaInt = 22
         CONSERVATO
