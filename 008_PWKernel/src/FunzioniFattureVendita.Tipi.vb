@@ -194,8 +194,7 @@ Partial Public Class FunzioniFattureVendita
         ErroreIdentificativo
         NonInviata = Nessuno
         DocumentoNonConsegnato = Nessuno
-        DaFatturaInt = 22
-        CONSERVATO
+        CONSERVATO = 23
         CONSERVAZIONE_ERRORE
         CONSERVAZIONE_IN_ATTESA_DI_CONFERMA
         COMMESSA_ANNULLO_CONSERVAZIONE
@@ -211,6 +210,8 @@ Partial Public Class FunzioniFattureVendita
         NonGestita = Esclusa
         ' The e-invoicing mode of the invoice list offers no box to tick for an invoice without an e-invoice (VUOTO): one excluded from it.
         VUOTO = Esclusa
+        ' The sending queue's window offers its refresh and removal for an invoice still waiting there: a queued one.
+        DaFatturaInt = InCoda
     End Enum
 
     ' Values of the DATACOMPIVACOGE parameter: which date the VAT of the invoice takes in the ledger.

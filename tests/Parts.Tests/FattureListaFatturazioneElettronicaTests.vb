@@ -50,4 +50,24 @@ Public Class FattureListaFatturazioneElettronicaTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'") : Sql("DELETE FROM dt_fattele_queue")
         End Try
     End Sub
+
+    ' The queue window's delete on a queued invoice, with its question's Yes, takes it out of the queue and back to be sent.
+    <Fact>
+    Public Sub QueuedInvoiceIsTakenOutOfTheQueue()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2916", ""))
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true')")
+            Using C As New OdbcConnection(TestDb.ConnString)
+                C.Open()
+                Assert.True(New PWKernel.FunzioniFattureVendita(L).InserisciFattureInCodaInvio(C, Nothing, CStr(K), ""), Log())
+            End Using
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Lista(L), {"azione=codainvio&"}), L, True)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=eliminaincoda"}), L, True)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"confermato=true"}), L, True)
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fattele_queue WHERE KFATT=?", K)) = 0 AndAlso CInt(Sql("SELECT STATOFATTELETTRONICA FROM dt_fatven_head WHERE CHIAVE=?", K)) = PWKernel.FunzioniFattureVendita.StatoFatturazioneElettronica.DaInviare, Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'") : Sql("DELETE FROM dt_fattele_queue")
+        End Try
+    End Sub
 End Class
