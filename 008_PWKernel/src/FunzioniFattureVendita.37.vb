@@ -188,8 +188,8 @@ Partial Public Class FunzioniFattureVendita
             Sql += "WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = ?) AND (STATO IS NULL OR STATO = '') "
             If Utility.IsDate((DataDa & "").Trim) Then Sql += " AND DATAFATTURA >= " & DataDa
             If Utility.IsDate((DataA & "").Trim) Then Sql += " AND DATAFATTURA <= " & DataA
-            If (NumeroDa & "").Trim <> "" Then Sql &= " AND NUMEROFATTURA >= " & Utility.ValidateString((NumeroDa & "").Trim, TelnoVan.TelnoVan.MatchType.Sql)
-            If (NumeroA & "").Trim <> "" Then Sql &= " AND NUMEROFATTURA <= " & Utility.ValidateString((NumeroA & "").Trim, TelnoVan.TelnoVan.MatchType.Sql)
+            If (NumeroDa & "").Trim <> "" Then Sql &= " AND NUMEROFATTURA >= '" & Utility.ValidateString((NumeroDa & "").Trim, TelnoVan.TelnoVan.MatchType.Sql) & "'"
+            If (NumeroA & "").Trim <> "" Then Sql &= " AND NUMEROFATTURA <= '" & Utility.ValidateString((NumeroA & "").Trim, TelnoVan.TelnoVan.MatchType.Sql) & "'"
             If (Intestatario & "").Trim <> "" Then Sql &= " AND INTESTATARIO = '" & Utility.ValidateString((Intestatario & "").Trim, TelnoVan.TelnoVan.MatchType.Sql) & "'"
             ' Holders listed in an_enti_pfin with PAPR = 2 are always excluded, whatever the
             ' Intestatario filter.

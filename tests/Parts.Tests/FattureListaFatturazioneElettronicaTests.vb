@@ -70,4 +70,19 @@ Public Class FattureListaFatturazioneElettronicaTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'") : Sql("DELETE FROM dt_fattele_queue")
         End Try
     End Sub
+
+    ' The toolbar's zip window takes a range of invoice numbers: an invoice outside it is left out and the zip is offered.
+    <Fact>
+    Public Sub ZipTakesARangeOfNumbers()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2917", "")
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true')")
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Lista(L), {"azione=generazip&"}), L, True)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"confermato=true"}, New Dictionary(Of String, String) From {{"_CercaNumeroDa", "FTA/2918"}, {"_CercaNumeroA", "FTA/2919"}}), L, True)
+            Assert.True(Html.Contains("mime=zip"), Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
+        End Try
+    End Sub
 End Class
