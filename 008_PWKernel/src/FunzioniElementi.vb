@@ -175,7 +175,7 @@ Partial Public Class FunzioniElementi
     End Function
 
 
-    Public Function PrelevaAnagraficaElementi(ByVal Codice As String, Optional ByVal RecuperoIndirizzi As ModalitaRecuperoindirizzi = ModalitaRecuperoindirizzi.RecuperaTutti, Optional ByVal RecuperoContatti As Boolean = False, Optional ByVal RecuperoParametriFinanziari As Boolean = False, Optional ByVal RecuperoDichiarazioniEsenzione As Boolean = False, Optional ByVal RecuperoFlussi As Boolean = False, Optional ByVal RecuperaEsenzioniCONAI As Boolean = False) As AnagraficaElementi
+    Public Function PrelevaAnagraficaElementi(ByVal Codice As String, Optional ByVal RecuperoIndirizzi As ModalitaRecuperoindirizzi = ModalitaRecuperoindirizzi.RecuperaTutti, Optional ByVal RecuperoContatti As Boolean = False, Optional ByVal RecuperoParametriFinanziari As Boolean = True, Optional ByVal RecuperoDichiarazioniEsenzione As Boolean = False, Optional ByVal RecuperoFlussi As Boolean = False, Optional ByVal RecuperaEsenzioniCONAI As Boolean = False) As AnagraficaElementi
         Dim DBconnection As New Odbc.OdbcConnection
         Try
             DBconnection.ConnectionString = Login.DBAziendaString
@@ -193,7 +193,7 @@ Partial Public Class FunzioniElementi
         End Try
     End Function
 
-    Public Function PrelevaAnagraficaElementi(ByRef DBdata As Odbc.OdbcConnection, ByVal Codice As String, Optional ByVal RecuperoIndirizzi As ModalitaRecuperoindirizzi = ModalitaRecuperoindirizzi.RecuperaTutti, Optional ByVal RecuperoContatti As Boolean = False, Optional ByVal RecuperoParametriFinanziari As Boolean = False, Optional ByVal RecuperoDichiarazioniEsenzione As Boolean = False, Optional ByVal RecuperoFlussi As Boolean = False, Optional ByVal RecuperaEsenzioniCONAI As Boolean = False) As AnagraficaElementi
+    Public Function PrelevaAnagraficaElementi(ByRef DBdata As Odbc.OdbcConnection, ByVal Codice As String, Optional ByVal RecuperoIndirizzi As ModalitaRecuperoindirizzi = ModalitaRecuperoindirizzi.RecuperaTutti, Optional ByVal RecuperoContatti As Boolean = False, Optional ByVal RecuperoParametriFinanziari As Boolean = True, Optional ByVal RecuperoDichiarazioniEsenzione As Boolean = False, Optional ByVal RecuperoFlussi As Boolean = False, Optional ByVal RecuperaEsenzioniCONAI As Boolean = False) As AnagraficaElementi
         Try
             Return PrelevaAnagraficaElementi(DBdata, CType(Nothing, Odbc.OdbcTransaction), Codice, RecuperoIndirizzi, RecuperoContatti, RecuperoParametriFinanziari, RecuperoDichiarazioniEsenzione, RecuperoFlussi, RecuperaEsenzioniCONAI)
         Catch w As Exception
@@ -203,7 +203,7 @@ Partial Public Class FunzioniElementi
     End Function
 
 
-    Public Function PrelevaAnagraficaElementi(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal Codice As String, Optional ByVal RecuperoIndirizzi As ModalitaRecuperoindirizzi = ModalitaRecuperoindirizzi.RecuperaTutti, Optional ByVal RecuperoContatti As Boolean = False, Optional ByVal RecuperoParametriFinanziari As Boolean = False, Optional ByVal RecuperoDichiarazioniEsenzione As Boolean = False, Optional ByVal RecuperoFlussi As Boolean = False, Optional ByVal RecuperaEsenzioniCONAI As Boolean = False) As AnagraficaElementi
+    Public Function PrelevaAnagraficaElementi(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal Codice As String, Optional ByVal RecuperoIndirizzi As ModalitaRecuperoindirizzi = ModalitaRecuperoindirizzi.RecuperaTutti, Optional ByVal RecuperoContatti As Boolean = False, Optional ByVal RecuperoParametriFinanziari As Boolean = True, Optional ByVal RecuperoDichiarazioniEsenzione As Boolean = False, Optional ByVal RecuperoFlussi As Boolean = False, Optional ByVal RecuperaEsenzioniCONAI As Boolean = False) As AnagraficaElementi
         Try
             Dim Temp As New AnagraficaElementi
             Dim StrS1 As String
