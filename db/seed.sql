@@ -207,3 +207,17 @@ INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIO, STOCCAGGIODEF, 
 INSERT INTO pw_pa_conf (NOMETABELLA, CAMPO, TIPO, LUNGHEZZA, LISTAVALORI, CONDIZIONI, ORDINE, OPZIONI, DITTA)
   SELECT 'an_prod_pa', C.CAMPO, 'd', '18', '', '', C.ORDINE, '', '01' FROM (SELECT 'CARTON_NETTO' AS CAMPO, 3 AS ORDINE UNION ALL SELECT 'CARTON_L', 4 UNION ALL SELECT 'CARTON_W', 5 UNION ALL SELECT 'CARTON_H', 6) C
   WHERE NOT EXISTS (SELECT 1 FROM pw_pa_conf P WHERE P.NOMETABELLA = 'an_prod_pa' AND P.CAMPO = C.CAMPO);
+-- the company's default storage phase, which a production order's cycle ends with (an_prz_fasi STOCCAGGIODEF, FunzioniAnagrafiche)
+INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIODEF, DITTA) VALUES ('STOCCAGGIO', 'Stoccaggio', 1, '01');
+-- the e-invoice transmission document types (SDI TipoDocumento) by flow: 1 e-invoice, 2 simplified e-invoice, 4 the e-invoiced integrations
+-- that replaced the foreign-transactions return; the sales causali offered for e-invoicing and the e-invoice windows read them by flow
+INSERT IGNORE INTO an_tipodoc_trasm (CODICE, DESCRIZIONE, FLUSSO) VALUES ('TD01', 'Fattura', 1), ('TD02', 'Acconto/anticipo su fattura', 1),
+  ('TD03', 'Acconto/anticipo su parcella', 1), ('TD04', 'Nota di credito', 1), ('TD05', 'Nota di debito', 1), ('TD06', 'Parcella', 1),
+  ('TD07', 'Fattura semplificata', 2), ('TD08', 'Nota di credito semplificata', 2), ('TD09', 'Nota di debito semplificata', 2),
+  ('TD16', 'Integrazione fattura reverse charge interno', 4), ('TD17', 'Integrazione/autofattura per acquisto servizi dall''estero', 4),
+  ('TD18', 'Integrazione per acquisto di beni intracomunitari', 4), ('TD19', 'Integrazione/autofattura per acquisto di beni ex art. 17 c.2 DPR 633/72', 4),
+  ('TD20', 'Autofattura per regolarizzazione e integrazione delle fatture', 1), ('TD21', 'Autofattura per splafonamento', 1),
+  ('TD22', 'Estrazione beni da Deposito IVA', 1), ('TD23', 'Estrazione beni da Deposito IVA con versamento dell''IVA', 1),
+  ('TD24', 'Fattura differita di cui all''art. 21, comma 4, lett. a)', 1), ('TD25', 'Fattura differita di cui all''art. 21, comma 4, terzo periodo lett. b)', 1),
+  ('TD26', 'Cessione di beni ammortizzabili e per passaggi interni', 1), ('TD27', 'Fattura per autoconsumo o per cessioni gratuite senza rivalsa', 1),
+  ('TD28', 'Acquisti da San Marino con IVA (fattura cartacea)', 4);

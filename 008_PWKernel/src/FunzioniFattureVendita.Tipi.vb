@@ -171,35 +171,35 @@ Partial Public Class FunzioniFattureVendita
         Si = Raggruppa
     End Enum
 
+    ' The stored numbers the invoice list's icons and the sent-invoice filters of the deletion and the archiving name:
+    ' 0 not sent, 1 sent, 2 sent to SDI, 3 anomaly, 4 refused, 5 confirmed, 6 queued, 7 in transit to SDI, -1 excluded.
     Public Enum StatoFatturazioneElettronica
         Nessuno = 0
-        DaInviare
-        NonInviata = Nessuno
-        NondaInviare = 3
+        Inviato = 1
+        InviatoSdi = 2
+        Anomalia = 3
+        Rifiutata = 4
+        Confermata = 5
+        InCoda = 6
+        InTransitoVersoSdi = 7
+        Esclusa = -1
+        DaInviare = 8
+        NondaInviare
         NonInviabile
-        Esclusa = 6
-        InCoda
-        InTransitoVersoSdi
-        Inviato
-        InviatoSdi
         InviatoTransitato
         InviatoConfermata
-        Confermata
         Verificato
         Scartata
-        Rifiutata
-        Anomalia
         InErrore
         ErroreIdentificativo
+        NonInviata = Nessuno
         DocumentoNonConsegnato = Nessuno
-        DaFatturaInt = 22
-        CONSERVATO
+        CONSERVATO = 23
         CONSERVAZIONE_ERRORE
         CONSERVAZIONE_IN_ATTESA_DI_CONFERMA
         COMMESSA_ANNULLO_CONSERVAZIONE
         Nessuna = Nessuno
         NonDefinita = Nessuno
-        VUOTO = Nessuno
         Non_Inviata = NonInviata
         Rifiutato = Rifiutata
         null = Nessuno
@@ -208,6 +208,10 @@ Partial Public Class FunzioniFattureVendita
         ' Esclusa takes it (no XML, the grey icon, the search's filter); the card offers it inclusion as NonGestita.
         AnnullamentoDocumento = Esclusa
         NonGestita = Esclusa
+        ' The e-invoicing mode of the invoice list offers no box to tick for an invoice without an e-invoice (VUOTO): one excluded from it.
+        VUOTO = Esclusa
+        ' The sending queue's window offers its refresh and removal for an invoice still waiting there: a queued one.
+        DaFatturaInt = InCoda
     End Enum
 
     ' Values of the DATACOMPIVACOGE parameter: which date the VAT of the invoice takes in the ledger.
@@ -262,7 +266,7 @@ Partial Public Class FunzioniFattureVendita
         Singola = FunzioniElementi.FattCentralizzata.Singola
     End Enum
 
-    ' One entry of the electronic-invoice sending queue (dt_fattele_coda).
+    ' One entry of the electronic-invoice sending queue (dt_fattele_queue).
     Public Structure FattElettronicaInCoda
         Public ChiaveFatt As Integer
         Public Sent As Boolean
