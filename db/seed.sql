@@ -206,3 +206,19 @@ INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIODEF, DITTA) VALUE
 INSERT INTO pw_pa_conf (NOMETABELLA, CAMPO, TIPO, LUNGHEZZA, LISTAVALORI, CONDIZIONI, ORDINE, OPZIONI, DITTA)
   SELECT 'an_prod_pa', C.CAMPO, 'd', '18', '', '', C.ORDINE, '', '01' FROM (SELECT 'CARTON_NETTO' AS CAMPO, 3 AS ORDINE UNION ALL SELECT 'CARTON_L', 4 UNION ALL SELECT 'CARTON_W', 5 UNION ALL SELECT 'CARTON_H', 6) C
   WHERE NOT EXISTS (SELECT 1 FROM pw_pa_conf P WHERE P.NOMETABELLA = 'an_prod_pa' AND P.CAMPO = C.CAMPO);
+-- production orders' transit warehouse (MAGAZZINOTRANSITOPRODUZIONE), through which the bill of materials' pick and the phase deposits
+-- move the components, and the default causali (an_causalimaga_default) of what they move: the pick's out of transit (29) and into the
+-- component's warehouse (32), the bill of materials' transfer out of production (31), the phase deposits' restore from production (65)
+-- and their deposit from production (18, into the phase's warehouse, taking the pieces out of process)
+INSERT INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) SELECT 'TRANSITO', 'Transito produzione', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_magazzini WHERE CODICE = 'TRANSITO');
+INSERT IGNORE INTO an_aziende_param (DITTA, CODICE, VALORE) VALUES ('01', 'MAGAZZINOTRANSITOPRODUZIONE', 'TRANSITO');
+INSERT IGNORE INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, AGGMOVIMENTIDISPONIBILI, DITTA) VALUES ('PRELPROD', 'Prelievo per produzione', '-', '-', '-', '01'),
+  ('CARPROD', 'Carico per produzione', '+', '+', '+', '01'), ('TRASFPROD', 'Scarico per trasferimento produzione', '-', '-', '-', '01'), ('RECPROD', 'Recupero da versamento produzione', '+', '+', '+', '01');
+INSERT IGNORE INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, AGGMOVIMENTIDISPONIBILI, AGGQUANTITAINLAVORAZIONE, DITTA) VALUES ('VERSPROD', 'Versamento da produzione', '+', '+', '+', '-', '01');
+INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (29, 'PRELPROD', '01'), (32, 'CARPROD', '01'), (31, 'TRASFPROD', '01'), (65, 'RECPROD', '01'), (18, 'VERSPROD', '01');
+-- the movement list of a production order's pick (GestioneMagazzino CONFLISTPRELORDPROD): from the main warehouse into the transit
+-- warehouse, numbered by the lists' counter (LISTEMAGAZZINO), described by the order's number
+INSERT IGNORE INTO dt_maga_list_preset (CODICE, DESCRIZIONE, MAGAZZINOORIGINE, MAGAZZINODESTINAZIONE, TIPOLISTA, DESCRIZIONELISTA, DITTA)
+  VALUES ('PRELORDPROD', 'Prelievo per ordine di produzione', 'SEDE', 'TRANSITO', 6, 'Prelievo ordine di produzione %NUMERO%', '01');
+INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE) SELECT '01', '', '', 'GestioneMagazzino', '', 'CONFLISTPRELORDPROD', 'PRELORDPROD'
+  FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_accessi_fun WHERE PROGRAMMA = 'GestioneMagazzino' AND FUNZIONE = 'CONFLISTPRELORDPROD');

@@ -39,11 +39,10 @@ Public Class Ordini006SweepTests
 
     ' The card's bill of materials in edit mode: its picking-for-production button opens the window, which proposes the component's
     ' need (coefficient 2 on 100 pieces); its Conferma books the component into its warehouse and out of the transit warehouse (the
-    ' company's default causali for behaviours 29 and 32 are configuration).
+    ' seed's default causali for behaviours 29 and 32).
     <Fact>
     Public Sub ProductionPickingWindowBooksTheComponent()
         Dim Base As New OrdiniSchedaModificaTests
-        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (32, 'TSTCR', '01')")
         Try
             Dim Da = Function(Tipo As Type, Nome As String, Valori As Object()) Tipo.GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
             Dim K = CInt(Da(GetType(OrdiniVersamentiTests), "Ordine", {"990098"}))
@@ -51,9 +50,9 @@ Public Class Ordini006SweepTests
             Dim Html = CStr(Da(GetType(OrdiniSchedaModificaTests), "Scheda", {Da(GetType(OrdiniSchedaModificaTests), "TabInModifica", {K, "distinta"})}))
             Dim Finestra = CStr(Da(GetType(OrdiniSchedaModificaTests), "Operazioni", {Clic(Html, {"azione=prelievoperproduzione&"})}))
             Html = CStr(Da(GetType(OrdiniSchedaModificaTests), "Operazioni", {Clic(Finestra, "ButtonConferma")}))
-            Assert.True(CDec(Sql("SELECT COALESCE(SUM(QUANTITA), 0) FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1' AND MAGAZZINO='MAGTR' AND CHIAVEORDINE=?", K)) = 200D, Finestra & Html & Log())
+            Assert.True(CDec(Sql("SELECT COALESCE(SUM(QUANTITA), 0) FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1' AND MAGAZZINO='TRANSITO' AND CHIAVEORDINE=?", K)) = 200D, Finestra & Html & Log())
         Finally
-            Sql("DELETE FROM an_causalimaga_default WHERE CODICE=32") : Base.Dispose()
+            Base.Dispose()
         End Try
     End Sub
 
@@ -63,9 +62,8 @@ Public Class Ordini006SweepTests
     <Fact>
     Public Sub ProductionPickingBooksTheTracedLot()
         Dim Base As New OrdiniSchedaModificaTests
-        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (32, 'TSTCR', '01')")
         Sql("INSERT INTO an_prod_coqu (CHIAVE, CODICEPRODOTTO, GESTISCITRACCIABILITA, DITTA) VALUES (99006, 'CMP-OJ1', 1, '01')")
-        Sql("INSERT INTO dt_lotti_giac (TIPOLOTTO, LOTTOINTERNO, LOTTOESTERNO, CODICEPRODOTTO, MAGAZZINO, QUANTITADISPONIBILE, DITTA) VALUES ('A', 'LI006', 'LOTTO-SW006', 'CMP-OJ1', 'MAGTR', 150, '01')")
+        Sql("INSERT INTO dt_lotti_giac (TIPOLOTTO, LOTTOINTERNO, LOTTOESTERNO, CODICEPRODOTTO, MAGAZZINO, QUANTITADISPONIBILE, DITTA) VALUES ('A', 'LI006', 'LOTTO-SW006', 'CMP-OJ1', 'TRANSITO', 150, '01')")
         Try
             Dim Da = Function(Tipo As Type, Nome As String, Valori As Object()) Tipo.GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
             Dim K = CInt(Da(GetType(OrdiniVersamentiTests), "Ordine", {"990099"}))
@@ -79,7 +77,7 @@ Public Class Ordini006SweepTests
             Assert.True(Sequenza.Contains("&origine=&") AndAlso Not Sequenza.Contains("encodeURIComponent"), Sequenza & Html)
         Finally
             Sql("DELETE FROM dt_lotti_prel WHERE CHIAVEDESTINAZIONE IN (SELECT CHIAVE FROM dt_ordprz_dis WHERE CODICEPRODOTTO='CMP-OJ1')") : Sql("DELETE FROM dt_lotti_giac WHERE LOTTOINTERNO='LI006'") : Sql("DELETE FROM an_prod_coqu WHERE CHIAVE=99006")
-            Sql("DELETE FROM an_causalimaga_default WHERE CODICE=32") : Base.Dispose()
+            Base.Dispose()
         End Try
     End Sub
 End Class

@@ -72,24 +72,22 @@ Public Class OrdiniSchedaModificaTests
     End Sub
 
     ' The bill of materials' "Preleva componenti per produzione" opens its window on the order's quantity; its Conferma picks
-    ' the component's quantity for it through the production transit warehouse (the default causali of the pick's behaviours,
-    ' 29 read by the window, 32 and 29 written by the pick, are configuration).
+    ' the component's quantity for it through the production transit warehouse (the seed's, with the default causali of the pick's
+    ' behaviours, 29 read by the window, 32 and 29 written by the pick).
     <Fact>
     Public Sub PickingWindowOpensOnTheOrdersQuantityAndPicks()
-        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (32, 'TSTCR', '01')")
         Dim K = CInt(Versamenti("Ordine", "990065"))
         Versamenti("Componente", K)
         Dim Finestra = Operazioni(Clic(Scheda(TabInModifica(K, "distinta")), {"azione=prelievoperproduzione&"}))
         Assert.True(Regex.IsMatch(Finestra, "value=""100"" name=""\w+\$TextPrelievoPer"""), Finestra & Log())
         Dim Html = Operazioni(Clic(Finestra, {"azione=prelievoperproduzione&", "confermato=true"}))
-        Assert.True(CDec(Sql("SELECT COALESCE(SUM(QUANTITA), 0) FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1' AND MAGAZZINO='MAGTR' AND CAUSALE='TSTPR' AND CHIAVEORDINE=?", K)) = 200D, Finestra & Html & Log())
+        Assert.True(CDec(Sql("SELECT COALESCE(SUM(QUANTITA), 0) FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1' AND MAGAZZINO='TRANSITO' AND CAUSALE='PRELPROD' AND CHIAVEORDINE=?", K)) = 200D, Finestra & Html & Log())
     End Sub
 
-    ' The deposit causale takes the pieces out of process (AGGQUANTITAINLAVORAZIONE -); with corrections enabled a declared
+    ' The seed's deposit causale takes the pieces out of process (AGGQUANTITAINLAVORAZIONE -); with corrections enabled a declared
     ' recording's menu offers its deposits window, whose delete button removes the deposit and puts them back in process.
     <Fact>
     Public Sub DeletedDepositPutsThePiecesBackInProcess()
-        Sql("UPDATE an_causalimaga SET AGGQUANTITAINLAVORAZIONE='-' WHERE CODICE='TSTVP'")
         Try
             Dim KR = OrdineRilevato("990064"), K = KR(0), R = KR(1)
             Dim Dettagli = TabInModifica(K, "dettagli"), InLavorazione = CDec(Versamenti("Giacenza", "QUANTITAINLAVORAZIONE"))

@@ -15,15 +15,13 @@ Public Class OrdiniTests
         Sql("INSERT INTO an_prod_app (CODICEPRODOTTO, TIPOAPPROVIGIONAMENTO, LINEAPRODUZIONE, PREDEFINITO, DITTA) VALUES ('PRD-OP1', 'P', 'LTST', 'true', '01')")
         Sql("INSERT IGNORE INTO an_prz_impianti (CODICE, DESCRIZIONE, DITTA) VALUES ('PRESSA1', 'Pressa prova', '01')")
         Sql("INSERT IGNORE INTO an_prz_fasi (CODICE, DESCRIZIONE, SOGGETTARILEVAZIONE, DITTA) VALUES ('FTST', 'Stampaggio prova', 'true', '01')")
-        Sql("INSERT IGNORE INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, AGGMOVIMENTIDISPONIBILI, DITTA) VALUES ('TSTVP', 'Versamento prova', '+', '+', '+', '01')")
-        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (18, 'TSTVP', '01')")
         Sql("INSERT IGNORE INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) VALUES ('MAGT1', 'Magazzino prova', '01')")
         Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneOrdiniProduzione', 'LINEEAUTORIZZATETUTTE', 'true')")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Sql("DELETE FROM an_prz_linee WHERE CODICE='LTST'") : Sql("DELETE FROM an_prod WHERE CODICE='PRD-OP1'") : Sql("DELETE FROM an_prod_app WHERE CODICEPRODOTTO='PRD-OP1'") : Sql("DELETE FROM an_prz_impianti WHERE CODICE='PRESSA1'") : Sql("DELETE FROM an_prz_fasi WHERE CODICE='FTST'")
-        Sql("DELETE FROM an_causalimaga WHERE CODICE='TSTVP'") : Sql("DELETE FROM an_causalimaga_default WHERE CAUSALE='TSTVP'") : Sql("DELETE FROM an_magazzini WHERE CODICE='MAGT1'")
+        Sql("DELETE FROM an_magazzini WHERE CODICE='MAGT1'")
         Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE='LINEEAUTORIZZATETUTTE'")
         Sql("DELETE FROM dt_maga_mov WHERE PRODOTTO='PRD-OP1'") : Sql("DELETE FROM dt_maga_gia WHERE PRODOTTO='PRD-OP1'")
     End Sub

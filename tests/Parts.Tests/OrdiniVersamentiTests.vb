@@ -7,10 +7,10 @@ Public Class OrdiniVersamentiTests
     Private ReadOnly Base As New OrdiniJobsTests
     Private ReadOnly Inizio As Date = Now.AddSeconds(-1)
 
-    ' The causali of the transfer out of production (behaviour 31, read by the BOM tab) and of the draw from a job
-    ' (15, read when a deposit is deleted) are configuration; the causali are OrdiniJobsTests' own.
+    ' The causale of the draw from a job (15, read when a deposit is deleted) is configuration, OrdiniJobsTests' own; the transit
+    ' warehouse of production and the other causali are the seed's.
     Sub New()
-        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (31, 'TSTPR', '01'), (15, 'TSTPR', '01')")
+        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (15, 'TSTPR', '01')")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -56,9 +56,9 @@ Public Class OrdiniVersamentiTests
         Return CDec(Sql("SELECT COALESCE(SUM(" & Colonna & "), 0) FROM dt_maga_gia WHERE PRODOTTO='PRD-OP1' AND MAGAZZINO='MAGT1'"))
     End Function
 
+    ' The login, whose company parameters name the seed's transit warehouse of production.
     Private Shared Function Transito() As StrutturaLogin
-        Dim L = Login() : L.ParametriAziendali("MAGAZZINOTRANSITOPRODUZIONE") = "MAGTR"
-        Return L
+        Return Login()
     End Function
 
     Private Shared Function Componente(K As Integer) As Integer
@@ -97,7 +97,7 @@ Public Class OrdiniVersamentiTests
         Dim Html = Schermo(Ordini, Op & "gestioneprelievocomponente&chiavecomponente=" & D, L)
         Assert.True(Html.Contains("inserisciprelievocomponente"), Right(Html, 600) & Log())
         Html = Schermo(Ordini, Op & "inserisciprelievocomponente&chiavecomponente=" & D & "&magazzinoorigine=MAGT1&quantita=10", L)
-        Assert.True(CStr(Sql("SELECT GROUP_CONCAT(TIPOORDINE) FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1' AND MAGAZZINO='MAGTR' AND CAUSALE='TSTCR'")) = "P", Right(Html, 600) & Log())
+        Assert.True(CStr(Sql("SELECT GROUP_CONCAT(TIPOORDINE) FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1' AND MAGAZZINO='TRANSITO' AND CAUSALE='TSTCR'")) = "P", Right(Html, 600) & Log())
     End Sub
 
     ' The card's button opens the declaration window: a BOM component of a family left out of the production checks
@@ -116,7 +116,7 @@ Public Class OrdiniVersamentiTests
     ' phase records 105 with one defect of 5 and declares 100 and the 5 as scrap into MAGT1, out of the pieces in process.
     <Fact>
     Public Sub OneDefectDeclarationKeepsItsScrapAndClosesTheOrder()
-        Sql("UPDATE an_prz_fasi SET STOCCAGGIO=1 WHERE CODICE='FSTK'") : Sql("UPDATE an_causalimaga SET AGGQUANTITAINLAVORAZIONE='-' WHERE CODICE='TSTVP'")
+        Sql("UPDATE an_prz_fasi SET STOCCAGGIO=1 WHERE CODICE='FSTK'")
         Dim K = Ordine("990025"), Oggi = Today.ToString("yyyyMMdd")
         Schermo(Ordini, Op & "modificafaseproduzione&confermato=true&chiaveordine=" & K & "&chiavefase=" & Fase(K, "FSTK") & "&codicefase=FSTK&quantita=100&datainizio=" & Oggi & "&datafine=" & Oggi & "&sequenza=20&impiantoprevisto=PRESSA1&soggettarilevazione=false&operazioneesterna=false&magazzinoprelievo=&magazzinoversamento=MAGT1&istruzioni=")
         Schermo(Ordini, Op & "aggiungifaseproduzione&confermato=true&chiaveordine=" & K & "&codicefase=FTST&quantita=100&datainizio=" & Oggi & "&datafine=" & Oggi & "&sequenza=10&impiantoprevisto=PRESSA1&soggettarilevazione=true&operazioneesterna=false&magazzinoprelievo=&magazzinoversamento=")

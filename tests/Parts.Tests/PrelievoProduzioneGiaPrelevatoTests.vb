@@ -1,12 +1,11 @@
-' 006 production picking window on a company configured only with the default causali its pick writes (behaviour 29 from
-' OrdiniJobsTests, 32 here, both removed by it): its Conferma picks the component's 200 pieces out of the transit warehouse
+' 006 production picking window on the seed's transit warehouse and default causali of its pick (behaviours 29 and 32):
+' its Conferma picks the component's 200 pieces out of the transit warehouse
 ' for the order; the window opened again draws the component with them, and its already-picked sum (transit movements of
 ' the causale of behaviour 29 on the production order) reads them.
 Public Class PrelievoProduzioneGiaPrelevatoTests
     <Fact>
     Public Sub ReopenedPickingWindowCountsThePick()
         Using New OrdiniSchedaModificaTests
-            Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (32, 'TSTCR', '01')")
             Dim Da = Function(Tipo As Type, Nome As String, Valori As Object()) Tipo.GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
             Dim Operazioni = Function(Query As String) CStr(Da(GetType(OrdiniSchedaModificaTests), "Operazioni", {Query}))
             Dim K = CInt(Da(GetType(OrdiniVersamentiTests), "Ordine", {"990094"}))
@@ -16,7 +15,7 @@ Public Class PrelievoProduzioneGiaPrelevatoTests
             Dim Html = Operazioni(Clic(Apri(), {"azione=prelievoperproduzione&", "confermato=true"}))
             Dim Finestra = Apri()
             Assert.True(Regex.IsMatch(Regex.Match(Finestra, "CMP-OJ1 - Vite prova</td>.*?</tr>", RegexOptions.Singleline).Value, ">200[.,]00<"), Finestra & Html & Log())
-            Assert.Equal(200D, CDec(Sql("SELECT COALESCE(SUM(QUANTITA), 0) FROM dt_maga_mov WHERE MAGAZZINO='MAGTR' AND CAUSALE='TSTPR' AND TIPOORDINE='P' AND CHIAVEORDINE=?", K)))
+            Assert.Equal(200D, CDec(Sql("SELECT COALESCE(SUM(QUANTITA), 0) FROM dt_maga_mov WHERE MAGAZZINO='TRANSITO' AND CAUSALE='PRELPROD' AND TIPOORDINE='P' AND CHIAVEORDINE=?", K)))
         End Using
     End Sub
 End Class

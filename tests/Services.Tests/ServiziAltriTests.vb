@@ -68,9 +68,7 @@ Public Class ServiziAltriTests
         Sql("INSERT INTO an_prz_linee (CODICE, DESCRIZIONE, DITTA) VALUES ('TSAOL', 'Linea motori', '01')")
         Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('TSAOP', 'Motore', 'PZ', '01', NOW())")
         Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) VALUES ('TSAMG', 'Magazzino produzione', '01')")
-        ' the reason of production deposits (behaviour 18) is configuration
-        Sql("INSERT INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, DITTA) VALUES ('TSAVP', 'Versamento da produzione', '+', '01')")
-        Sql("INSERT INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (18, 'TSAVP', '01')")
+        ' the reason of production deposits (behaviour 18) is the seed's
         Sql("INSERT INTO dt_ordprz (NUMEROORDINE, ANNO, CODICEPRODOTTO, DESCPROD, MAGAZZINO, UM, QUANTITA, LINEAPRODUZIONE, STATOORDINE, DATAORDINE, DATACREAZIONE, DITTA) VALUES ('TSAO1', 2026, 'TSAOP', 'Motore', 'TSAMG', 'PZ', 10, 'TSAOL', 'L', 20261214, NOW(), '01')")
         Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordprz WHERE NUMEROORDINE = 'TSAO1'"))
         Sql("INSERT INTO dt_ordprz_fasi (CHIAVEORDINE, CODICEFASE, CODICEPRODOTTO, UM, QUANTITA, QUANTITAPRODOTTA, LINEAPRODUZIONE, CENTRODILAVOROPREVISTO, SEQUENZA, STATOFASE, ISTRUZIONI, MAGAZZINOVERSAMENTO, DITTA) VALUES (?, 'TSAOF', 'TSAOP', 'PZ', 10, 3, 'TSAOL', 'TSAOI', 10, 'I', 'PRG:11;OK:12;KO:13', 'TSAMG', '01')", K)
@@ -81,7 +79,7 @@ Public Class ServiziAltriTests
             Assert.Equal("false", JsonValue(S.Body, "error"))
             Dim R = Send("POST", "ProductionOrder.svc/EndDetection", "{""OrderKey"":" & K & ",""ProductionPhase"":""TSAOF"",""SerialNumber"":""TSASN1"",""DetectionKey"":" & JsonValue(S.Body, "result") & ",""DiscardProduct"":false,""DiscardNote"":""""}", H)
             Assert.Equal("true", JsonValue(R.Body, "result"))
-            Assert.Equal(1D, CDec(Sql("SELECT QUANTITA FROM dt_maga_mov WHERE CHIAVEORDINE = ? AND PRODOTTO = 'TSAOP' AND CAUSALE = 'TSAVP' AND MAGAZZINO = 'TSAMG'", K)))
+            Assert.Equal(1D, CDec(Sql("SELECT QUANTITA FROM dt_maga_mov WHERE CHIAVEORDINE = ? AND PRODOTTO = 'TSAOP' AND CAUSALE = 'VERSPROD' AND MAGAZZINO = 'TSAMG'", K)))
         Finally
             Sql("DELETE FROM dt_maga_mov WHERE PRODOTTO = 'TSAOP'")
             Sql("DELETE FROM dt_ordprz_vers WHERE CHIAVEORDINE = ?", K)
@@ -90,8 +88,6 @@ Public Class ServiziAltriTests
             Sql("DELETE FROM dt_ordprz_prog WHERE CHIAVEORDINE = ?", K)
             Sql("DELETE FROM dt_ordprz_fasi WHERE CHIAVEORDINE = ?", K)
             Sql("DELETE FROM dt_ordprz WHERE CHIAVE = ?", K)
-            Sql("DELETE FROM an_causalimaga_default WHERE CAUSALE = 'TSAVP'")
-            Sql("DELETE FROM an_causalimaga WHERE CODICE = 'TSAVP'")
             Sql("DELETE FROM an_prod WHERE CODICE = 'TSAOP'")
             Sql("DELETE FROM an_magazzini WHERE CODICE = 'TSAMG'")
             Sql("DELETE FROM an_prz_linee WHERE CODICE = 'TSAOL'")

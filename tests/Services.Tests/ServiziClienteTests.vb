@@ -89,8 +89,6 @@ Public Class ServiziClienteTests
         Sql("INSERT INTO an_prz_linee (CODICE, DESCRIZIONE, DITTA) VALUES ('TSCLL', 'Linea pompe', '01')")
         Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('TSCLP', 'Pompa', 'PZ', '01', NOW())")
         Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) VALUES ('TSCLM', 'Magazzino prodotti finiti', '01')")
-        Sql("INSERT INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, DITTA) VALUES ('TSCLV', 'Versamento da produzione', '+', '01')")
-        Sql("INSERT INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (18, 'TSCLV', '01')")
         Sql("INSERT INTO dt_ordprz (NUMEROORDINE, ANNO, CODICEPRODOTTO, DESCPROD, MAGAZZINO, UM, QUANTITA, LINEAPRODUZIONE, STATOORDINE, DATAORDINE, DATACREAZIONE, DITTA) VALUES ('TSCLO1', 2026, 'TSCLP', 'Pompa', 'TSCLM', 'PZ', 10, 'TSCLL', 'L', 20261214, NOW(), '01')")
         Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordprz WHERE NUMEROORDINE = 'TSCLO1'"))
         ' the last phase deposits into the finished goods warehouse
@@ -114,8 +112,6 @@ Public Class ServiziClienteTests
             Sql("DELETE FROM dt_ordprz_prog WHERE CHIAVEORDINE = ?", K)
             Sql("DELETE FROM dt_ordprz_fasi WHERE CHIAVEORDINE = ?", K)
             Sql("DELETE FROM dt_ordprz WHERE CHIAVE = ?", K)
-            Sql("DELETE FROM an_causalimaga_default WHERE CAUSALE = 'TSCLV'")
-            Sql("DELETE FROM an_causalimaga WHERE CODICE = 'TSCLV'")
             Sql("DELETE FROM an_prod WHERE CODICE = 'TSCLP'")
             Sql("DELETE FROM an_magazzini WHERE CODICE = 'TSCLM'")
             Sql("DELETE FROM an_prz_linee WHERE CODICE = 'TSCLL'")
