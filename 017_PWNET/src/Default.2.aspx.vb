@@ -119,9 +119,14 @@ Partial Public Class PWNETHomePage
                 Dim scriptAggiornaHeaderBrowser As New Web.UI.HtmlControls.HtmlGenericControl("script")
                 scriptAggiornaHeaderBrowser.ID = "ScriptAggiornamentoHeader"
 
+                ' The start application that the login sends (pwazione=caricaapplicazioni) opens in
+                ' the first tab; DESKTOP, the start of every other user, is the desktop.
+                Dim AppAvvio As String = If(Request("pwazione") & "" = "caricaapplicazioni" AndAlso (Request("app") & "").ToUpper <> "DESKTOP", Request("app") & "", "")
+                Dim PaginaAvvio As Integer
+                If Not Integer.TryParse(Request("page") & "", PaginaAvvio) Then PaginaAvvio = 1
                 ' This must run before the header script, because that script starts from the
-                ' "desktop" tab created here.
-                InizializzaSessioni()
+                ' first tab created here.
+                InizializzaSessioni(If(AppAvvio = "", "desktop", AppAvvio), PaginaAvvio)
 
                 scriptAggiornaHeaderBrowser.InnerHtml = "AggiornamentoHeader('inizializzatab','','','','','','" & Session("PWLOGIN").Azienda & "','" & Session("PWLOGIN").Gruppo & "');"
 
@@ -149,7 +154,7 @@ Partial Public Class PWNETHomePage
                     ' hidden and have no page.
                     If x = 0 Then
                         Dim idLogin As String = "idlogin=" & Session("PWLOGIN").IDLogin
-                        Browser.Attributes.Add("src", "default.aspx?" & idLogin)
+                        Browser.Attributes.Add("src", "default.aspx?" & idLogin & If(AppAvvio = "", "", "&app=" & HttpUtility.UrlEncode(AppAvvio) & "&page=" & PaginaAvvio))
                     Else
                         Browser.Style.Add("display", "none")
                     End If
@@ -177,14 +182,14 @@ Partial Public Class PWNETHomePage
     End Sub
 
 
-    Private Sub InizializzaSessioni()
+    Private Sub InizializzaSessioni(ByVal App As String, ByVal Pagina As Integer)
         Try
             Dim FunzioniPegasoWeb As New PWKernel.FunzioniPegasoWeb(Session("PWLOGIN"))
-            Dim Pagina As New TelnoVan.TelnoVan.ApplicationPageConfiguration
-            Dim indiceHistory As Integer = FunzioniPegasoWeb.ceaNuovaTabSessionePW("desktop", 1, TelnoVan.TelnoVan.AppType.Browser, Pagina)
+            Dim Configurazione As New TelnoVan.TelnoVan.ApplicationPageConfiguration
+            Dim indiceHistory As Integer = FunzioniPegasoWeb.ceaNuovaTabSessionePW(App, Pagina, TelnoVan.TelnoVan.AppType.Browser, Configurazione)
             ' A negative index means the tab could not be created. The exception only carries a
             ' code for the log, and the page keeps rendering.
-            If indiceHistory < 0 Then Throw New Exception("er_ceaNuovaTabSessionePW_desktop")
+            If indiceHistory < 0 Then Throw New Exception("er_ceaNuovaTabSessionePW_" & App)
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
         End Try
