@@ -200,7 +200,7 @@ Partial Public Class OperazioniFatture
                     ' The cell text carries markup, so request and lookup values are encoded,
                     ' while the "<br/>" separators and the Language labels are appended as they
                     ' are.
-                    CellTipoStato.Text &= Server.HtmlEncode(Request("elemento") & " - " & Utility.GetCodeValue(DBData, "an_enti", Request("elemento")))
+                    CellTipoStato.Text &= Server.HtmlEncode(Request("elemento") & " - " & Utility.GetCodeValue(DBData, "an_enti", Request("elemento"), "CODICE", "RAGIONE"))
 
                     Dim AnagraficaElemento As FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(DBData, Request("elemento"))
                     ' An empty Codice means no member record was read. The throw skips the Url
@@ -218,7 +218,7 @@ Partial Public Class OperazioniFatture
                     Else
                         CellTipoStato.Text &= "clientefatturazione: "
                     End If
-                    CellTipoStato.Text &= Server.HtmlEncode(AnagraficaElemento.ClienteFatturazione & " - " & Utility.GetCodeValue(DBData, "an_enti", AnagraficaElemento.ClienteFatturazione))
+                    CellTipoStato.Text &= Server.HtmlEncode(AnagraficaElemento.ClienteFatturazione & " - " & Utility.GetCodeValue(DBData, "an_enti", AnagraficaElemento.ClienteFatturazione, "CODICE", "RAGIONE"))
 
                     Dim ParametriFinanziari As FunzioniElementi.ParametriFinanziari = FunzioniElementi.PrelevaAnagraficaParametriFinanziariDaElemento(DBData, AnagraficaElemento.ClienteFatturazione)
                     ' The flag is overwritten only when financial parameters were found (Codice

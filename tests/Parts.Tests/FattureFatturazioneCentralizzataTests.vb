@@ -19,7 +19,7 @@ Public Class FattureFatturazioneCentralizzataTests
             Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=fatturazionecentralizzata&"}), L, True)
             Dim Date_ As New Dictionary(Of String, String) From {{"_SelDataDa_Anno", "2024"}, {"_SelDataDa_Mese", "03"}, {"_SelDataDa_Giorno", "01"}, {"_SelDataA_Anno", "2024"}, {"_SelDataA_Mese", "03"}, {"_SelDataA_Giorno", "31"}, {"_RicercaElemento_Hidden", "CLTSTA"}}
             Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"confermato=windowelenco"}, Date_), L, True)
-            Assert.True(Html.Contains("windowfatturazione_elenco") AndAlso Html.Contains("Elemento: CLTSTA"), Html & Log())
+            Assert.True(Html.Contains("windowfatturazione_elenco") AndAlso Html.Contains("Elemento: CLTSTA - Cliente Altri Srl"), Html & Log())
         Finally
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
             Sql("DELETE FROM an_enti_pfin WHERE CODICE=97003") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97003")
