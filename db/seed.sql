@@ -237,3 +237,7 @@ INSERT IGNORE INTO dt_maga_list_preset (CODICE, DESCRIZIONE, MAGAZZINOORIGINE, M
   VALUES ('PRELORDPROD', 'Prelievo per ordine di produzione', 'SEDE', 'TRANSITO', 6, 'Prelievo ordine di produzione %NUMERO%', '01');
 INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE) SELECT '01', '', '', 'GestioneMagazzino', '', 'CONFLISTPRELORDPROD', 'PRELORDPROD'
   FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_accessi_fun WHERE PROGRAMMA = 'GestioneMagazzino' AND FUNZIONE = 'CONFLISTPRELORDPROD');
+-- the default causale of a pick from a job (an_causalimaga_default 15), which deleting a production deposit looks up (the deposits of a
+-- reworked serial, a deposit removed on the order's card) to give the job's picked quantities back
+INSERT IGNORE INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, AGGMOVIMENTIDISPONIBILI, DITTA) VALUES ('PRELCOMM', 'Prelievo da commessa', '-', '-', '-', '01');
+INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (15, 'PRELCOMM', '01');

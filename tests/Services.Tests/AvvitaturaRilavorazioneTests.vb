@@ -1,0 +1,66 @@
+' A screwing bench records its tightening results on the detection of a serial, and a rejected serial is reworked
+Public Class AvvitaturaRilavorazioneTests
+    <Fact>
+    Public Sub ScrewResultsRecordedAndRejectedSerialReworked()
+        Sql("INSERT INTO an_utenti (CODICE, UTENTE, NOME, COGNOME) VALUES ('tsavo', 'tsavo', 'Operatore', 'Linea')")
+        Sql("INSERT INTO an_utenti_leel (CODICEUTENTE, DITTA, TIPOELEMENTO, CODICEELEMENTO) VALUES ('tsavo', '01', 1, 'TSAVE')")
+        Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, DITTA) VALUES ('TSAVE', 'DIPENDENTE', 'Operatore linea', '01')")
+        Sql("INSERT INTO an_prz_impianti_daut (CODICECENTRODILAVORO, CODICEDIPENDENTE, DITTA) VALUES ('TSAVI', 'TSAVE', '01')")
+        Sql("INSERT INTO an_prz_impianti (CODICE, DESCRIZIONE, FASEASSEGNATA, LINEAPRODUZIONE, DITTA) VALUES ('TSAVI', 'Banco avvitatura', 'TSAVF', 'TSAVL', '01')")
+        Sql("INSERT INTO dt_prz_imp_conf (CODICETASK, CODICEIMPIANTO, DITTA) VALUES ('Rexroth_Avvitatore', 'TSAVI', '01')")
+        Sql("INSERT INTO an_prz_fasi (CODICE, DESCRIZIONE, STOCCAGGIO, DITTA) VALUES ('TSAVF', 'Avvitatura', 1, '01')")
+        Sql("INSERT INTO an_prz_linee (CODICE, DESCRIZIONE, DITTA) VALUES ('TSAVL', 'Linea motori', '01')")
+        Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('TSAVP', 'Motore', 'PZ', '01', NOW())")
+        Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) VALUES ('TSAVM', 'Magazzino produzione', '01')")
+        Sql("INSERT INTO dt_ordprz (NUMEROORDINE, ANNO, CODICEPRODOTTO, DESCPROD, MAGAZZINO, UM, QUANTITA, LINEAPRODUZIONE, STATOORDINE, DATAORDINE, DATACREAZIONE, DITTA) VALUES ('TSAV1', 2026, 'TSAVP', 'Motore', 'TSAVM', 'PZ', 10, 'TSAVL', 'L', 20261214, NOW(), '01')")
+        Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordprz WHERE NUMEROORDINE = 'TSAV1'"))
+        Sql("INSERT INTO dt_ordprz_fasi (CHIAVEORDINE, CODICEFASE, CODICEPRODOTTO, UM, QUANTITA, QUANTITAPRODOTTA, LINEAPRODUZIONE, CENTRODILAVOROPREVISTO, SEQUENZA, STATOFASE, ISTRUZIONI, MAGAZZINOVERSAMENTO, DITTA) VALUES (?, 'TSAVF', 'TSAVP', 'PZ', 10, 3, 'TSAVL', 'TSAVI', 10, 'I', 'PRG:11;OK:12;KO:13', 'TSAVM', '01')", K)
+        Sql("INSERT INTO dt_ordprz_ril (CHIAVEORDINE, CHIAVEFASE, CENTRODILAVORO, CODICEDIPENDENTE, DATAORAINIZIO, DITTA) SELECT ?, MAX(CHIAVE), 'TSAVI', 'TSAVE', NOW(), '01' FROM dt_ordprz_fasi WHERE CHIAVEORDINE = ?", K, K)
+        Sql("INSERT INTO dt_lotti_head (TIPOLOTTO, LOTTOINTERNO, LOTTOESTERNO, CODICEPRODOTTO, STATOANALISILOTTO, STATOUTILIZZO, CHIAVETESTATARIFERIMENTOORIGINE, DITTA) VALUES ('P', 'TSAVLI', 'TSAVLE', 'TSAVP', '0', '0', ?, '01')", K)
+        Dim L = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_lotti_head WHERE LOTTOINTERNO = 'TSAVLI'"))
+        Sql("INSERT INTO dt_lotti_sn (CHIAVE, SERIALE, CODICEPRODOTTO, CHIAVETESTATALOTTO, DITTA) VALUES (990381, 'TSAVSN1', 'TSAVP', ?, '01')", L)
+        Try
+            Dim H = {"pw-user", "tsavo"}
+            Dim S = Send("POST", "ProductionOrder.svc/StartDetection", "{""OrderKey"":" & K & ",""ProductionPhase"":""TSAVF"",""SerialNumber"":""TSAVSN1""}", H)
+            Assert.Equal("false", JsonValue(S.Body, "error"))
+            Dim D = JsonValue(S.Body, "result")
+            Dim Screw = "{""DetectionKey"":" & D & ",""cellID"":3,""channelID"":1,""controllerName"":""CTRL1"",""iDCode"":""TSAVSN1"",""jobNumber"":2,""torque"":12.5,""serialNumber"":""TSAVSN1"",""tighteningProgramName"":""P1"",""iDCode2"":"""",""iDCode3"":"""",""syncID"":0,""timeStamp"":""2026-12-14T10:00:00""}"
+            ' the bench's first result makes its parameters table (dt_ordprz_fasi_<bench>_pa), the next ones are stored in it
+            Dim R = Send("POST", "ProductionOrder.svc/SaveScrewInfo", Screw, H)
+            R = Send("POST", "ProductionOrder.svc/SaveScrewInfo", Screw, H)
+            Assert.Equal("true", JsonValue(R.Body, "result"))
+            Assert.Equal(12.5D, CDec(Sql("SELECT TORQUE FROM dt_ordprz_fasi_TSAVI_pa WHERE CHIAVE = ?", CInt(D))))
+            R = Send("POST", "ProductionOrder.svc/EndDetection", "{""OrderKey"":" & K & ",""ProductionPhase"":""TSAVF"",""SerialNumber"":""TSAVSN1"",""DetectionKey"":" & D & ",""DiscardProduct"":true,""DiscardNote"":""Coppia bassa""}", H)
+            Assert.Equal("true", JsonValue(R.Body, "result"))
+            Assert.Equal(0, CInt(Sql("SELECT COUNT(*) FROM dt_maga_mov WHERE CHIAVEORDINE = ? AND CAUSALE = 'VERSPROD'", K)))
+            ' the rework deletes the rejected deposit and deposits the piece as good
+            R = Send("POST", "ProductionOrder.svc/SetSuccessfulReworking", "{""ProductCode"":""TSAVP"",""SerialNumber"":""TSAVSN1""}", H)
+            Assert.Equal("true", JsonValue(R.Body, "result"))
+            Assert.Equal(1D, CDec(Sql("SELECT SUM(QUANTITA) FROM dt_maga_mov WHERE CHIAVEORDINE = ? AND CAUSALE = 'VERSPROD'", K)))
+            Assert.Equal(1, CInt(Sql("SELECT STATOSERIALE FROM dt_lotti_sn WHERE CHIAVE = 990381")))
+        Finally
+            Sql("DROP TABLE IF EXISTS dt_ordprz_fasi_TSAVI_pa")
+            Sql("DELETE FROM pw_pa_conf WHERE NOMETABELLA = 'dt_ordprz_fasi_TSAVI_pa'")
+            Sql("DELETE FROM dt_lotti_sn WHERE CHIAVE = 990381")
+            Sql("DELETE FROM dt_lotti_head WHERE CHIAVE = ?", L)
+            Sql("DELETE FROM dt_maga_mov WHERE PRODOTTO = 'TSAVP'")
+            Sql("DELETE FROM dt_ordprz_dif WHERE CHIAVEORDINE = ?", K)
+            Sql("DELETE FROM dt_ordprz_vers WHERE CHIAVEORDINE = ?", K)
+            Sql("DELETE FROM dt_ordprz_sn WHERE CHIAVEORDINE = ?", K)
+            Sql("DELETE FROM dt_ordprz_ril WHERE CHIAVEORDINE = ?", K)
+            Sql("DELETE FROM dt_ordprz_prog WHERE CHIAVEORDINE = ?", K)
+            Sql("DELETE FROM dt_ordprz_fasi WHERE CHIAVEORDINE = ?", K)
+            Sql("DELETE FROM dt_ordprz WHERE CHIAVE = ?", K)
+            Sql("DELETE FROM dt_prz_imp_conf WHERE CODICEIMPIANTO = 'TSAVI'")
+            Sql("DELETE FROM an_prod WHERE CODICE = 'TSAVP'")
+            Sql("DELETE FROM an_magazzini WHERE CODICE = 'TSAVM'")
+            Sql("DELETE FROM an_prz_linee WHERE CODICE = 'TSAVL'")
+            Sql("DELETE FROM an_prz_fasi WHERE CODICE = 'TSAVF'")
+            Sql("DELETE FROM an_prz_impianti WHERE CODICE = 'TSAVI'")
+            Sql("DELETE FROM an_prz_impianti_daut WHERE CODICECENTRODILAVORO = 'TSAVI'")
+            Sql("DELETE FROM an_enti WHERE CODICE = 'TSAVE'")
+            Sql("DELETE FROM an_utenti_leel WHERE CODICEUTENTE = 'tsavo'")
+            Sql("DELETE FROM an_utenti WHERE CODICE = 'tsavo'")
+        End Try
+    End Sub
+End Class
