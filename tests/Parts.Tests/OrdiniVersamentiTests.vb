@@ -7,11 +7,7 @@ Public Class OrdiniVersamentiTests
     Private ReadOnly Base As New OrdiniJobsTests
     Private ReadOnly Inizio As Date = Now.AddSeconds(-1)
 
-    ' The causale of the draw from a job (15, read when a deposit is deleted) is configuration, OrdiniJobsTests' own; the transit
-    ' warehouse of production and the other causali are the seed's.
-    Sub New()
-        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (15, 'TSTPR', '01')")
-    End Sub
+    ' The transit warehouse of production and the causali, the draw from a job's (15, read when a deposit is deleted) among them, are the seed's.
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Sql("DELETE FROM dt_calendar_prz WHERE PWPROGRAMMA='TEST006'") : Sql("DELETE FROM dt_ordprz_simu") : Sql("DELETE FROM an_prod_fam WHERE CODICE='FTSTX'")
