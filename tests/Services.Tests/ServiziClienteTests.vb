@@ -39,13 +39,12 @@ Public Class ServiziClienteTests
 
     <Fact>
     Public Sub UserInvolvedInProject()
-        ' no GestioneTicket dictionary ships: the activity's note falls back to its keys
         Dim K = Progetto("TSCLP2")
         Try
             Dim R = Send("POST", "PegasoMobile.svc/involveUser", "{""key"":" & K & ",""involvedUser"":""tscla""}", Mobile("t-cl2"))
             Assert.Equal(HttpStatusCode.OK, R.Status)
             Assert.Contains("tscla", CStr(Sql("SELECT UTENTICOINVOLTI FROM dt_ticket WHERE CHIAVE = ?", K)))
-            Assert.Equal("nuoviutenticoinvolti<br/>- Carla Neri", Sql("SELECT MAX(NOTA) FROM dt_ticket_att WHERE CHIAVETICKET = ?", K))
+            Assert.Equal("Nuovi utenti coinvolti:<br/>- Carla Neri", Sql("SELECT MAX(NOTA) FROM dt_ticket_att WHERE CHIAVETICKET = ?", K))
         Finally
             TogliProgetto(K, "t-cl2")
         End Try
