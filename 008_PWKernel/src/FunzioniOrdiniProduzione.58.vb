@@ -632,7 +632,7 @@ Partial Public Class FunzioniOrdiniProduzione
         OrdineProduzioneProgrammato = 1
         OridineProduzionePrevisione = 2
         PropostaProduzione = 3
-        Impegnato = OridineProduzioneRilevato : PrgrammatoSenzaOrdine = 5 : RigaFase = 6 : RigaProgramma = 7 : Sviluppato = 8 : CaricoPrevistoOrdine = OridineProduzionePrevisione
+        Impegnato = OridineProduzioneRilevato : PrgrammatoSenzaOrdine = 5 : RigaFase = OridineProduzionePrevisione : RigaProgramma = OrdineProduzioneProgrammato : Sviluppato = 8 : CaricoPrevistoOrdine = OridineProduzionePrevisione
         CaricoProgrammato = OrdineProduzioneProgrammato : ProgrammatoConOrdine = OrdineProduzioneProgrammato : DaProgrammare = PropostaProduzione : Pianificazione = PropostaProduzione : Produzione = OridineProduzioneRilevato : ProduzioneEffettiva = OridineProduzioneRilevato
     End Enum
 

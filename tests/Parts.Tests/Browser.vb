@@ -25,7 +25,7 @@ Friend Module Browser
         For Each T As Match In Regex.Matches(Html, "<(\w+)\b((?:[^>""']|""[^""]*""|'[^']*')*)>")
             Dim A = Regex.Matches(T.Groups(2).Value, "([\w-]+)\s*=\s*""([^""]*)""").Cast(Of Match).GroupBy(Function(x) x.Groups(1).Value.ToLower).ToDictionary(Function(g) g.Key, Function(g) HttpUtility.HtmlDecode(g.First.Groups(2).Value))
             Dim Id = If(A.ContainsKey("id"), A("id"), ""), Tag = T.Groups(1).Value.ToLower, Fine = T.Index + T.Length
-            Dim Evento = If(Tag = "script", Html.Substring(Fine, Html.IndexOf("</script>", Fine, StringComparison.OrdinalIgnoreCase) - Fine), If(A.ContainsKey("onclick"), A("onclick"), If(A.ContainsKey("onchange"), A("onchange"), Nothing)))
+            Dim Evento = If(Tag = "script", Html.Substring(Fine, Html.IndexOf("</script>", Fine, StringComparison.OrdinalIgnoreCase) - Fine), If(A.ContainsKey("onclick"), A("onclick"), If(A.ContainsKey("onchange"), A("onchange"), If(A.ContainsKey("ondblclick"), A("ondblclick"), Nothing))))
             If Evento IsNot Nothing AndAlso Scelta(Tag, Id, If(A.ContainsKey("class"), A("class"), "").Split(" "c), Evento) Then Scripts.Add(Evento)
             If Id = "" Then Continue For
             If Tag = "input" Then
