@@ -9,7 +9,7 @@ Public Class CaricoSimulatoSpostamentoTests
             Sql("INSERT INTO dt_calendar_prz (DATA, IMPIANTO, ORELAVORATIVE, TIPOGIORNO, ORAINIZIO, PWPROGRAMMA, DITTA) VALUES (?, 'PRESSA1', 8, 'L', '06:00:00', 'CARICOSIM', '01')", CInt(Today.AddDays(I).ToString("yyyyMMdd")))
         Next
         Try
-            Dim K = CInt(GetType(OrdiniJobsTests).GetMethod("Crea", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {"990602"}))
+            Dim K = CInt(GetType(OrdiniJobsTests).GetMethod("Crea", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {"990056"}))
             Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, "app=GestioneOrdiniProduzione&page=2&azione=aggiungifaseproduzione&confermato=true&chiaveordine=" & K & "&codicefase=FTST&quantita=40&datainizio=" & Today.ToString("yyyyMMdd") & "&datafine=" & Today.AddDays(2).ToString("yyyyMMdd") & "&sequenza=20&impiantoprevisto=PRESSA1&soggettarilevazione=true&operazioneesterna=false&magazzinoprelievo=MAGT1&magazzinoversamento=MAGT1")
             Dim F = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordprz_fasi WHERE CHIAVEORDINE=?", K))
             Dim Pagina = Function(Query As String) Schermo(New GestioneOrdiniProduzione.ProgrammazioneProduzione, Query)
