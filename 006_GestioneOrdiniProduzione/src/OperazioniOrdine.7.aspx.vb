@@ -220,7 +220,7 @@ Partial Public Class OperazioniOrdine
 
             RigaDati = New TableRow
             CellaDati = New TableCell : CellaDati.HorizontalAlign = HorizontalAlign.Right : CellaDati.ColumnSpan = 4
-            Dim ButtonConferma As New HtmlControls.HtmlInputButton : ButtonConferma.Attributes.Add("class", "ButtonBlue")
+            Dim ButtonConferma As New HtmlControls.HtmlInputButton : ButtonConferma.ID = "ButtonConferma" : ButtonConferma.Attributes.Add("class", "ButtonBlue")
 
             If Language.ContainsKey("conferma") Then
                 ButtonConferma.Value = Language("conferma")
