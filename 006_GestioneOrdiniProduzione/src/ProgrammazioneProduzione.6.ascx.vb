@@ -462,7 +462,7 @@ Partial Public Class ProgrammazioneProduzione
             ' 0. With the radios, hour boxes and description also disabled in that case, a
             ' recurring festivity cannot be changed from this dialog.
             If TipoGiorno <> CType(1, TipoGiornoCalendario) OrElse Not TipoFestivita.Tipo = CType(0, PWKernel.FunzioniCalendario.TipoFestivita) Then
-                Dim Button As New Web.UI.HtmlControls.HtmlInputButton
+                Dim Button As New Web.UI.HtmlControls.HtmlInputButton : Button.ID = "ButtonConferma"
                 Button.Attributes.Add("class", "ButtonBlue")
                 If Language.ContainsKey("conferma") = True Then
                     Button.Value = Language("conferma")

@@ -1,4 +1,4 @@
-' Page 8's production day window on a plant whose calendar holds no days yet (a new installation): its Conferma of a working day
+' Page 8's production day window on a plant whose calendar holds no days yet (a new installation): its Conferma (the Enter key) of a working day
 ' of 8 hours, 6:00 to 14:00, adds that day to the plant's calendar, where releases and simulations place their daily loads.
 Public Class GiornataProduzioneSalvataggioTests
 
@@ -11,7 +11,8 @@ Public Class GiornataProduzioneSalvataggioTests
             Dim Calendario = Pagina("app=GestioneOrdiniProduzione&page=8&azione=caricatabella&impiantoprod=PRESSA1&anno=" & Today.Year & "&mese=" & Today.Month & "&container1=C1&container2=C2&container3=C3")
             Dim Finestra = Pagina(Clic(Calendario, {"azione=impostagiornataproduzione&", "datainizio=" & Oggi & "&"}))
             Dim Valori As New Dictionary(Of String, String) From {{"TextOreLavorative", "8"}, {"TextOraInizio", "6"}, {"TextMinutiInizio", "0"}, {"TextOraFine", "14"}, {"TextMinutiFine", "0"}}
-            Dim Html = Pagina(Clic(Calendario & Finestra, {"azione=impostagiornataproduzione&", "confermato=true"}, Valori))
+            Dim Invio = Regex.Match(Finestra, "'EnterKey':'([^']+)'").Groups(1).Value
+            Dim Html = Pagina(Clic(Calendario & Finestra, Invio, "", Valori))
             Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_calendar_prz WHERE IMPIANTO='PRESSA1' AND DATA=? AND TIPOGIORNO='L' AND ORELAVORATIVE=8 AND ORAINIZIO='06:00:00'", Oggi)) = 1, Html & Log())
         Finally
             Sql("DELETE FROM dt_calendar_prz WHERE IMPIANTO='PRESSA1' AND DATA=?", Oggi) : Base.Dispose()
