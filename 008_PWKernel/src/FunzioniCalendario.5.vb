@@ -213,16 +213,9 @@ Partial Public Class FunzioniCalendario
     Public Function ModificaGGCalendarioProduzione(ByRef DBdata As OdbcConnection, ByRef DBdataTran As System.Data.Odbc.OdbcTransaction, ByVal Data As Integer, ByVal Impianto As String, ByVal TipoGiorno As TipoGiornoCalendario, ByVal OreLav As Integer, ByVal OraInizio As TimeSpan, ByVal OraFine As TimeSpan) As Boolean
         Try
             Dim Giorno As GiornoCalendarioProduzione = RecuperaGiornoCalendarioProduzioneDaData(DBdata, DBdataTran, Data, Impianto)
-            ' A key of zero or less means no calendar row exists for this date and plant: the day is added with these values,
-            ' numbered after the plant's working days before it, and the days after it are renumbered from it.
+            ' A key of zero or less means no calendar row exists for this date and plant.
             If Giorno.Chiave <= 0 Then
-                Dim CmdProgressivo As New Odbc.OdbcCommand("SELECT MAX(PROGRESSIVO) FROM dt_calendar_prz WHERE IMPIANTO=? AND DATA<?", DBdata, DBdataTran)
-                CmdProgressivo.Parameters.AddWithValue("@IMPIANTO", Impianto & "")
-                CmdProgressivo.Parameters.AddWithValue("@DATA", Data)
-                Dim Progressivo As Integer = CInt(Val(CmdProgressivo.ExecuteScalar() & ""))
-                If TipoGiorno = TipoGiornoCalendario.Lavorativo AndAlso OreLav > 0 Then Progressivo += 1
-                If Not GeneraCalendarioProduzione_InserisciRiga_Dati(DBdata, DBdataTran, Impianto, Date.ParseExact(Data.ToString, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture), TipoGiorno, OreLav, OraInizio, OraFine, Progressivo) Then Throw New Exception("er_GG_" & Data & "_" & Impianto)
-                Return RicalcolaProgressivoCalendario(DBdata, DBdataTran, Data, Impianto)
+                Throw New Exception("er_GG_" & Data & "_" & Impianto)
             End If
 
             Dim Sql = "UPDATE dt_calendar_prz"

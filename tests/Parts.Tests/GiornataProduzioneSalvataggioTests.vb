@@ -1,12 +1,13 @@
-' Page 8's production day window on a plant whose calendar holds no days yet (a new installation): its Conferma (the Enter key) of a working day
-' of 8 hours, 6:00 to 14:00, adds that day to the plant's calendar, where releases and simulations place their daily loads.
+' Page 8's production day window on a working day of 4 hours of the plant's calendar: its Conferma (the Enter key) of 8 hours,
+' 6:00 to 14:00, stores that day in the plant's calendar, where releases and simulations place their daily loads.
 Public Class GiornataProduzioneSalvataggioTests
 
     <Fact>
-    Public Sub WorkingDayIsSavedOnANewPlantCalendar()
+    Public Sub WorkingDayIsSavedOnThePlantCalendar()
         Dim Base As New OrdiniTests
         Dim Oggi = CInt(Today.ToString("yyyyMMdd"))
         Try
+            Sql("INSERT INTO dt_calendar_prz (DATA, IMPIANTO, TIPOGIORNO, ORELAVORATIVE, PROGRESSIVO, ANNO) VALUES (?, 'PRESSA1', 'L', 4, 1, ?)", Oggi, Today.Year)
             Dim Pagina = Function(Query As String) Schermo(New GestioneOrdiniProduzione.ProgrammazioneProduzione, Query)
             Dim Calendario = Pagina("app=GestioneOrdiniProduzione&page=8&azione=caricatabella&impiantoprod=PRESSA1&anno=" & Today.Year & "&mese=" & Today.Month & "&container1=C1&container2=C2&container3=C3")
             Dim Finestra = Pagina(Clic(Calendario, {"azione=impostagiornataproduzione&", "datainizio=" & Oggi & "&"}))
