@@ -177,7 +177,7 @@ INSERT IGNORE INTO pw_report_xls (CHIAVELINGUA, NOMEREPORT, CAMPO, DESCRIZIONE, 
 INSERT IGNORE INTO pw_report_xls_desc (CODICE, LINGUA, VALORE) VALUES (1420, 'IT', 'RigheFatture'), (1420, 'EN', 'InvoiceRows'), (1421, 'EN', 'Invoice number'), (1422, 'EN', 'Invoice date'),
   (1423, 'EN', 'Reason'), (1424, 'EN', 'Customer'), (1425, 'EN', 'Product'), (1426, 'EN', 'Description'), (1427, 'EN', 'UM'), (1428, 'EN', 'Quantity'), (1429, 'EN', 'Price'), (1430, 'EN', 'Total'),
   (1431, 'EN', 'Preferential origin'), (1432, 'EN', 'Notes');
--- 001 sweep: the layout of the pro-forma list's Excel export (testatefattprof), as the invoice rows export's
+-- the layout of the pro-forma list's Excel export (testatefattprof), as the invoice rows export's
 INSERT IGNORE INTO pw_report_xls (CHIAVELINGUA, NOMEREPORT, CAMPO, DESCRIZIONE, TIPO, ORDINE) VALUES (1440, 'testatefattprof', '', 'Fatture proforma', '', 0),
   (1441, 'testatefattprof', 'NUMEROFATTURA', 'Numero fattura', 'testo', 1), (1442, 'testatefattprof', 'DATAFATTURA', 'Data fattura', 'ddmmyyyy', 2), (1443, 'testatefattprof', 'CAUSALE', 'Causale', 'testo', 3),
   (1444, 'testatefattprof', 'INTESTATARIO', 'Cliente', 'testo', 4), (1445, 'testatefattprof', 'VALUTA', 'Valuta', 'testo', 5), (1446, 'testatefattprof', 'TOTALE', 'Totale', 'valore,2', 6),

@@ -228,12 +228,12 @@ Public Class ST_ReportProgrammazioneProduzione
                 Title.AddContent("impianto")
             End If
             Title.AddContent(" " & Impianto & " ")
-            ' The month label key uses Mese exactly as passed, so "3" looks up "mese3" and
-            ' "03" looks up "mese03". A missing key prints the key itself.
-            If Language.ContainsKey("mese" & Mese) Then
-                Title.AddContent(Language("mese" & Mese))
+            ' The month label key is zero-padded, so "3" and "03" both look up "mese03". A
+            ' missing key prints the key itself.
+            If Language.ContainsKey("mese" & Mese.PadLeft(2, "0")) Then
+                Title.AddContent(Language("mese" & Mese.PadLeft(2, "0")))
             Else
-                Title.AddContent("mese" & Mese)
+                Title.AddContent("mese" & Mese.PadLeft(2, "0"))
             End If
             Title.AddContent(" " & Anno)
             Title.AddContent(Environment.NewLine)

@@ -3,7 +3,7 @@ Friend Module Ambiente
     Public ReadOnly Repo As String = TrovaRepo()
 
     Private Function TrovaRepo() As String
-        For Each D In {Environment.CurrentDirectory, AppDomain.CurrentDomain.BaseDirectory, "/work/main"}
+        For Each D In {Environment.CurrentDirectory, AppDomain.CurrentDomain.BaseDirectory}
             Dim C = New DirectoryInfo(D)
             While C IsNot Nothing AndAlso Not File.Exists(Path.Combine(C.FullName, "PWNET.sln")) : C = C.Parent : End While
             If C IsNot Nothing Then Return C.FullName

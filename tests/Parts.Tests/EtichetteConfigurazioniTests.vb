@@ -1,5 +1,6 @@
-' 014 sweep: jobs of the label screens that stopped on a slip or a missing table.
-Public Class Etichette014SweepTests
+' 014 label print configurations (pw_config_xstampa): page 7's printer redirection edit window, page 6's list naming the purchase
+' causale, and page 6's print of a product's configuration.
+Public Class EtichetteConfigurazioniTests
     ' Page 7's edit of a printer redirection (its menu's modificaconfigstamp) opens the window on the stored printers.
     <Fact>
     Public Sub PrinterRedirectionEditWindowShowsItsPrinters()
@@ -29,7 +30,7 @@ Public Class Etichette014SweepTests
     ' asks for no element confirms, and the product's label is written.
     <Fact>
     Public Sub ProductConfigurationPrintWritesTheLabel()
-        Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('ART-S14', 'Perno sweep', 'PZ', '01', NOW())")
+        Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('ART-S14', 'Perno', 'PZ', '01', NOW())")
         Sql("INSERT INTO an_formatifoglio (CODICE, DESCRIZIONE, DITTA) VALUES ('FS14', 'Etichetta 100x50', '01')")
         Sql("INSERT INTO pw_config_xstampa (CHIAVE, CAUSALE, TIPOLOGIA, PRODOTTO, FORMATO, STAMPANTE, COPIE, DITTA, STATO) VALUES (99143, '', 0, 'ART-S14', 'FS14', 'PRT-S14', 1, '01', '')")
         Try

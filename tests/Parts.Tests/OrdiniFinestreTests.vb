@@ -1,11 +1,12 @@
-' 006 sweep: jobs of the production-order screens, and of the kernel functions they reach, that stopped on a slip or a missing table.
-Public Class Ordini006SweepTests
+' 006 production-order windows and the kernel functions they reach: a complaint's return row quantity, page 8's production day
+' window, the card's picking-for-production window (a component, a traced lot).
+Public Class OrdiniFinestreTests
 
     ' A supplier DDT return row of a complaint (dt_reclami_ddtfor, 5 pieces), its quantity changed to 8: the row and the
     ' complaint's received quantity take it.
     <Fact>
     Public Sub ComplaintReturnQuantityIsChanged()
-        Sql("INSERT INTO an_reclami_tipo (CHIAVE, DESCRIZIONE, DITTA) VALUES (99006, 'Reclamo sweep', '01')")
+        Sql("INSERT INTO an_reclami_tipo (CHIAVE, DESCRIZIONE, DITTA) VALUES (99006, 'Reclamo reso', '01')")
         Sql("INSERT INTO dt_reclami (NUMERORECLAMO, TIPOLOGIARECLAMO, QUANTITARECLAMO, DITTA) VALUES ('RS006', 99006, 10, '01')")
         Dim R = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_reclami WHERE NUMERORECLAMO='RS006'"))
         Sql("INSERT INTO dt_reclami_ddtfor (CHIAVERECLAMO, CHIAVERIGADDT, QTA, DITTA) VALUES (?, 99006, 5, '01')", R)

@@ -1,6 +1,6 @@
-' Web sweep: client jobs of the date selector (020) and of the document block (010) run with the site's scripts on a page whose
-' elements keep what the scripts set on them.
-Public Class WebSweepTests
+' Client jobs run with the site's scripts on a page whose elements keep what the scripts set on them: the date selector (020), the
+' document block (010), the result window, the invoice list's print of the selected invoices, 006's job hours row and picking list preview.
+Public Class ScriptClientElementiTests
     ' Script run in a page whose elements (made on first use) keep their values and styles; returns the engine to read them back.
     Private Shared Function Pagina(Script As String) As Jint.Engine
         Dim E As New Jint.Engine()

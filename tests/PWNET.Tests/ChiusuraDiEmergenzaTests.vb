@@ -1,5 +1,5 @@
-' Web sweep over HTTP: the emergency closure of the site during an update
-Public Class WebSweepSitoTests
+' Over HTTP: the emergency closure of the site during an update
+Public Class ChiusuraDiEmergenzaTests
     <Fact>
     Public Sub ChiusuraDiEmergenzaMostraAggiornamentoInCorso()
         Dim Segnale = Path.Combine(If(Environment.GetEnvironmentVariable("PWNET_ROOT"), "/srv/pwnet"), "PWNET", "MessaggiIstantanei", "EXITAGGINCORSO")

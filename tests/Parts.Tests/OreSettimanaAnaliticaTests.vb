@@ -1,5 +1,5 @@
-' Leftovers of the 006 sweeps, tried through the screens' own posts.
-Public Class Avanzi006Tests
+' Two windows tried through the screens' own posts: 006 page 13's week hours by job, and 001's cost-centre split of an invoice.
+Public Class OreSettimanaAnaliticaTests
 
     ' 006 page 13's week window (by job), run in the login's culture (it-IT) as the site runs it: Monday's 7,5 hours of plant
     ' PRESSA1 (OrdiniTests' base data) are saved as 7 hours 30 minutes.
@@ -32,13 +32,13 @@ Public Class Avanzi006Tests
     ' description.
     <Fact>
     Public Sub CostCentreSplitNamesTheAccount()
-        Sql("INSERT INTO an_contige (CODICE, DESCRIZIONE, DITTA) VALUES ('R33A', 'Ricavi avanzi', '01')")
+        Sql("INSERT INTO an_contige (CODICE, DESCRIZIONE, DITTA) VALUES ('R33A', 'Ricavi vendite', '01')")
         Sql("INSERT INTO dt_fatven_head (NUMEROFATTURA, INTESTATARIO, RIFERIMENTIFATTURE, CHIAVIORDINE, DITTA) VALUES ('FTA/33', 'CLTC33', '', '', '01')")
         Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA='FTA/33'"))
         Try
             Sql("INSERT INTO dt_fatven_coan (KFATTURA, CONTOCLIE, CONTROPARTITA, IMPORTO, DITTA) VALUES (?, '', 'R33A', 100, '01')", K)
             Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, "app=GestioneFattureVendita&page=3&azione=gestiscicontabilitaanalitica&chiavefattura=" & K & "&container1=C1&container2=C2&container3=C3")
-            Assert.True(Html.Contains("R33A - Ricavi avanzi"), Html & Log())
+            Assert.True(Html.Contains("R33A - Ricavi vendite"), Html & Log())
         Finally
             Sql("DELETE FROM dt_fatven_coan WHERE KFATTURA=?", K) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", K) : Sql("DELETE FROM an_contige WHERE CODICE='R33A'")
         End Try

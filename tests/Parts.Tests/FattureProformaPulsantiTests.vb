@@ -1,5 +1,6 @@
-' 001 sweep: invoice jobs seen failing, tried through the card's own buttons.
-Public Class Fatture001SweepTests
+' 001 invoices and pro-formas through their screens' own buttons: the card's PDF preview and archive, its row windows and repricing,
+' the staging area's row window, the new-invoice window, the pro-forma list's Excel export, header window and description row.
+Public Class FattureProformaPulsantiTests
     Private Const App = "app=GestioneFattureVendita&page="
 
     ' The setup of FattureAltriJobsTests (customer CLTSTA, causale FA, numbering FTA/, VAT, delivery note row of 3 x 10), called as it is.
@@ -50,19 +51,19 @@ Public Class Fatture001SweepTests
         Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
         Try
             Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2903", ""))
-            Sql("INSERT INTO an_assogiva (CODICE, DESCRIZIONE, ALIQUOTA, CODXOMAGGIO, NATURA, DITTA) VALUES ('A10S', 'Iva 10 acquisti sweep', 10, '', '', '01')")
-            Sql("INSERT INTO an_vocidispesa (CODICE, DESCRIZIONE, ASSOGGETTAMENTOIVA, ASSOGGETTAMENTOIVAVENDITA, DITTA) VALUES ('SPSWEEP', 'Trasporto sweep', 'A10S', 'A22', '01')")
+            Sql("INSERT INTO an_assogiva (CODICE, DESCRIZIONE, ALIQUOTA, CODXOMAGGIO, NATURA, DITTA) VALUES ('A10S', 'Iva 10 acquisti', 10, '', '', '01')")
+            Sql("INSERT INTO an_vocidispesa (CODICE, DESCRIZIONE, ASSOGGETTAMENTOIVA, ASSOGGETTAMENTOIVAVENDITA, DITTA) VALUES ('SPTRASP', 'Trasporto', 'A10S', 'A22', '01')")
             Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true')")
             Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=passamodalitamodifica&chiavefattura=" & K & "&container2=C2", L)
             Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellarighe&chiavefattura=" & K & "&container2=C2", L)
             Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=inseriscirigalibera"}), L)
             Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "_DropTipoRiga", "", New Dictionary(Of String, String) From {{"_DropTipoRiga", "2"}}), L)
-            Dim Q = Clic(Html, {"ricalcolaiva=true"}, New Dictionary(Of String, String) From {{"_RicercaProdotto_Hidden", "SPSWEEP"}})
+            Dim Q = Clic(Html, {"ricalcolaiva=true"}, New Dictionary(Of String, String) From {{"_RicercaProdotto_Hidden", "SPTRASP"}})
             Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Q, L)
             Assert.True(Regex.IsMatch(Html, "id=""[^""]*_RicercaIva_Hidden""[^>]*value=""A22""|value=""A22""[^>]*id=""[^""]*_RicercaIva_Hidden"""), Q & vbLf & Html & Log())
         Finally
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
-            Sql("DELETE FROM an_vocidispesa WHERE CODICE='SPSWEEP'") : Sql("DELETE FROM an_assogiva WHERE CODICE='A10S'")
+            Sql("DELETE FROM an_vocidispesa WHERE CODICE='SPTRASP'") : Sql("DELETE FROM an_assogiva WHERE CODICE='A10S'")
         End Try
     End Sub
 
@@ -108,15 +109,15 @@ Public Class Fatture001SweepTests
         Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
         Try
             Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2906", ""))
-            Sql("INSERT INTO an_coan_vcost (CODICE, DESCRIZIONE, DITTA) VALUES ('VCSWEEP', 'Manutenzioni sweep', '01')")
+            Sql("INSERT INTO an_coan_vcost (CODICE, DESCRIZIONE, DITTA) VALUES ('VCMANUT', 'Manutenzioni impianti', '01')")
             Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true')")
             Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=passamodalitamodifica&chiavefattura=" & K & "&container2=C2", L)
             Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellarighe&chiavefattura=" & K & "&container2=C2", L)
             Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=inseriscirigalibera"}), L, True)
             Dim Popup = Schermo(New PopUpRicerca.PopupGenerico, Clic(Html, "RicercaVoceDiCosto_ButtonSearch", "app=PopupRicerca"), L, True)
-            Assert.True(Popup.Contains("VCSWEEP") AndAlso Popup.Contains("Manutenzioni sweep"), Popup & Log())
+            Assert.True(Popup.Contains("VCMANUT") AndAlso Popup.Contains("Manutenzioni impianti"), Popup & Log())
         Finally
-            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'") : Sql("DELETE FROM an_coan_vcost WHERE CODICE='VCSWEEP'")
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'") : Sql("DELETE FROM an_coan_vcost WHERE CODICE='VCMANUT'")
         End Try
     End Sub
 
@@ -126,7 +127,7 @@ Public Class Fatture001SweepTests
         Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
         Try
             Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2907", ""))
-            Sql("INSERT INTO dt_listin_head (CHIAVE, CODICE, DESCRIZIONE, TIPOELEMENTO, CODICEELEMENTO, VALUTA, DITTA) VALUES (97291, 'LSWEEP', 'Listino sweep', 'CLIENTE', 'CLTSTA', 'EUR', '01')")
+            Sql("INSERT INTO dt_listin_head (CHIAVE, CODICE, DESCRIZIONE, TIPOELEMENTO, CODICEELEMENTO, VALUTA, DITTA) VALUES (97291, 'LCLTSTA', 'Listino cliente', 'CLIENTE', 'CLTSTA', 'EUR', '01')")
             Sql("INSERT INTO dt_listin_rows (CHIAVE, CHIAVELISTINO, PRODOTTO, VALIDITADA, VALIDITAA, UNITAMISURA, PREZZOUNITARIO, DITTA) VALUES (97291, 97291, 'ART-DA1', 20000101, 29991231, 'PZ', 12, '01')")
             Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTURE', 'true')")
             Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=passamodalitamodifica&chiavefattura=" & K & "&container2=C2", L)

@@ -1,5 +1,6 @@
-' The 003 operations mended in the services sweep, over HTTP on the started site; each test makes and removes its own rows
-Public Class ServiziSweepTests
+' The 003 operations the app and the handheld reach, over HTTP on the started site: a manager's access approval, a password reset,
+' the complaint portal's products, a serialized picking list, the permit lists; each test makes and removes its own rows
+Public Class ServiziAppPalmareTests
     ' An app whose access a manager approves (TIPOFLUSSO 1): the confirmed user names the manager (requireApproval), whose app
     ' configuration is on file; the approval mail goes to the manager from the site's sender, the request waits for the manager,
     ' and resendAccessApproval mails the manager again.
@@ -87,12 +88,12 @@ Public Class ServiziSweepTests
     ' The handheld's picking list sent serialized (WarehousePicking.svc SendPickingList_STR) is stored as the plain one is.
     <Fact>
     Public Sub HandheldSendsSerializedPickingList()
-        Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('TSWSP1', 'Prodotto sweep', 'NR', '01', CURRENT_TIMESTAMP)")
-        Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, LETTORE, UBICAZIONI, DITTA) VALUES ('TSWSM', 'Magazzino sweep', '1', 'false', '01')")
+        Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('TSWSP1', 'Prodotto lista', 'NR', '01', CURRENT_TIMESTAMP)")
+        Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, LETTORE, UBICAZIONI, DITTA) VALUES ('TSWSM', 'Magazzino palmare', '1', 'false', '01')")
         Sql("INSERT INTO an_maga_ubi (CODICE, DESCRIZIONE, DITTA) VALUES ('TSWSU1', 'Ubicazione 1', '01'), ('TSWSU2', 'Ubicazione 2', '01')")
         Sql("INSERT INTO dt_maga_ubi_gia (MAGAZZINO, UBICAZIONE, PRODOTTO, QUANTITA, DITTA) VALUES ('TSWSM', 'TSWSU1', 'TSWSP1', 7, '01')")
-        Sql("INSERT INTO dt_maga_list_preset (CODICE, DESCRIZIONE, MAGAZZINOORIGINE, MAGAZZINODESTINAZIONE, CODICECONTATORE, DITTA) VALUES ('TSWSC', 'Liste sweep', 'TSWSM', 'TSWSM', 'TSWSC', '01')")
-        Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, VALORI, CONDIZIONE) VALUES ('01', 'LISTEMAGAZZINO', 'TSWSC', 1, 'Liste sweep', 'SN', 'TSWSC', '')")
+        Sql("INSERT INTO dt_maga_list_preset (CODICE, DESCRIZIONE, MAGAZZINOORIGINE, MAGAZZINODESTINAZIONE, CODICECONTATORE, DITTA) VALUES ('TSWSC', 'Liste palmare', 'TSWSM', 'TSWSM', 'TSWSC', '01')")
+        Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, VALORI, CONDIZIONE) VALUES ('01', 'LISTEMAGAZZINO', 'TSWSC', 1, 'Liste palmare', 'SN', 'TSWSC', '')")
         Dim Lista = "{\""Key\"":0,\""Description\"":\""Lista serializzata\"",\""Type\"":0,\""OriginWarehouse\"":\""TSWSM\"",\""DestinationWarehouse\"":\""TSWSM\"",\""User\"":\""pwnet\"",\""Entity\"":\""\"",\""ConfigurationCode\"":\""TSWSC\""," &
             "\""RowsList\"":[{\""Key\"":0,\""ProductCode\"":\""TSWSP1\"",\""UnitOfMeasure\"":\""NR\"",\""Quantity\"":2,\""CompletedQuantity\"":2,\""OriginWarehouse\"":\""TSWSM\"",\""DestinationWarehouse\"":\""TSWSM\""," &
             "\""WithdrawalsList\"":[{\""WDate\"":\""20261214\"",\""Quantity\"":2,\""OriginSite\"":\""TSWSU1\"",\""DestinationSite\"":\""TSWSU2\"",\""LotNumber\"":\""\""}]}]}"
