@@ -558,13 +558,13 @@ Partial Public Class OperazioniFattureProforma
                 Return "er_datadocumentoobbligatorio"
             End If
 
-            If (If(Request("azione"), "")).Trim() = "inserisciallegato" AndAlso ((If(Request("originaluploadedfile"), "")).Trim() = "" OrElse (If(Request("originaluploadedfile"), "")).Trim() = "null" OrElse (If(Request("originaluploadedfile"), "")).Trim() = "undefined") Then
+            If (If(Request("azione"), "")).Trim() = "inserisciallegatoproforma" AndAlso ((If(Request("originaluploadedfile"), "")).Trim() = "" OrElse (If(Request("originaluploadedfile"), "")).Trim() = "null" OrElse (If(Request("originaluploadedfile"), "")).Trim() = "undefined") Then
                 Return "at_nessunallegato"
             End If
 
             ' The image extension check applies only when the type is "immagine", compared
             ' case-insensitively, and the action is not an edit.
-            If (If(Request("tipodocumento"), "")).ToString.ToLower = "immagine" AndAlso (If(Request("azione"), "")).Trim <> "modificaallegato" Then
+            If (If(Request("tipodocumento"), "")).ToString.ToLower = "immagine" AndAlso (If(Request("azione"), "")).Trim <> "modificaallegatoproforma" Then
                 Dim OriginalFile As String = If(Request("originaluploadedfile"), "")
                 ' With no "." in the original name, LastIndexOf returns -1 and Substring throws.
                 ' The Catch turns this into er_erroregenerico rather than
