@@ -223,15 +223,17 @@ INSERT IGNORE INTO an_tipodoc_trasm (CODICE, DESCRIZIONE, FLUSSO) VALUES ('TD01'
   ('TD28', 'Acquisti da San Marino con IVA (fattura cartacea)', 4);
 -- production orders' transit warehouse (MAGAZZINOTRANSITOPRODUZIONE), through which the bill of materials' pick and the phase deposits
 -- move the components, and the default causali (an_causalimaga_default) of what they move: the pick's out of transit (29) and into the
--- component's warehouse (32), the bill of materials' transfer out of production (31), the phase deposits' restore from production (65)
+-- component's warehouse (32), the bill of materials' transfer out of production (31) and its load into transit (30, which a component's
+-- pick window and the deposits' pick check look up), the phase deposits' restore from production (65)
 -- and their deposit from production (18, into the phase's warehouse, taking the pieces out of process); each moves a traced lot's available
 -- stock (AGGLOTTODISPONIBILE) the way it moves the warehouse's
 INSERT INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) SELECT 'TRANSITO', 'Transito produzione', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_magazzini WHERE CODICE = 'TRANSITO');
 INSERT IGNORE INTO an_aziende_param (DITTA, CODICE, VALORE) VALUES ('01', 'MAGAZZINOTRANSITOPRODUZIONE', 'TRANSITO');
 INSERT IGNORE INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, AGGMOVIMENTIDISPONIBILI, AGGLOTTODISPONIBILE, DITTA) VALUES ('PRELPROD', 'Prelievo per produzione', '-', '-', '-', '-', '01'),
-  ('CARPROD', 'Carico per produzione', '+', '+', '+', '+', '01'), ('TRASFPROD', 'Scarico per trasferimento produzione', '-', '-', '-', '-', '01'), ('RECPROD', 'Recupero da versamento produzione', '+', '+', '+', '+', '01');
+  ('CARPROD', 'Carico per produzione', '+', '+', '+', '+', '01'), ('TRASFPROD', 'Scarico per trasferimento produzione', '-', '-', '-', '-', '01'), ('CARTRASFPROD', 'Carico per trasferimento produzione', '+', '+', '+', '+', '01'),
+  ('RECPROD', 'Recupero da versamento produzione', '+', '+', '+', '+', '01');
 INSERT IGNORE INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, AGGMOVIMENTIDISPONIBILI, AGGQUANTITAINLAVORAZIONE, AGGLOTTODISPONIBILE, DITTA) VALUES ('VERSPROD', 'Versamento da produzione', '+', '+', '+', '-', '+', '01');
-INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (29, 'PRELPROD', '01'), (32, 'CARPROD', '01'), (31, 'TRASFPROD', '01'), (65, 'RECPROD', '01'), (18, 'VERSPROD', '01');
+INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (29, 'PRELPROD', '01'), (32, 'CARPROD', '01'), (31, 'TRASFPROD', '01'), (30, 'CARTRASFPROD', '01'), (65, 'RECPROD', '01'), (18, 'VERSPROD', '01');
 -- the movement list of a production order's pick (GestioneMagazzino CONFLISTPRELORDPROD): from the main warehouse into the transit
 -- warehouse, numbered by the lists' counter (LISTEMAGAZZINO), described by the order's number
 INSERT IGNORE INTO dt_maga_list_preset (CODICE, DESCRIZIONE, MAGAZZINOORIGINE, MAGAZZINODESTINAZIONE, TIPOLISTA, DESCRIZIONELISTA, DITTA)

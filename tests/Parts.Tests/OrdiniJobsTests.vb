@@ -10,8 +10,7 @@ Public Class OrdiniJobsTests
         Sql("UPDATE an_prz_fasi SET STOCCAGGIODEF=0 WHERE CODICE='STOCCAGGIO'")
         Sql("INSERT IGNORE INTO an_prz_turni (CODICE, DESCRIZIONE, DITTA) VALUES ('TTST', 'Turno prova', '01')")
         Sql("INSERT IGNORE INTO an_prod (CODICE, DESCRIZIONE, UM, UMTECNICA, RAPPORTOUM, DITTA, PWDATA) VALUES ('CMP-OJ1', 'Vite prova', 'PZ', 'PZ', 1, '01', NOW())")
-        Sql("INSERT IGNORE INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, AGGMOVIMENTIDISPONIBILI, DITTA) VALUES ('TSTPR', 'Prelievo prova', '-', '-', '-', '01'), ('TSTCR', 'Carico prova', '+', '+', '+', '01')")
-        Sql("INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (30, 'TSTCR', '01')")
+        Sql("INSERT IGNORE INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, AGGMOVIMENTIDISPONIBILI, DITTA) VALUES ('TSTPR', 'Prelievo prova', '-', '-', '-', '01')")
         Sql("UPDATE an_prod SET UMTECNICA='PZ', RAPPORTOUM=1 WHERE CODICE='PRD-OP1'")
         Sql("UPDATE an_prod_app SET CONFERMATO='true' WHERE CODICEPRODOTTO='PRD-OP1'")
     End Sub
@@ -24,7 +23,7 @@ Public Class OrdiniJobsTests
         Sql("DELETE FROM pw_contatori WHERE CODICE='ORDINEPRODUZIONE' AND NUMERO>=990000")
         Sql("DELETE FROM an_prz_fasi WHERE CODICE='FSTK'") : Sql("UPDATE an_prz_fasi SET STOCCAGGIODEF=1 WHERE CODICE='STOCCAGGIO'") : Sql("DELETE FROM an_prz_turni WHERE CODICE='TTST'")
         Sql("DELETE FROM an_prod WHERE CODICE='CMP-OJ1'") : Sql("DELETE FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1'") : Sql("DELETE FROM dt_maga_gia WHERE PRODOTTO='CMP-OJ1'") : Sql("DELETE FROM dt_maga_movxprel WHERE PRODOTTO='CMP-OJ1'")
-        Sql("DELETE FROM an_causalimaga WHERE CODICE IN ('TSTPR', 'TSTCR')") : Sql("DELETE FROM an_causalimaga_default WHERE CAUSALE IN ('TSTPR', 'TSTCR')")
+        Sql("DELETE FROM an_causalimaga WHERE CODICE='TSTPR'")
         Base.Dispose()
     End Sub
 

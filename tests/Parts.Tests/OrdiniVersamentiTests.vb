@@ -84,7 +84,7 @@ Public Class OrdiniVersamentiTests
         Assert.True(Html.Contains("Inserisci parametri nuovo componente"), Right(Html, 600) & Log())
     End Sub
 
-    ' The picking window and its confirmation book the transit load with the transfer-to-production causale (30, TSTCR),
+    ' The picking window and its confirmation book the transit load with the the seed's transfer-to-production causale (30, CARTRASFPROD),
     ' as a production order's movement (TIPOORDINE P, which the window's list of pickings filters on).
     <Fact>
     Public Sub PickingBooksTheTransferCausale()
@@ -93,7 +93,7 @@ Public Class OrdiniVersamentiTests
         Dim Html = Schermo(Ordini, Op & "gestioneprelievocomponente&chiavecomponente=" & D, L)
         Assert.True(Html.Contains("inserisciprelievocomponente"), Right(Html, 600) & Log())
         Html = Schermo(Ordini, Op & "inserisciprelievocomponente&chiavecomponente=" & D & "&magazzinoorigine=MAGT1&quantita=10", L)
-        Assert.True(CStr(Sql("SELECT GROUP_CONCAT(TIPOORDINE) FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1' AND MAGAZZINO='TRANSITO' AND CAUSALE='TSTCR'")) = "P", Right(Html, 600) & Log())
+        Assert.True(CStr(Sql("SELECT GROUP_CONCAT(TIPOORDINE) FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1' AND MAGAZZINO='TRANSITO' AND CAUSALE='CARTRASFPROD'")) = "P", Right(Html, 600) & Log())
     End Sub
 
     ' The card's button opens the declaration window: a BOM component of a family left out of the production checks
