@@ -45,8 +45,8 @@ Public Class FunzioniCommenti
         Comproprieta = TextBox : ConRicerca = TextBox : Contenitore = TextBox : ConvertiANota = TextBox : CostruisceRigaConTestoLibero0252 = TextBox : CreaNota = TextBox
         DaFatturaNonStampaNeiDocumenti = TextBox : DataTable = TextBox : DatiTestNoteForm = TextBox : ElencoClassi = TextBox : Entita = TextBox : FacsiqualeVioVariabili = TextBox
         Formattata = Html : ImportaGliArticoli = TextBox : InLingua = TextBox : L = TextBox : Lista = TextBox : Matrice = TextBox
-        ModalitaA = TextBox : NODEFAULT = Nessuna : NONE = Nessuna : NON_TRADURRE = TextBox : NecessitaLeggenda = TextBox : NessunaModifica = Nessuna
-        NessunaNota = Nessuna : NessuncaModifica = Nessuna : Nessuno = Nessuna : No = Nessuna : NoNote = Nessuna : NonDefinita = Nessuna
+        ModalitaA = TextBox : NODEFAULT = TextBox : NONE = TextBox : NON_TRADURRE = TextBox : NecessitaLeggenda = TextBox : NessunaModifica = TextBox
+        NessunaNota = Nessuna : NessuncaModifica = Nessuna : Nessuno = Nessuna : No = Nessuna : NoNote = TextBox : NonDefinita = Nessuna
         Normale = TextBox : NotaAsHTML = Html : NotaCompleta = TextBox : NotaConCodice = TextBox : NotaCorrente = TextBox : NotaEDatiEstesi = TextBox
         NotaGenerica = TextBox : NotaHtmlDaLingua = Html : NotaOriginale = TextBox : NotaTestoDaLingua = TextBox : Note = TextBox : NoteComplete = TextBox
         NoteInterneEPubbliche = TextBox : Oggetto = TextBox : OnlyText = TextBox : Originale = TextBox : PWNet = TextBox : Persistente = TextBox
