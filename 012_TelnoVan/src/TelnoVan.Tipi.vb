@@ -444,7 +444,7 @@ Partial Public Class TelnoVan
 		Semplice = SQL
 		DirectMatch = SQL
 		Comment = SQL
-		TextBoxComments = SQL
+		TextBoxComments = Nota_DataBaseToTextBox
 		Inizio_e_fine = SQL
 		AlfaNumericoMN = SQL
 		DescrittoreOggetto = SQL

@@ -23,11 +23,11 @@ Public Class FatturaNoteTestataTestoTests
             Dim Note = Function() Scheda(L, Clic(Tab, {"azione=caricatabellanote&"}))
             For Each P In {"TESTATA", "FONDO"}
                 Dim Finestra = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Note(), {"azione=inseriscinotatestata&"}), L)
-                Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Finestra, {"azione=inseriscinotatestata&", "confermato=true"}, New Dictionary(Of String, String) From {{"_TextNota", "Consegna al magazzino " & P}, {"_DropPosizione", P}}), L)
+                Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Finestra, {"azione=inseriscinotatestata&", "confermato=true"}, New Dictionary(Of String, String) From {{"_TextNota", "Consegna all'ingresso del magazzino " & P}, {"_DropPosizione", P}}), L)
             Next
             Dim Html = Note()
             For Each P In {"TESTATA", "FONDO"}
-                Assert.True(Html.Contains(">Consegna al magazzino " & P & "</td>"), P & Html & Log())
+                Assert.True(Html.Contains(">Consegna all'ingresso del magazzino " & P & "</td>"), P & Html & Log())
             Next
         Finally
             Sql("DELETE FROM dt_fatven_head_note WHERE CHIAVEFATTURA=?", K) : Da(Of FattureAltriJobsTests)("Pulisci")
