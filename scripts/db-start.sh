@@ -47,15 +47,17 @@ sql <"$ROOT/stubs/Lannetia/lannetia.sql"
 if ! odbcinst -q -d -n "MariaDB Unicode" >/dev/null 2>&1; then
   LIB="$(find /usr/lib -name libmaodbc.so 2>/dev/null | head -1)"
   [ -n "$LIB" ] || { echo "libmaodbc.so not found: install odbc-mariadb" >&2; exit 1; }
-  printf '[MariaDB Unicode]\nDriver=%s\nDescription=MariaDB Connector/ODBC(Unicode)\nThreading=3\n' "$LIB" >/tmp/pwnet-odbc.ini
+  printf '[MariaDB Unicode]\nDriver=%s\nDescription=MariaDB Connector/ODBC(Unicode)\nThreading=2\n' "$LIB" >/tmp/pwnet-odbc.ini
   odbcinst -i -d -f /tmp/pwnet-odbc.ini >/dev/null
 fi
-# the driver manager serialises the calls (Threading=3): Mono's finalizer frees undisposed statement handles on its own
-# thread, and the driver must not serve that on a connection another thread is using (the other call then hangs)
+# the driver manager serialises the calls on each connection (Threading=2): Mono's finalizer frees undisposed statement
+# handles on its own thread, and the driver must not serve that on a connection another thread is using (the other call
+# then hangs); not over the whole environment (3), where a call waiting on a row lock holds every other connection, also
+# the one whose transaction holds that lock, until the lock wait times out
 INI="$(odbcinst -j | sed -n 's/^DRIVERS\.*: //p')"
 if [ -f "$INI" ]; then
-  awk '/^\[/{ if (s && !t) print "Threading=3"; s=($0=="[MariaDB Unicode]"); t=0 }
-       s && /^Threading=/{ $0="Threading=3"; t=1 } { print } END{ if (s && !t) print "Threading=3" }' "$INI" >/tmp/pwnet-odbcinst.ini \
+  awk '/^\[/{ if (s && !t) print "Threading=2"; s=($0=="[MariaDB Unicode]"); t=0 }
+       s && /^Threading=/{ $0="Threading=2"; t=1 } { print } END{ if (s && !t) print "Threading=2" }' "$INI" >/tmp/pwnet-odbcinst.ini \
     && cat /tmp/pwnet-odbcinst.ini >"$INI"
 fi
 echo "MariaDB up on 127.0.0.1:$PORT (database pwnet, user pwnet/pwnet)"
