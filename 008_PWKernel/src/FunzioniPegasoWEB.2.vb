@@ -121,6 +121,7 @@ Partial Public Class FunzioniPegasoWeb
                 Risultato.Username = DatiUtente.UserName
                 Risultato.NomeUtente = DatiUtente.Nome
                 Risultato.CognomeUtente = DatiUtente.Cognome
+                Risultato.DescrizioneUtente = DatiUtente.DescrizioneUtente
                 Risultato.Utente = DatiUtente.Codice
                 Risultato.Password = DatiUtente.Password
                 Risultato.Lingua = DatiUtente.Lingua
