@@ -244,3 +244,8 @@ INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, 
 -- reworked serial, a deposit removed on the order's card) to give the job's picked quantities back
 INSERT IGNORE INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, AGGMOVIMENTIDISPONIBILI, AGGLOTTODISPONIBILE, DITTA) VALUES ('PRELCOMM', 'Prelievo da commessa', '-', '-', '-', '-', '01');
 INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (15, 'PRELCOMM', '01');
+-- the internal numbers of new lots (a dummy lot of an inventory row, a lot made on receipt or in production): every lot type is
+-- numbered by one 6-digit counter (LOTTI), the length of a lot number the handhelds send (WCF_LUNGHEZZANUMEROLOTTO, 6 by default)
+INSERT IGNORE INTO an_lotti_tipo (CODICE, DESCRIZIONE, CONTATORE, DITTA) VALUES (0, 'Produzione', 'LOTTI', '01'), (1, 'Acquisto', 'LOTTI', '01'),
+  (2, 'Conto lavoro', 'LOTTI', '01'), (3, 'Nessun ordine', 'LOTTI', '01'), (4, 'Fittizio', 'LOTTI', '01'), (5, 'Ricevuto da cliente', 'LOTTI', '01');
+INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE) VALUES ('01', 'LOTTI', 'LOTTI', 1, 'Numero lotto', 'N', 6, 'CNTLOTTI', '');
