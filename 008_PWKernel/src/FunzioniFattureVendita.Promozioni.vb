@@ -23,6 +23,8 @@ Partial Public Class FunzioniFattureVendita
                 If Not InserisciNotaRigaInTransito(DB, Tran, K, N.Key, CType(N.Value, FunzioniCommenti.TipoNota), True) Then Return -1
             Next
         End If
+        ' The product's packaging group, as the delivery note's transit row gets it.
+        If Not RicalcolaGruppoImballiRigaFatturaInTransito(DB, Tran, K, False) Then Return -1
         Return K
     End Function
 
