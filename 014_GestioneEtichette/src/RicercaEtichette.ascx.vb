@@ -200,11 +200,13 @@ Public Class RicercaEtichette
                 UrlAjax += "&ordverso=" & System.Web.HttpUtility.JavaScriptStringEncode(Ord_Verso)
             End If
 
-            ' Only the label type and product filters are carried by this group. Lot, partner and
-            ' reference type are not included.
+            ' The filters the list was drawn with, so that paging keeps them.
             If Parametri = True Then
                 UrlAjax += "&findtipoetichetta=" & ValoreScript("findtipoetichetta")
                 UrlAjax += "&findprodotto=" & ValoreScript("findprodotto")
+                UrlAjax += "&findelemento=" & ValoreScript("findelemento")
+                UrlAjax += "&findlotto=" & ValoreScript("findlotto")
+                UrlAjax += "&findtiporiferimento=" & ValoreScript("findtiporiferimento")
             End If
 
         Catch ex As Exception
