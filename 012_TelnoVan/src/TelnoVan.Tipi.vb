@@ -2094,7 +2094,6 @@ Partial Public Class TelnoVan
 		Completato = 2
 		Errore = 3
 		Locked = 4
-		NonTrovato = 5
 		nondefinito = 6
 		startStopLettura = 7
 		InElaborazione = inCorso
@@ -2102,6 +2101,7 @@ Partial Public Class TelnoVan
 		InErrore = Errore
 		SemaforoOccupato = Locked
 		FineLavoro = Completato
+		NonTrovato = nondefinito
 	End Enum
 
 	Public Enum OrigineBlocco
