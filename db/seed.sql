@@ -249,3 +249,12 @@ INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (15, '
 INSERT IGNORE INTO an_lotti_tipo (CODICE, DESCRIZIONE, CONTATORE, DITTA) VALUES (0, 'Produzione', 'LOTTI', '01'), (1, 'Acquisto', 'LOTTI', '01'),
   (2, 'Conto lavoro', 'LOTTI', '01'), (3, 'Nessun ordine', 'LOTTI', '01'), (4, 'Fittizio', 'LOTTI', '01'), (5, 'Ricevuto da cliente', 'LOTTI', '01');
 INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE) VALUES ('01', 'LOTTI', 'LOTTI', 1, 'Numero lotto', 'N', 6, 'CNTLOTTI', '');
+-- the layout of the pro-forma rows search's Excel export (righefattprof), as the invoice rows export's
+INSERT IGNORE INTO pw_report_xls (CHIAVELINGUA, NOMEREPORT, CAMPO, DESCRIZIONE, TIPO, ORDINE) VALUES (1460, 'righefattprof', '', 'Righe fatture proforma', '', 0),
+  (1461, 'righefattprof', 'NUMEROFATTURA', 'Numero fattura', 'testo', 1), (1462, 'righefattprof', 'DATAFATTURA', 'Data fattura', 'ddmmyyyy', 2), (1463, 'righefattprof', 'CAUSALE', 'Causale', 'testo', 3),
+  (1464, 'righefattprof', 'CLIENTEFATTURAZIONE', 'Cliente', 'testo', 4), (1465, 'righefattprof', 'CODICEARTICOLO', 'Articolo', 'testo', 5), (1466, 'righefattprof', 'DESCRIZIONEARTICOLO', 'Descrizione', 'testo', 6),
+  (1467, 'righefattprof', 'UM', 'UM', 'testo', 7), (1468, 'righefattprof', 'QUANTITA', 'Quantità', 'valore,2', 8), (1469, 'righefattprof', 'PREZZO', 'Prezzo', 'valore,2', 9),
+  (1470, 'righefattprof', 'VATOT', 'Totale', 'valore,2', 10), (1471, 'righefattprof', 'NOTE', 'Note', 'note', 11);
+INSERT IGNORE INTO pw_report_xls_desc (CODICE, LINGUA, VALORE) VALUES (1460, 'IT', 'RigheProforma'), (1460, 'EN', 'ProformaRows'), (1461, 'EN', 'Invoice number'), (1462, 'EN', 'Invoice date'),
+  (1463, 'EN', 'Reason'), (1464, 'EN', 'Customer'), (1465, 'EN', 'Product'), (1466, 'EN', 'Description'), (1467, 'EN', 'UM'), (1468, 'EN', 'Quantity'), (1469, 'EN', 'Price'), (1470, 'EN', 'Total'),
+  (1471, 'EN', 'Notes');

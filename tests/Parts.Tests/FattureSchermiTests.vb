@@ -177,8 +177,6 @@ Public Class FattureSchermiTests
 
     <Fact>
     Public Sub ProformaRowsExportMatchesTheListForTheDates()
-        Sql("INSERT INTO pw_report_xls (CHIAVELINGUA, NOMEREPORT, CAMPO, DESCRIZIONE, TIPO, ORDINE) VALUES (980, 'righefattprof', '', 'Righe proforma', '', 0), (981, 'righefattprof', 'NUMEROFATTURA', 'Numero', 'testo', 1)")
-        Sql("INSERT INTO pw_report_xls_desc (CODICE, LINGUA, VALORE) VALUES (980, 'IT', 'RigheProforma')")
         Try
             Dim L = LoginU() : Prepara()
             Proforma(L, "PFU-0301", 20240316) : Proforma(L, "PFU-0302", 20240320)
@@ -194,7 +192,6 @@ Public Class FattureSchermiTests
             End Using
         Finally
             Pulisci()
-            Sql("DELETE FROM pw_report_xls WHERE NOMEREPORT='righefattprof' AND CHIAVELINGUA BETWEEN 980 AND 981") : Sql("DELETE FROM pw_report_xls_desc WHERE CODICE=980")
         End Try
     End Sub
 End Class
