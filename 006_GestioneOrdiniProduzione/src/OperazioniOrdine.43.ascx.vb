@@ -273,7 +273,7 @@ Partial Public Class OperazioniOrdine
 
             Dim Row As TableRow = New TableRow
             Row.CssClass = "HeaderRow"
-            Dim Cell As New TableHeaderCell
+            Dim Cell As TableCell = New TableHeaderCell
             Cell.Width = Unit.Percentage(40)
             Cell.Text = Language.Translate("prodotto")
             Row.Cells.Add(Cell)

@@ -12,9 +12,9 @@ Partial Public Class FunzioniOrdiniProduzione
                                     "AND (STATO IS NULL OR STATO = '') "
             ' This lookup does not filter on INVIATO, so an order already sent is still found.
             SQLString &= " AND CHIAVE=" & KOrdine
-            Dim DBRead As System.Data.IDataReader = Utility.GetIEnumerator(DBData, DBDataTran, SQLString)
+            Dim DBRead As IEnumerator(Of DataRow) = Utility.GetIEnumerator(DBData, DBDataTran, SQLString)
             If DBRead Is Nothing Then Throw New Exception("er_GetIEnumerator_" & SQLString)
-            While DBRead.Read
+            While DBRead.MoveNext
                 Res = RiempiStrutturaOrdPrzInCoda(DBRead)
             End While
             ' When no row matches, an empty OrdPrzInCoda is returned. Nothing is returned only on
@@ -62,12 +62,12 @@ Partial Public Class FunzioniOrdiniProduzione
                                       "WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" & Replace(Login.Azienda, "'", "''") & "') " & _
                                       "AND (STATO IS NULL OR STATO = '') " & _
                                       "AND INVIATO = 0"
-            Dim DBRead As System.Data.IDataReader = Utility.GetIEnumerator(DBData, DBDataTran, SQlstring)
+            Dim DBRead As IEnumerator(Of DataRow) = Utility.GetIEnumerator(DBData, DBDataTran, SQlstring)
             If DBRead Is Nothing Then Throw New Exception("er_GetIEnumerator_" & SQlstring)
-            While DBRead.Read
+            While DBRead.MoveNext
                 ' Rows are keyed by CHIAVE. A duplicate key makes Add throw, and the whole list
                 ' comes back as Nothing.
-                Contenitore.Add(DBRead("CHIAVE"), RiempiStrutturaOrdPrzInCoda(DBRead))
+                Contenitore.Add(DBRead.Current("CHIAVE"), RiempiStrutturaOrdPrzInCoda(DBRead))
             End While
             Return Contenitore
         Catch ex As Exception

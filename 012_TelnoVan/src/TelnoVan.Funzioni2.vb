@@ -649,13 +649,13 @@ Partial Public Class TelnoVan
 		Return L
 	End Function
 
-	''' <summary>User working in a session (pw_user) with the name from an_utenti in DescrizioneUtente; empty fields when unknown.</summary>
+	''' <summary>User working in a session (its tab's pw_user_session row) with the name from an_utenti in DescrizioneUtente; empty fields when unknown.</summary>
 	Public Function RecuperaInformazioniLogin(ByVal SessionID As String) As StrutturaLogin
 		Dim L As New StrutturaLogin With {.SessionID = SessionID}
 		Try
 			Using DB As New OdbcConnection(Login.DBString)
 				DB.Open()
-				Dim Cmd As New OdbcCommand("SELECT p.UTENTE, u.NOME, u.COGNOME FROM pw_user p LEFT JOIN an_utenti u ON u.CODICE=p.UTENTE WHERE p.SESSIONID=?", DB)
+				Dim Cmd As New OdbcCommand("SELECT s.UTENTE, u.NOME, u.COGNOME FROM pw_user_session s LEFT JOIN an_utenti u ON u.CODICE=s.UTENTE WHERE s.CHIAVE=?", DB)
 				Cmd.Parameters.AddWithValue("@SESSIONID", SessionID & "")
 				Using R As OdbcDataReader = Cmd.ExecuteReader()
 					If R.Read() Then
