@@ -14,7 +14,7 @@ Public Class ActivityReport
                    FunzioniPegasoWeb As FunzioniPegasoWeb, Materiali As List(Of FunzioniRapportini.MaterialeRapportino), UtPrivilegi As Boolean, IsProjectConf As Boolean)
         key = Testata.Chiave
         If Testata.Data > 0 Then [date] = Date.ParseExact(CStr(Testata.Data), "yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
-        customer = New GenericCodeValue(Of String)(Testata.Cliente, Utility.GetCodeValue(DBData, "an_enti", Testata.Cliente & "", "CODICE", "RAGIONESOCIALE"))
+        customer = New GenericCodeValue(Of String)(Testata.Cliente, Utility.GetCodeValue(DBData, "an_enti", Testata.Cliente & "", "CODICE", "RAGIONE"))
         sent = Testata.Inviato : note = Testata.Nota : number = Testata.Numero : offerKey = Testata.ChiaveOfferta
         signed = Testata.Firmato : signedBy = Testata.Firmatario : signedAt = Testata.DataFirma
         Dim Ore As List(Of FunzioniRapportini.OraRapportino) = If(Testata.Ore, New List(Of FunzioniRapportini.OraRapportino))
@@ -23,7 +23,7 @@ Public Class ActivityReport
         Next
         If Ore.Count = 0 Then Return
         Dim O1 = Ore(0)
-        [operator] = New GenericCodeValue(Of String)(O1.Operatore, Utility.GetCodeValue(DBData, "an_enti", O1.Operatore & "", "CODICE", "RAGIONESOCIALE"))
+        [operator] = New GenericCodeValue(Of String)(O1.Operatore, Utility.GetCodeValue(DBData, "an_hr_dipendenti", O1.Operatore & "", "CODICE", "CONCAT(NOME, ' ', COGNOME)"))
         Dim PWUt As FunzioniPegasoWeb.StrutturaUtente = Nothing
         If HashUtenti Is Nothing OrElse Not HashUtenti.TryGetValue(O1.Operatore, PWUt) Then
             Dim L = FunzioniPegasoWeb.RecuperaUtenteDaElementoCollegato(DBSys, (O1.Operatore & "").Trim, FunzioniPegasoWeb.TipoEleCollegato.Dipendente)
