@@ -262,6 +262,7 @@ Partial Public Class SchedaOrdine
             Hidden.ID = "HiddenFasiAperte"
             Hidden.Value = Request("fasiaperte") & ""
             Me.Controls.Add(Hidden)
+            Me.Controls.Add(New System.Web.UI.HtmlControls.HtmlInputHidden With {.ID = "HiddenSpecOpen", .Value = Request("specopen") & ""})
 
             DBData.Close()
         Catch Err As Exception

@@ -153,8 +153,6 @@ Partial Public Class SchedaOrdine
                 RigaSpecifiche.CssClass = "OrangeRow"
 
                 Cella = New WebControls.TableCell
-                Dim HiddenField = New HtmlControls.HtmlInputHidden With {.ID = "HiddenSpecOpen", .Value = Request("specopen") & ""}
-                Cella.Controls.Add(HiddenField)
                 Cella.Attributes.Add("style", "border:none")
                 RigaSpecifiche.Cells.Add(Cella)
                 Cella = New WebControls.TableCell
