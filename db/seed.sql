@@ -258,3 +258,25 @@ INSERT IGNORE INTO pw_report_xls (CHIAVELINGUA, NOMEREPORT, CAMPO, DESCRIZIONE, 
 INSERT IGNORE INTO pw_report_xls_desc (CODICE, LINGUA, VALORE) VALUES (1460, 'IT', 'RigheProforma'), (1460, 'EN', 'ProformaRows'), (1461, 'EN', 'Invoice number'), (1462, 'EN', 'Invoice date'),
   (1463, 'EN', 'Reason'), (1464, 'EN', 'Customer'), (1465, 'EN', 'Product'), (1466, 'EN', 'Description'), (1467, 'EN', 'UM'), (1468, 'EN', 'Quantity'), (1469, 'EN', 'Price'), (1470, 'EN', 'Total'),
   (1471, 'EN', 'Notes');
+-- the default causali (an_causalimaga_default) of the movements the handhelds' warehouse services and the screens book, each moving the
+-- stock, a traced lot's available stock and the location stock (SEGNO) the way the goods go: a stock correction (Warehouse CorrectionSite
+-- and SendMovement's corrections: load 5, unload 6; of an asset 81, 82), a move between locations (MoveSite and SendMovement's moves: out 70,
+-- in 69), a job's manual withdrawal and return (JobManualCorrection: 21, 22), an asset taken out of its warehouse and loaded into the one
+-- named (AssetManualCorrection: out 83, in 84), the components taken onto a job (16: a production order's picking list confirmed by the
+-- handhelds, a job's component deleted from the order's bill of materials, the hours booked on a job's requests), the sales DDT rows of an
+-- invoice made from a preparation (sale with order 23, without 24, free goods 62 and with order 63, return 64, the load into the customer's
+-- consignment warehouse 73) and the packaging unloaded on shipment (38)
+INSERT IGNORE INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, AGGMOVIMENTIDISPONIBILI, AGGLOTTODISPONIBILE, DITTA) VALUES
+  ('RETTCAR', 'Rettifica di carico', '+', '+', '+', '+', '01'), ('RETTSCAR', 'Rettifica di scarico', '-', '-', '-', '-', '01'),
+  ('RETTCARCESP', 'Rettifica di carico cespite', '+', '+', '+', '+', '01'), ('RETTSCARCESP', 'Rettifica di scarico cespite', '-', '-', '-', '-', '01'),
+  ('TRASFSCAR', 'Trasferimento in uscita', '-', '-', '-', '-', '01'), ('TRASFCAR', 'Trasferimento in entrata', '+', '+', '+', '+', '01'),
+  ('PRELCOMMMAN', 'Prelievo manuale in commessa', '-', '-', '-', '-', '01'), ('RESOCOMMMAN', 'Reso manuale da commessa', '+', '+', '+', '+', '01'),
+  ('TRASFSCARCESP', 'Trasferimento cespite in uscita', '-', '-', '-', '-', '01'), ('TRASFCARCESP', 'Trasferimento cespite in entrata', '+', '+', '+', '+', '01'),
+  ('CARCOMM', 'Carico componenti su commessa', '-', '-', '-', '-', '01'),
+  ('VENDORD', 'Vendita con ordine', '-', '-', '-', '-', '01'), ('VENDDDT', 'Vendita con DDT diretto', '-', '-', '-', '-', '01'),
+  ('OMAGGIO', 'Omaggio', '-', '-', '-', '-', '01'), ('OMAGGIOORD', 'Omaggio con ordine', '-', '-', '-', '-', '01'), ('RESOCLI', 'Reso da cliente', '+', '+', '+', '+', '01'),
+  ('CARCONTOVEND', 'Carico merce in conto vendita', '+', '+', '+', '+', '01'), ('SCARIMBVEND', 'Scarico imballi di vendita', '-', '-', '-', '-', '01');
+INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (5, 'RETTCAR', '01'), (6, 'RETTSCAR', '01'), (81, 'RETTCARCESP', '01'), (82, 'RETTSCARCESP', '01'),
+  (70, 'TRASFSCAR', '01'), (69, 'TRASFCAR', '01'), (21, 'PRELCOMMMAN', '01'), (22, 'RESOCOMMMAN', '01'), (83, 'TRASFSCARCESP', '01'), (84, 'TRASFCARCESP', '01'),
+  (16, 'CARCOMM', '01'), (23, 'VENDORD', '01'), (24, 'VENDDDT', '01'), (62, 'OMAGGIO', '01'), (63, 'OMAGGIOORD', '01'), (64, 'RESOCLI', '01'), (73, 'CARCONTOVEND', '01'),
+  (38, 'SCARIMBVEND', '01');

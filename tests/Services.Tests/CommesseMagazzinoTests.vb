@@ -1,5 +1,5 @@
 ' Warehouse.svc on jobs (dt_commes with the columns the kernel reads and writes), over HTTP: a manual withdrawal charged to a job
-' and the handheld's job search. Each test starts from its own job, product, warehouse and causale, removed afterwards.
+' and the handheld's job search, on the seed's default causali. Each test starts from its own job, product and warehouse, removed afterwards.
 Public Class CommesseMagazzinoTests
     Implements IDisposable
 
@@ -12,8 +12,6 @@ Public Class CommesseMagazzinoTests
         Sql("INSERT INTO dt_commes_rows (CODICECOMMESSA, CODICEPRODOTTO, QUANTITA, DITTA, PWDATA) VALUES ('TI37J1', 'TI37Q', 1, '01', NOW())")
         Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('TI37Q', 'Prodotto di commessa', 'NR', '01', CURRENT_TIMESTAMP)")
         Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, UBICAZIONI, DITTA) VALUES ('TI37N', 'Magazzino commesse', 'false', '01')")
-        Sql("INSERT INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, DITTA) VALUES ('TI37S', 'Prelievo in commessa', '-', '-', '01')")
-        Sql("INSERT INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (21, 'TI37S', '01')")
     End Sub
 
     Private Sub Pulisci()
@@ -25,8 +23,6 @@ Public Class CommesseMagazzinoTests
         Sql("DELETE FROM dt_maga_gia WHERE PRODOTTO = 'TI37Q'")
         Sql("DELETE FROM an_prod WHERE CODICE = 'TI37Q'")
         Sql("DELETE FROM an_magazzini WHERE CODICE = 'TI37N'")
-        Sql("DELETE FROM an_causalimaga_default WHERE CAUSALE = 'TI37S'")
-        Sql("DELETE FROM an_causalimaga WHERE CODICE = 'TI37S'")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -38,7 +34,7 @@ Public Class CommesseMagazzinoTests
         Dim R = Send("POST", "Warehouse.svc/JobManualCorrection", "{""CodeID"":1,""JobCode"":""TI37J1"",""ProductCode"":""TI37Q"",""LotNumber"":"""",""Quantity"":3,""Site"":"""",""Warehouse"":""TI37N"",""OperationType"":2}", H)
         Assert.Equal(HttpStatusCode.OK, R.Status)
         Assert.Equal("true", JsonValue(R.Body, "Success"))
-        Assert.Equal(3D, CDec(Sql("SELECT QUANTITA FROM dt_maga_mov WHERE PRODOTTO = 'TI37Q' AND CAUSALE = 'TI37S' AND CODICECOMMESSA = 'TI37J1'")))
+        Assert.Equal(3D, CDec(Sql("SELECT QUANTITA FROM dt_maga_mov WHERE PRODOTTO = 'TI37Q' AND CAUSALE = 'PRELCOMMMAN' AND CODICECOMMESSA = 'TI37J1'")))
         Assert.Equal(3D, CDec(Sql("SELECT QUANTITAINCOMMESSA FROM dt_commes_detail WHERE CODICECOMMESSA = 'TI37J1' AND CODICEPRODOTTO = 'TI37Q'")))
         ' a job that is not there is refused with its message
         Assert.Equal("false", JsonValue(Send("POST", "Warehouse.svc/JobManualCorrection", "{""CodeID"":1,""JobCode"":""TI37JX"",""ProductCode"":""TI37Q"",""LotNumber"":"""",""Quantity"":3,""Site"":"""",""Warehouse"":""TI37N"",""OperationType"":2}", H).Body, "Success"))

@@ -1,5 +1,6 @@
 ' Warehouse.svc/JobManualCorrection over HTTP on a job: further withdrawals of a product are charged to the same row of the job's one
-' AGGIUNTIVI container, and a return (Load) takes back what the job was charged. Job, product, warehouse and causali are the test's own.
+' AGGIUNTIVI container, and a return (Load) takes back what the job was charged, on the seed's default causali. Job, product and warehouse
+' are the test's own.
 Public Class PrelieviCommessaTests
     Implements IDisposable
 
@@ -11,8 +12,6 @@ Public Class PrelieviCommessaTests
         Sql("INSERT INTO dt_commes_rows (CODICECOMMESSA, CODICEPRODOTTO, QUANTITA, DITTA, PWDATA) VALUES ('TPRJ1', 'TPRQ', 1, '01', NOW())")
         Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('TPRQ', 'Prodotto prelevato', 'NR', '01', CURRENT_TIMESTAMP)")
         Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, UBICAZIONI, DITTA) VALUES ('TPRN', 'Magazzino prelievi', 'false', '01')")
-        Sql("INSERT INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, DITTA) VALUES ('TPRS', 'Prelievo in commessa', '-', '-', '01'), ('TPRC', 'Reso da commessa', '+', '+', '01')")
-        Sql("INSERT INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (21, 'TPRS', '01'), (22, 'TPRC', '01')")
     End Sub
 
     Private Sub Pulisci()
@@ -24,8 +23,6 @@ Public Class PrelieviCommessaTests
         Sql("DELETE FROM dt_maga_gia WHERE PRODOTTO = 'TPRQ'")
         Sql("DELETE FROM an_prod WHERE CODICE = 'TPRQ'")
         Sql("DELETE FROM an_magazzini WHERE CODICE = 'TPRN'")
-        Sql("DELETE FROM an_causalimaga_default WHERE CAUSALE IN ('TPRS', 'TPRC')")
-        Sql("DELETE FROM an_causalimaga WHERE CODICE IN ('TPRS', 'TPRC')")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -50,6 +47,6 @@ Public Class PrelieviCommessaTests
         ' a return of one piece (OperationType Load) is taken back from that row and loaded into the warehouse
         Assert.Equal("true", Correzione(1, 1))
         Assert.Equal(4D, CDec(Sql("SELECT QUANTITAINCOMMESSA FROM dt_commes_detail WHERE CODICECOMMESSA = 'TPRJ1' AND CODICEPRODOTTO = 'TPRQ'")))
-        Assert.Equal(1D, CDec(Sql("SELECT QUANTITA FROM dt_maga_mov WHERE PRODOTTO = 'TPRQ' AND CAUSALE = 'TPRC' AND CODICECOMMESSA = 'TPRJ1'")))
+        Assert.Equal(1D, CDec(Sql("SELECT QUANTITA FROM dt_maga_mov WHERE PRODOTTO = 'TPRQ' AND CAUSALE = 'RESOCOMMMAN' AND CODICECOMMESSA = 'TPRJ1'")))
     End Sub
 End Class

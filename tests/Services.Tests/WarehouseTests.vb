@@ -29,8 +29,6 @@ Public Class WarehouseTests
         Sql("DELETE FROM an_prod WHERE CODICE = 'TSWH1'")
         Sql("DELETE FROM an_magazzini WHERE CODICE = 'TSWHM'")
         Sql("DELETE FROM an_maga_ubi WHERE CODICE LIKE 'TSWHU%'")
-        Sql("DELETE FROM an_causalimaga_default WHERE CAUSALE LIKE 'TSWH%'")
-        Sql("DELETE FROM an_causalimaga WHERE CODICE LIKE 'TSWH%'")
         Sql("DELETE FROM dt_maga_list_preset WHERE CODICE = 'TSWHC'")
         Sql("DELETE FROM pw_confcodici WHERE GRUPPO = 'LISTEMAGAZZINO' AND CODICE = 'TSWHC'")
         Sql("DELETE FROM pw_contatori WHERE CODICE = 'TSWHC'")
@@ -54,20 +52,16 @@ Public Class WarehouseTests
 
     <Fact>
     Public Sub MovementBetweenLocations()
-        Sql("INSERT INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, DITTA) VALUES ('TSWHS', 'Scarico da ubicazione', '-', '01'), ('TSWHC', 'Carico in ubicazione', '+', '01')")
-        Sql("INSERT INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (70, 'TSWHS', '01'), (69, 'TSWHC', '01')")
         Dim Mov = "{""User"":""pwnet"",""ManualHandlingRows"":[{""CodeID"":11,""ProductCode"":""TSWH1"",""Quantity"":3,""OriginSite"":""TSWHU1"",""DestinationSite"":""TSWHU2"",""WarehouseCode"":""TSWHM"",""LotNumber"":""""}]}"
         Dim R = Send("POST", "Warehouse.svc/SendMovement", Mov, H)
         Assert.Equal(HttpStatusCode.OK, R.Status)
         Assert.Equal("""""", R.Body)
         Assert.Equal(4D, CDec(Sql("SELECT QUANTITA FROM dt_maga_ubi_gia WHERE PRODOTTO = 'TSWH1' AND UBICAZIONE = 'TSWHU1'")))
         Assert.Equal(3D, CDec(Sql("SELECT QUANTITA FROM dt_maga_ubi_gia WHERE PRODOTTO = 'TSWH1' AND UBICAZIONE = 'TSWHU2'")))
-        Assert.Equal(2, CInt(Sql("SELECT COUNT(*) FROM dt_maga_ubi_mov WHERE PRODOTTO = 'TSWH1' AND CAUSALE IN ('TSWHS', 'TSWHC')")))
+        Assert.Equal(2, CInt(Sql("SELECT COUNT(*) FROM dt_maga_ubi_mov WHERE PRODOTTO = 'TSWH1' AND CAUSALE IN ('TRASFSCAR', 'TRASFCAR')")))
         ' more than the location holds: refused, the row's code comes back
         Assert.Equal("""11""", Send("POST", "Warehouse.svc/SendMovement", Mov.Replace("""Quantity"":3", """Quantity"":9"), H).Body)
         ' a stock correction: a load of 2 on a location
-        Sql("INSERT INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, DITTA) VALUES ('TSWHR', 'Rettifica di carico', '+', '01')")
-        Sql("INSERT INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (5, 'TSWHR', '01')")
         Dim Corr = "{""User"":""pwnet"",""ManualCorrectionRows"":[{""CodeID"":12,""ProductCode"":""TSWH1"",""Quantity"":2,""OriginSite"":""TSWHU2"",""LotNumber"":"""",""Warehouse"":""TSWHM""}]}"
         Assert.Equal("""""", Send("POST", "Warehouse.svc/SendMovement", Corr, H).Body)
         Assert.Equal(5D, CDec(Sql("SELECT QUANTITA FROM dt_maga_ubi_gia WHERE PRODOTTO = 'TSWH1' AND UBICAZIONE = 'TSWHU2'")))
