@@ -258,3 +258,7 @@ INSERT IGNORE INTO pw_report_xls (CHIAVELINGUA, NOMEREPORT, CAMPO, DESCRIZIONE, 
 INSERT IGNORE INTO pw_report_xls_desc (CODICE, LINGUA, VALORE) VALUES (1460, 'IT', 'RigheProforma'), (1460, 'EN', 'ProformaRows'), (1461, 'EN', 'Invoice number'), (1462, 'EN', 'Invoice date'),
   (1463, 'EN', 'Reason'), (1464, 'EN', 'Customer'), (1465, 'EN', 'Product'), (1466, 'EN', 'Description'), (1467, 'EN', 'UM'), (1468, 'EN', 'Quantity'), (1469, 'EN', 'Price'), (1470, 'EN', 'Total'),
   (1471, 'EN', 'Notes');
+-- 003 mobile activity reports (CreateActivityReport): numbered by one counter, the RAPP code structure with no code of its own that
+-- the kernel falls back to; an automatic counter (CONTATORESEPARATO 1) stores the number it hands out, so the next report takes the next
+INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE, CONTATORESEPARATO)
+  VALUES ('01', 'RAPP', '', 1, 'Numero rapportino', 'N', 6, 'CNTRAPP', '', 1);
