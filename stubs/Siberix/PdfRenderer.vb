@@ -1,5 +1,5 @@
 ' Stand-in for the Siberix report writer's PDF engine: lays the content out top to bottom (table cells side by side,
-' text wrapped, a new page when one is full, headers, footers and page numbers) and writes it with PDFsharp.
+' text wrapped, a new page when one is full, headers, footers, page numbers and a table's divider where it breaks) and writes it with PDFsharp.
 Imports PdfSharp.Drawing
 Imports PdfSharp.Fonts
 Imports PdfSharp.Pdf
@@ -13,6 +13,8 @@ Namespace Siberix.Report
         Private Class Line
             Public Height As Double, Width As Double
             Public ReadOnly Pieces As New List(Of Piece)
+            ' the divider of the table whose body row the line is in: drawn at the foot of a page where that table breaks
+            Public Divider As List(Of Line)
         End Class
 
         Private ReadOnly Measure As XGraphics
@@ -43,7 +45,13 @@ Namespace Siberix.Report
             Dim pages As New List(Of List(Of KeyValuePair(Of Double, Line)))
             Dim y = 0.0, bottom = 0.0, page As List(Of KeyValuePair(Of Double, Line)) = Nothing
             For Each ln In body
-                If page Is Nothing OrElse (y + ln.Height > bottom AndAlso page.Count > 0) Then
+                Dim dh = If(ln.Divider Is Nothing, 0, ln.Divider.Sum(Function(d) d.Height))
+                If page Is Nothing OrElse (y + ln.Height + dh > bottom AndAlso page.Count > 0) Then
+                    If page IsNot Nothing AndAlso ln.Divider IsNot Nothing AndAlso page.Last().Value.Divider Is ln.Divider Then
+                        For Each d In ln.Divider
+                            page.Add(New KeyValuePair(Of Double, Line)(y, d)) : y += d.Height
+                        Next
+                    End If
                     page = New List(Of KeyValuePair(Of Double, Line)) : pages.Add(page)
                     y = m.Top + If(pages.Count = 1 OrElse hRep, hh, 0)
                     bottom = ph - m.Bottom - If(fRep, fh, 0)
@@ -177,8 +185,11 @@ Namespace Siberix.Report
             Dim w = Math.Min(If(t.Width Is Nothing, width, t.Width.Resolve(width)), width)
             x += t.Spacings.Left : w -= t.Spacings.Left + t.Spacings.Right
             If t.Spacings.Top > 0 Then res.Add(New Line With {.Height = t.Spacings.Top})
+            Dim dv = LayoutRow(t.Divider, x, w)
             For Each r In {DirectCast(t.Header, Table.IRow)}.Concat(t.Rows).Concat({t.Footer})
-                res.AddRange(LayoutRow(r, x, w))
+                Dim ls = LayoutRow(r, x, w)
+                If dv.Count > 0 AndAlso t.Rows.Contains(r) Then ls.ForEach(Sub(l) l.Divider = If(l.Divider, dv))
+                res.AddRange(ls)
             Next
             If t.Spacings.Bottom > 0 Then res.Add(New Line With {.Height = t.Spacings.Bottom})
             Return res
@@ -203,7 +214,7 @@ Namespace Siberix.Report
             For li = 0 To cols.Max(Function(l) l.Count) - 1
                 Dim ln As New Line
                 For Each col In cols
-                    If li < col.Count Then ln.Pieces.AddRange(col(li).Pieces) : ln.Height = Math.Max(ln.Height, col(li).Height)
+                    If li < col.Count Then ln.Pieces.AddRange(col(li).Pieces) : ln.Height = Math.Max(ln.Height, col(li).Height) : ln.Divider = If(ln.Divider, col(li).Divider)
                 Next
                 res.Add(ln)
             Next

@@ -392,7 +392,7 @@ Namespace Siberix.Report.Table
         End Class
     End Module
 
-    ''' <summary>The row a table shows where it breaks across pages; the simple flow leaves it out.</summary>
+    ''' <summary>The row a table shows at the foot of a page where it breaks across pages.</summary>
     Public Class IDivider
         Inherits IRow
         Public Property Inner As Boolean
