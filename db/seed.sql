@@ -280,3 +280,7 @@ INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (5, 'R
   (70, 'TRASFSCAR', '01'), (69, 'TRASFCAR', '01'), (21, 'PRELCOMMMAN', '01'), (22, 'RESOCOMMMAN', '01'), (83, 'TRASFSCARCESP', '01'), (84, 'TRASFCARCESP', '01'),
   (16, 'CARCOMM', '01'), (23, 'VENDORD', '01'), (24, 'VENDDDT', '01'), (62, 'OMAGGIO', '01'), (63, 'OMAGGIOORD', '01'), (64, 'RESOCLI', '01'), (73, 'CARCONTOVEND', '01'),
   (38, 'SCARIMBVEND', '01');
+-- 003 mobile activity reports (CreateActivityReport): numbered by one counter, the RAPP code structure with no code of its own that
+-- the kernel falls back to; an automatic counter (CONTATORESEPARATO 1) stores the number it hands out, so the next report takes the next
+INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE, CONTATORESEPARATO)
+  VALUES ('01', 'RAPP', '', 1, 'Numero rapportino', 'N', 6, 'CNTRAPP', '', 1);
