@@ -1515,3 +1515,7 @@ ALTER TABLE dt_fatpro_rows_imb ADD COLUMN IF NOT EXISTS CHIAVEFATTURA INT DEFAUL
 -- pw_confcodici LOTTI counter that numbers a new lot of each type
 CREATE TABLE IF NOT EXISTS an_lotti_tipo (CODICE INT NOT NULL, DESCRIZIONE VARCHAR(100) DEFAULT '', CONTATORE VARCHAR(50) DEFAULT '', DITTA VARCHAR(10) NOT NULL DEFAULT '', STATO VARCHAR(1) DEFAULT '', INUSE BIT(1) DEFAULT 0, USERINUSE VARCHAR(100) DEFAULT '', PRGINUSE VARCHAR(50) DEFAULT '', PWDATA DATETIME NULL DEFAULT CURRENT_TIMESTAMP, PWUTENTE VARCHAR(50) DEFAULT '', PWPROGRAMMA VARCHAR(50) DEFAULT '',
   PRIMARY KEY (CODICE, DITTA));
+-- a customer address's key (an_enti_indi CODICE) is the number FunzioniElementi.InserisciIndirizzo makes as MAX(CODICE)+1 and reads
+-- back as MAX(CODICE); as text MAX stops at '9', so from the tenth address on every new address took key 10 and the web shop's
+-- orders named another address
+ALTER TABLE an_enti_indi MODIFY CODICE INT DEFAULT 0;
