@@ -284,3 +284,10 @@ INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (5, 'R
 -- the kernel falls back to; an automatic counter (CONTATORESEPARATO 1) stores the number it hands out, so the next report takes the next
 INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE, CONTATORESEPARATO)
   VALUES ('01', 'RAPP', '', 1, 'Numero rapportino', 'N', 6, 'CNTRAPP', '', 1);
+-- the generic ticket numbering (pw_confcodici TICKET with no code) that the kernel falls back to for a ticket whose topic and type
+-- have none of their own, e.g. a support ticket opened on the customer portal (Portali.svc support/ticket): one 6-digit counter;
+-- the public document type (PUBBLICAZIONE 2, the customer portal's) the portal files a ticket's attachments under (GestioneTicket TIPODOCALLEGATOPUBBLICO)
+INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE) VALUES ('01', 'TICKET', '', 1, 'Numero ticket', 'N', 6, 'CNTTICKET', '');
+INSERT IGNORE INTO an_tipidoc (CODICE, DESCRIZIONE, PUBBLICAZIONE, DITTA) VALUES ('PORTALE', 'Allegati del portale', 2, '01');
+INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE) SELECT '01', '', '', 'GestioneTicket', '', 'TIPODOCALLEGATOPUBBLICO', 'PORTALE'
+  FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_accessi_fun WHERE PROGRAMMA = 'GestioneTicket' AND FUNZIONE = 'TIPODOCALLEGATOPUBBLICO');

@@ -9,7 +9,6 @@ Public Class AttivitaTicketPortaleTests
         Sql("INSERT INTO dt_ticket_imp (ARGOMENTO, TIPO, ATTIVO, FUNZIONE, GRUPPO, UTENTE, DITTA) VALUES ('TATPA', 'TATPT', 1, 4, '', '', '01')")
         Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, TABELLA, DATABASE, RICERCACODICE, RICERCADESCRIZIONE, CONDIZIONE, STATO, ELEMENTI, LUNGHEZZAFISSA, SIGLA) VALUES " &
             "('01', 'TICKET', 'A_TATPA', 1, 'Prefisso', 'V', 2, 'TA', '', '', '', '', '', '', '', '', ''), ('01', 'TICKET', 'A_TATPA', 2, 'Numero', 'N', 5, 'TATK', '', '', '', '', '', '', '', 'true', '')")
-        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE) VALUES ('01', '', '', 'GestioneTicket', '', 'TIPODOCALLEGATOPUBBLICO', 'TADOC')")
         Try
             Dim H = {"Authorization", "Bearer " & MobileToken("t-atp1"), "pw-device", "t-atp1", "pw-user", "pwnet"}
             Dim Body As String
@@ -29,7 +28,6 @@ Public Class AttivitaTicketPortaleTests
             Sql("DELETE FROM dt_ticket_att WHERE CHIAVETICKET IN (SELECT CHIAVE FROM dt_ticket WHERE CODICEELEMENTO = 'TATPE')")
             Sql("DELETE FROM dt_ticket WHERE CODICEELEMENTO = 'TATPE'")
             Sql("DELETE FROM pw_contatori WHERE CODICE = 'TATK'")
-            Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA = 'GestioneTicket' AND VALORE = 'TADOC'")
             Sql("DELETE FROM pw_confcodici WHERE GRUPPO = 'TICKET' AND CODICE = 'A_TATPA'")
             Sql("DELETE FROM dt_ticket_imp WHERE ARGOMENTO = 'TATPA'")
             Sql("DELETE FROM an_ticket_argo WHERE CODICE = 'TATPA'")

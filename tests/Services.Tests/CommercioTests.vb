@@ -144,11 +144,10 @@ Public Class CommercioTests
         Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, DITTA) VALUES ('TSSPE', 'CLIENTE', 'Cliente assistenza', '01')")
         Sql("INSERT INTO an_ticket_argo (CODICE, DESCRIZIONE, DITTA) VALUES ('TSSPA', 'Assistenza', '01')")
         Sql("INSERT INTO an_ticket_tipologia (CODICE, DESCRIZIONE, DITTA) VALUES ('TSSPT', 'Guasto', '01')")
-        ' the portal's topic/type (ticket settings), its numbering TK + 5 digits, the public document type of attachments
+        ' the portal's topic/type (ticket settings) and its numbering TK + 5 digits (attachments go under the shipped public document type)
         Sql("INSERT INTO dt_ticket_imp (ARGOMENTO, TIPO, ATTIVO, FUNZIONE, GRUPPO, UTENTE, DITTA) VALUES ('TSSPA', 'TSSPT', 1, 4, '', '', '01')")
         Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, TABELLA, DATABASE, RICERCACODICE, RICERCADESCRIZIONE, CONDIZIONE, STATO, ELEMENTI, LUNGHEZZAFISSA, SIGLA) VALUES " &
             "('01', 'TICKET', 'A_TSSPA', 1, 'Prefisso', 'V', 2, 'TK', '', '', '', '', '', '', '', '', ''), ('01', 'TICKET', 'A_TSSPA', 2, 'Numero', 'N', 5, 'TSTK', '', '', '', '', '', '', '', 'true', '')")
-        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE) VALUES ('01', '', '', 'GestioneTicket', '', 'TIPODOCALLEGATOPUBBLICO', 'TSDOC')")
         Sql("INSERT INTO dt_ticket (DITTA, DITTAORIGINE, NUMERO, STATOTICKET, ARGOMENTO, TIPO, OGGETTO, DATAIMMISSIONE, UTENTEIMMISSIONE, CODICEELEMENTO) VALUES ('01', '01', 'NTSSPX', 'INC', 'TSSPA', 'TSSPT', 'Altro cliente', NOW(), 'pwnet', 'TSSPX')")
         Try
             Dim H = {"Authorization", "Bearer " & MobileToken("t-hec1"), "pw-device", "t-hec1", "pw-user", "pwnet"}
@@ -172,7 +171,6 @@ Public Class CommercioTests
             Sql("DELETE FROM dt_ticket_att WHERE CHIAVETICKET IN (SELECT CHIAVE FROM dt_ticket WHERE CODICEELEMENTO IN ('TSSPE', 'TSSPX'))")
             Sql("DELETE FROM dt_ticket WHERE CODICEELEMENTO IN ('TSSPE', 'TSSPX')")
             Sql("DELETE FROM pw_contatori WHERE CODICE = 'TSTK'")
-            Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA = 'GestioneTicket' AND VALORE = 'TSDOC'")
             Sql("DELETE FROM pw_confcodici WHERE GRUPPO = 'TICKET' AND CODICE = 'A_TSSPA'")
             Sql("DELETE FROM dt_ticket_imp WHERE ARGOMENTO = 'TSSPA'")
             Sql("DELETE FROM an_ticket_argo WHERE CODICE = 'TSSPA'")

@@ -120,8 +120,6 @@ Public Class ServiziMobileNoteReclamiTests
         Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, DITTA) VALUES ('T38E', 'CLIENTE', 'Cliente assistenza', '01')")
         Sql("INSERT INTO an_ticket_argo (CODICE, DESCRIZIONE, DITTA) VALUES ('T38PA', 'Assistenza', '01')")
         Sql("INSERT INTO an_ticket_tipologia (CODICE, DESCRIZIONE, DITTA) VALUES ('T38PT', 'Guasto', '01')")
-        Sql("INSERT INTO an_tipidoc (CODICE, DESCRIZIONE, PUBBLICAZIONE, DITTA) VALUES ('T38DOC', 'Allegati portale', 2, '01')")
-        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE) VALUES ('01', '', '', 'GestioneTicket', '', 'TIPODOCALLEGATOPUBBLICO', 'T38DOC')")
         Sql("INSERT INTO dt_ticket (DITTA, DITTAORIGINE, NUMERO, STATOTICKET, ARGOMENTO, TIPO, OGGETTO, DATAIMMISSIONE, UTENTEIMMISSIONE, CODICEELEMENTO) VALUES ('01', '01', 'NT38', 'INC', 'T38PA', 'T38PT', 'Stampante', NOW(), 'pwnet', 'T38E')")
         Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ticket WHERE NUMERO = 'NT38'"))
         Try
@@ -145,8 +143,6 @@ Public Class ServiziMobileNoteReclamiTests
             Sql("DELETE FROM dt_arch WHERE CODICE IN (SELECT CODICEDOCUMENTO FROM dt_ticket_all WHERE CHIAVETICKET = ?)", K)
             Sql("DELETE FROM dt_ticket_all WHERE CHIAVETICKET = ?", K)
             Sql("DELETE FROM dt_ticket WHERE CHIAVE = ?", K)
-            Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA = 'GestioneTicket' AND VALORE = 'T38DOC'")
-            Sql("DELETE FROM an_tipidoc WHERE CODICE = 'T38DOC'")
             Sql("DELETE FROM an_ticket_argo WHERE CODICE = 'T38PA'")
             Sql("DELETE FROM an_ticket_tipologia WHERE CODICE = 'T38PT'")
             Sql("DELETE FROM an_enti WHERE CODICE = 'T38E'")
