@@ -1,5 +1,5 @@
 ' Access.svc/forgottenPassword over HTTP on the started site: the request is stored and the reset mail, written from the shipped
-' PW_RESET_PSW_MAIL template, goes to the SMTP server the template names (127.0.0.1, port 25), here the test's own receiver; the
+' PW_RESET_PSW_MAIL template in the user's language, goes to the SMTP server the template names (127.0.0.1, port 25), here the test's own receiver; the
 ' token its link carries (web.config URL_RESET_PASSWORD with t=) is the one resetPasswordInfo and resetPassword then take
 Public Class ResetPasswordMailTests
     <Fact>
@@ -14,7 +14,7 @@ Public Class ResetPasswordMailTests
             Assert.True(R.Status = HttpStatusCode.OK, R.Body)
             Assert.True(Posta.Wait(TimeSpan.FromSeconds(30)), "no mail reached the SMTP server")
             Assert.Contains("RCPT TO:<rosa.reset@example.com>", Posta.Result)
-            Assert.Contains("Subject: Pegaso App: reset your password", Posta.Result)
+            Assert.Contains("Subject: Pegaso App: reimposta la tua password", Posta.Result) ' the user's language (IT) has its words (errors.it)
             Dim Link = Text.RegularExpressions.Regex.Match(Posta.Result, "href=""(?<u>[^""]+)""").Groups("u").Value
             Assert.StartsWith("http://127.0.0.1:8080/resetPassword?t=", Link)
             Dim Token = Link.Substring(Link.IndexOf("?t=") + 3)
