@@ -284,3 +284,9 @@ INSERT IGNORE INTO an_causalimaga_default (CODICE, CAUSALE, DITTA) VALUES (5, 'R
 -- the kernel falls back to; an automatic counter (CONTATORESEPARATO 1) stores the number it hands out, so the next report takes the next
 INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE, CONTATORESEPARATO)
   VALUES ('01', 'RAPP', '', 1, 'Numero rapportino', 'N', 6, 'CNTRAPP', '', 1);
+-- 001 the invoice card's e-invoice XML ("anteprima XML", "XML semplificato"): one configuration for every nation class, causale and customer
+-- (pw_conf_fattele LOCEST 0, CAUSALE and ELEMENTO empty), with no optional block, six decimals
+INSERT INTO pw_conf_fattele (LOCEST, CAUSALE, ELEMENTO, DITTA) SELECT 0, '', '', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_conf_fattele WHERE LOCEST = 0 AND CAUSALE = '' AND ELEMENTO = '');
+-- 001 the e-invoice XML's seller (CedentePrestatore): the company's VAT number and tax code, ordinary tax regime (RF01) and seat
+UPDATE an_aziende SET PARTITAIVA = '12345678903', CODICEFISCALE = '12345678903', REGIMEFISCALE = 'RF01', INDIRIZZO = 'Via Roma 1', CAP = '20100', CITTA = 'Milano', PROVINCIA = 'MI'
+  WHERE CODICE = '01' AND COALESCE(PARTITAIVA, '') = '';

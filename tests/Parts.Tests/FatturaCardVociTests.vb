@@ -33,8 +33,7 @@ Public Class FatturaCardVociTests
         Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
         Try
             Dim K = FatturaInModifica(L, "FTA/2809")
-            Sql("INSERT INTO pw_conf_fattele (LOCEST, CAUSALE, ELEMENTO, DITTA) VALUES (0, 'FA', '', '01')") : Sql("INSERT INTO an_unitmisura (CODICE, DESCRIZIONE, DITTA) VALUES ('PZ', 'Pezzi voci', '01')")
-            Sql("UPDATE an_aziende SET PARTITAIVA='01234567890', CODICEFISCALE='01234567890', INDIRIZZO='Via Roma 1', CAP='20100', CITTA='Milano', PROVINCIA='MI', REGIMEFISCALE='RF01' WHERE CODICE='01'")
+            Sql("INSERT INTO an_unitmisura (CODICE, DESCRIZIONE, DITTA) VALUES ('PZ', 'Pezzi voci', '01')")
             Sql("INSERT INTO an_enti_pfin (CODICE, TIPOELEMENTO, ELEMENTO, PAPR, CODDESTFATEL, NOTE, DITTA) VALUES (97281, 'CLIENTE', 'CLTSTA', 0, 'ABC1234', '', '01')") : Sql("INSERT INTO an_enti_blk (CODICE, TIPOELEMENTO, ELEMENTO, NOTABLK, NOTAIMP, NOTABLKAUTO, DITTA) VALUES (97281, 'CLIENTE', 'CLTSTA', '', '', '', '01')")
             Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabella&chiavefattura=" & K & "&container2=C2", L)
             Dim Xml = Clic(Html, {"azione=xmlsemplificato"})
@@ -45,8 +44,7 @@ Public Class FatturaCardVociTests
             Assert.True(F IsNot Nothing AndAlso File.ReadAllText(F.FullName).Contains("<Numero>FTA/2809</Numero>") AndAlso Html.Contains("fileviewer.aspx?file="), Html & Log())
         Finally
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
-            Sql("DELETE FROM pw_conf_fattele WHERE CAUSALE='FA'") : Sql("DELETE FROM an_enti_pfin WHERE CODICE=97281") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97281") : Sql("DELETE FROM an_unitmisura WHERE CODICE='PZ' AND DESCRIZIONE='Pezzi voci'")
-            Sql("UPDATE an_aziende SET PARTITAIVA='', CODICEFISCALE='', INDIRIZZO='', CAP='', CITTA='', PROVINCIA='', REGIMEFISCALE='' WHERE CODICE='01'")
+            Sql("DELETE FROM an_enti_pfin WHERE CODICE=97281") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97281") : Sql("DELETE FROM an_unitmisura WHERE CODICE='PZ' AND DESCRIZIONE='Pezzi voci'")
         End Try
     End Sub
 

@@ -72,9 +72,7 @@ Public Class FattureAltriJobsTests
         Try
             Dim L = LoginAltri()
             Dim K = FatturaDaTransito(L, PreparaRigaDDT(), "FTA/0102")
-            Sql("INSERT INTO pw_conf_fattele (LOCEST, CAUSALE, ELEMENTO, DITTA) VALUES (0, 'FA', '', '01')")
             Sql("INSERT INTO an_unitmisura (CODICE, DESCRIZIONE, DITTA) VALUES ('PZ', 'Pezzi altri', '01')")
-            Sql("UPDATE an_aziende SET PARTITAIVA='01234567890', CODICEFISCALE='01234567890', INDIRIZZO='Via Roma 1', CAP='20100', CITTA='Milano', PROVINCIA='MI', REGIMEFISCALE='RF01' WHERE CODICE='01'")
             Sql("INSERT INTO an_enti_pfin (CODICE, TIPOELEMENTO, ELEMENTO, PAPR, CODDESTFATEL, NOTE, DITTA) VALUES (97001, 'CLIENTE', 'CLTSTA', 0, 'ABC1234', '', '01')") : Sql("INSERT INTO an_enti_blk (CODICE, TIPOELEMENTO, ELEMENTO, NOTABLK, NOTAIMP, NOTABLKAUTO, DITTA) VALUES (97001, 'CLIENTE', 'CLTSTA', '', '', '', '01')")
             Dim Inizio = Now.AddSeconds(-1)
             Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=anteprimaxml&confermato3=true&chiavefattura=" & K, L)
@@ -85,8 +83,7 @@ Public Class FattureAltriJobsTests
             Assert.True(Regex.IsMatch(Xml, "<Quantita>3(\.0+)?</Quantita>") AndAlso Xml.Contains("<UnitaMisura>PZ</UnitaMisura>"), Xml) ' the product row's quantity and unit
         Finally
             Pulisci()
-            Sql("DELETE FROM pw_conf_fattele WHERE CAUSALE='FA'") : Sql("DELETE FROM an_enti_pfin WHERE CODICE=97001") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97001") : Sql("DELETE FROM an_unitmisura WHERE CODICE='PZ' AND DESCRIZIONE='Pezzi altri'")
-            Sql("UPDATE an_aziende SET PARTITAIVA='', CODICEFISCALE='', INDIRIZZO='', CAP='', CITTA='', PROVINCIA='', REGIMEFISCALE='' WHERE CODICE='01'")
+            Sql("DELETE FROM an_enti_pfin WHERE CODICE=97001") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97001") : Sql("DELETE FROM an_unitmisura WHERE CODICE='PZ' AND DESCRIZIONE='Pezzi altri'")
         End Try
     End Sub
 

@@ -80,8 +80,6 @@ Public Class FattureSchermiTests
         Try
             Dim L = LoginU()
             Dim K = Fattura(L, "chiavirigheddt=" & Prepara(), "FTU-0102")
-            Sql("INSERT INTO pw_conf_fattele (LOCEST, CAUSALE, ELEMENTO, DITTA) VALUES (0, 'FU', '', '01')")
-            Sql("UPDATE an_aziende SET PARTITAIVA='01234567890', CODICEFISCALE='01234567890', INDIRIZZO='Via Roma 1', CAP='20100', CITTA='Milano', PROVINCIA='MI', REGIMEFISCALE='RF01' WHERE CODICE='01'")
             Sql("INSERT INTO an_enti_pfin (CODICE, TIPOELEMENTO, ELEMENTO, PAPR, CODDESTFATEL, NOTE, DITTA) VALUES (97011, 'CLIENTE', 'CLTSTU', 0, 'ABC1234', '', '01')") : Sql("INSERT INTO an_enti_blk (CODICE, TIPOELEMENTO, ELEMENTO, NOTABLK, NOTAIMP, NOTABLKAUTO, DITTA) VALUES (97011, 'CLIENTE', 'CLTSTU', '', '', '', '01')")
             Dim Inizio = Now.AddSeconds(-1)
             Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=anteprimaxml&chiavefattura=" & K, L)
@@ -92,8 +90,7 @@ Public Class FattureSchermiTests
             Assert.True(TestoPdf(Inizio).Contains("FTU-0102"), Html & Log())
         Finally
             Pulisci()
-            Sql("DELETE FROM pw_conf_fattele WHERE CAUSALE='FU'") : Sql("DELETE FROM an_enti_pfin WHERE CODICE=97011") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97011")
-            Sql("UPDATE an_aziende SET PARTITAIVA='', CODICEFISCALE='', INDIRIZZO='', CAP='', CITTA='', PROVINCIA='', REGIMEFISCALE='' WHERE CODICE='01'")
+            Sql("DELETE FROM an_enti_pfin WHERE CODICE=97011") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97011")
         End Try
     End Sub
 
