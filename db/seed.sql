@@ -290,3 +290,8 @@ INSERT INTO pw_conf_fattele (LOCEST, CAUSALE, ELEMENTO, DITTA) SELECT 0, '', '',
 -- 001 the e-invoice XML's seller (CedentePrestatore): the company's VAT number and tax code, ordinary tax regime (RF01) and seat
 UPDATE an_aziende SET PARTITAIVA = '12345678903', CODICEFISCALE = '12345678903', REGIMEFISCALE = 'RF01', INDIRIZZO = 'Via Roma 1', CAP = '20100', CITTA = 'Milano', PROVINCIA = 'MI'
   WHERE CODICE = '01' AND COALESCE(PARTITAIVA, '') = '';
+-- 001 archiving an invoice or a pro-forma (the cards' "archivia PDF", the pro-forma's "revisione fattura") and creating an invoice:
+-- the document types of every sales causale with none of its own (pw_caustpdoc CICLO 0, CODCAUSALE and TIPOCAUSALE empty) and their an_tipidoc rows
+INSERT IGNORE INTO an_tipidoc (CODICE, DESCRIZIONE, DITTA) VALUES ('FATVEN', 'Fatture di vendita', '01'), ('FATPRO', 'Fatture proforma', '01');
+INSERT INTO pw_caustpdoc (CICLO, CODCAUSALE, TIPOCAUSALE, FATVEN, FATPRO, DITTA) SELECT 0, '', '', 'FATVEN', 'FATPRO', '01' FROM DUAL
+  WHERE NOT EXISTS (SELECT 1 FROM pw_caustpdoc WHERE COALESCE(CODCAUSALE, '') = '' AND COALESCE(TIPOCAUSALE, '') = '' AND COALESCE(FATVEN, '') <> '');
