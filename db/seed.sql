@@ -291,3 +291,10 @@ INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TI
 INSERT IGNORE INTO an_tipidoc (CODICE, DESCRIZIONE, PUBBLICAZIONE, DITTA) VALUES ('PORTALE', 'Allegati del portale', 2, '01');
 INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE) SELECT '01', '', '', 'GestioneTicket', '', 'TIPODOCALLEGATOPUBBLICO', 'PORTALE'
   FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_accessi_fun WHERE PROGRAMMA = 'GestioneTicket' AND FUNZIONE = 'TIPODOCALLEGATOPUBBLICO');
+-- 003 complaints from the app and the portal (PegasoMobile.svc complaints, their attachments): the document types they file a complaint's
+-- files (GestioneReclami TIPODOCPORTALE: the portal's attachments) and its label photos (TIPODOCETICHPORTALE) under, both published
+-- (PUBBLICAZIONE 2) so the customer reads them back
+INSERT IGNORE INTO an_tipidoc (CODICE, DESCRIZIONE, PUBBLICAZIONE, DITTA) VALUES ('ETICHPORTALE', 'Etichette del portale', 2, '01');
+INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE)
+  SELECT '01', '', '', 'GestioneReclami', '', F, V FROM (SELECT 'TIPODOCPORTALE' F, 'PORTALE' V UNION ALL SELECT 'TIPODOCETICHPORTALE', 'ETICHPORTALE') P
+  WHERE NOT EXISTS (SELECT 1 FROM pw_accessi_fun A WHERE A.PROGRAMMA = 'GestioneReclami' AND A.FUNZIONE = P.F);

@@ -182,7 +182,6 @@ Public Class ServiziClienteTests
         Sql("INSERT INTO an_reclami_catdifetti (CODICE, DESCRIZIONE, DITTA) VALUES ('TSCLRC', 'Estetico', '01')")
         Sql("INSERT INTO an_reclami_motivi (CODICE, DESCRIZIONE, CODCATEGORIA, INCLUDIVOCISPESA, CASISTICAOBB, DITTA) VALUES ('TSCLRM', 'Graffio', 'TSCLRC', 0, 0, '01')")
         Sql("INSERT INTO an_reclami_tipo (CHIAVE, DESCRIZIONE, MOTIVI, DITTA) VALUES (990821, 'Reso cliente', 'TSCLRM', '01')")
-        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE) VALUES ('01', '', '', 'GestioneReclami', '', 'TIPODOCPORTALE', 'TSCLDA'), ('01', '', '', 'GestioneReclami', '', 'TIPODOCETICHPORTALE', 'TSCLDE')")
         Sql("INSERT INTO dt_ddtven_head (NUMERODDT, DATADDT, ANNO, INTESTATARIO, CLIENTEFATTURAZIONE, DITTA) VALUES ('TSCLB/1', 20261210, 2026, 'TSCLK', 'TSCLK', '01')")
         Dim D = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ddtven_head WHERE NUMERODDT = 'TSCLB/1'"))
         Sql("INSERT INTO dt_ddtven_rows (CHIAVEDDT, NUMERODDT, DATADDT, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, QUANTITA, ELEMENTO, CLIENTEFATTURAZIONE, TIPORIGA, DITTA) VALUES (?, 'TSCLB/1', 20261210, 'TSCLA1', 'Pannello', 'PZ', 4, 'TSCLK', 'TSCLK', 1, '01')", D)
@@ -194,7 +193,7 @@ Public Class ServiziClienteTests
             Assert.Equal(HttpStatusCode.OK, R.Status)
             Assert.Equal("RC/00001", Sql("SELECT NUMERORECLAMO FROM dt_reclami WHERE ELEMENTO = 'TSCLK'"))
             Assert.Equal(1, CInt(Sql("SELECT NUMERO FROM pw_contatori WHERE CODICE = 'CNTRECL' AND ANNO = ?", Anno)))
-            Assert.Equal("TSCLDE", Sql("SELECT a.TIPO FROM dt_reclami_all r JOIN dt_arch a ON a.CODICE = r.CODICEDOCUMENTO JOIN dt_reclami c ON c.CHIAVE = r.CHIAVERECLAMO WHERE c.ELEMENTO = 'TSCLK'"))
+            Assert.Equal("ETICHPORTALE", Sql("SELECT a.TIPO FROM dt_reclami_all r JOIN dt_arch a ON a.CODICE = r.CODICEDOCUMENTO JOIN dt_reclami c ON c.CHIAVE = r.CHIAVERECLAMO WHERE c.ELEMENTO = 'TSCLK'"))
         Finally
             For Each T In {"dt_reclami_all", "dt_reclami_note_head"}
                 Sql("DELETE FROM " & T & " WHERE CHIAVERECLAMO IN (SELECT CHIAVE FROM dt_reclami WHERE ELEMENTO = 'TSCLK')")
@@ -204,7 +203,6 @@ Public Class ServiziClienteTests
             Sql("DELETE FROM pw_contatori WHERE CODICE = 'CNTRECL'")
             Sql("DELETE FROM dt_ddtven_rows WHERE CHIAVEDDT = ?", D)
             Sql("DELETE FROM dt_ddtven_head WHERE CHIAVE = ?", D)
-            Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA = 'GestioneReclami' AND VALORE IN ('TSCLDA', 'TSCLDE')")
             Sql("DELETE FROM an_reclami_tipo WHERE CHIAVE = 990821")
             Sql("DELETE FROM an_reclami_motivi WHERE CODICE = 'TSCLRM'")
             Sql("DELETE FROM an_reclami_catdifetti WHERE CODICE = 'TSCLRC'")
