@@ -302,3 +302,10 @@ UPDATE an_aziende SET PARTITAIVA = '12345678903', CODICEFISCALE = '12345678903',
 INSERT IGNORE INTO an_tipidoc (CODICE, DESCRIZIONE, DITTA) VALUES ('FATVEN', 'Fatture di vendita', '01'), ('FATPRO', 'Fatture proforma', '01');
 INSERT INTO pw_caustpdoc (CICLO, CODCAUSALE, TIPOCAUSALE, FATVEN, FATPRO, DITTA) SELECT 0, '', '', 'FATVEN', 'FATPRO', '01' FROM DUAL
   WHERE NOT EXISTS (SELECT 1 FROM pw_caustpdoc WHERE COALESCE(CODCAUSALE, '') = '' AND COALESCE(TIPOCAUSALE, '') = '' AND COALESCE(FATVEN, '') <> '');
+-- 003 complaints from the app and the portal (PegasoMobile.svc complaints, their attachments): the document types they file a complaint's
+-- files (GestioneReclami TIPODOCPORTALE: the portal's attachments) and its label photos (TIPODOCETICHPORTALE) under, both published
+-- (PUBBLICAZIONE 2) so the customer reads them back
+INSERT IGNORE INTO an_tipidoc (CODICE, DESCRIZIONE, PUBBLICAZIONE, DITTA) VALUES ('ETICHPORTALE', 'Etichette del portale', 2, '01');
+INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE)
+  SELECT '01', '', '', 'GestioneReclami', '', F, V FROM (SELECT 'TIPODOCPORTALE' F, 'PORTALE' V UNION ALL SELECT 'TIPODOCETICHPORTALE', 'ETICHPORTALE') P
+  WHERE NOT EXISTS (SELECT 1 FROM pw_accessi_fun A WHERE A.PROGRAMMA = 'GestioneReclami' AND A.FUNZIONE = P.F);
