@@ -223,7 +223,7 @@ Partial Public Class PegasoMobile
                 Dim Dict As Dictionary(Of String, String) = Utility.GetDictionary(Login.Lingua, Login.RootPath & "/PWNET/Applications/GestioneRapportini/Dictionary", "application")
 
                 ' Each placeholder is replaced in turn in the translated text; a missing
-                ' translation gives an empty title or body.
+                ' translation gives the key itself (Translate with an empty default).
                 Dim titolo As String = replacements.Aggregate(Dict.Translate("titolonotificains", ""), Function(s, kvp) s.Replace(kvp.Key, kvp.Value))
                 Dim testo As String = replacements.Aggregate(Dict.Translate("testonotificains", ""), Function(s, kvp) s.Replace(kvp.Key, kvp.Value))
                 For Each codUtente In notificaCreazione
