@@ -309,3 +309,8 @@ INSERT IGNORE INTO an_tipidoc (CODICE, DESCRIZIONE, PUBBLICAZIONE, DITTA) VALUES
 INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE)
   SELECT '01', '', '', 'GestioneReclami', '', F, V FROM (SELECT 'TIPODOCPORTALE' F, 'PORTALE' V UNION ALL SELECT 'TIPODOCETICHPORTALE', 'ETICHPORTALE') P
   WHERE NOT EXISTS (SELECT 1 FROM pw_accessi_fun A WHERE A.PROGRAMMA = 'GestioneReclami' AND A.FUNZIONE = P.F);
+-- 003 the app's leave requests (PegasoMobile.svc HR/permits/configuration): the justification types the app offers for a request
+-- (HR_GestDipendenti TIPIGIUSTABIL), the absences (an_hr_giustif TIPOGIUST 2) that the request's approval chain handles; with none
+-- the app lists no justification and no request can be made
+INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE) SELECT '01', '', '', 'HR_GestDipendenti', '', 'TIPIGIUSTABIL', '2'
+  FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_accessi_fun WHERE PROGRAMMA = 'HR_GestDipendenti' AND FUNZIONE = 'TIPIGIUSTABIL');
