@@ -325,3 +325,8 @@ INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TI
   ('01', 'DOC', 'NOTA', 1, 'Note di credito', 'V', 3, 'NC/', ''), ('01', 'DOC', 'NOTA', 2, 'Note di credito', 'NY', 5, 'CNTNOTA', ''),
   ('01', 'DOC', 'PROF', 1, 'Fatture proforma', 'V', 3, 'PF/', ''), ('01', 'DOC', 'PROF', 2, 'Fatture proforma', 'NY', 5, 'CNTPROF', ''),
   ('01', 'DOC', 'PREF', 1, 'Prefatture', 'V', 3, 'PR/', ''), ('01', 'DOC', 'PREF', 2, 'Prefatture', 'NY', 5, 'CNTPREF', '');
+-- 003 the app's leave requests (PegasoMobile.svc HR/permits/configuration): the justification types the app offers for a request
+-- (HR_GestDipendenti TIPIGIUSTABIL), the absences (an_hr_giustif TIPOGIUST 2) that the request's approval chain handles; with none
+-- the app lists no justification and no request can be made
+INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE) SELECT '01', '', '', 'HR_GestDipendenti', '', 'TIPIGIUSTABIL', '2'
+  FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_accessi_fun WHERE PROGRAMMA = 'HR_GestDipendenti' AND FUNZIONE = 'TIPIGIUSTABIL');
