@@ -330,3 +330,6 @@ INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TI
 -- the app lists no justification and no request can be made
 INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE) SELECT '01', '', '', 'HR_GestDipendenti', '', 'TIPIGIUSTABIL', '2'
   FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_accessi_fun WHERE PROGRAMMA = 'HR_GestDipendenti' AND FUNZIONE = 'TIPIGIUSTABIL');
+-- 014 the production order label the code lays out itself (format ETICHETTAORDINE, printed as a PDF: SOFTWARE 0), which the label
+-- configuration window's format picker offers and the order, deposit and handheld label prints (Warehouse.svc GenerateTag) look up
+INSERT IGNORE INTO an_formatifoglio (CODICE, DESCRIZIONE, SOFTWARE, DITTA) VALUES ('ETICHETTAORDINE', 'Etichetta ordine di produzione', 0, '01');
