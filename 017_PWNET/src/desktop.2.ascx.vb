@@ -75,6 +75,7 @@ Partial Public Class Desktop
             Dim Actiononclick As String
             Actiononclick = "AjaxExecute('app=pwnetdesktop"
             Actiononclick += "&container1=" & HttpUtility.JavaScriptStringEncode(Request.Item("container1") & "")
+            Actiononclick += "&container2=" & HttpUtility.JavaScriptStringEncode(Request.Item("container2") & "")
             Actiononclick += "&azione=bloccoricerca"
             Actiononclick += "&valore='+ $('" & Me.ClientID & "_" & txt.ID & "').value +'"
             Actiononclick += "','" & HttpUtility.JavaScriptStringEncode(Request.Item("container1") & "") & "','POST');"
