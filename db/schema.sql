@@ -1519,3 +1519,7 @@ CREATE TABLE IF NOT EXISTS an_lotti_tipo (CODICE INT NOT NULL, DESCRIZIONE VARCH
 -- back as MAX(CODICE); as text MAX stops at '9', so from the tenth address on every new address took key 10 and the web shop's
 -- orders named another address
 ALTER TABLE an_enti_indi MODIFY CODICE INT DEFAULT 0;
+-- 006 the pick-list window of production programs (crealistaprelievo) checks that no open list already picks a component
+-- (FunzioniMagazzino.ControllaCoesistenzaListeODPCommessa): each movement-list row with its list's type and state
+CREATE OR REPLACE VIEW vl_maga_list_rows AS SELECT R.CHIAVE, R.CHIAVELISTA, R.CODICEPRODOTTO, R.QUANTITA, R.QUANTITACOMPLETATA, L.TIPO, L.STATOLISTA,
+  R.TIPOLISTACHIAVIORIGINE, R.LISTACHIAVIRIGHEORIGINE, R.STATO, R.DITTA FROM dt_maga_list_rows R JOIN dt_maga_list L ON L.CHIAVE = R.CHIAVELISTA;

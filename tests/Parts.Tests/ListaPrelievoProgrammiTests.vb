@@ -1,0 +1,30 @@
+' 006 the pick list of the day's production programs (crealistaprelievo): a program released on a machine for an order with a bill
+' of materials is listed for its machine and day, and confirming the preview makes the movement list of its components.
+Public Class ListaPrelievoProgrammiTests
+    Private Const Op = "app=GestioneOrdiniProduzione&page=2&azione="
+
+    <Fact>
+    Public Sub PickListIsMadeFromAReleasedProgram()
+        Sql("INSERT INTO an_prz_linee (CODICE, DESCRIZIONE, DITTA) VALUES ('LLP1', 'Linea prova', '01')")
+        Sql("INSERT INTO an_unitmisura (CODICE, DESCRIZIONE, DITTA) VALUES ('PZ', 'Pezzi', '01')")
+        Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, UMTECNICA, RAPPORTOUM, LIVELLOPROD, DITTA, PWDATA) VALUES ('PLP1', 'Staffa', 'PZ', 'PZ', 1, 1, '01', NOW()), ('CLP1', 'Vite', 'PZ', 'PZ', 1, 3, '01', NOW())")
+        Sql("INSERT INTO an_prod_app (CODICEPRODOTTO, TIPOAPPROVIGIONAMENTO, LINEAPRODUZIONE, PREDEFINITO, CONFERMATO, DITTA) VALUES ('PLP1', 'P', 'LLP1', 'true', 'true', '01')")
+        Sql("INSERT INTO an_prz_impianti (CODICE, DESCRIZIONE, LINEAPRODUZIONE, DITTA) VALUES ('MLP1', 'Pressa prova', 'LLP1', '01')")
+        Sql("INSERT INTO an_prz_fasi (CODICE, DESCRIZIONE, SOGGETTARILEVAZIONE, DITTA) VALUES ('FLP1', 'Stampaggio prova', 'true', '01')")
+        Sql("INSERT INTO an_prz_turni (CODICE, DESCRIZIONE, DITTA) VALUES ('TLP1', 'Turno prova', '01')")
+        Sql("INSERT INTO dt_prz_cicli (CODICEPRODOTTO, SEQUENZA, FASEPRODUZIONE, CENTRODILAVORO, SOGGETTARILEVAZIONE, DATAINIZIO, DATAFINE, DITTA) VALUES ('PLP1', 10, 'FLP1', 'MLP1', 'true', 20000101, 99991231, '01')")
+        Sql("INSERT INTO dt_distin (PADRE, CODICE, SEQUENZA, COEFFICIENTE, DATAINIZIO, DATAFINE, DITTA) VALUES ('PLP1', 'CLP1', 10, 2, 20000101, 99991231, '01')")
+        Dim Oggi = Today.ToString("yyyyMMdd")
+        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "inserisciordine&confermato=true&numeroordine=990301&dataordine=" & Oggi & "&prodotto=PLP1&magazzino=SEDE&quantita=40&lineaproduzione=LLP1&dataconsegnarichiesta=" & Oggi)
+        Dim K = CInt(Sql("SELECT COALESCE(MAX(CHIAVE), 0) FROM dt_ordprz WHERE NUMEROORDINE='990301'"))
+        Dim F = CInt(Sql("SELECT COALESCE(MAX(CHIAVE), 0) FROM dt_ordprz_fasi WHERE CHIAVEORDINE=? AND CODICEFASE='FLP1'", K))
+        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "rilasciaordine&confermato=true&chiaveordine=" & K & "&chiavefase=" & F & "&numeroimpianti=1&impianto1=MLP1&quantita1=40&datainizioprod1=" & Oggi & "&datafineprod1=" & Oggi & "&numpersone1=1&turno1=TLP1")
+        Dim P = CInt(Sql("SELECT COALESCE(MAX(CHIAVE), 0) FROM dt_ordprz_prog WHERE CHIAVEORDINE=?", K))
+        Assert.True(P > 0, Log())
+        Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "crealistaprelievo&cercaimpianto=MLP1&cercagiorno=" & Oggi)
+        Assert.True(Html.Contains("990301"), Log())
+        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "crealistaprelievo&confermato=preview&cercaimpianto=MLP1&cercagiorno=" & Oggi & "&programmi=" & P & "&raggruppalista=false")
+        Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "crealistaprelievo&confermato=true&programmi=" & P & "&prodotti=0-CLP1&escludiprod=&cercaimpianto=0&cercasettimana=0&cercagiorno=" & Oggi & "&raggruppalista=0")
+        Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_maga_list L JOIN dt_maga_list_rows R ON R.CHIAVELISTA = L.CHIAVE WHERE R.CODICEPRODOTTO='CLP1' AND L.MAGAZZINODESTINAZIONE='TRANSITO'")) = 1, Right(Html, 400) & Log())
+    End Sub
+End Class
