@@ -57,9 +57,9 @@ Partial Public Class OperazioniOrdine
                 UrlOperation += "&azione=" & JsText(Request("azione"))
                 ' The URL is the body of a single-quoted JavaScript literal in AjaxExecute('...').
                 ' Each "'+ ... +'" closes the literal, appends a value computed in the browser,
-                ' and reopens it. Request values are restricted to numbers before they are
-                ' embedded.
-                UrlOperation += "&programmi='+ encodeURIComponent('" & Utility.ValidateString(Request("programmi") & "", TelnoVan.TelnoVan.MatchType.Number) & "')+'"
+                ' and reopens it. Request values are JavaScript-encoded before they are embedded
+                ' (the program keys are a comma-separated list, the plant a code).
+                UrlOperation += "&programmi='+ encodeURIComponent('" & JsText(Request("programmi")) & "')+'"
                 ' The table id and the "prodotti" attribute must match the body table built with
                 ' ID "TableAnteprimaListaPrelievo" and the checkbox attribute set on each row.
                 ' Otherwise the confirm request sends no checked or unchecked keys.
@@ -68,11 +68,11 @@ Partial Public Class OperazioniOrdine
                 ' rows unchecked, and list generation and creation receive it as the exclusion
                 ' list.
                 UrlOperation += "&escludiprod='+ encodeURIComponent(UnCheckedDataToString('" & ClientID & "_TableAnteprimaListaPrelievo','prodotti')) + '"
-                UrlOperation += "&cercaimpianto='+ encodeURIComponent('" & Utility.ValidateString(Request("cercaimpianto") & "", TelnoVan.TelnoVan.MatchType.Number) & "')+'"
+                UrlOperation += "&cercaimpianto='+ encodeURIComponent('" & JsText(Request("cercaimpianto")) & "')+'"
                 UrlOperation += "&cercasettimana='+ encodeURIComponent('" & Utility.ValidateString(Request("cercasettimana") & "", TelnoVan.TelnoVan.MatchType.Number) & "')+'"
                 UrlOperation += "&cercagiorno='+ encodeURIComponent('" & Utility.ValidateString(Request("cercagiorno") & "", TelnoVan.TelnoVan.MatchType.Number) & "')+'"
-                UrlOperation += "&raggruppalista='+ encodeURIComponent('" & Utility.ValidateString(Request("raggruppalista") & "", TelnoVan.TelnoVan.MatchType.Number) & "')+'"
-                If MOSTRA_COMMESSA Then UrlOperation += "&filtrocommessa='+ encodeURIComponent('" & Utility.ValidateString(Request("filtrocommessa") & "", TelnoVan.TelnoVan.MatchType.Number) & "')+'"
+                UrlOperation += "&raggruppalista='+ encodeURIComponent('" & JsText(Request("raggruppalista")) & "')+'"
+                If MOSTRA_COMMESSA Then UrlOperation += "&filtrocommessa='+ encodeURIComponent('" & JsText(Request("filtrocommessa")) & "')+'"
                 GeneraUrl(UrlOperation, True, True, False)
 
                 'funzione di conferma
@@ -92,11 +92,11 @@ Partial Public Class OperazioniOrdine
             UrlOperation = "app=" & JsText(Request("app"))
             UrlOperation += "&page=" & JsText(Request("page"))
             UrlOperation += "&azione=" & JsText(Request("azione"))
-            UrlOperation += "&cercaimpianto='+ encodeURIComponent('" & Utility.ValidateString(Request("cercaimpianto") & "", TelnoVan.TelnoVan.MatchType.Number) & "')+'"
+            UrlOperation += "&cercaimpianto='+ encodeURIComponent('" & JsText(Request("cercaimpianto")) & "')+'"
             UrlOperation += "&cercasettimana='+ encodeURIComponent('" & Utility.ValidateString(Request("cercasettimana") & "", TelnoVan.TelnoVan.MatchType.Number) & "')+'"
             UrlOperation += "&cercagiorno='+ encodeURIComponent('" & Utility.ValidateString(Request("cercagiorno") & "", TelnoVan.TelnoVan.MatchType.Number) & "')+'"
-            UrlOperation += "&raggruppalista='+ encodeURIComponent('" & Utility.ValidateString(Request("raggruppalista") & "", TelnoVan.TelnoVan.MatchType.Number) & "')+'"
-            If MOSTRA_COMMESSA Then UrlOperation += "&filtrocommessa='+ encodeURIComponent('" & Utility.ValidateString(Request("filtrocommessa") & "", TelnoVan.TelnoVan.MatchType.Number) & "')+'"
+            UrlOperation += "&raggruppalista='+ encodeURIComponent('" & JsText(Request("raggruppalista")) & "')+'"
+            If MOSTRA_COMMESSA Then UrlOperation += "&filtrocommessa='+ encodeURIComponent('" & JsText(Request("filtrocommessa")) & "')+'"
             GeneraUrl(UrlOperation, True, True, False)
 
             If Language.ContainsKey("tornaaselezione") Then Funzione = Language("tornaaselezione") Else Funzione = "tornaaselezione"

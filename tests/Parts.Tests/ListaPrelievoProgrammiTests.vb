@@ -2,9 +2,10 @@
 ' of materials is listed for its machine and day, and confirming the preview makes the movement list of its components.
 Public Class ListaPrelievoProgrammiTests
     Private Const Op = "app=GestioneOrdiniProduzione&page=2&azione="
+    Private ReadOnly Oggi As String = Today.ToString("yyyyMMdd")
 
-    <Fact>
-    Public Sub PickListIsMadeFromAReleasedProgram()
+    ' A product made on machine MLP1 in one phase, of two screws each.
+    Private Shared Sub Anagrafiche()
         Sql("INSERT INTO an_prz_linee (CODICE, DESCRIZIONE, DITTA) VALUES ('LLP1', 'Linea prova', '01')")
         Sql("INSERT INTO an_unitmisura (CODICE, DESCRIZIONE, DITTA) VALUES ('PZ', 'Pezzi', '01')")
         Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, UMTECNICA, RAPPORTOUM, LIVELLOPROD, DITTA, PWDATA) VALUES ('PLP1', 'Staffa', 'PZ', 'PZ', 1, 1, '01', NOW()), ('CLP1', 'Vite', 'PZ', 'PZ', 1, 3, '01', NOW())")
@@ -14,17 +15,42 @@ Public Class ListaPrelievoProgrammiTests
         Sql("INSERT INTO an_prz_turni (CODICE, DESCRIZIONE, DITTA) VALUES ('TLP1', 'Turno prova', '01')")
         Sql("INSERT INTO dt_prz_cicli (CODICEPRODOTTO, SEQUENZA, FASEPRODUZIONE, CENTRODILAVORO, SOGGETTARILEVAZIONE, DATAINIZIO, DATAFINE, DITTA) VALUES ('PLP1', 10, 'FLP1', 'MLP1', 'true', 20000101, 99991231, '01')")
         Sql("INSERT INTO dt_distin (PADRE, CODICE, SEQUENZA, COEFFICIENTE, DATAINIZIO, DATAFINE, DITTA) VALUES ('PLP1', 'CLP1', 10, 2, 20000101, 99991231, '01')")
-        Dim Oggi = Today.ToString("yyyyMMdd")
-        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "inserisciordine&confermato=true&numeroordine=990301&dataordine=" & Oggi & "&prodotto=PLP1&magazzino=SEDE&quantita=40&lineaproduzione=LLP1&dataconsegnarichiesta=" & Oggi)
-        Dim K = CInt(Sql("SELECT COALESCE(MAX(CHIAVE), 0) FROM dt_ordprz WHERE NUMEROORDINE='990301'"))
+    End Sub
+
+    ' An order made by the screen and its phase released on MLP1 for today: the program's key.
+    Private Function Programma(Numero As String) As Integer
+        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "inserisciordine&confermato=true&numeroordine=" & Numero & "&dataordine=" & Oggi & "&prodotto=PLP1&magazzino=SEDE&quantita=40&lineaproduzione=LLP1&dataconsegnarichiesta=" & Oggi)
+        Dim K = CInt(Sql("SELECT COALESCE(MAX(CHIAVE), 0) FROM dt_ordprz WHERE NUMEROORDINE=?", Numero))
         Dim F = CInt(Sql("SELECT COALESCE(MAX(CHIAVE), 0) FROM dt_ordprz_fasi WHERE CHIAVEORDINE=? AND CODICEFASE='FLP1'", K))
         Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "rilasciaordine&confermato=true&chiaveordine=" & K & "&chiavefase=" & F & "&numeroimpianti=1&impianto1=MLP1&quantita1=40&datainizioprod1=" & Oggi & "&datafineprod1=" & Oggi & "&numpersone1=1&turno1=TLP1")
-        Dim P = CInt(Sql("SELECT COALESCE(MAX(CHIAVE), 0) FROM dt_ordprz_prog WHERE CHIAVEORDINE=?", K))
+        Return CInt(Sql("SELECT COALESCE(MAX(CHIAVE), 0) FROM dt_ordprz_prog WHERE CHIAVEORDINE=?", K))
+    End Function
+
+    Private Shared Function Liste() As Integer
+        Return CInt(Sql("SELECT COUNT(DISTINCT L.CHIAVE) FROM dt_maga_list L JOIN dt_maga_list_rows R ON R.CHIAVELISTA = L.CHIAVE WHERE R.CODICEPRODOTTO='CLP1' AND L.MAGAZZINODESTINAZIONE='TRANSITO'"))
+    End Function
+
+    <Fact>
+    Public Sub PickListIsMadeFromAReleasedProgram()
+        Anagrafiche()
+        Dim P = Programma("990301")
         Assert.True(P > 0, Log())
         Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "crealistaprelievo&cercaimpianto=MLP1&cercagiorno=" & Oggi)
         Assert.True(Html.Contains("990301"), Log())
         Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "crealistaprelievo&confermato=preview&cercaimpianto=MLP1&cercagiorno=" & Oggi & "&programmi=" & P & "&raggruppalista=false")
         Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "crealistaprelievo&confermato=true&programmi=" & P & "&prodotti=0-CLP1&escludiprod=&cercaimpianto=0&cercasettimana=0&cercagiorno=" & Oggi & "&raggruppalista=0")
-        Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_maga_list L JOIN dt_maga_list_rows R ON R.CHIAVELISTA = L.CHIAVE WHERE R.CODICEPRODOTTO='CLP1' AND L.MAGAZZINODESTINAZIONE='TRANSITO'")) = 1, Right(Html, 400) & Log())
+        Assert.True(Liste() = 1, Right(Html, 400) & Log())
+    End Sub
+
+    ' Two programs ticked, one list per order asked: the preview's confirmation carries both programs and the choice.
+    <Fact>
+    Public Sub PreviewConfirmationPicksEveryTickedProgram()
+        Anagrafiche()
+        Dim Programmi = Programma("990302") & "," & Programma("990303")
+        Dim Anteprima = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "crealistaprelievo&confermato=preview&cercaimpianto=MLP1&cercagiorno=" & Oggi & "&programmi=" & Programmi & "&raggruppalista=true")
+        Dim Conferma = Clic(Anteprima, {"azione=crealistaprelievo&", "confermato=true"})
+        Assert.Contains("programmi=" & HttpUtility.UrlEncode(Programmi).Replace("%2c", "%2C"), Conferma)
+        Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Conferma, Post:=True)
+        Assert.True(Liste() = 2, Conferma & Right(Html, 400) & Log())
     End Sub
 End Class
