@@ -1523,3 +1523,9 @@ ALTER TABLE an_enti_indi MODIFY CODICE INT DEFAULT 0;
 -- (FunzioniMagazzino.ControllaCoesistenzaListeODPCommessa): each movement-list row with its list's type and state
 CREATE OR REPLACE VIEW vl_maga_list_rows AS SELECT R.CHIAVE, R.CHIAVELISTA, R.CODICEPRODOTTO, R.QUANTITA, R.QUANTITACOMPLETATA, L.TIPO, L.STATOLISTA,
   R.TIPOLISTACHIAVIORIGINE, R.LISTACHIAVIRIGHEORIGINE, R.STATO, R.DITTA FROM dt_maga_list_rows R JOIN dt_maga_list L ON L.CHIAVE = R.CHIAVELISTA;
+-- 001 invoice card and the sales documents' real-time credit check: a customer's open exposure by document kind, summed by ELEMENTO
+-- over the kinds the check names (invoices not yet sent to accounting, open customer due dates, delivery note rows still to invoice)
+CREATE OR REPLACE VIEW vl_fidi_calc AS
+  SELECT h.INTESTATARIO AS ELEMENTO, 'FATVEN' AS TIPODOC, h.TOTALEVALAZIENDA AS VALORE, h.DITTA FROM dt_fatven_head h WHERE h.SENTCONTABILITA = 0 AND (h.STATO IS NULL OR h.STATO = '')
+  UNION ALL SELECT s.INTESTATARIO, 'SCADCL', s.IMPORTO - s.TOTALEPAGATO, s.DITTA FROM dt_scad s WHERE s.TIPOSCADENZIARIO = '0' AND (s.STATO IS NULL OR s.STATO = '')
+  UNION ALL SELECT r.CLIENTEFATTURAZIONE, 'DDTVEN', r.VALOREFATTURAZIONE, r.DITTA FROM dt_ddtven_rows r WHERE r.AVANZAMENTOFATTURAZIONE <> 'C' AND (r.STATO IS NULL OR r.STATO = '');
