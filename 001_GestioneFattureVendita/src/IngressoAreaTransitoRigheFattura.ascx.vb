@@ -885,7 +885,6 @@ Public Class IngressoAreaTransitoRigheFattura
                     ' refreshing a container. The filter fragments still rely on the surrounding
                     ' single quotes.
                     GeneraUrl(Url, False, True)
-                    Url = Url & "&sezione=" & ParametroUrl(Request("sezione"))
                     Url = Url & "&cliefatt=" & ParametroUrl(MyDataRaw("CLIENTEFATTURAZIONE"))
                     Url = Url & "&cliesped=" & ParametroUrl(MyDataRaw("INTESTATARIO"))
                     Url = Url & "&causale=" & ParametroUrl(MyDataRaw("CAUSALE"))
