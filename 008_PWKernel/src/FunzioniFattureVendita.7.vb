@@ -311,7 +311,7 @@ Partial Public Class FunzioniFattureVendita
                             Throw New Exception("er_CalcolaProvvigioni")
 
                         End If
-                        If Not InserisciRigaFatturaVendita(dbDataRead, DBdata, DBdataTran, KTestata, NumeroFattura, DataFattura,
+                        If InserisciRigaFatturaVendita(dbDataRead, DBdata, DBdataTran, KTestata, NumeroFattura, DataFattura,
                                                             0, 0, 0, 0, objCausaleFattura.Codice, objTestataReso.magaRice, codIntestatario, codClieFat, codClieSped, Valuta, objTestataReso.Data, Prodotto.TipoProdotto, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto, _
                                                             Prodotto.Codice, Prodotto.UnitaMisura, QuantitaDaMettereNC, Prezzo, Sconto1, Sconto2, Sconto3,
                                                             Sconto4, Sconto5, Sconto6, Sconto7, Sconto8, Sconto9, ScontoNC, Riferimenti, DataRiferimento, _
