@@ -333,3 +333,9 @@ INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, 
 -- 014 the production order label the code lays out itself (format ETICHETTAORDINE, printed as a PDF: SOFTWARE 0), which the label
 -- configuration window's format picker offers and the order, deposit and handheld label prints (Warehouse.svc GenerateTag) look up
 INSERT IGNORE INTO an_formatifoglio (CODICE, DESCRIZIONE, SOFTWARE, DITTA) VALUES ('ETICHETTAORDINE', 'Etichetta ordine di produzione', 0, '01');
+-- 001 down-payment invoices: the down-payment window (creafatturaaccontodaordinevendita) offers and defaults to the sales causali of kind A,
+-- and the invoice card's advances window deducts the invoices made on them; a down-payment causale (AC, kind A, e-invoice TD02) booked
+-- as a sales invoice (accounting causale FT) and numbered with the invoices (FT/)
+INSERT IGNORE INTO an_causaliven (CODICE, DESCRIZIONE, TIPOCAUSALE, CAUSALEFISCALE, TIPODOCTRASM, DITTA) VALUES ('AC', 'Fattura di acconto', 'A', 'FT', 'TD02', '01');
+INSERT INTO pw_causcont (CICLO, CODCAUSALE, TIPOCAUSALE, FATVEN, FATPRO, PREFAT, DITTA) SELECT 0, 'AC', '', 'FATT', 'PROF', 'PREF', '01'
+  FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_causcont WHERE CODCAUSALE = 'AC');
