@@ -264,8 +264,8 @@ Public Class IngressoAreaTransitoRigheFattura
             If (Request("sezione") & "").Trim = "prefatture" Then Url += "&prefattura=true"
 
             ' The centralised run covers the current month, from day 01 to the DaysInMonth value.
-            Url += "&datada=" & DateTime.Now.Year & DateTime.Now.Month & "01"
-            Url += "&dataa=" & DateTime.Now.Year & DateTime.Now.Month & DateTime.DaysInMonth(DateTime.Now.Year, DateTime.Now.Month)
+            Url += "&datada=" & DateTime.Now.Year & DateTime.Now.Month.ToString().PadLeft(2, "0") & "01"
+            Url += "&dataa=" & DateTime.Now.Year & DateTime.Now.Month.ToString().PadLeft(2, "0") & DateTime.DaysInMonth(DateTime.Now.Year, DateTime.Now.Month)
             GeneraUrl(Url, True, True, True)
             If (Request("sezione") & "").Trim = "prefatture" Then
                 If Language.ContainsKey("prefatturazionecentralizzata") = True Then
@@ -294,10 +294,10 @@ Public Class IngressoAreaTransitoRigheFattura
                 If Now.Day > 15 Then
                     Url += "&datada=" & Now.Year & Now.Month.ToString().PadLeft(2, "0") & "01"
                 Else
-                    Url += "&datada=" & Now.AddMonths(-1).Year & Now.AddMonths(-1).Month & "01"
+                    Url += "&datada=" & Now.AddMonths(-1).Year & Now.AddMonths(-1).Month.ToString().PadLeft(2, "0") & "01"
                 End If
             Else
-                Url += "&datada=" & Now.AddMonths(-1).Year & Now.AddMonths(-1).Month & "01"
+                Url += "&datada=" & Now.AddMonths(-1).Year & Now.AddMonths(-1).Month.ToString().PadLeft(2, "0") & "01"
             End If
             If ListaParametri.ContainsKey("PERIODOFATTURAZIONE") AndAlso (ListaParametri("PERIODOFATTURAZIONE") & "").Trim = "15GIORNI" Then
                 If Now.Day > 15 Then
@@ -305,10 +305,10 @@ Public Class IngressoAreaTransitoRigheFattura
                 Else
                     ' DaysInMonth gives the last day of the previous month, for example 30 for a
                     ' 30-day month.
-                    Url += "&dataa=" & Now.AddMonths(-1).Year & Now.AddMonths(-1).Month & Date.DaysInMonth(Now.AddMonths(-1).Year, Now.AddMonths(-1).Month)
+                    Url += "&dataa=" & Now.AddMonths(-1).Year & Now.AddMonths(-1).Month.ToString().PadLeft(2, "0") & Date.DaysInMonth(Now.AddMonths(-1).Year, Now.AddMonths(-1).Month)
                 End If
             Else
-                Url += "&dataa=" & Now.AddMonths(-1).Year & Now.AddMonths(-1).Month & Date.DaysInMonth(Now.AddMonths(-1).Year, Now.AddMonths(-1).Month)
+                Url += "&dataa=" & Now.AddMonths(-1).Year & Now.AddMonths(-1).Month.ToString().PadLeft(2, "0") & Date.DaysInMonth(Now.AddMonths(-1).Year, Now.AddMonths(-1).Month)
             End If
 
             GeneraUrl(Url, True, True, True)
