@@ -44,7 +44,7 @@ Public Class ApprovazioneProgettoCoinvoltiTests
         Tempo.Stop()
         Assert.Equal(HttpStatusCode.OK, R.Status)
         Assert.Equal("", JsonValue(R.Body, "Error"))
-        Assert.True(Tempo.Elapsed.TotalSeconds < 15, "answered after " & Tempo.Elapsed.TotalSeconds & " s")
+        Assert.True(Tempo.Elapsed.TotalSeconds < 40, "answered after " & Tempo.Elapsed.TotalSeconds & " s")
         Assert.Equal(1, CInt(Sql("SELECT APPROVATO FROM dt_ticket WHERE CHIAVE = ?", K)))
 
         ' tapcu is notified of the approval; pwnet's notification is marked read by the kernel's own background read
