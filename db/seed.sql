@@ -313,13 +313,16 @@ INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, 
 -- causale (FT, kind V), a pro-forma one (PF, kind V) and a credit-note one (NC, kind N), booked on their accounting causale (sales invoices
 -- FT, credit notes NC; VAT register VE) and numbered through pw_causcont by a prefix and a yearly counter: invoices FT/, credit notes NC/,
 -- pro-formas PF/, pre-invoices PR/ (every causale has each kind's numbering, as the invoice number check reads it for all of them)
+-- 001 down-payment invoices: the down-payment window (creafatturaaccontodaordinevendita) offers and defaults to the sales causali of kind A,
+-- and the invoice card's advances window deducts the invoices made on them; a down-payment causale (AC, kind A, e-invoice TD02) booked
+-- as a sales invoice (accounting causale FT) and numbered with the invoices (FT/)
 INSERT IGNORE INTO an_causaliven (CODICE, DESCRIZIONE, TIPOCAUSALE, CAUSALEFISCALE, TIPODOCTRASM, DITTA) VALUES ('FT', 'Fattura di vendita', 'V', 'FT', 'TD01', '01'),
-  ('PF', 'Fattura proforma', 'V', 'FT', 'TD01', '01'), ('NC', 'Nota di credito', 'N', 'NC', 'TD04', '01');
+  ('PF', 'Fattura proforma', 'V', 'FT', 'TD01', '01'), ('NC', 'Nota di credito', 'N', 'NC', 'TD04', '01'), ('AC', 'Fattura di acconto', 'A', 'FT', 'TD02', '01');
 INSERT INTO an_registriiva (CODICE, DESCRIZIONE, DITTA) SELECT 'VE', 'Registro IVA vendite', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_registriiva WHERE CODICE = 'VE');
 INSERT INTO an_causalicont (CODICE, CODREGIVA, DESCRIZIONE, TIPO, DITTA) SELECT C.CODICE, 'VE', C.DESCRIZIONE, 1, '01'
   FROM (SELECT 'FT' AS CODICE, 'Fatture di vendita' AS DESCRIZIONE UNION ALL SELECT 'NC', 'Note di credito') C WHERE NOT EXISTS (SELECT 1 FROM an_causalicont A WHERE A.CODICE = C.CODICE);
 INSERT INTO pw_causcont (CICLO, CODCAUSALE, TIPOCAUSALE, FATVEN, FATPRO, PREFAT, DITTA) SELECT 0, C.CODICE, '', C.FATVEN, 'PROF', 'PREF', '01'
-  FROM (SELECT 'FT' AS CODICE, 'FATT' AS FATVEN UNION ALL SELECT 'PF', 'FATT' UNION ALL SELECT 'NC', 'NOTA') C WHERE NOT EXISTS (SELECT 1 FROM pw_causcont P WHERE P.CODCAUSALE = C.CODICE);
+  FROM (SELECT 'FT' AS CODICE, 'FATT' AS FATVEN UNION ALL SELECT 'PF', 'FATT' UNION ALL SELECT 'NC', 'NOTA' UNION ALL SELECT 'AC', 'FATT') C WHERE NOT EXISTS (SELECT 1 FROM pw_causcont P WHERE P.CODCAUSALE = C.CODICE);
 INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE)
   VALUES ('01', 'DOC', 'FATT', 1, 'Fatture di vendita', 'V', 3, 'FT/', ''), ('01', 'DOC', 'FATT', 2, 'Fatture di vendita', 'NY', 5, 'CNTFATT', ''),
   ('01', 'DOC', 'NOTA', 1, 'Note di credito', 'V', 3, 'NC/', ''), ('01', 'DOC', 'NOTA', 2, 'Note di credito', 'NY', 5, 'CNTNOTA', ''),
@@ -333,9 +336,3 @@ INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, 
 -- 014 the production order label the code lays out itself (format ETICHETTAORDINE, printed as a PDF: SOFTWARE 0), which the label
 -- configuration window's format picker offers and the order, deposit and handheld label prints (Warehouse.svc GenerateTag) look up
 INSERT IGNORE INTO an_formatifoglio (CODICE, DESCRIZIONE, SOFTWARE, DITTA) VALUES ('ETICHETTAORDINE', 'Etichetta ordine di produzione', 0, '01');
--- 001 down-payment invoices: the down-payment window (creafatturaaccontodaordinevendita) offers and defaults to the sales causali of kind A,
--- and the invoice card's advances window deducts the invoices made on them; a down-payment causale (AC, kind A, e-invoice TD02) booked
--- as a sales invoice (accounting causale FT) and numbered with the invoices (FT/)
-INSERT IGNORE INTO an_causaliven (CODICE, DESCRIZIONE, TIPOCAUSALE, CAUSALEFISCALE, TIPODOCTRASM, DITTA) VALUES ('AC', 'Fattura di acconto', 'A', 'FT', 'TD02', '01');
-INSERT INTO pw_causcont (CICLO, CODCAUSALE, TIPOCAUSALE, FATVEN, FATPRO, PREFAT, DITTA) SELECT 0, 'AC', '', 'FATT', 'PROF', 'PREF', '01'
-  FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM pw_causcont WHERE CODCAUSALE = 'AC');
