@@ -311,11 +311,12 @@ INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, 
   WHERE NOT EXISTS (SELECT 1 FROM pw_accessi_fun A WHERE A.PROGRAMMA = 'GestioneReclami' AND A.FUNZIONE = P.F);
 -- 001 new sales documents (the new-invoice, staging, pro-forma and credit-note windows offer the causali of an_causaliven): an invoice
 -- causale (FT, kind V), a pro-forma one (PF, kind V) and a credit-note one (NC, kind N), booked on their accounting causale (sales invoices
--- FT, credit notes NC; VAT register VE) and numbered through pw_causcont by a prefix and a yearly counter: invoices FT/, credit notes NC/,
--- pro-formas PF/, pre-invoices PR/ (every causale has each kind's numbering, as the invoice number check reads it for all of them)
+-- FT, credit notes NC; VAT register VE) and numbered through pw_causcont by a prefix and a yearly counter: invoices FT-, credit notes NC-,
+-- pro-formas PF-, pre-invoices PR- (a '-', as the print layouts name their PDF files by the number; every causale has each kind's
+-- numbering, as the invoice number check reads it for all of them)
 -- 001 down-payment invoices: the down-payment window (creafatturaaccontodaordinevendita) offers and defaults to the sales causali of kind A,
 -- and the invoice card's advances window deducts the invoices made on them; a down-payment causale (AC, kind A, e-invoice TD02) booked
--- as a sales invoice (accounting causale FT) and numbered with the invoices (FT/)
+-- as a sales invoice (accounting causale FT) and numbered with the invoices (FT-)
 INSERT IGNORE INTO an_causaliven (CODICE, DESCRIZIONE, TIPOCAUSALE, CAUSALEFISCALE, TIPODOCTRASM, DITTA) VALUES ('FT', 'Fattura di vendita', 'V', 'FT', 'TD01', '01'),
   ('PF', 'Fattura proforma', 'V', 'FT', 'TD01', '01'), ('NC', 'Nota di credito', 'N', 'NC', 'TD04', '01'), ('AC', 'Fattura di acconto', 'A', 'FT', 'TD02', '01');
 INSERT INTO an_registriiva (CODICE, DESCRIZIONE, DITTA) SELECT 'VE', 'Registro IVA vendite', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_registriiva WHERE CODICE = 'VE');
@@ -324,10 +325,10 @@ INSERT INTO an_causalicont (CODICE, CODREGIVA, DESCRIZIONE, TIPO, DITTA) SELECT 
 INSERT INTO pw_causcont (CICLO, CODCAUSALE, TIPOCAUSALE, FATVEN, FATPRO, PREFAT, DITTA) SELECT 0, C.CODICE, '', C.FATVEN, 'PROF', 'PREF', '01'
   FROM (SELECT 'FT' AS CODICE, 'FATT' AS FATVEN UNION ALL SELECT 'PF', 'FATT' UNION ALL SELECT 'NC', 'NOTA' UNION ALL SELECT 'AC', 'FATT') C WHERE NOT EXISTS (SELECT 1 FROM pw_causcont P WHERE P.CODCAUSALE = C.CODICE);
 INSERT IGNORE INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, CONDIZIONE)
-  VALUES ('01', 'DOC', 'FATT', 1, 'Fatture di vendita', 'V', 3, 'FT/', ''), ('01', 'DOC', 'FATT', 2, 'Fatture di vendita', 'NY', 5, 'CNTFATT', ''),
-  ('01', 'DOC', 'NOTA', 1, 'Note di credito', 'V', 3, 'NC/', ''), ('01', 'DOC', 'NOTA', 2, 'Note di credito', 'NY', 5, 'CNTNOTA', ''),
-  ('01', 'DOC', 'PROF', 1, 'Fatture proforma', 'V', 3, 'PF/', ''), ('01', 'DOC', 'PROF', 2, 'Fatture proforma', 'NY', 5, 'CNTPROF', ''),
-  ('01', 'DOC', 'PREF', 1, 'Prefatture', 'V', 3, 'PR/', ''), ('01', 'DOC', 'PREF', 2, 'Prefatture', 'NY', 5, 'CNTPREF', '');
+  VALUES ('01', 'DOC', 'FATT', 1, 'Fatture di vendita', 'V', 3, 'FT-', ''), ('01', 'DOC', 'FATT', 2, 'Fatture di vendita', 'NY', 5, 'CNTFATT', ''),
+  ('01', 'DOC', 'NOTA', 1, 'Note di credito', 'V', 3, 'NC-', ''), ('01', 'DOC', 'NOTA', 2, 'Note di credito', 'NY', 5, 'CNTNOTA', ''),
+  ('01', 'DOC', 'PROF', 1, 'Fatture proforma', 'V', 3, 'PF-', ''), ('01', 'DOC', 'PROF', 2, 'Fatture proforma', 'NY', 5, 'CNTPROF', ''),
+  ('01', 'DOC', 'PREF', 1, 'Prefatture', 'V', 3, 'PR-', ''), ('01', 'DOC', 'PREF', 2, 'Prefatture', 'NY', 5, 'CNTPREF', '');
 -- 003 the app's leave requests (PegasoMobile.svc HR/permits/configuration): the justification types the app offers for a request
 -- (HR_GestDipendenti TIPIGIUSTABIL), the absences (an_hr_giustif TIPOGIUST 2) that the request's approval chain handles; with none
 -- the app lists no justification and no request can be made

@@ -144,12 +144,12 @@ Partial Public Class OperazioniOrdine
                         ChiaviGruppiODPTot = ChiaviGruppiODPTot.Distinct.ToList
 
                         ' The first check gets only the order detail keys and the second only the
-                        ' group keys, as the fourth argument. Si flags the row, while Errore
-                        ' aborts the whole table.
+                        ' group keys, as the fourth argument. warning (an open list already holds
+                        ' one of them) flags the row, while Errore aborts the whole table.
                         Select Case FunzioniMagazzino.ControllaCoesistenzaListeODPCommessa(DBData, ChiaviODPCommessa, Nothing)
                             Case stResult.Errore
                                 Throw New Exception("er_ControllaCoesistenzaListeODPCommessa")
-                            Case stResult.Si
+                            Case stResult.warning
                                 ListaVerificaImpegnoCommessaDiverso = True
                             Case stResult.No
                         End Select
@@ -157,7 +157,7 @@ Partial Public Class OperazioniOrdine
                         Select Case FunzioniMagazzino.ControllaCoesistenzaListeODPCommessa(DBData, Nothing, Nothing, ChiaviGruppiODPTot)
                             Case stResult.Errore
                                 Throw New Exception("er_ControllaCoesistenzaListeODPCommessa")
-                            Case stResult.Si
+                            Case stResult.warning
                                 ListaVerificaListePrelievoDiverse = True
                             Case stResult.No
                         End Select

@@ -417,7 +417,7 @@ Partial Public Class OperazioniOrdine
 
                     ' NessunDato is an error and Bloccante is a user warning. With OK, execution
                     ' continues to the end and returns "".
-                    Select Case FunzioniMagazzino.ControllaCoesistenzaListeODPCommessa(DBData, ListChiaviOdp, listChiaveCommessa)
+                    Select Case FunzioniMagazzino.ControllaCoesistenzaListeODPCommessa(DBData, listChiaveCommessa, ListChiaviOdp)
                         Case stResult.NessunDato
                             Throw New Exception("er_ControllaCoesistenzaListeODPCommessa")
                         Case stResult.OK

@@ -104,7 +104,7 @@ Partial Public Class FunzioniMagazzino
         ComponentiReclamo
         SpostaAttivazioneOrdineProduzione
         OrdineProduzione = PrelievoOrdPrz
-        TrasportoTraMagazzini = PrelievoDDTTra
+        TrasportoTraMagazzini = PrelievoOrdPrz
         PRELEVORDINEPRODUZIONE = PrelievoOrdPrz
         TrasferimentoMerceIngresso = 17 : ImpegnoMerce = 18 : DisimpegnoMerce = 19 : AccorpamentoComponenti = 20 : PrelievoRival = 21 : Checklist = 22 : CaricoProduzione = 23 : RappresentanteCarico = 24 : ResoDeposito = 25
         RMAInvioManutenzione = 26 : ProduzioneAcquisto = 27 : ProduzioneCC = 28 : ProduzioneContoVisione = 29 : LottoControlloQualita = 30 : VenditaFatturaDiretta = 31 : CaricoFatturaDiretta = 32 : ResoFornitore = 33
@@ -136,7 +136,7 @@ Partial Public Class FunzioniMagazzino
         NonDefinita = NonDefinito
         Produzione = OrdiniProduzione
         DettagliCommessa = Commessa
-        ComponenteCommessa = Commessa
+        ComponenteCommessa = OrdiniProduzione
         LISTAINDIVIDUALE = 13
     End Enum
     Public Enum OrigineRiga

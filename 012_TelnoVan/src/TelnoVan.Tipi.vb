@@ -1226,8 +1226,8 @@ Partial Public Class TelnoVan
 		ChiaveTrovata = ok
 		Pieno = ok
 		Abilitato = ok
-		NessunDato = no
-		Bloccante = er
+		NessunDato = er
+		Bloccante = warning
 	End Enum
 
 	Public Enum TipoOrdine

@@ -58,15 +58,31 @@ Public Class FattureCausaliSeedTests
             Dim L = Prepara()
             Dim Righe = Enumerable.Range(0, 2).Select(Function(i) CInt(Sql("SELECT CHIAVE FROM dt_ddtven_rows WHERE NUMERODDT='DDTS/1' ORDER BY CHIAVE LIMIT 1 OFFSET " & i))).ToList
             Dim N1 = Fattura(L, Righe(0)), N2 = Fattura(L, Righe(1))
-            Assert.Matches("^FT/\d{5}$", N1)
+            Assert.Matches("^FT-\d{5}$", N1)
             Assert.Equal(CInt(N1.Substring(3)) + 1, CInt(N2.Substring(3)))
         Finally
             Pulisci()
         End Try
     End Sub
 
+    ' The seed's invoice number prints in a layout that names its PDF file by the number: the card's print button in MITETRO.
+    <Fact>
+    Public Sub FatturaDelSeedStampataNelLayoutMitetro()
+        Try
+            Dim L = Prepara()
+            Dim N = Fattura(L, CInt(Sql("SELECT MIN(CHIAVE) FROM dt_ddtven_rows WHERE NUMERODDT='DDTS/1'")))
+            L.ParametriAziendali("MODALITASTAMPA") = "MITETRO"
+            Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabella&chiavefattura=" & Sql("SELECT CHIAVE FROM dt_fatven_head WHERE NUMEROFATTURA=?", N) & "&container2=C2", L)
+            Dim Inizio = Now.AddSeconds(-1)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=anteprimapdf"}), L)
+            Assert.True(TestoPdf(Inizio).Contains(N), N & vbLf & Html & Log())
+        Finally
+            Pulisci()
+        End Try
+    End Sub
+
     ' The pro-forma search page's new pro-forma window: the customer and the seed's pro-forma causale PF chosen in their popups, its
-    ' Conferma with the number it proposes makes the pro-forma numbered PF/.
+    ' Conferma with the number it proposes makes the pro-forma numbered PF-, which the card's print button prints in VELVORO.
     <Fact>
     Public Sub ProformaNumerataConLaCausaleDelSeed()
         Try
@@ -80,7 +96,12 @@ Public Class FattureCausaliSeedTests
             Dim Post = Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_RicercaModalitaPagamento_Hidden", "TSTSB"}, {"_RicercaValuta_Hidden", "EUR"}})
             Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, Post, L, True)
             Dim N = Sql("SELECT NUMEROFATTURA FROM dt_fatpro_head WHERE INTESTATARIO='CLTSTS' AND CAUSALE='PF'") & ""
-            Assert.True(Regex.IsMatch(CStr(N), "^PF/\d{5}$"), Post & vbLf & Html & Log())
+            Assert.True(Regex.IsMatch(CStr(N), "^PF-\d{5}$"), Post & vbLf & Html & Log())
+            L.ParametriAziendali("MODALITASTAMPA") = "VELVORO"
+            Html = Schermo(New GestioneFattureVendita.SchedaFatturaProforma, App & "9&azione=caricatabella&chiavefattura=" & Sql("SELECT CHIAVE FROM dt_fatpro_head WHERE NUMEROFATTURA=?", N) & "&container2=C2", L)
+            Dim Inizio = Now.AddSeconds(-1)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, Clic(Html, {"azione=anteprimapdf"}), L)
+            Assert.True(TestoPdf(Inizio).Contains(CStr(N)), Html & Log())
         Finally
             Pulisci()
         End Try

@@ -53,4 +53,22 @@ Public Class ListaPrelievoProgrammiTests
         Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Conferma, Post:=True)
         Assert.True(Liste() = 2, Conferma & Right(Html, 400) & Log())
     End Sub
+    ' Three programs of the day, the components of one already in an open pick list (made from it first): the window draws a box for
+    ' each free program and none for that one; the preview's Conferma of the ticked boxes makes their list, one that names the third
+    ' is refused.
+    <Fact>
+    Public Sub ProgramInAnotherOpenListGetsNoBox()
+        Anagrafiche()
+        Dim A = Programma("990304"), B = Programma("990305"), C = Programma("990306")
+        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "crealistaprelievo&confermato=true&programmi=" & C & "&prodotti=0-CLP1&escludiprod=&cercaimpianto=MLP1&cercasettimana=0&cercagiorno=" & Oggi & "&raggruppalista=0")
+        Assert.True(Liste() = 1, Log())
+        Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "crealistaprelievo&cercaimpianto=MLP1&cercagiorno=" & Oggi)
+        Dim Caselle = String.Join(",", Regex.Matches(Html, "programmi=""(\d+)""").Cast(Of Match).Select(Function(m) m.Groups(1).Value))
+        Assert.True(Caselle = A & "," & B AndAlso Html.Contains("990306"), Caselle & vbLf & Html & Log())
+        Dim Conferma = Function(Programmi As String) Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Clic(Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "crealistaprelievo&confermato=preview&cercaimpianto=MLP1&cercagiorno=" & Oggi & "&programmi=" & Programmi & "&raggruppalista=false"), {"azione=crealistaprelievo&", "confermato=true"}), Post:=True)
+        Html = Conferma(C & "," & A)
+        Assert.True(Html.Contains("dettagli presenti in altre liste") AndAlso Liste() = 1, Right(Html, 600) & Log())
+        Html = Conferma(Caselle)
+        Assert.True(Liste() = 2, Right(Html, 600) & Log())
+    End Sub
 End Class

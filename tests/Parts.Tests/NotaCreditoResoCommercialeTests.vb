@@ -1,5 +1,5 @@
 ' 001 credit note from a commercial return (creanotaaccreditodaresocommerciale): the header window opened for the return, with the
-' seed's credit-note causale NC, credits the quantity received back of each row of the return (dt_resi_rows), numbered NC/.
+' seed's credit-note causale NC, credits the quantity received back of each row of the return (dt_resi_rows), numbered NC-.
 Public Class NotaCreditoResoCommercialeTests
     Private Const App = "app=GestioneFattureVendita&page="
 
@@ -20,7 +20,7 @@ Public Class NotaCreditoResoCommercialeTests
             Sql("INSERT INTO dt_ddtfor_rows (PRODOTTO, UM, QUANTITA, CHIAVERIGARESO, DITTA) VALUES ('ART-DS1', 'PZ', 2, ?, '01')", Kriga)
             Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=creanotaaccreditodaresocommerciale&causale=NC&valuta=EUR&chiavereso=" & Kr & "&intestatario=CLTSTS&cliefatt=CLTSTS&container1=C1&container2=C2&container3=C3", L, True)
             Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_RicercaModalitaPagamento_Hidden", "TSTSB"}}), L, True)
-            Dim K = Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE INTESTATARIO='CLTSTS' AND CAUSALE='NC' AND NUMEROFATTURA LIKE 'NC/%'")
+            Dim K = Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE INTESTATARIO='CLTSTS' AND CAUSALE='NC' AND NUMEROFATTURA LIKE 'NC-%'")
             Assert.True(Not IsDBNull(K), Html & Log())
             Assert.Equal(2D, CDec(Sql("SELECT SUM(QUANTITA) FROM dt_fatven_rows WHERE CHIAVEFATTURA=? AND CODICEARTICOLO='ART-DS1'", K)))
         Finally

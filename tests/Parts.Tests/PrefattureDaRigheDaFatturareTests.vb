@@ -1,5 +1,5 @@
 ' 001 pre-invoicing from the rows to invoice: a customer's row of page 2's pre-invoice section opens page 4 in that section, whose
-' button makes a pre-invoice (the seed's numbering PR/) of the staged rows, not an invoice.
+' button makes a pre-invoice (the seed's numbering PR-) of the staged rows, not an invoice.
 Public Class PrefattureDaRigheDaFatturareTests
     Private Const App = "app=GestioneFattureVendita&page="
 
@@ -24,7 +24,7 @@ Public Class PrefattureDaRigheDaFatturareTests
             Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Q, L, True)
             Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_RicercaModalitaPagamento_Hidden", "TSTSB"}}), L, True)
             Dim N = Sql("SELECT NUMEROFATTURA FROM dt_fatven_head WHERE INTESTATARIO='CLTSTS' AND PREFATTURA=1") & ""
-            Assert.True(Regex.IsMatch(N, "^PR/\d{5}$"), N & vbLf & Html & Log())
+            Assert.True(Regex.IsMatch(N, "^PR-\d{5}$"), N & vbLf & Html & Log())
         Finally
             Seed("Pulisci")
         End Try
