@@ -2165,13 +2165,14 @@ Partial Public Class TelnoVan
 		Primo = 1
 	End Enum
 
+	' The labels' reference kinds (PWKernel FunzioniEtichette.TipoRiferimento) that tiporigariferimento carries.
 	Public Enum TipoRigaDocumento
-		DDT = 0
+		DDT = 3
 		FATTURA = 1
-		NOTACREDITO = 2
-		ORDINE = 3
-		PRODUZIONE = 4
-		MOVIMENTO = 5
+		NOTACREDITO = 5
+		ORDINE = 6
+		PRODUZIONE = 2
+		MOVIMENTO = 8
 	End Enum
 
 	Public Enum DirezioneOrizzontale
