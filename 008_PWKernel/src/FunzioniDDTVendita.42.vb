@@ -388,7 +388,7 @@ Partial Public Class FunzioniDDTVendita
         Completata = 2
         Niente = NonIniziata
         NoFatturate = NonIniziata
-        NoFatturabili = 3
+        NoFatturabili = Parziale
     End Enum
 
     Public Structure ReferenzaRiga
