@@ -323,7 +323,7 @@ Partial Public Class ProgrammazioneProduzione
             ' window, so they are encoded once. This differs from the polling script above.
             Dim ActionOnOk As String = "AjaxExecute('app=" + CodificaJs(Request("app"))
             ActionOnOk += "&page=" + CodificaJs(Request("page"))
-            ActionOnOk += "&azione=aggiornacompletato"
+            ActionOnOk += "&azione=confermasimulazioneprogprod_ok"
             ActionOnOk += "&chiavejob=" + CodificaJs(Request("chiavejob"))
             ActionOnOk += "&container1=" + CodificaJs(Request("container1"))
             ActionOnOk += "&container2=" + CodificaJs(Request("container2"))
