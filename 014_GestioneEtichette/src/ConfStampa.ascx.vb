@@ -365,6 +365,7 @@ Public Class ConfStampa
             cell = New TableCell
             Dim FindUtente As New PopUpRicerca.PopupRicerca(Login, "FindUtente", "an_utenti", Request("container2"), Login.DBString, Application, Request("container3"), False, Nothing)
             FindUtente.FiltraDitta = False
+            FindUtente.DescriptionField = "CONCAT(NOME,' ',COGNOME)"
             FindUtente.Width = Unit.Percentage(90)
             FindUtente.Value = Request("findutente") & ""
             cell.Controls.Add(FindUtente)
