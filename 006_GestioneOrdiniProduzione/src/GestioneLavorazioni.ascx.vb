@@ -461,6 +461,8 @@ Public Class GestioneLavorazioni
             Url = "app=" & ParametroScript("app")
             Url &= "&page=" & ParametroScript("page")
             Url &= "&azione=" & ParametroScript("azione")
+            ' Each column's sort button starts from the same URL (GeneraUrl appends to it)
+            Dim UrlOrdina As String = Url
 
             ' Commessa 
             Cell = New TableHeaderCell
@@ -530,6 +532,7 @@ Public Class GestioneLavorazioni
             End If
             Cell.Controls.Add(Descrizione)
 
+            Url = UrlOrdina
             ButtonOrdina = New HtmlControls.HtmlInputButton
             If Ordinamento = "centrodilavoro" Then
                 If VersoOrdinamento.ToLower() = "crescente" OrElse VersoOrdinamento.ToLower() = "" Then
@@ -563,6 +566,7 @@ Public Class GestioneLavorazioni
             End If
             Cell.Controls.Add(Descrizione)
 
+            Url = UrlOrdina
             ButtonOrdina = New HtmlControls.HtmlInputButton
             If Ordinamento = "datainizio" Then
                 If VersoOrdinamento.ToLower() = "crescente" OrElse VersoOrdinamento.ToLower() = "" Then
@@ -596,6 +600,7 @@ Public Class GestioneLavorazioni
             End If
             Cell.Controls.Add(Descrizione)
 
+            Url = UrlOrdina
             ButtonOrdina = New HtmlControls.HtmlInputButton
             If Ordinamento = "datafine" Then
                 If VersoOrdinamento.ToLower() = "crescente" OrElse VersoOrdinamento.ToLower() = "" Then

@@ -384,6 +384,8 @@ Public Class GestioneMontaggio
             Dim Url As String = "app=" & CodificaValoreUrl(Request("app"))
             Url = Url & "&page=" & CodificaValoreUrl(Request("page"))
             Url = Url & "&azione=" & CodificaValoreUrl(Request("azione"))
+            ' Each column's sort button starts from the same URL (GeneraUrl appends to it)
+            Dim UrlOrdina As String = Url
 
             Dim Cella_HeaderRow As TableHeaderCell
             Dim Etichetta As Label
@@ -457,6 +459,7 @@ Public Class GestioneMontaggio
             End If
             Cella_HeaderRow.Controls.Add(Etichetta)
 
+            Url = UrlOrdina
             Button = New System.Web.UI.HtmlControls.HtmlInputButton
             If Ordinamento = "dipendente" Then
                 If VersoOrdinamento.ToLower = "crescente" OrElse VersoOrdinamento.ToLower = "" Then
@@ -490,6 +493,7 @@ Public Class GestioneMontaggio
             End If
             Cella_HeaderRow.Controls.Add(Etichetta)
 
+            Url = UrlOrdina
             Button = New System.Web.UI.HtmlControls.HtmlInputButton
             If Ordinamento = "datainizio" Then
                 If VersoOrdinamento.ToLower = "crescente" OrElse VersoOrdinamento.ToLower = "" Then
@@ -523,6 +527,7 @@ Public Class GestioneMontaggio
             End If
             Cella_HeaderRow.Controls.Add(Etichetta)
 
+            Url = UrlOrdina
             Button = New System.Web.UI.HtmlControls.HtmlInputButton
             If Ordinamento = "datafine" Then
                 If VersoOrdinamento.ToLower = "crescente" OrElse VersoOrdinamento.ToLower = "" Then
