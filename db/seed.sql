@@ -337,3 +337,10 @@ INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, 
 -- 014 the production order label the code lays out itself (format ETICHETTAORDINE, printed as a PDF: SOFTWARE 0), which the label
 -- configuration window's format picker offers and the order, deposit and handheld label prints (Warehouse.svc GenerateTag) look up
 INSERT IGNORE INTO an_formatifoglio (CODICE, DESCRIZIONE, SOFTWARE, DITTA) VALUES ('ETICHETTAORDINE', 'Etichetta ordine di produzione', 0, '01');
+-- 001 invoice card's e-invoicing tab and its details window: the kinds of notification the SDI sends back on an invoice, in words
+INSERT INTO dt_fattele_state_desc (CODICE, LINGUA, VALORE) SELECT N.CODICE, N.LINGUA, N.VALORE FROM (
+  SELECT 'RC' CODICE, 'IT' LINGUA, 'Ricevuta di consegna' VALORE UNION ALL SELECT 'NS', 'IT', 'Notifica di scarto' UNION ALL SELECT 'MC', 'IT', 'Notifica di mancata consegna'
+  UNION ALL SELECT 'NE', 'IT', 'Notifica esito committente' UNION ALL SELECT 'DT', 'IT', 'Notifica decorrenza termini' UNION ALL SELECT 'AT', 'IT', 'Attestazione di trasmissione con impossibilità di recapito'
+  UNION ALL SELECT 'RC', 'EN', 'Delivery receipt' UNION ALL SELECT 'NS', 'EN', 'Rejection notice' UNION ALL SELECT 'MC', 'EN', 'Failed delivery notice'
+  UNION ALL SELECT 'NE', 'EN', 'Customer outcome notice' UNION ALL SELECT 'DT', 'EN', 'Expiry of terms notice' UNION ALL SELECT 'AT', 'EN', 'Transmission certificate, undeliverable') N
+  WHERE NOT EXISTS (SELECT 1 FROM dt_fattele_state_desc D WHERE D.CODICE = N.CODICE AND D.LINGUA = N.LINGUA);
