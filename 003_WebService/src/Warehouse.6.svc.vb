@@ -174,6 +174,14 @@ Partial Public Class Warehouse
                 End If
             End If
 
+            ' The traced lot's stock in the warehouse (made when it has none there yet), which the movements move
+            Dim ChiaveGiacenzaLotto As Integer = 0
+            If TestataLotto.Chiave > 0 Then
+                ChiaveGiacenzaLotto = FunzioniControlloQualita.RecuperaGiacenzeLottoDaChiaveTestataLottoMagazzino(CnEsterna, TrEsterna, TestataLotto.Chiave, Magazzino.Codice).Chiave
+                If ChiaveGiacenzaLotto <= 0 Then ChiaveGiacenzaLotto = FunzioniControlloQualita.InserisciGiacenzaLotto(CnEsterna, TrEsterna, TestataLotto.Chiave, TestataLotto.TipoLotto, TestataLotto.LottoInterno, TestataLotto.LottoEsterno, TestataLotto.CodiceProdotto, Magazzino.Codice)
+                If ChiaveGiacenzaLotto <= 0 Then Throw New Exception("er_InserisciGiacenzaLotto_" & TestataLotto.Chiave & "_" & Magazzino.Codice)
+            End If
+
             Dim ImputazioneInCommessa As Boolean = False
 
             Select Case FunzioniCommessa.CalcolaModalitaCaricamentoQtaInCommessa(TelnoVan.TelnoVan.TipoOrdine.Nessuno)
@@ -537,7 +545,7 @@ Partial Public Class Warehouse
                                                                                                                     TelnoVan.TelnoVan.TipoOrdine.Nessuno, 0, 0,
                                                                                                                     TelnoVan.TelnoVan.TipoFattura.Nessuno, "", 0,
                                                                                                                     TestataCommessa.Codice, Riga.Key, 0, Prodotto.VoceDiCosto,
-                                                                                                                    0, 0, 0, 0, "", "", JobCorrection.Site, 0)
+                                                                                                                    0, ChiaveGiacenzaLotto, TestataLotto.Chiave, 0, "", "", JobCorrection.Site, 0)
                             ' A key of zero or less means the insert failed. Throwing rolls
                             ' back every movement and quantity update already written in this
                             ' transaction.
@@ -645,7 +653,7 @@ Partial Public Class Warehouse
                                                                                                                 TelnoVan.TelnoVan.TipoOrdine.Nessuno, 0, 0,
                                                                                                                 TelnoVan.TelnoVan.TipoFattura.Nessuno, "", 0,
                                                                                                                 DettaglioCedente.CodiceCommessa, DettaglioCedente.Chiave, 0, Prodotto.VoceDiCosto,
-                                                                                                                0, 0, 0, 0, "", "", JobCorrection.Site, 0)
+                                                                                                                0, ChiaveGiacenzaLotto, TestataLotto.Chiave, 0, "", "", JobCorrection.Site, 0)
                         If MovimentoCarico <= 0 Then Throw New Exception("er_InserisciMovimentoMagazzino")
 
                         'Aggiornamento delle quantita' in commessa
@@ -784,7 +792,7 @@ Partial Public Class Warehouse
                                                                                                                     TelnoVan.TelnoVan.TipoOrdine.Nessuno, 0, 0,
                                                                                                                     TelnoVan.TelnoVan.TipoFattura.Nessuno, "", 0,
                                                                                                                     TestataCommessa.Codice, Riga.Key, 0, Prodotto.VoceDiCosto,
-                                                                                                                    0, 0, 0, 0, "", "", JobCorrection.Site, 0)
+                                                                                                                    0, ChiaveGiacenzaLotto, TestataLotto.Chiave, 0, "", "", JobCorrection.Site, 0)
                             If ChiaveMovimento <= 0 Then Throw New Exception("er_InserisciMovimentoMagazzino")
 
                             'Aggiornamento delle quantita' in commessa
