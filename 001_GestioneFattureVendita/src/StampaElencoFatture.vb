@@ -646,10 +646,10 @@ Public Class StampaElencoFatture
                 MyTextRow = CellSottoTable.AddText
                 MyTextRow.Alignment.Horizontal = 0
                 MyTextRow.Style = MyStyle
-                ' The number is printed through a Decimal conversion, so a text value such as
-                ' "00123" shows as 123. A non-numeric value throws and ends the loop.
+                ' A numeric number is printed through a Decimal conversion, so a text value such as
+                ' "00123" shows as 123; a number with letters (FT-00001) is printed as it is.
                 If RowDoc("NUMEROFATTURA") & "".Trim <> "" Then
-                    MyTextRow.AddContent(CType(RowDoc("NUMEROFATTURA") & "", Decimal).ToString)
+                    MyTextRow.AddContent(If(IsNumeric(RowDoc("NUMEROFATTURA")), CType(RowDoc("NUMEROFATTURA") & "", Decimal).ToString, RowDoc("NUMEROFATTURA") & ""))
                 Else
                     MyTextRow.AddContent("")
                 End If
