@@ -644,7 +644,7 @@ Partial Public Class FunzioniOrdiniProduzione
         Piu = 0
         Meno = 1
         PiuMeno = 2
-        Assoluta = 3 : Esclusiva = 4 : Inclusiva = 5 : Percentuale = 6 : EntroPiuMeno = PiuMeno : MenoPiu = PiuMeno
+        Assoluta = 3 : Esclusiva = Meno : Inclusiva = Piu : Percentuale = 6 : EntroPiuMeno = PiuMeno : MenoPiu = PiuMeno
         PiueMeno = PiuMeno : piùmeno = PiuMeno : Simmetrica = PiuMeno : UgualePiuMeno = PiuMeno : menomeno = Meno : Negativa = Meno
         SoloMeno = Meno : piùpiù = Piu : Positiva = Piu : SoloPiu = Piu
     End Enum
