@@ -755,6 +755,8 @@ Public Class Login
             Transaction.Commit()
             'Chiudo la connessione
             con.Close()
+            'la sessione tiene la nuova password: l'OK della finestra rifà il login con i dati in sessione
+            Session("PWLOGIN").Password = PWPassMan.EncryptPWD(NuovaPassword, True, StrutturaUtente.Codice)
 
             GeneraWindowInformazioniPassword("ok_modificapassword")
 
