@@ -24,7 +24,7 @@ Partial Public Class TelnoVan
 		Public DBType As DBType
 		Public Lingua, SessionID, SessionLogin, Menu As String
 		Public Property IDLogin As String
-		Public ApplicazioneDelTab, TitoloDelTab, TitoloApplicazioneDelTab, TabSelezionata, Icona, IconaArgo, ColoreArgomento As String
+		Public ApplicazioneDelTab, TitoloDelTab, TitoloApplicazioneDelTab, Icona, IconaArgo, ColoreArgomento As String
 		Public RootPath, AliasWeb, Image, Storage, TempPath, DocPath, ImagePath, TemplatePath, PWArchivioPath, MessaggiIstantaneiPath As String
 		Public IndirizzoVecchiaPWNET, RangeIndirizziInterni As String
 		Public SMTP, SMTPUser, SMTPPassword, MAILSender As String
@@ -37,6 +37,8 @@ Partial Public Class TelnoVan
 		Public TipoUtente As TipologiaUtente
 		Public AppType As AppType
 		Public NumeroMaxTab As Integer
+		' the tab of the login (0 the first), as pw_user_session's TAB: the session key is IDLogin_TabSelezionata
+		Public TabSelezionata As Integer
 		Public TimeOut As Integer
 
 		''' <summary>True when Data falls on or before the company's stock-movement block date (parameter DATABLOCCOMOV).</summary>

@@ -80,7 +80,8 @@ Partial Class PWNET
                 End Select
 
                 Login.DBString = Utility.DecryptData(System.Configuration.ConfigurationManager.AppSettings("PWDB"))
-                Login.validLicense = Session("PWLOGIN").validLicense
+                ' a new session (the tab reopened after the site restarted) has no login yet: the licence check below sets the flag
+                If Session("PWLOGIN") IsNot Nothing Then Login.validLicense = Session("PWLOGIN").validLicense
             End If
             Connx.ConnectionString = Login.DBString
             Connx.Open()
