@@ -80,7 +80,7 @@ Partial Class PWNET
                 End Select
 
                 Login.DBString = Utility.DecryptData(System.Configuration.ConfigurationManager.AppSettings("PWDB"))
-                ' a new session (the tab reopened after the site restarted) has no login yet: the licence check below sets the flag
+                ' a new session (the tab reopened after the site restarted) has no login yet: its flag stays unset and the licence check below still applies
                 If Session("PWLOGIN") IsNot Nothing Then Login.validLicense = Session("PWLOGIN").validLicense
             End If
             Connx.ConnectionString = Login.DBString
