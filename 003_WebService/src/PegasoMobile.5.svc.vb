@@ -315,7 +315,7 @@ Partial Public Class PegasoMobile
 
             ' A Chiave of zero or less means the complaint was not found.
             If reclamo.Chiave <= 0 Then
-                Throw WSDescException.GenericError("404", "er_RecuperaReclamo_{0}", iKey)
+                Throw WSDescException.GenericError(404, "er_RecuperaReclamo_{0}", iKey)
             End If
 
             Dim e = Me.RecuperaEntitaCollegate(Conn_DB)

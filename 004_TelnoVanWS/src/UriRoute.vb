@@ -70,7 +70,21 @@ Public Class WebFaultsBehavior
 
     Public Sub ApplyDispatchBehavior(e As ServiceEndpoint, d As EndpointDispatcher) Implements IEndpointBehavior.ApplyDispatchBehavior
         d.ChannelDispatcher.ErrorHandlers.Add(Me)
+        d.DispatchRuntime.OperationSelector = New QuerySelector With {.Inner = d.DispatchRuntime.OperationSelector}
     End Sub
+
+    ''' <summary>A '+' in the query string is a space, as .NET's UriTemplate reads it and HttpUtility (the 004 clients' query
+    ''' strings) writes it; Mono's UriTemplate keeps the '+', so the request's address gets %20 before the operation is picked.</summary>
+    Private Class QuerySelector
+        Implements IDispatchOperationSelector
+        Public Inner As IDispatchOperationSelector
+
+        Public Function SelectOperation(ByRef message As Message) As String Implements IDispatchOperationSelector.SelectOperation
+            Dim T = message.Headers.To
+            If T IsNot Nothing AndAlso T.Query.Contains("+") Then message.Headers.To = New Uri(T.GetLeftPart(UriPartial.Path) & T.Query.Replace("+", "%20"))
+            Return Inner.SelectOperation(message)
+        End Function
+    End Class
 
     Public Function HandleError(e As Exception) As Boolean Implements IErrorHandler.HandleError
         Unread = e

@@ -72,6 +72,7 @@ Public Class PortalComplaintClient
             Dim queryString = HttpUtility.ParseQueryString("")
             ' States are sent as their integer codes, comma-joined; states 1 and 3 give "1,3". An
             ' empty list sends an empty value.
+            queryString("query") = query
             queryString("statuses") = String.Join(",", Stati.Select(Function(S) CInt(S)))
             Using req As New HttpRequestMessage(HttpMethod.Get, BasePath & If(queryString.Count > 0, "?" & queryString.ToString(), ""))
                 AddHeaders(req)
@@ -168,7 +169,7 @@ Public Class PortalComplaintClient
     Public Function GetAttachment(chiaveAllegato As Integer) As FileResult
         Using client As HttpClient = HttpClientFactory.Create()
             client.BaseAddress = BaseUri
-            Using req As New HttpRequestMessage(HttpMethod.Get, "PegasoMobile.svc/complaints//attachment/" & chiaveAllegato)
+            Using req As New HttpRequestMessage(HttpMethod.Get, BasePath & chiaveAllegato & "/pdf")
                 AddHeaders(req)
                 Dim respMSG = client.SendAsync(req).Result
                 ' On a non-success status, the exception message carries the requested key instead

@@ -59,6 +59,7 @@ Public Class HumanResourcesClient
             ' An empty collection whose ToString URL-encodes names and values. After type is set
             ' it always has one entry, so ? is always appended.
             Dim uriQuery As Specialized.NameValueCollection = HttpUtility.ParseQueryString("")
+            uriQuery("query") = query
             uriQuery("type") = Type
             Using request As New HttpRequestMessage(HttpMethod.Get, "PegasoMobile.svc/" & Path & "/permits" & If(uriQuery.Count > 0, "?" & uriQuery.ToString, ""))
                 request.Headers.Authorization = New AuthenticationHeaderValue("Bearer", Token)

@@ -68,6 +68,7 @@ Public Class PortalSupportClient
             ' Stati must not be Nothing. Codes are joined with commas, and the commas are
             ' URL-encoded, so codes A and B give statuses=A%2cB. An empty list still sends
             ' statuses= with no value.
+            Params("query") = query
             Params("statuses") = String.Join(",", Stati.Select(Function(S) S.Code))
 
             Using msg As New Net.Http.HttpRequestMessage(Net.Http.HttpMethod.Get, ($"Portali.svc/support//tickets{If(Params.Count > 0, "?" + Params.ToString(), "")}"))
