@@ -331,11 +331,13 @@ Public Class ConfStampa
             Dim El_List As New ListItem("", "")
             FindTipologia.Items.Add(El_List)
 
-            Dim Points As Array = [Enum].GetValues(GetType(FunzioniStampe.Tipologia))
-            For Each valore As Integer In Points
+            ' Each kind once, under its first name in the enum (the names after it are other words for a kind).
+            For Each Campo As Reflection.FieldInfo In GetType(FunzioniStampe.Tipologia).GetFields(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Static)
+                Dim valore As Integer = Campo.GetValue(Nothing)
+                If FindTipologia.Items.FindByValue(valore) IsNot Nothing Then Continue For
                 ' The text is the enum name and the value is the numeric enum value, which is what
                 ' the TIPOLOGIA filter compares against.
-                El_List = New ListItem([Enum].GetName(GetType(FunzioniStampe.Tipologia), valore), valore)
+                El_List = New ListItem(Campo.Name, valore)
                 FindTipologia.Items.Add(El_List)
             Next
             If (Request("findtipologia") & "").Trim <> "" Then
