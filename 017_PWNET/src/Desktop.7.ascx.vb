@@ -28,13 +28,17 @@ Partial Public Class Desktop
 
             Select Case Request("azione") & ""
                 Case ""
-                    ' First load (Default.aspx): the two containers, then showdashboard into them.
+                    ' First load (Default.aspx): the containers, then showdashboard into the first two.
                     Dim C1 As New System.Web.UI.HtmlControls.HtmlGenericControl("DIV")
                     C1.ID = "Container1"
                     Me.Controls.Add(C1)
                     Dim C2 As New System.Web.UI.HtmlControls.HtmlGenericControl("DIV")
                     C2.ID = "Container2"
                     Me.Controls.Add(C2)
+                    ' The postpone date's calendar (notification windows) opens in Container5.
+                    Dim C5 As New System.Web.UI.HtmlControls.HtmlGenericControl("DIV")
+                    C5.ID = "Container5"
+                    Me.Controls.Add(C5)
                     Dim S As New System.Web.UI.HtmlControls.HtmlGenericControl("SCRIPT")
                     S.InnerHtml = "AjaxExecute('app=pwnetdesktop&azione=showdashboard&container1=" & ClientID & "_Container1&container2=" & ClientID & "_Container2','" & ClientID & "_Container1','POST');"
                     Me.Controls.Add(S)
