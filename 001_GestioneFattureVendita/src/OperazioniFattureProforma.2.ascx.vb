@@ -180,6 +180,9 @@ Partial Public Class OperazioniFattureProforma
                     OrdinaRigheSpostaInBasso()
                 Case "sbloccacontatorefatturaproforma"
                     SbloccaContatoreFatturaProforma()
+                Case "informazioni"
+                    ' The card's outcome message (ok_, er_ key) after an action.
+                    Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, Request.Item("informazioni") & "", Request, "", "", "", "", "", ""))
                 Case "informazionirecordlock"
                     ' The "usercode" value is passed straight from the request without being
                     ' trimmed or checked.
