@@ -734,7 +734,7 @@ Public Class RicercaRigheFatturaProforma
             Dim ButtonRicercaProdotto As HtmlControls.HtmlInputButton = New HtmlControls.HtmlInputButton
             ButtonRicercaProdotto.Attributes.Add("class", "ButtonDetailedSearch")
             Dim Funzione As String = "app=" + CodificaJs(Request("app"))
-            Funzione &= "&page=10"
+            Funzione &= "&page=3"
             Funzione &= "&azione=detailedsearch"
             GeneraUrl(Funzione, True, False, False, False)
             Funzione &= "&id=" + Me.ClientID + "_" + "RicercaCercaProdotto"
