@@ -292,10 +292,10 @@ Partial Public Class SchedaFatturaProforma
                         End If
                         Tab.AddButton(ComponiChiamataAjax(Url, Request("container1")), "ButtonModify", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
                     Else
-                        ' Another session holds the lock, so the button opens the lock details in
-                        ' container2, always with page=2 whatever the current page.
+                        ' Another session holds the lock, so the button opens the lock details of
+                        ' page 10 in container2.
                         Url = "app=" & Request("app")
-                        Url &= "&page=2"
+                        Url &= "&page=10"
                         Url &= "&azione=informazionirecordlock"
                         Url &= "&usercode=" & RecordLock.UserCode
                         GeneraUrl(Url, True, True, True)
