@@ -72,6 +72,8 @@ Partial Public Class AreaTransitoRigheFattura
                     GeneraContainer()
                 Case Else
                     StampaTabella()
+                    ' The outcome (ok_, er_ key) of the action of page 3 that reloaded the area.
+                    If (Request("informazioni") & "").Trim <> "" Then Me.Controls.Add(New WebWindow.PWWindow(Login, Language, ListaFunzioni, Request("informazioni"), Request))
             End Select
 
         Catch ex As Exception
