@@ -90,6 +90,8 @@ Public Class RicercaFattureProforma
                     FunzioniFattureVendita.SbloccaRecordFattureInTransito(False, "SessionID")
                     FunzioniFattureVendita.SbloccaRecordFattureVendita(False, Login.SessionID)
                     StampaCorpo()
+                    ' The outcome (ok_, er_ key) of the action of page 10 that reopened the list.
+                    If (Request.Item("informazioni") & "").Trim <> "" Then Me.Controls.Add(New WebWindow.PWWindow(Login, Language, ListaFunzioni, Request.Item("informazioni"), Request))
             End Select
 
         Catch ex As Exception
