@@ -226,26 +226,25 @@ Partial Public Class Warehouse
                         Throw New Exception("ER_MAGAZZINOPRINCIPALE")
                     End If
 
-                    ' Only this branch finds or creates the lot stock row for the chosen
-                    ' warehouse. In the group branch the key taken from the first stock row is
-                    ' kept.
-                    If TestataLotto.Chiave > 0 Then
-                        '' tuta la logica di vecchi prestampati è sotto controllo "PRESTAMP ES1"
-                        Dim GiacenzaLotto As FunzioniControlloQualita.GiacenzaLotto = FunzioniControlloQualita.RecuperaGiacenzeLottoDaChiaveTestataLottoMagazzino(Connection, TestataLotto.Chiave, CodiceMagazzino)
-                        If GiacenzaLotto.Chiave > 0 Then
-                            ChiaveGiacenzaLotto = GiacenzaLotto.Chiave
-                        Else
-                            ChiaveGiacenzaLotto = FunzioniControlloQualita.InserisciGiacenzaLotto(ConnectionWrite, TransactionWrite, TestataLotto.Chiave, TestataLotto.TipoLotto, TestataLotto.LottoInterno, TestataLotto.LottoEsterno, Prodotto.Codice, CodiceMagazzino)
-                            If ChiaveGiacenzaLotto <= 0 Then
-                                ' No TipoErrore is set here, so this failure returns
-                                ' er_generico.
-                                Throw New Exception("er_InserisciGiacenzaLotto_" & CStr(TestataLotto.Chiave) & "_" & CodiceMagazzino)
-                            End If
-                        End If
-                    End If
-
                 End If
 
+            End If
+
+            ' A lot with no stock row on the location (a load onto a new location) takes, or gets,
+            ' its lot stock row in the chosen warehouse, so the movements move the lot's stock.
+            If TestataLotto.Chiave > 0 AndAlso ChiaveGiacenzaLotto <= 0 Then
+                '' tuta la logica di vecchi prestampati è sotto controllo "PRESTAMP ES1"
+                Dim GiacenzaLotto As FunzioniControlloQualita.GiacenzaLotto = FunzioniControlloQualita.RecuperaGiacenzeLottoDaChiaveTestataLottoMagazzino(Connection, TestataLotto.Chiave, CodiceMagazzino)
+                If GiacenzaLotto.Chiave > 0 Then
+                    ChiaveGiacenzaLotto = GiacenzaLotto.Chiave
+                Else
+                    ChiaveGiacenzaLotto = FunzioniControlloQualita.InserisciGiacenzaLotto(ConnectionWrite, TransactionWrite, TestataLotto.Chiave, TestataLotto.TipoLotto, TestataLotto.LottoInterno, TestataLotto.LottoEsterno, Prodotto.Codice, CodiceMagazzino)
+                    If ChiaveGiacenzaLotto <= 0 Then
+                        ' No TipoErrore is set here, so this failure returns
+                        ' er_generico.
+                        Throw New Exception("er_InserisciGiacenzaLotto_" & CStr(TestataLotto.Chiave) & "_" & CodiceMagazzino)
+                    End If
+                End If
             End If
 
             Dim MagazzinoOrigine As FunzioniMagazzino.Magazzino = FunzioniMagazzino.RecuperaInformazioniMazzino(Connection, CodiceMagazzino)
