@@ -1208,6 +1208,11 @@ Public Class WarehousePicking
                                 End If
                             End If
 
+                            ' As in Pelteza_SendPickingList_OBJ, a blank withdrawal warehouse takes the row's, where the
+                            ' lot's stock was looked up above and is made below when missing.
+                            If (WithdrawalRows.OriginWarehouse & "").Trim = "" Then WithdrawalRows.OriginWarehouse = StrMagazzinoOrigineByRow
+                            If (WithdrawalRows.DestinationWarehouse & "").Trim = "" Then WithdrawalRows.DestinationWarehouse = StrMagazzinoDestinazioneByRow
+
                             'Gestisce l'impossibilità di iserimento lotto nonostante previsto parametro in anagrafica prodotto
                             If TestataLottoKey = 0 AndAlso ParaQUBI.Tracciabilita = True Then
                                 PickingList.ErrorType = ErrorTypeList.GenericError
