@@ -1205,12 +1205,14 @@ Partial Public Class Warehouse
                                 End If
 
                                 ' Each lot header needs a stock record for the withdrawal's origin
-                                ' warehouse. One is created inside the transaction when it is
+                                ' warehouse, or the row's when the withdrawal has none (as the check
+                                ' above read it). One is created inside the transaction when it is
                                 ' missing.
+                                Dim MagazzinoGiacenzaLotto As String = If((If(PickingListRow_Withdrawal.OriginWarehouse, "")).Trim() <> "", PickingListRow_Withdrawal.OriginWarehouse, PickingListRow.OriginWarehouse)
                                 If IdGiacenzaLotto <= 0 AndAlso IdTestataLotto > 0 Then
 
                                     'recupero l'id giacenza lotto
-                                    Dim lottoGiacenza As PWKernel.FunzioniControlloQualita.GiacenzaLotto = FunzioniControlloQualita.RecuperaGiacenzeLottoDaChiaveTestataLottoMagazzino(DBData, DBDataTran, IdTestataLotto, PickingListRow_Withdrawal.OriginWarehouse)
+                                    Dim lottoGiacenza As PWKernel.FunzioniControlloQualita.GiacenzaLotto = FunzioniControlloQualita.RecuperaGiacenzeLottoDaChiaveTestataLottoMagazzino(DBData, DBDataTran, IdTestataLotto, MagazzinoGiacenzaLotto)
                                     If Not lottoGiacenza.Chiave > 0 Then
                                         'inserisco giacenza lotto
                                         'recupero dati testata lotto
@@ -1220,10 +1222,10 @@ Partial Public Class Warehouse
                                         If Not TestataLotto.Chiave > 0 Then
                                             Throw New Exception($"er_RecuperaTestataLotto_Nuovo_{IdTestataLotto}_{Prodotto.Codice}")
                                         End If
-                                        IdGiacenzaLotto = FunzioniControlloQualita.InserisciGiacenzaLotto(DBData, DBDataTran, TestataLotto.Chiave, TestataLotto.TipoLotto, TestataLotto.LottoInterno, TestataLotto.LottoEsterno, TestataLotto.CodiceProdotto, PickingListRow_Withdrawal.OriginWarehouse)
+                                        IdGiacenzaLotto = FunzioniControlloQualita.InserisciGiacenzaLotto(DBData, DBDataTran, TestataLotto.Chiave, TestataLotto.TipoLotto, TestataLotto.LottoInterno, TestataLotto.LottoEsterno, TestataLotto.CodiceProdotto, MagazzinoGiacenzaLotto)
                                         If Not IdGiacenzaLotto > 0 Then
                                             PickingList.ErrorType = ErrorTypeList.Integration
-                                            Throw New Exception($"er_InserisciGiacenzaLotto_{TestataLotto.Chiave}_{PickingListRow_Withdrawal.OriginWarehouse}")
+                                            Throw New Exception($"er_InserisciGiacenzaLotto_{TestataLotto.Chiave}_{MagazzinoGiacenzaLotto}")
                                         End If
                                     Else
                                         IdGiacenzaLotto = lottoGiacenza.Chiave
