@@ -1482,6 +1482,8 @@ Public Class WarehousePicking
 
                                 'Verifica che non esista la chiave della giacenza selezionata e tenta di recuperarla attraverso l'inserimento del record
                                 If (GiacenzaLottoKey <= 0) Then
+                                    ' The withdrawal's own lot header: the first pass leaves the last one it read.
+                                    If StructTestataLotto.Chiave <> LottoInternoKey Then StructTestataLotto = If(LottoInternoKey > 0, Me.FunzioniControlloQualita.RecuperaTestataLotto(DBData, DBDataTran, LottoInternoKey), New TestataLotto)
                                     'Controlla l'esistenza della giacenza un'ulteriore volta andando a testare il lotto nel magazzino di origine 
                                     StructGiacenzaLotto = Me.FunzioniControlloQualita.RecuperaGiacenzeLottoDaChiaveTestataLottoMagazzino(DBData, DBDataTran, StructTestataLotto.Chiave, WithdrawalRows.OriginWarehouse)
                                     If StructGiacenzaLotto.Chiave <= 0 Then

@@ -37,4 +37,18 @@ Public Class PrelievoPalmareLottoMagazzinoTests
         Assert.Equal("0", JsonValue(R.Body, "ErrorType"))
         Assert.Equal("TPLMM|TPLMM|TPLML1", Prelievo())
     End Sub
+
+    ' two rows of two lots: each withdrawal takes its own lot's stock
+    <Fact>
+    Public Sub WithdrawalsOfTwoLotsTakeEachItsOwnLotsStock()
+        Dati()
+        Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('TPLMQ', 'Guaina tracciata', 'NR', '01', NOW())")
+        Sql("INSERT INTO an_prod_coqu (CHIAVE, CODICEPRODOTTO, GESTISCITRACCIABILITA, DITTA) VALUES (99054, 'TPLMQ', 1, '01')")
+        Sql("INSERT INTO dt_lotti_head (TIPOLOTTO, LOTTOINTERNO, CODICEPRODOTTO, DATALOTTO, STATOANALISILOTTO, STATOUTILIZZO, DITTA) VALUES ('P', 'TPLML2', 'TPLMQ', 20261201, '0', '0', '01')")
+        Dim Riga = Lista.Substring(Lista.IndexOf("{""Key"":0,""ProductCode"""), Lista.Length - Lista.IndexOf("{""Key"":0,""ProductCode""") - 2)
+        Dim Due = Lista.Replace(Riga, Riga & "," & Riga.Replace("TPLMP", "TPLMQ").Replace("TPLML1", "TPLML2"))
+        Assert.Equal("0", JsonValue(Send("POST", "WarehousePicking.svc/SendPickingList", Due, "Authorization", Basic("warehouse", "warehouse-pw"), "Company", "01").Body, "ErrorType"))
+        Assert.Equal("TPLML1=TPLML1,TPLML2=TPLML2", CStr(Sql("SELECT GROUP_CONCAT(h.LOTTOINTERNO, '=', g.LOTTOINTERNO ORDER BY p.CHIAVE) FROM dt_maga_list_prel p JOIN dt_lotti_head h ON h.CHIAVE = p.CHIAVETESTATALOTTO " &
+            "JOIN dt_lotti_giac g ON g.CHIAVE = p.CHIAVELOTTO JOIN dt_maga_list_rows r ON r.CHIAVE = p.CHIAVERIGALISTA JOIN dt_maga_list l ON l.CHIAVE = r.CHIAVELISTA WHERE l.CODICELISTACONF = 'TPLMC'")))
+    End Sub
 End Class
