@@ -43,7 +43,7 @@ Partial Public Class FunzioniMagazzino
         Chiusa_consegnata = Chiusa
         PronaDaEvadere = InChiusura
         PARZIALMENTECHIUSA = Parziale
-        Chiusa_Versata = Chiusa : Versamento_Chiuso = Chiusa : MovimentiRilevati = Chiusa : ListaCompletataSemPreliev = Chiusa : ListaInWork = Parziale
+        Chiusa_Versata = Chiusa : Versamento_Chiuso = Chiusa : MovimentiRilevati = DaConfermare : ListaCompletataSemPreliev = Chiusa : ListaInWork = Parziale
     End Enum
     Public Enum TipoStatoListaMovimentazione
         Chiuso = StatoListaMovimentazione.Chiusa
