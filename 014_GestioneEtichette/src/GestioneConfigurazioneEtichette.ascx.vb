@@ -1368,8 +1368,10 @@ Public Class GestioneConfigurazioneEtichette
                                                             (Request("cercatipo") & "").Trim() = 8 OrElse
                                                             (Request("cercatipo") & "").Trim() = 13)) _
                 OrElse (Request("cercatipo") & "").Trim() = 16 OrElse (Request("cercatipo") & "").Trim() = 17 _
-                OrElse (Request("cercatipo") & "").Trim() = 18 OrElse (Request("cercatipo") & "").Trim() = 19 Then
+                OrElse (Request("cercatipo") & "").Trim() = 18 OrElse (Request("cercatipo") & "").Trim() = 19 _
+                OrElse FunzioniStampe.recuperaTabellaCausaleDaTipologia(CInt((Request("cercatipo") & "").Trim())) = "" Then
                 ' nessuna ricerca per causale con questa tipologia
+                ' (nor for a kind with no causale table: the header draws no causale box for it)
             Else
                 Url &= "&cercacausale='+ $('" & Me.ClientID & "_RicercaCausale_Hidden').value +'"
             End If
