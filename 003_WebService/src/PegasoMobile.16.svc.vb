@@ -281,7 +281,7 @@ Partial Public Class PegasoMobile
       TransactionBase = ConnectionBase.BeginTransaction
       Dim VariazioneStato As Boolean = FunzioniTicket.CambiaStatoApprovazioneTicket(
         ConnectionAzienda, TransactionAzienda, ConnectionBase, TransactionBase, ConnectionArchivio, TransactionArchivio,
-        DettaglioTicket.Chiave, VarApprTicket, UsaDitta, HashDictionary)
+        DettaglioTicket.Chiave, VarApprTicket, UsaDitta, HashDictionary, NotaUtente:=Commento)
       If Not VariazioneStato Then
         ErrorStatusCode = HttpStatusCode.InternalServerError
         Throw New Exception($"Error on project approval/rejection")
