@@ -169,6 +169,7 @@ Public Class FunzioniAccessiWS
                     LoginExt.Username = utOper.UserName
                     LoginExt.NomeUtente = utOper.Nome
                     LoginExt.CognomeUtente = utOper.Cognome
+                    LoginExt.DescrizioneUtente = utOper.DescrizioneUtente
                     LoginExt.Utente = utOper.Codice
                     LoginExt.Password = utOper.Password
                     LoginExt.Lingua = utOper.Lingua

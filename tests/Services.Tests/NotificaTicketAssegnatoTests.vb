@@ -1,4 +1,4 @@
-' PegasoMobile.svc over HTTP: a project assigned to another user notifies him, and his notifications read as words
+' PegasoMobile.svc over HTTP: a project assigned to another user notifies him by the assigner's name, and his notifications read as words
 ' of the ticket management's dictionary, not as its keys
 Public Class NotificaTicketAssegnatoTests
     <Fact>
@@ -13,9 +13,9 @@ Public Class NotificaTicketAssegnatoTests
             Assert.Equal(HttpStatusCode.OK, Send("POST", "PegasoMobile.svc/assignProject", "{""key"":" & K & ",""assignedUser"":""tnotu""}", "Authorization", "Bearer " & Token, "pw-device", "t-ntk1", "pw-user", "pwnet").Status)
             Dim R = Send("GET", "PegasoMobile.svc/getNotifications?lastSync=", Nothing, "Authorization", "Bearer " & Token, "pw-device", "t-ntk1", "pw-user", "tnotu")
             Assert.Equal(HttpStatusCode.OK, R.Status)
-            ' subject "Coinvolgimento nel progetto n. TNOTP1 - Server lento", body "... le ha assegnato il progetto numero TNOTP1"
+            ' subject "Coinvolgimento nel progetto n. TNOTP1 - Server lento", body "Attenzione: l'utente Utente PWNET le ha assegnato il progetto numero TNOTP1" (the assigner by name)
             Assert.Matches("(Coinvolgimento nel progetto n\.|Involvement in project no\.) TNOTP1 - Server lento", R.Body)
-            Assert.Matches("(le ha assegnato il progetto numero|has assigned you the project number) TNOTP1", R.Body)
+            Assert.Matches("(l'utente Utente PWNET le ha assegnato il progetto numero|user Utente PWNET has assigned you the project number) TNOTP1", R.Body)
             Assert.DoesNotContain("coinvolgimentoprojectnumero", R.Body)
             Assert.DoesNotContain("oggettodelproject", R.Body)
         Finally
