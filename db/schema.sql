@@ -1139,6 +1139,10 @@ CREATE TABLE IF NOT EXISTS an_vocidispesa (CODICE VARCHAR(100) NOT NULL PRIMARY 
 -- customers and suppliers with the financial attributes their lists filter on (001 mass/centralised invoicing list, the kernel's
 -- account checks): the entity row and, from its an_enti_pfin row, the standard account, centralised invoicing and obsolescence date
 CREATE OR REPLACE VIEW vl_enti_pfin AS SELECT e.*, p.CONTOSTANDARD, p.FATTCENTRALIZ, p.DATAOBSOLESCENZA FROM an_enti e LEFT JOIN an_enti_pfin p ON p.ELEMENTO = e.CODICE;
+-- 001 centralised invoicing list: a group's (consortium's) payment mode for a member's payment mode; with no row the group's own
+-- payment mode applies (FunzioniAnagrafiche.RecuperaModPagGruppoElementi)
+CREATE TABLE IF NOT EXISTS an_modpag_grpele (CHIAVE INT AUTO_INCREMENT PRIMARY KEY, GRUPPO VARCHAR(100) DEFAULT '', ELEMENTO VARCHAR(100) DEFAULT '', MODPAGELEMENTO VARCHAR(100) DEFAULT '',
+  MODPAGGRUPPO VARCHAR(100) DEFAULT '', STATO VARCHAR(1) DEFAULT '', DITTA VARCHAR(10) DEFAULT '', PWDATA DATETIME NULL, PWUTENTE VARCHAR(50) DEFAULT '', PWPROGRAMMA VARCHAR(50) DEFAULT '');
 -- 001 pro-forma rows search (RicercaRigheFatturaProforma, ReportXlsRigheProforma): the rows, with their header's holder (INTESTATARIO) they filter on
 ALTER TABLE dt_fatpro_rows DROP COLUMN IF EXISTS INTESTATARIO;
 CREATE OR REPLACE VIEW vl_fatpro AS SELECT r.*, h.INTESTATARIO FROM dt_fatpro_rows r JOIN dt_fatpro_head h ON h.CHIAVE = r.CHIAVEFATTURA;
