@@ -281,7 +281,7 @@ Partial Public Class RicercaFatture
                         Url &= "&prefattura=true"
                         GeneraUrl(Url, True, True, True, True, False)
 
-                        Url &= "&tipoelemento=consorzio&datada=" & Date.Now.Year & Date.Now.Month & "01&dataa=" & Date.Now.Year & Date.Now.Month & Date.DaysInMonth(Date.Now.Year, Date.Now.Month)
+                        Url &= "&tipoelemento=consorzio&datada=" & Date.Now.Year & Date.Now.Month.ToString.PadLeft(2, "0"c) & "01&dataa=" & Date.Now.Year & Date.Now.Month.ToString.PadLeft(2, "0"c) & Date.DaysInMonth(Date.Now.Year, Date.Now.Month)
                         If Language.ContainsKey("prefatturazionecentralizzata") Then
                             Titolo = Language("prefatturazionecentralizzata")
                         Else
@@ -298,10 +298,10 @@ Partial Public Class RicercaFatture
 
                                 Url &= "&datada=" & Date.Now.Year & Date.Now.Month.ToString.PadLeft(2, "0"c) & "01"
                             Else
-                                Url &= "&datada=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month & "01"
+                                Url &= "&datada=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month.ToString.PadLeft(2, "0"c) & "01"
                             End If
                         Else
-                            Url &= "&datada=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month & "01"
+                            Url &= "&datada=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month.ToString.PadLeft(2, "0"c) & "01"
                         End If
 
                         If ListaParametri.ContainsKey("PERIODOFATTURAZIONE") AndAlso (ListaParametri("PERIODOFATTURAZIONE") & "").Trim = "15GIORNI" Then
@@ -309,10 +309,10 @@ Partial Public Class RicercaFatture
 
                                 Url &= "&dataa=" & Date.Now.Year & Date.Now.Month.ToString.PadLeft(2, "0"c) & "15"
                             Else
-                                Url &= "&dataa=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month & Date.DaysInMonth(Date.Now.AddMonths(-1).Year, Date.Now.AddMonths(-1).Month)
+                                Url &= "&dataa=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month.ToString.PadLeft(2, "0"c) & Date.DaysInMonth(Date.Now.AddMonths(-1).Year, Date.Now.AddMonths(-1).Month)
                             End If
                         Else
-                            Url &= "&dataa=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month & Date.DaysInMonth(Date.Now.AddMonths(-1).Year, Date.Now.AddMonths(-1).Month)
+                            Url &= "&dataa=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month.ToString.PadLeft(2, "0"c) & Date.DaysInMonth(Date.Now.AddMonths(-1).Year, Date.Now.AddMonths(-1).Month)
                         End If
                         GeneraUrl(Url, True, True, True, True, False)
 
@@ -430,7 +430,7 @@ Partial Public Class RicercaFatture
                         Url &= "&azione=fatturazionecentralizzata"
                         GeneraUrl(Url, True, True, True, True, False)
 
-                        Url &= "&tipoelemento=consorzio&datada=" & Date.Now.Year & Date.Now.Month & "01&dataa=" & Date.Now.Year & Date.Now.Month & Date.DaysInMonth(Date.Now.Year, Date.Now.Month)
+                        Url &= "&tipoelemento=consorzio&datada=" & Date.Now.Year & Date.Now.Month.ToString.PadLeft(2, "0"c) & "01&dataa=" & Date.Now.Year & Date.Now.Month.ToString.PadLeft(2, "0"c) & Date.DaysInMonth(Date.Now.Year, Date.Now.Month)
                         If Language.ContainsKey("fatturazionecentralizzata") Then
                             Titolo = Language("fatturazionecentralizzata")
                         Else
@@ -446,10 +446,10 @@ Partial Public Class RicercaFatture
 
                                 Url &= "&datada=" & Date.Now.Year & Date.Now.Month.ToString.PadLeft(2, "0"c) & "01"
                             Else
-                                Url &= "&datada=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month & "01"
+                                Url &= "&datada=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month.ToString.PadLeft(2, "0"c) & "01"
                             End If
                         Else
-                            Url &= "&datada=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month & "01"
+                            Url &= "&datada=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month.ToString.PadLeft(2, "0"c) & "01"
                         End If
 
                         If ListaParametri.ContainsKey("PERIODOFATTURAZIONE") AndAlso (ListaParametri("PERIODOFATTURAZIONE") & "").Trim = "15GIORNI" Then
@@ -457,10 +457,10 @@ Partial Public Class RicercaFatture
 
                                 Url &= "&dataa=" & Date.Now.Year & Date.Now.Month.ToString.PadLeft(2, "0"c) & "15"
                             Else
-                                Url &= "&dataa=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month & Date.DaysInMonth(Date.Now.AddMonths(-1).Year, Date.Now.AddMonths(-1).Month)
+                                Url &= "&dataa=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month.ToString.PadLeft(2, "0"c) & Date.DaysInMonth(Date.Now.AddMonths(-1).Year, Date.Now.AddMonths(-1).Month)
                             End If
                         Else
-                            Url &= "&dataa=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month & Date.DaysInMonth(Date.Now.AddMonths(-1).Year, Date.Now.AddMonths(-1).Month)
+                            Url &= "&dataa=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month.ToString.PadLeft(2, "0"c) & Date.DaysInMonth(Date.Now.AddMonths(-1).Year, Date.Now.AddMonths(-1).Month)
                         End If
                         GeneraUrl(Url, True, True, True, True, False)
                         If Language.ContainsKey("fatturazionedimassa") Then
@@ -481,10 +481,10 @@ Partial Public Class RicercaFatture
 
                                     Url &= "&datada=" & Date.Now.Year & Date.Now.Month.ToString.PadLeft(2, "0"c) & "01"
                                 Else
-                                    Url &= "&datada=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month & "01"
+                                    Url &= "&datada=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month.ToString.PadLeft(2, "0"c) & "01"
                                 End If
                             Else
-                                Url &= "&datada=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month & "01"
+                                Url &= "&datada=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month.ToString.PadLeft(2, "0"c) & "01"
                             End If
 
                             If ListaParametri.ContainsKey("PERIODOFATTURAZIONE") AndAlso (ListaParametri("PERIODOFATTURAZIONE") & "").Trim = "15GIORNI" Then
@@ -492,10 +492,10 @@ Partial Public Class RicercaFatture
 
                                     Url &= "&dataa=" & Date.Now.Year & Date.Now.Month.ToString.PadLeft(2, "0"c) & "15"
                                 Else
-                                    Url &= "&dataa=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month & Date.DaysInMonth(Date.Now.AddMonths(-1).Year, Date.Now.AddMonths(-1).Month)
+                                    Url &= "&dataa=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month.ToString.PadLeft(2, "0"c) & Date.DaysInMonth(Date.Now.AddMonths(-1).Year, Date.Now.AddMonths(-1).Month)
                                 End If
                             Else
-                                Url &= "&dataa=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month & Date.DaysInMonth(Date.Now.AddMonths(-1).Year, Date.Now.AddMonths(-1).Month)
+                                Url &= "&dataa=" & Date.Now.AddMonths(-1).Year & Date.Now.AddMonths(-1).Month.ToString.PadLeft(2, "0"c) & Date.DaysInMonth(Date.Now.AddMonths(-1).Year, Date.Now.AddMonths(-1).Month)
                             End If
                             GeneraUrl(Url, True, True, True, True, False)
                             If Language.ContainsKey("fatturazionedimassaspeciale") Then
