@@ -2263,7 +2263,7 @@ Public Class CYVINOR_FatturaProforma
                 ' One row carries the dates and the next the amounts. Cell i of both rows belongs
                 ' to instalment i. Each cell is 20 wide, so five cells fill the width.
                 For Each Scadenza As Object In ListaScadenze
-                    Dim ScadenzaGenerica As PWKernel.FunzioniModalitaPagamento.Scadenza = CType(Scadenza, PWKernel.FunzioniModalitaPagamento.Scadenza)
+                    Dim ScadenzaGenerica As PWKernel.FunzioniFattureProforma.ScadenzaFatturaProforma = CType(Scadenza, PWKernel.FunzioniFattureProforma.ScadenzaFatturaProforma)
                     CellTitoloTotale = RowTotale.AddCell
                     CellTitoloTotale.Paddings.Vertical = 3
                     CellTitoloTotale.Paddings.Horizontal = 3
@@ -2278,7 +2278,7 @@ Public Class CYVINOR_FatturaProforma
                 Next
                 RowTotale = TableTotale.AddRow
                 For Each Scadenza As Object In ListaScadenze
-                    Dim ScadenzaGenerica As PWKernel.FunzioniModalitaPagamento.Scadenza = CType(Scadenza, PWKernel.FunzioniModalitaPagamento.Scadenza)
+                    Dim ScadenzaGenerica As PWKernel.FunzioniFattureProforma.ScadenzaFatturaProforma = CType(Scadenza, PWKernel.FunzioniFattureProforma.ScadenzaFatturaProforma)
                     CellTitoloTotale = RowTotale.AddCell
                     CellTitoloTotale.Paddings.Vertical = 3
                     CellTitoloTotale.Paddings.Horizontal = 3
@@ -2286,9 +2286,9 @@ Public Class CYVINOR_FatturaProforma
                     TextTitoloTotale = CellTitoloTotale.AddText
                     TextTitoloTotale.Alignment.Horizontal = Siberix.Report.Alignment.Left
                     TextTitoloTotale.Style = StileDiDati
-                    ' Each amount is the instalment's taxable part plus its VAT part. Example:
-                    ' 500.00 + 110.00 prints 610.00.
-                    TextTitoloTotale.AddContent((ScadenzaGenerica.ValoreRata + ScadenzaGenerica.ValoreIva).ToString("N"))
+                    ' Each amount is the stored instalment, its taxable part plus its VAT part. Example:
+                    ' 500.00 + 110.00 is stored and printed as 610.00.
+                    TextTitoloTotale.AddContent(ScadenzaGenerica.Importo.ToString("N"))
                 Next
             Else
                 ' Devo calcolarle
