@@ -2300,7 +2300,7 @@ Public Class CYVINOR_FatturaProforma
                                                                 TestataFatturaVenditaProforma.DataFattura, _
                                                                 TestataFatturaVenditaProforma.ModalitaPagamento, _
                                                                 TestataFatturaVenditaProforma.Totale, _
-                                                                TotImponibileFattura, _
+                                                                TotaleIva, _
                                                                 Intestatario.AttributiFinanziari, _
                                                                 0, 0)
 

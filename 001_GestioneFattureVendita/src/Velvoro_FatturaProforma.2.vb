@@ -315,11 +315,6 @@ Partial Public Class Velvoro_FatturaProForma
 
                         Dim TOTALEIVA As Decimal = Math.Round(((TOTALE / 100) * PERCUALIQUOTA), 2, MidpointRounding.AwayFromZero)
 
-                        ' Adds the VAT of every listed rate on top of the sum already built in the
-                        ' totals loop. The grand total is printed before this point, so only the
-                        ' payment-term calculation further down sees the larger value.
-                        TotaleIvaDefault = TotaleIvaDefault + TOTALEIVA
-
                         Cell1 = Row1.AddCell()
                         Cell1.Paddings.Vertical = 1
                         Cell1.Paddings.Horizontal = 1
@@ -898,8 +893,8 @@ Partial Public Class Velvoro_FatturaProForma
                 Else
                     ' Dates are computed from the invoice date and payment mode. The amount passed
                     ' is the net total minus the sum read from dt_fatven_acco: net 1000.00 with
-                    ' 200.00 there passes 800.00. The call also takes the VAT total accumulated by
-                    ' both loops above and the customer's financial attributes.
+                    ' 200.00 there passes 800.00. The call also takes the VAT total of the totals
+                    ' block above and the customer's financial attributes.
                     Dim ScadenzeFatturaRimanenze1 = ScadDocProfd.CalcoloScadenze(DBData, TestataFattura.DataFattura, TestataFattura.ModalitaPagamento, TestataFattura.Totale - CDec(total), TotaleIvaDefault, Intestatario.AttributiFinanziari, 0, 0)
 
                     ' An empty or Nothing result leaves the due-date box with only its heading.
