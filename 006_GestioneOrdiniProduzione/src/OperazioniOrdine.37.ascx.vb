@@ -438,7 +438,7 @@ Partial Public Class OperazioniOrdine
     End Sub
 
     ''' <summary>
-    ''' Only the "inseriscicomponente" action gets the insert caption; every other action shows the
+    ''' Only the "inserisciimballo" action (a new component) gets the insert caption; every other action shows the
     ''' edit caption. On error the header is left out and the error is logged.
     ''' </summary>
     Private Sub GeneraWindowComponenti_Tabella_Intestazione(ByRef Window As WebWindow.WebWindow)
@@ -461,7 +461,7 @@ Partial Public Class OperazioniOrdine
 
             Cella7 = New TableCell
             Cella7.CssClass = "BlueCell"
-            If Trim(Request("azione")) = "inseriscicomponente" Then
+            If Trim(Request("azione")) = "inserisciimballo" Then
                 If Language.ContainsKey("intestazioneinseriscicomponente") Then
                     Cella7.Text = Language("intestazioneinseriscicomponente")
                 Else
