@@ -411,7 +411,7 @@ Partial Public Class SchedaOrdine
                     'creazione url
                     Url = "app=" & Request("app")
                     Url &= "&page=" & Request("page")
-                    Url &= "&azione=caricatabellarighe"
+                    Url &= "&azione=caricatabelladistinta"
                     'generazione url con parametri standard
                     GeneraUrl(Url, True, True, True, False)
 
