@@ -17,6 +17,15 @@ var j = typeof jQuery == 'function' ? jQuery : function (s) {
   if (e) { e.keyup = function (f) { e.addEventListener('keyup', f); return e; }; e.trigger = function (n) { e.dispatchEvent(new Event(n)); return e; }; }
   return e;
 };
+// the toolbar plugin 015's ToolBar calls on a button with options (.toolbar({content, event, hideOnClick})): its options' box,
+// hidden at first, opens below the button on the event and closes on a choice
+if (j.fn && !j.fn.toolbar) j.fn.toolbar = function (o) {
+  return this.each(function () {
+    var b = this, m = j(o.content);
+    j(b).on(o.event || 'click', function () { var r = b.getBoundingClientRect(); m.css({ position: 'fixed', left: r.left, top: r.bottom, zIndex: 1000 }).toggle(); });
+    if (o.hideOnClick) m.on('click', 'a', function () { m.hide(); });
+  });
+};
 function GetBrowser() { var u = navigator.userAgent; return /Firefox/.test(u) ? 'FF' : (/Trident|MSIE/.test(u) ? 'IE' : 'NN'); }
 function RunScripts(el) {
   var s = el.getElementsByTagName('script'), c = [];
