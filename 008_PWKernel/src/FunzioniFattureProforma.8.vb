@@ -51,10 +51,10 @@ Partial Public Class FunzioniFattureProforma
                 ' 77.7272727... is stored as 77.727273.
                 PrezzoScontatoValAzienda = Math.Round(PrezzoScontato / Cambio, 6, MidpointRounding.AwayFromZero)
             End If
-            ' Totals are rounded to 2 decimals. In company currency, 77.727273 × 3 = 233.181819
-            ' becomes 233.18.
-            Dim VaTotVa As Decimal = Math.Round(PrezzoScontato * QuantitaVendita, 2, MidpointRounding.AwayFromZero)
-            Dim VaTot As Decimal = Math.Round(PrezzoScontatoValAzienda * QuantitaVendita, 2, MidpointRounding.AwayFromZero)
+            ' Totals are rounded to 2 decimals: VaTot in the pro-forma's currency, VaTotVa in the
+            ' company's, where 77.727273 × 3 = 233.181819 becomes 233.18.
+            Dim VaTot As Decimal = Math.Round(PrezzoScontato * QuantitaVendita, 2, MidpointRounding.AwayFromZero)
+            Dim VaTotVa As Decimal = Math.Round(PrezzoScontatoValAzienda * QuantitaVendita, 2, MidpointRounding.AwayFromZero)
 
             ' For warehouse product rows whose sales unit appears in an_unitmisurapeso, the weight
             ' is replaced by the converted quantity, and a result of -1 means the conversion
