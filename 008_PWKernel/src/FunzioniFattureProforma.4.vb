@@ -251,6 +251,7 @@ Partial Public Class FunzioniFattureProforma
 
             For Each de As DictionaryEntry In htimpTot
                 Omaggio = False
+                importoSplitO = 0 : importoVaSplitO = 0
                 codiceIvaKey = de.Key
 
                 ' Gift entries are recognised only by the "OMAG-" prefix. Removing it gives the
