@@ -23,9 +23,8 @@ Partial Public Class FunzioniModalitaPagamento
         NettoDaPagareImponibile = 6
         TotaleSconto = 7
         ImpostoInTestata = 8
-        SuImporto = 9
         SuTotale = Totale
-        SuImponibile = Imponibile : PercFinRiga = Righe
+        SuImponibile = Imponibile : PercFinRiga = Righe : SuImporto = Righe
     End Enum
 
     Public Enum ModalitaCalcDataScad
