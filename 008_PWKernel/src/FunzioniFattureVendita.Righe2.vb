@@ -51,7 +51,7 @@ Partial Public Class FunzioniFattureVendita
             If Chiave <= 0 Then Throw New Exception("er_InserisciRigaFatturaVendita_Dati")
             If ChiaveRigaDDT > 0 AndAlso Not New FunzioniDDTVendita(Login).aggAvanzFattRigaDDTVen(DBdata, DBdataTran, ChiaveRigaDDT, False) Then Throw New Exception("er_aggAvanzFattRigaDDTVen_" & ChiaveRigaDDT)
             If ChiaveRigaOrdine > 0 AndAlso Not New FunzioniOrdiniVendita(Login).aggAvanzFattRigaOrdVen(DBdata, DBdataTran, ChiaveRigaOrdine, False) Then Throw New Exception("er_aggAvanzFattRigaOrdVen_" & ChiaveRigaOrdine)
-            If AggiornaScontoPag AndAlso ScontoPag <> 0 Then
+            If ScontoPag <> 0 Then
                 If Not RicalcolaScontoPagamentoRigaFatturaVendita(DBdata, DBdataTran, Chiave, TipoRiga, Prodotto, VaTot, VaTotVa, ScontoPag, tipoScontoPag, Omaggio) Then Throw New Exception("er_RicalcolaScontoPagamentoRigaFatturaVendita_" & Chiave)
             End If
             If (Nota & "").Trim <> "" AndAlso Not InserisciNotaRigaFattura(DBdata, DBdataTran, Chiave, ChiaveFattura, Nota, FunzioniCommenti.TipoNota.Utente, RiportaNotaSuFattura) Then Throw New Exception("er_InserisciNotaRigaFattura")
