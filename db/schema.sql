@@ -1562,3 +1562,7 @@ CREATE TABLE IF NOT EXISTS an_prz_sedi (CODICE VARCHAR(50) NOT NULL PRIMARY KEY,
 -- read by code and language as the _desc tables are (CODICE, LINGUA, VALORE)
 ALTER TABLE dt_fattele_err_desc ADD COLUMN IF NOT EXISTS CODICE VARCHAR(50) DEFAULT '', ADD COLUMN IF NOT EXISTS LINGUA VARCHAR(5) DEFAULT '', ADD COLUMN IF NOT EXISTS VALORE VARCHAR(255) DEFAULT '';
 ALTER TABLE dt_fattele_state_desc ADD COLUMN IF NOT EXISTS CODICE VARCHAR(50) DEFAULT '', ADD COLUMN IF NOT EXISTS LINGUA VARCHAR(5) DEFAULT '', ADD COLUMN IF NOT EXISTS VALORE VARCHAR(255) DEFAULT '';
+-- a warehouse's cost centre (an_magazzini CENTRODICOSTO) is a cost centre's code, as FunzioniMagazzino reads and writes it; as a
+-- number a warehouse with none named centre 0.000000, which the row accounts (FunzioniPegasoWeb.CalcolaContiCont) took before the
+-- causale's and the defaults
+ALTER TABLE an_magazzini MODIFY CENTRODICOSTO VARCHAR(100) DEFAULT '';
