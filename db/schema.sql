@@ -1566,3 +1566,7 @@ ALTER TABLE dt_fattele_state_desc ADD COLUMN IF NOT EXISTS CODICE VARCHAR(50) DE
 -- number a warehouse with none named centre 0.000000, which the row accounts (FunzioniPegasoWeb.CalcolaContiCont) took before the
 -- causale's and the defaults
 ALTER TABLE an_magazzini MODIFY CENTRODICOSTO VARCHAR(100) DEFAULT '';
+-- the sale-unit price of a delivery note row and of a staged invoice row (PRZVEN) is a number, as the code writes it and as the
+-- invoice and pro-forma rows hold it; as text it was read back in the user's culture, where 10.500000 is ten million and a half
+ALTER TABLE dt_ddtven_rows MODIFY PRZVEN DECIMAL(18,6) DEFAULT 0;
+ALTER TABLE dt_fatven_tran MODIFY PRZVEN DECIMAL(18,6) DEFAULT 0;
