@@ -1571,5 +1571,7 @@ ALTER TABLE an_magazzini MODIFY CENTRODICOSTO VARCHAR(100) DEFAULT '';
 ALTER TABLE dt_ddtven_rows MODIFY PRZVEN DECIMAL(18,6) DEFAULT 0;
 ALTER TABLE dt_fatven_tran MODIFY PRZVEN DECIMAL(18,6) DEFAULT 0;
 -- an invoice due date's payment type (a code of an_modpag_tipo), instalment kind and sign ('+', '-') are text, as
--- FunzioniFattureVendita.InserisciScadenzaFattura writes them and the customer ledger (dt_scad) holds them; as numbers each was 0
+-- FunzioniFattureVendita.InserisciScadenzaFattura writes them and the customer ledger (dt_scad) holds them; as numbers each was 0;
+-- so are a pro-forma due date's (FunzioniFattureProforma's insert writes them as text)
 ALTER TABLE dt_fatven_scad MODIFY TIPOPAGAMENTO VARCHAR(100) DEFAULT '', MODIFY TIPORATA VARCHAR(100) DEFAULT '', MODIFY SEGNO VARCHAR(100) DEFAULT '';
+ALTER TABLE dt_fatpro_scad MODIFY TIPOPAGAMENTO VARCHAR(100) DEFAULT '', MODIFY TIPORATA VARCHAR(100) DEFAULT '', MODIFY SEGNO VARCHAR(100) DEFAULT '';
