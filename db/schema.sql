@@ -1575,3 +1575,6 @@ ALTER TABLE dt_fatven_tran MODIFY PRZVEN DECIMAL(18,6) DEFAULT 0;
 -- so are a pro-forma due date's (FunzioniFattureProforma's insert writes them as text)
 ALTER TABLE dt_fatven_scad MODIFY TIPOPAGAMENTO VARCHAR(100) DEFAULT '', MODIFY TIPORATA VARCHAR(100) DEFAULT '', MODIFY SEGNO VARCHAR(100) DEFAULT '';
 ALTER TABLE dt_fatpro_scad MODIFY TIPOPAGAMENTO VARCHAR(100) DEFAULT '', MODIFY TIPORATA VARCHAR(100) DEFAULT '', MODIFY SEGNO VARCHAR(100) DEFAULT '';
+-- 006/warehouse: a warehouse's type (an_magazzini TIPOMAGAZZINO) is 'INT' or 'EST', as FunzioniMagazzino writes it (an
+-- external deposit of a subcontractor is 'EST') and filters by it; as a number every type was 0, which matched both 'INT' and 'EST'
+ALTER TABLE an_magazzini MODIFY TIPOMAGAZZINO VARCHAR(100) DEFAULT '';

@@ -104,7 +104,7 @@ INSERT INTO an_nazioni (CODICE, DESCRIZIONE, CODICEVALUTA, CODICELINGUA, ISO3166
 INSERT IGNORE INTO an_aziende_param (DITTA, CODICE, VALORE) VALUES ('01', 'MODALITASTAMPA', 'BASE');
 INSERT IGNORE INTO an_aziende_int (CODICE, RAGIONESOCIALE, RECAPITO1, PARTITAIVA) VALUES ('01', 'Azienda di prova', 'Via Roma 1, 20100 Milano', '01234567890');
 -- the company's main warehouse (MAGAZZINOPRINCIPALE) and its address, the complaint label's arrival address
-INSERT INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) SELECT 'SEDE', 'Magazzino sede', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_magazzini WHERE CODICE = 'SEDE');
+INSERT INTO an_magazzini (CODICE, DESCRIZIONE, TIPOMAGAZZINO, DITTA) SELECT 'SEDE', 'Magazzino sede', 'INT', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_magazzini WHERE CODICE = 'SEDE');
 INSERT IGNORE INTO an_aziende_param (DITTA, CODICE, VALORE) VALUES ('01', 'MAGAZZINOPRINCIPALE', 'SEDE');
 INSERT IGNORE INTO an_maga_indi (CODICE, CODICEMAGAZZINO, DESCRIZIONE, INDIRIZZO, CIVICO, LOCALITA, PROVINCIA, CAP, NAZIONE, PREDEFINITO, NOTA, DITTA)
   VALUES (1, 'SEDE', 'Sede', 'Via Roma', '1', 'Milano', 'MI', '20100', '82', 'S', '', '01');
@@ -227,7 +227,7 @@ INSERT IGNORE INTO an_tipodoc_trasm (CODICE, DESCRIZIONE, FLUSSO) VALUES ('TD01'
 -- pick window and the deposits' pick check look up), the phase deposits' restore from production (65)
 -- and their deposit from production (18, into the phase's warehouse, taking the pieces out of process); each moves a traced lot's available
 -- stock (AGGLOTTODISPONIBILE) the way it moves the warehouse's
-INSERT INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) SELECT 'TRANSITO', 'Transito produzione', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_magazzini WHERE CODICE = 'TRANSITO');
+INSERT INTO an_magazzini (CODICE, DESCRIZIONE, TIPOMAGAZZINO, DITTA) SELECT 'TRANSITO', 'Transito produzione', 'INT', '01' FROM DUAL WHERE NOT EXISTS (SELECT 1 FROM an_magazzini WHERE CODICE = 'TRANSITO');
 INSERT IGNORE INTO an_aziende_param (DITTA, CODICE, VALORE) VALUES ('01', 'MAGAZZINOTRANSITOPRODUZIONE', 'TRANSITO');
 INSERT IGNORE INTO an_causalimaga (CODICE, DESCRIZIONE, SEGNO, AGGQUANTITA, AGGMOVIMENTIDISPONIBILI, AGGLOTTODISPONIBILE, DITTA) VALUES ('PRELPROD', 'Prelievo per produzione', '-', '-', '-', '-', '01'),
   ('CARPROD', 'Carico per produzione', '+', '+', '+', '+', '01'), ('TRASFPROD', 'Scarico per trasferimento produzione', '-', '-', '-', '-', '01'), ('CARTRASFPROD', 'Carico per trasferimento produzione', '+', '+', '+', '+', '01'),

@@ -10,7 +10,7 @@ Public Class WarehouseTests
         Pulisci()
         Giacenze = CInt(Sql("SELECT COALESCE(MAX(CHIAVE), 0) FROM dt_lotti_giac"))
         Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('TSWH1', 'Prodotto di magazzino dei test', 'NR', '01', CURRENT_TIMESTAMP)")
-        Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, LETTORE, UBICAZIONI, DITTA) VALUES ('TSWHM', 'Magazzino dei test', '1', 'false', '01')")
+        Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, TIPOMAGAZZINO, LETTORE, UBICAZIONI, DITTA) VALUES ('TSWHM', 'Magazzino dei test', 'INT', '1', 'false', '01')")
         Sql("INSERT INTO an_maga_ubi (CODICE, DESCRIZIONE, DITTA) VALUES ('TSWHU1', 'Ubicazione 1', '01'), ('TSWHU2', 'Ubicazione 2', '01')")
         Sql("INSERT INTO dt_maga_ubi_gia (MAGAZZINO, UBICAZIONE, PRODOTTO, QUANTITA, DATAULTIMAMOVIMENTAZIONEINGRESSO, DITTA) VALUES ('TSWHM', 'TSWHU1', 'TSWH1', 7, 20260101, '01')")
         Sql("INSERT INTO dt_maga_list_preset (CODICE, DESCRIZIONE, MAGAZZINOORIGINE, MAGAZZINODESTINAZIONE, UBICAZIONEORIGINEDEFAULT, CODICECONTATORE, DITTA) VALUES ('TSWHC', 'Liste dei test', 'TSWHM', 'TSWHM', 'TSWHU1', 'TSWHC', '01')")
