@@ -1578,3 +1578,6 @@ ALTER TABLE dt_fatpro_scad MODIFY TIPOPAGAMENTO VARCHAR(100) DEFAULT '', MODIFY 
 -- 006/warehouse: a warehouse's type (an_magazzini TIPOMAGAZZINO) is 'INT' or 'EST', as FunzioniMagazzino writes it (an
 -- external deposit of a subcontractor is 'EST') and filters by it; as a number every type was 0, which matched both 'INT' and 'EST'
 ALTER TABLE an_magazzini MODIFY TIPOMAGAZZINO VARCHAR(100) DEFAULT '';
+-- a pro-forma's sending status (dt_fatpro_head INVIATO) is a code ('N' not sent, 'T' in the transit area, 'I' sent), as the header
+-- insert and the archive (FunzioniDocumentale.SettaStatoInvioDocumento) write it and the invoice's holds it; as a number each was 0
+ALTER TABLE dt_fatpro_head MODIFY INVIATO VARCHAR(1) DEFAULT 'N';

@@ -15,7 +15,10 @@ Partial Public Class FunzioniFattureProforma
             Dim Colonna As String = If(Campo.Name = "IntestatarioOriginale", "INTESTATARIO", Campo.Name)
             If Not Riga.Table.Columns.Contains(Colonna) OrElse IsDBNull(Riga(Colonna)) Then Continue For
             Dim Valore As Object = Riga(Colonna)
-            If Campo.FieldType.IsEnum Then
+            If Campo.FieldType Is GetType(FunzioniDocumentale.StatoInvioDocumento) Then
+                ' INVIATO holds the sending status's code ('N', 'T', 'I', ...), as the insert and the archive write it.
+                Valore = FunzioniDocumentale.ConvertiStatoInvio_DaCodice_AEnumeratore(Login, Utility, Valore & "")
+            ElseIf Campo.FieldType.IsEnum Then
                 Valore = [Enum].ToObject(Campo.FieldType, CInt(Valore))
             ElseIf Campo.FieldType Is GetType(Boolean) AndAlso TypeOf Valore Is String Then
                 Valore = CBool(If(Valore = "", "False", Valore))
