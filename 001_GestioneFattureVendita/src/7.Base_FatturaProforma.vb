@@ -102,9 +102,8 @@ Public Class Base_FatturaProforma
 
             'ESEMPIO DI USO DEL REPORT DI SIBERIX
             Dim Report As New Siberix.Report.Report()
-            ' PDF and each of its sub-steps catch and log their own exceptions. A failing section
-            ' therefore leaves a partial report that is still published on the next line. Only
-            ' failures outside them, such as in Publish, reach the catch below. The company
+            ' PDF and each of its sub-steps log their own exceptions and pass them on, so a
+            ' failing section reaches the catch below and the report is not published. The company
             ' connection (DBAziendaString) goes first and serves every body query. The
             ' Login.DBString connection goes second and serves only the page header.
             PDF(DbMetadata, DBData, Report, TestataFattura, DatiSoggetto)
@@ -162,6 +161,7 @@ Public Class Base_FatturaProforma
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -187,6 +187,7 @@ Public Class Base_FatturaProforma
             Section.PageNumbering = Pagehandler
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -226,6 +227,7 @@ Public Class Base_FatturaProforma
             PDF_Body_TabellaFooter(DBData, TableBody, TestataFattura, ListaImponibili, Intestatario)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
 
@@ -236,7 +238,7 @@ Public Class Base_FatturaProforma
     ''' and shipping address, customer, reason, payment method, carrier, delivery and shipping
     ''' methods, weight, packages, goods aspect, VAT number and fiscal code. Each Language(key)
     ''' lookup without a ContainsKey check throws when the key is missing, and the catch below then
-    ''' drops the rest of the header.
+    ''' passes it on, so no PDF is published.
     ''' </summary>
     Private Sub PDF_Body_Intestazione(ByRef DBData As Odbc.OdbcConnection, ByRef TablePrincipale As Siberix.Report.Table.ITable, TestataFattura As PWKernel.FunzioniFattureProforma.TestataFatturaProforma, Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi)
         ''HEADER TABELLA
@@ -802,6 +804,7 @@ Public Class Base_FatturaProforma
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -874,6 +877,7 @@ Public Class Base_FatturaProforma
             Cella.Borders.Right = New Siberix.Report.Border(Siberix.Graphics.Pens.LightGray)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -1011,6 +1015,7 @@ Public Class Base_FatturaProforma
             HeaderDati.Repeat = True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -1167,8 +1172,8 @@ Public Class Base_FatturaProforma
                     Testo = Cella.AddText
                     Testo.Alignment.Horizontal = Siberix.Report.Alignment.Right
                     Testo.Style = Stilebody
-                    ' The N format uses the current culture's default number of decimal digits.
-                    Testo.AddContent(RigaFattura.Quantita.ToString("N"))
+                    ' The quantity is printed with NumeroDecimaliQuantita decimal digits.
+                    Testo.AddContent(RigaFattura.Quantita.ToString("N" & NumeroDecimaliQuantita))
                 End If
 
                 '***** CELLA PREZZO ***
@@ -1178,14 +1183,14 @@ Public Class Base_FatturaProforma
                 Cella.Paddings.Vertical = 3
                 Cella.Paddings.Horizontal = 3
                 Cella.Alignment.Vertical = Siberix.Report.Alignment.Middle
-                ' The price is hidden on RinnovoOneroso lines. Every other type prints it with two
-                ' decimals.
+                ' The price is hidden on RinnovoOneroso lines. Every other type prints it with
+                ' NumeroDecimaliValori decimals.
                 If RigaFattura.TipoRiga <> TelnoVan.TelnoVan.TipoRigaCicloAttivo.RinnovoOneroso Then
                     '*** NON STAMPO IL PREZZO SU RIGHE DETTAGLIATE DI TIPO RINNOVO ONEROSO **
                     Testo = Cella.AddText
                     Testo.Alignment.Horizontal = Siberix.Report.Alignment.Right
                     Testo.Style = Stilebody
-                    Testo.AddContent(RigaFattura.Prezzo.ToString("N2"))
+                    Testo.AddContent(RigaFattura.Prezzo.ToString("N" & NumeroDecimaliValori))
                 End If
 
                 '*** CELLA SCONTI ***
@@ -1203,13 +1208,13 @@ Public Class Base_FatturaProforma
                 ' gets an empty cell.
                 Dim Sconto As String = ""
                 If RigaFattura.Sconto1 <> 0 Then
-                    Sconto += RigaFattura.Sconto1.ToString("N") & "%"
+                    Sconto += RigaFattura.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
                 If RigaFattura.Sconto2 <> 0 Then
-                    Sconto += "," & RigaFattura.Sconto2.ToString("N") & "%"
+                    Sconto += "," & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
                 If RigaFattura.Sconto3 <> 0 Then
-                    Sconto += "," & RigaFattura.Sconto3.ToString("N") & "%"
+                    Sconto += "," & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
                 Testo.AddContent(Sconto)
 
@@ -1229,7 +1234,7 @@ Public Class Base_FatturaProforma
                 ' RinnovoOneroso lines.
                 If RigaFattura.TipoRiga <> TelnoVan.TelnoVan.TipoRigaCicloAttivo.RinnovoOneroso Then
                     '*** ANCHE QUI IL PREZZO NON LO STAMPO SU RIGHE DI RINNOVO **
-                    Testo.AddContent((FunzioniFattureProforma.CalcolaPrezzoScontatoRigaFatturaProforma(DBData, RigaFattura.Chiave) * RigaFattura.Quantita).ToString("N"))
+                    Testo.AddContent((FunzioniFattureProforma.CalcolaPrezzoScontatoRigaFatturaProforma(DBData, RigaFattura.Chiave) * RigaFattura.Quantita).ToString("N" & NumeroDecimaliValori))
                 End If
 
                 '***** CELLA IVA ***
@@ -1519,6 +1524,7 @@ Public Class Base_FatturaProforma
             End If
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -1597,6 +1603,7 @@ Public Class Base_FatturaProforma
             Cella.Width = New Siberix.Report.RelativeWidth(5)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -1670,6 +1677,7 @@ Public Class Base_FatturaProforma
             Next
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -1781,7 +1789,7 @@ Public Class Base_FatturaProforma
                 Testo.Style = StileBody
                 ' A component's quantity is its Coefficiente times the line quantity, so 2 × 3
                 ' prints 6.00.
-                Testo.AddContent(Decimal.Parse(DistintaProdotto.Coefficiente * RigaFattura.Quantita).ToString("N2"))
+                Testo.AddContent(Decimal.Parse(DistintaProdotto.Coefficiente * RigaFattura.Quantita).ToString("N" & NumeroDecimaliQuantita))
 
                 Cella = Row.AddCell
                 Cella.Paddings.Vertical = 3
@@ -1805,6 +1813,7 @@ Public Class Base_FatturaProforma
             Next
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -1847,6 +1856,7 @@ Public Class Base_FatturaProforma
             Testo.AddContent("--------------- CONTINUA ALLA PROSSIMA PAGINA ---------------")
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -2387,6 +2397,7 @@ Public Class Base_FatturaProforma
             End If
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
