@@ -595,7 +595,7 @@ Partial Class OperazioniFatture
             Dim KeyboardManager As ControlliGrafici.KeyboardManager = New ControlliGrafici.KeyboardManager(Login, CType(Nothing, ControlliGrafici.KeyboardManager.KeyboardButtonsListAction), "windowritenute")
             Me.Controls.Add(KeyboardManager)
 
-            KeyboardManager = New ControlliGrafici.KeyboardManager(Login, CType(Nothing, ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction), "tollwindowritenute")
+            KeyboardManager = New ControlliGrafici.KeyboardManager(Login, CType(Nothing, ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction), "toolwindowritenute")
             Me.Controls.Add(KeyboardManager)
 
             Dim ScriptBlock As HtmlControls.HtmlGenericControl = New HtmlControls.HtmlGenericControl("DIV")
