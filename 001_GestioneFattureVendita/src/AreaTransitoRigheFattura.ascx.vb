@@ -1970,7 +1970,7 @@ Partial Public Class AreaTransitoRigheFattura
             Dim queryString As String = "app=GestioneProdotti"
             queryString += "&page=3"
             queryString += "&codice=" + Utility.ValidateString(CodiceProdotto & "", MatchType.Generico)
-            queryString += "&codice=visualizza"
+            queryString += "&modalitascheda=visualizza"
             MyCell.Attributes.Add("ondblclick", Utility.CreaScriptCambioTab("default.aspx?" & queryString, ""))
 
             Row.Cells.Add(MyCell)
