@@ -118,8 +118,8 @@ Public Class Base_FatturaVendita
     'stampa pdf-----------------------------------------------------------------
     Private Sub PDF(ByRef DBData As Odbc.OdbcConnection, ByRef DBSys As Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita, ByVal Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi)
         ' Order matters: the header and footer are added to the section before the body container,
-        ' so the footer's space is reserved first. Each step logs its own errors, so a failure in
-        ' one step does not stop the following ones.
+        ' so the footer's space is reserved first. Each step logs its own errors; a failure in the
+        ' body is passed on to the caller so that no incomplete PDF is published.
         Dim ReportSection As Siberix.Report.Section.ISection
         Dim ContainerBase As IContainer
         Try
@@ -154,6 +154,7 @@ Public Class Base_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -298,6 +299,7 @@ Public Class Base_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -328,8 +330,7 @@ Public Class Base_FatturaVendita
             'recupero la causale di fatura
             ObjCausale = FunzioniAnagrafiche.RecuperaCausaleVendita(DBData, TestataFattura.Causale)
             ' If the causale is not found, this throws before the header and lines are drawn.
-            ' PDF_Body still goes on to draw the totals block, so the published PDF then holds
-            ' only the totals.
+            ' The error is passed on, so the totals are not drawn and no PDF is published.
             If If(ObjCausale.Codice, "").Trim = "" Then Throw New Exception("er_RecuperaCausaleVendita_" & TestataFattura.Causale)
 
             'mi occupo dell'intestazione del documento
@@ -341,6 +342,7 @@ Public Class Base_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
