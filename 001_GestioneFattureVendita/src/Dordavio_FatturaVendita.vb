@@ -838,7 +838,7 @@ Public Class Dordavio_FatturaVendita
         If (ObjBanca.Codice & "").Trim = "" Then Throw New Exception("er_RecuperaBanca_" & TestataFattura.BancaCliente)
       End If
       If (ObjBanca.Codice & "").Trim <> "" Then
-        Text.AddContent("Vs." & Language.Item("bancacliente") & ": " & ObjBanca.Descrizione)
+        Text.AddContent("Vs." & If(Language.ContainsKey("bancacliente"), Language.Item("bancacliente"), "bancacliente") & ": " & ObjBanca.Descrizione)
       Else
         Text.AddContent(" ")
       End If
@@ -2800,10 +2800,9 @@ Public Class Dordavio_FatturaVendita
       TextP.Alignment.Horizontal = Alignment.Far
       If TestataFattura.ScontoPagamento > 0 Then
         TextP.Style = StyleSmallI
-        ' The payment discount amount is formatted with the discount decimals
-        ' (NumeroDecimaliSconti), not the value decimals, and is shown only when the discount
-        ' percentage is positive.
-        TextP.AddContent("- " & TestataFattura.vaScontoPag.ToString("N" & NumeroDecimaliSconti))
+        ' The payment discount amount is formatted with 2 decimals, like the net taxable amount
+        ' beside it, and is shown only when the discount percentage is positive.
+        TextP.AddContent("- " & TestataFattura.vaScontoPag.ToString("N2"))
       Else
         TextP.AddContent(" ")
       End If
