@@ -1243,8 +1243,6 @@ Public Class Evtebex_FatturaProforma
 
                 ' quindi , posso scrivere codreferenza -descrizione - um -qta -prezzo - sconto - importo
 
-                RowData = Table.AddRow()
-
                 'Recupero La Descrizione Del Prodotto
                 Dim Referenza As PWKernel.FunzioniFattureProforma.ReferenzaRiga = Me.FunzioniFattureProforma.RecuperaReferenzaRigaProforma(DBData, RigaFattura.Chiave)
                 DescrizioneRiga = ""
