@@ -596,7 +596,7 @@ Public Class Evtebex_FatturaVendita
             Cell = Row.AddCell
             Cell.Paddings.Vertical = 3
             Cell.Width = New Siberix.Report.RelativeWidth(10)
-            Text = C.AddText
+            Text = Cell.AddText
             Text.Alignment.Horizontal = Siberix.Report.Alignment.Left
             Text.Style = StileIntestatario
             Text.AddContent(" ")
@@ -878,9 +878,11 @@ Public Class Evtebex_FatturaVendita
             PDF_Body_Dati_RigheDoc_Header(Table, TestataFattura)
 
             ' Lines, and with them the per-code taxable sums in ElencoImponibili, are produced
-            ' only when AssociaRigheUguali is False.
+            ' one by one when AssociaRigheUguali is False, merged when it is True.
             If AssociaRigheUguali = False Then
                 PDF_Body_DatiDoc_RigheDoc_Dati(DBData, Table, TestataFattura, ElencoImponibili, Intestatario, ObjCausale)
+            Else
+                PDF_Body_DatiDoc_RigheDoc_Dati_AssociaRigheUguali(DBData, Table, TestataFattura, ElencoImponibili)
             End If
 
             PDF_Body_DatiDoc_Divider(DBData, Table)
@@ -1598,6 +1600,17 @@ Public Class Evtebex_FatturaVendita
                     End If
                     RiferimentoNumeroDDT &= " " & DateTime.ParseExact(TestataFattura.DataDDTRiferimento, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy")
                 End If
+
+                Row = Table.AddRow
+                Cell = Row.AddCell
+                Cell.Width = New Siberix.Report.RelativeWidth(100)
+                Cell.Paddings.Vertical = 3
+                Cell.Paddings.Horizontal = 3
+                Cell.Alignment.Vertical = Siberix.Report.Alignment.Middle
+                Text = Cell.AddText
+                Text.Alignment.Horizontal = Siberix.Report.Alignment.Left
+                Text.Style = StileRiga
+                Text.AddContent(RiferimentoNumeroDDT)
 
             End If
 
