@@ -105,9 +105,9 @@ Partial Public Class OperazioniFattureProforma
             Dim UMVendita As String = rigaproforma.UMVendita
             Dim QuantitaVendita As Decimal = 0
             If If(Request("quantitavendita"), "").Trim <> "" Then
-                ' This value is parsed with the current thread culture, without the dot
-                ' replacement or FormatoDecimali used for the fields above.
-                QuantitaVendita = Decimal.Parse(Request("quantitavendita"))
+                ' This value is parsed with the same dot replacement and FormatoDecimali
+                ' used for the fields above.
+                QuantitaVendita = Decimal.Parse(Request("quantitavendita").Replace(",", "."), FormatoDecimali)
             End If
             ' Unless the sales-unit block below runs, the sales price equals the entered price
             ' and the line keeps its stored sales unit.
@@ -127,16 +127,17 @@ Partial Public Class OperazioniFattureProforma
                     UMVendita = umprodotto.UM
                 End If
 
-                ' Example: Quantita 10 and a unit value of 12 give QuantitaVendita 120. With
-                ' Prezzo 6, PrezzoVendita is 120 * 6 / 10 = 72. A posted positive
-                ' QuantitaVendita is kept as typed.
+                ' Example: Quantita 10 and a unit value of 12 give QuantitaVendita 120. The
+                ' posted price is the sales-unit price the window shows (PrezzoVendita), as on
+                ' insert: with 0.5, the base-unit Prezzo is 120 * 0.5 / 10 = 6. A posted
+                ' positive QuantitaVendita is kept as typed.
                 If QuantitaVendita <= 0 Then
                     QuantitaVendita = Quantita * umprodotto.Valore
                 End If
                 ' Without this guard, a zero quantity would divide by zero. In that case
-                ' PrezzoVendita keeps the plain Prezzo.
+                ' Prezzo keeps the posted price.
                 If Quantita > 0 Then
-                    PrezzoVendita = (QuantitaVendita * Prezzo) / Quantita
+                    Prezzo = (QuantitaVendita * PrezzoVendita) / Quantita
                 End If
             End If
 
@@ -379,9 +380,10 @@ Partial Public Class OperazioniFattureProforma
                     '#Salva NO
                     ActionNo = ""
                     For Each key As String In Request.Form.AllKeys
-                        ' Only "prodottoobsoleto" is left out here, because it is appended
-                        ' again with the original code.
-                        If If(key, "").Trim <> "prodottoobsoleto" Then
+                        ' "prodotto" and "prodottoobsoleto" are left out here, because both are
+                        ' appended again with the original code.
+                        If If(key, "").Trim <> "prodotto" AndAlso
+                            If(key, "").Trim <> "prodottoobsoleto" Then
                             ActionNo &= "&" & key & "=" & Utility.ValidateString(If(Request(key), ""), TelnoVan.TelnoVan.MatchType.Url)
                         End If
                     Next key
