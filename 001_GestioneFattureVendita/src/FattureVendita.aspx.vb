@@ -339,9 +339,11 @@ Partial Public Class OperazioniFatture
                         Valore = (Riga.ContoProdotto & "").Trim
                     End If
                     ' A code not found in an_contige switches this row's popup to the full chart.
-                    SottoConto = Utility.GetCodeValue(DBData, "an_contige", (Valore & "").Trim, "CODICE", "CODICE", True, Nothing, "", -1) & ""
-                    If (SottoConto & "").Trim = "" Then
-                        TabellaRef = "vl_conti_coge"
+                    If (Valore & "").Trim <> "" Then
+                        SottoConto = Utility.GetCodeValue(DBData, "an_contige", (Valore & "").Trim, "CODICE", "CODICE", True, Nothing, "", -1) & ""
+                        If (SottoConto & "").Trim = "" Then
+                            TabellaRef = "vl_conti_coge"
+                        End If
                     End If
                 End If
                 ValueField = New PopUpRicerca.PopupRicerca(Me.Login, "GestContoStandard_" & Riga.Chiave, TabellaRef, Me.ClientID & "_Container4", Me.Login.DBAziendaString, Me.Application, Me.ClientID & "_Container5")
