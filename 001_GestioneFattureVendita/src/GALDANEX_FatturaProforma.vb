@@ -7,7 +7,7 @@ Imports Siberix.Graphics
 
 ''' <summary>
 ''' Builds the pro-forma invoice PDF for one invoice key. The instance holds state between calls:
-''' Language, set by each print, and HashTariffaPeso, filled by each print and never emptied. The
+''' Language, set by each print, and HashTariffaPeso, emptied and refilled by each print. The
 ''' drawing methods therefore rely on GeneraStampa having run first on the same instance.
 ''' </summary>
 Public Class GALDANEX_FatturaProforma
@@ -1494,6 +1494,7 @@ Public Class GALDANEX_FatturaProforma
         Try
 
             Dim FunzioniProdotti As New PWKernel.FunzioniProdotti(Login)
+            HashTariffaPeso.Clear()
 
             ' RIEPILOGO
             Dim StyleTesto As Siberix.Report.Text.Style = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 8), Brushes.Black)
@@ -1642,7 +1643,7 @@ Public Class GALDANEX_FatturaProforma
                         If Language.ContainsKey("htpdoc_vostrocodice") Then
                             Testoreference = Language.Item("htpdoc_vostrocodice")
                         Else
-                            Testoreference = "vs. codice: "
+                            Testoreference = "vs. codice"
                         End If
 
                         Testoreference = Testoreference + ": " + ReferenzaProdotto.CodiceReferenzaProdotto
@@ -1896,9 +1897,8 @@ Public Class GALDANEX_FatturaProforma
             ' Hashtable enumeration order is unspecified, so these rows do not follow the order in
             ' which the tariffs first appeared on the lines. The table is filled by
             ' PDF_Body_RigheDoc_Dati_TariffaDogonale inside the line loop above, so this block
-            ' must come after that loop. HashTariffaPeso is created once in the constructor and is
-            ' not cleared here, so when the same instance prints again, the totals also hold
-            ' weights from the earlier print.
+            ' must come after that loop. HashTariffaPeso is cleared at the start of this method,
+            ' so when the same instance prints again, the totals hold only this print's weights.
             For Each TariffaPeso As DictionaryEntry In HashTariffaPeso
 
                 RowFooter = Table.AddRow
