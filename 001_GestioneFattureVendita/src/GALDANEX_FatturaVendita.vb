@@ -126,6 +126,7 @@ Public Class GALDANEX_FatturaVendita
 
     Catch ex As Exception
       Utility.LogRecord(ex, Login.Utente)
+      Throw
 
     End Try
 
@@ -217,6 +218,7 @@ Public Class GALDANEX_FatturaVendita
 
     Catch ex As Exception
       Utility.LogRecord(ex, Login.Utente)
+      Throw
 
     End Try
   End Sub
@@ -930,6 +932,7 @@ Public Class GALDANEX_FatturaVendita
 
     Catch ex As Exception
       Utility.LogRecord(ex, Login.Utente)
+      Throw
     End Try
   End Sub
 
@@ -1922,6 +1925,7 @@ Public Class GALDANEX_FatturaVendita
 
     Catch ex As Exception
       Utility.LogRecord(ex, Login.Utente)
+      Throw
     End Try
 
   End Sub
