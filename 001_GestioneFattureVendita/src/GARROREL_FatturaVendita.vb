@@ -346,7 +346,6 @@ Public Class GARROREL_FatturaVendita
             ' Direct lookup. Without "garrorel_numerofattura" in the dictionary this throws, and the
             ' rest of the header band is not drawn.
             TestoCliente.AddContent(Language("garrorel_numerofattura"))
-            TestoCliente.AddContent(If(Language.ContainsKey("garrorel_tipopagamento"), Language("garrorel_tipopagamento"), "garrorel_tipopagamento"))
 
             CellaCliente = RowCliente.AddCell()
             CellaCliente.Paddings.Vertical = 2
@@ -1377,6 +1376,7 @@ Public Class GARROREL_FatturaVendita
                             Text.AddContent(Math.Round(VaTot, 2).ToString("N" & NumeroDecimaliValori))
                         End If
                     End If
+                    AggiungiImponibile(ElencoImponibili, objProdotto.CodiceIva, VaTot)
                 End If
 
                 TableCell = TableRow.AddCell()
@@ -1795,6 +1795,7 @@ Public Class GARROREL_FatturaVendita
                 TableCell.Paddings.Horizontal = 3
                 TableCell.Alignment.Vertical = Siberix.Report.Alignment.Middle
 
+                Text = TableCell.AddText
                 Text.Alignment.Horizontal = Siberix.Report.Alignment.Left
                 Text.Style = StileGenerico
 
@@ -2574,6 +2575,14 @@ Public Class GARROREL_FatturaVendita
             Utility.LogRecord(ex, Login.Utente)
         End Try
     End Sub
+    Private Sub AggiungiImponibile(ByVal ElencoImponibili As Hashtable, ByVal CodiceIva As String, ByVal Valore As Decimal)
+        Dim Chiave As String = CodiceIva & ""
+        If ElencoImponibili.ContainsKey(Chiave) Then
+            ElencoImponibili(Chiave) = CDec(ElencoImponibili(Chiave)) + Valore
+        Else
+            ElencoImponibili.Add(Chiave, Valore)
+        End If
+    End Sub
     ''' <summary>
     ''' Two rows count as equal when product, price, VAT code, ScontoNC, all nine discounts, row
     ''' type and Omaggio match. Quantity and description play no part. An exception counts as
@@ -2776,6 +2785,7 @@ Public Class GARROREL_FatturaVendita
                     End If
 
                 End If
+                AggiungiImponibile(ElencoImponibili, RigaFattura.CodiceIva, If(ObjCausale.InvertiImportoImposta OrElse RigaFattura.Omaggio, 0D, RigaFattura.VaTot))
 
             End If
 
