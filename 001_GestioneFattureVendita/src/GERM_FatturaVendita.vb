@@ -11,6 +11,7 @@ Public Class GERM_FatturaVendita
     Private Utility As TelnoVan.TelnoVan
     Private Language As Dictionary(Of String, String)
     Private IndirizzoDictionary As String
+    Private LayoutIncompleto As Boolean
 
     Private FunzioniFattureVendita As FunzioniFattureVendita
     Private FunzioniElementi As FunzioniElementi
@@ -118,7 +119,9 @@ Public Class GERM_FatturaVendita
             Dim Report As New Siberix.Report.Report()
 
             'Compila Report
+            LayoutIncompleto = False
             PDF(DBData, DBSystem, Report, TestataFattura, Intestatario, AssociaRigheUguali)
+            If LayoutIncompleto Then Throw New Exception("er_PDF_" & ChiaveFattura)
             ' Nothing reaches the disk before this call; the layout calls above only build the
             ' report in memory.
             Report.Publish(TempOutput, Siberix.Report.FileFormat.PDF)
@@ -146,7 +149,8 @@ Public Class GERM_FatturaVendita
     ''' <summary>
     ''' Fills one A4 portrait section of the given report. Because it is Public, it can also be
     ''' called directly; the caller must then pass open connections, a loaded header and a loaded
-    ''' customer. Errors are logged and end the layout early without being rethrown.
+    ''' customer. Errors are logged and end the layout early without being rethrown; they set
+    ''' LayoutIncompleto, on which GeneraStampa publishes no file.
     ''' </summary>
     Public Sub PDF(ByRef DBData As Odbc.OdbcConnection, ByRef DBsys As Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal TestataFattura As FunzioniFattureVendita.TestataFatturaVendita, ByVal Intestatario As FunzioniElementi.AnagraficaElementi, ByVal AssociaRigheUguali As Boolean)
 
@@ -173,6 +177,7 @@ Public Class GERM_FatturaVendita
             Dim containerData As Siberix.Report.IContainer = section.AddContainer("ContainerDati")
             PDF_Body(DBData, DBsys, containerData, TestataFattura, Intestatario, AssociaRigheUguali)
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -232,6 +237,7 @@ Public Class GERM_FatturaVendita
             Section.PageNumbering = pagenumbering
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -267,6 +273,7 @@ Public Class GERM_FatturaVendita
             PDF_Body_TabellaFooter(DBData, TablePrincipale, TestataFattura, ElencoImponibili, Intestatario)
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -293,7 +300,7 @@ Public Class GERM_FatturaVendita
 
             Dim ObjCausale As FunzioniAnagrafiche.CausaleVendita = FunzioniAnagrafiche.RecuperaCausaleVendita(DBData, TestataFattura.Causale)
             ' A causale that cannot be found throws. The Catch below logs it, and neither the
-            ' header nor the lines are added, which leaves only the totals band in the body.
+            ' header nor the lines are added, so the layout is incomplete and no file is published.
             If Trim(ObjCausale.Codice) = "" Then Throw New Exception("er_RecuperaCausaleVendita_" & TestataFattura.Causale)
 
             ' The header fills the repeating Header of TableIntestazione, and the lines go into a
@@ -305,6 +312,7 @@ Public Class GERM_FatturaVendita
             PDF_Body_Dati_RigheDoc(DBData, TableIntestazione, TestataFattura, ElencoImponibili, AssociaRigheUguali, ObjCausale)
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -777,6 +785,7 @@ Public Class GERM_FatturaVendita
 
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -895,6 +904,7 @@ Public Class GERM_FatturaVendita
             CellaEspositoreTarghetta.Borders.Right = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -1049,6 +1059,7 @@ Public Class GERM_FatturaVendita
             Header.Repeat = True
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -1624,6 +1635,7 @@ Public Class GERM_FatturaVendita
 
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -1713,6 +1725,7 @@ Public Class GERM_FatturaVendita
             Next
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -1909,6 +1922,7 @@ Public Class GERM_FatturaVendita
             Next
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -1941,6 +1955,7 @@ Public Class GERM_FatturaVendita
             TextCella.AddContent("--------------- " & Language("germ_continuaallaprossimapagina") & " ---------------")
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -1960,6 +1975,7 @@ Public Class GERM_FatturaVendita
             PDF_Body_TabellaFooter_TotaleFattura(DBData, Table, TestataFattura, ElencoImponibili, Intestatario)
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
     End Sub
@@ -2215,6 +2231,7 @@ Public Class GERM_FatturaVendita
 
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -2285,7 +2302,7 @@ Public Class GERM_FatturaVendita
                     dict.Key = dict.Key.ToString.Remove(0, 2)
                     'l'intestatario è un terzo
                     AnagTerzoIndirizzoIntest = FunzioniElementi.PrelevaAnagraficaElementi(DBData, dict.Key, FunzioniElementi.ModalitaRecuperoindirizzi.Terzo, False, True, False, False, False)
-                    If AnagTerzoIndirizzoIntest.Codice = "" Then Throw New Exception("er_prelevaAnagraficaElemento_" & IndirizzoIntestDdt.Elemento)
+                    If AnagTerzoIndirizzoIntest.Codice = "" Then Throw New Exception("er_prelevaAnagraficaElemento_" & dict.Key.ToString)
                 End If
 
                 Dim TestoMostra As String = ""
@@ -2342,6 +2359,7 @@ Public Class GERM_FatturaVendita
             Next
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -2605,6 +2623,7 @@ Public Class GERM_FatturaVendita
             Cell.Width = New Siberix.Report.RelativeWidth(5)
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -2816,6 +2835,7 @@ Public Class GERM_FatturaVendita
             PDF_DatiDoc_RigheDoc_Dati_RigaDettagliata(Table, RigaFattura)
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
@@ -2998,6 +3018,7 @@ Public Class GERM_FatturaVendita
             text.AddContent(TotaleImposta.ToString("N" & NumeroDecimaliValori))
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, "PWNET")
         End Try
     End Sub
@@ -3228,6 +3249,7 @@ Public Class GERM_FatturaVendita
             text.AddContent(Decimal.Parse(TestataFattura.Totale + TestataFattura.TotaleImposte - TestataFattura.vaScontoPag - TestataFattura.TotRitenuta).ToString("N" & NumeroDecimaliValori))
 
         Catch ex As Exception
+            LayoutIncompleto = True
             Utility.LogRecord(ex, "PWNET")
         End Try
     End Sub
