@@ -357,8 +357,8 @@ Partial Public Class OperazioniFatture
             Dim QuantitaAVendita As Decimal
             QuantitaAVendita = 0
             If Request("quantitavendita").Trim <> "" Then
-                ' Unlike the fields above, this value is parsed with the current culture.
-                QuantitaAVendita = Decimal.Parse(Request("quantitavendita"))
+                ' Like the fields above, a comma is turned into a dot before parsing.
+                QuantitaAVendita = Decimal.Parse(Request("quantitavendita").Replace(",", "."), FormatoDecimali)
             End If
 
             Dim PrezzoAVenderita As Decimal = Prezzo
@@ -388,7 +388,7 @@ Partial Public Class OperazioniFatture
                 End If
 
                 'cabio il prezzo viceversa col valore  a questo punto perchè tanto ClassUsefulRutine.ConvertiUMcommessa è puramente moltiplicativa
-                PrezzoAVenderita = (QuantitaAVendita * Prezzo) / (Quantita)
+                PrezzoAVenderita = If(Quantita = 0, Prezzo * ObjUMProdotto.Valore, (QuantitaAVendita * Prezzo) / (Quantita))
             End If
 
             ' The stored row type decides this, not the posted tiporiga. With a quantity of 1 the
