@@ -269,13 +269,14 @@ Partial Public Class OperazioniFatture
                 ' nor delivery note. Both leave the invoice, and the undelivered order lines
                 ' return as open order value. Example: delivered 100, order-only 50,
                 ' free-standing 30, order line worth 50 gives -50 - 30 + 50 = -30.
-                ValoreDaAgg = (-CostoConDDT - CostoSenzaDDT) + TotaleDaOrdineRigaDDT
+                ValoreDaAgg = (-CostoConDDT - CostoSenzaDDT)
 
-                ' The flip comes after TotaleDaOrdineRigaDDT is added, so for credit notes the
-                ' order part is negated too.
+                ' The flip comes before TotaleDaOrdineRigaDDT is added, so for credit notes the
+                ' order part is never negated.
                 If objCausaleVen.TipoCausale = PWKernel.FunzioniAnagrafiche.TipoCausaleVendita.NotaCredito Then
                     ValoreDaAgg = -ValoreDaAgg
                 End If
+                ValoreDaAgg = ValoreDaAgg + TotaleDaOrdineRigaDDT
 
             End If
 
