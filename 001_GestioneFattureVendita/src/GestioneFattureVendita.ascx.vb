@@ -147,7 +147,7 @@ Partial Public Class OperazioniFatture
             End With
             Dim WindowKeyboard As New ControlliGrafici.KeyboardManager(Login, KeyboardList, "windowfornautofatt")
             Me.Controls.Add(WindowKeyboard)
-            Dim ToolWindowKeyboard As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowtestata")
+            Dim ToolWindowKeyboard As New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListFunction, "toolwindowfornautofatt")
             Me.Controls.Add(ToolWindowKeyboard)
             ' The supplier search in the body targets <ClientID>_Container4 and _Container5. These
             ' divs provide those targets.
@@ -281,6 +281,7 @@ Partial Public Class OperazioniFatture
             CellaBorder.ColumnSpan = 2
             CellaBorder.HorizontalAlign = HorizontalAlign.Right
             Dim ButtonConferma As HtmlInputButton = New HtmlInputButton
+            ButtonConferma.ID = "ButtonConferma"
             ButtonConferma.Attributes.Add("class", "ButtonBlue")
             If Language.ContainsKey("conferma") Then ButtonConferma.Value = Language("conferma") Else ButtonConferma.Value = "conferma"
             Dim Url As String = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
