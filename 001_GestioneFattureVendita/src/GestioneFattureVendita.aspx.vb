@@ -253,7 +253,7 @@ Partial Public Class OperazioniFattureProforma
              ContattoRifFatturazione, ContattoRifSpedizione, EsenzioneIVA, Request("bancaappoggio") & "", _
              Request("originemerce") & "", ScontoPagamento, Request("bancacliente") & "", _
              (Request("tempiconsegna") & "").Trim, _
-             DatiTestata.Chiave, TrasfNote, CInt((Request("datadecorrenza") & "").Trim), 0, 0, _
+             DatiTestata.Chiave, TrasfNote, CInt(If((Request("datadecorrenza") & "").Trim = "", "0", (Request("datadecorrenza") & "").Trim)), 0, 0, _
              TelnoVan.TelnoVan.TipoDDT.Nessuno, 0)
             ' A key of 0 or less means the header was not created. Throwing here rolls back
             ' everything done so far.
