@@ -87,7 +87,7 @@ Partial Public Class SchedaFatturaProforma
 
             'Valorizzo la cella che contiene il commento
             Cella = New Web.UI.WebControls.TableCell
-            Cella.Text = Nota.Nota
+            Cella.Text = HttpUtility.HtmlEncode(Nota.Nota)
             Cella.ColumnSpan = 3
             Cella.Width = Web.UI.WebControls.Unit.Percentage(93)
             RigaNota.Cells.Add(Cella)
@@ -198,6 +198,7 @@ Partial Public Class SchedaFatturaProforma
 
             'Valorizzo il commento per la scadenza e per l'eventuale argomento
             If Utility.IsDate(Nota.CampiCodice.Item("DATASCADENZA")) Or Nota.CampiCodice.Item("ARGOMENTONOTA") & "" <> "" Then
+                GridNote.Rows.Add(RigaNota)
                 RigaNota = New Web.UI.WebControls.TableRow
                 Cella = New Web.UI.WebControls.TableCell
                 Cella.Width = Web.UI.WebControls.Unit.Percentage(60)
