@@ -1160,8 +1160,8 @@ Public Class LT_FatturaProforma
 				col.Paddings.Vertical = 3
 				col.Paddings.Horizontal = 3
 				col.Alignment.Vertical = Siberix.Report.Alignment.Middle
-				' Unit and quantity are shown only for the two line types whose taxable amount is
-				' multiplied by quantity below.
+				' Unit and quantity are shown only for the two line types that carry a
+				' quantity.
 				If Riga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto_fatturazione OrElse Riga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto_ordine_PreparazionePalletMovimenta Then
 					Testo = col.AddText
 					Testo.Alignment.Horizontal = Siberix.Report.Alignment.Center
@@ -1180,9 +1180,8 @@ Public Class LT_FatturaProforma
 					Testo = col.AddText
 					Testo.Alignment.Horizontal = Siberix.Report.Alignment.Right
 					Testo.Style = StileTestoNeutro
-					' "N" without a precision uses the current culture's default number of
-					' decimals.
-					Testo.AddContent(Riga.Quantita.ToString("N"))
+					' The number of decimals comes from NumeroDecimaliQuantita.
+					Testo.AddContent(Riga.Quantita.ToString("N" & NumeroDecimaliQuantita))
 				End If
 
 				col = Row.AddCell
@@ -1197,7 +1196,7 @@ Public Class LT_FatturaProforma
 					Testo = col.AddText
 					Testo.Alignment.Horizontal = Siberix.Report.Alignment.Right
 					Testo.Style = StileTestoNeutro
-					Testo.AddContent(Riga.Prezzo.ToString("N2"))
+					Testo.AddContent(Riga.Prezzo.ToString("N" & NumeroDecimaliValori))
 				End If
 
 				col = Row.AddCell
@@ -1216,13 +1215,13 @@ Public Class LT_FatturaProforma
 				' "10.00%,5.00%" under an en-US culture. When Sconto1 is zero and a later discount
 				' is not, the text starts with a comma.
 				If Riga.Sconto1 <> 0 Then
-					stringaS = stringaS & Riga.Sconto1.ToString("N") & "%"
+					stringaS = stringaS & Riga.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
 				End If
 				If Riga.Sconto2 <> 0 Then
-					stringaS = stringaS & "," & Riga.Sconto2.ToString("N") & "%"
+					stringaS = stringaS & "," & Riga.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
 				End If
 				If Riga.Sconto3 <> 0 Then
-					stringaS = stringaS & "," & Riga.Sconto3.ToString("N") & "%"
+					stringaS = stringaS & "," & Riga.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
 				End If
 
 
@@ -1275,7 +1274,7 @@ Public Class LT_FatturaProforma
 					' The key is the raw VAT code of the line. Amounts are kept unrounded here,
 					' and rounding happens only in the footer.
 					Dim ImponibilePrecedente As Decimal = ElencoImponibili(Riga.CodiceIva)
-					If Riga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto_fatturazione OrElse Riga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto_ordine_PreparazionePalletMovimenta Then
+					If Riga.TipoRiga <> TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto_ordine_PreparazionePallet Then
 						ImponibilePrecedente += (FunzioniFattureProforma.CalcolaPrezzoScontatoRigaFatturaProforma(DBData, Riga.Chiave) * Riga.Quantita)
 					Else
 						ImponibilePrecedente += FunzioniFattureProforma.CalcolaPrezzoScontatoRigaFatturaProforma(DBData, Riga.Chiave)
@@ -1288,11 +1287,10 @@ Public Class LT_FatturaProforma
 					If Riga.CodiceIva <> "" Then
 						Dim imponibile As Decimal = 0
 
-						' Lines that carry a quantity (Prodotto_fatturazione and
-						' Prodotto_ordine_PreparazionePalletMovimenta) add discounted price ×
-						' quantity. For example, 12.50 × 4 adds 50.00. All other line types add
-						' the discounted price once.
-						If Riga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto_fatturazione OrElse Riga.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto_ordine_PreparazionePalletMovimenta Then
+						' Every line type but Prodotto_ordine_PreparazionePallet adds discounted
+						' price × quantity, as its printed net amount does. For example, 12.50 × 4
+						' adds 50.00.
+						If Riga.TipoRiga <> TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto_ordine_PreparazionePallet Then
 							imponibile = FunzioniFattureProforma.CalcolaPrezzoScontatoRigaFatturaProforma(DBData, Riga.Chiave) * Riga.Quantita
 						Else
 							imponibile = FunzioniFattureProforma.CalcolaPrezzoScontatoRigaFatturaProforma(DBData, Riga.Chiave)
