@@ -202,8 +202,7 @@ Public Class MELLEVIA_FatturaProforma
             ' Costruisco l'intestazione della pagina
             Select Case Login.ParametriAziendali("MODALITASTAMPA")
                 ' The value is read with the indexer, so the MODALITASTAMPA key must exist in
-                ' ParametriAziendali. A missing key throws, and the Catch below leaves the
-                ' section empty.
+                ' ParametriAziendali. A missing key throws, and the Catch below passes it on.
                 Case "MELLEVIA"
                     oReport.Mellevia_Header_V(Page, Dbsys)
 
@@ -228,6 +227,7 @@ Public Class MELLEVIA_FatturaProforma
 
         Catch Err As Exception
             Utility.LogRecord(Err, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -302,6 +302,7 @@ Public Class MELLEVIA_FatturaProforma
 
         Catch Err As Exception
             Utility.LogRecord(Err, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -1027,6 +1028,7 @@ Public Class MELLEVIA_FatturaProforma
 
         Catch Err As Exception
             Utility.LogRecord(Err, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -1308,7 +1310,7 @@ Public Class MELLEVIA_FatturaProforma
                     Text = Cell.AddText
                     Text.Alignment.Horizontal = Siberix.Report.Alignment.Right
                     Text.Style = NormalText
-                    Text.AddContent(oRigaFattura.Quantita.ToString("N"))
+                    Text.AddContent(oRigaFattura.Quantita.ToString("N" & NumeroDecimaliQuantita))
                 End If
 
                 Cell = Row.AddCell
@@ -1322,7 +1324,7 @@ Public Class MELLEVIA_FatturaProforma
                     Text = Cell.AddText
                     Text.Alignment.Horizontal = Siberix.Report.Alignment.Right
                     Text.Style = NormalText
-                    Text.AddContent(oRigaFattura.Prezzo.ToString("N2"))
+                    Text.AddContent(oRigaFattura.Prezzo.ToString("N" & NumeroDecimaliValori))
                 End If
 
                 Cell = Row.AddCell
@@ -1342,15 +1344,15 @@ Public Class MELLEVIA_FatturaProforma
                 ' decimal separator follows the server culture.
                 Dim Sconti As String = ""
                 If oRigaFattura.Sconto1 <> 0 Then
-                    Sconti &= oRigaFattura.Sconto1.ToString("N") & "%"
+                    Sconti &= oRigaFattura.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
 
                 If oRigaFattura.Sconto2 <> 0 Then
-                    Sconti &= "," & oRigaFattura.Sconto2.ToString("N") & "%"
+                    Sconti &= "," & oRigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
 
                 If oRigaFattura.Sconto3 <> 0 Then
-                    Sconti &= "," & oRigaFattura.Sconto3.ToString("N") & "%"
+                    Sconti &= "," & oRigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
 
 
@@ -1368,9 +1370,9 @@ Public Class MELLEVIA_FatturaProforma
                 Text.Style = NormalText
                 If oRigaFattura.TipoRiga <> TelnoVan.TelnoVan.TipoRigaCicloAttivo.TITOLO Then
                     ' The amount column multiplies the discounted price by the quantity for
-                    ' every row type except TITOLO. The taxable amounts further down only
-                    ' multiply for ARTICOLO and CORPO, so the printed line amounts and the VAT
-                    ' summary follow different rules. Each call to
+                    ' every row type except TITOLO. The taxable amounts further down follow
+                    ' the same rule, so the printed line amounts and the VAT summary agree.
+                    ' Each call to
                     ' CalcolaPrezzoScontatoRigaFatturaProforma is a separate lookup by row
                     ' key.
                     Text.AddContent((FunzioniFattureProforma.CalcolaPrezzoScontatoRigaFatturaProforma(DBData, oRigaFattura.Chiave) * oRigaFattura.Quantita).ToString("N"))
@@ -1404,11 +1406,11 @@ Public Class MELLEVIA_FatturaProforma
                 ' Carica Imponibili Iva
                 If ElencoImponibili.ContainsKey(oRigaFattura.CodiceIva) Then
                     Dim NuovoImponibile As Decimal = ElencoImponibili.Item(oRigaFattura.CodiceIva)
-                    ' Only ARTICOLO and CORPO rows add discounted price × quantity to the
-                    ' taxable amount. Every other row type with a VAT code, TITOLO included,
-                    ' adds its discounted price once. Example: an ARTICOLO row at 12.50 with
-                    ' quantity 4 adds 50.00 to its code, while a NOTA row at 12.50 adds 12.50.
-                    If oRigaFattura.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.ARTICOLO OrElse oRigaFattura.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.CORPO Then
+                    ' Every row type except TITOLO adds discounted price × quantity to the
+                    ' taxable amount, as in the amount column. A TITOLO row with a VAT code
+                    ' adds its discounted price once. Example: an ARTICOLO or NOTA row at
+                    ' 12.50 with quantity 4 adds 50.00 to its code.
+                    If oRigaFattura.TipoRiga <> TelnoVan.TelnoVan.TipoRigaCicloAttivo.TITOLO Then
                         NuovoImponibile += (FunzioniFattureProforma.CalcolaPrezzoScontatoRigaFatturaProforma(DBData, oRigaFattura.Chiave) * oRigaFattura.Quantita)
                     Else
                         NuovoImponibile += FunzioniFattureProforma.CalcolaPrezzoScontatoRigaFatturaProforma(DBData, oRigaFattura.Chiave)
@@ -1422,7 +1424,7 @@ Public Class MELLEVIA_FatturaProforma
                     ' the lookups return.
                     If oRigaFattura.CodiceIva <> "" Then
                         Dim NuovoImponibile As Decimal = 0
-                        If oRigaFattura.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.ARTICOLO OrElse oRigaFattura.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.CORPO Then
+                        If oRigaFattura.TipoRiga <> TelnoVan.TelnoVan.TipoRigaCicloAttivo.TITOLO Then
                             NuovoImponibile = FunzioniFattureProforma.CalcolaPrezzoScontatoRigaFatturaProforma(DBData, oRigaFattura.Chiave) * oRigaFattura.Quantita
                         Else
                             NuovoImponibile = FunzioniFattureProforma.CalcolaPrezzoScontatoRigaFatturaProforma(DBData, oRigaFattura.Chiave)
@@ -1440,11 +1442,8 @@ Public Class MELLEVIA_FatturaProforma
                     ' Recupera il dato del Prodotto
                     If (FunzioniProdotti.PrelevaProdotto(DBData, oRigaFattura.Prodotto, False, False).Codice & "").Trim = "" Then
                         ' A line item whose product code is not found throws here. The Catch
-                        ' at the end of this sub logs it and skips every later step: the
-                        ' remaining lines, the FONDO notes, the deposit rows and the exemption
-                        ' note. ElencoImponibili then holds only the rows read so far, so the
-                        ' VAT summary, the due dates and the grand total cover just those
-                        ' rows.
+                        ' at the end of this sub logs it and passes it on, so the print fails
+                        ' and no PDF with only the rows read so far is published.
                         Throw New Exception("er_Prodotto")
                     End If
 
@@ -1510,7 +1509,7 @@ Public Class MELLEVIA_FatturaProforma
             Dim sql As String = "SELECT * FROM dt_fatven_acco WHERE CHIAVEFATTURA = " & TestataFattura.Chiave
             ' The invoice key is an Integer, so it is joined into the SQL text as a number.
             ' Each deposit row must have DATA in yyyyMMdd form and a numeric VALORE. An
-            ' unparsable row throws and drops the exemption note that follows.
+            ' unparsable row throws, and the print fails.
             Dim Comando As New Odbc.OdbcCommand(sql, DBData)
             Dim Adattatore As Odbc.OdbcDataAdapter = New Odbc.OdbcDataAdapter(Comando)
             Dim DatiDt_fatven_acco As New DataTable
@@ -1629,6 +1628,7 @@ Public Class MELLEVIA_FatturaProforma
 
         Catch Err As Exception
             Utility.LogRecord(Err, Login.Utente)
+            Throw
         End Try
     End Sub
 
