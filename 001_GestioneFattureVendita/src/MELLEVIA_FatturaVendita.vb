@@ -285,7 +285,7 @@ Public Class MELLEVIA_FatturaVendita
             If (IntestatarioOriginale.Codice & "").Trim = "" Then Throw New Exception("er_PrelevaAnagraficaElementi_" & TestataFattura.IntestatarioOriginale)
             Dim ObjCausale As PWKernel.FunzioniAnagrafiche.CausaleVendita
             ObjCausale = FunzioniAnagrafiche.RecuperaCausaleVendita(DBData, TestataFattura.Causale)
-            If (IntestatarioOriginale.Codice & "").Trim = "" Then Throw New Exception("er_RecuperaCausaleVendita_" & TestataFattura.Causale)
+            If (ObjCausale.Codice & "").Trim = "" Then Throw New Exception("er_RecuperaCausaleVendita_" & TestataFattura.Causale)
             PDF_Body_Dati_Intestazione(DBData, TableData, TestataFattura, IntestatarioOriginale, ObjCausale)
 
             'Righe del documento
@@ -1639,7 +1639,7 @@ Public Class MELLEVIA_FatturaVendita
                     If ObjCausale.InvertiImportoImposta Then
                         Txt.AddContent(Math.Round(0D, 2).ToString("N2"))
                     ElseIf RigaFattura.Omaggio Then
-                        Txt.AddContent(Language("omaggio"))
+                        Txt.AddContent(If(Language.ContainsKey("omaggio"), Language("omaggio"), "omaggio"))
                     Else
                         Txt.AddContent(Math.Round(RigaFattura.VaTot, 2).ToString("N2"))
                     End If
