@@ -2019,8 +2019,8 @@ Public Class Melverix_FatturaVendita
                     ' one, the cell reads "10.00%,5.00%" under an invariant-style culture; the
                     ' separators follow the running culture.
                     If Riga.Sconto1 <> 0 Then Sconto &= Riga.Sconto1.ToString("N") & "%"
-                    If Riga.Sconto2 <> 0 Then Sconto &= "," & Riga.Sconto2.ToString("N") & "%"
-                    If Riga.Sconto3 <> 0 Then Sconto &= "," & Riga.Sconto3.ToString("N") & "%"
+                    If Riga.Sconto2 <> 0 Then Sconto &= If(Sconto = "", "", ",") & Riga.Sconto2.ToString("N") & "%"
+                    If Riga.Sconto3 <> 0 Then Sconto &= If(Sconto = "", "", ",") & Riga.Sconto3.ToString("N") & "%"
 
                     TextArticoli.AddContent(Sconto)
 
