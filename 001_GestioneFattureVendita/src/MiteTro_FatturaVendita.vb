@@ -20,8 +20,8 @@ Public Class MiteTro_FatturaVendita
     ''' <summary>
     ''' Builds the invoice or credit-note PDF for the given invoice key and returns the path of the
     ''' saved file in encrypted form. On any exception caught here it logs the error and returns "".
-    ''' Errors inside the drawing methods are logged where they occur and do not reach this handler.
-    ''' The file is still published with whatever parts were drawn.
+    ''' Most errors inside the drawing methods are logged where they occur and do not reach this handler.
+    ''' A missing account holder or a failed invoice line does reach it, and no file is published.
     ''' </summary>
     Function GeneraStampa(ByVal ChiaveFattura As Integer) As String
         Dim DBData As New System.Data.Odbc.OdbcConnection
@@ -90,6 +90,7 @@ Public Class MiteTro_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -215,8 +216,8 @@ Public Class MiteTro_FatturaVendita
             Dim AnagraficaIntestatario As PWKernel.FunzioniElementi.AnagraficaElementi
 
             AnagraficaIntestatario = FunzioniElementi.PrelevaAnagraficaElementi(TestataFattura.IntestatarioOriginale, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.TotaleCompleto, , True)
-            ' Without a valid account holder the exception skips all three body parts. The PDF
-            ' then has only the page header and footer.
+            ' Without a valid account holder the exception skips all three body parts. It is
+            ' passed on to the caller, so no file is published.
             If (AnagraficaIntestatario.Codice & "").Trim = "" Then Throw New Exception("er_PrelevaAnagraficaElementi")
 
 
@@ -228,6 +229,7 @@ Public Class MiteTro_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -864,6 +866,7 @@ Public Class MiteTro_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -1381,9 +1384,8 @@ Public Class MiteTro_FatturaVendita
                         Dim ProdottoFatturato As PWKernel.FunzioniProdotti.Prodotto
                         ProdottoFatturato = FunzioniProdotti.PrelevaProdotto(DBData, Riga.Prodotto, True)
                         ' A product code that resolves to no product throws here. The exception is
-                        ' caught by this method's handler, so all remaining lines are skipped, and
-                        ' so are the bottom notes and advance rows. The VAT summary then holds
-                        ' only the lines processed so far.
+                        ' logged by this method's handler and passed on, so all remaining lines are
+                        ' skipped and no file is published.
                         If (ProdottoFatturato.Codice & "").Trim = "" Then Throw New Exception("er_PrelevaProdotto")
                         Dim DescrizioneFatt = ProdottoFatturato.Descrizione
                         For Each DescL As PWKernel.FunzioniProdotti.DescrizioneProdotto In ProdottoFatturato.DescrizioniInLingua
@@ -1657,6 +1659,7 @@ Public Class MiteTro_FatturaVendita
             Next
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
