@@ -724,6 +724,8 @@ Partial Public Class OperazioniFatture
                             Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, blocchi, Request))
                         ElseIf tmp <> "" Then
                             Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, tmp, Request))
+                        ElseIf tmp2 <> "" Then
+                            Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, tmp2, Request))
                         Else
                             If tmp.Trim() = "" Then
                                 tmp = ControllaScontoPagamentoDefault()
@@ -1722,7 +1724,7 @@ Partial Public Class OperazioniFatture
                         If strBlocchi = "controlla" Then
                             Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, blocchi, Request, , , , "&confermato=" & Request("confermato") & "&confermato2=true"))
                         ElseIf strBlocchi <> "" Then
-                            Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, strBlocchi, Request, , , "&confermato=" & Request("confermato") & "&confermato2=true"))
+                            Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, strBlocchi, Request, , , , "&confermato=" & Request("confermato") & "&confermato2=true"))
                         Else
                             If (Request("tipoconferma") & "").Trim() = "singola" Then
                                 GeneraWindowDatiTestata()
@@ -1785,7 +1787,7 @@ Partial Public Class OperazioniFatture
                         If strBlocchi = "controlla" Then
                             Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, blocchi, Request, , , , "&confermato=" & Request("confermato") & "&confermato2=true"))
                         ElseIf strBlocchi <> "" Then
-                            Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, strBlocchi, Request, , , "&confermato=" & Request("confermato") & "&confermato2=true"))
+                            Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, strBlocchi, Request, , , , "&confermato=" & Request("confermato") & "&confermato2=true"))
                         Else
                             If (Request("tipoconferma") & "").Trim() = "singola" Then
                                 GeneraWindowDatiTestata()
@@ -2051,6 +2053,9 @@ Partial Public Class OperazioniFatture
                             Else
                                 TrasformaOrdinevenditaInFattuaAcconto()
                             End If
+                        Else
+                            GeneraWindowDatiTestata()
+                            Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, tmp, Request))
                         End If
                     Else
                         ' A cancelled dialog renders nothing.
