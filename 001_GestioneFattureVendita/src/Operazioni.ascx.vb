@@ -116,10 +116,12 @@ Partial Public Class OperazioniFatture
                 ' "pdf" give "Allegato 42.pdf".
                 If (nomefile Is Nothing OrElse nomefile.Trim() = "") Then nomefile = "Allegato " & Documento.Codice & "." & Documento.Mime
 
-                ' The folder comes from fixed arguments, so every DBase attachment with the same
-                ' file name maps to the same path. Any earlier copy there is removed before the
-                ' database content is written.
-                Dim percorsofile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.TwinPath, "GENERIC", "", "", 0, "") & nomefile
+                ' The base folder comes from fixed arguments, and each request writes into its own
+                ' subfolder so that attachments with the same file name do not share a path. Any
+                ' earlier copy there is removed before the database content is written.
+                Dim cartellafile As String = IO.Path.Combine(Utility.CreatePath(TelnoVan.TelnoVan.TypePath.TwinPath, "GENERIC", "", "", 0, ""), Guid.NewGuid().ToString("N"))
+                IO.Directory.CreateDirectory(cartellafile)
+                Dim percorsofile As String = IO.Path.Combine(cartellafile, nomefile)
                 If IO.File.Exists(percorsofile) Then IO.File.Delete(percorsofile)
 
                 If FunzioniDocumentale.RecuperaFileFromDatabase(Documento.Codice, percorsofile) = False Then
