@@ -142,8 +142,9 @@ Partial Class OperazioniFattureProforma
 
             'carico la riga dell'ordine nel dettaglio della fattura
             For Each RigaOrdine As RigaOrdine In ListaRigheOrdine
-                ' Unlike the weight loop, this loop has no ChiaveOrdine > 0 filter. Every returned
-                ' row is copied.
+                ' Like the weight loop, this loop skips empty entries with ChiaveOrdine <= 0.
+                ' Every other returned row is copied.
+                If RigaOrdine.ChiaveOrdine <= 0 Then Continue For
                 If RigaOrdine.TipoRiga = TipoRigaCicloAttivo.Prodotto Then
 
                     If Not FunzioniAnagrafiche.RecuperaMadeInOriPrefEU(CDOAziende, RigaOrdine.Prodotto, MadeInRiga, OriginePreferenzialeRiga) Then Throw New Exception("er_RecuperaMadeInOriPrefEU_" & RigaOrdine.Prodotto)
