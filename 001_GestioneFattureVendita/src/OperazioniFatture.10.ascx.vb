@@ -360,7 +360,7 @@ Partial Public Class OperazioniFatture
                 If tipoScontoPagNew = PWKernel.FunzioniModalitaPagamento.tipoScontoPag.PercentualeSuScopertoALL AndAlso
                    FattDaModif.tipoScontoPag = PWKernel.FunzioniModalitaPagamento.tipoScontoPag.PercentualeSuScopertoALL AndAlso
                    Math.Round(FattDaModif.vaScontoPag, NumeroDecimaliTotali) <> Math.Round(ScontoPagOld, NumeroDecimaliTotali) Then
-                    VaScontoPagFattOldVA = ScontoPagNew / CambioNuovo
+                    VaScontoPagFattOldVA = ScontoPagOld / CambioNuovo
                 Else
                     'Controllo se:
                     If VaScontoPagDiversi Then 'FATT NEW: ho cambiato lo sconto pag
