@@ -90,6 +90,8 @@ Partial Public Class OperazioniFatture
                             Throw New Exception("er_PrelevaAnagraficaElementi_" & CodiceCliEfatt)
                         End If
 
+                        CodiceIntestatarioOriginale = AnagraficaElementi.ClienteFatturazione
+
                         If (If((Request("tipoelemento") Is Nothing), "", (Request("tipoelemento")).Trim()) = "consorzio") AndAlso (AnagraficaElementi.Consorzio.Trim <> "") Then
                             Dim AnagraficaElementiPadre As FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(DBAzienda, AnagraficaElementi.Consorzio, FunzioniElementi.ModalitaRecuperoindirizzi.Nessuno, False, False, False, False, False)
 
