@@ -1123,8 +1123,8 @@ Partial Public Class OperazioniFatture
                     ContainerContattoRifInt.DescriptionField = "DESCRIZIONE"
                     ContainerContattoRifInt.VisualizzaValue = ModalitaVisualizza.Descrizione
                     ContainerContattoRifInt.Width = Unit.Percentage(90)
-                    If CodiceClieFatt <> "" Then
-                        ContainerContattoRifInt.Filter = "ELEMENTO='" & CodiceClieFatt & "'"
+                    If CodiceIntestatario <> "" Then
+                        ContainerContattoRifInt.Filter = "ELEMENTO='" & CodiceIntestatario & "'"
                     Else
                         If If(Request("azione"), "") = "modificatestata" AndAlso TestataFattura.IntestatarioOriginale <> "" Then
                             ContainerContattoRifInt.Filter = "ELEMENTO='" & TestataFattura.IntestatarioOriginale & "'"
@@ -1391,7 +1391,16 @@ Partial Public Class OperazioniFatture
                         If NascondiClieSped Then
                             ClieSpedCodice = ObjOrdine.IntestatarioOriginale
                         Else
-                            ClieSpedCodice = FunzioniElementi.PrelevaAnagraficaIndirizzo(DBData, Integer.Parse(ObjOrdine.IndirizzoAlternativo)).Elemento
+                            Dim CodiceIndirizzo As Integer = 0
+                            Dim ObjIndirizzo As New FunzioniElementi.AnagraficaIndirizzo
+                            If Integer.TryParse(ObjOrdine.IndirizzoAlternativo, CodiceIndirizzo) Then
+                                ObjIndirizzo = FunzioniElementi.PrelevaAnagraficaIndirizzo(DBData, CodiceIndirizzo)
+                            End If
+                            If ObjIndirizzo.Elemento Is Nothing Then
+                                ClieSpedCodice = ObjOrdine.IntestatarioOriginale
+                            Else
+                                ClieSpedCodice = ObjIndirizzo.Elemento
+                            End If
                         End If
                     ElseIf CodiceClieSped <> "" Then
                         ClieSpedCodice = CodiceClieSped
@@ -2006,7 +2015,7 @@ Partial Public Class OperazioniFatture
                 'da dt2955 per le fatture ed le note di credito selezionare solo le fatture di riferimento precedenti alla data documento emessa
                 If ObjCausale.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.Fatture OrElse ObjCausale.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.NotaCreditoClienti Then
                     ContainerRiferimentiFatture.Filter &= " AND DATAFATTURA <= " & DataFattura
-                    If If(TipoDocTrasmDaFlusso, "").Trim.IndexOf(ObjCausale.TipoDocTrasm) = -1 Then
+                    If Not ListaContieneCodice(TipoDocTrasmDaFlusso, ObjCausale.TipoDocTrasm) Then
                         ContainerRiferimentiFatture.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.[Single]
                     Else
                         'se c'è l'inserimento del rif fatt ele cambio la classe del campo
@@ -2133,7 +2142,7 @@ Partial Public Class OperazioniFatture
             TextRifFattEle.ID = "TextRifFattEle"
             TextRifFattEle.Width = Unit.Percentage(90)
             TextRifFattEle.CssClass = "InputWhite"
-            If If(TipoDocTrasmDaFlusso, "").Trim.IndexOf(ObjCausale.TipoDocTrasm) <> -1 Then
+            If ListaContieneCodice(TipoDocTrasmDaFlusso, ObjCausale.TipoDocTrasm) Then
                 '  'SOLO SE ESISTE TRA LE CAUSALI DA FLUSSO VETTORE LA CAUSALE SELEZIONATA
                 If If(Request("riferimentifatture"), "").Trim <> "" OrElse If(Request("azione"), "") = "modificatestata" AndAlso If(TestataFattura.RiferimentiFatture, "").Trim <> "" Then
                     TextRifFattEle.CssClass = "InputRed"
@@ -2325,6 +2334,14 @@ Partial Public Class OperazioniFatture
             Utility.LogRecord(ex, Login.Utente)
         End Try
     End Sub
+
+    Private Shared Function ListaContieneCodice(ByVal Lista As String, ByVal Codice As String) As Boolean
+        If If(Codice, "").Trim = "" Then Return False
+        For Each Elemento As String In If(Lista, "").Split(","c)
+            If Elemento.Trim = Codice.Trim Then Return True
+        Next
+        Return False
+    End Function
 
     Private Shared Function TestoStringaJs(ByVal Valore As String) As String
         Return System.Web.HttpUtility.JavaScriptStringEncode(If(Valore, ""))
