@@ -461,7 +461,22 @@ Partial Public Class OperazioniFatture
             Return TableElencoNoPrezzi
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return Nothing
+            'tabella con messaggio di errore al posto dell'elenco
+            Dim TableErrore As New Table
+            TableErrore.ID = "TableElementi"
+            TableErrore.CssClass = "CoolGridSmall"
+            TableErrore.Width = Unit.Percentage(100)
+            Dim RowErrore As New TableRow
+            Dim CellErrore As New TableCell
+            CellErrore.HorizontalAlign = HorizontalAlign.Center
+            If Language.ContainsKey("errore") Then
+                CellErrore.Text = Language("errore")
+            Else
+                CellErrore.Text = "errore"
+            End If
+            RowErrore.Cells.Add(CellErrore)
+            TableErrore.Rows.Add(RowErrore)
+            Return TableErrore
         End Try
 
     End Function
