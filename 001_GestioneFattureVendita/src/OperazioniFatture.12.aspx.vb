@@ -541,12 +541,12 @@ Partial Public Class OperazioniFatture
 
                 Dim NomeFile As String
                 ' The HTML file is named after the part of the document number before the first
-                ' dot. Every view of the same document therefore writes to the same file in the
+                ' dot, followed by a unique suffix, so each view writes its own file in the
                 ' temp folder.
                 NomeFile = Utility.ValidateString(Documento.Numero.Split("."c).First, TelnoVan.TelnoVan.MatchType.Int)
 
                 FoglioDiStile = Server.MapPath("FogliDiStile\" & ("" & FoglioDiStile).Trim)
-                Dim NomeFileHTML As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp, "GENERIC", "", "", 0, "") & "\" & NomeFile & ".html"
+                Dim NomeFileHTML As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp, "GENERIC", "", "", 0, "") & "\" & NomeFile & "_" & Guid.NewGuid().ToString("N") & ".html"
 
                 ' trasformo il file XML con il messaggio originale in HTML
                 ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
