@@ -339,7 +339,7 @@ Partial Public Class OperazioniFatture
                     End If
                     ' Reached for corrispettivi causals whether or not the earlier block already
                     ' checked this date.
-                    If Integer.Parse((Request("dataddtriferimento") & "").Trim) > 0 Then
+                    If (Request("dataddtriferimento") & "").Trim <> "" AndAlso Integer.Parse((Request("dataddtriferimento") & "").Trim) > 0 Then
                         If Not Utility.IsDate(Request("dataddtriferimento") & "") Then
                             Return "at_dataddtriferimento"
                         End If
