@@ -495,7 +495,7 @@ Partial Public Class OperazioniFatture
             RicercaCausale.VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             RicercaCausale.Width = Unit.Percentage(90)
             ' Single quotes are doubled so the code stays inside the SQL literal.
-            RicercaCausale.Filter = "ELEMENTO='" & (CodClienteFatt & "").Replace("'", "''") & "'"
+            RicercaCausale.Filter = "ELEMENTO='" & (objIntestatario.Codice & "").Replace("'", "''") & "'"
 
             Dim CodContattoRifIntestatario As Integer = 0
             If (Request("contattorifintestatario") & "").Trim() <> "" Then
