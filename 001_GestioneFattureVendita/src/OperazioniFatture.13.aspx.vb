@@ -51,7 +51,8 @@ Partial Public Class OperazioniFatture
     Private Sub GeneraWindowDettagliFattEle_Tabella_CellaDoc(ByRef DBData As OdbcConnection, ByRef Row As TableRow, ByVal ObjStato As FunzioniFattureVendita.StatoFattElettronica, ByVal ObjInstestatario As FunzioniElementi.AnagraficaElementi)
 
         ' Builds the document cell: a button for the original file, plus buttons for the HTML
-        ' renderings that exist on disk. Any failure is logged and the cell is not added.
+        ' renderings that exist on disk. A failed transform is logged and the cell is still added;
+        ' any other failure is logged and the cell is not added.
         Try
 
             Dim Cell As TableCell = New TableCell
@@ -67,8 +68,8 @@ Partial Public Class OperazioniFatture
 
             Dim FileXSLTAsso As String = Server.MapPath("FogliDiStile\AssoSoftware.xsl")
 
-            Dim FileXSLTOrdinarioPA As String = Server.MapPath("FogliDiStile\Ordinaria.xsl")
-            Dim FileXSLTOrdinario As String = Server.MapPath("FogliDiStile\Ordinaria_PA.xsl")
+            Dim FileXSLTOrdinarioPA As String = Server.MapPath("FogliDiStile\Ordinaria_PA.xsl")
+            Dim FileXSLTOrdinario As String = Server.MapPath("FogliDiStile\Ordinaria.xsl")
 
             ' All three paths are built in the same generic directory even when no transform will
             ' write them. The file-existence checks below decide whether each button appears.
@@ -134,6 +135,7 @@ Partial Public Class OperazioniFatture
             ' from PathFile and overwrites the HTML at the output path. The transforms must run
             ' before the existence checks below, because those checks decide which buttons are
             ' shown.
+            Try
             Dim xslt As New System.Xml.Xsl.XslCompiledTransform
 
             If If(FileXSLTAsso, "").Trim <> "" AndAlso IO.File.Exists(FileXSLTAsso) = True Then
@@ -172,6 +174,9 @@ Partial Public Class OperazioniFatture
                 xsltOrd = Nothing
 
             End If
+            Catch exXslt As Exception
+                Utility.LogRecord(exXslt, Login.Utente)
+            End Try
 
             ' Each tooltip falls back to the raw key when the Language dictionary lacks a
             ' translation. The same pattern is used for every label in this class.
@@ -663,11 +668,11 @@ Partial Public Class OperazioniFatture
                     'PRELEVA LA FATTURA
                     TestataFattura = FunzioniFattureVendita.RecuperaTestataFatturaVendita(DBData, TmpFattura.ChiaveFatt)
 
-                    ' A queued entry whose invoice header or recipient cannot be loaded throws.
-                    ' This discards every row built so far, and the method returns Nothing rather
-                    ' than skipping the one entry.
+                    ' A queued entry whose invoice header or recipient cannot be loaded is logged
+                    ' and skipped, and the other entries are still shown.
                     If TestataFattura.Chiave <= 0 Then
-                        Throw New Exception("er_RecuperaTestataFatturaVendita_" & TmpFattura.ChiaveFatt)
+                        Utility.LogRecord(New Exception("er_RecuperaTestataFatturaVendita_" & TmpFattura.ChiaveFatt), Login.Utente)
+                        Continue For
                     End If
 
                     'PRELEVA L'INTESTATARIO
@@ -675,7 +680,8 @@ Partial Public Class OperazioniFatture
                     ObjInvio = FunzioniElementi.PrelevaAnagraficaElementi(DBData, TestataFattura.IntestatarioOriginale, FunzioniElementi.ModalitaRecuperoindirizzi.PRN, False, False, False, False, False)
 
                     If ObjInvio.Codice = "" Then
-                        Throw New Exception("er_PrelevaAnagraficaElementi_" & TestataFattura.IntestatarioOriginale)
+                        Utility.LogRecord(New Exception("er_PrelevaAnagraficaElementi_" & TestataFattura.IntestatarioOriginale), Login.Utente)
+                        Continue For
                     End If
 
                     'CREA LA RIGA
