@@ -34,6 +34,7 @@ Partial Public Class OperazioniFatture
                 ' GeneraPdfFattura below gets only the invoice key, not this connection or
                 ' transaction, so the invoice is committed before the PDF is built.
                 dbdatatran.Commit()
+                dbdatatran = Nothing
 
                 Dim esito As Boolean = False
                 Dim Fattura As TestataFatturaVendita = FunzioniFattureVendita.RecuperaTestataFatturaVendita(dbdata, intChiave)
@@ -92,7 +93,7 @@ Partial Public Class OperazioniFatture
                         If esito Then
                             ' esito is only set by modes that also archive, so ChiaveArchiviazione
                             ' is greater than zero here.
-                            If Not FunzioniInvioDocumenti.InserisciInDocumentiInAreaDiTransito(dbdata, dbdatatran, ChiaveArchiviazione) Then Throw New Exception("er_InserisciInDocumentiInAreaDiTransito")
+                            If Not FunzioniInvioDocumenti.InserisciInDocumentiInAreaDiTransito(ChiaveArchiviazione) Then Throw New Exception("er_InserisciInDocumentiInAreaDiTransito")
                         End If
                     End If
                 End If
@@ -401,13 +402,16 @@ Partial Public Class OperazioniFatture
             Dim dtfattdaemettere As Integer = 0
             If Utility.IsDate((Request("dtfattdaemettere") & "").Trim) Then dtfattdaemettere = CInt((Request("dtfattdaemettere") & "").Trim)
 
+            Dim cambio As Decimal = 0
+            If (Request("cambio") & "").Trim <> "" Then cambio = Decimal.Parse(Request("cambio").Replace(",", "."), FormatoDecimali)
+
             ' Both transactions and the read connection go in together. Nothing is committed until
             ' the returned key is checked.
             Dim ChiaveFattura As Integer = FunzioniFattureVendita.CreaFatturaDaDDTVendita(dbdata, dbdatatran, dbDataDoc, dbDataDocTran, dbdataread, CInt(Request("chiaveddt")), prefattura, NumeroFattura,
                                                                                           DataFattura, causale.Codice, causalefinta, descrizione, intestatario, cliefatt, indirizzocliefatt, rifcliesped, indirizzocliesped,
                                                                                           valuta, modalitapagamento, modalitaspedizione, modalitaconsegna, aspettodeibeni1, aspettodeibeni2,
                                                                                           vettore, vettore2, DistintaPerBaseMellalia, esenzioneiva, contattoriffatturazione, contattorifspedizione,
-                                                                                          bancaAppoggio, bancaCliente, originemerce, scontopagamento, tipoSconto, contattorifintestatario, indirizzointestatario, DataInizioPrestazione, CDec(Request("cambio")), raggrupparighe, "", riferimentiddt, DataDdtRiferimento, (Request("riffattele") & "").Trim, ftdaemettere, dtfattdaemettere)
+                                                                                          bancaAppoggio, bancaCliente, originemerce, scontopagamento, tipoSconto, contattorifintestatario, indirizzointestatario, DataInizioPrestazione, cambio, raggrupparighe, "", riferimentiddt, DataDdtRiferimento, (Request("riffattele") & "").Trim, ftdaemettere, dtfattdaemettere)
 
             ' The delivery note key is appended to the error so the logged failure identifies the
             ' source document.
@@ -417,7 +421,9 @@ Partial Public Class OperazioniFatture
                 ' The archive transaction is committed before the company one. The PDF below is
                 ' built from the invoice key alone, so both must be committed first.
                 dbDataDocTran.Commit()
+                dbDataDocTran = Nothing
                 dbdatatran.Commit()
+                dbdatatran = Nothing
 
                 Dim anaFatt As PWKernel.FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(dbdata, intestatario, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.Predefinitoperelemento, False, False, False, False, False)
                 If (anaFatt.Codice & "").Trim = "" Then Throw New Exception("er_PrelevaAnagraficaElementi_" & intestatario)
