@@ -49,9 +49,9 @@ Partial Public Class OperazioniFatture
             Dim RateoRiscontoHash As New Hashtable
 
             'Cookiemanager
-            Dim CookieManager As String = "app=" & (Request("app") & "").Trim
-            CookieManager &= "&page=" & Request("page")
-            CookieManager &= "&azione=" & Request("azione")
+            Dim CookieManager As String = "app=" & System.Web.HttpUtility.JavaScriptStringEncode((Request("app") & "").Trim)
+            CookieManager &= "&page=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("page") & "")
+            CookieManager &= "&azione=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("azione") & "")
 
             'Genera Tabella Dettaglio
             Dim NumeroRigheDefault As Integer = 1
