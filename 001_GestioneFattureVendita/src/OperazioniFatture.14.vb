@@ -255,9 +255,9 @@ Partial Public Class OperazioniFatture
             WButton.Value = "Continua"
             WButton.Attributes.Add("class", "ButtonBlue")
             Dim SQL As String = ""
-            SQL = "app=" & Request("app")
-            SQL &= "&page=" & Request("page")
-            SQL &= "&azione=" & Request("azione")
+            SQL = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
+            SQL &= "&page=" & HttpUtility.JavaScriptStringEncode(Request("page"))
+            SQL &= "&azione=" & HttpUtility.JavaScriptStringEncode(Request("azione"))
             SQL &= "&confermato=true"
             SQL &= "&numeroda='+ $('" & Me.ClientID & "_TextNumeroDa').value +'"
             SQL &= "&numeroa='+ $('" & Me.ClientID & "_TextNumeroA').value +'"
@@ -269,7 +269,7 @@ Partial Public Class OperazioniFatture
 
             GeneraUrl(SQL, False, False, False)
             Dim Script As String
-            Script = "DeActivateActionKeyList('windoweliminafatture');DeActivateFunctionKeyList('toolwindoweliminafatture');AjaxExecute('" & SQL & "','" & Request("container2") & "','POST','windoweliminafatture')"
+            Script = "DeActivateActionKeyList('windoweliminafatture');DeActivateFunctionKeyList('toolwindoweliminafatture');AjaxExecute('" & SQL & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windoweliminafatture')"
             WButton.Attributes.Add("onclick", Script)
             CellaRicerca.Controls.Add(WButton)
             RigaRicerca.Cells.Add(CellaRicerca)
@@ -330,7 +330,7 @@ Partial Public Class OperazioniFatture
                     ' Autorizzato a vedere tutti gli agenti
                 ElseIf ListaFunzioni.ContainsKey("AGENTIAUTORIZZATI") = True AndAlso ListaFunzioni("AGENTIAUTORIZZATI") <> "" Then
                     ' Autorizzato a vedere solo determinati agenti
-                    If (Request("agente") & "").Trim = "" Then
+                    If (Request("agente") & "").Trim = "" OrElse Array.IndexOf(ListaFunzioni("AGENTIAUTORIZZATI").Split(","c), (Request("agente") & "").Trim) < 0 Then
                         Return "at_agente"
                     End If
                 End If
@@ -516,23 +516,23 @@ Partial Public Class OperazioniFatture
             End If
 
             Dim SQL As String = ""
-            SQL = "app=" & Request("app")
-            SQL &= "&page=" & Request("page")
+            SQL = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
+            SQL &= "&page=" & HttpUtility.JavaScriptStringEncode(Request("page"))
             SQL &= "&azione=richiestapassaggioascheda"
-            SQL &= "&tab=" & Request("tab")
+            SQL &= "&tab=" & HttpUtility.JavaScriptStringEncode(Request("tab"))
             GeneraUrl(SQL, True, False, False)
 
             Select Case (Request("azione") & "").Trim
                 Case "creanotaaccreditodaresocommerciale"
                     WRFinestra.ActionOnYes = Utility.CreaScriptCambioTab("Default.aspx?" & SQL & "&confermato=true&chiavefattura='+ encodeURIComponent('" & Utility.ValidateString(ChiaveFattura & "", TelnoVan.TelnoVan.MatchType.Integers) & "')+'", "")
-                    WRFinestra.ActionOnNo = "AjaxExecute('" & SQL & "&confermato=apriddt','" & Request("container2") & "','POST');"
+                    WRFinestra.ActionOnNo = "AjaxExecute('" & SQL & "&confermato=apriddt','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
                 Case "creafatturaaccontodaordinevendita"
                     WRFinestra.ActionOnYes = Utility.CreaScriptCambioTab("Default.aspx?" & SQL & "&confermato=true&chiavefattura='+ encodeURIComponent('" & Utility.ValidateString(ChiaveFattura & "", TelnoVan.TelnoVan.MatchType.Integers) & "')+'", "")
                 Case "creanotacdareclamo"
                     WRFinestra.ActionOnYes = Utility.CreaScriptCambioTab("Default.aspx?" & SQL & "&confermato=true&chiavefattura='+ encodeURIComponent('" & Utility.ValidateString(ChiaveFattura & "", TelnoVan.TelnoVan.MatchType.Integers) & "')+'", "")
                 Case Else
-                    WRFinestra.ActionOnYes = "AjaxExecute('" & SQL & "&confermato=true&chiavefattura='+ encodeURIComponent('" & Utility.ValidateString(ChiaveFattura & "", TelnoVan.TelnoVan.MatchType.Integers) & "')+'','" & Request("container2") & "','POST');"
-                    WRFinestra.ActionOnNo = "AjaxExecute('" & SQL & "&confermato=apriddt','" & Request("container2") & "','POST');"
+                    WRFinestra.ActionOnYes = "AjaxExecute('" & SQL & "&confermato=true&chiavefattura='+ encodeURIComponent('" & Utility.ValidateString(ChiaveFattura & "", TelnoVan.TelnoVan.MatchType.Integers) & "')+'','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
+                    WRFinestra.ActionOnNo = "AjaxExecute('" & SQL & "&confermato=apriddt','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
             End Select
             Me.Controls.Add(WRFinestra)
         Catch ex As Exception
@@ -552,9 +552,9 @@ Partial Public Class OperazioniFatture
             Dim Script As HtmlControls.HtmlGenericControl
             Script = New HtmlControls.HtmlGenericControl("SCRIPT")
             Dim Url As String = ""
-            Url = "app=" & Request("app")
+            Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
             Url &= "&page=" & 6
-            Url &= "&chiavefattura=" & Request("chiavefattura")
+            Url &= "&chiavefattura=" & HttpUtility.JavaScriptStringEncode(Request("chiavefattura"))
 
             Script.InnerHtml = "window.location.href = 'default.aspx?" & Url & "&modalitascheda=modifica';"
             Me.Controls.Add(Script)
