@@ -404,7 +404,7 @@ Partial Class OperazioniFatture
             If (Request("riportanotasufattura") & "").Trim <> "" Then
                 chkRiporta.Checked = Boolean.Parse(Request("riportanotasufattura"))
             ElseIf Not (Request("chiavenota") & "").Trim = "" Then
-                chkRiporta.Checked = Nota.CampiCodice("RIPORTASUFATTURA")
+                chkRiporta.Checked = (Nota.CampiCodice("RIPORTASUFATTURA") & "").Trim <> "" AndAlso CBool(Nota.CampiCodice("RIPORTASUFATTURA"))
             End If
 
             CellDati.Controls.Add(chkRiporta)
