@@ -215,7 +215,7 @@ Partial Public Class OperazioniFatture
             Dim AnagraficaCliFatt As New FunzioniElementi.AnagraficaElementi
             Dim CheckBox As HtmlControls.HtmlInputCheckBox = Nothing
 
-            For Each ChiaveFatt As String In ListaChiaviFatt.Split(",")
+            For Each ChiaveFatt As String In ListaChiaviFatt.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
                 TestataFatt = FunzioniFattureVendita.RecuperaTestataFatturaVendita(DBdata, ChiaveFatt)
                 If TestataFatt.Chiave <= 0 Then Throw New Exception("er_RecuperaTestataFatturaVendita_" & ChiaveFatt)
 
