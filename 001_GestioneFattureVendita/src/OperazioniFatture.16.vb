@@ -91,11 +91,15 @@ Partial Public Class OperazioniFatture
                 ArchiviaPDF = Boolean.Parse(Request("archivia"))
             End If
 
+            Dim ArchiviaPDFRichiesto As Boolean = ArchiviaPDF
+
             Dim InviaMail As Boolean = False
 
             If If(Request("inviamail"), "").Trim() <> "" Then
                 InviaMail = Boolean.Parse(Request("inviamail"))
             End If
+
+            Dim InviaMailRichiesto As Boolean = InviaMail
 
             Dim StampaImballi As String = False
 
@@ -217,6 +221,7 @@ Partial Public Class OperazioniFatture
             ' The stamp duty is committed here, before any PDF is produced. A failure in the
             ' second pass leaves the stamps applied.
             TransazionePrincipale.Commit()
+            TransazionePrincipale = Nothing
 
             DataReader.Close()
 
@@ -275,11 +280,13 @@ Partial Public Class OperazioniFatture
 
                 If ConfigurazioneStampa.Count > 0 Then
                     ' When print configurations exist they decide archiving and mail, overriding
-                    ' the request flags. ArchiviaPDF and InviaMail are not reset per invoice, so a
-                    ' value set here or further down carries over to the following invoices of the
-                    ' batch.
+                    ' the request flags. Invoices without configurations get the request flags
+                    ' back.
                     ArchiviaPDF = False
                     InviaMail = False
+                Else
+                    ArchiviaPDF = ArchiviaPDFRichiesto
+                    InviaMail = InviaMailRichiesto
                 End If
 
                 ' An invoice that is already printed is not regenerated. Its previously archived
@@ -519,8 +526,10 @@ Partial Public Class OperazioniFatture
                 ' The two commits are not one atomic step. If the archive commit fails, the
                 ' changes on the main connection are already durable.
                 TransazionePrincipale.Commit()
+                TransazionePrincipale = Nothing
 
                 TransazioneArchivio.Commit()
+                TransazioneArchivio = Nothing
 
 
             End While
