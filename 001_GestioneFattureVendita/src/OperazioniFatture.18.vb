@@ -106,9 +106,8 @@ Partial Public Class OperazioniFatture
             Text1.ID = "TextQuantitaImballi"
             Text1.CssClass = "InputWhiteRight"
             If If(Request("azione"), "") = "modificacomponenteimballo" Then
-                ' The quantity is rounded to a whole number for display using Math.Round's default
-                ' to-even rule, so 2.5 shows as 2 and 3.5 as 4.
-                Text1.Text = Math.Round(StrutturaComponenteImballoRiga.QuantitaImballi)
+                ' The quantity is shown in full, in the same decimal format used to read it back.
+                Text1.Text = StrutturaComponenteImballoRiga.QuantitaImballi.ToString(FormatoDecimali)
             End If
             cella.Controls.Add(Text1)
             r.Cells.Add(cella)
