@@ -548,6 +548,9 @@ Partial Public Class OperazioniFatture
             ' Notes longer than 8000 characters are cut by the browser's maxlength, not by this
             ' code.
             TextBoxNote.MaxLength = 8000
+            If (Request("note") & "").Trim() <> "" Then
+                TextBoxNote.Text = Request("note")
+            End If
             CellA.Controls.Add(TextBoxNote)
             Row.Cells.Add(CellA)
             Table.Rows.Add(Row)
@@ -586,7 +589,7 @@ Partial Public Class OperazioniFatture
             ' The date is rebuilt as year padded to 4 digits, month to 2 and day to 2, e.g. 2024,
             ' 3, 7 gives 20240307. This is the same yyyyMMdd shape the instalment list parses.
             Url = Url & "&datascadenza='+PadLeftNumber($('" & Me.ClientID & "_SelDataScadenza_Anno').value, 4)+PadLeftNumber($('" & Me.ClientID & "_SelDataScadenza_Mese').value, 2)+PadLeftNumber($('" & Me.ClientID & "_SelDataScadenza_Giorno').value, 2) +'"
-            Url = Url & "&note='+ $('" & Me.ClientID & "_TextNote').value +'"
+            Url = Url & "&note='+ encodeURIComponent($('" & Me.ClientID & "_TextNote').value) +'"
             Call GeneraUrl(Url, False, False, True)
 
             Url = "DeActivateActionKeyList('windowinserisciscadenzafat');DeActivateFunctionKeyList('toolwindowinserisciscadenzafat');AjaxExecute('" & Url & "','" & Me.ClientID & "_Container4','POST','windowinserisciscadenzafat')"
