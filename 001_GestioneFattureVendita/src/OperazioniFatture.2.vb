@@ -100,6 +100,7 @@ Partial Public Class OperazioniFatture
       ' Commit comes before any close. Closing Connessione1 first would end the transaction
       ' without committing it.
       myTrans.Commit()
+      myTrans = Nothing
       Connessione1.Close()
 
       Connessione.Close()
