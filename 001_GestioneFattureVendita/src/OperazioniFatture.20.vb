@@ -271,20 +271,17 @@ Partial Public Class OperazioniFatture
                     ' multiples on, 12 passes and 15 fails (15 Mod 6 = 3).
                     If Referenza.LottoMinimo > Decimal.Parse(Request("quantita")) Then
                         Return False
-                    ElseIf Referenza.UtilizzaMultipliLottoMin Then
-                        ' There is no zero guard on this branch. A reference with LottoMinimo 0
-                        ' and multiples on throws here, and the check returns False.
+                    ElseIf Referenza.UtilizzaMultipliLottoMin AndAlso Referenza.LottoMinimo > 0 Then
                         If Decimal.Parse(Request("quantita")) Mod Referenza.LottoMinimo <> 0 Then
                             Return False
                         End If
                     End If
                 Else
                     Dim Prodotto As Prodotto = FunzioniProdotti.PrelevaProdotto(ConnAzi, REFPRODU, False, False)
-                    ' A product LottoMinimo of 0 means no minimum. With multiples on, though, Mod
-                    ' 0 still throws and the check returns False.
+                    ' A product LottoMinimo of 0 means no minimum, with or without multiples.
                     If Prodotto.LottoMinimo > 0 AndAlso Prodotto.LottoMinimo > Decimal.Parse(Request("quantita")) Then
                         Return False
-                    ElseIf Prodotto.UtilizzaMultipliLottoMin Then
+                    ElseIf Prodotto.UtilizzaMultipliLottoMin AndAlso Prodotto.LottoMinimo > 0 Then
                         If Decimal.Parse(Request("quantita")) Mod Prodotto.LottoMinimo <> 0 Then
                             Return False
                         End If
