@@ -285,6 +285,13 @@ Partial Public Class OperazioniFatture
             Window.Controls.Add(Tabella)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Dim LabelErrore As New System.Web.UI.WebControls.Label
+            If Language.ContainsKey("er_modificapesicolli") Then
+                LabelErrore.Text = Language.Item("er_modificapesicolli")
+            Else
+                LabelErrore.Text = "er_modificapesicolli"
+            End If
+            Window.Controls.Add(LabelErrore)
         End Try
     End Sub
 
