@@ -171,6 +171,7 @@ Partial Public Class OperazioniFatture
                         Dim valoScontificazione As Decimal = Valore
                         Dim TotValDaDistribuire As Decimal = 0
                         Dim TotVaTot As Decimal = 0
+                        Dim TotVaTotVa As Decimal = 0
                         Dim TotQuantita As Decimal = 0
                         Dim righefatt As ArrayList = FunzioniFattureVendita.RecuperaRigheFatturaVendita(DBData, DBDataTran, TestataFattura.Chiave, "", False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.SoloDescrizioneNota, tipiRidaDaAssegnarePrezzo, "")
 
@@ -182,6 +183,7 @@ Partial Public Class OperazioniFatture
                             If objriga.Omaggio Then Continue For
 
                             TotVaTot += objriga.VaTot
+                            TotVaTotVa += objriga.VaTotVa
                             TotQuantita += objriga.Quantita
 
                         Next
@@ -203,7 +205,7 @@ Partial Public Class OperazioniFatture
                             If ModCalcolo = 0 Then
                                 ' The row's share of Valore follows its share of VaTot. Example:
                                 ' Valore 100, row VaTot 300 out of 1000 gives 30%, so 30.
-                                Dim PercVaTot As Decimal = (objriga.VaTot * 100) / TotVaTot
+                                Dim PercVaTot As Decimal = If(TotVaTot = Decimal.Zero, 0D, (objriga.VaTot * 100) / TotVaTot)
                                 TotValRigo = (Valore / 100) * PercVaTot
                                 ' The share is capped at what is still left of Valore, so the rows
                                 ' together never take more than Valore.
@@ -212,7 +214,7 @@ Partial Public Class OperazioniFatture
                             ElseIf ModCalcolo = 1 Then
                                 ' The share follows the row's share of the quantity. Example:
                                 ' Valore 100, quantity 4 out of 20 gives 20% of Valore, so 20.
-                                Dim PercQta As Decimal = (objriga.Quantita * 100) / TotQuantita
+                                Dim PercQta As Decimal = If(TotQuantita = Decimal.Zero, 0D, (objriga.Quantita * 100) / TotQuantita)
                                 TotValRigo = (Valore / 100) * PercQta
                                 If valoScontificazione < TotValRigo Then TotValRigo = valoScontificazione
                                 valoScontificazione -= TotValRigo
@@ -221,7 +223,7 @@ Partial Public Class OperazioniFatture
 
                             ' The row's share is spread per unit. Example: 30 over a quantity of 4
                             ' gives 7.5.
-                            Dim vaValRigoUni As Decimal = TotValRigo / objriga.Quantita
+                            Dim vaValRigoUni As Decimal = If(objriga.Quantita = Decimal.Zero, 0D, TotValRigo / objriga.Quantita)
 
 
                             Dim vaPrezzo As Decimal = 0
@@ -307,8 +309,8 @@ Partial Public Class OperazioniFatture
                         ' The payment discount is recomputed on the redistributed rows only.
                         If Not CalcolaScontoPagTotaleFattura(DBData, DBDataTran, DBAziende, vaScoPagFinale, TestataFattura, RigheFattDaTrattare, False, ObjCausaleVen, TestataFattura.Cambio, TestataFattura.ScontoPagamento, TestataFattura.tipoScontoPag) Then Throw New Exception("er_CalcolaScontoPagTotaleFattura")
 
-                        ' Same difference as in the price mode, but the old side uses TotVaTot,
-                        ' summed from VaTot over the non-gift rows of the allowed types.
+                        ' Same difference as in the price mode, but the old side uses TotVaTotVa,
+                        ' summed from VaTotVa over the non-gift rows of the allowed types.
                         Dim vaTotaleVaTot As Decimal = 0
                         For Each objfatt As PWKernel.FunzioniFattureVendita.RigaFattura In RigheFattDaTrattare
                             vaTotaleVaTot += objfatt.VaTotVa
@@ -316,7 +318,7 @@ Partial Public Class OperazioniFatture
 
 
                         'calcolo vatot senza sconto'
-                        ValoreDaAgg = (vaTotaleVaTot - vaScoPagFinale) - (TotVaTot - (TestataFattura.vaScontoPag / If(TestataFattura.Cambio = Decimal.Zero, 1D, TestataFattura.Cambio)))
+                        ValoreDaAgg = (vaTotaleVaTot - vaScoPagFinale) - (TotVaTotVa - (TestataFattura.vaScontoPag / If(TestataFattura.Cambio = Decimal.Zero, 1D, TestataFattura.Cambio)))
 
                         'inverto segno in cao di accredito'
                         If ObjCausaleVen.TipoCausale = PWKernel.FunzioniAnagrafiche.TipoCausaleVendita.Accredito Then ValoreDaAgg = -ValoreDaAgg
