@@ -588,14 +588,14 @@ Partial Public Class OperazioniFatture
                     'Se la causale non prevede la data di competenza fissa
                     If Not Causale.DataCompetenzaFix Then
                         'Il periodo deve essere compreso nello stesso mese
-                        If datada.Month <> dataa.Month Then
+                        If datada.Month <> dataa.Month OrElse datada.Year <> dataa.Year Then
                             Return "at_mesedate"
                         End If
                     End If
                 End If
             Else
                 'Il periodo deve essere compreso nello stesso mese
-                If datada.Month <> dataa.Month Then
+                If datada.Month <> dataa.Month OrElse datada.Year <> dataa.Year Then
                     Return "at_mesedate"
                 End If
             End If
@@ -626,6 +626,8 @@ Partial Public Class OperazioniFatture
             Else
                 If ListaFunzioni.ContainsKey("AGENTIAUTORIZZATI") AndAlso ListaFunzioni("AGENTIAUTORIZZATI") <> "" Then
                     If (Request("agente") Is Nothing OrElse Request("agente").Trim = "") Then
+                        Return "at_agente"
+                    ElseIf Array.IndexOf(ListaFunzioni("AGENTIAUTORIZZATI").Split(","c), Request("agente").Trim) < 0 Then
                         Return "at_agente"
                     End If
                 End If
