@@ -178,6 +178,7 @@ Partial Public Class OperazioniFatture
 
             Dim Ana As FunzioniElementi.AnagraficaElementi = Nothing
             Dim ModPag As FunzioniModalitaPagamento.ModalitaPagamento = Nothing, NomeModPag As String = ""
+            Dim FattSingolaXClieSpedChiamante As Boolean = FattSingolaXClieSped
             If Elenco.Count > 0 Then
                 For Each Valore As DictionaryEntry In Elenco
                     ElencoConsorziModPag = CType(Valore.Value, SortedList)
@@ -188,15 +189,17 @@ Partial Public Class OperazioniFatture
                     If (Ana.Codice & "").Trim = "" Then
                         Throw New Exception("PrelevaAnagraficaElementi_" & Valore.Key)
                     End If
-                    ' Customers whose financial attributes record has Codice 0 leave the flag as
-                    ' it was, either from the caller or from the previous customer. Because the
-                    ' parameter is ByRef, the caller sees the last value written.
-                    If Ana.AttributiFinanziari.Codice > 0 Then FattSingolaXClieSped = Ana.AttributiFinanziari.FattSingolaXClieSped
+                    ' Customers whose financial attributes record has Codice 0 use the value the
+                    ' caller passed in. Because the parameter is ByRef, the caller sees the last
+                    ' value written.
+                    If Ana.AttributiFinanziari.Codice > 0 Then FattSingolaXClieSped = Ana.AttributiFinanziari.FattSingolaXClieSped Else FattSingolaXClieSped = FattSingolaXClieSpedChiamante
 
-                    ' ModPag is only reassigned when the record has payment terms. Its Sconto is
+                    ' ModPag is empty when the record has no payment terms. Its Sconto is
                     ' compared with each row's discount in the mass branch.
                     If (Ana.AttributiFinanziari.ModalitaPagamento & "").Trim <> "" Then
                         ModPag = ElencoModPag.Item((Ana.AttributiFinanziari.ModalitaPagamento & "").Trim)
+                    Else
+                        ModPag = Nothing
                     End If
 
                     NomeModPag = ""
@@ -417,9 +420,9 @@ Partial Public Class OperazioniFatture
                                     ColImporti.Width = Unit.Percentage(LarghezzaElementi + LarghezzaGlobale)
                                     ColImporti.VerticalAlign = VerticalAlign.Top
                                     ColImporti.CssClass = "textTruncate"
-                                    ' A code missing from ElencoModPag has no Descrizione, and the
-                                    ' resulting exception discards the table.
-                                    NomeModPag = SottoValoreKey.Split(";")(0) & " - " & ElencoModPag.Item(SottoValoreKey.Split(";")(0)).Descrizione
+                                    ' A code missing from ElencoModPag is shown without a
+                                    ' description.
+                                    NomeModPag = SottoValoreKey.Split(";")(0) & " - " & If(ElencoModPag.ContainsKey(SottoValoreKey.Split(";")(0)), ElencoModPag.Item(SottoValoreKey.Split(";")(0)).Descrizione, "")
                                     ColImporti.Text = NomeModPag
                                     ColImporti.ToolTip = NomeModPag
 
@@ -573,6 +576,7 @@ Partial Public Class OperazioniFatture
                                         ' button on every row of this UMP group.
                                         If ElencoOrdCliePrecedente.Count > 0 OrElse RigheAZeroGruppo.Count > 0 Then
                                             CheckModPagFattGruppo = True
+                                            ChkGruppo = New HtmlInputCheckBox
                                             Dim AlertGruppo As New HtmlInputButton
                                             AlertGruppo.ID = "Alert_" & CombinazioneStandard
                                             AlertGruppo.Attributes.Add("class", "ButtonError")
