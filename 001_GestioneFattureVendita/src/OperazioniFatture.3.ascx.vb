@@ -309,8 +309,8 @@ Partial Public Class OperazioniFatture
 
                 Dim CheckBoxRiportaNota As New HtmlInputCheckBox
                 CheckBoxRiportaNota.ID = "CheckModificaRiportaNotaSuFattura"
-                If (Request("riportasufattura") & "").Trim <> "" Then
-                    CheckBoxRiportaNota.Checked = Boolean.Parse(Request("riportasufattura"))
+                If (Request("riportanotasufattura") & "").Trim <> "" Then
+                    CheckBoxRiportaNota.Checked = Boolean.Parse(Request("riportanotasufattura"))
                 Else
                     If c.Chiave > 0 Then
                         ' The stored RIPORTASUFATTURA field must read "True" or "False", otherwise
