@@ -130,10 +130,10 @@ Partial Class OperazioniFatture
             'Quantita vendita
             Dim UM = If(Request("um"), "").Trim()
             Dim QuantitaVendita As Decimal = 0
-            ' Unlike the other numbers, this value is parsed with the current thread culture. It
-            ' skips both the comma-to-dot step and FormatoDecimali.
+            ' Like the other numbers, this value goes through the comma-to-dot step and
+            ' FormatoDecimali.
             If If(Request("quantitavendita"), "").Trim() <> "" Then
-                QuantitaVendita = Decimal.Parse(Request("quantitavendita"))
+                QuantitaVendita = Decimal.Parse(Request("quantitavendita").Replace(",", "."), FormatoDecimali)
             End If
             'Prezzo vendita
             Dim PrezzoVendita As Decimal = Prezzo
