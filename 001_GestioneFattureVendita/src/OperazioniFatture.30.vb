@@ -396,7 +396,9 @@ Partial Public Class OperazioniFatture
             ' The company transaction is committed before the archive one. These are two separate
             ' commits, not one atomic step.
             Transazione.Commit()
+            Transazione = Nothing
             transazioneArch.Commit()
+            transazioneArch = Nothing
 
             connDocuT.Close()
             connDocu.Close()
