@@ -353,7 +353,7 @@ Partial Public Class OperazioniFatture
             ' type. UrlOk starts with "&".
             Dim UrlOk As String = ""
             For Each key As String In Request.Form.AllKeys
-                UrlOk &= "&" & key & "=" & Utility.ValidateString(Request(key) & "", TelnoVan.TelnoVan.MatchType.Alfanumerico)
+                UrlOk &= "&" & HttpUtility.JavaScriptStringEncode(key & "") & "=" & Utility.ValidateString(Request(key) & "", TelnoVan.TelnoVan.MatchType.Alfanumerico)
             Next
             ' The confermatobollo parameter lets the repeated request tell a confirmation
             ' apart from a refusal.
