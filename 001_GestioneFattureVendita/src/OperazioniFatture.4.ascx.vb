@@ -50,11 +50,13 @@ Partial Public Class OperazioniFatture
             Cell.Width = Unit.Pixel(400)
             Cell.CssClass = "BlueCell"
             Cell.ID = "cellModModPrezzo"
+            Dim TitleLabel As New Label
             If Language.ContainsKey("modificaprezzi") Then
-                Cell.Text = Language("modificaprezzi")
+                TitleLabel.Text = Language("modificaprezzi")
             Else
-                Cell.Text = "modificaprezzi"
+                TitleLabel.Text = "modificaprezzi"
             End If
+            Cell.Controls.Add(TitleLabel)
 
             Dim Radio1 As New HtmlInputRadioButton
             Radio1.ID = "radioMod1"
@@ -526,19 +528,19 @@ Partial Public Class OperazioniFatture
                 Next
                 ' Yes resends the whole form with the replacement product in place of the obsolete
                 ' one.
-                Window.ActionOnYes = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url & "&prodotto=" & Prodotto) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowrigafattura');"
+                Window.ActionOnYes = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url & "&prodotto=" & System.Web.HttpUtility.UrlEncode(Prodotto)) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowrigafattura');"
                 ' No keeps the entered product and marks it as already confirmed through
                 ' prodottoobsoleto.
-                Window.ActionOnNo = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url & "&prodotto=" & Request("prodotto") & "&prodottoobsoleto=" & Request("prodotto")) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowrigafattura');"
+                Window.ActionOnNo = "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url & "&prodotto=" & System.Web.HttpUtility.UrlEncode(If(Request("prodotto"), "")) & "&prodottoobsoleto=" & System.Web.HttpUtility.UrlEncode(If(Request("prodotto"), ""))) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowrigafattura');"
                 Me.Controls.Add(Window)
             Else
                 Dim Url As String = ""
                 For Each Chiave As String In Request.Form.AllKeys
-                    ' Only prodottoobsoleto is dropped; prodotto stays as entered because there is
-                    ' no replacement to offer.
-                    If If(Chiave, "").Trim() <> "prodottoobsoleto" Then Url &= "&" & Chiave & "=" & Utility.ValidateString(If(Request(Chiave), ""), TelnoVan.TelnoVan.MatchType.Url)
+                    ' prodotto and prodottoobsoleto are appended below, both with the product as
+                    ' entered, because there is no replacement to offer.
+                    If If(Chiave, "").Trim() <> "prodotto" AndAlso If(Chiave, "").Trim() <> "prodottoobsoleto" Then Url &= "&" & Chiave & "=" & Utility.ValidateString(If(Request(Chiave), ""), TelnoVan.TelnoVan.MatchType.Url)
                 Next
-                Me.Controls.Add(New WebWindow.PWWindow(Login, Language, ListaFunzioni, "at_prodottoobsoleto", Request, "", "", "", "", "", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url & "&prodottoobsoleto=" & Request("prodotto")) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowrigafattura');"))
+                Me.Controls.Add(New WebWindow.PWWindow(Login, Language, ListaFunzioni, "at_prodottoobsoleto", Request, "", "", "", "", "", "AjaxExecute('" & System.Web.HttpUtility.JavaScriptStringEncode(Url & "&prodotto=" & System.Web.HttpUtility.UrlEncode(If(Request("prodotto"), "")) & "&prodottoobsoleto=" & System.Web.HttpUtility.UrlEncode(If(Request("prodotto"), ""))) & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowrigafattura');"))
             End If
             Connessione.Close()
         Catch ex As Exception
