@@ -199,6 +199,7 @@ Partial Public Class OperazioniFatture
             '---- Se tutto è andato bene, effettuo il commit della transazione eseguita ----
             If Tr IsNot Nothing Then
                 Tr.Commit()
+                Tr = Nothing
 
                 '---- Recupero le configurazioni di stampa automatica ----
                 Dim StampaInInvio As Boolean = False
