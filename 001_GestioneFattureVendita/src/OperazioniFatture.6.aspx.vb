@@ -302,7 +302,7 @@ Partial Public Class OperazioniFatture
             Conn.Close()
 
             ' An empty or blank result from any layout counts as a failure.
-            If Risultato.Trim = "" Then Throw New Exception("er_GeneraStampaFatturaVendita_" & (Login.ParametriAziendali("MODALITASTAMPA") & "").trim & "_" & Request("chiaveordine"))
+            If Risultato.Trim = "" Then Throw New Exception("er_GeneraStampaFatturaVendita_" & (Login.ParametriAziendali("MODALITASTAMPA") & "").trim & "_" & ChiaveFattura)
 
             GeneraPdfFattura = Risultato
 
