@@ -752,9 +752,9 @@ Partial Public Class OperazioniFatture
                 If Request("azione") = "modificarigaintransito" Then
                     ' Edits send the stored product code as a constant, because the product is
                     ' shown as plain text there and cannot change.
-                    Url &= "&prodotto=" & RigaInTransito.Prodotto
+                    Url &= "&prodotto=" & Uri.EscapeDataString(RigaInTransito.Prodotto & "")
                 Else
-                    Url &= "&prodotto=" & RigaFattura.Prodotto
+                    Url &= "&prodotto=" & Uri.EscapeDataString(RigaFattura.Prodotto & "")
                 End If
                 Url &= "&dataconsegna='+ PadLeftNumber($('" & Me.ClientID & "_SelDataConsegna_Anno').value, 4) + PadLeftNumber($('" & Me.ClientID & "_SelDataConsegna_Mese').value, 2) + PadLeftNumber($('" & Me.ClientID & "_SelDataConsegna_Giorno').value, 2) +'"
             Else
@@ -1574,8 +1574,8 @@ Partial Public Class OperazioniFatture
                 CellCellDati.Controls.Add(LabelRiportaNotaSuFattura)
                 Dim CheckBox As New HtmlControls.HtmlInputCheckBox()
                 CheckBox.ID = "CheckModificaRiportaNotaSuFattura"
-                If (Request("riportasufattura") & "").Trim() <> "" Then
-                    CheckBox.Checked = Boolean.Parse(Request("riportasufattura"))
+                If (Request("riportanotasufattura") & "").Trim() <> "" Then
+                    CheckBox.Checked = Boolean.Parse(Request("riportanotasufattura"))
                 Else
                     If RigaNota.Chiave > 0 Then
                         ' The stored RIPORTASUFATTURA value must parse as a Boolean, or the window
@@ -1616,7 +1616,7 @@ Partial Public Class OperazioniFatture
             TextBox.Rows = 2
             TextBox.MaxLength = 255
             If (Request("riferimenti") & "").Trim() <> "" Then
-                TextBox.Text = System.Web.HttpUtility.UrlDecode(Request("riferimenti"))
+                TextBox.Text = Request("riferimenti")
             ElseIf RigaInTransito.Chiave > 0 Then
                 TextBox.Text = Utility.ValidateString(RigaInTransito.Riferimenti, TelnoVan.TelnoVan.MatchType.MemoString)
             ElseIf RigaFattura.Chiave > 0 Then
@@ -1937,6 +1937,7 @@ Partial Public Class OperazioniFatture
 
                 CellCellDati = New TableCell
                 CellCellDati.Width = Unit.Percentage(25)
+                CellCellDati.Text = MessaggioRicercaCommessaProdotto
                 RowCellDati.Cells.Add(CellCellDati)
 
                 TableCellDati.Rows.Add(RowCellDati)
@@ -2564,7 +2565,7 @@ Partial Public Class OperazioniFatture
                     End If
                 Else
                     If (Request("prodotto") & "").Trim() = "" Then
-                        Window.AttivaFocus = Me.ClientID & "_Prodotto_Text"
+                        Window.AttivaFocus = Me.ClientID & "_RicercaProdotto_Text"
                     ElseIf (Request("quantita") & "").Trim() = "" Then
                         Window.AttivaFocus = Me.ClientID & "_TextModificaQuantita"
                     ElseIf (Login.ParametriAziendali.ContainsKey("UTILIZZAUMVENDITA") AndAlso (Login.ParametriAziendali("UTILIZZAUMVENDITA") & "").trim <> "" AndAlso Boolean.Parse(Login.ParametriAziendali("UTILIZZAUMVENDITA")) AndAlso (Request("umvend") & "").Trim() = "") OrElse (Request("umvend") & "").Trim() = "0" Then
@@ -2582,7 +2583,7 @@ Partial Public Class OperazioniFatture
                     End If
                 End If
             Else
-                Window.AttivaFocus = Me.ClientID & "_TextQuantita"
+                Window.AttivaFocus = Me.ClientID & "_TextModificaQuantita"
             End If
 
             ' The table is attached only after every step succeeded. Any exception above skips
