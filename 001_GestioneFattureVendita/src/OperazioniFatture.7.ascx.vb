@@ -100,8 +100,10 @@ Partial Public Class OperazioniFatture
             ' archive. They are not committed atomically: if the archive commit fails, the
             ' company changes are already committed.
             objTrans.Commit()
+            objTrans = Nothing
             objCon.Close()
             objTransArc.Commit()
+            objTransArc = Nothing
             objConArc.Close()
 
             VaiSchedaFattura("ok_inviamail")
