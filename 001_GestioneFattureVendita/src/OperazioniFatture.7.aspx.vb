@@ -416,8 +416,8 @@ Partial Public Class OperazioniFatture
                 ' 398, appends a value read at click time, and reopens the literal. A fragment
                 ' such as "&numeroa='+ $('X_TextNumeroA').value +'" therefore has to keep its
                 ' quotes balanced, or the onclick script breaks.
-                Action += "&numeroda='+ $('" & Me.ClientID & "_TextNumeroDa').value +'"
-                Action += "&numeroa='+ $('" & Me.ClientID & "_TextNumeroA').value +'"
+                Action += "&numeroda='+encodeURIComponent($('" & Me.ClientID & "_TextNumeroDa').value)+'"
+                Action += "&numeroa='+encodeURIComponent($('" & Me.ClientID & "_TextNumeroA').value)+'"
                 ' The date is rebuilt from the three SelezionaData parts in the order year, month,
                 ' day, with widths 4, 2 and 2. This matches the yyyyMMdd form used at 84. For
                 ' example, year 7, month 3 and day 5 would give the eight characters 00070305.
