@@ -1081,8 +1081,8 @@ Partial Public Class OperazioniFatture
                 CellProdotto.Controls.Add(RiportaNotaSuFattura)
                 Dim RiportaNotaSuBuonoConsegna As New HtmlInputCheckBox
                 RiportaNotaSuBuonoConsegna.ID = "CheckModificaRiportaNotaSuFattura"
-                If Not (Request("riportasufattura") & "").Trim = "" Then
-                    RiportaNotaSuBuonoConsegna.Checked = Boolean.Parse(Request("riportasufattura"))
+                If Not (Request("riportanotasufattura") & "").Trim = "" Then
+                    RiportaNotaSuBuonoConsegna.Checked = Boolean.Parse(Request("riportanotasufattura"))
                 Else
                     If NotaRiga.Chiave > 0 Then
                         ' The stored note keeps the flag as text in CampiCodice; Boolean.Parse
@@ -1129,7 +1129,7 @@ Partial Public Class OperazioniFatture
             TextRiferimenti.MaxLength = 255
             ' References precedence: posted value, then the transit line, then the saved line.
             If Not (Request("riferimenti") & "").Trim = "" Then
-                TextRiferimenti.Text = System.Web.HttpUtility.UrlDecode(Request("riferimenti"))
+                TextRiferimenti.Text = Request("riferimenti")
 
             ElseIf RigaInTransito.Chiave > 0 Then
                 TextRiferimenti.Text = Utility.ValidateString(RigaInTransito.Riferimenti, MatchType.Text)
@@ -1499,7 +1499,7 @@ Partial Public Class OperazioniFatture
                 ElseIf RigaFattura.Commessa <> "" OrElse RigaInTransito.Commessa <> "" Then
                     If Request("azione") & "" = "modificarigaintransito" Then
                         RicercaCommessa.Value = RigaInTransito.Commessa
-                    ElseIf Request("azione") & "" = "modificariga" Then
+                    ElseIf Request("azione") & "" = "modificariga" OrElse Request("azione") & "" = "dettaglioriga" Then
                         RicercaCommessa.Value = RigaFattura.Commessa
                     End If
                 End If
