@@ -436,6 +436,7 @@ Partial Public Class OperazioniFatture
             CellRef.HorizontalAlign = HorizontalAlign.Right
 
             Dim TempButton As New HtmlInputButton
+            TempButton.ID = "ButtonConferma"
             TempButton.Attributes.Add("class", "ButtonBlue")
             Url = "app=" & TestoJavaScript(Request("app"))
             Url = Url & "&page=" & TestoJavaScript(Request("page"))
