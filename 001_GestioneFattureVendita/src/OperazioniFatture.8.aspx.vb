@@ -238,7 +238,7 @@ Partial Public Class OperazioniFatture
 
                 'prezzo in valuta
                 riPrezzoVa = ListinoPrezzo
-                If Login.ValutaAzienda <> objTestataFattura.Valuta Then
+                If Login.ValutaAzienda <> objTestataFattura.Valuta AndAlso riCambio <> 0 Then
                     riPrezzoVa = ListinoPrezzo / riCambio
                 End If
 
