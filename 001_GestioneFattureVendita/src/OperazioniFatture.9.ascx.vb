@@ -353,7 +353,7 @@ Partial Public Class OperazioniFatture
                 Throw New Exception("er_CalcolaScontoPagTotaleFattura")
             End If
 
-            ValoreDaAgg = (LeggeTotaleVa - ScontoPagFatt) - (LeggeFatPrecVal - (DatiTestataFat.vaScontoPag / CambioFatt)) - FatturatoRigaVa 'valore
+            ValoreDaAgg = (LeggeTotaleVa - ScontoPagFatt) - (LeggeFatPrecVal - (DatiTestataFat.vaScontoPag / CambioFatt)) 'valore
 
             Return "" 'se arriva qui controllato positivo
         Catch ex As Exception
@@ -460,7 +460,7 @@ Partial Public Class OperazioniFatture
             ' Same formula as for a single typed-in line: the new total net of the new payment
             ' discount, minus the previous total net of the stored discount converted by the
             ' invoice rate.
-            ValoreDaAgg = (FatturatoTotRigheVa - ValoreScontoPagTot) - ((FatturatoPrecVa - (DatiTestataFat.vaScontoPag / DatiTestataFat.Cambio)))
+            ValoreDaAgg = (FatturatoTotRigheVa - ValoreScontoPagTot) - ((FatturatoPrecVa - (DatiTestataFat.vaScontoPag / If(DatiTestataFat.Cambio <> 0, DatiTestataFat.Cambio, 1D))))
 
             Return ""
         Catch ex As Exception
