@@ -111,7 +111,7 @@ Partial Public Class OperazioniFatture
                             ' Builds a comma-separated key list for the order row query. Each key
                             ' is followed by a comma, and the trailing one is removed after the
                             ' loop.
-                            If ChiaviOrdini.Contains(oRiga.ChiaveOrdine & ",") = False Then
+                            If ("," & ChiaviOrdini).Contains("," & oRiga.ChiaveOrdine & ",") = False Then
                                 ChiaviOrdini &= oRiga.ChiaveOrdine & ","
                             End If
                             ' Each order header is read once and kept for its payment discount,
@@ -356,7 +356,7 @@ Partial Public Class OperazioniFatture
                         ValoreFatturaDaFattura.Add(rigariepiloga)
 
                         If oRiga.ChiaveOrdine > 0 Then
-                            If ChiaviOrdini.Contains(oRiga.ChiaveOrdine & ",") = False Then
+                            If ("," & ChiaviOrdini).Contains("," & oRiga.ChiaveOrdine & ",") = False Then
                                 ChiaviOrdini &= oRiga.ChiaveOrdine & ","
                             End If
                             If Dicordini.ContainsKey(oRiga.ChiaveOrdine) = False Then
