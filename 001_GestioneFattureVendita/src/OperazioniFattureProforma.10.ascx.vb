@@ -54,12 +54,15 @@ Partial Public Class OperazioniFattureProforma
             Dim ControlloCaratteriFileName As Boolean = False
             If Request("originaluploadedfile") <> "" AndAlso Request("originaluploadedfile") <> "undefined" AndAlso Request("originaluploadedfile") <> "null" Then
                 ' This takes the file name without its folder or extension, from the last "\" to
-                ' the last ".". For example, "C:\doc\fattura.pdf" gives Substring(7, 14 - 6 - 1) =
-                ' "fattura". With no "." the length is negative, so Substring throws; the Catch
-                ' logs it and no table is added to the window.
-                Dim StringaFileName As String = Request("originaluploadedfile").ToString.Substring(Request("originaluploadedfile").LastIndexOf("\") + 1, Request("originaluploadedfile").LastIndexOf(".") - Request("originaluploadedfile").LastIndexOf("\") - 1)
-                Dim TempFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.AbsoluteWebPath, "GENERIC") & "FileTemporaneo_" & Date.Now.ToString("yyyMMddhhmmss") & ".tmp"
-                Dim TempFileNoPath As String = "FileTemporaneo_" & Date.Now.ToString("yyyMMddhhmmss") & ".tmp"
+                ' the last ".". For example, "C:\doc\fattura.pdf" gives Substring(7, 14 - 7) =
+                ' "fattura". With no "." after the last "\", the name runs to the end.
+                Dim NomeOriginale As String = Request("originaluploadedfile").ToString
+                Dim InizioNome As Integer = NomeOriginale.LastIndexOf("\") + 1
+                Dim FineNome As Integer = NomeOriginale.LastIndexOf(".")
+                If FineNome < InizioNome Then FineNome = NomeOriginale.Length
+                Dim StringaFileName As String = NomeOriginale.Substring(InizioNome, FineNome - InizioNome)
+                Dim TempFileNoPath As String = "FileTemporaneo_" & Date.Now.ToString("yyyMMddhhmmss") & "_" & Guid.NewGuid().ToString("N") & ".tmp"
+                Dim TempFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.AbsoluteWebPath, "GENERIC") & TempFileNoPath
                 Dim Upload As New FileUpload.FileUpload(Login, "UpLoad", Me.ID, TempFileNoPath)
                 Upload.Width = 300
 
@@ -83,8 +86,8 @@ Partial Public Class OperazioniFattureProforma
                     ControlloCaratteriFileName = True
                 End If
             Else
-                Dim TempFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.AbsoluteWebPath, "GENERIC") & "FileTemporaneo_" & Date.Now.ToString("yyyMMddhhmmss") & ".tmp"
-                Dim TempFileNoPath As String = "FileTemporaneo_" & Date.Now.ToString("yyyMMddhhmmss") & ".tmp"
+                Dim TempFileNoPath As String = "FileTemporaneo_" & Date.Now.ToString("yyyMMddhhmmss") & "_" & Guid.NewGuid().ToString("N") & ".tmp"
+                Dim TempFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.AbsoluteWebPath, "GENERIC") & TempFileNoPath
                 Dim Upload As New FileUpload.FileUpload(Login, "UpLoad", Me.ID, TempFileNoPath)
                 Upload.Width = 300
 
@@ -295,13 +298,21 @@ Partial Public Class OperazioniFattureProforma
             End If
 
             Transazione.Commit()
+            Transazione = Nothing
             DBData.Close()
 
             VaiSchedaFatturaProforma("ok_inviamail", "")
         Catch ex As Exception
-            ' Transazione stays Nothing when Open or BeginTransaction fails. In that case only the
-            ' redirect and the log run.
-            If Transazione IsNot Nothing Then Transazione.Rollback()
+            ' Transazione is Nothing when Open or BeginTransaction fails, or once the commit has
+            ' succeeded. In that case only the redirect and the log run. A rollback that fails,
+            ' as after a commit broken off, is only logged.
+            If Transazione IsNot Nothing Then
+                Try
+                    Transazione.Rollback()
+                Catch exRollback As Exception
+                    Utility.LogRecord(exRollback, Login.Utente)
+                End Try
+            End If
             ' The redirect is issued before logging, so the user sees er_inviamail even when
             ' logging itself fails.
             VaiSchedaFatturaProforma("er_inviamail", "")
