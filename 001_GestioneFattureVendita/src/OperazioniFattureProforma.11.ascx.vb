@@ -233,7 +233,7 @@ Partial Public Class OperazioniFattureProforma
             ' The date is sent as year, month and day padded to 4, 2 and 2 digits, a yyyymmdd
             ' string. ControllaDatiInsScadenzaFat and InserisciScadenzaFat read it back with CInt.
             Url += "&datascadenza='+PadLeftNumber($('" & Me.ClientID & "_SelDataScadenza_Anno').value, 4)+PadLeftNumber($('" & Me.ClientID & "_SelDataScadenza_Mese').value, 2)+PadLeftNumber($('" & Me.ClientID & "_SelDataScadenza_Giorno').value, 2) +'"
-            Url += "&note='+ $('" & Me.ClientID & "_TextNote').value +'"
+            Url += "&note='+ encodeURIComponent($('" & Me.ClientID & "_TextNote').value) +'"
             GeneraUrl(Url, False, False, True)
 
             Url = "DeActivateActionKeyList('windowinserisciscadenzafat');DeActivateFunctionKeyList('toolwindowinserisciscadenzafat');AjaxExecute('" & Url & "','" & Me.ClientID & "_Container4','POST','windowinserisciscadenzafat')"
@@ -638,6 +638,7 @@ Partial Public Class OperazioniFattureProforma
             Cell2.HorizontalAlign = HorizontalAlign.Right
 
             Dim Conferma As New HtmlControls.HtmlInputButton
+            Conferma.ID = "ButtonConferma"
             Conferma.Attributes.Add("class", "ButtonBlue")
 
             If Language.ContainsKey("conferma") Then
