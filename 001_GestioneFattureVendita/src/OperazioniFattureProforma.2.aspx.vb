@@ -49,7 +49,7 @@ Partial Public Class OperazioniFattureProforma
             Dim causale As String = ""
             If Not Request("causale") Is Nothing Then causale = CType(Request("causale"), String).Trim
             Dim oldnumerofattura As String = ""
-            If Not Request("numerofattura") Is Nothing Then oldnumerofattura = CType(Request("numerofattura"), String).Trim
+            If Not Request("oldnumerofattura") Is Nothing Then oldnumerofattura = CType(Request("oldnumerofattura"), String).Trim
             Dim olddatafattura As Integer = 0
             If Utility.IsDate(Trim(Request("olddatafattura"))) Then
                 olddatafattura = CInt(Request("olddatafattura"))
@@ -210,6 +210,7 @@ Partial Public Class OperazioniFattureProforma
                Trim(Request("azione")) <> "creafatturaproformadaallestimento" AndAlso _
                Trim(Request("azione")) <> "creafatturaproformadaordinevendita" AndAlso _
                Trim(Request("azione")) <> "creafatturaproformadaoffertavendita" AndAlso _
+               Trim(Request("azione")) <> "creafatturaproformadaddttrasporto" AndAlso _
                Trim(Request("azione")) <> "copiafatturaproforma" Then
                 Dim querystring As String = "app=" & Request("app")
                 querystring &= "&page=" & Request("page")
