@@ -495,6 +495,7 @@ Partial Public Class OperazioniFattureProforma
 
             'eseguo il commit della transazione:
             TransazioneSQL.Commit()
+            TransazioneSQL = Nothing
             'eseguo la close della connessione:
             Connessione.Close()
 
