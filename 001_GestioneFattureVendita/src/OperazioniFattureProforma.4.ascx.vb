@@ -38,11 +38,13 @@ Partial Class OperazioniFattureProforma
                 End If
                 TipoRiga = RigaFatturaProforma.TipoRiga
             Else
-                TestataFattura = FunzioniFattureProforma.RecuperaTestataFatturaProforma(DBData, Request.Item("chiavefattura"))
-                If TestataFattura.Chiave <= 0 Then
-                    Throw New Exception("er_RecuperaTestataFatturaProforma_" & Request.Item("chiavefattura"))
+                If (Request.Item("chiavefattura") & "").Trim <> "" Then
+                    TestataFattura = FunzioniFattureProforma.RecuperaTestataFatturaProforma(DBData, Request.Item("chiavefattura"))
+                    If TestataFattura.Chiave <= 0 Then
+                        Throw New Exception("er_RecuperaTestataFatturaProforma_" & Request.Item("chiavefattura"))
+                    End If
+                    ValutaFattura = TestataFattura.Valuta
                 End If
-                ValutaFattura = TestataFattura.Valuta
                 ' tiporiga is converted implicitly to the enumeration, so it must be numeric.
                 If (Request.Item("tiporiga") & "").Trim <> "" Then
                     TipoRiga = Request.Item("tiporiga")
@@ -431,13 +433,13 @@ Partial Class OperazioniFattureProforma
                         popupIva.Value = RigaFatturaProforma.CodiceIva
                     ElseIf (Request.Item("azione") & "") = "inseriscirigaliberaproforma" Then
                         Dim RicercaProdotto As String = ""
-                        If CDbl((Request.Item("tiporiga") & "").Trim) = 2 Then
+                        If (Request.Item("tiporiga") & "").Trim = "" OrElse CDbl((Request.Item("tiporiga") & "").Trim) = 2 Then
                             RicercaProdotto = (Request.Item("prodotto") & "").Trim
                         End If
 
                         ' For a new line the header's client and its VAT exemption drive the
-                        ' default code. The product code only counts for tiporiga 2, and stays
-                        ' empty otherwise.
+                        ' default code. The product code only counts for tiporiga 2 or no
+                        ' tiporiga, and stays empty otherwise.
                         AssoggettamentoFiscale = FunzioniListini.RecuperaAssoggettamentoIva(DBData, TestataFattura.ClienteFatturazione, "", RicercaProdotto, TestataFattura.EsenzioneIVA, checkOmaggio, PWKernel.FunzioniAnagrafiche.TipoCausale.Fattura)
                         popupIva.Value = AssoggettamentoFiscale.Codice
                     Else
@@ -543,8 +545,8 @@ Partial Class OperazioniFattureProforma
                 CellaColonnaNota.Controls.Add(Link)
                 Dim CheckRiportaNotaSuFattura As New HtmlInputCheckBox
                 CheckRiportaNotaSuFattura.ID = "CheckModificaRiportaNotaSuFattura"
-                If (Request.Item("riportasufattura") & "").Trim <> "" Then
-                    CheckRiportaNotaSuFattura.Checked = Boolean.Parse(Request.Item("riportasufattura"))
+                If (Request.Item("riportanotasufattura") & "").Trim <> "" Then
+                    CheckRiportaNotaSuFattura.Checked = Boolean.Parse(Request.Item("riportanotasufattura"))
                 Else
                     If NotaRigaFattura.Chiave > 0 Then
                         ' The stored note keeps this flag as text in CampiCodice under
@@ -593,7 +595,7 @@ Partial Class OperazioniFattureProforma
             TextboxRiferimenti.Rows = 2
             TextboxRiferimenti.MaxLength = 255
             If (Request.Item("riferimenti") & "").Trim <> "" Then
-                TextboxRiferimenti.Text = System.Web.HttpUtility.UrlDecode(Request.Item("riferimenti"))
+                TextboxRiferimenti.Text = Request.Item("riferimenti")
             ElseIf RigaFatturaProforma.Chiave > 0 Then
                 ' The stored references are passed through ValidateString with the TestoLibero
                 ' match type before display.
