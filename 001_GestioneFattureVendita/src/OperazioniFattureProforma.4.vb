@@ -151,7 +151,7 @@ Partial Public Class OperazioniFattureProforma
                         ' DataOrdine is expected as yyyyMMdd text and is shown as dd/MM/yyyy. Any
                         ' other shape makes ParseExact throw, and the whole table is then lost to
                         ' the Catch.
-                        Cella.Text = "Hai seleziato l'ordine <b>" & TestataOrdine.NumeroOrdine & "<b> del " & Date.ParseExact(TestataOrdine.DataOrdine, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy")
+                        Cella.Text = "Hai seleziato l'ordine <b>" & TestataOrdine.NumeroOrdine & "</b> del " & Date.ParseExact(TestataOrdine.DataOrdine, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy")
 
                 End Select
 
@@ -470,7 +470,7 @@ Partial Public Class OperazioniFattureProforma
                 If (Request("argomentonota") & "").Trim <> "" Then
                     RicercaArgomentoNota.Value = Request("argomentonota")
                 Else
-                    If (Request("azione")) = "modificanotatestata" Then
+                    If (Request("azione")) = "modificanotatestataproforma" Then
                         RicercaArgomentoNota.Value = NotaTestataProforma.CampiCodice("ARGOMENTONOTA")
                     End If
                 End If
@@ -502,7 +502,7 @@ Partial Public Class OperazioniFattureProforma
                 If (Request("datascadenza") & "") <> "" Then
                     DataScadenza.Parse(Request("datascadenza"))
                 Else
-                    If (Request("azione")) = "modificanotatestata" Then
+                    If (Request("azione")) = "modificanotatestataproforma" Then
                         DataScadenza.Parse(NotaTestataProforma.CampiCodice("DATASCADENZA"))
                     End If
                 End If
@@ -550,7 +550,7 @@ Partial Public Class OperazioniFattureProforma
                 If (Request("posizione") & "").Trim <> "" Then
                     DropPosizione.SelectedValue = Request("posizione")
                 Else
-                    If (Request("azione")) = "modificanotatestata" Then
+                    If (Request("azione")) = "modificanotatestataproforma" Then
                         DropPosizione.SelectedValue = NotaTestataProforma.CampiCodice("POSIZIONE")
                     Else
                         ' A new note defaults to the footer position.
@@ -581,12 +581,12 @@ Partial Public Class OperazioniFattureProforma
                 Dim CheckRiportaNotaSuFattura As HtmlInputCheckBox = New HtmlInputCheckBox
                 CheckRiportaNotaSuFattura.ID = "CheckRiportaNotaSuFattura"
 
-                If (Request("riportasufattura") & "").Trim <> "" Then
+                If (Request("riportanotasufattura") & "").Trim <> "" Then
                     ' Boolean.Parse accepts only "true" or "false" (any case). Other text throws
                     ' and the window loses its table.
-                    CheckRiportaNotaSuFattura.Checked = Boolean.Parse(Request("riportasufattura"))
+                    CheckRiportaNotaSuFattura.Checked = Boolean.Parse(Request("riportanotasufattura"))
                 Else
-                    If (Request("azione")) = "modificanotatestata" Then
+                    If (Request("azione")) = "modificanotatestataproforma" Then
                         CheckRiportaNotaSuFattura.Checked = Boolean.Parse(NotaTestataProforma.CampiCodice("FATTURA"))
                     End If
                 End If
