@@ -124,7 +124,7 @@ Partial Public Class OperazioniFattureProforma
             TextProdottoDescrizione.CssClass = "InputRed"
             TextProdottoDescrizione.ID = "TextProdotto"
             If Not (Request("prodotto") Is Nothing OrElse Request("prodotto").Trim() = "") Then
-                TextProdottoDescrizione.ID = "TextProdotto"
+                TextProdottoDescrizione.Text = Request("prodotto")
             Else
                 ' Without a posted product, modify shows the stored description and insert starts
                 ' empty.
@@ -299,10 +299,10 @@ Partial Public Class OperazioniFattureProforma
 
                 CheckBoxNota = New HtmlControls.HtmlInputCheckBox()
                 CheckBoxNota.ID = "CheckModificaRiportaNotaSuFattura"
-                If Not (Request("riportasufattura") Is Nothing OrElse Request("riportasufattura").Trim() = "") Then
+                If Not (Request("riportanotasufattura") Is Nothing OrElse Request("riportanotasufattura").Trim() = "") Then
                     ' Boolean.Parse accepts only "true" or "false" in any case, which is what a JS
                     ' checked value stringifies to. Anything else throws.
-                    CheckBoxNota.Checked = Boolean.Parse(Request("riportasufattura"))
+                    CheckBoxNota.Checked = Boolean.Parse(Request("riportanotasufattura"))
                 Else
                     If Nota.Chiave > 0 Then
                         ' The stored note field RIPORTASUFATTURA must hold a Boolean text, or the
@@ -360,8 +360,8 @@ Partial Public Class OperazioniFattureProforma
                 TextUM.Text = Request("riferimenti")
             Else
                 If Request("azione") = "modificarigaproforma" Then
-                    ' Stored references are HTML-encoded before being shown in the box.
-                    TextUM.Text = Utility.ValidateString(RigaFatturaProforma.Riferimenti, TelnoVan.TelnoVan.MatchType.HTML)
+                    ' Stored references are shown as stored; the box encodes them when rendered.
+                    TextUM.Text = RigaFatturaProforma.Riferimenti
                 End If
             End If
             Utility.AssegnaAttributiTextNota(TextUM)
