@@ -336,8 +336,9 @@ Partial Public Class OperazioniFattureProforma
                     If (Filename & "").Trim = "" Then Filename = "Doc." & DocumentProperty.Mime
                     TempFileAttached = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp, "GENERIC", "", "", 0, "") & Filename
 
-                    ' If a temporary file with this name already exists, it is reused and the
-                    ' database is not read again.
+                    ' Any temporary file with this name is removed first, so the database is
+                    ' always read again.
+                    If File.Exists(TempFileAttached) Then File.Delete(TempFileAttached)
                     If Not File.Exists(TempFileAttached) Then
                         If Not FunzioniDocumentale.RecuperaFileFromDatabase(DocumentProperty.Codice, TempFileAttached) Then Throw New Exception("er_RecuperaFileFromDatabase")
                     End If
