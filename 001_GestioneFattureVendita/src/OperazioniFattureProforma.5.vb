@@ -683,6 +683,7 @@ Partial Public Class OperazioniFattureProforma
             CellaTabellaContenuto.HorizontalAlign = Web.UI.WebControls.HorizontalAlign.Right
             '*** Url conferma ***
             Dim Button1 As New Web.UI.HtmlControls.HtmlInputButton
+            Button1.ID = "ButtonConferma"
             Button1.Attributes.Add("class", "ButtonBlue")
             Url = "app=" & CodificaParametroUrl(Request("app"))
             Url = Url & "&page=" & CodificaParametroUrl(Request("page"))
