@@ -144,7 +144,7 @@ Partial Public Class OperazioniFattureProforma
                     UM = Prodotto.UnitaMisura
                     Dim UMVend As String = UM
                     Dim QuantitaVend As Decimal = 0
-                    If (Request("quantitavendita") & "").Trim <> "" Then QuantitaVend = Decimal.Parse(Request("quantitavendita"))
+                    If (Request("quantitavendita") & "").Trim <> "" Then QuantitaVend = Decimal.Parse(Request("quantitavendita").Replace(",", "."), FormatoDecimali)
 
                     ' All three conditions must hold: UTILIZZAUMVENDITA is set, it parses as True,
                     ' and "umvend" is neither blank nor "0". A non-boolean parameter value throws
