@@ -76,7 +76,7 @@ Partial Class OperazioniFattureProforma
             Me.Controls.Add(WindowNoteRiga)
 
             Dim FunctionKeyAction As New KeyboardManager.KeyboardButtonsListAction
-            If Request("azione") <> "visualizzanoteproforma" Then FunctionKeyAction.EnterKey = Me.ClientID & "_ButtonConferma"
+            If Request("azione") <> "visualizzanoterigaproforma" Then FunctionKeyAction.EnterKey = Me.ClientID & "_ButtonConferma"
             Dim KS_EventiTastiera As New KeyboardManager(Login, FunctionKeyAction, "windownoteriga")
             Me.Controls.Add(KS_EventiTastiera)
 
