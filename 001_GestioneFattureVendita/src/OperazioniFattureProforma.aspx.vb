@@ -125,7 +125,7 @@ Partial Public Class OperazioniFattureProforma
                 Dim url1 As String = "app=" & ParametroJs("app")
                 url1 &= "&page=" & ParametroJs("page")
                 url1 &= "&azione=" & ParametroJs("azione")
-                ' Answering No resends the same data marked cambioqtusalist, so the next request
+                ' Answering Yes resends the same data marked cambioqtusalist, so the next request
                 ' applies the price list instead of asking again.
                 url1 &= "&confermato=cambioqtusalist"
                 url1 &= "&chiaveriga=" & ParametroJs("chiaveriga")
@@ -162,7 +162,7 @@ Partial Public Class OperazioniFattureProforma
                     ' chiaveriga.
                     url1 &= "&prodotto=" & ParametroJs("prodotto")
                 End If
-                QuestionWindow.ActionOnNo = "AjaxExecute('" & url1 & "','" & ParametroJs("container2") & "','POST','windowrigafatturaproforma');"
+                QuestionWindow.ActionOnYes = "AjaxExecute('" & url1 & "','" & ParametroJs("container2") & "','POST','windowrigafatturaproforma');"
 
 
                 Me.Controls.Add(QuestionWindow)
