@@ -1215,7 +1215,7 @@ Partial Public Class OperazioniFattureProforma
             TextIn_IT_A.Rows = 2
             TextIn_IT_A.MaxLength = 255
             If If(Request("riferimenti"), "").Trim <> "" Then
-                TextIn_IT_A.Text = System.Web.HttpUtility.UrlDecode(Request("riferimenti"))
+                TextIn_IT_A.Text = Request("riferimenti")
             ElseIf RigaFatturaProforma.Chiave > 0 Then
                 TextIn_IT_A.Text = Utility.ValidateString(RigaFatturaProforma.Riferimenti, MatchType.Search)
             End If
@@ -1308,7 +1308,7 @@ Partial Public Class OperazioniFattureProforma
             CellCA.Width = Unit.Percentage(40)
             Dim LabelPrezzo As New Label
             LabelPrezzo.Width = Unit.Pixel(25)
-            If Request("azione") = "modificariga" Then
+            If Request("azione") = "modificarigaproforma" Then
                 LabelPrezzo.Text = RigaFatturaProforma.Valuta & " "
             Else
                 LabelPrezzo.Text = TestataFatturaProforma.Valuta & " "
