@@ -291,7 +291,7 @@ Partial Public Class OperazioniFatture
             'Recupero la quantità di vendita
             Dim dblQuantitaVendita As Decimal = CDec(0)
             If If(Request("quantitavendita"), "").Trim <> "" Then
-                dblQuantitaVendita = Decimal.Parse(Request("quantitavendita"))
+                dblQuantitaVendita = Decimal.Parse(Request("quantitavendita").Replace(",", "."), FormatoDecimali)
             End If
             ' Without a sale unit, the saved price is the entered price unchanged.
             Dim dblPrezzoVendita As Decimal = dblPrezzo
@@ -479,6 +479,7 @@ Partial Public Class OperazioniFatture
             ' Commit comes before any navigation, so the row is saved even if the follow-up
             ' lookups fail.
             cm.Commit()
+            cm = Nothing
 
             'Verifico se si tratta di una fattura di accompagnamento
             If objRigaFattura.ChiaveRigaDDT <> 0 Then
@@ -530,7 +531,7 @@ Partial Public Class OperazioniFatture
             cn2.Close()
 
         Catch ex As Exception
-            ' The rollback runs only when the transaction was begun.
+            ' The rollback runs only when the transaction was begun and not yet committed.
             If Not cm Is Nothing Then cm.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             VaiSchedaFattura("er_modificariga")
