@@ -441,6 +441,7 @@ Public Class ReportXlsRigheFattura
             DBData.Close()
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         Finally
             If DBData.State <> ConnectionState.Closed Then
                 DBData.Close()
