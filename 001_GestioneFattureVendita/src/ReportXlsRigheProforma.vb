@@ -201,8 +201,8 @@ Public Class ReportXlsRigheProforma
     End Sub
 
     ''' <summary>
-    ''' Errors here are logged and not rethrown, so GeneraXls still saves a workbook with only the
-    ''' header and returns its path.
+    ''' Errors here are logged and rethrown, so GeneraXls does not save the workbook and returns an
+    ''' empty string.
     ''' </summary>
     Private Sub GeneraXls_Body(ByRef DBSys As OdbcConnection, ByRef WorkSheet As ExcelWorksheet, ByRef Report As PWReportXLS, ByRef ContaRighe As Integer, OrdDettaglio As String, OrdVerso As String, CercaNumeroFattura As String, CercaCausale As String, CercaIntestatario As String, CercaClieFatt As String, CercaProdotto As String, CercaDataFatturaDa As String, CercaDataFatturaA As String)
         Dim DBData As New OdbcConnection
@@ -255,8 +255,8 @@ Public Class ReportXlsRigheProforma
 
             'Limitazione alle sole fatture relative gli elementi collegabili
             Dim ListaFunzioni As Dictionary(Of String, String) = Utility.GetFunctions(hashFunzioni.Keys(0) & "", "", True, False)
-            ' Boolean.Parse throws on anything but "True" or "False", which ends the body with no
-            ' data rows.
+            ' Boolean.Parse throws on anything but "True" or "False", and the export then
+            ' fails.
             If ListaFunzioni.ContainsKey("VISUALIZZASOLOAUTORIZZATI") AndAlso Boolean.Parse((ListaFunzioni("VISUALIZZASOLOAUTORIZZATI") & "").Trim) Then
                 If Login.ElementoCollegato <> "" Then
                     Dim ElementiAut As String = Elementi.RecuperaElementiAutorizzati(DBData, Login.ElementoCollegato)
@@ -294,6 +294,7 @@ Public Class ReportXlsRigheProforma
             DBData.Close()
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         Finally
             If DBData.State <> ConnectionState.Closed Then
                 DBData.Close()
