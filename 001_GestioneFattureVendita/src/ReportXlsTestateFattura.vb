@@ -449,6 +449,7 @@ Public Class ReportXlsTestateFattura
             DBData.Close()
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         Finally
             If DBData.State <> ConnectionState.Closed Then
                 DBData.Close()
