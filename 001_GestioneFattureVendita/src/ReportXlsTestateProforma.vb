@@ -226,6 +226,7 @@ Public Class ReportXlsTestateProforma
             DBData.Close()
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         Finally
             If DBData.State = ConnectionState.Open Then
                 DBData.Close()
