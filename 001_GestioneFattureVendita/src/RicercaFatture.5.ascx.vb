@@ -449,6 +449,7 @@ Partial Public Class RicercaFatture
                 Else
                     CLIEFATT_PopUp.Filter = " (TIPO='CLIENTE' OR TIPO='AGENTE') AND STATO <> 'A' AND DITTA='" & Login.Azienda & "'"
                 End If
+                CLIEFATT_PopUp.Filter &= " AND CODICE=ELEMENTO"
                 td.Controls.Add(CLIEFATT_PopUp)
                 tr.Cells.Add(td)
             End If
