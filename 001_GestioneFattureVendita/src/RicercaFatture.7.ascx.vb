@@ -77,6 +77,7 @@ Partial Public Class RicercaFatture
 
                 ' recupero tabcausali contabili per verificare la descrizione
                 rCausaleContabile = New PWKernel.FunzioniAnagrafiche.CausaleContabile
+                rCausale = New PWKernel.FunzioniAnagrafiche.CausaleVendita
 
                 Dim hr As New TableRow
 
@@ -238,7 +239,7 @@ Partial Public Class RicercaFatture
                 C2.Width = Unit.Percentage(ColonneIntestatario)
                 C2.CssClass = "textTruncate LinkCell"
                 Dim VarTesto As String = Riga.Item("INTESTATARIO") & " - " & Utility.GetCodeValue(cn2, "an_enti", Riga.Item("INTESTATARIO"), "CODICE", "RAGIONE") & ""
-                C2.Text = VarTesto
+                C2.Text = System.Web.HttpUtility.HtmlEncode(VarTesto)
                 C2.ToolTip = VarTesto
                 C2.Attributes.Add("ondblclick", Utility.CreaScriptCambioTab("default.aspx?app=GestioneElementi&page=18&codice=" & Riga.Item("INTESTATARIO") & "&modalitascheda=visualizza"))
                 hr.Cells.Add(C2)
@@ -251,7 +252,7 @@ Partial Public Class RicercaFatture
 
                     If CStr(Riga.Item("CLIENTEFATTURAZIONE") & "").Trim <> "" Then
                         VarTesto = Riga.Item("CLIENTEFATTURAZIONE") & " - " & Utility.GetCodeValue(cn2, "an_enti", Riga.Item("CLIENTEFATTURAZIONE"), "CODICE", "RAGIONE") & ""
-                        C2.Text = VarTesto
+                        C2.Text = System.Web.HttpUtility.HtmlEncode(VarTesto)
                         C2.ToolTip = VarTesto
                         C2.Attributes.Add("ondblclick", Utility.CreaScriptCambioTab("default.aspx?app=GestioneElementi&page=18&codice=" & Riga.Item("CLIENTEFATTURAZIONE") & "&modalitascheda=visualizza"))
                     End If
@@ -264,7 +265,7 @@ Partial Public Class RicercaFatture
                 C2.CssClass = "textTruncate LinkCell"
                 If (Riga.Item("RIFCLIESPED") & "").Trim <> "" Then
                     VarTesto = Riga.Item("RIFCLIESPED") & " - " & Utility.GetCodeValue(cn2, "an_enti", Riga.Item("RIFCLIESPED"), "CODICE", "RAGIONE") & ""
-                    C2.Text = VarTesto
+                    C2.Text = System.Web.HttpUtility.HtmlEncode(VarTesto)
                     C2.ToolTip = VarTesto
                     C2.Attributes.Add("ondblclick", Utility.CreaScriptCambioTab("default.aspx?app=GestioneElementi&page=18&codice=" & Riga.Item("RIFCLIESPED") & "&modalitascheda=visualizza"))
                 End If
