@@ -168,9 +168,9 @@ Partial Public Class RicercaFatture
     End Function
 
     Private Sub StampaTabella_Dati_CascadeMenu(ByRef Row As TableRow, ByVal RigheDati As IEnumerator, ByVal AgentiAutorizzati As String, ByVal ObjCausale As PWKernel.FunzioniAnagrafiche.CausaleVendita, ByVal ListaCausaliTrasf As String, ByVal ListaCausaliFattEle As ArrayList, ByVal ObjCausaleFiscale As PWKernel.FunzioniAnagrafiche.CausaleContabile)
+        Dim cella As New TableCell
         Try
 
-            Dim cella As New TableCell
             cella.Width = Unit.Percentage(2)
             cella.HorizontalAlign = HorizontalAlign.Center
             If (ModVisualizza & "") = "inviodocumenti" Then
@@ -187,7 +187,7 @@ Partial Public Class RicercaFatture
                 End If
             ElseIf (ModVisualizza & "") = "contabilita" Then
                 If RigheDati.Current("SENTCONTABILITA") = False Then
-                    If (RigheDati.Current("CAUSALE") & "").Trim <> "" AndAlso ListaCausaliTrasf.IndexOf((RigheDati.Current("CAUSALE") & "").Trim) > -1 Then
+                    If (RigheDati.Current("CAUSALE") & "").Trim <> "" AndAlso ("," & ListaCausaliTrasf & ",").Contains("," & (RigheDati.Current("CAUSALE") & "").Trim & ",") Then
                         Dim checkbox As New HtmlInputCheckBox
                         checkbox.ID = RigheDati.Current("CHIAVE")
                         checkbox.Attributes.Add("chiavifatture", RigheDati.Current("CHIAVE"))
@@ -313,7 +313,7 @@ Partial Public Class RicercaFatture
                     End If
 
                     CascadeMenu.AddButton(
-                        "AjaxExecute('" & UrlScheda & "','" & Request("container2") & "','POST');",
+                        "AjaxExecute('" & UrlScheda & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2") & "") & "','POST');",
                         "ButtonFilePdf", NomeLanguage, ControlliGrafici.CascadeMenu.Direzione.Destra)
 
                 End If
@@ -327,6 +327,7 @@ Partial Public Class RicercaFatture
             Row.Cells.Add(cella)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            If Row.Cells.GetCellIndex(cella) < 0 Then Row.Cells.Add(cella)
         End Try
     End Sub
 
