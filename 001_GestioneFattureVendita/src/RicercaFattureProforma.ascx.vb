@@ -257,7 +257,7 @@ Public Class RicercaFattureProforma
         End If
 
         If Modalita Then
-            UrlAjax &= "&modalita=" & Modalita
+            UrlAjax &= "&modalita=" & ParametroScript("modalita")
         End If
 
         ' Each find parameter closes the surrounding single-quoted JavaScript literal and
@@ -352,7 +352,7 @@ Public Class RicercaFattureProforma
                 UrlAzione += "&page=10"
                 UrlAzione += "&azione=creafatturaproforma"
                 GeneraUrl(UrlAzione, True, True, True, True, True)
-                If Language.ContainsKey("creafatturaproforma") Then
+                If Language.ContainsKey("creafattura") Then
                     ToolTip = Language("creafattura")
                 Else
                     ToolTip = "creafattura"
@@ -864,20 +864,27 @@ Public Class RicercaFattureProforma
     End Function
 
     ''' <summary>
-    ''' Builds the ORDER BY clause from the orddettaglio and ordverso request values.
+    ''' Builds the ORDER BY clause from the orddettaglio and ordverso request values, or from the
+    ''' configured default sort when the request carries none.
     ''' </summary>
     Private Function CreaStringOrder() As String
         Try
             Dim StringOrder As String = ""
+            Dim Dettaglio As String = Request.Item("orddettaglio") & ""
+            Dim Verso As String = Request.Item("ordverso") & ""
+            If Dettaglio.Trim = "" AndAlso ListaFunzioni.ContainsKey("ORDINAMENTODEFAULTRICERCAFATTURA") AndAlso (ListaFunzioni("ORDINAMENTODEFAULTRICERCAFATTURA") & "").Trim <> "" Then
+                Dettaglio = Ord_Dettaglio
+                Verso = Ord_Verso
+            End If
             ' Only an identifier-shaped name (a letter or underscore, then letters, digits or
             ' underscores) is placed in ORDER BY. Any other value falls back to date then number,
             ' newest first.
-            If Not (Request.Item("orddettaglio") & "") = "" AndAlso Regex.IsMatch(Request.Item("orddettaglio"), "^[A-Za-z_][A-Za-z0-9_]*$") Then
-                StringOrder &= " ORDER BY " & Request.Item("orddettaglio")
+            If Not Dettaglio = "" AndAlso Regex.IsMatch(Dettaglio, "^[A-Za-z_][A-Za-z0-9_]*$") Then
+                StringOrder &= " ORDER BY " & Dettaglio
 
                 ' Only the exact value "decrescente" adds DESC; any other direction sorts
                 ' ascending.
-                If (Request.Item("ordverso") & "") = "decrescente" Then
+                If Verso = "decrescente" Then
                     StringOrder &= " DESC "
                 End If
             Else
