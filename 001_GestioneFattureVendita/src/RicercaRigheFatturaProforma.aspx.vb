@@ -543,9 +543,9 @@ Public Class RicercaRigheFatturaProforma
             Dim ButtonOrd As HtmlControls.HtmlInputButton = New HtmlControls.HtmlInputButton
             Dim Url As String = "app=" + CodificaJs(Request("app"))
             Url += "&page=" + CodificaJs(Request("page"))
-            ' The current azione is reused. A sort clicked after a paging request repeats that
-            ' paging step on the carried actualpage.
-            Url += "&azione=" + CodificaJs(Request("azione"))
+            ' A sort always reloads from the first page of the new order, without repeating a
+            ' paging step or the lock release.
+            Url += "&azione=pagestart"
             GeneraUrl(Url, True, True, True, False)
 
             'Se non ho ancora ordinato nulla o se è la colonna che sto inserendo ad aver effettuato l'ordinamento
