@@ -348,7 +348,7 @@ Partial Public Class SchedaFattura
 					Dim span = New HtmlControls.HtmlGenericControl("DIV")
 					span.Attributes.Add("Class", "ButtonInfo")
 					span.Attributes.Add("style", "display:inline-block;vertical-align: bottom;")
-					span.Attributes.Add("title", String.Join(Environment.NewLine, TotQta.Select(Function(k) k.Value.ToString("N" & NumeroDecimaliTotali) & " " & CStr(k.Key))))
+					span.Attributes.Add("title", String.Join(Environment.NewLine, TotQta.Select(Function(k) k.Value.ToString("N" & NumeroDecimaliQuantita) & " " & CStr(k.Key))))
 					Cell.Controls.Add(span)
 				ElseIf (TotQta.Count = 1) Then
 					Cell.Controls.Add(New WebControls.Label With {
@@ -361,7 +361,7 @@ Partial Public Class SchedaFattura
 					.CssClass = "BlueCell",
 					.Width = Unit.Percentage(6),
 					.HorizontalAlign = HorizontalAlign.Right,
-					.Text = TotQta.Values.Sum().ToString("N" & NumeroDecimaliTotali)
+					.Text = TotQta.Values.Sum().ToString("N" & NumeroDecimaliQuantita)
 				}
 				Row.Cells.Add(Cell)
 
