@@ -246,9 +246,9 @@ Partial Class SchedaFattura
                         ' Only the lock button is offered here. Transfer and cancel need an
                         ' InZucca outcome, so an invoice with a payment outcome never gets them.
                         If ListaModuli.ContainsKey("CONTABILITA") = True AndAlso Boolean.Parse(ListaModuli("CONTABILITA")) = True AndAlso CStr(ObjCausale.Codice).Trim <> "" Then
-                            ' The check is a plain substring search on the string returned by
-                            ' RecuperaCausaliTrasferibili, not a lookup among separated entries.
-                            If ListaCausaliContabili.IndexOf(CStr(ObjCausale.Codice).Trim) > -1 Then
+                            ' The code must appear in the string returned by
+                            ' RecuperaCausaliTrasferibili (comma-separated) as a whole entry, not as part of a longer code.
+                            If ContieneCodiceIntero(ListaCausaliContabili, CStr(ObjCausale.Codice).Trim) Then
                                 Informazioni = "app=" & Request("app")
                                 Informazioni &= "&page=3"
                                 Informazioni &= "&azione=settafattsentcontabil"
@@ -428,7 +428,7 @@ Partial Class SchedaFattura
                     'SE FATTURA NON e' SENT CONTABIL E NON E' UNA PREFATTURA SI PROPONGONO PULSANTI PER TRASFERIMENTO LOTTO IN CONTABILITA
 
                     If ListaModuli.ContainsKey("CONTABILITA") = True AndAlso Boolean.Parse(ListaModuli("CONTABILITA")) = True AndAlso CStr(ObjCausale.Codice).Trim <> "" Then
-                        If ListaCausaliContabili.IndexOf(CStr(ObjCausale.Codice).Trim) > -1 Then
+                        If ContieneCodiceIntero(ListaCausaliContabili, CStr(ObjCausale.Codice).Trim) Then
                             Informazioni = "app=" & Request("app")
                             Informazioni &= "&page=3"
                             Informazioni &= "&azione=transfercontabilita"
@@ -929,6 +929,10 @@ Partial Class SchedaFattura
 
 
     End Sub
+
+    Private Shared Function ContieneCodiceIntero(ByVal Lista As String, ByVal Codice As String) As Boolean
+        Return Array.Exists(Lista.Split(","c), Function(Voce) Voce.Trim = Codice)
+    End Function
 
     Private Shared Function ScriptAjaxExecute(ByVal Url As String, ByVal Container As String) As String
         Return "AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Container) & "','POST');"
