@@ -788,7 +788,7 @@ Partial Public Class SchedaFattura
                         firstCell.Text = "numero"
                     End If
                     firstCell.Text &= " "
-                    firstCell.Text &= testataCommessa.Codice & " - " & testataCommessa.Descrizione
+                    firstCell.Text &= testataCommessa.Codice & " - " & System.Web.HttpUtility.HtmlEncode(testataCommessa.Descrizione)
                     firstRow.Cells.Add(firstCell)
 
 
@@ -835,7 +835,7 @@ Partial Public Class SchedaFattura
                             firstCell.Text = "numero"
                         End If
                         firstCell.Text &= " "
-                        firstCell.Text &= testataCommessa.Codice & " - " & testataCommessa.Descrizione
+                        firstCell.Text &= testataCommessa.Codice & " - " & System.Web.HttpUtility.HtmlEncode(testataCommessa.Descrizione)
                         firstRow.Cells.Add(firstCell)
 
 
@@ -1076,7 +1076,7 @@ Partial Public Class SchedaFattura
                     firstRow = New TableRow
                     firstCell = New TableCell
                     firstCell.Width = Unit.Percentage(94)
-                    firstCell.Text = proprieta.Descrizione
+                    firstCell.Text = System.Web.HttpUtility.HtmlEncode(proprieta.Descrizione)
                     firstRow.Cells.Add(firstCell)
 
                     firstCell = New TableCell
@@ -1174,7 +1174,7 @@ Partial Public Class SchedaFattura
                     firstCell.Width = Unit.Percentage(94)
 
                     firstCell.Text = If(Language.ContainsKey("oggetto"), Language.Item("oggetto"), "oggetto")
-                    firstCell.Text &= " " & premio.Oggetto
+                    firstCell.Text &= " " & System.Web.HttpUtility.HtmlEncode(premio.Oggetto)
                     firstCell.Text &= " - " & If(Language.ContainsKey("validitada"), Language.Item("validitada"), "validitada")
                     firstCell.Text &= " "
                     If Utility.IsDate(premio.ValiditaDa) Then
