@@ -455,7 +455,7 @@ Partial Public Class SchedaFattura
             Return Tabella_DatiFattura
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return Nothing
+            Return New Table
         End Try
 
     End Function
