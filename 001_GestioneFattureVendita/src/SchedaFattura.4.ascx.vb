@@ -268,7 +268,11 @@ Partial Public Class SchedaFattura
 
             imb.ID = "ButtonCercaR"
             imb.Attributes.Add("Class", "ButtonSearch")
-            imb.Attributes.Add("Title", Language.Item("search"))
+            If Language.ContainsKey("search") Then
+                imb.Attributes.Add("Title", Language.Item("search"))
+            Else
+                imb.Attributes.Add("Title", "search")
+            End If
 
             sUrl = "app=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("app") & "")
             sUrl &= "&page=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("page") & "")
