@@ -1322,7 +1322,7 @@ Partial Public Class SchedaFattura
                     Else
                         nota = "compresoscontopagamento"
                     End If
-                    TDTestata.Text += nota.Replace("%PARAMETRO%", Double.Parse(CStr(Me.TestataFatturaVendita.ScontoPagamento / Me.TestataFatturaVendita.Cambio)).ToString("N2") + "%")
+                    TDTestata.Text += nota.Replace("%PARAMETRO%", Me.TestataFatturaVendita.ScontoPagamento.ToString("N2") + "%")
                 End If
 
                 TRTestata.Cells.Add(TDTestata)
@@ -1450,7 +1450,7 @@ Partial Public Class SchedaFattura
                         Else
                             nota = "compresoscontopagamento"
                         End If
-                        TDTestata.Text += nota.Replace("%PARAMETRO%", Double.Parse(CStr(Me.TestataFatturaVendita.ScontoPagamento / Me.TestataFatturaVendita.Cambio)).ToString("N2") + "%")
+                        TDTestata.Text += nota.Replace("%PARAMETRO%", Me.TestataFatturaVendita.ScontoPagamento.ToString("N2") + "%")
                     End If
 
 
