@@ -83,7 +83,7 @@ Partial Public Class SchedaFattura
                         NomeRagioneSociale = NomeRagioneSociale.Substring(0, 20) & ".."
                     End If
 
-                    IntestatarioCell.Text &= NomeRagioneSociale
+                    IntestatarioCell.Text &= System.Web.HttpUtility.HtmlEncode(NomeRagioneSociale)
 
 
                     IntestatarioCell.Text &= " </font>"
@@ -94,7 +94,7 @@ Partial Public Class SchedaFattura
                         IntestatarioCell.Text &= "numddt"
                     End If
                     IntestatarioCell.Text &= " <font color=#000>"
-                    IntestatarioCell.Text &= DatiTestata.NumeroDDT
+                    IntestatarioCell.Text &= System.Web.HttpUtility.HtmlEncode(DatiTestata.NumeroDDT & "")
                     IntestatarioCell.Text &= " </font>"
 
                     If Language.ContainsKey("dataddt") Then
@@ -112,7 +112,7 @@ Partial Public Class SchedaFattura
                         IntestatarioCell.Text &= "causale"
                     End If
                     IntestatarioCell.Text &= " <font color=#000>"
-                    IntestatarioCell.Text &= Utility.GetCodeValue(DBData, "an_causaliven", DatiTestata.Causale, "CODICE", "DESCRIZIONE", True, Nothing, "", -1) & ""
+                    IntestatarioCell.Text &= System.Web.HttpUtility.HtmlEncode(Utility.GetCodeValue(DBData, "an_causaliven", DatiTestata.Causale, "CODICE", "DESCRIZIONE", True, Nothing, "", -1) & "")
                     IntestatarioCell.Text &= " </font>"
 
                     If Language.ContainsKey("magazzino") Then
@@ -121,7 +121,7 @@ Partial Public Class SchedaFattura
                         IntestatarioCell.Text &= "magazzino"
                     End If
                     IntestatarioCell.Text &= " <font color=#000>"
-                    IntestatarioCell.Text &= (DatiTestata.Magazzino & " - ") & Utility.GetCodeValue(DBData, "an_magazzini", DatiTestata.Magazzino, "CODICE", "DESCRIZIONE", True, Nothing, "", -1) & ""
+                    IntestatarioCell.Text &= System.Web.HttpUtility.HtmlEncode((DatiTestata.Magazzino & " - ") & Utility.GetCodeValue(DBData, "an_magazzini", DatiTestata.Magazzino, "CODICE", "DESCRIZIONE", True, Nothing, "", -1) & "")
                     IntestatarioCell.Text &= " </font>"
 
                     If Language.ContainsKey("modpagamento") Then
@@ -130,7 +130,7 @@ Partial Public Class SchedaFattura
                         IntestatarioCell.Text &= "modpagamento"
                     End If
                     IntestatarioCell.Text &= " <font color=#000>"
-                    IntestatarioCell.Text &= Utility.GetCodeValue(DBData, "an_modpag", DatiTestata.ModalitaPagamento, "CODICE", "DESCRIZIONE", True, Nothing, "", -1) & ""
+                    IntestatarioCell.Text &= System.Web.HttpUtility.HtmlEncode(Utility.GetCodeValue(DBData, "an_modpag", DatiTestata.ModalitaPagamento, "CODICE", "DESCRIZIONE", True, Nothing, "", -1) & "")
 
                     IntestatarioCell.Text &= " </font>"
 
