@@ -146,10 +146,11 @@ Partial Public Class SchedaFattura
         '                dell'oggetto in caso di over sullo stesso.
         ' *******************************************
 
+        'Creo oggetto TableCell
+        Dim Cell As New TableCell
+
         Try
 
-            'Creo oggetto TableCell
-            Dim Cell As New TableCell
 
             ' The app value goes into query strings, so it is URL-encoded. Appending "" turns
             ' a missing parameter into an empty string instead of Nothing.
@@ -162,7 +163,7 @@ Partial Public Class SchedaFattura
             'Praparo var x verificare se utilizzo unita di misura vendita
             Dim UtilizzaUMVendita As Boolean = False
             ' The setting counts only when present, non-blank and parsable as a Boolean. A
-            ' value other than True/False throws, and the row loses its whole first cell. When
+            ' value other than True/False throws, and the row gets an empty first cell. When
             ' it is on, a data line whose unit differs from the sales unit gets RowSpan 2, so
             ' this cell also covers the extra sales-unit row. That row must be drawn under the
             ' same condition, or every later cell shifts one column.
@@ -771,9 +772,12 @@ Partial Public Class SchedaFattura
 
         Catch ex As Exception
 
-            ' Errors are logged and swallowed. Because the cell is added at the end, the row
-            ' is then drawn without its first cell, unless exemption mode already added it.
+            ' Errors are logged and swallowed. The first cell is still added when it is not yet
+            ' in the row, so the following columns keep their place.
             Utility.LogRecord(ex, Login.Utente)
+            If Cell.Parent Is Nothing Then
+                Row.Cells.Add(Cell)
+            End If
         End Try
     End Sub
 
