@@ -55,7 +55,8 @@ Partial Public Class SchedaFattura
                 Dim riga As New TableRow
                 Dim cella As New TableCell
                 cella.CssClass = "PadCell"
-                cella.Controls.Add(StampaTabellaNote_Nota(DBData, DBSys, Nota))
+                Dim tabellaNota As Table = StampaTabellaNote_Nota(DBData, DBSys, Nota)
+                If tabellaNota IsNot Nothing Then cella.Controls.Add(tabellaNota)
                 riga.Cells.Add(cella)
                 tabella.Rows.Add(riga)
             Next
@@ -92,7 +93,7 @@ Partial Public Class SchedaFattura
             riga.Cells.Add(cella)
 
             cella = New TableCell
-            cella.Text = Nota.Nota
+            cella.Text = HttpUtility.HtmlEncode(Nota.Nota)
             cella.ColumnSpan = 3
             cella.Width = Unit.Percentage(93)
             riga.Cells.Add(cella)
