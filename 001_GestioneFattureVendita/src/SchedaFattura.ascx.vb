@@ -27,8 +27,8 @@ Partial Public Class SchedaFattura
     Private Function StampaTabella_Tabs(ByRef DBData As OdbcConnection) As Tabs
         ' Builds one tab per section in a fixed order. Title and Selected are reused and
         ' reassigned for each tab. Any exception, including a FormatException from Boolean.Parse
-        ' on a flag value that isn't "True" or "False", returns Nothing for the whole bar, with no
-        ' logging here.
+        ' on a flag value that isn't "True" or "False", is logged and returns Nothing for the
+        ' whole bar.
         Try
             'Dichiarazione variabili
             Dim Stampa As New Tabs(Login)
@@ -175,7 +175,7 @@ Partial Public Class SchedaFattura
                         valida = True
                         Exit For
                     End If
-                    If Quantita Mod Riga.Quantita <> 0 Then
+                    If Riga.Quantita = 0 OrElse Quantita Mod Riga.Quantita <> 0 Then
                         valida = True
                         Exit For
                     End If
@@ -212,6 +212,7 @@ Partial Public Class SchedaFattura
 
             Return Stampa
         Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
             Return Nothing
         End Try
     End Function
@@ -482,7 +483,7 @@ Partial Public Class SchedaFattura
                 ' control's ClientID.
                 Select Case If(Request("tab"), "").Trim()
                     Case "righe"
-                        Url &= "&cercaschedaproduct='+ $('" & Me.ClientID & "_RicercaSchedaProduct').value +'"
+                        Url &= "&cercaschedaproduct='+encodeURIComponent($('" & Me.ClientID & "_RicercaSchedaProduct').value)+'"
                         Url &= "&findnumeroddt='+encodeURIComponent($('" & Me.ClientID & "_TextCercaNumeroDDT').value)+'"
                         Url &= "&findnumeroordine='+encodeURIComponent($('" & Me.ClientID & "_TextCercaNumeroOrdine').value)+'"
                     Case "allegati"
