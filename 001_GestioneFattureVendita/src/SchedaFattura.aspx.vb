@@ -34,6 +34,7 @@ Partial Public Class SchedaFattura
 
 	Dim FormatoDecimali As Globalization.NumberFormatInfo
 	Dim truncateDesc As Boolean = False
+	Private InizializzazioneOk As Boolean = False
 
 	Public Sub New()
 	End Sub
@@ -49,6 +50,7 @@ Partial Public Class SchedaFattura
 		Try
 			Language = Utility.GetDictionary(Login.Lingua, Server.MapPath("Applications\GestioneFattureVendita\Dictionary"), "application")
 			InizializzaValori()
+			If Not InizializzazioneOk AndAlso (Request("azione") & "") <> "tornaaselezione" AndAlso (Request("azione") & "") <> "tornaadesktop" Then Exit Sub
 
 			If (Request("azione") & "").IndexOf("caricatabella") <> -1 OrElse (Request("azione") & "") = "passamodalitamodifica" OrElse (Request("azione") & "") = "passamodalitavisualizza" OrElse (Request("azione") & "") = "ordinarighefattura" OrElse (Request("azione") & "") = "impostaesenzconai" Then
 				PreparaTabella()
@@ -126,6 +128,7 @@ Partial Public Class SchedaFattura
 			End If
 			AbilitaModifica = FunzioniFattureVendita.VerificaAbilitaFattura(TestataFatturaVendita)
 			If AbilitaModifica = TelnoVan.TelnoVan.stResult.KO Then Throw New Exception("er_VerificaAbilitaFattura_" & TestataFatturaVendita.Chiave)
+			InizializzazioneOk = True
 			ListaModuliScadenziari = Utility.GetUserModules("GestioneScadenziari", True, False)
 		Catch ex As Exception
 			Utility.LogRecord(ex, Login.Utente)
@@ -203,7 +206,7 @@ Partial Public Class SchedaFattura
 			Me.Controls.Add(newScript)
 
 			Dim Modifica As Boolean = False
-			If ListaParametri.ContainsKey("GESTISCIFATTURE") AndAlso Boolean.Parse(ListaParametri("GESTISCIFATTURE") & "") AndAlso ListaFunzioni.ContainsKey("GESTISCIFATTURE") AndAlso Boolean.Parse(ListaFunzioni("GESTISCIFATTURE") & "") Then Modifica = True
+			If ListaParametri.ContainsKey("GESTISCIFATTURE") AndAlso (ListaParametri("GESTISCIFATTURE") & "").Trim <> "" AndAlso Boolean.Parse(ListaParametri("GESTISCIFATTURE") & "") AndAlso ListaFunzioni.ContainsKey("GESTISCIFATTURE") AndAlso (ListaFunzioni("GESTISCIFATTURE") & "").Trim <> "" AndAlso Boolean.Parse(ListaFunzioni("GESTISCIFATTURE") & "") Then Modifica = True
 			If Not Modifica AndAlso TestataFatturaVendita.PreFattura Then
 				If ListaFunzioni.ContainsKey("GESTISCIPREFATTURE") AndAlso ListaFunzioni("GESTISCIPREFATTURE") <> "" AndAlso Boolean.Parse(ListaFunzioni("GESTISCIPREFATTURE") & "") Then
 					Modifica = True
