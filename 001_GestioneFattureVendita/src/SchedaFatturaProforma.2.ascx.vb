@@ -416,6 +416,7 @@ Partial Public Class SchedaFatturaProforma
 
             Return Tabella
         Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
             Return Nothing
         End Try
     End Function
