@@ -214,9 +214,6 @@ Partial Public Class SchedaFatturaProforma
 
             End If
             myRow.Cells.Add(myCell)
-
-            myCell = New Web.UI.WebControls.TableCell
-            myRow.Cells.Add(myCell)
             NewTable.Rows.Add(myRow)
 
             myRow = New Web.UI.WebControls.TableRow
@@ -856,7 +853,7 @@ Partial Public Class SchedaFatturaProforma
                     Else
                         stringaIVA = "compresoscontopagamento"
                     End If
-                    myCell.Text &= stringaIVA.Replace("%PARAMETRO%", Double.Parse((Me.TestataFatturaProforma.ScontoPagamento / Me.TestataFatturaProforma.Cambio)).ToString("N2") & "%")
+                    myCell.Text &= stringaIVA.Replace("%PARAMETRO%", Me.TestataFatturaProforma.ScontoPagamento.ToString("N2") & "%")
                 End If
                 myRow.Cells.Add(myCell)
                 myCell = New Web.UI.WebControls.TableCell
