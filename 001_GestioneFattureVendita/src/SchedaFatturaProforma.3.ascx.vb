@@ -215,7 +215,7 @@ Partial Public Class SchedaFatturaProforma
             ' field values are then read in the browser at click time, not when the page is built.
             ' The IDs used here must stay in step with "RicercaSchedaProduct" and
             ' "TextCercaNumeroOrdine".
-            UrlAjax &= "&cercaschedaproduct='+ $('" & Me.ClientID & "_RicercaSchedaProduct_Hidden').value +'"
+            UrlAjax &= "&cercaschedaproduct='+encodeURIComponent($('" & Me.ClientID & "_RicercaSchedaProduct_Hidden').value)+'"
             UrlAjax &= "&findnumeroordine='+encodeURIComponent($('" & Me.ClientID & "_TextCercaNumeroOrdine').value)+'"
             UrlAjax &= "&tab=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("tab") & "")
             UrlAjax &= "&modalitavisualizza=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("modalitavisualizza") & "")
@@ -335,7 +335,7 @@ Partial Public Class SchedaFatturaProforma
                 End If
             Next
             'stampo lo sbarramento del totaleparziale finale
-            If Not sommatoriaimporto = 0 Then
+            If giastampato Then
                 StampaTabellaRighe_TotaleParziale(tabella, totaleparziale, NumRigheTotaleParziale, QuantitaParziale, If(Language.ContainsKey("totaleparziale"), Language("totaleparziale"), "totaleparziale"))
             End If
 
