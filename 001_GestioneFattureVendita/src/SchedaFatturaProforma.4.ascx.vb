@@ -42,7 +42,7 @@ Partial Public Class SchedaFatturaProforma
                     GeneraUrl(Url, True, True, True)
                     'RIGA SU
                     Dim Button As HtmlInputButton = New HtmlInputButton()
-                    Button.ID = "VersoAlto"
+                    Button.ID = "VersoAlto_" & RigaFatturaProforma.Chiave
                     ' Ordinamento 1 is the first line, so its up arrow gets no onclick.
                     If RigaFatturaProforma.Ordinamento = 1 Then
                         Button.Attributes.Add("class", "ButtonNotActiveUpArrow")
@@ -56,10 +56,10 @@ Partial Public Class SchedaFatturaProforma
                     Button = New HtmlInputButton()
                     ' MaxOrdinamento marks the last line, so its down arrow gets no onclick.
                     If RigaFatturaProforma.Ordinamento = MaxOrdinamento Then
-                        Button.ID = "VersoBasso"
+                        Button.ID = "VersoBasso_" & RigaFatturaProforma.Chiave
                         Button.Attributes.Add("class", "ButtonNotActiveDownArrow")
                     Else
-                        Button.ID = "VersoBasso"
+                        Button.ID = "VersoBasso_" & RigaFatturaProforma.Chiave
                         Button.Attributes.Add("class", "ButtonActiveDownArrow")
                         Button.Attributes.Add("onclick", "AjaxExecute('" & Url & "&azione=spostainbasso" & "','" & Me.ClientID & "_ContainerTableDati" & "','POST');")
                     End If
