@@ -39,15 +39,15 @@ Partial Public Class SchedaFatturaProforma
 
             Select Case RigaOrdine.TipoRiga
                 Case TipoRigaCicloAttivo.Prodotto
-                    Cell.Text &= RigaOrdine.Prodotto & " - " & RigaOrdine.DescrizioneProdotto
+                    Cell.Text &= System.Web.HttpUtility.HtmlEncode(RigaOrdine.Prodotto & " - " & RigaOrdine.DescrizioneProdotto)
                     OpeningPath = "app=GestioneProdotti&page=3&codice='+ encodeURIComponent('" & Utility.ValidateString(RigaOrdine.Prodotto, MatchType.Var_DB) & "') + '"
                     Cell.Attributes.Add("ondblclick", Utility.CreaScriptCambioTab("default.aspx?" & OpeningPath & "&modalitascheda=visualizza"))
                 Case TipoRigaCicloAttivo.Descrizione
-                    Cell.Text = RigaOrdine.Prodotto & " - " & RigaOrdine.DescrizioneProdotto
+                    Cell.Text = System.Web.HttpUtility.HtmlEncode(RigaOrdine.Prodotto & " - " & RigaOrdine.DescrizioneProdotto)
                 Case TipoRigaCicloAttivo.Sottoconto, TipoRigaCicloAttivo.Conto, TipoRigaCicloAttivo.Riga_vuota
-                    Cell.Text = RigaOrdine.DescrizioneProdotto
+                    Cell.Text = System.Web.HttpUtility.HtmlEncode(RigaOrdine.DescrizioneProdotto)
             End Select
-            Cell.ToolTip = Cell.Text
+            Cell.ToolTip = System.Web.HttpUtility.HtmlDecode(Cell.Text)
             Row.Cells.Add(Cell)
 
             'Ordine
@@ -162,6 +162,7 @@ Partial Public Class SchedaFatturaProforma
                 Else
                     ToolTip = "inseriscirigaddt"
                 End If
+                AddImg.Attributes.Add("title", ToolTip)
                 Cell.Controls.Add(AddImg)
             End If
             Row.Cells.Add(Cell)
@@ -244,6 +245,7 @@ Partial Public Class SchedaFatturaProforma
             Row.Cells.Add(Cell)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Row.Cells.Add(New WebControls.TableCell With {.Width = Unit.Percentage(6)})
         End Try
     End Sub
 
