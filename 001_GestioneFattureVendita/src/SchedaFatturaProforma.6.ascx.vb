@@ -99,7 +99,7 @@ Partial Public Class SchedaFatturaProforma
                     'Apri pdf se stampato
                     tdCntrl = New WebControls.TableCell
                     tdCntrl.Width = WebControls.Unit.Percentage(2)
-                    If Testata.Stampato = True Then
+                    If TestataOffertaVendita.Stampato = True Then
                         ListDocumenti = FunzioniDocumentale.RecuperaListaDocumentoDaChiaveDoc(DBData, TestataOffertaVendita.Chiave, "OFFERTAVENDITA")
                         If ListDocumenti.Count > 0 Then
                             Documento = CType(ListDocumenti(0), PWKernel.FunzioniDocumentale.DocumentProperty)
