@@ -114,6 +114,9 @@ Partial Public Class SchedaFatturaProforma
             TableRowImmagine.Cells.Add(TableCellImmagine)
 
             TableDati.Rows.Add(TableRowImmagine)
+            TableCellDatiTestata.Controls.Add(TableDati)
+            TableRowDatiTestata.Cells.Add(TableCellDatiTestata)
+            MainTable.Rows.Add(TableRowDatiTestata)
 
 
             ' Creo una riga per  i dati della scheda
