@@ -174,8 +174,10 @@ Public Class Selrerex_FatturaVendita
             isIntestatrioUE = False
             ' The UE column of the customer's nation in an_nazioni, read as text, decides
             ' isIntestatrioUE.
-            If (Utility.GetCodeValue(DBData, "an_nazioni", Intestatario.Nazione, "CODICE", "UE") & "").Trim Then
-                isIntestatrioUE = True
+            Dim ValoreUE As String = (Utility.GetCodeValue(DBData, "an_nazioni", Intestatario.Nazione, "CODICE", "UE") & "").Trim
+            Dim NumeroUE As Double
+            If Not Boolean.TryParse(ValoreUE, isIntestatrioUE) AndAlso Double.TryParse(ValoreUE, NumeroUE) Then
+                isIntestatrioUE = (NumeroUE <> 0)
             End If
 
             'definisco un nome univoco per il file da generare
@@ -1907,15 +1909,16 @@ Public Class Selrerex_FatturaVendita
             'Inserisco pagamenti acconto
             Dim Query As String = "SELECT * FROM dt_fatven_acco WHERE CHIAVEFATTURA = " & TestataFattura.Chiave
 
-            'Creazione Command
-            Dim Cmd As New Odbc.OdbcCommand(Query, DBData)
-            'Creazione Adapter
-            Dim Adp As New Odbc.OdbcDataAdapter(Cmd)
             'Creazione Tabella
             Dim Dt As New DataTable
-
-            'Compilazione Tabella
-            Adp.Fill(Dt)
+            'Creazione Command
+            Using Cmd As New Odbc.OdbcCommand(Query, DBData)
+                'Creazione Adapter
+                Using Adp As New Odbc.OdbcDataAdapter(Cmd)
+                    'Compilazione Tabella
+                    Adp.Fill(Dt)
+                End Using
+            End Using
 
             ' Each down payment gets one row. DATA must be a yyyyMMdd value and VALORE must parse
             ' as a number, otherwise ParseExact or Decimal.Parse throws and the rest of the table
@@ -2865,7 +2868,7 @@ Public Class Selrerex_FatturaVendita
             'creo una riga
             Dim RowIva As Siberix.Report.Table.IRow = Table.AddRow
             RowIva.Spacings.Bottom = 5
-            Dim TotaleImponibile As Decimal = 0, TotaleImposta As Decimal = 0
+            Dim TotaleImponibile As Decimal = CDec(TestataFattura.Totale), TotaleImposta As Decimal = 0
             Dim StrScontoPag As String = ""
             Dim TotImponibiliSconti As Decimal = 0, TotSconti As Decimal = 0, TotaleMerce As Decimal = 0
             Dim ObjIvaImponibileImposta As DescIvaImponibileImposto
