@@ -134,7 +134,13 @@ Public Class Selrerex_FatturaVendita_OLD
             Intestatario = FunzioniElementi.PrelevaAnagraficaElementi(DBData, TestataFattura.IntestatarioOriginale, FunzioniElementi.ModalitaRecuperoindirizzi.PrimaSpedizioneDelGruppo, False, True, False, False, False)
             If String.Concat(Intestatario.Codice, "").Trim = "" Then Throw New Exception("er_PrelevaAnagraficaElementi")
             isIntestatrioUE = False
-            If (Utility.GetCodeValue(DBData, "an_nazioni", Intestatario.Nazione, "CODICE", "UE", False, Nothing, "", -1) & "").trim Then isIntestatrioUE = True
+            Dim ValoreUE As String = (Utility.GetCodeValue(DBData, "an_nazioni", Intestatario.Nazione, "CODICE", "UE", False, Nothing, "", -1) & "").Trim
+            Dim FlagUE As Boolean
+            If Boolean.TryParse(ValoreUE, FlagUE) Then
+                isIntestatrioUE = FlagUE
+            ElseIf IsNumeric(ValoreUE) Then
+                isIntestatrioUE = CDbl(ValoreUE) <> 0
+            End If
             ' File name is "FTV_" plus the invoice number and the yyyyMMdd date, passed
             ' through ValidateString before being used as a file name.
             Dim NomeFile As String = String.Concat("FTV_", Utility.ValidateString(String.Concat(TestataFattura.NumeroFattura, "_", CStr(TestataFattura.DataFattura)), TelnoVan.TelnoVan.MatchType.Documento), ".pdf")
@@ -419,7 +425,7 @@ Public Class Selrerex_FatturaVendita_OLD
             InputDataFattura = CellInp.AddText
             InputDataFattura.Alignment.Horizontal = Alignment.Left
             InputDataFattura.Style = Style14
-            If String.Concat(TestataFattura.ModalitaPagamento, "").Trim <> "" Then
+            If String.Concat(TestataFattura.Causale, "").Trim <> "" Then
                 ' The reason description in the customer's language is preferred. A blank
                 ' result falls back to the plain DESCRIZIONE of the reason code.
                 TipoDocumento = String.Concat(FunzioniLingue.CalcolaDescrizioneInLingua(DBData, "an_causaliven", TestataFattura.Causale, Intestatario.Lingua, True), "").Trim
@@ -1203,7 +1209,7 @@ Public Class Selrerex_FatturaVendita_OLD
                     ' Free-of-charge rows print the dictionary text in place of the amount.
                     ' Their VaTot still goes into the per-code taxable sum below.
                     If RigaFattura.Omaggio Then
-                        testo.AddContent(Language("omaggio"))
+                        If Language.ContainsKey("omaggio") Then testo.AddContent(Language("omaggio")) Else testo.AddContent("omaggio")
                     Else
                         ' The net amount is rounded to two places with Math.Round's default
                         ' banker's rounding before formatting. So 10.125 prints 10.12, not
@@ -1791,11 +1797,11 @@ Public Class Selrerex_FatturaVendita_OLD
                 For Each ImponibileIva In ElencoImponibili
                     Descrizione = ""
                     ' If the VAT code has an additional description, it comes first after the
-                    ' code, and the standard description follows after a "<br>" separator.
+                    ' code, and the standard description follows on a new line.
                     ' Otherwise only the standard description follows the code.
                     DescrizioneEsenzione = CStr(Utility.GetCodeValue(DBData, "an_assogiva", ImponibileIva.key.ToString, "CODICE", "DESCRIZIONEAGGIUNTIVA", True, Nothing, "", -1) & "")
                     If String.Concat(DescrizioneEsenzione, "").Trim <> "" Then
-                        Descrizione = ImponibileIva.key.ToString & " - " & DescrizioneEsenzione & "<br>" & Utility.GetCodeValue(DBData, "an_assogiva", ImponibileIva.key, "CODICE", "DESCRIZIONE", True, Nothing, "", -1).ToString
+                        Descrizione = ImponibileIva.key.ToString & " - " & DescrizioneEsenzione & Environment.NewLine & Utility.GetCodeValue(DBData, "an_assogiva", ImponibileIva.key, "CODICE", "DESCRIZIONE", True, Nothing, "", -1).ToString
                     Else
                         Descrizione = ImponibileIva.key.ToString & " - " & Utility.GetCodeValue(DBData, "an_assogiva", ImponibileIva.key, "CODICE", "DESCRIZIONE", True, Nothing, "", -1).ToString
                     End If
