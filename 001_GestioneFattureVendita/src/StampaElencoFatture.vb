@@ -375,7 +375,7 @@ Public Class StampaElencoFatture
             Dim Text = CellTableHead.AddText
             Text.Alignment.Horizontal = 1
             Text.Style = MyStyle
-            If Language.ContainsKey("nfattura") Then
+            If Language.ContainsKey("numerofattura") Then
                 Text.AddContent(Language("numerofattura"))
             Else
                 Text.AddContent("numerofattura")
@@ -716,7 +716,7 @@ Public Class StampaElencoFatture
                 MyText = ""
                 ' Only a positive INDIRIZZOCLIESPED is looked up. The address prints as
                 ' "Via,Civico CAP Localita Provincia".
-                If RowDoc("INDIRIZZOCLIESPED") & "".Trim > 0 Then
+                If (RowDoc("INDIRIZZOCLIESPED") & "").Trim <> "" AndAlso RowDoc("INDIRIZZOCLIESPED") & "".Trim > 0 Then
                     Dim MyAnInd As PWKernel.FunzioniElementi.AnagraficaIndirizzo = FunzioniElementi.PrelevaAnagraficaIndirizzo(DBData, RowDoc("INDIRIZZOCLIESPED"))
                     MyText = MyAnInd.Via & "," & MyAnInd.Civico & " " & MyAnInd.CAP & " " & MyAnInd.Localita & " " & MyAnInd.Provincia
                 End If
@@ -1020,7 +1020,7 @@ Public Class StampaElencoFatture
                 MyTextNode.Alignment.Horizontal = 0
                 MyTextNode.Style = MyStyle
                 MyText = ""
-                If RowDoc("INDIRIZZOCLIESPED") & "".Trim > 0 Then
+                If (RowDoc("INDIRIZZOCLIESPED") & "").Trim <> "" AndAlso RowDoc("INDIRIZZOCLIESPED") & "".Trim > 0 Then
 
                     Dim MyAnInd As PWKernel.FunzioniElementi.AnagraficaIndirizzo = FunzioniElementi.PrelevaAnagraficaIndirizzo(DBData, RowDoc("INDIRIZZOCLIESPED"))
                     MyText = MyAnInd.Via & "," & MyAnInd.Civico & " " & MyAnInd.CAP & " " & MyAnInd.Localita & " " & MyAnInd.Provincia
