@@ -104,9 +104,10 @@ Partial Public Class StampaFattura
             CurrentCell.Borders.Right = New Siberix.Report.Border(Pens.Black)
 
         Catch ex As Exception
-            ' The exception is logged for the current user and not rethrown. The caller carries on
-            ' with whatever part of the table was already built.
+            ' The exception is logged for the current user and then rethrown, so the caller does
+            ' not carry on with a partly built table.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -234,9 +235,10 @@ Partial Public Class StampaFattura
 
             CurrentHeader.Repeat = True
         Catch ex As Exception
-            ' As in the caller, the error is only logged. A partly built header still ends up in
-            ' the document.
+            ' As in the caller, the error is logged and then rethrown, so a partly built header
+            ' does not end up in the document.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
