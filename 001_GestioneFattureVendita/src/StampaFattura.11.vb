@@ -179,8 +179,8 @@ Partial Public Class StampaFattura
                 ' = 5 give "10.00%,5.00%" in a culture using "." as decimal separator.
                 Dim StrSconto As String = ""
                 If RigaFatt.Sconto1 <> 0 Then StrSconto &= RigaFatt.Sconto1.ToString("N") & "%"
-                If RigaFatt.Sconto2 <> 0 Then StrSconto &= "," & RigaFatt.Sconto2.ToString("N") & "%"
-                If RigaFatt.Sconto3 <> 0 Then StrSconto &= "," & RigaFatt.Sconto3.ToString("N") & "%"
+                If RigaFatt.Sconto2 <> 0 Then StrSconto &= If(StrSconto <> "", ",", "") & RigaFatt.Sconto2.ToString("N") & "%"
+                If RigaFatt.Sconto3 <> 0 Then StrSconto &= If(StrSconto <> "", ",", "") & RigaFatt.Sconto3.ToString("N") & "%"
                 Contenuto.AddContent(StrSconto)
 
                 Cell = Row.AddCell
