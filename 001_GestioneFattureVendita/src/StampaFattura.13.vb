@@ -160,8 +160,10 @@ Partial Public Class StampaFattura
                 ' With no matching rows, SUM returns NULL. ExecuteScalar then gives DBNull,
                 ' which the check below turns into 0.
                 Dim QryTot As String = "SELECT SUM(VALORE) FROM dt_fatven_acco WHERE CHIAVEFATTURA='" & TestataFattura.Chiave & "'"
-                Dim CmdTot As New Odbc.OdbcCommand(QryTot, DBData)
-                Dim TotFattura As Object = CmdTot.ExecuteScalar
+                Dim TotFattura As Object
+                Using CmdTot As New Odbc.OdbcCommand(QryTot, DBData)
+                    TotFattura = CmdTot.ExecuteScalar
+                End Using
                 Dim TotaleFattura As New Decimal
                 TotaleFattura = 0D
                 If TotFattura IsNot DBNull.Value Then
