@@ -252,7 +252,7 @@ Partial Public Class SchedaFattura
                         ' Ordering is taken to start at 1, so the first line's up arrow gets
                         ' the inactive class and no onclick.
                         HtmlButonne = New HtmlInputButton()
-                        HtmlButonne.ID = "VersoAlto"
+                        HtmlButonne.ID = "VersoAlto_" & RigaFattura.Chiave
                         'verso alto
                         If RigaFattura.Ordinamento = 1 Then
                             'si disabilita il button e non si permette lo ridinamento
@@ -275,12 +275,12 @@ Partial Public Class SchedaFattura
 
                         If RigaFattura.Ordinamento = MaxOrdinamento Then
                             'si disabilita il button e non si permette lo ridinamento
-                            HtmlButonne.ID = "VersoBasso"
+                            HtmlButonne.ID = "VersoBasso_" & RigaFattura.Chiave
                             HtmlButonne.Attributes.Add("class", "ButtonNotActiveDownArrow")
 
                         Else
 
-                            HtmlButonne.ID = "VersoBasso"
+                            HtmlButonne.ID = "VersoBasso_" & RigaFattura.Chiave
                             HtmlButonne.Attributes.Add("class", "ButtonActiveDownArrow")
                             HtmlButonne.Attributes.Add("onclick", "AjaxExecute('" & linkFreccetta & "&azione=spostainbasso','" & ClientID & "_ContainerTableDati','POST');")
 
