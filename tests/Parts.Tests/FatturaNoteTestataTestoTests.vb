@@ -27,7 +27,7 @@ Public Class FatturaNoteTestataTestoTests
             Next
             Dim Html = Note()
             For Each P In {"TESTATA", "FONDO"}
-                Assert.True(Html.Contains(">Consegna all'ingresso del magazzino " & P & "</td>"), P & Html & Log())
+                Assert.True(Html.Contains(">" & HttpUtility.HtmlEncode("Consegna all'ingresso del magazzino " & P) & "</td>"), P & Html & Log())
             Next
         Finally
             Sql("DELETE FROM dt_fatven_head_note WHERE CHIAVEFATTURA=?", K) : Da(Of FattureAltriJobsTests)("Pulisci")
