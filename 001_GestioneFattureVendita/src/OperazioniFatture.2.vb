@@ -137,6 +137,7 @@ Partial Public Class OperazioniFatture
       myTrans = Connessione.BeginTransaction
 
       myTrans.Commit()
+      myTrans = Nothing
 
       Connessione.Close()
 
@@ -167,6 +168,7 @@ Partial Public Class OperazioniFatture
       myTrans = Connessione.BeginTransaction
 
       myTrans.Commit()
+      myTrans = Nothing
 
       Connessione.Close()
 
