@@ -1142,7 +1142,7 @@ Partial Public Class OperazioniFatture
                 If (Request("confermato") & "").Trim() = "cambioqt" Then
                     TextBox.Text = QTVen.ToString("N" & NumeroDecimaliQuantita)
                 ElseIf (Request("quantitavendita") & "").Trim() <> "" Then
-                    TextBox.Text = Math.Round(Decimal.Parse(Request("quantitavendita")), NumeroDecimaliQuantita)
+                    TextBox.Text = Math.Round(Decimal.Parse(Request("quantitavendita").Replace(",", "."), FormatoDecimali), NumeroDecimaliQuantita)
                 ElseIf Request("azione") = "modificarigaintransito" Then
                     TextBox.Text = Math.Round(RigaInTransito.QuantitaVendita, NumeroDecimaliQuantita)
                 ElseIf Request("azione") = "modificariga" OrElse Request("azione") = "dettaglioriga" Then
