@@ -1060,7 +1060,7 @@ Public Class RicercaRigheFattura
             Dim Param As String
             Param = "app=" & Request("app")
             Param &= "&page=" & Request("page")
-            Param &= "&azione=" & Request("azione")
+            Param &= "&azione=pagestart"
             GeneraUrl(Param, True, True, True, False)
             If Colonna = Ord_Dettaglio Then
                 If Ord_Verso.ToLower = "crescente" Then
