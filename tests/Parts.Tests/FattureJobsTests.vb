@@ -79,6 +79,26 @@ Public Class FattureJobsTests
         End Try
     End Sub
 
+    ' A row of its own (no delivery note, so its quantity box is editable), edited in the user's culture (it-IT, as Default.aspx sets it) with
+    ' a quantity typed with a dot, which the screen posts again as the sale quantity when the row has no sale unit.
+    <Fact>
+    Public Sub InvoiceRowKeepsTheTypedSaleQuantity()
+        Dim Cultura = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Dim L = Login() : L.NazioneAzienda = "979"
+            Dim Kf = FatturaDaDDT(L, PreparaDDT())
+            Sql("INSERT INTO dt_fatven_rows (CHIAVEFATTURA, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, UMVEN, QUANTITA, QTAVEN, PREZZO, PRZVEN, CAMBIO, VALUTA, CAUSALE, CODICEIVA, DITTA, RIFERIMENTICLIENTE, TIPORIGA, CLIENTESPEDIZIONE) VALUES (?, 'ART-DJ1', 'Vite DDT', 'PZ', 'PZ', 3, 3, 10, 10, 1, 'EUR', 'FJ', 'J22', '01', '', 1, 'CLTSTJ')", Kf)
+            Dim Kr = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", Kf))
+            Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.CreateSpecificCulture(L.CultureInfo)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, "app=GestioneFattureVendita&page=3&azione=modificariga&confermato=true&confermatolotto=true&chiavefattura=" & Kf & "&chiaveriga=" & Kr &
+                "&tiporiga=1&prodotto=ART-DJ1&quantita=2.5&quantitavendita=2.5&prezzo=12&iva=J22&umvend=PZ&um=PZ&sconto1=0&sconto2=0&sconto3=0&sconto4=0&sconto5=0&sconto6=0&sconto7=0&sconto8=0&sconto9=0&scontonc=0", L)
+            Assert.True(CDec(Sql("SELECT QTAVEN FROM dt_fatven_rows WHERE CHIAVE=?", Kr)) = 2.5D, Html & Log())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Cultura
+            Pulisci()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub InvoiceRowIsDeletedFromItsScreen()
         Try
