@@ -894,7 +894,7 @@ Partial Public Class OperazioniFattureProforma
                         TextBoxDX.Text = QuantitaVendita.ToString("N" & NumeroDecimaliQuantita)
                     Else
                         If If(Request("quantitavendita"), "").Trim <> "" Then
-                            TextBoxDX.Text = CStr(Math.Round(Decimal.Parse(Request("quantitavendita")), NumeroDecimaliQuantita))
+                            TextBoxDX.Text = CStr(Math.Round(Decimal.Parse(Request("quantitavendita").Replace(",", "."), FormatoDecimali), NumeroDecimaliQuantita))
                         Else
 
                             If (Request("azione") & "") = "modificarigaproforma" Then
@@ -1170,8 +1170,8 @@ Partial Public Class OperazioniFattureProforma
                 CheckBox = New System.Web.UI.HtmlControls.HtmlInputCheckBox
                 CheckBox.ID = "CheckModificaRiportaNotaSuFattura"
                 ' A posted value must be "true" or "false" for Boolean.Parse.
-                If If(Request("riportasufattura"), "").Trim <> "" Then
-                    CheckBox.Checked = Boolean.Parse(Request("riportasufattura"))
+                If If(Request("riportanotasufattura"), "").Trim <> "" Then
+                    CheckBox.Checked = Boolean.Parse(Request("riportanotasufattura"))
                 Else
                     If NotaRiga.Chiave > 0 Then
                         ' The stored field must hold text that Boolean.Parse accepts, or the
