@@ -197,8 +197,9 @@ Partial Public Class OperazioniFatture
                     url &= "&prodotto=" & TestoJs(Me.Request("prodotto"))
                 End If
 
-                ' Answering No reposts the values already typed into the same container.
-                WindowChiediRispettoListino.ActionOnNo = "AjaxExecute('" & url & "','" & TestoJs(Me.Request("container2")) & "','POST','windowrigafattura');"
+                ' Answering Yes reposts the values already typed into the same container, marked
+                ' cambioqtusalist, so the price list is applied.
+                WindowChiediRispettoListino.ActionOnYes = "AjaxExecute('" & url & "','" & TestoJs(Me.Request("container2")) & "','POST','windowrigafattura');"
                 Me.Controls.Add(WindowChiediRispettoListino)
 
 
