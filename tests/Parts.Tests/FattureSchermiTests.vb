@@ -119,6 +119,21 @@ Public Class FattureSchermiTests
         End Try
     End Sub
 
+    ' The quantity typed with a decimal comma, which the window also posts as the sales quantity: the row's sales quantity
+    ' and its total follow it, as its quantity does.
+    <Fact>
+    Public Sub ProformaRowEditReadsACommaQuantity()
+        Try
+            Dim L = LoginU() : Prepara()
+            Dim K = Proforma(L, "PFU-0202", 20240316), Kr = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatpro_rows WHERE CHIAVEFATTURA=?", K))
+            Dim Finestra = ProformaSchedaModificaTests.Operazioni(L, Clic(ProformaSchedaModificaTests.Scheda(L, ProformaSchedaModificaTests.RigheInModifica(L, K)), {"azione=modificarigaproforma&", "chiaveriga=" & Kr & "&"}))
+            Dim Html = Finestra & ProformaSchedaModificaTests.Operazioni(L, Clic(Finestra, {"azione=modificarigaproforma&", "confermato=true"}, New Dictionary(Of String, String) From {{"TextModificaQuantita", "2,5"}}))
+            Assert.Equal("2.50 2.50 12.50", CStr(Sql("SELECT CONCAT(FORMAT(QUANTITA, 2), ' ', FORMAT(QTAVEN, 2), ' ', FORMAT(VATOT, 2)) FROM dt_fatpro_rows WHERE CHIAVE=?", Kr)))
+        Finally
+            Pulisci()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub MassInvoicingMakesTheInvoice()
         Try
