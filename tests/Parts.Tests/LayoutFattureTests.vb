@@ -7,6 +7,10 @@ Public Class LayoutFattureTests
     Private Shared Function Altri(Nome As String, ParamArray Valori As Object()) As Object
         Return GetType(FattureAltriJobsTests).GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
     End Function
+    ' FattureFinestreTests' card in edit mode and its buttons' posts, called as they are.
+    Private Shared Function Finestre(Nome As String, ParamArray Valori As Object()) As Object
+        Return GetType(FattureFinestreTests).GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
+    End Function
     Private Shared Function Screen(Nome As String) As Control
         If Nome = "Operazioni" Then Return New GestioneFattureVendita.OperazioniFatture
         Return New GestioneFattureVendita.OperazioniFattureProforma
@@ -67,6 +71,28 @@ Public Class LayoutFattureTests
                 "OperazioniProforma", App & "10&azione=anteprimapdf&confermato=true&chiavefattura=" & Kp, "PFA-0402").Select(Function(x) "proforma " & x))
             Assert.True(Errori.Count = 0, String.Join(vbLf, Errori))
         Finally
+            Altri("Pulisci")
+            Sql("DELETE FROM an_registriiva WHERE CODICE='VA' AND DESCRIZIONE='Vendite altri lavori'")
+        End Try
+    End Sub
+
+    ' With the invoice's due date deleted in the card's due dates window, GARROREL computes it from the payment mode on the taxable
+    ' amount and its VAT: 3 x 10 at 22% falls due as 36.60.
+    <Fact>
+    Public Sub GarrorelComputedDueDateHoldsTheVat()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Sql("INSERT INTO an_registriiva (CODICE, DESCRIZIONE, DITTA) VALUES ('VA', 'Vendite altri lavori', '01')")
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA-0403", ""))
+            Dim Html = CStr(Finestre("Passo", L, Finestre("Scheda", L, K), "ButtonClock", "azione=gestionescadenzefat", Nothing, False))
+            Finestre("Passo", L, Html, "ButtonDelete", "azione=eliminascadenzafat", Nothing, False)
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatven_scad WHERE CHIAVEFATTURA=?", K)) = 0, Html & Log())
+            L.ParametriAziendali("MODALITASTAMPA") = "GARROREL"
+            Dim Testo = Anteprima(L, "Operazioni", App & "3&azione=anteprimapdf&confermato=true&confermato3=true&chiavefattura=" & K)
+            Assert.True(Regex.IsMatch(Testo, "15/03/2024\s*36[.,]60"), Testo & Log())
+        Finally
+            Sql("DELETE s FROM dt_fatven_scad s JOIN dt_fatven_head h ON h.CHIAVE=s.CHIAVEFATTURA WHERE h.INTESTATARIO='CLTSTA'")
+            Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
             Altri("Pulisci")
             Sql("DELETE FROM an_registriiva WHERE CODICE='VA' AND DESCRIZIONE='Vendite altri lavori'")
         End Try
