@@ -59,9 +59,9 @@ Public Class GALDANEX_FatturaProforma
 
     ''' <summary>
     ''' Returns the encrypted output path. It returns "" when the header record is missing, a
-    ''' connection cannot be opened or publishing fails. Errors inside PDF and its helpers are
-    ''' logged where they occur and never reach this method, so a document with missing sections can
-    ''' still be published and its path returned.
+    ''' connection cannot be opened or publishing fails. Errors of the page, the body, the lines
+    ''' section and the line loop are logged where they occur and passed on, so no file is published;
+    ''' errors of the other helpers are logged there and never reach this method.
     ''' </summary>
     Public Function GeneraStampa(ByVal ChiaveFattura As Integer) As String
 
@@ -107,8 +107,8 @@ Public Class GALDANEX_FatturaProforma
             PrintReport = New Siberix.Report.Report
 
 
-            ' PDF catches and logs its own exceptions, so Publish below runs even when drawing
-            ' stopped partway.
+            ' PDF logs its own exceptions and passes them on, so Publish below does not run when
+            ' drawing stopped partway.
             PDF(DBData, DBSys, PrintReport, TestataFatturaProforma, AnagraficaIntestatario)
 
             PrintReport.Publish(path)
@@ -149,8 +149,8 @@ Public Class GALDANEX_FatturaProforma
 
     ''' <summary>
     ''' Builds one A4 portrait section with the shared page header, the page-number footer and the
-    ''' body container. Any exception is logged and swallowed here, so GeneraStampa still publishes
-    ''' whatever was added.
+    ''' body container. Any exception is logged and passed on here, so GeneraStampa publishes
+    ''' nothing.
     ''' </summary>
     Private Sub PDF(ByRef DBData As Odbc.OdbcConnection, ByRef DBSys As Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal FatturaProforma As PWKernel.FunzioniFattureProforma.TestataFatturaProforma, ByVal Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi)
 
@@ -181,6 +181,7 @@ Public Class GALDANEX_FatturaProforma
 
 
         Utility.LogRecord(ex, Login.Utente)
+        Throw
 
         End Try
 
@@ -285,6 +286,7 @@ Public Class GALDANEX_FatturaProforma
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
+            Throw
 
         End Try
 
@@ -1033,6 +1035,7 @@ Public Class GALDANEX_FatturaProforma
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
+            Throw
 
         End Try
 
@@ -1806,7 +1809,7 @@ Public Class GALDANEX_FatturaProforma
 
                 If RigaFattura.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto Then
                     ' Only product lines read the product master. An empty code throws, and the
-                    ' Catch of this method ends the whole line loop, not just this line.
+                    ' Catch of this method passes it on, so the print fails.
                     Dim ProdottoFattura As PWKernel.FunzioniProdotti.Prodotto = FunzioniProdotti.PrelevaProdotto(DBData, RigaFattura.Prodotto, False, False)
                     If If(ProdottoFattura.Codice, "").Trim = "" Then
                         Throw New Exception("er_Prodotto")
@@ -1983,6 +1986,7 @@ Public Class GALDANEX_FatturaProforma
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
+            Throw
 
         End Try
 
