@@ -1307,8 +1307,6 @@ Public Class Evtebex_FatturaVendita
                         OldRiferimenti = objRiga.Riferimenti
                         OldDataRiferimenti = objRiga.DataRiferimenti
 
-                        Row = Table.AddRow
-
                         Dim Referenza As PWKernel.FunzioniFattureVendita.ReferenzaRiga = FunzioniFattureVendita.RecuperaReferenzaRiga(DBData, objRiga.Chiave)
 
                         Dim DescrizioneRiga As String = ""
