@@ -307,8 +307,8 @@ Partial Public Class OperazioniFattureProforma
             TextQuantitaImballi.CssClass = "InputWhiteRight"
 
             If Request("azione") & "" = "modificacomponenteimballo" Then
-                ' Math.Round on a Decimal rounds half to even, so 2.5 is shown as 2 and 3.5 as 4.
-                TextQuantitaImballi.Text = Math.Round(Componente.QuantitaImballi, 0)
+                ' The quantity is shown in full, in the same decimal format used to read it back.
+                TextQuantitaImballi.Text = Componente.QuantitaImballi.ToString(FormatoDecimali)
             End If
 
             Cell1.Controls.Add(TextQuantitaImballi)
