@@ -187,6 +187,7 @@ Partial Public Class OperazioniFattureProforma
             TextNote.Width = Unit.Percentage(90)
             TextNote.ID = "TextNote"
             TextNote.MaxLength = 8000
+            If (Request("note") & "").Trim <> "" Then TextNote.Text = Request("note")
             Cell2.Controls.Add(TextNote)
 
             Row2.Cells.Add(Cell2)
