@@ -1211,10 +1211,10 @@ Public Class Base_FatturaProforma
                     Sconto += RigaFattura.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
                 If RigaFattura.Sconto2 <> 0 Then
-                    Sconto += "," & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+                    Sconto += If(Sconto = "", "", ",") & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
                 If RigaFattura.Sconto3 <> 0 Then
-                    Sconto += "," & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+                    Sconto += If(Sconto = "", "", ",") & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
                 Testo.AddContent(Sconto)
 

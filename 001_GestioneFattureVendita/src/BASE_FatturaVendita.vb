@@ -1550,8 +1550,8 @@ Public Class Base_FatturaVendita
                     ' example, 10 and 5 give "10.00%,5.00%" in a culture that uses a point as
                     ' decimal separator.
                     If Riga.Sconto1 <> 0 Then TestoSconto &= Riga.Sconto1.ToString("N") & "%"
-                    If Riga.Sconto2 <> 0 Then TestoSconto &= "," & Riga.Sconto2.ToString("N") & "%"
-                    If Riga.Sconto3 <> 0 Then TestoSconto &= "," & Riga.Sconto3.ToString("N") & "%"
+                    If Riga.Sconto2 <> 0 Then TestoSconto &= If(TestoSconto = "", "", ",") & Riga.Sconto2.ToString("N") & "%"
+                    If Riga.Sconto3 <> 0 Then TestoSconto &= If(TestoSconto = "", "", ",") & Riga.Sconto3.ToString("N") & "%"
                     TestoDati.AddContent(TestoSconto)
                 End If
 

@@ -1481,17 +1481,17 @@ Public Class BrataLor_FatturaVendita
 
                 ' Up to three discounts are joined with commas, each with its percent sign. Zero
                 ' discounts are skipped, so 10 and 5 give "10.00%,5.00%". A zero first discount
-                ' with a second of 5 gives ",5.00%".
+                ' with a second of 5 gives "5.00%".
                 If RigaFattura.TipoRiga <> TipoRigaCicloAttivo.Ricavo Then
                     Dim Sconto As String = ""
                     If RigaFattura.Sconto1 <> 0 Then
                         Sconto &= RigaFattura.Sconto1.ToString("N", Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
                     End If
                     If RigaFattura.Sconto2 <> 0 Then
-                        Sconto &= "," & RigaFattura.Sconto2.ToString("N", Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
+                        Sconto &= If(Sconto = "", "", ",") & RigaFattura.Sconto2.ToString("N", Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
                     End If
                     If RigaFattura.Sconto3 <> 0 Then
-                        Sconto &= "," & RigaFattura.Sconto3.ToString("N", Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
+                        Sconto &= If(Sconto = "", "", ",") & RigaFattura.Sconto3.ToString("N", Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
                     End If
                     Testo.AddContent(Sconto)
                 End If

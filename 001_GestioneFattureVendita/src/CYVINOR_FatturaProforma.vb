@@ -1135,16 +1135,16 @@ Public Class CYVINOR_FatturaProforma
                     TextCell.Style = StileDati
                     ' Non-zero discounts are joined with commas, each with two decimals in the
                     ' current culture. Example: 10 and 5 give "10.00%,5.00%". If Sconto1 is zero
-                    ' but Sconto2 is not, the text starts with the comma, as in ",5.00%".
+                    ' but Sconto2 is not, the text starts with it, as in "5.00%".
                     Dim Sconto As String = ""
                     If RigaFattura.Sconto1 <> 0 Then
                         Sconto &= RigaFattura.Sconto1.ToString("N") & "%"
                     End If
                     If RigaFattura.Sconto2 <> 0 Then
-                        Sconto &= "," & RigaFattura.Sconto2.ToString("N") & "%"
+                        Sconto &= If(Sconto = "", "", ",") & RigaFattura.Sconto2.ToString("N") & "%"
                     End If
                     If RigaFattura.Sconto3 <> 0 Then
-                        Sconto &= "," & RigaFattura.Sconto3.ToString("N") & "%"
+                        Sconto &= If(Sconto = "", "", ",") & RigaFattura.Sconto3.ToString("N") & "%"
                     End If
                     TextCell.AddContent(Sconto)
 

@@ -2223,14 +2223,14 @@ Public Class Dordavio_FatturaVendita
       ' Sconto1 10 and Sconto3 5 with 2 decimals give "sconto 10.00, 5.00", with separators from
       ' the current culture.
       If RigaFattura.Sconto1 <> Decimal.Zero Then stringToCalc &= RigaFattura.Sconto1.ToString("N" & NumeroDecimaliSconti)
-      If RigaFattura.Sconto2 <> Decimal.Zero Then stringToCalc &= ", " & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti)
-      If RigaFattura.Sconto3 <> Decimal.Zero Then stringToCalc &= ", " & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti)
-      If RigaFattura.Sconto4 <> Decimal.Zero Then stringToCalc &= ", " & RigaFattura.Sconto4.ToString("N" & NumeroDecimaliSconti)
-      If RigaFattura.Sconto5 <> Decimal.Zero Then stringToCalc &= ", " & RigaFattura.Sconto5.ToString("N" & NumeroDecimaliSconti)
-      If RigaFattura.Sconto6 <> Decimal.Zero Then stringToCalc &= ", " & RigaFattura.Sconto6.ToString("N" & NumeroDecimaliSconti)
-      If RigaFattura.Sconto7 <> Decimal.Zero Then stringToCalc &= ", " & RigaFattura.Sconto7.ToString("N" & NumeroDecimaliSconti)
-      If RigaFattura.Sconto8 <> Decimal.Zero Then stringToCalc &= ", " & RigaFattura.Sconto8.ToString("N" & NumeroDecimaliSconti)
-      If RigaFattura.Sconto9 <> Decimal.Zero Then stringToCalc &= ", " & RigaFattura.Sconto9.ToString("N" & NumeroDecimaliSconti)
+      If RigaFattura.Sconto2 <> Decimal.Zero Then stringToCalc &= If(stringToCalc = stringChecker, "", ", ") & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti)
+      If RigaFattura.Sconto3 <> Decimal.Zero Then stringToCalc &= If(stringToCalc = stringChecker, "", ", ") & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti)
+      If RigaFattura.Sconto4 <> Decimal.Zero Then stringToCalc &= If(stringToCalc = stringChecker, "", ", ") & RigaFattura.Sconto4.ToString("N" & NumeroDecimaliSconti)
+      If RigaFattura.Sconto5 <> Decimal.Zero Then stringToCalc &= If(stringToCalc = stringChecker, "", ", ") & RigaFattura.Sconto5.ToString("N" & NumeroDecimaliSconti)
+      If RigaFattura.Sconto6 <> Decimal.Zero Then stringToCalc &= If(stringToCalc = stringChecker, "", ", ") & RigaFattura.Sconto6.ToString("N" & NumeroDecimaliSconti)
+      If RigaFattura.Sconto7 <> Decimal.Zero Then stringToCalc &= If(stringToCalc = stringChecker, "", ", ") & RigaFattura.Sconto7.ToString("N" & NumeroDecimaliSconti)
+      If RigaFattura.Sconto8 <> Decimal.Zero Then stringToCalc &= If(stringToCalc = stringChecker, "", ", ") & RigaFattura.Sconto8.ToString("N" & NumeroDecimaliSconti)
+      If RigaFattura.Sconto9 <> Decimal.Zero Then stringToCalc &= If(stringToCalc = stringChecker, "", ", ") & RigaFattura.Sconto9.ToString("N" & NumeroDecimaliSconti)
 
       ' When every discount is zero, the text would be the bare label, so nothing is written. The
       ' row is still added and keeps its column borders.

@@ -2177,10 +2177,10 @@ Public Class Evtebex_FatturaProforma
                 DescSconti = DescSconti & RigaFattura.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
             End If
             If (RigaFattura.Sconto2 <> 0) Then
-                DescSconti = DescSconti & "," & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+                DescSconti = DescSconti & If(DescSconti = "", "", ",") & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
             End If
             If (RigaFattura.Sconto3 <> 0) Then
-                DescSconti = DescSconti & "," & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+                DescSconti = DescSconti & If(DescSconti = "", "", ",") & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
             End If
 
             TextPart.AddContent(DescSconti)

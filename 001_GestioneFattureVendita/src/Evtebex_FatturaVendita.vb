@@ -2462,11 +2462,11 @@ Public Class Evtebex_FatturaVendita
             End If
 
             If RigaFattura.Sconto2 <> 0 Then
-                Str &= "," & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+                Str &= If(Str = "", "", ",") & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
             End If
 
             If RigaFattura.Sconto3 <> 0 Then
-                Str &= "," & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+                Str &= If(Str = "", "", ",") & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
             End If
 
             Text.AddContent(Str)

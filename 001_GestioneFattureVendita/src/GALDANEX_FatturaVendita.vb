@@ -1648,10 +1648,10 @@ Public Class GALDANEX_FatturaVendita
             Sconti &= RigaFattura.Sconto1.ToString("N") & "%"
           End If
           If RigaFattura.Sconto2 <> 0 Then
-            Sconti &= "," & RigaFattura.Sconto2.ToString("N") & "%"
+            Sconti &= If(Sconti = "", "", ",") & RigaFattura.Sconto2.ToString("N") & "%"
           End If
           If RigaFattura.Sconto3 <> 0 Then
-            Sconti &= "," & RigaFattura.Sconto3.ToString("N") & "%"
+            Sconti &= If(Sconti = "", "", ",") & RigaFattura.Sconto3.ToString("N") & "%"
           End If
 
           Text.AddContent(Sconti)

@@ -1330,15 +1330,15 @@ Public Class GARROREL_FatturaVendita
 
                 ' Only the first three of the nine discounts are shown, each followed by "%" and
                 ' joined with commas. Under N2 with discounts 10 and 5 this prints "10.00%,5.00%".
-                ' With Sconto1 zero and Sconto2 at 5 the text starts with a comma: ",5.00%".
+                ' With Sconto1 zero and Sconto2 at 5 the text is "5.00%".
                 If objProdotto.Sconto1 <> 0 Then
                     Stringa_Sconti += objProdotto.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
                 If objProdotto.Sconto2 <> 0 Then
-                    Stringa_Sconti += "," & objProdotto.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+                    Stringa_Sconti += If(Stringa_Sconti = "", "", ",") & objProdotto.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
                 If objProdotto.Sconto3 <> 0 Then
-                    Stringa_Sconti += "," & objProdotto.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+                    Stringa_Sconti += If(Stringa_Sconti = "", "", ",") & objProdotto.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
                 Text.AddContent(Stringa_Sconti)
 
@@ -2751,10 +2751,10 @@ Public Class GARROREL_FatturaVendita
             End If
 
             If RigaFattura.Sconto2 <> 0 Then
-                Stringa_Sconti += "," & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+                Stringa_Sconti += If(Stringa_Sconti = "", "", ",") & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
             End If
             If RigaFattura.Sconto3 <> 0 Then
-                Stringa_Sconti += "," & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+                Stringa_Sconti += If(Stringa_Sconti = "", "", ",") & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
             End If
             Text.AddContent(Stringa_Sconti)
 

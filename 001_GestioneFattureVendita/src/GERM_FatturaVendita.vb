@@ -1373,15 +1373,15 @@ Public Class GERM_FatturaVendita
                 ' Only the first three discounts are shown. Each is followed by "%", and every one
                 ' after the first is preceded by a comma: 10 and 5 with two decimals give
                 ' "10.00%,5.00%". A zero first discount with a non-zero second one yields
-                ' ",5.00%". Discounts 4 to 9 are never printed.
+                ' "5.00%". Discounts 4 to 9 are never printed.
                 If RigaFattura.Sconto1 <> 0 Then
                     TextSconti = TextSconti & RigaFattura.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
                 If RigaFattura.Sconto2 <> 0 Then
-                    TextSconti = TextSconti & "," & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+                    TextSconti = TextSconti & If(TextSconti = "", "", ",") & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
                 If RigaFattura.Sconto3 <> 0 Then
-                    TextSconti = TextSconti & "," & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+                    TextSconti = TextSconti & If(TextSconti = "", "", ",") & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
 
                 text.AddContent(TextSconti)
@@ -2769,11 +2769,11 @@ Public Class GERM_FatturaVendita
             End If
 
             If RigaFattura.Sconto2 <> 0 Then
-                TextSconti = TextSconti & "," & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+                TextSconti = TextSconti & If(TextSconti = "", "", ",") & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
             End If
 
             If RigaFattura.Sconto3 <> 0 Then
-                TextSconti = TextSconti & "," & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+                TextSconti = TextSconti & If(TextSconti = "", "", ",") & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
             End If
 
             text.AddContent(TextSconti)

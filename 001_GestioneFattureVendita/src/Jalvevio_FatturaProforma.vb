@@ -1290,10 +1290,10 @@ Public Class Jalvevio_FatturaProforma
                     Sconto &= Riga.Sconto1.ToString("N") & "%"
                 End If
                 If Riga.Sconto2 <> 0 Then
-                    Sconto &= "," & Riga.Sconto2.ToString("N") & "%"
+                    Sconto &= If(Sconto = "", "", ",") & Riga.Sconto2.ToString("N") & "%"
                 End If
                 If Riga.Sconto3 <> 0 Then
-                    Sconto &= "," & Riga.Sconto3.ToString("N") & "%"
+                    Sconto &= If(Sconto = "", "", ",") & Riga.Sconto3.ToString("N") & "%"
                 End If
                 ' Aggiungo la cifra nella colonna
                 CellText.AddContent(Sconto)

@@ -1213,15 +1213,15 @@ Public Class LT_FatturaProforma
 				stringaS = ""
 				' Non-zero discounts are joined with commas. For example, 10, 0 and 5 give
 				' "10.00%,5.00%" under an en-US culture. When Sconto1 is zero and a later discount
-				' is not, the text starts with a comma.
+				' is not, the text starts with that discount.
 				If Riga.Sconto1 <> 0 Then
 					stringaS = stringaS & Riga.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
 				End If
 				If Riga.Sconto2 <> 0 Then
-					stringaS = stringaS & "," & Riga.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+					stringaS = stringaS & If(stringaS = "", "", ",") & Riga.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
 				End If
 				If Riga.Sconto3 <> 0 Then
-					stringaS = stringaS & "," & Riga.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+					stringaS = stringaS & If(stringaS = "", "", ",") & Riga.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
 				End If
 
 

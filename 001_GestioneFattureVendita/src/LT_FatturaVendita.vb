@@ -1520,7 +1520,7 @@ Public Class LT_FatturaVendita
                 If RigaFattura.TipoRiga <> TelnoVan.TelnoVan.TipoRigaCicloAttivo.Commento Then
                     ' Only non-zero discounts are listed, joined with commas, each in "N" format
                     ' with the current culture's decimals. Example: 10 and 5 give "10.00%,5.00%".
-                    ' A zero first discount with a second of 5 gives ",5.00%". Under a
+                    ' A zero first discount with a second of 5 gives "5.00%". Under a
                     ' decimal-comma culture the joining comma and the decimal comma look alike, as
                     ' in "10,00%,5,00%".
                     Dim Sconti As String = ""
@@ -1528,10 +1528,10 @@ Public Class LT_FatturaVendita
                         Sconti = Sconti & RigaFattura.Sconto1.ToString("N") & "%"
                     End If
                     If RigaFattura.Sconto2 <> 0 Then
-                        Sconti = Sconti & "," & RigaFattura.Sconto2.ToString("N") & "%"
+                        Sconti = Sconti & If(Sconti = "", "", ",") & RigaFattura.Sconto2.ToString("N") & "%"
                     End If
                     If RigaFattura.Sconto3 <> 0 Then
-                        Sconti = Sconti & "," & RigaFattura.Sconto3.ToString("N") & "%"
+                        Sconti = Sconti & If(Sconti = "", "", ",") & RigaFattura.Sconto3.ToString("N") & "%"
                     End If
                     TextCell.AddContent(Sconti)
                 End If

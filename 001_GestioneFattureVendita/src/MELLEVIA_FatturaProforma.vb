@@ -1340,7 +1340,7 @@ Public Class MELLEVIA_FatturaProforma
 
                 ' The discounts print as one comma-joined string, and a zero discount is left
                 ' out. Sconto1 = 10 and Sconto3 = 5 give "10.00%,5.00%". A row with only
-                ' Sconto2 = 5 gives ",5.00%". The "N" format uses the current culture, so the
+                ' Sconto2 = 5 gives "5.00%". The "N" format uses the current culture, so the
                 ' decimal separator follows the server culture.
                 Dim Sconti As String = ""
                 If oRigaFattura.Sconto1 <> 0 Then
@@ -1348,11 +1348,11 @@ Public Class MELLEVIA_FatturaProforma
                 End If
 
                 If oRigaFattura.Sconto2 <> 0 Then
-                    Sconti &= "," & oRigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+                    Sconti &= If(Sconti = "", "", ",") & oRigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
 
                 If oRigaFattura.Sconto3 <> 0 Then
-                    Sconti &= "," & oRigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+                    Sconti &= If(Sconti = "", "", ",") & oRigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
                 End If
 
 

@@ -1613,10 +1613,10 @@ Public Class MELLEVIA_FatturaVendita
                     Dim Sconti As String = ""
                     ' Only non-zero discounts are printed, joined by commas. Example: with Sconto1
                     ' 10, Sconto2 5, Sconto3 0 and two decimals, the cell reads "10.00%,5.00%".
-                    ' When Sconto1 is 0 but Sconto2 is not, the text starts with the comma.
+                    ' When Sconto1 is 0 but Sconto2 is not, the text starts with Sconto2.
                     If RigaFattura.Sconto1 <> 0 Then Sconti = Sconti & RigaFattura.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
-                    If RigaFattura.Sconto2 <> 0 Then Sconti = Sconti & "," & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
-                    If RigaFattura.Sconto3 <> 0 Then Sconti = Sconti & "," & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+                    If RigaFattura.Sconto2 <> 0 Then Sconti = Sconti & If(Sconti = "", "", ",") & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+                    If RigaFattura.Sconto3 <> 0 Then Sconti = Sconti & If(Sconti = "", "", ",") & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
                     Txt.AddContent(Sconti)
                 End If
 

@@ -1472,11 +1472,11 @@ Public Class MiteTro_FatturaVendita
                     End If
 
                     If Riga.Sconto2 <> 0 Then
-                        Sconti += "," & Riga.Sconto2.ToString("N", Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
+                        Sconti += If(Sconti = "", "", ",") & Riga.Sconto2.ToString("N", Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
                     End If
 
                     If Riga.Sconto3 <> 0 Then
-                        Sconti += "," & Riga.Sconto3.ToString("N", Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
+                        Sconti += If(Sconti = "", "", ",") & Riga.Sconto3.ToString("N", Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
                     End If
 
                     TestoCella.AddContent(Sconti)

@@ -1488,10 +1488,10 @@ Public Class SB_FatturaVendita
 						ContentSconti = ContentSconti & RigaFattura.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
 					End If
 					If RigaFattura.Sconto2 <> 0 Then
-						ContentSconti = ContentSconti & "," & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+						ContentSconti = ContentSconti & If(ContentSconti = "", "", ",") & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
 					End If
 					If RigaFattura.Sconto3 <> 0 Then
-						ContentSconti = ContentSconti & "," & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+						ContentSconti = ContentSconti & If(ContentSconti = "", "", ",") & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
 					End If
 					text.AddContent(ContentSconti)
 				End If

@@ -1618,9 +1618,9 @@ Public Class Selrerex_FatturaVendita
                     ' and two decimals this gives "10.00%,5.00%".
                     If Ogg.Sconto1 <> 0 Then Stringasconti = Stringasconti & Ogg.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
 
-                    If Ogg.Sconto2 <> 0 Then Stringasconti = Stringasconti & "," & Ogg.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+                    If Ogg.Sconto2 <> 0 Then Stringasconti = Stringasconti & If(Stringasconti = "", "", ",") & Ogg.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
 
-                    If Ogg.Sconto3 <> 0 Then Stringasconti = Stringasconti & "," & Ogg.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+                    If Ogg.Sconto3 <> 0 Then Stringasconti = Stringasconti & If(Stringasconti = "", "", ",") & Ogg.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
 
                     TestoRowTemp_DatiDoc_RigheDoc.AddContent(Stringasconti)
                 End If

@@ -1191,8 +1191,8 @@ Public Class Selrerex_FatturaVendita_OLD
                 ' with two decimals give "10.00%,5.00%" in a culture whose decimal separator
                 ' is a point.
                 If RigaFattura.Sconto1 <> 0 Then sconti &= RigaFattura.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
-                If RigaFattura.Sconto2 <> 0 Then sconti &= "," & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
-                If RigaFattura.Sconto3 <> 0 Then sconti &= "," & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+                If RigaFattura.Sconto2 <> 0 Then sconti &= If(sconti = "", "", ",") & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+                If RigaFattura.Sconto3 <> 0 Then sconti &= If(sconti = "", "", ",") & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
                 testo.AddContent(sconti)
 
                 'Importo netto

@@ -269,10 +269,10 @@ Partial Public Class StampaFattura
                     StrSconto = StrSconto & RigaFattura.Sconto1.ToString("N") & "%"
                 End If
                 If (RigaFattura.Sconto2 <> 0) Then
-                    StrSconto = StrSconto & "," & RigaFattura.Sconto2.ToString("N") & "%"
+                    StrSconto = StrSconto & If(StrSconto = "", "", ",") & RigaFattura.Sconto2.ToString("N") & "%"
                 End If
                 If (RigaFattura.Sconto3 <> 0) Then
-                    StrSconto = StrSconto & "," & RigaFattura.Sconto3.ToString("N") & "%"
+                    StrSconto = StrSconto & If(StrSconto = "", "", ",") & RigaFattura.Sconto3.ToString("N") & "%"
                 End If
                 Text.AddContent(StrSconto)
 

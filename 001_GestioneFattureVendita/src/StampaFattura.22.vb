@@ -285,10 +285,10 @@ Partial Public Class StampaFattura
                     varSconti = varSconti & RigaFatturaVendita.Sconto1.ToString("N") & "%"
                 End If
                 If RigaFatturaVendita.Sconto2 <> 0 Then
-                    varSconti = varSconti & "," & RigaFatturaVendita.Sconto2.ToString("N") & "%"
+                    varSconti = varSconti & If(varSconti = "", "", ",") & RigaFatturaVendita.Sconto2.ToString("N") & "%"
                 End If
                 If RigaFatturaVendita.Sconto3 <> 0 Then
-                    varSconti = varSconti & "," & RigaFatturaVendita.Sconto3.ToString("N") & "%"
+                    varSconti = varSconti & If(varSconti = "", "", ",") & RigaFatturaVendita.Sconto3.ToString("N") & "%"
                 End If
                 Text.AddContent(varSconti)
 

@@ -252,16 +252,16 @@ Partial Public Class StampaFattura
                 Testo.Style = StyleStandard
                 ' Each non-zero discount is appended without decimals, and every one after the
                 ' first is preceded by a comma. For example, 10 and 5 give "10%,5%", and Sconto1 =
-                ' 0 with Sconto2 = 5 gives ",5%".
+                ' 0 with Sconto2 = 5 gives "5%".
                 Dim Sconti As String = ""
                 If Riga_Fattura.Sconto1 <> 0 Then
                     Sconti = Sconti & Riga_Fattura.Sconto1.ToString("N0") & "%"
                 End If
                 If Riga_Fattura.Sconto2 <> 0 Then
-                    Sconti = Sconti & "," & Riga_Fattura.Sconto2.ToString("N0") & "%"
+                    Sconti = Sconti & If(Sconti = "", "", ",") & Riga_Fattura.Sconto2.ToString("N0") & "%"
                 End If
                 If Riga_Fattura.Sconto3 <> 0 Then
-                    Sconti = Sconti & "," & Riga_Fattura.Sconto3.ToString("N0") & "%"
+                    Sconti = Sconti & If(Sconti = "", "", ",") & Riga_Fattura.Sconto3.ToString("N0") & "%"
                 End If
                 Testo.AddContent(Sconti)
 

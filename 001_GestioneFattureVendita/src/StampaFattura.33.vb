@@ -245,10 +245,10 @@ Partial Public Class StampaFattura
 					temp &= Riga.Sconto1.ToString("N") & "%"
 				End If
 				If Riga.Sconto2 <> 0 Then
-					temp &= "," & Riga.Sconto2.ToString("N") & "%"
+					temp &= If(temp = "", "", ",") & Riga.Sconto2.ToString("N") & "%"
 				End If
 				If Riga.Sconto3 <> 0 Then
-					temp &= "," & Riga.Sconto3.ToString("N") & "%"
+					temp &= If(temp = "", "", ",") & Riga.Sconto3.ToString("N") & "%"
 				End If
 				Nota.AddContent(temp)
 				Cella = Rga.AddCell()

@@ -291,8 +291,8 @@ Partial Public Class StampaFattura
                 ' culture that uses a dot as the decimal separator.
                 Dim Sconti As String = ""
                 If CampiRiga.Sconto1 <> 0 Then Sconti &= CampiRiga.Sconto1.ToString("N") & "%"
-                If CampiRiga.Sconto2 <> 0 Then Sconti &= "," & CampiRiga.Sconto2.ToString("N") & "%"
-                If CampiRiga.Sconto3 <> 0 Then Sconti &= "," & CampiRiga.Sconto3.ToString("N") & "%"
+                If CampiRiga.Sconto2 <> 0 Then Sconti &= If(Sconti = "", "", ",") & CampiRiga.Sconto2.ToString("N") & "%"
+                If CampiRiga.Sconto3 <> 0 Then Sconti &= If(Sconti = "", "", ",") & CampiRiga.Sconto3.ToString("N") & "%"
                 Text.AddContent(Sconti)
 
                 Cell = Row.AddCell

@@ -337,10 +337,10 @@ Partial Public Class StampaFattura
                             Sconto = Sconto & RigaFattura.Sconto1.ToString("N") & "%"
                         End If
                         If RigaFattura.Sconto2 <> 0 Then
-                            Sconto = Sconto & "," & RigaFattura.Sconto2.ToString("N") & "%"
+                            Sconto = Sconto & If(Sconto = "", "", ",") & RigaFattura.Sconto2.ToString("N") & "%"
                         End If
                         If RigaFattura.Sconto3 <> 0 Then
-                            Sconto = Sconto & "," & RigaFattura.Sconto3.ToString("N") & "%"
+                            Sconto = Sconto & If(Sconto = "", "", ",") & RigaFattura.Sconto3.ToString("N") & "%"
                         End If
                         ContenutoTesto.AddContent(Sconto)
 

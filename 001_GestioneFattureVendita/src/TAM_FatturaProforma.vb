@@ -1034,11 +1034,11 @@ Public Class TAM_FatturaProforma
 
         ' Non-zero discounts are joined with commas, each with the current culture's default
         ' decimals and a percent sign; for example, 10, 5, 0 gives "10.00%,5.00%". Because zeros
-        ' are skipped, the text starts with a comma when Sconto1 is zero and Sconto2 is not.
+        ' are skipped, the text starts with Sconto2 when Sconto1 is zero and Sconto2 is not.
         Dim Sconi As String = ""
         If Riga.Sconto1 <> 0 Then Sconi = Sconi & Riga.Sconto1.ToString("N") & "%"
-        If Riga.Sconto2 <> 0 Then Sconi = Sconi & "," & Riga.Sconto2.ToString("N") & "%"
-        If Riga.Sconto3 <> 0 Then Sconi = Sconi & "," & Riga.Sconto3.ToString("N") & "%"
+        If Riga.Sconto2 <> 0 Then Sconi = Sconi & If(Sconi = "", "", ",") & Riga.Sconto2.ToString("N") & "%"
+        If Riga.Sconto3 <> 0 Then Sconi = Sconi & If(Sconi = "", "", ",") & Riga.Sconto3.ToString("N") & "%"
         Text.AddContent(Sconi)
 
         'Importo

@@ -1154,10 +1154,10 @@ Public Class TAM_FatturaVendita
                     Sconti = Sconti & Riga.Sconto1.ToString("N") & "%"
                 End If
                 If Riga.Sconto2 <> 0 Then
-                    Sconti = Sconti & "," & Riga.Sconto2.ToString("N") & "%"
+                    Sconti = Sconti & If(Sconti = "", "", ",") & Riga.Sconto2.ToString("N") & "%"
                 End If
                 If Riga.Sconto3 <> 0 Then
-                    Sconti = Sconti & "," & Riga.Sconto3.ToString("N") & "%"
+                    Sconti = Sconti & If(Sconti = "", "", ",") & Riga.Sconto3.ToString("N") & "%"
                 End If
                 TestoDati.AddContent(Sconti)
                 CellDati = RowDati.AddCell

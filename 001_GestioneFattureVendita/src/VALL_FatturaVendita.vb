@@ -1297,8 +1297,8 @@ Public Class VALL_FatturaVendita
                     ' % sign. For example 10 and 5 print as "10.00%,5.00%". Sconto4 and later
                     ' never appear here.
                     If Riga_Fattura.Sconto1 <> 0 Then DescSco &= Riga_Fattura.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
-                    If Riga_Fattura.Sconto2 <> 0 Then DescSco &= "," & Riga_Fattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
-                    If Riga_Fattura.Sconto3 <> 0 Then DescSco &= "," & Riga_Fattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+                    If Riga_Fattura.Sconto2 <> 0 Then DescSco &= If(DescSco = "", "", ",") & Riga_Fattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+                    If Riga_Fattura.Sconto3 <> 0 Then DescSco &= If(DescSco = "", "", ",") & Riga_Fattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
                     Testo.AddContent(DescSco)
 
 
@@ -2669,8 +2669,8 @@ Public Class VALL_FatturaVendita
             Testo.Style = Stile
             Dim DescSco As String = ""
             If RigaFattura.Sconto1 <> 0 Then DescSco &= RigaFattura.Sconto1.ToString("N" & NumeroDecimaliSconti) & "%"
-            If RigaFattura.Sconto2 <> 0 Then DescSco &= "," & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
-            If RigaFattura.Sconto3 <> 0 Then DescSco &= "," & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
+            If RigaFattura.Sconto2 <> 0 Then DescSco &= If(DescSco = "", "", ",") & RigaFattura.Sconto2.ToString("N" & NumeroDecimaliSconti) & "%"
+            If RigaFattura.Sconto3 <> 0 Then DescSco &= If(DescSco = "", "", ",") & RigaFattura.Sconto3.ToString("N" & NumeroDecimaliSconti) & "%"
             Testo.AddContent(DescSco)
 
 

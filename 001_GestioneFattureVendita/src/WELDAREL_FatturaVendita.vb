@@ -1168,15 +1168,15 @@ Public Class WELDAREL_FatturaVendita
                 Dim StringaSconti As String = ""
                 ' Non-zero discounts are joined with commas. For example, 10 and 5 give
                 ' "10.00%,5.00%" in a culture that formats N with a point. A zero first discount
-                ' with a non-zero second one leaves the text starting with the comma.
+                ' with a non-zero second one starts the text with the second.
                 If RigaDoc.Sconto1 <> 0 Then
                     StringaSconti = StringaSconti & RigaDoc.Sconto1.ToString("N") & "%"
                 End If
                 If RigaDoc.Sconto2 <> 0 Then
-                    StringaSconti = StringaSconti & "," & RigaDoc.Sconto2.ToString("N") & "%"
+                    StringaSconti = StringaSconti & If(StringaSconti = "", "", ",") & RigaDoc.Sconto2.ToString("N") & "%"
                 End If
                 If RigaDoc.Sconto3 <> 0 Then
-                    StringaSconti = StringaSconti & "," & RigaDoc.Sconto3.ToString("N") & "%"
+                    StringaSconti = StringaSconti & If(StringaSconti = "", "", ",") & RigaDoc.Sconto3.ToString("N") & "%"
                 End If
                 Testo.AddContent(StringaSconti)
 

@@ -853,8 +853,8 @@ Public Class Welnolio_FatturaVendita
                 ' format followed by "%". Example under an English culture: 10 and 5 give
                 ' "10.00%,5.00%".
                 If RigaVendita.Sconto1 <> 0 Then Sconti = Sconti & RigaVendita.Sconto1.ToString("N") & "%"
-                If RigaVendita.Sconto2 <> 0 Then Sconti = Sconti & "," & RigaVendita.Sconto2.ToString("N") & "%"
-                If RigaVendita.Sconto3 <> 0 Then Sconti = Sconti & "," & RigaVendita.Sconto3.ToString("N") & "%"
+                If RigaVendita.Sconto2 <> 0 Then Sconti = Sconti & If(Sconti = "", "", ",") & RigaVendita.Sconto2.ToString("N") & "%"
+                If RigaVendita.Sconto3 <> 0 Then Sconti = Sconti & If(Sconti = "", "", ",") & RigaVendita.Sconto3.ToString("N") & "%"
                 Text.AddContent(Sconti)
 
                 Cella = Riga.AddCell

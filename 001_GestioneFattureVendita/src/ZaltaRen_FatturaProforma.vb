@@ -1809,10 +1809,10 @@ Public Class ZaltaRen_FatturaProforma
                         Dim percsconto As String = ""
                         ' A zero discount is left out and each non-zero one is shown with two
                         ' decimals and a "%". Discounts of 10 and 5 give "10.00%,5.00%". With
-                        ' Sconto1 at 0 and Sconto2 at 5, the text is ",5.00%".
+                        ' Sconto1 at 0 and Sconto2 at 5, the text is "5.00%".
                         If RigaFattura.Sconto1 <> 0 Then percsconto = percsconto & RigaFattura.Sconto1.ToString("N", System.Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
-                        If RigaFattura.Sconto2 <> 0 Then percsconto = percsconto & "," & RigaFattura.Sconto2.ToString("N", System.Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
-                        If RigaFattura.Sconto3 <> 0 Then percsconto = percsconto & "," & RigaFattura.Sconto3.ToString("N", System.Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
+                        If RigaFattura.Sconto2 <> 0 Then percsconto = percsconto & If(percsconto = "", "", ",") & RigaFattura.Sconto2.ToString("N", System.Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
+                        If RigaFattura.Sconto3 <> 0 Then percsconto = percsconto & If(percsconto = "", "", ",") & RigaFattura.Sconto3.ToString("N", System.Globalization.CultureInfo.CreateSpecificCulture("en-US")) & "%"
                         text.AddContent(percsconto)
                     End If
 

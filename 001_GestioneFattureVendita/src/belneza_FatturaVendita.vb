@@ -1672,10 +1672,10 @@ Public Class belneza_FatturaVendita
                         DescrSconto = DescrSconto & Riga.Sconto1.ToString("N") & "%"
                     End If
                     If Not Riga.Sconto2 = 0 Then
-                        DescrSconto = DescrSconto & "," & Riga.Sconto2.ToString("N") & "%"
+                        DescrSconto = DescrSconto & If(DescrSconto = "", "", ",") & Riga.Sconto2.ToString("N") & "%"
                     End If
                     If Not Riga.Sconto3 = 0 Then
-                        DescrSconto = DescrSconto & "," & Riga.Sconto3.ToString("N") & "%"
+                        DescrSconto = DescrSconto & If(DescrSconto = "", "", ",") & Riga.Sconto3.ToString("N") & "%"
                     End If
 
                     Testo.AddContent(DescrSconto)
