@@ -347,10 +347,9 @@ Partial Public Class OperazioniFatture
                 End If
 
                 ' When the causal's transmission document type appears in the FatturePA flow list,
-                ' referenced invoices also require riffattele. IndexOf matches any substring of
-                ' the list text, not whole codes.
+                ' referenced invoices also require riffattele.
                 Dim TipoDocTraDanoRiffat As String = FunzioniAnagrafiche.RecuperaListaCodTipoDocTrasmDaFlusso(DBData, FunzioniAnagrafiche.TipoFlussoTrasmissione.FatturePA)
-                If (dichCausale.TipoDocTrasm & "").Trim <> "" AndAlso (TipoDocTraDanoRiffat & "").Trim.IndexOf(dichCausale.TipoDocTrasm) <> -1 AndAlso (Request("riferimentifatture") & "").Trim <> "" Then
+                If ListaContieneCodice(TipoDocTraDanoRiffat, dichCausale.TipoDocTrasm) AndAlso (Request("riferimentifatture") & "").Trim <> "" Then
                     If (Request("riffattele") & "").Trim = "" Then
                         Return "at_riffattele"
                     End If
