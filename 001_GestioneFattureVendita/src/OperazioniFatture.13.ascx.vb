@@ -971,7 +971,7 @@ Partial Public Class OperazioniFatture
                     ' Multiple references are allowed only when the reason's transmission document
                     ' type does not occur in the Trasmitter list. Otherwise just one can be
                     ' picked.
-                    If (TipoDocTrasmitter & "").Trim().IndexOf(ObjCausale.TipoDocTrasm) = -1 Then
+                    If Not ListaContieneCodice(TipoDocTrasmitter, ObjCausale.TipoDocTrasm) Then
                         RicercaCausale.SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.multiple
                     End If
                 End If
