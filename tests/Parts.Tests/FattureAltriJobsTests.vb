@@ -1,4 +1,4 @@
-' 001 jobs beyond the invoice card: the staging area, pro-formas, the e-invoice XML, confirming pre-invoices.
+' 001 jobs beyond the invoice card: the staging area, a delivery note's invoice, pro-formas, the e-invoice XML, confirming pre-invoices.
 Public Class FattureAltriJobsTests
     Private Const App = "app=GestioneFattureVendita&page="
 
@@ -84,6 +84,23 @@ Public Class FattureAltriJobsTests
         Finally
             Pulisci()
             Sql("DELETE FROM an_enti_pfin WHERE CODICE=97001") : Sql("DELETE FROM an_enti_blk WHERE CODICE=97001") : Sql("DELETE FROM an_unitmisura WHERE CODICE='PZ' AND DESCRIZIONE='Pezzi altri'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DeliveryNoteInDollarsIsInvoicedAtTheRateTypedWithAComma()
+        Try
+            Dim L = LoginAltri(), Kr = PreparaRigaDDT()
+            Sql("INSERT INTO an_magazzini (CODICE, DESCRIZIONE, DITTA) VALUES ('MAGTD', 'Magazzino dollari', '01')") : Sql("INSERT INTO an_cambi (VALUTA, DATA, CAMBIO) VALUES ('USD', 20240101, 1.2)")
+            Sql("UPDATE dt_ddtven_head SET VALUTA='USD' WHERE NUMERODDT='DDTA/1'") : Sql("UPDATE dt_ddtven_rows SET VALUTA='USD', MAGAZZINO='MAGTD' WHERE CHIAVE=?", Kr)
+            Dim Kd = CInt(Sql("SELECT CHIAVEDDT FROM dt_ddtven_rows WHERE CHIAVE=?", Kr))
+            ' The delivery note's invoice window, its rate typed as an Italian user writes it, and its Conferma.
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=creafatturadaddt&chiaveddt=" & Kd & "&intestatario=CLTSTA&cliefatt=CLTSTA&rifcliesped=CLTSTA&causale=FA&valuta=USD", L)
+            Dim Post = Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_concod2", "0103"}, {"_RicercaModalitaPagamento_Hidden", "TSTAB"}, {"_TextCambio", "1,25"}})
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Post, L)
+            Assert.True(CStr(Sql("SELECT ROUND(CAMBIO, 2) FROM dt_fatven_head WHERE NUMEROFATTURA='FTA/0103'")) = "1.25", Post & vbLf & Html & Log())
+        Finally
+            Pulisci() : Sql("DELETE FROM an_cambi WHERE VALUTA='USD' AND DATA=20240101") : Sql("DELETE FROM an_magazzini WHERE CODICE='MAGTD'")
         End Try
     End Sub
 
