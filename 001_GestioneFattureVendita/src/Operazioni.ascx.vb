@@ -396,10 +396,10 @@ Partial Public Class OperazioniFatture
                 Dim CheckRiportaNotaSuFattura As New HtmlControls.HtmlInputCheckBox
                 CheckRiportaNotaSuFattura.ID = "CheckRiportaNotaSuFattura"
 
-                If If(Request("riportasufattura"), "").Trim() <> "" Then
+                If If(Request("riportanotasufattura"), "").Trim() <> "" Then
                     ' Boolean.Parse throws on any text other than true or false, which aborts
                     ' building the window body.
-                    CheckRiportaNotaSuFattura.Checked = Boolean.Parse(Request("riportasufattura"))
+                    CheckRiportaNotaSuFattura.Checked = Boolean.Parse(Request("riportanotasufattura"))
                 Else
                     If If(Request("azione"), "") = "modificanotatestata" Then
                         CheckRiportaNotaSuFattura.Checked = Boolean.Parse(Nota.CampiCodice("FATTURA"))
