@@ -2335,7 +2335,7 @@ Partial Public Class OperazioniFatture
         End Try
     End Sub
 
-    Private Shared Function ListaContieneCodice(ByVal Lista As String, ByVal Codice As String) As Boolean
+    Friend Shared Function ListaContieneCodice(ByVal Lista As String, ByVal Codice As String) As Boolean
         If If(Codice, "").Trim = "" Then Return False
         For Each Elemento As String In If(Lista, "").Split(","c)
             If Elemento.Trim = Codice.Trim Then Return True

@@ -248,7 +248,7 @@ Partial Class SchedaFattura
                         If ListaModuli.ContainsKey("CONTABILITA") = True AndAlso Boolean.Parse(ListaModuli("CONTABILITA")) = True AndAlso CStr(ObjCausale.Codice).Trim <> "" Then
                             ' The code must appear in the string returned by
                             ' RecuperaCausaliTrasferibili (comma-separated) as a whole entry, not as part of a longer code.
-                            If ContieneCodiceIntero(ListaCausaliContabili, CStr(ObjCausale.Codice).Trim) Then
+                            If OperazioniFatture.ListaContieneCodice(ListaCausaliContabili, CStr(ObjCausale.Codice).Trim) Then
                                 Informazioni = "app=" & Request("app")
                                 Informazioni &= "&page=3"
                                 Informazioni &= "&azione=settafattsentcontabil"
@@ -428,7 +428,7 @@ Partial Class SchedaFattura
                     'SE FATTURA NON e' SENT CONTABIL E NON E' UNA PREFATTURA SI PROPONGONO PULSANTI PER TRASFERIMENTO LOTTO IN CONTABILITA
 
                     If ListaModuli.ContainsKey("CONTABILITA") = True AndAlso Boolean.Parse(ListaModuli("CONTABILITA")) = True AndAlso CStr(ObjCausale.Codice).Trim <> "" Then
-                        If ContieneCodiceIntero(ListaCausaliContabili, CStr(ObjCausale.Codice).Trim) Then
+                        If OperazioniFatture.ListaContieneCodice(ListaCausaliContabili, CStr(ObjCausale.Codice).Trim) Then
                             Informazioni = "app=" & Request("app")
                             Informazioni &= "&page=3"
                             Informazioni &= "&azione=transfercontabilita"
@@ -929,10 +929,6 @@ Partial Class SchedaFattura
 
 
     End Sub
-
-    Private Shared Function ContieneCodiceIntero(ByVal Lista As String, ByVal Codice As String) As Boolean
-        Return Array.Exists(Lista.Split(","c), Function(Voce) Voce.Trim = Codice)
-    End Function
 
     Private Shared Function ScriptAjaxExecute(ByVal Url As String, ByVal Container As String) As String
         Return "AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Container) & "','POST');"
