@@ -116,7 +116,10 @@ Partial Public Class FunzioniPackingList
       Return True
     Catch ex As Exception
       Utility.LogRecord(ex, Login.Utente)
+      If Not DBdataTran Is Nothing Then DBdataTran.Rollback()
       Return False
+    Finally
+      If Not DBdata.State = ConnectionState.Closed Then DBdata.Close()
     End Try
   End Function
 
