@@ -143,7 +143,13 @@ Partial Public Class Report
 
         Catch ex As Exception
             ' A failing CalcolaSaldi lands here after earlier sections may already have been
-            ' filled, so the outputs can be partly computed; nothing is rethrown to the caller.
+            ' filled, so the outputs are reset to zero; nothing is rethrown to the caller.
+            TotDarePrimaNota = 0
+            TotAverePrimaNota = 0
+            TotDareExtra = 0
+            TotAvereExtra = 0
+            TotDareProvvi = 0
+            TotAvereProvvi = 0
             Utility.LogRecord(ex, Login.Utente)
         End Try
     End Sub
