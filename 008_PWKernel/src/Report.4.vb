@@ -519,6 +519,7 @@ Partial Public Class Report
             text.Alignment = TextAlignment.Left
             text.AddContent(Intestazione.RagioneSociale)
 
+            text = Header.AddText(595, 10)
             text.Style = Style2
             text.AddContent(Environment.NewLine & Intestazione.Recapito1)
             text.AddContent(Environment.NewLine & Intestazione.PartitaIva & " " & Intestazione.RegistroImp)
