@@ -375,7 +375,6 @@ Partial Public Class Report
             NTextTable.AddContent(IntestazioneAzienda.Recapito1)
 
             NTextTable.AddContent(Environment.NewLine & IntestazioneAzienda.CapSociale)
-            NTextTable.AddContent(Environment.NewLine & IntestazioneAzienda.Recapito1)
             NTextTable.AddContent(Environment.NewLine & IntestazioneAzienda.Telefono1 & " - " & IntestazioneAzienda.Telefono2 & " - " & IntestazioneAzienda.Mail1)
             NTextTable.AddContent(Environment.NewLine & IntestazioneAzienda.RegistroImp & " - " & IntestazioneAzienda.Rea & " - " & IntestazioneAzienda.PartitaIva)
 
