@@ -405,9 +405,9 @@ Partial Public Class Report
             If (DatiAzienda.Codice Is Nothing OrElse DatiAzienda.Codice.Trim = "") Then Throw New Exception("er_recuperaIntestazioneAzienda_" & Login.Azienda)
 
 
-            ' The Torravex layout is built in a container added to Section itself, not to _Header.
-            ' _Header gets no height and no content of its own.
-            Dim CellLogoDV As Siberix.Report.IContainer = Section.AddContainer("ContainerHeader")
+            ' The Torravex layout is built in _Header itself, so it repeats on every page.
+            ' _Header gets no fixed height of its own.
+            Dim CellLogoDV As Siberix.Report.IContainer = _Header
 
             Dim tblLogo As Siberix.Report.Table.ITable = CellLogoDV.AddTable()
             tblLogo.Spacings.Top = 10
