@@ -493,7 +493,6 @@ Partial Public Class Report
             TestoSedeOperativa = TestoSedeOperativa & "<i>Sede Operativa:</i> " & System.Environment.NewLine & IntestazioneAzienda.Recapito2
             TestoSedeOperativa = TestoSedeOperativa & System.Environment.NewLine & IntestazioneAzienda.Telefono1
             TestoSedeOperativa = TestoSedeOperativa & System.Environment.NewLine & IntestazioneAzienda.Telefono2
-            TestoSedeOperativa = TestoSedeOperativa & System.Environment.NewLine & IntestazioneAzienda.Telefono2
             TestoSedeOperativa = TestoSedeOperativa & System.Environment.NewLine & IntestazioneAzienda.PartitaIva
             TestoSedeOperativa = TestoSedeOperativa & System.Environment.NewLine & IntestazioneAzienda.Mail1
             TestoSedeOperativa = TestoSedeOperativa & System.Environment.NewLine & IntestazioneAzienda.Web
