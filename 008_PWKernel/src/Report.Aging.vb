@@ -127,7 +127,7 @@ Partial Public Class Report
                 If (RowsIterator.Current("CAUSALE") & "").trim = "ANT" Then ResiduoScad *= -1
 
                 If (RowsIterator.Current("DATASCADENZA") & "").trim() <> "" AndAlso Utility.IsDate((RowsIterator.Current("DATASCADENZA") & "").trim) Then
-                    dataScad = DateTime.ParseExact((RowsIterator.Current("DATASCADENZA") & "").trim, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy")
+                    dataScad = DateTime.ParseExact((RowsIterator.Current("DATASCADENZA") & "").trim, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo)
                     nrDays = dataScad.Subtract(DateTime.Now).TotalDays
                     quotaInseritaCorr = False
 
