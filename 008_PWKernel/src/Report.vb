@@ -283,7 +283,7 @@ Partial Public Class Report
         Try
             DBsys.ConnectionString = Login.DBString
             DBsys.Open()
-            DBTran = DBsys.BeginTransaction
+            DBTran = DBsys.BeginTransaction(IsolationLevel.Serializable)
 
             resp = inserisciConfigurazione(DBsys, DBTran, Config, descrizioneENG)
 
