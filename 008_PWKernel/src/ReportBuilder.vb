@@ -406,7 +406,7 @@ Partial Public Class Report
 
             Dim Section1 As IHeader = Section.AddHeader()
             Section1.Repeat = True
-            Section1.Height = 60
+            Section1.Height = 110
 
             ' Disegno Logo aziendale e posiziono in Alto a Sinistra nella sezione Header
             Dim PathFileLogo As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.PercorsoGenerico, "GENERIC", , , , "") & "LogoAzienda.png"
