@@ -1018,13 +1018,13 @@ Partial Public Class ReportFileEDI
         righe_In_Ditta += 1
         MyRiga = "MOA" & SepCampo
         MyRiga = MyRiga & "124" & SepSottoCampo
-        MyRiga = MyRiga & row("IMPOSTA") & SepRec
+        MyRiga = MyRiga & CDec(row("IMPOSTA")).ToString("N2", FormatoDecimali) & SepRec
         MyStreamWriter.WriteLine(MyRiga)
 
         righe_In_Ditta += 1
         MyRiga = "MOA" & SepCampo
         MyRiga = MyRiga & "125" & SepSottoCampo
-        MyRiga = MyRiga & row("IMPORTO") & SepRec
+        MyRiga = MyRiga & CDec(row("IMPORTO")).ToString("N", FormatoDecimali) & SepRec
         MyStreamWriter.WriteLine(MyRiga)
 
       Next
