@@ -226,12 +226,12 @@ Partial Public Class ReportFileEDI
             If Trim(ObjAnagraficaFlusso.Modalita) = "standard" Then
                 ' Replace removes every occurrence of the prefix, not only a leading one. For
                 ' example, prefix "AB" turns "AB12345" into "12345".
-                stringa += ClienteFatturazione.PartitaIVA.Replace(prefissoNazioneExtraPiva, "") & ":ZZ" & separationItem
+                stringa += If(prefissoNazioneExtraPiva <> "", ClienteFatturazione.PartitaIVA.Replace(prefissoNazioneExtraPiva, ""), ClienteFatturazione.PartitaIVA) & ":ZZ" & separationItem
             Else
                 If TelnoVan.Extensions.StringExtensions.IsNotEmpty(ClienteFatturazione.ParametriFlussi.CodEdi) Then
                     stringa += ClienteFatturazione.ParametriFlussi.CodEdi & ":ZZ" & separationItem
                 Else
-                    stringa += ClienteFatturazione.PartitaIVA.Replace(prefissoNazioneExtraPiva, "") & ":ZZ" & separationItem
+                    stringa += If(prefissoNazioneExtraPiva <> "", ClienteFatturazione.PartitaIVA.Replace(prefissoNazioneExtraPiva, ""), ClienteFatturazione.PartitaIVA) & ":ZZ" & separationItem
                 End If
             End If
             ' The UNB date and time are the moment of generation (yyMMdd:HHmm), not the invoice
@@ -395,7 +395,7 @@ Partial Public Class ReportFileEDI
                 stringa += "VA" & sepHours
                 ' In non-standard mode the lookup at 334 is skipped. The prefix removed here is
                 ' then still the one read for the billing customer at 203.
-                stringa += ObjAzienda.PartitaIva.Replace(prefissoNazioneExtraPiva, "") & apexa
+                stringa += If(prefissoNazioneExtraPiva <> "", ObjAzienda.PartitaIva.Replace(prefissoNazioneExtraPiva, ""), ObjAzienda.PartitaIva) & apexa
                 Writer_file.WriteLine(stringa)
             End If
 
@@ -491,7 +491,7 @@ Partial Public Class ReportFileEDI
                 stringa = "RFF" & separationItem
                 stringa += "VA" & sepHours
                 ' The prefix here comes from the invoice holder's address country, read at 437.
-                stringa += IntestatarioFattura.PartitaIVA.Replace(prefissoNazioneExtraPiva, "") & apexa 'partita iva fatturato
+                stringa += If(prefissoNazioneExtraPiva <> "", IntestatarioFattura.PartitaIVA.Replace(prefissoNazioneExtraPiva, ""), IntestatarioFattura.PartitaIVA) & apexa 'partita iva fatturato
                 Writer_file.WriteLine(stringa)
             End If
 
@@ -546,7 +546,7 @@ Partial Public Class ReportFileEDI
                 progKey = progKey + 1
                 stringa = "RFF" & separationItem
                 stringa += "VA" & sepHours
-                stringa += IntestatarioFattura.PartitaIVA.Replace(prefissoNazioneExtraPiva, "") & apexa 'partita iva fatturato
+                stringa += If(prefissoNazioneExtraPiva <> "", IntestatarioFattura.PartitaIVA.Replace(prefissoNazioneExtraPiva, ""), IntestatarioFattura.PartitaIVA) & apexa 'partita iva fatturato
                 Writer_file.WriteLine(stringa)
             End If
 
@@ -739,12 +739,12 @@ Partial Public Class ReportFileEDI
                                 stringa += "F" & separationItem & separationItem
                         End Select
                         stringa += sepHours & sepHours & sepHours
-                        ' The release character '?' escapes '+' and ':' in the description, so the
-                        ' receiver does not read them as separators. The escaping happens before
+                        ' The release character '?' escapes '?', '+', ':' and the apostrophe in the
+                        ' validated description, so the receiver does not read them as separators. The escaping happens before
                         ' truncation, so the 35-character limit counts the added '?' characters.
                         ' For example, a description of 40 characters with two '+' becomes 42
                         ' characters and is then cut to 35.
-                        Dim sDescrProd As String = Utility.ValidateString(Trim(RigaFattura.DescrizioneProdotto).Replace("+", "?+").Replace(":", "?:"), TelnoVan.TelnoVan.MatchType.InnerText)
+                        Dim sDescrProd As String = Utility.ValidateString(Trim(RigaFattura.DescrizioneProdotto), TelnoVan.TelnoVan.MatchType.InnerText).Replace("?", "??").Replace("+", "?+").Replace(":", "?:").Replace("'", "?'")
                         If sDescrProd.ToString.Length > 35 Then
                             sDescrProd = sDescrProd.Substring(0, 35)
                         End If
@@ -839,10 +839,14 @@ Partial Public Class ReportFileEDI
                         Writer_file.WriteLine(stringa)
 
                         If RigaFattura.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Normale Then
-                            ' TestataOrdine is loaded further down, at 821. Here it still holds
-                            ' the order read for an earlier line, or an empty header on the first
-                            ' line. Moving the order lookup above this call would change which
-                            ' price list key is used.
+                            ' TestataOrdine is loaded here for this line's order, or left as an
+                            ' empty header when the line has no order, so the price list key
+                            ' belongs to the current line.
+                            If RigaFattura.ChiaveOrdine > 0 Then
+                                TestataOrdine = ObjOrdini.RecuperaTestataOrdineVendita(DBDataRead, RigaFattura.ChiaveOrdine)
+                            Else
+                                TestataOrdine = New FunzioniOrdiniVendita.TestataOrdineVendita()
+                            End If
                             ScaglioneListino = ObjListini.RecuperaScaglioneValiditaAl(DBDataRead, Nothing, RigaFattura.Prodotto, RigaFattura.DataFattura, RigaFattura.Quantita, RigaFattura.Valuta, IntestatarioFattura.Tipo, TelnoVan.TelnoVan.TipoOrdine.Fattura, IntestatarioFattura.Codice, "", False, "", RigaFattura.UMVendita, TestataOrdine.ChiaveListino)
                             ListinoDettagliato = ObjListini.CalcolaListinoDettagliato(ScaglioneListino)
                             PrezzoScontatoCalcolato = ObjListini.CalcolaPrezzoScontatoListinoConScontoNonConsiderato(RigaFattura.Prezzo, RigaFattura.Sconto1, RigaFattura.Sconto2, RigaFattura.Sconto3, RigaFattura.Sconto4, RigaFattura.Sconto5, RigaFattura.Sconto6, RigaFattura.Sconto7, RigaFattura.Sconto8, RigaFattura.Sconto9, RigaFattura.ScontoNC)
