@@ -245,14 +245,14 @@ Partial Public Class ReportFileEDI
         LineaEDI &= PlusEDI
         ' Names are cut to 35 characters, measured after ValidateString.
         If Utility.ValidateString(AnagraficaIntestatario.RagioneSociale, TelnoVan.TelnoVan.MatchType.UniCode).ToString.Length > 35 Then
-          LineaEDI = LineaEDI & Utility.ValidateString(AnagraficaIntestatario.RagioneSociale, TelnoVan.TelnoVan.MatchType.UniCode).ToString.Substring(0, 35) & PlusEDI
+          LineaEDI = LineaEDI & EscapeSeparatoriEDI(Utility.ValidateString(AnagraficaIntestatario.RagioneSociale, TelnoVan.TelnoVan.MatchType.UniCode).ToString.Substring(0, 35)) & PlusEDI
         Else
-          LineaEDI = LineaEDI & Utility.ValidateString(AnagraficaIntestatario.RagioneSociale, TelnoVan.TelnoVan.MatchType.UniCode) & PlusEDI
+          LineaEDI = LineaEDI & EscapeSeparatoriEDI(Utility.ValidateString(AnagraficaIntestatario.RagioneSociale, TelnoVan.TelnoVan.MatchType.UniCode).ToString) & PlusEDI
         End If
-        LineaEDI = LineaEDI & Utility.ValidateString((AnagraficaIndirizzo.Via & " " & AnagraficaIndirizzo.Civico).Trim(), TelnoVan.TelnoVan.MatchType.UniCode) & PlusEDI
-        LineaEDI = LineaEDI & Utility.ValidateString(AnagraficaIndirizzo.Localita, TelnoVan.TelnoVan.MatchType.UniCode) & PlusEDI
-        LineaEDI = LineaEDI & Utility.ValidateString(AnagraficaIndirizzo.Provincia, TelnoVan.TelnoVan.MatchType.UniCode) & PlusEDI
-        LineaEDI = LineaEDI & AnagraficaIndirizzo.CAP & PlusEDI
+        LineaEDI = LineaEDI & EscapeSeparatoriEDI(Utility.ValidateString((AnagraficaIndirizzo.Via & " " & AnagraficaIndirizzo.Civico).Trim(), TelnoVan.TelnoVan.MatchType.UniCode).ToString) & PlusEDI
+        LineaEDI = LineaEDI & EscapeSeparatoriEDI(Utility.ValidateString(AnagraficaIndirizzo.Localita, TelnoVan.TelnoVan.MatchType.UniCode).ToString) & PlusEDI
+        LineaEDI = LineaEDI & EscapeSeparatoriEDI(Utility.ValidateString(AnagraficaIndirizzo.Provincia, TelnoVan.TelnoVan.MatchType.UniCode).ToString) & PlusEDI
+        LineaEDI = LineaEDI & EscapeSeparatoriEDI(AnagraficaIndirizzo.CAP & "") & PlusEDI
 
         If AnagraficaIndirizzo.Nazione > 0 Then
           SqlString = "SELECT PREFISSONAZIONE2 FROM an_nazioni WHERE CODICE = ?"
@@ -345,10 +345,10 @@ Partial Public Class ReportFileEDI
                   LineaEDI = LineaEDI & PuntiEDI & "UP"
               End Select
             Case TelnoVan.TelnoVan.TipoRigaCicloAttivo.VoceDiSpesa, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Magazzino, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Nota
-              ' Plus and colon in the description are prefixed with the EDIFACT release character
-              ' "?" so they are not read as separators, e.g. "A+B" becomes "A?+B". Apostrophe and
-              ' "?" itself are not escaped here.
-              CodeAmazon = Utility.ValidateString((RigaOrdine.DescrizioneProdotto & "").Trim.Replace("+", "?+").Replace(":", "?:"), TelnoVan.TelnoVan.MatchType.UniCode)
+              ' Plus and colon in the validated description are prefixed with the EDIFACT release
+              ' character "?" so they are not read as separators, e.g. "A+B" becomes "A?+B".
+              ' Apostrophe and "?" itself are escaped the same way.
+              CodeAmazon = EscapeSeparatoriEDI(Utility.ValidateString((RigaOrdine.DescrizioneProdotto & "").Trim, TelnoVan.TelnoVan.MatchType.UniCode))
               If CodeAmazon.ToString.Length > 35 Then CodeAmazon = CodeAmazon.Substring(0, 35)
               ' Cutting at 35 can leave a lone release "?" at the end, which would escape the
               ' colon written next and merge the code qualifier into the description, so trailing
@@ -507,6 +507,10 @@ Partial Public Class ReportFileEDI
       ' Closes the stream if an exception left it open, so the temporary file is not held locked.
       If FS IsNot Nothing Then FS.Close()
     End Try
+  End Function
+
+  Private Function EscapeSeparatoriEDI(ByVal Testo As String) As String
+    Return (Testo & "").Replace("?", "??").Replace("+", "?+").Replace(":", "?:").Replace("'", "?'")
   End Function
 
 
