@@ -302,7 +302,7 @@ Partial Public Class ReportFileEDI
             If CStr(ObjAzienda.Descrizione & "").Trim.ToString.Length > 35 Then
                 RagSoc1 = CStr(ObjAzienda.Descrizione & "").Trim.ToString.Substring(0, 35)
                 If CStr(ObjAzienda.Descrizione & "").Trim.Trim.ToString.Length > 70 Then
-                    RagSoc2 = CStr(ObjAzienda.Descrizione & "").Trim.ToString.Substring(36, 35)
+                    RagSoc2 = CStr(ObjAzienda.Descrizione & "").Trim.ToString.Substring(35, 35)
                 Else
                     RagSoc2 = CStr(ObjAzienda.Descrizione & "").Trim.ToString.Replace(RagSoc1, "")
                 End If
@@ -375,7 +375,7 @@ Partial Public Class ReportFileEDI
             If CStr(ObjAzienda.CodiceFiscale & "").Trim = "" Then
                 RigaTestata = RigaTestata & CStr(ObjAzienda.PartitaIva & "").Trim.Replace(sigla, "").PadRight(20, " ")
             Else
-                RigaTestata = RigaTestata & CStr(ObjAzienda.CodiceFiscale & "").Trim
+                RigaTestata = RigaTestata & CStr(ObjAzienda.CodiceFiscale & "").Trim.PadRight(20, " ")
             End If
             ' The remaining fields of the party record are not filled here and are written as
             ' blanks of their layout widths. The widths and their order must stay as they are so
@@ -416,7 +416,7 @@ Partial Public Class ReportFileEDI
             If CStr(ObjAnagElementiDEStinatario.RagioneSociale & "").Trim.ToString.Length > 35 Then
                 RagSoc1 = CStr(ObjAnagElementiDEStinatario.RagioneSociale & "").Trim.ToString.Substring(0, 35)
                 If CStr(ObjAnagElementiDEStinatario.RagioneSociale & "").Trim.Trim.ToString.Length > 70 Then
-                    RagSoc2 = CStr(ObjAnagElementiDEStinatario.RagioneSociale & "").Trim.ToString.Substring(36, 35)
+                    RagSoc2 = CStr(ObjAnagElementiDEStinatario.RagioneSociale & "").Trim.ToString.Substring(35, 35)
                 Else
                     RagSoc2 = CStr(ObjAnagElementiDEStinatario.RagioneSociale & "").Trim.ToString.Replace(RagSoc1, "")
                 End If
@@ -489,7 +489,7 @@ Partial Public Class ReportFileEDI
             If CStr(ObjAnagElementiDEStinatario.CodiceFiscale & "").Trim = "" Then
                 RigaTestata = RigaTestata & CStr(ObjAnagElementiDEStinatario.PartitaIva & "").Trim.Replace(sigla, "").PadRight(20, " ")
             Else
-                RigaTestata = RigaTestata & CStr(ObjAnagElementiDEStinatario.CodiceFiscale & "").Trim
+                RigaTestata = RigaTestata & CStr(ObjAnagElementiDEStinatario.CodiceFiscale & "").Trim.PadRight(20, " ")
             End If
             RigaTestata = RigaTestata & CStr(stringa & "").PadRight(20, " ")
             RigaTestata = RigaTestata & CStr(stringa & "").PadRight(20, " ")
@@ -1025,6 +1025,8 @@ Partial Public Class ReportFileEDI
                                 RigaTestata = RigaTestata & "LM "
                             Case "LT"
                                 RigaTestata = RigaTestata & "LE "
+                            Case Else
+                                RigaTestata = RigaTestata & CStr(stringa & "").PadRight(3, " ")
                         End Select
                         RigaTestata = RigaTestata & "000001"
                     ElseIf ObjRigaFattura.TipoRiga = TipoRigaCicloAttivo.VoceCosto Then
@@ -1051,7 +1053,7 @@ Partial Public Class ReportFileEDI
                         RigaTestata = RigaTestata & CStr(stringa & "").Trim.PadLeft(15, " ")
 
                         totinteri = Math.Truncate(ObjRigaFattura.Prezzo)
-                        totdecimali = ObjRigaFattura.Prezzo.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.Prezzo) - Math.Truncate(CDec(ObjRigaFattura.Prezzo))) * 100000D).ToString.PadLeft(5, "0")
                         If totdecimali.ToString.Length > 5 Then
                             totdecimali = totdecimali.Substring(0, 5)
                         End If
@@ -1194,6 +1196,7 @@ Partial Public Class ReportFileEDI
 
 
                     'riferimento alla bolla quando cambia il DDT
+                    Dim CambioDDT_METEL As Boolean = ObjRigaFattura.ChiaveDDT > 0 AndAlso ObjRigaFattura.ChiaveDDT <> ChiaveDDT_METEL
                     If ObjRigaFattura.ChiaveDDT > 0 AndAlso ObjRigaFattura.ChiaveDDT <> ChiaveDDT_METEL Then
 
                         RigaTestata = "RC"
@@ -1324,7 +1327,7 @@ Partial Public Class ReportFileEDI
                     ' Party records follow when this line wrote an order reference, or when its
                     ' DDT differs from the last DDT written. They are the supplier (CZ), the
                     ' consignee (CN) and, for lines with a DDT, the delivery party (DP).
-                    If (ChiaveDDT_METEL <> ObjRigaFattura.ChiaveDDT AndAlso ObjRigaFattura.ChiaveDDT > 0) OrElse RifOrdConunaRiga Then
+                    If CambioDDT_METEL OrElse RifOrdConunaRiga Then
 
                         ' The country prefix is read again for the company and removed from the
                         ' VAT number in the CZ record. The emptiness checks for company data
