@@ -151,7 +151,7 @@ Partial Public Class ReportFileEDI
                 StringaEDI = StringaEDI & "5450534000000" & divisore & "14"
                 StringaEDI = StringaEDI & separatore
                 StringaEDI = StringaEDI & System.DateTime.Now.ToString("yyMMdd") & divisore
-                StringaEDI = StringaEDI & System.DateTime.Now.ToString("HHmm")
+                StringaEDI = StringaEDI & System.DateTime.Now.ToString("HHmm") & separatore
                 StringaEDI = StringaEDI & objTestataDDT_Letta.Chiave & separatore & separatore & separatore & separatore & separatore
                 StringaEDI = StringaEDI & "EANCOM" & chiusura
                 strmRdr.WriteLine(StringaEDI)
