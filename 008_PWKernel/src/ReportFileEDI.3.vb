@@ -307,12 +307,12 @@ Partial Public Class ReportFileEDI
 
             ' The name is spread over two 35-character fields. For 36 to 70 characters, the second
             ' field gets what is left after removing the first 35 characters. For longer names, it
-            ' gets 35 characters starting at index 36.
+            ' gets 35 characters starting at index 35.
             If (ObjAzienda.Descrizione & "").Trim.ToString.Length > 35 Then
                 RagSocFlussoPrimiCar = (ObjAzienda.Descrizione & "").Trim.ToString.Substring(0, 35)
 
                 If (ObjAzienda.Descrizione & "").Trim.Trim.ToString.Length > 70 Then
-                    RagSocFlussoSecondiCar = (ObjAzienda.Descrizione & "").Trim.ToString.Substring(36, 35)
+                    RagSocFlussoSecondiCar = (ObjAzienda.Descrizione & "").Trim.ToString.Substring(35, 35)
                 Else
                     RagSocFlussoSecondiCar = (ObjAzienda.Descrizione & "").Trim.ToString.Replace(RagSocFlussoPrimiCar, "")
                 End If
@@ -458,7 +458,7 @@ Partial Public Class ReportFileEDI
                 RagSocFlussoPrimiCar = (Intestatario.RagioneSociale & "").Trim.ToString.Substring(0, 35)
 
                 If (Intestatario.RagioneSociale & "").Trim.Trim.ToString.Length > 70 Then
-                    RagSocFlussoSecondiCar = (Intestatario.RagioneSociale & "").Trim.ToString.Substring(36, 35)
+                    RagSocFlussoSecondiCar = (Intestatario.RagioneSociale & "").Trim.ToString.Substring(35, 35)
                 Else
                     RagSocFlussoSecondiCar = (Intestatario.RagioneSociale & "").Trim.ToString.Replace(RagSocFlussoPrimiCar, "")
                 End If
@@ -622,7 +622,7 @@ Partial Public Class ReportFileEDI
                     RagSocFlussoPrimiCar = (Banca.Descrizione & "").Trim.ToString.Substring(0, 35)
 
                     If (Banca.Descrizione & "").Trim.Trim.ToString.Length > 70 Then
-                        RagSocFlussoSecondiCar = (Banca.Descrizione & "").Trim.ToString.Substring(36, 35)
+                        RagSocFlussoSecondiCar = (Banca.Descrizione & "").Trim.ToString.Substring(35, 35)
                     Else
                         RagSocFlussoSecondiCar = (Banca.Descrizione & "").Trim.ToString.Replace(RagSocFlussoPrimiCar, "")
                     End If
@@ -1154,7 +1154,7 @@ Partial Public Class ReportFileEDI
                         strumisura = RigaFatt.UnitaMisura.ToString.ToUpper
 
                         ' Units map NR to PCE, KG to KGM, MT to LM and LT to LE. Any other unit
-                        ' adds no characters.
+                        ' leaves the 3-character field blank.
                         Select Case strumisura
                             Case "NR"
                                 tracciamento = tracciamento & "PCE"
@@ -1164,6 +1164,8 @@ Partial Public Class ReportFileEDI
                                 tracciamento = tracciamento & "LM "
                             Case "LT"
                                 tracciamento = tracciamento & "LE "
+                            Case Else
+                                tracciamento = tracciamento & "   "
                         End Select
 
                         tracciamento = tracciamento & "000001" 'come campo non è riportato nel tracciato metel
@@ -1242,6 +1244,8 @@ Partial Public Class ReportFileEDI
                                 tracciamento = tracciamento & "LM "
                             Case "LT"
                                 tracciamento = tracciamento & "LE "
+                            Case Else
+                                tracciamento = tracciamento & "   "
                         End Select
 
                     ElseIf RigaFatt.TipoRiga = TipoRigaCicloAttivo.Commento Then
@@ -1540,7 +1544,7 @@ Partial Public Class ReportFileEDI
                             RagSocFlussoPrimiCar = (ObjAzienda.Descrizione & "").Trim.ToString.Substring(0, 35)
 
                             If (ObjAzienda.Descrizione & "").Trim.Trim.ToString.Length > 70 Then
-                                RagSocFlussoSecondiCar = (ObjAzienda.Descrizione & "").Trim.ToString.Substring(36, 35)
+                                RagSocFlussoSecondiCar = (ObjAzienda.Descrizione & "").Trim.ToString.Substring(35, 35)
                             Else
                                 RagSocFlussoSecondiCar = (ObjAzienda.Descrizione & "").Trim.ToString.Replace(RagSocFlussoPrimiCar, "")
                             End If
