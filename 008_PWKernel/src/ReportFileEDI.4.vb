@@ -481,6 +481,7 @@ Partial Public Class ReportFileEDI
             OutPut.WriteLine(Linea)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         Finally
             If Not SwFile Is Nothing Then
                 SwFile.Close()
