@@ -269,7 +269,7 @@ Partial Public Class ReportFileEDI
             Dim RagSocForn2 As String = ""
             Dim Riga As String = ""
             Dim QtInt As Integer = 0
-            Dim QtDec As Integer = 0
+            Dim QtDec As String = ""
             Dim CodiceEan As String = ""
 
             ' With no product row, the EAN field is written as 35 blanks. With several rows, the
@@ -303,7 +303,7 @@ Partial Public Class ReportFileEDI
             Riga &= ObjRigaOrdVen.Prodotto.ToString.PadRight(16, " ")
             Riga &= If(Marchio, "").Trim.ToString.PadRight(3, " ")
             QtInt = Math.Truncate(ObjRigaOrdVen.Quantita)
-            ' The digits after the comma become an Integer and are then padded right with zeros to
+            ' The digits after the comma are kept as text and then padded right with zeros to
             ' 5. For example, 12.5 gives "12,50", which is written as 0000000012 followed by
             ' 50000.
             QtDec = ObjRigaOrdVen.Quantita.ToString("N").Split(",")(1)
@@ -338,6 +338,8 @@ Partial Public Class ReportFileEDI
                     Riga &= "KGM"
                 Case "MT"
                     Riga &= "LM "
+                Case Else
+                    Riga &= "   "
             End Select
 
             QtInt = Math.Truncate(ObjRigaOrdVen.Prezzo)
@@ -362,6 +364,8 @@ Partial Public Class ReportFileEDI
                     Riga &= "KGM"
                 Case "MT"
                     Riga &= "LM "
+                Case Else
+                    Riga &= "   "
             End Select
             If Utility.IsDate(CStr(ObjRigaOrdVen.DataConsegnaStampa)) Then
                 Riga &= ObjRigaOrdVen.DataConsegnaStampa.ToString.PadRight(8, "0")
@@ -445,8 +449,8 @@ Partial Public Class ReportFileEDI
                     Riga = "RB"
                     Riga &= CodiceCliente
                     Riga &= ObjOrdVen.NumeroOrdine.ToString.PadRight(16, " ")
-                    ' The line key is padded to 6 characters but not cut.
-                    Riga &= ObjRigaOrdVen.Chiave.ToString.PadRight(6, " ")
+                    ' The line sequence number is padded with zeros to 6 characters, as in RA.
+                    Riga &= ObjRigaOrdVen.Ordinamento.ToString.PadLeft(6, "0")
                     Riga &= "PUR"
                     Riga &= "AAD"
                     Riga &= "IT "
