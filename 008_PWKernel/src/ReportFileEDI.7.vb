@@ -44,20 +44,20 @@ Try
         Dim dt As DataTable = Nothing
         Dim row As DataRow = Nothing
 
-        ' The sender UNB address is checked before any lookup, so a flow without it fails before a
-        ' file is created.
+        DatiTestata = FunzioniDocVen.RecuperaTestataDDTVendita(DBDataRead, KDoc)
+        ' A key of zero or less means the delivery note header was not found.
+        If DatiTestata.Chiave <= 0 Then
+            Throw New Exception("er_RecuperaTestataDdtVendita_" & KDoc)
+
+        End If
+
+        ' The sender UNB address is checked right after the header is loaded, so a flow without it
+        ' fails before a file is created.
         If (ObjAnagraficaFlusso.IndirizzoUNBMitt & "").Trim = "" Then
 
             newCol = "at_indiunbmitt"
             DocConErrore = DatiTestata.NumeroDDT
             Throw New Exception(newCol)
-
-        End If
-
-        DatiTestata = FunzioniDocVen.RecuperaTestataDDTVendita(DBDataRead, KDoc)
-        ' A key of zero or less means the delivery note header was not found.
-        If DatiTestata.Chiave <= 0 Then
-            Throw New Exception("er_RecuperaTestataDdtVendita_" & KDoc)
 
         End If
 
@@ -141,7 +141,7 @@ Try
         ' wherever it appears, not only at the start.
         Riga = Riga & IntestatarioFatturazione.PartitaIVA.Trim.Replace(Nazione.PrefissoNazione2, "").PadRight(20, " ")
 
-        Nazione = Funzioni.RecuperaNazione(DBDataRead, AnagraficaElem.Nazione)
+        Nazione = Funzioni.RecuperaNazione(DBDataRead, ObjAzienda.Nazione)
         If Nazione.Codice.ToString = "" Then Throw New Exception("er_RecuperaNazione_Venditore_" & ObjAzienda.Nazione.ToString)
         Riga = Riga & ObjAzienda.PartitaIva.Trim.Replace(Nazione.PrefissoNazione2, "").PadRight(20, " ")
 
@@ -397,7 +397,7 @@ Try
 
                 Riga = Riga & "IT "
                 ' <BR> tags become six spaces so a multi-line note fits one 350-character record.
-                If Nota.pa.Length > 350 Then
+                If Nota.pa.ToString.Replace("<BR/>", "      ").Replace("<BR>", "      ").Length > 350 Then
                     Riga = Riga & Nota.pa.ToString.Replace("<BR/>", "      ").Replace("<BR>", "      ").Substring(0, 350)
                 Else
                     Riga = Riga & Nota.pa.ToString.Replace("<BR/>", "      ").Replace("<BR>", "      ").PadRight(350, " ")
@@ -491,7 +491,7 @@ Try
                 If QuantDec.ToString.Length > 5 Then
                     QuantDec = QuantDec.ToString.Substring(0, 5)
                 End If
-                Riga = Riga & Quant.ToString.PadLeft(10, "0") & QuantDec.ToString.PadRight(5, "0")
+                Riga = Riga & Quant.ToString.PadLeft(10, "0") & RigaOrdineLetta.Quantita.ToString("N").Split(",")(1).PadRight(5, "0").Substring(0, 5)
 
                 'tipo quantita per sapere se inviare PCE o KG oppure MT
 
@@ -511,7 +511,7 @@ Try
                 If QuantDec.ToString.Length > 5 Then
                     QuantDec = QuantDec.ToString.Substring(0, 5)
                 End If
-                Riga = Riga & Quant.ToString.PadLeft(10, "0") & QuantDec.ToString.PadRight(5, "0")
+                Riga = Riga & Quant.ToString.PadLeft(10, "0") & RigaStanz.Quantita.ToString("N").Split(",")(1).PadRight(5, "0").Substring(0, 5)
 
                 'gestione BP
                 'se la qt letta dall'ordine è la stessa della quant gestita sulla bolla allora non facciamo imballo, qualsiasi altro caso mettiamo imballo
@@ -555,7 +555,7 @@ Try
                         Riga = Riga & DatiTestata.NumeroDDT.PadRight(16, " ")
                         Riga = Riga & RigaStanz.Ordinamento.ToString.PadLeft(6, "0")
                         Riga = Riga & "IT "
-                        If NotaR.pa.Length > 350 Then
+                        If NotaR.pa.ToString.Replace("<BR/>", "      ").Replace("<BR>", "      ").Length > 350 Then
                             Riga = Riga & NotaR.pa.ToString.Replace("<BR/>", "      ").Replace("<BR>", "      ").Substring(0, 350)
                         Else
                             Riga = Riga & NotaR.pa.ToString.Replace("<BR/>", "      ").Replace("<BR>", "      ").PadRight(350, " ")
