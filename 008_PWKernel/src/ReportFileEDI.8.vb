@@ -257,13 +257,13 @@ Partial Public Class ReportFileEDI
                 Next
             End If
 
-            ' The pickup details are written as FTX DIN text exactly as stored after trimming.
+            ' The pickup details are written as FTX DIN text, trimmed and validated like the notes.
             If Trim(TestataOrdine.DettagliRitiro) <> "" Then
                 ContaSegmentiEans = ContaSegmentiEans + 1
                 Riga = "FTX" & Separatore1
                 Riga = Riga & "DIN" & Separatore1
                 Riga = Riga & "1" & Separatore1 & Separatore1
-                Riga = Riga & Trim(TestataOrdine.DettagliRitiro) & Separatore3
+                Riga = Riga & Utility.ValidateString(Utility.ValidateString(Trim(TestataOrdine.DettagliRitiro), TelnoVan.TelnoVan.MatchType.maxLenghtEAN), TelnoVan.TelnoVan.MatchType.Miglioria) & Separatore3
                 FileWriter.WriteLine(Riga)
             End If
 
