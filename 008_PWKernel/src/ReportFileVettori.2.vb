@@ -12,6 +12,8 @@ Partial Public Class ReportFileVettori
     ''' Returns False on any error.
     ''' </summary>
     Public Function GeneraFileVAB(ByRef DBData As Odbc.OdbcConnection, ByRef DBDataTran As Odbc.OdbcTransaction, ByRef DBArchivio As Odbc.OdbcConnection, ByRef DBArchivioTran As Odbc.OdbcTransaction, ByRef DBDataRead As Odbc.OdbcConnection, ObjForn As FunzioniElementi.AnagraficaElementi, ListaKddt As String, VettoreRif As String, HashPAElemento As Hashtable, AccodaDataNomeFile As Boolean, DataNomeFile As String) As Boolean
+        Dim myFileStream As FileStream = Nothing
+        Dim myStrWr As StreamWriter = Nothing
         Try
 
             Dim FunFIL As New FunzioniDocumentale(Login)
@@ -249,7 +251,6 @@ Partial Public Class ReportFileVettori
             End If '(listadoc & "").Trim <> "" 
 
 
-            Dim myFileStream As FileStream = Nothing
             ' Appending to an existing archived file needs itemStringDB2 from the loop above, so
             ' the existing booking must list a document of type TipoDocVAB.
             If ChiaveDocVet <> 0 Then
@@ -265,7 +266,7 @@ Partial Public Class ReportFileVettori
 
             ' ASCII encoding keeps one byte per character, so the fixed widths hold in the file.
             ' Characters outside ASCII, such as accented letters, are written as '?'.
-            Dim myStrWr As New StreamWriter(myFileStream, System.Text.Encoding.ASCII)
+            myStrWr = New StreamWriter(myFileStream, System.Text.Encoding.ASCII)
 
 
             For Each ddt As String In ListaKddt.Trim.Split(",")
@@ -435,10 +436,10 @@ Partial Public Class ReportFileVettori
                     Else
                         Effettivo = ddtven.PesoLordo
                     End If
-                    ' The integer part comes from Truncate and the decimals from the rounded "N"
-                    ' text. If FormatoDecimali gives two decimals, 12.999 formats as "13,00" but
-                    ' truncates to 12, so the weight is written as "000012,0".
-                    QtaInc = Math.Truncate(Effettivo)
+                    ' Both the integer part and the decimals come from the rounded "N" text. If
+                    ' FormatoDecimali gives two decimals, 12.999 formats as "13,00", so the weight
+                    ' is written as "000013,0".
+                    QtaInc = Math.Truncate(Decimal.Parse(Effettivo.ToString("N", FormatoDecimali), FormatoDecimali))
                     QtaDec = Effettivo.ToString("N", FormatoDecimali).Split(",")(1)
 
                     If QtaDec.ToString.Length > 1 Then QtaDec = QtaDec.Substring(0, 1)
@@ -453,7 +454,7 @@ Partial Public Class ReportFileVettori
                         Effettivo = 0
                     End If
 
-                    QtaInc = Math.Truncate(Effettivo)
+                    QtaInc = Math.Truncate(Decimal.Parse(Effettivo.ToString("N", FormatoDecimali), FormatoDecimali))
                     QtaDec = Effettivo.ToString("N", FormatoDecimali).Split(",")(1)
                     If QtaDec.ToString.Length > 3 Then QtaDec = QtaDec.Substring(0, 3)
 
@@ -618,6 +619,11 @@ Partial Public Class ReportFileVettori
             ' Every failure, including the coded "er_" messages that carry the failing key, is
             ' logged here and reported as False.
             Utility.LogRecord(ex, Login.Utente)
+            Try
+                If Not myStrWr Is Nothing Then myStrWr.Close()
+            Catch
+            End Try
+            If Not myFileStream Is Nothing Then myFileStream.Close()
             Return False
         End Try
     End Function
