@@ -9,6 +9,7 @@ Partial Public Class ReportFileVettori
     ''' error.
     ''' </summary>
     Public Function GeneraFileVAT(ByRef DBData As Odbc.OdbcConnection, ByRef DBDataTran As Odbc.OdbcTransaction, ByRef DBArchivio As Odbc.OdbcConnection, ByRef DBArchivioTran As Odbc.OdbcTransaction, ByRef DBDataRead As Odbc.OdbcConnection, ByVal ObjForn As FunzioniElementi.AnagraficaElementi, ByVal ListaKddt As String, ByVal VettoreRif As String, ByVal HashPAElemento As Hashtable, ByVal AccodaDataNomeFile As Boolean, ByVal DataNomeFile As String) As Boolean
+        Dim sw As StreamWriter = Nothing
         Try
             Dim FunzioniDocumentale As New FunzioniDocumentale(Login)
             Dim FunzioniDDTVendita As New FunzioniDDTVendita(Login)
@@ -146,7 +147,7 @@ Partial Public Class ReportFileVettori
             End If
             ' Encoding.ASCII writes any character outside ASCII, such as an accented letter in a
             ' name or address, as "?".
-            Dim sw As New StreamWriter(objFILE, System.Text.Encoding.ASCII)
+            sw = New StreamWriter(objFILE, System.Text.Encoding.ASCII)
 
             Dim ListaNoteDDT As ArrayList = Nothing
 
@@ -367,6 +368,7 @@ Partial Public Class ReportFileVettori
             Return True
         Catch ex As Exception
             ' Errors are logged and reported as False. No commit or rollback happens here.
+            If sw IsNot Nothing Then sw.Close()
             Utility.LogRecord(ex, Login.Utente)
             Return False
         End Try
