@@ -22,6 +22,8 @@ Partial Public Class ReportFileVettori
 	''' </summary>
 	Public Function GeneraFileRecapSpedizione(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByRef DBdataRead As OdbcConnection, ByRef DBArchivio As Odbc.OdbcConnection, ByRef DBArchivioTran As OdbcTransaction, ListaKddt As String, VettoreRif As String, ByRef CodiceDoc As Integer) As Boolean
 
+		Dim fileReader As FileStream = Nothing
+		Dim streamWriter As StreamWriter = Nothing
 		Try
 			Dim FunzioniDoc As New FunzioniDocumentale(Login)
 			Dim FunzioniDDTVendita As New FunzioniDDTVendita(Login)
@@ -44,9 +46,7 @@ Partial Public Class ReportFileVettori
 			Dim DocumentPropertyVett As New FunzioniDocumentale.DocumentProperty
 			Dim DocumentPropertyDDts_ As New FunzioniDocumentale.DocumentProperty
 
-			Dim fileReader As FileStream
 			fileReader = New FileStream(PercorsoFile, IO.FileMode.Create, FileAccess.Write)
-			Dim streamWriter As StreamWriter
 			' Encoding.ASCII writes any non-ASCII character, such as accented letters in a
 			' customer code, as '?'.
 			streamWriter = New StreamWriter(fileReader, Encoding.ASCII)
@@ -126,6 +126,8 @@ Partial Public Class ReportFileVettori
 
 		Catch ex As Exception
 			Utility.LogRecord(ex, Login.Utente)
+			If streamWriter IsNot Nothing Then streamWriter.Close()
+			If fileReader IsNot Nothing Then fileReader.Close()
 			Return False
 		End Try
 
