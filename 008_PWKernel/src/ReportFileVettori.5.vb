@@ -13,7 +13,7 @@ Partial Public Class ReportFileVettori
     ''' Fills the given container with the dispatch list, totals, notes, pickup date and signature
     ''' box. Each entry of ListaBolle must be an ArrayList holding number (0), date as yyyyMMdd text
     ''' (1), customer (2), address (3), parcels (4) and weight (5). Any error is logged and
-    ''' swallowed, so the caller cannot tell a complete list from a partial one.
+    ''' rethrown, so the caller can tell a complete list from a partial one.
     ''' </summary>
     Public Sub GeneraContainerPDFBordero_LOMB(ByRef container As Siberix.Report.IContainer, ListaBolle As ArrayList, Note As String, RigheLibere As ArrayList)
         Try
@@ -253,7 +253,7 @@ Partial Public Class ReportFileVettori
 
                 ' The header is looked up by the number and date of the note. A key of zero or
                 ' less means no note was found, and the exception ends the whole build. Rows
-                ' already added stay in the container, and the catch below only logs the error.
+                ' already added stay in the container, and the catch below logs and rethrows the error.
                 Dim TestataBolla As FunzioniDDTVendita.TestataDDTVendita = FunzioniDDT.RecuperaTestataDDTVenditaDaNumDDT(Bolla(0).ToString(), Bolla(1))
                 ' Chiave is the header key. A value of zero or less means no note matched.
                 If TestataBolla.Chiave <= 0 Then
@@ -477,6 +477,7 @@ Partial Public Class ReportFileVettori
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -501,8 +502,8 @@ Partial Public Class ReportFileVettori
             strFileName = Utility.CreatePath(TypePath.Valori, "GENERIC", "", "", 0, "") & "ElencoBolle.pdf"
 
             Dim report As Siberix.Report.Report = New Siberix.Report.Report()
-            ' This builder catches and logs its own errors. Publish still runs after a failure
-            ' there, so a partial PDF can be written and its path returned.
+            ' This builder logs and rethrows its own errors, so after a failure there Publish
+            ' is skipped and an empty string is returned.
             GeneraDocumentoPDF_BorderoBWAY(report, CodMittente, ListaBolle, Note)
 
             report.Publish(strFileName, Siberix.Report.FileFormat.Pdf)
@@ -539,6 +540,7 @@ Partial Public Class ReportFileVettori
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
