@@ -10,8 +10,8 @@ Partial Public Class ReportFileVettori
     ''' <summary>
     ''' Fills the given container with the courier dispatch list. Each item of ListaBolle must
     ''' itself be an ArrayList with at least 12 elements, because indexes 0, 2, 3, 4, 5, 6, 7, 8, 9
-    ''' and 11 are read. Any exception is logged and not rethrown, so the caller gets no signal and
-    ''' the container keeps whatever rows were added before the failure.
+    ''' and 11 are read. Any exception is logged and rethrown to the caller, and the container
+    ''' keeps whatever rows were added before the failure.
     ''' </summary>
     Public Sub GeneraContainerPDFBordero_BWAY(ByRef container As Siberix.Report.IContainer, CodMittente As String, ListaBolle As ArrayList, Note As String)
         Try
@@ -20,7 +20,7 @@ Partial Public Class ReportFileVettori
             Dim azienda As FunzioniPegasoWeb.IntestazioneAzienda = fun.RecuperaIntestazioneAzienda(Login.Azienda)
             ' This check runs before any table is added to the container, so a failed company
             ' lookup leaves the container untouched. The exception is caught by this method's own
-            ' Catch and only logged; its message carries the company code.
+            ' Catch, logged and rethrown; its message carries the company code.
             If (azienda.Codice Is Nothing OrElse azienda.Codice.Trim = "") Then Throw New Exception("er_recuperaIntestazioneAzienda_" & Login.Azienda)
 
             ' Running totals filled inside the loop from the same elements shown in the Colli and
@@ -120,7 +120,11 @@ Partial Public Class ReportFileVettori
             ' Numerico, 55 Cod, 57 Importo, 65 T.I., 69 Importo, 75 Colli, 80 Peso, 85 MC, 87
             ' Pallet and 92 Segnacolli. The data and totals rows depend on these offsets to sit
             ' under the right heading.
-            row = tableBordero.AddRow()
+            ' The table's header is a single row: its one cell holds a table with the four heading
+            ' rows, so all of them repeat on every page.
+            cell = tableBordero.Header.AddCell()
+            Dim tableHeadings As Siberix.Report.Table.ITable = cell.AddTable()
+            row = tableHeadings.AddRow()
             row.Spacings.Top = 7
 
             cell = row.AddCell()
@@ -229,7 +233,7 @@ Partial Public Class ReportFileVettori
 
 
             'Intestazione Dati Bordero
-            row = tableBordero.AddRow()
+            row = tableHeadings.AddRow()
             row.Spacings.Top = 5
 
             cell = row.AddCell()
@@ -336,7 +340,7 @@ Partial Public Class ReportFileVettori
             text.AddContent("Al")
 
             ' Spacer row: one cell spanning the full width of 100 with blank text.
-            row = tableBordero.AddRow()
+            row = tableHeadings.AddRow()
             row.Spacings.Top = 3
 
             cell = row.AddCell()
@@ -350,7 +354,7 @@ Partial Public Class ReportFileVettori
             ' Sender line: a blank cell of 25 plus a cell of 75 with a top border closing the
             ' header block. Concatenating a Nothing CodMittente with & yields an empty string
             ' rather than an error.
-            row = tableBordero.AddRow()
+            row = tableHeadings.AddRow()
             row.Spacings.Top = 3
             row.Spacings.Bottom = 10
 
@@ -727,6 +731,7 @@ Partial Public Class ReportFileVettori
             ' Logs the exception against the current user. The container is not cleared, so it may
             ' hold a partial report.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
