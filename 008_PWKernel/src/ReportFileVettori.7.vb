@@ -348,6 +348,8 @@ Partial Public Class ReportFileVettori
                         If (DatiIntestatarioDest.Codice & "").Trim() = "" Then
                             Throw New Exception("er_PrelevaAnagraficaElementi_" & DatiDestinazione.Elemento)
                         End If
+                    Else
+                        DatiIntestatarioDest = FunzioniElem.PrelevaAnagraficaElementi(DBData, RecordTestateBartolini.IntestatarioOriginale, FunzioniElementi.ModalitaRecuperoindirizzi.NonRecuperare, False, False, False, False, False)
                     End If
                 Else
                     ' recupero del mittente e Indirizzo di Default
