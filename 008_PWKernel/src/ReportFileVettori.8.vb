@@ -24,6 +24,8 @@ Partial Public Class ReportFileVettori
                                           ByVal VettoreRif As String, _
                                           ByVal HashPAElemento As Hashtable, _
                                           ByRef HashErrori As Hashtable) As Boolean
+        Dim FileTempZust As System.IO.FileStream = Nothing
+        Dim SWright As System.IO.StreamWriter = Nothing
         Try
             Dim FunzDocumentale As New FunzioniDocumentale(Login)
             Dim FunzDDTV As New FunzioniDDTVendita(Login)
@@ -112,7 +114,6 @@ Partial Public Class ReportFileVettori
             '------------------------------------------------------------
             'Apertura del File per la generazione del flusso documentale
             '------------------------------------------------------------
-            Dim FileTempZust As System.IO.FileStream
             ' An unsent record already exists, so the archived file is fetched and new records
             ' are appended to it. Chiave takes the archived document code, which
             ' SovraScriviFile later overwrites.
@@ -127,7 +128,7 @@ Partial Public Class ReportFileVettori
             End If
             ' ASCII writes one byte per character, so the field widths stay byte widths.
             ' Characters outside ASCII are written as '?'.
-            Dim SWright As New System.IO.StreamWriter(FileTempZust, System.Text.Encoding.ASCII)
+            SWright = New System.IO.StreamWriter(FileTempZust, System.Text.Encoding.ASCII)
 
             'testata definitiva bartolini
             Dim AnagElemento As FunzioniElementi.AnagraficaElementi
@@ -236,6 +237,7 @@ Partial Public Class ReportFileVettori
                     ' The original holder must exist, or the run aborts.
                     If If(AnagIntestatario2.Codice, "").Trim = "" Then Throw New Exception("er_Intestatario")
                     ' se l'intestatario è diverso  dal cliente fatturazione prendo l'indirizzo di quest'ultimo se c'è altrimenti prendo quello dell'intestatario
+                    IndirizzoClienteDef = New FunzioniElementi.AnagraficaIndirizzo
                     If AnagElemento.Indirizzi IsNot Nothing AndAlso AnagElemento.Indirizzi.Count > 0 Then
                         IndirizzoClienteDef = AnagElemento.Indirizzi(0)
                     ElseIf AnagIntestatario2.Indirizzi IsNot Nothing AndAlso AnagIntestatario2.Indirizzi.Count > 0 Then
@@ -280,6 +282,7 @@ Partial Public Class ReportFileVettori
                     '--------------------------
                     'Recupero indirizzo differente
                     '--------------------------
+                    AnagIntestatario = AnagIntestatario2
                     If If(TestataDDT.IndirizzoAlternativo, "").Trim <> "" AndAlso Integer.Parse(If(TestataDDT.IndirizzoAlternativo, "")) > 0 Then
                         IndirizzoClienteDef = FunzElementi.PrelevaAnagraficaIndirizzo(DBDataRead, TestataDDT.IndirizzoAlternativo)
                         If IndirizzoClienteDef.Codice <= 0 Then Throw New Exception("er_IndirizzoAlternativo")
@@ -530,6 +533,11 @@ Partial Public Class ReportFileVettori
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Try
+                If SWright IsNot Nothing Then SWright.Close()
+                If FileTempZust IsNot Nothing Then FileTempZust.Close()
+            Catch
+            End Try
             Return False
         End Try
     End Function
