@@ -275,7 +275,7 @@ Partial Public Class ReportFileVettori
                 ' 001430".
                 intestazione &= " " & TestataDoc.DataOraRitiro.ToString("HHmm").ToString.PadLeft(6, "0") & ";" 'VAOORR
                 intestazione &= " ;"                                            'VAORMP
-                If (TestataDoc.DescNaturaMerce & "").Trim.ToString.Length > 35 Then
+                If Utility.ValidateString((TestataDoc.DescNaturaMerce & "").Trim, TelnoVan.TelnoVan.MatchType.Address).ToString.Length > 35 Then
                     intestazione &= Utility.ValidateString((TestataDoc.DescNaturaMerce & "").Trim, TelnoVan.TelnoVan.MatchType.Address).ToString.Substring(0, 35) & ";" 'VAONAM
                 Else
                     intestazione &= Utility.ValidateString((TestataDoc.DescNaturaMerce & "").Trim, TelnoVan.TelnoVan.MatchType.Address).ToString.PadRight(35, " ") & ";" 'VAONAM
