@@ -181,14 +181,20 @@ Partial Public Class Report
                 cmd = New OdbcCommand(sSql, DBSys, DBSysTran)
             End If
             Dim dtr As OdbcDataReader = cmd.ExecuteReader
+            Dim campi As New List(Of Object)
 
             If dtr.HasRows Then
                 While dtr.Read
-                    ' The first failing field stops the loop and returns False. The earlier
-                    ' deletions are undone only if the caller rolls back the transaction.
-                    If Not eliminaConfigurazioneCampo(DBSys, DBSysTran, nomeReport, ditta, gruppo, utente, dtr("CAMPO")) Then Throw New Exception("er_eliminaConfigurazioneCampo")
+                    campi.Add(dtr("CAMPO"))
                 End While
             End If
+            dtr.Close()
+
+            For Each oCampo As Object In campi
+                ' The first failing field stops the loop and returns False. The earlier
+                ' deletions are undone only if the caller rolls back the transaction.
+                If Not eliminaConfigurazioneCampo(DBSys, DBSysTran, nomeReport, ditta, gruppo, utente, oCampo) Then Throw New Exception("er_eliminaConfigurazioneCampo")
+            Next
 
             Return True
         Catch ex As Exception
@@ -256,6 +262,7 @@ Partial Public Class Report
                 ' Each language key is followed by "' OR '". The trailing part is cut off below.
                 sSql += dtr("CHIAVELINGUA") & "' OR '"
             End While
+            dtr.Close()
             ' Dropping the last 5 characters leaves only the closing quote. For one key K: "...
             ' CODICE = 'K' OR '" becomes "... CODICE = 'K'".
             sSql = sSql.Substring(0, sSql.Length - 5)
