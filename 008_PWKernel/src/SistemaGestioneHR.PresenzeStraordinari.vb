@@ -37,11 +37,14 @@ Partial Public Class FunzioniHR
 
             'Elaborazione dati
             Dim Dati As DatiControlloAccessi = Nothing
-            ' If several active rows match, the last row read wins. If none match, the result is
+            ' If several active rows match, the first row whose badge equals the input wins, else the
+            ' last row read. If none match, the result is
             ' Nothing. With an empty input, LIKE '%%' matches every row that has a non-empty
             ' badge.
+            Dim Esatto As Boolean = False
             While IEnum.MoveNext
-                Dati = RiempiStrutturaDatiControlloAccessi(IEnum)
+                If Not Esatto Then Dati = RiempiStrutturaDatiControlloAccessi(IEnum)
+                Esatto = Badge <> "" AndAlso (Dati.Badge1 = Badge OrElse Dati.Badge2 = Badge)
             End While
 
             Return Dati
@@ -88,7 +91,7 @@ Partial Public Class FunzioniHR
         Try
 
             'Costruisce query
-            Dim SQL As String = "SELECT * FROM an_hr_dip_coac WHERE (DITTA  IS NULL OR DITTA = '' OR DITTA = '" & Login.Azienda & "') AND UUID = '" & Utility.ValidateString(If(CodiceUUID, "").Trim, MatchType.SQLString) & "'"
+            Dim SQL As String = "SELECT * FROM an_hr_dip_coac WHERE (DITTA  IS NULL OR DITTA = '' OR DITTA = '" & Login.Azienda & "') AND (STATO IS NULL OR STATO = '') AND UUID <> '' AND UUID = '" & Utility.ValidateString(If(CodiceUUID, "").Trim, MatchType.SQLString) & "'"
 
             'Recupera i dati
             Dim IEnum As IEnumerator(Of DataRow) = Utility.GetIEnumerator(DBData, DBDataTran, SQL, Nothing)
@@ -558,9 +561,9 @@ Partial Public Class FunzioniHR
             Next
 
         Catch ex As Exception
-            ' Errors are logged but not rethrown. The caller continues with whatever codes were
-            ' already appended.
+            ' Errors are logged and rethrown, so the caller does not return a partial list.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
