@@ -212,7 +212,8 @@ Partial Public Class FunzioniCalendario
             Dim Doccumentale As New FunzioniDocumentale(Login)
             Dim Estensione As String
             Dim NomeFIleOriginale As String = OriginalUploadedFile & ""
-            Estensione = NomeFIleOriginale.Substring(NomeFIleOriginale.LastIndexOf("."), NomeFIleOriginale.Length - NomeFIleOriginale.LastIndexOf("."))
+            Estensione = ""
+            If NomeFIleOriginale.LastIndexOf(".") >= 0 Then Estensione = NomeFIleOriginale.Substring(NomeFIleOriginale.LastIndexOf("."), NomeFIleOriginale.Length - NomeFIleOriginale.LastIndexOf("."))
             Dim NomeFileSenzaEstensione As String = NomeFIleOriginale.ToString.Substring(NomeFIleOriginale.LastIndexOf("\") + 1)
             Dim NomeTemporaneoFile As String = Utility.DecryptData(FileTemporaneo)
 
@@ -470,7 +471,7 @@ Partial Public Class FunzioniCalendario
             Return TempFest
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return Nothing
+            Throw
         End Try
     End Function
 
