@@ -748,12 +748,11 @@ Partial Public Class Report
             PathImage = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.RootImg, "GENERIC") + "HEADER_O.png"
             If System.IO.File.Exists(PathImage) Then
                 Image = New Siberix.Graphics.Image(PathImage)
-                ' Unlike the other _O headers, the logo starts at x 20, y 0 with size 592x80, the
-                ' same box as the _V logos. The title point (30,30) and subtitle point (30,48)
-                ' both fall inside it.
-                IImmagine = Header.AddImage(Image, 20, 0)
-                IImmagine.Width = New FixedWidth(592)
-                IImmagine.Height = New FixedHeight(80)
+                ' Same logo box as the other _O headers: x 270 to 822, leaving 30 to 270 free for
+                ' the title point (30,30) and subtitle point (30,48).
+                IImmagine = Header.AddImage(Image, 270, 10)
+                IImmagine.Width = New FixedWidth(552)
+                IImmagine.Height = New FixedHeight(73)
             End If
 
             ' Blank texts are skipped. A Nothing title or subtitle throws on Trim, which is logged
