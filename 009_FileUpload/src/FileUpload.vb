@@ -73,7 +73,7 @@ Public Class FileUpload
     Private Sub FileUpload_PreRender(sender As Object, e As System.EventArgs) Handles Me.PreRender
         Try
             Dim IFrameConrol As New HtmlControls.HtmlGenericControl("IFRAME")
-            Dim Path As String = Page.Request.Url.AbsoluteUri
+            Dim Path As String = Page.Request.Url.GetLeftPart(UriPartial.Path)
             Path = Path.Remove(Path.LastIndexOf("/"), Path.Length - Path.LastIndexOf("/"))
 
             Dim ParamUrl = "&width=" & Larghezza.ToString

@@ -194,6 +194,12 @@ Public Class FileUploadTests
         Assert.Matches("id=""Win_Up_EVENTOUPLOAD""[^>]*OnClick=""Fatto\(\);""|OnClick=""Fatto\(\);""[^>]*id=""Win_Up_EVENTOUPLOAD""", Html)
     End Sub
 
+    <Fact>
+    Public Sub IframeAddressIgnoresSlashesInTheQuery()
+        Dim Html = Host.Render(New Global.FileUpload.FileUpload(Host.Accesso(), "Up", "", "a.pdf"), Host.Pagina(Of Host.Sito)("Default.aspx", "app=Ordini&data=01/02/2024"))
+        Assert.Contains("src=""http://127.0.0.1/applications/fileupload/fileuploadengine.aspx?id=Up", Html)
+    End Sub
+
     Private Class Motore : Inherits Global.FileUpload.FileUploadEngine
         Sub Carica()
             FileUploadForm = New HtmlControls.HtmlForm
