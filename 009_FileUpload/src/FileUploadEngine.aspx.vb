@@ -38,7 +38,11 @@ Public Class FileUploadEngine
                 End If
 
                 Dim PathStorage As String = Utility.CreatePath(TypePath.Temp, "GENERIC", "", "", 0, "") & FromSavePathName
-                PathStorage = PathStorage.Replace(Session.SessionID, Request("sessionid"))
+                Dim RequestSessionID As String = If(Request("sessionid"), "")
+                If RequestSessionID.IndexOfAny(IO.Path.GetInvalidFileNameChars()) >= 0 OrElse RequestSessionID.StartsWith(".") Then
+                    Throw New ArgumentException("sessionid")
+                End If
+                PathStorage = PathStorage.Replace(Session.SessionID, RequestSessionID)
                 Dim NomeFileSTR As String = ""
 
                 If Request.Files.Count = 1 AndAlso Not Request.Files.Item("file") Is Nothing Then
@@ -49,6 +53,7 @@ Public Class FileUploadEngine
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Response.StatusCode = 500
         End Try
     End Sub
 
