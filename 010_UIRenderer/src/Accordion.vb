@@ -44,7 +44,7 @@ Public Class Accordion
     Protected Overrides Sub OnPreRender(ByVal e As EventArgs)
         MyBase.OnPreRender(e)
 
-        Me.CssClass &= " Accordion"
+        If Array.IndexOf(Me.CssClass.Split(" "c), "Accordion") < 0 Then Me.CssClass &= " Accordion"
     End Sub
 
     Protected Overrides Sub CreateChildControls()
@@ -130,7 +130,7 @@ Public Class AccordionTab
 
         Dim Panel As New Panel
         Panel.CssClass = "TopicData"
-        Panel.ID = ID
+        Panel.ID = "Panel_" & ID
         For Each c As Control In Contents
             Panel.Controls.Add(c)
         Next
