@@ -226,7 +226,7 @@ Public Class BloccoDocumento
                     If LanguageDoc IsNot Nothing Then
                         Tooltip &= If(LanguageDoc.ContainsKey("dataoraarchivio"), LanguageDoc("dataoraarchivio"), "")
                     End If
-                    If If(Tooltip, "").Trim = "" Then
+                    If Tooltip.EndsWith(Environment.NewLine) Then
                         Tooltip &= If(Language.ContainsKey("dataoraarchivio"), Language("dataoraarchivio"), "Data ora archiviazione")
                     End If
                     ' Day/month/year with 24-hour hours:minutes, independent of the culture.
@@ -238,7 +238,7 @@ Public Class BloccoDocumento
                     If LanguageDoc IsNot Nothing Then
                         Tooltip &= If(LanguageDoc.ContainsKey("dataorainvio"), LanguageDoc("dataorainvio"), "")
                     End If
-                    If If(Tooltip, "").Trim = "" Then
+                    If Tooltip.EndsWith(Environment.NewLine) Then
                         Tooltip &= If(Language.ContainsKey("dataorainvio"), Language("dataorainvio"), "Data Data ora invio")
                     End If
                     Tooltip &= ": " & ArchSost.DataOraInvio.ToString("dd/MM/yyyy HH:mm")
@@ -869,8 +869,9 @@ Public Class BloccoDocumento
         If Item.IsFile Then
             ' Filters are trimmed here, before matching.
             If FiltraDocumentoSharePoint(DirectCast(Item, FunzioniMicrosoft.DriveItemFile), If(FiltroNumeroDoc, "").Trim(), If(FiltroDescrizione, "").Trim(), If(FiltroTipoDoc, "").Trim()) Then
-                Cell.Controls.Add(GeneraBloccoSharepoint(DBData, DirectCast(Item, FunzioniMicrosoft.DriveItemFile), DriveID,
-                                                         ClientID, IDContOperazioni, AzioneRicaricaOk, FiltroPopUpTipoDocWindow, TipoDocDefaultWindow))
+                Dim Blocco = GeneraBloccoSharepoint(DBData, DirectCast(Item, FunzioniMicrosoft.DriveItemFile), DriveID,
+                                                         ClientID, IDContOperazioni, AzioneRicaricaOk, FiltroPopUpTipoDocWindow, TipoDocDefaultWindow)
+                If Blocco IsNot Nothing Then Cell.Controls.Add(Blocco)
             End If
         ElseIf Item.IsFolder Then
             'Div Cartella
@@ -894,7 +895,7 @@ Public Class BloccoDocumento
 
             'Bottone per aggiungere un nuovo file
             If Me.ViewMode = ModalitaScheda.Modifica AndAlso Me.EnableEditDelete Then
-                Dim btnAggiungiFile As New HtmlControls.HtmlInputButton With {.ID = "ButtonAddFile_" & Me.ID}
+                Dim btnAggiungiFile As New HtmlControls.HtmlInputButton With {.ID = "ButtonAddFile_" & Item.ID}
                 btnAggiungiFile.Attributes.Add("class", "ButtonAttach ShowOnHoverSP")
                 btnAggiungiFile.Style.Add("vertical-align", "bottom")
 
@@ -916,7 +917,7 @@ Public Class BloccoDocumento
                 btnAggiungiFile.Attributes("title") = TelnoVan.Extensions.DictionaryExtensions.Translate(Me.LanguageSP, "inserisciallegatoSP")
                 DivCart.Controls.Add(btnAggiungiFile)
 
-                Dim btnAggiungiCartella As New HtmlControls.HtmlInputButton With {.ID = "ButtonAddFolder_" & Me.ID}
+                Dim btnAggiungiCartella As New HtmlControls.HtmlInputButton With {.ID = "ButtonAddFolder_" & Item.ID}
                 btnAggiungiCartella.Attributes.Add("class", "Icona AggiungiCartella ShowOnHoverSP")
                 btnAggiungiCartella.Style.Add("vertical-align", "bottom")
                 UrlApertura = "app=fileupload"
@@ -969,7 +970,7 @@ Public Class BloccoDocumento
                                      .DataDocumento = DaSalvare.DataDocumento,
                                      .Descrizione = DaSalvare.FileName,
                                      .Numero = DaSalvare.Numero,
-                                     .TipoDocumento = DaSalvare.Numero,
+                                     .TipoDocumento = DaSalvare.TipoDocumento,
                                      .Status = DaSalvare.Status
                                      },
                                      SottoCont, FiltroNumeroDoc, FiltroDescrizione, FiltroTipoDoc,
