@@ -183,7 +183,8 @@ Public Class DatiAggiuntiviDocumenti
                             End If
 
                         Case TelnoVan.TelnoVan.TipologiaCampo.CampoStringa, TelnoVan.TelnoVan.TipologiaCampo.CampoIntero, TelnoVan.TelnoVan.TipologiaCampo.CampoDecimale, _
-                        TelnoVan.TelnoVan.TipologiaCampo.CampoList, TelnoVan.TelnoVan.TipologiaCampo.CampoPopUpRicerca, TelnoVan.TelnoVan.TipologiaCampo.CampoMultiPopUpRicerca, TelnoVan.TelnoVan.TipologiaCampo.CampoPkBindinkey
+                        TelnoVan.TelnoVan.TipologiaCampo.CampoList, TelnoVan.TelnoVan.TipologiaCampo.CampoPopUpRicerca, TelnoVan.TelnoVan.TipologiaCampo.CampoMultiPopUpRicerca, TelnoVan.TelnoVan.TipologiaCampo.CampoPkBindinkey, _
+                        TelnoVan.TelnoVan.TipologiaCampo.CampoTextAreaMultiriga
 
                             If ((Request("pa_" & _DipParamAggDoc.Campo & "_" & _DipParamAggDoc.Ordine) & "").Trim <> "") Then
                             ElseIf ChiaveDoc > 0 AndAlso _DatiDocumento.Rows IsNot Nothing AndAlso _DatiDocumento.Rows.Count > 0 AndAlso _
@@ -549,7 +550,7 @@ Public Class DatiAggiuntiviDocumenti
 
                                 Case TelnoVan.TelnoVan.TipologiaCampo.CampoStringa, TelnoVan.TelnoVan.TipologiaCampo.CampoIntero, TelnoVan.TelnoVan.TipologiaCampo.CampoDecimale, _
                                 TelnoVan.TelnoVan.TipologiaCampo.CampoList, TelnoVan.TelnoVan.TipologiaCampo.CampoPopUpRicerca, TelnoVan.TelnoVan.TipologiaCampo.CampoPkBindinkey, _
-                                TelnoVan.TelnoVan.TipologiaCampo.CampoMultiPopUpRicerca
+                                TelnoVan.TelnoVan.TipologiaCampo.CampoMultiPopUpRicerca, TelnoVan.TelnoVan.TipologiaCampo.CampoTextAreaMultiriga
                                     If ((Request("pa_" & _DipParamAggDoc.Campo & "_" & _DipParamAggDoc.Ordine) & "").Trim <> "") Then
                                         DataDipAgg = (Request("pa_" & _DipParamAggDoc.Campo & "_" & _DipParamAggDoc.Ordine) & "").Trim
                                     ElseIf ChiaveDoc > 0 AndAlso _DatiDocumento.Rows IsNot Nothing AndAlso _DatiDocumento.Rows.Count > 0 AndAlso _
@@ -609,13 +610,13 @@ Public Class DatiAggiuntiviDocumenti
                             _DropDownList.Items.Add(_ListItem)
                         End If
 
-                        ' ListaValori is comma separated, and the items are not trimmed. Item text
+                        ' ListaValori is comma separated. Item values are trimmed, the lookup key is not. Item text
                         ' is looked up under "<Campo>_<Elemento>" and falls back to the raw value.
                         ' An empty list yields one item with an empty value.
                         For Each Elemento As String In _ParamAggDoc.ListaValori.Split(",")
                             _ListItem = New ListItem
                             _ListItem.Text = If(HashDescrizioniPAgg.Contains(_ParamAggDoc.Campo & "_" & Elemento), HashDescrizioniPAgg(_ParamAggDoc.Campo & "_" & Elemento), Elemento)
-                            _ListItem.Value = Elemento
+                            _ListItem.Value = Elemento.Trim
                             _DropDownList.Items.Add(_ListItem)
                         Next
 
