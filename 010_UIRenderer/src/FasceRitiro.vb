@@ -187,11 +187,11 @@ Public Class FasceRitiro
                     BtnP.ID = "BtnP_" & Giorno & contatore
                     BtnP.Attributes.Add("class", "ButtonAdd")
                     ' With several saved entries, the first row hides its add button. Every later
-                    ' saved row, or a lone entry, shows it unless its number is NumMaxFasce - 1.
+                    ' saved row, or a lone entry, shows it while its number is below NumMaxFasce.
                     If (ListaOre & "").Trim.Contains(";") AndAlso bloccaplus = False Then
                         BtnP.Attributes.Add("style", "display:none;")
                     Else
-                        If contatore <> NumMaxFasce - 1 Then
+                        If contatore < NumMaxFasce Then
                             BtnP.Attributes.Add("style", "display:block;float:left;")
                         Else
                             BtnP.Attributes.Add("style", "display:none;")
@@ -525,8 +525,10 @@ Public Class FasceRitiro
                     Return "at_minutifine_nonvalida"
                 End If
 
-                ' A field typed as "-1" parses successfully, so it is rejected here.
-                If OraInizio = -1 OrElse OraFine = -1 OrElse MinutiInizio = -1 OrElse MinutiFine = -1 Then
+                ' Negative values and hours above 23 or minutes above 59 parse successfully, so
+                ' they are rejected here.
+                If OraInizio < 0 OrElse OraFine < 0 OrElse MinutiInizio < 0 OrElse MinutiFine < 0 OrElse _
+                    OraInizio > 23 OrElse OraFine > 23 OrElse MinutiInizio > 59 OrElse MinutiFine > 59 Then
                     Return "at_errorevalori"
                 End If
 
