@@ -235,7 +235,7 @@ Public Class GrigliaProdotto
                         ' A box is drawn only where the product grid marks the coordinate as
                         ' present and its state is not "A". CBool(Nothing) is False, so
                         ' coordinates missing from HsScritto get no box.
-                        If CBool(HsScritto(CStr(NumColonna - 1) & "-" & CStr(NumRiga))) AndAlso CBool(Not (HsStato(CStr(NumColonna - 1) & "-" & CStr(NumRiga)) = "A")) Then
+                        If CBool(HsScritto(CStr(NumColonna - 1) & "-" & CStr(NumRiga))) AndAlso (HsStato(CStr(NumColonna - 1) & "-" & CStr(NumRiga)) Is DBNull.Value OrElse CBool(Not (HsStato(CStr(NumColonna - 1) & "-" & CStr(NumRiga)) = "A"))) Then
                             TB = New TextBox
                             ' This "X-Y" ID is the same key used in HsScritto, HsStato,
                             ' HsCompilati and the hidden field.
@@ -253,13 +253,12 @@ Public Class GrigliaProdotto
                             ' cell colour. It then appends a fresh entry and turns the cell green
                             ' only if the typed value is numerically above zero. Clearing a box or
                             ' typing zero therefore just drops the entry.
-                            Function0 = "if (encodeURIComponent($('" & ContainerID & "_HiddenGriglia').value).indexOf('" & CStr(NumColonna - 1) & "-" & CStr(NumRiga) & "') >= 0 ) {"
+                            Function0 = "if (('$' + $('" & ContainerID & "_HiddenGriglia').value).indexOf('$" & CStr(NumColonna - 1) & "-" & CStr(NumRiga) & "_') >= 0 ) {"
                             Function0 = Function0 & "$('" & ContainerID & "_HiddenGriglia').value ="
-                            Function0 = Function0 & "$('" & ContainerID & "_HiddenGriglia').value.replace("
+                            Function0 = Function0 & "$('" & ContainerID & "_HiddenGriglia').value.substring(0, ('$' + $('" & ContainerID & "_HiddenGriglia').value).indexOf('$" & CStr(NumColonna - 1) & "-" & CStr(NumRiga) & "_')) + "
                             Function0 = Function0 & "$('" & ContainerID & "_HiddenGriglia').value.substring("
-                            Function0 = Function0 & "$('" & ContainerID & "_HiddenGriglia').value.indexOf('" & CStr(NumColonna - 1) & "-" & CStr(NumRiga) & "') , "
-                            Function0 = Function0 & "$('" & ContainerID & "_HiddenGriglia').value.indexOf('$', $('" & ContainerID & "_HiddenGriglia').value.indexOf('" & CStr(NumColonna - 1) & "-" & CStr(NumRiga) & "')) +1"
-                            Function0 = Function0 & "),''); "
+                            Function0 = Function0 & "$('" & ContainerID & "_HiddenGriglia').value.indexOf('$', ('$' + $('" & ContainerID & "_HiddenGriglia').value).indexOf('$" & CStr(NumColonna - 1) & "-" & CStr(NumRiga) & "_')) +1"
+                            Function0 = Function0 & "); "
                             Function0 = Function0 & "$('" & ContainerID & "_Cella_" & CStr(NumColonna - 1) & "-" & CStr(NumRiga) & "').className = '';"
                             Function0 = Function0 & "};"
                             Function0 = Function0 & "if (encodeURIComponent(+$('" & ContainerID & "_" & CStr(NumColonna - 1) & "-" & CStr(NumRiga) & "').value) > 0){"
