@@ -56,7 +56,7 @@ Public Class GeneraSql
                 End If
             End If
 
-            If ModalitaAuotcomplete Then
+            If ModalitaAuotcomplete AndAlso (CampoDescrizione & "").Trim <> "" Then
                 StrFiltroAggiuntitvo = StrFiltroAggiuntitvo & " AND ((" & CampoCodice & " LIKE '%" & Utility.ValidateString(ValoreCodice, TelnoVan.TelnoVan.MatchType.Sql) & "%' OR " & CampoDescrizione & " LIKE '%" & Utility.ValidateString(ValoreCodice, TelnoVan.TelnoVan.MatchType.Sql) & "%' OR CONCAT(" & CampoCodice & ",' - '," & CampoDescrizione & ") LIKE '%" & Utility.ValidateString(ValoreCodice, TelnoVan.TelnoVan.MatchType.Sql) & "%'))"
             Else
                 If (ValoreCodice & "").Trim <> "" AndAlso (CampoCodice & "").Trim <> "" Then

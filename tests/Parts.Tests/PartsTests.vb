@@ -50,6 +50,20 @@ Public Class WebPartsTests
     End Sub
 
     <Fact>
+    Public Sub PopupAutocompleteWithoutDescriptionField()
+        Sql("CREATE TABLE IF NOT EXISTS t_popup_codici (CODICE VARCHAR(20), DITTA VARCHAR(10), STATO VARCHAR(1) DEFAULT '')")
+        Sql("INSERT INTO t_popup_codici VALUES ('P001','01',''),('P002','01','')")
+        Try
+            Dim Campo As New PopUpRicerca.PopupRicerca(Login(), "Pr", "t_popup_codici", "CntPr", TestDb.ConnString, Nothing, "CntAuto") With {.DescriptionField = ""}
+            Dim Auto = Pulisci(Regex.Match(HttpUtility.HtmlDecode(Schermo(Campo, "")), "AutoCompleteText\('[^']*','[^']*','(.*?)',500").Groups(1).Value)
+            Dim Proposte = Schermo(New PopUpRicerca.PopupGenerico, "app=PopupRicerca&page=1&azione=autocomplete&valtext=002" & Auto)
+            Assert.Contains("P002", Proposte) : Assert.DoesNotContain("P001", Proposte)
+        Finally
+            Sql("DROP TABLE t_popup_codici")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CodeEditorChecksTheComposedCode()
         Sql("CREATE TABLE IF NOT EXISTS t_codici_prova (CODICE VARCHAR(20), DITTA VARCHAR(10), STATO VARCHAR(1) DEFAULT '')")
         Sql("INSERT INTO t_codici_prova VALUES ('ABC07','01','')")
