@@ -47,6 +47,10 @@ Public Class PopupGenerico
         End Try
     End Sub
 
+    Private Function CodificaJs(Valore As String) As String
+        Return System.Web.HttpUtility.JavaScriptStringEncode(Valore & "")
+    End Function
+
 #Region "Anteprima Mellalia"
 
     ''' <summary>
@@ -82,7 +86,7 @@ Public Class PopupGenerico
             Cell = New System.Web.UI.WebControls.TableCell
             Cell.ColumnSpan = 6
             Cell.CssClass = "BoldBlueCell"
-            Cell.Text = Request("prodottoselezionato") & " - " & Utility.GetCodeValue(DBGlobal, "an_prod", Request("prodottoselezionato") & "", "CODICE", "DESCRIZIONE")
+            Cell.Text = Server.HtmlEncode(Request("prodottoselezionato") & "") & " - " & Utility.GetCodeValue(DBGlobal, "an_prod", Request("prodottoselezionato") & "", "CODICE", "DESCRIZIONE")
             Row.Cells.Add(Cell)
             Table.Rows.Add(Row)
 
@@ -433,9 +437,9 @@ Public Class PopupGenerico
                         Cell.Text = Code & " - " & Description
                         ValoreVisualizzato = Code & " - " & Description
                 End Select
-                ClientAction = "$('" & Request("idpopup") & "_Text').value='" & Utility.ValidateString(ValoreVisualizzato & "", MatchType.StrictMatch) & "';"
-                ClientAction &= "$('" & Request("idpopup") & "_Hidden').value='" & Utility.ValidateString(Code & "", MatchType.StrictMatch) & "';"
-                ClientAction &= "VisContainerAuto('" & Request("idcontainer") & "',false,'');" & OnChange
+                ClientAction = "$('" & CodificaJs(Request("idpopup")) & "_Text').value='" & Utility.ValidateString(ValoreVisualizzato & "", MatchType.StrictMatch) & "';"
+                ClientAction &= "$('" & CodificaJs(Request("idpopup")) & "_Hidden').value='" & Utility.ValidateString(Code & "", MatchType.StrictMatch) & "';"
+                ClientAction &= "VisContainerAuto('" & CodificaJs(Request("idcontainer")) & "',false,'');" & OnChange
                 Cell.Attributes.Add("onclick", ClientAction)
                 Row.Cells.Add(Cell)
                 Row.TabIndex = i
@@ -443,7 +447,7 @@ Public Class PopupGenerico
                 'Imposto il Flag per settare l'index se deve essere selezionato
                 If i = ItemSel Then
                     ScriptSetItemSel = New System.Web.UI.HtmlControls.HtmlGenericControl("SCRIPT")
-                    ScriptSetItemSel.InnerHtml = "SelezionaAutocomplete('" & Me.ClientID & "_" & Tabella.ID & "','" & i & "','','" & Request("idcontainer") & "');"
+                    ScriptSetItemSel.InnerHtml = "SelezionaAutocomplete('" & CodificaJs(Me.ClientID & "_" & Tabella.ID) & "','" & i & "','','" & CodificaJs(Request("idcontainer")) & "');"
                     Me.Controls.Add(ScriptSetItemSel)
                 End If
 
@@ -750,6 +754,8 @@ Public Class PopupGenerico
             Me.GeneraPopup_Tabella_HeaderRow_Classica_Filtri(Window, Table)
         Catch ex As Exception
             Utility.LogRecord(ex)
+        Finally
+            If DBConn.State <> ConnectionState.Closed Then DBConn.Close()
         End Try
     End Sub
 
@@ -820,9 +826,9 @@ Public Class PopupGenerico
             Url &= "&campocodice='+encodeURIComponent('" & Utility.ValidateString(Request("campocodice"), MatchType.StrictMatch) & "')+'"
             Url &= "&campodescrizione='+encodeURIComponent('" & Utility.ValidateString(Request("campodescrizione"), MatchType.StrictMatch) & "')+'"
             Url &= "&campoditta='+encodeURIComponent('" & Utility.ValidateString(Request("campoditta") & "", MatchType.StrictMatch) & "')+'"
-            Url &= "&onchange=" & Request("onchange")
-            Url &= "&dbconn=" & Request("dbconn")
-            Url &= "&massimizzato=" & Request("massimizzato")
+            Url &= "&onchange=" & CodificaJs(Request("onchange"))
+            Url &= "&dbconn=" & CodificaJs(Request("dbconn"))
+            Url &= "&massimizzato=" & CodificaJs(Request("massimizzato"))
             Url &= "&control='+encodeURIComponent('" & Utility.ValidateString(Request("control"), MatchType.StrictMatch) & "')+'"
             Url &= "&abilitaedittable='+encodeURIComponent('" & Utility.ValidateString(Request("abilitaedittable"), MatchType.StrictMatch) & "')+'"
             Url &= "&table='+encodeURIComponent('" & Utility.ValidateString(Request("table"), MatchType.StrictMatch) & "')+'"
@@ -844,8 +850,8 @@ Public Class PopupGenerico
             Else
                 Url &= "&description="
             End If
-            Url &= "&popupricercaavanzato=" & Request("popupricercaavanzato")
-            Button.Attributes.Add("OnClick", "AjaxExecute('" & Url & "','" & Request("container") & "','POST','Window_" & Request("idpopupricerca") & "');")
+            Url &= "&popupricercaavanzato=" & CodificaJs(Request("popupricercaavanzato"))
+            Button.Attributes.Add("OnClick", "AjaxExecute('" & Url & "','" & CodificaJs(Request("container")) & "','POST','Window_" & CodificaJs(Request("idpopupricerca")) & "');")
             TableCell.Controls.Add(Button)
             TableRow.Cells.Add(TableCell)
             Table.Rows.Add(TableRow)
@@ -976,6 +982,8 @@ Public Class PopupGenerico
 
         Catch ex As Exception
             Utility.LogRecord(ex)
+        Finally
+            If DBConn.State <> ConnectionState.Closed Then DBConn.Close()
         End Try
     End Sub
 
@@ -1036,9 +1044,9 @@ Public Class PopupGenerico
             Url &= "&container='+encodeURIComponent('" & Utility.ValidateString(Request("container") & "", MatchType.StrictMatch) & "')+'"
             Url &= "&campocodice='+encodeURIComponent('" & Utility.ValidateString(Request("campocodice"), MatchType.StrictMatch) & "')+'"
             Url &= "&campodescrizione='+encodeURIComponent('" & Utility.ValidateString(Request("campodescrizione"), MatchType.StrictMatch) & "')+'"
-            Url &= "&onchange=" & Request("onchange")
-            Url &= "&dbconn=" & Request("dbconn")
-            Url &= "&massimizzato=" & Request("massimizzato")
+            Url &= "&onchange=" & CodificaJs(Request("onchange"))
+            Url &= "&dbconn=" & CodificaJs(Request("dbconn"))
+            Url &= "&massimizzato=" & CodificaJs(Request("massimizzato"))
             Url &= "&control='+encodeURIComponent('" & Utility.ValidateString(Request("control"), MatchType.StrictMatch) & "')+'"
             Url &= "&abilitaedittable='+encodeURIComponent('" & Utility.ValidateString(Request("abilitaedittable"), MatchType.StrictMatch) & "')+'"
             Url &= "&table='+encodeURIComponent('" & Utility.ValidateString(Request("table"), MatchType.StrictMatch) & "')+'"
@@ -1055,7 +1063,7 @@ Public Class PopupGenerico
             Else
                 Url &= "&description="
             End If
-            Url &= "&popupricercaavanzato=" & Request("popupricercaavanzato")
+            Url &= "&popupricercaavanzato=" & CodificaJs(Request("popupricercaavanzato"))
 
             'I filtri avanzati
             For Each ConfigurazioneFiltro As PopupGenerico.ConfigurazioneFiltroPopUpAvanzato In ArrayConfigurazione
@@ -1068,7 +1076,7 @@ Public Class PopupGenerico
             Dim Button As New System.Web.UI.HtmlControls.HtmlInputButton
             Button.ID = "ButtonSearch"
             Button.Attributes.Add("Class", "ButtonSearch")
-            Button.Attributes.Add("OnClick", "AjaxExecute('" & Url & "','" & Request("container") & "','POST','Window_" & Request("idpopupricerca") & "');")
+            Button.Attributes.Add("OnClick", "AjaxExecute('" & Url & "','" & CodificaJs(Request("container")) & "','POST','Window_" & CodificaJs(Request("idpopupricerca")) & "');")
             TableCell.Controls.Add(Button)
             TableRow.Cells.Add(TableCell)
 
@@ -1382,20 +1390,20 @@ Public Class PopupGenerico
                     If Request("selection").ToLower = "single" Then
                         Dim Button As New System.Web.UI.HtmlControls.HtmlInputButton
                         Button.Attributes.Add("Class", "ButtonAccept")
-                        AzioneClient = "ChiudiPopup('Window_" & Request("idpopupricerca") & "','" & Request("container") & "');"
-                        AzioneClient &= "DeActivateActionKeyList('Window_" & Request("idpopupricerca") & "');DeActivateFunctionKeyList('toolWindow_" & Request("idpopupricerca") & "');"
+                        AzioneClient = "ChiudiPopup('Window_" & CodificaJs(Request("idpopupricerca")) & "','" & CodificaJs(Request("container")) & "');"
+                        AzioneClient &= "DeActivateActionKeyList('Window_" & CodificaJs(Request("idpopupricerca")) & "');DeActivateFunctionKeyList('toolWindow_" & CodificaJs(Request("idpopupricerca")) & "');"
                         Select Case (Request("visualizza") & "").Trim().ToLower
                             Case "coddesc"
-                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & (dbread.Item(cCodiceFinale) & "").Trim() & " - " & Utility.ValidateString((MaxLength & "").Trim(), MatchType.StrictMatch) & "';"
+                                AzioneClient &= "$('" & CodificaJs(Request("control")) & "_Text').value='" & (dbread.Item(cCodiceFinale) & "").Trim() & " - " & Utility.ValidateString((MaxLength & "").Trim(), MatchType.StrictMatch) & "';"
                             Case "cod"
-                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & (dbread.Item(cCodiceFinale) & "").Trim() & "';"
+                                AzioneClient &= "$('" & CodificaJs(Request("control")) & "_Text').value='" & (dbread.Item(cCodiceFinale) & "").Trim() & "';"
                             Case "desc"
-                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & Utility.ValidateString((MaxLength & "").Trim(), MatchType.StrictMatch) & "';"
+                                AzioneClient &= "$('" & CodificaJs(Request("control")) & "_Text').value='" & Utility.ValidateString((MaxLength & "").Trim(), MatchType.StrictMatch) & "';"
                             Case Else
-                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & (dbread.Item(cCodiceFinale) & "").Trim() & " - " & Utility.ValidateString((MaxLength & "").Trim(), MatchType.StrictMatch) & "';"
+                                AzioneClient &= "$('" & CodificaJs(Request("control")) & "_Text').value='" & (dbread.Item(cCodiceFinale) & "").Trim() & " - " & Utility.ValidateString((MaxLength & "").Trim(), MatchType.StrictMatch) & "';"
                         End Select
-                        AzioneClient &= "$('" & Request("control") & "_Hidden').value='" & (dbread.Item(cCodiceFinale) & "").Trim() & "';"
-                        AzioneClient &= "$('" & Request("control") & "_Text').className='texton';"
+                        AzioneClient &= "$('" & CodificaJs(Request("control")) & "_Hidden').value='" & (dbread.Item(cCodiceFinale) & "").Trim() & "';"
+                        AzioneClient &= "$('" & CodificaJs(Request("control")) & "_Text').className='texton';"
                         AzioneClient &= Utility.DecryptData(Request("onchange"))
                         Button.Attributes.Add("OnClick", AzioneClient)
                         Row.Attributes.Add("ondblclick", AzioneClient)
@@ -1538,7 +1546,7 @@ Public Class PopupGenerico
                     Cell = New System.Web.UI.WebControls.TableCell
                     Cell.CssClass = "textTruncate"
                     Cell.Width = Unit.Percentage(DimensioneCalcolata)
-                    Cell.Text = DBRead(cDescrizioneFinale)
+                    Cell.Text = DBRead(cDescrizioneFinale) & ""
                     Cell.ToolTip = Cell.Text
                     Row.Cells.Add(Cell)
 
@@ -1565,13 +1573,13 @@ Public Class PopupGenerico
                         AzioneClient &= "DeActivateActionKeyList('Window_" & Request("idpopupricerca") & "');DeActivateFunctionKeyList('toolWindow_" & Request("idpopupricerca") & "');"
                         Select Case Request("visualizza") & ""
                             Case "coddesc"
-                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & DBRead(cCodiceFinale) & " - " & Utility.ValidateString(DBRead(cDescrizioneFinale), MatchType.StrictMatch) & "';"
+                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & DBRead(cCodiceFinale) & " - " & Utility.ValidateString(DBRead(cDescrizioneFinale) & "", MatchType.StrictMatch) & "';"
                             Case "cod"
                                 AzioneClient &= "$('" & Request("control") & "_Text').value='" & DBRead(cCodiceFinale) & "';"
                             Case "desc"
-                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & Utility.ValidateString(DBRead(cDescrizioneFinale), MatchType.StrictMatch) & "';"
+                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & Utility.ValidateString(DBRead(cDescrizioneFinale) & "", MatchType.StrictMatch) & "';"
                             Case Else
-                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & DBRead(cCodiceFinale) & " - " & Utility.ValidateString(DBRead(cDescrizioneFinale), MatchType.StrictMatch) & "';"
+                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & DBRead(cCodiceFinale) & " - " & Utility.ValidateString(DBRead(cDescrizioneFinale) & "", MatchType.StrictMatch) & "';"
                         End Select
                         AzioneClient &= "$('" & Request("control") & "_Hidden').value='" & DBRead(cCodiceFinale) & "';"
                         AzioneClient &= Utility.DecryptData(Request("onchange"))
@@ -1674,12 +1682,13 @@ Public Class PopupGenerico
 
                             Select Case (ConfigrurazioneFiltro.DataBase & "").Trim.ToUpper
                                 Case "PWDB", "PWSYS"
-                                    Response = Utility.GetCodeValue(DBSysAppoggio, ConfigrurazioneFiltro.Valori, ConfigrurazioneFiltro.ValoreInputatoFiltro, ConfigrurazioneFiltro.CampoRicercaCodice, ConfigrurazioneFiltro.CampoRicercaDescrizione, FiltraDitta, CondArray) & ""
+                                    Response = Utility.GetCodeValue(DBSysAppoggio, ConfigrurazioneFiltro.Valori, Valore, ConfigrurazioneFiltro.CampoRicercaCodice, ConfigrurazioneFiltro.CampoRicercaDescrizione, FiltraDitta, CondArray) & ""
                                 Case "PWDBFACTORY", "PWDATA"
-                                    Response = Utility.GetCodeValue(DBFactAppoggio, ConfigrurazioneFiltro.Valori, ConfigrurazioneFiltro.ValoreInputatoFiltro, ConfigrurazioneFiltro.CampoRicercaCodice, ConfigrurazioneFiltro.CampoRicercaDescrizione, FiltraDitta, CondArray) & ""
+                                    Response = Utility.GetCodeValue(DBFactAppoggio, ConfigrurazioneFiltro.Valori, Valore, ConfigrurazioneFiltro.CampoRicercaCodice, ConfigrurazioneFiltro.CampoRicercaDescrizione, FiltraDitta, CondArray) & ""
                                 Case "PWGLOBAL"
-                                    Response = Utility.GetCodeValue(DBGlobalAppoggio, ConfigrurazioneFiltro.Valori, ConfigrurazioneFiltro.ValoreInputatoFiltro, ConfigrurazioneFiltro.CampoRicercaCodice, ConfigrurazioneFiltro.CampoRicercaDescrizione, FiltraDitta, CondArray)
+                                    Response = Utility.GetCodeValue(DBGlobalAppoggio, ConfigrurazioneFiltro.Valori, Valore, ConfigrurazioneFiltro.CampoRicercaCodice, ConfigrurazioneFiltro.CampoRicercaDescrizione, FiltraDitta, CondArray)
                             End Select
+                            If ComponenteValore <> "" Then ComponenteValore &= ", "
                             If Response <> "" Then
                                 ComponenteValore &= Response
                             Else
@@ -1741,9 +1750,9 @@ Public Class PopupGenerico
                 Else
                     Button.Value = "ok"
                 End If
-                Dim AzioneClient As String = "CheckedData('" & Request("control") & "',''+$('" & Me.ClientID & "_HiddenValue').value+'');"
-                AzioneClient &= "DeActivateActionKeyList('Window_" & Request("idpopupricerca") & "');DeActivateFunctionKeyList('toolWindow_" & Request("idpopupricerca") & "');"
-                AzioneClient &= "ChiudiPopup('Window_" & Request("idpopupricerca") & "','" & Request("container") & "');"
+                Dim AzioneClient As String = "CheckedData('" & CodificaJs(Request("control")) & "',''+$('" & Me.ClientID & "_HiddenValue').value+'');"
+                AzioneClient &= "DeActivateActionKeyList('Window_" & CodificaJs(Request("idpopupricerca")) & "');DeActivateFunctionKeyList('toolWindow_" & CodificaJs(Request("idpopupricerca")) & "');"
+                AzioneClient &= "ChiudiPopup('Window_" & CodificaJs(Request("idpopupricerca")) & "','" & CodificaJs(Request("container")) & "');"
                 AzioneClient &= Utility.DecryptData(Request("onchange"))
                 Button.Attributes.Add("OnClick", AzioneClient)
                 TableCell.Controls.Add(Button)
