@@ -497,7 +497,7 @@ Public Class PopupRicerca
             If Not Abilitato Then
                 Text.Attributes.Add("class", "texton")
                 Text.Enabled = False
-            Else
+            ElseIf (Valore & "").Trim() = "" Then
                 Text.Attributes.Add("class", "textoff")
             End If
             Select Case Selezione
@@ -674,7 +674,7 @@ Public Class PopupRicerca
                 CampiFiltro = PopupGenerico.RecuperaConfigurazionePopUpRicercaAvanzato(CodConfAvanz, Login, Utility)
                 For Each FiltroValue As PopupGenerico.ConfigurazioneFiltroPopUpAvanzato In CampiFiltro
                     If PreFiltri.ContainsKey((FiltroValue.Campo & "").Trim()) Then
-                        FiltroValue.ValoreInputatoFiltro = PreFiltri(FiltroValue.Campo)
+                        FiltroValue.ValoreInputatoFiltro = PreFiltri((FiltroValue.Campo & "").Trim())
                     End If
                     TotaleCampiFiltro.Add(FiltroValue)
                 Next
@@ -807,7 +807,7 @@ Public Class PopupRicerca
                 cfg.TabAvz = (Riga("TABAVZ") & "").Trim
                 cfg.AltWin = (Riga("ALTWIN") & "").Trim
                 cfg.LargWin = (Riga("LARGWIN") & "").Trim
-                cfg.AutocompleteTabAvz = (Riga("AUTOCOMPLETETABAVZ") & "").Trim
+                cfg.AutocompleteTabAvz = (Riga("AUTOCOMPLETETABAVZ") & "").Trim <> "" AndAlso CBool((Riga("AUTOCOMPLETETABAVZ") & "").Trim)
             Next
             DBConn.Close()
             Return cfg
