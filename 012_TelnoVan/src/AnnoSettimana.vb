@@ -155,7 +155,7 @@ Public Structure AnnoSettimana
 
     Public Overrides Function Equals(obj As [Object]) As Boolean
         ' Il controllo è uguale a quello che fa l'operatore ==, ma fatto a manina
-        If obj.[GetType]() Is GetType(AnnoSettimana) Then
+        If obj IsNot Nothing AndAlso obj.[GetType]() Is GetType(AnnoSettimana) Then
             ' Qua abbiamo la sicurezza di avere un AnnoSettimana (e questo DEVE funzionare)... Immagino.
             Return Equals(CType(obj, AnnoSettimana))
         Else
