@@ -26,7 +26,7 @@ Public Module Colors
         If Regex.IsMatch(If(HexString, "").Trim, "^#?(?:[0-9A-F]{3}){1,2}$", RegexOptions.IgnoreCase) Then
             ' Accepts 3 or 6 hex digits in any case, with or without "#". Eight-digit codes
             ' with alpha do not match.
-            Return System.Drawing.ColorTranslator.FromHtml(HexString)
+            Return System.Drawing.ColorTranslator.FromHtml("#" & HexString.Trim.TrimStart("#"c))
         End If
         ' Null, blank and malformed input give Black instead of an exception, so "#000" and
         ' bad input look the same. IsValidHexColor tells them apart.
