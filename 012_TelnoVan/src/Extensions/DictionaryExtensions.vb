@@ -90,9 +90,9 @@ Namespace Extensions
         Public Function GetAnyFlag([Me] As Dictionary(Of String, String),
                                    Keys As IEnumerable(Of String),
                                Optional [Default] As Boolean = Nothing) As Boolean
-            ' Because the result starts from Default, a Default of True returns True for any keys,
-            ' and empty Keys return Default. OrElse stops the lookups after the first True.
-            Dim result = [Default]
+            ' The result starts from False, so empty Keys return False and a missing key counts
+            ' as Default. OrElse stops the lookups after the first True.
+            Dim result = False
             For Each Key In Keys
                 result = result OrElse (GetFlag([Me], Key, [Default]))
             Next
