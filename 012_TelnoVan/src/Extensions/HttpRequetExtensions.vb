@@ -13,7 +13,7 @@ Public Module HttpRequetExtensions
     ' Picks the first browser language whose name exactly matches a known culture, ignoring case.
     ' When Limit is given, that culture's two-letter code must also be in Limit, and Limit entries
     ' must be lower case.
-    Dim language As String = value.UserLanguages.FirstOrDefault(
+    Dim language As String = value.UserLanguages.Select(Function(U) U.Split(";"c)(0).Trim).FirstOrDefault(
       Function(L)
         Dim culture As System.Globalization.CultureInfo = Cultures.FirstOrDefault(Function(C) String.Equals(C.Name, L, StringComparison.CurrentCultureIgnoreCase))
         If culture Is Nothing Then Return False
