@@ -10,9 +10,9 @@ Namespace Extensions
         ''' <returns>Il dizionario clonato</returns>
         <Extension()>
         Public Function Clone(Of TKey, TValue)(origin As SortedList(Of TKey, TValue)) As SortedList(Of TKey, TValue)
-            ' The copy uses the default key comparer, not origin.Comparer. Reference-type keys and
+            ' The copy uses origin.Comparer. Reference-type keys and
             ' values are shared with origin.
-            Dim res As New SortedList(Of TKey, TValue)
+            Dim res As New SortedList(Of TKey, TValue)(origin.Comparer)
 
             For Each item As KeyValuePair(Of TKey, TValue) In origin
                 res.Add(item.Key, item.Value)
