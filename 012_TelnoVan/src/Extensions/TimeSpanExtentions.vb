@@ -33,9 +33,9 @@ Namespace Extensions
             If (value.Hours > 0) OrElse (Not HideZeroValues) Then Fmt = Fmt & "%h'h '"
             If (value.Minutes > 0) OrElse (Not HideZeroValues) Then Fmt = Fmt & "%m'm '"
             If (value.Seconds > 0) OrElse (Not HideZeroValues) Then Fmt = Fmt & "%s's '"
-            ' Milliseconds are always appended when HideZeroValues is False, whatever
-            ' ShowMillisecodnes says. "##0" prints zero as "0".
-            If ((ShowMillisecodnes) AndAlso (value.Milliseconds > 0)) OrElse (Not HideZeroValues) Then Res &= value.Milliseconds.ToString("##0") & "ms "
+            ' Milliseconds are appended only when ShowMillisecodnes is True; with HideZeroValues
+            ' a zero value is dropped. "##0" prints zero as "0".
+            If (ShowMillisecodnes) AndAlso ((value.Milliseconds > 0) OrElse (Not HideZeroValues)) Then Res &= value.Milliseconds.ToString("##0") & "ms "
 
             'Completo il blocco se necessario
             If Fmt.IsEmpty Then Return Res.Trim
