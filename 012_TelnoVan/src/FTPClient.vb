@@ -35,9 +35,9 @@ Public Class FTPClient
       ftpUriRequest.Credentials = New NetworkCredential(FTPuser, FTPpswd)
       ' ListDirectory returns bare names, one per line, and each line is trimmed.
       ftpUriRequest.Method = WebRequestMethods.Ftp.ListDirectory
-      Dim response As WebResponse = ftpUriRequest.GetResponse()
-      Dim responseStream As Stream = response.GetResponseStream
-      Dim reader As New StreamReader(responseStream)
+      Using response As WebResponse = ftpUriRequest.GetResponse()
+      Using responseStream As Stream = response.GetResponseStream
+      Using reader As New StreamReader(responseStream)
 
       Dim Result As New List(Of String)
       While Not reader.EndOfStream()
@@ -45,6 +45,9 @@ Public Class FTPClient
       End While
 
       Return Result
+      End Using
+      End Using
+      End Using
     Catch ex As Exception
       Utility.LogRecord(ex, "FTPClient")
       ' On failure callers get Nothing, not an empty list.
@@ -89,10 +92,10 @@ Public Class FTPClient
       Dim request As FtpWebRequest = WebRequest.Create(FTPpath & FileName)
       request.Credentials = New NetworkCredential(FTPuser, FTPpswd)
       request.Method = WebRequestMethods.Ftp.UploadFile
-      ' The whole local file is read into memory after the upload stream has been opened.
+      ' The whole local file is read into memory before the upload stream is opened.
+      Dim TestContent As Byte() = File.ReadAllBytes(FilePath)
       Dim s As Stream = request.GetRequestStream()
 
-      Dim TestContent As Byte() = File.ReadAllBytes(FilePath)
       s.Write(TestContent, 0, TestContent.Length)
       s.Close()
       Return True
@@ -138,6 +141,7 @@ Public Class FTPClient
       Dim response As FtpWebResponse = ftpUriRequest.GetResponse
       Dim rStream As String = response.StatusDescription
       Dim Codice = response.StatusCode
+      response.Close()
       ' Any status other than FileActionOK counts as a failure. The logged message carries both
       ' the status code and the server's text.
       If Codice <> FtpStatusCode.FileActionOK Then Throw New Exception("er_RenameFile_" & Codice & ": " & rStream)
@@ -179,6 +183,7 @@ Public Class FTPClient
       request1.RenameTo = Uri.UnescapeDataString(targourlrelative.OriginalString)
       ' Reaching this point counts as success, because the status code is not checked.
       Dim response1 As FtpWebResponse = request1.GetResponse
+      response1.Close()
 
       Return True
     Catch ex As Exception
@@ -194,6 +199,7 @@ Public Class FTPClient
       request.Method = WebRequestMethods.Ftp.DeleteFile
       ' Any response that does not throw counts as success.
       Dim response As FtpWebResponse = request.GetResponse
+      response.Close()
       Return True
     Catch ex As Exception
       Utility.LogRecord(ex, "FTPClient")
