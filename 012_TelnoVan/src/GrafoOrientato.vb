@@ -42,8 +42,8 @@ Public MustInherit Class BaseGrafoOrientato(Of T)
     Return False
   End Function
   Private Function ControllaCicli(Nodo As T, Visitati As List(Of T), Finiti As HashSet(Of T), MaxIter As Integer, DaAnalizzare As IEnumerable(Of T), Out_CicloRilevato As List(Of T)) As Boolean
-    ' Recursion deeper than 100 steps throws, even when the graph has no cycle.
-    If MaxIter > 100 Then Throw New Exception("Troppe iterazioni")
+    ' A path cannot hold more nodes than the graph has, so deeper recursion is never expected.
+    If MaxIter > Nodi.Count Then Throw New Exception("Troppe iterazioni")
     ' Visitati is the current path, and Finiti holds the nodes that are fully explored and are
     ' skipped later.
     Visitati.Add(Nodo)
