@@ -60,6 +60,7 @@ Public Class Parser
             ' The name pattern goes after Number and before the operators; IgnoreCase lets
             ' lowercase names match [A-Z]. With modifier "_" it is ^(_)?[A-Z][A-Z0-9_]*, so
             ' "_ATTIVO" is one token.
+            RegexList.RemoveAll(Function(t) t.Item2 = TokenType.Value)
             RegexList.Insert(4, New Tuple(Of Regex, TokenType)(New Regex("^" & If(ValueModifiers.Count > 0, "(" & String.Join("|", ValueModifiers) & ")?", "") & "[A-Z][A-Z0-9_]*", RegexOptions.IgnoreCase Or RegexOptions.Compiled), TokenType.Value))
         End Sub
 
@@ -267,11 +268,12 @@ Public Class Parser
                 Dim _left As String = TreeToKatex(tmp.Left, NumeroDecimali, HashValori)
                 Dim _right As String = TreeToKatex(tmp.Right, NumeroDecimali, HashValori)
 
-                ' A child operation is bracketed only when it is of the other precedence class and
-                ' neither it nor the parent divides, since \over already groups a fraction:
+                ' A child operation is bracketed when it is of the other precedence class and
+                ' neither it nor the parent divides, since \over already groups a fraction, or when
+                ' it is a sum or difference on the right of a subtraction:
                 ' (a+b)*c renders "(a+b)\\times c".
                 If tmp.Left.GetType Is GetType(OPERAZIONE) AndAlso Not OpEcq(tmp.Op, DirectCast(tmp.Left, OPERAZIONE).Op) AndAlso tmp.Op <> Operazioni.Divisione AndAlso DirectCast(tmp.Left, OPERAZIONE).Op <> Operazioni.Divisione Then _left = "(" & _left & ")"
-                If tmp.Right.GetType Is GetType(OPERAZIONE) AndAlso Not OpEcq(tmp.Op, DirectCast(tmp.Right, OPERAZIONE).Op) AndAlso tmp.Op <> Operazioni.Divisione AndAlso DirectCast(tmp.Right, OPERAZIONE).Op <> Operazioni.Divisione Then _right = "(" & _right & ")"
+                If tmp.Right.GetType Is GetType(OPERAZIONE) AndAlso ((Not OpEcq(tmp.Op, DirectCast(tmp.Right, OPERAZIONE).Op) AndAlso tmp.Op <> Operazioni.Divisione AndAlso DirectCast(tmp.Right, OPERAZIONE).Op <> Operazioni.Divisione) OrElse (tmp.Op = Operazioni.Sottrazione AndAlso OpEcq(tmp.Op, DirectCast(tmp.Right, OPERAZIONE).Op))) Then _right = "(" & _right & ")"
                 Select Case tmp.Op
                     Case Operazioni.Sottrazione : Str &= _left & "-" & _right
                     Case Operazioni.Somma : Str &= _left & "+" & _right
