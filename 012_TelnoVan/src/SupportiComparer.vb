@@ -345,6 +345,9 @@ Public Class ObjectArrayComparer
     Implements IEqualityComparer(Of Object())
 
     Public Overloads Function Equals(x() As Object, y() As Object) As Boolean Implements IEqualityComparer(Of Object()).Equals
+        If x.Length <> y.Length Then
+            Return False
+        End If
         ' Elements are compared in order with Object.Equals.
         For i = 0 To x.Length - 1
             If Not Object.Equals(x(i), y(i)) Then
