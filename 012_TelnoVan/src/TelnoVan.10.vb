@@ -117,6 +117,7 @@ Partial Public Class TelnoVan
                 LoginReturn.NazioneAzienda = rsXAzienda("NAZIONE")
                 LoginReturn.GruppoAzienda = rsXAzienda("GRUPPO")
             End While
+            rsXAzienda.Close()
             ' Warehouse restrictions need the company database, so they are loaded only when the
             ' company row supplied its connection string.
             If (LoginReturn.DBAziendaString & "").Trim <> "" Then
@@ -131,7 +132,6 @@ Partial Public Class TelnoVan
             ' Company parameters come from the main database and are loaded even when no company
             ' row was found.
             LoginReturn.ParametriAziendali = caricaParametriAziendali(DB, LoginReturn.Azienda)
-            rsXAzienda.Close()
 
             DB.Close()
 
@@ -719,7 +719,7 @@ Partial Public Class TelnoVan
                 Cmd = New Odbc.OdbcCommand(StrSql, DB, DBTran)
             End If
 
-            If Timeout <> TimeSpan.MinValue Then
+            If Timeout > TimeSpan.Zero Then
                 Cmd.CommandTimeout = CInt(Timeout.TotalSeconds)
             End If
 
