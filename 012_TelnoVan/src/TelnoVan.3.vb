@@ -313,7 +313,7 @@ Partial Public Class TelnoVan
             If GruppoFunzioni IsNot Nothing AndAlso GruppoFunzioni <> "" Then
                 sqlComm.Parameters.AddWithValue("@GRUPPOFUNZIONI", GruppoFunzioni)
             End If
-            sqlComm.Parameters.AddWithValue("@UTENTE", Utente & "")
+            sqlComm.Parameters.AddWithValue("@UTENTE", If(UseUser = True, Utente & "", ""))
             Dim sqlAdapter As New Odbc.OdbcDataAdapter(sqlComm)
             Dim sqlTable As New DataTable
             sqlAdapter.Fill(sqlTable)
@@ -405,9 +405,7 @@ Partial Public Class TelnoVan
             sqlQuery = "SELECT VALORE FROM pw_accessi_fun"
             sqlQuery &= " WHERE AZIENDA='" & ValidateString(If(Azienda, ""), MatchType.SQL) & "'"
             sqlQuery &= " AND GRUPPO='" & ValidateString(If(Gruppo, ""), MatchType.SQL) & "'"
-            If Utente Is Nothing Then
-                sqlQuery &= " AND UTENTE='" & ValidateString(If(Utente, ""), MatchType.SQL) & "'"
-            End If
+            sqlQuery &= " AND UTENTE='" & ValidateString(If(Utente, ""), MatchType.SQL) & "'"
             sqlQuery &= " AND PROGRAMMA='" & ValidateString(If(Applicazione, ""), MatchType.SQL) & "'"
             sqlQuery &= " AND GRUPPOFUNZIONI='" & ValidateString(If(GruppoFunzioni, ""), MatchType.SQL) & "'"
             sqlQuery &= " AND FUNZIONE='" & ValidateString(If(Funzione, ""), MatchType.SQL) & "'"
