@@ -107,7 +107,7 @@ Partial Public Class TelnoVan
             Return rValue
         Catch ex As Exception
             LogRecord(ex, "PWNET")
-            Return StatoSemaforo.Libero
+            Return StatoSemaforo.OccupatoDaImportazioni
         Finally
             If DB.State <> ConnectionState.Closed Then DB.Close()
         End Try
@@ -145,9 +145,9 @@ Partial Public Class TelnoVan
             Return rVal
         Catch ex As Exception
             LogRecord(ex, "PWNET")
-            ' Any failure reports the lock as free, so callers cannot tell an error from an
-            ' unlocked code.
-            Return StatoSemaforo.Libero
+            ' Any failure reports the lock as held by imports, so callers do not proceed on an
+            ' error.
+            Return StatoSemaforo.OccupatoDaImportazioni
         End Try
     End Function
 
@@ -399,8 +399,8 @@ Partial Public Class TelnoVan
             Return rValue
         Catch ex As Exception
             LogRecord(ex, "PWNET")
-            ' On error the group check reports the group as held by imports, while the single-code
-            ' check reports free.
+            ' On error the group check reports the group as held by imports, as the single-code
+            ' check does.
             Return StatoSemaforo.OccupatoDaImportazioni
         Finally
             If DB.State <> ConnectionState.Closed Then DB.Close()
@@ -486,6 +486,7 @@ Partial Public Class TelnoVan
             ' Columns and values are appended in the same pass, so they stay paired whatever order
             ' the Hashtable gives. A Nothing value makes GetType throw, so nothing is inserted and
             ' False is returned.
+            Dim pars As New Generic.List(Of Object)
             For Each v As Object In Values
                 qF &= "," & v.key
                 If v.value.GetType Is GetType(String) Then
@@ -494,6 +495,9 @@ Partial Public Class TelnoVan
                     ' Numbers are written as literals with a dot decimal separator, so 3,5 from a
                     ' comma culture becomes 3.5.
                     qV &= "," & v.value.ToString().Replace(",", ".")
+                Else
+                    qV &= ",?"
+                    pars.Add(v.value)
                 End If
             Next
 
@@ -502,6 +506,9 @@ Partial Public Class TelnoVan
             ' The command is built without a transaction, so the row is not tied to any
             ' transaction of the caller.
             Dim DbCmd As New OdbcCommand(q, DBConn)
+            For Each p As Object In pars
+                DbCmd.Parameters.AddWithValue("@p" & DbCmd.Parameters.Count, p)
+            Next
             Dim rValue As Integer = DbCmd.ExecuteNonQuery
 
             ' Exactly one inserted row counts as success.
