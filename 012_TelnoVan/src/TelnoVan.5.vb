@@ -56,6 +56,7 @@ Partial Public Class TelnoVan
                 End While
                 Reader.Close()
             Else
+                Reader.Close()
 
                 If AutoCreateCounter Then
                     'Insert
@@ -623,7 +624,7 @@ Partial Public Class TelnoVan
 
 
                 If Ditta Then
-                    Q &= " WHERE (DITTA=? OR DITTA='')"
+                    Q &= " WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?)"
                     If listOfKeys.Count > 0 Then
                         Q &= " AND " & String.Join(" AND ", listOfKeys)
                     End If
@@ -706,12 +707,15 @@ Partial Public Class TelnoVan
     '------------------------------------------------
     Public Function SendMail(ByVal Sender As String, ByVal TORecipient As String, ByVal CCRecipient As String, ByVal BCCRecipient As String, ByVal SMTP As String, ByVal SMTPUser As String, ByVal SMTPPassword As String, ByVal SMTPPort As String, ByVal SMTPSSL As Boolean, ByVal Body As String, ByVal IsBodyHtml As Boolean, ByVal Subject As String, ByVal Attachments As ArrayList, Optional ByVal ReadConfirmation As Boolean = False, Optional ByVal DeliveryConfirmation As Boolean = False) As Boolean
 
+        Dim m As System.Net.Mail.MailMessage = Nothing
+        Dim client As SmtpClient = Nothing
+
         Try
 
             'Determino protocollo per email
             System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
 
-            Dim m As New System.Net.Mail.MailMessage
+            m = New System.Net.Mail.MailMessage
 
             m.From = New MailAddress(Sender)
 
@@ -776,10 +780,10 @@ Partial Public Class TelnoVan
 
             'Richiesta conferma consegna (funziona con server MS exchange)
             If DeliveryConfirmation Then
-                m.DeliveryNotificationOptions = System.Net.Mail.DeliveryNotificationOptions.Delay
+                m.DeliveryNotificationOptions = System.Net.Mail.DeliveryNotificationOptions.OnSuccess
             End If
 
-            Dim client As New SmtpClient(SMTP)
+            client = New SmtpClient(SMTP)
 
             If SMTPSSL Then
                 client.EnableSsl = True
@@ -806,6 +810,9 @@ Partial Public Class TelnoVan
             LogRecord(ex, "PWNET")
             LogRecord(ex.InnerException, "PWNET")
             Return False
+        Finally
+            If m IsNot Nothing Then m.Dispose()
+            If client IsNot Nothing Then client.Dispose()
         End Try
 
     End Function
