@@ -140,18 +140,20 @@ Partial Public Class TelnoVan
 
             Dim weekStart As Integer = WeekOfYear(dateStart)
             Dim weekEnd As Integer = WeekOfYear(dateEnd)
+            Dim yearStart As Integer = ISO_Year(dateStart)
+            Dim yearEnd As Integer = ISO_Year(dateEnd)
             ' Years strictly between add WeekInYear(y). The start year adds the weeks after
             ' weekStart and the end year adds weekEnd. Example: 2021-03-01 (week 9) to 2021-03-15
             ' (week 11) gives 2, and the swapped order gives -2.
-            For y As Integer = dateStart.Year To dateEnd.Year
+            For y As Integer = yearStart To yearEnd
 
-                If y <> dateEnd.Year AndAlso y <> dateStart.Year Then
+                If y <> yearEnd AndAlso y <> yearStart Then
                     returnedValue += WeekInYear(y)
-                ElseIf y = dateEnd.Year AndAlso y = dateStart.Year Then
+                ElseIf y = yearEnd AndAlso y = yearStart Then
                     returnedValue += weekEnd - weekStart
                 Else
-                    If y = dateStart.Year Then returnedValue += (WeekInYear(y) - weekStart)
-                    If y = dateEnd.Year Then returnedValue += weekEnd
+                    If y = yearStart Then returnedValue += (WeekInYear(y) - weekStart)
+                    If y = yearEnd Then returnedValue += weekEnd
                 End If
 
             Next
@@ -414,9 +416,9 @@ Partial Public Class TelnoVan
                         ' plus 7 minutes floors to 08:15.
                         TmpTimeSpan = [Date].Subtract(BaseDate).Add(New TimeSpan(0, Math.Floor(minutes / 2), 0))
                 End Select
-                ' For Up this keeps an already aligned time, since adding one full step leaves it
-                ' aligned. TotalMinutes includes seconds.
-                If TmpTimeSpan.TotalMinutes Mod minutes = 0 Then Return [Date]
+                ' This keeps a time that is already aligned before any step is added. TotalMinutes
+                ' includes seconds.
+                If [Date].Subtract(BaseDate).TotalMinutes Mod minutes = 0 Then Return [Date]
                 Return BaseDate.Add(New TimeSpan(0, Math.Floor(TmpTimeSpan.TotalMinutes / minutes) * minutes, 0))
             End If
         Catch ex As Exception
