@@ -239,6 +239,9 @@ Partial Public Class TelnoVan
 
             Dim CryptoTransform As ICryptoTransform = AlgorithmContainer.CreateEncryptor()
             Dim Output As Byte() = CryptoTransform.TransformFinalBlock(FinalArray, 0, FinalArray.Length)
+            CryptoTransform.Dispose()
+            AlgorithmContainer.Dispose()
+            AlgorithmGenerator.Dispose()
 
             Return FinalHeader & If(OnEnter, Salt, "") & Convert.ToBase64String(Output)
 
@@ -281,6 +284,9 @@ Partial Public Class TelnoVan
 
             Dim CryptoTransform As ICryptoTransform = AlgorithmContainer.CreateDecryptor()
             Dim Output As Byte() = CryptoTransform.TransformFinalBlock(InputArray, 0, InputArray.Length)
+            CryptoTransform.Dispose()
+            AlgorithmContainer.Dispose()
+            AlgorithmGenerator.Dispose()
 
             Dim EncryptionKeys = {
                     Encoding.UTF8.GetBytes("ENCRYPTION_KEY_PLACEHOLDER"),
@@ -311,9 +317,10 @@ Partial Public Class TelnoVan
 
     Public Shared Function SHA256Hash(ByVal Input As String) As String
 
-        Static SHA256Gen As New Security.Cryptography.SHA256Managed()
-
-        Dim Hash As Byte() = SHA256Gen.ComputeHash(Encoding.UTF8.GetBytes(Input))
+        Dim Hash As Byte()
+        Using SHA256Gen As New Security.Cryptography.SHA256Managed()
+            Hash = SHA256Gen.ComputeHash(Encoding.UTF8.GetBytes(Input))
+        End Using
 
         Dim Str As New Text.StringBuilder()
 
