@@ -38,13 +38,18 @@ Partial Public Class TelnoVan
             Else
                 cmdDati = New Odbc.OdbcCommand(Sql, DBData, DBDataTran)
             End If
-            ' ODBC parameters are positional, so the "@CODICE" name is not matched. The value
-            ' binds to the single "?" in order.
-            cmdDati.Parameters.AddWithValue("@CODICE", UMDimensione)
+            Dim rd As Object = Nothing
+            Try
+                ' ODBC parameters are positional, so the "@CODICE" name is not matched. The value
+                ' binds to the single "?" in order.
+                cmdDati.Parameters.AddWithValue("@CODICE", UMDimensione)
 
-            ' ExecuteScalar gives Nothing when no row matches and DBNull when CAMBIO is NULL. Both
-            ' keep the factor at 1.
-            Dim rd As Object = cmdDati.ExecuteScalar
+                ' ExecuteScalar gives Nothing when no row matches and DBNull when CAMBIO is NULL. Both
+                ' keep the factor at 1.
+                rd = cmdDati.ExecuteScalar
+            Finally
+                cmdDati.Dispose()
+            End Try
 
             ' The value is parsed through its string form with the current culture. Text that does
             ' not parse throws, which ends in -1.
@@ -377,7 +382,7 @@ Partial Public Class TelnoVan
             ' The day is forced to "01", e.g. 2017-03-15 gives '20170301'.
             Select Case Login.DBType
                 Case DBType.MySQL
-                    InsertValue = "DATE_FORMAT(" & ColName & ",'%Y%m01') AS DATE"
+                    InsertValue = "DATE_FORMAT(" & ColName & ",'%Y%m01')"
                 Case DBType.SQLServer
                     InsertValue = "FORMAT(" & ColName & ", 'yyyyMM01')"
             End Select
@@ -623,6 +628,9 @@ Partial Public Class TelnoVan
                         usedstring &= theChar
                     End If
                 Next
+                ' Specifiers written next to each other are separated by a comma, so each part
+                ' stays a separate CONCAT argument.
+                format = Regex.Replace(format, "(%[abcDdefHhIijklMmprSsTUuVvWwXxYy])(?=%[abcDdefHhIijklMmprSsTUuVvWwXxYy])", "$1,")
                 ' Adjacent literals leave a double comma, e.g. "%d- %m" gives "%d,'-',,' ',%m",
                 ' which is collapsed to a single separator.
                 format = format.Replace(",,", ",")
@@ -850,6 +858,7 @@ Partial Public Class TelnoVan
                     DateColumn = SQL_IntToDate(ColName)
                 Case DateColType.DateTime
                     DateColumn = SQL_DateTimeToDate(ColName)
+                    If Login.DBType = DBType.SQLServer AndAlso {DatePart.Secondo, DatePart.Minuto, DatePart.Ora}.Contains(AddPart) Then DateColumn = "CAST(" & DateColumn & " AS DATETIME)"
                 Case DateColType.NotSet
                     DateColumn = ColName
             End Select
@@ -967,7 +976,7 @@ Partial Public Class TelnoVan
                     ' At this point we'll need the position of the first character, starting from left
                     ' LeftStr will contain the string to the left of the character
 
-                    InsertValue = "LEFT(" & ColName & ", CHARINDEX('" & CharToSearch & "', " & ColName & ") - 1)"
+                    InsertValue = "LEFT(" & ColName & ", CHARINDEX('" & CharToSearch & "', " & ColName & " + '" & CharToSearch & "') - 1)"
             End Select
             Return InsertValue
         Catch ex As Exception
