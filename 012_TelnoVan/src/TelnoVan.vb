@@ -172,8 +172,7 @@ Partial Public Class TelnoVan
 			' this company, group and user.
 			Dim SQLStr As String = "SELECT DISTINCT PROGRAMMA FROM pw_accessi_mod"
 			SQLStr = SQLStr & " WHERE AZIENDA=?"
-			SQLStr = SQLStr & " AND GRUPPO=?"
-			SQLStr = SQLStr & " AND (UTENTE=? OR UTENTE='')"
+			SQLStr = SQLStr & " AND ((GRUPPO=? AND (UTENTE=? OR UTENTE='')) OR (GRUPPO = '' AND UTENTE = ''))"
 			SQLStr = SQLStr & " ORDER BY PROGRAMMA ASC"
 			SQLStr = SQLStr & ";"
 
