@@ -101,7 +101,7 @@ Partial Public Class TelnoVan
                 End If
                 ' A QTimeout of 0 leaves the driver's default timeout in place.
                 If QTimeout <> 0 Then Dbc.CommandTimeout = QTimeout
-                If Dbc.ExecuteNonQuery() < 0 Then Throw New Exception("er_DropTable " & NewTable)
+                Dbc.ExecuteNonQuery()
             End If
             'creiamo la tabella nuova senza dati NewTable
             Select Case Login.DBType
@@ -454,6 +454,7 @@ Partial Public Class TelnoVan
                 Login.NazioneAzienda = CType(Lettore("NAZIONE"), String)
                 Login.GruppoAzienda = CType(Lettore("GRUPPO"), String)
             End While
+            Lettore.Close()
 
             'Carica i magazzini non autorizzati dall'utente
             If If(Login.DBAziendaString, "").Trim() <> "" Then
@@ -468,7 +469,6 @@ Partial Public Class TelnoVan
             'Carica parametri aziendali
             Login.ParametriAziendali = caricaParametriAziendali(CnnAD, Login.Azienda)
 
-            Lettore.Close()
             CnnAD.Close()
 
             Return Login
