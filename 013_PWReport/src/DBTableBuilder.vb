@@ -611,6 +611,14 @@ Public Class DBTableBuilder
                     CMD_Dati.Parameters.AddWithValue("@_ANNOFILTRO", DateTime.Today.Year)
                 End If
 
+            Else
+                CMD_Dati.Parameters.AddWithValue("@_MAGAZZINO", DBNull.Value)
+                CMD_Dati.Parameters.AddWithValue("@_CATEGORIACONTABILE", DBNull.Value)
+                CMD_Dati.Parameters.AddWithValue("@_CODICE", DBNull.Value)
+                CMD_Dati.Parameters.AddWithValue("@_MAGPRELIEVODEFAULT", DBNull.Value)
+                CMD_Dati.Parameters.AddWithValue("@_CAPITALIZZATO", DBNull.Value)
+                CMD_Dati.Parameters.AddWithValue("@_ALIENATO", DBNull.Value)
+                CMD_Dati.Parameters.AddWithValue("@_ANNOFILTRO", DateTime.Today.Year)
             End If
 
             Dim DA_Dati As New OdbcDataAdapter(CMD_Dati)
