@@ -152,7 +152,7 @@ Partial Public Class PWReport
                     Qta = HashDati.Item("QTA")
                 End If
                 If HashDati.ContainsKey("SERIALE") Then
-                    Seriale = 0
+                    Seriale = HashDati.Item("SERIALE")
                 End If
                 If HashDati.ContainsKey("DESCLIBERA") Then
                     DescLibera = HashDati.Item("DESCLIBERA")
@@ -279,9 +279,9 @@ Partial Public Class PWReport
                 Dim QRCodeObj As New OnBarcode.Barcode.QRCode
                 QRCodeObj.Data = CodBarre
                 Dim QrImage As Byte() = QRCodeObj.drawBarcodeAsBytes()
-                ' The file name is unique only to the second. A second label drawn in the same
-                ' second gets the same path, and FileMode.Create overwrites the first file.
-                Dim PathImmagineQr As String = Utility.CreatePath(TypePath.Temp, "GENERIC", "", "", 0, "") & "QRCode_" & DateTime.Now.ToString("yyyyMMddHHmmss") & ".jpg"
+                ' The file name carries the time and a unique suffix, so every label drawn gets
+                ' its own path, even within the same second.
+                Dim PathImmagineQr As String = Utility.CreatePath(TypePath.Temp, "GENERIC", "", "", 0, "") & "QRCode_" & DateTime.Now.ToString("yyyyMMddHHmmss") & "_" & Guid.NewGuid().ToString("N") & ".jpg"
                 Dim ImmagineQr As New System.IO.FileStream(PathImmagineQr, FileMode.Create)
                 ImmagineQr.Write(QrImage, 0, QrImage.Length)
                 ImmagineQr.Close()
@@ -414,9 +414,9 @@ Partial Public Class PWReport
                 Dim QRCodeObj As New OnBarcode.Barcode.QRCode
                 QRCodeObj.Data = CodBarre
                 Dim QrImage As Byte() = QRCodeObj.drawBarcodeAsBytes()
-                ' The same second-resolution file name applies here, with the same overwrite
-                ' through FileMode.Create.
-                Dim PathImmagineQr As String = Utility.CreatePath(TypePath.Temp, "GENERIC", "", "", 0, "") & "QRCode_" & DateTime.Now.ToString("yyyyMMddHHmmss") & ".jpg"
+                ' The same time-plus-unique-suffix file name applies here, so each label gets its
+                ' own path.
+                Dim PathImmagineQr As String = Utility.CreatePath(TypePath.Temp, "GENERIC", "", "", 0, "") & "QRCode_" & DateTime.Now.ToString("yyyyMMddHHmmss") & "_" & Guid.NewGuid().ToString("N") & ".jpg"
                 Dim ImmagineQr As New System.IO.FileStream(PathImmagineQr, FileMode.Create)
                 ImmagineQr.Write(QrImage, 0, QrImage.Length)
                 ImmagineQr.Close()
