@@ -281,10 +281,9 @@ Partial Public Class PWReport
                 Dim bmpString As String
                 Using ms As New MemoryStream()
                     bitmap.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
-                    ' In Visual Basic, New Byte(n) declares the upper bound, so the array has
-                    ' ms.Length + 1 elements. The last one stays zero after the PNG bytes and
-                    ' is part of the Base64 text.
-                    content = New Byte(ms.Length) {}
+                    ' In Visual Basic, New Byte(n) declares the upper bound, so the bound is
+                    ' ms.Length - 1 and the array holds exactly the PNG bytes.
+                    content = New Byte(ms.Length - 1) {}
                     ms.Seek(0, SeekOrigin.Begin)
                     ms.Read(content, 0, ms.Length)
                 End Using
@@ -294,15 +293,15 @@ Partial Public Class PWReport
 
 
             ' This is a Data Matrix symbol. The same file path is passed both as "Barcode" and
-            ' as "DataMatrix", so templates using either name find it. The file name has only
-            ' the timestamp, so two labels made in the same second share one file.
+            ' as "DataMatrix", so templates using either name find it. The file name has the
+            ' timestamp and a unique suffix, so each label gets its own file.
             If IsNotEmpty(DataMatrix) Then
 
                 'QR Code
                 Dim QRCode As New OnBarcode.Barcode.DataMatrix
                 QRCode.Data = DataMatrix
                 Dim ImageBytes() As Byte = QRCode.drawBarcodeAsBytes()
-                Dim ImagePath As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.DocumentiGenerati, "GENERIC", "", "", 0, "") & "QRCode_" & DateTime.Now.ToString("yyyyMMddHHmmss") & ".jpg"
+                Dim ImagePath As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.DocumentiGenerati, "GENERIC", "", "", 0, "") & "QRCode_" & DateTime.Now.ToString("yyyyMMddHHmmss") & "_" & Guid.NewGuid().ToString("N") & ".jpg"
                 Dim ImageStream = New IO.FileStream(ImagePath, IO.FileMode.Create)
                 ImageStream.Write(ImageBytes, 0, ImageBytes.Length)
                 ImageStream.Close()
