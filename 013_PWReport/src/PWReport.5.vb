@@ -276,10 +276,11 @@ Partial Public Class PWReport
                 ' parameters carry only text.
                 Using memStreamFirma As New MemoryStream()
                     bmpFirma.Save(memStreamFirma, ImageFormat.Png)
-                    aFirBytes = New Byte(CInt(memStreamFirma.Length)) {}
+                    aFirBytes = New Byte(CInt(memStreamFirma.Length) - 1) {}
                     memStreamFirma.Seek(0, SeekOrigin.Begin)
                     memStreamFirma.Read(aFirBytes, 0, CInt(memStreamFirma.Length))
                 End Using
+                bmpFirma.Dispose()
 
                 ' converte array in stringa base64
                 Dim strFirma_b64 As String = Convert.ToBase64String(aFirBytes)
