@@ -41,22 +41,22 @@ Partial Public Class PWReport
 
       Dim cercaprodotto As String
       ' Appending "" turns a missing key into an empty string instead of Nothing.
-      cercaprodotto = HashFiltriAgg.Item("cercaprodotto") & ""
+      cercaprodotto = If(HashFiltriAgg Is Nothing, "", HashFiltriAgg.Item("cercaprodotto") & "")
 
       ListaParam.Add(New ReportParameter("cercaprodotto", cercaprodotto))
 
       Dim cercacliente As String
-      cercacliente = HashFiltriAgg.Item("cercacliente") & ""
+      cercacliente = If(HashFiltriAgg Is Nothing, "", HashFiltriAgg.Item("cercacliente") & "")
 
       ListaParam.Add(New ReportParameter("cercacliente", cercacliente))
 
       Dim findordine As String
-      findordine = HashFiltriAgg.Item("findordine") & ""
+      findordine = If(HashFiltriAgg Is Nothing, "", HashFiltriAgg.Item("findordine") & "")
 
       ListaParam.Add(New ReportParameter("findordine", findordine))
 
       Dim statospedizione As String
-      statospedizione = HashFiltriAgg.Item("statospedizione") & ""
+      statospedizione = If(HashFiltriAgg Is Nothing, "", HashFiltriAgg.Item("statospedizione") & "")
 
       ListaParam.Add(New ReportParameter("statospedizione", statospedizione))
 
@@ -221,7 +221,7 @@ Partial Public Class PWReport
       Dim DTP As DataTable = TableBuilder.CreateDataTable_ListaRichiamo(ChiaveDoc, HashFiltriAgg)
       Dim sortstring As String = ""
       ' The user's sort is applied only when both the column and the direction are non-blank.
-      If HashFiltriAgg.ContainsKey("ordverso") AndAlso (HashFiltriAgg.Item("ordverso") & "").Trim <> "" AndAlso HashFiltriAgg.ContainsKey("orddettaglio") AndAlso (HashFiltriAgg.Item("orddettaglio") & "").Trim <> "" Then
+      If HashFiltriAgg IsNot Nothing AndAlso HashFiltriAgg.ContainsKey("ordverso") AndAlso (HashFiltriAgg.Item("ordverso") & "").Trim <> "" AndAlso HashFiltriAgg.ContainsKey("orddettaglio") AndAlso (HashFiltriAgg.Item("orddettaglio") & "").Trim <> "" Then
         sortstring = (HashFiltriAgg.Item("orddettaglio") & "").Trim
         ' Only "crescente" (case-insensitive) gives ascending; any other direction gives
         ' descending.
@@ -318,7 +318,7 @@ Partial Public Class PWReport
         If Not TrovataLinguaMittente AndAlso If(DatiEntita.Lingua, "").Trim <> "IT" Then
           For Each LinguaEN As PWKernel.FunzioniLingue.StrutturaLingua In DatiSollecito.TestiInLingua
             If If(LinguaEN.Lingua, "").Trim.ToUpper = "EN" AndAlso If(LinguaEN.Valore, "").Trim <> "" Then
-              Lingua = If(LinguaEN.Lingua, "").Trim
+              Lin = If(LinguaEN.Lingua, "").Trim
               TrovataLinguaMittente = True
               Exit For
             End If
@@ -326,7 +326,7 @@ Partial Public Class PWReport
           If Not TrovataLinguaMittente Then
             For Each LinguaIT As PWKernel.FunzioniLingue.StrutturaLingua In DatiSollecito.TestiInLingua
               If If(LinguaIT.Lingua, "").Trim.ToUpper = "IT" AndAlso If(LinguaIT.Valore, "").Trim <> "" Then
-                Lingua = If(LinguaIT.Lingua, "").Trim
+                Lin = If(LinguaIT.Lingua, "").Trim
                 TrovataLinguaMittente = True
                 Exit For
               End If
