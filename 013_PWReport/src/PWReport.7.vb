@@ -454,7 +454,7 @@ Partial Public Class PWReport
           If NomeFilePDF.Trim = "" Then Throw New Exception("er_EtichettaOspite_" & ObjOspite.Codice)
 
           'Inserimento in  coda di stampa
-          If Not ObjFunzioniStampe.InserisciDocumentoDaStampare(DBData, DBDataTran, NomeFilePDF, ConfPrinter.Stampante, "", 0, PWKernel.FunzioniStampe.Tipologia.EtichettaProdotto, 1, 0, ConfPrinter.Chiave, 1, KEtichetta, ConfPrinter.CodaStampa, ConfPrinter.IncrementaEtich) Then
+          If Not ObjFunzioniStampe.InserisciDocumentoDaStampare(DBData, DBDataTran, NomeFilePDF, ConfPrinter.Stampante, "", 0, PWKernel.FunzioniStampe.Tipologia.EtichettaOspite, 1, 0, ConfPrinter.Chiave, 1, KEtichetta, ConfPrinter.CodaStampa, ConfPrinter.IncrementaEtich) Then
             Throw New Exception("er_InserisciDocumentoDaStampare_")
           Else
             ' The printed-label counter is updated only after the queue insert succeeded, and only
