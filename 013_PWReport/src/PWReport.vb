@@ -285,10 +285,10 @@ Partial Public Class PWReport
             ' The whole PDF is rendered in memory first. FileMode.Create then overwrites any
             ' existing file with the same name.
             Dim bytes As Byte() = Report.Render("PDF")
-            Dim fs As New FileStream(STR, FileMode.Create)
-            fs.Write(bytes, 0, bytes.Length)
-            fs.Close()
-            fs.Dispose()
+            Using fs As New FileStream(STR, FileMode.Create)
+                fs.Write(bytes, 0, bytes.Length)
+                fs.Close()
+            End Using
             ' With CryptPath the caller receives the encrypted form of the path instead of the
             ' plain path.
             If CryptPath = True Then
