@@ -81,6 +81,11 @@ Public Module Stampe
             ' and the DBAziendaString connection fills the read parameter.
             Dim pdf As String = StampaEtichettaReso(DBLeggiDati, DBSystem, DBDati, DBTranDati, Login, Utility, ChiaveReclamo, Etichette)
 
+            If String.IsNullOrEmpty(pdf) Then
+                DBTranDati.Rollback()
+                Return String.Empty
+            End If
+
             DBTranDati.Commit()
 
             DBDati.Close()
@@ -194,15 +199,15 @@ Public Module Stampe
                 End If
                 Dim IndirizziDeposito As ArrayList = FM.PrelevaAnagraficaIndirizzi(DBDataRead, Deposito.Codice)
                 If IndirizziDeposito.Count > 0 Then
-                    Dim NazioneMag As New PWKernel.FunzioniAnagrafiche.Nazione
-                    If IndirizzoArr.Nazione > 0 Then
-                        NazioneMag = FA.RecuperaNazione(DBDataRead, IndirizzoArr.Nazione)
-                        If NazioneMag.Codice <= 0 Then
-                            Throw New Exception("er_RecuperaNazione_" & IndirizzoArr.Nazione)
-                        End If
-                    End If
                     ' Only the first warehouse address is used.
                     Dim DefDeposito As PWKernel.FunzioniMagazzino.AnagraficaIndirizzo = IndirizziDeposito.Item(0)
+                    Dim NazioneMag As New PWKernel.FunzioniAnagrafiche.Nazione
+                    If DefDeposito.Nazione > 0 Then
+                        NazioneMag = FA.RecuperaNazione(DBDataRead, DefDeposito.Nazione)
+                        If NazioneMag.Codice <= 0 Then
+                            Throw New Exception("er_RecuperaNazione_" & DefDeposito.Nazione)
+                        End If
+                    End If
                     IndirizzoArrivo = (DefDeposito.Via & " ")
                     IndirizzoArrivo &= If(Trim(DefDeposito.Civico) <> "", DefDeposito.Civico, "")
                     IndirizzoArrivo &= (System.Environment.NewLine & DefDeposito.Localita & " " & DefDeposito.CAP & If(Trim(DefDeposito.Provincia) <> "", " (" & DefDeposito.Provincia & ")", "") & If(NazioneMag.Codice > 0, " " & NazioneMag.Descrizione, ""))
