@@ -62,7 +62,7 @@ Public Class PWReportXLS
 
     Me.hashConfigurazione = HashConfig
     ' Header types that get an extra "Desc." column, matched against the first part of Tipo.
-    AggiungiColonnaDefault = "cd,banca,referenza"
+    AggiungiColonnaDefault = "cd,banca"
   End Sub
 
   ''' <summary>
@@ -437,7 +437,7 @@ Public Class PWReportXLS
             WorkSheet.Cells(ContaRighe, ContaColonne).Style.Numberformat.Format = calcolaStringaFormatoValore(NumeroDecimali, True, config.NascondiZeroValore)
             ' The source holds whole percentages and the % format multiplies by 100. A stored 15
             ' is written as 0.15 and shown as 15.00%.
-            WorkSheet.Cells(ContaRighe, ContaColonne).Value = System.Math.Round(Valore / 100, NumeroDecimali)
+            WorkSheet.Cells(ContaRighe, ContaColonne).Value = System.Math.Round(Valore, NumeroDecimali) / 100
           End If
         End If
       Case "flag"
@@ -800,10 +800,10 @@ Public Class PWReportXLS
           Dim unità As String = "minuti"
           Dim outputformat As String = "formato"
           ' Tipo takes the form durata,<source unit>,<display unit>, e.g. "durata,minuti,ore",
-          ' where 90 is shown as 1.5. Both the second and third parts are read by index.
+          ' where 90 is shown as 1.5. A missing part takes its default, minuti or formato.
           Dim parametriTipo() As String = config.Tipo.Split(",")
           If parametriTipo.Count > 0 Then
-            Select Case parametriTipo(1)
+            Select Case If(parametriTipo.Count > 1, parametriTipo(1), unità)
               Case "minuti"
                 ' Only Int32, Single, Double and Decimal values are converted. Any other type,
                 ' including strings and Int64, leaves tmpspan at zero.
@@ -829,8 +829,8 @@ Public Class PWReportXLS
           ' With NascondiZeroValore, a zero duration leaves the cell empty. This also covers
           ' values skipped above.
           If Not config.NascondiZeroValore OrElse tmpspan <> TimeSpan.Zero Then
-            If parametriTipo.Count > 1 Then
-              Select Case (config.Tipo.Split(",")(2))
+            If parametriTipo.Count > 0 Then
+              Select Case If(parametriTipo.Count > 2, parametriTipo(2), outputformat)
                 Case "minuti"
                   WorkSheet.Cells(ContaRighe, ContaColonne).Style.VerticalAlignment = ExcelVerticalAlignment.Center
                   WorkSheet.Cells(ContaRighe, ContaColonne).Value = tmpspan.TotalMinutes
