@@ -271,13 +271,15 @@ Partial Public Class OperazioniEtichette
 
         Catch ex As Exception
 
-            ' The error is logged and not rethrown, so the caller cannot tell a failed
-            ' confirmation from a successful one.
+            ' The error is logged and shown in an error window, so the user can tell a failed
+            ' confirmation from a successful one; the labels window is then drawn again.
             Utility.LogRecord(ex, Login.Utente)
 
             If TransazioneDB IsNot Nothing Then
                 TransazioneDB.Rollback()
             End If
+
+            GeneraWindowInformazioni("er_InserisciEtichetta")
 
         Finally
 
@@ -475,6 +477,8 @@ Partial Public Class OperazioniEtichette
             End If
 
             Utility.LogRecord(ex, Login.Utente)
+
+            GeneraWindowInformazioni("er_InserisciEtichetta")
 
         Finally
 
