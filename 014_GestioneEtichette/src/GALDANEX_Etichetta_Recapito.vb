@@ -37,9 +37,9 @@ Public Class GALDANEX_Etichetta_Recapito
         Try
 
             '-----------PRIMA DI TUTTO RINOMINO IL NOME DEL FILE CON UN NOME INTERNO UNIVOCO GLOBALE, LO FACCIO RICONOSCERE COME PDF-----------------
-            FileNameInternal = "Recapiti_" & DateTime.Now.ToString("yyyyMMddHHmm") & ".pdf"
-            ' The timestamp has minute resolution, so two runs in the same minute get the same
-            ' file name in the same folder.
+            FileNameInternal = "Recapiti_" & DateTime.Now.ToString("yyyyMMddHHmm") & "_" & Guid.NewGuid().ToString("N") & ".pdf"
+            ' The timestamp has minute resolution, so a GUID keeps two runs in the same minute
+            ' on different file names in the same folder.
             PDFFileName = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp, "GENERIC", "", "", 0, "") & FileNameInternal
 
 
