@@ -966,7 +966,7 @@ Public Class GestioneConfigurazioneEtichette
                 CellBody.Width = Unit.Percentage(8)
                 CellBody.HorizontalAlign = HorizontalAlign.Left
                 CellBody.CssClass = "textTruncate"
-                Dim TipologiaRiga As Integer
+                Dim TipologiaRiga As Integer = 0
                 If Righe.Current("TIPOLOGIA") & "" <> "" AndAlso Integer.TryParse(Righe.Current("TIPOLOGIA") & "", TipologiaRiga) Then
                     Select Case TipologiaRiga
                         Case FunzioniStampe.Tipologia.Generica
