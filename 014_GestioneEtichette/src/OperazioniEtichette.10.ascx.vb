@@ -702,7 +702,7 @@ Partial Public Class OperazioniEtichette
             End If
             ' The same URL as the other reloads, with confermato=true added so the request is
             ' treated as the confirmation and not a field change.
-            ButtonConferma.Attributes.Add("onclick", "DeActivateActionKeyList('windowaggiungiconfig');DeActivateFunctionKeyList('toolwindowaggiungiconfig');AjaxExecute('" & UrlAggiorna & "&confermato=true','" & TestoScript(Request("container2")) & "','POST','windowaggiungiconfig');")
+            ButtonConferma.Attributes.Add("onclick", "DeActivateActionKeyList('windowaggiungiconfig');DeActivateFunctionKeyList('toolwindowaggiungiconfig');AjaxExecute('" & UrlAggiorna & "&confermato=true','" & TestoScript(Request("container2")) & "','POST',windowaggiungiconfig);")
             LastCell.Controls.Add(ButtonConferma)
             LastRow.Cells.Add(LastCell)
             Table.Rows.Add(LastRow)
