@@ -75,7 +75,7 @@ Partial Public Class OperazioniEtichette
 
             ' The key of the first lot header is used, or 0 when the delivery has none.
             Dim KTestataLotto As Integer = 0
-            Dim ArrRigheLotti As ArrayList = FunzioniControlloQualita.RecuperaTestateLottiDaOrigine(DBDataRead, PWKernel.FunzioniControlloQualita.TipoRiferimentoOrigineLotto.RigaVersamentoProduzione, VersProd.Quantita, Ordine.Chiave)
+            Dim ArrRigheLotti As ArrayList = FunzioniControlloQualita.RecuperaTestateLottiDaOrigine(DBDataRead, PWKernel.FunzioniControlloQualita.TipoRiferimentoOrigineLotto.RigaVersamentoProduzione, VersProd.Chiave, Ordine.Chiave)
             If ArrRigheLotti Is Nothing Then
                 Throw New Exception("er_RecuperaTestateLottiDaOrigine_KOrd_" & Ordine.Chiave)
             End If
@@ -124,9 +124,11 @@ Partial Public Class OperazioniEtichette
 
                         For k As Integer = 1 To Integer.Parse((Request("numetichtostamp_" & VersProd.Chiave & "_" & Conf.Chiave) & "").Trim, NumeroDecimaliQuantita)
 
-                            ' Quantita and NumEtich are declared outside both loops. An empty
-                            ' field therefore keeps the value read for the previous row, even one
-                            ' from another configuration.
+                            ' Quantita and NumEtich are declared outside both loops, so they are
+                            ' reset for each row. An empty field leaves the value at 0 and the row
+                            ' is skipped.
+                            Quantita = 0
+                            NumEtich = 0
                             If (Request("qtanew_" & VersProd.Chiave & "_" & Conf.Chiave & "_" & k) & "").Trim <> "" Then
                                 ' Commas become dots before parsing, so either separator is read
                                 ' through FormatoDecimali.
