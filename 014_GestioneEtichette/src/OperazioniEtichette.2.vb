@@ -257,6 +257,8 @@ Partial Public Class OperazioniEtichette
                         If (Request("numetichtostamp_" & RigaDDTForn.Prodotto & "_" & RigaDDTForn.ChiaveTestataLotto & "_" & Conf.Chiave) & "").Trim <> "" Then
                             Dim numEtichette As Integer = Integer.Parse((Request("numetichtostamp_" & RigaDDTForn.Prodotto & "_" & RigaDDTForn.ChiaveTestataLotto & "_" & Conf.Chiave) & "").Trim, NumeroDecimaliQuantita)
                             For iEtich As Integer = 1 To numEtichette
+                                QuantitàScaricoEtich = 0
+                                NumEtichetteTostamp = 0
                                 If (Request("qtanew_" & RigaDDTForn.Prodotto & "_" & RigaDDTForn.ChiaveTestataLotto & "_" & Conf.Chiave & "_" & iEtich) & "").Trim <> "" Then
                                     QuantitàScaricoEtich = Decimal.Parse(Request("qtanew_" & RigaDDTForn.Prodotto & "_" & RigaDDTForn.ChiaveTestataLotto & "_" & Conf.Chiave & "_" & iEtich).Replace(",", "."), FormatoDecimali)
                                 End If
