@@ -670,8 +670,8 @@ Partial Public Class OperazioniEtichette
                         End If
                     End If
 
-                    ' The holder and period checks sit inside the product branch. They run only
-                    ' for types that need a product, and only when a product code was sent.
+                    ' For types that need a product, the holder and period checks run only
+                    ' when a product code was sent.
                     If AnagraficaEtichetta.NecessitaIntestatario = True Then
                         If Request("intestatario") = "" Then
                             Return "at_intestatario"
@@ -683,6 +683,13 @@ Partial Public Class OperazioniEtichette
                             Return "at_periodo"
                         End If
                     End If
+                End If
+            Else
+                If AnagraficaEtichetta.NecessitaIntestatario = True AndAlso Request("intestatario") = "" Then
+                    Return "at_intestatario"
+                End If
+                If AnagraficaEtichetta.NecessitaPeriodo = True AndAlso Request("periodo") = "" Then
+                    Return "at_periodo"
                 End If
             End If
             cn.Close()
