@@ -279,8 +279,9 @@ Partial Public Class OperazioniEtichette
                 ' handed to the upload control. The path is sent to the client only through
                 ' CryptData, and UploadFile reads it back with DecryptData from the tempfile
                 ' parameter.
-                Dim TempFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp) & "temp_" & DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
-                Dim VirtualFile As String = "temp_" & DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
+                Dim NomeTemp As String = "temp_" & DateTime.Now.ToString("yyyyMMddHHmmss") & "_" & Guid.NewGuid().ToString("N") & ".tmp"
+                Dim TempFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp) & NomeTemp
+                Dim VirtualFile As String = NomeTemp
 
                 Dim Carica As FileUpload.FileUpload = New FileUpload.FileUpload(Login, "UpLoad", Me.ID, VirtualFile)
                 Carica.Width = 300
@@ -303,8 +304,9 @@ Partial Public Class OperazioniEtichette
                     ErroreNelFile = True
                 End If
             Else
-                Dim TempFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp) & "temp_" & DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
-                Dim VirtualFile As String = "temp_" & DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
+                Dim NomeTemp As String = "temp_" & DateTime.Now.ToString("yyyyMMddHHmmss") & "_" & Guid.NewGuid().ToString("N") & ".tmp"
+                Dim TempFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp) & NomeTemp
+                Dim VirtualFile As String = NomeTemp
 
                 Dim Carica As FileUpload.FileUpload = New FileUpload.FileUpload(Login, "UpLoad", Me.ID, VirtualFile)
                 Carica.Width = 300
@@ -366,7 +368,7 @@ Partial Public Class OperazioniEtichette
             ' posts confermato=true with the tempfile value as received, still encrypted. It then
             ' clears the client file variables so the next opening of the window starts with no
             ' file.
-            If Not (Request("originaluploadedfile") & "" = "") AndAlso Not (Request("originaluploadedfile") & "" = "undefined") AndAlso Not (Request("originaluploadedfile") & "" = "null") Then
+            If Not ErroreNelFile AndAlso Not (Request("originaluploadedfile") & "" = "") AndAlso Not (Request("originaluploadedfile") & "" = "undefined") AndAlso Not (Request("originaluploadedfile") & "" = "null") Then
                 ButtonTable = New HtmlInputButton
                 ButtonTable.ID = "ButtonConferma"
                 ButtonTable.Attributes.Add("class", "ButtonBlue")
@@ -462,6 +464,7 @@ Partial Public Class OperazioniEtichette
             Me.Controls.Add(Script)
 
         Catch ex As Exception
+            Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, "er_uploadfile", Request))
             Utility.LogRecord(ex, Login.Utente)
         End Try
 
