@@ -205,6 +205,10 @@ Partial Public Class OperazioniEtichette
             VaiElencoEtichette()
 
         Catch ex As Exception
+            'genero il popup con il messaggio di errore e ricarico l'elenco
+            GeneraWindowInformazioni("er_EliminaEtichetta")
+            VaiElencoEtichette()
+
             'loggo l'errore
             Utility.LogRecord(ex, Login.Utente)
         End Try
