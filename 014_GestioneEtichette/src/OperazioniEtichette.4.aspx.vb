@@ -21,7 +21,7 @@ Partial Public Class OperazioniEtichette
             ' An empty quantity is not an error; the method just ends before any connection is
             ' opened.
             If (Request("quantita") & "").Trim <> "" Then
-                Quantita = Double.Parse(Request("quantita").Replace(", ", "."), FormatoDecimali)
+                Quantita = Double.Parse(Request("quantita").Replace(",", "."), FormatoDecimali)
             Else
                 Exit Sub
             End If
@@ -114,7 +114,7 @@ Partial Public Class OperazioniEtichette
                     ' its external lot code, and must already exist.
                     Dim TestataLotto As PWKernel.FunzioniControlloQualita.TestataLotto = FunzioniControlloQualita.RecuperaTestataLottoDaLottoEsterno(DBAzienda, Transazione, OrdineProduzione.CodiceProdotto, PWKernel.FunzioniControlloQualita.TipoLotto.Nessuno, OrdineProduzione.NumeroOrdine)
                     If TestataLotto.Chiave <= 0 Then Throw New Exception("er_RecuperaTestataLottoAAA")
-                    If FunzioniEtichette.InserisciEtichetta_InSospeso(DBAzienda, Transazione, TipoEtichetta, OrdineProduzione.CodiceProdotto, TestataLotto.Chiave, OrdineProduzione.UnitaMisura, CDec(Quantita), PWKernel.FunzioniEtichette.TipoRiferimento.RigaFatturaVendita, Versamento.Chiave, OrdineProduzione.Chiave, "", AnnoMese) <= 0 Then Throw New Exception("er_InserisciEtichetta")
+                    If FunzioniEtichette.InserisciEtichetta_InSospeso(DBAzienda, Transazione, TipoEtichetta, OrdineProduzione.CodiceProdotto, TestataLotto.Chiave, OrdineProduzione.UnitaMisura, CDec(Quantita), PWKernel.FunzioniEtichette.TipoRiferimento.OrdineProduzione, Versamento.Chiave, OrdineProduzione.Chiave, "", AnnoMese) <= 0 Then Throw New Exception("er_InserisciEtichetta")
 
                 Case 7 'Inserimento manuale
 

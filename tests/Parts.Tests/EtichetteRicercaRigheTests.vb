@@ -63,4 +63,22 @@ Public Class EtichetteRicercaRigheTests
             Sql("DELETE FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", KF) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", KF)
         End Try
     End Sub
+
+    ' A pending label of 2,5 typed with the decimal comma, as the window's new-row box is filled in Italian, is written as 2.5.
+    <Fact>
+    Public Sub PendingLabelTakesADecimalComma()
+        Dim KF = FattureTests.NuovaFattura("TST-R15")
+        FattureTests.NuovaRiga(KF, "ART-RR15", "Rondella", 10)
+        Dim KR = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", KF))
+        Sql("UPDATE dt_fatven_rows SET DATAFATTURA=20240315, NUMEROFATTURA='TST-R15', INTESTATARIO='CLTST1' WHERE CHIAVE=?", KR)
+        Try
+            Dim Html = Operazioni("app=GestioneEtichette&page=2&azione=generaetichetteperrigadocumento&tiporigariferimento=5&rigariferimento=" & KR & "&testatariferimento=" & KF & "&container1=C1&container2=C2&container3=C3")
+            Html = Operazioni(Clic(Html, {"azione2=aggiungitab&"}, New Dictionary(Of String, String) From {{"_DropTipoEtichetta", "0"}}))
+            Html = Operazioni(Clic(Html, {"azione2=nuovarigainsospeso&"}, New Dictionary(Of String, String) From {{"_TextNuovaEtichetta", "2,5"}}))
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_label_sos WHERE TIPORIFERIMENTO=5 AND CHIAVERIGARIFERIMENTO=? AND QUANTITA=2.5", KR)) = 1, Html & Log())
+        Finally
+            Sql("DELETE FROM dt_label_sos WHERE TIPORIFERIMENTO=5 AND CHIAVERIGARIFERIMENTO=?", KR)
+            Sql("DELETE FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", KF) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", KF)
+        End Try
+    End Sub
 End Class
