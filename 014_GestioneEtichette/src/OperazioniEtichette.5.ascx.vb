@@ -231,7 +231,7 @@ Partial Class OperazioniEtichette
                         For Each objPrelievo As Object In ArrayPrelieviAllestimentiVendita
                             Dim Prelievo As Prelievo = CType(objPrelievo, Prelievo)
                             'Aggiungo il lotto
-                            If ChiaveLottoString.IndexOf(Prelievo.ChiaveTestataLotto & ",") = -1 Then
+                            If ("," & ChiaveLottoString).IndexOf("," & Prelievo.ChiaveTestataLotto & ",") = -1 Then
                                 ChiaveLottoString &= "" & Prelievo.ChiaveTestataLotto & ","
                             End If
                         Next
@@ -284,7 +284,7 @@ Partial Class OperazioniEtichette
                             For Each objPrelievo As Object In ArrayPrelieviPackingList
                                 Dim Prelievo As Prelievo = CType(objPrelievo, Prelievo)
                                 'Aggiungo il lotto
-                                If ChiaveLottoString.IndexOf(Prelievo.ChiaveTestataLotto & ",") = -1 Then
+                                If ("," & ChiaveLottoString).IndexOf("," & Prelievo.ChiaveTestataLotto & ",") = -1 Then
                                     ChiaveLottoString &= "" & Prelievo.ChiaveTestataLotto & ","
                                 End If
                             Next
@@ -373,7 +373,7 @@ Partial Class OperazioniEtichette
                         For Each objPrelievo As Object In ArrayPrelieviRigaFattura
                             Dim Prelievo As Prelievo = CType(objPrelievo, Prelievo)
                             'Aggiungo il lotto
-                            If ChiaveLottoString.IndexOf(Prelievo.ChiaveTestataLotto & ",") = -1 Then
+                            If ("," & ChiaveLottoString).IndexOf("," & Prelievo.ChiaveTestataLotto & ",") = -1 Then
                                 ChiaveLottoString &= "" & Prelievo.ChiaveTestataLotto & ","
                             End If
                         Next
@@ -506,7 +506,7 @@ Partial Class OperazioniEtichette
             DT = New DataTable
             OdbcDA.Fill(DT)
             For Each DR_C2Tmp_Sospeso As DataRow In DT.Rows
-                If ElencoEtichette.IndexOf(DR_C2Tmp_Sospeso("TIPOETICHETTA")) = -1 Then
+                If ("," & ElencoEtichette).IndexOf("," & DR_C2Tmp_Sospeso("TIPOETICHETTA") & ",") = -1 Then
                     ElencoEtichette &= DR_C2Tmp_Sospeso("TIPOETICHETTA") & ","
                 End If
             Next
