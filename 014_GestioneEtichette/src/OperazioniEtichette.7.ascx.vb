@@ -19,8 +19,8 @@ Partial Public Class OperazioniEtichette
 
     ''' <summary>
     ''' Queues the pending labels for the source line named in the request, all in one transaction.
-    ''' On any failure the error is only logged and rolled back; nothing is rethrown, so the caller
-    ''' gets no sign that it failed.
+    ''' On any failure the error is logged and rolled back, then shown in an error window so the
+    ''' user knows that it failed.
     ''' </summary>
     Private Sub AggiungiTab()
 
@@ -261,6 +261,8 @@ Partial Public Class OperazioniEtichette
             If Not Trans Is Nothing Then
                 Trans.Rollback()
             End If
+
+            GeneraWindowInformazioni("er_InserisciEtichetta")
 
         Finally
 
