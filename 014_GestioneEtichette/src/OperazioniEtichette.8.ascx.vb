@@ -70,6 +70,9 @@ Partial Public Class OperazioniEtichette
             Dim DaEseguire As New Data.Odbc.OdbcCommand(CmdSQLTempErogato, ConnAz, TrnAz)
 
             Dim QuantitaPacco As Decimal = DaEseguire.ExecuteScalar
+            ' When the line has no labels yet, or the usual quantity is not positive, there is no
+            ' pack size, so the whole remainder goes on a single label.
+            If QuantitaPacco <= 0 Then QuantitaPacco = Decimal.MaxValue
 
             ' tabattuale must hold an integer. An empty or non-numeric value throws here, before
             ' any case runs, and the whole call rolls back and is logged. The filter above checks
