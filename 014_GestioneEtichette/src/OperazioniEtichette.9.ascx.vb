@@ -365,19 +365,19 @@ Partial Public Class OperazioniEtichette
                 'Cella Codice
                 Dim DataCell As New TableCell
                 DataCell.Width = Unit.Pixel(100)
-                DataCell.Text = IntestatarioRow("CODICE")
+                DataCell.Text = HttpUtility.HtmlEncode(IntestatarioRow("CODICE") & "")
                 DataRow.Cells.Add(DataCell)
 
                 'Cella Tipo
                 DataCell = New TableCell
                 DataCell.Width = Unit.Pixel(150)
-                DataCell.Text = IntestatarioRow("TIPO")
+                DataCell.Text = HttpUtility.HtmlEncode(IntestatarioRow("TIPO") & "")
                 DataRow.Cells.Add(DataCell)
 
                 'Cella Ragione
                 DataCell = New TableCell
                 DataCell.Width = Unit.Pixel(620)
-                DataCell.Text = IntestatarioRow("RAGIONE")
+                DataCell.Text = HttpUtility.HtmlEncode(IntestatarioRow("RAGIONE") & "")
                 DataRow.Cells.Add(DataCell)
 
                 'Checkbox di selezione
