@@ -171,6 +171,8 @@ Partial Public Class OperazioniEtichette
             ' Exceptions are logged and not rethrown, so the page still renders without this
             ' window.
             Utility.LogRecord(ex, Login.Utente)
+        Finally
+            DBData.Dispose()
         End Try
     End Sub
 
