@@ -115,7 +115,16 @@ Partial Public Class OperazioniEtichette
                                 CapacitaImballo += ImballoInfo.Capacita
                             End If
 
-                            If ObjVersProd.Quantita Mod CapacitaImballo = 0 Then
+                            If CapacitaImballo = 0 Then
+
+                                QuantitaPerPezzo = ObjVersProd.Quantita
+
+                                NumeroPezzi = 1
+
+                                QuantitaPerPezzo_Resto = Nothing
+                                NumeroPezzi_Resto = 0
+
+                            ElseIf ObjVersProd.Quantita Mod CapacitaImballo = 0 Then
 
                                 QuantitaPerPezzo = CapacitaImballo
 
@@ -301,7 +310,7 @@ Partial Public Class OperazioniEtichette
                     TextBoxInserimento.CssClass = "InputWhiteRight"
 
                     If Not Trim(Request.Item("qtaetich_" & ObjVersProd.Chiave & "_" & ConfigurazioneSingolaStampa.Chiave & "_" & index)) = "" Then
-                        TextBoxInserimento.Text = Integer.Parse(Request.Item("qtaetich_" & ObjVersProd.Chiave & "_" & ConfigurazioneSingolaStampa.Chiave & "_" & index), NumberStyles.None)
+                        TextBoxInserimento.Text = Integer.Parse(Trim(Request.Item("qtaetich_" & ObjVersProd.Chiave & "_" & ConfigurazioneSingolaStampa.Chiave & "_" & index)), NumberStyles.None)
                     Else
                         If NumeroEtichette_int = 1 Then
                             If ConfigurazioneSingolaStampa.modCopie = FunzioniStampe.enumModalitaCopie.nessunaCopia Then
