@@ -83,13 +83,13 @@ Partial Public Class OperazioniEtichette
                             If ObjGI.Codice.Trim <> "" AndAlso ObjGI.Capacita > 0 Then
                                 ImballoPz = ImballoPz + ObjGI.Capacita
                             End If
-                            If ObjRigaDDtForn.Quantita Mod ImballoPz = 0 Then
+                            If ImballoPz > 0 AndAlso ObjRigaDDtForn.Quantita Mod ImballoPz = 0 Then
                                 QtaEtich = ImballoPz
                                 NumeroCopie = ObjRigaDDtForn.Quantita / ImballoPz
                                 QtaResiduaCopie = 0
                                 NumeroCopieResidue = 0
                             Else
-                                If ObjRigaDDtForn.Quantita > ImballoPz Then
+                                If ImballoPz > 0 AndAlso ObjRigaDDtForn.Quantita > ImballoPz Then
                                     QtaEtich = ImballoPz
                                     NumeroCopie = ObjRigaDDtForn.Quantita \ ImballoPz
                                     QtaResiduaCopie = ObjRigaDDtForn.Quantita - (NumeroCopie * QtaEtich)
