@@ -344,9 +344,10 @@ Public Class ReportXlsconfigurazioni
                 Report.CompilaReport(DBSys, DBData, WorkSheet, ContaRighe, 0, 0)
                 DBData.Close()
             Catch ex As Exception
-                ' Errors here are logged and swallowed, so GeneraStampa still saves and returns a
-                ' workbook holding only the header when the query or rendering fails.
+                ' Errors here are logged and rethrown, so GeneraStampa does not save a workbook
+                ' holding only the header when the query or rendering fails.
                 Utility.LogRecord(ex, "PWNET")
+                Throw
             End Try
         Finally
             If DBData.State <> ConnectionState.Closed Then DBData.Close()
