@@ -218,12 +218,12 @@ Partial Public Class StampaEtichetta
                     Dim RigaAllestimento As RigaAllestimento = FunzioniAllestimentiVendita.RecuperaRigaAllestimentoVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
                     CodiceDocumento = RigaAllestimento.Riferimenti
                     DataDocumento = RigaAllestimento.DataAllestimento
-                    PeriodoValidita = DataDocumento
+                    If DataDocumento > 0 Then PeriodoValidita = DataDocumento
                 Case FunzioniEtichette.TipoRiferimento.DDTVendita
                     Dim RigaDDT As RigaDDT = FunzioniDDTVendita.RecuperaRigaDDTVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
                     CodiceDocumento = RigaDDT.Riferimenti
                     DataDocumento = RigaDDT.DataDDT
-                    PeriodoValidita = DataDocumento
+                    If DataDocumento > 0 Then PeriodoValidita = DataDocumento
                 Case FunzioniEtichette.TipoRiferimento.FatturaVendita
                     Dim rigapack As PWKernel.FunzioniFattureVendita.RigaFattura = FunzioniFattureVendita.RecuperaRigaFatturaVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
                     CodiceDocumento = rigapack.Riferimenti
