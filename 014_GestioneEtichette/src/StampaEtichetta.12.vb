@@ -63,11 +63,11 @@ Partial Public Class StampaEtichetta
                 Case PWKernel.FunzioniEtichette.TipoRiferimento.PackingList
                     RigaPackingList = FunzioniPackingList.RecuperaRigaPackingList(DBData, Etichetta.ChiaveRigaRiferimento)
                     If RigaPackingList.ChiaveRigaDDT > 0 Then
-                        RigaDDT = FunzioneDDTVendita.RecuperaRigaDDTVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
+                        RigaDDT = FunzioneDDTVendita.RecuperaRigaDDTVendita(DBData, RigaPackingList.ChiaveRigaDDT, False, FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
                         If RigaDDT.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaDDTVendita_" & Etichetta.ChiaveRigaRiferimento)
                         DataValiditaReferenzaProdotto = RigaDDT.DataDDT
                     ElseIf RigaPackingList.ChiaveRigaAllestimento > 0 Then
-                        RigaAllestimento = FunzioneAllestimentiVendita.RecuperaRigaAllestimentoVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
+                        RigaAllestimento = FunzioneAllestimentiVendita.RecuperaRigaAllestimentoVendita(DBData, RigaPackingList.ChiaveRigaAllestimento, False, FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
                         If RigaAllestimento.Chiave <= 0 Then Throw New Exception("er_RigaAllestimento_" & Etichetta.ChiaveRigaRiferimento)
                         DataValiditaReferenzaProdotto = RigaAllestimento.DataAllestimento
                     End If

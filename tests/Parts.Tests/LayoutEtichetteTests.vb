@@ -6,6 +6,26 @@ Public Class LayoutEtichetteTests
         Sql("DELETE FROM an_causaliven WHERE CODICE='FV' AND DESCRIZIONE='Fattura vendita'")
     End Sub
 
+    ' A kit label on a packing-list row takes the customer's reference in force on the date of the DDT row the packing row links to.
+    <Fact>
+    Public Sub AKitLabelOnAPackingRowPrintsTheReferenceOfItsDdtDate()
+        Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, DITTA, PWDATA) VALUES ('ART-LY3', 'Kit guarnizioni', 'PZ', '01', NOW())")
+        Sql("INSERT INTO an_enti (CODICE, RAGIONE, RAGIONESOCIALE, TIPO, DITTA) VALUES ('CLTLY3', 'Cliente Kit Srl', 'Cliente Kit Srl', 'CLIENTE', '01')")
+        Sql("INSERT INTO an_prod_ref (CODICEPRODOTTO, CODICEELEMENTO, CODICEREFERENZAPRODOTTO, DESCRIZIONEREFERENZAPRODOTTO, VALIDITADA, VALIDITAA, TIPOREFERENZA, DESCRIZIONEAGGIUNTIVA, DITTA, PWDATA) VALUES ('ART-LY3', 'CLTLY3', 'REFKIT3', 'Kit cliente', '20240101', '20241231', '0', '', '01', NOW())")
+        Sql("INSERT INTO dt_ddtven_rows (CHIAVEDDT, NUMERODDT, DATADDT, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, QUANTITA, ELEMENTO, DITTA) VALUES (99702, 'DDT-LY3', 20240315, 'ART-LY3', 'Kit guarnizioni', 'PZ', 1, 'CLTLY3', '01')")
+        Sql("INSERT INTO dt_pklist_rows (CHIAVE, CHIAVERIGADDT, CODICEPRODOTTO) SELECT 99701, MAX(CHIAVE), 'ART-LY3' FROM dt_ddtven_rows WHERE CHIAVEDDT=99702")
+        Try
+            Dim K = New PWKernel.FunzioniEtichette(Login()).InserisciEtichetta(PWKernel.FunzioniEtichette.TipoEtichetta.GALDANEX_KIT_INTERNA, "ART-LY3", 0, "PZ", 1D, PWKernel.FunzioniEtichette.TipoRiferimento.PackingList, 99701, 0, "CLTLY3", "", "")
+            Dim Inizio = Now.AddSeconds(-1)
+            Schermo(New GestioneEtichette.OperazioniEtichette, "app=GestioneEtichette&page=2&azione=stampaetichetta&chiave=" & K)
+            Dim Pdf = TestoPdf(Inizio)
+            Assert.True(Pdf.Contains("REFKIT3"), Pdf & Log())
+        Finally
+            Sql("DELETE FROM dt_label WHERE CODICEPRODOTTO='ART-LY3'") : Sql("DELETE FROM dt_pklist_rows WHERE CHIAVE=99701") : Sql("DELETE FROM dt_ddtven_rows WHERE CHIAVEDDT=99702")
+            Sql("DELETE FROM an_prod_ref WHERE CODICEPRODOTTO='ART-LY3'") : Sql("DELETE FROM an_enti WHERE CODICE='CLTLY3'") : Sql("DELETE FROM an_prod WHERE CODICE='ART-LY3'")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub EveryLabelTypePrintsItsProduct()
         Dim KF = FattureTests.NuovaFattura("TST-LY1")
