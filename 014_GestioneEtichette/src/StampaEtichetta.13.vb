@@ -71,7 +71,7 @@ Partial Public Class StampaEtichetta
                 ' there is none, a blank address is printed.
                 Indirizzo = If(Intestatario_.Indirizzi.Count > 0, Intestatario_.Indirizzi.Item(0), New PWKernel.FunzioniElementi.AnagraficaIndirizzo)
             End If
-            If (Intestatario_.Codice & "").Trim = "" Then
+            If Testata.IndirizzoAlternativo <> "" AndAlso (Indirizzo.Descrizione & Indirizzo.Via & Indirizzo.CAP & Indirizzo.Localita & Indirizzo.Provincia & "").Trim = "" Then
                 Throw New Exception("er_Indirizzo_" & Testata.Chiave)
             End If
             '==================================================================================================================================
