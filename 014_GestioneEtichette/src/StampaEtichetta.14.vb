@@ -492,9 +492,10 @@ Partial Public Class StampaEtichetta
             Connessione.Close()
         Catch ex As Exception
 
-            ' Errors are logged with the current user and not rethrown, so the caller gets no
-            ' signal. A failure before AddSection leaves the report without this label's section.
+            ' Errors are logged with the current user and then rethrown to the caller. A failure
+            ' before AddSection leaves the report without this label's section.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         Finally
             ' The Try already closes the connection on success; this covers the paths that threw
             ' while it was open.
