@@ -99,14 +99,16 @@ Partial Public Class StampaEtichetta
             ' ODBC binds "?" placeholders by position, not by name. The DITTA parameter must
             ' therefore be added before CODICEPRODOTTO. Only rows with an empty STATO are read.
             Dim Query = "SELECT * FROM an_prod_pagg WHERE DITTA=? AND STATO='' and (CAMPO='PUBBLICATOA' OR CAMPO='PUBBLICATODA') AND CODICEPRODOTTO=?"
-            Dim Comando As New OdbcCommand(Query, DBData)
-            ' A Nothing company is sent as an empty string, so the query then matches rows whose
-            ' DITTA is "".
-            Comando.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
-            Comando.Parameters.AddWithValue("@CODICEPRODOTTO", Prodotto.Codice)
-            Dim dataadapter As New OdbcDataAdapter(Comando)
             Dim datatable As New DataTable
-            dataadapter.Fill(datatable)
+            Using Comando As New OdbcCommand(Query, DBData)
+                ' A Nothing company is sent as an empty string, so the query then matches rows whose
+                ' DITTA is "".
+                Comando.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
+                Comando.Parameters.AddWithValue("@CODICEPRODOTTO", Prodotto.Codice)
+                Using dataadapter As New OdbcDataAdapter(Comando)
+                    dataadapter.Fill(datatable)
+                End Using
+            End Using
             Dim Collection As System.Collections.IEnumerator = datatable.Rows.GetEnumerator()
             ' If several rows carry the same CAMPO, the last one read wins. A non-numeric VALORE
             ' makes CInt throw. That happens before AddSection, so no page is added.
