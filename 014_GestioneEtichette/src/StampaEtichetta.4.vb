@@ -242,7 +242,7 @@ Partial Public Class StampaEtichetta
             TestoCella.AddContent("Ref. " & IndirizziElemento.Sigla & "")
 
             CellaTabella = RigaTabella.AddCell()
-            CellaTabella.Width = New Siberix.Report.RelativeWidth(60)
+            CellaTabella.Width = New Siberix.Report.RelativeWidth(65)
             CellaTabella.Alignment.Vertical = Siberix.Report.Alignment.Middle
             CellaTabella.Alignment.Horizontal = Siberix.Report.Alignment.Left
             CellaTabella.Paddings.All = 2
@@ -577,16 +577,6 @@ Partial Public Class StampaEtichetta
 
         Try
 
-            Dim SezioneEtichetta As Siberix.Report.Section.ISection
-            ' The section is added before the recipient lookup, unlike the small labels.
-            SezioneEtichetta = Report.AddSection
-
-            SezioneEtichetta.PageSize.Height = 566
-            SezioneEtichetta.PageSize.Width = 377
-            ' The page size and the landscape orientation are set together. Change them together,
-            ' or the large fonts below will not fit the label.
-            SezioneEtichetta.PageOrientation = Siberix.Report.PageOrientation.Landscape
-
             Dim StileGrande As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Times New Roman", 44, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
             Dim StileAzienda As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Times New Roman", 40, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
 
@@ -600,11 +590,21 @@ Partial Public Class StampaEtichetta
                 ' A lookup that returns no code counts as not found. Leaving the element empty is
                 ' the only way to get the default recipient.
                 If (AziendaEtichetta.Codice & "").Trim() = "" Then
-                    ' The section added above is already in the report. If this throw happens,
-                    ' that section stays there with no table or text.
+                    ' The section is added only after this check, so this throw adds nothing to
+                    ' the report.
                     Throw New Exception("er_PrelevaAnagraficaElementi_" & Etichetta.Elemento)
                 End If
             End If
+
+            Dim SezioneEtichetta As Siberix.Report.Section.ISection
+            ' The section is added after the recipient lookup, as in the small labels.
+            SezioneEtichetta = Report.AddSection
+
+            SezioneEtichetta.PageSize.Height = 566
+            SezioneEtichetta.PageSize.Width = 377
+            ' The page size and the landscape orientation are set together. Change them together,
+            ' or the large fonts below will not fit the label.
+            SezioneEtichetta.PageOrientation = Siberix.Report.PageOrientation.Landscape
 
             Dim TabellaPrincipale As Siberix.Report.Table.ITable
             TabellaPrincipale = SezioneEtichetta.AddTable
