@@ -274,7 +274,7 @@ Partial Public Class StampaEtichetta
                 Text = Cell.AddText()
                 Text.Style = styleCampiGrandi
                 Text.Alignment = Siberix.Report.TextAlignment.Left
-                Text.AddContent("GALDANEX REF")
+                Text.AddContent("DIMENSIONS")
                 Cell = Row.AddCell()
                 Cell.Width = New RelativeWidth(65)
                 Cell.Alignment.Vertical = Siberix.Report.Alignment.LowerCenter
