@@ -74,7 +74,7 @@ Partial Public Class StampaEtichetta
                 ReferenzaProdotto = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, DataOdierna)
                 ' With no product reference for today the code stays empty.
                 If (ReferenzaProdotto.Chiave > 0) Then
-                    CodiceReferenza = ReferenzaProdotto.CodiceProdotto
+                    CodiceReferenza = ReferenzaProdotto.CodiceReferenzaProdotto
                     DescrizioneReferenza = ReferenzaProdotto.DescrizioneReferenzaProdotto
                 End If
 
