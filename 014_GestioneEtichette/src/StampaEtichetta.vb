@@ -269,8 +269,8 @@ Partial Public Class StampaEtichetta
         Try
             Select Case Etichetta.TipoEtichetta
                 Case PWKernel.FunzioniEtichette.TipoEtichetta.GALDANEX_GENERICA
-                    ' Stampa_GALDANEX_GENERICA and Stampa_GALDANEX_NEUTRA log and swallow their own
-                    ' exceptions, so a failure inside them does not make this function return
+                    ' Stampa_GALDANEX_GENERICA and Stampa_GALDANEX_NEUTRA log their own exceptions
+                    ' and pass them on, so a failure inside them makes this function return
                     ' False.
                     Call Stampa_GALDANEX_GENERICA(Report, Etichetta, IndirizzoCartellaFont)
 
@@ -393,7 +393,7 @@ Partial Public Class StampaEtichetta
             Page.PageSize.Width = 200
 
             ' The barcode font is loaded from the .ttf file in IndirizzoCartellaFont. A wrong
-            ' folder surfaces as an exception that is only logged.
+            ' folder surfaces as an exception that is logged and passed to the caller.
             Dim StyleBarcode As New Style(New Font("IDAutomationHC39M", 8, IndirizzoCartellaFont & "/IDAutomationHC39M.ttf"), Graphics.Brushes.Black)
 
             Dim StyleErrore As New Style(New Font("Arial", 5, FontStyle.Bold), Graphics.Brushes.Black)
@@ -427,6 +427,7 @@ Partial Public Class StampaEtichetta
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
 
         End Try
 
@@ -617,6 +618,7 @@ Partial Public Class StampaEtichetta
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
 
         End Try
 

@@ -71,4 +71,16 @@ Public Class LayoutEtichetteTests
             Sql("DELETE FROM dt_fatven_rows_ref WHERE CHIAVEFATTURA=?", KF) : Sql("DELETE FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", KF) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", KF)
         End Try
     End Sub
+
+    ' A neutral label whose lot is missing cannot be drawn: the print fails and the label is not marked printed.
+    <Fact>
+    Public Sub ALabelThatCannotBeDrawnStaysUnprinted()
+        Dim K = New PWKernel.FunzioniEtichette(Login()).InserisciEtichetta(PWKernel.FunzioniEtichette.TipoEtichetta.GALDANEX_NEUTRA, "ART-LY2", 0, "PZ", 1D, PWKernel.FunzioniEtichette.TipoRiferimento.FatturaVendita, 0, 0, "", "", "")
+        Try
+            Schermo(New GestioneEtichette.OperazioniEtichette, "app=GestioneEtichette&page=2&azione=stampaetichetta&chiave=" & K)
+            Assert.Equal(0, CInt(Sql("SELECT COUNT(*) FROM dt_label WHERE CHIAVE=? AND STAMPATO='true'", K)))
+        Finally
+            Sql("DELETE FROM dt_label WHERE CODICEPRODOTTO='ART-LY2'")
+        End Try
+    End Sub
 End Class
