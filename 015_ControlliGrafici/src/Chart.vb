@@ -569,9 +569,9 @@ Public Class Chart
                 ' needs swapping.
                 XML &= "value='" & Oggetto.Valore.ToString.Replace(",", ".") & "' "
                 ' ToArgb in hex gives AARRGGBB, and Remove(0, 2) drops the alpha digits. For
-                ' example, Color.Red gives ffff0000, which becomes ff0000. "x" drops leading
-                ' zeros, so this only lines up when alpha is at least &H10.
-                XML &= "color='" & Oggetto.Colore.ToArgb.ToString("x").Remove(0, 2) & "' "
+                ' example, Color.Red gives ffff0000, which becomes ff0000. "x8" keeps leading
+                ' zeros, so this lines up for any alpha.
+                XML &= "color='" & Oggetto.Colore.ToArgb.ToString("x8").Remove(0, 2) & "' "
                 If NomeAttuale <> Oggetto.Nome Then
                     NomeAttuale = Oggetto.Nome
                     'Se i nomi sono ripetibili allora non va visualizzato il diritto
