@@ -55,8 +55,8 @@ Public Class Tabs
             RowSpace.CssClass = "ControlloRigaVuota"
 
             Cell = New System.Web.UI.WebControls.TableCell
-            ' The spacer row is one cell spanning one column per entry.
-            Cell.ColumnSpan = JavaScripts.Count
+            ' The spacer row is one cell spanning two columns per entry plus the two trailing cells.
+            Cell.ColumnSpan = JavaScripts.Count * 2 + 2
             RowSpace.Cells.Add(Cell)
 
             WinTable.Rows.Add(RowSpace)
@@ -115,10 +115,11 @@ Public Class Tabs
             Dim CellLabel As New System.Web.UI.WebControls.TableCell
             CellLabel.CssClass = "TabEmpty"
             CellLabel.HorizontalAlign = System.Web.UI.WebControls.HorizontalAlign.Right
-            ' Etichetta is untyped, but Controls.Add needs a Control. Setting Caption to plain
-            ' text throws, which is caught and logged, and the whole tab bar is then not rendered.
-            If Not (Etichetta Is Nothing) Then
+            ' Etichetta is untyped: a Control is added as a child, any other value is shown as text.
+            If TypeOf Etichetta Is System.Web.UI.Control Then
                 CellLabel.Controls.Add(Etichetta)
+            ElseIf Not (Etichetta Is Nothing) Then
+                CellLabel.Text = Etichetta.ToString()
             End If
             Row.Cells.Add(CellLabel)
 
