@@ -164,6 +164,7 @@ Public Class ToolBar
                 End If
 
                 TabellaToolItem.CellPadding = 1
+                TabellaToolItem.ToolTip = ToolItem.Directios
                 Dim RigaToolItem As New TableRow
                 Dim CellaToolItem As New TableCell
                 Dim Icona As New HtmlGenericControl("div")
