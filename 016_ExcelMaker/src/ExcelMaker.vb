@@ -38,7 +38,7 @@ Public Class ExcelMaker
     Private OrientamentoValue As ValoreOrientamento
 
     ''' <summary>
-    ''' One document per instance. PrintInit appends the declaration and root to it, and the
+    ''' One document per instance. PrintInit empties it, then appends the declaration and root to it, and the
     ''' other methods add to that root.
     ''' </summary>
     Private Document As New XmlDocument
@@ -189,7 +189,7 @@ Public Class ExcelMaker
         Public Const Continuous As String = "Continuous"
         Public Const Dash As String = "Dash"
         Public Const Dot As String = "Dot"
-        Public Const DashDot As String = "Dashdot"
+        Public Const DashDot As String = "DashDot"
         Public Const DashDotDot As String = "DashDotDot"
         Public Const SlantDashDot As String = "SlantDashDot"
         Public Const DoubleLine As String = "Double"
@@ -541,6 +541,9 @@ Public Class ExcelMaker
             Dim Workbook As XmlNode
             Dim Attributo As XmlAttribute
 
+            Document.RemoveAll()
+            StylesSheet = Nothing
+
             ' The encoding is left empty, so the declaration carries no encoding attribute. It
             ' is marked standalone.
             XmlNode = Document.CreateXmlDeclaration("1.0", "", "yes")
@@ -642,12 +645,12 @@ Public Class ExcelMaker
                 MyRow.Add(IndiceRiga)
                 MyRow.Add(Today)
                 Celle.Add(MyRow)
-                Applies.Add(CStr(IndiceRiga) & "/2", "DateTime")
+                Applies.Add(CStr(IndiceRiga) & "/2", NuovaCellProperty("DateTime"))
             Next
-            Applies.Add("0/0", "AlignRight")
-            Applies.Add("4/1", "BorderH")
-            Applies.Add("7/0", "NewFont")
-            Applies.Add("3/1", "BGBG")
+            Applies.Add("0/0", NuovaCellProperty("AlignRight"))
+            Applies.Add("4/1", NuovaCellProperty("BorderH"))
+            Applies.Add("7/0", NuovaCellProperty("NewFont"))
+            Applies.Add("3/1", NuovaCellProperty("BGBG"))
 
             Dati = New Hashtable
             Dati.Add("LUCA", Celle)
@@ -660,10 +663,16 @@ Public Class ExcelMaker
         End Try
     End Sub
 
+    Private Function NuovaCellProperty(ByVal NomeStile As String) As CellProperty
+        Dim Cella As New CellProperty
+        Cella.StyleName = NomeStile
+        Return Cella
+    End Function
+
 
     ''' <summary>
     ''' Turns each StyleSheet in Stili into a Style element under the shared Styles node. That
-    ''' node is created only on the first call.
+    ''' node is created only on the first call after PrintInit.
     ''' </summary>
     Private Sub CreateStyle()
 
@@ -730,7 +739,7 @@ Public Class ExcelMaker
                     ' color is written by its name, for example HotPink.
                     If Not Style.Font.Color.IsEmpty Then
                         Attributo = Document.CreateAttribute("ss:Color", "urn:schemas-microsoft-com:office:spreadsheet")
-                        Attributo.Value = Style.Font.Color.Name
+                        Attributo.Value = System.Drawing.ColorTranslator.ToHtml(Style.Font.Color)
                         Style2.Attributes.Append(Attributo)
                     End If
                     If Style.Font.Size <> "" Then
@@ -751,7 +760,7 @@ Public Class ExcelMaker
                 If Not Style.BackColor.IsEmpty Then
                     Style2 = Document.CreateElement("Interior", "urn:schemas-microsoft-com:office:spreadsheet")
                     Attributo = Document.CreateAttribute("ss:Color", "urn:schemas-microsoft-com:office:spreadsheet")
-                    Attributo.Value = Style.BackColor.Name
+                    Attributo.Value = System.Drawing.ColorTranslator.ToHtml(Style.BackColor)
                     Style2.Attributes.Append(Attributo)
                     Attributo = Document.CreateAttribute("ss:Pattern", "urn:schemas-microsoft-com:office:spreadsheet")
                     Attributo.Value = "Solid"
@@ -765,7 +774,7 @@ Public Class ExcelMaker
                         Bord = Document.CreateElement("Border", "urn:schemas-microsoft-com:office:spreadsheet")
                         If Not Border.Color.IsEmpty Then
                             Attributo = Document.CreateAttribute("ss:Color", "urn:schemas-microsoft-com:office:spreadsheet")
-                            Attributo.Value = Border.Color.Name
+                            Attributo.Value = System.Drawing.ColorTranslator.ToHtml(Border.Color)
                             Bord.Attributes.Append(Attributo)
                         End If
                         If Border.LineStyle <> "" Then
