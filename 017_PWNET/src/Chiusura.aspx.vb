@@ -235,6 +235,7 @@ Partial Public Class Chiusura
             script.InnerHtml = "SetFocus('ButtonConfermaChiusura');"
             ContainerChiusura.Controls.Add(script)
         Catch ex As Exception
+            Utility.LogRecord(ex, "PWNET")
         End Try
     End Sub
 
@@ -254,7 +255,7 @@ Partial Public Class Chiusura
             TableRowReport = New TableRow
 
             TableCellReport = New TableCell
-            TableCellReport.Text = "LabelBlueBold"
+            TableCellReport.CssClass = "LabelBlueBold"
             ' A missing translation shows the dictionary key itself.
             If Language.ContainsKey("messaggiochiusurapwnet") Then
                 TableCellReport.Text = Language.Item("messaggiochiusurapwnet")
@@ -289,6 +290,7 @@ Partial Public Class Chiusura
             TableReport.Rows.Add(TableRowReport)
             Return TableReport
         Catch ex As Exception
+            Utility.LogRecord(ex, "PWNET")
             Return Nothing
         End Try
     End Function
