@@ -176,6 +176,8 @@ Partial Public Class PWNETHomePage
                 Form.Controls.Add(script)
             End If
 
+        Catch ex As System.Threading.ThreadAbortException
+            ' Raised by Response.End after the popup-check script is written; not an error.
         Catch ex As System.Exception
             Utility.LogRecord(ex, "PWNET")
         End Try
@@ -200,12 +202,12 @@ Partial Public Class PWNETHomePage
             Dim c As New Web.UI.HtmlControls.HtmlGenericControl("DIV")
             c.ID = "ContainerMessaggiIstantanei"
             c.Attributes.Add("class", "ContainerMessaggiIstantanei")
-            c.Attributes.Add("display", "none")
+            c.Style.Add("display", "none")
             Me.Controls.Add(c)
 
             c = New Web.UI.HtmlControls.HtmlGenericControl("DIV")
             c.ID = "ContainerMessaggiIstantanei_Ajax"
-            c.Attributes.Add("display", "none")
+            c.Style.Add("display", "none")
             Me.Controls.Add(c)
 
             Dim s As New Web.UI.HtmlControls.HtmlGenericControl("SCRIPT")
@@ -395,7 +397,7 @@ Partial Public Class PWNETHomePage
             divLoading.ID = "Loading"
 
             divLoading.Attributes.Add("class", "Loading")
-            divLoading.InnerText = "&nbsp"
+            divLoading.InnerHtml = "&nbsp;"
 
             div.Controls.Add(divLoading)
             Form.Controls.Add(div)
