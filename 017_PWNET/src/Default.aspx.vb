@@ -123,6 +123,7 @@ Partial Class PWNET
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
 
         Finally
             If Connx.State <> Global.System.Data.ConnectionState.Closed Then Connx.Close()
