@@ -218,7 +218,7 @@ Partial Public Class Desktop
                 If String.Concat(ObjNotifica.UserCreazione, "").Trim <> "" Then
                     ' Shows the creator's first and last name, looked up in an_utenti by
                     ' CODICE, rather than the raw user code.
-                    TC.Text = Utility.GetCodeValue(Login.DBString, "an_utenti", ObjNotifica.UserCreazione, "CODICE", "CONCAT(NOME,' ',COGNOME)", False, Nothing, "")
+                    TC.Text = HttpUtility.HtmlEncode(Utility.GetCodeValue(Login.DBString, "an_utenti", ObjNotifica.UserCreazione, "CODICE", "CONCAT(NOME,' ',COGNOME)", False, Nothing, ""))
                 Else
                     TC.Text = "&nbsp"
                 End If
