@@ -351,7 +351,8 @@ Partial Public Class Desktop
             CreazioneTab.Width = Unit.Percentage(100)
             Dim RigaHead As New TableRow
             Dim TabHead As New TableCell
-            TabHead.Controls.Add(CreaHeaderBenvenuto)
+            Dim HeaderBenvenuto As Table = CreaHeaderBenvenuto()
+            If Not HeaderBenvenuto Is Nothing Then TabHead.Controls.Add(HeaderBenvenuto)
             RigaHead.Cells.Add(TabHead)
             CreazioneTab.Rows.Add(RigaHead)
             RigaHead = New TableRow
