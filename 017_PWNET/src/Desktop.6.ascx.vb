@@ -44,12 +44,12 @@ Partial Public Class Desktop
 
         Try
 
-            UrlPopup = "app=" + Request("app")
-            UrlPopup += "&page=" + Request("page")
+            UrlPopup = "app=" + ValoreUrlScript(Request("app"))
+            UrlPopup += "&page=" + ValoreUrlScript(Request("page"))
             UrlPopup += "&azione=" + "rimanda"
             UrlPopup += "&combochiaveprog='+ CheckedDataToString('" + Me.ClientID + "_TableNotify','notifica')+'"
-            UrlPopup += "&cercanotificaview=" + Request("cercanotificaview")
-            UrlPopup += "&windowprovenienza=" + String.Concat(Request("windowprovenienza"), "").Trim()
+            UrlPopup += "&cercanotificaview=" + ValoreUrlScript(Request("cercanotificaview"))
+            UrlPopup += "&windowprovenienza=" + ValoreUrlScript(String.Concat(Request("windowprovenienza"), "").Trim())
             GeneraUrl(UrlPopup)
 
             UrlPopup += "&datarimando=' + PadLeftNumber($('" + Me.ClientID + "_DataRimando_Anno').value, 4) + PadLeftNumber($('" + Me.ClientID + "_DataRimando_Mese').value, 2) + PadLeftNumber($('" + Me.ClientID + "_DataRimando_Giorno').value, 2) +'"
@@ -203,7 +203,7 @@ Partial Public Class Desktop
             pulsante = New HtmlInputButton()
             pulsante.ID = "ButtonConferma"
             pulsante.Attributes.Add("class", "ButtonBlue")
-            pulsante.Attributes.Add("onclick", "DeActivateActionKeyList('windowallnotifications');DeActivateFunctionKeyList('toolwindowallnotifications');AjaxExecute('" + UrlPopup + "','" + Request("container2") + "','POST','windowallnotifications');")
+            pulsante.Attributes.Add("onclick", "DeActivateActionKeyList('windowallnotifications');DeActivateFunctionKeyList('toolwindowallnotifications');AjaxExecute('" + UrlPopup + "','" + ValoreScript(Request("container2")) + "','POST','windowallnotifications');")
             If LanguagePWNET.ContainsKey("conferma") Then
                 pulsante.Value = LanguagePWNET.Item("conferma")
             Else
