@@ -61,7 +61,7 @@ Partial Public Class Desktop
                 If ElencoApp.Count > 0 Then
                     For Each App As ModuloApplicazione In ElencoApp
                         codApp = codApp & App.Applicazione & ","
-                        If ElencoArgomenti.IndexOf(App.Argomento) = -1 Then ElencoArgomenti = ElencoArgomenti & App.Argomento & ","
+                        If ("," & ElencoArgomenti).IndexOf("," & App.Argomento & ",") = -1 Then ElencoArgomenti = ElencoArgomenti & App.Argomento & ","
                     Next
                 End If
             End If
@@ -93,19 +93,19 @@ Partial Public Class Desktop
             Dim PostBack As String = ""
             Dim Descrizione As String = ""
             If ArgomentoTab = "" Then
-                PostBack = "AjaxExecute('app=pwnetdesktop" & "&argomentotab=" & "&azione=" & "scegliapplicazione" & "&container1=" & Request("container1") & "&container2=" & Request("container2") & "&tabselezionato=" & TabSelezionato & "&containerdesktop=" & ContainerDesktop & "&containerwindowaggiungiicona=" & ContainerWindowAggiungiIcona & "','" & ContainerWindowAggiungiIcona & "','POST','WindowScegliApplicazione');"
+                PostBack = "AjaxExecute('app=pwnetdesktop" & "&argomentotab=" & "&azione=" & "scegliapplicazione" & "&container1=" & ValoreUrlScript(Request("container1")) & "&container2=" & ValoreUrlScript(Request("container2")) & "&tabselezionato=" & TabSelezionato & "&containerdesktop=" & ContainerDesktop & "&containerwindowaggiungiicona=" & ContainerWindowAggiungiIcona & "','" & ContainerWindowAggiungiIcona & "','POST','WindowScegliApplicazione');"
                 If LanguagePWNET.ContainsKey("vari") Then Descrizione = LanguagePWNET("vari") Else Descrizione = "vari"
                 TabContainer.Add(PostBack, Descrizione, True, "", "")
             Else
-                PostBack = "AjaxExecute('app=pwnetdesktop" & "&argomentotab=" & "&azione=" & "scegliapplicazione" & "&container1=" & Request("container1") & "&container2=" & Request("container2") & "&tabselezionato=" & TabSelezionato & "&containerdesktop=" & ContainerDesktop & "&containerwindowaggiungiicona=" & ContainerWindowAggiungiIcona & "','" & ContainerWindowAggiungiIcona & "','POST','WindowScegliApplicazione');"
+                PostBack = "AjaxExecute('app=pwnetdesktop" & "&argomentotab=" & "&azione=" & "scegliapplicazione" & "&container1=" & ValoreUrlScript(Request("container1")) & "&container2=" & ValoreUrlScript(Request("container2")) & "&tabselezionato=" & TabSelezionato & "&containerdesktop=" & ContainerDesktop & "&containerwindowaggiungiicona=" & ContainerWindowAggiungiIcona & "','" & ContainerWindowAggiungiIcona & "','POST','WindowScegliApplicazione');"
                 If LanguagePWNET.ContainsKey("vari") Then Descrizione = LanguagePWNET("vari") Else Descrizione = "vari"
                 TabContainer.Add(PostBack, Descrizione, False, "", "")
             End If
             If Not ElencoArgomenti = "" Then
                 Dim dctLinks As SortedList = Utility.GetArgumentsList(Conn)
-                For Each ArgomentoCorrente As String In ElencoArgomenti.Split(",")
+                For Each ArgomentoCorrente As String In ElencoArgomenti.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
                     Dim descArgomento As String = ArgomentoCorrente
-                    PostBack = "AjaxExecute('app=pwnetdesktop" & "&argomentotab=" & ArgomentoCorrente & "&azione=" & "scegliapplicazione" & "&container1=" & Request("container1") & "&container2=" & Request("container2") & "&tabselezionato=" & TabSelezionato & "&containerdesktop=" & ContainerDesktop & "&containerwindowaggiungiicona=" & ContainerWindowAggiungiIcona & "','" & ContainerWindowAggiungiIcona & "','POST','WindowScegliApplicazione');"
+                    PostBack = "AjaxExecute('app=pwnetdesktop" & "&argomentotab=" & ArgomentoCorrente & "&azione=" & "scegliapplicazione" & "&container1=" & ValoreUrlScript(Request("container1")) & "&container2=" & ValoreUrlScript(Request("container2")) & "&tabselezionato=" & TabSelezionato & "&containerdesktop=" & ContainerDesktop & "&containerwindowaggiungiicona=" & ContainerWindowAggiungiIcona & "','" & ContainerWindowAggiungiIcona & "','POST','WindowScegliApplicazione');"
                     Descrizione = descArgomento
                     If Not ((String.Concat(descArgomento, "").Trim() = "") OrElse (String.Concat(descArgomento, "").Trim().ToLower() = "widget")) Then
                         For Each ModuloArgomentoTab As DictionaryEntry In dctLinks
@@ -142,10 +142,10 @@ Partial Public Class Desktop
                 " (DITTA IS NULL OR DITTA='' OR DITTA=?)" & _
                 " AND (STATO IS NULL OR STATO='')" & _
                 " AND " & _
-                " (PROGRAMMA IN(" & SegnapostiApp & ")" & _
+                " ((PROGRAMMA IN(" & SegnapostiApp & ")" & _
+                " OR PROGRAMMA='')" & _
                 " AND CODICE NOT IN" & _
-                " (SELECT DISTINCT OGGETTO FROM pw_dashboard_gri WHERE TIPOOGGETTO='widget' AND CHIAVETAB=?)" & _
-                " OR PROGRAMMA='')"
+                " (SELECT DISTINCT OGGETTO FROM pw_dashboard_gri WHERE TIPOOGGETTO='widget' AND CHIAVETAB=?))"
                 Q = Q + ";"
                 CmdQueryWidget = New Odbc.OdbcCommand(Q, Conn)
                 CmdQueryWidget.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
@@ -168,7 +168,7 @@ Partial Public Class Desktop
                     End If
                     Dim DescrizioneEstesa As String = GroupWidget.CalcolaDescrizioneInLingua(Conn, "an_widget", Codice, Login.Lingua, False)
                     CellLink = New Web.UI.WebControls.TableCell
-                    PostBack = "AjaxExecute('app=pwnetdesktop&azione=salvaapplicazione&tipooggetto=widget&widget=" & ReaderWidget("CODICE") & "&container1=" & Request("container1") & "&container2=" & Request("container2") & "&tabselezionato=" & TabSelezionato & "&containerdesktop=" & ContainerDesktop & "&containerwindowaggiungiicona=" & ContainerWindowAggiungiIcona & "','" & ContainerWindowAggiungiIcona & "','POST','WindowScegliApplicazione');"
+                    PostBack = "AjaxExecute('app=pwnetdesktop&azione=salvaapplicazione&tipooggetto=widget&widget=" & ReaderWidget("CODICE") & "&container1=" & ValoreUrlScript(Request("container1")) & "&container2=" & ValoreUrlScript(Request("container2")) & "&tabselezionato=" & TabSelezionato & "&containerdesktop=" & ContainerDesktop & "&containerwindowaggiungiicona=" & ContainerWindowAggiungiIcona & "','" & ContainerWindowAggiungiIcona & "','POST','WindowScegliApplicazione');"
                     Dim DashboardLink As ControlliGrafici.IconWidget = Nothing
                     Select Case ReaderWidget("TIPO")
                         Case "istogramma"
@@ -215,7 +215,7 @@ Partial Public Class Desktop
             If Not ElencoApp Is Nothing Then
                 If ElencoApp.Count > 0 Then
                     For Each ModuloApplicazione As ModuloApplicazione In ElencoApp
-                        If LinksSelezionati.IndexOf(ModuloApplicazione.Applicazione) = -1 Then
+                        If ("," & LinksSelezionati & ",").IndexOf("," & ModuloApplicazione.Applicazione & ",") = -1 Then
                             Dim ImmagineLink As String = ""
                             Dim DescrizioneLink As String = ""
                             If indColumns = 5 Then
@@ -229,8 +229,8 @@ Partial Public Class Desktop
                             PostBack &= "&tipooggetto=link"
                             PostBack &= "&applicazione=" & ModuloApplicazione.Applicazione & ""
                             PostBack &= "&paginaapplicazione=1"
-                            PostBack &= "&container1=" & Request("container1") & ""
-                            PostBack &= "&container2=" & Request("container2") & ""
+                            PostBack &= "&container1=" & ValoreUrlScript(Request("container1")) & ""
+                            PostBack &= "&container2=" & ValoreUrlScript(Request("container2")) & ""
                             PostBack &= "&tabselezionato=" & TabSelezionato & ""
                             PostBack &= "&containerdesktop=" & ContainerDesktop & ""
                             PostBack &= "&containerwindowaggiungiicona=" & ContainerWindowAggiungiIcona & "','" & ContainerWindowAggiungiIcona & "','POST','WindowScegliApplicazione');"
