@@ -84,9 +84,10 @@ Partial Public Class Desktop
 
 
             If PartenzaSelezionata <> "" AndAlso FineSelezionata <> "" Then
-                ' The values are "col,row" strings and they are compared as text. Only when the
-                ' start sorts before the end is a range highlighted.
-                If PartenzaSelezionata < FineSelezionata Then
+                ' The values are "col,row" strings and they are compared as numbers. Only when the
+                ' start differs from the end and neither its column nor its row exceeds the end's
+                ' is a range highlighted.
+                If CInt(PartenzaSelezionata.ToString.Split(",")(0)) <= CInt(FineSelezionata.ToString.Split(",")(0)) AndAlso CInt(PartenzaSelezionata.ToString.Split(",")(1)) <= CInt(FineSelezionata.ToString.Split(",")(1)) AndAlso PartenzaSelezionata <> FineSelezionata Then
                     Dim intColAppSelezionata As Integer = PartenzaSelezionata.ToString.Split(",")(0)
                     Dim intRigaAppSelezionata As Integer = PartenzaSelezionata.ToString.Split(",")(1)
                     Dim intFineColAppSelezionata As Integer = FineSelezionata.ToString.Split(",")(0)
