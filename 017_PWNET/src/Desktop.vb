@@ -248,7 +248,7 @@ Partial Public Class Desktop
                     InnerCell = New TableCell
                     InnerCell.Width = Unit.Percentage(70)
                     InnerCell.HorizontalAlign = HorizontalAlign.Left
-                    InnerCell.Text = DataRow("DESCRIZIONE")
+                    InnerCell.Text = HttpUtility.HtmlEncode(CStr(DataRow("DESCRIZIONE")))
                     InerRow.Cells.Add(InnerCell)
                     InnerCell = New TableCell
                     InnerCell.Width = Unit.Percentage(10)
@@ -412,7 +412,7 @@ Partial Public Class Desktop
                 If LanguagePWNET.ContainsKey("aggiungitab") Then
                     ButtonNuovaTab.Value = LanguagePWNET("aggiungitab")
                 Else
-                    ButtonNuovaTab.Value = "aggiugnitab"
+                    ButtonNuovaTab.Value = "aggiungitab"
                 End If
 
                 Url = "AjaxExecute('app=pwnetdesktop"
