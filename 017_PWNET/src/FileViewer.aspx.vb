@@ -31,11 +31,11 @@ Public Class FileViewer
         Try
 
            
-            Language = Utility.GetDictionary(Session("PWLOGIN").Lingua, Server.MapPath("Dictionary"), "application")
-
             If Session("PWLOGIN") Is Nothing Then
                 Throw New Exception("er_login")
             End If
+
+            Language = Utility.GetDictionary(Session("PWLOGIN").Lingua, Server.MapPath("Dictionary"), "application")
 
             Dim nomefile As String = Utility.DecryptData(Request("file"))
             Dim soloNome As String = nomefile.Replace("/", "\").Substring(nomefile.Replace("/", "\").LastIndexOf("\"))
@@ -60,6 +60,8 @@ Public Class FileViewer
                     If File.Exists(StylePath) Then
                         xslt.Load(StylePath)
                         xslt.Transform(nomefile, OutFileName)
+                    Else
+                        Throw New FileNotFoundException(StylePath)
                     End If
                     xslt = Nothing
                     nomefile = OutFileName
@@ -76,6 +78,8 @@ Public Class FileViewer
                     If File.Exists(StylePath) Then
                         xslt.Load(StylePath)
                         xslt.Transform(nomefile, OutFileName)
+                    Else
+                        Throw New FileNotFoundException(StylePath)
                     End If
                     xslt = Nothing
 
@@ -84,7 +88,11 @@ Public Class FileViewer
                     Response.ContentType = "text/html"
 
                 Case Else
-                    Response.AddHeader("Content-Disposition", "inline;filename=" & soloNome)
+                    If Response.ContentType.ToLower().Contains("html") Then
+                        Response.AddHeader("Content-Disposition", "attachment;filename=" & soloNome)
+                    Else
+                        Response.AddHeader("Content-Disposition", "inline;filename=" & soloNome)
+                    End If
             End Select
 
             Response.Clear()
@@ -94,8 +102,12 @@ Public Class FileViewer
 
             Response.End()
 
+        Catch ex As System.Threading.ThreadAbortException
         Catch ex As Exception
             Utility.LogRecord(ex, "FileViewer")
+            Response.ClearHeaders()
+            Response.Clear()
+            Response.StatusCode = 500
         End Try
 
     End Sub
