@@ -20,7 +20,9 @@ Public Class Global_asax
         ' Timeout is in minutes: 500 means 8 hours 20 minutes idle before Session_End runs.
         Session.Timeout = 500
         ' Dictionary.Add throws if this SessionID is already in the list.
-        Application("sessioniattive").add(Session.SessionID, Session)
+        SyncLock Application("sessioniattive")
+            Application("sessioniattive").add(Session.SessionID, Session)
+        End SyncLock
         ' Si avvia all'avvio della sessione
     End Sub
 
@@ -41,7 +43,9 @@ Public Class Global_asax
     ''' </summary>
     Sub Session_End(ByVal sender As Object, ByVal e As EventArgs)
         ' Si avvia quando la sessione finisce
-        Application("sessioniattive").Remove(Session.SessionID)
+        SyncLock Application("sessioniattive")
+            Application("sessioniattive").Remove(Session.SessionID)
+        End SyncLock
         Dim [oF] As PWKernel.FunzioniPegasoWeb
         ' Appending "" turns a Nothing IDLogin into "", so sessions without a login id skip the
         ' back-end close.
