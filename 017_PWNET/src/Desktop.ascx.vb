@@ -47,7 +47,8 @@ Partial Public Class Desktop
             Conn.ConnectionString = Login.DBString
             Conn.Open()
 
-            WindowChiudi.Controls.Add(CreaHeaderBenvenuto())
+            Dim HeaderBenvenuto As Table = CreaHeaderBenvenuto()
+            If Not HeaderBenvenuto Is Nothing Then WindowChiudi.Controls.Add(HeaderBenvenuto)
 
             'ESTRAZIONE DEGLI APP AUTORIZZATI
 
