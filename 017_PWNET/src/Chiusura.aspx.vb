@@ -54,15 +54,17 @@ Partial Public Class Chiusura
                     ' If the application entry is missing, GetEnumerator throws on Nothing and the
                     ' error is logged, leaving every session open.
                     Dim sessioniattive As Generic.Dictionary(Of String, System.Web.SessionState.HttpSessionState) = CType(Application("sessioniattive"), Generic.Dictionary(Of String, System.Web.SessionState.HttpSessionState))
-                    Dim enumerator As IEnumerator = sessioniattive.GetEnumerator()
-                    While enumerator.MoveNext
-                        ' This matches every session with the same IDLogin, including the one
-                        ' serving this request whenever it is in the dictionary. Sessions without
-                        ' a PWLOGIN are skipped.
-                        If enumerator.Current.value("PWLOGIN") IsNot Nothing AndAlso enumerator.Current.value("PWLOGIN").IDLogin = Session("PWLOGIN").IDLogin Then
-                            idlistremove.Add(enumerator.Current.value.SessionID)
-                        End If
-                    End While
+                    SyncLock sessioniattive
+                        Dim enumerator As IEnumerator = sessioniattive.GetEnumerator()
+                        While enumerator.MoveNext
+                            ' This matches every session with the same IDLogin, including the one
+                            ' serving this request whenever it is in the dictionary. Sessions without
+                            ' a PWLOGIN are skipped.
+                            If enumerator.Current.value("PWLOGIN") IsNot Nothing AndAlso enumerator.Current.value("PWLOGIN").IDLogin = Session("PWLOGIN").IDLogin Then
+                                idlistremove.Add(enumerator.Current.value.SessionID)
+                            End If
+                        End While
+                    End SyncLock
 
                     For Each idremove As Object In idlistremove
                         ' The contents are cleared at once, so the login data is gone even before
