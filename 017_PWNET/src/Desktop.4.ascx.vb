@@ -195,17 +195,17 @@ Partial Public Class Desktop
                 Onclick += "&tabselezionato=" & CodificaJs(reader("CHIAVE"))
                 Onclick += "','" & CodificaJs(Request("container1")) & "','POST');"
                 If TabSelezionato = reader("CHIAVE").ToString Then
-                    Tab.Add(Onclick, reader("DESCRIZIONE"), True, "", "")
+                    Tab.Add(Onclick, HttpUtility.HtmlEncode(CStr(reader("DESCRIZIONE"))), True, "", "")
                 Else
                     ' With no tab requested, the first row read (the lowest ORDINE) becomes active
                     ' and is stored in TabSelezionato. The widget buttons further down depend on
                     ' that value, so this loop must run before them. A requested key that matches
                     ' no row leaves every tab inactive.
                     If TabSelezionato = "" AndAlso Numero = 0 Then
-                        Tab.Add(Onclick, reader("DESCRIZIONE"), True, "", "")
+                        Tab.Add(Onclick, HttpUtility.HtmlEncode(CStr(reader("DESCRIZIONE"))), True, "", "")
                         TabSelezionato = reader("CHIAVE").ToString
                     Else
-                        Tab.Add(Onclick, reader("DESCRIZIONE"), False, "", "")
+                        Tab.Add(Onclick, HttpUtility.HtmlEncode(CStr(reader("DESCRIZIONE"))), False, "", "")
                     End If
                 End If
                 Numero += 1
