@@ -169,6 +169,10 @@ Public Class DesktopTests
         H = Desktop(Q & "&argomentotab=widget")
         Assert.Contains("azione=salvaapplicazione&tipooggetto=widget&widget=" & W & "&", H)
         Assert.Contains("Fatturato mensile", H)
+        ' a generic widget (no program) already on the tab is not offered again
+        Sql("UPDATE an_widget SET PROGRAMMA='' WHERE CODICE=?", W)
+        Sql("INSERT INTO pw_dashboard_gri (CHIAVETAB,COORDINATA,DIMENSIONE,TIPOOGGETTO,OGGETTO,KWIDGET,DITTA) VALUES (?,'0,0','2,2','widget',?,1,'01')", Tab, W)
+        Assert.DoesNotContain("tipooggetto=widget&widget=" & W & "&", Desktop(Q & "&argomentotab=widget"))
     End Sub
 
     <Fact>
