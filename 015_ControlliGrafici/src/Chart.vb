@@ -593,7 +593,7 @@ Public Class Chart
                 ' The series name and colour come from the first point of each inner list, so
                 ' every inner list needs at least one Serie. Points carry only values and are
                 ' matched to categories by position.
-                XML += "<dataset seriesName='" + SecurityElement.Escape(CType(ElencoSerie(Conta)(0), Chart.Serie).Nome & "") + "' color='" + CType(ElencoSerie(Conta)(0), Chart.Serie).Colore.ToArgb.ToString("x").Remove(0, 2) + "'> "
+                XML += "<dataset seriesName='" + SecurityElement.Escape(CType(ElencoSerie(Conta)(0), Chart.Serie).Nome & "") + "' color='" + CType(ElencoSerie(Conta)(0), Chart.Serie).Colore.ToArgb.ToString("x8").Remove(0, 2) + "'> "
                 Dim Serie As ArrayList = ElencoSerie.Item(Conta)
                 For Each Oggetto As Serie In Serie
                     'Imposta i valori nel nodo SET della categoria corrente
@@ -614,7 +614,7 @@ Public Class Chart
             'Cicla tutte le linee disponibili
             For Each LineaSoglia As Soglia In LineeDiSoglia
                 ' All lines are drawn with showOnTop='1', so they appear above the data plot.
-                XML &= "<line startValue='" & LineaSoglia.Valore.ToString.Replace(",", ".") & "' color='" & LineaSoglia.Colore.ToArgb.ToString("x").Remove(0, 2) & "' displayValue='" & SecurityElement.Escape(LineaSoglia.Nome & "") & "' showOnTop='1'/> "
+                XML &= "<line startValue='" & LineaSoglia.Valore.ToString.Replace(",", ".") & "' color='" & LineaSoglia.Colore.ToArgb.ToString("x8").Remove(0, 2) & "' displayValue='" & SecurityElement.Escape(LineaSoglia.Nome & "") & "' showOnTop='1'/> "
             Next
 
             XML &= "</trendlines> "
@@ -629,7 +629,7 @@ Public Class Chart
             ' The combined dataset is tied to the secondary Y axis through parentYAxis='S'. Its
             ' name and colour come from its first item, so an empty list makes the (0) access
             ' throw here.
-            XML += "<dataset seriesName='" + SecurityElement.Escape(CType(SerieCombinata(0), Chart.Serie).Nome & "") + "' color='" + CType(SerieCombinata(0), Chart.Serie).Colore.ToArgb.ToString("x").Remove(0, 2) + "' parentYAxis='S'> "
+            XML += "<dataset seriesName='" + SecurityElement.Escape(CType(SerieCombinata(0), Chart.Serie).Nome & "") + "' color='" + CType(SerieCombinata(0), Chart.Serie).Colore.ToArgb.ToString("x8").Remove(0, 2) + "' parentYAxis='S'> "
 
             'Cicla tutte le serie combinate disponibili
             For Each ValoreSerie As Serie In SerieCombinata
@@ -705,7 +705,7 @@ Public Class Chart
             XML &= "bgAlpha='" & TrasparenzaSfondo.ToString & "' "
             ' Color.Equals also compares known-colour state. Only Color.Transparent itself skips
             ' bgcolor; an ARGB value with the same bits does not.
-            If Not SfondoGrafico.Equals(Color.Transparent) Then XML &= "bgcolor='" & SfondoGrafico.ToArgb.ToString("x").Remove(0, 2) & "' "
+            If Not SfondoGrafico.Equals(Color.Transparent) Then XML &= "bgcolor='" & SfondoGrafico.ToArgb.ToString("x8").Remove(0, 2) & "' "
             ' The sections after this tag must keep this order: categories, datasets, the
             ' secondary-axis dataset, then trendlines.
             XML &= "> "
