@@ -105,9 +105,8 @@ Partial Public Class PWReport
         QRCode.Data = NumOdp
         Dim PByte() As Byte = QRCode.drawBarcodeAsBytes
         Dim RepDir As String = Utility.CreatePath(TypePath.pathAllegatiReport, "GENERIC", "", "", 0, "")
-        ' The name is unique only to the second, and FileMode.Create overwrites, so two sheets
-        ' made within the same second share one image file.
-        Dim FileName As String = RepDir & "QRCode_" & Date.Now.ToString("yyyyMMddHHmmss") & ".jpg"
+        ' The name carries the time and a unique suffix, so each sheet gets its own image file.
+        Dim FileName As String = RepDir & "QRCode_" & Date.Now.ToString("yyyyMMddHHmmss") & "_" & Guid.NewGuid().ToString("N") & ".jpg"
         Dim newFile As New FileStream(FileName, FileMode.Create)
         newFile.Write(PByte, 0, PByte.Length)
         newFile.Close()
@@ -154,7 +153,7 @@ Partial Public Class PWReport
         QRCode.Data = NumOdp
         Dim PByte() As Byte = QRCode.drawBarcodeAsBytes
         Dim RepDir As String = Utility.CreatePath(TypePath.pathAllegatiReport, "GENERIC", "", "", 0, "")
-        Dim FileName As String = RepDir & "QRCode_" & Date.Now.ToString("yyyyMMddHHmmss") & ".jpg"
+        Dim FileName As String = RepDir & "QRCode_" & Date.Now.ToString("yyyyMMddHHmmss") & "_" & Guid.NewGuid().ToString("N") & ".jpg"
         Dim newFile As New FileStream(FileName, FileMode.Create)
         newFile.Write(PByte, 0, PByte.Length)
         newFile.Close()
