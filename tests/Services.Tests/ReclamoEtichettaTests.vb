@@ -34,7 +34,7 @@ Public Class ReclamoEtichettaTests
                 Assert.True(Risposta.StatusCode = HttpStatusCode.OK, Risposta.StatusCode & " " & Text.Encoding.UTF8.GetString(Pdf))
                 Using Doc = UglyToad.PdfPig.PdfDocument.Open(Pdf)
                     Dim Testo = String.Join(" ", Doc.GetPages().SelectMany(Function(p) p.GetWords()).Select(Function(w) w.Text))
-                    Assert.True(Testo.Contains("VIA ROMA 1") AndAlso Testo.Contains("MILANO 20100 (MI)"), Testo) ' the arrival address: the seeded warehouse's
+                    Assert.True(Testo.Contains("VIA ROMA 1") AndAlso Testo.Contains("MILANO 20100 (MI) ITALIA"), Testo) ' the arrival address: the seeded warehouse's, with its country
                 End Using
             End Using
         Finally
