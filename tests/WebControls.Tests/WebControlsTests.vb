@@ -93,6 +93,7 @@ Public Class BarTests
         T.Add("Vai(1);", "Testata", True) : T.AddDivisor() : T.Add("Vai(2);", "Righe", Title:="Dettaglio", WithData:=True)
         Dim Html = Host.Render(T)
         Assert.Matches("(?s)OnClick=""Vai\(1\);"" Class=""TabBarTab TabActive"">.*Testata.*Class=""TabDivisor"".*OnClick=""Vai\(2\);"" Class=""TabBarTab TabInactive WithData"" title=""Dettaglio"">.*Righe", Html)
+        Assert.Contains("colspan=""8""", Html) ' the spacer row spans the spacer and tab cell of each entry and the two closing cells
     End Sub
 End Class
 
