@@ -333,39 +333,39 @@ Partial Public Class OperazioniEtichette
 
             'container
             If Container Then
-                Url &= "&container1=" & Request.Item("container1")
-                Url &= "&container2=" & Request.Item("container2")
-                Url &= "&container3=" & Request.Item("container3")
+                Url &= "&container1=" & HttpUtility.UrlEncode(Request.Item("container1"))
+                Url &= "&container2=" & HttpUtility.UrlEncode(Request.Item("container2"))
+                Url &= "&container3=" & HttpUtility.UrlEncode(Request.Item("container3"))
             End If
 
             'paginazione
             If Paginazione Then
-                Url &= "&actualpage=" & Request.Item("actualpage")
-                Url &= "&totalpage=" & Request.Item("totalpage")
-                Url &= "&orddettaglio=" & Request.Item("orddettaglio")
-                Url &= "&ordverso=" & Request.Item("ordverso")
+                Url &= "&actualpage=" & HttpUtility.UrlEncode(Request.Item("actualpage"))
+                Url &= "&totalpage=" & HttpUtility.UrlEncode(Request.Item("totalpage"))
+                Url &= "&orddettaglio=" & HttpUtility.UrlEncode(Request.Item("orddettaglio"))
+                Url &= "&ordverso=" & HttpUtility.UrlEncode(Request.Item("ordverso"))
             End If
 
             'ricerca
             If Ricerca Then
-                Url &= "&nonricaricapagina=" & Request.Item("nonricaricapagina")
-                Url &= "&findprodotto=" & Request.Item("findprodotto")
-                Url &= "&cercalotto=" & Request.Item("cercalotto")
-                Url &= "&cercaddt=" & Request.Item("cercaddt")
-                Url &= "&cercaordineprod=" & Request.Item("cercaordineprod")
+                Url &= "&nonricaricapagina=" & HttpUtility.UrlEncode(Request.Item("nonricaricapagina"))
+                Url &= "&findprodotto=" & HttpUtility.UrlEncode(Request.Item("findprodotto"))
+                Url &= "&cercalotto=" & HttpUtility.UrlEncode(Request.Item("cercalotto"))
+                Url &= "&cercaddt=" & HttpUtility.UrlEncode(Request.Item("cercaddt"))
+                Url &= "&cercaordineprod=" & HttpUtility.UrlEncode(Request.Item("cercaordineprod"))
             End If
 
             'ricerca configurazione
             If RicercaConfig Then
-                Url &= "&cercastato=" & Request.Item("cercastato")
-                Url &= "&cercatipo=" & Request.Item("cercatipo")
-                Url &= "&cercacausale=" & Request.Item("cercacausale")
-                Url &= "&cercanazione=" & Request.Item("cercanazione")
-                Url &= "&cercaelemento=" & Request.Item("cercaelemento")
-                Url &= "&cercaprodotto=" & Request.Item("cercaprodotto")
-                Url &= "&cercacopie=" & Request.Item("cercacopie")
-                Url &= "&cercasovrascrivi=" & Request.Item("cercasovrascrivi")
-                Url &= "&cercastampante=" & Request.Item("cercastampante")
+                Url &= "&cercastato=" & HttpUtility.UrlEncode(Request.Item("cercastato"))
+                Url &= "&cercatipo=" & HttpUtility.UrlEncode(Request.Item("cercatipo"))
+                Url &= "&cercacausale=" & HttpUtility.UrlEncode(Request.Item("cercacausale"))
+                Url &= "&cercanazione=" & HttpUtility.UrlEncode(Request.Item("cercanazione"))
+                Url &= "&cercaelemento=" & HttpUtility.UrlEncode(Request.Item("cercaelemento"))
+                Url &= "&cercaprodotto=" & HttpUtility.UrlEncode(Request.Item("cercaprodotto"))
+                Url &= "&cercacopie=" & HttpUtility.UrlEncode(Request.Item("cercacopie"))
+                Url &= "&cercasovrascrivi=" & HttpUtility.UrlEncode(Request.Item("cercasovrascrivi"))
+                Url &= "&cercastampante=" & HttpUtility.UrlEncode(Request.Item("cercastampante"))
             End If
 
         Catch ex As Exception
