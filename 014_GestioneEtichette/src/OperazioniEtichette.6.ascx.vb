@@ -205,101 +205,101 @@ Partial Class OperazioniEtichette
 
     Private Sub GeneraUrl_EtichettePerRigaDocumento(ByRef Url As String, ByVal UsaTab As Boolean, ByVal UsaModalita As Boolean)
         Try
-            Url &= "&container1=" & Request("container1")
-            Url &= "&container2=" & Request("container2")
-            Url &= "&container3=" & Request("container3")
-            Url &= "&tiporigariferimento=" & Request("tiporigariferimento")
-            Url &= "&rigariferimento=" & Request("rigariferimento")
-            Url &= "&testatariferimento=" & Request("testatariferimento")
-            Url &= "&sololettura=" & Request("sololettura")
-            Url &= "&nonricaricapagina=" & Request("nonricaricapagina")
+            Url &= "&container1=" & HttpUtility.UrlEncode(Request("container1"))
+            Url &= "&container2=" & HttpUtility.UrlEncode(Request("container2"))
+            Url &= "&container3=" & HttpUtility.UrlEncode(Request("container3"))
+            Url &= "&tiporigariferimento=" & HttpUtility.UrlEncode(Request("tiporigariferimento"))
+            Url &= "&rigariferimento=" & HttpUtility.UrlEncode(Request("rigariferimento"))
+            Url &= "&testatariferimento=" & HttpUtility.UrlEncode(Request("testatariferimento"))
+            Url &= "&sololettura=" & HttpUtility.UrlEncode(Request("sololettura"))
+            Url &= "&nonricaricapagina=" & HttpUtility.UrlEncode(Request("nonricaricapagina"))
 
             If UsaTab Then
                 If Request("tabattuale") <> "" Then
-                    Url &= "&tabattuale=" & Request("tabattuale")
+                    Url &= "&tabattuale=" & HttpUtility.UrlEncode(Request("tabattuale"))
                 Else
                     Url &= "&tabattuale=" & "0"
                 End If
             End If
 
             If UsaModalita Then
-                Url &= "&modalita=" & Request("modalita")
+                Url &= "&modalita=" & HttpUtility.UrlEncode(Request("modalita"))
             End If
 
             Select Case Request("tiporigariferimento")
 
                 Case TelnoVan.TelnoVan.TipoRigaDocumento.DDT
 
-                    Url &= "&chiaveddt=" & Request("chiaveddt")
-                    Url &= "&tab=" & Request("tab")
-                    Url &= "&actualpage=" & Request("actualpage")
-                    Url &= "&totalpage=" & Request("totalpage")
-                    Url &= "&orddettaglio=" & Request("orddettaglio")
-                    Url &= "&ordverso=" & Request("ordverso")
-                    Url &= "&findnumeroddt=" & Request("findnumeroddt")
-                    Url &= "&findcausale=" & Request("findcausale")
-                    Url &= "&findintestatario=" & Request("findintestatario")
-                    Url &= "&findclientefatturazione=" & Request("findclientefatturazione")
-                    Url &= "&finddatacreazioneinizio=" & Request("finddatacreazioneinizio")
-                    Url &= "&finddatacreazionefine=" & Request("finddatacreazionefine")
-                    Url &= "&finddataconsegnainizio=" & Request("finddataconsegnainizio")
-                    Url &= "&finddataconsegnafine=" & Request("finddataconsegnafine")
-                    Url &= "&findinviomail=" & Request("findinviomail")
-                    Url &= "&findfatturazione=" & Request("findfatturazione")
+                    Url &= "&chiaveddt=" & HttpUtility.UrlEncode(Request("chiaveddt"))
+                    Url &= "&tab=" & HttpUtility.UrlEncode(Request("tab"))
+                    Url &= "&actualpage=" & HttpUtility.UrlEncode(Request("actualpage"))
+                    Url &= "&totalpage=" & HttpUtility.UrlEncode(Request("totalpage"))
+                    Url &= "&orddettaglio=" & HttpUtility.UrlEncode(Request("orddettaglio"))
+                    Url &= "&ordverso=" & HttpUtility.UrlEncode(Request("ordverso"))
+                    Url &= "&findnumeroddt=" & HttpUtility.UrlEncode(Request("findnumeroddt"))
+                    Url &= "&findcausale=" & HttpUtility.UrlEncode(Request("findcausale"))
+                    Url &= "&findintestatario=" & HttpUtility.UrlEncode(Request("findintestatario"))
+                    Url &= "&findclientefatturazione=" & HttpUtility.UrlEncode(Request("findclientefatturazione"))
+                    Url &= "&finddatacreazioneinizio=" & HttpUtility.UrlEncode(Request("finddatacreazioneinizio"))
+                    Url &= "&finddatacreazionefine=" & HttpUtility.UrlEncode(Request("finddatacreazionefine"))
+                    Url &= "&finddataconsegnainizio=" & HttpUtility.UrlEncode(Request("finddataconsegnainizio"))
+                    Url &= "&finddataconsegnafine=" & HttpUtility.UrlEncode(Request("finddataconsegnafine"))
+                    Url &= "&findinviomail=" & HttpUtility.UrlEncode(Request("findinviomail"))
+                    Url &= "&findfatturazione=" & HttpUtility.UrlEncode(Request("findfatturazione"))
 
                 Case TelnoVan.TelnoVan.TipoRigaDocumento.FATTURA
 
-                    Url &= "&chiaveddt=" & Request("chiaveddt")
-                    Url &= "&tab=" & Request("tab")
-                    Url &= "&actualpage=" & Request("actualpage")
-                    Url &= "&totalpage=" & Request("totalpage")
-                    Url &= "&orddettaglio=" & Request("orddettaglio")
-                    Url &= "&ordverso=" & Request("ordverso")
-                    Url &= "&findnumeroddt=" & Request("findnumeroddt")
-                    Url &= "&findcausale=" & Request("findcausale")
-                    Url &= "&findintestatario=" & Request("findintestatario")
-                    Url &= "&findclientefatturazione=" & Request("findclientefatturazione")
-                    Url &= "&finddatacreazioneinizio=" & Request("finddatacreazioneinizio")
-                    Url &= "&finddatacreazionefine=" & Request("finddatacreazionefine")
-                    Url &= "&finddataconsegnainizio=" & Request("finddataconsegnainizio")
-                    Url &= "&finddataconsegnafine=" & Request("finddataconsegnafine")
-                    Url &= "&findinviomail=" & Request("findinviomail")
-                    Url &= "&findfatturazione=" & Request("findfatturazione")
+                    Url &= "&chiaveddt=" & HttpUtility.UrlEncode(Request("chiaveddt"))
+                    Url &= "&tab=" & HttpUtility.UrlEncode(Request("tab"))
+                    Url &= "&actualpage=" & HttpUtility.UrlEncode(Request("actualpage"))
+                    Url &= "&totalpage=" & HttpUtility.UrlEncode(Request("totalpage"))
+                    Url &= "&orddettaglio=" & HttpUtility.UrlEncode(Request("orddettaglio"))
+                    Url &= "&ordverso=" & HttpUtility.UrlEncode(Request("ordverso"))
+                    Url &= "&findnumeroddt=" & HttpUtility.UrlEncode(Request("findnumeroddt"))
+                    Url &= "&findcausale=" & HttpUtility.UrlEncode(Request("findcausale"))
+                    Url &= "&findintestatario=" & HttpUtility.UrlEncode(Request("findintestatario"))
+                    Url &= "&findclientefatturazione=" & HttpUtility.UrlEncode(Request("findclientefatturazione"))
+                    Url &= "&finddatacreazioneinizio=" & HttpUtility.UrlEncode(Request("finddatacreazioneinizio"))
+                    Url &= "&finddatacreazionefine=" & HttpUtility.UrlEncode(Request("finddatacreazionefine"))
+                    Url &= "&finddataconsegnainizio=" & HttpUtility.UrlEncode(Request("finddataconsegnainizio"))
+                    Url &= "&finddataconsegnafine=" & HttpUtility.UrlEncode(Request("finddataconsegnafine"))
+                    Url &= "&findinviomail=" & HttpUtility.UrlEncode(Request("findinviomail"))
+                    Url &= "&findfatturazione=" & HttpUtility.UrlEncode(Request("findfatturazione"))
 
                 Case TelnoVan.TelnoVan.TipoRigaDocumento.NOTACREDITO
 
-                    Url &= "&chiavefattura=" & Request("chiavefattura")
-                    Url &= "&tab=" & Request("tab")
-                    Url &= "&actualpage=" & Request("actualpage")
-                    Url &= "&totalpage=" & Request("totalpage")
-                    Url &= "&orddettaglio=" & Request("orddettaglio")
-                    Url &= "&ordverso=" & Request("ordverso")
-                    Url &= "&findnumeroddt=" & Request("findnumeroddt")
-                    Url &= "&findcausale=" & Request("findcausale")
-                    Url &= "&findintestatario=" & Request("findintestatario")
-                    Url &= "&findclientefatturazione=" & Request("findclientefatturazione")
-                    Url &= "&finddatacreazioneinizio=" & Request("finddatacreazioneinizio")
-                    Url &= "&finddatacreazionefine=" & Request("finddatacreazionefine")
-                    Url &= "&finddataconsegnainizio=" & Request("finddataconsegnainizio")
-                    Url &= "&finddataconsegnafine=" & Request("finddataconsegnafine")
-                    Url &= "&findinviomail=" & Request("findinviomail")
-                    Url &= "&findstatopagamento=" & Request("findstatopagamento")
-                    Url &= "&findesitopagamento=" & Request("findesitopagamento")
+                    Url &= "&chiavefattura=" & HttpUtility.UrlEncode(Request("chiavefattura"))
+                    Url &= "&tab=" & HttpUtility.UrlEncode(Request("tab"))
+                    Url &= "&actualpage=" & HttpUtility.UrlEncode(Request("actualpage"))
+                    Url &= "&totalpage=" & HttpUtility.UrlEncode(Request("totalpage"))
+                    Url &= "&orddettaglio=" & HttpUtility.UrlEncode(Request("orddettaglio"))
+                    Url &= "&ordverso=" & HttpUtility.UrlEncode(Request("ordverso"))
+                    Url &= "&findnumeroddt=" & HttpUtility.UrlEncode(Request("findnumeroddt"))
+                    Url &= "&findcausale=" & HttpUtility.UrlEncode(Request("findcausale"))
+                    Url &= "&findintestatario=" & HttpUtility.UrlEncode(Request("findintestatario"))
+                    Url &= "&findclientefatturazione=" & HttpUtility.UrlEncode(Request("findclientefatturazione"))
+                    Url &= "&finddatacreazioneinizio=" & HttpUtility.UrlEncode(Request("finddatacreazioneinizio"))
+                    Url &= "&finddatacreazionefine=" & HttpUtility.UrlEncode(Request("finddatacreazionefine"))
+                    Url &= "&finddataconsegnainizio=" & HttpUtility.UrlEncode(Request("finddataconsegnainizio"))
+                    Url &= "&finddataconsegnafine=" & HttpUtility.UrlEncode(Request("finddataconsegnafine"))
+                    Url &= "&findinviomail=" & HttpUtility.UrlEncode(Request("findinviomail"))
+                    Url &= "&findstatopagamento=" & HttpUtility.UrlEncode(Request("findstatopagamento"))
+                    Url &= "&findesitopagamento=" & HttpUtility.UrlEncode(Request("findesitopagamento"))
 
                 Case TelnoVan.TelnoVan.TipoRigaDocumento.ORDINE
 
-                    Url &= "&chiaveordine=" & Request("chiaveordine")
-                    Url &= "&tab=" & Request("tab")
+                    Url &= "&chiaveordine=" & HttpUtility.UrlEncode(Request("chiaveordine"))
+                    Url &= "&tab=" & HttpUtility.UrlEncode(Request("tab"))
 
                 Case TelnoVan.TelnoVan.TipoRigaDocumento.PRODUZIONE
 
-                    Url &= "&chiaveallestimento=" & Request("chiaveallestimento")
+                    Url &= "&chiaveallestimento=" & HttpUtility.UrlEncode(Request("chiaveallestimento"))
                 Case TelnoVan.TelnoVan.TipoRigaDocumento.MOVIMENTO
 
 
-                    Url &= "&chiavemovimento=" & Request("chiavemovimento")
-                    Url &= "&cercamagazzino=" & Request("cercamagazzino")
-                    Url &= "&cercaprodotto=" & Request("cercaprodotto")
+                    Url &= "&chiavemovimento=" & HttpUtility.UrlEncode(Request("chiavemovimento"))
+                    Url &= "&cercamagazzino=" & HttpUtility.UrlEncode(Request("cercamagazzino"))
+                    Url &= "&cercaprodotto=" & HttpUtility.UrlEncode(Request("cercaprodotto"))
 
             End Select
 
