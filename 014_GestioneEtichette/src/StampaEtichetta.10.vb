@@ -115,7 +115,7 @@ Partial Public Class StampaEtichetta
                 ' count only in that second case.
                 Dim ReferenzaProdotto As PWKernel.FunzioniProdotti.ReferenzaProdotto = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, DataOrdine)
                 If ReferenzaProdotto.Chiave > 0 Then
-                    ReferenzaOrdine = ReferenzaProdotto.CodiceProdotto
+                    ReferenzaOrdine = ReferenzaProdotto.CodiceReferenzaProdotto
                     DescrizioneReferenzaOrdine = ReferenzaProdotto.DescrizioneReferenzaProdotto
                 End If
 
@@ -358,7 +358,7 @@ Partial Public Class StampaEtichetta
 
                 Dim ReferenzaProdotto As PWKernel.FunzioniProdotti.ReferenzaProdotto = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, DataOrdine)
                 If ReferenzaProdotto.Chiave > 0 Then
-                    ReferenzaOrdine = ReferenzaProdotto.CodiceProdotto
+                    ReferenzaOrdine = ReferenzaProdotto.CodiceReferenzaProdotto
                     DescrizioneReferenzaOrdine = ReferenzaProdotto.DescrizioneReferenzaProdotto
                 End If
 

@@ -63,7 +63,7 @@ Partial Public Class StampaEtichetta
             Else
                 Dim ReferenzaCliente = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, PeriodoValidita)
                 If ReferenzaCliente.Chiave > 0 Then
-                    CodiceProdottoClienteOrdine = ReferenzaCliente.CodiceProdotto
+                    CodiceProdottoClienteOrdine = ReferenzaCliente.CodiceReferenzaProdotto
                     DescrizioneProdottoClienteOrdine = ReferenzaCliente.DescrizioneReferenzaProdotto
                 End If
             End If
@@ -274,7 +274,7 @@ Partial Public Class StampaEtichetta
                 ' above, or today if no branch set it.
                 Dim ReferenzaCliente = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, PeriodoValidita)
                 If ReferenzaCliente.Chiave > 0 Then
-                    CodiceProdottoClienteOrdine = ReferenzaCliente.CodiceProdotto
+                    CodiceProdottoClienteOrdine = ReferenzaCliente.CodiceReferenzaProdotto
                     DescrizioneProdottoClienteOrdine = ReferenzaCliente.DescrizioneReferenzaProdotto
                 End If
             End If

@@ -73,7 +73,7 @@ Partial Public Class StampaEtichetta
                 Dim ReferenzaProdotto As PWKernel.FunzioniProdotti.ReferenzaProdotto
                 ReferenzaProdotto = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, DataRiferimento)
                 If ReferenzaProdotto.Chiave > 0 Then
-                    CodiceReferenzaProdotto = ReferenzaProdotto.CodiceProdotto
+                    CodiceReferenzaProdotto = ReferenzaProdotto.CodiceReferenzaProdotto
                     DescrizioneReferezanProdotto = ReferenzaProdotto.DescrizioneReferenzaProdotto
                 End If
             End If
@@ -345,7 +345,7 @@ Partial Public Class StampaEtichetta
                 Dim ReferenzaProdotto As PWKernel.FunzioniProdotti.ReferenzaProdotto
                 ReferenzaProdotto = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, DataRiferimento)
                 If ReferenzaProdotto.Chiave > 0 Then
-                    CodiceReferenzaProdotto = ReferenzaProdotto.CodiceProdotto
+                    CodiceReferenzaProdotto = ReferenzaProdotto.CodiceReferenzaProdotto
                     DescrizioneReferezanProdotto = ReferenzaProdotto.DescrizioneReferenzaProdotto
                 End If
             End If

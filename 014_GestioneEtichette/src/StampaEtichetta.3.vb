@@ -72,11 +72,10 @@ Partial Public Class StampaEtichetta
                     DescrizioneReferenza = Riferimento.DescrizioneReferenza
                 End If
             Else
-                ' The catalogue lookup is keyed on product code, element and today's number. Here
-                ' CodiceProdotto, not a CodiceReferenza, becomes the customer code.
+                ' The catalogue lookup is keyed on product code, element and today's number.
                 Dim Riferimento As PWKernel.FunzioniProdotti.ReferenzaProdotto = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, DataOdierna)
                 If Riferimento.Chiave > 0 Then
-                    CodiceReferenza = Riferimento.CodiceProdotto
+                    CodiceReferenza = Riferimento.CodiceReferenzaProdotto
                     DescrizioneReferenza = Riferimento.DescrizioneReferenzaProdotto
                 End If
             End If
@@ -295,7 +294,7 @@ Partial Public Class StampaEtichetta
             Else
                 Dim Riferimento As PWKernel.FunzioniProdotti.ReferenzaProdotto = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, DataOdierna)
                 If Riferimento.Chiave > 0 Then
-                    CodiceReferenza = Riferimento.CodiceProdotto
+                    CodiceReferenza = Riferimento.CodiceReferenzaProdotto
                     DescrizioneReferenza = Riferimento.DescrizioneReferenzaProdotto
                 End If
             End If

@@ -124,7 +124,7 @@ Partial Public Class StampaEtichetta
                 ReferenzaProdotto = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, DataOggi)
 
                 If ReferenzaProdotto.Chiave > 0 Then
-                    CodiceProdotto = ReferenzaProdotto.CodiceProdotto
+                    CodiceProdotto = ReferenzaProdotto.CodiceReferenzaProdotto
                     FlushDescrizioneProdotto = ReferenzaProdotto.DescrizioneReferenzaProdotto
                 End If
 
@@ -407,7 +407,7 @@ Partial Public Class StampaEtichetta
                 ReferenzaProdotto = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, DataOggi)
 
                 If ReferenzaProdotto.Chiave > 0 Then
-                    CodiceProdotto = ReferenzaProdotto.CodiceProdotto
+                    CodiceProdotto = ReferenzaProdotto.CodiceReferenzaProdotto
                     FlushDescrizioneProdotto = ReferenzaProdotto.DescrizioneReferenzaProdotto
                 End If
 

@@ -141,7 +141,7 @@ Partial Public Class StampaEtichetta
                 Dim Referenza As ReferenzaProdotto
                 Referenza = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, Data)
                 If Referenza.Chiave > 0 Then
-                    CodiceReferenza = Referenza.CodiceProdotto
+                    CodiceReferenza = Referenza.CodiceReferenzaProdotto
                     DescrizioneFase = Referenza.DescrizioneReferenzaProdotto
                 End If
             End If

@@ -423,7 +423,7 @@ Partial Public Class StampaEtichetta
                 Dim DatiRif As FunzioniProdotti.ReferenzaProdotto = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, DataCorrente)
 
                 If DatiRif.Chiave > 0 Then
-                    CodiceRefOrd = DatiRif.CodiceProdotto
+                    CodiceRefOrd = DatiRif.CodiceReferenzaProdotto
                     DescrizioneRefOrd = DatiRif.DescrizioneReferenzaProdotto
                 End If
 

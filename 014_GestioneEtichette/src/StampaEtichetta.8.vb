@@ -84,9 +84,7 @@ Partial Public Class StampaEtichetta
             Else 'SENZA ALLESTIMENTI E DDT E' LA TIPICA ANONIMA
                 Dim ReferenzaCliente As PWKernel.FunzioniProdotti.ReferenzaProdotto = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, DataOdierna)  'prendo la referenza corrente
                 If ReferenzaCliente.Chiave > 0 Then
-                    ' In this branch the printed reference is CodiceProdotto of the
-                    ' ReferenzaProdotto record, not a CodiceReferenza field.
-                    ReferenzaGALDANEX = ReferenzaCliente.CodiceProdotto
+                    ReferenzaGALDANEX = ReferenzaCliente.CodiceReferenzaProdotto
                     DescrizioneReferenza = ReferenzaCliente.DescrizioneReferenzaProdotto
                 End If
             End If
@@ -392,9 +390,7 @@ Partial Public Class StampaEtichetta
             Else 'SENZA ALLESTIMENTI E DDT E' LA TIPICA ANONIMA
                 Dim ReferenzaCliente As PWKernel.FunzioniProdotti.ReferenzaProdotto = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, DataOdierna)
                 If ReferenzaCliente.Chiave > 0 Then
-                    ' As in the other layout, the fallback reference comes from CodiceProdotto of
-                    ' the ReferenzaProdotto record.
-                    ReferenzaGALDANEX = ReferenzaCliente.CodiceProdotto
+                    ReferenzaGALDANEX = ReferenzaCliente.CodiceReferenzaProdotto
                     DescrizioneReferenza = ReferenzaCliente.DescrizioneReferenzaProdotto
                 End If
             End If

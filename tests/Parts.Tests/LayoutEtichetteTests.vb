@@ -42,10 +42,10 @@ Public Class LayoutEtichetteTests
         Dim KD = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ddtven_head WHERE NUMERODDT='DDT-LY1'"))
         Sql("INSERT INTO dt_resi_head (CHIAVE, DATA, CLIENTE, CLIENTEFATTURAZIONE, NUMERO, DATAORARITIRO, DITTA) SELECT COALESCE(MAX(CHIAVE) + 1, 1), 20240315, 'CLTLY1', 'CLTLY1', 'RS-LY1', NOW(), '01' FROM dt_resi_head")
         Dim KS = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_resi_head WHERE NUMERO='RS-LY1'"))
-        ' What a layout prints in place of the product code: the description (1), the customer's code (9, 10, 33), the customer (12),
+        ' What a layout prints in place of the product code: the description (1), the customer's code (8, 9, 10, 33), the customer (12),
         ' box weights (13), the shipment's code (26, 29, 30); the label key (0) is added below. The barcodes drawn as images:
-        Dim Atteso As New Dictionary(Of Integer, String) From {{1, "Anello di tenuta"}, {9, "REF445566"}, {10, "REF445566"}, {12, "Cliente Etichette Srl"}, {13, "GROSS"}, {26, "SPED-LY1"}, {29, "SPED-LY1"}, {30, "SPED-LY1"}, {33, "REF445566"}}
-        Dim Barre As New Dictionary(Of Integer, String) From {{26, "SPED-LY1"}, {29, "SPED-LY1"}, {30, "SPED-LY1"}, {34, "ART-LY1"}, {35, "REF445566"}}
+        Dim Atteso As New Dictionary(Of Integer, String) From {{1, "Anello di tenuta"}, {8, "REF445566"}, {9, "REF445566"}, {10, "REF445566"}, {12, "Cliente Etichette Srl"}, {13, "GROSS"}, {26, "SPED-LY1"}, {29, "SPED-LY1"}, {30, "SPED-LY1"}, {33, "REF445566"}}
+        Dim Barre As New Dictionary(Of Integer, String) From {{26, "SPED-LY1"}, {29, "SPED-LY1"}, {30, "SPED-LY1"}, {34, "REF445566"}, {35, "REF445566"}}
         Dim Mancano As New List(Of String)
         Try
             For Each T In {0, 1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12, 13, 14, 15, 16, 17, 18, 19, 20, 21, 22, 23, 26, 29, 30, 33, 34, 35}
