@@ -49,19 +49,19 @@ Partial Public Class StampaEtichetta
                     Dim PFunzioniAllestimentoVendita As New PWKernel.FunzioniAllestimentiVendita(Login)
                     Dim RigaAllestimentoVendita As PWKernel.FunzioniAllestimentiVendita.RigaAllestimento = PFunzioniAllestimentoVendita.RecuperaRigaAllestimentoVendita(DBData, Etichetta.ChiaveRigaRiferimento)
                     RiferimentoOrdineVendita = RigaAllestimentoVendita.Riferimenti
-                    DataOrdine = RigaAllestimentoVendita.DataAllestimento
+                    If RigaAllestimentoVendita.DataAllestimento > 0 Then DataOrdine = RigaAllestimentoVendita.DataAllestimento
 
                 Case FunzioniEtichette.TipoRiferimento.DDTVendita
                     Dim PFunzioniDDTVendita As New PWKernel.FunzioniDDTVendita(Login)
                     Dim RigaDDTVendita As PWKernel.FunzioniDDTVendita.RigaDDT = PFunzioniDDTVendita.RecuperaRigaDDTVendita(DBData, Etichetta.ChiaveRigaRiferimento)
                     RiferimentoOrdineVendita = RigaDDTVendita.Riferimenti
-                    DataOrdine = RigaDDTVendita.DataDDT
+                    If RigaDDTVendita.DataDDT > 0 Then DataOrdine = RigaDDTVendita.DataDDT
 
                 Case FunzioniEtichette.TipoRiferimento.FatturaVendita
                     Dim PFunzioniFattureVendita As New PWKernel.FunzioniFattureVendita(Login)
                     Dim RigaFattureVendita As PWKernel.FunzioniFattureVendita.RigaFattura = PFunzioniFattureVendita.RecuperaRigaFatturaVendita(DBData, Etichetta.ChiaveRigaRiferimento)
                     RiferimentoOrdineVendita = RigaFattureVendita.Riferimenti
-                    DataOrdine = RigaFattureVendita.DataFattura
+                    If RigaFattureVendita.DataFattura > 0 Then DataOrdine = RigaFattureVendita.DataFattura
 
             End Select
 
@@ -111,8 +111,8 @@ Partial Public Class StampaEtichetta
             Else
 
                 ' DataOrdine reaches only this lookup. This branch runs only when the type is none
-                ' of the three, or when the row key is not positive, so the row dates read above
-                ' count only in that second case.
+                ' of the three, or when the row key is not positive; a row that was not found
+                ' leaves today's date.
                 Dim ReferenzaProdotto As PWKernel.FunzioniProdotti.ReferenzaProdotto = FunzioniProdotti.RecuperaReferenza(DBData, Etichetta.CodiceProdotto, Etichetta.Elemento, DataOrdine)
                 If ReferenzaProdotto.Chiave > 0 Then
                     ReferenzaOrdine = ReferenzaProdotto.CodiceReferenzaProdotto

@@ -210,9 +210,9 @@ Partial Public Class StampaEtichetta
             Dim DataDocumento As Integer = 0
             Dim CodiceDocumento As String = ""
             ' Besides the order reference text, each branch replaces PeriodoValidita (today) with
-            ' the document date. The customer reference lookup below then uses the date of the
-            ' document rather than the print date. The fetched rows are not checked for Chiave > 0
-            ' here, so their fields are used as returned.
+            ' the document date, when the row has one. The customer reference lookup below then
+            ' uses the date of the document rather than the print date. The fetched rows are not
+            ' checked for Chiave > 0 here, so their fields are used as returned.
             Select Case Etichetta.TipoRiferimento
                 Case FunzioniEtichette.TipoRiferimento.AllestimentoVendita
                     Dim RigaAllestimento As RigaAllestimento = FunzioniAllestimentiVendita.RecuperaRigaAllestimentoVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
@@ -228,7 +228,7 @@ Partial Public Class StampaEtichetta
                     Dim rigapack As PWKernel.FunzioniFattureVendita.RigaFattura = FunzioniFattureVendita.RecuperaRigaFatturaVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
                     CodiceDocumento = rigapack.Riferimenti
                     DataDocumento = rigapack.DataFattura
-                    PeriodoValidita = DataDocumento
+                    If DataDocumento > 0 Then PeriodoValidita = DataDocumento
                 ' A packing list line takes its document from the DDT row first and the packing
                 ' row second. With neither key set, CodiceDocumento stays empty and
                 ' PeriodoValidita stays today.

@@ -54,7 +54,7 @@ Partial Public Class StampaEtichetta
                     RigaAllestimento = FunzioniAllestimentiVendita.RecuperaRigaAllestimentoVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, Nothing)
 
                     RifOrdine = RigaAllestimento.Riferimenti
-                    DataOggi = RigaAllestimento.DataAllestimento
+                    If RigaAllestimento.DataAllestimento > 0 Then DataOggi = RigaAllestimento.DataAllestimento
 
                     ' DDT
                 Case PWKernel.FunzioniEtichette.TipoRiferimento.DDT
@@ -63,7 +63,7 @@ Partial Public Class StampaEtichetta
                     RigaDDT = FunzioniDDTVendita.RecuperaRigaDDTVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, Nothing)
 
                     RifOrdine = RigaDDT.Riferimenti
-                    DataOggi = RigaDDT.DataDDT
+                    If RigaDDT.DataDDT > 0 Then DataOggi = RigaDDT.DataDDT
 
                     ' Fatture
                 Case PWKernel.FunzioniEtichette.TipoRiferimento.Fattura
@@ -72,7 +72,7 @@ Partial Public Class StampaEtichetta
                     RigaFattura = FunzioniFattureVendita.RecuperaRigaFatturaVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, Nothing)
 
                     RifOrdine = RigaFattura.Riferimenti
-                    DataOggi = RigaFattura.DataFattura
+                    If RigaFattura.DataFattura > 0 Then DataOggi = RigaFattura.DataFattura
 
             End Select
 

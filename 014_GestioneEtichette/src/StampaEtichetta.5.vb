@@ -67,22 +67,23 @@ Partial Public Class StampaEtichetta
             Dim Riferimenti As String = ""
 
             ' Each reference type supplies the customer's order references and the document date.
-            ' Data is overwritten only here. For any other reference type it keeps today's date.
+            ' Data is overwritten only here, by a date the row has. For any other reference type it
+            ' keeps today's date.
             If Etichetta.TipoRiferimento = TipoRiferimento.Allestimento Then
                 Dim RigaAllestimento As RigaAllestimento = FunzioniAllestimentiVendita.RecuperaRigaAllestimentoVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, ModalitaRestituzioneNota.Nessuna)
                 Riferimenti = RigaAllestimento.Riferimenti
                 DataRichiestaSpedizione = RigaAllestimento.DataAllestimento
-                Data = DataRichiestaSpedizione
+                If DataRichiestaSpedizione > 0 Then Data = DataRichiestaSpedizione
             ElseIf Etichetta.TipoRiferimento = TipoRiferimento.DDT Then
                 Dim RigaDDT As RigaDDT = FunzioniDDTVendita.RecuperaRigaDDTVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, ModalitaRestituzioneNota.Nessuna)
                 Riferimenti = RigaDDT.Riferimenti
                 DataRichiestaSpedizione = RigaDDT.DataDDT
-                Data = DataRichiestaSpedizione
+                If DataRichiestaSpedizione > 0 Then Data = DataRichiestaSpedizione
             ElseIf Etichetta.TipoRiferimento = FunzioniEtichette.TipoRiferimento.Fattura Then
                 Dim RigaFattura As RigaFattura = FunzioniFattureVendita.RecuperaRigaFatturaVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, ModalitaRestituzioneNota.Nessuna)
                 Riferimenti = RigaFattura.Riferimenti
                 DataRichiestaSpedizione = RigaFattura.DataFattura
-                Data = DataRichiestaSpedizione
+                If DataRichiestaSpedizione > 0 Then Data = DataRichiestaSpedizione
             ElseIf Etichetta.TipoRiferimento = FunzioniEtichette.TipoRiferimento.PackingList Then
                 Dim FunzioniPackingList As New FunzioniPackingList(Login)
                 Dim RigaPackingList As RigaPackingList = FunzioniPackingList.RecuperaRigaPackingList(DBData, Etichetta.ChiaveRigaRiferimento)

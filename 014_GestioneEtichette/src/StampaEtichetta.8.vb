@@ -40,17 +40,17 @@ Partial Public Class StampaEtichetta
                     Dim RigaAllestimento As PWKernel.FunzioniAllestimentiVendita.RigaAllestimento
                     RigaAllestimento = FunzioniAllestimentiVendita.RecuperaRigaAllestimentoVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
                     Riferimenti = RigaAllestimento.Riferimenti
-                    DataOdierna = RigaAllestimento.DataAllestimento
+                    If RigaAllestimento.DataAllestimento > 0 Then DataOdierna = RigaAllestimento.DataAllestimento
                 Case PWKernel.FunzioniEtichette.TipoRiferimento.DDTVendita
                     Dim RigaDDT As PWKernel.FunzioniDDTVendita.RigaDDT
                     RigaDDT = FunzioniDDTVendita.RecuperaRigaDDTVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
                     Riferimenti = RigaDDT.Riferimenti
-                    DataOdierna = RigaDDT.DataDDT
+                    If RigaDDT.DataDDT > 0 Then DataOdierna = RigaDDT.DataDDT
                 Case PWKernel.FunzioniEtichette.TipoRiferimento.Fattura
                     Dim RigaFattura As PWKernel.FunzioniFattureVendita.RigaFattura
                     RigaFattura = FunzioniFattureVendita.RecuperaRigaFatturaVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
                     Riferimenti = RigaFattura.Riferimenti
-                    DataOdierna = RigaFattura.DataFattura
+                    If RigaFattura.DataFattura > 0 Then DataOdierna = RigaFattura.DataFattura
             End Select
             Dim ReferenzaGALDANEX As String = ""
             Dim DescrizioneReferenza As String = ""
