@@ -77,8 +77,8 @@ Partial Public Class StampaEtichetta
 
                 Dim RigaAllestimentoVendita As PWKernel.FunzioniAllestimentiVendita.RigaAllestimento = FunzioniAllestimentiVendita.RecuperaRigaAllestimentoVendita(DBData, Etichetta.ChiaveRigaRiferimento)
 
-                ' A missing preparation row aborts the whole label. The exception is only logged
-                ' by the catch below.
+                ' A missing preparation row aborts the whole label. The catch below logs the
+                ' exception and passes it on.
                 If RigaAllestimentoVendita.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaAllestimentoVendita_" & Etichetta.ChiaveRigaRiferimento)
 
                 ' A preparation row with no order line leaves the reference empty. It does not
@@ -289,9 +289,10 @@ Partial Public Class StampaEtichetta
 
 
         Catch ex As Exception
-            ' The error is logged and swallowed, so the caller gets no sign that this label is
-            ' missing or incomplete. Utility and Login must be set, or this handler itself throws.
+            ' The error is logged and passed on, so the caller does not print this label missing
+            ' or incomplete. Utility and Login must be set, or this handler itself throws.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -547,6 +548,7 @@ Partial Public Class StampaEtichetta
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub

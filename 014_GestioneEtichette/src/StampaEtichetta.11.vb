@@ -26,7 +26,7 @@ Partial Public Class StampaEtichetta
 
     ''' <summary>
     ''' Builds one external label page (200 wide, 130 high) and adds it to Report. Errors are logged
-    ''' and not rethrown, so the caller cannot tell a skipped label from a printed one.
+    ''' and passed on to the caller.
     ''' </summary>
     Private Sub Stampa_GALDANEX_DORSANOR_EST(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
         Try
@@ -43,7 +43,7 @@ Partial Public Class StampaEtichetta
             If Etichetta.TipoRiferimento = FunzioniEtichette.TipoRiferimento.AllestimentoVendita AndAlso Etichetta.ChiaveRigaRiferimento > 0 Then
                 Dim RigaAllestimentoVendita = FunzioniAllestimentiVendita.RecuperaRigaAllestimentoVendita(DBData, Etichetta.ChiaveRigaRiferimento, False, FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
                 ' A missing packing row aborts the label before AddSection, so no page is added
-                ' and the error is only logged.
+                ' and the error is logged and passed on.
                 If Not RigaAllestimentoVendita.Chiave > 0 Then Throw New Exception("er_RecuperaRigaAllestimentoVendita_" & Etichetta.ChiaveRigaRiferimento)
                 If RigaAllestimentoVendita.ChiaveRigaOrdine > 0 Then
                     Dim RigaOrdine = FunzioniOrdiniVendita.RecuperaReferenzaRiga(DBData, RigaAllestimentoVendita.ChiaveRigaOrdine)
@@ -181,14 +181,15 @@ Partial Public Class StampaEtichetta
             ' Reached also after AddSection, in which case the page added so far stays in the
             ' report.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
 
     ''' <summary>
     ''' Builds one certified internal label page (377 wide, 566 high) and adds it to Report. Any
-    ''' failure is logged and swallowed. A failure before AddSection adds no page. A later one can
-    ''' leave a partly filled page in the report.
+    ''' failure is logged and passed on to the caller. A failure before AddSection adds no page. A
+    ''' later one can leave a partly filled page in the report.
     ''' </summary>
     Private Sub Stampa_GALDANEX_UL_OBMEREN_INT(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
         Try
@@ -550,6 +551,7 @@ Partial Public Class StampaEtichetta
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 

@@ -8,7 +8,7 @@ Partial Public Class StampaEtichetta
 #Region "Stampa Eticheta - KIT - GALDANEX Interna"
     Private Sub Stampa_GALDANEX_KIT_INTERNA(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As PWKernel.FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
         ' Every failure, including the explicit "er_" exceptions, ends in the catch below. The
-        ' error is only logged and the caller is not told. A label that fails before AddSection
+        ' error is logged and passed on to the caller. A label that fails before AddSection
         ' adds no page to the report.
         Try
             ' Preleva le informazioni aggiuntive dell'etichetta kit 
@@ -162,6 +162,7 @@ Partial Public Class StampaEtichetta
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 #End Region
@@ -194,7 +195,7 @@ Partial Public Class StampaEtichetta
             'recupera l'indirizzo di destinazione utilizzato in testata
             Dim AnagraficaIndirizzo As PWKernel.FunzioniElementi.AnagraficaIndirizzo = Nothing
             ' IndirizzoAlternativo holds a numeric address key as a string. A non-numeric value
-            ' makes CInt throw, and the catch below only logs it.
+            ' makes CInt throw, and the catch below logs and rethrows it.
             If TestataDDTVendita.IndirizzoAlternativo <> "" Then
                 AnagraficaIndirizzo = FunzioneElementi.PrelevaAnagraficaIndirizzo(DBData, CInt(TestataDDTVendita.IndirizzoAlternativo))
             Else
@@ -415,6 +416,7 @@ Partial Public Class StampaEtichetta
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 #End Region

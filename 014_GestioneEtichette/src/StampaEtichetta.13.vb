@@ -529,6 +529,7 @@ Partial Public Class StampaEtichetta
         Catch ex As Exception
             'gestione errore 
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         Finally
             ' Closes the header connection also when an exception skipped the Close above.
             If Connessione.State <> ConnectionState.Closed Then

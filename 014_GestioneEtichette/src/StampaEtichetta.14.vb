@@ -507,7 +507,7 @@ Partial Public Class StampaEtichetta
     ''' <summary>
     ''' Builds an A5 landscape label with two bordered rows, the product code above the external lot
     ''' number. The lot header and the product must both exist or nothing is added, and errors are
-    ''' logged, not rethrown.
+    ''' logged and rethrown.
     ''' </summary>
     Private Sub Stampa_MELLALIA_GENERICA(ByRef DBData As Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
 
@@ -570,6 +570,7 @@ Partial Public Class StampaEtichetta
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 

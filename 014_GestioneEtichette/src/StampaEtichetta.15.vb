@@ -20,8 +20,8 @@ Partial Public Class StampaEtichetta
 
     ''' <summary>
     ''' Adds one A5 landscape page with two bordered rows: the product code, then the external batch
-    ''' number. Any failure is logged and swallowed, so the caller never sees an error. If the
-    ''' failure comes after AddSection, a partly built page stays in the report.
+    ''' number. Any failure is logged and passed on to the caller. If the failure comes after
+    ''' AddSection, a partly built page stays in the report.
     ''' </summary>
     Private Sub Stampa_PELSAVIA_GENERICA(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As PWKernel.FunzioniEtichette.Etichetta, IndirizzoCartellaFont As String)
         Try
@@ -68,13 +68,14 @@ Partial Public Class StampaEtichetta
             Text.AddContent(TestataLotto.LottoEsterno)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
     ''' <summary>
     ''' Adds one A5 landscape product sheet. The left column holds the photo. The right column holds
     ''' label/value rows and two Code 39 barcodes, one for the product code and one for the batch
-    ''' key. Errors are logged and swallowed. A failure after AddSection leaves a partly filled page
+    ''' key. Errors are logged and passed on. A failure after AddSection leaves a partly filled page
     ''' in the report.
     ''' </summary>
     Private Sub Stampa_DALLEVAN_GENERICA(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As PWKernel.FunzioniEtichette.Etichetta, IndirizzoCartellaFont As String)
@@ -555,9 +556,10 @@ Partial Public Class StampaEtichetta
             Text.AddContent("*" & TestataLotto.Chiave.ToString.PadLeft(10, "0"c) & "*")
 
         Catch ex As Exception
-            ' The error is only logged. Whatever part of the page was already added remains in the
-            ' report.
+            ' The error is logged and passed on. Whatever part of the page was already added
+            ' remains in the report.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 

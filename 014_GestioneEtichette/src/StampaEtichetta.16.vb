@@ -467,6 +467,7 @@ Partial Public Class StampaEtichetta
         Catch ex As Exception
             'QUI DEVO LO STESSO STAMPARE ALTRIMENTI PERDO ORE PRODUTTIVE
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub

@@ -223,9 +223,10 @@ Partial Public Class StampaEtichetta
             MyText.AddContent(String.Concat("*", (Etichetta.Chiave).ToString().PadLeft(11, "0"c), "*"))
 
         Catch ex As Exception
-            ' Errors are logged with the user and not rethrown, so the caller cannot tell that
-            ' this label failed.
+            ' Errors are logged with the user and rethrown, so the caller knows that this label
+            ' failed.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -310,7 +311,7 @@ Partial Public Class StampaEtichetta
 
             Dim Prodotto As PWKernel.FunzioniProdotti.Prodotto = FunzioniProdotti.PrelevaProdotto(DBData, Etichetta.CodiceProdotto, False, False)
             ' This check comes after the section, header and first row were added. If it throws,
-            ' those stay in the report and the Catch only logs.
+            ' those stay in the report and the Catch logs and rethrows.
             If Trim(Prodotto.Codice) = "" Then
                 Throw New Exception("er_PrelevaProdotto")
             End If
@@ -494,6 +495,7 @@ Partial Public Class StampaEtichetta
             MyText.AddContent(String.Concat("*", (Etichetta.Chiave).ToString().PadLeft(11, "0"c), "*"))
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 #End Region

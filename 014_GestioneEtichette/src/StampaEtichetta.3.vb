@@ -13,9 +13,8 @@ Partial Public Class StampaEtichetta
 
     ''' <summary>
     ''' Builds the internal label: the same header, product, customer-reference and quantity rows as
-    ''' the external label, plus a batch row. Any failure is logged and swallowed, so the caller
-    ''' gets no signal. If the failure comes after AddSection, the report keeps a partly filled
-    ''' page.
+    ''' the external label, plus a batch row. Any failure is logged and passed on to the caller.
+    ''' If the failure comes after AddSection, the report keeps a partly filled page.
     ''' </summary>
     Private Sub Stampa_GALDANEX_VENDITA_ITA_INT(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As PWKernel.FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
         Try
@@ -246,9 +245,10 @@ Partial Public Class StampaEtichetta
             Testo.AddContent(Lotto.LottoInterno & " ")
 
         Catch ex As Exception
-            ' Logged against the current user and not rethrown, so the caller carries on with the
-            ' next label.
+            ' Logged against the current user and rethrown, so the caller does not carry on with
+            ' the next label.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -428,9 +428,10 @@ Partial Public Class StampaEtichetta
             Testo.AddContent(Etichetta.Quantita.ToString("N0"))
 
         Catch ex As Exception
-            ' Logged against the current user and not rethrown; a failure after AddSection leaves
+            ' Logged against the current user and rethrown; a failure after AddSection leaves
             ' a partly built page in the report.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 

@@ -343,10 +343,11 @@ Partial Public Class StampaEtichetta
             ' When no batch key was given, this prints from the empty header created above.
             TestoCella.AddContent(TestataLotto.LottoInterno & " ")
         Catch ex As Exception
-            ' The error is only logged and not rethrown, so the caller cannot tell a missing or
-            ' half-built label from a good one. A failure after AddSection leaves a section
-            ' holding only the rows added so far.
+            ' The error is logged and rethrown, so the caller can tell a missing or half-built
+            ' label from a good one. A failure after AddSection leaves a section holding only the
+            ' rows added so far.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -560,6 +561,7 @@ Partial Public Class StampaEtichetta
             TestoCella.AddContent(Etichetta.Quantita.ToString("N0"))
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -680,6 +682,7 @@ Partial Public Class StampaEtichetta
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub

@@ -477,9 +477,10 @@ Partial Public Class StampaEtichetta
                 Text.AddRichContent("<b>The licensor:</b> Sampleson A.B., etc Sampletown<BR>The Russian Federation (a code 643)<BR>an INN 000000000000")
             End If
         Catch ex As Exception
-            ' The exception is logged with the current user and not rethrown. The caller gets no
-            ' error signal, and any section already added stays in Report.
+            ' The exception is logged with the current user and rethrown to the caller. Any
+            ' section already added stays in Report.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 #End Region

@@ -13,7 +13,7 @@ Partial Public Class StampaEtichetta
     Private Sub Stampa_GALDANEX_TSAZIS_INTERNA(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report,
                                             ByVal Etichetta As PWKernel.FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
         ' Any failure, including the er_ exceptions thrown below, is logged with the current user
-        ' and is not rethrown, so the caller gets no sign that the label was skipped. Every record
+        ' and rethrown, so the caller knows that the label was skipped. Every record
         ' lookup and its check runs before the section is added, so a failed lookup adds nothing
         ' to Report.
         Try
@@ -492,6 +492,7 @@ Partial Public Class StampaEtichetta
             ' The log call also runs for errors from the report calls above, which may leave a
             ' partly built section in Report.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 

@@ -349,9 +349,9 @@ Partial Public Class StampaEtichetta
 
 
         Catch Ecc As Exception
-            ' Errors are logged and not passed on to the caller, so the report simply lacks this
-            ' label.
+            ' Errors are logged and passed on to the caller.
             Utility.LogRecord(Ecc, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -630,8 +630,9 @@ Partial Public Class StampaEtichetta
             text.AddContent(Etichetta.Quantita.ToString("N0"))
 
         Catch Ecc As Exception
-            ' As in the weight label, errors are logged and not passed on to the caller.
+            ' As in the weight label, errors are logged and passed on to the caller.
             Utility.LogRecord(Ecc, Login.Utente)
+            Throw
         End Try
     End Sub
 

@@ -8,7 +8,7 @@ Partial Public Class StampaEtichetta
     ''' <summary>
     ''' Builds one label section in the DRAVIREN layout: company header, product code, current
     ''' reference with barcode, previous reference with barcode, quantity and batch. Errors are
-    ''' logged and not rethrown. A failure after the section is added leaves a partly filled section
+    ''' logged and rethrown. A failure after the section is added leaves a partly filled section
     ''' in Report.
     ''' </summary>
     Private Sub Stampa_GALDANEX_DRAVIREN_INTERNA(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, Etichetta As PWKernel.FunzioniEtichette.Etichetta, IndirizzoCartellaFont As String)
@@ -324,16 +324,17 @@ Partial Public Class StampaEtichetta
 
 
         Catch ex As Exception
-            ' The exception is logged with the current user and then swallowed, so the caller
-            ' carries on with the next label.
+            ' The exception is logged with the current user and then rethrown, so the caller
+            ' does not carry on with the next label.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
     ''' <summary>
     ''' Builds one label section in the GALRENIX layout: company header, customer reference as text,
     ''' material, quantity and lot. It has no barcodes and no previous reference. Errors are logged
-    ''' and not rethrown.
+    ''' and rethrown.
     ''' </summary>
     Private Sub Stampa_GALDANEX_GALRENIX_INTERNA(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, Etichetta As PWKernel.FunzioniEtichette.Etichetta, IndirizzoCartellaFont As String)
 
@@ -541,9 +542,10 @@ Partial Public Class StampaEtichetta
             Testo.Alignment = Siberix.Report.TextAlignment.Left
             Testo.AddContent(TestataLotto.LottoInterno + " ")
         Catch ex As Exception
-            ' The exception is logged with the current user and swallowed. Any section already
+            ' The exception is logged with the current user and rethrown. Any section already
             ' added stays in Report.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 

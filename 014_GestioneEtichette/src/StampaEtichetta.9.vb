@@ -14,8 +14,8 @@ Partial Public Class StampaEtichetta
     ''' <summary>
     ''' Builds the small product label: a company heading, a subtitle, then code, material and
     ''' quantity rows. All lookups run before Report.AddSection, so a missing product or preparation
-    ''' row throws before any page is added. Errors are logged and not rethrown, so the caller gets
-    ''' no signal that the label was skipped.
+    ''' row throws before any page is added. Errors are logged and rethrown, so the caller knows
+    ''' that the label was skipped.
     ''' </summary>
     Private Sub Stampa_GALDANEX_GALRENIX_ESTERNA(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As PWKernel.FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
         Try
@@ -201,6 +201,7 @@ Partial Public Class StampaEtichetta
             Testo.AddContent(Etichetta.Quantita.ToString("N0"))
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 #End Region
@@ -210,7 +211,7 @@ Partial Public Class StampaEtichetta
     ''' <summary>
     ''' Builds the A4 portrait lot placard with logo, certification mark, code, lot and quantity. A
     ''' lot key greater than 0 that finds no lot header throws before any page is added. The error
-    ''' is logged and swallowed, like in the other routines.
+    ''' is logged and rethrown, like in the other routines.
     ''' </summary>
     Private Sub Stampa_GALDANEX_CARTELLO(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal Etichetta As PWKernel.FunzioniEtichette.Etichetta, ByVal IndirizzoCartellaFont As String)
         Try
@@ -360,6 +361,7 @@ Partial Public Class StampaEtichetta
             TestoContenuto.AddContent(Etichetta.Quantita.ToString("N2"))
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 #End Region
@@ -533,6 +535,7 @@ Partial Public Class StampaEtichetta
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 

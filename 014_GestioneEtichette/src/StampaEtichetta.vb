@@ -269,9 +269,8 @@ Partial Public Class StampaEtichetta
         Try
             Select Case Etichetta.TipoEtichetta
                 Case PWKernel.FunzioniEtichette.TipoEtichetta.GALDANEX_GENERICA
-                    ' Stampa_GALDANEX_GENERICA and Stampa_GALDANEX_NEUTRA log their own exceptions
-                    ' and pass them on, so a failure inside them makes this function return
-                    ' False.
+                    ' The layouts log their own exceptions and pass them on, so a failure inside
+                    ' them makes this function return False.
                     Call Stampa_GALDANEX_GENERICA(Report, Etichetta, IndirizzoCartellaFont)
 
                 Case PWKernel.FunzioniEtichette.TipoEtichetta.GALDANEX_NEUTRA
