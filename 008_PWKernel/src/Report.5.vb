@@ -237,12 +237,13 @@ Partial Public Class Report
                 NTextTable.AddContent(Sottotitolo2)
             End If
 
-            ' The whole letterhead is one block at x 595, to the right of the titles at 282 and
-            ' 357.
+            ' The letterhead stands at x 595, to the right of the titles at 282 and 357: the name in
+            ' its own bold block, the details in a second block from the line below.
             NTextTable = OHeaderTable.AddText(595, 10)
             NTextTable.Style = OFntT
             NTextTable.Alignment = TextAlignment.Left
             NTextTable.AddContent(IntestazioneAzienda.RagioneSociale)
+            NTextTable = OHeaderTable.AddText(595, 10)
             NTextTable.Style = OFnt
             NTextTable.AddContent(Environment.NewLine & IntestazioneAzienda.Recapito1)
             NTextTable.AddContent(Environment.NewLine & IntestazioneAzienda.PartitaIva & " " & IntestazioneAzienda.RegistroImp)
