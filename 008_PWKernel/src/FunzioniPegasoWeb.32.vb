@@ -16,9 +16,9 @@ Partial Public Class FunzioniPegasoWeb
             ' Both dates arrive as yyyyMMdd integers; a value not in that form throws and the
             ' function returns 0.
             Dim formatoDataRich As System.DateTime = DateTime.ParseExact(DataConsRich, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
-            Dim DataRich As Date = formatoDataRich.ToString("dd/MM/yyyy")
+            Dim DataRich As Date = formatoDataRich
             Dim formatoDataRighe As System.DateTime = DateTime.ParseExact(DataInsRiga, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
-            Dim DataRicalcolo As Date = formatoDataRighe.ToString("dd/MM/yyyy")
+            Dim DataRicalcolo As Date = formatoDataRighe
             ' This stays 0 when no rule yields a date.
             Dim DataConsegnaCalcolata As Integer = 0
             '0) per ogni elemento cerco se c'è parametrizzazione relativo all'esistenza di prodotti o magazzini nelle righe dettaglio del documento
@@ -334,7 +334,7 @@ Partial Public Class FunzioniPegasoWeb
                         ' without it, any balance not below zero is enough. A first-available date
                         ' is required in both cases, and days are then counted from that date.
                         If ((DRricalcolo("CONTROLLAQTA") AndAlso qtaDisp >= Quantita) OrElse (Not DRricalcolo("CONTROLLAQTA") AndAlso qtaDisp >= 0)) AndAlso primadispdata > 0 Then
-                            DataRicalcolo = Date.ParseExact(primadispdata, "yyyyMMdd", New Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy")
+                            DataRicalcolo = Date.ParseExact(primadispdata, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
                             Dim x As Integer = 0
                             Do While x <> DRricalcolo("GGDAAGG")
                                 Dim GiornoCalendario As FunzioniCalendario.GiornoCalendarioProduzione = FunzioneCalendario.RecuperaGiornoCalendarioProduzioneDaData(DBdata, DBdataTran, DataRicalcolo.AddDays(1).ToString("yyyyMMdd"), "")
@@ -526,7 +526,7 @@ Partial Public Class FunzioniPegasoWeb
                         ' at the early stop or after the last row. When it holds, working days are
                         ' counted from the first-available date instead of the insertion date.
                         If ((DRricalcolo("CONTROLLAQTA") AndAlso qtaDisp >= Quantita) OrElse (Not DRricalcolo("CONTROLLAQTA") AndAlso qtaDisp >= 0)) AndAlso primadispdata > 0 Then
-                            DataRicalcolo = Date.ParseExact(primadispdata, "yyyyMMdd", New Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy")
+                            DataRicalcolo = Date.ParseExact(primadispdata, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
                             Dim x As Integer = 0
                             Do While x <> DRricalcolo("GGDAAGG")
                                 Dim GiornoCalendario As FunzioniCalendario.GiornoCalendarioProduzione = FunzioneCalendario.RecuperaGiornoCalendarioProduzioneDaData(DBdata, DBdataTran, DataRicalcolo.AddDays(1).ToString("yyyyMMdd"), "")
@@ -574,7 +574,7 @@ Partial Public Class FunzioniPegasoWeb
             ' The calculated date is raised to the customer's requested date when it falls
             ' earlier, so the promise never precedes the request.
             If Utility.IsDate(CStr(DataConsegnaCalcolata)) Then
-                Dim g2 As Date = Date.ParseExact(DataConsegnaCalcolata, "yyyyMMdd", New Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy")
+                Dim g2 As Date = Date.ParseExact(DataConsegnaCalcolata, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
                 If DataRich > g2 Then
                     DataConsegnaCalcolata = DataConsRich
                 End If
