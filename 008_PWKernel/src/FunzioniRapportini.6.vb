@@ -121,7 +121,7 @@ Partial Public Class FunzioniRapportini
             commRecordsetA.Parameters.AddWithValue("@Operatore", "%" & Operatore & "%")
             ' Data is an integer in yyyyMMdd form. A value that does not parse throws, and the
             ' method returns "".
-            Dim TempDate As Date = Date.ParseExact(Data, "yyyyMMdd", New Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy")
+            Dim TempDate As Date = Date.ParseExact(Data, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
             Dim DAdapter As New OdbcDataAdapter(commRecordsetA)
             Dim DTable As New DataTable
             DAdapter.Fill(DTable)
