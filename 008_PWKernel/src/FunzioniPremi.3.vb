@@ -80,9 +80,8 @@ Partial Public Class FunzioniPremi
 
             Dim NomeFileCaricato As String = OriginalUploadedFile & ""
             ' Estensione keeps the leading dot, for example "C:\tmp\a.b.pdf" gives ".pdf" and
-            ' OriginalFileName gives "a.b.pdf". A name without a dot makes Substring throw,
-            ' and the method returns False.
-            Dim Estensione As String = NomeFileCaricato.Substring(NomeFileCaricato.LastIndexOf("."), NomeFileCaricato.Length - NomeFileCaricato.LastIndexOf("."))
+            ' OriginalFileName gives "a.b.pdf". A name without a dot gets an empty extension.
+            Dim Estensione As String = If(NomeFileCaricato.LastIndexOf(".") >= 0, NomeFileCaricato.Substring(NomeFileCaricato.LastIndexOf("."), NomeFileCaricato.Length - NomeFileCaricato.LastIndexOf(".")), "")
             Dim OriginalFileName As String = NomeFileCaricato.ToString.Substring(NomeFileCaricato.LastIndexOf("\") + 1)
 
             Dim CodiceDocumento As Integer
@@ -607,7 +606,7 @@ Partial Public Class FunzioniPremi
             If PercorsoStandardFile.Trim <> "" Then
                 FileName = PercorsoStandardFile
                 ' This extension keeps the dot, which is stripped when passed to SalvaFile.
-                Dim Estensione As String = FileName.Substring(FileName.LastIndexOf("."), FileName.Length - FileName.LastIndexOf("."))
+                Dim Estensione As String = If(FileName.LastIndexOf(".") >= 0, FileName.Substring(FileName.LastIndexOf("."), FileName.Length - FileName.LastIndexOf(".")), "")
                 Dim OriginalFileName As String = FileName.ToString.Substring(FileName.LastIndexOf("\") + 1)
                 Dim CodiceDocumento As New Long
                 ' This default is used only when the source document has no description of its
