@@ -242,9 +242,9 @@ Partial Public Class FunzioniHR
                                 PercorsoFile = NomeFile
                                 ' The extension runs from the last dot to the end, and ViewName
                                 ' runs after the last backslash. For example, "C:\doc\cv.pdf"
-                                ' gives ".pdf" (passed on as "pdf") and "cv.pdf". A name with no
-                                ' dot makes Substring throw, which fails the whole change.
-                                Dim Estensione As String = PercorsoFile.Substring(PercorsoFile.LastIndexOf("."), PercorsoFile.Length - PercorsoFile.LastIndexOf("."))
+                                ' gives ".pdf" (passed on as "pdf") and "cv.pdf". A name with no dot
+                                ' gets an empty extension.
+                                Dim Estensione As String = If(PercorsoFile.LastIndexOf(".") >= 0, PercorsoFile.Substring(PercorsoFile.LastIndexOf("."), PercorsoFile.Length - PercorsoFile.LastIndexOf(".")), "")
                                 Dim ViewName As String = PercorsoFile.ToString().Substring(PercorsoFile.LastIndexOf("\") + 1)
                                 Dim NoteDoc As String = ""
                                 If (ProprietaAllegato.Descrizione & "").Trim() <> "" Then
