@@ -434,9 +434,9 @@ Partial Public Class FunzioniCommessa
             Dim Documentale As New FunzioniDocumentale(Login)
             Dim filepath As String = If(OriginalUploadedFile, "")
             ' The extension is taken from the last dot, dot included. For "C:\doc\offerta.pdf"
-            ' this gives ".pdf", passed on as "pdf". A name with no dot makes Substring throw, and
-            ' the call returns False.
-            Dim ext As String = filepath.Substring(filepath.LastIndexOf("."), filepath.Length - filepath.LastIndexOf("."))
+            ' this gives ".pdf", passed on as "pdf". A name with no dot gets an empty
+            ' extension.
+            Dim ext As String = If(filepath.LastIndexOf(".") >= 0, filepath.Substring(filepath.LastIndexOf("."), filepath.Length - filepath.LastIndexOf(".")), "")
             ' This is the part after the last backslash. With no backslash, the whole string is
             ' used.
             Dim OrigName As String = filepath.ToString.Substring(filepath.LastIndexOf("\") + 1)
