@@ -1751,12 +1751,11 @@ Public Class FunzioniNoteSpesa
 
             Dim myDoc As New FunzioniDocumentale(Login)
             Dim OriginalFilename As String = If(OriginalUploadedFile, "")
-            ' The file name must contain a dot. The extension is everything from the last "."
+            ' The extension is everything from the last "."
             ' onward, and the proposed name is everything after the last "\". "doc\ricevuta.pdf"
-            ' gives ".pdf", passed on as "pdf", and the name "ricevuta.pdf". Without a dot
-            ' LastIndexOf returns -1, Substring throws and the insert fails. A Nothing file name
-            ' behaves the same way.
-            Dim ExtensionFile As String = OriginalFilename.Substring(OriginalFilename.LastIndexOf("."), OriginalFilename.Length - OriginalFilename.LastIndexOf("."))
+            ' gives ".pdf", passed on as "pdf", and the name "ricevuta.pdf". Without a dot the
+            ' extension is empty. A Nothing file name makes LastIndexOf throw and the insert fail.
+            Dim ExtensionFile As String = If(OriginalFilename.LastIndexOf(".") >= 0, OriginalFilename.Substring(OriginalFilename.LastIndexOf("."), OriginalFilename.Length - OriginalFilename.LastIndexOf(".")), "")
             Dim FileNameProposto As String = OriginalFilename.ToString.Substring(OriginalFilename.LastIndexOf("\") + 1)
             Dim FileTemporaneoDec As String = Utility.DecryptData(FileTemporaneo)
             Dim DescrizioneFile As String = "Allegato NotaSpesa"
