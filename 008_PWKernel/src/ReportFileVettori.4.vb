@@ -138,7 +138,7 @@ Partial Public Class ReportFileVettori
 #Region " File Bordero "
 
 	''' <summary>
-	''' Errors are only logged, so the report may be left with a partial section.
+	''' Errors are logged and rethrown, so a partial section is not published.
 	''' </summary>
 	Private Sub GeneraDocumentoPDFBordero(ByRef Report As Siberix.Report.Report, ListaBolle As ArrayList, Note As String)
 		Try
@@ -155,6 +155,7 @@ Partial Public Class ReportFileVettori
 			GeneraContainerPDFBordero(container, ListaBolle, Note)
 		Catch ex As Exception
 			Utility.LogRecord(ex, Login.Utente)
+			Throw
 		End Try
 	End Sub
 
@@ -444,6 +445,7 @@ Partial Public Class ReportFileVettori
 			text.AddContent("Firma")
 		Catch ex As Exception
 			Utility.LogRecord(ex, Login.Utente)
+			Throw
 		End Try
 	End Sub
 
@@ -563,8 +565,8 @@ Partial Public Class ReportFileVettori
 
 			GeneraDocumentoPDFBordero_LORRENIX(Report, ListaBolle, Note, RigheLibere)
 
-			' Publish must come after the layout is built, because errors inside the layout
-			' methods are only logged, so a partial report can still be published.
+			' Publish must come after the layout is built; errors inside the layout methods are
+			' rethrown, so a partial report is not published.
 			Report.Publish(PathFile)
 
 			Return Utility.CryptData(PathFile)
@@ -590,6 +592,7 @@ Partial Public Class ReportFileVettori
 			GeneraContainerPDFBordero_LOMB(container, ListaBolle, Note, RigheLibere)
 		Catch ex As Exception
 			Utility.LogRecord(ex, Login.Utente)
+			Throw
 		End Try
 	End Sub
 
