@@ -547,7 +547,7 @@ Partial Public Class ReportFileEDI
                 If CStr(ObjBanche.Descrizione & "").Trim.ToString.Length > 35 Then
                     RagSoc1 = CStr(ObjBanche.Descrizione & "").Trim.ToString.Substring(0, 35)
                     If CStr(ObjBanche.Descrizione & "").Trim.Trim.ToString.Length > 70 Then
-                        RagSoc2 = CStr(ObjBanche.Descrizione & "").Trim.ToString.Substring(36, 35)
+                        RagSoc2 = CStr(ObjBanche.Descrizione & "").Trim.ToString.Substring(35, 35)
                     Else
                         RagSoc2 = CStr(ObjBanche.Descrizione & "").Trim.ToString.Replace(RagSoc1, "")
                     End If
@@ -1355,7 +1355,7 @@ Partial Public Class ReportFileEDI
                         If CStr(ObjAzienda.Descrizione & "").Trim.ToString.Length > 35 Then
                             RagSoc1 = CStr(ObjAzienda.Descrizione & "").Trim.ToString.Substring(0, 35)
                             If CStr(ObjAzienda.Descrizione & "").Trim.Trim.ToString.Length > 70 Then
-                                RagSoc2 = CStr(ObjAzienda.Descrizione & "").Trim.ToString.Substring(36, 35)
+                                RagSoc2 = CStr(ObjAzienda.Descrizione & "").Trim.ToString.Substring(35, 35)
                             Else
                                 RagSoc2 = CStr(ObjAzienda.Descrizione & "").Trim.ToString.Replace(RagSoc1, "")
                             End If
