@@ -1094,6 +1094,8 @@ Partial Public Class ReportFileEDI
                                 RigaTestata = RigaTestata & "LM "
                             Case "LT"
                                 RigaTestata = RigaTestata & "LE "
+                            Case Else
+                                RigaTestata = RigaTestata & CStr(stringa & "").PadRight(3, " ")
                         End Select
                     ElseIf ObjRigaFattura.TipoRiga = TipoRigaCicloAttivo.VoceCosto Then
                         RigaTestata = RigaTestata & CStr(stringa & "").PadRight(3, " ")
