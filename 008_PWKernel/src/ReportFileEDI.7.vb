@@ -502,6 +502,8 @@ Try
                         Riga = Riga & "KGM"
                     Case "MT"
                         Riga = Riga & "LM "
+                    Case Else
+                        Riga = Riga & "   "
                 End Select
 
 
