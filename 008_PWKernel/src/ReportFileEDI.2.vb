@@ -1006,7 +1006,7 @@ Partial Public Class ReportFileEDI
                     ElseIf ObjRigaFattura.TipoRiga = TipoRigaCicloAttivo.Prodotto Then
                         totinteri = Math.Truncate(ObjRigaFattura.Quantita)
 
-                        totdecimali = ObjRigaFattura.Quantita.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.Quantita) - Math.Truncate(CDec(ObjRigaFattura.Quantita))) * 100000D).ToString.PadLeft(5, "0")
                         If totdecimali.ToString.Length > 5 Then
                             totdecimali = totdecimali.Substring(0, 5)
                         End If
@@ -1060,7 +1060,7 @@ Partial Public Class ReportFileEDI
                         RigaTestata = RigaTestata & totinteri.ToString.PadLeft(10, "0") & totdecimali.ToString.PadRight(5, "0")
                     ElseIf ObjRigaFattura.TipoRiga = TipoRigaCicloAttivo.Prodotto Then
                         totinteri = Math.Truncate(ObjRigaFattura.Prezzo)
-                        totdecimali = ObjRigaFattura.Prezzo.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.Prezzo) - Math.Truncate(CDec(ObjRigaFattura.Prezzo))) * 100000D).ToString.PadLeft(5, "0")
 
                         If totdecimali.ToString.Length > 5 Then
                             totdecimali = totdecimali.Substring(0, 5)
@@ -1918,7 +1918,7 @@ Partial Public Class ReportFileEDI
                         RigaTestata = RigaTestata & CStr(stringa & "").ToString.PadRight(18, " ")
 
                         totinteri = Math.Truncate(ObjRigaFattura.Quantita)
-                        totdecimali = ObjRigaFattura.Quantita.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.Quantita) - Math.Truncate(CDec(ObjRigaFattura.Quantita))) * 100000D).ToString.PadLeft(5, "0")
                         If totdecimali.ToString.Length > 5 Then
                             totdecimali = totdecimali.Substring(0, 5)
                         End If
