@@ -1135,12 +1135,10 @@ Partial Public Class ReportFileEDI
                     ElseIf RigaFatt.TipoRiga = TipoRigaCicloAttivo.Merce Then
 
                         Scontoprincipale = CStr(System.Math.Truncate(RigaFatt.Quantita))
-                        ' The decimal part is taken as the text after the comma in the "N" format
-                        ' of the current culture, so this expects a culture whose decimal
-                        ' separator is a comma. "N" gives two decimals, which are right-padded
-                        ' with zeros to five. For example, 2.5 becomes "0000000002" plus "50000",
-                        ' a 15-character quantity.
-                        ScontoSecon = CStr((RigaFatt.Quantita.ToString("N")).Split(Chr(44))(1))
+                        ' The decimal part is the first five decimals of the value, cut, not
+                        ' rounded. For example, 2.5 becomes "0000000002" plus "50000", a
+                        ' 15-character quantity.
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.Quantita) - Math.Truncate(CDec(RigaFatt.Quantita))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -1192,7 +1190,7 @@ Partial Public Class ReportFileEDI
                             tracciamento = tracciamento & Vuoto.ToString.PadLeft(15, " ")
 
                             Scontoprincipale = CStr(System.Math.Truncate(RigaFatt.Prezzo))
-                            ScontoSecon = CStr((RigaFatt.Prezzo.ToString("N")).Split(Chr(44))(1))
+                            ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.Prezzo) - Math.Truncate(CDec(RigaFatt.Prezzo))) * 100000D).ToString.PadLeft(5, "0")
 
                             If ScontoSecon.ToString.Length > 5 Then
                                 ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -1203,7 +1201,7 @@ Partial Public Class ReportFileEDI
                         Else
 
                             Scontoprincipale = CStr(System.Math.Truncate(RigaFatt.Prezzo))
-                            ScontoSecon = CStr((RigaFatt.Prezzo.ToString("N")).Split(Chr(44))(1))
+                            ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.Prezzo) - Math.Truncate(CDec(RigaFatt.Prezzo))) * 100000D).ToString.PadLeft(5, "0")
 
                             If ScontoSecon.ToString.Length > 5 Then
                                 ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -2235,7 +2233,7 @@ Partial Public Class ReportFileEDI
                         tracciamento = tracciamento & Vuoto.ToString.PadRight(18, " ")
 
                         Scontoprincipale = CStr(System.Math.Truncate(RigaFatt.Quantita))
-                        ScontoSecon = CStr((RigaFatt.Quantita.ToString("N")).Split(Chr(44))(1))
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.Quantita) - Math.Truncate(CDec(RigaFatt.Quantita))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
