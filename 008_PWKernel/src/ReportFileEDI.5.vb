@@ -303,17 +303,16 @@ Partial Public Class ReportFileEDI
             Riga &= ObjRigaOrdVen.Prodotto.ToString.PadRight(16, " ")
             Riga &= If(Marchio, "").Trim.ToString.PadRight(3, " ")
             QtInt = Math.Truncate(ObjRigaOrdVen.Quantita)
-            ' The digits after the comma are kept as text and then padded right with zeros to
-            ' 5. For example, 12.5 gives "12,50", which is written as 0000000012 followed by
-            ' 50000.
-            QtDec = ObjRigaOrdVen.Quantita.ToString("N").Split(",")(1)
+            ' The first five decimals are kept as text, cut, not rounded. For example, 12.5 is
+            ' written as 0000000012 followed by 50000.
+            QtDec = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Quantita) - Math.Truncate(CDec(ObjRigaOrdVen.Quantita))) * 100000D).ToString.PadLeft(5, "0")
             If QtDec.ToString.Length > 5 Then
                 QtDec = QtDec.ToString.Substring(0, 5)
             End If
             ' The same quantity is written twice, as two 15-character fields.
             Riga &= QtInt.ToString.PadLeft(10, "0") & QtDec.ToString.PadRight(5, "0")
             QtInt = Math.Truncate(ObjRigaOrdVen.Quantita)
-            QtDec = ObjRigaOrdVen.Quantita.ToString("N").Split(",")(1)
+            QtDec = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Quantita) - Math.Truncate(CDec(ObjRigaOrdVen.Quantita))) * 100000D).ToString.PadLeft(5, "0")
             If QtDec.ToString.Length > 5 Then
                 QtDec = QtDec.ToString.Substring(0, 5)
             End If
@@ -343,7 +342,7 @@ Partial Public Class ReportFileEDI
             End Select
 
             QtInt = Math.Truncate(ObjRigaOrdVen.Prezzo)
-            QtDec = ObjRigaOrdVen.Prezzo.ToString("N").Split(",")(1)
+            QtDec = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Prezzo) - Math.Truncate(CDec(ObjRigaOrdVen.Prezzo))) * 100000D).ToString.PadLeft(5, "0")
             If QtDec.ToString.Length > 5 Then
                 QtDec = QtDec.ToString.Substring(0, 5)
             End If
