@@ -491,7 +491,7 @@ Try
                 If QuantDec.ToString.Length > 5 Then
                     QuantDec = QuantDec.ToString.Substring(0, 5)
                 End If
-                Riga = Riga & Quant.ToString.PadLeft(10, "0") & RigaOrdineLetta.Quantita.ToString("N").Split(",")(1).PadRight(5, "0").Substring(0, 5)
+                Riga = Riga & Quant.ToString.PadLeft(10, "0") & Math.Truncate(Math.Abs(CDec(RigaOrdineLetta.Quantita) - Math.Truncate(CDec(RigaOrdineLetta.Quantita))) * 100000D).ToString.PadLeft(5, "0")
 
                 'tipo quantita per sapere se inviare PCE o KG oppure MT
 
@@ -513,7 +513,7 @@ Try
                 If QuantDec.ToString.Length > 5 Then
                     QuantDec = QuantDec.ToString.Substring(0, 5)
                 End If
-                Riga = Riga & Quant.ToString.PadLeft(10, "0") & RigaStanz.Quantita.ToString("N").Split(",")(1).PadRight(5, "0").Substring(0, 5)
+                Riga = Riga & Quant.ToString.PadLeft(10, "0") & Math.Truncate(Math.Abs(CDec(RigaStanz.Quantita) - Math.Truncate(CDec(RigaStanz.Quantita))) * 100000D).ToString.PadLeft(5, "0")
 
                 'gestione BP
                 'se la qt letta dall'ordine è la stessa della quant gestita sulla bolla allora non facciamo imballo, qualsiasi altro caso mettiamo imballo
