@@ -10,9 +10,8 @@ Namespace Extensions
         ''' <returns>Il dizionario clonato</returns>
         <Extension()>
         Public Function Clone(Of TKey, TValue)(origin As Dictionary(Of TKey, TValue)) As Dictionary(Of TKey, TValue)
-            ' The copy uses the default comparer, not origin.Comparer, so a case-insensitive
-            ' dictionary becomes case-sensitive. Reference-type values are shared with origin.
-            Dim res As New Dictionary(Of TKey, TValue)
+            ' The copy uses origin.Comparer. Reference-type values are shared with origin.
+            Dim res As New Dictionary(Of TKey, TValue)(origin.Comparer)
 
             For Each item As KeyValuePair(Of TKey, TValue) In origin
                 res.Add(item.Key, item.Value)
