@@ -45,6 +45,7 @@ Public Class TelnoVanTests
         Assert.Equal(2020, CInt(W.Anno))
         Assert.Equal(53, CInt(W.Settimana))
         Assert.Equal(New Date(2024, 3, 31), Utility().CalcolaDomenicaPasqua(2024))
+        Assert.Equal(New Date(2024, 3, 4, 8, 15, 0), Utility().RoundDateTime(New Date(2024, 3, 4, 8, 8, 0), 15, TelnoVan.TelnoVan.DateRoundDir.Near))
     End Sub
 
     <Fact>
@@ -68,6 +69,21 @@ Public Class TelnoVanTests
         Assert.Equal("Applications/TestApp/Scheda.ascx", C.Ascx)
         Assert.Equal("", Utility().GetApplicationPageConfiguration("TestApp", 4).Ascx & "")
         Assert.Equal("Tab", Utility().GetCodeValue(TestDb.ConnString, "an_app_conf", "TestApp", "PROGRAMMA", "TITLETAB", True, New Specialized.StringCollection From {"PAGINA=3"}))
+    End Sub
+
+    <Fact>
+    Public Sub CompanyWideAccessListsTheApplication()
+        Esegui("INSERT INTO an_app_desc (PROGRAMMA, MODULO, LINGUA, VALORE, ICONA, URL, ARGOMENTO) VALUES ('TestApp', '', 'IT', 'Applicazione di prova', 'Fatture', '', '')")
+        Esegui("INSERT INTO pw_accessi_mod (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, MODULO, ABILITATO) VALUES ('01', '', '', 'TestApp', '', 'true')")
+        Try
+            Dim L = Accesso()
+            L.Gruppo = "AMMINISTRAZIONE"
+            Dim Elenco = New TelnoVan.TelnoVan(L).GetApplication(Nothing, TelnoVan.TelnoVan.filtraMobile.tutti)
+            Assert.Contains("TestApp", Elenco.Cast(Of TelnoVan.TelnoVan.ModuloApplicazione).Select(Function(A) A.Applicazione))
+        Finally
+            Esegui("DELETE FROM pw_accessi_mod WHERE PROGRAMMA='TestApp'")
+            Esegui("DELETE FROM an_app_desc WHERE PROGRAMMA='TestApp'")
+        End Try
     End Sub
 
     <Fact>
