@@ -485,8 +485,9 @@ Partial Public Class OperazioniOrdine
                 Dim request As FtpWebRequest = CType(FtpWebRequest.Create(ftpPath & cNomeFile), FtpWebRequest)
                 request.Method = WebRequestMethods.Ftp.UploadFile
                 request.Credentials = New NetworkCredential(ftpUser, ftpPwd)
+                Dim Contenuto As Byte() = File.ReadAllBytes(cPath)
                 requestStream = request.GetRequestStream()
-                requestStream.Write(File.ReadAllBytes(cPath), 0, File.ReadAllBytes(cPath).Length)
+                requestStream.Write(Contenuto, 0, Contenuto.Length)
                 requestStream.Close()
             End If
 
@@ -580,8 +581,9 @@ Partial Public Class OperazioniOrdine
                 Dim request As FtpWebRequest = CType(FtpWebRequest.Create(ftpPath & cNomeFile), FtpWebRequest)
                 request.Method = WebRequestMethods.Ftp.UploadFile
                 request.Credentials = New NetworkCredential(ftpUser, ftpPwd)
+                Dim Contenuto As Byte() = File.ReadAllBytes(cPath)
                 requestStream = request.GetRequestStream()
-                requestStream.Write(File.ReadAllBytes(cPath), 0, File.ReadAllBytes(cPath).Length)
+                requestStream.Write(Contenuto, 0, Contenuto.Length)
                 requestStream.Close()
             End If
 
