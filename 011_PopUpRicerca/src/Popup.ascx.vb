@@ -500,7 +500,7 @@ Public Class PopupGenerico
 
             Me.GeneraPopup_Tabella(DBConn, PopupRicerca)
 
-            PopupRicerca.OnCloseWindow = "DeActivateActionKeyList('Window_" & Request("idpopupricerca") & "');DeActivateFunctionKeyList('toolWindow_" & Request("idpopupricerca") & "');"
+            PopupRicerca.OnCloseWindow = "DeActivateActionKeyList('Window_" & CodificaJs(Request("idpopupricerca")) & "');DeActivateFunctionKeyList('toolWindow_" & CodificaJs(Request("idpopupricerca")) & "');"
             Me.Controls.Add(PopupRicerca)
 
             'Tasti scelta rapida per la ricerca
@@ -1569,19 +1569,19 @@ Public Class PopupGenerico
                     If Request("selection").ToLower = "single" Then
                         Dim Button As New System.Web.UI.HtmlControls.HtmlInputButton
                         Button.Attributes.Add("Class", "ButtonAccept")
-                        AzioneClient = "ChiudiPopup('Window_" & Request("idpopupricerca") & "','" & Request("container") & "');"
-                        AzioneClient &= "DeActivateActionKeyList('Window_" & Request("idpopupricerca") & "');DeActivateFunctionKeyList('toolWindow_" & Request("idpopupricerca") & "');"
+                        AzioneClient = "ChiudiPopup('Window_" & CodificaJs(Request("idpopupricerca")) & "','" & CodificaJs(Request("container")) & "');"
+                        AzioneClient &= "DeActivateActionKeyList('Window_" & CodificaJs(Request("idpopupricerca")) & "');DeActivateFunctionKeyList('toolWindow_" & CodificaJs(Request("idpopupricerca")) & "');"
                         Select Case Request("visualizza") & ""
                             Case "coddesc"
-                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & DBRead(cCodiceFinale) & " - " & Utility.ValidateString(DBRead(cDescrizioneFinale) & "", MatchType.StrictMatch) & "';"
+                                AzioneClient &= "$('" & CodificaJs(Request("control")) & "_Text').value='" & DBRead(cCodiceFinale) & " - " & Utility.ValidateString(DBRead(cDescrizioneFinale) & "", MatchType.StrictMatch) & "';"
                             Case "cod"
-                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & DBRead(cCodiceFinale) & "';"
+                                AzioneClient &= "$('" & CodificaJs(Request("control")) & "_Text').value='" & DBRead(cCodiceFinale) & "';"
                             Case "desc"
-                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & Utility.ValidateString(DBRead(cDescrizioneFinale) & "", MatchType.StrictMatch) & "';"
+                                AzioneClient &= "$('" & CodificaJs(Request("control")) & "_Text').value='" & Utility.ValidateString(DBRead(cDescrizioneFinale) & "", MatchType.StrictMatch) & "';"
                             Case Else
-                                AzioneClient &= "$('" & Request("control") & "_Text').value='" & DBRead(cCodiceFinale) & " - " & Utility.ValidateString(DBRead(cDescrizioneFinale) & "", MatchType.StrictMatch) & "';"
+                                AzioneClient &= "$('" & CodificaJs(Request("control")) & "_Text').value='" & DBRead(cCodiceFinale) & " - " & Utility.ValidateString(DBRead(cDescrizioneFinale) & "", MatchType.StrictMatch) & "';"
                         End Select
-                        AzioneClient &= "$('" & Request("control") & "_Hidden').value='" & DBRead(cCodiceFinale) & "';"
+                        AzioneClient &= "$('" & CodificaJs(Request("control")) & "_Hidden').value='" & DBRead(cCodiceFinale) & "';"
                         AzioneClient &= Utility.DecryptData(Request("onchange"))
                         Button.Attributes.Add("OnClick", AzioneClient)
                         Row.Attributes.Add("ondblclick", AzioneClient)
