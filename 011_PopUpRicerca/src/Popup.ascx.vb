@@ -414,7 +414,7 @@ Public Class PopupGenerico
             Dim Lettore As OdbcDataReader = Comando.ExecuteReader
             While Lettore.Read
                 Code = Lettore.Item(If((cCodeAlias & "").Trim <> "", (cCodeAlias & "").Trim, cCodice))
-                If (cDescrizione & "").Trim <> "" Then Description = Lettore.Item(If((cDescrAlias & "").Trim <> "", (cDescrAlias & "").Trim, cDescrizione))
+                If (cDescrizione & "").Trim <> "" Then Description = Lettore.Item(If((cDescrAlias & "").Trim <> "", (cDescrAlias & "").Trim, cDescrizione)) & ""
 
                 Row = New System.Web.UI.WebControls.TableRow
                 Row.ID = Request("idpopup") & "_Row" & Code
