@@ -171,7 +171,7 @@ Partial Public Class SchedaFattura
                     Dim QueryStringVisualizza2 As String = "AjaxExecute('" & QueryStringVisualizza & "', '" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "', 'POST');"
 
                     ' GENERA BLOCCO
-                    CellaTabellaDati.Controls.Add( _
+                    Dim Blocco = _
                         BloccoDati.GeneraBlocco( _
                             DBData, _
                             DocumentProperty, _
@@ -179,8 +179,8 @@ Partial Public Class SchedaFattura
                             QueryStringElimina2, _
                             QueryStringVisualizza2, _
                             "" _
-                        ) _
-                    )
+                        )
+                    If Blocco IsNot Nothing Then CellaTabellaDati.Controls.Add(Blocco)
 
                 End If
 

@@ -346,7 +346,8 @@ Partial Public Class SchedaFatturaProforma
                     GeneraUrl(UrlActionVisualizza, True, True, True)
                     UrlActionVisualizza = "AjaxExecute('" & UrlActionVisualizza & "', '" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "', 'POST');"
 
-                    td.Controls.Add(BloccoDoc.GeneraBlocco(DBData, proprieta, UrlActionModifica, UrlActionElimina, UrlActionVisualizza, "", False, False, Nothing, Nothing, Nothing))
+                    Dim Blocco = BloccoDoc.GeneraBlocco(DBData, proprieta, UrlActionModifica, UrlActionElimina, UrlActionVisualizza, "", False, False, Nothing, Nothing, Nothing)
+                    If Blocco IsNot Nothing Then td.Controls.Add(Blocco)
                 End If
             Next
             tr.Cells.Add(td)

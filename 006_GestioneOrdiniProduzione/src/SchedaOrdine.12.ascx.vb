@@ -362,7 +362,8 @@ Partial Public Class SchedaOrdine
           GeneraUrl(Url2, True, True, True, True)
           Dim ScriptUrlView As String = "AjaxExecute('" & Url2 & "','" & TestoScript(Request("container2")) & "','POST');"
 
-          Cell.Controls.Add(LibreriaDocumenti.GeneraBlocco(DBData, ObjDocumento, ScriptUrlEdit, ScriptUrlDelete, ScriptUrlView, "", False, False, Nothing, Nothing, Nothing))
+          Dim Blocco = LibreriaDocumenti.GeneraBlocco(DBData, ObjDocumento, ScriptUrlEdit, ScriptUrlDelete, ScriptUrlView, "", False, False, Nothing, Nothing, Nothing)
+          If Blocco IsNot Nothing Then Cell.Controls.Add(Blocco)
 
         End If
       Next
