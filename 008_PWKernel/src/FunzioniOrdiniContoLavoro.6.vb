@@ -268,8 +268,8 @@ Partial Public Class FunzioniOrdiniContoLavoro
             For Each r In dt.Rows
                 If r("CHIAVEDDT") > 0 Then
                     ' Each positive DDT key is appended followed by a comma. The IndexOf check
-                    ' skips a key whose text plus comma is already in the list.
-                    If StrToSave.IndexOf(r("CHIAVEDDT") & ",") = -1 Then StrToSave &= r("CHIAVEDDT") & ","
+                    ' skips a key already in the list, matched whole between commas.
+                    If ("," & StrToSave).IndexOf("," & r("CHIAVEDDT") & ",") = -1 Then StrToSave &= r("CHIAVEDDT") & ","
                 End If
             Next
 
