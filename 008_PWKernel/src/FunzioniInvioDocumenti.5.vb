@@ -106,7 +106,7 @@ Partial Public Class FunzioniInvioDocumenti
                         ' Any mode other than NonControllare and ControllaListaDoc skips every
                         ' recipient unless it is ControllaTutto and the recipient key is in the
                         ' comma-separated OpzioneListaDestinatari.
-                        Case Else : If ControllaOpzioni <> ControllaOpzioniAccodaMailXInvio.ControllaTutto OrElse (OpzioneListaDestinatari & ",").IndexOf(DestMailInTransito.Chiave & ",") = -1 Then Continue For
+                        Case Else : If ControllaOpzioni <> ControllaOpzioniAccodaMailXInvio.ControllaTutto OrElse ("," & OpzioneListaDestinatari & ",").IndexOf("," & DestMailInTransito.Chiave & ",") = -1 Then Continue For
                     End Select
 
                     If (DestMailInTransito.IndirizzoDestinatario & "").Trim = "" Then Continue For
@@ -117,7 +117,7 @@ Partial Public Class FunzioniInvioDocumenti
                     ' for them.
                     If ControllaOpzioni = ControllaOpzioniAccodaMailXInvio.ControllaTutto OrElse ControllaOpzioni = ControllaOpzioniAccodaMailXInvio.ControllaListaDoc Then
                         For Each docTemp As DocMailInTransito In listaDocMailInTransito
-                            If Not ((OpzioneListaDocumenti & ",").IndexOf(docTemp.Chiave & ",") = -1) Then procedi = True : Exit For
+                            If Not (("," & OpzioneListaDocumenti & ",").IndexOf("," & docTemp.Chiave & ",") = -1) Then procedi = True : Exit For
                         Next
                     Else : procedi = True
                     End If
@@ -147,7 +147,7 @@ Partial Public Class FunzioniInvioDocumenti
                             ' other modes only those whose key is in OpzioneListaDocumenti.
                             If ControllaOpzioni <> ControllaOpzioniAccodaMailXInvio.NonControllare Then
                                 Dim trovata As Boolean = False
-                                If Not ((OpzioneListaDocumenti & ",").IndexOf(chiaDoc.Chiave & ",") = -1) Then trovata = True
+                                If Not (("," & OpzioneListaDocumenti & ",").IndexOf("," & chiaDoc.Chiave & ",") = -1) Then trovata = True
                                 If Not trovata Then Continue For
                             End If
 
