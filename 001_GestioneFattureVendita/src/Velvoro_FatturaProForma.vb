@@ -263,11 +263,9 @@ Partial Public Class Velvoro_FatturaProForma
                 Text = Cell.AddText
                 Text.Style = StyleTesto
                 Text.AddContent("Materiale in conto lavoro come da contratto del 1 Agosto 2024 (")
-                ' The style is switched between AddContent calls so only the contract title is
-                ' bold.
-                Text.Style = StyleTestoBold
-                Text.AddContent("Contract Assembly and Finishing Services Agreement")
-                Text.Style = StyleTesto
+                ' Only the contract title takes the bold style, given with its content: the text's
+                ' Style holds for the whole text.
+                Text.AddContent("Contract Assembly and Finishing Services Agreement", StyleTestoBold)
                 Text.AddContent(").")
 
             End If
