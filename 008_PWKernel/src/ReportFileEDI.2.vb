@@ -620,12 +620,9 @@ Partial Public Class ReportFileEDI
                 RigaTestata = RigaTestata & "12 "
                 totinteri = Math.Truncate(objTestataFattura.ScontoPagamento)
                 ' Amounts are written as an integer part and a decimal part side by side, with no
-                ' separator. The decimal part is the text after the comma in the "N" format, so
-                ' this depends on a culture whose decimal separator is a comma. Thousands
-                ' separators only affect the integer side, which comes from Math.Truncate instead.
-                ' Example: 2.5 formats as "2,50", giving "00002" & "50000", so the field is
-                ' "0000250000".
-                totdecimali = objTestataFattura.ScontoPagamento.ToString("N").Split(",")(1)
+                ' separator. The decimal part is the first five decimals of the value, cut, not
+                ' rounded. Example: 2.5 gives "00002" & "50000", so the field is "0000250000".
+                totdecimali = Math.Truncate(Math.Abs(CDec(objTestataFattura.ScontoPagamento) - Math.Truncate(CDec(objTestataFattura.ScontoPagamento))) * 100000D).ToString.PadLeft(5, "0")
                 If totdecimali.ToString.Length > 5 Then
                     totdecimali = totdecimali.Substring(0, 5)
                 End If
@@ -634,7 +631,7 @@ Partial Public Class ReportFileEDI
 
                 RigaTestata = RigaTestata & "52 "
                 totinteri = Math.Truncate(objTestataFattura.vaScontoPag)
-                totdecimali = objTestataFattura.vaScontoPag.ToString("N").Split(",")(1)
+                totdecimali = Math.Truncate(Math.Abs(CDec(objTestataFattura.vaScontoPag) - Math.Truncate(CDec(objTestataFattura.vaScontoPag))) * 100000D).ToString.PadLeft(5, "0")
                 If totdecimali.ToString.Length > 5 Then
                     totdecimali = totdecimali.Substring(0, 5)
                 End If
@@ -755,7 +752,7 @@ Partial Public Class ReportFileEDI
                 conciasegno = Math.Abs(Decimal.Parse(CStr(sconto)))
 
                 totinteri = Math.Truncate(conciasegno)
-                totdecimali = conciasegno.ToString("N").Split(",")(1)
+                totdecimali = Math.Truncate(Math.Abs(CDec(conciasegno) - Math.Truncate(CDec(conciasegno))) * 100000D).ToString.PadLeft(5, "0")
                 If totdecimali.ToString.Length > 5 Then
                     totdecimali = totdecimali.Substring(0, 5)
                 End If
@@ -784,7 +781,7 @@ Partial Public Class ReportFileEDI
                 RigaTestata = RigaTestata & "OMA"
 
                 totinteri = Math.Truncate(SommaImponibileRitenuteOmaggi)
-                totdecimali = SommaImponibileRitenuteOmaggi.ToString("N").Split(",")(1)
+                totdecimali = Math.Truncate(Math.Abs(CDec(SommaImponibileRitenuteOmaggi) - Math.Truncate(CDec(SommaImponibileRitenuteOmaggi))) * 100000D).ToString.PadLeft(5, "0")
                 If totdecimali.ToString.Length > 5 Then
                     totdecimali = totdecimali.Substring(0, 5)
                 End If
@@ -844,7 +841,7 @@ Partial Public Class ReportFileEDI
                     conciasegno = Math.Abs(Decimal.Parse(CStr(singlevocespesa.Value & "")))
 
                     totinteri = Math.Truncate(conciasegno)
-                    totdecimali = conciasegno.ToString("N").Split(",")(1)
+                    totdecimali = Math.Truncate(Math.Abs(CDec(conciasegno) - Math.Truncate(CDec(conciasegno))) * 100000D).ToString.PadLeft(5, "0")
                     If totdecimali.ToString.Length > 5 Then
                         totdecimali = totdecimali.Substring(0, 5)
                     End If
@@ -1105,7 +1102,7 @@ Partial Public Class ReportFileEDI
                     '***************************************************************************************** 
 
                     totinteri = Math.Abs(Math.Truncate(ObjRigaFattura.VaTot))
-                    totdecimali = ObjRigaFattura.VaTot.ToString("N").Split(",")(1)
+                    totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.VaTot) - Math.Truncate(CDec(ObjRigaFattura.VaTot))) * 100000D).ToString.PadLeft(5, "0")
                     If totdecimali.ToString.Length > 5 Then
                         totdecimali = totdecimali.Substring(0, 5)
                     End If
@@ -1117,7 +1114,7 @@ Partial Public Class ReportFileEDI
                     ' characters, so 22 becomes "22 ".
                     RigaTestata = RigaTestata & Math.Abs(Math.Truncate(ObjAssoggettamentofiscale.Aliquota)).ToString.PadRight(3, " ")
                     totinteri = Math.Abs(Math.Truncate(ObjRigaFattura.VaTot))
-                    totdecimali = ObjRigaFattura.VaTot.ToString("N").Split(",")(1)
+                    totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.VaTot) - Math.Truncate(CDec(ObjRigaFattura.VaTot))) * 100000D).ToString.PadLeft(5, "0")
                     If totdecimali.ToString.Length > 5 Then
                         totdecimali = totdecimali.Substring(0, 5)
                     End If
@@ -1544,7 +1541,7 @@ Partial Public Class ReportFileEDI
                             RigaTestata = RigaTestata & "204"
                         End If
                         totinteri = Math.Abs(Math.Truncate(ObjRigaFattura.VaTot))
-                        totdecimali = ObjRigaFattura.VaTot.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.VaTot) - Math.Truncate(CDec(ObjRigaFattura.VaTot))) * 100000D).ToString.PadLeft(5, "0")
 
                         RigaTestata = RigaTestata & totinteri.ToString.PadLeft(13, "0") & totdecimali.ToString.PadRight(5, "0")
                         RigaTestata = RigaTestata & CStr(stringa & "").PadRight(15, " ")
@@ -1577,7 +1574,7 @@ Partial Public Class ReportFileEDI
                             ' The discount line's amount is written as a magnitude with qualifier
                             ' 204.
                             totinteri = Math.Truncate(Math.Abs(ObjRigaFattura.VaTot))
-                            totdecimali = ObjRigaFattura.VaTot.ToString("N").Split(",")(1)
+                            totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.VaTot) - Math.Truncate(CDec(ObjRigaFattura.VaTot))) * 100000D).ToString.PadLeft(5, "0")
                             If totdecimali.ToString.Length > 5 Then
                                 totdecimali = totdecimali.Substring(0, 5)
                             End If
@@ -1618,7 +1615,7 @@ Partial Public Class ReportFileEDI
                         RigaTestata = RigaTestata & "TD" & " "
 
                         totinteri = Math.Truncate(ObjRigaFattura.Sconto1)
-                        totdecimali = ObjRigaFattura.Sconto1.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.Sconto1) - Math.Truncate(CDec(ObjRigaFattura.Sconto1))) * 100000D).ToString.PadLeft(5, "0")
                         If totdecimali.ToString.Length > 5 Then
                             totdecimali = totdecimali.Substring(0, 5)
                         End If
@@ -1651,7 +1648,7 @@ Partial Public Class ReportFileEDI
                         RigaTestata = RigaTestata & "TD" & " "
 
                         totinteri = Math.Truncate(ObjRigaFattura.Sconto2)
-                        totdecimali = ObjRigaFattura.Sconto2.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.Sconto2) - Math.Truncate(CDec(ObjRigaFattura.Sconto2))) * 100000D).ToString.PadLeft(5, "0")
                         If totdecimali.ToString.Length > 5 Then
                             totdecimali = totdecimali.Substring(0, 5)
                         End If
@@ -1684,7 +1681,7 @@ Partial Public Class ReportFileEDI
                         RigaTestata = RigaTestata & "TD" & " "
 
                         totinteri = Math.Truncate(ObjRigaFattura.Sconto3)
-                        totdecimali = ObjRigaFattura.Sconto3.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.Sconto3) - Math.Truncate(CDec(ObjRigaFattura.Sconto3))) * 100000D).ToString.PadLeft(5, "0")
                         If totdecimali.ToString.Length > 5 Then
                             totdecimali = totdecimali.Substring(0, 5)
                         End If
@@ -1717,7 +1714,7 @@ Partial Public Class ReportFileEDI
                         RigaTestata = RigaTestata & "TD" & " "
 
                         totinteri = Math.Truncate(ObjRigaFattura.Sconto4)
-                        totdecimali = ObjRigaFattura.Sconto4.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.Sconto4) - Math.Truncate(CDec(ObjRigaFattura.Sconto4))) * 100000D).ToString.PadLeft(5, "0")
                         If totdecimali.ToString.Length > 5 Then
                             totdecimali = totdecimali.Substring(0, 5)
                         End If
@@ -1751,7 +1748,7 @@ Partial Public Class ReportFileEDI
                         RigaTestata = RigaTestata & "TD" & " "
 
                         totinteri = Math.Truncate(ObjRigaFattura.Sconto5)
-                        totdecimali = ObjRigaFattura.Sconto5.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.Sconto5) - Math.Truncate(CDec(ObjRigaFattura.Sconto5))) * 100000D).ToString.PadLeft(5, "0")
                         If totdecimali.ToString.Length > 5 Then
                             totdecimali = totdecimali.Substring(0, 5)
                         End If
@@ -1784,7 +1781,7 @@ Partial Public Class ReportFileEDI
                         RigaTestata = RigaTestata & "TD" & " "
 
                         totinteri = Math.Truncate(ObjRigaFattura.Sconto6)
-                        totdecimali = ObjRigaFattura.Sconto6.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.Sconto6) - Math.Truncate(CDec(ObjRigaFattura.Sconto6))) * 100000D).ToString.PadLeft(5, "0")
                         If totdecimali.ToString.Length > 5 Then
                             totdecimali = totdecimali.Substring(0, 5)
                         End If
@@ -1816,7 +1813,7 @@ Partial Public Class ReportFileEDI
                         RigaTestata = RigaTestata & "TD" & " "
 
                         totinteri = Math.Truncate(ObjRigaFattura.Sconto7)
-                        totdecimali = ObjRigaFattura.Sconto7.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.Sconto7) - Math.Truncate(CDec(ObjRigaFattura.Sconto7))) * 100000D).ToString.PadLeft(5, "0")
                         If totdecimali.ToString.Length > 5 Then
                             totdecimali = totdecimali.Substring(0, 5)
                         End If
@@ -1849,7 +1846,7 @@ Partial Public Class ReportFileEDI
                         RigaTestata = RigaTestata & "TD" & " "
 
                         totinteri = Math.Truncate(ObjRigaFattura.Sconto8)
-                        totdecimali = ObjRigaFattura.Sconto8.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.Sconto8) - Math.Truncate(CDec(ObjRigaFattura.Sconto8))) * 100000D).ToString.PadLeft(5, "0")
                         If totdecimali.ToString.Length > 5 Then
                             totdecimali = totdecimali.Substring(0, 5)
                         End If
@@ -1881,7 +1878,7 @@ Partial Public Class ReportFileEDI
                         RigaTestata = RigaTestata & "TD" & " "
 
                         totinteri = Math.Truncate(ObjRigaFattura.Sconto9)
-                        totdecimali = ObjRigaFattura.Sconto9.ToString("N").Split(",")(1)
+                        totdecimali = Math.Truncate(Math.Abs(CDec(ObjRigaFattura.Sconto9) - Math.Truncate(CDec(ObjRigaFattura.Sconto9))) * 100000D).ToString.PadLeft(5, "0")
                         If totdecimali.ToString.Length > 5 Then
                             totdecimali = totdecimali.Substring(0, 5)
                         End If
@@ -1948,7 +1945,7 @@ Partial Public Class ReportFileEDI
                 Dim totdecimali2 As String
                 ' The document total is Totale + TotaleImposte - vaScontoPag.
                 totinteri = Math.Truncate(objTestataFattura.Totale + objTestataFattura.TotaleImposte - objTestataFattura.vaScontoPag)
-                totdecimali2 = (objTestataFattura.Totale + objTestataFattura.TotaleImposte - objTestataFattura.vaScontoPag).ToString("N").Split(",")(1)
+                totdecimali2 = Math.Truncate(Math.Abs(CDec(objTestataFattura.Totale + objTestataFattura.TotaleImposte - objTestataFattura.vaScontoPag) - Math.Truncate(CDec(objTestataFattura.Totale + objTestataFattura.TotaleImposte - objTestataFattura.vaScontoPag))) * 100000D).ToString.PadLeft(5, "0")
                 If totdecimali2.ToString.Length > 5 Then
                     totdecimali2 = totdecimali2.Substring(0, 5)
                 End If
@@ -1957,12 +1954,12 @@ Partial Public Class ReportFileEDI
                 ' Totale for the taxable amount; otherwise Totale is written as it is.
                 If entratoScontoChiusura = True Then
                     totinteri = Math.Truncate(objTestataFattura.Totale - SommaImponibileRitenute)
-                    totdecimali2 = (objTestataFattura.Totale - SommaImponibileRitenute).ToString("N").Split(",")(1)
+                    totdecimali2 = Math.Truncate(Math.Abs(CDec(objTestataFattura.Totale - SommaImponibileRitenute) - Math.Truncate(CDec(objTestataFattura.Totale - SommaImponibileRitenute))) * 100000D).ToString.PadLeft(5, "0")
 
 
                 Else
                     totinteri = Math.Truncate(objTestataFattura.Totale)
-                    totdecimali2 = (objTestataFattura.Totale).ToString("N").Split(",")(1)
+                    totdecimali2 = Math.Truncate(Math.Abs(CDec(objTestataFattura.Totale) - Math.Truncate(CDec(objTestataFattura.Totale))) * 100000D).ToString.PadLeft(5, "0")
                 End If
 
                 If totdecimali2.ToString.Length > 5 Then
@@ -1971,14 +1968,14 @@ Partial Public Class ReportFileEDI
                 RigaTestata = RigaTestata & totinteri.ToString.PadLeft(13, "0") & totdecimali2.ToString.PadRight(5, "0")
                 ' The third amount is Totale - vaScontoPag plus the gift amounts.
                 totinteri = Math.Truncate((objTestataFattura.Totale - objTestataFattura.vaScontoPag) + SommaImponibileRitenuteOmaggi)
-                totdecimali2 = ((objTestataFattura.Totale - objTestataFattura.vaScontoPag) + SommaImponibileRitenuteOmaggi).ToString("N").Split(",")(1)
+                totdecimali2 = Math.Truncate(Math.Abs(CDec((objTestataFattura.Totale - objTestataFattura.vaScontoPag) + SommaImponibileRitenuteOmaggi) - Math.Truncate(CDec((objTestataFattura.Totale - objTestataFattura.vaScontoPag) + SommaImponibileRitenuteOmaggi))) * 100000D).ToString.PadLeft(5, "0")
                 If totdecimali2.ToString.Length > 5 Then
                     totdecimali2 = totdecimali2.Substring(0, 5)
                 End If
                 RigaTestata = RigaTestata & totinteri.ToString.PadLeft(13, "0") & totdecimali2.ToString.PadRight(5, "0")
                 ' The fourth amount is the total tax.
                 totinteri = Math.Truncate(objTestataFattura.TotaleImposte)
-                totdecimali2 = (objTestataFattura.TotaleImposte).ToString("N").Split(",")(1)
+                totdecimali2 = Math.Truncate(Math.Abs(CDec(objTestataFattura.TotaleImposte) - Math.Truncate(CDec(objTestataFattura.TotaleImposte))) * 100000D).ToString.PadLeft(5, "0")
                 If totdecimali2.ToString.Length > 5 Then
                     totdecimali2 = totdecimali2.Substring(0, 5)
                 End If
@@ -2098,8 +2095,8 @@ Partial Public Class ReportFileEDI
 
                     totinteri = Math.Truncate((singleIvaFatt.Value))
                     ' CStr followed by Decimal.Parse turns the summed value into a Decimal through
-                    ' current-culture text, which the comma-based decimal split relies on.
-                    totdecimali = Decimal.Parse(CStr(singleIvaFatt.Value)).ToString("N").Split(",")(1)
+                    ' current-culture text.
+                    totdecimali = Math.Truncate(Math.Abs(CDec(Decimal.Parse(CStr(singleIvaFatt.Value))) - Math.Truncate(CDec(Decimal.Parse(CStr(singleIvaFatt.Value))))) * 100000D).ToString.PadLeft(5, "0")
                     If totdecimali.ToString.Length > 5 Then
                         totdecimali = totdecimali.Substring(0, 5)
                     End If
@@ -2107,7 +2104,7 @@ Partial Public Class ReportFileEDI
 
 
                     totinteri = Math.Truncate((totimponibilemetel + totIvadellariga))
-                    totdecimali = ((totimponibilemetel + totIvadellariga)).ToString("N").Split(",")(1)
+                    totdecimali = Math.Truncate(Math.Abs(CDec(totimponibilemetel + totIvadellariga) - Math.Truncate(CDec(totimponibilemetel + totIvadellariga))) * 100000D).ToString.PadLeft(5, "0")
                     If totdecimali.ToString.Length > 5 Then
                         totdecimali = totdecimali.Substring(0, 5)
                     End If
