@@ -711,7 +711,7 @@ Partial Public Class ReportFileEDI
                 ' The percentage goes into a 10-character field: five integer digits, then five
                 ' decimal digits. A 3.5 percent discount becomes "00003" plus "50000".
                 Scontoprincipale = CStr(System.Math.Truncate(TestataFattura.ScontoPagamento))
-                ScontoSecon = CStr((TestataFattura.ScontoPagamento.ToString("N")).Split(Chr(44))(1))
+                ScontoSecon = Math.Truncate(Math.Abs(CDec(TestataFattura.ScontoPagamento) - Math.Truncate(CDec(TestataFattura.ScontoPagamento))) * 100000D).ToString.PadLeft(5, "0")
 
                 If ScontoSecon.ToString.Length > 5 Then
                     ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -725,7 +725,7 @@ Partial Public Class ReportFileEDI
 
 
                 Scontoprincipale = CStr(System.Math.Truncate(TestataFattura.vaScontoPag))
-                ScontoSecon = CStr((TestataFattura.vaScontoPag.ToString("N")).Split(Chr(44))(1))
+                ScontoSecon = Math.Truncate(Math.Abs(CDec(TestataFattura.vaScontoPag) - Math.Truncate(CDec(TestataFattura.vaScontoPag))) * 100000D).ToString.PadLeft(5, "0")
 
 
                 If ScontoSecon.ToString.Length > 5 Then
@@ -859,7 +859,7 @@ Partial Public Class ReportFileEDI
                     ' discount's size without a sign.
                     ValoreScontoOrdine = System.Math.Abs(Decimal.Parse(CStr(vaScontoTotaleTestata)))
                     Scontoprincipale = CStr(System.Math.Truncate(ValoreScontoOrdine))
-                    ScontoSecon = CStr((ValoreScontoOrdine.ToString("N")).Split(Chr(44))(1))
+                    ScontoSecon = Math.Truncate(Math.Abs(CDec(ValoreScontoOrdine) - Math.Truncate(CDec(ValoreScontoOrdine))) * 100000D).ToString.PadLeft(5, "0")
 
                     If ScontoSecon.ToString.Length > 5 Then
                         ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -893,7 +893,7 @@ Partial Public Class ReportFileEDI
                     tracciamento = tracciamento & "OMA"
 
                     Scontoprincipale = CStr(System.Math.Truncate(VaTotescOmag))
-                    ScontoSecon = CStr((VaTotescOmag.ToString("N")).Split(Chr(44))(1))
+                    ScontoSecon = Math.Truncate(Math.Abs(CDec(VaTotescOmag) - Math.Truncate(CDec(VaTotescOmag))) * 100000D).ToString.PadLeft(5, "0")
 
                     If ScontoSecon.ToString.Length > 5 Then
                         ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -968,7 +968,7 @@ Partial Public Class ReportFileEDI
                         ' As for the discount, the summed charge is written without its sign.
                         ValoreVoceSpesa = System.Math.Abs(Decimal.Parse(CStr(VoceSpesa.Value)))
                         Scontoprincipale = CStr(System.Math.Truncate(ValoreVoceSpesa))
-                        ScontoSecon = CStr((ValoreVoceSpesa.ToString("N")).Split(Chr(44))(1))
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(ValoreVoceSpesa) - Math.Truncate(CDec(ValoreVoceSpesa))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -1255,7 +1255,7 @@ Partial Public Class ReportFileEDI
                     ' VaTot still fills its 18-character field without a minus sign. For 12.5 the
                     ' field is "0000000000012" plus "50000".
                     Scontoprincipale = CStr(System.Math.Abs(System.Math.Truncate(RigaFatt.VaTot)))
-                    ScontoSecon = CStr(((RigaFatt.VaTot).ToString("N")).Split(Chr(44))(1))
+                    ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.VaTot) - Math.Truncate(CDec(RigaFatt.VaTot))) * 100000D).ToString.PadLeft(5, "0")
 
                     If ScontoSecon.ToString.Length > 5 Then
                         ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -1272,7 +1272,7 @@ Partial Public Class ReportFileEDI
                     ' The same line total is written a second time, in the field after the VAT
                     ' rate.
                     Scontoprincipale = CStr(System.Math.Abs(System.Math.Truncate(RigaFatt.VaTot)))
-                    ScontoSecon = CStr(((RigaFatt.VaTot).ToString("N")).Split(Chr(44))(1))
+                    ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.VaTot) - Math.Truncate(CDec(RigaFatt.VaTot))) * 100000D).ToString.PadLeft(5, "0")
 
                     If ScontoSecon.ToString.Length > 5 Then
                         ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -1734,7 +1734,7 @@ Partial Public Class ReportFileEDI
                         End If
 
                         Scontoprincipale = CStr(System.Math.Abs(System.Math.Truncate(RigaFatt.VaTot)))
-                        ScontoSecon = CStr(((RigaFatt.VaTot).ToString("N")).Split(Chr(44))(1))
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.VaTot) - Math.Truncate(CDec(RigaFatt.VaTot))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -1781,7 +1781,7 @@ Partial Public Class ReportFileEDI
 
 
                         Scontoprincipale = CStr(System.Math.Abs(System.Math.Truncate(RigaFatt.VaTot)))
-                        ScontoSecon = CStr(((RigaFatt.VaTot).ToString("N")).Split(Chr(44))(1))
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.VaTot) - Math.Truncate(CDec(RigaFatt.VaTot))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -1829,7 +1829,7 @@ Partial Public Class ReportFileEDI
 
                         tracciamento = tracciamento & "TD "
                         Scontoprincipale = CStr(System.Math.Truncate(RigaFatt.Sconto1))
-                        ScontoSecon = CStr((RigaFatt.Sconto1.ToString("N")).Split(Chr(44))(1))
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.Sconto1) - Math.Truncate(CDec(RigaFatt.Sconto1))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -1871,7 +1871,7 @@ Partial Public Class ReportFileEDI
 
                         tracciamento = tracciamento & "TD "
                         Scontoprincipale = CStr(System.Math.Truncate(RigaFatt.Sconto2))
-                        ScontoSecon = CStr((RigaFatt.Sconto2.ToString("N")).Split(Chr(44))(1))
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.Sconto2) - Math.Truncate(CDec(RigaFatt.Sconto2))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -1915,7 +1915,7 @@ Partial Public Class ReportFileEDI
 
                         tracciamento = tracciamento & "TD "
                         Scontoprincipale = CStr(System.Math.Truncate(RigaFatt.Sconto3))
-                        ScontoSecon = CStr((RigaFatt.Sconto3.ToString("N")).Split(Chr(44))(1))
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.Sconto3) - Math.Truncate(CDec(RigaFatt.Sconto3))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -1959,7 +1959,7 @@ Partial Public Class ReportFileEDI
 
                         tracciamento = tracciamento & "TD "
                         Scontoprincipale = CStr(System.Math.Truncate(RigaFatt.Sconto4))
-                        ScontoSecon = CStr((RigaFatt.Sconto4.ToString("N")).Split(Chr(44))(1))
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.Sconto4) - Math.Truncate(CDec(RigaFatt.Sconto4))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -2003,7 +2003,7 @@ Partial Public Class ReportFileEDI
 
                         tracciamento = tracciamento & "TD "
                         Scontoprincipale = CStr(System.Math.Truncate(RigaFatt.Sconto5))
-                        ScontoSecon = CStr((RigaFatt.Sconto5.ToString("N")).Split(Chr(44))(1))
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.Sconto5) - Math.Truncate(CDec(RigaFatt.Sconto5))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -2047,7 +2047,7 @@ Partial Public Class ReportFileEDI
 
                         tracciamento = tracciamento & "TD "
                         Scontoprincipale = CStr(System.Math.Truncate(RigaFatt.Sconto6))
-                        ScontoSecon = CStr((RigaFatt.Sconto6.ToString("N")).Split(Chr(44))(1))
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.Sconto6) - Math.Truncate(CDec(RigaFatt.Sconto6))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -2092,7 +2092,7 @@ Partial Public Class ReportFileEDI
 
                         tracciamento = tracciamento & "TD "
                         Scontoprincipale = CStr(System.Math.Truncate(RigaFatt.Sconto7))
-                        ScontoSecon = CStr((RigaFatt.Sconto7.ToString("N")).Split(Chr(44))(1))
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.Sconto7) - Math.Truncate(CDec(RigaFatt.Sconto7))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -2139,7 +2139,7 @@ Partial Public Class ReportFileEDI
 
                         tracciamento = tracciamento & "TD "
                         Scontoprincipale = CStr(System.Math.Truncate(RigaFatt.Sconto8))
-                        ScontoSecon = CStr((RigaFatt.Sconto8.ToString("N")).Split(Chr(44))(1))
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.Sconto8) - Math.Truncate(CDec(RigaFatt.Sconto8))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -2184,7 +2184,7 @@ Partial Public Class ReportFileEDI
 
                         tracciamento = tracciamento & "TD "
                         Scontoprincipale = CStr(System.Math.Truncate(RigaFatt.Sconto9))
-                        ScontoSecon = CStr((RigaFatt.Sconto9.ToString("N")).Split(Chr(44))(1))
+                        ScontoSecon = Math.Truncate(Math.Abs(CDec(RigaFatt.Sconto9) - Math.Truncate(CDec(RigaFatt.Sconto9))) * 100000D).ToString.PadLeft(5, "0")
 
                         If ScontoSecon.ToString.Length > 5 Then
                             ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -2269,7 +2269,7 @@ Partial Public Class ReportFileEDI
                 ' Totale 100, TotaleImposte 22 and vaScontoPag 2, it writes 120 as
                 ' "000000000012000000".
                 Scontoprincipale = CStr(System.Math.Truncate(TestataFattura.Totale + TestataFattura.TotaleImposte - TestataFattura.vaScontoPag))
-                ScontoSecon = CStr((CType(TestataFattura.Totale + TestataFattura.TotaleImposte - TestataFattura.vaScontoPag, Decimal).ToString("N")).Split(Chr(44))(1))
+                ScontoSecon = Math.Truncate(Math.Abs(CDec(TestataFattura.Totale + TestataFattura.TotaleImposte - TestataFattura.vaScontoPag) - Math.Truncate(CDec(TestataFattura.Totale + TestataFattura.TotaleImposte - TestataFattura.vaScontoPag))) * 100000D).ToString.PadLeft(5, "0")
 
 
                 If ScontoSecon.ToString.Length > 5 Then
@@ -2283,10 +2283,10 @@ Partial Public Class ReportFileEDI
                 ' charges it writes 90; otherwise it writes the full Totale.
                 If VaPrezzoNetto Then
                     Scontoprincipale = CStr(System.Math.Truncate(TestataFattura.Totale - totaleprodotto))
-                    ScontoSecon = CStr((CType(TestataFattura.Totale - totaleprodotto, Decimal).ToString("N")).Split(Chr(44))(1))
+                    ScontoSecon = Math.Truncate(Math.Abs(CDec(TestataFattura.Totale - totaleprodotto) - Math.Truncate(CDec(TestataFattura.Totale - totaleprodotto))) * 100000D).ToString.PadLeft(5, "0")
                 Else
                     Scontoprincipale = CStr(System.Math.Truncate(TestataFattura.Totale))
-                    ScontoSecon = CStr((CType(TestataFattura.Totale, Decimal).ToString("N")).Split(Chr(44))(1))
+                    ScontoSecon = Math.Truncate(Math.Abs(CDec(TestataFattura.Totale) - Math.Truncate(CDec(TestataFattura.Totale))) * 100000D).ToString.PadLeft(5, "0")
                 End If
 
 
@@ -2299,7 +2299,7 @@ Partial Public Class ReportFileEDI
                 ' Third amount: total minus the payment discount, plus the gift lines back in. For
                 ' Totale 100, vaScontoPag 2 and gifts 5, it writes 103.
                 Scontoprincipale = CStr(System.Math.Truncate(TestataFattura.Totale - TestataFattura.vaScontoPag + VaTotescOmag))
-                ScontoSecon = CStr(((TestataFattura.Totale - TestataFattura.vaScontoPag + VaTotescOmag).ToString("N")).Split(Chr(44))(1))
+                ScontoSecon = Math.Truncate(Math.Abs(CDec(TestataFattura.Totale - TestataFattura.vaScontoPag + VaTotescOmag) - Math.Truncate(CDec(TestataFattura.Totale - TestataFattura.vaScontoPag + VaTotescOmag))) * 100000D).ToString.PadLeft(5, "0")
 
 
                 If ScontoSecon.ToString.Length > 5 Then
@@ -2311,7 +2311,7 @@ Partial Public Class ReportFileEDI
 
 
                 Scontoprincipale = CStr(System.Math.Truncate(TestataFattura.TotaleImposte))
-                ScontoSecon = CStr((CType(TestataFattura.TotaleImposte, Decimal).ToString("N")).Split(Chr(44))(1))
+                ScontoSecon = Math.Truncate(Math.Abs(CDec(TestataFattura.TotaleImposte) - Math.Truncate(CDec(TestataFattura.TotaleImposte))) * 100000D).ToString.PadLeft(5, "0")
 
 
                 If ScontoSecon.ToString.Length > 5 Then
@@ -2449,7 +2449,7 @@ Partial Public Class ReportFileEDI
                     Scontoprincipale = CStr(System.Math.Truncate(VoceIva.Value))
                     ' The tax is parsed back from its string form in the current culture before
                     ' formatting.
-                    ScontoSecon = Decimal.Parse(CStr(VoceIva.Value)).ToString("N").Split(Chr(44))(1)
+                    ScontoSecon = Math.Truncate(Math.Abs(CDec(Decimal.Parse(CStr(VoceIva.Value))) - Math.Truncate(CDec(Decimal.Parse(CStr(VoceIva.Value))))) * 100000D).ToString.PadLeft(5, "0")
 
                     If ScontoSecon.ToString.Length > 5 Then
                         ScontoSecon = ScontoSecon.Substring(0, 5)
@@ -2458,7 +2458,7 @@ Partial Public Class ReportFileEDI
                     tracciamento = tracciamento & Scontoprincipale.ToString.PadLeft(13, "0") & ScontoSecon.ToString.PadRight(5, "0")
 
                     Scontoprincipale = CStr(System.Math.Truncate(ImpostaEsemzone + ImpoEsenzione))
-                    ScontoSecon = CStr(((ImpostaEsemzone + ImpoEsenzione).ToString("N")).Split(Chr(44))(1))
+                    ScontoSecon = Math.Truncate(Math.Abs(CDec(ImpostaEsemzone + ImpoEsenzione) - Math.Truncate(CDec(ImpostaEsemzone + ImpoEsenzione))) * 100000D).ToString.PadLeft(5, "0")
 
 
                     If ScontoSecon.ToString.Length > 5 Then
