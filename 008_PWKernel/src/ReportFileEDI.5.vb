@@ -230,10 +230,9 @@ Partial Public Class ReportFileEDI
             ' Abs writes negative amounts as positive, so the sign is lost.
             Dim TotPrezzo As Decimal = System.Math.Abs(Decimal.Parse(Voce.Value))
             PrezzoInt = Math.Truncate(TotPrezzo)
-            ' "N" formats with the current culture and two decimals. The split on "," relies on a
-            ' comma decimal separator. For example, 1234.5 gives "1.234,50", which is written as
-            ' 0000000001234 followed by 50000, 18 characters in all.
-            PrezzoDec = TotPrezzo.ToString("N").Split(",")(1)
+            ' The first five decimals are kept, cut, not rounded. For example, 1234.5 is written
+            ' as 0000000001234 followed by 50000, 18 characters in all.
+            PrezzoDec = Math.Truncate(Math.Abs(CDec(TotPrezzo) - Math.Truncate(CDec(TotPrezzo))) * 100000D).ToString.PadLeft(5, "0")
             If PrezzoDec.ToString.Length > 5 Then
                 PrezzoDec = PrezzoDec.Substring(0, 5)
             End If
