@@ -44,22 +44,13 @@ Partial Public Class ReportFileEDI
                 RigaFormatata += "TD "
                 'col 43-53 : ObjRigaOrdVen.Sconto1 formattato con 5 cifre intere e 5 decimali
                 Intero = Convert.ToInt32(System.Math.Truncate(ObjRigaOrdVen.Sconto1))
-                ' The decimals come from the current-culture "N" string split on a comma, so
-                ' this needs a culture whose decimal separator is ",". With such a culture the
-                ' thousands separator is ".", so "1.234,50" still splits to "50". With a
-                ' culture that uses "." for decimals and has no grouping, there is no second
-                ' element and indexing (1) throws.
-                Decimali = ObjRigaOrdVen.Sconto1.ToString("N").Split(",")(1)
+                ' The decimals are the first five of the value, cut, not rounded.
+                Decimali = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Sconto1) - Math.Truncate(CDec(ObjRigaOrdVen.Sconto1))) * 100000D).ToString.PadLeft(5, "0")
                 If Decimali.ToString.Length > 5 Then
-                    ' This cut only matters when the culture shows more than five default
-                    ' decimals. Otherwise PadRight below brings the usual two digits up to
-                    ' five.
                     Decimali = Decimali.ToString.Substring(0, 5)
                 End If
-                ' Worked example, Sconto1 = 12.5: Intero 12 becomes "00012", "N" gives "12,50"
-                ' so Decimali "50" becomes "50000", and the field is "0001250000". The integer
-                ' part is truncated while the decimals come from the rounded "N" string, which
-                ' keeps only the culture's default digits (two in Italian).
+                ' Worked example, Sconto1 = 12.5: Intero 12 becomes "00012", Decimali "50000",
+                ' and the field is "0001250000".
                 RigaFormatata += Intero.ToString.PadLeft(5, "0") & Decimali.ToString.PadRight(5, "0")
                 'Spazio
                 RigaFormatata += Scarto.ToString.PadRight(103, " ")
@@ -84,9 +75,9 @@ Partial Public Class ReportFileEDI
                 RigaFormatata += "TD "
                 'col 43-53 : ObjRigaOrdVen.Sconto2 formattato con 5 cifre intere e 5 decimali
                 Intero = Convert.ToInt32(System.Math.Truncate(ObjRigaOrdVen.Sconto2))
-                ' Same culture rule and width as the Sconto1 field. Only the source discount
+                ' Same decimals and width as the Sconto1 field. Only the source discount
                 ' differs.
-                Decimali = ObjRigaOrdVen.Sconto2.ToString("N").Split(",")(1)
+                Decimali = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Sconto2) - Math.Truncate(CDec(ObjRigaOrdVen.Sconto2))) * 100000D).ToString.PadLeft(5, "0")
                 If Decimali.ToString.Length > 5 Then
                     Decimali = Decimali.ToString.Substring(0, 5)
                 End If
@@ -114,7 +105,7 @@ Partial Public Class ReportFileEDI
                 RigaFormatata += "TD "
                 'col 43-53 : ObjRigaOrdVen.Sconto3 formattato con 5 cifre intere e 5 decimali
                 Intero = Convert.ToInt32(System.Math.Truncate(ObjRigaOrdVen.Sconto3))
-                Decimali = ObjRigaOrdVen.Sconto3.ToString("N").Split(",")(1)
+                Decimali = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Sconto3) - Math.Truncate(CDec(ObjRigaOrdVen.Sconto3))) * 100000D).ToString.PadLeft(5, "0")
                 If Decimali.ToString.Length > 5 Then
                     Decimali = Decimali.ToString.Substring(0, 5)
                 End If
@@ -142,7 +133,7 @@ Partial Public Class ReportFileEDI
                 RigaFormatata += "TD "
                 'col 43-53 : ObjRigaOrdVen.Sconto4 formattato con 5 cifre intere e 5 decimali
                 Intero = Convert.ToInt32(System.Math.Truncate(ObjRigaOrdVen.Sconto4))
-                Decimali = ObjRigaOrdVen.Sconto4.ToString("N").Split(",")(1)
+                Decimali = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Sconto4) - Math.Truncate(CDec(ObjRigaOrdVen.Sconto4))) * 100000D).ToString.PadLeft(5, "0")
                 If Decimali.ToString.Length > 5 Then
                     Decimali = Decimali.ToString.Substring(0, 5)
                 End If
@@ -170,7 +161,7 @@ Partial Public Class ReportFileEDI
                 RigaFormatata += "TD "
                 'col 43-53 : ObjRigaOrdVen.Sconto5 formattato con 5 cifre intere e 5 decimali
                 Intero = Convert.ToInt32(System.Math.Truncate(ObjRigaOrdVen.Sconto5))
-                Decimali = ObjRigaOrdVen.Sconto5.ToString("N").Split(",")(1)
+                Decimali = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Sconto5) - Math.Truncate(CDec(ObjRigaOrdVen.Sconto5))) * 100000D).ToString.PadLeft(5, "0")
                 If Decimali.ToString.Length > 5 Then
                     Decimali = Decimali.ToString.Substring(0, 5)
                 End If
@@ -198,7 +189,7 @@ Partial Public Class ReportFileEDI
                 RigaFormatata += "TD "
                 'col 43-53 : ObjRigaOrdVen.Sconto6 formattato con 5 cifre intere e 5 decimali
                 Intero = Convert.ToInt32(System.Math.Truncate(ObjRigaOrdVen.Sconto6))
-                Decimali = ObjRigaOrdVen.Sconto6.ToString("N").Split(",")(1)
+                Decimali = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Sconto6) - Math.Truncate(CDec(ObjRigaOrdVen.Sconto6))) * 100000D).ToString.PadLeft(5, "0")
                 If Decimali.ToString.Length > 5 Then
                     Decimali = Decimali.ToString.Substring(0, 5)
                 End If
@@ -226,7 +217,7 @@ Partial Public Class ReportFileEDI
                 RigaFormatata += "TD "
                 'col 43-53 : ObjRigaOrdVen.Sconto7 formattato con 5 cifre intere e 5 decimali
                 Intero = Convert.ToInt32(System.Math.Truncate(ObjRigaOrdVen.Sconto7))
-                Decimali = ObjRigaOrdVen.Sconto7.ToString("N").Split(",")(1)
+                Decimali = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Sconto7) - Math.Truncate(CDec(ObjRigaOrdVen.Sconto7))) * 100000D).ToString.PadLeft(5, "0")
                 If Decimali.ToString.Length > 5 Then
                     Decimali = Decimali.ToString.Substring(0, 5)
                 End If
@@ -254,7 +245,7 @@ Partial Public Class ReportFileEDI
                 RigaFormatata += "TD "
                 'col 43-53 : ObjRigaOrdVen.Sconto8 formattato con 5 cifre intere e 5 decimali
                 Intero = Convert.ToInt32(System.Math.Truncate(ObjRigaOrdVen.Sconto8))
-                Decimali = ObjRigaOrdVen.Sconto8.ToString("N").Split(",")(1)
+                Decimali = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Sconto8) - Math.Truncate(CDec(ObjRigaOrdVen.Sconto8))) * 100000D).ToString.PadLeft(5, "0")
                 If Decimali.ToString.Length > 5 Then
                     Decimali = Decimali.ToString.Substring(0, 5)
                 End If
@@ -282,7 +273,7 @@ Partial Public Class ReportFileEDI
                 RigaFormatata += "TD "
                 'col 43-53 : ObjRigaOrdVen.Sconto9 formattato con 5 cifre intere e 5 decimali
                 Intero = Convert.ToInt32(System.Math.Truncate(ObjRigaOrdVen.Sconto9))
-                Decimali = ObjRigaOrdVen.Sconto9.ToString("N").Split(",")(1)
+                Decimali = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Sconto9) - Math.Truncate(CDec(ObjRigaOrdVen.Sconto9))) * 100000D).ToString.PadLeft(5, "0")
                 If Decimali.ToString.Length > 5 Then
                     Decimali = Decimali.ToString.Substring(0, 5)
                 End If
@@ -315,7 +306,7 @@ Partial Public Class ReportFileEDI
                 ' The price field is 18 characters, 13 integer digits plus 5 decimals. Any
                 ' Int32 integer part fits in 13 digits, and a price of 2147483648 or more
                 ' makes ToInt32 throw.
-                Decimali = ObjRigaOrdVen.Prezzo.ToString("N").Split(",")(1)
+                Decimali = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Prezzo) - Math.Truncate(CDec(ObjRigaOrdVen.Prezzo))) * 100000D).ToString.PadLeft(5, "0")
                 If Decimali.ToString.Length > 5 Then
                     Decimali = Decimali.ToString.Substring(0, 5)
                 End If
@@ -324,7 +315,7 @@ Partial Public Class ReportFileEDI
                 RigaFormatata += Intero.ToString.PadLeft(13, "0") & Decimali.ToString.PadRight(5, "0")
                 'col 68-82 : ObjRigaOrdVen.Quantita formattato con 10 cifre intere e 5 decimali
                 Intero = Convert.ToInt32(System.Math.Truncate(ObjRigaOrdVen.Quantita))
-                Decimali = ObjRigaOrdVen.Quantita.ToString("N").Split(",")(1)
+                Decimali = Math.Truncate(Math.Abs(CDec(ObjRigaOrdVen.Quantita) - Math.Truncate(CDec(ObjRigaOrdVen.Quantita))) * 100000D).ToString.PadLeft(5, "0")
                 If Decimali.ToString.Length > 5 Then
                     Decimali = Decimali.ToString.Substring(0, 5)
                 End If
@@ -368,9 +359,8 @@ Partial Public Class ReportFileEDI
         RigaFormatata += ObjOrdVen.NumeroOrdine.ToString.PadRight(16, " ")
         'col 23-37 : SommaQt formattato con 13 cifre intere e 5 decimali
         Intero = Convert.ToInt32(System.Math.Truncate(SommaQt))
-        ' Same culture rule as the discount fields: the comma split needs "," as the decimal
-        ' separator.
-        Decimali = SommaQt.ToString("N").Split(",")(1)
+        ' Same decimals as the discount fields.
+        Decimali = Math.Truncate(Math.Abs(CDec(SommaQt) - Math.Truncate(CDec(SommaQt))) * 100000D).ToString.PadLeft(5, "0")
         If Decimali.ToString.Length > 5 Then
             Decimali = Decimali.ToString.Substring(0, 5)
         End If
