@@ -30,6 +30,13 @@ Public Class EtichetteAltriJobsTests
         End Try
     End Sub
 
+    ' A file named without a dot is not a workbook: the import window shows its wrong-extension row and no import button.
+    <Fact>
+    Public Sub ImportWindowRefusesAFileNamedWithoutExtension()
+        Dim Html = Pagina2("azione=importaxls&tempfile=x&originaluploadedfile=ImportConfigLabels")
+        Assert.True(Html.Contains("RedCell") AndAlso Not Html.Contains("id=""ctl00_ButtonConferma"""), Html & Log())
+    End Sub
+
     ' A running job shows its progress (done-total) and asks again; a failed one shows the closing window.
     <Fact>
     Public Sub ImportProgressIsShownWhileTheJobRuns()
