@@ -60,15 +60,15 @@ Public Class CaricamentoFileTests
     ' A window's upload as a user makes it: the file posted to the framed page is the one named by the tempfile that the control's event posts
     ' back to the window, and the window then offers its confirmation with that same file; its post archives the file: Archiviato reads the
     ' document the window's job stored, whose archived copy (as the card's view opens it) holds the uploaded bytes.
-    Private Shared Sub CaricaNellaFinestra(Schermo As Func(Of String, String), Finestra As String, Campi As Dictionary(Of String, String), Archiviato As Func(Of Integer))
+    Private Shared Sub CaricaNellaFinestra(Schermo As Func(Of String, String), Finestra As String, Campi As Dictionary(Of String, String), Archiviato As Func(Of Integer), Optional NomeFile As String = "Firmato.pdf")
         Dim L = LoginSito(Login()), Dati = Text.Encoding.UTF8.GetBytes("%PDF firmato " & Guid.NewGuid.ToString), Temp = "", Zip = ""
         Try
-            Dim Evento = Carica(HttpUtility.HtmlDecode(Schermo(Finestra)), "Firmato.pdf", Dati)
+            Dim Evento = Carica(HttpUtility.HtmlDecode(Schermo(Finestra)), NomeFile, Dati)
             Dim Nome = HttpUtility.UrlDecode(Regex.Match(Evento, "&tempfile=([^&]*)").Groups(1).Value)
             Temp = New TelnoVan.TelnoVan(L).DecryptData(Nome)
             Assert.True(File.Exists(Temp), Temp & " " & Log())
             Assert.Equal(Dati, File.ReadAllBytes(Temp))
-            Dim Conferma = Chiamata(Regex.Match(HttpUtility.HtmlDecode(Schermo(Evento)), "id=""[^""]*_ButtonConferma""[^>]*").Value, "Firmato.pdf", Campi)
+            Dim Conferma = Chiamata(Regex.Match(HttpUtility.HtmlDecode(Schermo(Evento)), "id=""[^""]*_ButtonConferma""[^>]*").Value, NomeFile, Campi)
             Assert.Contains("&tempfile=" & Nome & "&", Conferma & "&")
             Dim Html = Schermo(Conferma), Doc = Archiviato()
             Assert.True(Doc > 0, Html & Log())
@@ -97,16 +97,17 @@ Public Class CaricamentoFileTests
         End Try
     End Sub
 
-    ' 001: an attachment of the invoice (page 3 inserisciallegato), of the type, description and date the user gives in the window.
-    <Fact>
-    Public Sub InvoiceAttachmentIsArchivedWithTheUploadedFile()
+    ' 001: an attachment of the invoice (page 3 inserisciallegato), of the type, description and date the user gives in the window; a file
+    ' named without a dot too.
+    <Theory, InlineData("Firmato.pdf"), InlineData("Firmato")>
+    Public Sub InvoiceAttachmentIsArchivedWithTheUploadedFile(NomeFile As String)
         Dim L = Altri("LoginAltri")
         Try
             Sql("INSERT INTO an_tipidoc (CODICE, DESCRIZIONE, DITTA) VALUES ('CONTRATTO', 'Contratti', '01')")
             Dim K = CInt(Altri("FatturaDaTransito", L, Altri("PreparaRigaDDT"), "FTA/0291", ""))
             CaricaNellaFinestra(Function(Q) Schermo(New GestioneFattureVendita.OperazioniFatture, Q, LoginSito(L)), "app=GestioneFattureVendita&page=3&container1=C1&container2=C2&container3=C3&azione=inserisciallegato&chiavefattura=" & K,
                                 New Dictionary(Of String, String) From {{"tipodocumento", "CONTRATTO"}, {"descrizione", "Contratto firmato"}, {"numero", "C-29"}, {"datadocumento", "20240318"}},
-                                Function() CInt(Sql("SELECT COALESCE(MAX(CODICEDOCUMENTO),0) FROM dt_fatven_all WHERE CHIAVEFATTURA=? AND TIPODOCUMENTO='CONTRATTO'", K)))
+                                Function() CInt(Sql("SELECT COALESCE(MAX(CODICEDOCUMENTO),0) FROM dt_fatven_all WHERE CHIAVEFATTURA=? AND TIPODOCUMENTO='CONTRATTO'", K)), NomeFile)
         Finally
             Sql("DELETE FROM dt_arch_filt WHERE CODICEDOCUMENTO IN (SELECT CODICE FROM dt_arch WHERE TIPO='CONTRATTO')") : Sql("DELETE FROM dt_arch WHERE TIPO='CONTRATTO'")
             Sql("DELETE FROM dt_fatven_all WHERE TIPODOCUMENTO='CONTRATTO'") : Sql("DELETE FROM an_tipidoc WHERE CODICE='CONTRATTO'") : Altri("Pulisci")
