@@ -341,16 +341,15 @@ Partial Public Class FunzioniCicliProduzione
             'SalvaFile
             FunzioniDocumentale = New FunzioniDocumentale(Login)
 
-            ' A Nothing path becomes "". That fails at the extension step below, so the insert
-            ' returns False.
+            ' A Nothing path becomes "".
             PercorsoOrigine = If(OriginalUploadedFile, "")
             ' Keeps the text after the last backslash, so "C:\tmp\disegno.pdf" becomes
             ' "disegno.pdf". With no backslash, LastIndexOf gives -1 and the whole string is kept.
             NomeFileOrigine = PercorsoOrigine.ToString.Substring(PercorsoOrigine.LastIndexOf("\") + 1)
             ' The extension runs from the last dot to the end. For example, "C:\tmp\disegno.pdf"
-            ' gives ".pdf", and "pdf" once the dot is removed below. A name with no dot makes
-            ' LastIndexOf return -1, Substring then throws, and the insert returns False.
-            EstensioneFile = PercorsoOrigine.Substring(PercorsoOrigine.LastIndexOf("."), PercorsoOrigine.Length - PercorsoOrigine.LastIndexOf("."))
+            ' gives ".pdf", and "pdf" once the dot is removed below. A name with no dot gets an
+            ' empty extension.
+            EstensioneFile = If(PercorsoOrigine.LastIndexOf(".") >= 0, PercorsoOrigine.Substring(PercorsoOrigine.LastIndexOf("."), PercorsoOrigine.Length - PercorsoOrigine.LastIndexOf(".")), "")
             ' The temporary path arrives encrypted and is decrypted before being handed to the
             ' archive.
             PercorsoTemporaneo = Utility.DecryptData(FileTemporaneo)
