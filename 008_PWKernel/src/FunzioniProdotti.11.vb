@@ -265,8 +265,8 @@ Partial Public Class FunzioniProdotti
             'descrizione allegato: per gli allegati è la descrizione (riga) + eventuale descrizione multilingua
             DescrizioneFile = DescrizioneAllegato
             OriginalUploadedFile &= ""
-            Dim EstensioneFileVoce As String = OriginalUploadedFile.Substring(OriginalUploadedFile.LastIndexOf("."), OriginalUploadedFile.Length - OriginalUploadedFile.LastIndexOf("."))
-            DescrizioneFile = DescrizioneFile.Replace(EstensioneFileVoce, "")
+            Dim EstensioneFileVoce As String = If(OriginalUploadedFile.LastIndexOf(".") >= 0, OriginalUploadedFile.Substring(OriginalUploadedFile.LastIndexOf("."), OriginalUploadedFile.Length - OriginalUploadedFile.LastIndexOf(".")), "")
+            If EstensioneFileVoce <> "" Then DescrizioneFile = DescrizioneFile.Replace(EstensioneFileVoce, "")
 
 
             'nome del file 
