@@ -473,9 +473,9 @@ Partial Public Class FunzioniTicket
 
             StrNomeFileDaDocumento = strFileToCopy
             ' Takes the extension including the dot. For example, "C:\x\doc.pdf" gives ".pdf", and
-            ' the dot is stripped when passed to SalvaFile. A path without "." makes Substring
-            ' throw, and the copy returns -1.
-            Dim StrEstensioneFile As String = StrNomeFileDaDocumento.Substring(StrNomeFileDaDocumento.LastIndexOf("."), StrNomeFileDaDocumento.Length - StrNomeFileDaDocumento.LastIndexOf("."))
+            ' the dot is stripped when passed to SalvaFile. A path without "." gives an empty
+            ' extension.
+            Dim StrEstensioneFile As String = If(StrNomeFileDaDocumento.LastIndexOf(".") >= 0, StrNomeFileDaDocumento.Substring(StrNomeFileDaDocumento.LastIndexOf("."), StrNomeFileDaDocumento.Length - StrNomeFileDaDocumento.LastIndexOf(".")), "")
 
             ' The file name after the last backslash. For example, "C:\x\doc.pdf" gives "doc.pdf";
             ' a path without a backslash is used whole.

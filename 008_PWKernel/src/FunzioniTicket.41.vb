@@ -187,7 +187,7 @@ Partial Public Class FunzioniTicket
             Dim FileOriginale As String = If(OriginalUploadedFile, "")
             ' The extension keeps its dot: for "C:\doc\report.pdf" it is ".pdf", and the SalvaFile
             ' call strips it to "pdf". The name after the last backslash is "report.pdf".
-            Dim Estensione As String = FileOriginale.Substring(FileOriginale.LastIndexOf("."), FileOriginale.Length - FileOriginale.LastIndexOf("."))
+            Dim Estensione As String = If(FileOriginale.LastIndexOf(".") >= 0, FileOriginale.Substring(FileOriginale.LastIndexOf("."), FileOriginale.Length - FileOriginale.LastIndexOf(".")), "")
             Dim NomeFile As String = FileOriginale.ToString.Substring(FileOriginale.LastIndexOf("\") + 1)
             ' The temporary file path arrives encrypted and is decrypted before being handed to
             ' the archive.
@@ -536,7 +536,7 @@ Partial Public Class FunzioniTicket
             End If
 
 
-            Dim Estensione As String = Fileinput.Substring(Fileinput.LastIndexOf("."), Fileinput.Length - Fileinput.LastIndexOf("."))
+            Dim Estensione As String = If(Fileinput.LastIndexOf(".") >= 0, Fileinput.Substring(Fileinput.LastIndexOf("."), Fileinput.Length - Fileinput.LastIndexOf(".")), "")
             Dim NomeFile As String = Fileinput.ToString.Substring(Fileinput.LastIndexOf("\") + 1)
             ' The source document's description is used when present, otherwise this default.
             Dim DescrDocumento As String = "Allegato Ticket"
