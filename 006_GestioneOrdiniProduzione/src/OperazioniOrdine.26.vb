@@ -25,8 +25,8 @@ Partial Public Class OperazioniOrdine
 
     ''' <summary>
     ''' Builds the upload area of the import window. Before a file arrives it holds only the
-    ''' upload control. After an upload it also shows the validation result and the confirm
-    ''' button.
+    ''' upload control. After an upload it also shows the validation result and, for a file
+    ''' that passes it, the confirm button.
     ''' </summary>
     Private Sub GeneraWindowImportRowsXLS_Tabella(ByRef Window As WebWindow.WebWindow)
         Try
@@ -147,7 +147,7 @@ Partial Public Class OperazioniOrdine
             Cella.ColumnSpan = 2
             Cella.HorizontalAlign = HorizontalAlign.Right
             'SE E' CARICATO IL FILE ORIGINALE FA VEDERE IL BOTTONE DI CONFERMA
-            If Me.Request("originaluploadedfile") & "" <> "" AndAlso Me.Request("originaluploadedfile") & "" <> "undefined" AndAlso Me.Request("originaluploadedfile") & "" <> "null" Then
+            If Not MostraErrori AndAlso Me.Request("originaluploadedfile") & "" <> "" AndAlso Me.Request("originaluploadedfile") & "" <> "undefined" AndAlso Me.Request("originaluploadedfile") & "" <> "null" Then
                 ButtonConferma = New HtmlControls.HtmlInputButton
                 ButtonConferma.ID = "ButtonConferma"
                 ButtonConferma.Attributes.Add("class", "ButtonBlue")
