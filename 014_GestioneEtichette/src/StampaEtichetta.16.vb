@@ -467,7 +467,6 @@ Partial Public Class StampaEtichetta
         Catch ex As Exception
             'QUI DEVO LO STESSO STAMPARE ALTRIMENTI PERDO ORE PRODUTTIVE
             Utility.LogRecord(ex, Login.Utente)
-            Throw
         End Try
 
     End Sub
