@@ -482,15 +482,9 @@ Try
 
                 'conversione della quantità come richiesto da Metel, + 5 zeri e solo la parte decimale 
                 conttot = conttot + RigaOrdineLetta.Quantita
-                ' Quantity is 10 integer digits plus 5 decimal digits. For example, 12.5 formats
-                ' as "12,50" and is written as "000000001250000".
+                ' Quantity is 10 integer digits plus 5 decimal digits. For example, 12.5 is written
+                ' as "000000001250000".
                 Quant = Math.Truncate(RigaOrdineLetta.Quantita)
-                ' Relies on the current culture writing a comma as the decimal separator and no
-                ' comma as the group separator. Otherwise index 1 fails or takes the wrong part.
-                QuantDec = RigaOrdineLetta.Quantita.ToString("N").Split(",")(1)
-                If QuantDec.ToString.Length > 5 Then
-                    QuantDec = QuantDec.ToString.Substring(0, 5)
-                End If
                 Riga = Riga & Quant.ToString.PadLeft(10, "0") & Math.Truncate(Math.Abs(CDec(RigaOrdineLetta.Quantita) - Math.Truncate(CDec(RigaOrdineLetta.Quantita))) * 100000D).ToString.PadLeft(5, "0")
 
                 'tipo quantita per sapere se inviare PCE o KG oppure MT
@@ -509,10 +503,6 @@ Try
 
                 ' Delivered quantity, encoded the same way as the ordered quantity.
                 Quant = Math.Truncate(RigaStanz.Quantita)
-                QuantDec = RigaStanz.Quantita.ToString("N").Split(",")(1)
-                If QuantDec.ToString.Length > 5 Then
-                    QuantDec = QuantDec.ToString.Substring(0, 5)
-                End If
                 Riga = Riga & Quant.ToString.PadLeft(10, "0") & Math.Truncate(Math.Abs(CDec(RigaStanz.Quantita) - Math.Truncate(CDec(RigaStanz.Quantita))) * 100000D).ToString.PadLeft(5, "0")
 
                 'gestione BP
