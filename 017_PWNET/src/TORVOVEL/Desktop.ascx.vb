@@ -163,7 +163,7 @@ Namespace Global.PWNET
                     Dim ModuloApplicazione As TelnoVan.TelnoVan.ModuloApplicazione = Me.Utility.RecuperaModuloApplicazione(cn, Nothing, en.Current("PROGRAMMA"), "")
                     'CONTROllO, FORSE VUOTO FUNZIONE NON CHIAMATA...
                     If (ModuloApplicazione.Applicazione & "").Trim = "" Then
-                        Throw New Exception("er_RecuperaModuloApplicazione")
+                        Continue While
                     End If
                     'Almeno la prima riga è standard, sopratutto da un ritorno dietro...
                     r = New TableRow
@@ -261,10 +261,9 @@ Namespace Global.PWNET
                 Dim iApplicazione As TelnoVan.TelnoVan.ModuloApplicazione
                 For Each iApplicazione In il
 
-                    ' This is a substring test on the comma-joined list, not an exact match. An
-                    ' application is hidden whenever its code appears anywhere in Programmi,
-                    ' including inside a longer code.
-                    If Programmi.IndexOf(iApplicazione.Applicazione) = -1 Then
+                    ' This is an exact match on the comma-joined list. An application is hidden
+                    ' only when its whole code appears as an entry in Programmi.
+                    If ("," & Programmi).IndexOf("," & iApplicazione.Applicazione & ",") = -1 Then
 
                         'Almeno la prima riga è standard, sopratutto da un ritorno dietro...
                         r = New TableRow
