@@ -110,10 +110,12 @@ End Function
             Dim lstr_Sql As String
             Dim Comando As OdbcCommand
 
-            lstr_Sql = "DELETE FROM pw_dashboard_icon WHERE CHIAVE=?"
+            lstr_Sql = "DELETE FROM pw_dashboard_icon WHERE CHIAVE=? AND CHIAVETAB IN (SELECT CHIAVE FROM pw_dashboard_tab WHERE DITTA=? AND UTENTE=?)"
 
             Comando = New OdbcCommand(lstr_Sql, ConnettoreWE)
             Comando.Parameters.AddWithValue("chiave", String.Concat(Request.Item("chiave"), ""))
+            Comando.Parameters.AddWithValue("ditta", Login.Azienda)
+            Comando.Parameters.AddWithValue("utente", Login.Utente)
             Comando.ExecuteNonQuery()
 
             ConnettoreWE.Close()
@@ -233,9 +235,11 @@ End Function
                 End If
                 Comando = New Odbc.OdbcCommand(Sql, ConnettoreWE)
 
-                Sql = "UPDATE pw_dashboard_tab SET COLONNE=" & Request.Item("colonne") & ",RIGHE=" & Request.Item("righe") & ",DESCRIZIONE='" & Utility.ValidateString(String.Concat(Request.Item("valore"), ""), TelnoVan.TelnoVan.MatchType.char_name) & "' WHERE CHIAVE=?"
+                Sql = "UPDATE pw_dashboard_tab SET COLONNE=" & Request.Item("colonne") & ",RIGHE=" & Request.Item("righe") & ",DESCRIZIONE='" & Utility.ValidateString(String.Concat(Request.Item("valore"), ""), TelnoVan.TelnoVan.MatchType.char_name) & "' WHERE CHIAVE=? AND DITTA=? AND UTENTE=?"
                 Comando = New OdbcCommand(Sql, ConnettoreWE)
                 Comando.Parameters.AddWithValue("chiave", String.Concat(Request.Item("chiave"), ""))
+                Comando.Parameters.AddWithValue("ditta", Login.Azienda)
+                Comando.Parameters.AddWithValue("utente", Login.Utente)
                 Comando.ExecuteNonQuery()
 
                 ConnettoreWE.Close()
@@ -262,10 +266,12 @@ End Function
             Dim lstr_Sql As String
             Dim Comando As OdbcCommand
 
-            lstr_Sql = "DELETE FROM pw_dashboard_tab WHERE CHIAVE=?"
+            lstr_Sql = "DELETE FROM pw_dashboard_tab WHERE CHIAVE=? AND DITTA=? AND UTENTE=?"
 
             Comando = New OdbcCommand(lstr_Sql, ConnettoreWE)
             Comando.Parameters.AddWithValue("chiave", String.Concat(Request.Item("chiave"), ""))
+            Comando.Parameters.AddWithValue("ditta", Login.Azienda)
+            Comando.Parameters.AddWithValue("utente", Login.Utente)
             Comando.ExecuteNonQuery()
 
             ConnettoreWE.Close()
