@@ -171,7 +171,8 @@ Partial Public Class Desktop
             For Each CurrentArgmomento As DictionaryEntry In Argomenti
                 Dim key As Integer = CurrentArgmomento.Key
                 Dim ObjArgo As AgomentAppList = CurrentArgmomento.Value
-                Me.Controls.Add(ColonnaDestra_BloccoApplicazioni(DBsys, ObjArgo, KeyArgomenti))
+                Dim BloccoArgomento As Table = ColonnaDestra_BloccoApplicazioni(DBsys, ObjArgo, KeyArgomenti)
+                If BloccoArgomento IsNot Nothing Then Me.Controls.Add(BloccoArgomento)
 
             Next
 
