@@ -386,7 +386,7 @@ Partial Public Class Desktop
                 CellNotifiche.CssClass = "textTruncate"
                 CellNotifiche.HorizontalAlign = HorizontalAlign.Left
                 If (RigheDati.Current("TITOLONOTIFICA") & "").trim <> "" Then
-                    CellNotifiche.Text &= (RigheDati.Current("TITOLONOTIFICA") & "").trim
+                    CellNotifiche.Text &= HttpUtility.HtmlEncode((RigheDati.Current("TITOLONOTIFICA") & "").trim)
                 Else
                     CellNotifiche.Text &= "&nbsp "
                 End If
