@@ -31,7 +31,7 @@ Friend Class AESCrypto
                 End Using
             End Using
         Catch ex As Exception
-            encrypted = Nothing
+            Throw
         End Try
         Return encrypted
     End Function
