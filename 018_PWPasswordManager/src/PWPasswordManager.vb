@@ -33,6 +33,7 @@ Public Class PWPasswordManager
     ''' <remarks></remarks>
     Public Sub New(LoginValue As TelnoVan.TelnoVan.StrutturaLogin)
         If LoginValue Is Nothing Then
+            Throw New ArgumentNullException("LoginValue")
         Else
             Login = LoginValue
             Utility = New TelnoVan.TelnoVan(Login)
