@@ -102,16 +102,16 @@ Public Class OperazioniRicercaAvanzataCodice
                 controllo = Utility.GetCodeValue(ConnectionString, Tabella, Database, Stringa, "COUNT(*)", True, Nothing, "")
                 If controllo > 0 Then
                     hgb = New System.Web.UI.HtmlControls.HtmlGenericControl("SCRIPT")
-                    hgb.InnerHtml = "$('" & Request.Item("idpadre") & "_Hidden').value='" & Database & "';"
-                    hgb.InnerHtml = hgb.InnerHtml & "$('" & Request.Item("idpadre") & "_Stato').className='ButtonTick';"
+                    hgb.InnerHtml = "$('" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("idpadre")) & "_Hidden').value='" & System.Web.HttpUtility.JavaScriptStringEncode(Database) & "';"
+                    hgb.InnerHtml = hgb.InnerHtml & "$('" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("idpadre")) & "_Stato').className='ButtonTick';"
                     If (Request.Item("funzione") & "") <> "" Then
                         hgb.InnerHtml = hgb.InnerHtml & Request.Item("funzione")
                     End If
                     Me.Controls.Add(hgb)
                 Else
                     hgb_vuoto = New System.Web.UI.HtmlControls.HtmlGenericControl("SCRIPT")
-                    hgb_vuoto.InnerHtml = "$('" & Request.Item("idpadre") & "_Hidden').value='';"
-                    hgb_vuoto.InnerHtml = hgb_vuoto.InnerHtml & "$('" & Request.Item("idpadre") & "_Stato').className='ButtonClose';"
+                    hgb_vuoto.InnerHtml = "$('" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("idpadre")) & "_Hidden').value='';"
+                    hgb_vuoto.InnerHtml = hgb_vuoto.InnerHtml & "$('" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("idpadre")) & "_Stato').className='ButtonClose';"
                     Me.Controls.Add(hgb_vuoto)
                 End If
 
