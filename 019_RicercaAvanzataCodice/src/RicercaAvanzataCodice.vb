@@ -297,7 +297,7 @@ Public Class RicercaAvanzataCodice
                     ' The hidden field gets the untrimmed slice, padding included, while the
                     ' inputs show it trimmed.
                     Script.InnerHtml = "$('" & ClientID & "_Hidden" & Riga1("ORDINE") & "').value='" & HttpUtility.JavaScriptStringEncode(Valore.Substring(0, Riga1("LUNGHEZZA"))) & "'"
-                    Me.Controls.Add(Script)
+                    Cella.Controls.Add(Script)
                     ' Segments take fixed-width slices from the left. Valore "AB123" with
                     ' lengths 2 and 3 gives "AB", then "123". A remainder shorter than
                     ' LUNGHEZZA makes Substring throw, which ends the loop in the Catch. This
@@ -332,7 +332,7 @@ Public Class RicercaAvanzataCodice
             ' Added after all the segment scripts, so it renders after them and runs once the
             ' parts are set.
             SriptF.InnerHtml = "AggiornaHiddenFinale('" & CodiceGruppo & "','" & NumeroValue & "','" & ClientID & "','','" & ControllaCodice.ToString.ToLower & "');"
-            Me.Controls.Add(SriptF)
+            Cella.Controls.Add(SriptF)
 
             Tabella.Rows.Add(Riga)
             Me.Controls.Add(Tabella)
