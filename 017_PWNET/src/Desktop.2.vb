@@ -85,10 +85,10 @@ Partial Public Class Desktop
                 ' spanning 3 fills one full row.
                 TC.ColumnSpan = 3
                 If String.Concat(ObjNotifica.TitoloNotifica, "").Trim <> "" Then
-                    ' TableCell.Text is written to the page as it is, so database text passes
-                    ' through ValidateString before display. An empty value gets "&nbsp" so
-                    ' the cell keeps its height.
-                    TC.Text = Utility.ValidateString(ObjNotifica.TitoloNotifica, TelnoVan.TelnoVan.MatchType.generic)
+                    ' TableCell.Text is written to the page as it is, so the title is
+                    ' HTML-encoded before display. An empty value gets "&nbsp" so the cell
+                    ' keeps its height.
+                    TC.Text = HttpUtility.HtmlEncode(ObjNotifica.TitoloNotifica)
                 Else
                     TC.Text = "&nbsp"
                 End If

@@ -133,7 +133,7 @@ Partial Public Class Desktop
                 Td = New System.Web.UI.WebControls.TableCell
                 Td.Width = System.Web.UI.WebControls.Unit.Percentage(75)
                 Td.CssClass = "textTruncate"
-                Td.Text = Utility.ValidateString(Riga("TITOLONOTIFICA") & "", TelnoVan.TelnoVan.MatchType.generic) & "&nbsp;"
+                Td.Text = HttpUtility.HtmlEncode(Riga("TITOLONOTIFICA") & "") & "&nbsp;"
                 Td.Attributes.Add("onclick", Apri)
                 Tr.Cells.Add(Td)
                 Td = New System.Web.UI.WebControls.TableCell
