@@ -308,7 +308,7 @@ Partial Public Class Desktop
             Conn.Open()
             Tran = Conn.BeginTransaction
 
-            Dim CMDDelete As New Odbc.OdbcCommand("DELETE FROM pw_dashboard_gri WHERE CHIAVETAB=? AND OGGETTO=?", Conn, Tran)
+            Dim CMDDelete As New Odbc.OdbcCommand("DELETE FROM pw_dashboard_gri WHERE CHIAVETAB=? AND OGGETTO=? AND CHIAVETAB IN (SELECT CHIAVE FROM pw_dashboard_tab WHERE DITTA=? AND UTENTE=?)", Conn, Tran)
             CMDDelete.Parameters.AddWithValue("@CHIAVETAB", TabSelezionato & "")
             If TipoOggetto = "widget" Then
                 Dim W As New PWKernel.FunzioniWidget(Login)
@@ -319,6 +319,8 @@ Partial Public Class Desktop
             Else
                 CMDDelete.Parameters.AddWithValue("@OGGETTO", Applicazione & "")
             End If
+            CMDDelete.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
+            CMDDelete.Parameters.AddWithValue("@UTENTE", Login.Utente & "")
             If CMDDelete.ExecuteNonQuery <= 0 Then Throw New Exception("impossibile eliminare widget")
             Tran.Commit()
             Conn.Close()
