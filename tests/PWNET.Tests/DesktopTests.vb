@@ -159,6 +159,39 @@ Public Class DesktopTests
     End Sub
 
     <Fact>
+    Public Sub IconWindowListsTheRestPastAnIconWithoutItsApplication()
+        ' an icon whose program has no description any more, then one of a program whose code holds the test's own
+        Sql("INSERT INTO an_app_desc (PROGRAMMA,MODULO,LINGUA,VALORE,ICONA,URL,ARGOMENTO) VALUES (?,'','IT','Applicazione estesa','Fatture','','')", App & "X")
+        Try
+            Dim K = CInt(Sql("SELECT COALESCE(MAX(CHIAVE),0)+1 FROM pw_dashboard_icon"))
+            Sql("INSERT INTO pw_dashboard_icon (CHIAVE,ORDINE,CHIAVETAB,PROGRAMMA,DITTA) VALUES (?,0,?,?,'01'),(?,1,?,?,'01')", K, Tab, "ZZ" & U, K + 1, Tab, App & "X")
+            Dim H = Desktop("azione=eliminaicona&tabselezionato=" & Tab & "&chiave=0")
+            Assert.Contains("Applicazione estesa", H)
+            Assert.Contains("&azione=aggiungiicona&container1=C1&container2=C2&programma=" & App & "&tabselezionato=" & Tab, H)
+        Finally
+            Sql("DELETE FROM an_app_desc WHERE PROGRAMMA=?", App & "X")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AnotherUsersTabIsNeitherChangedNorEmptied()
+        Dim Altra = Tab + 2000, K = CInt(Sql("SELECT COALESCE(MAX(CHIAVE),0)+1 FROM pw_dashboard_icon"))
+        Sql("INSERT INTO pw_dashboard_tab (CHIAVE,DESCRIZIONE,ORDINE,UTENTE,GRUPPO,COLONNE,RIGHE,DITTA) VALUES (?,'Altrui',0,?,'AMMINISTRAZIONE',6,3,'01')", Altra, "x" & U)
+        Try
+            Sql("INSERT INTO pw_dashboard_icon (CHIAVE,ORDINE,CHIAVETAB,PROGRAMMA,DITTA) VALUES (?,0,?,?,'01')", K, Altra, App)
+            Sql("INSERT INTO pw_dashboard_gri (CHIAVETAB,COORDINATA,DIMENSIONE,TIPOOGGETTO,OGGETTO,PAGINAAPPLICAZIONE,DITTA) VALUES (?,'0,0','1,1','link',?,'3','01')", Altra, App)
+            Desktop("azione=modificatab&chiave=" & Altra & "&valore=Mia&colonne=7&righe=5")
+            Desktop("azione=eliminaicona&tabselezionato=" & Tab & "&chiave=" & K)
+            Desktop("azione=eliminawidget&tipooggetto=link&applicazione=" & App & "&tabselezionato=" & Altra & "&containerdesktop=CD")
+            Assert.Equal("Altrui/6/3/1/1", Sql("SELECT CONCAT(DESCRIZIONE,'/',COLONNE,'/',RIGHE,'/',(SELECT COUNT(*) FROM pw_dashboard_icon WHERE CHIAVETAB=t.CHIAVE),'/',(SELECT COUNT(*) FROM pw_dashboard_gri WHERE CHIAVETAB=t.CHIAVE)) FROM pw_dashboard_tab t WHERE CHIAVE=?", Altra))
+            Desktop("azione=eliminatab&chiave=" & Altra)
+            Assert.Equal(1L, CLng(Sql("SELECT COUNT(*) FROM pw_dashboard_tab WHERE CHIAVE=?", Altra)))
+        Finally
+            Sql("DELETE FROM pw_dashboard_tab WHERE CHIAVE=?", Altra)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ChooseApplicationListsAppsAndWidgets()
         Sql("INSERT INTO an_widget (CODICE,DESCRIZIONE,PROGRAMMA,TIPO,PAGINA,DITTA) VALUES (?,'Fatturato mensile',?,'torta','2','')", W, App)
         Dim Q = "azione=scegliapplicazione&tabselezionato=" & Tab & "&containerdesktop=CD&containerwindowaggiungiicona=CW"
@@ -207,6 +240,17 @@ Public Class DesktopTests
         Assert.Contains("id=""Desktop_TableSezRimanda""", H)
         Assert.True(H.Contains("id=""Desktop_DataRimando_Giorno"""), H & Log())
         Assert.Contains("&azione=rimanda", H)
+    End Sub
+
+    <Fact>
+    Public Sub NotificationTitleShowsAsText()
+        Dim K = Notifica("Prezzo < 10", Now)
+        Dim L = Login()
+        L.Utente = U
+        For Each Q In {"azione=bloccoricerca", "azione=viewallnotifications", "azione=infonotifica&provenienza=windowinfo&combochiaveprog=" & K}
+            Dim H = Schermo(New Scrivania With {.Accesso = L}, "app=pwnetdesktop&container1=C1&container2=C2&" & Q)
+            Assert.True(H.Contains("Prezzo &lt; 10"), Q & ": " & H)
+        Next
     End Sub
 
     <Fact>
