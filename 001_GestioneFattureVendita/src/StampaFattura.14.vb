@@ -126,6 +126,7 @@ Partial Public Class StampaFattura
             Pelsavia_GeneraDocumentoPDF_DatiDoc_RigheDoc(DBData, Table, TestataFattura, ListaImponibili, Intestatario)
         Catch ex As Exception
             Me.Utility.LogRecord(ex, Me.Login.Utente)
+            Throw
         End Try
     End Sub
 
