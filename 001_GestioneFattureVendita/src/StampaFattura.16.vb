@@ -11,8 +11,7 @@ Partial Public Class StampaFattura
     ''' <summary>
     ''' Adds one row to TablePrincipale and builds the line-item table inside its single cell. Steps
     ''' run in a fixed order: repeating header, invoice lines, divider, then a closing row that
-    ''' fills the remaining height. Any exception is logged and swallowed, so the PDF can come out
-    ''' with a partial table.
+    ''' fills the remaining height. Any exception is logged and then rethrown to the caller.
     ''' </summary>
     Private Sub Pelsavia_GeneraDocumentoPDF_DatiDoc_RigheDoc(ByRef DBData As System.Data.Odbc.OdbcConnection, ByVal TablePrincipale As Siberix.Report.Table.ITable, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita, ByRef ListaImponibili As System.Collections.Hashtable, ByVal Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi)
         Try
@@ -92,8 +91,9 @@ Partial Public Class StampaFattura
             CellPadre.Borders.Right = New Siberix.Report.Border(Siberix.Graphics.Pens.Black)
 
         Catch ex As Exception
-            ' Errors are logged for the current user and are not rethrown to the caller.
+            ' Errors are logged for the current user and then rethrown to the caller.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
     ''' <summary>
