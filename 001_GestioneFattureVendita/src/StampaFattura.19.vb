@@ -18,8 +18,8 @@ Partial Public Class StampaFattura
     ''' <param name="TestataFattura">Struttura TestataFattura</param>
     ''' <param name="ElencoImponibili">Hashtable del Quadro IVA</param>
     Private Sub Pelsavia_GeneraDocumentoPDF_TabellaFooter_TotaleFattura(ByRef DBData As OdbcConnection, ByRef Table As Siberix.Report.Table.ITable, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita, ByVal ElencoImponibili As Hashtable, ByVal Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi)
-        ' Any failure here is logged and swallowed. The caller then receives a footer row with
-        ' only the cells added before the error.
+        ' Any failure here is logged and then rethrown to the caller, so a footer row with only
+        ' the cells added before the error does not end up in a finished document.
         Try
 
             Dim StileDati1Grassetto As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 9, Siberix.Graphics.FontStyle.Bold), Siberix.Graphics.Brushes.Black)
@@ -871,9 +871,10 @@ Partial Public Class StampaFattura
             End If
 
         Catch exception As Exception
-            ' The exception is logged with the current user and not rethrown, so document
-            ' generation continues.
+            ' The exception is logged with the current user and rethrown, so document
+            ' generation stops.
             Utility.LogRecord(exception, Login.Utente)
+            Throw
         End Try
     End Sub
 
