@@ -9,8 +9,8 @@ Partial Public Class StampaFattura
     ''' </summary>
     Public Function PelsaviaSpagna_GeneraStampainBloccoFatture(ByRef DBData As Odbc.OdbcConnection, ByVal DataInizio As Integer, ByVal DataFine As Integer, ByVal NumeroInizio As String, ByVal NumeroFine As String) As String
         Try
-            ' The name carries only the day, so every run on the same day targets the same path.
-            Dim NomeFileFatture As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & ".pdf"
+            ' The name carries the day and a unique suffix, so each run targets its own path.
+            Dim NomeFileFatture As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & "_" & Guid.NewGuid().ToString("N") & ".pdf"
             Dim PathFatture As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.NetworkPath, "GENERIC", "", "", 0, "") & NomeFileFatture
             Dim Report As New Siberix.Report.Report
 
