@@ -20,7 +20,7 @@ Partial Public Class StampaFattura
 
     ''' <summary>
     ''' Builds the invoice detail table inside one row and cell of TablePrincipale. Any exception is
-    ''' logged and swallowed, so the caller carries on with a table that may be only partly built.
+    ''' logged and then passed on to the caller, which must not use the partly built table.
     ''' </summary>
     Private Sub Dallevan_GeneraDocumentoPDF_DatiDoc_RigheDoc(ByRef DBData As OdbcConnection, ByVal TablePrincipale As Siberix.Report.Table.ITable, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita, ByRef ListaImponibili As Hashtable, ByVal Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi)
         Try
@@ -98,6 +98,7 @@ Partial Public Class StampaFattura
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
 
         End Try
     End Sub
