@@ -525,9 +525,10 @@ Partial Public Class StampaFattura
             ' NOTESTAMPA FINE RIGA
 
         Catch ex1 As Exception
-            ' The error is logged and not rethrown, so the caller receives a partly built table
-            ' and partial totals.
+            ' The error is logged and then rethrown, so the caller knows the table and totals
+            ' are incomplete.
             Utility.LogRecord(ex1, Login.Utente)
+            Throw
         End Try
 
     End Sub
