@@ -201,10 +201,12 @@ Partial Public Class StampaFattura
                 ' total at 0. ODBC binds the ? placeholders by position, so the parameter name is
                 ' not used but the order in which parameters are added matters.
                 Dim sqlAcconti As String = "SELECT SUM(VALORE) FROM dt_fatven_acco WHERE CHIAVEFATTURA=?"
-                Dim CmdAcconti As New Odbc.OdbcCommand(sqlAcconti, DBData)
-                ' The key is passed as text.
-                CmdAcconti.Parameters.AddWithValue("CHIAVEFATTURA", CStr(TestataFattura.Chiave))
-                Dim objTotaleAcconto As Object = CmdAcconti.ExecuteScalar
+                Dim objTotaleAcconto As Object
+                Using CmdAcconti As New Odbc.OdbcCommand(sqlAcconti, DBData)
+                    ' The key is passed as text.
+                    CmdAcconti.Parameters.AddWithValue("CHIAVEFATTURA", CStr(TestataFattura.Chiave))
+                    objTotaleAcconto = CmdAcconti.ExecuteScalar
+                End Using
                 Dim TotaleAcconto As Decimal = 0.0
                 If objTotaleAcconto IsNot DBNull.Value Then
                     TotaleAcconto = objTotaleAcconto
