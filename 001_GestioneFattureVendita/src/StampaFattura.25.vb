@@ -16,9 +16,9 @@ Partial Public Class StampaFattura
     ''' <param name="TestataFatturaVendita">Testata del documento</param>
     ''' <remarks></remarks>
     Private Sub Cyvinor_GeneraDocumentoPDF(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal TestataFatturaVendita As PWKernel.FunzioniFattureVendita.TestataFatturaVendita)
-        ' Every method in this group logs its exception and does not rethrow it. The caller still
-        ' gets a report holding whatever was added before the failure, so a partly built PDF gives
-        ' no other sign of an error.
+        ' This method and the ones that build the body log their exception and rethrow it, so the
+        ' caller gets the error instead of a partly built PDF. The header and footer methods only
+        ' log it.
         Try
             'Vado a creare la sezione del documento
             Dim Sezione As Siberix.Report.Section.ISection = Report.AddSection
@@ -36,8 +36,7 @@ Partial Public Class StampaFattura
             'Vado a prelevare i dati dell'intestatario
             Intestatario = FunzioniElementi.PrelevaAnagraficaElementi(DBData, TestataFatturaVendita.IntestatarioOriginale, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.Fatturazione, False, True, False, False, False)
             ' An empty Codice means the customer lookup found nothing. Throwing here skips the
-            ' footer and the body, and the Catch below only logs it. The section is then left with
-            ' just the header.
+            ' footer and the body, and the Catch below logs it and passes it on to the caller.
             If Trim(Intestatario.Codice) = "" Then
                 Throw New Exception("er_PrelevaAnagraficaElementi")
             End If
@@ -53,6 +52,7 @@ Partial Public Class StampaFattura
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -204,6 +204,7 @@ Partial Public Class StampaFattura
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -238,6 +239,7 @@ Partial Public Class StampaFattura
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
