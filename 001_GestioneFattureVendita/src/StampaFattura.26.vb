@@ -531,10 +531,10 @@ Partial Public Class StampaFattura
                 StringaIndirizzo &= System.Environment.NewLine & Utility.GetCodeValue(DBData, "an_nazioni", IndirizzoAllegato.Nazione, "CODICE", "DESCRIZIONE", False, Nothing, "", -1) & ""
 
                 TextTitolo.AddContent(StringaIndirizzo)
-            Else
+            ElseIf (Intestatario.Indirizzi.Count > 0) Then
                 ' Without a shipping id, the destination falls back to the first address and
-                ' the name of Intestatario. An empty Indirizzi list throws here, so the catch
-                ' below logs it and the destination text stays empty.
+                ' the name of Intestatario. With an empty Indirizzi list the destination text
+                ' gets no content.
                 Dim IndirizzoAllegato As PWKernel.FunzioniElementi.AnagraficaIndirizzo = Intestatario.Indirizzi.Item(0)
 
                 Dim StringaIndirizzo As String = ""
