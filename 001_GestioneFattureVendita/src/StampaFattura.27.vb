@@ -457,9 +457,10 @@ Partial Public Class StampaFattura
             End If
 
         Catch Err As Exception
-            ' Any exception is logged and swallowed, and rows already added stay in the table, so
-            ' the page can come out with only part of the body.
+            ' Any exception is logged and passed on to the caller. Rows already added stay in the
+            ' table, so the body built so far is incomplete.
             Utility.LogRecord(Err, Login.Utente)
+            Throw
         End Try
     End Sub
 
