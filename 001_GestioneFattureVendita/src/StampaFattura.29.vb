@@ -449,9 +449,9 @@ Partial Public Class StampaFattura
                 ' Only the first returned row is used. The query has no ORDER BY, so which
                 ' bank wins among several matches depends on the database.
                 While MyReader.Read
-                    B = MyReader.Item("CODICEBANCA")
-                    I = MyReader.Item("IBAN")
-                    D = MyReader.Item("DESCRIZIONE")
+                    B = MyReader.Item("CODICEBANCA") & ""
+                    I = MyReader.Item("IBAN") & ""
+                    D = MyReader.Item("DESCRIZIONE") & ""
                     Exit While
                 End While
                 Connessione.Close()
