@@ -94,15 +94,17 @@ Partial Public Class StampaFattura
             aa = t1cell1.AddText
             aa.Alignment.Horizontal = Alignment.Left
             aa.Style = DefautstyleNormal
-            ' Only the first address of the customer is printed, and it must exist. An empty
-            ' Indirizzi list throws here and leaves the header holding only the title and the box
-            ' labels.
-            Dim Indi As PWKernel.FunzioniElementi.AnagraficaIndirizzo = Intestatario.Indirizzi(0)
-            Dim str As String = Intestatario.RagioneSociale & Environment.NewLine & Indi.Via & ", " & Indi.Civico
-            str = str & Environment.NewLine & Indi.CAP & " " & Indi.Localita & " " & Indi.Provincia
-            ' The country code is replaced by its description. An unknown code leaves the last
-            ' line of the address empty instead of failing.
-            str = str & Environment.NewLine & (Utility.GetCodeValue(DBData, "an_nazioni", Indi.Nazione, "CODICE", "DESCRIZIONE") & "").ToString
+            ' Only the first address of the customer is printed. When the customer has no stored
+            ' address, only the company name is printed.
+            Dim str As String = Intestatario.RagioneSociale
+            If Intestatario.Indirizzi IsNot Nothing AndAlso Intestatario.Indirizzi.Count > 0 Then
+                Dim Indi As PWKernel.FunzioniElementi.AnagraficaIndirizzo = Intestatario.Indirizzi(0)
+                str = str & Environment.NewLine & Indi.Via & ", " & Indi.Civico
+                str = str & Environment.NewLine & Indi.CAP & " " & Indi.Localita & " " & Indi.Provincia
+                ' The country code is replaced by its description. An unknown code leaves the last
+                ' line of the address empty instead of failing.
+                str = str & Environment.NewLine & (Utility.GetCodeValue(DBData, "an_nazioni", Indi.Nazione, "CODICE", "DESCRIZIONE") & "").ToString
+            End If
             aa.AddContent(str)
             t1cell1 = t1row1.AddCell
             t1cell1.Paddings.Vertical = 2
@@ -456,10 +458,10 @@ Partial Public Class StampaFattura
             End If
 
         Catch ex As Exception
-            ' Errors are logged against the current user and never rethrown. The caller gets back
-            ' whatever part of the header was built before the failure, with no sign that it is
-            ' incomplete.
+            ' Errors are logged against the current user and then rethrown, so the caller knows
+            ' the header is incomplete.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
