@@ -127,8 +127,8 @@ Partial Public Class StampaFattura
             ' the bottom also come from this record, not from the billing customer.
             AnagraficaElementiDest = FunzioniElementi.PrelevaAnagraficaElementi(DBData, TestataFattura.IntestatarioOriginale, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.Tutti, False, True, False, False, False)
 
-            ' An empty code means the holder was not found. The throw leaves the header half
-            ' built, because the catch below logs the error and does not rethrow.
+            ' An empty code means the holder was not found. The catch below logs the error and
+            ' rethrows it to the caller.
             If Trim(AnagraficaElementiDest.Codice) = "" Then
                 Throw New Exception("er_PrelevaAnagraficaElementi")
             End If
@@ -632,10 +632,10 @@ Partial Public Class StampaFattura
             End If
 
         Catch ex As Exception
-            ' Any failure in this method is only logged with the current user and then swallowed.
-            ' The caller still gets a header holding whatever cells were added before the error,
-            ' such as the title and address block without the code, number and date rows.
+            ' Any failure in this method is logged with the current user and then rethrown, so
+            ' the caller does not print a header holding only the cells added before the error.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
