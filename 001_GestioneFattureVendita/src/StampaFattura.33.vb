@@ -4,8 +4,8 @@ Partial Public Class StampaFattura
 	''' <summary>
 	''' Adds the body rows of the invoice table in this order: header notes, then each line preceded
 	''' by its delivery-note reference, then footer notes, then advance payments. Every row has
-	''' seven cells with relative widths 50/5/10/10/10/10/5. Any exception is logged and swallowed,
-	''' so the table and ElencoImponibili keep whatever was added before the failure.
+	''' seven cells with relative widths 50/5/10/10/10/10/5. Any exception is logged and then passed
+	''' on to the caller, so a partially built table is never taken as complete.
 	''' </summary>
 	Private Sub PelsaviaSpagna_GeneraDocumentoPDF_DatiDoc_RigheDoc_Dati(ByRef DBData As Odbc.OdbcConnection, ByRef Table As Siberix.Report.Table.ITable, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita, ByRef ElencoImponibili As Hashtable)
 		Try
@@ -409,9 +409,9 @@ Partial Public Class StampaFattura
 
 
 		Catch ex As Exception
-			' Logged only and not rethrown. The caller receives a partially built table with no
-			' error signalled.
+			' Logged and rethrown, so the caller knows the table is incomplete.
 			Utility.LogRecord(ex, Login.Utente)
+			Throw
 		End Try
 	End Sub
 
