@@ -178,7 +178,7 @@ Partial Public Class StampaFattura
       ' the taxable amounts. It does not get TestataFattura.
       Dim Dati As New PWKernel.FunzioniFattureVendita.TestataFatturaVendita
       Dati.Chiave = -1
-      Me.EvneLin_GeneraDocumentoPDF_TabellaFooter(DBData, DettagliInclusiFooter, Dati, Nothing, Intestatario)
+      Me.PelsaviaSpagna_GeneraDocumentoPDF_TabellaFooter(DBData, DettagliInclusiFooter, Dati, Nothing, Intestatario)
     Catch ex As Exception
       Utility.LogRecord(ex, Login.Utente)
     End Try
