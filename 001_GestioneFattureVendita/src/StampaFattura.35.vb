@@ -174,8 +174,10 @@ Partial Public Class StampaFattura
                 ' SUM over no matching rows returns NULL rather than zero. The DBNull check below
                 ' turns that into a total advance of 0.
                 Dim sqlCommand As String = "SELECT SUM(VALORE) FROM dt_fatven_acco WHERE CHIAVEFATTURA='" & TestataFattura.Chiave & "'"
-                Dim objCommand As New System.Data.Odbc.OdbcCommand(sqlCommand, DBData)
-                Dim Acconti As Object = objCommand.ExecuteScalar
+                Dim Acconti As Object
+                Using objCommand As New System.Data.Odbc.OdbcCommand(sqlCommand, DBData)
+                    Acconti = objCommand.ExecuteScalar
+                End Using
                 Dim TotaleAcconti As Decimal = 0
                 If Not Acconti Is DBNull.Value Then
                     TotaleAcconti = CDec(Acconti)
