@@ -5,7 +5,7 @@ Partial Public Class StampaFattura
 #Region "Stampa Fattura TAM"
     Private Sub Tam_GeneraDocumentoPDF(ByRef DBData As OdbcConnection, ByRef DBsys As OdbcConnection, ByRef Report As Siberix.Report.Report, TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita)
         ' Each helper catches and logs its own exceptions, so a failed step does not stop the
-        ' later ones. The report can come back only partly built, with no error for the caller.
+        ' later ones. Failures that reach this method are logged and passed on to the caller.
         Try
             Dim Section As Siberix.Report.Section.ISection = Report.AddSection
             Section.PageSize = Siberix.Report.PageSizes.A4
@@ -19,6 +19,7 @@ Partial Public Class StampaFattura
             Tam_GeneraDocumentoPDF_DatiDoc(DBData, ContainerDati, TestataFattura)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -51,8 +52,8 @@ Partial Public Class StampaFattura
     Private Sub Tam_GeneraDocumentoPDF_DatiDoc(ByRef DBData As OdbcConnection, ByVal Container As Siberix.Report.IContainer, TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita)
         Try
             Dim Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(TestataFattura.IntestatarioOriginale, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.FatturaElettronica, False, True, False, False, False)
-            ' A missing or blank customer code throws here. The catch below only logs it, so the
-            ' section keeps its header and footer but gets no table.
+            ' A missing or blank customer code throws here. The catch below logs it and passes it
+            ' on to the caller.
             If (Intestatario.Codice Is Nothing OrElse Intestatario.Codice.Trim = "") Then Throw New Exception("er_PrelevaAnagraficaElementi")
 
             Dim Table As Siberix.Report.Table.ITable = Container.AddTable()
@@ -71,6 +72,7 @@ Partial Public Class StampaFattura
             Tam_GeneraDocumentoPDF_TabellaFooter(DBData, Table, TestataFattura, ListaImponibili, Intestatario)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
