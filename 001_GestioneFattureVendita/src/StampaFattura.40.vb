@@ -235,10 +235,12 @@ Partial Public Class StampaFattura
                 Sql = "SELECT SUM(VALORE) FROM dt_fatven_acco WHERE CHIAVEFATTURA=?"
 
 
-                Dim command As Odbc.OdbcCommand = New OdbcCommand(Sql, DBData)
-                command.Parameters.AddWithValue("@CHIAVEFATTURA", CStr(TestataFattura.Chiave))
+                Dim valore As Object
+                Using command As Odbc.OdbcCommand = New OdbcCommand(Sql, DBData)
+                    command.Parameters.AddWithValue("@CHIAVEFATTURA", CStr(TestataFattura.Chiave))
 
-                Dim valore As Object = command.ExecuteScalar()
+                    valore = command.ExecuteScalar()
+                End Using
                 Dim TotaleAcconti As Decimal = 0
                 If Not (valore Is DBNull.Value) Then
                     TotaleAcconti = CType(valore, Decimal)
