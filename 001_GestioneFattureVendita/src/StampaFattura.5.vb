@@ -24,8 +24,8 @@ Partial Public Class StampaFattura
         ' Rows are drawn in a fixed order. Header notes come first. Each invoice line then gets an
         ' optional delivery-note reference, the line itself, its exploded components and its
         ' notes. Footer notes and advance payments come last. Any exception is logged and
-        ' swallowed, so the caller gets only the rows drawn so far, and ElencoImponibili holds
-        ' only the totals added before the failure.
+        ' raised again, so the caller does not go on with a partial table or with the
+        ' incomplete totals in ElencoImponibili.
         Try
             Dim FunzioniProdotti As New PWKernel.FunzioniProdotti(Me.Login)
             Dim Font As Siberix.Report.Text.Style = New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
@@ -490,11 +490,13 @@ Partial Public Class StampaFattura
             Dim stAccontoConAnalitico As String = "SELECT * FROM dt_fatven_acco WHERE CHIAVEFATTURA = ?"
             ' ODBC binds "?" placeholders by position, so the parameter name is ignored and the
             ' order of AddWithValue calls must match the placeholders.
-            Dim commandAccontoConAnalitico As System.Data.Odbc.OdbcCommand = New System.Data.Odbc.OdbcCommand(stAccontoConAnalitico, DBData)
-            commandAccontoConAnalitico.Parameters.AddWithValue("@CHIAVEFATTURA", TestataFattura.Chiave)
-            Dim daAccontoConAnalitico As System.Data.Odbc.OdbcDataAdapter = New System.Data.Odbc.OdbcDataAdapter(commandAccontoConAnalitico)
             Dim dtAccontoConAnalitico As DataTable = New DataTable
-            daAccontoConAnalitico.Fill(dtAccontoConAnalitico)
+            Using commandAccontoConAnalitico As System.Data.Odbc.OdbcCommand = New System.Data.Odbc.OdbcCommand(stAccontoConAnalitico, DBData)
+                commandAccontoConAnalitico.Parameters.AddWithValue("@CHIAVEFATTURA", TestataFattura.Chiave)
+                Using daAccontoConAnalitico As System.Data.Odbc.OdbcDataAdapter = New System.Data.Odbc.OdbcDataAdapter(commandAccontoConAnalitico)
+                    daAccontoConAnalitico.Fill(dtAccontoConAnalitico)
+                End Using
+            End Using
             ' One row is drawn per advance payment; with no rows, nothing is added.
             For Each riga As DataRow In dtAccontoConAnalitico.Rows
                 ' disegno riga acconto
@@ -557,6 +559,7 @@ Partial Public Class StampaFattura
         Catch ex As Exception
 
             Me.Utility.LogRecord(ex, Me.Login.Utente)
+            Throw
 
         End Try
 
