@@ -211,10 +211,14 @@ Partial Public Class StampaFattura
         SelectString = "SELECT SUM(VALORE) FROM dt_fatven_acco WHERE CHIAVEFATTURA=?"
 
         ApplCommand = New Odbc.OdbcCommand(SelectString, DBData)
-        ' The key is passed as text.
-        ApplCommand.Parameters.AddWithValue("CHIAVEFATTURA", CStr(TestataFattura.Chiave))
+        Try
+          ' The key is passed as text.
+          ApplCommand.Parameters.AddWithValue("CHIAVEFATTURA", CStr(TestataFattura.Chiave))
 
-        SqlValue = ApplCommand.ExecuteScalar
+          SqlValue = ApplCommand.ExecuteScalar
+        Finally
+          ApplCommand.Dispose()
+        End Try
 
         Dim TotaleRate As Decimal = 0
         ' SUM over no rows returns NULL, which arrives as DBNull. Leaving TotaleRate at 0 here
