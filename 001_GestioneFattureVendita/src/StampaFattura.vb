@@ -338,6 +338,8 @@ Partial Public Class StampaFattura
     Public Function DorvaVia_GeneraStampainBloccoFatture(ByRef DBData As OdbcConnection, ByRef DBsys As OdbcConnection, ByVal DataInizio As Integer, ByVal DataFine As Integer,
                                         ByVal NumeroInizio As String, ByVal NumeroFine As String, ByVal IndirizzoDictionary As String) As String
 
+        Dim LanguageOriginale As Generic.Dictionary(Of String, String) = Language
+
         Try
 
             Dim NomeFile As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & ".pdf"
@@ -375,6 +377,8 @@ Partial Public Class StampaFattura
                 ' dictionary before their invoice is laid out.
                 If Not ElementoStruttura.Nazione = 0 AndAlso Not ElementoStruttura.Nazione = 82 Then
                     Language = Utility.GetDictionary("en", IndirizzoDictionary, "application")
+                Else
+                    Language = LanguageOriginale
                 End If
 
 
@@ -390,6 +394,10 @@ Partial Public Class StampaFattura
 
             Utility.LogRecord(ex, Login.Utente)
             Return ""
+
+        Finally
+
+            Language = LanguageOriginale
 
         End Try
 
