@@ -356,10 +356,14 @@ Public Class TAM_FatturaProforma
 
       ' Indirizzo is the first address of the registry, or Nothing when it has none.
       Dim Indirizzo As FunzioniElementi.AnagraficaIndirizzo = If(Elemento.Indirizzi.Count > 0, Elemento.Indirizzi(0), Nothing)
-      IndirizzoAnagrafica = Elemento.RagioneSociale & Environment.NewLine &
+      If Elemento.Indirizzi.Count > 0 Then
+        IndirizzoAnagrafica = Elemento.RagioneSociale & Environment.NewLine &
               Indirizzo.Via & ", " & Indirizzo.Civico & Environment.NewLine &
               Indirizzo.CAP & " " & Indirizzo.Localita & " " & Indirizzo.Provincia & Environment.NewLine &
               Utility.GetCodeValue(DBData, "an_nazioni", Indirizzo.Nazione, "CODICE", "DESCRIZIONE")
+      Else
+        IndirizzoAnagrafica = Elemento.RagioneSociale
+      End If
       Text.AddContent(IndirizzoAnagrafica)
 
       'Creo indirizzo di spedizione
@@ -1398,12 +1402,14 @@ Public Class TAM_FatturaProforma
         Dim DescrizioneRiga As String = ""
         Dim Prodotto As FunzioniProdotti.Prodotto = FunzioniProdotti.PrelevaProdotto(DBData, ElementoDistinta.Item("PRODOTTO"), True)
 
-        For Each DescrProd As PWKernel.FunzioniProdotti.DescrizioneProdotto In Prodotto.DescrizioniInLingua
-          If DescrProd.Lingua.ToLower = Login.Lingua.ToLower AndAlso (DescrProd.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.Completa OrElse DescrProd.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.Breve) Then
-            DescrizioneRiga = DescrProd.Valore
-            Exit For
-          End If
-        Next
+        If Not Prodotto.DescrizioniInLingua Is Nothing Then
+          For Each DescrProd As PWKernel.FunzioniProdotti.DescrizioneProdotto In Prodotto.DescrizioniInLingua
+            If DescrProd.Lingua.ToLower = Login.Lingua.ToLower AndAlso (DescrProd.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.Completa OrElse DescrProd.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.Breve) Then
+              DescrizioneRiga = DescrProd.Valore
+              Exit For
+            End If
+          Next
+        End If
         Row = Table.AddRow
         'Inserisco la cella che contiene la Descrizione del Prodotto.
         Cell = Row.AddCell
