@@ -69,8 +69,8 @@ Public Class TAM_FatturaVendita
 
             Dim Report As New Siberix.Report.Report
 
-            ' PDF logs its own errors and does not rethrow them. A document with missing parts is
-            ' still published, and its path is returned.
+            ' PDF logs the errors that reach it and rethrows them, so a document that failed to
+            ' build is not published.
             PDF(DBData, DBsys, Report, Testata, Intestatario)
 
             Report.Publish(FileName, FileFormat.Pdf)
@@ -126,6 +126,7 @@ Public Class TAM_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -181,6 +182,7 @@ Public Class TAM_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -201,7 +203,7 @@ Public Class TAM_FatturaVendita
             TableDati.Spacings.All = 0
 
             ' This lookup is used only as a check. An empty code aborts both the heading and the
-            ' lines, while the total section still runs with an empty VAT list.
+            ' lines, and the error is passed up to the caller.
             Dim IntestatarioDocumento As PWKernel.FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(TestataFattura.IntestatarioOriginale, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.IndirizzoElementoLegame, False, True, False, False, False)
             If (IntestatarioDocumento.Codice & "").Trim = "" Then
                 Throw New Exception("er_PrelevaAnagraficaElementi")
@@ -214,6 +216,7 @@ Public Class TAM_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -313,11 +316,14 @@ Public Class TAM_FatturaVendita
             Dim IndirizzoString As String
             ' Only the first address returned for the element is printed.
             Indirizzo = If(Elemento.Indirizzi.Count > 0, Elemento.Indirizzi(0), Nothing)
-            IndirizzoString = Elemento.RagioneSociale & Environment.NewLine & Indirizzo.Via & ", " & Indirizzo.Civico
-            IndirizzoString = IndirizzoString & Environment.NewLine & Indirizzo.CAP & " " & Indirizzo.Localita & " " & Indirizzo.Provincia
-            ' The nation code is turned into its description. An unknown code leaves an empty
-            ' line.
-            IndirizzoString = IndirizzoString & Environment.NewLine & ((Utility.GetCodeValue(DBData, "an_nazioni", Indirizzo.Nazione, "CODICE", "DESCRIZIONE", False, Nothing, "", -1) & "").ToString)
+            IndirizzoString = Elemento.RagioneSociale
+            If Elemento.Indirizzi.Count > 0 Then
+                IndirizzoString = IndirizzoString & Environment.NewLine & Indirizzo.Via & ", " & Indirizzo.Civico
+                IndirizzoString = IndirizzoString & Environment.NewLine & Indirizzo.CAP & " " & Indirizzo.Localita & " " & Indirizzo.Provincia
+                ' The nation code is turned into its description. An unknown code leaves an empty
+                ' line.
+                IndirizzoString = IndirizzoString & Environment.NewLine & ((Utility.GetCodeValue(DBData, "an_nazioni", Indirizzo.Nazione, "CODICE", "DESCRIZIONE", False, Nothing, "", -1) & "").ToString)
+            End If
             Testo.AddContent(IndirizzoString)
             CellaPiccola = RowPiccolo.AddCell
             CellaPiccola.Paddings.Vertical = 2
@@ -757,6 +763,7 @@ Public Class TAM_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -982,8 +989,8 @@ Public Class TAM_FatturaVendita
                     If CDbl(DDTPrevChiave) > 0 Then
                         TestataDDT = FunzioniDDT.RecuperaTestataDDTVendita(DBData, DDTPrevChiave)
                         ' A missing delivery-note header aborts the rest of the line listing. The
-                        ' exception is logged by this method's handler, so later lines, notes,
-                        ' advances and the closing line are not drawn.
+                        ' exception is logged by this method's handler and passed up, so the
+                        ' document is not published.
                         If TestataDDT.Chiave <= 0 Then
                             Throw New Exception("er_RecuperaTestataDDTVendita")
                         End If
@@ -1176,10 +1183,9 @@ Public Class TAM_FatturaVendita
                         If Riga.Omaggio = True Then
                             TestoDati.AddContent(Language("omaggio"))
                         Else
-                            ' Math.Round without a mode rounds half to even. A line worth 2.345
-                            ' shows 2.34 here, while the VAT summary rounds half away from zero.
-                            ' The two figures can therefore differ by a cent.
-                            TestoDati.AddContent(Math.Round(Riga.VaTot, 2).ToString("N"))
+                            ' The amount is rounded half away from zero, like the VAT summary.
+                            ' A line worth 2.345 shows 2.35 here.
+                            TestoDati.AddContent(Math.Round(Riga.VaTot, 2, MidpointRounding.AwayFromZero).ToString("N"))
                         End If
                     End If
                 End If
@@ -1384,6 +1390,7 @@ Public Class TAM_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
