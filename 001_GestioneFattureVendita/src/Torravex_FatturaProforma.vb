@@ -1479,7 +1479,7 @@ Public Class Torravex_FatturaProforma
             Dim QUERY As String = "SELECT * from elrelin_an_prod_acomp where codiceprodotto=? ORDER BY PROGRIGA ASC"
             Dim ODBCCOMMAND As New Data.Odbc.OdbcCommand(QUERY, DBData)
             ODBCCOMMAND.Parameters.AddWithValue("codiceprodotto", RigaFattura.Prodotto & "")
-            Dim ODBCREADER As Data.Odbc.OdbcDataReader = ODBCCOMMAND.ExecuteReader
+            Using ODBCREADER As Data.Odbc.OdbcDataReader = ODBCCOMMAND.ExecuteReader
             While ODBCREADER.Read
                 ' Composizione is rebuilt for each part, so two parts never share a row.
                 Composizione = (Utility.GetCodeValue(DBData, "an_prod_comppart", (ODBCREADER("TIPORIGACOMP") & "").trim, "CODICE", "DESCRIZIONE", True) & "").trim()
@@ -1487,7 +1487,7 @@ Public Class Torravex_FatturaProforma
                 QUERY = "SELECT * from an_prod_comp where COCDCM=?"
                 ODBCCOMMAND = New Data.Odbc.OdbcCommand(QUERY, DBData)
                 ODBCCOMMAND.Parameters.AddWithValue("COCDCM", (ODBCREADER("CODCOMPOSIZIONE") & "").trim)
-                Dim ODBCREADER2 As Data.Odbc.OdbcDataReader = ODBCCOMMAND.ExecuteReader
+                Using ODBCREADER2 As Data.Odbc.OdbcDataReader = ODBCCOMMAND.ExecuteReader
                 While ODBCREADER2.Read
                     ' ComposizioneNome is rebuilt for each record, and only percentages above zero
                     ' are printed. Example with NumeroDecimaliValori = 2: COP883 = 60 and COP88A =
@@ -1526,6 +1526,7 @@ Public Class Torravex_FatturaProforma
                     ' description cell under the part name.
                     Composizione = Composizione & " " & ComposizioneNome & "" & Environment.NewLine
                 End While
+                End Using
 
                 ' The part row repeats the seven column widths with empty cells so the vertical
                 ' borders stay continuous.
@@ -1610,6 +1611,7 @@ Public Class Torravex_FatturaProforma
                 DescrizioneProdotto.Alignment.Horizontal = Siberix.Report.Alignment.Center
                 DescrizioneProdotto.Style = StyleDatiGenerali
             End While
+            End Using
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
         End Try
@@ -1913,7 +1915,7 @@ Public Class Torravex_FatturaProforma
             Testo.Alignment.Horizontal = Siberix.Report.Alignment.Right
             Testo.Style = StyleIva
             If TotaleSconti <> 0 Then
-                Testo.AddContent(-Math.Round(TotaleSconti, 2).ToString("N" & NumeroDecimaliValori))
+                Testo.AddContent((-Math.Round(TotaleSconti, 2)).ToString("N" & NumeroDecimaliValori))
             Else
                 Testo.AddContent(" ")
             End If
