@@ -110,9 +110,10 @@ Public Class Torravex_FatturaVendita
 
             Dim Report As New Siberix.Report.Report
 
-            ' Each PDF_ method catches and logs its own exceptions and does not rethrow them. A
-            ' failure in one section therefore leaves that section incomplete, and the report is
-            ' still published and its encrypted path returned.
+            ' Most PDF_ methods catch and log their own exceptions and do not rethrow them, so a
+            ' failure there leaves that section incomplete while the report is still published. A
+            ' failure in PDF itself or in the invoice lines is rethrown, so nothing is published
+            ' and "" is returned.
             PDF(myConnectionDB, myConnectionSys, Report, TestataFattura, Intestatario)
 
             'Invocazione del metodo di pubblicazione del report in formato PDF
@@ -219,6 +220,7 @@ Public Class Torravex_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -300,6 +302,7 @@ Public Class Torravex_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -320,6 +323,7 @@ Public Class Torravex_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -796,6 +800,7 @@ Public Class Torravex_FatturaVendita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -1162,7 +1167,7 @@ Public Class Torravex_FatturaVendita
                         ' SottoGruppo as their inner key. A code with no product record throws
                         ' here. That abandons the whole grouping pass and everything after it in
                         ' this method, including the footer notes and the advance-payment lines;
-                        ' the exception is only logged by the Catch below.
+                        ' the Catch below logs and rethrows it, so no report is published.
                         Prodotto = FunzioniProdotti.PrelevaProdotto(DBData, RigaFattura.Prodotto, False, False)
                         If (Prodotto.Codice & "").Trim() = "" Then Throw New Exception("er_PrelevaProdotto_" & RigaFattura.Prodotto)
                         If ListaSottoGruppiDDT.ContainsKey(Prodotto.SottoGruppo) Then
@@ -1321,8 +1326,8 @@ Public Class Torravex_FatturaVendita
                             ' separators taken from the current culture. The whole cell is blank
                             ' when all three are zero or negative.
                             If Riga.Sconto1 > 0 Then Sconti = Sconti & Riga.Sconto1.ToString("N" & NumeroDecimaliSconti)
-                            If Riga.Sconto2 > 0 Then Sconti = Sconti & " + " & Riga.Sconto2.ToString("N" & NumeroDecimaliSconti)
-                            If Riga.Sconto3 > 0 Then Sconti = Sconti & " + " & Riga.Sconto3.ToString("N" & NumeroDecimaliSconti)
+                            If Riga.Sconto2 > 0 Then Sconti = Sconti & If(Sconti <> "", " + ", "") & Riga.Sconto2.ToString("N" & NumeroDecimaliSconti)
+                            If Riga.Sconto3 > 0 Then Sconti = Sconti & If(Sconti <> "", " + ", "") & Riga.Sconto3.ToString("N" & NumeroDecimaliSconti)
                             If Riga.Sconto1 > 0 OrElse Riga.Sconto2 > 0 OrElse Riga.Sconto3 > 0 Then
                                 Text.AddContent(Sconti & " %")
                             Else
@@ -1429,6 +1434,7 @@ Public Class Torravex_FatturaVendita
             Next
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -1516,6 +1522,7 @@ Public Class Torravex_FatturaVendita
                     DescrizioneRiga = DescrizioneRiga & " " & RigaComposizone & System.Environment.NewLine
 
                 End While
+                RowcompoCommand.Close()
 
                 ' One table row is added per link in elrelin_an_prod_acomp, ordered by PROGRIGA. A
                 ' link with no matching an_prod_comp record still prints a row holding only the
@@ -1594,6 +1601,7 @@ Public Class Torravex_FatturaVendita
                 Text.Style = StyleRigaComp
 
             End While
+            Reader.Close()
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -2127,7 +2135,7 @@ Public Class Torravex_FatturaVendita
             Text.Alignment.Horizontal = Siberix.Report.Alignment.Right
             Text.Style = StyleRiepilogoTotaleDati
             If TotaleSconti <> 0 Then
-                Text.AddContent(-System.Math.Round(TotaleSconti, 2).ToString("N" & NumeroDecimaliValori))
+                Text.AddContent((-System.Math.Round(TotaleSconti, 2)).ToString("N" & NumeroDecimaliValori))
             Else
                 Text.AddContent(" ")
             End If
