@@ -2154,7 +2154,7 @@ Public Class VALL_FatturaVendita
                     ' CInt. Otherwise the rest is read as a customer code.
                     KeyValue.Key = KeyValue.Key.ToString.Remove(0, 2)
                     IntestatarioFattura = FunzioniElementi.PrelevaAnagraficaElementi(DBData, KeyValue.Key, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.NessunIndirizzo)
-                    If IntestatarioFattura.Codice = "" Then Throw New Exception("er_prelevaAnagraficaElemento_" & Indirizzo.Elemento)
+                    If IntestatarioFattura.Codice = "" Then Throw New Exception("er_prelevaAnagraficaElemento_" & KeyValue.Key.ToString)
                 End If
 
                 Dim RiferimentoIntestatario As String = ""
