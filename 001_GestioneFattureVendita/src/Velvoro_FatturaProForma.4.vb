@@ -120,7 +120,7 @@ Partial Public Class Velvoro_FatturaProForma
             Else
                 Text.AddContent("htpdoc_cliente")
             End If
-            Text.Style = StyleTitoli
+            Text.Style = StylePiccolo5
             ' ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             NewRow2 = TableIntestazione2.AddRow()
             Cell3 = NewRow2.AddCell
