@@ -88,9 +88,10 @@ Partial Public Class Velvoro_FatturaProForma
             Next
             '------------------------------------------------------------------------
         Catch ex As Exception
-            ' The exception is logged and not rethrown. The caller gets no error, and the PDF
-            ' keeps whatever rows were added before the failure.
+            ' The exception is logged and then rethrown, so the caller learns that the items
+            ' section is incomplete.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
