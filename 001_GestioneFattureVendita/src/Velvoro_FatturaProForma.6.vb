@@ -353,9 +353,8 @@ Partial Public Class Velvoro_FatturaProForma
             testo.Alignment.Horizontal = Siberix.Report.Alignment.Center
             testo.Style = TextStyle
             If objRigaFattura.TipoRiga <> TipoRigaCicloAttivo.Descrittivo AndAlso objRigaFattura.Prezzo <> 0 Then
-              ' This cell prints the line's own VAT code, not the exemption code chosen above.
-              ' The printed code and the ElencoIva key can therefore differ on the same line.
-              testo.AddContent(objRigaFattura.CodiceIva)
+              ' This cell prints the VAT code chosen above, the same key used for ElencoIva.
+              testo.AddContent(CodiceIva)
             End If
 
             ' This ordering puts each line row first, then its reference, then its notes.
@@ -397,10 +396,10 @@ Partial Public Class Velvoro_FatturaProForma
       End If
 
     Catch ex As Exception
-      ' Any exception is logged and swallowed, and the remaining lines are skipped. The caller
-      ' keeps a table that may end in a half-built row, and an ElencoIva holding only the lines
-      ' processed so far.
+      ' Any exception is logged and passed on to the caller, so an incomplete table and
+      ' ElencoIva are not used as if they were complete.
       Utility.LogRecord(ex, Login.Utente)
+      Throw
     End Try
   End Sub
 
