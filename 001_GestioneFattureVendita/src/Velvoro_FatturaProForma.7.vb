@@ -80,7 +80,7 @@ Partial Public Class Velvoro_FatturaProForma
                 Text.AddContent(" ")
             End If
 
-            If Not Convert.ToInt64(ObjFatPro.Totale) Then
+            If Convert.ToDecimal(ObjFatPro.Totale) <> 0 Then
 
                 Row = TableTotaliEPiede.AddRow
                 Cell = Row.AddCell
