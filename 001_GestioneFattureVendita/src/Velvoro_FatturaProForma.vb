@@ -137,8 +137,8 @@ Partial Public Class Velvoro_FatturaProForma
             Dim FullPath As String = Utility.CreatePath(TypePath.File_Temp, "GENERIC", "", "", 0, "") & NomeFile
             Dim Report As Siberix.Report.Report = New Siberix.Report.Report
 
-            ' PDF catches and logs its own exceptions, so a failure inside it still lets a partly
-            ' built report be published and returned.
+            ' PDF logs and rethrows its own exceptions, so a failure inside it skips publishing
+            ' and returns "" below.
             PDF(DBData, DBSys, Report, ObjFatPro, Cliente, ModalitaStampa)
 
             Report.Publish(FullPath, Siberix.Report.FileFormat.PDF)
@@ -192,6 +192,7 @@ Partial Public Class Velvoro_FatturaProForma
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
+            Throw
 
         End Try
 
@@ -282,6 +283,7 @@ Partial Public Class Velvoro_FatturaProForma
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
 
         End Try
 
@@ -306,6 +308,7 @@ Partial Public Class Velvoro_FatturaProForma
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
 
         End Try
     End Sub
@@ -323,6 +326,7 @@ Partial Public Class Velvoro_FatturaProForma
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
 
         End Try
     End Sub
