@@ -2297,11 +2297,13 @@ Public Class ZaltaRen_FatturaProforma
                 ' This adds up every advance recorded against this proforma. The sum only affects
                 ' the computed due dates; stored due dates are printed as saved.
                 Dim strSQL As String = "SELECT SUM(VALORE) FROM dt_fatven_acco WHERE CHIAVEFATTURA=?"
-                Dim Comando As New OdbcCommand(strSQL, DBData)
-                ' ODBC placeholders are positional, so this value binds to the single "?" whatever
-                ' name is given here. The key is passed as text.
-                Comando.Parameters.AddWithValue("CHIAVEFATTURA", CStr(TestataFattura.Chiave))
-                Dim valore As Object = Comando.ExecuteScalar()
+                Dim valore As Object
+                Using Comando As New OdbcCommand(strSQL, DBData)
+                    ' ODBC placeholders are positional, so this value binds to the single "?" whatever
+                    ' name is given here. The key is passed as text.
+                    Comando.Parameters.AddWithValue("CHIAVEFATTURA", CStr(TestataFattura.Chiave))
+                    valore = Comando.ExecuteScalar()
+                End Using
                 Dim accontoTutteLeRate As Decimal = New Decimal()
                 ' SUM over no rows returns NULL, which arrives here as DBNull, so an invoice
                 ' without advances keeps an advance of 0.
