@@ -1651,20 +1651,24 @@ Public Class ZaltaRen_FatturaVendita
                     Select Case RigaFattura.TipoRiga
                         Case TelnoVan.TelnoVan.TipoRigaCicloAttivo.RigaNormale
                             Dim AnagraficaProdotto As PWKernel.FunzioniProdotti.Prodotto = FunzioniProdotti.PrelevaProdotto(DBData, RigaFattura.Prodotto, True)
-                            ' A line whose product cannot be found throws here. The catch at the
-                            ' end of this method then ends the pass: later lines of the same pass
-                            ' and its subtotal are not printed, while rows already added stay.
-                            If (AnagraficaProdotto.Codice & "").Trim = "" Then Throw New Exception("er_PrelevaProdotto")
-                            Dim Descrizione As String = AnagraficaProdotto.Descrizione
-                            For Each Lingua As PWKernel.FunzioniProdotti.DescrizioneProdotto In AnagraficaProdotto.DescrizioniInLingua
-                                ' The first non-blank English description of generic or document
-                                ' type replaces the base description. If none qualifies, the base
-                                ' description is kept.
-                                If Lingua.Lingua = "EN" AndAlso (Lingua.Valore & "").Trim <> "" AndAlso (Lingua.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.DescrizioneGenerico OrElse Lingua.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.DescrizioneDocumento) Then
-                                    Descrizione = Lingua.Valore
-                                    Exit For
-                                End If
-                            Next
+                            ' A line whose product cannot be found is logged and printed with the
+                            ' description stored on the line, so the pass, its subtotal and the
+                            ' VAT bases still include every line.
+                            Dim Descrizione As String = RigaFattura.DescrizioneProdotto
+                            If (AnagraficaProdotto.Codice & "").Trim = "" Then
+                                Utility.LogRecord(New Exception("er_PrelevaProdotto"), Login.Utente)
+                            Else
+                                Descrizione = AnagraficaProdotto.Descrizione
+                                For Each Lingua As PWKernel.FunzioniProdotti.DescrizioneProdotto In AnagraficaProdotto.DescrizioniInLingua
+                                    ' The first non-blank English description of generic or document
+                                    ' type replaces the base description. If none qualifies, the base
+                                    ' description is kept.
+                                    If Lingua.Lingua = "EN" AndAlso (Lingua.Valore & "").Trim <> "" AndAlso (Lingua.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.DescrizioneGenerico OrElse Lingua.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.DescrizioneDocumento) Then
+                                        Descrizione = Lingua.Valore
+                                        Exit For
+                                    End If
+                                Next
+                            End If
                             ReportText.AddContent(RigaFattura.Prodotto & " - " & Descrizione)
                         Case TelnoVan.TelnoVan.TipoRigaCicloAttivo.RigaServizio, TelnoVan.TelnoVan.TipoRigaCicloAttivo.RigaCommento, TelnoVan.TelnoVan.TipoRigaCicloAttivo.InserimentoManuale
                             ReportText.AddContent(RigaFattura.DescrizioneProdotto)
