@@ -1,3 +1,4 @@
+Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Web.UI.HtmlControls
@@ -223,7 +224,7 @@ Public Class RicercaRigheFattura
 
             Param += $"&itaest={Request("itaest")}"
 
-            Script.InnerHtml &= "AjaxExecute('" & Param & "','" & Me.ClientID & "_" & Container1.ID & "','POST');"
+            Script.InnerHtml &= "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(Param) & "','" & Me.ClientID & "_" & Container1.ID & "','POST');"
             Me.Controls.Add(Script)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -922,7 +923,7 @@ Public Class RicercaRigheFattura
                 Label.Text &= "&nbsp;"
                 Cell.Controls.Add(Label)
                 'AGGIUNGO IL BOTTONE DI ORDINAMENTO COLONNA
-                Cell.Controls.Add(StampaTabella_Herder_ButtonOrdinamento("INTESTATARIO"))
+                Cell.Controls.Add(StampaTabella_Herder_ButtonOrdinamento("CLIENTEFATTURAZIONE"))
                 Row.Cells.Add(Cell)
             End If
             'CELLA 7
@@ -1330,9 +1331,9 @@ Public Class RicercaRigheFattura
     Private Function CreaStringOrder() As String
         Try
             Dim QSort As String = ""
-            If (Request("orddettaglio") & "") <> "" AndAlso Regex.IsMatch(Request("orddettaglio"), "^[A-Za-z0-9_]+$") Then
-                QSort = QSort & " ORDER BY " & Request("orddettaglio")
-                If (Request("ordverso") & "") = "decrescente" Then
+            If (Ord_Dettaglio & "") <> "" AndAlso Regex.IsMatch(Ord_Dettaglio, "^[A-Za-z0-9_]+$") Then
+                QSort = QSort & " ORDER BY " & Ord_Dettaglio
+                If (Ord_Verso & "").ToLower = "decrescente" Then
                     QSort = QSort & " DESC "
                 End If
             Else
@@ -1513,10 +1514,10 @@ Public Class RicercaRigheFattura
 
                 If Sel = "1" Then
                     'ITALIA
-                    Filter &= " AND ELEMENTO IN (SELECT CODICE FROM an_enti WHERE NAZIONE=" & Login.NazioneAzienda & ")"
+                    Filter &= " AND ELEMENTO IN (SELECT CODICE FROM an_enti WHERE NAZIONE='" & Login.NazioneAzienda & "')"
                 ElseIf Sel = "2" Then
                     'ESTERO
-                    Filter &= " AND ELEMENTO IN (SELECT CODICE FROM an_enti WHERE NAZIONE<>" & Login.NazioneAzienda & ")"
+                    Filter &= " AND ELEMENTO IN (SELECT CODICE FROM an_enti WHERE NAZIONE<>'" & Login.NazioneAzienda & "')"
                 ElseIf Sel = "3" Then
                     'CEE
                     Filter &= " AND ELEMENTO IN (SELECT CODICE FROM an_enti WHERE NAZIONE IN (SELECT CODICE FROM an_nazioni WHERE UE=1 AND CODICE<>'" & Login.NazioneAzienda & "')) "
