@@ -166,7 +166,11 @@ Public Class AlertWindow : Inherits System.Web.UI.Control
             tcCell.HorizontalAlign = Web.UI.WebControls.HorizontalAlign.Left
             ' Adding Body moves it out of any previous parent into this cell, since a control has
             ' only one parent.
-            tcCell.Controls.Add(Me.Body)
+            If Me.Body IsNot Nothing Then
+                tcCell.Controls.Add(Me.Body)
+            Else
+                tcCell.Text = Me.Message
+            End If
             trRow.Cells.Add(tcCell)
             tbQuestion.Rows.Add(trRow)
 
@@ -236,6 +240,7 @@ Public Class AlertWindow : Inherits System.Web.UI.Control
             Me.Controls.Add(MainContainer)
 
             Dim GenericScript As New Web.UI.HtmlControls.HtmlGenericControl("SCRIPT")
+            Dim PrefissoClient As String = Me.ClientID.Substring(0, Me.ClientID.Length - ID.Length)
             ' The title is escaped because it goes inside a single-quoted script string. Width and
             ' Height are written as plain numbers and are 0 if never set.
             GenericScript.InnerHtml() = "var win = new Window('" & ID & "',{title:'" & Utility.ValidateString(TitleText, TelnoVan.TelnoVan.MatchType.EscapeString) & "',recenterAuto: false, " & _
@@ -247,11 +252,11 @@ Public Class AlertWindow : Inherits System.Web.UI.Control
             GenericScript.InnerHtml &= "closable:true,"
             ' OnCloseWindow runs on every close, including Yes, No, the close button and Esc,
             ' before the container is removed and the key bindings are cleared.
-            GenericScript.InnerHtml &= "onClose: function() {" & Me.OnCloseWindow & "RemoveAjaxContainerChild('" & Me.ClientID.Replace("_" & ID, "") & "_" & MainContainer.ID & "');DeActivateActionKeyList('questionwindow');DeActivateFunctionKeyList('toolquestionwindow');EliminaEscKeyXChiusuraWindow();}});"
-            ' Removes "_" & ID from ClientID to get the parent prefix, then appends the container
-            ' id. Example: ClientID "ctl00_Main_Ask" with ID "Ask" gives
+            GenericScript.InnerHtml &= "onClose: function() {" & Me.OnCloseWindow & "RemoveAjaxContainerChild('" & PrefissoClient & MainContainer.ID & "');DeActivateActionKeyList('questionwindow');DeActivateFunctionKeyList('toolquestionwindow');EliminaEscKeyXChiusuraWindow();}});"
+            ' Takes ClientID without the trailing ID as the parent prefix (empty at page level),
+            ' then appends the container id. Example: ClientID "ctl00_Main_Ask" with ID "Ask" gives
             ' "ctl00_Main_ContainerQuestion".
-            GenericScript.InnerHtml &= "win.setContent('" & Me.ClientID.Replace("_" & ID, "") & "_" & MainContainer.ID & "');"
+            GenericScript.InnerHtml &= "win.setContent('" & PrefissoClient & MainContainer.ID & "');"
             GenericScript.InnerHtml &= "win.setDestroyOnClose();"
             GenericScript.InnerHtml &= "win.showCenter(true);"
             GenericScript.InnerHtml &= "Window.keepMultiModalWindow = true;"
@@ -264,10 +269,10 @@ Public Class AlertWindow : Inherits System.Web.UI.Control
             Me.Controls.Add(GenericScript)
 
             Dim ActionKeys As New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction()
-            ' Same prefix rule. For example, "ctl00_Main" & "_Ask_Ok" is the Yes button's client
+            ' Same prefix rule. For example, "ctl00_Main_" & "Ask_Ok" is the Yes button's client
             ' id.
-            ActionKeys.YesKey = Me.ClientID.Replace("_" & ID, "") & "_" & ID & "_Ok"
-            ActionKeys.NoKey = Me.ClientID.Replace("_" & ID, "") & "_" & ID & "_Annulla"
+            ActionKeys.YesKey = PrefissoClient & ID & "_Ok"
+            ActionKeys.NoKey = PrefissoClient & ID & "_Annulla"
             Dim HK As New KeyboardManager(Login, ActionKeys, "questionwindow")
             Me.Controls.Add(HK)
 
