@@ -185,8 +185,7 @@ Public Class ConfirmWindow : Inherits System.Web.UI.Control
             ' The key lists are switched off before the window closes and before ActionOnOk runs.
             ' The list names must stay equal to those given to the KeyboardManagers below.
             button.Attributes.Add("onclick", "DeActivateActionKeyList('confirmwindow');DeActivateFunctionKeyList('toolconfirmwindow');$('" & ID & "').win.close();" & ActionOnOk)
-            ' The Enter binding below rebuilds this button's client id by hand, so change both
-            ' together.
+            ' The Enter binding below uses this button's client id.
             button.ID = ID & "_Ok"
             button.Attributes.Add("class", "ButtonGreen")
 
@@ -208,11 +207,9 @@ Public Class ConfirmWindow : Inherits System.Web.UI.Control
             GenericScript.InnerHtml &= "closable:true,"
             ' OnCloseWindow runs on every close, including the close button and Esc, before the
             ' container is removed and the key bindings are cleared.
-            GenericScript.InnerHtml &= "onClose: function() {" & Me.OnCloseWindow & "RemoveAjaxContainerChild('" & Me.ClientID.Replace("_" & ID, "") & "_" & MainContainer.ID & "');DeActivateActionKeyList('confirmwindow');DeActivateFunctionKeyList('toolconfirmwindow');EliminaEscKeyXChiusuraWindow();}});"
-            ' Removes "_" & ID from ClientID to get the parent prefix, then appends the container
-            ' id. Example: ClientID "ctl00_Main_Dlg" with ID "Dlg" gives
-            ' "ctl00_Main_ContainerConfirm".
-            GenericScript.InnerHtml &= "win.setContent('" & Me.ClientID.Replace("_" & ID, "") & "_" & MainContainer.ID & "');"
+            GenericScript.InnerHtml &= "onClose: function() {" & Me.OnCloseWindow & "RemoveAjaxContainerChild('" & MainContainer.ClientID & "');DeActivateActionKeyList('confirmwindow');DeActivateFunctionKeyList('toolconfirmwindow');EliminaEscKeyXChiusuraWindow();}});"
+            ' Uses the client id of the container, already placed in the control tree.
+            GenericScript.InnerHtml &= "win.setContent('" & MainContainer.ClientID & "');"
             GenericScript.InnerHtml &= "win.setDestroyOnClose();"
             GenericScript.InnerHtml &= "win.showCenter(true);"
             GenericScript.InnerHtml &= "Window.keepMultiModalWindow = true;"
@@ -226,9 +223,8 @@ Public Class ConfirmWindow : Inherits System.Web.UI.Control
 
 
             Dim ActionKeys As New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction()
-            ' Same prefix rule as the container id, ending in "_Ok". This is the client id of the
-            ' OK button, so Enter presses it.
-            ActionKeys.EnterKey = Me.ClientID.Replace("_" & ID, "") & "_" & ID & "_Ok"
+            ' This is the client id of the OK button, so Enter presses it.
+            ActionKeys.EnterKey = button.ClientID
             Dim HK As New KeyboardManager(Login, ActionKeys, "confirmwindow")
             Me.Controls.Add(HK)
 
