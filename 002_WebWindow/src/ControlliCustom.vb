@@ -269,10 +269,9 @@ Public Class ResultWindow
                     ScriptDynamicLoad.InnerHtml += String.Format(" j(`.ButtonToggle[data-target=""{0}""]`).click();", CInt(jobResultType.Info))
                 End If
 
-                ' The script goes into this control's own Controls. Window is added only after
-                ' this method returns, so the script is placed ahead of the window in render
-                ' order.
-                Controls.Add(ScriptDynamicLoad)
+                ' The script goes into the window after the toggles and the scroll table, so
+                ' it is placed after them in render order.
+                Window.Controls.Add(ScriptDynamicLoad)
             End If
 
             'Gestione Bottoni
