@@ -42,7 +42,7 @@ Public Class PWWindow
         Try
             ' With no container given, the AjaxExecute target falls back to the request's
             ' "container2" value.
-            If AjaxContainer = "" Then
+            If AjaxContainer = "" AndAlso Request IsNot Nothing Then
                 AjaxContainer = Request("container2")
             End If
 
