@@ -209,7 +209,7 @@ Public Class QuestionWindow
     Dim Larghezza As Integer
     Dim Altezza As Integer
     Dim WindowMessage As String
-    Dim WindowIcon As IconType
+    Dim WindowIcon As IconType = IconType.Question
     Enum IconType
         Information
         Warning
@@ -309,7 +309,7 @@ Public Class QuestionWindow
             Cella.Width = 54
             Cella.HorizontalAlign = HorizontalAlign.Center
             Dim divSimbolo As New HtmlGenericControl("div")
-            divSimbolo.Attributes.Add("Class", "Question")
+            divSimbolo.Attributes.Add("Class", Icon.ToString())
             Cella.Controls.Add(divSimbolo)
             Riga.Cells.Add(Cella)
             Cella = New TableCell
@@ -393,8 +393,8 @@ Public Class LoadingWindow
     Inherits System.Web.UI.Control
     Dim Utility As TelnoVan.TelnoVan
     Dim Login As TelnoVan.TelnoVan.StrutturaLogin
-    Dim Altezza As Integer
-    Dim Larghezza As Integer
+    Dim Altezza As Integer = 100
+    Dim Larghezza As Integer = 200
     Dim ContainerAjax As String
     Public Property Width As Integer
         Get
@@ -429,8 +429,8 @@ Public Class LoadingWindow
             Script.InnerHtml = "var win = new Window('" & ID & "',{"
             Script.InnerHtml += " title: '',"
             Script.InnerHtml += " recenterAuto: false,"
-            Script.InnerHtml += " width: 200,"
-            Script.InnerHtml += " height: 100,"
+            Script.InnerHtml += " width: " & Me.Width.ToString() & ","
+            Script.InnerHtml += " height: " & Me.Height.ToString() & ","
             Script.InnerHtml += " minimizable: false,"
             Script.InnerHtml += " maximizable: false,"
             Script.InnerHtml += " resizable: false,"
