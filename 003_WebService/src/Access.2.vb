@@ -19,11 +19,6 @@ Partial Public Class Access
 
         Try
 
-            ' The connection string comes from the session login, not from each company's
-            ' settings. The site count in the loop therefore reads this one database for every
-            ' company.
-            DBAzienda.ConnectionString = PWLogin.DBAziendaString
-            DBAzienda.Open()
 
             Dim GroupCache As New Dictionary(Of String, PWKernel.FunzioniPegasoWeb.StrutturaGruppo)
             Dim CurGroupStruct As New PWKernel.FunzioniPegasoWeb.StrutturaGruppo
@@ -83,11 +78,16 @@ Partial Public Class Access
                 Dim Query = "SELECT Count(*) FROM an_magazzini WHERE LETTORE = 1 AND UBICAZIONI = 1;"
                 Dim Comando As New Odbc.OdbcCommand(Query, DBAzienda)
 
+                ' The connection string comes from each company's settings, so the site count
+                ' reads that company's database.
+                DBAzienda.ConnectionString = struttura.DBAziendaString
+                DBAzienda.Open()
                 If Comando.ExecuteScalar > 0 Then
                     ItemCompanyDescription.MandatorySite = True
                 Else
                     ItemCompanyDescription.MandatorySite = False
                 End If
+                DBAzienda.Close()
 
                 ' Defaults apply when the parameter is missing or empty: 6 characters, numeric
                 ' only.
@@ -144,9 +144,9 @@ Partial Public Class Access
                     ItemCompanyDescription.TagReadingType = CType(DctParameters.Item("TAGREADINGTYPE"), TelnoVanWS.Access.TagReadingType)
                 End If
 
-                ' The zero test uses Integer.Parse, so only whole-number text passes. For example,
-                ' "2" gives 2 and "1.5" throws.
-                If DctParameters.ContainsKey("TAGREADINGQUANTITY") AndAlso (DctParameters.Item("TAGREADINGQUANTITY") & "").Trim() <> "" AndAlso Integer.Parse(DctParameters.Item("TAGREADINGQUANTITY")) <> 0 Then
+                ' The zero test uses Decimal.Parse, so fractional text passes. For example,
+                ' "2" gives 2 and "1.5" gives 1.5.
+                If DctParameters.ContainsKey("TAGREADINGQUANTITY") AndAlso (DctParameters.Item("TAGREADINGQUANTITY") & "").Trim() <> "" AndAlso Decimal.Parse(DctParameters.Item("TAGREADINGQUANTITY")) <> 0 Then
                     ItemCompanyDescription.TagReadingQuantity = CType(DctParameters.Item("TAGREADINGQUANTITY"), Decimal)
                 End If
 
@@ -336,9 +336,9 @@ Partial Public Class Access
                             Case FunzioniMagazzino.TipoListaMovimentazione.RitiriCommerciali
                                 ItemCompanyDescription.EnableCommercialReturns = True
                             Case FunzioniMagazzino.TipoListaMovimentazione.CaricoCommessa
-                                ItemCompanyDescription.EnablePickingJobList = True
-                            Case FunzioniMagazzino.TipoListaMovimentazione.PrelievoCommessa
                                 ItemCompanyDescription.EnableLoadingJobList = True
+                            Case FunzioniMagazzino.TipoListaMovimentazione.PrelievoCommessa
+                                ItemCompanyDescription.EnablePickingJobList = True
                         End Select
 
                         Dim AdditionalOption As New TelnoVanWS.Access.AdditionalOption
