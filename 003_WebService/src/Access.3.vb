@@ -396,7 +396,7 @@ Partial Public Class Access
 			End If
 
 			' per le applicazioni con approvazione interna e per DashBoard la resubmission funziona come una resend di una e-mail
-			If (vApplicazione.ApprovalType = ApprovalType.InternalApproval OrElse vApplicazione.ApprovalType = ApprovalType.InternalApprovalNUV) AndAlso lastRequest.Item1 IsNot Nothing AndAlso lastRequest.Item1.verificato AndAlso lastRequest.Item2 IsNot Nothing Then
+			If (vApplicazione.ApprovalType = ApprovalType.InternalApproval OrElse vApplicazione.ApprovalType = ApprovalType.InternalApprovalNUV) AndAlso lastRequest IsNot Nothing AndAlso lastRequest.Item1 IsNot Nothing AndAlso lastRequest.Item1.verificato AndAlso lastRequest.Item2 IsNot Nothing Then
 				' If the previous user is verified, an approved request returns 403 and a pending
 				' one returns 403 waiting. A denied one falls through and is submitted again.
 				If lastRequest.Item2.statoApprovazione = TelnoVan.TelnoVan.StatoApprovazioneDoc.Approvata Then
