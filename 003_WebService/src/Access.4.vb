@@ -71,6 +71,7 @@ Partial Public Class Access
                     If Not FunzioniWS.CambiaStatoApprovazioneAccesso(odbcConn, odbcTrans, approvalData.userEmail, approvalData.deviceId, approvalData.application, statoNuovo) Then Throw WSDescException.GenericError("er_CambiaStatoApprovazioneAccesso Email: '{0}' Device: '{1}' App: '{2}'", approvalData.userEmail, approvalData.deviceId, approvalData.application)
 
                     odbcTrans.Commit()
+                    odbcTrans = Nothing
                     odbcConn.Close()
                     ' The outcome email is sent only after the new state is committed. It uses the
                     ' request as read before the change and the user's language.
@@ -178,6 +179,7 @@ Partial Public Class Access
 
             Dim result As Tuple(Of MobileUser, MobileDevice, MobileRequest) = FunzioniWS.RecuperaRichiestaAccesso(odbcConn, odbcTrans, userEmail, pWDevice, pWApplication)
             If result Is Nothing Then Throw New WSDescException(HttpStatusCode.NotFound, "er_RecuperaRichiestaAccesso Email: '{0}' Device: '{1}' App: '{2}'", WebService.Resources.Generic.EX_AccessRequestNotFound, userEmail, pWDevice, pWApplication)
+            If result.Item3 Is Nothing Then Throw WSDescException.NoLog(HttpStatusCode.NotFound, WebService.Resources.Generic.EX_AccessRequestNotFound)
 
             ' The new link is stamped with the current time. Its validity window in approveAccess
             ' therefore restarts from the moment of the resend.
