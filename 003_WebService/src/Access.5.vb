@@ -38,7 +38,7 @@ Partial Public Class Access
         If AccessCompany Is Nothing OrElse String.IsNullOrEmpty(AccessCompany.code) Then Throw New WSDescException(HttpStatusCode.Unauthorized, "Accesso non autorizzato per azienda '{1}', utente '{0}'", Resources.Generic.EX_loginAccessCompanyDenied, ObjCurrentAccess.Utente, Company)
 
         Dim AccessGroup As AccessGroup = AccessCompany.groups.FirstOrDefault(Function(p) p.code = Group)
-        If AccessGroup Is Nothing OrElse String.IsNullOrEmpty(AccessGroup.code) Then Throw New WSDescException(HttpStatusCode.Unauthorized, "Accesso non autorizzato per azienda '{2}', gruppo '{1}', utente '{0}'", Resources.Generic.EX_loginAccessGroupDenied, ObjCurrentAccess.Utente, Company, Group)
+        If AccessGroup Is Nothing OrElse String.IsNullOrEmpty(AccessGroup.code) Then Throw New WSDescException(HttpStatusCode.Unauthorized, "Accesso non autorizzato per azienda '{1}', gruppo '{2}', utente '{0}'", Resources.Generic.EX_loginAccessGroupDenied, ObjCurrentAccess.Utente, Company, Group)
 
         ' Runs on its own connection to the company database and returns Nothing on any
         ' failure, logging the cause. Only the generic error below reaches the client.
@@ -364,9 +364,9 @@ Partial Public Class Access
                             Case PWKernel.FunzioniMagazzino.TipoListaMovimentazione.DocumentiVendita
                                 BarcodeOptions.enableCommercialReturns = True
                             Case PWKernel.FunzioniMagazzino.TipoListaMovimentazione.CaricoCommessa
-                                BarcodeOptions.enablePickingJobList = True
-                            Case PWKernel.FunzioniMagazzino.TipoListaMovimentazione.PrelievoCommessa
                                 BarcodeOptions.enableLoadingJobList = True
+                            Case PWKernel.FunzioniMagazzino.TipoListaMovimentazione.PrelievoCommessa
+                                BarcodeOptions.enablePickingJobList = True
                         End Select
 
                         Dim Opzione As New TelnoVanWS.Access.AdditionalOption
