@@ -76,6 +76,7 @@ Partial Public Class Access
             If FunzioniWS.AggiornaDatiVerificaEmail(DBAuth, DBAuthTran, VerifyRequest) = False Then Throw WSDescException.GenericError("er_AggiornaDatiVerificaEmail Device:'{0}' Mail: '{1}' App: '{2}'", VerifyRequest.deviceId, VerifyRequest.email, VerifyRequest.application)
 
             DBAuthTran.Commit()
+            DBAuthTran = Nothing
 
             DBAuth.Close()
 
@@ -402,6 +403,7 @@ Partial Public Class Access
                 If FunzioniWS.CambiaStatoApprovazioneAccesso(DBAuth, DBAuthTran, approvalData.userEmail, approvalData.deviceId, approvalData.application, StatoApprovazioneDoc.Approvata) = False Then Throw WSDescException.GenericError("er_CambiaStatoApprovazioneAccesso Device:'{0}' Email: '{1}' App: '{2}'", approvalData.deviceId, approvalData.userEmail, approvalData.application)
             End If
             DBAuthTran.Commit()
+            DBAuthTran = Nothing
             DBAuth.Close()
 
             Dim Lingua As String = "IT"
