@@ -208,6 +208,7 @@ Partial Public Class Access
                 End If
 
                 tr.Commit()
+                tr = Nothing
 
                 oLogin = New Login
                 oLogin.IDLogin = PWLogin.IDLogin
