@@ -8,6 +8,7 @@ Public Class AppConfiguration
     ''' <summary>
     ''' Rappresenta la email del responsabile da contattare per aprire l'account se non configurato
     ''' </summary>
+    <DataMember()>
     Public manager As String
 
     ''' <summary>
@@ -49,7 +50,7 @@ Public Class AppConfiguration
     ''' <summary>
     ''' Reads RigheDati.Current, so the caller must already have called MoveNext onto the row. A
     ''' NULL in any column throws, since DBNull converts to neither String, Integer nor Boolean.
-    ''' manager is filled here but, lacking DataMember, is never sent to the app.
+    ''' manager is filled here and, like the other DataMember fields, is sent to the app.
     ''' </summary>
     Public Sub New(RigheDati As IEnumerator(Of DataRow))
         manager = RigheDati.Current("RESPONSABILE")
