@@ -101,16 +101,19 @@ Public Class ClsAuthenticator
                 ' overwrite the thread's last Win32 error.
                 Dim ret As Int32 = Marshal.GetLastWin32Error()
                 CloseHandle(hToken)
+                hToken = IntPtr.Zero
                 Throw New ApplicationException("DuplicateToken() failed with error code: " & ret)
             End If
 
             ' collega al token duplicato (finchè non esci dal using dell'impersonate 
             ' assume le caratteristiche utente collegato...
-            Dim newId As Security.Principal.WindowsImpersonationContext = New System.Security.Principal.WindowsIdentity(hDupedToken).Impersonate()
-            ' newUser and _undone change only after Impersonate has succeeded, so a failed attempt
-            ' leaves Undone True.
-            newUser = newId
-            _undone = False
+            Using dupId As New System.Security.Principal.WindowsIdentity(hDupedToken)
+                Dim newId As Security.Principal.WindowsImpersonationContext = dupId.Impersonate()
+                ' newUser and _undone change only after Impersonate has succeeded, so a failed attempt
+                ' leaves Undone True.
+                newUser = newId
+                _undone = False
+            End Using
             Return True
 
         Catch ex As Exception
