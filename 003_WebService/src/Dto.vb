@@ -104,9 +104,11 @@ Public Structure ShippingPreparationHead
         destinationHead.DDTDate = DDTDate
         ' A fresh list keeps the stored copy from sharing rows with the caller's list.
         destinationHead.Rows = New List(Of ShippingPreparationRow)
-        For Each currentRow As ShippingPreparationRow In Rows
-            destinationHead.Rows.Add(currentRow.CloneToDB)
-        Next
+        If Rows IsNot Nothing Then
+            For Each currentRow As ShippingPreparationRow In Rows
+                destinationHead.Rows.Add(currentRow.CloneToDB)
+            Next
+        End If
         Return destinationHead
     End Function
 End Structure
