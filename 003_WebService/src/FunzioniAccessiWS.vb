@@ -164,7 +164,7 @@ Public Class FunzioniAccessiWS
                 Dim utOper As FunzioniPegasoWeb.StrutturaUtente = funzioniPw.RecuperaUtente(DBSys, LoginExt.Utente)
 
                 If utOper.Codice.IsNotEmpty Then
-                    LoginExt.ParametriAziendali = funzioniPw.CreaHashParametriAziendali(DBSys, Login.Azienda)
+                    LoginExt.ParametriAziendali = funzioniPw.CreaHashParametriAziendali(DBSys, LoginExt.Azienda)
                     LoginExt.TipoUtente = utOper.Tipo
                     LoginExt.Username = utOper.UserName
                     LoginExt.NomeUtente = utOper.Nome
@@ -664,7 +664,7 @@ Public Class FunzioniAccessiWS
             If nRecordAffected <> 1 Then
                 Throw New Exception("Error on access update")
             End If
-            TelnoVanWS.WSCache.SysCache.AccessiMobile.Remove(GetType(PWKernel.FunzioniWS.MobileAccess).FullName & "_" & NewToken)
+            TelnoVanWS.WSCache.SysCache.AccessiMobile.Remove(GetType(PWKernel.FunzioniWS.MobileAccess).FullName & "_" & OldToken)
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, "WebService")
@@ -803,7 +803,11 @@ Public Class FunzioniAccessiWS
                 where += " AND (" & Conf.CampoDitta & " IS NULL OR " & Conf.CampoDitta & "='' OR " & Conf.CampoDitta & "='" & Login.Azienda & "')"
             End If
 
-            where += " AND ((" + Conf.CampoCodice + " LIKE '%" & Utility.ValidateString(Dati.Query) & "%' OR " + Conf.CampoDescrizione + " LIKE '%" & Utility.ValidateString(Dati.Query) & "%' OR " + "CONCAT(" + Conf.CampoCodice + ",' - '," + Conf.CampoDescrizione + ") LIKE '%" & Utility.ValidateString(Dati.Query) & "%'))"
+            If (Conf.CampoDescrizione & "").Trim() <> "" Then
+                where += " AND ((" + Conf.CampoCodice + " LIKE '%" & Utility.ValidateString(Dati.Query) & "%' OR " + Conf.CampoDescrizione + " LIKE '%" & Utility.ValidateString(Dati.Query) & "%' OR " + "CONCAT(" + Conf.CampoCodice + ",' - '," + Conf.CampoDescrizione + ") LIKE '%" & Utility.ValidateString(Dati.Query) & "%'))"
+            Else
+                where += " AND (" + Conf.CampoCodice + " LIKE '%" & Utility.ValidateString(Dati.Query) & "%')"
+            End If
             If Not String.IsNullOrWhiteSpace(Conf.Condizione) Then
                 where += " AND (" & Conf.Condizione & ")"
             End If
