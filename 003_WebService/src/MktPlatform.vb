@@ -421,6 +421,8 @@ Public Class MktPlatform
             ' Fallback when the database log fails, so the request text and the error still
             ' reach the application log.
             Utility.LogRecord(Metodo, "Richiesta: " & If(Json, "").Trim & " Errore: " & ErrorePW, TelnoVan.TelnoVan.LogLevel.ERR, "WebService")
+        Finally
+            If DBData.State <> Data.ConnectionState.Closed Then DBData.Close()
         End Try
     End Sub
 
