@@ -185,6 +185,7 @@ Partial Public Class Access
                         'genera token
                         user.activeAccess = New TelnoVanWS.Access.UserAccess With {.token = PWKernel.FunzioniWS.MobileAccess.CreateAccessToken(Utility, DBSys)}
                         user.companies = LoadCompanies(DBSys, PWLoginObj.Utente)
+                        If user.companies Is Nothing Then Throw New WSDescException(Net.HttpStatusCode.InternalServerError, "er_LoadCompanies_{0}", Resources.Generic.EX_loadingAccess, PWLoginObj.Utente)
 
                         ' The transaction covers the access insert and the last-access update. If
                         ' either fails, the exception reaches the catch block, which rolls back
@@ -230,16 +231,14 @@ Partial Public Class Access
                                     If TipoLoginUtente.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.LoginUserPass) Then
                                         found = True
                                         tipi &= Resources.Generic.LT_UserPsw & ", "
-                                    Else
-                                        If TipoLoginUtente.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.LoginSSO) Then
-                                            found = True
-                                            tipi &= Resources.Generic.LT_SSO & ", "
-                                        Else
-                                            If TipoLoginUtente.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.LoginByPass) Then
-                                                found = True
-                                                tipi &= Resources.Generic.LT_Bypass & ", "
-                                            End If
-                                        End If
+                                    End If
+                                    If TipoLoginUtente.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.LoginSSO) Then
+                                        found = True
+                                        tipi &= Resources.Generic.LT_SSO & ", "
+                                    End If
+                                    If TipoLoginUtente.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.LoginByPass) Then
+                                        found = True
+                                        tipi &= Resources.Generic.LT_Bypass & ", "
                                     End If
                                     If found Then
                                         tipi = tipi.TrimEnd(","c, " "c)
@@ -382,6 +381,7 @@ Partial Public Class Access
                     user.activeAccess = LoadAccess(DBSys, trans, token, token.Azienda, token.Gruppo)  'T07:SC-777
                     user.webServiceVersion = Version
                     user.companies = LoadCompanies(DBSys, PWLoginObj.Utente)
+                    If user.companies Is Nothing Then Throw New WSDescException(Net.HttpStatusCode.InternalServerError, "er_LoadCompanies_{0}", Resources.Generic.EX_loadingAccess, PWLoginObj.Utente)
                 End If
             Else
                 Dim message As String
