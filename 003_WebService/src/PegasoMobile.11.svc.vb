@@ -169,7 +169,9 @@ Partial Public Class PegasoMobile
 
                     ChiaviProcesse.Add(RichiestaPermesso.Chiave)
                 Catch ex As Exception
-
+                    ' A request refused by the checks above is skipped, as nothing of it is written yet; a
+                    ' state change that failed partway fails the whole call, so that it is rolled back.
+                    If HttpStatusCode = HttpStatusCode.InternalServerError Then Throw
                 End Try
 
             Next
