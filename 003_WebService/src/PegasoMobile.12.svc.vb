@@ -88,7 +88,8 @@ Partial Public Class PegasoMobile
             sql &= " LETTO = 1, MOSTRATA = 1, SENDMAIL = " & PWKernel.FunzioniPegasoWeb.SendMail.Inviata
             sql &= " WHERE (STATO IS NULL OR STATO = '') AND LETTO = 0"
             sql &= " AND UTENTENOTIFICA = '" & Utility.ValidateString(User, TelnoVan.TelnoVan.MatchType.Exact) & "'"
-            sql &= " AND CHIAVE IN (" & String.Join(",", opNotifica.keys) & ")"
+            Dim elencoChiavi As String = String.Join(",", opNotifica.keys)
+            sql &= " AND CHIAVE IN (" & If(elencoChiavi = "", "NULL", elencoChiavi) & ")"
             Dim command As New Odbc.OdbcCommand(sql, connection, transaction)
             command.ExecuteNonQuery()
             transaction.Commit()
@@ -117,11 +118,11 @@ Partial Public Class PegasoMobile
             connection.Open()
             Dim User As String = GetDataFromHeaders(ctx, "pw-user")
             If User Is Nothing OrElse If(User, "").Trim = "" Then
-                ctx.OutgoingResponse.StatusCode = HttpStatusCode.BadRequest
+                statusCode = HttpStatusCode.BadRequest
                 Throw New Exception("User not provided")
             End If
             If Id <= 0 OrElse If(Program, "").Trim = "" Then
-                ctx.OutgoingResponse.StatusCode = HttpStatusCode.BadRequest
+                statusCode = HttpStatusCode.BadRequest
                 Throw New Exception("Parameters not set")
             End If
             Dim pegW As New PWKernel.FunzioniPegasoWeb(Login)
