@@ -153,9 +153,9 @@ Partial Public Class PegasoMobile
                         Case "DATAFINEPREVISTA", "DATAINIZIOPREVISTA", "PRIORITA"
                             filtriAggiuntiviProgetto = " AND (" & oFiltriProgetto.orderDetail
                             If Not oFiltriProgetto.orderDirection.HasValue OrElse oFiltriProgetto.orderDirection.Value = TelnoVanWS.TelnoVanWS.OrderDirection.Asc Then
-                                filtriAggiuntiviProgetto &= " < "
-                            Else
                                 filtriAggiuntiviProgetto &= " > "
+                            Else
+                                filtriAggiuntiviProgetto &= " < "
                             End If
                             Select Case oFiltriProgetto.orderDetail
                                 Case "DATAFINEPREVISTA"
@@ -195,9 +195,9 @@ Partial Public Class PegasoMobile
                     Case "DATAFINEPREVISTA", "DATAINIZIOPREVISTA", "PRIORITA"
                         filtroOrderBy = " ORDER BY " & oFiltriProgetto.orderDetail
                         If Not oFiltriProgetto.orderDirection.HasValue OrElse oFiltriProgetto.orderDirection.Value = TelnoVanWS.TelnoVanWS.OrderDirection.Asc Then
-                            filtroOrderBy &= " DESC"
-                        Else
                             filtroOrderBy &= " ASC"
+                        Else
+                            filtroOrderBy &= " DESC"
                         End If
                         filtroOrderBy &= ", CHIAVE ASC"
                     Case Else
@@ -216,7 +216,7 @@ Partial Public Class PegasoMobile
                 & If(closed, " AND STATOBASE = " & FunzioniTicket.StatoBaseTicket.Chiuso, " AND STATOBASE NOT IN (" & FunzioniTicket.StatoBaseTicket.Chiuso & "," & FunzioniTicket.StatoBaseTicket.Sospeso & ")") _
                 & caricaFiltroUtenteProject(GestioneTicketVero, utenteConUnderscore) _
                 & If(assignedToMe, " AND (UTENTEASSEGNATO = '" & utenteConUnderscore & "' " & If(Login.Gruppo <> "", " OR GRUPPOASSEGNATO ='" & Login.Gruppo & "'", "") & ")", "") _
-                & If((query & "").Trim <> "", " AND (NUMERO LIKE '%" & queryWithUnderscore & "%' OR OGGETTO LIKE '%" & queryWithUnderscore & "%' OR DESCRIZIONE LIKE '" & queryWithUnderscore & "')", "")
+                & If((query & "").Trim <> "", " AND (NUMERO LIKE '%" & queryWithUnderscore & "%' OR OGGETTO LIKE '%" & queryWithUnderscore & "%' OR DESCRIZIONE LIKE '%" & queryWithUnderscore & "%')", "")
             If Not oFiltriProgetto Is Nothing Then
                 If Not oFiltriProgetto.assignedToMe AndAlso oFiltriProgetto.assignedTo.HasValue AndAlso oFiltriProgetto.assignedTo.Value.Code.IsNotEmpty Then
                     Dim codiceAssegnato As String = oFiltriProgetto.assignedTo.Value.Code
