@@ -539,6 +539,9 @@ Partial Public Class PegasoMobile
           ErrorStatusCode = HttpStatusCode.InternalServerError
           Throw New Exception("Error on attachment save")
         End If
+      Else
+        ErrorStatusCode = HttpStatusCode.BadRequest
+        Throw New Exception("File not provided")
       End If
 
       ' committo la operation
