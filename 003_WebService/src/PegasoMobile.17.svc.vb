@@ -368,7 +368,7 @@ Partial Public Class PegasoMobile
                     Dim FileName As String = ""
                     Dim base64 As String = Nothing
 
-                    Dim stream = gestioneDocumentale.RecuperaFileStream(docProperty, FileName)
+                    Using stream = gestioneDocumentale.RecuperaFileStream(docProperty, FileName)
 
                     If stream Is Nothing Then Throw New Exception("er_RecuperaFileStream_" & FileName)
 
@@ -411,6 +411,7 @@ Partial Public Class PegasoMobile
                                 newImage.Save(ms, originalFormat)
                                 base64 = Convert.ToBase64String(ms.ToArray)
                             End Using
+                            newImage.Dispose()
                         End Using
 
                     ElseIf estension.IndexOf("video/") <> -1 Then
@@ -422,6 +423,7 @@ Partial Public Class PegasoMobile
                                                                           tipoGruppo.Descrizione,
                                                                           estension,
                                                                           base64))
+                    End Using
 
                 End If
 
@@ -464,6 +466,28 @@ Partial Public Class PegasoMobile
 
             conn.ConnectionString = Login.DBString
             conn.Open()
+
+            Dim tokenMobile As PWKernel.FunzioniWS.MobileAccess = FunzioniWS.ValidaRequest(conn, ctx, Login)
+
+            Dim username = TelnoVanWS.GetDataFromHeaders(ctx, "pw-user")
+
+            If String.IsNullOrEmpty(username) OrElse username.Trim = "" Then
+                httpStatusCode = Net.HttpStatusCode.BadRequest
+                Throw New Exception("User not provided")
+            End If
+
+            If tokenMobile IsNot Nothing AndAlso Not tokenMobile.Utente.Equals(username, StringComparison.InvariantCultureIgnoreCase) Then
+                httpStatusCode = Net.HttpStatusCode.BadRequest
+                Throw New Exception("Token not valid")
+            End If
+
+            If tokenMobile IsNot Nothing Then
+                Login.Azienda = tokenMobile.Azienda
+                Login.Gruppo = tokenMobile.Gruppo
+                Login.Utente = tokenMobile.Utente
+            Else 'login normale
+                Login.Utente = username
+            End If
 
             Utility = New TelnoVan.TelnoVan(Login)
 
