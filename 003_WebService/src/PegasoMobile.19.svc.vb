@@ -107,22 +107,22 @@ Partial Public Class PegasoMobile
         Public DescriptionField As String
         Public OtherConditions As String
 
-        Private Shared _onlyActiveData As Boolean = True
-        Private Shared _companyField As String = "DITTA"
-        Private Shared _filterCompany As Boolean = True
+        Private _notOnlyActiveData As Boolean
+        Private _companyField As String
+        Private _notFilterCompany As Boolean
 
         Public Property OnlyActiveData As Boolean
             Get
-                Return _onlyActiveData
+                Return Not _notOnlyActiveData
             End Get
             Set(value As Boolean)
-                _onlyActiveData = value
+                _notOnlyActiveData = Not value
             End Set
         End Property
 
         Public Property CompanyField As String
             Get
-                Return _companyField
+                Return If(_companyField, "DITTA")
             End Get
             Set(value As String)
                 _companyField = value
@@ -131,10 +131,10 @@ Partial Public Class PegasoMobile
 
         Public Property FilterCompany As Boolean
             Get
-                Return _filterCompany
+                Return Not _notFilterCompany
             End Get
             Set(value As Boolean)
-                _filterCompany = value
+                _notFilterCompany = Not value
             End Set
         End Property
     End Structure
