@@ -111,7 +111,7 @@ Partial Public Class PegasoMobile
 
             ' Uses the counts from the request as given. 2 stored, 1 added and 3 deleted gives 0
             ' and is refused.
-            If (ListaOreDB.Count + obj.addedTimes?.Count - obj.deletedTimes?.Count) <= 0 Then
+            If (ListaOreDB.Count + If(obj.addedTimes?.Count, 0) - If(obj.deletedTimes?.Count, 0)) <= 0 Then
                 Throw WSDescException.NoLog(Net.HttpStatusCode.Forbidden, "Report must have at least one time")
             End If
 
@@ -181,6 +181,10 @@ Partial Public Class PegasoMobile
                 For Each Materiale In ListaMateriali
                     ' Any key that is not positive is inserted as a new material.
                     If Materiale.Key > 0 Then
+                        Dim CmdMatRapportino As New OdbcCommand("SELECT COUNT(*) FROM dt_rapportini_mat WHERE CHIAVE = ? AND CHIAVERAPPORTINO = ?", DBData, DBDataTran)
+                        CmdMatRapportino.Parameters.AddWithValue("CHIAVE", Materiale.Key)
+                        CmdMatRapportino.Parameters.AddWithValue("CHIAVERAPPORTINO", obj.key)
+                        If Convert.ToInt32(CmdMatRapportino.ExecuteScalar()) <= 0 Then Throw WSDescException.NoLog(Net.HttpStatusCode.BadRequest, "Material with key {0} is not in the report", Materiale.Key)
                         'modifica materiale
                         If Not FunzioniRapportini.ModificaMaterialeRapportino(DBData, DBDataTran, Materiale.Key, Materiale.Material, Materiale.SelectedQty, Materiale.SelectedUM, "", 0D, "") Then Throw WSDescException.GenericError("er ModificaMaterialeRapportino {0}", Materiale.Key)
                     Else
@@ -272,7 +276,7 @@ Partial Public Class PegasoMobile
 
         Catch ex As Exception
             ' Undoes all uncommitted work on DBData before the error is logged.
-            If DBDataTran IsNot Nothing Then DBDataTran.Rollback()
+            If DBDataTran IsNot Nothing Then TelnoVan.Extensions.TransactionExtensions.TryRollback(DBDataTran)
 
             Log(ex)
             ' The error goes back as an HTTP status and a description in the result, not as a
