@@ -245,8 +245,11 @@ Partial Public Class PegasoMobile
             ' Each connection has its own transaction, and they are committed one after another.
             ' No single transaction spans all three databases.
             permitTrans.Commit()
+            permitTrans = Nothing
             dbMobileTrans.Commit()
+            dbMobileTrans = Nothing
             gestBloccoTrans.Commit()
+            gestBloccoTrans = Nothing
 
             DBMobileODBCConn.Close()
             gestBloccoODBCConn.Close()
@@ -499,7 +502,7 @@ Partial Public Class PegasoMobile
                                 Dim richiestaPermesso As PWKernel.FunzioniHR.RichiestaPermesso = Funz.RecuperaRichiestaPermesso(DBCliODBCConn, smallTrans, nRichPerm)
                                 If richiestaPermesso.Chiave <= 0 Then
                                     status = Net.HttpStatusCode.InternalServerError
-                                    Throw New Exception("er_RecuperaRichiestaPermesso_" & nRichiestaPermesso)
+                                    Throw New Exception("er_RecuperaRichiestaPermesso_" & nRichPerm)
                                 Else
                                     createResponse.Add(New PermitInfo(richiestaPermesso, Login, Utility, DBAziendaODBCConn, DBMobileODBCConn, Dizionario, Login.Lingua))
                                 End If
@@ -516,7 +519,7 @@ Partial Public Class PegasoMobile
                         Dim richiestaPermesso As PWKernel.FunzioniHR.RichiestaPermesso = Funz.RecuperaRichiestaPermesso(DBCliODBCConn, smallTrans, nRichPerm)
                         If richiestaPermesso.Chiave <= 0 Then
                             status = Net.HttpStatusCode.InternalServerError
-                            Throw New Exception("er_RecuperaRichiestaPermesso_" & nRichiestaPermesso)
+                            Throw New Exception("er_RecuperaRichiestaPermesso_" & nRichPerm)
                         Else
                             createResponse.Add(New PermitInfo(richiestaPermesso, Login, Utility, DBAziendaODBCConn, DBMobileODBCConn, Dizionario, Login.Lingua))
                         End If
