@@ -39,6 +39,7 @@ Partial Public Class PegasoMobile
         Dim DBPwd As OdbcConnection = New OdbcConnection
         Dim TBPwd As OdbcTransaction = Nothing
         Dim DBDoc As OdbcConnection = New OdbcConnection
+        Dim strFile As String = Nothing
         Try
             ' The request is intercepted and then validated before any company data is opened or
             ' read.
@@ -99,7 +100,7 @@ Partial Public Class PegasoMobile
             ' saved path and the text fields to their values.
             Dim files As NameValueCollection = TelnoVanWS.TelnoVanWS.ParseFiles(data, ctx.IncomingRequest.ContentType, Function(name, stream) CreateFile(strPath, name, stream))
 
-            Dim strFile As String = files.Item("file")
+            strFile = files.Item("file")
 
             ' The upload fails when no "file" part arrived or when the saved file is not on disk.
             If (If(strFile, "")).Trim = "" OrElse Not File.Exists(strFile) Then
@@ -157,12 +158,20 @@ Partial Public Class PegasoMobile
             ' The Azienda transaction is committed before the Pwd one. Any exception raised
             ' earlier rolls back both in the catch, so neither is written.
             TBAzienda.Commit()
+            strFile = Nothing
             TBPwd.Commit()
             Return New GetResult(Of AllegatoRapportino)(objAllegatoFin, "")
         Catch ex As Exception
             Log(ex)
             TBAzienda.TryRollback()
             TBPwd.TryRollback()
+            If strFile IsNot Nothing Then
+                Try
+                    If File.Exists(strFile) Then File.Delete(strFile)
+                Catch exDel As Exception
+                    Log(exDel)
+                End Try
+            End If
             ctx.OutgoingResponse.StatusCode = ex.StatusCode
             Return New GetResult(Of AllegatoRapportino)(Nothing, ex.Description)
         Finally
