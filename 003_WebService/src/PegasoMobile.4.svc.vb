@@ -49,7 +49,7 @@ Partial Public Class PegasoMobile
 
             ' At least one of Contacts or Extra must hold an entry. A list holding only empty
             ' strings passes this check, and those entries are skipped below, so Destinatari
-            ' can end up empty.
+            ' is checked again once it has been built.
             If Info Is Nothing OrElse ((Info.Contacts Is Nothing OrElse Info.Contacts.Count = 0) AndAlso (Info.Extra Is Nothing OrElse Info.Extra.Count = 0)) Then
                 Throw WSDescException.NoLog(HttpStatusCode.BadRequest, "Select at least one email address", ivRpt)
             End If
@@ -145,6 +145,10 @@ Partial Public Class PegasoMobile
                         .DimensioniMassimeMail = 15728640
                     })
                 Next
+            End If
+
+            If Destinatari.Count = 0 Then
+                Throw WSDescException.NoLog(HttpStatusCode.BadRequest, "Select at least one email address", ivRpt)
             End If
 
             'determina il modello
