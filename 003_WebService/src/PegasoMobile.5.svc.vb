@@ -320,9 +320,9 @@ Partial Public Class PegasoMobile
 
             Dim e = Me.RecuperaEntitaCollegate(Conn_DB)
 
-            ' Access is granted if the complaint's element appears in the elements of any linked
-            ' company.
-            If Not e.Values.SelectMany(Function(V) V).Contains(reclamo.Elemento) Then
+            ' Access is granted if the complaint's element appears in the elements of the linked
+            ' company it originates from.
+            If Not e.Any(Function(kv) kv.Key = reclamo.DittaOrigine AndAlso kv.Value.Contains(reclamo.Elemento)) Then
                 Throw WSDescException.NoLog(HttpStatusCode.Forbidden, Resources.CommercialComplaints.nonAutorizzatoAReclamo)
             End If
 
