@@ -211,7 +211,7 @@ Partial Public Class PegasoMobile
       ' customer-specific one. Both joins only use references whose validity range includes
       ' today.
       Dim SQL As String = "SELECT P.CODICE,P.DESCRIZIONE,COALESCE(R.CODICEREFERENZAPRODOTTO,'') AS CODREFBASE,COALESCE(R.DESCRIZIONEREFERENZAPRODOTTO,'') AS DESCREFBASE, " &
-                          "COALESCE(RC.CODICEREFERENZAPRODOTTO,'') AS CODREFCLIE,COALESCE(RC.DESCRIZIONEREFERENZAPRODOTTO,'') AS DESCREFCLIE " &
+                          "COALESCE(MIN(RC.CODICEREFERENZAPRODOTTO),'') AS CODREFCLIE,COALESCE(MIN(RC.DESCRIZIONEREFERENZAPRODOTTO),'') AS DESCREFCLIE " &
                           "FROM  vl_prod_global P " &
                           "LEFT JOIN vl_prod_ref_global R ON p.CODICE = R.CODICEPRODOTTO  AND (P.DITTA IS NULL OR P.DITTA = '' OR P.DITTA = R.DITTA) AND " &
                           "CODICEELEMENTO = '' AND (" & Date.Today.ToInt() & " >= R.VALIDITADA AND " & Date.Today.ToInt() & " <= R.VALIDITAA ) " &
@@ -258,6 +258,7 @@ Partial Public Class PegasoMobile
       End If
 
       SQL = SQL & " )"
+      SQL &= " GROUP BY P.CODICE,P.DESCRIZIONE,R.CODICEREFERENZAPRODOTTO,R.DESCRIZIONEREFERENZAPRODOTTO"
       SQL &= " ORDER BY CODICE "
       ' The page size here is fixed at 50 and does not use NUMDOCRECLAMI.
       SQL &= Utility.SQL_Paginate(0, 50)
