@@ -341,7 +341,10 @@ Partial Public Class PegasoMobile
                 kdocFattura = rigafattura1.Chiave
 
                 'controlliamo le qtà massime per questo ddt
-                Dim qtaGiaGestita As Decimal = funReclami.RecuperaQtaReclamataDaFatVen(connRoot, transazionecoll_conn_esterna, rigafattura1.ChiaveFattura, rigafattura1.ChiaveOrdine, rigafattura1.Prodotto, 0)
+                Dim qtaGiaGestita As Decimal = 0
+                For Each chiaveOrdineRiga In righeFattura.Where(Function(r) r.Prodotto = obj.Product AndAlso (obj.OrderKey < 0 OrElse r.ChiaveOrdine = obj.OrderKey)).Select(Function(r) r.ChiaveOrdine).Distinct()
+                    qtaGiaGestita += funReclami.RecuperaQtaReclamataDaFatVen(connRoot, transazionecoll_conn_esterna, rigafattura1.ChiaveFattura, chiaveOrdineRiga, rigafattura1.Prodotto, 0)
+                Next
 
                 If obj.Quantity + qtaGiaGestita > quantitaResidua Then
                     Throw WSDescException.NoLog(HttpStatusCode.BadRequest, CommercialComplaints.quantitaSuperata)
@@ -502,8 +505,10 @@ Partial Public Class PegasoMobile
 
 
             'chiudiamo trans database attive
-            transazionecoll_conn_esterna.Commit()
             transazionecoll_conn_esterna_archivio.Commit()
+            transazionecoll_conn_esterna_archivio = Nothing
+            transazionecoll_conn_esterna.Commit()
+            transazionecoll_conn_esterna = Nothing
 
 
             'chiudiamo le connessioni
