@@ -144,7 +144,7 @@ Partial Public Class PegasoMobile
             ctx.OutgoingResponse.StatusCode = HttpStatusCode.OK
             ctx.OutgoingResponse.ContentType = contentType
             ctx.OutgoingResponse.Headers.Add("content-disposition", "inline;filename=""" & oFile.Name & """")
-            Dim fs As FileStream = File.Open(pathNomeFile, FileMode.Open)
+            Dim fs As FileStream = File.Open(pathNomeFile, FileMode.Open, FileAccess.Read, FileShare.Read)
             Dim lSize As Long = fs.Length
             ctx.OutgoingResponse.ContentLength = lSize
             Dim byt(lSize - 1) As Byte
@@ -184,6 +184,8 @@ Partial Public Class PegasoMobile
         Dim connWS As New OdbcConnection
         Dim connAzi As New OdbcConnection
         Dim Transaz As OdbcTransaction = Nothing
+        Dim currentLogin As TelnoVan.TelnoVan.StrutturaLogin = Login
+        Dim currentUtility As TelnoVan.TelnoVan = Utility
         Try
             FunzioniWS.InterceptRequest(ctx)
 
@@ -327,6 +329,8 @@ Partial Public Class PegasoMobile
         Finally
             If connWS.State <> ConnectionState.Closed Then connWS.Close()
             If connAzi.State <> ConnectionState.Closed Then connAzi.Close()
+            Login = currentLogin
+            Utility = currentUtility
         End Try
     End Function
 
@@ -334,6 +338,8 @@ Partial Public Class PegasoMobile
         Dim connAzi As New OdbcConnection
         Dim connWS As New OdbcConnection
         Dim Transaz As OdbcTransaction = Nothing
+        Dim currentLogin As TelnoVan.TelnoVan.StrutturaLogin = Login
+        Dim currentUtility As TelnoVan.TelnoVan = Utility
 
         Try
             FunzioniWS.InterceptRequest(ctx)
@@ -419,6 +425,8 @@ Partial Public Class PegasoMobile
         Finally
             If connAzi.State <> ConnectionState.Closed Then connAzi.Close()
             If connWS.State <> ConnectionState.Closed Then connWS.Close()
+            Login = currentLogin
+            Utility = currentUtility
         End Try
     End Function
 
