@@ -272,6 +272,7 @@ Partial Public Class PegasoMobile
 
                 Dim Path = IO.Path.Combine(tmpPath, String.Format("File_{0}", progressivo_allegati))
 
+                Try
                 ' An invalid Base64 payload throws here, and both transactions are rolled back for
                 ' the whole request.
                 Using fs As IO.FileStream = IO.File.Create(Path)
@@ -295,11 +296,12 @@ Partial Public Class PegasoMobile
                                                    False) Then
                     Throw WSDescException.GenericError("er_InserisciAllegatoReclamo_{0}", reclamo.Chiave)
                 End If
-
-                ' The temporary file is removed only after its insert succeeded.
+                Finally
+                ' The temporary file is removed once its insert has been attempted.
                 If IO.File.Exists(Path) Then
                     IO.File.Delete(Path)
                 End If
+                End Try
 
 
                 progressivo_allegati += 1
@@ -308,6 +310,7 @@ Partial Public Class PegasoMobile
             ' Commits happen only after every file was inserted, so the files of one request are
             ' stored all together or not at all.
             transactionArchivio.Commit()
+            transactionArchivio = Nothing
             transaction.Commit()
             Db_connection.Close()
             Db_connectionMapping.Close()
