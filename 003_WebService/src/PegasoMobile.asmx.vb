@@ -379,7 +379,7 @@ Partial Public Class PegasoMobile
             If If(UtenteAssegnato.Responsabile, "").Equals(CodiceUtente, StringComparison.InvariantCultureIgnoreCase) Then Return True
 
             '--Gruppo assegnato
-            If ObjTicket.GruppoAssegnato.Equals(Login.Gruppo, StringComparison.InvariantCultureIgnoreCase) Then Return True
+            If Login.Gruppo <> "" AndAlso ObjTicket.GruppoAssegnato.Equals(Login.Gruppo, StringComparison.InvariantCultureIgnoreCase) Then Return True
         End If
 
         Return False
