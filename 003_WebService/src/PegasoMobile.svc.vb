@@ -142,7 +142,7 @@ Partial Public Class PegasoMobile
             Dim LastID As Integer = 0
             Integer.TryParse(TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "pw-last-id") & "", LastID)
             If LastID > 0 Then
-                SQL &= " AND R.CHIAVE < " & LastID
+                SQL &= " AND (R.DATA, R.CHIAVE) < (SELECT D.DATA, D.CHIAVE FROM dt_rapportini_head D WHERE D.CHIAVE = ?)"
             End If
 
             SQL &= " ORDER BY DATA DESC, CHIAVE DESC"
@@ -159,12 +159,15 @@ Partial Public Class PegasoMobile
             Dim cmd As Odbc.OdbcDataAdapter = New Odbc.OdbcDataAdapter("SELECT r.* FROM vl_rapportini r" & vbCrLf &
                 "INNER JOIN (" & SQL & ") t ON r.CHIAVE = t.CHIAVE" & vbCrLf &
                 " ORDER BY DATA DESC, MINDATAORAINIZIO ASC, CHIAVE DESC, DATAORAINIZIO ASC, CHIAVEORA ASC", ConnAzOr)
+            If LastID > 0 Then cmd.SelectCommand.Parameters.AddWithValue("CHIAVE", LastID)
             Dim dt As New DataTable
             cmd.Fill(dt)
 
 
             ' The rows of the hierarchical query are grouped into one report per key
             Dim LastKey As Integer = 0
+            Dim CursorKey As Integer = 0
+            Dim CursorData As Object = Nothing
             Dim enumRows As IEnumerator = dt.Rows.GetEnumerator()
             If enumRows Is Nothing Then
                 Throw WSDescException.GenericError("er GetEnumerator SQL: {0}", cmd.SelectCommand)
@@ -193,6 +196,10 @@ Partial Public Class PegasoMobile
                     ' Otherwise the list will contain multiple references to
                     ' the same object
                     LastKey = CType(enumRows.Current("CHIAVE"), Integer)
+                    If CursorKey = 0 OrElse enumRows.Current("DATA") < CursorData OrElse (enumRows.Current("DATA") = CursorData AndAlso LastKey < CursorKey) Then
+                        CursorData = enumRows.Current("DATA")
+                        CursorKey = LastKey
+                    End If
                     Testata = Rapp.RiempiStrutturaTestataRapportino(enumRows, New List(Of OraRapportino)())
                     If Testata Is Nothing Then
                         Throw WSDescException.GenericError("er RiempiStrutturaTestataRapportino {0}", enumRows.Current("CHIAVE").ToString)
@@ -221,7 +228,7 @@ Partial Public Class PegasoMobile
 
                 ListaRapportini.Add(New ActivityReport(Testata, Login, Utility, ConnAzOr, ConnPwOr, HashUtenti, PWF, Materiali, PrivilegioElevato, IsProjectConf))
 
-                ctx.OutgoingResponse.Headers("pw-last-id") = CStr(LastKey)
+                ctx.OutgoingResponse.Headers("pw-last-id") = CStr(CursorKey)
             End If
 
 
@@ -345,7 +352,7 @@ Partial Public Class PegasoMobile
         Catch ex As Exception
             Log(ex)
             If Trans IsNot Nothing Then Trans.Rollback()
-            ctx.OutgoingResponse.StatusCode = ex.StatusCode
+            ctx.OutgoingResponse.StatusCode = If(StatusCode = HttpStatusCode.OK, ex.StatusCode, StatusCode)
             Return New GetResult(Of Boolean)(False, ex.Description)
         Finally
             If ConnAzOr.State <> ConnectionState.Closed Then ConnAzOr.Close()
