@@ -86,6 +86,10 @@ Partial Public Class PegasoMobile
                 Throw New Exception("at_clienteobsoleto")
             End If
 
+            If projectObbl AndAlso obj.timetable.Any(Function(t) t.project.Code <= 0) Then
+                errMsg = "Project obbligatorio"
+            End If
+
             If errMsg IsNot Nothing Then
                 Throw WSDescException.NoLog(HttpStatusCode.BadRequest, errMsg)
             End If
