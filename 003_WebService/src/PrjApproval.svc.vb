@@ -60,7 +60,7 @@ Public Class PrjApproval
 
             Dim Authorization As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(System.ServiceModel.Web.WebOperationContext.Current, "Authorization")
             If Not TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.LoginPassword, Authorization) Then
-                Throw New Exception("er_CheckAuthentication_" & Authorization)
+                Throw New Exception("er_CheckAuthentication")
             End If
 
             ' 1) deserializzazione e decryption della key
@@ -177,16 +177,16 @@ Public Class PrjApproval
                 End If
 
                 '3°) Controllo visibilità per ARGOMENTO e TIPOLOGIA
-                ' 7) presenza nella visibilita ricercando la sottostringa del codice dell'utente nel campo di visibilita
+                ' 7) presenza nella visibilita ricercando il codice dell'utente nel campo di visibilita
                 ' è inserito come pezza ad una analisi fretta, la verifica del nome su visibilita in vb è abbastanza dubbia vedi FunzioneTicket.RecuperaTicket
                 If Not IsAbilitato Then
                     Dim Sql As String
-                    Sql = "SELECT DISTINCT CODICE FROM an_ticket_argo WHERE UTENZEVISUALIZZAALL LIKE ?"
+                    Sql = "SELECT CODICE, UTENZEVISUALIZZAALL FROM an_ticket_argo WHERE UTENZEVISUALIZZAALL LIKE ?"
                     Dim cmd As New Odbc.OdbcCommand(Sql, DBAziendaData)
                     cmd.Parameters.AddWithValue("@Utente", "%" & Login.Utente & "%")
                     Dim dr As Odbc.OdbcDataReader = cmd.ExecuteReader()
                     Do While dr.Read
-                        If (dr("CODICE") & "").Trim = (ObjTicket.Argomento & "").Trim Then
+                        If (dr("CODICE") & "").Trim = (ObjTicket.Argomento & "").Trim AndAlso UtenteInLista(dr("UTENZEVISUALIZZAALL") & "", Login.Utente) Then
                             IsAbilitato = True
                             Exit Do
                         End If
@@ -196,12 +196,12 @@ Public Class PrjApproval
 
                 If Not IsAbilitato Then
                     Dim Sql As String
-                    Sql = "SELECT DISTINCT CODICE FROM an_ticket_tipologia WHERE UTENZEVISUALIZZAALL LIKE ?"
+                    Sql = "SELECT CODICE, UTENZEVISUALIZZAALL FROM an_ticket_tipologia WHERE UTENZEVISUALIZZAALL LIKE ?"
                     Dim cmd As New Odbc.OdbcCommand(Sql, DBAziendaData)
                     cmd.Parameters.AddWithValue("@Utente", "%" & Login.Utente & "%")
                     Dim dr As Odbc.OdbcDataReader = cmd.ExecuteReader()
                     Do While dr.Read
-                        If (dr("CODICE") & "").Trim = (ObjTicket.Tipo & "").Trim Then
+                        If (dr("CODICE") & "").Trim = (ObjTicket.Tipo & "").Trim AndAlso UtenteInLista(dr("UTENZEVISUALIZZAALL") & "", Login.Utente) Then
                             IsAbilitato = True
                             Exit Do
                         End If
@@ -213,12 +213,12 @@ Public Class PrjApproval
                 'argomento
                 If Not IsAbilitato Then
                     Dim Sql As String
-                    Sql = "SELECT DISTINCT CODICE FROM an_ticket_argo WHERE UTENZEGESTIONEESCLUSIVA LIKE ?"
+                    Sql = "SELECT CODICE, UTENZEGESTIONEESCLUSIVA FROM an_ticket_argo WHERE UTENZEGESTIONEESCLUSIVA LIKE ?"
                     Dim cmd As New Odbc.OdbcCommand(Sql, DBAziendaData)
                     cmd.Parameters.AddWithValue("@Utente", "%" & Login.Utente & "%")
                     Dim dr As Odbc.OdbcDataReader = cmd.ExecuteReader()
                     Do While dr.Read
-                        If (dr("CODICE") & "").Trim = (ObjTicket.Argomento & "").Trim Then
+                        If (dr("CODICE") & "").Trim = (ObjTicket.Argomento & "").Trim AndAlso UtenteInLista(dr("UTENZEGESTIONEESCLUSIVA") & "", Login.Utente) Then
                             IsAbilitato = True
                             Exit Do
                         End If
@@ -229,12 +229,12 @@ Public Class PrjApproval
                 'Tipo
                 If Not IsAbilitato Then
                     Dim Sql As String
-                    Sql = "SELECT DISTINCT CODICE FROM an_ticket_tipologia WHERE UTENZEGESTIONEESCLUSIVA LIKE ?"
+                    Sql = "SELECT CODICE, UTENZEGESTIONEESCLUSIVA FROM an_ticket_tipologia WHERE UTENZEGESTIONEESCLUSIVA LIKE ?"
                     Dim cmd As New Odbc.OdbcCommand(Sql, DBAziendaData)
                     cmd.Parameters.AddWithValue("@Utente", "%" & Login.Utente & "%")
                     Dim dr As Odbc.OdbcDataReader = cmd.ExecuteReader()
                     Do While dr.Read
-                        If (dr("CODICE") & "").Trim = (ObjTicket.Tipo & "").Trim Then
+                        If (dr("CODICE") & "").Trim = (ObjTicket.Tipo & "").Trim AndAlso UtenteInLista(dr("UTENZEGESTIONEESCLUSIVA") & "", Login.Utente) Then
                             IsAbilitato = True
                             Exit Do
                         End If
@@ -251,12 +251,11 @@ Public Class PrjApproval
 
 
                     ' argomento
-                    Sql = "SELECT DISTINCT CODICE FROM an_ticket_argo WHERE UTENZEGESTIONEESCLUSIVA NOT LIKE '' AND UTENZEGESTIONEESCLUSIVA NOT LIKE ?"
+                    Sql = "SELECT CODICE, UTENZEGESTIONEESCLUSIVA FROM an_ticket_argo WHERE UTENZEGESTIONEESCLUSIVA NOT LIKE ''"
                     cmd = New Odbc.OdbcCommand(Sql, DBAziendaData)
-                    cmd.Parameters.AddWithValue("@Utente", "%" & Login.Utente & "%")
                     dr = cmd.ExecuteReader()
                     Do While dr.Read
-                        If (dr("CODICE") & "").Trim = (ObjTicket.Argomento & "").Trim Then
+                        If (dr("CODICE") & "").Trim = (ObjTicket.Argomento & "").Trim AndAlso Not UtenteInLista(dr("UTENZEGESTIONEESCLUSIVA") & "", Login.Utente) Then
                             IsAbilitato = False
                             Exit Do
                         End If
@@ -265,12 +264,11 @@ Public Class PrjApproval
 
                     ' tipo
                     If IsAbilitato Then
-                        Sql = "SELECT DISTINCT CODICE FROM an_ticket_tipologia WHERE UTENZEGESTIONEESCLUSIVA NOT LIKE '' AND UTENZEGESTIONEESCLUSIVA NOT LIKE ?"
+                        Sql = "SELECT CODICE, UTENZEGESTIONEESCLUSIVA FROM an_ticket_tipologia WHERE UTENZEGESTIONEESCLUSIVA NOT LIKE ''"
                         cmd = New Odbc.OdbcCommand(Sql, DBAziendaData)
-                        cmd.Parameters.AddWithValue("@Utente", "%" & Login.Utente & "%")
                         dr = cmd.ExecuteReader()
                         Do While dr.Read
-                            If (dr("CODICE") & "").Trim = (ObjTicket.Tipo & "").Trim Then
+                            If (dr("CODICE") & "").Trim = (ObjTicket.Tipo & "").Trim AndAlso Not UtenteInLista(dr("UTENZEGESTIONEESCLUSIVA") & "", Login.Utente) Then
                                 IsAbilitato = False
                                 Exit Do
                             End If
@@ -329,7 +327,7 @@ Public Class PrjApproval
 
             Dim Authorization As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(System.ServiceModel.Web.WebOperationContext.Current, "Authorization")
             If Not TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.LoginPassword, Authorization) Then
-                Throw New Exception("er_CheckAuthentication_" & Authorization)
+                Throw New Exception("er_CheckAuthentication")
             End If
 
             ' 1) verifica e caricamento informazioni aziendali x utilizzo API
@@ -460,7 +458,7 @@ Public Class PrjApproval
 
             Dim Authorization As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(System.ServiceModel.Web.WebOperationContext.Current, "Authorization")
             If Not TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.LoginPassword, Authorization) Then
-                Throw New Exception("er_CheckAuthentication_" & Authorization)
+                Throw New Exception("er_CheckAuthentication")
             End If
 
             ' valorizzo la login per l'azienda della chiave
@@ -585,8 +583,11 @@ Public Class PrjApproval
             End If
 
             CambioStato.Commit()
+            CambioStato = Nothing
             TransPA.Commit()
+            TransPA = Nothing
             TransData.Commit()
+            TransData = Nothing
 
             DBAziendaData2.Close()
             DBAziendaPA.Close()
@@ -656,6 +657,11 @@ Public Class PrjApproval
 
         End Try
 
+    End Function
+
+    Private Shared Function UtenteInLista(ByVal Lista As String, ByVal Utente As String) As Boolean
+        If String.IsNullOrWhiteSpace(Utente) Then Return False
+        Return System.Text.RegularExpressions.Regex.IsMatch(Lista & "", "(^|[^\w])" & System.Text.RegularExpressions.Regex.Escape(Utente.Trim) & "($|[^\w])", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
     End Function
 
 End Class
