@@ -59,6 +59,7 @@ Public Class ProductionOrder
             FunzioniWS = New FunzioniAccessiWS(Login)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -143,7 +144,7 @@ Public Class ProductionOrder
                 Next
             End While
 
-            If Rilevazione.Chiave > 0 Then OrdineProduzione = DicOrdini(Rilevazione.ChiaveOrdine)
+            If Rilevazione.Chiave > 0 Then OrdineProduzione = DicOrdini(Rilevazione.ChiaveOrdine) Else OrdineProduzione = New PWKernel.FunzioniOrdiniProduzione.OrdineProduzione
             If Not OrdineProduzione.Chiave > 0 Then
                 err = If(Language.ContainsKey("er_noordine"), Language("er_noordine"), "er_noordine")
                 Return New GetResult(Of Order)(Nothing, err)
@@ -179,9 +180,10 @@ Public Class ProductionOrder
             result.QuantityProduced = Fase.QuantitaProdotta
 
             If (Fase.Istruzioni & "").Trim <> "" Then
-                result.Program = Fase.Istruzioni.Split(";")(0).Replace("PRG:", "")
-                result.ProgramOK = Fase.Istruzioni.Split(";")(1).Replace("OK:", "")
-                result.ProgramKO = Fase.Istruzioni.Split(";")(2).Replace("KO:", "")
+                Dim PartiIstruzioni As String() = Fase.Istruzioni.Split(";")
+                result.Program = PartiIstruzioni(0).Replace("PRG:", "")
+                If PartiIstruzioni.Length > 1 Then result.ProgramOK = PartiIstruzioni(1).Replace("OK:", "")
+                If PartiIstruzioni.Length > 2 Then result.ProgramKO = PartiIstruzioni(2).Replace("KO:", "")
             End If
 
             dbData.Close()
@@ -295,7 +297,7 @@ Public Class ProductionOrder
             End If
 
             Dim SerialeRil = FunzioniOrdiniProduzione.RecuperaSerialeRilevazioneDaOrdineFaseSeriale(db, OrderP.Chiave, FasePR.Chiave, SerialNumber)
-            If SerialeRil.Chiave < 0 Then
+            If SerialeRil.Chiave <= 0 Then
                 err = If(Language.ContainsKey("er_recuperoseriale"), Language("er_recuperoseriale"), "er_recuperoseriale")
                 Throw New Exception("er_RecuperaSerialeRilevazioneDaOrdineFaseSeriale_" & OrderP.Chiave & "_" & FasePR.Chiave & "_" & SerialNumber)
             End If
@@ -882,8 +884,8 @@ Public Class ProductionOrder
 
                 cmd = New OdbcCommand(sqlconf, DBData, DBDataTran)
                 cmd.ExecuteNonQuery()
-                Return True
-            Else
+            End If
+
                 Dim ListaParametri As New ArrayList
                 For Each campo In ConfigTabellaPA
                     Dim SingoloParametro As New PWKernel.FunzioniParametriAggiuntivi.SingoloParametro
@@ -990,7 +992,6 @@ Public Class ProductionOrder
                 If Not FunzioniParametriAggiuntivi.InserisciParametriAgg(DBData, DBDataTran, NomeTabellaPA, PWKernel.FunzioniParametriAggiuntivi.keyType.Chiave, ObjDet.Chiave, ListaParametri, True) Then
                     Throw New Exception("er_InserisciParametriAgg_" & ObjDet.Chiave)
                 End If
-            End If
 
             Return True
         Catch ex As Exception
@@ -1563,6 +1564,7 @@ Public Class ProductionOrder
                 If Not Imp.Impersonator(ConfigImpianto.Username.Split("\")(0), ConfigImpianto.Username.Split("\")(1), Utility.DecryptData(ConfigImpianto.Password)) Then Throw New Exception("er_Impersonate_" & ConfigImpianto.IP)
             End If
 
+            Try
             Dim FilesInDirectory = IO.Directory.GetFiles(PathTaglio, "*.RRC")
             If FilesInDirectory.Count = 0 Then
                 Dim ifRework As Boolean = False
@@ -1580,7 +1582,9 @@ Public Class ProductionOrder
                 err = If(Language.ContainsKey("er_ricettapresente"), Language("er_ricettapresente"), "er_ricettapresente")
             End If
 
-            Imp.Undo()
+            Finally
+                Imp.Undo()
+            End Try
 
             dbData1.Close()
             dbData.Close()
