@@ -114,7 +114,7 @@ Public Class Spooler
             ' Appending "" turns a missing header into an empty string before the check.
             Dim Authorization As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "Authorization") & ""
             ' The thrown status (401) reaches the response through the catch block below.
-            If TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.basic, Authorization) = False Then Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DESCRIPTION, Authorization)
+            If TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.basic, Authorization) = False Then Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DESCRIPTION, String.Empty)
 
             ctx.OutgoingResponse.StatusCode = HttpStatusCode.OK
             Return New GetResult(Of Boolean)(True, "")
