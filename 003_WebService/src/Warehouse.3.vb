@@ -155,21 +155,21 @@ Partial Public Class Warehouse
                     ' product and EntityCode, then for CORO only external lot number with no
                     ' entity, and only after that a new lot is inserted. For other groups a lot
                     ' found by neither lookup is not created here.
-                    Lotto = F_Lo_Qua.RecuperaTestataLottoDaLottoInterno(DBAzNoTran, LotNumber, Prod.Codice)
+                    Lotto = F_Lo_Qua.RecuperaTestataLottoDaLottoInterno(DBAzNoTran, LotNumber, SKUNoCespite?.Trim)
                     If Lotto.Chiave <= 0 Then
-                        Lotto = F_Lo_Qua.RecuperaTestataLottoDaLottoEsterno(DBAzNoTran, Prod.Codice,
+                        Lotto = F_Lo_Qua.RecuperaTestataLottoDaLottoEsterno(DBAzNoTran, SKUNoCespite?.Trim,
                                                                             PWKernel.FunzioniControlloQualita.TipoLotto.DefaultStringa,
                                                                             LotNumber, AnagraficaElemento.Codice)
                         If Lotto.Chiave <= 0 Then
                             If Login.GruppoAzienda = "CORO" Then
-                                Lotto = F_Lo_Qua.RecuperaTestataLottoDaLottoEsterno(DBAzNoTran, Prod.Codice,
+                                Lotto = F_Lo_Qua.RecuperaTestataLottoDaLottoEsterno(DBAzNoTran, SKUNoCespite?.Trim,
                                                                             PWKernel.FunzioniControlloQualita.TipoLotto.DefaultStringa,
                                                                             LotNumber, "")
                                 If Lotto.Chiave <= 0 Then
                                     Dim ChiaveLotto As Integer =
                                        F_Lo_Qua.InserisciTestataLotto(DBAz, Tr,
                                                                       PWKernel.FunzioniControlloQualita.TipoLotto.
-                                                                          DefaultStringa, LotNumber, AnagraficaElemento.Codice?.Trim, Prod.Codice,
+                                                                          DefaultStringa, LotNumber, AnagraficaElemento.Codice?.Trim, SKUNoCespite?.Trim,
                                                                "01", DateTime.Now.ToInt, 0, 0,
                                                                PWKernel.FunzioniControlloQualita.
                                                                    TipoRiferimentoOrigineLotto.Nessuno, 0, 0, "")
