@@ -149,9 +149,9 @@ Partial Public Class Warehouse
                     Throw New Exception($"er_RecuperaTestataLotto_{ProductionCorrection.LotNumber}")
                 End If
 
-                ' The product code is upper-cased before the comparison but the lot's code is
-                ' only trimmed, so the match holds only for lot codes stored in upper case.
-                If Lotto.CodiceProdotto.Trim <> Prodotto.Codice.ToUpper.Trim Then
+                ' Both codes are upper-cased and trimmed before the comparison, so the match
+                ' does not depend on case.
+                If Lotto.CodiceProdotto.ToUpper.Trim <> Prodotto.Codice.ToUpper.Trim Then
                     Result.StrError = If(Lingua.ContainsKey("er_lottoprodottononcorretto"), Lingua("er_lottoprodottononcorretto"), "er_lottoprodottononcorretto")
                     Throw New Exception($"er_lotto_{Lotto.Chiave}nonAssociatoAProdotto_{Prodotto.Codice}")
                 End If
@@ -429,6 +429,7 @@ Partial Public Class Warehouse
             Utility.LogRecord(ex, "WebService")
 
             If StatusCode = Net.HttpStatusCode.OK Then StatusCode = Net.HttpStatusCode.BadRequest
+            ctx.OutgoingResponse.StatusCode = StatusCode
             ' Without a specific message, the general processing error from the dictionary is
             ' used.
             If (If(StrError, "")).Trim = "" Then StrError = If(Language.ContainsKey("at_erroreduranteelaborazione"), Language("at_erroreduranteelaborazione"), "at_erroreduranteelaborazione")
