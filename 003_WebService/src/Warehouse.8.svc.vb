@@ -231,9 +231,9 @@ Partial Public Class Warehouse
                         ' This throws without setting an error code, so the caller receives
                         ' "er_generico".
                         If If(CodiceEsistente, "").Trim <> "" AndAlso If(CodiceEsistente, "").Trim <> ObjProdotto.Codice Then Throw New Exception("er_codice_gia_associato Barcode: " & Barcode)
-                        ' If this product already owns the barcode, this returns "True" rather
-                        ' than an empty string, and nothing has been written.
-                        If If(CodiceEsistente, "").Trim = ObjProdotto.Codice Then Return CStr(True)
+                        ' If this product already owns the barcode, this returns an empty
+                        ' string, and nothing has been written.
+                        If If(CodiceEsistente, "").Trim = ObjProdotto.Codice Then Return ""
                     End If
                 Next
                 ListaValori = ObjParametriAgg.RecuperaListaCampoValoreParametri(_DBAzienda2, "an_prod_pa", PWKernel.FunzioniParametriAggiuntivi.keyType.Codice, ObjProdotto.Codice, True, 0, "")
@@ -278,7 +278,7 @@ Partial Public Class Warehouse
                     Throw New Exception("er_no_barcode_disponibili")
                 End If
             Else
-                _codiceErrore = " er_barcode_vuoto"
+                _codiceErrore = "er_barcode_vuoto"
                 Throw New Exception("er_Barcode_empty")
             End If
             _DBAzienda1Trans.Commit()
