@@ -97,9 +97,10 @@ Partial Public Class Warehouse
                     End If
                     'uscita effettuata
                     _Result.Message = If(Dictionary.ContainsKey("uscitaeffettuata"), Dictionary("uscitaeffettuata"), "uscitaeffettuata")
-                    Dim valido As DateTime = DateTime.ParseExact(AnagraficaOspite.ValiditaA, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo())
+                    Dim valido As DateTime
+                    Dim validoLetto As Boolean = DateTime.TryParseExact(AnagraficaOspite.ValiditaA, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo(), System.Globalization.DateTimeStyles.None, valido)
 
-                    If (Trim(AnagraficaOspite.CodiceBadge) <> "" AndAlso valido <= DateTime.Now) Then
+                    If (Trim(AnagraficaOspite.CodiceBadge) <> "" AndAlso validoLetto AndAlso valido <= DateTime.Now) Then
                         _Result.MessageReturnBadge = If(Dictionary.ContainsKey("riconsegnabadge"), Dictionary("riconsegnabadge"), "riconsegnabadge")
                     End If
 
@@ -157,7 +158,7 @@ Partial Public Class Warehouse
 
             _Result.Success = True
 
-            _Result.VisitorData = AnagraficaOspite.Codice & " - <b>" & AnagraficaOspite.Nome & " " & AnagraficaOspite.Cognome & "</b>"
+            _Result.VisitorData = System.Net.WebUtility.HtmlEncode(AnagraficaOspite.Codice) & " - <b>" & System.Net.WebUtility.HtmlEncode(AnagraficaOspite.Nome) & " " & System.Net.WebUtility.HtmlEncode(AnagraficaOspite.Cognome) & "</b>"
             _Result.DateBadge = DateTime.Now.ToString("dd/MM/yyyy HH:mm")
 
             MyTrans.Commit()
