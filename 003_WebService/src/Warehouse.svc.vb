@@ -359,10 +359,10 @@ Partial Public Class Warehouse
                 Case FunzioniMagazzino.TipoListaMovimentazione.VenditaFatturaDiretta
                     ' A configured client list takes precedence over Filter, which is then
                     ' ignored, and no TIPO condition is added, so every listed code is returned
-                    ' whatever its type. Codes are split on commas without trimming, so "C1, C2"
-                    ' passes " C2" with its leading space.
+                    ' whatever its type. Codes are split on commas and trimmed, so "C1, C2"
+                    ' passes "C2" without its leading space.
                     If Parametri.ContainsKey("LISTACLIENTI") AndAlso Parametri("LISTACLIENTI") <> "" Then
-                        Dim Clienti As String() = Parametri("LISTACLIENTI").Split(","c)
+                        Dim Clienti As String() = Parametri("LISTACLIENTI").Split(","c).Select(Function(c) c.Trim()).ToArray()
                         ' One "?" per listed code keeps the placeholder count equal to the values
                         ' added next. ODBC parameters are positional, so ValoriSQL must stay in
                         ' the same order as the "?" marks.
