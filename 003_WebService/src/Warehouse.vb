@@ -121,6 +121,7 @@ Partial Public Class Warehouse
             Throw
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -183,8 +184,11 @@ Partial Public Class Warehouse
                         If (IntLotNumber = "".PadLeft(LunghezzaNumeroLotto, "0"c)) Then
                             'se è il lotto esterno 000 e non esiste lo creo se IncludiLottiFittizi true
                             Lotto = FunzioniControlloQualita.RecuperaTestataLottoDaLottoEsterno(MyConnection, Prodotto.Codice, PWKernel.FunzioniControlloQualita.TipoLotto.Neutro, IntLotNumber, "")
-                            ' The neutral lot is created whenever it is missing.
-                            ' IncludiLottiFittizi is not read here.
+                            ' The neutral lot is created when it is missing and
+                            ' IncludiLottiFittizi is true.
+                            If Lotto.Chiave <= 0 AndAlso Not IncludiLottiFittizi Then
+                                Throw New Exception("er_RecuperaTestataLottoDaLotto_" + IntLotNumber)
+                            End If
                             If Lotto.Chiave <= 0 Then
                                 ' Giacenza is still 0 at this point, so the new lot starts
                                 ' with quantity 0. The date is today as a yyyyMMdd integer.
