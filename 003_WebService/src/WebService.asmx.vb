@@ -487,7 +487,7 @@ Public Function MoveSite(Item As ManualHandlingItem) As String Implements IWareh
                     ' A complaint is required only for lists of type MovimentoDaReclamo. Other
                     ' types pass the key of an empty Reclamo.
                     If PickingList.Type = PWKernel.FunzioniMagazzino.TipoListaMovimentazione.MovimentoDaReclamo Then
-                        Reclamo = FunzioniReclami.RecuperaReclamoDaNumero(DBData, Prelievo.ComplaintCode)
+                        Reclamo = FunzioniReclami.RecuperaReclamoDaNumero(DBDataRead, Prelievo.ComplaintCode)
                         If Reclamo.Chiave <= 0 Then
                             PickingList.ErrorType = ErrorTypeList.RegistrationRow
                             Throw New Exception("er_RecuperaReclamoDaNumero_" & Prelievo.ComplaintCode)
