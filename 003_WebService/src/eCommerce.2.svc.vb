@@ -83,10 +83,10 @@ Partial Public Class eCommerce : Implements IeCommerce
 
             If Not (DBDataTran Is Nothing) Then DBDataTran.Rollback()
 
-            ' Two mails are sent: the technical message to support, and the raw request text to
-            ' the order staff.
-            If Not IsDebug Then Utility.SendMail("notify@customer.example", "support@vendor.example", "", "", Login.SMTP, Login.SMTPUser, Login.SMTPPassword, Login.SMTPPort, Login.SMTPSSL, ex.Message, True, "Errore WebService ECommerce")
-            If Not IsDebug Then Utility.SendMail("notify@customer.example", "orders@customer.example", "", "", Login.SMTP, Login.SMTPUser, Login.SMTPPassword, Login.SMTPPort, Login.SMTPSSL, "Errore durante la registrazione della richiesta " & SerializedClientOrder, True, "Errore WebService: - SendClientOrder_STR")
+            ' Two mails are sent: the technical message to support, and the HTML-encoded request
+            ' text to the order staff.
+            If Not IsDebug Then Utility.SendMail("notify@customer.example", "support@vendor.example", "", "", Login.SMTP, Login.SMTPUser, Login.SMTPPassword, Login.SMTPPort, Login.SMTPSSL, HttpUtility.HtmlEncode(ex.Message), True, "Errore WebService ECommerce")
+            If Not IsDebug Then Utility.SendMail("notify@customer.example", "orders@customer.example", "", "", Login.SMTP, Login.SMTPUser, Login.SMTPPassword, Login.SMTPPort, Login.SMTPSSL, "Errore durante la registrazione della richiesta " & HttpUtility.HtmlEncode(SerializedClientOrder), True, "Errore WebService: - SendClientOrder_STR")
 
             ' The request is stored together with the error so it can be inspected or resubmitted.
             LogRequest(SerializedClientOrder, "SendClientOrder_STR", ex.Message)
