@@ -196,6 +196,7 @@ Partial Public Class eCommerce
             ' A failed database log is not rethrown. The request is written to the file log
             ' below instead, so logging never breaks the calling method.
             If DBDataTran IsNot Nothing Then DBDataTran.Rollback()
+            DBData.Close()
             Utility.LogRecord(ex, "WebService")
             Utility.LogRecord(Metodo, "Richiesta: " & (Json & "").Trim() & " Errore: " & ErrorePW, TelnoVan.TelnoVan.LogLevel.Err, "WebService")
         End Try
