@@ -138,7 +138,7 @@ Partial Public Class eCommerce
             Dim InputData As PWKernel.FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(DBData, DBDataTran, ObjAll.ClienteFatturazione, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.tuttiIPrincipali, False, False, False, False, False)
             If (If(InputData.Codice, "")).Trim = "" Then Throw New Exception("er_PrelevaAnagraficaElementi_" & ObjAll.ClienteFatturazione)
             Dim Mazzino As PWKernel.FunzioniMagazzino.Magazzino = FunzioniMagazzino.RecuperaInformazioniMazzino(DBData, DBDataTran, ObjAll.Magazzino)
-            If (If(InputData.Codice, "")).Trim = "" Then Throw New Exception("er_RecuperaInformazioniMazzino_" & ObjAll.Magazzino)
+            If (If(Mazzino.Codice, "")).Trim = "" Then Throw New Exception("er_RecuperaInformazioniMazzino_" & ObjAll.Magazzino)
             ShippingPreparationHead.WarehouseCode = Mazzino.AliasMagazzino
             If IsDebug Then ShippingPreparationHead.WarehouseCode = "01"
             ShippingPreparationHead.NomineeCode = InputData.Codice
@@ -265,7 +265,7 @@ Partial Public Class eCommerce
                 Next
             End If
 
-            Dim HttpClient As New Net.Http.HttpClient()
+            Using HttpClient As New Net.Http.HttpClient()
             AggiungiHeaderARichiesta(HttpClient)
 
             JSonData = Json_WriteFromObject(ShippingPreparationHead)
@@ -279,7 +279,7 @@ Partial Public Class eCommerce
             ' .Result blocks until the warehouse answers. A transport failure arrives as an
             ' AggregateException, so the mailed and logged message is the wrapper's, not the
             ' inner error's.
-            Dim response As Net.Http.HttpResponseMessage = responseTask.Result
+            Using response As Net.Http.HttpResponseMessage = responseTask.Result
 
             ' Only 200 and 202 count as accepted. Any other code, 201 included, fails the
             ' preparation.
@@ -310,6 +310,8 @@ Partial Public Class eCommerce
                 ' internal server error.
                 Throw New Exception("er_StatusCode_" & response.StatusCode)
             End If
+            End Using
+            End Using
 
         Catch ex As Exception
             If Not IsDebug Then Utility.SendMail("notifiche@cliente.example", "assistenza@fornitore.example", "", "", Login.SMTP, Login.SMTPUser, Login.SMTPPassword, Login.SMTPPort, Login.SMTPSSL, ex.Message, True, "Errore WebService ECommerce")
