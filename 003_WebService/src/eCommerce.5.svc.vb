@@ -35,16 +35,14 @@ Partial Public Class eCommerce
                 Return True
             End If
 
-            If ClienteMagento.Surname <> ObjCliente.RagioneSociale.Split(" ")(1) Then
+            If ClienteMagento.Surname <> If(ObjCliente.RagioneSociale.Split(" ").Length > 1, ObjCliente.RagioneSociale.Split(" ")(1), "") Then
                 Return True
             End If
 
             If ClienteMagento.TAX_VATNumber <> ObjCliente.PartitaIVA Then
-                Return True
-            End If
-
-            If ClienteMagento.TAX_VATNumber <> ObjCliente.CodiceFiscale Then
-                Return True
+                If ClienteMagento.TAX_VATNumber <> ObjCliente.CodiceFiscale Then
+                    Return True
+                End If
             End If
 
             Return False
@@ -383,7 +381,7 @@ Partial Public Class eCommerce
             'registro l'errore nel file di log
             Utility.LogRecord(ex, Login.Utente)
 
-            Return EsistenzaOrdine.NonEsiste 'NonEsiste
+            Throw
         End Try
 
     End Function
@@ -431,7 +429,7 @@ Partial Public Class eCommerce
             'registro l'errore nel file di log
             Utility.LogRecord(ex, Login.Utente)
 
-            Return EsistenzaOrdine.NonEsiste 'NonEsiste
+            Throw
         End Try
 
     End Function
