@@ -129,6 +129,7 @@ Partial Public Class eCommerce
                             Else
                                 ' Without an alternate address, the holder's first address is the
                                 ' shipping address.
+                                tempIndirizzo = New AnagraficaIndirizzo
                                 If tempClienteAnagrafica.Indirizzi.Count > 0 Then
                                     tempIndirizzo = tempClienteAnagrafica.Indirizzi.Item(0)
                                 End If
