@@ -176,7 +176,7 @@ End Class
                 Dim DipendenteCreazione As String = FunzioniPegasoWeb.RecuperaDipendenteLegatoAdUtente(DBSys, Login.Azienda, Materiale.UtenteCreazione)
                 If DipendenteCreazione.IsNotEmpty Then
                     Dim responsabiliDipendenteCreazione As List(Of String) = FunzioniHR.RecuperaListaResponsabiliDipendente(DBData, DipendenteCreazione)
-                    If responsabiliDipendenteCreazione.Contains(Login.DipendenteHR) Then
+                    If responsabiliDipendenteCreazione.Contains((Login.DipendenteHR & "").Split({","c}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault & "") Then
                         Me.Permissions.EnumValue = PWKernel.FunzioniRapportini.AzioniMateriale.ModificaMateriale Or PWKernel.FunzioniRapportini.AzioniMateriale.CancellaMateriale
                     End If
                 End If
