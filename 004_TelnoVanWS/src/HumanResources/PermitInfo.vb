@@ -307,7 +307,7 @@ Public Class PermitInfo
                                                })
                 Else
                     'Recupero le informazioni sull'utente responsabile
-                    If PersonInChargeUserObj.code.IsEmpty Then Throw New Exception("er_UserResponsabile_" & Richiesta.Responsabile)
+                    If PersonInChargeUserObj Is Nothing OrElse PersonInChargeUserObj.code.IsEmpty Then Throw New Exception("er_UserResponsabile_" & Richiesta.Responsabile)
                     ' Reuses the person in charge resolved above instead of a new lookup.
                     Approvals.Add(New PermitApprovalInfo() With
                                                {
