@@ -4,7 +4,9 @@ Imports System.Runtime.CompilerServices
 Public Module MemoryCacheExtensions
     <Extension()> _
     Public Sub Clear([Me] As MemoryCache)
-        [Me].Trim(1)
+        For Each entry As KeyValuePair(Of String, Object) In [Me].ToList()
+            [Me].Remove(entry.Key)
+        Next
     End Sub
 
     <Extension()> _
