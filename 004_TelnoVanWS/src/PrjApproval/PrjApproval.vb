@@ -50,8 +50,8 @@ Namespace PrjApproval
         <Runtime.Serialization.DataMember> Public Property ConnectedEntitiesString As String
             Get
                 ' Each tuple becomes a two-element array, e.g. ("A","1") gives ["A","1"].
-                ' ConnectedEntities must be set first, because Select needs a list.
-                Dim entities As List(Of String()) = ConnectedEntities.Select(Function(KVP) New String() {KVP.Item1, KVP.Item2}).ToList()
+                ' An unset ConnectedEntities is written as an empty list.
+                Dim entities As List(Of String()) = If(ConnectedEntities, New List(Of Tuple(Of String, String))).Select(Function(KVP) New String() {KVP.Item1, KVP.Item2}).ToList()
                 Dim serializer As New Runtime.Serialization.Json.DataContractJsonSerializer(GetType(List(Of String())))
                 Dim stream As New IO.MemoryStream()
                 serializer.WriteObject(stream, entities)
