@@ -135,6 +135,7 @@ Public Class SpoolerClient
                 msg.Headers.Add("pw-company", _Company)
 
                 Dim response As HttpResponseMessage = client.SendAsync(msg).Result
+                response.EnsureSuccessStatusCode()
 
                 ' The fallback name is "file_" followed by 14 digits of local time. A
                 ' Content-Disposition header replaces it even when the header has no file name,
@@ -145,6 +146,7 @@ Public Class SpoolerClient
                     If (FileName Is Nothing) Then
                         FileName = ""
                     End If
+                    FileName = FileName.Trim(""""c)
                 End If
 
                 ' The body is copied into memory so the returned stream can still be read after
