@@ -552,7 +552,7 @@ Public Class MSHelper
             ' sends no request.
             If Not OriginalPath.ParentPath = NewPath Then
                 Dim MyNew = EnsureFolderExists(DriveID, CType(NewPath, String))
-                myDoc.ParentReference = New ItemReference With {.Id = MyNew.IDPadre}
+                myDoc.ParentReference = New ItemReference With {.Id = MyNew.ID}
                 [Mod] = True
             End If
             If NewName.IsNotEmpty AndAlso Not NewName = OriginalPath.FolderName Then
@@ -613,6 +613,7 @@ Public Class MSHelper
 
     Public Sub CopyFolderAndWait(DriveIDOrigin As String, OriginalPath As String, DriveIDDestination As String, NewPath As String, NewName As String, Replacements As Dictionary(Of String, String), DeleteList As List(Of String)) Implements FunzioniMicrosoft.IMSHelper.CopyFolderAndWait
         Dim NewItems As New List(Of String)
+        Dim NewItemIds As New List(Of String)
         Try
             ' A missing source folder is a silent no-op, not an error.
             If Not DoesItemExistPathClient(Utils.AppClient, DriveIDOrigin, OriginalPath) Then Return
@@ -651,7 +652,7 @@ Public Class MSHelper
                     Dim rqSingle = copyRequestBuilder.ToPostRequestInformation(requestBody)
                     Dim singleHandler = New NativeResponseHandler
                     rqSingle.SetResponseHandler(singleHandler)
-                    batchRequestContent.AddBatchRequestStepAsync(rqSingle, CStr(ReqCount))
+                    batchRequestContent.AddBatchRequestStepAsync(rqSingle, CStr(ReqCount)).Wait()
                     ReqDic.Add(ReqCount, NewPath & "/" & TargetName & "/" & singleItem.Name)
                     ReqCount += 1
                 Next
@@ -731,9 +732,15 @@ Public Class MSHelper
                             Case Is <> "completed"
                                 NextPoll.Add(MonitorToCopy(CStr(ResMon.Id)))
                             Case Else
-                                ' Only completed copies are recorded in NewItems, and NewItems is
-                                ' what the rollback below deletes.
-                                NewItems.Add(StartList(MonitorToCopy(CStr(ResMon.Id))))
+                                ' Only completed copies are recorded, by new item id when the
+                                ' monitor reports one and otherwise by path in NewItems, and these
+                                ' are what the rollback below deletes.
+                                Dim NewItemId As String = jsonContent("resourceId")?.ToString
+                                If NewItemId.IsNotEmpty Then
+                                    NewItemIds.Add(NewItemId)
+                                Else
+                                    NewItems.Add(StartList(MonitorToCopy(CStr(ResMon.Id))))
+                                End If
                         End Select
                     Next
                 End Using
@@ -754,6 +761,12 @@ Public Class MSHelper
             ' Rollback deletes the copies that already completed, best effort. Delete errors are
             ' swallowed so the original exception is the one that surfaces. A failure in the
             ' delete or rename steps above also triggers this rollback.
+            For Each itemId As String In NewItemIds
+                Try
+                    Utils.AppClient.Drives(DriveIDDestination).Items(itemId).DeleteAsync().Wait()
+                Catch
+                End Try
+            Next
             For Each itemDel As String In NewItems
                 Try
                     Utils.AppClient.Drives(DriveIDDestination).Root.ItemWithPath(itemDel).DeleteAsync().Wait()
@@ -775,6 +788,12 @@ Public Class MSHelper
             End If
             Throw ex
         Catch ex As Exception
+            For Each itemId As String In NewItemIds
+                Try
+                    Utils.AppClient.Drives(DriveIDDestination).Items(itemId).DeleteAsync().Wait()
+                Catch
+                End Try
+            Next
             For Each itemDel As String In NewItems
                 Try
                     Utils.AppClient.Drives(DriveIDDestination).Root.ItemWithPath(itemDel).DeleteAsync().Wait()
