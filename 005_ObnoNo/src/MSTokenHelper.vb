@@ -19,6 +19,7 @@ Public Class MSTokenHelper : Implements IMSTokenHelper
 	''' </summary>
 	Public Sub New(AuthRes As AuthenticationResult)
 		Me.AuthRes = AuthRes
+		Me.Scopes = AuthRes.Scopes
 		Dim jwtToken As New JwtSecurityToken(AuthRes.AccessToken)
 		_Claims = jwtToken.Claims.Select(Function(C)
 											 Return New KeyValuePair(Of String, String)(C.Type, C.Value)
