@@ -115,6 +115,7 @@ Public Module Utils
         _Initialized = False
 
         FunzioniMicrosoft.MSHelper = Nothing
+        _UserHttpClient = Nothing
 
         ' Cached trees and site data belong to the previous configuration and must not survive a
         ' switch of installation.
@@ -402,10 +403,10 @@ Public Module Utils
                     If IndexInParent >= 0 Then .Figli.RemoveAt(IndexInParent)
                 End With
 
-                Dict.Remove(Item.ID)
-                If Item.SharepointID.IsNotEmpty() Then SharePointDict.Remove(Item.SharepointID)
-
             End If
+
+            Dict.Remove(Item.ID)
+            If Item.SharepointID.IsNotEmpty() Then SharePointDict.Remove(Item.SharepointID)
         End Sub
 
         ''' <summary>
@@ -487,7 +488,7 @@ Public Module Utils
                             ' Reusing the earlier index keeps sibling order when the item stays
                             ' where it was. Otherwise the item is appended. At root level it is
                             ' always appended.
-                            If PreviousItemIndex > 0 AndAlso PreviousItemIndex <= .Figli.Count Then
+                            If PreviousItemIndex >= 0 AndAlso PreviousItemIndex <= .Figli.Count Then
                                 .Figli.Insert(PreviousItemIndex, Item)
                             Else
                                 .Figli.Add(Item)
@@ -535,6 +536,17 @@ Public Module Utils
     ''' Serializes every GetItems call across all users. GetFolderStructure does not take this lock.
     ''' </summary>
     Private UpdateLock As New Object()
+
+    ''' <summary>
+    ''' Serializes GetFolderStructure calls, which share the cached folder trees.
+    ''' </summary>
+    Private FolderStructureLock As New Object()
+
+    ''' <summary>
+    ''' HTTP pipeline shared by the user Graph clients. Rebuilt after Init.
+    ''' </summary>
+    Private _UserHttpClient As System.Net.Http.HttpClient
+    Private ReadOnly UserHttpClientLock As New Object()
 
     ''' <summary>
     ''' Returns the user's tree for a folder. It starts from the cached delta links when present and
@@ -824,6 +836,8 @@ Public Module Utils
 
         Dim CacheKey As String
 
+        SyncLock FolderStructureLock
+
         ' App-level entries use the "SYSTEM;" prefix, so they never collide with user entries
         ' keyed by object ID.
         CacheKey = "SYSTEM;" + ItemID
@@ -913,6 +927,8 @@ Public Module Utils
         ' Nothing when the delta feed returned no folders.
         Return list.FirstOrDefault
 
+        End SyncLock
+
     End Function
 
     ''' <summary>
@@ -952,18 +968,24 @@ Public Module Utils
     End Function
 
     ''' <summary>
-    ''' Builds a new client and HTTP pipeline on every call, with logging tagged "User". Graph calls
-    ''' run with the user's delegated token.
+    ''' Builds a new client on every call over a shared HTTP pipeline, with logging tagged "User".
+    ''' Graph calls run with the user's delegated token.
     ''' </summary>
     Public Function GetGraphClientForUser(TokenHelper As TelnoVan.IMSTokenHelper) As GraphServiceClient
 
-        Dim Handlers = GraphClientFactory.CreateDefaultHandlers()
-        Handlers.Add(New LoggingHandler(MS_Entra_Conf.Logger.WithClientType("User")))
-        Dim HttpClient = GraphClientFactory.Create(Handlers, "v1.0", "Global", Nothing, Nothing, True)
+        Dim UserHttpClient As System.Net.Http.HttpClient
+        SyncLock UserHttpClientLock
+            If _UserHttpClient Is Nothing Then
+                Dim Handlers = GraphClientFactory.CreateDefaultHandlers()
+                Handlers.Add(New LoggingHandler(MS_Entra_Conf.Logger.WithClientType("User")))
+                _UserHttpClient = GraphClientFactory.Create(Handlers, "v1.0", "Global", Nothing, Nothing, True)
+            End If
+            UserHttpClient = _UserHttpClient
+        End SyncLock
 
         Dim oCredential As Azure.Core.TokenCredential = New AccessTokenCredential(TokenHelper)
         Dim oAuthenticationProvider As New AzureIdentityAuthenticationProvider(oCredential, Nothing, Nothing, True, {"https://graph.microsoft.com/.default"})
-        Return New GraphServiceClient(HttpClient, oAuthenticationProvider, Nothing)
+        Return New GraphServiceClient(UserHttpClient, oAuthenticationProvider, Nothing)
 
     End Function
 
