@@ -118,7 +118,7 @@ Partial Public Class AssegnaParametriMacchine
             Dim Cerca As New System.Web.UI.HtmlControls.HtmlInputButton
             Cerca.ID = "ButtonCerca"
             Cerca.Attributes.Add("class", "ButtonSearch")
-            Cerca.Attributes.Add("onclick", "AjaxExecute('" & Postaback_Filtra & "','" & Request("container1") & "','POST');")
+            Cerca.Attributes.Add("onclick", "AjaxExecute('" & Postaback_Filtra & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');")
             CellCerca.Controls.Add(Cerca)
             FilterRow.Cells.Add(CellCerca)
 
@@ -347,7 +347,7 @@ Partial Public Class AssegnaParametriMacchine
             Dim MostraLog As Boolean = False
 
             'Determino se posso dare i permessi di modificare
-            Dim ModificaPermesso As Boolean = (Request("origine") Is Nothing OrElse Request("origine").Trim() <> "GestioneProdotti" OrElse If(Request("modalitascheda"), "").Trim() = 1)
+            Dim ModificaPermesso As Boolean = (Request("origine") Is Nothing OrElse Request("origine").Trim() <> "GestioneProdotti" OrElse If(Request("modalitascheda"), "").Trim() = "1")
 
 
             'Aggiungo il pulsantino del menu
