@@ -161,7 +161,7 @@ Partial Public Class AssegnaParametriMacchine
                         DropBooleano.Items.Add(New ListItem(Language.Translate("si", ""), "true"))
                         DropBooleano.Items.Add(New ListItem(Language.Translate("no", ""), "false"))
                         If (Not (Request("valoretestuale") Is Nothing) AndAlso Request("valoretestuale") <> "") Then
-                            DropBooleano.SelectedValue = Boolean.Parse(Request("valoretestuale"))
+                            DropBooleano.SelectedValue = Boolean.Parse(Request("valoretestuale")).ToString().ToLowerInvariant()
                         ElseIf (Request("azione") IsNot Nothing AndAlso Request("azione") = "modificaparametro") Then
                             DropBooleano.SelectedValue = ParametroTrovato.ValoreTestuale
                         End If
