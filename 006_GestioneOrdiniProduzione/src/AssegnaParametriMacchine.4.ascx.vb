@@ -186,10 +186,10 @@ Partial Public Class AssegnaParametriMacchine
             Dim CheckAttivaSegnalazione As New HtmlControls.HtmlInputCheckBox
             CheckAttivaSegnalazione.ID = "CheckAttivaSegnalazione"
             ' Values passed in the request take priority over the stored ones, so a reopened
-            ' window keeps what the user typed. Only a request value of true is taken here. A
-            ' false value falls through to the stored flag, which can tick the box again. Text
+            ' window keeps what the user typed. Any non-empty request value, true or false, is
+            ' taken here. Text
             ' that Boolean.Parse cannot read throws, and the whole table is skipped.
-            If (Request("attivasegnalazione") & "") <> "" AndAlso Boolean.Parse(Request("attivasegnalazione")) = True Then
+            If (Request("attivasegnalazione") & "") <> "" Then
                 'riaprowindow
                 CheckAttivaSegnalazione.Checked = Boolean.Parse(Request("attivasegnalazione"))
             ElseIf ((Request("provenienza") & "").Trim = "ordineproduzione" AndAlso CombinazioneSuOrdine.AttivaSegnalazione = True) OrElse _
