@@ -392,7 +392,7 @@ Partial Public Class AssegnaParametriMacchine
             Dim stringaAAC As String = ""
 
             'Controllo se non sia all'interno della gestione prodotti
-            If (Request("origine") & "").Trim <> "GestioneProdotti" OrElse (Request("modalitascheda") & "").Trim = 1 Then
+            If (Request("origine") & "").Trim <> "GestioneProdotti" OrElse (Request("modalitascheda") & "").Trim = "1" Then
                 'Bottone inserimento
                 urlComandi = "app=" & Request("app")
                 urlComandi &= "&page=" & Request("page")
@@ -620,9 +620,9 @@ Partial Public Class AssegnaParametriMacchine
 
             Dim urlordinamento As String = "app=" & Request("app")
             urlordinamento &= "&page=" & Request("page")
-            ' The current action is kept, so sorting repeats the same kind of request with only
-            ' the order parameters changed.
-            urlordinamento &= "&azione=" & Request("azione")
+            ' Sorting reloads the table on the current page, with only the order parameters
+            ' changed.
+            urlordinamento &= "&azione=caricatabella"
 
             'genera l'url
             Call GeneraUrl(urlordinamento, True, True, True, False)
