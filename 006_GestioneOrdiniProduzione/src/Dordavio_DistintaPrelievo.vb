@@ -1185,12 +1185,12 @@ Public Class Dordavio_DistintaPrelievo
                     If Giac Is Nothing Then Throw New Exception("er_RecuperaGiacenzeProdottoUbicazione_" & DistintaCorrente.CodiceProdotto)
 
                     For Each GiacU As FunzioniMagazzino.GiacenzaUbicazione In Giac
-                        ' The exclusion test is String.Contains on the whole ESCLUDIUBIDASTAMPA
-                        ' value, so it matches substrings, not list items. With the value
-                        ' "A10;B20", location "A10" is skipped, and so are "A1" and "20". The
+                        ' The exclusion test splits the ESCLUDIUBIDASTAMPA value on "," or ";"
+                        ' and matches whole list items. With the value "A10,B20", location "A10"
+                        ' is skipped, while "A1" and "20" are not. The
                         ' first location that is not excluded is printed. If every location is
                         ' excluded, the location line stays blank.
-                        If Not (ListaParametri.ContainsKey("ESCLUDIUBIDASTAMPA") AndAlso ListaParametri("ESCLUDIUBIDASTAMPA").Contains(GiacU.Ubicazione)) Then
+                        If Not (ListaParametri.ContainsKey("ESCLUDIUBIDASTAMPA") AndAlso Array.IndexOf(Array.ConvertAll((ListaParametri("ESCLUDIUBIDASTAMPA") & "").Split({","c, ";"c}), Function(s As String) s.Trim()), GiacU.Ubicazione) >= 0) Then
                             UbiPrinc = GiacU.Ubicazione
                             Exit For
                         End If
