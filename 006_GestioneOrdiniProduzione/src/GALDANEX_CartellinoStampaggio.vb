@@ -70,9 +70,8 @@ Public Class GALDANEX_CartellinoStampaggio
             Path = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Cliente, "GENERIC", "", "", 0, "") & NomeReport
             Report = New Siberix.Report.Report
 
-            ' GeneraDocumentoPDF logs its own errors and does not pass them on. A missing
-            ' order or a failed section therefore never reaches this Catch, and Publish still
-            ' runs on whatever sections were added.
+            ' GeneraDocumentoPDF logs its errors and passes them on. A missing order or a
+            ' failed section therefore reaches this Catch, and Publish does not run.
             Call GeneraDocumentoPDF(DBData, Report, ChiaveOrdine, ChiaveLottoSelezionato, NumCopie, MescolaSelezionata)
 
             Report.Publish(Path, Siberix.Report.FileFormat.PDF)
@@ -89,7 +88,7 @@ Public Class GALDANEX_CartellinoStampaggio
     End Function
 
     ''' <summary>
-    ''' Adds one section per copy to Report. Errors are logged and not passed on.
+    ''' Adds one section per copy to Report. Errors are logged and passed on.
     ''' </summary>
     Private Sub GeneraDocumentoPDF(ByRef DBData As Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal ChiaveOrdine As Integer, ByVal ChiaveLottoSelezionato As Integer, ByVal NumCopie As Integer, ByVal MescolaSelezionata As String)
 
@@ -102,7 +101,7 @@ Public Class GALDANEX_CartellinoStampaggio
             OrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(DBData, ChiaveOrdine, False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
 
             ' A key of zero or less means the order row was not found. The exception skips
-            ' every copy, and the PDF is published without sections.
+            ' every copy, and no PDF is published.
             If OrdineProduzione.Chiave <= 0 Then
                 Throw New System.Exception("er_OrdineProduzione")
             End If
@@ -128,6 +127,7 @@ Public Class GALDANEX_CartellinoStampaggio
         Catch ex As System.Exception
 
             Utility.LogRecord(ex, Login.Utente)
+            Throw
 
         End Try
     End Sub
@@ -156,24 +156,27 @@ Public Class GALDANEX_CartellinoStampaggio
             ' ODBC binds "?" parameters by position, so the name "DATA" given below plays no
             ' part in the binding. Only rows dated on or before the order date are read.
             Query = "SELECT * FROM galdanex_detreport WHERE CODICEMODULO='HTPSCHEDACICLOPROD' AND DATA<=?"
-            Query = Query & " ORDER BY DATA DESC"
+            Query = Query & " ORDER BY DATA"
 
             Command = New Odbc.OdbcCommand(Query, DBData)
+            Using Command
             Command.Parameters.AddWithValue("DATA", OrdineProduzione.DataOrdine)
 
             DatiAziendali = Command.ExecuteReader
+            Using DatiAziendali
 
             ' Each row read overwrites the three values, so the values kept are from the last
             ' row returned. With no matching row they stay empty and the header prints blanks.
             While DatiAziendali.Read
-                ' A DBNull in these columns fails the conversion to String. The Catch then
-                ' logs it, and this section gets no header at all.
-                RagioneSociale = DatiAziendali("PARAMETRO1")
-                Indirizzo = DatiAziendali("PARAMETRO2")
-                Localita = DatiAziendali("PARAMETRO3")
+                ' A DBNull in these columns is read as an empty string.
+                RagioneSociale = DatiAziendali("PARAMETRO1").ToString
+                Indirizzo = DatiAziendali("PARAMETRO2").ToString
+                Localita = DatiAziendali("PARAMETRO3").ToString
             End While
 
             DatiAziendali.Close()
+            End Using
+            End Using
 
             Header = Section.AddHeader()
             ' Repeat puts the header on every page of the section, not only the first one.
@@ -587,10 +590,10 @@ Public Class GALDANEX_CartellinoStampaggio
                             ElseIf GiacenzaLottoComponente.TipoLotto = PWKernel.FunzioniControlloQualita.TipoLotto.LottoDiAcquistoFornitore OrElse GiacenzaLottoComponente.TipoLotto = PWKernel.FunzioniControlloQualita.TipoLotto.LottoDiAcquistoFornitoreContoLavoro Then
                                 Dim EsitoRicorsione As Boolean
                                 EsitoRicorsione = GeneraDocumentoPDF_RecuperaLottoRicevutoClienteAcquisto(DBData, ListaLottiMescola, GiacenzaLottoComponente, "TR")
-                                ' An exception here is caught at the end of this method, not
-                                ' in the caller. The rest of the first table, and the whole
-                                ' phase table, are then never added. The PDF is still
-                                ' published with what was built so far.
+                                ' An exception here is caught at the end of this method,
+                                ' logged and passed on to the caller. The rest of the first
+                                ' table, and the whole phase table, are then never added,
+                                ' and the PDF is not published.
                                 If Not EsitoRicorsione Then
                                     Throw New System.Exception("er_GeneraDocumentoPDF_RecuperaLottoRicevutoClienteAcquisto")
                                 End If
@@ -715,6 +718,7 @@ Public Class GALDANEX_CartellinoStampaggio
         Catch ex As System.Exception
 
             Utility.LogRecord(ex, Login.Utente)
+            Throw
 
         End Try
     End Sub
