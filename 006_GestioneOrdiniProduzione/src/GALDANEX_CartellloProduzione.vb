@@ -80,8 +80,7 @@ Public Class GALDANEX_CartellloProduzione
         Try
             Dim OrdineProduzione As PWKernel.FunzioniOrdiniProduzione.OrdineProduzione = Me.FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(DBData, ChiaveOrdine, False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.ModalitaA)
             ' A key of zero or less means the order was not found. This throw is caught a few
-            ' lines below and only logged, so GeneraStampa still goes on to Publish a report that
-            ' has no section.
+            ' lines below, logged and thrown again, so GeneraStampa returns "" without publishing.
             If OrdineProduzione.Chiave <= 0 Then Throw New Exception("er_OrdineProduzione")
 
             Dim Section1 As Section.ISection = Report.AddSection()
@@ -97,6 +96,7 @@ Public Class GALDANEX_CartellloProduzione
             Me.GeneraDocumentoPDF_DatiDoc(DBData, Container, OrdineProduzione)
         Catch er As Exception
             Utility.LogRecord(er, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -111,12 +111,13 @@ Public Class GALDANEX_CartellloProduzione
             Dim Parametro3 As String = ""
 
             Dim StrSql As String = "SELECT * FROM galdanex_detreport WHERE CODICEMODULO='HTPCARTELLOPROD' AND DATA<=?"
-            StrSql = StrSql & " ORDER BY DATA DESC"
+            StrSql = StrSql & " ORDER BY DATA ASC"
             Dim MyCmd As New Data.Odbc.OdbcCommand(StrSql, DBData)
             ' ODBC binds "?" placeholders by position, not by name, so "@DATA" is only a label and
             ' the parameters must be added in the same order as the placeholders.
             MyCmd.Parameters.AddWithValue("@DATA", OrdineProduzione.DataOrdine)
             Dim Manager As Data.Odbc.OdbcDataReader = MyCmd.ExecuteReader()
+            Try
             ' Each row read overwrites all three values, so only the last row returned ends up in
             ' the header. With no matching row they stay empty and the header prints blank text.
             While Manager.Read
@@ -128,7 +129,9 @@ Public Class GALDANEX_CartellloProduzione
                 Parametro2 = Manager("PARAMETRO2")
                 Parametro3 = Manager("PARAMETRO3")
             End While
+            Finally
             Manager.Close()
+            End Try
 
             Dim Header As Section.IHeader = Section.AddHeader
             ' The header is repeated on every page when the grid spans more than one.
