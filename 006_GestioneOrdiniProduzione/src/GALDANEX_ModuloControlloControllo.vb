@@ -72,9 +72,8 @@ Public Class GALDANEX_ModuloControlloControllo
             Dim FullFileName As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.PercorsoGenerico, "GENERIC", "", "", 0, "") + FileName
             Dim Report As New Siberix.Report.Report
 
-            ' GeneraDocumentoPDF logs its own exceptions and does not rethrow them. This call
-            ' therefore returns normally even when a lookup fails, and Publish below still writes
-            ' a file from whatever sections and content were added before the failure.
+            ' GeneraDocumentoPDF logs its own exceptions and rethrows them. When a lookup fails,
+            ' Publish below is skipped and the catch returns "".
             GeneraDocumentoPDF(DBData, DBSys, Report, ChiaveControllo)
 
             Report.Publish(FullFileName, Siberix.Report.FileFormat.PDF)
@@ -90,7 +89,7 @@ Public Class GALDANEX_ModuloControlloControllo
 
     ''' <summary>
     ''' Adds one A4 landscape section holding the header, the page-number footer and the data
-    ''' container. Exceptions are logged and not rethrown.
+    ''' container. Exceptions are logged and rethrown.
     ''' </summary>
     Private Sub GeneraDocumentoPDF(ByRef DBData As OdbcConnection, ByRef DBSys As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal ChiaveControllo As Integer)
         Try
@@ -133,7 +132,7 @@ Public Class GALDANEX_ModuloControlloControllo
             ' parameters by position, so the "?" receives DataOrdine and the name "@DATA" plays no
             ' part in the binding.
             Dim SQLDatiVersione As String = "SELECT * FROM galdanex_detreport WHERE CODICEMODULO='HTPMODCONTROLCONT' AND DATA<=?"
-            SQLDatiVersione += " ORDER BY DATA DESC"
+            SQLDatiVersione += " ORDER BY DATA"
             Dim CmdExt As New OdbcCommand(SQLDatiVersione, DBData)
             CmdExt.Parameters.AddWithValue("@DATA", OrdineProduzione.DataOrdine)
             Dim Rec As OdbcDataReader = CmdExt.ExecuteReader
@@ -141,12 +140,15 @@ Public Class GALDANEX_ModuloControlloControllo
             ' Every row read overwrites the three values, so the last row returned is the one
             ' kept. With no rows, all three stay "" and the subtitle becomes "     - ". A NULL
             ' column cannot be assigned to a String, so it throws and is logged below.
-            While Rec.Read
-                TestoSottoTitolo = Rec("PARAMETRO1")   'SottoTitolo
-                Daversione = Rec("PARAMETRO2")    'Data da
-                Aversione = Rec("PARAMETRO3")     'Data a
-            End While
-            Rec.Close()
+            Try
+                While Rec.Read
+                    TestoSottoTitolo = Rec("PARAMETRO1")   'SottoTitolo
+                    Daversione = Rec("PARAMETRO2")    'Data da
+                    Aversione = Rec("PARAMETRO3")     'Data a
+                End While
+            Finally
+                Rec.Close()
+            End Try
 
             ' Example: "Rev" with "A" and "B" gives "Rev    A - B".
             SottoTitolo = TestoSottoTitolo + "    " + Daversione + " - " + Aversione
@@ -162,6 +164,7 @@ Public Class GALDANEX_ModuloControlloControllo
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -247,6 +250,7 @@ Public Class GALDANEX_ModuloControlloControllo
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -599,8 +603,8 @@ Public Class GALDANEX_ModuloControlloControllo
     Private Sub GeneraDocumentoPDF_Body_Body(ByRef DBData As OdbcConnection, ByVal TablePrincipale As Siberix.Report.Table.ITable, ByVal Controllo As PWKernel.FunzioniControlloQualita.ControlloQualitaLotti, ByVal OrdineProduzione As PWKernel.FunzioniOrdiniProduzione.OrdineProduzione,
                                                ByVal ListaAnalisi As ArrayList, ByVal ListaCampioni As ArrayList, ByVal WidthCelle As Decimal, ByVal WidthPrimaCella As Decimal, ByVal WidthUltimaCella As Decimal)
         ' The Try wraps the whole loop over samples. An exception on any sample, such as
-        ' Boolean.Parse on an unexpected text or a missing compound lot, ends the loop, and every
-        ' later sample is left out of the published table.
+        ' Boolean.Parse on an unexpected text or a missing compound lot, ends the loop and is
+        ' rethrown, so no incomplete table is published.
         Try
             Dim SofBrush As New Siberix.Graphics.SolidColorBrush(New Siberix.Graphics.Color(226, 226, 226))
             Dim TitleStyle As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 12), Siberix.Graphics.Brushes.Black)
@@ -1011,6 +1015,7 @@ Public Class GALDANEX_ModuloControlloControllo
             Next
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
