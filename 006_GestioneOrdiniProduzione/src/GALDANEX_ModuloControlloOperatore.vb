@@ -74,9 +74,9 @@ Public Class GALDANEX_ModuloControlloOperatore
             Dim CompleteName As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.PathGenericData, "GENERIC", "", "", 0, "") + NomeFile
             Dim Report As New Siberix.Report.Report()
 
-            ' GeneraDocumentoPDF logs its errors and does not rethrow. A missing control, lot
-            ' header or order still reaches Publish with whatever part of the section was built.
-            ' This Catch only sees failures from CreatePath, Publish or CryptData.
+            ' GeneraDocumentoPDF logs its errors and rethrows them, so a missing control, lot
+            ' header or order never reaches Publish.
+            ' This Catch also sees failures from CreatePath, Publish or CryptData.
             GeneraDocumentoPDF(DBData, DBSys, Report, ChiaveControllo)
             Report.Publish(CompleteName, Siberix.Report.FileFormat.PDF)
             ' Callers get the path as returned by Utility.CryptData, not the plain file path. An
@@ -92,7 +92,7 @@ Public Class GALDANEX_ModuloControlloOperatore
 
     ''' <summary>
     ''' Builds one A4 portrait section into Report: the page header, the footer and the data
-    ''' container. Errors are logged here and not rethrown.
+    ''' container. Errors are logged here and rethrown.
     ''' </summary>
     Private Sub GeneraDocumentoPDF(ByRef DBData As OdbcConnection, ByRef DBSys As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal ChiaveControllo As Integer)
         Try
@@ -141,12 +141,15 @@ Public Class GALDANEX_ModuloControlloOperatore
             Dim myReader As OdbcDataReader = myCmd.ExecuteReader()
             ' If no row matches, the three values stay empty. The subtitle is then four spaces
             ' followed by " - ".
+            Try
             If myReader.Read Then
                 Data = CStr(myReader("PARAMETRO1"))
                 Descrizione1 = CStr(myReader("PARAMETRO2"))
                 Descrizione2 = CStr(myReader("PARAMETRO3"))
             End If
+            Finally
             myReader.Close()
+            End Try
 
             ' Example: Data "A", Descrizione1 "B" and Descrizione2 "C" give "A    B - C".
             Sottotitolo = Data + "    " + Descrizione1 + " - " + Descrizione2
@@ -166,6 +169,7 @@ Public Class GALDANEX_ModuloControlloOperatore
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -205,8 +209,8 @@ Public Class GALDANEX_ModuloControlloOperatore
 
 
             ' The press/mould/compound combination is looked up by the order key passed as a
-            ' string. If it is missing, the exception is caught at the end of this method, and the
-            ' PDF is published without a body.
+            ' string. If it is missing, the exception is logged at the end of this method and
+            ' passed on, and no PDF is published.
             Dim Combinazione As PWKernel.FunzioniOrdiniProduzione.CombinazionePresseStampiMescoleSuOrdine = FunzioniOrdiniProduzione.RecuperaCombinazionePresseStampiMescoleSuOrdine_DaChiaveOrdine(DBData, CStr(OrdineProduzione.Chiave))
             If Combinazione.Chiave <= 0 Then Throw New Exception("er_ CombinazionePresseStampiMescoleSuOrdine")
 
@@ -253,6 +257,7 @@ Public Class GALDANEX_ModuloControlloOperatore
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -740,8 +745,8 @@ Public Class GALDANEX_ModuloControlloOperatore
                                 Testo.Alignment.Horizontal = Siberix.Report.Alignment.Center
                                 ' Boolean.Parse accepts only "True" or "False", ignoring case and
                                 ' surrounding spaces. Any other text, or Nothing, throws. The
-                                ' Catch at the end of this method then logs it, and rendering
-                                ' stops for all remaining samples.
+                                ' Catch at the end of this method then logs it and passes it
+                                ' on, so no form missing the remaining samples is published.
                                 If Boolean.Parse(Rilevazione.ValoreText) Then
                                     Testo.AddContent("OK")
                                 Else
@@ -1026,6 +1031,7 @@ Public Class GALDANEX_ModuloControlloOperatore
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
