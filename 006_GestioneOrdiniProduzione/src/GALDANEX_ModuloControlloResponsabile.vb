@@ -136,12 +136,13 @@ Public Class GALDANEX_ModuloControlloResponsabile
             ' Reads the form's version rows dated on or before the production order date.
             Dim SQL As String = "SELECT * FROM galdanex_detreport WHERE CODICEMODULO='HTPMODCONTROLRESP'" &
                 " AND DATA<=?"
-            SQL += " ORDER BY DATA DESC"
+            SQL += " ORDER BY DATA"
 
             Dim CommandSQL As New Odbc.OdbcCommand(SQL, DBData)
             ' ODBC parameters bind by position to the ? marker, not by the name "DATA".
             CommandSQL.Parameters.AddWithValue("DATA", OrdineProduzione.DataOrdine)
             Dim RecordSet As Odbc.OdbcDataReader = CommandSQL.ExecuteReader
+            Try
 
             ' The loop overwrites the three values on every row, so the row read last wins.
             ' That makes the ORDER BY clause decide which version row is printed. With no row
@@ -154,7 +155,9 @@ Public Class GALDANEX_ModuloControlloResponsabile
                 Distribuzione = RecordSet("PARAMETRO3")
             End While
 
-            RecordSet.Close()
+            Finally
+                RecordSet.Close()
+            End Try
             ' Example: PARAMETRO1 "R1", PARAMETRO2 "X", PARAMETRO3 "Y" give "R1    X - Y".
             ' With no matching row the result is "     - ".
             Versione = Versione & "    " & Approvazione & " - " & Distribuzione
@@ -949,8 +952,8 @@ Public Class GALDANEX_ModuloControlloResponsabile
                             '-- stato esito della rilevazione
                             If RilevazioneCorrente.Chiave > 0 Then
                                 ' POSITIVO_OK_PRODUZIONE and POSITIVO_SCATOLA both print OK,
-                                ' and NEGATIVO_OK_PRODUZIONE prints NEGATIVO. Any other
-                                ' outcome leaves the cell empty.
+                                ' and NEGATIVO_OK_PRODUZIONE and NEGATIVO_SCATOLA print
+                                ' NEGATIVO. Any other outcome leaves the cell empty.
                                 If RilevazioneCorrente.Esito = PWKernel.FunzioniControlloQualita.EsitoRilevazioneCampione.POSITIVO_OK_PRODUZIONE Then
                                     Text.AddContent("OK")
 
@@ -960,7 +963,7 @@ Public Class GALDANEX_ModuloControlloResponsabile
                                 ElseIf RilevazioneCorrente.Esito = PWKernel.FunzioniControlloQualita.EsitoRilevazioneCampione.NEGATIVO_OK_PRODUZIONE Then
                                     Text.AddContent("NEGATIVO")
 
-                                ElseIf RilevazioneCorrente.EsitoCommessa = PWKernel.FunzioniControlloQualita.EsitoRilevazioneCampione.NEGATIVO_SCATOLA Then
+                                ElseIf RilevazioneCorrente.Esito = PWKernel.FunzioniControlloQualita.EsitoRilevazioneCampione.NEGATIVO_SCATOLA Then
                                     Text.AddContent("NEGATIVO")
 
                                 End If
