@@ -112,9 +112,8 @@ Public Class GALDANEX_ParametriMacchina
 
             Dim Report As New Report
 
-            ' GeneraDocumentoPDF logs its own errors and does not rethrow them. This call
-            ' therefore returns normally, and Publish runs on whatever was built before the
-            ' failure.
+            ' GeneraDocumentoPDF logs its own errors and rethrows them. A failure there skips
+            ' Publish and ends in the catch below.
             GeneraDocumentoPDF(DBData, Report, ChiaveOrdine)
 
             Report.Publish(FilePath, FileFormat.PDF)
@@ -151,8 +150,8 @@ Public Class GALDANEX_ParametriMacchina
             Dim OrdineProduzione As FunzioniOrdiniProduzione.OrdineProduzione
             OrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(DBData, ChiaveOrdine)
 
-            ' A missing order throws before any section is added. The exception is caught and
-            ' logged below, so the report reaches Publish with no section at all.
+            ' A missing order throws before any section is added. The exception is logged and
+            ' rethrown below, so the report is not published.
             If OrdineProduzione.Chiave <= 0 Then
                 Throw New Exception("er_OrdineProduzione")
             End If
@@ -175,6 +174,7 @@ Public Class GALDANEX_ParametriMacchina
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
+            Throw
 
         End Try
 
@@ -202,13 +202,13 @@ Public Class GALDANEX_ParametriMacchina
 
             'Cercare dove c'è il report
             Dim Sql As String = "SELECT * FROM galdanex_detreport WHERE CODICEMODULO='HTPMODPARMACCHINA' AND DATA<=?"
-            Sql += " ORDER BY DATA DESC"
+            Sql += " ORDER BY DATA ASC"
 
             Dim cmd As New OdbcCommand(Sql, DBData)
             cmd.Parameters.AddWithValue("@DATA", OrdineProduzione.DataOrdine)
             ' If no row matches, the three strings stay empty and the header prints blank
             ' description, document and revision fields.
-            Dim dr As OdbcDataReader = cmd.ExecuteReader()
+            Using dr As OdbcDataReader = cmd.ExecuteReader()
             Do While dr.Read()
 
                 DescrizioneDocumento = dr("PARAMETRO1")
@@ -216,6 +216,7 @@ Public Class GALDANEX_ParametriMacchina
                 Revisione = dr("PARAMETRO3")
             Loop
             dr.Close()
+            End Using
 
             Dim Header As Siberix.Report.Section.IHeader = Section.AddHeader
 
