@@ -54,8 +54,8 @@ Public Class GALDANEX_ReportProgrammazioneProduzione
     End Sub
 
     ''' <summary>
-    ''' Returns the path of a temporary PDF, or Nothing when opening the connection or building
-    ''' the path throws. The connection is opened here and passed to both the header and the
+    ''' Returns the path of a temporary PDF, or Nothing when opening the connection, building
+    ''' the path or writing the report throws. The connection is opened here and passed to both the header and the
     ''' body.
     ''' </summary>
     Public Function StampaReportPDF(ByVal Impianto As String, ByVal Mese As String, ByVal Anno As String) As String
@@ -133,9 +133,10 @@ Public Class GALDANEX_ReportProgrammazioneProduzione
 
             Report.Publish(IndirizzoFile, FileFormat.Pdf)
         Catch ex As Exception
-            ' Failures are logged and not rethrown, so the caller cannot tell from this method
-            ' whether Publish ran.
+            ' Failures are logged and rethrown, so the caller can tell that Publish did not
+            ' complete.
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
 
