@@ -67,8 +67,8 @@ Partial Public Class StampaFattura
 #Region "Implementazione EvneLin"
 
     ''' <summary>
-    ''' Adds one A4 portrait section for this invoice to the shared Report. Errors are logged and
-    ''' swallowed, so the caller carries on even if the section is only partly built.
+    ''' Adds one A4 portrait section for this invoice to the shared Report. Errors of the body are
+    ''' logged and passed on, so the print fails instead of publishing a partly built section.
     ''' </summary>
     Private Sub EvneLin_GeneraDocumentoPDF(ByRef DBData As Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita)
         Try
@@ -103,6 +103,7 @@ Partial Public Class StampaFattura
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -186,6 +187,7 @@ Partial Public Class StampaFattura
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -212,6 +214,7 @@ Partial Public Class StampaFattura
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
