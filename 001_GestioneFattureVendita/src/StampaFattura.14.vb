@@ -11,7 +11,7 @@ Partial Public Class StampaFattura
 
     ''' <summary>
     ''' Adds one A4 portrait section to Report with a header, a footer and the body table. A failure
-    ''' is logged and not rethrown, so the caller may receive a partly built report.
+    ''' of the body is logged and passed on, so the caller does not publish a partly built report.
     ''' </summary>
     Private Sub Pelsavia_GeneraDocumentoPDF(ByRef DBData As System.Data.Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita, ByVal Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi)
         Try
@@ -26,9 +26,10 @@ Partial Public Class StampaFattura
             Dim ContainerDati As Siberix.Report.IContainer = Section.AddContainer("ContainerDati")
             Pelsavia_GeneraDocumentoPDF_DatiDoc(DBData, ContainerDati, TestataFattura, Intestatario)
         Catch ex As Exception
-            ' Each builder below logs its own errors, so a failing header does not stop the footer
-            ' or body from being added.
+            ' The header and footer builders log their own errors, so a failing header does not
+            ' stop the footer or body from being added.
             Me.Utility.LogRecord(ex, Me.Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -109,6 +110,7 @@ Partial Public Class StampaFattura
             Pelsavia_GeneraDocumentoPDF_TabellaFooter(DBData, TablePrincipale, TestataFattura, ListaImponibili, Intestatario)
         Catch ex As Exception
             Me.Utility.LogRecord(ex, Me.Login.Utente)
+            Throw
         End Try
     End Sub
 

@@ -450,9 +450,10 @@ Partial Public Class StampaFattura
 
 
         Catch ex As Exception
-            ' Any failure is logged and swallowed. The caller then gets a partly built table and
-            ' partial VAT totals, with no signal that anything failed.
+            ' Any failure is logged and passed on, so no partly built table or partial VAT totals
+            ' are printed.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
