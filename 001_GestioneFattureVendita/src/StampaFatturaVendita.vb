@@ -13,8 +13,8 @@ Partial Public Class StampaFattura
 #Region " Stampa Fatture con layout Dallevan "
 
     ''' <summary>
-    ''' Every step logs its own errors and does not rethrow, so a failure in one part still returns
-    ''' a report with the other parts built.
+    ''' The header and footer steps log their own errors and do not rethrow. A failure of the body
+    ''' is logged and passed on, so the print fails instead of returning a partly built report.
     ''' </summary>
     Private Sub Dallevan_GeneraDocumentoPDF(ByRef DBData As OdbcConnection, ByRef Report As Siberix.Report.Report,
                                             TestataFattura As TestataFatturaVendita)
@@ -31,8 +31,8 @@ Partial Public Class StampaFattura
             Intestatario = FunzioniElementi.PrelevaAnagraficaElementi(TestataFattura.IntestatarioOriginale,
                                                                       FunzioniElementi.ModalitaRecuperoindirizzi.PrimoIndirizzoTrovato, False, True, False, False, False)
 
-            ' A missing customer code throws here, before the data container is added, so the PDF
-            ' keeps only its header and footer.
+            ' A missing customer code throws here, before the data container is added, so the
+            ' print fails.
             If If(Intestatario.Codice, "").Trim = "" Then
                 Throw New Exception("er_PrelevaAnagraficaElementi")
             End If
@@ -42,6 +42,7 @@ Partial Public Class StampaFattura
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -157,11 +158,11 @@ Partial Public Class StampaFattura
 
             Dallevan_GeneraDocumentoPDF_Dati(DBData, TablePrincipale, TestataFattura, ListaImponibili, Intestatario)
 
-            ' This runs even if the line pass failed and logged its error, so it can see an empty
-            ' or partial table.
+            ' A failed line pass throws, so this never reads an empty or partial table.
             Dallevan_GeneraDocumentoPDF_TabellaFooter(DBData, TablePrincipale, TestataFattura, ListaImponibili, Intestatario)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -185,6 +186,7 @@ Partial Public Class StampaFattura
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
