@@ -558,7 +558,7 @@ Partial Public Class StampaFattura
     ''' Adds one row to the main table holding the line-items table, in this order: column
     ''' headings, item rows, divider, then a closing row that draws the column frame.
     ''' ListaImponibili is passed on ByRef, so whatever the data step does to it reaches the
-    ''' caller. Errors are logged and swallowed like in the header.
+    ''' caller. Errors are logged and passed on to the caller.
     ''' </summary>
     Private Sub Cyvinor_GeneraDocumentoPDF_DatiDoc_RigheDoc(ByRef DBData As OdbcConnection, ByVal TablePrincipale As Siberix.Report.Table.ITable, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita, ByRef ListaImponibili As Hashtable, ByVal Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi)
         Try
@@ -625,6 +625,7 @@ Partial Public Class StampaFattura
             ' Logged with the current user. Whatever rows were already added stay in the
             ' table.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
