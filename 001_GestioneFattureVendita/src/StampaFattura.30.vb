@@ -15,9 +15,9 @@ Partial Public Class StampaFattura
 #Region "Pelsavia Spagna"
 
     ''' <summary>
-    ''' Builds one A4 portrait section with its header, footer and data body. Errors are logged for
-    ''' the current user and not rethrown, so a failure can leave a partly built section in the
-    ''' report.
+    ''' Builds one A4 portrait section with its header, footer and data body. Errors of the body are
+    ''' logged for the current user and passed on, so the print fails instead of publishing a partly
+    ''' built section.
     ''' </summary>
     Private Sub PelsaviaSpagna_GeneraDocumentoPDF(ByRef DBData As OdbcConnection, ByRef Report As Report, ByVal TestataFattura As PWKernel.FunzioniFattureVendita.TestataFatturaVendita, ByVal Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi)
         Try
@@ -33,6 +33,7 @@ Partial Public Class StampaFattura
             PelsaviaSpagna_GeneraDocumentoPDF_DatiDoc(DBData, ContainerDati, TestataFattura, Intestatario)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -128,6 +129,7 @@ Partial Public Class StampaFattura
             PelsaviaSpagna_GeneraDocumentoPDF_TabellaFooter(DBData, TablePrincipale, TestataFattura, ListaImponibili, Intestario)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -144,6 +146,7 @@ Partial Public Class StampaFattura
             PelsaviaSpagna_GeneraDocumentoPDF_DatiDoc_RigheDoc(DBData, TableSxDx, TestataFattura, ListaImponibili, Intestatario)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 

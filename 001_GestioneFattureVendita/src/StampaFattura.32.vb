@@ -27,7 +27,7 @@ Partial Public Class StampaFattura
     ''' <summary>
     ''' Builds the invoice-line block as one nested table inside a new row of TablePrincipale:
     ''' header, invoice lines, divider, then a bordered closing row. Any exception is logged and
-    ''' swallowed, so the PDF can still come out with a partly built block.
+    ''' passed on, so the PDF does not come out with a partly built block.
     ''' </summary>
     Private Sub PelsaviaSpagna_GeneraDocumentoPDF_DatiDoc_RigheDoc(ByRef DBData As OdbcConnection, ByVal TablePrincipale As Table.ITable, ByVal TestataFattura As TestataFatturaVendita, ByRef ListaImponibili As Hashtable, ByVal Intestatario As AnagraficaElementi)
         Try
@@ -104,6 +104,7 @@ Partial Public Class StampaFattura
 
         Catch ex As Exception
             Call Utility.LogRecord(ex, Me.Login.Utente)
+            Throw
         End Try
     End Sub
     ''' <summary>
