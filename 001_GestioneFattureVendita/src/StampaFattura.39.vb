@@ -433,15 +433,17 @@ Partial Public Class StampaFattura
             Dim SQLString As String = "SELECT * FROM dt_fatven_acco WHERE CHIAVEFATTURA = ?"
             ' ODBC binds "?" placeholders by position, so the parameter name is not used for
             ' binding.
-            Dim DbCommand As New OdbcCommand(SQLString, DBData)
-            DbCommand.Parameters.AddWithValue("@CHIAVEFATTURA", TestataFattura.Chiave)
-            Dim DBAdapter As New OdbcDataAdapter(DbCommand)
             Dim DataTable As New DataTable
             Dim DataEnum As IEnumerator
 
             ' Fill opens the connection if it is closed and returns it to the state it found it
             ' in.
-            DBAdapter.Fill(DataTable)
+            Using DbCommand As New OdbcCommand(SQLString, DBData)
+                DbCommand.Parameters.AddWithValue("@CHIAVEFATTURA", TestataFattura.Chiave)
+                Using DBAdapter As New OdbcDataAdapter(DbCommand)
+                    DBAdapter.Fill(DataTable)
+                End Using
+            End Using
             DataEnum = DataTable.Rows.GetEnumerator
 
             ' One row is printed per advance payment recorded against this invoice. If there are
