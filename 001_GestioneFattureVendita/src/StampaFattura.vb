@@ -241,9 +241,9 @@ Partial Public Class StampaFattura
 
         Try
 
-            ' The name carries only the current day, so every block print of the same day resolves
-            ' to the same file name.
-            Dim NomeFile As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & ".pdf"
+            ' The name carries the current day and a unique suffix, so each block print gets its
+            ' own file.
+            Dim NomeFile As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & "_" & Guid.NewGuid().ToString("N") & ".pdf"
             Dim url As String = Utility.CreatePath(0, "GENERIC", "", "", 0, "") & NomeFile
             Dim myReport As New Siberix.Report.Report()
 
@@ -342,7 +342,7 @@ Partial Public Class StampaFattura
 
         Try
 
-            Dim NomeFile As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & ".pdf"
+            Dim NomeFile As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & "_" & Guid.NewGuid().ToString("N") & ".pdf"
             Dim url As String = Utility.CreatePath(0, "GENERIC", "", "", 0, "") & NomeFile
             Dim myReport As New Siberix.Report.Report()
 
@@ -450,7 +450,7 @@ Partial Public Class StampaFattura
 
         Try
 
-            Dim NomeFile As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & ".pdf"
+            Dim NomeFile As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & "_" & Guid.NewGuid().ToString("N") & ".pdf"
             Dim url As String = Utility.CreatePath(0, "GENERIC", "", "", 0, "") & NomeFile
             Dim myReport As New Siberix.Report.Report()
 
@@ -532,7 +532,7 @@ Partial Public Class StampaFattura
 
         Try
 
-            Dim NomeFile As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & ".pdf"
+            Dim NomeFile As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & "_" & Guid.NewGuid().ToString("N") & ".pdf"
             Dim url As String = Utility.CreatePath(0, "GENERIC", "", "", 0, "") & NomeFile
             Dim myReport As New Siberix.Report.Report()
 
@@ -589,7 +589,7 @@ Partial Public Class StampaFattura
 
 		Try
 
-			Dim NomeFile As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & ".pdf"
+			Dim NomeFile As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & "_" & Guid.NewGuid().ToString("N") & ".pdf"
 			Dim Url As String = Utility.CreatePath(0, "GENERIC", "", "", 0, "") & NomeFile
 			Dim MyReport As New Siberix.Report.Report()
 
@@ -676,7 +676,7 @@ Partial Public Class StampaFattura
 
         Try
 
-            Dim NomeFile As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & ".pdf"
+            Dim NomeFile As String = "FattureVendita_" & DateTime.Now.ToString("yyyyMMdd") & "_" & Guid.NewGuid().ToString("N") & ".pdf"
             Dim url As String = Utility.CreatePath(0, "GENERIC", "", "", 0, "") & NomeFile
             Dim myReport As New Siberix.Report.Report()
 
