@@ -321,6 +321,8 @@ Partial Public Class StampaFattura
             Adp = New OdbcDataAdapter(Cmd)
             Dt = New DataTable
             Adp.Fill(Dt)
+            Adp.Dispose()
+            Cmd.Dispose()
 
             'Controlliamo se fattura già pagata con acconto
             For Each RowAcconto As DataRow In Dt.Rows

@@ -401,6 +401,8 @@ Partial Public Class StampaFattura
             Dim DataAdapterDataTableSql As New Data.Odbc.OdbcDataAdapter(CommandSql)
             Dim DataTableSql As New DataTable
             DataAdapterDataTableSql.Fill(DataTableSql)
+            DataAdapterDataTableSql.Dispose()
+            CommandSql.Dispose()
 
             Dim EnumeratorRowDataTableSql As IEnumerator = DataTableSql.Rows.GetEnumerator()
 

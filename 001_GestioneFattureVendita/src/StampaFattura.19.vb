@@ -198,6 +198,7 @@ Partial Public Class StampaFattura
                 ' The invoice key is sent as text.
                 dbCommandScaduto.Parameters.AddWithValue("@CHIAVEFATTURA", CStr(TestataFattura.Chiave))
                 Dim valoreScadutoObj As Object = dbCommandScaduto.ExecuteScalar()
+                dbCommandScaduto.Dispose()
                 Dim valoreScaduto As Decimal = CDec(0)
                 ' SUM over no matching rows yields DBNull, so an invoice with no recorded
                 ' instalments keeps a value of 0.

@@ -431,6 +431,8 @@ Partial Public Class StampaFattura
             objDataAdapter = New Odbc.OdbcDataAdapter(objcmd)
             Dim objDataTable As DataTable = New DataTable
             objDataAdapter.Fill(objDataTable)
+            objDataAdapter.Dispose()
+            objcmd.Dispose()
             For Each objDataRow As DataRow In objDataTable.Rows
                 Riga = Table.AddRow
 

@@ -530,6 +530,7 @@ Partial Public Class StampaFattura
             MyCommand = New Odbc.OdbcCommand(Sql, DBData)
             MyCommand.Parameters.AddWithValue("CHIAVEFATTURA", CStr(TestataFatturaVendita.Chiave))
             Dim Somma As Object = MyCommand.ExecuteScalar()
+            MyCommand.Dispose()
             Dim TotAcconto As Decimal = 0
             ' SUM over no rows returns NULL, so TotAcconto stays 0 when there are no advances.
             If Not Somma Is DBNull.Value Then

@@ -364,6 +364,8 @@ Partial Public Class StampaFattura
 			DAdapter = New System.Data.Odbc.OdbcDataAdapter(MyCommand)
 			Dim Tabella As New System.Data.DataTable
 			DAdapter.Fill(Tabella)
+			DAdapter.Dispose()
+			MyCommand.Dispose()
 			For Each dRow As DataRow In Tabella.Rows
 
 				Rga = Table.AddRow()
