@@ -188,10 +188,9 @@ Partial Public Class StampaFattura
             TextTitolo = CellaTitolo.AddText
             TextTitolo.Alignment.Horizontal = Siberix.Report.Alignment.Left
             TextTitolo.Style = ContenutoSub
-            ' The first entry of Indirizzi is taken as the billing address. An empty list throws
-            ' here, and the catch leaves the header without the address cells and the whole lower
-            ' table.
-            Dim Indirizzo As PWKernel.FunzioniElementi.AnagraficaIndirizzo = DirectCast(Intestatario.Indirizzi(0), PWKernel.FunzioniElementi.AnagraficaIndirizzo)
+            ' The first entry of Indirizzi is taken as the billing address. With an empty list the
+            ' address lines stay blank.
+            Dim Indirizzo As PWKernel.FunzioniElementi.AnagraficaIndirizzo = If(Intestatario.Indirizzi.Count > 0, DirectCast(Intestatario.Indirizzi(0), PWKernel.FunzioniElementi.AnagraficaIndirizzo), Nothing)
             Dim stringa As String = Intestatario.RagioneSociale & Environment.NewLine & Indirizzo.Via & ", " & Indirizzo.Civico
             stringa &= Environment.NewLine & Indirizzo.Cap & " " & Indirizzo.Localita & " " & Indirizzo.Provincia
             ' The nation code is replaced by its description from an_nazioni. Appending "" keeps a
