@@ -76,6 +76,28 @@ Public Class LayoutFattureTests
         End Try
     End Sub
 
+    ' A customer with no stored address: the layouts of StampaFattura print the header's number and customer and the product row
+    ' (the header read the first address of an empty list and stopped there).
+    <Fact>
+    Public Sub CustomerWithoutAddressPrintsTheHeader()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Sql("INSERT INTO an_registriiva (CODICE, DESCRIZIONE, DITTA) VALUES ('VA', 'Vendite altri lavori', '01')")
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA-0404", ""))
+            Sql("DELETE FROM an_enti_indi WHERE ELEMENTO='CLTSTA'")
+            Dim Errori As New List(Of String)
+            For Each Modo In {"DORVAVIA", "EVNELIN", "PELSAVIA", "DALLEVAN", "CYVINOR", "PELSAVIASPAGNA"}
+                L.ParametriAziendali("MODALITASTAMPA") = Modo
+                Dim Testo = Anteprima(L, "Operazioni", App & "3&azione=anteprimapdf&confermato=true&confermato3=true&chiavefattura=" & K)
+                If Not (Testo.Contains("FTA-0404") AndAlso Testo.Contains("Cliente Altri Srl") AndAlso Testo.Contains("ART-DA1")) Then Errori.Add(Modo & ": " & Left(Testo, 300))
+            Next
+            Assert.True(Errori.Count = 0, String.Join(vbLf, Errori) & Log())
+        Finally
+            Altri("Pulisci")
+            Sql("DELETE FROM an_registriiva WHERE CODICE='VA' AND DESCRIZIONE='Vendite altri lavori'")
+        End Try
+    End Sub
+
     ' With the invoice's due date deleted in the card's due dates window, GARROREL computes it from the payment mode on the taxable
     ' amount and its VAT: 3 x 10 at 22% falls due as 36.60.
     <Fact>
