@@ -98,6 +98,28 @@ Public Class LayoutFattureTests
         End Try
     End Sub
 
+    ' PELSAVIASPAGNA, an invoice of 60 delivery note rows: the footer at each page break is its own, in Spanish, not another layout's.
+    <Fact>
+    Public Sub PelsaviaSpagnaPageBreakFooterIsItsOwn()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Sql("INSERT INTO an_registriiva (CODICE, DESCRIZIONE, DITTA) VALUES ('VA', 'Vendite altri lavori', '01')")
+        Try
+            Dim Kr = CInt(Altri("PreparaRigaDDT"))
+            For i = 2 To 60
+                Sql("INSERT INTO dt_ddtven_rows (CHIAVEDDT, NUMERODDT, DATADDT, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, UMVEN, QUANTITA, QTAVEN, PREZZO, PRZVEN, CAMBIO, VALUTA, CAUSALE, CODICEIVA, ELEMENTO, CLIENTEFATTURAZIONE, AVANZAMENTOFATTURAZIONE, TIPORIGA, DITTA) SELECT CHIAVEDDT, NUMERODDT, DATADDT, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, UMVEN, QUANTITA, QTAVEN, PREZZO, PRZVEN, CAMBIO, VALUTA, CAUSALE, CODICEIVA, ELEMENTO, CLIENTEFATTURAZIONE, AVANZAMENTOFATTURAZIONE, TIPORIGA, DITTA FROM dt_ddtven_rows WHERE CHIAVE=?", Kr)
+            Next
+            ' The other 59 rows staged first, then the invoice made from the staged rows as FatturaDaTransito makes it.
+            Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=inseriscirigheintransito&confermatomese=true&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR&chiavirigheddt=" & CStr(Sql("SELECT GROUP_CONCAT(CHIAVE) FROM dt_ddtven_rows WHERE NUMERODDT='DDTA/1' AND CHIAVE<>?", Kr)), L)
+            Dim K = CInt(Altri("FatturaDaTransito", L, Kr, "FTA-0405", ""))
+            L.ParametriAziendali("MODALITASTAMPA") = "PELSAVIASPAGNA"
+            Dim Testo = Anteprima(L, "Operazioni", App & "3&azione=anteprimapdf&confermato=true&confermato3=true&chiavefattura=" & K)
+            Assert.True(Testo.Contains("FTA-0405") AndAlso Testo.Contains("siguiente") AndAlso Not Testo.Contains("ANNOTAZIONI / ANNOTATIONS"), Testo & Log())
+        Finally
+            Altri("Pulisci")
+            Sql("DELETE FROM an_registriiva WHERE CODICE='VA' AND DESCRIZIONE='Vendite altri lavori'")
+        End Try
+    End Sub
+
     ' With the invoice's due date deleted in the card's due dates window, GARROREL computes it from the payment mode on the taxable
     ' amount and its VAT: 3 x 10 at 22% falls due as 36.60.
     <Fact>
