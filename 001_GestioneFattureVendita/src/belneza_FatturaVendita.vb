@@ -12,6 +12,8 @@ Public Class belneza_FatturaVendita
     Private FunzioniFattureVendita As PWKernel.FunzioniFattureVendita
     Private FunzioniElementi As PWKernel.FunzioniElementi
 
+    Private RigheIncomplete As Boolean
+
     Public Sub New(ByVal LoginValue As TelnoVan.TelnoVan.StrutturaLogin, ByVal IndirizzoDictionaryValue As String)
         Me.Login = LoginValue
         Me.Utility = New TelnoVan.TelnoVan(Me.Login)
@@ -59,9 +61,12 @@ Public Class belneza_FatturaVendita
 
             Dim Report As New Siberix.Report.Report
             ' Every section below catches and logs its own exceptions. A failing part is left
-            ' incomplete, but Publish still writes the file. Only failures in this method
-            ' (header lookup, Publish, CryptData) produce the "" result.
+            ' incomplete, but Publish still writes the file, except when building the invoice
+            ' lines fails. Only failures in this method (header lookup, lines, Publish,
+            ' CryptData) produce the "" result.
+            Me.RigheIncomplete = False
             PDF(DBAzienda, Report, DatiFattura, Intestatario)
+            If Me.RigheIncomplete Then Throw New Exception("er_RecuperaRigheFatturaVendita")
 
             Report.Publish(Path)
 
@@ -1859,6 +1864,7 @@ Public Class belneza_FatturaVendita
             Next
 
         Catch ex As Exception
+            Me.RigheIncomplete = True
             Utility.LogRecord(ex, Login.Utente)
         End Try
     End Sub
