@@ -1326,8 +1326,8 @@ Public Class Welnolio_FatturaVendita
                     Dim Descrizioneaggiuntiva As String = Utility.GetCodeValue(DBData, "an_assogiva", Eleimposta.Current.key.ToString, "CODICE", "DESCRIZIONEAGGIUNTIVA", True, Nothing, "", -1) & ""
                     If (Descrizioneaggiuntiva & "").Trim <> "" Then
                         ' When an additional description exists, the line reads: code, " - ",
-                        ' additional description, "<br>", then the main description.
-                        DescIva = Eleimposta.Current.key.ToString & " - " & Descrizioneaggiuntiva & "<br>" & Utility.GetCodeValue(DBData, "an_assogiva", Eleimposta.Current.key, "CODICE", "DESCRIZIONE", True, Nothing, "", -1).ToString
+                        ' additional description, a line break, then the main description.
+                        DescIva = Eleimposta.Current.key.ToString & " - " & Descrizioneaggiuntiva & Environment.NewLine & Utility.GetCodeValue(DBData, "an_assogiva", Eleimposta.Current.key, "CODICE", "DESCRIZIONE", True, Nothing, "", -1).ToString
                     Else
                         DescIva = Eleimposta.Current.key.ToString & " - " & Utility.GetCodeValue(DBData, "an_assogiva", Eleimposta.Current.key, "CODICE", "DESCRIZIONE", True, Nothing, "", -1).ToString
                     End If
