@@ -1993,7 +1993,7 @@ Public Class WELDAREL_FatturaVendita
                     Next
                 Else
                     'Calcolo le scadenze dalla modalità di pagamento
-                    ArrayScadenze = FunzioniModalitaPagamento.CalcoloScadenze(DBData, TestataFattura.DataFattura, TestataFattura.ModalitaPagamento, TestataFattura.Totale - TotAcconto, TotImposte, Intestatario.AttributiFinanziari, 0, 0)
+                    ArrayScadenze = FunzioniModalitaPagamento.CalcoloScadenze(DBData, TestataFattura.DataFattura, TestataFattura.ModalitaPagamento, TestataFattura.Totale - TotAcconto, TestataFattura.TotaleImposte, Intestatario.AttributiFinanziari, 0, 0)
 
                     If ArrayScadenze IsNot Nothing AndAlso ArrayScadenze.Count > 0 Then
                         For Continua = 0 To ArrayScadenze.Count - 1
