@@ -782,17 +782,17 @@ Public Class RicercaRigheFatturaProforma
         Try
 
             Dim StringOrder As String = ""
-            ' Only the request value counts here, not Ord_Dettaglio. With no orddettaglio, or one
-            ' with characters outside letters, digits and underscore, the query sorts by
-            ' DATAFATTURA DESC, even when a configured default drives the header arrows.
-            If Request("orddettaglio") Is Nothing OrElse Request("orddettaglio") = "" OrElse Not System.Text.RegularExpressions.Regex.IsMatch(Request("orddettaglio"), "^[A-Za-z0-9_]+$") Then
+            ' The sort the header arrows show (Ord_Dettaglio: the request's, else the configured
+            ' default) orders the query. A name with characters outside letters, digits and
+            ' underscore sorts by DATAFATTURA DESC.
+            If Ord_Dettaglio Is Nothing OrElse Ord_Dettaglio = "" OrElse Not System.Text.RegularExpressions.Regex.IsMatch(Ord_Dettaglio, "^[A-Za-z0-9_]+$") Then
                 StringOrder &= " ORDER BY DATAFATTURA DESC"
             Else
-                StringOrder &= " ORDER BY " + Request("orddettaglio")
+                StringOrder &= " ORDER BY " + Ord_Dettaglio
                 ' Only the exact lowercase "decrescente" adds DESC; any other value sorts
                 ' ascending. For example, orddettaglio=CAUSALE&ordverso=crescente gives " ORDER BY
                 ' CAUSALE".
-                If Not Request("ordverso") Is Nothing AndAlso Request("ordverso") = "decrescente" Then StringOrder &= " DESC "
+                If Not Ord_Verso Is Nothing AndAlso Ord_Verso = "decrescente" Then StringOrder &= " DESC "
             End If
 
             Return StringOrder
