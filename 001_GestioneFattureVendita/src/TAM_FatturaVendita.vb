@@ -1543,14 +1543,16 @@ Public Class TAM_FatturaVendita
                 ' Each component's product is fetched by the PRODOTTO column to get its
                 ' description and unit of measure.
                 Dim Prodotto As PWKernel.FunzioniProdotti.Prodotto = FunzioniProdotto.PrelevaProdotto(DBData, Riga("PRODOTTO"), True, True)
-                For Each DescProd As PWKernel.FunzioniProdotti.DescrizioneProdotto In Prodotto.DescrizioniInLingua
-                    If DescProd.Lingua.ToLower = Login.Lingua.ToLower Then
-                        If DescProd.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.TestoPiuCodice OrElse DescProd.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.SoloTesto Then
-                            Descrizione = DescProd.Valore
-                            Exit For
+                If Prodotto.DescrizioniInLingua IsNot Nothing Then
+                    For Each DescProd As PWKernel.FunzioniProdotti.DescrizioneProdotto In Prodotto.DescrizioniInLingua
+                        If DescProd.Lingua.ToLower = Login.Lingua.ToLower Then
+                            If DescProd.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.TestoPiuCodice OrElse DescProd.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.SoloTesto Then
+                                Descrizione = DescProd.Valore
+                                Exit For
+                            End If
                         End If
-                    End If
-                Next
+                    Next
+                End If
 
                 '******************************************************************************
                 ' Aggiungo la riga con i dati della fattura
