@@ -1720,26 +1720,29 @@ Public Class ZaltaRen_FatturaProforma
                     Select Case RigaFattura.TipoRiga
                         Case TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto
                             Dim Prodotto As PWKernel.FunzioniProdotti.Prodotto = FunzioniProdotto.PrelevaProdotto(DBData, RigaFattura.Prodotto, True, False)
-                            ' A product code that no longer resolves throws here. The catch then
-                            ' ends the whole pass, so later lines of the same pass are neither
-                            ' printed nor added to the VAT totals, and no subtotal row appears.
-                            If (Prodotto.Codice & "").Trim = "" Then Throw New Exception("er_PrelevaProdotto")
-
-                            Dim Descrizione As String = Prodotto.Descrizione
-                            For Each DescrizioneInLingua As PWKernel.FunzioniProdotti.DescrizioneProdotto In Prodotto.DescrizioniInLingua
-                                ' A description only replaces the base one when its language is
-                                ' "EN", its value is non-blank and its type is for invoices or for
-                                ' both uses. The first such entry wins.
-                                If DescrizioneInLingua.Lingua = "EN" Then
-                                    If (DescrizioneInLingua.Valore & "").Trim <> "" Then
-                                        If DescrizioneInLingua.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.FattureVenditeAcquisti _
-                                        Or DescrizioneInLingua.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.Entrambe Then
-                                            Descrizione = DescrizioneInLingua.Valore
-                                            Exit For
+                            ' A product code that no longer resolves is logged and printed with the
+                            ' description stored on the line, so the pass, its subtotal and the VAT
+                            ' totals still hold every line.
+                            Dim Descrizione As String = RigaFattura.DescrizioneProdotto
+                            If (Prodotto.Codice & "").Trim = "" Then
+                                Utility.LogRecord(New Exception("er_PrelevaProdotto"), Login.Utente)
+                            Else
+                                Descrizione = Prodotto.Descrizione
+                                For Each DescrizioneInLingua As PWKernel.FunzioniProdotti.DescrizioneProdotto In Prodotto.DescrizioniInLingua
+                                    ' A description only replaces the base one when its language is
+                                    ' "EN", its value is non-blank and its type is for invoices or for
+                                    ' both uses. The first such entry wins.
+                                    If DescrizioneInLingua.Lingua = "EN" Then
+                                        If (DescrizioneInLingua.Valore & "").Trim <> "" Then
+                                            If DescrizioneInLingua.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.FattureVenditeAcquisti _
+                                            Or DescrizioneInLingua.TipoDescrizione = PWKernel.FunzioniProdotti.TipoDesc.Entrambe Then
+                                                Descrizione = DescrizioneInLingua.Valore
+                                                Exit For
+                                            End If
                                         End If
                                     End If
-                                End If
-                            Next
+                                Next
+                            End If
                             text.AddContent(RigaFattura.Prodotto & " - " & Descrizione)
                         Case TelnoVan.TelnoVan.TipoRigaCicloAttivo.Servizio_generico, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Commento, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Prodotto_nuovo
                             text.AddContent(RigaFattura.DescrizioneProdotto)
