@@ -120,6 +120,23 @@ Public Class LayoutFattureTests
         End Try
     End Sub
 
+    ' WELNOLIO's VAT summary prints a code's additional description and its description on two lines, with no markup.
+    <Fact>
+    Public Sub WelnolioVatSummaryBreaksTheLine()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Sql("INSERT INTO an_registriiva (CODICE, DESCRIZIONE, DITTA) VALUES ('VA', 'Vendite altri lavori', '01')")
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA-0406", ""))
+            Sql("UPDATE an_assogiva SET DESCRIZIONEAGGIUNTIVA='Aliquota ordinaria' WHERE CODICE='A22'")
+            L.ParametriAziendali("MODALITASTAMPA") = "WELNOLIO"
+            Dim Testo = Anteprima(L, "Operazioni", App & "3&azione=anteprimapdf&confermato=true&confermato3=true&chiavefattura=" & K)
+            Assert.True(Testo.Contains("ordinaria") AndAlso Not Testo.Contains("<br"), Testo & Log())
+        Finally
+            Altri("Pulisci")
+            Sql("DELETE FROM an_registriiva WHERE CODICE='VA' AND DESCRIZIONE='Vendite altri lavori'")
+        End Try
+    End Sub
+
     ' With the invoice's due date deleted in the card's due dates window, GARROREL computes it from the payment mode on the taxable
     ' amount and its VAT: 3 x 10 at 22% falls due as 36.60.
     <Fact>
