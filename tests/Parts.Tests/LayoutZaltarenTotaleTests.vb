@@ -32,4 +32,22 @@ Public Class LayoutZaltarenTotaleTests
             Sql("DELETE FROM an_registriiva WHERE CODICE='VA' AND DESCRIZIONE='Vendite ZALTAREN'")
         End Try
     End Sub
+
+    ' A product row whose product was deleted from the registry after invoicing is printed with its stored description, and its
+    ' VAT (3 x 10 at 22% = 6.60) enters the VAT summary.
+    <Fact>
+    Public Sub RowOfADeletedProductIsInTheVatSummary()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Sql("INSERT INTO an_registriiva (CODICE, DESCRIZIONE, DITTA) VALUES ('VA', 'Vendite ZALTAREN', '01')")
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA/2805", ""))
+            Sql("DELETE FROM an_prod WHERE CODICE='ART-DA1'")
+            L.ParametriAziendali("MODALITASTAMPA") = "ZALTAREN"
+            Dim Testo = Anteprima(L, App & "3&azione=anteprimapdf&confermato=true&confermato3=true&chiavefattura=" & K)
+            Assert.True(Testo.Contains("ART-DA1 - Vite transito") AndAlso Regex.IsMatch(Testo, "(?<![\d.,])6\.60"), Testo & Log())
+        Finally
+            Altri("Pulisci")
+            Sql("DELETE FROM an_registriiva WHERE CODICE='VA' AND DESCRIZIONE='Vendite ZALTAREN'")
+        End Try
+    End Sub
 End Class
