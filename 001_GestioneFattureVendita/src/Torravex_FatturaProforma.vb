@@ -1241,14 +1241,14 @@ Public Class Torravex_FatturaProforma
                     If RigaFattura.TipoRiga <> TelnoVan.TelnoVan.TipoRigaCicloAttivo.Descrittivo Then
                         ' Builds up to three cascaded discounts joined with " + " and closed with
                         ' "%". With NumeroDecimaliSconti = 2, discounts 10 and 5 print "10.00 +
-                        ' 5.00 %". Zero discounts are skipped, so a zero first discount followed
-                        ' by a nonzero second leaves the text starting with " + ". The values are
+                        ' 5.00 %". Zero discounts are skipped, and " + " stands only between printed
+                        ' discounts, so a zero first discount leaves no leading " + ". The values are
                         ' strings read with Decimal.Parse, so a blank discount throws and stops
                         ' the line loop.
                         Dim Sconto As String = ""
                         If Decimal.Parse(RigaFattura.Sconto1) > 0 Then Sconto &= Decimal.Parse(RigaFattura.Sconto1).ToString("N" & NumeroDecimaliSconti)
-                        If Decimal.Parse(RigaFattura.Sconto2) > 0 Then Sconto &= " + " & Decimal.Parse(RigaFattura.Sconto2).ToString("N" & NumeroDecimaliSconti)
-                        If Decimal.Parse(RigaFattura.Sconto3) > 0 Then Sconto &= " + " & Decimal.Parse(RigaFattura.Sconto3).ToString("N" & NumeroDecimaliSconti)
+                        If Decimal.Parse(RigaFattura.Sconto2) > 0 Then Sconto &= If(Sconto <> "", " + ", "") & Decimal.Parse(RigaFattura.Sconto2).ToString("N" & NumeroDecimaliSconti)
+                        If Decimal.Parse(RigaFattura.Sconto3) > 0 Then Sconto &= If(Sconto <> "", " + ", "") & Decimal.Parse(RigaFattura.Sconto3).ToString("N" & NumeroDecimaliSconti)
                         If Decimal.Parse(RigaFattura.Sconto1) > 0 OrElse Decimal.Parse(RigaFattura.Sconto2) > 0 OrElse Decimal.Parse(RigaFattura.Sconto3) > 0 Then Descrizione.AddContent(Sconto & " %") Else Descrizione.AddContent(" ")
                     End If
 

@@ -1735,10 +1735,11 @@ Public Class ZaltaRen_FatturaVendita
                         Dim ScontoRiga As String = ""
                         ' Non-zero discounts are joined as a cascade with "+" and one trailing
                         ' percent sign. Example: 10 and 5 with two decimals print "10.00+5.00%".
-                        ' With all three at zero the cell stays empty.
+                        ' "+" stands only between printed discounts. With all three at zero the
+                        ' cell stays empty.
                         If RigaFattura.Sconto1 <> 0 Then ScontoRiga += RigaFattura.Sconto1.ToString("N" & Me.NumeroDecimaliSconti, System.Globalization.CultureInfo.CreateSpecificCulture("en-US"))
-                        If RigaFattura.Sconto2 <> 0 Then ScontoRiga += "+" & RigaFattura.Sconto2.ToString("N" & Me.NumeroDecimaliSconti, System.Globalization.CultureInfo.CreateSpecificCulture("en-US"))
-                        If RigaFattura.Sconto3 <> 0 Then ScontoRiga += "+" & RigaFattura.Sconto3.ToString("N" & Me.NumeroDecimaliSconti, System.Globalization.CultureInfo.CreateSpecificCulture("en-US"))
+                        If RigaFattura.Sconto2 <> 0 Then ScontoRiga += If(ScontoRiga <> "", "+", "") & RigaFattura.Sconto2.ToString("N" & Me.NumeroDecimaliSconti, System.Globalization.CultureInfo.CreateSpecificCulture("en-US"))
+                        If RigaFattura.Sconto3 <> 0 Then ScontoRiga += If(ScontoRiga <> "", "+", "") & RigaFattura.Sconto3.ToString("N" & Me.NumeroDecimaliSconti, System.Globalization.CultureInfo.CreateSpecificCulture("en-US"))
                         If ScontoRiga <> "" Then ReportText.AddContent(ScontoRiga & "%")
                     End If
 
