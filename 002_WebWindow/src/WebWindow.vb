@@ -163,8 +163,8 @@ Public Class InfoWindow
             ' OnCloseWindow is inserted verbatim at the start of the onClose body, and no
             ' semicolon is added here. A caller's script must therefore end with ";". Nothing
             ' concatenates as an empty string.
-            Script.InnerHtml += "onClose: function() {" & OnCloseWindow & "RemoveAjaxContainerChild('" & Me.ClientID.Replace("_" & Me.ID, "") & "_" & Div.ID & "');DeActivateActionKeyList('windowinformazioni');DeActivateFunctionKeyList('toolwindowinformazioni');EliminaEscKeyXChiusuraWindow();}});"
-            Script.InnerHtml += "win.setContent('" & Me.ClientID.Replace("_" & Me.ID, "") & "_" & Div.ID & "');"
+            Script.InnerHtml += "onClose: function() {" & OnCloseWindow & "RemoveAjaxContainerChild('" & Div.ClientID & "');DeActivateActionKeyList('windowinformazioni');DeActivateFunctionKeyList('toolwindowinformazioni');EliminaEscKeyXChiusuraWindow();}});"
+            Script.InnerHtml += "win.setContent('" & Div.ClientID & "');"
             Script.InnerHtml += "win.setDestroyOnClose();"
             Script.InnerHtml += "win.showCenter(true);"
             Script.InnerHtml += "Window.keepMultiModalWindow = true;"
@@ -176,11 +176,10 @@ Public Class InfoWindow
             Controls.Add(Script)
 
             Dim KeyboardButtonsList As New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction
-            ' ClientID with "_" & ID removed leaves the naming-container prefix, and the button's
-            ' own ID is appended to it. For example, ClientID "Main_Info1" and ID "Info1" give an
-            ' Enter target of "Main_Info1_Ok". The content div id at 142 and 143 is rebuilt the
-            ' same way.
-            KeyboardButtonsList.EnterKey = Me.ClientID.Replace("_" & ID, "") & "_" & Bottone.ID
+            ' The OK button's client id, so Enter presses it. For example, "Main_Info1_Ok" for
+            ' ID "Info1" inside the user control "Main". The content div's client id is used above
+            ' the same way.
+            KeyboardButtonsList.EnterKey = Bottone.ClientID
             Dim KeyboardManagerAction As New ControlliGrafici.KeyboardManager(Login, KeyboardButtonsList, "windowinformazioni")
             Controls.Add(KeyboardManagerAction)
 
@@ -357,8 +356,8 @@ Public Class QuestionWindow
             Script.InnerHtml += "draggable:false,"
             Script.InnerHtml += "closable:true,"
             ' The key lists deactivated here must match those registered at 332 and 336.
-            Script.InnerHtml += "onClose: function() {" & OnCloseWindow & "RemoveAjaxContainerChild('" & Me.ClientID.Replace("_" & Me.ID, "") & "_" & Div.ID & "');DeActivateActionKeyList('questionwindow');DeActivateFunctionKeyList('toolquestionwindow');EliminaEscKeyXChiusuraWindow();}});"
-            Script.InnerHtml += "win.setContent('" & Me.ClientID.Replace("_" & Me.ID, "") & "_" & Div.ID & "');"
+            Script.InnerHtml += "onClose: function() {" & OnCloseWindow & "RemoveAjaxContainerChild('" & Div.ClientID & "');DeActivateActionKeyList('questionwindow');DeActivateFunctionKeyList('toolquestionwindow');EliminaEscKeyXChiusuraWindow();}});"
+            Script.InnerHtml += "win.setContent('" & Div.ClientID & "');"
             Script.InnerHtml += "win.setDestroyOnClose();"
             Script.InnerHtml += "win.showCenter(true);"
             Script.InnerHtml += "Window.keepMultiModalWindow = true;"
@@ -369,10 +368,11 @@ Public Class QuestionWindow
             Controls.Add(Script)
 
             Dim KeyboardButtonsList As New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction
-            ' The Yes/No shortcut targets use the naming-container prefix plus the button IDs set
-            ' at 293 and 303. They must stay in step if those suffixes change.
-            KeyboardButtonsList.YesKey = Me.ClientID.Replace("_" & ID, "") & "_" & ID & "_Ok"
-            KeyboardButtonsList.NoKey = Me.ClientID.Replace("_" & ID, "") & "_" & ID & "_Annulla"
+            ' The Yes/No shortcut targets are the buttons' client ids: this control's client id
+            ' plus the suffixes of the button IDs set above. They must stay in step if those
+            ' suffixes change.
+            KeyboardButtonsList.YesKey = Me.ClientID & "_Ok"
+            KeyboardButtonsList.NoKey = Me.ClientID & "_Annulla"
             Dim KeyboardManagerAction As New ControlliGrafici.KeyboardManager(Login, KeyboardButtonsList, "questionwindow")
             Controls.Add(KeyboardManagerAction)
 
