@@ -68,7 +68,7 @@ Namespace ActivityReport
           If dipendente.IsNotEmpty Then
             Dim responsabili = FunzioniHR.RecuperaListaResponsabiliDipendente(DBData, dipendente)
             'Se l'utente corrente è un responsabile 
-            If responsabili.Contains(Login.DipendenteHR) Then
+            If responsabili.Contains((Login.DipendenteHR & "").Split({","c}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault & "") Then
               Me.permissions.EnumValue = FunzioniRapportini.AzioniAllegato.AllPermission
             End If
           End If
