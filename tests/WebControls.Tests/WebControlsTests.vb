@@ -145,6 +145,26 @@ Public Class PWWindowTests
     End Sub
 End Class
 
+Public Class WindowTests
+    ' Windows placed on the page itself: each shows its message and icon, and its script names the content and buttons by the ids they render with.
+    <Fact>
+    Public Sub WindowsOnThePageShowTheirContent()
+        Host.Dizionario("Applications/WebWindow/Dictionary", "yes", "Sì")
+        Dim Html = Host.Render(New WebWindow.ConfirmWindow(Host.Accesso(), "Conf") With {.Message = "Stampa completata"})
+        Assert.Contains("id=""ContainerConfirm""", Html)
+        Assert.Contains("win.setContent('ContainerConfirm')", Html)
+        Assert.Contains("'EnterKey':'Conf_Ok'", Html)
+        Html = Host.Render(New WebWindow.AlertWindow(Host.Accesso(), "Avviso") With {.Message = "Quantita oltre il limite"})
+        Assert.Contains("Quantita oltre il limite", Html)
+        Assert.Contains("win.setContent('ContainerQuestion')", Html)
+        Assert.Contains("'YesKey':'Avviso_Ok'", Html)
+        Html = Host.Render(New WebWindow.QuestionWindow(Host.Accesso(), "Domanda") With {.Icon = WebWindow.QuestionWindow.IconType.Warning})
+        Assert.Contains("Class=""Warning""", Html)
+        Assert.Contains("win.setContent('ContainerQuestion')", Html)
+        Assert.Contains("'NoKey':'Domanda_Annulla'", Html)
+    End Sub
+End Class
+
 Public Class ExcelMakerTests
     <Fact>
     Public Sub WritesWorkbookAReaderOpens()
