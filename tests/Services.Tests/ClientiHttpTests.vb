@@ -92,6 +92,21 @@ Public Class ClientiHttpTests
             If R.error Then Throw New Exception(String.Join(" ", R.errorDescription))
             Return R.result.Select(Function(D) D.Key).ToArray()
         End Function
+
+        ' A queued document's name and text as the agent receives it to print; "rifiutato" when the spooler refuses it.
+        Public Function Documento(Sito As String, Id As Integer) As String
+            Dim Nome As String = Nothing
+            Try
+                Using Lettore As New IO.StreamReader(New SpoolerClient(Sito, "01").GetPrintingDocument(Id, Nome))
+                    Return Nome & ": " & Lettore.ReadToEnd()
+                End Using
+            Catch ex As Net.Http.HttpRequestException
+                Return "rifiutato"
+            End Try
+        End Function
+        Public Sub Rimuovi(Sito As String, Id As Integer)
+            Call New SpoolerClient(Sito, "01").RemovePrintingDocument(Id)
+        End Sub
     End Class
 
     <Fact>
@@ -107,6 +122,27 @@ Public Class ClientiHttpTests
         Try
             Dim Agente = CType(Dominio.CreateInstanceAndUnwrap(GetType(AgenteStampa).Assembly.FullName, GetType(AgenteStampa).FullName), AgenteStampa)
             Assert.Equal({K}, Agente.Coda(Base, "TCHQ"))
+        Finally
+            AppDomain.Unload(Dominio)
+            IO.File.Delete(F)
+        End Try
+    End Sub
+
+    ' The agent prints a queued document, removes it from the queue, and is refused it when it asks for it again.
+    <Fact>
+    Public Sub SpoolerRefusesADocumentNoLongerQueued()
+        Dim Cartella = IO.Path.GetDirectoryName(GetType(ClientiHttpTests).Assembly.Location), Radice = Cartella
+        While Not IO.File.Exists(IO.Path.Combine(Radice, "PWNET.sln")) : Radice = IO.Path.GetDirectoryName(Radice) : End While
+        Dim F = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(F, "documento da stampare")
+        Sql("INSERT INTO dt_arch_xstampa (PERCORSODOCUMENTO, STAMPANTE, CODASTAMPA, DITTA, PARAMETRISTAMPA) VALUES (?, 'P1', 'TCHQ', '01', '')", F)
+        Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_arch_xstampa WHERE CODASTAMPA = 'TCHQ'"))
+        Dim Dominio = AppDomain.CreateDomain("AgenteStampa", Nothing, New AppDomainSetup With {.ApplicationBase = Cartella, .ConfigurationFile = IO.Path.Combine(Radice, "017_PWNET", "src", "web.config")})
+        Try
+            Dim Agente = CType(Dominio.CreateInstanceAndUnwrap(GetType(AgenteStampa).Assembly.FullName, GetType(AgenteStampa).FullName), AgenteStampa)
+            Assert.Equal(IO.Path.GetFileName(F) & ": documento da stampare", Agente.Documento(Base, K))
+            Agente.Rimuovi(Base, K)
+            Assert.Equal("rifiutato", Agente.Documento(Base, K))
         Finally
             AppDomain.Unload(Dominio)
             IO.File.Delete(F)
