@@ -177,7 +177,9 @@ Partial Public Class PegasoMobile
             Next
 
             DBAziendaDataTran.Commit()
+            DBAziendaDataTran = Nothing
             DBPWTran.Commit()
+            DBPWTran = Nothing
             DBDataTran.Commit()
 
             DBAziendaData.Close()

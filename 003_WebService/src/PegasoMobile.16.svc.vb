@@ -295,7 +295,9 @@ Partial Public Class PegasoMobile
 
       ' committo la operation
       TransactionAzienda.Commit()
+      TransactionAzienda = Nothing
       TransactionBase.Commit()
+      TransactionBase = Nothing
       TransactionArchivio.Commit()
 
       ' chiudo la connection
@@ -546,6 +548,7 @@ Partial Public Class PegasoMobile
 
       ' committo la operation
       TransactionAzienda.Commit()
+      TransactionAzienda = Nothing
       TransactionArchivio.Commit()
 
       ' chiudo la connection

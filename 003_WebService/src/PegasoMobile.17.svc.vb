@@ -109,6 +109,7 @@ Partial Public Class PegasoMobile
             End If
 
             transAzienda.Commit()
+            transAzienda = Nothing
             transArchivio.Commit()
 
             conn.Close()
@@ -233,6 +234,7 @@ Partial Public Class PegasoMobile
             End If
 
             transAzienda.Commit()
+            transAzienda = Nothing
             transArchivio.Commit()
 
             conn.Close()
