@@ -88,6 +88,21 @@ Public Class WarehouseTests
     End Sub
 
     <Fact>
+    Public Sub ComplaintPickingListCreated()
+        ' a list of complaint receipts (type 14) finds the complaint each withdrawal names
+        Sql("INSERT INTO dt_reclami (NUMERORECLAMO, DATARECLAMO, CODICEPRODOTTO, DITTAORIGINE, DITTA) VALUES ('RCTSWH', 20261214, 'TSWH1', '01', '01')")
+        Try
+            Dim Lista = "{""Number"":""TSWHR"",""ListDate"":""20261214"",""Description"":""Rientro reclamo"",""Type"":14,""OriginWarehouse"":""TSWHM"",""DestinationWarehouse"":""TSWHM"",""User"":""pwnet"",""Entity"":"""",""ConfigurationCode"":""TSWHC"",""Origin"":0," &
+                """RowsList"":[{""ProductCode"":""TSWH1"",""UnitOfMeasure"":""NR"",""Quantity"":2,""OriginWarehouse"":""TSWHM"",""DestinationWarehouse"":""TSWHM"",""LotKey"":0," &
+                """WithdrawalsList"":[{""WDate"":""20261214"",""Quantity"":2,""OriginSite"":""TSWHU1"",""DestinationSite"":""TSWHU2"",""ComplaintCode"":""RCTSWH"",""SerialLabelNumber"":"""",""SerialCodeNumber"":"""",""UMWeight"":"""",""PalletCode"":"""",""BoxCode"":""""}]}]}"
+            Assert.Equal("true", Send("POST", "Warehouse.svc/CreatePickingList", Lista, H).Body)
+            Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM dt_maga_list WHERE CODICELISTACONF = 'TSWHC'")))
+        Finally
+            Sql("DELETE FROM dt_reclami WHERE NUMERORECLAMO = 'RCTSWH'")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub InventoryReadAndSend()
         Sql("INSERT INTO dt_invent (DESCRIZIONE, DATAINVENTARIO, STATOINVENTARIO, MAGAZZINI, DITTA) VALUES ('Inventario dei test', 20261214, 'A', 'TSWHM', '01')")
         Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_invent WHERE DESCRIZIONE = 'Inventario dei test'"))
