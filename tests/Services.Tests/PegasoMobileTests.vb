@@ -28,6 +28,28 @@ Public Class PegasoMobileTests
     End Sub
 
     <Fact>
+    Public Sub ProjectSearchByDescriptionInAscendingOrder()
+        Sql("INSERT INTO an_ticket_argo (CODICE, DESCRIZIONE, DITTA) VALUES ('TPMA', 'Argomento mobile', '01')")
+        Sql("INSERT INTO an_ticket_tipologia (CODICE, DESCRIZIONE, DITTA) VALUES ('TPMT', 'Tipo mobile', '01')")
+        Sql("INSERT INTO dt_ticket (DITTA, NUMERO, STATOTICKET, ARGOMENTO, TIPO, OGGETTO, DESCRIZIONE, DATAFINEPREVISTA, DATAIMMISSIONE, UTENTEIMMISSIONE, UTENTEASSEGNATO, UTENTICOINVOLTI) VALUES " &
+            "('01', 'TPMS1', 'INC', 'TPMA', 'TPMT', 'Progetto uno', 'rifare il tetto del capannone', 20261220, NOW(), 'pwnet', 'pwnet', 'pwnet'), " &
+            "('01', 'TPMS2', 'INC', 'TPMA', 'TPMT', 'Progetto due', 'rifare il tetto della palazzina', 20261210, NOW(), 'pwnet', 'pwnet', 'pwnet')")
+        Try
+            ' the words stand only inside the descriptions; the earliest expected end comes first
+            Dim R = Send("GET", "PegasoMobile.svc/searchProjects?query=tetto&argument=&assignedToMe=false&closed=false&Filters=" &
+                         Uri.EscapeDataString("{""orderDetail"":""DATAFINEPREVISTA"",""orderDirection"":0}"), Nothing, Mobile("t-pm9"))
+            Assert.Equal(HttpStatusCode.OK, R.Status)
+            Assert.True(R.Body.IndexOf("TPMS2") >= 0 AndAlso R.Body.IndexOf("TPMS2") < R.Body.IndexOf("TPMS1"), R.Body)
+        Finally
+            Sql("DELETE FROM tm_ticket_sched WHERE CHIAVETICKET IN (SELECT CHIAVE FROM dt_ticket WHERE NUMERO IN ('TPMS1', 'TPMS2'))")
+            Sql("DELETE FROM dt_ticket WHERE NUMERO IN ('TPMS1', 'TPMS2')")
+            Sql("DELETE FROM an_ticket_argo WHERE CODICE = 'TPMA'")
+            Sql("DELETE FROM an_ticket_tipologia WHERE CODICE = 'TPMT'")
+            Sql("DELETE FROM pw_accessi_mobile WHERE DEVICE = 't-pm9'")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ExpenseNoteCreate()
         Try
             Dim R = Send("POST", "PegasoMobile.svc/createNote", "{""header"":{""key"":900071,""number"":""NSTPM1"",""date"":20261214,""description"":""Trasferta Milano"",""paymentState"":0,""total"":12.5,""approvedTotal"":0,""paidTotal"":0,""user"":""pwnet""}," &
