@@ -482,7 +482,7 @@ Partial Public Class FunzioniRapportini
                 If DipendenteCreaMat.IsNotEmpty Then
                     ' A responsible of the employee who created the material may edit it.
                     Dim ResponsabiliVoce = FunzioniHR.RecuperaListaResponsabiliDipendente(DBData, DipendenteCreaMat)
-                    If ResponsabiliVoce.Contains(Login.DipendenteHR) Then
+                    If ResponsabiliVoce.Contains((Login.DipendenteHR & "").Split({","c}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault & "") Then
                         Permessi = AzioniMateriale.Modifica Or AzioniMateriale.Visualizza
                     End If
                 End If

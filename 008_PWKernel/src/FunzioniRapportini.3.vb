@@ -31,7 +31,7 @@ Partial Public Class FunzioniRapportini
         ' Visualizza permission can grant anything.
         If DipendenteUtenteRenderDoc.IsNotEmpty Then
             Dim ListaResponsabiliDipendente As List(Of String) = FunzioniHR.RecuperaListaResponsabiliDipendente(DBData, DipendenteUtenteRenderDoc)
-            If ListaResponsabiliDipendente.Contains(Login.DipendenteHR) Then
+            If ListaResponsabiliDipendente.Contains((Login.DipendenteHR & "").Split({","c}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault & "") Then
                 RecuperaAzioniAllegato = AzioniAllegato.Visualizza Or AzioniAllegato.Modifica
             End If
         End If
