@@ -90,17 +90,16 @@ Public Class GALDANEX_ModuloControlloResponsabile
     End Function
 
     ''' <summary>
-    ''' Exceptions thrown here or in the helpers are logged and swallowed. GeneraStampa still
-    ''' publishes and returns a path, so an empty return value only signals a failure in
-    ''' creating the path, publishing or encrypting.
+    ''' Exceptions thrown here or in the helpers are logged and passed on, so GeneraStampa
+    ''' publishes nothing and returns "".
     ''' </summary>
     Private Sub GeneraDocumentoPDF(ByRef DBData As Odbc.OdbcConnection, ByRef DBSys As Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal ChiaveControllo As Integer)
 
         Try
 
             Dim ControlloRicerca As PWKernel.FunzioniControlloQualita.ControlloQualitaLotti = FunzioniControlloQualita.RecuperaControlloQualitaLotti(DBData, ChiaveControllo)
-            ' A key of zero or less is treated as not found. The throw only reaches this
-            ' method's own Catch, so the caller still publishes the report as built so far.
+            ' A key of zero or less is treated as not found. This method's own Catch logs the
+            ' throw and passes it on, so the caller publishes nothing.
             If ControlloRicerca.Chiave <= 0 Then Throw New Exception("er_RecuperaControlloQualitaLotti")
 
             Dim TestataLottoRicerca As PWKernel.FunzioniControlloQualita.TestataLotto = FunzioniControlloQualita.RecuperaTestataLotto(DBData, ControlloRicerca.ChiaveTestataLotto)
@@ -148,8 +147,8 @@ Public Class GALDANEX_ModuloControlloResponsabile
             ' That makes the ORDER BY clause decide which version row is printed. With no row
             ' at or before the order date, all three stay empty.
             While RecordSet.Read
-                ' Assigning a database null to a String throws here. The Catch below logs it,
-                ' and the page is left without its header and body.
+                ' Assigning a database null to a String throws here. The Catch below logs it
+                ' and passes it on, so nothing is published.
                 Versione = RecordSet("PARAMETRO1")
                 Approvazione = RecordSet("PARAMETRO2")
                 Distribuzione = RecordSet("PARAMETRO3")
@@ -173,6 +172,7 @@ Public Class GALDANEX_ModuloControlloResponsabile
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -228,8 +228,8 @@ Public Class GALDANEX_ModuloControlloResponsabile
 
             '-- recupera id ricalco ordine
             Dim Combinazione As PWKernel.FunzioniOrdiniProduzione.CombinazionePresseStampiMescoleSuOrdine = FunzioniOrdiniProduzione.RecuperaCombinazionePresseStampiMescoleSuOrdine_DaChiaveOrdine(DBData, OrdineProduzione.Chiave)
-            ' The press, mould and compound combination must exist. Without it the heading and
-            ' the whole control table are skipped, and only the error is logged.
+            ' The press, mould and compound combination must exist. Without it the error is
+            ' logged and passed on, and nothing is published.
             If Combinazione.Chiave <= 0 Then Throw New Exception("er_ CombinazionePresseStampiMescoleSuOrdine")
 
             '-- recupera la lista delle analisi
@@ -271,6 +271,7 @@ Public Class GALDANEX_ModuloControlloResponsabile
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -874,8 +875,8 @@ Public Class GALDANEX_ModuloControlloResponsabile
                                     Text.Alignment.Horizontal = Siberix.Report.Alignment.Center
                                     ' CBool accepts "True"/"False" and numeric text, where
                                     ' nonzero means OK. Any other text throws, and the
-                                    ' method-level Catch then stops all later samples, while
-                                    ' the rows already added stay in the document.
+                                    ' method-level Catch logs it and passes it on, so no form
+                                    ' missing the later samples is published.
                                     If CBool(RilevazioneCorrente.ValoreText) Then
                                         Text.AddContent("OK")
                                     Else
@@ -1220,6 +1221,7 @@ Public Class GALDANEX_ModuloControlloResponsabile
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
