@@ -68,8 +68,8 @@ Public Class GALDANEX_SchedaProduzione
             Dim PathFinale As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temporary, "GENERIC", "", "", 0, "") & NomeFile
 
             Dim report As New Report()
-            ' GeneraDocumentoPDF and its helpers log their own errors and do not rethrow.
-            ' Publish therefore runs on whatever was added before a failure.
+            ' GeneraDocumentoPDF logs its errors and passes them on, so Publish does not run
+            ' after a failure.
             GeneraDocumentoPDF(DBData, report, ChiaveOrdine)
             report.Publish(PathFinale, FileFormat.PDF)
 
@@ -85,8 +85,8 @@ Public Class GALDANEX_SchedaProduzione
     Private Sub GeneraDocumentoPDF(ByRef DBData As OdbcConnection, ByRef Report As Report, ByVal ChiaveOrdine As Integer)
         Try
             Dim OrdineProduzione As PWKernel.FunzioniOrdiniProduzione.OrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(DBData, ChiaveOrdine, False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.SingolaSenzaVerificaCautelativa)
-            ' A key of zero or less means the order was not found. The throw is caught below,
-            ' so the report gets no section at all.
+            ' A key of zero or less means the order was not found. The throw is logged below
+            ' and passed on, so no report is published.
             If OrdineProduzione.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaOrdineProduzione")
 
             Dim Section As Section.ISection
@@ -105,9 +105,9 @@ Public Class GALDANEX_SchedaProduzione
             GeneraDocumentoPDF_DatiDoc(DBData, Container, OrdineProduzione)
 
         Catch ex As Exception
-            ' Errors are logged and swallowed, so the caller still publishes a possibly empty
-            ' report.
+            ' Errors are logged and passed on, so the caller publishes no empty report.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -127,18 +127,21 @@ Public Class GALDANEX_SchedaProduzione
 
             'Recupero dati azienda
             Dim SQLString As String = "SELECT * FROM galdanex_detreport WHERE CODICEMODULO='HTPSCHPRODUZIONE' AND DATA<=?"
-            SQLString = SQLString & " ORDER BY DATA DESC"
+            SQLString = SQLString & " ORDER BY DATA"
             cn = New OdbcCommand(SQLString, DBData)
             ' ODBC binds "?" placeholders by position, and the parameter name is ignored.
             ' Added parameters must follow the placeholder order.
             cn.Parameters.AddWithValue("@DATA", OrdineProduzione.DataOrdine)
             dr = cn.ExecuteReader()
-            Do While dr.Read()
-                RagioneSociale = dr("PARAMETRO1")
-                RagioneSociale2 = dr("PARAMETRO2")
-                Indirizzo = dr("PARAMETRO3")
-            Loop
-            dr.Close()
+            Try
+                Do While dr.Read()
+                    RagioneSociale = dr("PARAMETRO1")
+                    RagioneSociale2 = dr("PARAMETRO2")
+                    Indirizzo = dr("PARAMETRO3")
+                Loop
+            Finally
+                dr.Close()
+            End Try
 
             Dim Header As Section.IHeader
             Header = Section.AddHeader()
@@ -1171,9 +1174,10 @@ Public Class GALDANEX_SchedaProduzione
             Next
 
         Catch ex As Exception
-            ' Any error ends the data section at that point. Tables and rows already added
-            ' stay in the report.
+            ' Any error ends the data section at that point, and is logged and passed on so
+            ' that no partial report is published.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
