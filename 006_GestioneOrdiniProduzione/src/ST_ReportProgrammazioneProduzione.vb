@@ -62,9 +62,8 @@ Public Class ST_ReportProgrammazioneProduzione
             ' The same file name is used on every call, so each report replaces the previous
             ' one at that path.
             Dim FilePDF As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.GENERIC, "GENERIC", "", "", 0, "") & "ReportAnalisiMaterialiInEntrata.pdf"
-            ' PDF logs and swallows its own errors, so the path is returned even if publishing
-            ' failed. Nothing is returned only when opening the connection or building the
-            ' path throws.
+            ' PDF logs its own errors and passes them on, so Nothing is returned when opening
+            ' the connection, building the path or publishing throws.
             PDF(DBData, FilePDF, Impianto, Mese, Anno)
             DBData.Close()
 
@@ -108,6 +107,7 @@ Public Class ST_ReportProgrammazioneProduzione
             Report.Publish(IndirizzoFile, Siberix.Report.FileFormat.PDF)
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
 
