@@ -1438,7 +1438,7 @@ Public Class RicercaOrdini
             'Creazione stringa da inserire nel bottone (mantiene tutti gli elementi nella barra degli indirizzi)
             Dim ScriptAzione As String = "app=" & JsEncode(Request("app"))
             ScriptAzione &= "&page=" & JsEncode(Request("page"))
-            ScriptAzione &= "&azione=" & JsEncode(Request("azione"))
+            ScriptAzione &= "&azione=caricatabella"
             GeneraUrl(ScriptAzione, True, True, True, False, True, True)
             'Ordinamento in uso
             If Colonna = Ord_Dettaglio Then
