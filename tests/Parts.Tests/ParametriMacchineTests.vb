@@ -35,6 +35,19 @@ Public Class ParametriMacchineTests
         Assert.True(Html.Contains("STM-PM1") AndAlso Html.Contains("PRESSA1"), Right(Html, 400) & Log())
     End Sub
 
+    ' On the second of three pages of combinations, a column's sort arrow sorts that page: it does not move on a page.
+    <Fact>
+    Public Sub SortingStaysOnTheCurrentPage()
+        For I = 1 To 41
+            Sql("INSERT INTO dt_stamppresmesc (CHIAVE, PRESSA, STAMPO, MESCOLA, PRODOTTO, DITTA) VALUES (?, 'PRESSA1', 'STM-PM1', 'MSC-PM1', 'PRD-OP1', '01')", 990100 + I)
+        Next
+        Dim Html = Schermo(New GestioneOrdiniProduzione.AssegnaParametriMacchine, Pm & "caricatabella&container1=c1&container2=c2&container3=c3")
+        Html = Schermo(New GestioneOrdiniProduzione.AssegnaParametriMacchine, Clic(Html, {"azione=pageforward&"}))
+        Assert.Matches("value=""2""[^>]*InputPage", Html)
+        Html = Schermo(New GestioneOrdiniProduzione.AssegnaParametriMacchine, Clic(Html, {"ordverso=decrescente&"}))
+        Assert.True(Regex.IsMatch(Html, "value=""2""[^>]*InputPage"), Right(Html, 600) & Log())
+    End Sub
+
     <Fact>
     Public Sub ParameterIsStoredOnTheCombination()
         Dim K = Combinazione()
