@@ -388,7 +388,7 @@ Partial Public Class AssegnaParametriMacchine
                     MenuTitle = "gestione"
                 End If
 
-                CascadingMenu.AddButton("AjaxExecute('" & Postback_Url & "&azione=gestioneabbinamento_parametri','" & Request("container2") & "','POST');", "ButtonModify", MenuTitle, CascadeMenu.Direzione.Destra)
+                CascadingMenu.AddButton("AjaxExecute('" & Postback_Url & "&azione=gestioneabbinamento_parametri','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonModify", MenuTitle, CascadeMenu.Direzione.Destra)
 
 
                 'Livello segnalazioni
@@ -403,7 +403,7 @@ Partial Public Class AssegnaParametriMacchine
                     MenuTitle = "livellosegnalazioni"
                 End If
 
-                CascadingMenu.AddButton("AjaxExecute('" & Postback_Url & "&azione=livellosegnalazioni','" & Request("container2") & "','POST');", "ButtonModify", MenuTitle, CascadeMenu.Direzione.Destra)
+                CascadingMenu.AddButton("AjaxExecute('" & Postback_Url & "&azione=livellosegnalazioni','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonModify", MenuTitle, CascadeMenu.Direzione.Destra)
 
                 'Gestione note abbinamento prodotto
                 Postback_Url = "app=" & Request("app")
@@ -417,7 +417,7 @@ Partial Public Class AssegnaParametriMacchine
                     MenuTitle = "gestionenote"
                 End If
 
-                CascadingMenu.AddButton("AjaxExecute('" & Postback_Url & "&azione=gestionenote','" & Request("container2") & "','POST');", "ButtonNote", MenuTitle, CascadeMenu.Direzione.Destra)
+                CascadingMenu.AddButton("AjaxExecute('" & Postback_Url & "&azione=gestionenote','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonNote", MenuTitle, CascadeMenu.Direzione.Destra)
 
                 'Copia abbinamento prodotto
                 Postback_Url = "app=" & Request("app")
@@ -431,7 +431,7 @@ Partial Public Class AssegnaParametriMacchine
                     MenuTitle = "copia"
                 End If
 
-                CascadingMenu.AddButton("AjaxExecute('" & Postback_Url & "&azione=copiaabbinamento','" & Request("container2") & "','POST');", "ButtonCopy", MenuTitle, CascadeMenu.Direzione.Destra)
+                CascadingMenu.AddButton("AjaxExecute('" & Postback_Url & "&azione=copiaabbinamento','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonCopy", MenuTitle, CascadeMenu.Direzione.Destra)
 
                 '------------------------------------CANCELLAZIONI------------------------------------
                 'Cancellazione abbinamento prodotto
@@ -446,7 +446,7 @@ Partial Public Class AssegnaParametriMacchine
                     MenuTitle = "elimina"
                 End If
 
-                CascadingMenu.AddButton("AjaxExecute('" & Postback_Url & "&azione=eliminaabbinamento','" & Request("container2") & "','POST');", "ButtonDelete", MenuTitle, CascadeMenu.Direzione.Destra)
+                CascadingMenu.AddButton("AjaxExecute('" & Postback_Url & "&azione=eliminaabbinamento','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonDelete", MenuTitle, CascadeMenu.Direzione.Destra)
 
             ElseIf NumeroNote > 0 Then
                 'Visualizza note di abbinamento prodotto
@@ -455,7 +455,7 @@ Partial Public Class AssegnaParametriMacchine
                 Postback_Url &= "&chiavecombinazione=" & RigheDati.Current("CHIAVE")
 
                 GeneraUrl(Postback_Url, True, True, True, True)
-                CascadingMenu.AddButton("AjaxExecute('" & Postback_Url & "&azione=visualizzanote','" & Request("container2") & "','POST');", "ButtonNote", Language.Translate("visualizzanote", ""), CascadeMenu.Direzione.Destra)
+                CascadingMenu.AddButton("AjaxExecute('" & Postback_Url & "&azione=visualizzanote','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonNote", Language.Translate("visualizzanote", ""), CascadeMenu.Direzione.Destra)
             End If
 
 
