@@ -131,7 +131,7 @@ Partial Public Class Access
 
 			Dim authorization As String = If(TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "Authorization"), "")
 			If Not TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.None, authorization) AndAlso Not TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.Standalone, authorization) Then
-				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DEBUG, authorization)
+				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DEBUG, String.Empty)
 			End If
 
 			Dim emailUtente As String = If(TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "pw-email"), "")
@@ -273,7 +273,7 @@ Partial Public Class Access
 			' This endpoint also accepts any of the external auth schemas, besides None and
 			' Standalone.
 			If Not TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.None, authorization) AndAlso Not TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.Standalone, authorization) AndAlso TelnoVanWS.TelnoVanWS.ExtAuthSchemas.All(Function(ad) Not TelnoVanWS.TelnoVanWS.CheckAuthentication(ad, authorization)) Then
-				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DEBUG, authorization)
+				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DEBUG, String.Empty)
 			End If
 
 			Dim EMailUtente As String = If(TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "pw-email"), "")
@@ -498,7 +498,7 @@ Partial Public Class Access
 
 			Dim authorization As String = If(TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "Authorization"), "")
 			If Not TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.None, authorization) AndAlso Not TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.Standalone, authorization) Then
-				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DEBUG, authorization)
+				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DEBUG, String.Empty)
 			End If
 
 			Dim EMailUtente As String = If(TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "pw-email"), "")

@@ -20,7 +20,7 @@ Partial Public Class Access
         Try
             Dim auth_header_val As String = If(TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "Authorization"), "")
             If Not TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.BASIC, auth_header_val) Then
-                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", WebService.Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.ERRORE, auth_header_val)
+                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", WebService.Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.ERRORE, String.Empty)
             End If
 
             If String.IsNullOrEmpty(token) Then
@@ -100,7 +100,7 @@ Partial Public Class Access
             ' Unlike approveAccess, which accepts only BASIC, this operation also accepts the SSO
             ' schema.
             If Not (TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.BASIC, auth_header_val) OrElse TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.SSO, auth_header_val)) Then
-                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", WebService.Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.ERRORE, auth_header_val)
+                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", WebService.Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.ERRORE, String.Empty)
             End If
 
             ' Missing headers become empty strings rather than Nothing before the lookup.
@@ -158,7 +158,7 @@ Partial Public Class Access
             Dim auth_header_val As String = If(TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "Authorization"), "")
             ' BASIC or SSO authorization is accepted here.
             If Not (TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.BASIC, auth_header_val) OrElse TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.SSO, auth_header_val)) Then
-                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", WebService.Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.ERRORE, auth_header_val)
+                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", WebService.Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.ERRORE, String.Empty)
             End If
 
             Dim userEmail = If(TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "pw-email"), "")
@@ -210,7 +210,7 @@ Partial Public Class Access
             ' The request is rejected only when BASIC, SSO and every schema in ExtAuthSchemas all
             ' fail to validate the Authorization header.
             If Not TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.BASIC, auth_header_val) AndAlso Not TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.SSO, auth_header_val) AndAlso TelnoVanWS.TelnoVanWS.ExtAuthSchemas.All(Function(auth_schema As TelnoVanWS.TelnoVanWS.AuthSchema) Not TelnoVanWS.TelnoVanWS.CheckAuthentication(auth_schema, auth_header_val)) Then
-                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", WebService.Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.ERRORE, auth_header_val)
+                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", WebService.Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.ERRORE, String.Empty)
             End If
 
             Dim pWDevice As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "pw-device")

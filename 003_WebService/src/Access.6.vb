@@ -49,7 +49,7 @@ Partial Public Class Access
 			If Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.NONE, AuthorizationHeader) AndAlso
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.SSO, AuthorizationHeader) AndAlso
 			   TelnoVanWS.TelnoVanWS.ExtAuthSchemas.All(Function(Schema) Not TelnoVanWS.TelnoVanWS.CheckAuthentication(Schema, AuthorizationHeader)) Then
-				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, AuthorizationHeader)
+				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, String.Empty)
 			End If
 
 			DBAuth.ConnectionString = PWLogin.DBString
@@ -195,7 +195,7 @@ Partial Public Class Access
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.SSO, AuthorizationHeader) AndAlso
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.BasicNoRole, AuthorizationHeader) AndAlso
 			   TelnoVanWS.TelnoVanWS.ExtAuthSchemas.All(Function(Schema) Not TelnoVanWS.TelnoVanWS.CheckAuthentication(Schema, AuthorizationHeader)) Then
-				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, AuthorizationHeader)
+				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, String.Empty)
 			End If
 
 			' The reset URL is required before any database work, so a missing setting fails
@@ -276,7 +276,7 @@ Partial Public Class Access
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.SSO, AuthorizationHeader) AndAlso
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.BasicNoRole, AuthorizationHeader) AndAlso
 			   TelnoVanWS.TelnoVanWS.ExtAuthSchemas.All(Function(Schema) Not TelnoVanWS.TelnoVanWS.CheckAuthentication(Schema, AuthorizationHeader)) Then
-				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, AuthorizationHeader)
+				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, String.Empty)
 			End If
 
 			DBAuth.ConnectionString = PWLogin.DBString
@@ -362,7 +362,7 @@ Partial Public Class Access
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.SSO, AuthorizationHeader) AndAlso
 			   Not TelnoVanWS.TelnoVanWS.CheckAuthentication(AuthSchema.BasicNoRole, AuthorizationHeader) AndAlso
 			   TelnoVanWS.TelnoVanWS.ExtAuthSchemas.All(Function(Schema) Not TelnoVanWS.TelnoVanWS.CheckAuthentication(Schema, AuthorizationHeader)) Then
-				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, AuthorizationHeader)
+				Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Resources.Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.Error, String.Empty)
 			End If
 
 			DBAuth.ConnectionString = PWLogin.DBString

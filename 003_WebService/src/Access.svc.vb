@@ -33,7 +33,7 @@ Partial Public Class Access
             Dim Authorization = If(TelnoVanWS.GetDataFromHeaders(ctx, "Authorization"), "")
             ' Nella richiesta deve avere un header 'Authorization" coerente con l'applicazione in uso
             If (CheckAuthentication(AuthSchema.XAuth, Authorization) OrElse CheckAuthentication(AuthSchema.AuthorizationWeb, Authorization)) = False Then
-                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Global.WebService.Resources.Generic.EX_RequestUnauthorized, LogLevel.Warning, Authorization)
+                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Global.WebService.Resources.Generic.EX_RequestUnauthorized, LogLevel.Warning, String.Empty)
             End If
 
             Dim Email = If(TelnoVanWS.GetDataFromHeaders(ctx, "pw-email"), "")
@@ -108,7 +108,7 @@ Partial Public Class Access
             Dim Authorization = If(TelnoVanWS.GetDataFromHeaders(ctx, "Authorization"), "")
             ' Nella richiesta deve avere un header 'Authorization" coerente con l'applicazione in uso
             If Not CheckAuthentication(AuthSchema.SysAuth, Authorization) Then
-                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Global.WebService.Resources.Generic.EX_RequestUnauthorized, LogLevel.Warning, Authorization)
+                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Global.WebService.Resources.Generic.EX_RequestUnauthorized, LogLevel.Warning, String.Empty)
             End If
 
             If String.IsNullOrEmpty(token) Then Throw WSDescException.MissingValue("token")
@@ -353,7 +353,7 @@ Partial Public Class Access
             Dim Authorization = If(TelnoVanWS.GetDataFromHeaders(ctx, "Authorization"), "")
             ' Nella richiesta deve avere un header 'Authorization" coerente con l'applicazione in uso
             If (CheckAuthentication(AuthSchema.XAuth, Authorization) OrElse CheckAuthentication(AuthSchema.AuthorizationWeb, Authorization)) = False Then
-                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Global.WebService.Resources.Generic.EX_RequestUnauthorized, LogLevel.Warning, Authorization)
+                Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Global.WebService.Resources.Generic.EX_RequestUnauthorized, LogLevel.Warning, String.Empty)
             End If
 
             approvalData.dateTime = Date.Now

@@ -129,7 +129,7 @@ Public Class Spooler
         Dim ODBC_ConnAzienda As OdbcConnection = New OdbcConnection()
         Try
             Dim Authorization As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "Authorization") & ""
-            If TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.basic, Authorization) = False Then Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DESCRIPTION, Authorization)
+            If TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.basic, Authorization) = False Then Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DESCRIPTION, String.Empty)
 
             Dim Company As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "pw-company") & ""
             If Company.IsEmpty Then Throw WSDescException.MissingHeader("pw-company")
@@ -175,7 +175,7 @@ Public Class Spooler
         Dim ODBC_ConnAzienda As OdbcConnection = New OdbcConnection()
         Try
             Dim Authorization As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "Authorization") & ""
-            If TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.basic, Authorization) = False Then Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DESCRIPTION, Authorization)
+            If TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.basic, Authorization) = False Then Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DESCRIPTION, String.Empty)
 
             Dim Company As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "pw-company") & ""
             If Company.IsEmpty Then Throw WSDescException.MissingHeader("pw-company")
@@ -254,7 +254,7 @@ Public Class Spooler
         Dim ODBC_ConnDoc As OdbcConnection = New OdbcConnection()
         Try
             Dim Authorization As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "Authorization") & ""
-            If TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.basic, Authorization) = False Then Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DESCRIPTION, Authorization)
+            If TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.basic, Authorization) = False Then Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DESCRIPTION, String.Empty)
 
             Dim Company As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "pw-company") & ""
             If Company.IsEmpty Then Throw WSDescException.MissingHeader("pw-company")
@@ -346,7 +346,7 @@ Public Class Spooler
         Dim TransAzienda As OdbcTransaction = Nothing
         Try
             Dim Authorization As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "Authorization") & ""
-            If TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.basic, Authorization) = False Then Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida '{0}'", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DESCRIPTION, Authorization)
+            If TelnoVanWS.TelnoVanWS.CheckAuthentication(TelnoVanWS.TelnoVanWS.AuthSchema.basic, Authorization) = False Then Throw New WSDescException(HttpStatusCode.Unauthorized, "Autorizzazione applicazione non valida", Generic.EX_RequestUnauthorized, TelnoVan.TelnoVan.LogLevel.DESCRIPTION, String.Empty)
 
             Dim Company As String = TelnoVanWS.TelnoVanWS.GetDataFromHeaders(ctx, "pw-company") & ""
             If Company.IsEmpty Then Throw WSDescException.MissingHeader("pw-company")
