@@ -293,23 +293,21 @@ Partial Public Class Access
                         Else
                             Dim stringaMetodiAbilitati = ""
                             Dim bMethodSupported As Boolean = False
-                            ' Only one method is put in the message, checked in the order
-                            ' user/password, then SSO, then bypass. For example, USER_PWD together
-                            ' with SINGLE_SIGN_ON yields only LT_UserPsw.
+                            ' Every enabled method is put in the message, in the order
+                            ' user/password, SSO, bypass. For example, USER_PWD together with
+                            ' SINGLE_SIGN_ON yields LT_UserPsw and LT_SSO.
                             If tipiLogin.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.USER_PWD) Then
                                 bMethodSupported = True
                                 stringaMetodiAbilitati &= WebService.Resources.Generic.LT_UserPsw & ", "
-                            Else
-                                If tipiLogin.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.SINGLE_SIGN_ON) Then
-                                    bMethodSupported = True
-                                    stringaMetodiAbilitati &= WebService.Resources.Generic.LT_SSO & ", "
-                                Else
-                                    If tipiLogin.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.USER_PWD_NO_CHECK) Then
-                                        'Se previsto anche il bypass lo segnalo
-                                        bMethodSupported = True
-                                        stringaMetodiAbilitati &= WebService.Resources.Generic.LT_Bypass & ", "
-                                    End If
-                                End If
+                            End If
+                            If tipiLogin.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.SINGLE_SIGN_ON) Then
+                                bMethodSupported = True
+                                stringaMetodiAbilitati &= WebService.Resources.Generic.LT_SSO & ", "
+                            End If
+                            If tipiLogin.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.USER_PWD_NO_CHECK) Then
+                                'Se previsto anche il bypass lo segnalo
+                                bMethodSupported = True
+                                stringaMetodiAbilitati &= WebService.Resources.Generic.LT_Bypass & ", "
                             End If
 
                             If bMethodSupported Then

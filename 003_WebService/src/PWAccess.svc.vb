@@ -420,16 +420,14 @@ Partial Public Class Access
                                 If TipoLoginUtente.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.LoginUserPass) Then
                                     found = True
                                     tipi &= Resources.Generic.LT_UserPsw & ", "
-                                Else
-                                    If TipoLoginUtente.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.LoginSSO) Then
-                                        found = True
-                                        tipi &= Resources.Generic.LT_SSO & ", "
-                                    Else
-                                        If TipoLoginUtente.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.LoginByPass) Then
-                                            found = True
-                                            tipi &= Resources.Generic.LT_Bypass & ", "
-                                        End If
-                                    End If
+                                End If
+                                If TipoLoginUtente.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.LoginSSO) Then
+                                    found = True
+                                    tipi &= Resources.Generic.LT_SSO & ", "
+                                End If
+                                If TipoLoginUtente.HasFlag(TelnoVan.TelnoVan.TipologiaLogin.LoginByPass) Then
+                                    found = True
+                                    tipi &= Resources.Generic.LT_Bypass & ", "
                                 End If
 
                                 If found Then
