@@ -387,6 +387,7 @@ Partial Public Class Access
                     ' or expired password gets an empty token and no companies.
                     ris.activeAccess = New UserAccess With {.token = PWKernel.FunzioniWS.MobileAccess.CreateAccessToken(Utility, odbcConn)}
                     ris.companies = Me.LoadCompanies(odbcConn, logg.Utente)
+                    If ris.companies Is Nothing Then Throw New WSDescException(HttpStatusCode.InternalServerError, "er_LoadCompanies_{0}", WebService.Resources.Generic.EX_loadingAccess, logg.Utente)
 
                     ' The access record links the new token to the user, device and application.
                     ' If the insert fails, the exception path rolls it back and no token is
