@@ -158,13 +158,13 @@ Public Class PrjApproval
                 ' rimosso dalla fase di gestione decidere quale filtro applicare
                 ' - isUserAllowed = 0
                 ' - state = studioAnalitico
-                If (ObjTicket.UtenteAssegnato & "").Trim = Login.Utente OrElse ObjTicket.UtentiCoinvolti.IndexOf(Login.Utente) <> -1 Then IsAbilitato = True
+                If (ObjTicket.UtenteAssegnato & "").Trim = Login.Utente OrElse UtenteInLista(ObjTicket.UtentiCoinvolti, Login.Utente) Then IsAbilitato = True
 
                 ' recupera lista sottoposti
                 If (Not IsAbilitato) Then
                     Dim elencoUtenti As ArrayList = FunzioniPegasoWeb.RecuperaAlberoCompletoSottopostiDaResponsabile(DBData, Login.Utente)
                     For Each utente As String In elencoUtenti
-                        If ObjTicket.UtentiCoinvolti.IndexOf(utente) <> -1 Then
+                        If UtenteInLista(ObjTicket.UtentiCoinvolti, utente) Then
                             IsAbilitato = True
                             Exit For
                         End If
