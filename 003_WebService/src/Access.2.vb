@@ -314,11 +314,10 @@ Partial Public Class Access
                 'Lista che contiene i tipi di liste abilitati
                 'per poter agire se non è previsto alcun tipo
                 If DctWarehouse.ContainsKey("ABILITAZIONELISTEPRECONFIGURATE") AndAlso (DctWarehouse.Item("ABILITAZIONELISTEPRECONFIGURATE") & "").Trim() <> "" Then
-                    ' Comma-separated list codes. Each piece is passed as split, without its own
-                    ' trim.
+                    ' Comma-separated list codes. Each piece is trimmed before the lookup.
                     Dim elencolistenumerandes = DctWarehouse.Item("ABILITAZIONELISTEPRECONFIGURATE").Trim().Split(","c)
                     For Each NumLista In elencolistenumerandes
-                        Dim listadef = funzmag.RecuperaConfigurazioneListaDefault(DBAzienda, NumLista)
+                        Dim listadef = funzmag.RecuperaConfigurazioneListaDefault(DBAzienda, NumLista.Trim())
                         'se il codice della lista è vuoto allort non esiste alcunala ista preconfigurata e quindi si esce
                         If (listadef.Codice & "").Trim() = "" Then Continue For
 

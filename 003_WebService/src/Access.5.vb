@@ -340,12 +340,12 @@ Partial Public Class Access
                 BarcodeOptions.unitOfMeasure.Add(New UnitOfMeasure With {.Code = funzioneUM.Codice, .Description = funzioneUM.Descrizione.Trim(), .DecimalRounding = funzioneUM.DecimaliArrotondamento, .CompanyCode = t.Azienda})
             Next
             If Funzioni.ContainsKey("ABILITAZIONELISTEPRECONFIGURATE") AndAlso If(Funzioni("ABILITAZIONELISTEPRECONFIGURATE"), "").Trim() <> "" Then
-                ' Items are split on commas but not trimmed, so "L1, L2" looks up "L1" and "
-                ' L2". A repeated code adds the same list twice, and codes that resolve to no
+                ' Items are split on commas and trimmed, so "L1, L2" looks up "L1" and "L2". A
+                ' repeated code adds the same list twice, and codes that resolve to no
                 ' configuration are skipped.
                 Dim ListePreconfigurate As String() = Funzioni("ABILITAZIONELISTEPRECONFIGURATE").Trim().Split(","c)
                 For Each ListaPreconf As String In ListePreconfigurate
-                    Dim CodLista As FunzioniMagazzino.ListaMagazzinoDefault = FunctionsMag.RecuperaConfigurazioneListaDefault(DBSys, ListaPreconf)
+                    Dim CodLista As FunzioniMagazzino.ListaMagazzinoDefault = FunctionsMag.RecuperaConfigurazioneListaDefault(DBSys, ListaPreconf.Trim())
                     If (If(CodLista.Codice, "")).Trim() <> "" Then
                         ' Assegnazione tipo licenza di magazzino
                         Select Case CodLista.TipoLista

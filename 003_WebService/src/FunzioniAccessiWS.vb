@@ -499,7 +499,7 @@ Public Class FunzioniAccessiWS
             If funzioni.ContainsKey("ABILITAZIONELISTEPRECONFIGURATE") AndAlso (funzioni("ABILITAZIONELISTEPRECONFIGURATE") & "").Trim() <> "" Then
                 Dim listaPrec() As String = funzioni("ABILITAZIONELISTEPRECONFIGURATE").Trim.Split(",")
                 For Each lista As String In listaPrec
-                    Dim LMD As ListaMagazzinoDefault = FunzioniMagazzino.RecuperaConfigurazioneListaDefault(DBSys1, lista)
+                    Dim LMD As ListaMagazzinoDefault = FunzioniMagazzino.RecuperaConfigurazioneListaDefault(DBSys1, lista.Trim())
                     'Se ho configurato la lista come prelievo preconfigurato aggiungo delle opzioni. 
                     If (LMD.Codice & "").Trim() <> "" Then
                         Select Case LMD.TipoLista
