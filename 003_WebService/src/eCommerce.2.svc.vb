@@ -380,8 +380,8 @@ Partial Public Class eCommerce : Implements IeCommerce
 
         Catch ex As Exception
 
-            If Not IsDebug Then Utility.SendMail("notify@customer.example", "support@vendor.example", "", "", Login.SMTP, Login.SMTPUser, Login.SMTPPassword, Login.SMTPPort, Login.SMTPSSL, ex.Message, True, "Errore WebService ECommerce")
-            If Not IsDebug Then Utility.SendMail("notify@customer.example", "orders@customer.example", "", "", Login.SMTP, Login.SMTPUser, Login.SMTPPassword, Login.SMTPPort, Login.SMTPSSL, "Errore durante la gestione della notifica di pagamento per la richiesta " & SerializedNotify, True, "Errore WebService: - SendPaymentNotify_STR")
+            If Not IsDebug Then Utility.SendMail("notify@customer.example", "support@vendor.example", "", "", Login.SMTP, Login.SMTPUser, Login.SMTPPassword, Login.SMTPPort, Login.SMTPSSL, HttpUtility.HtmlEncode(ex.Message), True, "Errore WebService ECommerce")
+            If Not IsDebug Then Utility.SendMail("notify@customer.example", "orders@customer.example", "", "", Login.SMTP, Login.SMTPUser, Login.SMTPPassword, Login.SMTPPort, Login.SMTPSSL, "Errore durante la gestione della notifica di pagamento per la richiesta " & HttpUtility.HtmlEncode(SerializedNotify), True, "Errore WebService: - SendPaymentNotify_STR")
 
             LogRequest(SerializedNotify, "SendPaymentNotify_STR", ex.Message)
 
