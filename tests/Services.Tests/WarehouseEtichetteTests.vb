@@ -1,5 +1,5 @@
 ' Operations of several parameters, which take them in the query string (Mono reads one body parameter only), over HTTP:
-' Warehouse.svc labels queued for printing, a barcode bound to a product, a Lorrenix label converted;
+' Warehouse.svc labels queued for printing, a barcode bound to a product (again too), a Lorrenix label converted;
 ' PegasoMobile.svc an activity report modified, its attachment renamed and removed, a project attachment renamed.
 ' Each test starts from its own product, configurations, report or project, removed afterwards.
 Public Class WarehouseEtichetteTests
@@ -48,6 +48,14 @@ Public Class WarehouseEtichetteTests
         Assert.Equal("8000000000017|8000000000024", CStr(Sql("SELECT CONCAT(BARCODENUOVO1, '|', BARCODENUOVOMASTERBOX1) FROM an_prod_pa WHERE CODICE = 'TSET1'")))
         ' no free column left for a further normal barcode
         Assert.Equal("""er_no_barcode_disponibili""", Send("POST", "Warehouse.svc/BindBarcodeToProduct?ProductCode=TSET1&Barcode=8000000000031&IsMasterBox=false", Nothing, H).Body)
+    End Sub
+
+    <Fact>
+    Public Sub BindBarcodeToProductAgainSucceeds()
+        Sql("INSERT INTO an_prod_pa (CODICE, NUMRIGAVALORE, DITTA) VALUES ('TSET1', 1, '01')")
+        For Each Volta In {1, 2}
+            Assert.Equal("""""", Send("POST", "Warehouse.svc/BindBarcodeToProduct?ProductCode=TSET1&Barcode=8000000000017&IsMasterBox=false", Nothing, H).Body)
+        Next
     End Sub
 
     <Fact>
