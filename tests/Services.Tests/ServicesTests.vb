@@ -69,6 +69,24 @@ Public Class ServicesTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PrjApprovalTellsAUserApartFromALongerCode()
+        ' the project involves, and its topic shows to, pwnet2 only: pwnet is not allowed
+        Sql("INSERT INTO an_ticket_argo (CODICE, DESCRIZIONE, UTENZEVISUALIZZAALL, DITTA) VALUES ('TSVCB', 'Argomento dei test', 'pwnet2', '01')")
+        Sql("INSERT INTO an_ticket_tipologia (CODICE, DESCRIZIONE, DITTA) VALUES ('TSVCU', 'Tipo dei test', '01')")
+        Sql("INSERT INTO dt_ticket (DITTA, NUMERO, STATOTICKET, ARGOMENTO, TIPO, OGGETTO, DESCRIZIONE, DATAIMMISSIONE, UTENTEIMMISSIONE, UTENTEASSEGNATO, UTENTICOINVOLTI) VALUES ('01', 'TSVCP2', 'INC', 'TSVCB', 'TSVCU', 'Progetto di altri', 'descrizione', NOW(), 'pwnet', 'pwnet2', 'pwnet2')")
+        Try
+            Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ticket WHERE NUMERO = 'TSVCP2'"))
+            Dim R = Send("GET", "PrjApproval.svc/GetProject?r=" & PrjKey(K), Nothing, "Authorization", Basic("loginpassword", "loginpassword-pw"))
+            Assert.Equal(K.ToString, JsonValue(R.Body, "Key"))
+            Assert.Equal("false", JsonValue(R.Body, "IsUserAllowed"))
+        Finally
+            Sql("DELETE FROM dt_ticket WHERE NUMERO = 'TSVCP2'")
+            Sql("DELETE FROM an_ticket_argo WHERE CODICE = 'TSVCB'")
+            Sql("DELETE FROM an_ticket_tipologia WHERE CODICE = 'TSVCU'")
+        End Try
+    End Sub
+
     Private Function PrjKey(K As Integer) As String
         Using A = Security.Cryptography.Aes.Create()
             A.Key = Security.Cryptography.SHA256.Create().ComputeHash(Text.Encoding.UTF8.GetBytes("<AES_PASSWORD>"))
