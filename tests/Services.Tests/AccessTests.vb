@@ -35,6 +35,24 @@ Public Class AccessTests
     End Sub
 
     <Fact>
+    Public Sub AccessEnablesTheJobListOfAPresetList()
+        ' the handheld's preset lists of the company: a load onto a job, named after a comma and a space
+        Sql("INSERT INTO dt_maga_list_preset (CODICE, DESCRIZIONE, TIPOLISTA, DITTA) VALUES ('TSAJC', 'Carico su commessa', 12, '01')")
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE) VALUES ('01', '', '', 'GestioneMagazzino', '', 'ABILITAZIONELISTEPRECONFIGURATE', 'TSAJX, TSAJC')")
+        Try
+            Dim L = Send("POST", "Access.svc/login", "{""username"":""pwnet"",""password"":""pwnet""}", "Authorization", Basic("basic", "basic-pw"), "pw-device", "t-acc3")
+            Dim A = Send("POST", "Access.svc/access", "{""company"":""01"",""group"":""AMMINISTRAZIONE""}", "Authorization", "Bearer " & JsonValue(L.Body, "token"), "pw-device", "t-acc3", "pw-user", "pwnet")
+            Assert.Equal(HttpStatusCode.OK, A.Status)
+            Assert.Equal("true", JsonValue(A.Body, "enableLoadingJobList"))
+            Assert.Equal("false", JsonValue(A.Body, "enablePickingJobList"))
+        Finally
+            Sql("DELETE FROM pw_accessi_fun WHERE FUNZIONE = 'ABILITAZIONELISTEPRECONFIGURATE' AND VALORE = 'TSAJX, TSAJC'")
+            Sql("DELETE FROM dt_maga_list_preset WHERE CODICE = 'TSAJC'")
+            Sql("DELETE FROM pw_accessi_mobile WHERE DEVICE = 't-acc3'")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ChangePassword()
         Sql("DELETE FROM an_utenti WHERE CODICE = 'tsvcpwd'")
         Sql("INSERT INTO an_utenti (CODICE, UTENTE, NOME, COGNOME, PASSWORD, DATAPASSWORD, LINGUA, GIORNIVALIDITAPASSWORD, GRUPPOAZIENDE) SELECT 'tsvcpwd', 'tsvcpwd', 'T', 'P', PASSWORD, DATAPASSWORD, LINGUA, 0, 'GRP01' FROM an_utenti WHERE CODICE = 'pwnet'")
