@@ -139,10 +139,9 @@ Partial Public Class Warehouse
                     Throw New Exception("er_PrelevaProdotto_" & TestataCommessa.Codice)
                 End If
 
-                ' The lot's product code is compared as stored against the upper-cased product
-                ' code. The comparison is case-sensitive, so it matches only when the stored
-                ' code is upper-case.
-                If TestataLotto.CodiceProdotto.Trim <> Prodotto.Codice.ToUpper.Trim Then
+                ' Both codes are upper-cased and trimmed before the comparison, so the match
+                ' does not depend on case.
+                If TestataLotto.CodiceProdotto.ToUpper.Trim <> Prodotto.Codice.ToUpper.Trim Then
                     Result.StrError = If(Dictionary.ContainsKey("er_lottoprodottononcorretto"), Dictionary("er_lottoprodottononcorretto"), "er_lottoprodottononcorretto")
                     Throw New Exception("er_lotto_" & CStr(TestataLotto.Chiave) & "nonAssociatoAProdotto_" & Prodotto.Codice)
                 End If

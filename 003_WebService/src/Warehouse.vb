@@ -209,7 +209,7 @@ Partial Public Class Warehouse
                     End If
                 End If
                 'gestione qt per prodotto intero, anche per aziende esterne che gestiscono quantità se in ingresso c'è il prodotto e non il lotto
-                If (Lotto.CodiceProdotto.Trim <> Prodotto.Codice.ToUpper.Trim) Then
+                If (Lotto.CodiceProdotto.ToUpper.Trim <> Prodotto.Codice.ToUpper.Trim) Then
                     Throw New Exception("er_lotto_" + Lotto.Chiave.ToString + "nonAssociatoAProdotto_" + ProductCode)
                 End If
             End If
