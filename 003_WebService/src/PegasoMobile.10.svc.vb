@@ -545,8 +545,11 @@ Partial Public Class PegasoMobile
             ' Committed one connection at a time, in this order: company database first, then the
             ' two DBString connections.
             odbTrans.Commit()
+            odbTrans = Nothing
             odbTransVenditori.Commit()
+            odbTransVenditori = Nothing
             odbTransManagerSystem.Commit()
+            odbTransManagerSystem = Nothing
 
             cnVenditori.Close()
             cnAzienda.Close()
