@@ -84,11 +84,12 @@ Namespace eCommerce
             ' A fresh list, so adding or removing rows on the copy leaves the original's list
             ' untouched.
             Result.Rows = New List(Of ShippingPreparationRow)
-            ' Rows must be set before calling. On a default head Rows is Nothing, and For Each
-            ' over Nothing throws NullReferenceException.
-            For Each Riga In Me.Rows
-                Result.Rows.Add(Riga.CloneToDB)
-            Next
+            ' A head received without rows (Rows is Nothing) gives an empty list in the copy.
+            If Me.Rows IsNot Nothing Then
+                For Each Riga In Me.Rows
+                    Result.Rows.Add(Riga.CloneToDB)
+                Next
+            End If
 
             Return Result
         End Function
