@@ -100,11 +100,10 @@ Public Class GestioneMES
             ' recupero il numeri di decimali
             NumeroDecimali = 2
             ' The value from the profile functions is read second, so it overrides the application
-            ' parameter. A non-numeric value makes Integer.Parse throw. The catch logs it, and
-            ' every setting after that point keeps its field default instead of the value assigned
-            ' here.
-            If ListaParametri.ContainsKey("NUMERODECIMALI") AndAlso (ListaParametri.Item("NUMERODECIMALI") & "").Trim <> "" Then NumeroDecimali = Integer.Parse(ListaParametri.Item("NUMERODECIMALI"))
-            If ListaFunzioni.ContainsKey("NUMERODECIMALI") AndAlso (ListaFunzioni.Item("NUMERODECIMALI") & "").Trim <> "" Then NumeroDecimali = Integer.Parse(ListaFunzioni.Item("NUMERODECIMALI"))
+            ' parameter. A non-numeric value is ignored and the value set before it is kept.
+            Dim TmpDecimali As Integer = 0
+            If ListaParametri.ContainsKey("NUMERODECIMALI") AndAlso Integer.TryParse((ListaParametri.Item("NUMERODECIMALI") & "").Trim, TmpDecimali) Then NumeroDecimali = TmpDecimali
+            If ListaFunzioni.ContainsKey("NUMERODECIMALI") AndAlso Integer.TryParse((ListaFunzioni.Item("NUMERODECIMALI") & "").Trim, TmpDecimali) Then NumeroDecimali = TmpDecimali
 
             ' recupero il numero di elementi che vogliono visualizzare per riga
             NumeroElePerRiga = 4
@@ -426,7 +425,7 @@ Public Class GestioneMES
                 Dim Cella As WebControls.TableCell = Nothing
                 ' Pads the last, partly filled row with empty cells of the same percentage width
                 ' so its cards keep the column width of full rows.
-                For i As Integer = NumColonne To NumeroElePerRiga
+                For i As Integer = NumColonne To NumeroElePerRiga - 1
                     Cella = New WebControls.TableCell
                     Cella.Width = WebControls.Unit.Percentage(100 / NumeroElePerRiga)
                     Riga.Cells.Add(Cella)
