@@ -61,6 +61,7 @@ Partial Public Class OperazioniOrdine
                 If Not Result Is DBNull.Value Then PosPadre = Result
                 PosPadre = PosPadre + 10
                 PosPadre = PosPadre.ToString.Substring(0, PosPadre.ToString.Length - 1) & "0"
+                PosizioneSpecifica = PosPadre
             End If
 
             GeneraWindowDatiSpecifiche_Tabella_Intestazione(Window)
@@ -224,6 +225,8 @@ Partial Public Class OperazioniOrdine
                     TextSequenza.Text = Me.Request("sequenza")
                 ElseIf (Me.Request("azione") & "") = "modificaspecifica" Then
                     TextSequenza.Text = CStr(Specifica.Sequenza)
+                Else
+                    TextSequenza.Text = CStr(PosizioneSpecifica)
                 End If
                 TextSequenza.Attributes.Add("onkeyup", "CheckTextBoxValue(this, 'number');")
                 TextSequenza.MaxLength = 255
@@ -240,7 +243,7 @@ Partial Public Class OperazioniOrdine
                 Dim TastoInserisci As New HtmlControls.HtmlInputButton
                 TastoInserisci.ID = "ButtonConferma"
                 TastoInserisci.Attributes.Add("class", "ButtonBlue")
-                If (Me.Request("azione") & "") = "modificafase" Then
+                If (Me.Request("azione") & "") = "modificaspecifica" Then
                     If Language.ContainsKey("modifica") Then TastoInserisci.Value = Language("modifica") Else TastoInserisci.Value = "modifica"
                 Else
                     If Language.ContainsKey("conferma") Then TastoInserisci.Value = Language("conferma") Else TastoInserisci.Value = "conferma"
@@ -475,9 +478,9 @@ Partial Public Class OperazioniOrdine
             QueryString &= "&chiaveordine=" & Request("chiaveordine")
             QueryString &= "&chiavefase=" & Request("chiavefase")
             QueryString &= "&chiavespecifica=" & Request("chiavespecifica")
-            QueryString &= "&codicespecifica=" & Request("codicespecifica")
-            QueryString &= "&valore=" & Request("valore")
-            QueryString &= "&sequenza=" & Request("sequenza")
+            QueryString &= "&codicespecifica=" & System.Web.HttpUtility.UrlEncode(Request("codicespecifica") & "")
+            QueryString &= "&valore=" & System.Web.HttpUtility.UrlEncode(Request("valore") & "")
+            QueryString &= "&sequenza=" & System.Web.HttpUtility.UrlEncode(Request("sequenza") & "")
             GeneraUrl(QueryString, True, True, False)
 
             ScriptReload.InnerHtml = "AjaxExecute('" & QueryString & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Me.Request("container2")) & "','POST');"
