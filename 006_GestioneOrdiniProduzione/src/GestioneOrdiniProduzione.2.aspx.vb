@@ -108,7 +108,12 @@ Partial Public Class OperazioniOrdine
                                         restoquantitaperetichetta += gruppoimballi.Capacita
                                     End If
                                     'se il residuo = 0 allora quantitaperetichetta e numeroetichette saranno sensati
-                                    If OrdineProduzione.Quantita Mod restoquantitaperetichetta = 0 Then
+                                    If restoquantitaperetichetta = 0 Then 'gruppo imballi senza codice o capacita
+                                        quantitaperetichetta = OrdineProduzione.Quantita
+                                        numeretichette = 1
+                                        quantitaresiduapereti = Decimal.Zero
+                                        numeroresiduo = 0
+                                    ElseIf OrdineProduzione.Quantita Mod restoquantitaperetichetta = 0 Then
                                         quantitaperetichetta = restoquantitaperetichetta
                                         numeretichette = OrdineProduzione.Quantita / restoquantitaperetichetta
                                         quantitaresiduapereti = 0
