@@ -351,14 +351,21 @@ Partial Public Class OperazioniOrdine
                     Dc.Add("CHIAVEORDINE=" & distinta.ChiaveOrdine)
 
                     ' The sum covers every movement of this product in the transit warehouse with
-                    ' this causal on this production order. Two open lines of the phase with the
-                    ' same product are each compared against that whole total, not a share of it.
+                    ' this causal on this production order. What the other open lines of the order
+                    ' with the same product still need is taken off that total below.
                     Dim quantita As Object = Utility.GetCodeValue(Dbc, "dt_maga_mov", distinta.CodiceProdotto, "PRODOTTO", "SUM(QUANTITA)", True, Dc)
                     ' SUM over no matching rows gives DBNull, so the quantity present stays 0 and
                     ' any positive need blocks.
                     If Not quantita Is Nothing AndAlso Not DBNull.Value.Equals(quantita) Then
                         qtapresente = Decimal.Parse(quantita)
                     End If
+
+                    'tolgo quanto serve alle altre righe aperte dell'ordine con lo stesso prodotto
+                    For Each altra As PWKernel.FunzioniOrdiniProduzione.DistintaOrdine In ElencoDistinte
+                        If altra.Chiave = distinta.Chiave OrElse altra.SaldaRigaDistinta Then Continue For
+                        If altra.CodiceProdotto <> distinta.CodiceProdotto Then Continue For
+                        qtapresente -= Math.Max(altra.Quantita - altra.QuantitaPrelevata, 0)
+                    Next
                 End If
 
                 'eseguo il controllo qta differenza richiesta - prelevata
