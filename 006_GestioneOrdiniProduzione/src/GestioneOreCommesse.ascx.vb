@@ -813,7 +813,7 @@ Public Class GestioneOreCommesse
             End If
 
             If (Request("cercadipendente") & "") <> "" Then
-                Query &= " AND ("
+                Query &= " AND (1=0 OR "
                 For Each di As String In (Request("cercadipendente") & "").Trim().Split(",")
                     If (di & "").Trim() = "" Then
                         Continue For
@@ -905,7 +905,7 @@ Public Class GestioneOreCommesse
                     Cella.CssClass = "textTruncate"
                     If (DatiIterator.Current("SEDE") & "").ToString().Trim() <> "" Then
                         If Not Sedi.ContainsKey((DatiIterator.Current("SEDE") & "").ToString().Trim()) Then
-                            Sedi.Add((DatiIterator.Current("SEDE") & "").ToString(), Utility.GetCodeValue(DBData, "an_prz_sedi", DatiIterator.Current("SEDE"), "CODICE", "DESCRIZIONE") & "")
+                            Sedi.Add((DatiIterator.Current("SEDE") & "").ToString().Trim(), Utility.GetCodeValue(DBData, "an_prz_sedi", DatiIterator.Current("SEDE"), "CODICE", "DESCRIZIONE") & "")
                         End If
                         Cella.Text = Sedi((DatiIterator.Current("SEDE") & "").ToString().Trim())
                         Cella.ToolTip = Cella.Text
@@ -917,7 +917,7 @@ Public Class GestioneOreCommesse
                     Cella.CssClass = "textTruncate"
                     If (DatiIterator.Current("REPARTO") & "").ToString().Trim() <> "" Then
                         If Not Reparti.ContainsKey((DatiIterator.Current("REPARTO") & "").ToString().Trim()) Then
-                            Reparti.Add((DatiIterator.Current("REPARTO") & "").ToString(), Utility.GetCodeValue(DBData, "an_prz_reparti", DatiIterator.Current("REPARTO"), "CODICE", "DESCRIZIONE") & "")
+                            Reparti.Add((DatiIterator.Current("REPARTO") & "").ToString().Trim(), Utility.GetCodeValue(DBData, "an_prz_reparti", DatiIterator.Current("REPARTO"), "CODICE", "DESCRIZIONE") & "")
                         End If
                         Reparto.DescrizioneReparto = Reparti((DatiIterator.Current("REPARTO") & "").ToString().Trim())
                         Cella.Text = Reparto.DescrizioneReparto
