@@ -87,8 +87,8 @@ Public Class LT_ReportDistintaOrdine
             ' The file name depends only on the order number, so every print of the same order
             ' produces the same temp path.
             txtFilePdf = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.TEMP) & "ReportDistintaOrdine_" & objHeaderOrdine.NumeroOrdine & ".pdf"
-            ' PDF logs its own errors and does not rethrow. A path returned from here
-            ' therefore does not prove the file was fully written.
+            ' PDF logs and rethrows errors that reach it, so a failed build or publish ends
+            ' in the Catch below and no path is returned.
             PDF(DBData, txtFilePdf, objHeaderOrdine)
 
             DBData.Close()
@@ -105,8 +105,8 @@ Public Class LT_ReportDistintaOrdine
     End Function
 
     ''' <summary>
-    ''' Errors while building or publishing are logged and swallowed, so the caller only ever
-    ''' sees a path.
+    ''' Errors that reach this level while building or publishing are logged and rethrown to
+    ''' the caller.
     ''' </summary>
     Private Sub PDF(ByRef DBData As OdbcConnection, IndirizzoFile As String, OrdineProduzione As PWKernel.FunzioniOrdiniProduzione.OrdineProduzione)
         Try
@@ -133,6 +133,7 @@ Public Class LT_ReportDistintaOrdine
             Report.Publish(IndirizzoFile)
         Catch ex As Exception
             Utility.LogRecord(ex)
+            Throw
         End Try
     End Sub
 
@@ -862,6 +863,7 @@ Public Class LT_ReportDistintaOrdine
             PDF_Imballo_Body(DBData, TableImballo, OrdineProduzione)
         Catch ex As Exception
             Utility.LogRecord(ex)
+            Throw
         End Try
     End Sub
 
@@ -1002,8 +1004,7 @@ Public Class LT_ReportDistintaOrdine
                 If Trim(ObjImballo.CodiceComponente) = "" Then
                     Dim ObjGruppoImballi As PWKernel.FunzioniAnagrafiche.GruppoImballi = FunzioniAnagrafiche.RecuperaGruppoImballi(DBData, ObjImballo.CodiceGruppoImballi)
                     ' A group lookup that returns a blank code aborts the loop. The Catch
-                    ' below logs the error, so rows already added stay in the table, no
-                    ' further packaging rows are added, and the report is still published.
+                    ' below logs and rethrows the error, so the report is not published.
                     If Trim(ObjGruppoImballi.Codice) = "" Then Throw New Exception("er_RecuperaGruppoImballi")
 
                     Cell = Row.AddCell()
@@ -1018,7 +1019,7 @@ Public Class LT_ReportDistintaOrdine
                 Else
                     ObjProdotto = FunzioniProdotti.PrelevaProdotto(DBData, ObjImballo.CodiceComponente, False, False)
                     ' Same rule as for groups: a product that cannot be found stops the
-                    ' remaining packaging rows, and the partial table is still published.
+                    ' remaining packaging rows, and no partial table is published.
                     If Trim(ObjProdotto.Codice) = "" Then Throw New Exception("er_PrelevaProdotto")
 
                     Cell = Row.AddCell()
@@ -1133,6 +1134,7 @@ Public Class LT_ReportDistintaOrdine
             Next
         Catch ex As Exception
             Utility.LogRecord(ex)
+            Throw
         End Try
 
     End Sub
