@@ -43,8 +43,8 @@ Public Class LT_ReportFattibilitaPerLinea
     End Sub
 
     ''' <summary>
-    ''' Returns the published file path, or Nothing if opening the connection or building the path
-    ''' throws. That exception is logged and not rethrown.
+    ''' Returns the published file path, or Nothing if opening the connection, building the path
+    ''' or building and publishing the report throws. That exception is logged and not rethrown.
     ''' </summary>
     Public Function StampaReportPDF(ByVal LineaProduzione As String, FiltraSettimana As String, FiltraAnno As String) As String
         Dim DBData As New Odbc.OdbcConnection
@@ -97,6 +97,7 @@ Public Class LT_ReportFattibilitaPerLinea
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
 
