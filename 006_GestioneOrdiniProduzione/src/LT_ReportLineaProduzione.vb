@@ -42,9 +42,8 @@ Public Class LT_ReportLineaProduzione
             DBData.Open()
             'Determino il percorso e il nome del file che andrò a creare
             Dim IndirizzoFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.PathGenerico, "GENERIC", "", "", 0, "") & "ReportLineaProduzione_" & LineaProduzione & ".pdf"
-            ' Errors inside PDF are logged there and not rethrown. A returned path therefore does
-            ' not prove the file was written; Nothing is returned only when opening the connection
-            ' or building the path fails.
+            ' Errors inside PDF are logged there and rethrown, so Nothing is returned when opening
+            ' the connection, building the path or producing the report fails.
             PDF(DBData, IndirizzoFile, LineaProduzione, FiltraSettimana, FiltraAnno)
             'Chiudo la connessione
             DBData.Close()
@@ -74,6 +73,7 @@ Public Class LT_ReportLineaProduzione
             Report.Publish(IndirizzoFile, Siberix.Report.FileFormat.PDF)
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -223,6 +223,7 @@ Public Class LT_ReportLineaProduzione
             PDF_Body_Dati(DBData, TablePrint, LineaProduzione, FiltraSettimana, FiltraAnno)
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -435,6 +436,7 @@ Public Class LT_ReportLineaProduzione
 
             'TOTALI DI SCAMBIO RIEPILOGO
             Dim SettimanaPrecedente As String = ""
+            Dim AnnoPrecedente As String = ""
             Dim TotaleQuantitaInOrdineSettimana As Decimal = 0
             Dim TotaleQuantitaResiduaSettimana As Decimal = 0
 
@@ -460,8 +462,8 @@ Public Class LT_ReportLineaProduzione
             ' the filters.
             CmdOrdini.SelectCommand.Parameters.AddWithValue("@LINEAPRODUZIONE", LineaProduzione & "")
             If FiltroPeriodo Then
-                ' Integer.Parse throws on non-numeric week or year text. The exception is caught
-                ' at the end of this method, so the table keeps only its column titles.
+                ' Integer.Parse throws on non-numeric week or year text. The exception is logged
+                ' at the end of this method and rethrown, so no report is published.
                 CmdOrdini.SelectCommand.Parameters.AddWithValue("@SETTIMANA", Integer.Parse(FiltraSettimana.Trim))
                 CmdOrdini.SelectCommand.Parameters.AddWithValue("@ANNO", Integer.Parse(FiltraAnno.Trim))
                 CmdOrdini.SelectCommand.Parameters.AddWithValue("@ANNOPRECEDENTE", Integer.Parse(FiltraAnno.Trim))
@@ -473,7 +475,7 @@ Public Class LT_ReportLineaProduzione
                 ' next week is added. An empty SettimanaPrecedente marks the first row, which has
                 ' no previous week to close.
                 If (SettimanaPrecedente & "").Trim <> "" Then
-                    If SettimanaPrecedente <> OdbcOrdine.Item("SETTIMANA") Then
+                    If SettimanaPrecedente <> OdbcOrdine.Item("SETTIMANA") OrElse AnnoPrecedente <> (OdbcOrdine.Item("ANNO") & "") Then
                         'Visualizzo il totale della settimana
                         PDF_Body_Dati_TotSettimana(DBData, Table, SettimanaPrecedente, TotaleQuantitaInOrdineSettimana, TotaleQuantitaResiduaSettimana)
                         TotaleQuantitaInOrdineSettimana = 0
@@ -577,8 +579,7 @@ Public Class LT_ReportLineaProduzione
                 ' formatted the same way.
                 Text.AddContent(Decimal.Parse(OdbcOrdine("QUANTITA") & "").ToString("N"))
                 ' The text is parsed with the current culture. A value that fails to parse ends
-                ' the loop through the catch below, so the rows added so far stay in the table and
-                ' no totals row follows them.
+                ' the loop through the catch below, which rethrows it, so no report is published.
                 TotaleQuantitaInOrdineSettimana = TotaleQuantitaInOrdineSettimana + Decimal.Parse(OdbcOrdine("QUANTITA") & "")
 
                 TableCell = TableRow.AddCell
@@ -669,12 +670,14 @@ Public Class LT_ReportLineaProduzione
 
                 ' The week of this row is kept so the next row can detect a change of week.
                 SettimanaPrecedente = OdbcOrdine("SETTIMANA")
+                AnnoPrecedente = OdbcOrdine("ANNO") & ""
             Next
             'Visualizzo il totale della settimana per l'ultimo Elemento
             If (SettimanaPrecedente & "").Trim <> "" Then PDF_Body_Dati_TotSettimana(DBData, Table, SettimanaPrecedente, TotaleQuantitaInOrdineSettimana, TotaleQuantitaResiduaSettimana)
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
     ''' <summary>
