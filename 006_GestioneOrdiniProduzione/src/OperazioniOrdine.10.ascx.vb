@@ -448,9 +448,9 @@ Partial Public Class OperazioniOrdine
                         Dim Sequenza As Integer = 0
                         ' For a new phase the default sequence is the current maximum minus 1,
                         ' plus 10. With phases up to 30 the field shows 39. With no phases
-                        ' COALESCE returns 0, so the field shows 9, not 10. The DBNull branch is
+                        ' MAX returns NULL, so the field shows 10. The DBNull branch is
                         ' skipped only if the scalar comes back as DBNull.
-                        Dim SqlStr As String = "SELECT COALESCE(MAX(SEQUENZA),0) FROM dt_ordprz_fasi WHERE CHIAVEORDINE=" & RigaOrdine.Chiave
+                        Dim SqlStr As String = "SELECT MAX(SEQUENZA) FROM dt_ordprz_fasi WHERE CHIAVEORDINE=" & RigaOrdine.Chiave
                         Dim MaxSequenza As New OdbcCommand(SqlStr, Connessione)
                         Dim Dr As Object = MaxSequenza.ExecuteScalar
                         If Dr IsNot DBNull.Value Then
