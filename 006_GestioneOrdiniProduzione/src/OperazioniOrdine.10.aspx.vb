@@ -156,6 +156,9 @@ Partial Public Class OperazioniOrdine
             If ConnInsert.State <> ConnectionState.Closed Then
                 ConnInsert.Close()
             End If
+            If ConnRic.State <> ConnectionState.Closed Then
+                ConnRic.Close()
+            End If
         End Try
     End Sub
 
@@ -217,6 +220,7 @@ Partial Public Class OperazioniOrdine
                 ArrayVarianti = coppie.Value
                 j = 0
                 RecordVisualizzati = 0
+                RecordTotali = NumMassimoVarianti
 
                 If ArrayVarianti IsNot Nothing AndAlso ArrayVarianti.Count > 0 Then
                     For Each Variante As PWKernel.FunzioniOrdiniProduzione.VarianteVersProduzione In ArrayVarianti
