@@ -158,7 +158,7 @@ Partial Public Class OperazioniOrdine
                 TabellaCella = New WebControls.TableCell
                 TabellaCella.Width = WebControls.Unit.Pixel(90)
                 TabellaCella.HorizontalAlign = WebControls.HorizontalAlign.Right
-                TabellaCella.Text = Decimal.Parse(Rilevazione.Quantita - QuantitaTotaleOrdine).ToString("N0")
+                TabellaCella.Text = Decimal.Parse(Programma.QuantitaProdotta - QuantitaTotaleOrdine).ToString("N0")
                 TabellaRiga.Cells.Add(TabellaCella)
                 TabellaCella = New WebControls.TableCell
                 TabellaCella.Width = WebControls.Unit.Pixel(90)
@@ -400,9 +400,9 @@ Partial Public Class OperazioniOrdine
             SQL = SQL & " FROM dt_ordprz"
             SQL = SQL & " WHERE dt_ordprz.CODICEPRODOTTO=? AND dt_ordprz.LINEAPRODUZIONE=?"
             If SommaQProdottaSuSelezionata Then
-                SQL = SQL & " AND ((dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPRODOTTA AND dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPROGRAMMATA AND dt_ordprz.STATOORDINE<>'F')"
-            Else
                 SQL = SQL & " AND ((dt_ordprz.QUANTITA>(dt_ordprz.QUANTITAPRODOTTA - dt_ordprz.QUANTITASCARTI) AND dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPROGRAMMATA AND dt_ordprz.STATOORDINE<>'F')"
+            Else
+                SQL = SQL & " AND ((dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPRODOTTA AND dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPROGRAMMATA AND dt_ordprz.STATOORDINE<>'F')"
             End If
             ' The reading's own order is also kept after it has been produced in full, as long as
             ' it is not closed and not fully programmed.
