@@ -139,10 +139,12 @@ Partial Public Class OperazioniOrdine
                                     For z As Integer = 1 To numcopieWnd
                                         ' This pass repeats for every row 1 to numcopieWnd, not
                                         ' only the rows that passed the checks in the first pass.
-                                        ' Each row needs a numeric qtaetich value, because an
-                                        ' empty one makes Integer.Parse throw and rolls back every
-                                        ' order in the batch.
-                                        Dim NumCopie As Integer = Integer.Parse(CStr(Request("qtaetich_" & OrdProd.Chiave & "_" & ConfigStampa.Chiave & "_" & z) & "").Trim)
+                                        ' A row with an empty qtaetich value queues no copies, as
+                                        ' in the first pass.
+                                        Dim NumCopie As Integer = 0
+                                        If CStr(Request("qtaetich_" & OrdProd.Chiave & "_" & ConfigStampa.Chiave & "_" & z) & "").Trim <> "" Then
+                                            NumCopie = Integer.Parse(CStr(Request("qtaetich_" & OrdProd.Chiave & "_" & ConfigStampa.Chiave & "_" & z) & "").Trim)
+                                        End If
                                         ' One queue entry is inserted per copy. For example, with
                                         ' numetichtostamp = 2 and qtaetich rows of 3 and 1, this
                                         ' configuration gets four entries: three on row 1's
