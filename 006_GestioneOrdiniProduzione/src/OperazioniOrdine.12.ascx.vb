@@ -137,7 +137,7 @@ Partial Public Class OperazioniOrdine
             TCValore.Controls.Add(NumTempo)
 
             NumTempo = New Label
-            If Ordine.TempoTotalePrevisto > 0 Then
+            If Ordine.TempoTotalePrevisto > 0 AndAlso Ordine.Quantita > 0 Then
                 NumTempo = New Label
                 NumTempo.Controls.Add(New Label With {.ForeColor = Drawing.Color.Black, .Text = "&nbsp;&nbsp;&nbsp;("})
                 ' Planned seconds per unit are planned hours times 3600 divided by the ordered
