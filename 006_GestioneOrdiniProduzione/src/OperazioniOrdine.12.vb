@@ -158,9 +158,9 @@ Partial Public Class OperazioniOrdine
 
                         ' Split(";")(1) throws when the value has no semicolon, which aborts the
                         ' whole delivery with er_versaproduzione. A quantity that TryParse rejects
-                        ' is dropped without any error. This parse uses the current culture with
-                        ' no comma replacement, unlike the header quantities.
-                        If (Not ParametriCQ.Tracciabilita OrElse (ParametriCQ.Tracciabilita AndAlso LottoTestata.Chiave > 0)) AndAlso Decimal.TryParse(Request(CurForm).Split(";")(1), ValoreQuantita) Then
+                        ' is dropped without any error. This parse replaces commas and uses
+                        ' FormatoDecimali, like the header quantities.
+                        If (Not ParametriCQ.Tracciabilita OrElse (ParametriCQ.Tracciabilita AndAlso LottoTestata.Chiave > 0)) AndAlso Decimal.TryParse(Request(CurForm).Split(";")(1).Replace(",", "."), System.Globalization.NumberStyles.Number, FormatoDecimali, ValoreQuantita) Then
                             ' Picking the same lot in several fields adds their quantities
                             ' together.
                             If ListaLottiDistinta.ContainsKey(LottoTestata.Chiave) Then
@@ -394,6 +394,7 @@ Partial Public Class OperazioniOrdine
 
 
             Dim Button As New System.Web.UI.HtmlControls.HtmlInputButton
+            Button.ID = "ButtonConferma"
             Button.Attributes.Add("class", "ButtonBlue")
             If Language.ContainsKey("conferma") Then
                 Button.Value = Language("conferma")
