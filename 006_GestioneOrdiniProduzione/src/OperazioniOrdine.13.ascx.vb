@@ -431,7 +431,7 @@ Partial Public Class OperazioniOrdine
                     Dim QuantitaDisponibile As Boolean = True
 
                     '-------------------------Controllo Quantita Disponibile
-                    If ParametriControlloQualita.Chiave > 0 AndAlso ParametriControlloQualita.Tracciabilita AndAlso (FasiProduzione.MagazzinoVersamento & "").Trim <> "" AndAlso LineaProduzione.MantieniLotto = False Then
+                    If Not LineaProduzione.OperazioneLinea = PWKernel.FunzioniAnagrafiche.TipoOperazione.OrdiniDifettati AndAlso ParametriControlloQualita.Chiave > 0 AndAlso ParametriControlloQualita.Tracciabilita AndAlso (FasiProduzione.MagazzinoVersamento & "").Trim <> "" AndAlso LineaProduzione.MantieniLotto = False Then
                         ' For traceable products a deposit counts as available only if the lot
                         ' still holds at least that much in the deposit warehouse: 40 available
                         ' against a deposit of 50 gives False.
