@@ -132,18 +132,18 @@ Partial Public Class OperazioniOrdine
                 sSQL &= " AND STATOORDINE IN('C','V','R') "
                 sSQL &= " AND CODICEPRODOTTO=?"
                 sSQL &= " AND QUANTITA>QUANTITAPRODOTTA"
-                sSQL &= " ORDER BY DATACONSEGNARICHIESTA"
                 myCommand = New OdbcCommand(sSQL, myConnection)
                 myCommand.Parameters.AddWithValue("@lineaproduzione", If(Request("cercalineaproduzione"), ""))
                 myCommand.Parameters.AddWithValue("@codiceprodotto", If(Request("codiceprodotto"), ""))
-                quantita_ordini_disponibili = myCommand.ExecuteScalar
+                Dim sommaordini As Object = myCommand.ExecuteScalar
+                If sommaordini IsNot Nothing AndAlso Not IsDBNull(sommaordini) Then quantita_ordini_disponibili = sommaordini
             End If
 
-            If quantita_ordini_disponibili < (Decimal.Parse(If(Request("quantita"), "")) - sumnuqta_nuovedifett) Then
+            If quantita_ordini_disponibili < (Decimal.Parse(If(Request("quantita"), "").Replace(",", "."), FormatoDecimali) - sumnuqta_nuovedifett) Then
                 'inserimento manuale
                 Dim inserisci As Boolean = True
                 If impiantoprod.TolleranzaQuantitaVersamento > 0 AndAlso quantita_ordini_disponibili <> 0 Then
-                    Dim scostamento As Decimal = (((Decimal.Parse(If(Request("quantita"), "")) - sumnuqta_nuovedifett) - quantita_ordini_disponibili) / quantita_ordini_disponibili) * 100
+                    Dim scostamento As Decimal = (((Decimal.Parse(If(Request("quantita"), "").Replace(",", "."), FormatoDecimali) - sumnuqta_nuovedifett) - quantita_ordini_disponibili) / quantita_ordini_disponibili) * 100
                     If impiantoprod.TolleranzaQuantitaVersamento > scostamento Then
                         inserisci = False
                     End If
@@ -199,7 +199,7 @@ Partial Public Class OperazioniOrdine
             Dim QuantitaPrelevata As Decimal = 0
             If If(Request("quantitacontrollata"), "").Trim <> "" Then QuantitaPrelevata = Decimal.Parse(Request("quantitacontrollata").Replace(",", "."), FormatoDecimali)
 
-            Dim QuantitaBuoni As Decimal = QuantitaPrelevata / Quantita
+            Dim QuantitaBuoni As Decimal = If(Quantita <> 0, QuantitaPrelevata / Quantita, 0D)
 
             'RECUPERO NUOVE PAUSE
             Dim ListaPause As New ArrayList
