@@ -172,11 +172,16 @@ Partial Public Class OperazioniOrdine
                     ObjTableCell = New TableCell
                     ObjTableCell.HorizontalAlign = HorizontalAlign.Center
                     Dim ObjDrop As New DropDownList
-                    ObjDrop.Items.AddRange(ListaItem.ToArray)
+                    For Each ObjListItem As ListItem In ListaItem
+                        ObjDrop.Items.Add(New ListItem(ObjListItem.Text, ObjListItem.Value))
+                    Next
                     ObjDrop.Width = Unit.Percentage(95)
                     ObjDrop.ID = "Drop_" & item.CodiceProdotto & "_" & Convert.ToString(i)
-                    If If(Request("Drop" & item.CodiceProdotto & "_" & Convert.ToString(i)), "").Trim <> "" Then
-                        ObjDrop.SelectedValue = Request("Drop" & item.CodiceProdotto & "_" & Convert.ToString(i))
+                    ' The confirm posts each row as qtlt_<code>_<i> = "lot;quantity", read back here
+                    ' when the window is drawn again.
+                    Dim Scelta As String() = (Request("qtlt_" & item.CodiceProdotto & "_" & Convert.ToString(i)) & ";").Split(";"c)
+                    If Scelta(0).Trim <> "" Then
+                        ObjDrop.SelectedValue = Scelta(0)
                     End If
 
                     ObjDrop.Attributes.Add("onchange", "ChangeDropDownList('" & Me.ClientID & "_Drop_" & item.CodiceProdotto & "_', '" & Me.ClientID & "_" & ObjDrop.ID & "');$('" & Me.ClientID & "_Max" & item.CodiceProdotto & "_" & Convert.ToString(i) & "').innerHTML= $('" & Me.ClientID & "_" & item.CodiceProdotto & "').attributes['K' + $('" & Me.ClientID & "_" & ObjDrop.ID & "').value].value ")
@@ -189,8 +194,8 @@ Partial Public Class OperazioniOrdine
                     ObjText.Width = Unit.Percentage(90)
                     ObjText.CssClass = "InputRedRight"
                     ObjText.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'decimal');")
-                    If If(Request("Qta" & item.CodiceProdotto & "_" & Convert.ToString(i)), "").Trim <> "" Then
-                        ObjText.Text = Request("Qta" & item.CodiceProdotto & "_" & Convert.ToString(i))
+                    If Scelta(1).Trim <> "" Then
+                        ObjText.Text = Scelta(1)
                     End If
                     ObjTableCell.Controls.Add(ObjText)
                     ObjTableRow.Cells.Add(ObjTableCell)
@@ -251,8 +256,9 @@ Partial Public Class OperazioniOrdine
                 ObjText.Width = Unit.Percentage(90)
                 ObjText.CssClass = "InputRedRight"
                 ObjText.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'decimal');")
-                If If(Request("Qta" & item.CodiceProdotto & "_" & Convert.ToString(i)), "").Trim <> "" Then
-                    ObjText.Text = Request("Qta" & item.CodiceProdotto & "_" & Convert.ToString(i))
+                Dim Scelta As String() = (Request("qtlt_" & item.CodiceProdotto & "_" & Convert.ToString(i)) & ";").Split(";"c)
+                If Scelta(1).Trim <> "" Then
+                    ObjText.Text = Scelta(1)
                 End If
                 ObjTableCell.Controls.Add(ObjText)
                 ObjTableRow.Cells.Add(ObjTableCell)
