@@ -270,7 +270,7 @@ Partial Public Class OperazioniOrdine
             UrlScript &= "&fornitore='+encodeURIComponent('" & Utility.ValidateString(Request("fornitore") & "", TelnoVan.TelnoVan.MatchType.Numeric) & "')+'"
             UrlScript &= "&valuta='+encodeURIComponent('" & Utility.ValidateString(Request("valuta") & "", TelnoVan.TelnoVan.MatchType.Numeric) & "')+'"
             UrlScript &= "&dataconsegnarichiesta='+encodeURIComponent('" & Utility.ValidateString(Request("dataconsegnarichiesta") & "", TelnoVan.TelnoVan.MatchType.Numeric) & "')+'"
-            UrlScript &= "&riferimenti='+encodeURIComponent('" & Utility.ValidateString(Request("riferimenti") & "", TelnoVan.TelnoVan.MatchType.Numeric) & "')+'"
+            UrlScript &= "&riferimenti='+encodeURIComponent('" & System.Web.HttpUtility.JavaScriptStringEncode(Request("riferimenti") & "") & "')+'"
             UrlScript &= "&datariferimenti='+encodeURIComponent('" & Utility.ValidateString(Request("datariferimenti") & "", TelnoVan.TelnoVan.MatchType.Numeric) & "')+'"
 
             Dim Script As New HtmlGenericControl("SCRIPT")
