@@ -487,9 +487,9 @@ Partial Public Class OperazioniOrdine
             TextPrelievoPer.ID = "TextPrelievoPer"
             TextPrelievoPer.CssClass = "InputWhiteRight"
             TextPrelievoPer.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'decimal');")
-            ' N0 shows no decimals, so 12.4 displays as "12" while this request still uses 12.4.
-            ' The next change re-parses the shown text, which is 12.
-            TextPrelievoPer.Text = PrelievoPer.ToString("N0")
+            ' The quantity is shown with its decimals (up to the six stored) in the current culture,
+            ' without trailing zeros, so the next change re-parses the same value.
+            TextPrelievoPer.Text = PrelievoPer.ToString("0.######")
 
             Dim Url As String = "app=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("app"))
             Url &= "&page=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("page"))
