@@ -202,6 +202,9 @@ Partial Public Class OperazioniOrdine
             ' RigaDistinta.Magazzino, while the validation reads the origin warehouse from the
             ' request.
             If RigaDistinta.Magazzino <> MagazzinoTransitoProd Then
+                If Quantita <= 0 Then
+                    Throw New Exception("er_quantita_" & Quantita)
+                End If
                 Dim ObjMagaTransitoProd As FunzioniMagazzino.Magazzino = FunzioniMagazzino.RecuperaInformazioniMazzino(DBData, Transazione, MagazzinoTransitoProd)
                 If (ObjMagaTransitoProd.Codice & "").trim = "" Then
                     Throw New Exception("er_objMagaTransitoProd_")
