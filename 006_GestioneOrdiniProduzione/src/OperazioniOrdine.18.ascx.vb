@@ -280,6 +280,7 @@ Partial Public Class OperazioniOrdine
                         ' 250 with 40 picked leaves 210; lots of 150 and 100 get 150 and 60, and
                         ' any further lot gets 0.
                         QuantitaPerPrelievo = (QuantitaNecessaria - QuantitaPrelievata)
+                        If QuantitaPerPrelievo < 0 Then QuantitaPerPrelievo = 0
                         For Each Giacenza As PWKernel.FunzioniControlloQualita.GiacenzaLotto In ListaGiacenzeLotti
                             Riga = New System.Web.UI.WebControls.TableRow
                             Riga.CssClass = "WhiteRow"
