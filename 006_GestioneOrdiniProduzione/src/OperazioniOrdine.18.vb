@@ -137,12 +137,12 @@ Partial Public Class OperazioniOrdine
                                     If (Prodotto.Codice & "").Trim() = "" Then
                                         Throw New Exception("er_PrelevaProdotto")
                                     Else
-                                        ' This requirement is (produced - delivered) * coefficient
-                                        ' and leaves out the requested quantity. With produced
-                                        ' 100, delivered 40 and coefficient 0.5 it is 30. If the
+                                        ' This requirement is (produced - delivered + new) *
+                                        ' coefficient. With produced
+                                        ' 100, delivered 40, new 0 and coefficient 0.5 it is 30. If the
                                         ' technical unit differs and the ratio is 2, it becomes
                                         ' 60.
-                                        Dim Qt As Decimal = (FaseProd.QuantitaProdotta - FaseProd.QuantitaVersata) * RigaDistinta.Coefficiente
+                                        Dim Qt As Decimal = (FaseProd.QuantitaProdotta - FaseProd.QuantitaVersata + Quantita) * RigaDistinta.Coefficiente
 
                                         'se  le udm sono diverse faccio la conversione
                                         If Prodotto.UnitaMisuraTecnica <> Prodotto.UnitaMisura Then
@@ -515,6 +515,7 @@ Partial Public Class OperazioniOrdine
             If Trans IsNot Nothing Then
                 Trans.Rollback()
             End If
+            Utility.LogRecord(ex, Login.Utente)
         Finally
             If Connection.State <> ConnectionState.Closed Then
                 Connection.Close()
