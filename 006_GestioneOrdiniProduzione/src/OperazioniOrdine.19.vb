@@ -93,6 +93,8 @@ Partial Public Class OperazioniOrdine
             RowResult.Cells.Add(CellResult)
             TableControlli.Rows.Add(RowResult)
 
+            RowResult = New TableRow
+
             CellResult = New TableCell
             CellResult.Width = Unit.Pixel(200)
             RowResult.Cells.Add(CellResult)
