@@ -179,6 +179,7 @@ Partial Public Class OperazioniOrdine
                                     TransazioneUtente.Commit()
                                     TransazioneAzienda.Commit()
                                 Catch ex As Exception
+                                    Utility.LogRecord(ex, Login.Utente)
                                     If TransazioneAzienda IsNot Nothing Then
                                         If TransazioneAzienda.Connection IsNot Nothing Then TransazioneAzienda.Rollback()
                                     End If
