@@ -247,7 +247,7 @@ Partial Class OperazioniOrdine
                 ' in ascending Sequenza order.
                 If FaseRec.Sequenza > Fase.Sequenza Then Exit For
 
-                If FaseRec.SoggettaRilevazione OrElse (If(FaseRec.MagazzinoVersamento, "").Trim <> "" AndAlso FaseRec.Sequenza < Fase.Sequenza) Then
+                If (FaseRec.SoggettaRilevazione OrElse If(FaseRec.MagazzinoVersamento, "").Trim <> "") AndAlso FaseRec.Sequenza < Fase.Sequenza Then
                     ' Phases sharing one sequence add up as components of the same step. A new
                     ' qualifying sequence discards the earlier total, so the reference is always
                     ' the last qualifying sequence reached.
