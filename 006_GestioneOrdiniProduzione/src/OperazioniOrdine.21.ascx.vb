@@ -398,7 +398,7 @@ Partial Public Class OperazioniOrdine
             Return ""
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return "er_ControllaDatiModificaFase"
+            Return "er_ControllaDatiAggiungiComponenteDistintaOrdine"
         End Try
     End Function
     ''' <summary>
