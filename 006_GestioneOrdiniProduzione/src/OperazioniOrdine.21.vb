@@ -171,9 +171,19 @@ Partial Public Class OperazioniOrdine
                                 End If
                             Next
                         End If
-                        ' Keyed by product code, so two source lines with the same code make Add
-                        ' throw, and the body returns Nothing.
-                        ColonneMagazzinoLotto.Add(ObjDistintaOrdineSorgente.CodiceProdotto, ColonneMagazzino)
+                        ' Keyed by product code, so two source lines with the same code have
+                        ' their withdrawals merged by lot key.
+                        If ColonneMagazzinoLotto.ContainsKey(ObjDistintaOrdineSorgente.CodiceProdotto) Then
+                            For Each ColonnaMagazzino As KeyValuePair(Of Integer, Decimal) In ColonneMagazzino
+                                If ColonneMagazzinoLotto(ObjDistintaOrdineSorgente.CodiceProdotto).ContainsKey(ColonnaMagazzino.Key) Then
+                                    ColonneMagazzinoLotto(ObjDistintaOrdineSorgente.CodiceProdotto)(ColonnaMagazzino.Key) += ColonnaMagazzino.Value
+                                Else
+                                    ColonneMagazzinoLotto(ObjDistintaOrdineSorgente.CodiceProdotto).Add(ColonnaMagazzino.Key, ColonnaMagazzino.Value)
+                                End If
+                            Next
+                        Else
+                            ColonneMagazzinoLotto.Add(ObjDistintaOrdineSorgente.CodiceProdotto, ColonneMagazzino)
+                        End If
                     Next
                     'aggiungo cell info ordine sorgente
                     Cella = New TableCell
@@ -280,7 +290,7 @@ Partial Public Class OperazioniOrdine
                                 Throw New Exception("er_RecuperaTestataLotto_" & ColonneMagazzino.Key)
                             End If
                             ListaOpzioni.Add(New Web.UI.WebControls.ListItem(TestataLottoMagazzino.LottoInterno, TestataLottoMagazzino.Chiave))
-                            Cella.Attributes.Add("K" & TestataLottoMagazzino.Chiave, 1)
+                            Cella.Attributes.Add("K" & TestataLottoMagazzino.Chiave, CStr(ColonneMagazzino.Value))
                         Next
                     End If
                     Riga.Cells.Add(Cella)
