@@ -152,10 +152,10 @@ Partial Public Class OperazioniOrdine
             Me.Controls.Add(Finestra)
             Dim ActionKeys As New KeyboardManager.KeyboardButtonsListAction
             ActionKeys.EnterKey = Me.ClientID & "_ButtonConferma"
-            Dim ActionKeysList As New KeyboardManager(Login, ActionKeys, "windowreportrilevazioniprod")
+            Dim ActionKeysList As New KeyboardManager(Login, ActionKeys, "windownuovacombinazione")
             Me.Controls.Add(ActionKeysList)
 
-            Dim FunctionKeysListTool As New KeyboardManager(Login, New KeyboardManager.KeyboardButtonsListFunction, "toolwindowreportrilevazioniprod")
+            Dim FunctionKeysListTool As New KeyboardManager(Login, New KeyboardManager.KeyboardButtonsListFunction, "toolwindownuovacombinazione")
             Me.Controls.Add(FunctionKeysListTool)
             Dim CNT As New System.Web.UI.HtmlControls.HtmlGenericControl("DIV")
             CNT.ID = "Container4"
