@@ -351,7 +351,7 @@ Partial Public Class OperazioniOrdine
 
             Dim KeyboardAction As New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction
             ' In view-only mode Enter is not bound, since no confirm button is offered.
-            If Request("azione") <> "visualizzanote" Then
+            If Request("azione2") <> "visualizzanote" Then
                 KeyboardAction.EnterKey = ClientID & "_ButtonConferma"
             End If
 
@@ -433,7 +433,7 @@ Partial Public Class OperazioniOrdine
             Dim Cella As New TableCell
 
             Cella.Width = Unit.Pixel(60)
-            Cella.RowSpan = 5
+            Cella.RowSpan = 2
             Dim Immagine As New HtmlControls.HtmlGenericControl("DIV")
             Immagine.Attributes.Add("Class", "IconDiv " & Login.Icona)
             Cella.Controls.Add(Immagine)
