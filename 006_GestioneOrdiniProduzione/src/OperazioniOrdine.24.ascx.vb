@@ -166,7 +166,7 @@ Partial Public Class OperazioniOrdine
                     Dim tc_Cella As New TableCell
 
                     tc_Cella.Width = Unit.Percentage(84)
-                    tc_Cella.Text = Nota.Nota
+                    tc_Cella.Text = HttpUtility.HtmlEncode(Nota.Nota)
                     If Nota.CampiCodice("UTENTEMODIFICA") <> "" Then
                         tc_Cella.Text &= "<br/>" & " <br/> " & "<i style='font-size:10px'>" & Utility.GetCodeValue(Login.DBString, "an_utenti", Nota.CampiCodice("UTENTEMODIFICA"), "CODICE", "CONCAT(NOME,' ',COGNOME)", False) & " - " & Nota.CampiCodice("DATAMODIFICA") & "</i>"
                     End If
