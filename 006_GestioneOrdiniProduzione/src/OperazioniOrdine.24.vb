@@ -314,7 +314,7 @@ Partial Public Class OperazioniOrdine
             ' and 07, giving an eight-digit yyyyMMdd value.
             Url &= "&dataordine=' + PadLeftNumber($('" & Me.ClientID & "_SelData_Anno').value, 4) + PadLeftNumber($('" & Me.ClientID & "_SelData_Mese').value, 2) + PadLeftNumber($('" & Me.ClientID & "_SelData_Giorno').value, 2) +'"
             GeneraUrl(Url, True, True, False)
-            Button.Attributes.Add("onclick", "DeActivateActionKeyList('windowreportxlpalletid');DeActivateFunctionKeyList('toolwindowreportxlspianificazione');AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST','windowreportxlspianificazione')")
+            Button.Attributes.Add("onclick", "DeActivateActionKeyList('windowreportxlspianificazione');DeActivateFunctionKeyList('toolwindowreportxlspianificazione');AjaxExecute('" & Url & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("container2")) & "','POST','windowreportxlspianificazione')")
             Button.Attributes.Add("class", "ButtonBlue")
             Button.Value = Language("conferma")
             Colonna.Controls.Add(Button)
