@@ -196,7 +196,7 @@ Partial Public Class OperazioniOrdine
                 Cella.HorizontalAlign = HorizontalAlign.Center
                 Cella.CssClass = "textTruncate LinkCell"
                 Cella.Attributes.Add("ondblclick", Utility.CreaScriptCambioTab("default.aspx?" & LocUrl & "&chiaveordine='+ encodeURIComponent('" & Utility.ValidateString(SQLDR("CHIAVEORDINE") & "") & "') + '&modalitascheda=visualizza"))
-                Cella.Text = SQLDR("NUMEROORDINE")
+                Cella.Text = System.Web.HttpUtility.HtmlEncode(CStr(SQLDR("NUMEROORDINE")))
                 Cella.ToolTip = SQLDR("NUMEROORDINE")
                 Riga.Cells.Add(Cella)
 
@@ -205,7 +205,7 @@ Partial Public Class OperazioniOrdine
                 Cella.Width = Unit.Percentage(10)
                 Cella.CssClass = "textTruncate"
                 Cella.HorizontalAlign = HorizontalAlign.Center
-                Cella.Text = SQLDR("CODICEPRODOTTO")
+                Cella.Text = System.Web.HttpUtility.HtmlEncode(CStr(SQLDR("CODICEPRODOTTO")))
                 Cella.ToolTip = SQLDR("CODICEPRODOTTO")
                 Riga.Cells.Add(Cella)
 
@@ -344,7 +344,7 @@ Partial Public Class OperazioniOrdine
                 Cella = New WebControls.TableCell
                 Cella.Width = Unit.Percentage(20)
                 Cella.CssClass = "textTruncate"
-                Cella.Text = SQLDR("NOTA")
+                Cella.Text = System.Web.HttpUtility.HtmlEncode(CStr(SQLDR("NOTA")))
                 Cella.ToolTip = SQLDR("NOTA")
                 Riga.Cells.Add(Cella)
 
