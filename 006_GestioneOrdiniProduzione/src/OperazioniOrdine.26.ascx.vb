@@ -505,7 +505,7 @@ Partial Public Class OperazioniOrdine
             RicercaFase = New PopUpRicerca.PopupRicerca(Login, "RicercaProdotto", "an_prod", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing) With
             {
                 .Width = Unit.Percentage(90),
-                .Value = If((Request("reparto") & "").Trim <> "", Request("reparto"), ""),
+                .Value = If((Request("prodotto") & "").Trim <> "", Request("prodotto"), ""),
                 .SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             }
 
@@ -533,7 +533,7 @@ Partial Public Class OperazioniOrdine
                 .Width = Unit.Percentage(90),
                 .CodeField = "CHIAVE",
                 .DescriptionField = "CONCAT(NUMEROORDINE, ' - ', CODICEPRODOTTO, ' - ', DESCPROD)",
-                .Value = If((Request("reparto") & "").Trim <> "", Request("reparto"), ""),
+                .Value = If((Request("ordine") & "").Trim <> "", Request("ordine"), ""),
                 .VisualizzaValue = PopUpRicerca.PopupRicerca.ModalitaVisualizza.CodiceDescrizione
             }
 
