@@ -28,8 +28,8 @@ Partial Public Class OperazioniOrdine
             Dim GiornoSel As New DateTime
 
             ' Date source priority: an explicit week, then an explicit day, then the configured
-            ' day offset, then ten days ahead. The week is always resolved within the current
-            ' year.
+            ' day offset, then ten days ahead. An explicit week is resolved within the current
+            ' year; the others within the year of the day they fall on.
             If (Request("cercasettimana") IsNot Nothing AndAlso Request("cercasettimana").Trim() <> "") Then
                 SettimanaSel = Integer.Parse(Request("cercasettimana"))
                 GiornoSel = Utility.GetFirstDayOfWeek(Date.Now.Year, SettimanaSel)
@@ -47,11 +47,13 @@ Partial Public Class OperazioniOrdine
                     ' The parameter is a day offset from today. With "7", the week containing
                     ' today+7 is selected, and a negative value moves backwards. A non-numeric
                     ' value throws and is only logged.
-                    SettimanaSel = Utility.WeekOfYear(Date.Now.AddDays(CDbl(ListaParametriMaga("AGGGIORNILISTPREL_ORDPRZ").Trim)))
-                    GiornoSel = Utility.GetFirstDayOfWeek(Date.Now.Year, SettimanaSel)
+                    Dim GiornoOffset As DateTime = Date.Now.AddDays(CDbl(ListaParametriMaga("AGGGIORNILISTPREL_ORDPRZ").Trim))
+                    SettimanaSel = Utility.WeekOfYear(GiornoOffset)
+                    GiornoSel = Utility.GetFirstDayOfWeek(If(SettimanaSel = 1 AndAlso GiornoOffset.Month = 12, GiornoOffset.Year + 1, GiornoOffset.Year), SettimanaSel)
                 Else
-                    SettimanaSel = Utility.WeekOfYear(Date.Now.AddDays(10))
-                    GiornoSel = Utility.GetFirstDayOfWeek(Date.Now.Year, SettimanaSel)
+                    Dim GiornoOffset As DateTime = Date.Now.AddDays(10)
+                    SettimanaSel = Utility.WeekOfYear(GiornoOffset)
+                    GiornoSel = Utility.GetFirstDayOfWeek(If(SettimanaSel = 1 AndAlso GiornoOffset.Month = 12, GiornoOffset.Year + 1, GiornoOffset.Year), SettimanaSel)
                 End If
             End If
             ' Every branch ends here, so the date handed to the heading and body is always five
