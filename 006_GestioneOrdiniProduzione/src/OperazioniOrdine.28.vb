@@ -172,10 +172,11 @@ Partial Public Class OperazioniOrdine
                                     End If
                                 End If
                                 ' Hashtable.Add throws on a duplicate key. A key repeated in
-                                ' keyordini therefore raises here, and the outer Catch only
-                                ' logs it, so the whole window is never added.
-                                ArrayElementoOrdine.Add(ObjOrdPrz.Chiave, RigaInEvasione)
-                                ArrayRigheOrdineProduzione.Add(ObjOrdPrz)
+                                ' keyordini is therefore added only once.
+                                If Not ArrayElementoOrdine.ContainsKey(ObjOrdPrz.Chiave) Then
+                                    ArrayElementoOrdine.Add(ObjOrdPrz.Chiave, RigaInEvasione)
+                                    ArrayRigheOrdineProduzione.Add(ObjOrdPrz)
+                                End If
                             End If
                         End If
                     Next
