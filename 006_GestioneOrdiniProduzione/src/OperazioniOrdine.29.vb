@@ -111,12 +111,17 @@ Partial Public Class OperazioniOrdine
                             If ConfiguraStampaLoop.modCopie = FunzioniStampe.enumModalitaCopie.PerImballo Then
                                 If ImballoProd.Chiave > 0 Then
                                     GruppoImballi = FunzioniAnagrafiche.RecuperaGruppoImballi(DBdata, ImballoProd.GruppoImballo)
-                                    If GruppoImballi.Codice.Trim <> "" Then
+                                    If (GruppoImballi.Codice & "").Trim <> "" Then
                                         If GruppoImballi.Capacita > 0 Then CapacitaImballoConf += GruppoImballi.Capacita
                                     End If
 
 
-                                    If ((VersLoop.Quantita) Mod (CapacitaImballoConf)) = 0 Then
+                                    If CapacitaImballoConf = 0 Then 'gruppo imballi senza capacita, tutta la quantita in un'etichetta
+                                        QuantitaEtichetta = VersLoop.Quantita
+                                        NumeroEtichetteToStamp = 1
+                                        RestoQuantitaDecimal = 0
+                                        RestoQuantita = 0
+                                    ElseIf ((VersLoop.Quantita) Mod (CapacitaImballoConf)) = 0 Then
                                         QuantitaEtichetta = CapacitaImballoConf
                                         NumeroEtichetteToStamp = VersLoop.Quantita / (CapacitaImballoConf)
                                         RestoQuantitaDecimal = 0
