@@ -76,14 +76,14 @@ Partial Public Class OperazioniOrdine
                 ' For this one company group and company, and only for warehouse Z1, the shipping
                 ' address comes from the first note on the order rather than from a sales order.
                 ' The note must be pipe separated as name|street|city|postcode|country, like
-                ' "A|B|C|D|E". Fewer than five parts makes Split index past the end and throws.
+                ' "A|B|C|D|E". A note with fewer than five parts is not used.
                 ' The entity code is left empty.
                 If Login.GruppoAzienda.ToUpper = "VELVORO" AndAlso Login.Azienda = "DORROTO" AndAlso objOrdinePrev.Magazzino.Trim = "Z1" Then
                     If objOrdinePrev.ListaNote IsNot Nothing AndAlso objOrdinePrev.ListaNote.Count > 0 Then
                         noteRighe = objOrdinePrev.ListaNote(0)
-                        ' A note that is blank or has no pipe leaves every address field empty and
-                        ' printing carries on.
-                        If noteRighe.Nota.Trim <> "" AndAlso noteRighe.Nota.Trim.Contains("|") Then
+                        ' A note that is blank or has fewer than five parts leaves every address
+                        ' field empty and printing carries on.
+                        If noteRighe.Nota.Trim <> "" AndAlso noteRighe.Nota.Trim.Contains("|") AndAlso noteRighe.Nota.Split("|").Length >= 5 Then
                             codiceEnt = ""
                             ragionesociale = noteRighe.Nota.Split("|")(0)
                             via = noteRighe.Nota.Split("|")(1)
@@ -647,7 +647,7 @@ Partial Public Class OperazioniOrdine
                     If listaCaricoProg.Count > 0 Then
                         If chiaveEtich <= 0 Then
                             chiaveEtich = FunzioniEtichette.InserisciEtichetta(cn, tr, FunzioniEtichette.TipoEtichetta.ETICHETTA_LOTTO, _
-                                                 objArticolo.Codice, testatalottoEstraibile, "NR", qta, FunzioniEtichette.TipoRiferimento.VERSAMENTO_PRODUZIONE, _
+                                                 objArticolo.Codice, testatalottoEstraibile, "NR", 0, FunzioniEtichette.TipoRiferimento.VERSAMENTO_PRODUZIONE, _
                                                    0, objOrdinePrev.Chiave, "")
 
                             If chiaveEtich <= 0 Then Throw New Exception("er_inserisciEtichetta_KOrdineProd_" & objOrdinePrev.Chiave)
@@ -705,9 +705,9 @@ Partial Public Class OperazioniOrdine
                                                         madeIn = ""
                                                         If confstamp.UtilizzaPalletID Then
                                                             'palletidve
-                                                            Select Case Request("azpalletid_" & objVersamento.Chiave & "_" & confstamp.Chiave & "_" & numetichcorrente).Trim
+                                                            Select Case (Request("azpalletid_" & objOrdinePrev.Chiave & "_" & confstamp.Chiave & "_" & numetichcorrente) & "").Trim
                                                                 Case "use"
-                                                                    If Request("palletid_" & objVersamento.Chiave & "_" & confstamp.Chiave & "_" & numetichcorrente).Trim = "" Then
+                                                                    If Request("palletid_" & objOrdinePrev.Chiave & "_" & confstamp.Chiave & "_" & numetichcorrente).Trim = "" Then
                                                                         eseguaAzionePalletID = FunzioniEtichette.AzionePalletID.StampaSenzaInserimento
                                                                     Else
                                                                         eseguaAzionePalletID = FunzioniEtichette.AzionePalletID.StampaConUtilizzoOggettoEsistente
@@ -728,7 +728,7 @@ Partial Public Class OperazioniOrdine
                                                                      qta,
                                                                      testatalottoEstraibile,
                                                                      eseguaAzionePalletID,
-                                                                     Request("palletid_" & objVersamento.Chiave & "_" & confstamp.Chiave & "_" & numetichcorrente).Trim,
+                                                                     (Request("palletid_" & objOrdinePrev.Chiave & "_" & confstamp.Chiave & "_" & numetichcorrente) & "").Trim,
                                                                      False,
                                                                      "GestioneOrdiniProduzione",
                                                                      progrrigaprec, progreEtich, parametriAggiuntivi) Then Throw New Exception("er_CostruisciParametriStampa_" & objOrdinePrev.Chiave)
@@ -737,9 +737,9 @@ Partial Public Class OperazioniOrdine
                                                                                                confstamp.Stampante,
                                                                                                "",
                                                                                                0,
-                                                                                               FunzioniStampe.Tipologia.ETICHETTE_VERSAMENTI_PRODUZIONE,
+                                                                                               FunzioniStampe.Tipologia.ETICHETTE_LOTTO_PRODUZIONE_FORNITORE,
                                                                                                qta,
-                                                                                               objVersamento.Chiave,
+                                                                                               objOrdinePrev.Chiave,
                                                                                                confstamp.Chiave,
                                                                                                1, chiaveEtich, confstamp.CodaStampa, confstamp.IncrementaEtich,
                                                                                                parametriAggiuntivi) Then Throw New Exception("er_InserisciDocumentoDaStampare_" & objOrdinePrev.Chiave)
@@ -844,6 +844,7 @@ Partial Public Class OperazioniOrdine
             ' Commit only after every deposit or order has been processed. Connections are closed
             ' before the return view is built.
             tr.Commit()
+            tr = Nothing
             cn.Close()
             cn_dc.Close()
             dbRead.Close()
@@ -898,11 +899,10 @@ Partial Public Class OperazioniOrdine
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            ' tr is Nothing only when opening cn or starting the transaction failed.
+            ' tr is Nothing when opening cn or starting the transaction failed, or after the commit.
             If tr IsNot Nothing Then tr.Rollback()
-            ' An error is shown to the user only in deposit mode: in a window when called from the
-            ' print window, otherwise on the order card. In order mode it is only logged and
-            ' rolled back.
+            ' An error is shown to the user in a window when called from the print window,
+            ' otherwise on the order card in deposit mode and on the order search in order mode.
             If (Request("modalitastampaetich") IsNot Nothing AndAlso Request("modalitastampaetich").Trim = "versamenti") Then
                 If (Request("windowprov") IsNot Nothing AndAlso Request("windowprov").Trim = "stampaetichette") Then
                     Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, ex.Message, Request))
@@ -910,6 +910,12 @@ Partial Public Class OperazioniOrdine
                     If (Request("modalitastampaetich") IsNot Nothing AndAlso Request("modalitastampaetich").Trim = "versamenti") Then
                         VaiSchedaOrdine(ex.Message)
                     End If
+                End If
+            Else
+                If (Request("windowprov") IsNot Nothing AndAlso Request("windowprov").Trim = "stampaetichette") Then
+                    Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, ex.Message, Request))
+                Else
+                    VaiRicercaOrdine(ex.Message)
                 End If
             End If
         Finally
