@@ -43,7 +43,7 @@ Partial Public Class OperazioniOrdine
                             programma = FunzioniOrdiniProduzione.RecuperaProgrammaProduzione(ConnessioneVar,
                                                                                         versamento.ChiaveProgramma)
                             If programma.Chiave <= 0 Then
-                                Throw New Exception("er_RecuperaProgrammaProduzione_" & (Request("chiaveprogramma") & "").Trim())
+                                Throw New Exception("er_RecuperaProgrammaProduzione_" & versamento.ChiaveProgramma)
                             Else
                                 ordine = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(ConnessioneVar,
                                                                                             programma.ChiaveOrdine)
