@@ -63,6 +63,8 @@ Partial Public Class OperazioniOrdine
             Connessione.Close()
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+        Finally
+            Connessione.Close()
         End Try
     End Sub
 
