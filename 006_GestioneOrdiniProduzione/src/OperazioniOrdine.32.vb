@@ -177,7 +177,7 @@ Partial Public Class OperazioniOrdine
                     ' LastRighecondizionate is False only during the first iteration, so row 1's
                     ' remove button always renders hidden. It is also hidden whenever the next row
                     ' number is already in hdrighe, because that later row owns the remove action.
-                    If LastRighecondizionate AndAlso NumeroRiga = NumVarAtt AndAlso Not ("," & If(Request("hdrighe"), "").Trim & ",").Contains("," & NumeroRigaVar + 1 & ",") Then
+                    If LastRighecondizionate AndAlso NumeroRigaVar = NumVarAtt AndAlso Not ("," & If(Request("hdrighe"), "").Trim & ",").Contains("," & NumeroRigaVar + 1 & ",") Then
                         ButtonAction.Attributes.Add("style", "display:block;float:left;")
                     Else
                         ButtonAction.Attributes.Add("style", "display:none;")
@@ -332,7 +332,7 @@ Partial Public Class OperazioniOrdine
                 ' Add button styles on hidden rows take effect only once the row is shown. The
                 ' button is hidden when the following row is already listed in hdrighe, because
                 ' that row is already open.
-                If I <> NumVariantiMax OrElse Not ("," & If(Request("hdrighe"), "").Trim & ",").Contains("," & NumVariantiMax & ",") Then
+                If I <> NumVariantiMax OrElse Not ("," & If(Request("hdrighe"), "").Trim & ",").Contains("," & NumeroRigaVar + I & ",") Then
                     If NumVarAtt = 0 Then
                         If ("," & If(Request("hdrighe"), "").Trim & ",").Contains("," & NumeroRigaVar + I + 1 & ",") Then
                             ButtonAction.Attributes.Add("style", "display:none;")
