@@ -192,8 +192,8 @@ Partial Public Class OperazioniOrdine
                         url &= "&cercasettimana=" & If(Request.Item("cercasettimana"), "").Trim
                         url &= "&cercagiorno=" & If(Request.Item("cercagiorno"), "").Trim
                         url &= "&stampatoetich=" & If(Request.Item("stampatoetich"), "").Trim
-                        url &= "&findnumeroordine=" & If(Request.Item("findnumeroordine"), "").Trim
-                        url &= "&findprodotto=" & If(Request.Item("findprodotto"), "").Trim
+                        url &= "&findnumeroordine=" & HttpUtility.JavaScriptStringEncode(If(Request.Item("findnumeroordine"), "").Trim)
+                        url &= "&findprodotto=" & HttpUtility.JavaScriptStringEncode(If(Request.Item("findprodotto"), "").Trim)
                         url &= "&findlotto=" & If(Request.Item("findlotto"), "").Trim
                         Me.GeneraUrl(url, False, False, False)
                         button.Attributes.Add("onclick", "DeActivateActionKeyList('windowlistastamp');DeActivateFunctionKeyList('toolwindowlistastamp');AjaxExecute('" & url & "','" & Request.Item("container2") & "','POST','windowlistastamp');")
