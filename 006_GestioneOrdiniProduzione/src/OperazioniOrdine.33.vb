@@ -397,6 +397,10 @@ Partial Public Class OperazioniOrdine
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+        Finally
+            If DBData.State <> ConnectionState.Closed Then
+                DBData.Close()
+            End If
         End Try
 
     End Sub
