@@ -393,7 +393,7 @@ Partial Public Class OperazioniOrdine
                     ' This second box carries the same key, under the keytemp attribute instead of
                     ' saldakey.
                     oCheckBox = New System.Web.UI.HtmlControls.HtmlInputCheckBox
-                    oCheckBox.ID = oDataEnum.Current("CHIAVE")
+                    oCheckBox.ID = "KeyTemp_" & oDataEnum.Current("CHIAVE")
                     oCheckBox.Attributes.Add("keytemp", oDataEnum.Current("CHIAVE"))
                     oCell.Controls.Add(oCheckBox)
                     oDataRow.Cells.Add(oCell)
