@@ -132,7 +132,7 @@ Partial Public Class OperazioniOrdine
                                                                                                                       Ordine.Chiave,
                                                                                                                       Ordine.CodiceProdotto, Impianto.Codice, Ordine.LineaProduzione,
                                                                                                                       DataInizio, DataFine, QtVers, QtScart, 0, New ArrayList, Impianto.NumeroOperai, "",
-                                                                                                                      Impianto.NumeroMacchine, ListaMacchinari, "", (QtVers + QtScart) * Utility.ConversionePesoProdotti(Prodotto.UnitaMisuraPeso, Prodotto.Peso)) Then
+                                                                                                                      Impianto.NumeroMacchine, ListaMacchinari, "", QtVers * Utility.ConversionePesoProdotti(Prodotto.UnitaMisuraPeso, Prodotto.Peso)) Then
                                 Throw New Exception("er_InserisciVersamentoManualeProduzione")
                             End If
                         End If
