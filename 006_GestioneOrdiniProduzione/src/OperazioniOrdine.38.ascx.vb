@@ -211,7 +211,7 @@ Partial Public Class OperazioniOrdine
                         ActionUp &= "$('" & ClientID & "_TextQtaSc_" & Var.KVersamento & "_" & RigheVar & "').value='';"
                         ActionUp &= "$('" & ClientID & "_TextQtaVers_" & Var.KVersamento & "_" & RigheVar & "').value='';"
                         btnP.Attributes.Add("onclick", ActionUp)
-                        If hideplus AndAlso k = attiva AndAlso Not ("," & (Request.Item("hdrighe_" & Var.KVersamento) & "").Trim & ",").Contains("," & RigheVar + 1 & ",") Then
+                        If hideplus AndAlso RigheVar = attiva AndAlso Not ("," & (Request.Item("hdrighe_" & Var.KVersamento) & "").Trim & ",").Contains("," & RigheVar + 1 & ",") Then
                             btnP.Attributes.Add("style", "display:block;float:left;")
                         Else
                             btnP.Attributes.Add("style", "display:none;")
