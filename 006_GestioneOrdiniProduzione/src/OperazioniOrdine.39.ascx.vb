@@ -95,7 +95,7 @@ Partial Public Class OperazioniOrdine
                             Cella.Width = Unit.Percentage(15)
                             Cella.CssClass = "textTruncate"
                             If creaosservazione = True Then
-                                Cella.Text = EleToPrint.NumeroOrdine
+                                Cella.Text = HttpUtility.HtmlEncode(EleToPrint.NumeroOrdine)
                             Else
                                 Cella.Text = ""
                             End If
@@ -105,7 +105,7 @@ Partial Public Class OperazioniOrdine
                             Cella.Width = Unit.Percentage(20)
                             Cella.CssClass = "textTruncate"
                             If creainfoprodotto = True Then
-                                Cella.Text = EleToPrint.CodiceProdotto & " - " & EleToPrint.DescProd
+                                Cella.Text = HttpUtility.HtmlEncode(EleToPrint.CodiceProdotto & " - " & EleToPrint.DescProd)
                             Else
                                 Cella.Text = ""
                             End If
@@ -120,7 +120,7 @@ Partial Public Class OperazioniOrdine
                             Cella.Width = Unit.Percentage(18)
                             Cella.CssClass = "textTruncate"
                             If creainfotavola = True Then
-                                Cella.Text = ElementoStampa.Formato
+                                Cella.Text = HttpUtility.HtmlEncode(ElementoStampa.Formato)
                             Else
                                 Cella.Text = ""
                             End If
@@ -177,7 +177,7 @@ Partial Public Class OperazioniOrdine
                             TextQuantita.CssClass = "InputWhiteRight"
 
                             If Trim(Request("qtaetich_" & EleToPrint.Chiave & "_" & ElementoStampa.Chiave & "_" & counter)) <> "" Then
-                                TextQuantita.Text = Integer.Parse(Request("qtaetich_" & EleToPrint.Chiave & "_" & ElementoStampa.Chiave & "_" & counter), Globalization.NumberStyles.None)
+                                TextQuantita.Text = Integer.Parse(Trim(Request("qtaetich_" & EleToPrint.Chiave & "_" & ElementoStampa.Chiave & "_" & counter)), Globalization.NumberStyles.None)
                             Else
                                 If numerostampe = 1 Then TextQuantita.Text = 1
                             End If
