@@ -111,7 +111,7 @@ Partial Public Class OperazioniOrdine
                 End If
 
                 ' A false result throws, which rolls back every change made so far.
-                If Not FunzioniOrdiniProduzione.ModificaProgrammaProduzione(DBRstFasiOrdine, DBRstOrdini, TransazioneOrdini, ProgrammaEsistente.Chiave, QuanitaProgrammata, DataInizioProgrammaEsistente, DataFineProgrammaEsistente, NumeroOperai, StatoInizialeProgramma, True, False, True, ProgrammaEsistente.Impianto, ProgrammaEsistente.Efficienza) Then
+                If Not FunzioniOrdiniProduzione.ModificaProgrammaProduzione(DBRstFasiOrdine, DBRstOrdini, TransazioneOrdini, ProgrammaEsistente.Chiave, QuanitaProgrammata, DataInizioProgrammaEsistente, DataFineProgrammaEsistente, NumeroOperai, ProgrammaEsistente.StatoProgramma, True, False, True, ProgrammaEsistente.Impianto, ProgrammaEsistente.Efficienza) Then
                     Throw New Exception("er_ModificaProgrammaProduzione_" & ProgrammaEsistente.Chiave)
                 End If
 
@@ -306,9 +306,9 @@ Partial Public Class OperazioniOrdine
                         If CDbl(Programma.DataFine.ToString("yyyyMMdd")) > DataFineImpegno Then
                             DataFineImpegno = CInt(Programma.DataFine.ToString("yyyyMMdd"))
                         End If
-                        ' The total adds up run quantities over all phases, and it is compared
-                        ' with the order quantity below.
-                        qtaImpegnata += Programma.Quantita
+                        ' The total adds up the run quantities of the selected phase only, and it
+                        ' is compared with the order quantity below.
+                        If ListaProgrammi.Exists(Function(p) p.Chiave = Programma.Chiave) Then qtaImpegnata += Programma.Quantita
                     Next
 
                     '' aggiorno stato e data inizio e fine
