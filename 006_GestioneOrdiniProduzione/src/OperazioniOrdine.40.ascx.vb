@@ -43,6 +43,7 @@ Partial Public Class OperazioniOrdine
                 ' Reset per order so that a configuration selected for one order does not queue
                 ' prints for the next.
                 ArrayKeyCfg = New ArrayList
+                ObjDocDisegno = New PWKernel.FunzioniDocumentale.DocumentProperty
                 If If(Ordine, "").Trim <> "" AndAlso If(Ordine, "").Trim <> "null" Then
                     ' CInt throws on a non-numeric key. Like every failure below, this rolls back
                     ' the queued rows of all orders, not just this one.
@@ -106,10 +107,13 @@ Partial Public Class OperazioniOrdine
                                            OrElse ObjCfg.AutoStampa = PWKernel.FunzioniStampe.EnumAutoStampa.StampaSempreSuStesso Then
                                             Dim NumTipoEtich As Integer = Integer.Parse(If(Request("numetichtostamp_" & ObjOrdPrz.Chiave & "_" & ObjCfg.Chiave), "").Trim)
                                             For NumTipoEtichCorr As Integer = 1 To NumTipoEtich
-                                                ' A blank quantity, tolerated in the first pass,
-                                                ' makes Integer.Parse throw here. A quantity of 0
+                                                ' A blank quantity is ignored, as in the first
+                                                ' pass. A quantity of 0
                                                 ' queues nothing.
-                                                Dim QtaNumEtich As Integer = Integer.Parse(If(Request("qtaetich_" & ObjOrdPrz.Chiave & "_" & ObjCfg.Chiave & "_" & NumTipoEtichCorr), "").Trim)
+                                                Dim QtaNumEtich As Integer = 0
+                                                If If(Request("qtaetich_" & ObjOrdPrz.Chiave & "_" & ObjCfg.Chiave & "_" & NumTipoEtichCorr), "").Trim <> "" Then
+                                                    QtaNumEtich = Integer.Parse(If(Request("qtaetich_" & ObjOrdPrz.Chiave & "_" & ObjCfg.Chiave & "_" & NumTipoEtichCorr), "").Trim)
+                                                End If
                                                 For NumQtaEtichCorr As Integer = 1 To QtaNumEtich
                                                     ' One queue row per label, each with one copy. Slots
                                                     ' with quantities 3 and 2 give five rows for this
@@ -284,6 +288,10 @@ Partial Public Class OperazioniOrdine
             DbData.Close()
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+        Finally
+            If DbData.State <> ConnectionState.Closed Then
+                DbData.Close()
+            End If
         End Try
     End Sub
 
