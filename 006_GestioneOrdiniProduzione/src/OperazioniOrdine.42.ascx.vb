@@ -156,7 +156,7 @@ Partial Class OperazioniOrdine
             Cella.Text = Language.Translate("faseorigine") 'Fase di origine
             Riga.Cells.Add(Cella)
             Cella = New TableCell
-            Cella.ColumnSpan = 3
+            Cella.ColumnSpan = 4
             Cella.Text = DatiFaseProduzione.Codice & " - " & DatiFaseProduzione.Descrizione
             Riga.Cells.Add(Cella)
             TabellaDati.Rows.Add(Riga)
@@ -348,8 +348,8 @@ Partial Class OperazioniOrdine
             DatiNuovoOrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(Conn2, Trans, Chiave, False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.NessunaNota)
             If DatiNuovoOrdineProduzione.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaOrdineProduzione_" & Chiave)
 
-            ' Confirmation runs only when the newly inserted order is not in the dacreare state.
-            If DatiNuovoOrdineProduzione.StatoOrdine <> PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.dacreare Then
+            ' Confirmation runs only when the newly inserted order is in the dacreare state.
+            If DatiNuovoOrdineProduzione.StatoOrdine = PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.dacreare Then
                 Dim UsaNumLotto As Boolean = False
                 If ListaParametri.ContainsKey("USANUMORDPCOMENUMLOTTO") Then
                     ' Boolean.Parse accepts only "True" or "False", ignoring case and surrounding
