@@ -146,11 +146,13 @@ Partial Public Class OperazioniOrdine
                     ' This is committed before the main transaction. A failure at the main commit
                     ' leaves these updates in place.
                     objTrnBrinotia.Commit()
+                    objTrnBrinotia = Nothing
                     objCnBrinotia.Close()
                 End If
             End If
 
             objTrn.Commit()
+            objTrn = Nothing
             objCn.Close()
             objCnIntegra.Close()
             GeneraWindowRilasciaOrdine("")
