@@ -240,8 +240,8 @@ Partial Public Class OperazioniOrdine
             GeneraWindowRilasciaOrdine("")
 
         Catch Err As Exception
-            If TBAzienda IsNot Nothing Then TBAzienda.Rollback()
-            If TBAzienda2 IsNot Nothing Then TBAzienda2.Rollback()
+            If TBAzienda IsNot Nothing AndAlso TBAzienda.Connection IsNot Nothing Then TBAzienda.Rollback()
+            If TBAzienda2 IsNot Nothing AndAlso TBAzienda2.Connection IsNot Nothing Then TBAzienda2.Rollback()
             Utility.LogRecord(Err, Login.Utente)
         Finally
             ' All three connections are closed whatever the outcome. DBAzienda3 never had a
@@ -419,9 +419,10 @@ Partial Public Class OperazioniOrdine
             Dim ftpPwd As String = "<FTP_PASSWORD>"
             Dim cNomeFile As String = "orprg.txt"
 
-            ' The file is opened in append mode and is not removed here. It keeps records from
-            ' earlier calls, and the whole file is uploaded each time.
+            ' The file is opened in append mode. Any file left by earlier calls is removed first,
+            ' so only this call's records are uploaded.
             Dim cPath As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Generic) & cNomeFile
+            If File.Exists(cPath) Then File.Delete(cPath)
             Dim Kernel As New PWKernel.FunzioniRichieste(Login)
 
             Dim ListaRichRigaOrdLegame As ArrayList = Kernel.RecuperaRichiestaRigaOrdineLegameDaChiaveRigaOrdine(DBAzienda, TBAzienda, 0, ChiaveOrdine, TelnoVan.TelnoVan.TipoOrdine.ordineproduzione)
@@ -444,31 +445,33 @@ Partial Public Class OperazioniOrdine
                                     fs = New FileStream(cPath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
                                 End If
                                 Dim sw As StreamWriter = New StreamWriter(fs, System.Text.Encoding.ASCII)
-                                Dim Valore As String = "ETRA01"
-                                Dim TipoOrdine As String = ""
-                                Dim NumOrdine As String = ""
-                                Dim NumRiga As String = ""
-                                Dim Semaforo As String = ""
+                                Try
+                                    Dim Valore As String = "ETRA01"
+                                    Dim TipoOrdine As String = ""
+                                    Dim NumOrdine As String = ""
+                                    Dim NumRiga As String = ""
+                                    Dim Semaforo As String = ""
 
-                                If RigaOrdineDiVendita.Commessa.StartsWith("CL") Then
-                                    TipoOrdine = "T"
-                                    NumOrdine = RigaOrdineDiVendita.Commessa.Replace("CL", "")
-                                    NumRiga = "000"
-                                    Semaforo = "C"
-                                ElseIf RigaOrdineDiVendita.Commessa.StartsWith("AC") Then
-                                    TipoOrdine = "A"
-                                    NumOrdine = RigaOrdineDiVendita.Commessa.Replace("AC", "").Substring(0, 6)
-                                    NumRiga = RigaOrdineDiVendita.Commessa.Replace("AC", "").Substring(7, 3)
-                                    Semaforo = "C"
-                                End If
+                                    If RigaOrdineDiVendita.Commessa.StartsWith("CL") Then
+                                        TipoOrdine = "T"
+                                        NumOrdine = RigaOrdineDiVendita.Commessa.Replace("CL", "")
+                                        NumRiga = "000"
+                                        Semaforo = "C"
+                                    ElseIf RigaOrdineDiVendita.Commessa.StartsWith("AC") Then
+                                        TipoOrdine = "A"
+                                        NumOrdine = RigaOrdineDiVendita.Commessa.Replace("AC", "").Substring(0, 6)
+                                        NumRiga = RigaOrdineDiVendita.Commessa.Replace("AC", "").Substring(7, 3)
+                                        Semaforo = "C"
+                                    End If
 
-                                sw.WriteLine(Valore & TipoOrdine & NumOrdine & NumRiga & Semaforo)
-
-                                ' The writer is closed per record so the file is complete before
-                                ' the next append or the upload.
-                                sw.Close()
-                                fs.Dispose()
-                                fs.Close()
+                                    sw.WriteLine(Valore & TipoOrdine & NumOrdine & NumRiga & Semaforo)
+                                Finally
+                                    ' The writer is closed per record so the file is complete before
+                                    ' the next append or the upload.
+                                    sw.Close()
+                                    fs.Dispose()
+                                    fs.Close()
+                                End Try
                             End If
                         End If
                     End If
