@@ -274,7 +274,7 @@ Partial Public Class OperazioniOrdine
                 'Imposta il numero di decimali per la quantita prodotta
                 NumeroDecimali = NumeroDecimaliQuantita
                 DecimaliArrotondamento = Utility.GetCodeValue(DBData, "an_unitmisura", Prodotto.UnitaMisura, "CODICE", "DECIMALIARROTONDAMENTO", True, Nothing, "", -1) & ""
-                Integer.TryParse(DecimaliArrotondamento, NumeroDecimali)
+                If Not Integer.TryParse(DecimaliArrotondamento, NumeroDecimali) Then NumeroDecimali = NumeroDecimaliQuantita
                 CasellaTesto = New System.Web.UI.WebControls.TextBox() With {.ID = "TextQuantita", .CssClass = "InputRedRight", .Width = Unit.Percentage(35)}
                 CasellaTesto.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'decimal');")
                 If Request.Item("quantita").IsNotEmpty Then
@@ -310,7 +310,7 @@ Partial Public Class OperazioniOrdine
             NumeroDecimali = Me.NumeroDecimali
             If Prodotto.UnitaMisuraPeso.Trim.IsNotEmpty Then
                 DecimaliArrotondamento = Utility.GetCodeValue(DBData, "an_unitmisura", Prodotto.UnitaMisuraPeso, "CODICE", "DECIMALIARROTONDAMENTO", True, Nothing, "", -1) & ""
-                Integer.TryParse(DecimaliArrotondamento, NumeroDecimali)
+                If Not Integer.TryParse(DecimaliArrotondamento, NumeroDecimali) Then NumeroDecimali = Me.NumeroDecimali
             End If
 
             Dim QuantitaPeso As New System.Web.UI.WebControls.TableCell() With {.Width = Unit.Percentage(20)}
