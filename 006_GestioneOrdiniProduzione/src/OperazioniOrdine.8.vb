@@ -257,6 +257,7 @@ Partial Public Class OperazioniOrdine
             Dim ObjReader As System.Data.IDataReader = ObjDatTable.CreateDataReader
 
             While ObjReader.Read
+                If CLng(ObjReader("CHIAVEPROGRAMMA")) = RilevazioneOrigine.ChiaveProgramma Then Continue While
                 ' Field names join the order key and the schedule key, and must match the names
                 ' the form writes. An empty or absent field stops the check with at_quantita
                 ' instead of counting as zero.
@@ -284,9 +285,9 @@ Partial Public Class OperazioniOrdine
             SQL &= " FROM dt_ordprz"
             SQL &= " WHERE dt_ordprz.CODICEPRODOTTO=? AND dt_ordprz.LINEAPRODUZIONE=?"
             If ModalitaPassaggio = True Then
-                SQL &= " AND ((dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPRODOTTA AND dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPROGRAMMATA AND dt_ordprz.STATOORDINE<>'F')"
-            Else
                 SQL &= " AND ((dt_ordprz.QUANTITA>(dt_ordprz.QUANTITAPRODOTTA - dt_ordprz.QUANTITASCARTI) AND dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPROGRAMMATA AND dt_ordprz.STATOORDINE<>'F')"
+            Else
+                SQL &= " AND ((dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPRODOTTA AND dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPROGRAMMATA AND dt_ordprz.STATOORDINE<>'F')"
             End If
             ' The source run's order is included while it still has unscheduled quantity and is
             ' not finished, whatever has been produced on it.
@@ -312,10 +313,10 @@ Partial Public Class OperazioniOrdine
             ObjReader.Close()
 
             ' Whatever is left after subtracting the source run's entry and every listed row must
-            ' not stay positive. For example, 500 available with entries of 300 and 150 leaves 50,
+            ' be zero. For example, 500 available with entries of 300 and 150 leaves 50,
             ' so at_quantita is returned.
-            If QtaDaDistribuire > 0 Then Return "at_quantita" 'la quanità inserita è diversa da quella disponibile
-            If QtaScartiDaDistribuire > 0 Then Return "at_qscarti" 'gli scarti inseriti sono diversi da quella disponibile
+            If QtaDaDistribuire <> 0 Then Return "at_quantita" 'la quanità inserita è diversa da quella disponibile
+            If QtaScartiDaDistribuire <> 0 Then Return "at_qscarti" 'gli scarti inseriti sono diversi da quella disponibile
 
             DBData.Close()
             Return ""
