@@ -138,8 +138,8 @@ Partial Public Class OperazioniOrdine
             'Solo se il controllo è attivo per il centro di lavoro eseguo il controllo
             If CentroDiLavoro.Controllo Then
                 If (Request.Item("quantitacontrollata") & "").Trim = "" Then Return "at_quantitacontrollata"
-                ' The controlled quantity may not exceed the quantity field submitted in the form.
-                If Convert.ToDouble(Decimal.Parse(Request.Item("quantitacontrollata") & "")) > Request.Item("quantita") & "" Then Return "at_quantitacontrollata"
+                ' The controlled quantity may not exceed the session quantity determined above.
+                If Decimal.Parse(Request.Item("quantitacontrollata").Replace(",", "."), FormatoDecimali) > quantitadefinita Then Return "at_quantitacontrollata"
             End If
 
             'controllo se è presente il check sulla tabella ImpiantoProduzione
@@ -221,7 +221,7 @@ Partial Public Class OperazioniOrdine
                 'La quantità difettosa indicata non può essere inferiore a quella già recuperata e non recuperata
                 If difetto.NumeroNonRecuperate + difetto.QtaRecuperata > QuantitaDifettositaSelezionata Then Return "at_quantitascartivers"
 
-                totaleNonRecuperateNuoveAggiunte += difetto.NumeroDifettosita
+                totaleNonRecuperateNuoveAggiunte += QuantitaDifettositaSelezionata
             Next
 
             Dim numerodifettiinserite As Integer = 0
