@@ -233,6 +233,7 @@ Partial Public Class OperazioniOrdine
             oStringaOrdini &= " FROM dt_ordprz inner join dt_ordprz_prog ON dt_ordprz_prog.CHIAVEORDINE=dt_ordprz.CHIAVE"
 
             oStringaOrdini &= " WHERE  dt_ordprz.CODICEPRODOTTO=? AND dt_ordprz.LINEAPRODUZIONE=?"
+            oStringaOrdini &= " AND dt_ordprz_prog.CHIAVE<>?"
             If DistribuzioneDifetti Then
                 oStringaOrdini &= " AND dt_ordprz_prog.QUANTITA>(dt_ordprz_prog.QUANTITAPRODOTTA - dt_ordprz_prog.QUANTITASCARTI) AND dt_ordprz_prog.STATOPROGRAMMA<>'F'" ' FIXSCARTI
                 ' The entry's own order is kept even if it is closed or fully produced, but its
@@ -247,6 +248,7 @@ Partial Public Class OperazioniOrdine
             Dim oCommand As New Odbc.OdbcCommand(oStringaOrdini, Connessione, Transazione)
             oCommand.Parameters.AddWithValue("CODICEPRODOTTO", myRilevazioneOre.CodiceProdotto & "")
             oCommand.Parameters.AddWithValue("LINEAPRODUZIONE", myRilevazioneOre.LineaProduzione & "")
+            oCommand.Parameters.AddWithValue("CHIAVEPROGRAMMA", myRilevazioneOre.ChiaveProgramma)
             Dim oAdapter As New Odbc.OdbcDataAdapter(oCommand)
             Dim oDataTable As New DataTable
             ' Rows are loaded into a DataTable first. The reader below then walks memory and does
@@ -341,9 +343,9 @@ Partial Public Class OperazioniOrdine
             oStringaOrdini &= " FROM dt_ordprz"
             oStringaOrdini &= " WHERE dt_ordprz.CODICEPRODOTTO=? AND dt_ordprz.LINEAPRODUZIONE=?"
             If DistribuzioneDifetti Then
-                oStringaOrdini &= " AND ((dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPRODOTTA AND dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPROGRAMMATA AND dt_ordprz.STATOORDINE<>'F')" ' FIXSCARTI
-            Else
                 oStringaOrdini &= " AND ((dt_ordprz.QUANTITA>(dt_ordprz.QUANTITAPRODOTTA - dt_ordprz.QUANTITASCARTI) AND dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPROGRAMMATA AND dt_ordprz.STATOORDINE<>'F')" ' FIXSCARTI
+            Else
+                oStringaOrdini &= " AND ((dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPRODOTTA AND dt_ordprz.QUANTITA>dt_ordprz.QUANTITAPROGRAMMATA AND dt_ordprz.STATOORDINE<>'F')" ' FIXSCARTI
             End If
             ' Only orders with unscheduled quantity that are not closed qualify. The entry's own
             ' order qualifies on that basis alone.
