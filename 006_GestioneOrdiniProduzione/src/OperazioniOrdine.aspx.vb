@@ -96,7 +96,7 @@ Partial Public Class OperazioniOrdine
                     End If
                 End If
 
-                If FunzioniOrdiniProduzione.ModificaProgrammaProduzione(oCN6, oCN, oTrans, oProgramma.Chiave, oQuantita, oDataInizioCompleta, oDataFineCompleta, oPersone, oStatoOrd, True, False, True, oProgramma.Impianto, oProgramma.Efficienza) = False Then
+                If FunzioniOrdiniProduzione.ModificaProgrammaProduzione(oCN6, oCN, oTrans, oProgramma.Chiave, oQuantita, oDataInizioCompleta, oDataFineCompleta, oPersone, oProgramma.StatoProgramma, True, False, True, oProgramma.Impianto, oProgramma.Efficienza) = False Then
                     Throw New Exception("er_ModificaProgrammaProduzione")
                 End If
             Next
@@ -262,11 +262,13 @@ Partial Public Class OperazioniOrdine
                     ' The ERP changes are committed here, before the order's transaction is
                     ' committed below.
                     oTrans2.Commit()
+                    oTrans2 = Nothing
                     oCN2.Close()
                 End If
             End If
 
             oTrans.Commit()
+            oTrans = Nothing
             oCN.Close()
 
             oCN6.Close()
