@@ -145,7 +145,7 @@ Partial Public Class OperazioniOrdine
             Radio.ID = "RadioClassica"
             Radio.Name = "OpzioneStampa"
             Radio.Value = "classica"
-            If (Request("opzionestampa") & "") <> "riferimentidistinta" Then
+            If (Request("opzionestampa") & "") <> "riferimentidistinta" AndAlso (Request("opzionestampa") & "") <> "mancanti" Then
                 Radio.Checked = True
             End If
             Radio.Attributes.Add("onclick", "DeActivateActionKeyList('windowreportlineaprod');DeActivateFunctionKeyList('toolwindowreportlineaprod');AjaxExecute('" & MyUrl & "','" & ValoreRichiestaJs("container2") & "','POST','windowreportlineaprod');")
@@ -179,7 +179,7 @@ Partial Public Class OperazioniOrdine
             Cella.Controls.Add(CellLabel)
 
             Radio = New HtmlInputRadioButton
-            Radio.ID = "RadioCompleta"
+            Radio.ID = "RadioRiferimentiDistinta"
             Radio.Name = "OpzioneStampa"
             Radio.Value = "riferimentidistinta"
             If Request("opzionestampa") & "" = "riferimentidistinta" Then
@@ -335,11 +335,11 @@ Partial Public Class OperazioniOrdine
             For Each riga As DataRow In DBDetDataSet.Rows
                 TRDettagli = New TableRow
                 CellaDettaglio = New TableCell
-                CellaDettaglio.Text = riga("DESCRIZIONE")
+                CellaDettaglio.Text = System.Web.HttpUtility.HtmlEncode(riga("DESCRIZIONE") & "")
                 TRDettagli.Cells.Add(CellaDettaglio)
 
                 CellaDettaglio = New TableCell
-                CellaDettaglio.Text = riga("FILTRO")
+                CellaDettaglio.Text = System.Web.HttpUtility.HtmlEncode(riga("FILTRO") & "")
                 TRDettagli.Cells.Add(CellaDettaglio)
 
 
