@@ -136,12 +136,12 @@ Partial Public Class OperazioniOreCommessa
                 ' whole codes match: "A1,B2" becomes ",A1,B2," and matches ",B2," but not ",B,".
                 Ricerca.Filter = "( REPARTOPROD IN ( " & _
                                         "  SELECT CODICE FROM an_prz_reparti WHERE " & Utility.SQL_DittaStato(True, False, "DITTA", "") & _
-                                        " AND TIPO IN (" & tipiRepartoSql & ") " & _
+                                        " AND TIPO IN (" & If(tipiRepartoSql = "", "NULL", tipiRepartoSql) & ") " & _
                                     ") OR EXISTS (" & _
                                         "   SELECT 1 FROM an_prz_reparti" & _
                                         "   WHERE " & Utility.SQL_DittaStato(True, True, "DITTA", "") & _
                                         "   AND CONCAT(',', an_hr_dipendenti.REPARTIABILITATI ,',') LIKE CONCAT('%,', an_prz_reparti.CODICE, ',%')" & _
-                                        "   AND TIPO IN (" & tipiRepartoSql & ") " & _
+                                        "   AND TIPO IN (" & If(tipiRepartoSql = "", "NULL", tipiRepartoSql) & ") " & _
                                     "))"
                 If Not GESTISCI_TUTTI_DIPENDENTI Then
                     Dim FunzioniHrKernel As PWKernel.FunzioniHR = New PWKernel.FunzioniHR(Login)
@@ -237,22 +237,23 @@ Partial Public Class OperazioniOreCommessa
                         End If
                         If TelnoVan.Extensions.StringExtensions.IsEmpty(imppro.Reparto) Then
                             impiantodefault = ""
-                        End If
-                        'controllo sul tipo reparto
-                        Dim respro As PWKernel.FunzioniAnagrafiche.RepartoProduzione = FunzioniAnagrafiche.RecuperaRepartoProduzione(DbEasyLook, imppro.Reparto)
-                        If TelnoVan.Extensions.StringExtensions.IsEmpty(respro.Codice) Then
-                            Throw New Exception("er_RecuperaRepartoProduzione_" & imppro.Reparto)
-                        End If
-                        ' This checks the raw tipireparto list, not the digit-only one. The
-                        ' default plant is kept only if its department type is among the requested
-                        ' types; otherwise it is cleared and no single-plant filter is added.
-                        If Not (If(Request("tipireparto"), "").Trim().Split(","c).Contains(CStr(respro.Tipo))) Then
-                            impiantodefault = ""
                         Else
-                            ' The lookup is narrowed to the default plant only once that plant has
-                            ' passed the department-type check.
-                            If SOLO_IMPIANTO_DEFAULT Then
-                                Ricerca.Filter &= " AND CODICE = '" & Utility.ValidateString(impiantodefault, TelnoVan.TelnoVan.MatchType.Exact) & "'"
+                            'controllo sul tipo reparto
+                            Dim respro As PWKernel.FunzioniAnagrafiche.RepartoProduzione = FunzioniAnagrafiche.RecuperaRepartoProduzione(DbEasyLook, imppro.Reparto)
+                            If TelnoVan.Extensions.StringExtensions.IsEmpty(respro.Codice) Then
+                                Throw New Exception("er_RecuperaRepartoProduzione_" & imppro.Reparto)
+                            End If
+                            ' This checks the raw tipireparto list, not the digit-only one. The
+                            ' default plant is kept only if its department type is among the requested
+                            ' types; otherwise it is cleared and no single-plant filter is added.
+                            If Not (If(Request("tipireparto"), "").Trim().Split(","c).Contains(CStr(respro.Tipo))) Then
+                                impiantodefault = ""
+                            Else
+                                ' The lookup is narrowed to the default plant only once that plant has
+                                ' passed the department-type check.
+                                If SOLO_IMPIANTO_DEFAULT Then
+                                    Ricerca.Filter &= " AND CODICE = '" & Utility.ValidateString(impiantodefault, TelnoVan.TelnoVan.MatchType.Exact) & "'"
+                                End If
                             End If
                         End If
                     End If
