@@ -186,19 +186,21 @@ Partial Class OperazioniOreCommessa
                     If ImpiantoDefault.IsNotEmpty Then
                         Dim ImpiantoProduzione = Me.FunzioniAnagrafiche.RecuperaImpiantoProduzione(DBData, ImpiantoDefault)
                         If ImpiantoProduzione.Codice.IsEmpty Then Throw New Exception("er_RecuperaImpiantoProduzione_" & ImpiantoDefault)
-                        If ImpiantoProduzione.Reparto.IsEmpty Then ImpiantoDefault = ""
-
-                        Dim RepartoProduzione = Me.FunzioniAnagrafiche.RecuperaRepartoProduzione(DBData, ImpiantoProduzione.Reparto)
-                        If RepartoProduzione.Codice.IsEmpty Then Throw New Exception("er_RecuperaRepartoProduzione_" & ImpiantoProduzione.Reparto)
-
-                        ' Tipo goes through CInt and then CStr so it can be compared as text with
-                        ' the request items. For example, type 2 becomes "2".
-                        If Not CStr(Request("tipireparto") & "").Trim.Split(","c).Contains(CStr(CInt(RepartoProduzione.Tipo))) Then
+                        If ImpiantoProduzione.Reparto.IsEmpty Then
                             ImpiantoDefault = ""
-                        ElseIf SOLO_IMPIANTO_DEFAULT Then
-                            With DettagliCtrl
-                                .Filter &= " AND CODICE = '" & Utility.ValidateString(ImpiantoDefault, MatchType.DirectMatch) & "'"
-                            End With
+                        Else
+                            Dim RepartoProduzione = Me.FunzioniAnagrafiche.RecuperaRepartoProduzione(DBData, ImpiantoProduzione.Reparto)
+                            If RepartoProduzione.Codice.IsEmpty Then Throw New Exception("er_RecuperaRepartoProduzione_" & ImpiantoProduzione.Reparto)
+
+                            ' Tipo goes through CInt and then CStr so it can be compared as text with
+                            ' the request items. For example, type 2 becomes "2".
+                            If Not CStr(Request("tipireparto") & "").Trim.Split(","c).Contains(CStr(CInt(RepartoProduzione.Tipo))) Then
+                                ImpiantoDefault = ""
+                            ElseIf SOLO_IMPIANTO_DEFAULT Then
+                                With DettagliCtrl
+                                    .Filter &= " AND CODICE = '" & Utility.ValidateString(ImpiantoDefault, MatchType.DirectMatch) & "'"
+                                End With
+                            End If
                         End If
                     End If
                 End If
@@ -311,9 +313,9 @@ Partial Class OperazioniOreCommessa
                 PulsanteCtrl = New HtmlInputButton
                 PulsanteCtrl.Attributes.Add("class", "ButtonDelete")
                 ' Clears the row in the browser only, with no postback. The element IDs here must
-                ' match those given to RicercaDip, RicercaImp, SelData, TextOre and TextNote
-                ' above.
-                PulsanteCtrl.Attributes.Add("onclick", "PulisciPopUp('" & ClientID & "_RicercaDip" & IndiceRiga & "');PulisciPopUp('" & ClientID & "_RicercaImp" & IndiceRiga & "');PulisciSelData('" & ClientID & "', 'SelData" & IndiceRiga & "');$('" & ClientID & "_TextOre" & IndiceRiga & "').value='';$('" & ClientID & "_TextNote" & IndiceRiga & "').value='';")
+                ' match those given to RicercaDip, RicercaImp, SelData, TextOra, TextMin, SelDataF,
+                ' TextOraF, TextMinF, TextOre and TextNote above.
+                PulsanteCtrl.Attributes.Add("onclick", "PulisciPopUp('" & ClientID & "_RicercaDip" & IndiceRiga & "');PulisciPopUp('" & ClientID & "_RicercaImp" & IndiceRiga & "');PulisciSelData('" & ClientID & "', 'SelData" & IndiceRiga & "');" & If(Dettagliato, "$('" & ClientID & "_TextOra" & IndiceRiga & "').value='';$('" & ClientID & "_TextMin" & IndiceRiga & "').value='';PulisciSelData('" & ClientID & "', 'SelDataF" & IndiceRiga & "');$('" & ClientID & "_TextOraF" & IndiceRiga & "').value='';$('" & ClientID & "_TextMinF" & IndiceRiga & "').value='';", "$('" & ClientID & "_TextOre" & IndiceRiga & "').value='';") & "$('" & ClientID & "_TextNote" & IndiceRiga & "').value='';")
                 TableCellCtrl.Controls.Add(PulsanteCtrl)
 
                 TableRow.Cells.Add(TableCellCtrl)
