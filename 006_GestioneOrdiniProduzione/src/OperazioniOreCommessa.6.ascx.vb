@@ -210,8 +210,8 @@ Partial Public Class OperazioniOreCommessa
                     centrodilavoro = If(Request("centrodilavoro_" & idx.ToString), "").Trim
                 ElseIf If(Request("modalita"), "").Trim = "xdipendente" Then
                     commessa = If(Request("commessa_" & idx.ToString), "").Trim
-                    ' A blank station field keeps the value from the previous row, which starts at
-                    ' 0.
+                    ' A blank station field means no station, stored as 0.
+                    stazione = 0
                     If Not If(Request("stazione_" & idx.ToString), "").Trim = "" Then stazione = CInt(Request("stazione_" & idx.ToString))
                 End If
                 Dim note As String = ""
