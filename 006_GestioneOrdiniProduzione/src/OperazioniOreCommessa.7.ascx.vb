@@ -138,15 +138,17 @@ Partial Class OperazioniOreCommessa
                 If ImpiantoDefault.IsNotEmpty Then
                     Dim ImpiantoLoaded As PWKernel.FunzioniAnagrafiche.ImpiantoProduzione = FunzioniAnagrafiche.RecuperaImpiantoProduzione(cn, ImpiantoDefault)
                     If ImpiantoLoaded.Codice.IsEmpty Then Throw New Exception("er_RecuperaImpiantoProduzione_" & ImpiantoDefault)
-                    If ImpiantoLoaded.Reparto.IsEmpty Then ImpiantoDefault = ""
-
-                    Dim RepartoLoaded As PWKernel.FunzioniAnagrafiche.RepartoProduzione = FunzioniAnagrafiche.RecuperaRepartoProduzione(cn, ImpiantoLoaded.Reparto)
-                    If RepartoLoaded.Codice.IsEmpty Then Throw New Exception("er_RecuperaRepartoProduzione_" & ImpiantoLoaded.Reparto)
-
-                    If (Request("tipireparto") & "").Trim.Split(",").Contains(CStr(RepartoLoaded.Tipo)) = False Then
+                    If ImpiantoLoaded.Reparto.IsEmpty Then
                         ImpiantoDefault = ""
-                    ElseIf Me.SOLO_IMPIANTO_DEFAULT Then
-                        ComboCentroDiLavoro.Filter &= " AND CODICE = '" & Utility.ValidateString(ImpiantoDefault) & "'"
+                    Else
+                        Dim RepartoLoaded As PWKernel.FunzioniAnagrafiche.RepartoProduzione = FunzioniAnagrafiche.RecuperaRepartoProduzione(cn, ImpiantoLoaded.Reparto)
+                        If RepartoLoaded.Codice.IsEmpty Then Throw New Exception("er_RecuperaRepartoProduzione_" & ImpiantoLoaded.Reparto)
+
+                        If (Request("tipireparto") & "").Trim.Split(",").Contains(CStr(RepartoLoaded.Tipo)) = False Then
+                            ImpiantoDefault = ""
+                        ElseIf Me.SOLO_IMPIANTO_DEFAULT Then
+                            ComboCentroDiLavoro.Filter &= " AND CODICE = '" & Utility.ValidateString(ImpiantoDefault) & "'"
+                        End If
                     End If
                 End If
             End If
