@@ -154,18 +154,20 @@ Partial Public Class OperazioniOreCommessa
                                 Dim imp As New PWKernel.FunzioniAnagrafiche.ImpiantoProduzione
                                 imp = FunzioniAnagrafiche.RecuperaImpiantoProduzione(DBData, impiantoDipendente)
                                 If StringExtensions.IsEmpty(imp.Codice) Then Throw New Exception("er_RecuperaImpiantoProduzione_" & impiantoDipendente)
-                                If StringExtensions.IsEmpty(imp.Reparto) Then impiantoDipendente = ""
-
-                                Dim rpro As PWKernel.FunzioniAnagrafiche.RepartoProduzione = FunzioniAnagrafiche.RecuperaRepartoProduzione(DBData, imp.Reparto)
-                                If StringExtensions.IsEmpty(rpro.Codice) Then Throw New Exception("er_RecuperaRepartoProduzione_" & imp.Reparto)
-
-                                ' The default plant is kept only if its department type is among
-                                ' the requested tipireparto.
-                                If If(Request("tipireparto"), "").Trim.Split(",").Contains(CStr(rpro.Tipo)) = False Then
+                                If StringExtensions.IsEmpty(imp.Reparto) Then
                                     impiantoDipendente = ""
                                 Else
-                                    If SOLO_IMPIANTO_DEFAULT Then
-                                        .Filter &= " AND CODICE = '" & Utility.ValidateString(impiantoDipendente) & "'"
+                                    Dim rpro As PWKernel.FunzioniAnagrafiche.RepartoProduzione = FunzioniAnagrafiche.RecuperaRepartoProduzione(DBData, imp.Reparto)
+                                    If StringExtensions.IsEmpty(rpro.Codice) Then Throw New Exception("er_RecuperaRepartoProduzione_" & imp.Reparto)
+
+                                    ' The default plant is kept only if its department type is among
+                                    ' the requested tipireparto.
+                                    If If(Request("tipireparto"), "").Trim.Split(",").Contains(CStr(rpro.Tipo)) = False Then
+                                        impiantoDipendente = ""
+                                    Else
+                                        If SOLO_IMPIANTO_DEFAULT Then
+                                            .Filter &= " AND CODICE = '" & Utility.ValidateString(impiantoDipendente) & "'"
+                                        End If
                                     End If
                                 End If
                             End If
