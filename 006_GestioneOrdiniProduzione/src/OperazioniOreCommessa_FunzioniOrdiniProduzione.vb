@@ -72,6 +72,7 @@ Partial Public Class OperazioniOreCommessa
 
                     CommessaLav = Request("dip" & Riga) & ""
                     CentroDiLavoro = Request("imp" & Riga) & ""
+                    DataRilevazione = 0 : OraInizio = 0 : MinutiInizio = 0 : DataFine = 0 : OraFine = 0 : MinutiFine = 0 : Ore = 0
 
                     Dim tmpDataRiferimento = Request("data" & Riga)
                     Dim intTrydata = 0
