@@ -56,6 +56,7 @@ Partial Public Class Melrotro_ProgProd
                 ' Appending "" turns a missing row or a database null into an empty string, so "no
                 ' row" and "no lock" are treated alike.
                 Dim UsernameCorrentementeInUso As String = commandcheckrecordlock.ExecuteScalar & ""
+                commandcheckrecordlock.Dispose()
                 ' Boolean.Parse accepts only True or False text. Any other value for
                 ' SINCRONIZZADATI throws, and the whole toolbar is skipped.
                 If (UsernameCorrentementeInUso & "").Trim = "" AndAlso ListaFunzioni.ContainsKey("SINCRONIZZADATI") AndAlso Boolean.Parse(ListaFunzioni("SINCRONIZZADATI")) Then
