@@ -740,7 +740,7 @@ Partial Public Class ProgrammazioneProduzione
                 If OrdinePrz.Chiave <= 0 Then Throw New Exception("er_OrdPrz_" & CaricoProduzione.ChiaveOrdine)
 
                 'CONTROLLO SUL CHIUSO SU ORDINE CONFERMATO
-                If OrdinePrz.StatoOrdine = PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.Confermato Then
+                If OrdinePrz.StatoOrdine <> PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.Confermato Then
                     Return "at_ordinenonconfermato"
                 End If
                 DBData.Close()
