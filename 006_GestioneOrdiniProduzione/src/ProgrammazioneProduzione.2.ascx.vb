@@ -283,11 +283,13 @@ Partial Public Class ProgrammazioneProduzione
             ' the same way. Rows dated today are not counted, rows of type 'OR' are excluded, and
             ' the count covers the whole company, not the selected plant.
             Dim Query As String = "SELECT COUNT(*) FROM dt_ordprz_simu_gg WHERE DITTA=? AND TIPORIGA<>'OR' AND DATA<" & Date.Now.ToString("yyyyMMdd")
-            Dim MyCommand As New OdbcCommand(Query, DBData)
-            ' ODBC binds "?" markers by position, so the name "DITTA" does not match the parameter
-            ' to the marker. Order matters if more markers are added.
-            MyCommand.Parameters.AddWithValue("DITTA", Login.Azienda)
-            Dim Numero As Integer = CInt(MyCommand.ExecuteScalar())
+            Dim Numero As Integer
+            Using MyCommand As New OdbcCommand(Query, DBData)
+                ' ODBC binds "?" markers by position, so the name "DITTA" does not match the parameter
+                ' to the marker. Order matters if more markers are added.
+                MyCommand.Parameters.AddWithValue("DITTA", Login.Azienda)
+                Numero = CInt(MyCommand.ExecuteScalar())
+            End Using
             If Numero > 0 Then
                 Dim CurrUrl As String = "app=" & Uri.EscapeDataString(Request.Item("app") & "")
                 CurrUrl = CurrUrl & "&page=" & Uri.EscapeDataString(Request.Item("page") & "")
