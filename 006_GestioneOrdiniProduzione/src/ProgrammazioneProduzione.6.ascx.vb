@@ -80,6 +80,7 @@ Partial Public Class ProgrammazioneProduzione
             ' not greater than zero.
             If Giorno.Chiave > 0 Then
                 TipoGiorno = Giorno.TipoGiorno
+                TipoFestivita.Tipo = CType(1, PWKernel.FunzioniCalendario.TipoFestivita)
             Else
                 ' The first matching entry wins because every branch exits the loop, so the list
                 ' order decides between duplicates for the same date. A Tipo 0 entry is matched on
