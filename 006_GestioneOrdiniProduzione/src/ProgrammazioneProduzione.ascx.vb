@@ -137,7 +137,7 @@ Partial Public Class Melrotro_ProgProd
         LI.Attributes.Add("qta", Decimal.Parse(RC.Current("PDORD")).ToString("N" & NumeroDecimali))
         LI.Attributes.Add("impiantiaut", (RC.Current("PDIMI") & "").trim())
         LI.Attributes.Add("impiantiescl", (RC.Current("PDIME") & "").trim())
-        LI.Attributes.Add("title", RC.Current("PDTOL1").Replace("$N", Environment.NewLine))
+        LI.Attributes.Add("title", (RC.Current("PDTOL1") & "").Replace("$N", Environment.NewLine))
         ' The item id and the key list both use PDPRG-PDSQF, so each key in the hidden field
         ' matches one list item.
         LI.ID = Trim(Request.Item("repartoprod")) & "_Carico" & RC.Current("PDPRG") & "-" & RC.Current("PDSQF")
