@@ -328,7 +328,7 @@ Partial Public Class Melrotro_ProgProd
                 urlAggirnaDataEstrazione = urlAggirnaDataEstrazione & "&azione=aggiornaavanzamento"
                 urlAggirnaDataEstrazione = urlAggirnaDataEstrazione & "&chiavejob=" & chiaveJob
                 GeneraUrl(urlAggirnaDataEstrazione, True, True, True)
-                Dim ChiamataAggiorna As String = "AjaxExecute('" & urlAggirnaDataEstrazione & "','" & ParametroJs("container2") & "','POST',windowavanzamento,false);"
+                Dim ChiamataAggiorna As String = "AjaxExecute('" & urlAggirnaDataEstrazione & "','" & ParametroJs("container2") & "','POST','windowavanzamento',false);"
                 ' setTimeout gets the call as a string, so it is escaped and wrapped in double
                 ' quotes. Each progress response schedules the next poll after 3000 ms, and
                 ' polling stops when a response renders a state other than Running or Programmed.
