@@ -74,9 +74,9 @@ Public Class ReportLineaProduzione
     End Sub
 
     ''' <summary>
-    ''' Opens both connections, writes the PDF and returns its path. Nothing is returned only if
-    ''' opening a connection or building the path throws. Errors inside PDF are logged there and
-    ''' not passed on, so the path is still returned. An empty FiltraCommessa means no job-order
+    ''' Opens both connections, writes the PDF and returns its path. Nothing is returned if
+    ''' opening a connection, building the path or writing the PDF throws. Errors inside PDF are
+    ''' logged there and passed on, so no path is returned. An empty FiltraCommessa means no job-order
     ''' filter.
     ''' </summary>
     Public Function StampaReportPDF(ByVal LineaProduzione As String, ByVal FiltraSettimana As String, ByVal FiltraAnno As String, Optional ByVal FiltraCommessa As String = "") As String
@@ -114,7 +114,7 @@ Public Class ReportLineaProduzione
     ''' <summary>
     ''' Builds one landscape A4 section with the header chosen by print mode, the repeated
     ''' footer and the body container, then publishes it to IndirizzoFile. Any exception is
-    ''' logged here and not passed on.
+    ''' logged here and passed on.
     ''' </summary>
     Private Sub PDF(ByRef DBsys As OdbcConnection, ByRef DBData As OdbcConnection, ByVal IndirizzoFile As String, ByVal LineaProduzione As String, ByVal FiltraSettimana As String, ByVal FiltraAnno As String, Optional ByVal FiltraCommessa As String = "")
         Try
@@ -148,6 +148,7 @@ Public Class ReportLineaProduzione
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
 
@@ -265,6 +266,7 @@ Public Class ReportLineaProduzione
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
 
@@ -497,7 +499,7 @@ Public Class ReportLineaProduzione
     ''' <summary>
     ''' Adds one row per open order of the line (STATO empty, STATOORDINE not F), sorted by
     ''' year, week, requested delivery date and order number, with a subtotal row after each
-    ''' week. Any error is logged and ends the method, leaving what was already added.
+    ''' week. Any error is logged and passed on, so no report is published.
     ''' </summary>
     Private Sub PDF_Body_Dati(ByRef DBData As OdbcConnection, ByRef Table As Siberix.Report.Table.ITable, ByVal LineaProduzione As String, ByVal FiltraSettimana As String, ByVal FiltraAnno As String, Optional ByVal FiltraCommessa As String = "")
         Try
@@ -522,7 +524,7 @@ Public Class ReportLineaProduzione
                 ' all orders of earlier years. For week 12 of year N this means weeks 1 to 12
                 ' of N and everything in N-1 and before. The filter applies only when both
                 ' week and year are filled. A non-numeric value makes Integer.Parse throw; the
-                ' catch below logs it and the table keeps only its header.
+                ' catch below logs it and passes it on.
                 Sql += " AND ((SETTIMANA<=? AND ANNO=?) OR ANNO<?)"
                 ' Week first, then the year twice, matching SETTIMANA<=?, ANNO=? and ANNO<?.
                 Parametri.Add(Integer.Parse(Trim(FiltraSettimana)))
@@ -563,8 +565,8 @@ Public Class ReportLineaProduzione
                     If LegameCorrente.ChiaveRichiesta > 0 Then
                         Dim Richiesta As FunzioniRichieste.Richiesta = FunzioniRichieste.RecuperaRichiesta(DBData, LegameCorrente.ChiaveRichiesta, False, FunzioniCommenti.ModalitaRestituzioneNota.PWNet)
                         ' A linked key that returns no request raises er_RecuperaRichiesta.
-                        ' The catch of this method logs it and ends the loop, so rows already
-                        ' added stay in the report and the current week gets no subtotal.
+                        ' The catch of this method logs it and passes it on, so the report
+                        ' is not published.
                         If Richiesta.Chiave <= 0 Then
                             Throw New Exception("er_RecuperaRichiesta")
                         End If
@@ -825,6 +827,7 @@ Public Class ReportLineaProduzione
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
 
     End Sub
