@@ -74,8 +74,8 @@ Public Class ReportLineaProduzioneConMancanti
       ' The file name depends only on the production line. Printing the same line again reuses
       ' the same file name, whatever the week, year or job filters are.
       Dim IndirizzoFile As String = Me.Utility.CreatePath(TelnoVan.TelnoVan.TypePath.GENERIC, "GENERIC", "", "", 0, "") & "ReportLineaProduzione_" & LineaProduzione & ".pdf"
-      ' PDF logs its own exceptions and does not rethrow them. Failures while building the
-      ' report therefore never reach the Catch below, and the path is still returned.
+      ' PDF logs its own exceptions and passes them on. Failures while building the report
+      ' therefore reach the Catch below, and no path is returned.
       PDF(DBData, DBsys, IndirizzoFile, LineaProduzione, FiltraSettimana, FiltraAnno, FiltraCommessa)
       DBsys.Close()
       DBData.Close()
@@ -134,6 +134,7 @@ Public Class ReportLineaProduzioneConMancanti
       _Report.Publish(IndirizzoFile, Siberix.Report.FileFormat.Pdf)
     Catch ex As Exception
       Me.Utility.LogRecord(ex, "PWNET")
+      Throw
     End Try
   End Sub
 
@@ -239,6 +240,7 @@ Public Class ReportLineaProduzioneConMancanti
 
     Catch ex As Exception
       Me.Utility.LogRecord(ex, "PWNET")
+      Throw
     End Try
   End Sub
   ''' <summary>
@@ -492,8 +494,8 @@ Public Class ReportLineaProduzioneConMancanti
           If rich.ChiaveRichiesta > 0 Then
             Dim testata As PWKernel.FunzioniRichieste.Richiesta = Me.FunzioniRichieste.RecuperaRichiesta(DBData, rich.ChiaveRichiesta, False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.TESTO)
             ' A linked request whose header cannot be loaded stops the whole table at this
-            ' point. The exception is logged by this method's Catch, and only the rows already
-            ' added remain.
+            ' point. The exception is logged by this method's Catch and passed on, so no report
+            ' is published.
             If testata.Chiave <= 0 Then Throw New Exception("er_RecuperaRichiesta")
             If testata.TipoRichiesta = PWKernel.FunzioniRichieste.TipoRichiesta.RACCORCIATORE Then
               raccorciatore = True
@@ -641,7 +643,7 @@ Public Class ReportLineaProduzioneConMancanti
         Testo.Style = StyleTesto
         Testo.Alignment.Horizontal = Siberix.Report.Alignment.Far
         ' A null or non-numeric QUANTITA makes Decimal.Parse throw. The Catch of this method
-        ' then logs it, and the rows after it are not added. "N" uses the culture's default
+        ' then logs it and passes it on, so no report is published. "N" uses the culture's default
         ' decimals, not NumeroDecimali.
         Testo.AddContent(Decimal.Parse(Rowmain("QUANTITA") & "").ToString("N"))
         QuantitaInOrdineSet += Decimal.Parse(Rowmain("QUANTITA") & "")
@@ -755,6 +757,7 @@ Public Class ReportLineaProduzioneConMancanti
 
     Catch ex As Exception
       Me.Utility.LogRecord(ex, "PWNET")
+      Throw
     End Try
   End Sub
 
