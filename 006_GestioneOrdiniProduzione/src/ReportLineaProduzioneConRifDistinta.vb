@@ -90,9 +90,9 @@ Public Class ReportLineaProduzioneConRifDistinta
             'Creazione Path File
             Dim IndirizzoFile As String = Utility.CreatePath(TypePath.Generic, "GENERIC", "", "", 0, "") & "ReportLineaProduzione_" & LineaProduzione & ".pdf"
 
-            ' Failures inside PDF and its helpers are logged there and not rethrown. So this
-            ' method still returns the path when the file was not written or is incomplete;
-            ' Nothing comes back only for errors raised here, such as a failed Open.
+            ' Failures inside PDF and its helpers are logged there and rethrown. So this
+            ' method returns Nothing when the file was not written or is incomplete, as it
+            ' does for errors raised here, such as a failed Open.
             Me.PDF(DBData, DBsys, IndirizzoFile, LineaProduzione, FiltraSettimana, FiltraAnno, FiltraCommessa)
 
             'Chiusura Db
@@ -175,6 +175,7 @@ Public Class ReportLineaProduzioneConRifDistinta
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
 
     End Sub
@@ -219,6 +220,7 @@ Public Class ReportLineaProduzioneConRifDistinta
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -264,6 +266,7 @@ Public Class ReportLineaProduzioneConRifDistinta
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
     End Sub
@@ -323,6 +326,7 @@ Public Class ReportLineaProduzioneConRifDistinta
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
 
     End Sub
@@ -556,6 +560,7 @@ Public Class ReportLineaProduzioneConRifDistinta
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
 
     End Sub
@@ -642,9 +647,7 @@ Public Class ReportLineaProduzioneConRifDistinta
                 Dim RichiestaFlagProgrammata As FunzioniRichieste.Richiesta
                 ' A row gets the "C" mark if any linked request with a positive key is of type
                 ' Programmata; links with key 0 or less are skipped. A request that cannot be
-                ' loaded throws. That ends the whole loop: the rows already added stay and the PDF
-                ' is still published, without the remaining rows and without the last week's
-                ' total.
+                ' loaded throws. That ends the whole report build and no PDF is published.
                 For Each RigaLegame In FunzioniRichieste.RecuperaRichiestaRigaOrdineLegameDaChiaveRigaOrdine(DBData, 0, Dati("CHIAVE"), TipoOrdine.OrdineProduzione)
                     If RigaLegame.ChiaveRichiesta > 0 Then
                         RichiestaFlagProgrammata = FunzioniRichieste.RecuperaRichiesta(DBData, RigaLegame.ChiaveRichiesta, False, FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
@@ -960,6 +963,7 @@ Public Class ReportLineaProduzioneConRifDistinta
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
 
     End Sub
@@ -1174,6 +1178,7 @@ Public Class ReportLineaProduzioneConRifDistinta
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
 
     End Sub
