@@ -67,8 +67,8 @@ Public Class ReportRilevazioniProdRaggr
                 End If
             Next i
 
-            ' The section builders log and swallow their own errors, so a file is published even
-            ' when a day's data failed partway.
+            ' The header and footer builders log and swallow their own errors, while a failure in
+            ' a day's data stops generation before a file is published.
             Report.Publish(PathFile, FileFormat.PDF)
             DBAzienda_Data.Close()
 
@@ -103,6 +103,8 @@ Public Class ReportRilevazioniProdRaggr
                 ElementoGrafico.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.HighQuality
                 Dim Rect As New System.Drawing.Rectangle(0, 0, 105, 70)
                 ElementoGrafico.DrawImage(ImageOriginal, Rect)
+                ElementoGrafico.Dispose()
+                ImageOriginal.Dispose()
 
                 Dim ImageElab As New Siberix.Graphics.Image(ImageThumb)
                 ImageElab.Preferences.Compressor = (New Siberix.Graphics.Image.Compressors.FlateCompressor)
@@ -192,8 +194,8 @@ Public Class ReportRilevazioniProdRaggr
             SqlQuery &= " AND DATAORAINIZIO<='" & DateTime.ParseExact(DataReport, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo()).ToString("yyyy-MM-dd") & " 23:59:59'"
 
             ' When all lines are authorized, no line condition is added. Boolean.Parse accepts
-            ' only true or false text; anything else throws, the catch below logs it and the day
-            ' shows no data.
+            ' only true or false text; anything else throws, the catch below logs it and no report
+            ' is produced.
             If ListaFunzioni.ContainsKey("LINEEAUTORIZZATETUTTE") = True AndAlso Boolean.Parse(ListaFunzioni("LINEEAUTORIZZATETUTTE")) = True Then
 
             ElseIf ListaFunzioni.ContainsKey("LINEEAUTORIZZATE") = True AndAlso (ListaFunzioni("LINEEAUTORIZZATE") & "").Trim <> "" Then
@@ -238,6 +240,7 @@ Public Class ReportRilevazioniProdRaggr
             Dim SumQtaOrdine As Decimal = 0
             Dim SumErogato As Decimal = 0
             Dim SumOreProdotto As Decimal = 0
+            Dim OrdiniContati As New Generic.List(Of Integer)
 
             Dim SumPzHT As Decimal = 0
             Dim SumPzH As Decimal = 0
@@ -269,12 +272,14 @@ Public Class ReportRilevazioniProdRaggr
             While DBRead.Read
                 'RECUPERO OID CON DESCRIZIONI
                 Dim RecuperaRigaOrdineProduzione As PWKernel.FunzioniOrdiniProduzione.OrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(DBData, DBRead("CHIAVEORDINE"), False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Testo)
-                ' A missing order or phase ends the rest of the day. Rows already drawn stay, but
-                ' the open product row and machine totals are never printed.
+                ' A missing order or phase stops the day and, with it, the whole report.
                 If RecuperaRigaOrdineProduzione.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaOrdineProduzione")
 
                 Dim RecuperaFasediProduzione As PWKernel.FunzioniOrdiniProduzione.FasediProduzione = FunzioniOrdiniProduzione.RecuperaFasediProduzione(DBData, DBRead("CHIAVEFASE"))
                 If RecuperaFasediProduzione.Chiave <= 0 Then Throw New Exception("er_RecuperaFasediProduzione" & DBRead("CHIAVEFASE"))
+
+                Dim NuovoGruppo As Boolean = (OldReparto & "").Trim <> DBRead("REPARTO") OrElse (OldLinea & "").Trim <> DBRead("LINEAPRODUZIONE") OrElse (OldImpianto & "").Trim <> DBRead("CENTRODILAVORO") OrElse (OldProdotto & "").Trim <> RecuperaFasediProduzione.CodiceProdotto OrElse Dipendenti <> Decimal.Parse(DBRead("NUMDIPENDENTI"))
+                If NuovoGruppo Then OrdiniContati.Clear()
 
                 ' Old values start empty, so the first row with a non-blank REPARTO enters here
                 ' and creates Table. FirstOrderProd stops that first pass from printing totals for
@@ -481,9 +486,12 @@ Public Class ReportRilevazioniProdRaggr
                 'Valorizzo le variabili globali con i dati che mi servono per stampare e fare le somme
                 DipendentiProdotto = Decimal.Parse(DBRead("NUMDIPENDENTI"))
 
-                ' The order quantity is added once per row, not once per order: two rows from an
-                ' order of 500 show 1,000.
-                SumQtaOrdine += RecuperaRigaOrdineProduzione.Quantita
+                ' The order quantity is added once per order within the group: two rows from an
+                ' order of 500 show 500.
+                If Not OrdiniContati.Contains(RecuperaRigaOrdineProduzione.Chiave) Then
+                    OrdiniContati.Add(RecuperaRigaOrdineProduzione.Chiave)
+                    SumQtaOrdine += RecuperaRigaOrdineProduzione.Quantita
+                End If
                 SumErogato += Decimal.Parse(DBRead("QUANTITA"))
                 ' Net hours leave out pauses, e.g. TOTALEORE 8.5 minus TOTOREPAUSAOR 0.5 gives 8.
                 SumOreProdotto += Decimal.Parse(DBRead("TOTALEORE") - DBRead("TOTOREPAUSAOR"))
@@ -535,6 +543,7 @@ Public Class ReportRilevazioniProdRaggr
             End If
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 #End Region
