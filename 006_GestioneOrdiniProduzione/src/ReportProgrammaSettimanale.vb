@@ -98,6 +98,8 @@ Public Class ReportProgrammaSettimanale
 				gr_dest.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.HighQuality
 				Dim Rettangolo As New System.Drawing.Rectangle(0, 0, 105, 70)
 				gr_dest.DrawImage(Img, Rettangolo)
+				gr_dest.Dispose()
+				Img.Dispose()
 
 				Dim ImageBike As New Siberix.Graphics.Image(ImgResized)
 				ImageBike.Preferences.Compressor = New Siberix.Graphics.Image.Compressors.FlateCompressor
@@ -1588,7 +1590,7 @@ Public Class ReportProgrammaSettimanale
 				Case PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.InFaseProduzionePrincipale
 					Stato = If(Language.ContainsKey("infaseprodprincipale"), Language("infaseprodprincipale"), "infaseprodprincipale")
 				Case PWKernel.FunzioniOrdiniProduzione.StatoOrdineProduzione.Completato
-					Stato = If(Language.ContainsKey("confermato"), Language("confermato"), "confermato")
+					Stato = If(Language.ContainsKey("completato"), Language("completato"), "completato")
 				Case Else 'Annullato
 					Stato = If(Language.ContainsKey("annullato"), Language("annullato"), "annullato")
 			End Select
