@@ -116,10 +116,10 @@ Public Class ReportRilevazioniProd
             If System.IO.File.Exists(PathLogo) = True Then
                 Dim imgToResize As Drawing.Image
                 imgToResize = Drawing.Image.FromFile(PathLogo)
-                Dim bmpResized As Drawing.Image = New Drawing.Bitmap(105, 70, imgToResize.PixelFormat)
-                ' Graphics.FromImage throws for indexed pixel formats, so the logo must use a
-                ' non-indexed format. That exception also skips the title, because both are in the
-                ' same Try.
+                Dim bmpResized As Drawing.Image = New Drawing.Bitmap(105, 70)
+                ' Graphics.FromImage throws for indexed pixel formats, so the resized bitmap uses
+                ' the default non-indexed format whatever the logo's format. Any exception here
+                ' also skips the title, because both are in the same Try.
                 Dim g As Drawing.Graphics = Drawing.Graphics.FromImage(bmpResized)
 
                 g.PixelOffsetMode = Drawing.Drawing2D.PixelOffsetMode.HighQuality
@@ -129,6 +129,8 @@ Public Class ReportRilevazioniProd
                 ' DrawImage into the fixed 105 × 70 rectangle stretches the logo to that size
                 ' whatever its proportions.
                 g.DrawImage(imgToResize, rect)
+                g.Dispose()
+                imgToResize.Dispose()
 
                 Dim PdfImage As New Siberix.Graphics.Image(bmpResized)
                 PdfImage.Preferences.Compressor = New Siberix.Graphics.Image.Compressors.FlateCompressor()
@@ -324,16 +326,19 @@ Public Class ReportRilevazioniProd
             Do While DBRead.Read
                 'recupero le info della riga ordine
                 Dim RigaOrdine As PWKernel.FunzioniOrdiniProduzione.OrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(DBData, DBRead.Item("CHIAVEORDINE"))
-                ' An exception in this loop goes to the catch at the end of the method. The
+                ' A row whose order or phase cannot be found is logged and skipped. Any other
+                ' exception in this loop goes to the catch at the end of the method. The
                 ' remaining rows of the day and all their totals are skipped, the exception is
                 ' logged, and GeneraReportPDF still publishes the PDF with what was added so far.
                 If RigaOrdine.Chiave <= 0 Then
-                    Throw New Exception("er_RecuperaRigaOrdineProduzione")
+                    Utility.LogRecord(New Exception("er_RecuperaRigaOrdineProduzione"), Login.Utente)
+                    Continue Do
                 End If
                 'recupero la fase
                 Dim FaseOrdine As PWKernel.FunzioniOrdiniProduzione.FasediProduzione = FunzioniOrdiniProduzione.RecuperaFasediProduzione(DBData, DBRead.Item("CHIAVEFASE"))
                 If FaseOrdine.Chiave <= 0 Then
-                    Throw New Exception("er_RecuperaFasediProduzione" & DBRead.Item("CHIAVEFASE"))
+                    Utility.LogRecord(New Exception("er_RecuperaFasediProduzione" & DBRead.Item("CHIAVEFASE")), Login.Utente)
+                    Continue Do
                 End If
                 If Trim(PrecedenteReparto) <> DBRead.Item("REPARTO") Then
                     ' On a department change the open groups are closed innermost first: last
