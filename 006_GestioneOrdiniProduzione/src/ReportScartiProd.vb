@@ -33,7 +33,7 @@ Public Class ReportScartiProd
   ''' <summary>
   ''' Builds the yearly PDF. A non-blank ImpiantoSel selects the plant, and LineaSel then only
   ''' affects the chart file names. Otherwise LineaSel is a comma-separated list, and each line gets
-  ''' its own header and data block in the same section. Returns the encrypted path, or "" after
+  ''' its own header and data block in its own section. Returns the encrypted path, or "" after
   ''' logging any error.
   ''' </summary>
   Public Function GeneraReportPDF(ByVal AnnoSel As Integer, _
@@ -74,7 +74,16 @@ Public Class ReportScartiProd
       Else
         ' Entries are used exactly as split, with no trimming, so they must match LINEAPRODUZIONE
         ' with no surrounding spaces. With ImpiantoSel blank, LineaSel must not be Nothing.
+        Dim PrimaLinea As Boolean = True
         For Each LineaElem As String In LineaSel.Split(",")
+          ' From the second line on, a new section with its own footer keeps each header apart.
+          If Not PrimaLinea Then
+            Section = rpt.AddSection
+            Section.PageSize = Siberix.Report.PageSizes.A4
+            Section.PageOrientation = Siberix.Report.PageOrientation.Landscape
+            GeneraReportPDF_Footer(Section)
+          End If
+          PrimaLinea = False
           '*** Creazione dell'header ****
           GeneraReportPDF_Header(Section, DBAzienda, AnnoSel, ImpiantoSel, LineaElem)
 
@@ -456,6 +465,8 @@ Public Class ReportScartiProd
       NewGraphics.SmoothingMode = Drawing.Drawing2D.SmoothingMode.HighQuality
       recrDestination = New System.Drawing.Rectangle(0, 0, 580, 300)
       NewGraphics.DrawImage(mybmp, recrDestination)
+      NewGraphics.Dispose()
+      mybmp.Dispose()
 
       CurrImage = New Siberix.Graphics.Image(NewImage)
       ' Flate is lossless, so chart lines and labels keep sharp edges in the PDF.
@@ -488,6 +499,8 @@ Public Class ReportScartiProd
         NewGraphics.SmoothingMode = Drawing.Drawing2D.SmoothingMode.HighQuality
         recrDestination = New System.Drawing.Rectangle(0, 0, 300, 300)
         NewGraphics.DrawImage(mybmp, recrDestination)
+        NewGraphics.Dispose()
+        mybmp.Dispose()
         CurrImage = New Siberix.Graphics.Image(NewImage)
         CurrImage.Preferences.Compressor = New Siberix.Graphics.Image.Compressors.FlateCompressor
         Cell.AddImage(CurrImage)
