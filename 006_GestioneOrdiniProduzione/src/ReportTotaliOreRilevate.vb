@@ -94,6 +94,8 @@ Public Class ReportTotaliOreRilevate
 
                 Dim DestinationRect As System.Drawing.Rectangle = New System.Drawing.Rectangle(0, 0, 105, 70)
                 SourceGraphics.DrawImage(ImgTmp, DestinationRect)
+                SourceGraphics.Dispose()
+                ImgTmp.Dispose()
 
                 Dim ImmagineLogo As New Siberix.Graphics.Image(NewImage)
                 ImmagineLogo.Preferences.Compressor = New Siberix.Graphics.Image.Compressors.FlateCompressor
@@ -159,7 +161,7 @@ Public Class ReportTotaliOreRilevate
             Dim DataInizioSettimana As Date = Utility.GetFirstDayOfWeek(Anno, Settimana)
             ' Dates are held as yyyyMMdd digits in an Integer and parsed back for the query.
             Dim InizioSettimana As Integer = DataInizioSettimana.ToString("yyyyMMdd")
-            Dim FineSettimana As Integer = DataInizioSettimana.AddDays(7).ToString("yyyyMMdd")
+            Dim FineSettimana As Integer = DataInizioSettimana.AddDays(6).ToString("yyyyMMdd")
 
             Dim ElencoOPIniziati As New ArrayList
             Dim ElencoRilevazioni As New SortedList
@@ -167,7 +169,7 @@ Public Class ReportTotaliOreRilevate
             'Per ogni giorno della settimana, genero tutti gli OP che hanno una registrazione valida
             Dim Sql As String = "SELECT * FROM dt_ordprz_ril"
             Sql += " WHERE DATAORAINIZIO>='" & Date.ParseExact(InizioSettimana, "yyyyMMdd", New DateTimeFormatInfo).ToString("yyyy-MM-dd") & " 00.00.00'"
-            ' The end bound is the week start plus 7 days, up to 23.59.59.
+            ' The end bound is the week start plus 6 days, up to 23.59.59.
             Sql += " AND DATAORAINIZIO<='" & Date.ParseExact(FineSettimana, "yyyyMMdd", New DateTimeFormatInfo).ToString("yyyy-MM-dd") & " 23.59.59'"
             If ListaFunzioni.ContainsKey("LINEEAUTORIZZATE") AndAlso If(ListaFunzioni("LINEEAUTORIZZATE"), "").Trim <> "" Then
                 Sql += " AND LINEAPRODUZIONE IN(" & AggiungiParametriIn(Parametri, If(ListaFunzioni("LINEEAUTORIZZATE"), "").Trim) & ")"
@@ -197,8 +199,8 @@ Public Class ReportTotaliOreRilevate
             While DrDati.Read
                 'Recupero dati ordine
                 Dim OrdineProduzione As PWKernel.FunzioniOrdiniProduzione.OrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(DBData, DrDati("CHIAVEORDINE"), False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
-                ' An unreadable order ends the whole data loop. The catch below logs it, and the
-                ' report is still published with only header and footer.
+                ' An unreadable order ends the whole data loop. The error reaches the caller,
+                ' which logs it and publishes no report.
                 If OrdineProduzione.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaOrdineProduzione")
 
                 'Verifico se devo considerare l'ordine produzione
@@ -237,7 +239,7 @@ Public Class ReportTotaliOreRilevate
 
 
         Catch ex As Exception
-            Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
