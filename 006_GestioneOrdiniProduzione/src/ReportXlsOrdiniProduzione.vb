@@ -124,8 +124,8 @@ Public Class ReportXlsOrdiniProduzione
 
     ''' <summary>
     ''' The header must be written before the body. ContaRighe is passed ByRef so the body rows
-    ''' start where the header ended. Errors here are only logged, and GeneraReport still writes
-    ''' whatever rows were built.
+    ''' start where the header ended. Errors here are logged and passed on, so GeneraReport
+    ''' writes no file.
     ''' </summary>
     Private Sub GeneraExcel(ByRef DBData As Odbc.OdbcConnection, ByRef Righe As ArrayList, ByRef Cella As Hashtable, ByRef ContaRighe As Integer, ByVal DataInizio As Integer, ByVal DataFine As Integer, ByVal Reparto As String, ByVal LineaProduzione As String, ByVal StatoOrdine As String)
         Try
@@ -138,6 +138,7 @@ Public Class ReportXlsOrdiniProduzione
             GeneraExcel_Body(DBData, Righe, Cella, ContaRighe, DataInizio, DataFine, Reparto, LineaProduzione, StatoOrdine)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -484,7 +485,7 @@ Public Class ReportXlsOrdiniProduzione
 
             ' LINEEAUTORIZZATETUTTE set to true lifts the line restriction. Boolean.Parse
             ' throws on anything but "True" or "False" (any case), and the body catch then
-            ' turns that into a report with headers only. Without either key the query is
+            ' passes that on, so no file is written. Without either key the query is
             ' limited to orders with an empty line code.
             If ListaFunzioni.ContainsKey("LINEEAUTORIZZATETUTTE") AndAlso Boolean.Parse(ListaFunzioni("LINEEAUTORIZZATETUTTE")) Then
             ElseIf ListaFunzioni.ContainsKey("LINEEAUTORIZZATE") Then
@@ -843,9 +844,9 @@ Public Class ReportXlsOrdiniProduzione
 
             CurReader.Close()
         Catch ex As Exception
-            ' An exception stops the loop, but rows already added stay in Righe and are still
-            ' written to the file.
+            ' An exception stops the loop and is passed on, so no partial file is written.
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
 End Class
