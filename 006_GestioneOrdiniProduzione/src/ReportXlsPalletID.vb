@@ -278,7 +278,7 @@ Public Class ReportXlsPalletID
     ''' <summary>
     ''' Opens its own connection using Login.DBAziendaString and fills a DataTable. Each record
     ''' becomes one sheet row, and a blank field leaves its cell empty. Errors are logged and
-    ''' not rethrown, so the caller still saves whatever rows were written.
+    ''' rethrown, so the caller does not save the workbook.
     ''' </summary>
     Private Sub GeneraExcel_Body(ByRef DBSys As Odbc.OdbcConnection, ByRef WorkSheet As OfficeOpenXml.ExcelWorksheet, ByRef ContaRighe As Integer, ByVal CercaDataDa As Integer, ByVal CercaDataA As Integer)
         Dim DBAzienda As New Odbc.OdbcConnection
@@ -356,6 +356,7 @@ Public Class ReportXlsPalletID
         Catch ex As Exception
             ' Errors here are logged under the fixed user "PWNET" rather than Login.Utente.
             Utility.LogRecord(ex, "PWNET")
+            Throw
         Finally
             If DBAzienda.State <> ConnectionState.Closed Then
                 DBAzienda.Close()
