@@ -39,8 +39,8 @@ Public Class ReportXlsRilevazioniProduzione
             Dim StyleCella As New Hashtable
             Dim ContaRighe As Integer = 0
 
-            ' GeneraExcel catches and logs its own exceptions, so a failed query still reaches
-            ' GenerateFile and yields a file with only the header row.
+            ' GeneraExcel logs and rethrows its exceptions, so a failed query ends in the Catch
+            ' below and no file path is returned.
             Call GeneraExcel(DBData, ExcelData, StyleCella, ContaRighe, _
                              DataInizio, DataFine, Reparto, LineaProduzione)
 
@@ -119,6 +119,7 @@ Public Class ReportXlsRilevazioniProduzione
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -433,7 +434,7 @@ Public Class ReportXlsRilevazioniProduzione
             SQLString += " ON dt_ordprz_ril.CHIAVEORDINE=dt_ordprz.CHIAVE "
 
             ' ParseExact requires an eight-digit yyyyMMdd value. Any other integer throws, is
-            ' logged by the Catch below, and leaves the report with no data rows.
+            ' logged by the Catch below, and the report is not generated.
             Dim myDateTimeFormat As DateTimeFormatInfo = New DateTimeFormatInfo()
             Dim myDateTime As Date = Date.ParseExact(DataInizio.ToString, "yyyyMMdd", myDateTimeFormat)
             ' The start bound is midnight of DataInizio and the end bound is 23:59:59 of DataFine,
@@ -457,8 +458,8 @@ Public Class ReportXlsRilevazioniProduzione
             End If
 
             ' Lines are restricted unless LINEEAUTORIZZATETUTTE is present and parses as True.
-            ' Boolean.Parse throws on any text other than True/False, which ends the query with no
-            ' data rows.
+            ' Boolean.Parse throws on any text other than True/False, and the report is then not
+            ' generated.
             If Not ListaFunzioni.ContainsKey("LINEEAUTORIZZATETUTTE") OrElse Not Boolean.Parse(ListaFunzioni("LINEEAUTORIZZATETUTTE")) Then
                 If ListaFunzioni.ContainsKey("LINEEAUTORIZZATE") Then
                     ' Entries are used exactly as split on commas, with no trimming. One "?"
@@ -721,9 +722,9 @@ Public Class ReportXlsRilevazioniProduzione
             Loop
             Reader.Close()
         Catch ex As Exception
-            ' Rows already appended before an exception stay in the sheet, and the report is still
-            ' generated.
+            ' The exception is logged and passed on, so no partial report is generated.
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
 
