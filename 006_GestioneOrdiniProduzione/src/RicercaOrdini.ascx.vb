@@ -2312,7 +2312,7 @@ Public Class RicercaOrdini
                         Case "F"
                             Pulsante = New HtmlControls.HtmlInputButton
                             Pulsante.Attributes.Add("class", "ButtonTick")
-                            Pulsante.Attributes.Add("title", If(Language.ContainsKey("confermato"), Language("confermato"), "confermato"))
+                            Pulsante.Attributes.Add("title", If(Language.ContainsKey("chiuso"), Language("chiuso"), "chiuso"))
                             Colonna.Controls.Add(Pulsante)
                         Case Else
                             Pulsante = New HtmlControls.HtmlInputButton
