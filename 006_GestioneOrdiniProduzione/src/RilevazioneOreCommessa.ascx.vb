@@ -382,6 +382,7 @@ Partial Public Class OperazioniOreCommessa
                     For indexriga As Integer = 1 To NumeroRilevazioni
                         Dipendente = Request("dip" & indexriga) & ""
                         Impianto = Request("imp" & indexriga) & ""
+                        Data = 0 : OraInizio = 0 : MinutiInizio = 0 : DataFine = 0 : OraFine = 0 : MinutiFine = 0 : Ore = 0
                         Dim t1 As String = Request("data" & indexriga)
                         Dim CentroDiLavoro As PWKernel.FunzioniAnagrafiche.ImpiantoProduzione
                         Dim t As Integer = 0
