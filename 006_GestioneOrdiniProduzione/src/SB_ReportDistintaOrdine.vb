@@ -117,8 +117,8 @@ Public Class SB_ReportDistintaOrdine
     End Function
 
     ''' <summary>
-    ''' Builds the whole document and publishes it to IndirizzoFile. Any exception is logged and not
-    ''' passed to the caller.
+    ''' Builds the whole document and publishes it to IndirizzoFile. Any exception is logged and
+    ''' passed on to the caller.
     ''' </summary>
     Private Sub PDF(ByRef DBData As Odbc.OdbcConnection, ByVal IndirizzoFile As String, ByVal OrdineProduzione As FunzioniOrdiniProduzione.OrdineProduzione)
         Try
@@ -150,6 +150,7 @@ Public Class SB_ReportDistintaOrdine
 
         Catch ex As Exception
             Me.Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
 
