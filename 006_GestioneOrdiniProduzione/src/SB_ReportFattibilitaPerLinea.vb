@@ -43,8 +43,8 @@ Public Class SB_ReportFattibilitaPerLinea
     End Sub
 
     ''' <summary>
-    ''' Returns the published file path, or Nothing when opening the connection or building the path
-    ''' throws. The exception is logged only.
+    ''' Returns the published file path, or Nothing when opening the connection, building the path
+    ''' or building and publishing the PDF throws. The exception is logged only.
     ''' </summary>
     Public Function StampaReportPDF(ByVal LineaProduzione As String, FiltraSettimana As String, FiltraAnno As String) As String
         Dim DBData As New Odbc.OdbcConnection
@@ -97,6 +97,7 @@ Public Class SB_ReportFattibilitaPerLinea
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
 
