@@ -55,8 +55,8 @@ Public Class ST_ReportFattibilitaPerLinea
 
     ''' <summary>
     ''' Returns the path of the generated PDF, or Nothing when opening the connection, building the
-    ''' path or anything else outside PDF throws. PDF logs and handles its own exceptions, so a
-    ''' failure while building the report does not produce Nothing here.
+    ''' path, building the report or publishing it throws. PDF logs its exceptions and passes them
+    ''' on, so a failure while building the report also produces Nothing here.
     ''' </summary>
     Public Function StampaReportPDF(ByVal LineaProduzione As String, ByVal FiltraSettimana As String, ByVal FiltraAnno As String) As String
 
@@ -100,6 +100,7 @@ Public Class ST_ReportFattibilitaPerLinea
             Report.Publish(IndirizzoFile, FileFormat.Pdf)
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
 
     End Sub
@@ -222,6 +223,7 @@ Public Class ST_ReportFattibilitaPerLinea
 
         Catch Ex As Exception
             Utility.LogRecord(Ex, "PWNET")
+            Throw
         End Try
 
     End Sub
@@ -461,8 +463,8 @@ Public Class ST_ReportFattibilitaPerLinea
 
     ''' <summary>
     ''' Writes one row per open order, a missing-components block under it, a spacer, and a totals
-    ''' row whenever the week changes. Any exception ends the listing, and everything added before
-    ''' it stays in the table.
+    ''' row whenever the week changes. Any exception ends the listing and is passed to the caller,
+    ''' so no report is published.
     ''' </summary>
     Private Sub PDF_Body_Dati(ByRef DBData As OdbcConnection, ByRef Table As ITable, ByVal LineaProduzione As String, ByVal FiltraSettimana As String, ByVal FiltraAnno As String)
 
@@ -516,8 +518,7 @@ Public Class ST_ReportFattibilitaPerLinea
             OdbcDataTableOrdini.SelectCommand.Parameters.AddWithValue("@LINEAPRODUZIONE", String.Concat(LineaProduzione, ""))
             If FiltroSettimanaAnno Then
                 ' Integer.Parse throws on non-numeric week or year text. The Catch at the end of
-                ' this method logs it, and the report is then published with only the column
-                ' header.
+                ' this method logs it and passes it on, so no report is published.
                 OdbcDataTableOrdini.SelectCommand.Parameters.AddWithValue("@SETTIMANA", Integer.Parse(FiltraSettimana.Trim))
                 OdbcDataTableOrdini.SelectCommand.Parameters.AddWithValue("@ANNO", Integer.Parse(FiltraAnno.Trim))
                 OdbcDataTableOrdini.SelectCommand.Parameters.AddWithValue("@ANNOPRECEDENTE", Integer.Parse(FiltraAnno.Trim))
@@ -549,9 +550,7 @@ Public Class ST_ReportFattibilitaPerLinea
 
                         If Richiesta.Chiave <= 0 Then
                             ' Throwing here stops the whole loop: the Catch at the end of this
-                            ' method only logs. Orders already added stay in the table, but later
-                            ' orders and the last week's total are not printed, and the PDF is
-                            ' still published.
+                            ' method logs it and passes it on, so the PDF is not published.
                             Throw New Exception("er_RecuperaRichiesta")
                         Else
                             If Richiesta.TipoRichiesta = PWKernel.FunzioniRichieste.TipoRichiesta.ClienteCampione Then
@@ -985,6 +984,7 @@ Public Class ST_ReportFattibilitaPerLinea
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
 
     End Sub
