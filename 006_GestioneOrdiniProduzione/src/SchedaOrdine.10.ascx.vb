@@ -219,7 +219,7 @@ Partial Public Class SchedaOrdine
             ' Every element of ListaDistinta must be a DistintaOrdine; any other type throws and
             ' ends the table through the catch.
             For Each objDbGrid As PWKernel.FunzioniOrdiniProduzione.DistintaOrdine In ListaDistinta
-                Dim Dis As PWKernel.FunzioniLogistica.Mancante = FunzioniLogistica.RecuperaMancanteComponenteOrdine(DBData, TelnoVan.TelnoVan.TipoOrdine.OrdineFornitore, objDbGrid.Chiave, PWKernel.FunzioniLogistica.TipoComponenteImpegno.ComponenteDistintaBase, 0, objDbGrid.ChiaveOrdine)
+                Dim Dis As PWKernel.FunzioniLogistica.Mancante = FunzioniLogistica.RecuperaMancanteComponenteOrdine(DBData, TelnoVan.TelnoVan.TipoOrdine.OrdineProduzione, objDbGrid.Chiave, PWKernel.FunzioniLogistica.TipoComponenteImpegno.ComponenteDistintaBase, 0, objDbGrid.ChiaveOrdine)
                 ' Products are cached by code for this call, so a component repeated across rows
                 ' is read once. A blank code from PrelevaProdotto means the product was not found,
                 ' and it aborts the whole table.
