@@ -236,8 +236,10 @@ Partial Public Class SchedaOrdine
                 End If
                 If ListaImablliProd.Count = 0 Then
                     Dim FunzioniRichieste As New PWKernel.FunzioniRichieste(Login)
+                    Dim PulsanteAllineaAggiunto As Boolean = False
 
                     For Each RigaOrd As PWKernel.FunzioniRichieste.RichiestaRigaOrdineLegame In FunzioniRichieste.RecuperaRichiestaRigaOrdineLegameDaChiaveRigaOrdine(DBData, 0, Ordine.Chiave, TelnoVan.TelnoVan.TipoOrdine.Produzione)
+                        If PulsanteAllineaAggiunto Then Exit For
                         If RigaOrd.ChiaveRichiesta > 0 Then
                             Dim DatiRichiesta = FunzioniRichieste.RecuperaRichiesta(DBData, RigaOrd.ChiaveRichiesta)
                             If DatiRichiesta.Chiave <= 0 Then Throw New Exception("er_RecuperaRichiesta")
@@ -255,6 +257,7 @@ Partial Public Class SchedaOrdine
                                                 Azione &= "&azione=ricalcolaimballidarichiestavendita"
                                                 GeneraUrl(Azione, True, True, True, True)
                                                 ToolBar.AddButton("AjaxExecute('" & Azione & "','" & System.Web.HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonRefresh", Titolo)
+                                                PulsanteAllineaAggiunto = True
                                                 Exit For
                                             End If
                                         End If
