@@ -271,7 +271,7 @@ Partial Public Class SchedaOrdine
 
               Dim ButtonMenu As New HtmlInputButton
 
-              ButtonMenu.ID = "ButtonCercaR"
+              ButtonMenu.ID = "ButtonCercaR_" & ObjComponenteImballo.Chiave
               ButtonMenu.Attributes.Add("Class", "ButtonDelete")
               Dim Url As String = "app=" & TestoScript(Request("app"))
               Url = Url & "&page=" & 2
