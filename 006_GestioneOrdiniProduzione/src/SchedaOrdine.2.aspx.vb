@@ -306,7 +306,7 @@ Partial Public Class SchedaOrdine
                     Lab.Text &= " inizio "
                 End If
                 If Utility.IsDate(Programma.DataInizio.ToString("yyyyMMdd")) Then
-                    Lab.Text &= "<font color=#000>" & Programma.DataInizio.ToString("yyyy-MM-dd HH:mm") & "</font>"
+                    Lab.Text &= "<font color=#000>" & Programma.DataInizio.ToString("yyyy-MM-dd") & "</font>"
                 End If
                 If Language.ContainsKey("fine") Then
                     Lab.Text &= " " & Language("fine") & " "
@@ -314,7 +314,7 @@ Partial Public Class SchedaOrdine
                     Lab.Text &= " fine "
                 End If
                 If Utility.IsDate(Programma.DataFine.ToString("yyyyMMdd")) Then
-                    Lab.Text &= "<font color=#000>" & Programma.DataFine.ToString("yyyy-MM-dd HH:mm") & "</font>"
+                    Lab.Text &= "<font color=#000>" & Programma.DataFine.ToString("yyyy-MM-dd") & "</font>"
                 End If
 
             End If
