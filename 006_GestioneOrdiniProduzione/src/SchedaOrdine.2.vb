@@ -81,7 +81,7 @@ Partial Public Class SchedaOrdine
             Cell.Controls.Add(div)
             Header.Cells.Add(Cell)
             Cell = New TableCell
-            Cell.Text = Nota.Nota
+            Cell.Text = HttpUtility.HtmlEncode(Nota.Nota)
             Cell.ColumnSpan = 2
             Cell.Width = Unit.Percentage(93)
             Header.Cells.Add(Cell)
@@ -219,7 +219,7 @@ Partial Public Class SchedaOrdine
                 Row.Cells.Add(Cella)
 
                 Cella = New TableCell
-                Cella.Text = Nota.Nota
+                Cella.Text = HttpUtility.HtmlEncode(Nota.Nota)
                 Row.Cells.Add(Cella)
 
                 StampaTabellaNote_RigheDati_CascadeMenu(Row, Nota)
