@@ -35,9 +35,6 @@ Partial Public Class SchedaOrdine
             'Header
             TabellaSchedaOrdineSeriali.Header = CType(StampaTabellaSeriali_Header(), Table)
 
-            'Body
-            TabellaSchedaOrdineSeriali.Body = StampaTabellaSeriali_Dati(DBData)
-
             'Chiavi aperte
             Dim HiddenContainer As New HtmlControls.HtmlInputHidden
             HiddenContainer.ID = "HiddenContainerAperti"
@@ -51,6 +48,9 @@ Partial Public Class SchedaOrdine
                 AggiornaChiavi.InnerHtml = "$('" & Me.ClientID & "_HiddenContainerAperti" & "').value='" & CodificaJs(Request.Item("hiddencontaineraperti")) & "';"
                 Me.Controls.Add(AggiornaChiavi)
             End If
+
+            'Body
+            TabellaSchedaOrdineSeriali.Body = StampaTabellaSeriali_Dati(DBData)
 
             'Chiude la connessione
             DBData.Close()
@@ -164,11 +164,6 @@ Partial Public Class SchedaOrdine
             cellagenerale.Width = Unit.Percentage(2)
             cellagenerale.ToolTip = If(Language.ContainsKey("stato"), Language.Item("stato"), "stato")
             cellagenerale.Text = "S."
-            If Language.ContainsKey("recuperocomponente") Then
-                cellagenerale.ToolTip = Language.Item("recuperocomponente")
-            Else
-                cellagenerale.ToolTip = "recuperocomponente"
-            End If
             rowgenerale.Cells.Add(cellagenerale)
 
             cellagenerale = New TableHeaderCell
@@ -342,6 +337,8 @@ Partial Public Class SchedaOrdine
         End Try
     End Function
 
+    Private ChiaviAperte As String = Nothing
+
     ''' <summary>
     ''' Appends one serial to the comma list of open rows and emits a script writing it to the
     ''' hidden field. Example: ",12,,15," becomes "12,15", then "12,15," plus "20" gives "12,15,20".
@@ -351,7 +348,7 @@ Partial Public Class SchedaOrdine
     Private Sub AggiungiChiave(Optional ByVal CodiceSeriale As String = "")
         Try
             Dim StringaNuovaChiave As String
-            StringaNuovaChiave = If(Request.Item("hiddencontaineraperti"), "")
+            StringaNuovaChiave = If(ChiaviAperte, If(Request.Item("hiddencontaineraperti"), ""))
 
             ' A single Replace pass. It collapses pairs only, so a run of four commas still leaves
             ' two.
@@ -362,6 +359,7 @@ Partial Public Class SchedaOrdine
             If StringaNuovaChiave.Length > 0 Then StringaNuovaChiave = StringaNuovaChiave & ","
 
             If Trim(CodiceSeriale) <> "" Then StringaNuovaChiave = StringaNuovaChiave & CodiceSeriale Else StringaNuovaChiave = StringaNuovaChiave & Request.Item("codiceseriale")
+            ChiaviAperte = StringaNuovaChiave
 
             Dim AggiornaChiavi As New HtmlGenericControl("script")
             AggiornaChiavi.InnerHtml = "$('" & Me.ClientID & "_HiddenContainerAperti" & "').value='" & CodificaJs(StringaNuovaChiave) & "';"
@@ -372,15 +370,15 @@ Partial Public Class SchedaOrdine
     End Sub
     ''' <summary>
     ''' Removes the request's codiceseriale from the open list and tidies the commas. Example:
-    ''' "12,15,20" minus "15" gives "12,,20", then "12,20". If codiceseriale is absent, Replace
-    ''' throws on Nothing. The catch logs it and no script is emitted.
+    ''' "12,15,20" minus "15" gives "12,20", and minus "1" leaves it whole. If codiceseriale is
+    ''' absent, no code is removed and the tidied list is written back.
     ''' </summary>
     Private Sub TogliChiave()
         Try
             Dim StringaNuovaChiave As String
             StringaNuovaChiave = If(Request.Item("hiddencontaineraperti"), "")
 
-            StringaNuovaChiave = StringaNuovaChiave.Replace(Request.Item("codiceseriale"), "")
+            StringaNuovaChiave = String.Join(",", Array.FindAll(StringaNuovaChiave.Split(","c), Function(k) k <> Request.Item("codiceseriale")))
 
             StringaNuovaChiave = StringaNuovaChiave.Replace(",,", ",")
             If StringaNuovaChiave.StartsWith(",") Then StringaNuovaChiave = StringaNuovaChiave.TrimStart(","c)
