@@ -933,9 +933,9 @@ Inherits System.Web.UI.UserControl
                 NewCell.Text = "UsrUltMod - "
             End If
             If Language.ContainsKey("userultimamod") Then
-                NewCell.Text = Language("userultimamod")
+                NewCell.ToolTip = Language("userultimamod")
             Else
-                NewCell.Text = "UsrUltMod"
+                NewCell.ToolTip = "UsrUltMod"
             End If
 
             NewRow.Cells.Add(NewCell)
