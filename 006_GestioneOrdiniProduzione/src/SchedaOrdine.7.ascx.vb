@@ -19,7 +19,7 @@ Partial Public Class SchedaOrdine
                 If (Request("azione") & "").Trim = "aprivisualizzafase" AndAlso CDbl((Request("chiavefase") & "").Trim) = FaseProd.Chiave Then
                     FaseAperta = True
                 Else
-                    If (Request("fasiaperte") & "").Trim.IndexOf(FaseProd.Chiave & ",") <> -1 Then
+                    If ("," & (Request("fasiaperte") & "").Trim).IndexOf("," & FaseProd.Chiave & ",") <> -1 Then
                         'fase aperta tra le precedenti
                         FaseAperta = True
                     End If
