@@ -119,7 +119,7 @@ Partial Public Class SchedaOrdine
                                     ' (IndexOf) on the raw parameter text, not a lookup in a
                                     ' split list. The three lists are checked in order, and
                                     ' the first that contains the line decides.
-                                    If ListaParametri.ContainsKey("ELCOLINEAVERSAMENTOTERZISTACONDOC") AndAlso ListaParametri("ELCOLINEAVERSAMENTOTERZISTACONDOC").Trim.IndexOf(Ordine.LineaProduzione & "") <> -1 Then
+                                    If (Ordine.LineaProduzione & "").Trim <> "" AndAlso ListaParametri.ContainsKey("ELCOLINEAVERSAMENTOTERZISTACONDOC") AndAlso ListaParametri("ELCOLINEAVERSAMENTOTERZISTACONDOC").Trim.IndexOf(Ordine.LineaProduzione & "") <> -1 Then
                                         TipoModalitaVersamento = True
                                     ElseIf ListaParametri.ContainsKey("ELCOLINEAVERSAMENTOTERZISTA") AndAlso ListaParametri("ELCOLINEAVERSAMENTOTERZISTA").Trim.IndexOf(Ordine.LineaProduzione) <> -1 Then
                                         TipoModalitaVersamento = True
@@ -226,7 +226,7 @@ Partial Public Class SchedaOrdine
                                 ' non-blank order line that does not appear in
                                 ' ELCOLINEAVERSAMENTOTERZISTACONDOC.
                                 If (ListaParametri.ContainsKey("MODALITAELCO") AndAlso Boolean.Parse(ListaParametri("MODALITAELCO"))) AndAlso AbilitaVersamenti Then
-                                    If (Ordine.LineaProduzione & "").Trim <> "" AndAlso ListaParametri("ELCOLINEAVERSAMENTOTERZISTACONDOC").Trim.IndexOf(Ordine.LineaProduzione & "") = -1 Then
+                                    If (Ordine.LineaProduzione & "").Trim <> "" AndAlso (Not ListaParametri.ContainsKey("ELCOLINEAVERSAMENTOTERZISTACONDOC") OrElse ListaParametri("ELCOLINEAVERSAMENTOTERZISTACONDOC").Trim.IndexOf(Ordine.LineaProduzione & "") = -1) Then
 
                                         FlussoOperativo = "app=" & ParametroUrl("app")
                                         FlussoOperativo &= "&page=2"
