@@ -85,9 +85,8 @@ Partial Public Class OperazioniOrdine
             If (Request("numeronuovedif") & "").Trim <> "" Then
                 numerodif = Integer.Parse(Request("numeronuovedif") & "")
             End If
-            ' Adding a row also raises the count of new defect rows, not only the count of new
-            ' pauses.
-            If (Request("confermato") & "").Trim = "aggiungipausa" Then
+            ' Adding a defect row raises the count of new defect rows.
+            If (Request("confermato") & "").Trim = "aggiungidifettosita" Then
                 numerodif += 1
             ElseIf (Request("confermato") & "").Trim = "eliminadifettositanuo" Then
                 numerodif -= 1
