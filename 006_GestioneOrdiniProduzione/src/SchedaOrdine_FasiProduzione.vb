@@ -107,7 +107,7 @@ Partial Public Class SchedaOrdine
         Try
 
             Dim HTMLLib As New HtmlControls.HtmlGenericControl("SCRIPT")
-            HTMLLib.InnerHtml = "$('" & Me.ClientID & "_HiddenFasiAperte').value='" & System.Web.HttpUtility.JavaScriptStringEncode((Request("fasiaperte") & "").Trim.Replace(Request("chiavefase") & ",", "")) & "';"
+            HTMLLib.InnerHtml = "$('" & Me.ClientID & "_HiddenFasiAperte').value='" & System.Web.HttpUtility.JavaScriptStringEncode(("," & (Request("fasiaperte") & "").Trim).Replace("," & Request("chiavefase") & ",", ",").Substring(1)) & "';"
             Me.Controls.Add(HTMLLib)
 
             'stampa fasi
