@@ -314,18 +314,20 @@ Partial Public Class OperazioniOreCommessa
                                 Throw New Exception("er_RecuperaImpiantoProduzione_" & centro_di_lavoro)
                             End If
 
-                            If IsEmpty(impianto_produzione.Reparto) Then centro_di_lavoro = ""
-
-                            Dim reparto_produzione As PWKernel.FunzioniAnagrafiche.RepartoProduzione = FunzioniAnagrafiche.RecuperaRepartoProduzione(impianto_produzione.Reparto)
-
-                            If IsEmpty(reparto_produzione.Codice) Then
-                                Throw New Exception("er_RecuperaRepartoProduzione_" & impianto_produzione.Reparto)
-                            End If
-
-                            If (Request("tipireparto") & "").Trim.Split(","c).Contains(CStr(reparto_produzione.Tipo)) = False Then
+                            If IsEmpty(impianto_produzione.Reparto) Then
                                 centro_di_lavoro = ""
-                            ElseIf Me.SOLO_IMPIANTO_DEFAULT Then
-                                RicercaCentroDiLavoro.Filter &= " AND CODICE = '" & Utility.ValidateString(centro_di_lavoro, MatchType.Exact) & "'"
+                            Else
+                                Dim reparto_produzione As PWKernel.FunzioniAnagrafiche.RepartoProduzione = FunzioniAnagrafiche.RecuperaRepartoProduzione(impianto_produzione.Reparto)
+
+                                If IsEmpty(reparto_produzione.Codice) Then
+                                    Throw New Exception("er_RecuperaRepartoProduzione_" & impianto_produzione.Reparto)
+                                End If
+
+                                If (Request("tipireparto") & "").Trim.Split(","c).Contains(CStr(reparto_produzione.Tipo)) = False Then
+                                    centro_di_lavoro = ""
+                                ElseIf Me.SOLO_IMPIANTO_DEFAULT Then
+                                    RicercaCentroDiLavoro.Filter &= " AND CODICE = '" & Utility.ValidateString(centro_di_lavoro, MatchType.Exact) & "'"
+                                End If
                             End If
 
                         End If
@@ -374,18 +376,20 @@ Partial Public Class OperazioniOreCommessa
                                     Throw New Exception("er_RecuperaImpiantoProduzione_" & centro_di_lavoro)
                                 End If
 
-                                If IsEmpty(impianto_produzione.Reparto) Then centro_di_lavoro = ""
-
-                                Dim reparto_produzione As PWKernel.FunzioniAnagrafiche.RepartoProduzione = FunzioniAnagrafiche.RecuperaRepartoProduzione(impianto_produzione.Reparto)
-
-                                If IsEmpty(reparto_produzione.Codice) Then
-                                    Throw New Exception("er_RecuperaRepartoProduzione_" & impianto_produzione.Reparto)
-                                End If
-
-                                If (Request("tipireparto") & "").Trim.Split(","c).Contains(CStr(reparto_produzione.Tipo)) = False Then
+                                If IsEmpty(impianto_produzione.Reparto) Then
                                     centro_di_lavoro = ""
-                                ElseIf Me.SOLO_IMPIANTO_DEFAULT Then
-                                    RicercaCentroDiLavoro.Filter &= " AND CODICE = '" & Utility.ValidateString(centro_di_lavoro, MatchType.Exact) & "'"
+                                Else
+                                    Dim reparto_produzione As PWKernel.FunzioniAnagrafiche.RepartoProduzione = FunzioniAnagrafiche.RecuperaRepartoProduzione(impianto_produzione.Reparto)
+
+                                    If IsEmpty(reparto_produzione.Codice) Then
+                                        Throw New Exception("er_RecuperaRepartoProduzione_" & impianto_produzione.Reparto)
+                                    End If
+
+                                    If (Request("tipireparto") & "").Trim.Split(","c).Contains(CStr(reparto_produzione.Tipo)) = False Then
+                                        centro_di_lavoro = ""
+                                    ElseIf Me.SOLO_IMPIANTO_DEFAULT Then
+                                        RicercaCentroDiLavoro.Filter &= " AND CODICE = '" & Utility.ValidateString(centro_di_lavoro, MatchType.Exact) & "'"
+                                    End If
                                 End If
 
                             End If
