@@ -18,7 +18,7 @@ Public Class OreCommessaInserimentoTests
         Sql("DELETE FROM dt_ordprz_ril WHERE CODICECOMMESSA = 'TOCI'") : Sql("DELETE FROM dt_ordprz WHERE CODICECOMMESSA = 'TOCI'")
         Sql("DELETE FROM dt_rich_leg WHERE CHIAVERICHIESTA IN (SELECT CHIAVE FROM dt_rich WHERE CODICECOMMESSA = 'TOCI')") : Sql("DELETE FROM dt_rich WHERE CODICECOMMESSA = 'TOCI'")
         Sql("DELETE FROM dt_commes_rows WHERE CODICECOMMESSA = 'TOCI'") : Sql("DELETE FROM dt_commes WHERE CODICE = 'TOCI'")
-        Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE='INSERISCIMULTILAVORAZIONI'")
+        Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE IN ('INSERISCIMULTILAVORAZIONI', 'GESTISCITUTTIDIPENDENTI')")
         Base.Dispose()
     End Sub
 
@@ -34,5 +34,24 @@ Public Class OreCommessaInserimentoTests
         Html = Schermo(New GestioneOrdiniProduzione.OperazioniOreCommessa, Q, Nothing, True)
         Assert.True(Html.Contains("ok_inseriscilavorazione"), Q & vbLf & Right(Html, 400) & Log())
         Assert.Equal(2D, CDec(Sql("SELECT SUM(TOTALEORE) FROM dt_ordprz_ril WHERE CODICECOMMESSA = 'TOCI' AND CENTRODILAVORO = 'PRESSA1'")))
+    End Sub
+
+    ' An employee of a machining department whose default plant is PRESSA1, chosen in the window of machining hours by a user who
+    ' manages every employee (GESTISCITUTTIDIPENDENTI): the window comes back with his entry.
+    <Fact>
+    Public Sub EmployeeWithADefaultPlantOfNoDepartmentEntersHours()
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneOrdiniProduzione', 'GESTISCITUTTIDIPENDENTI', 'true')")
+        Sql("INSERT INTO an_prz_reparti (CODICE, DESCRIZIONE, TIPO, DITTA) VALUES ('TOCIR', 'Lavorazione ore', 2, '01')")
+        Sql("INSERT INTO an_hr_dipendenti (CODICE, NOME, COGNOME, REPARTOPROD, IMPIANTODEFAULT, DITTA) VALUES ('TOCIDIP', 'Mario', 'Rossi', 'TOCIR', 'PRESSA1', '01')")
+        Try
+            Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOreCommessa, Pagina13 & "&tipireparto=2")
+            Html = Schermo(New GestioneOrdiniProduzione.OperazioniOreCommessa, Clic(Html, {"cambiodip=true"}, New Dictionary(Of String, String) From {{"RicercaDipendente_Hidden", "TOCIDIP"}}), Nothing, True)
+            Dim Q = Clic(Html, "ButtonConferma", "", New Dictionary(Of String, String) From {{"RicercaCommessa_Hidden", "TOCI"}, {"RicercaCentroDiLavoro_Hidden", "PRESSA1"}, {"TextOraInizio", "8"}, {"TextMinutiInizio", "0"}, {"TextOraFine", "10"}, {"TextMinutiFine", "30"}})
+            Html = Schermo(New GestioneOrdiniProduzione.OperazioniOreCommessa, Q, Nothing, True)
+            Assert.True(Html.Contains("ok_inseriscilavorazione"), Q & vbLf & Right(Html, 400) & Log())
+            Assert.Equal(2.5D, CDec(Sql("SELECT SUM(TOTALEORE) FROM dt_ordprz_ril WHERE CODICECOMMESSA = 'TOCI' AND CODICEDIPENDENTE = 'TOCIDIP'")))
+        Finally
+            Sql("DELETE FROM an_hr_dipendenti WHERE CODICE = 'TOCIDIP'") : Sql("DELETE FROM an_prz_reparti WHERE CODICE = 'TOCIR'")
+        End Try
     End Sub
 End Class
