@@ -509,6 +509,7 @@ Public Class ReportLineaProduzione
 
             Dim TotCellWith As Integer = 0
             Dim Settimana As String = ""
+            Dim Anno As String = ""
 
             Dim TotQTProgSet As Decimal = 0
             Dim TotQTProgResSet As Decimal = 0
@@ -550,9 +551,9 @@ Public Class ReportLineaProduzione
             For Each Riga As DataRow In rs.Rows
                 ' A subtotal is written only when the week differs from the previous row's. An
                 ' empty Settimana means no row has been seen yet, so the first row never
-                ' closes a week. The check compares the week number only, so it relies on the
-                ' ORDER BY ANNO,SETTIMANA to keep each week's rows together.
-                If Not Trim(Settimana) = "" AndAlso Settimana <> Riga("SETTIMANA") Then
+                ' closes a week. Week and year are compared, as the rows come ordered by
+                ' ANNO,SETTIMANA.
+                If Not Trim(Settimana) = "" AndAlso (Settimana <> Riga("SETTIMANA") OrElse Anno <> (Riga("ANNO") & "")) Then
                     Call PDF_Body_Dati_TotSettimana(DBData, Table, Settimana, TotQTProgSet, TotQTProgResSet)
                     'Azzero tot
                     TotQTProgSet = 0
@@ -815,6 +816,7 @@ Public Class ReportLineaProduzione
                 ' This must stay the last step of the loop. The check at the top of the next
                 ' pass compares against the week of the row just printed.
                 Settimana = Riga("SETTIMANA")
+                Anno = Riga("ANNO") & ""
 
             Next
             'Totali ultima settimana
