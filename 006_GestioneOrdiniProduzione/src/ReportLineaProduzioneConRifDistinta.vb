@@ -583,6 +583,7 @@ Public Class ReportLineaProduzioneConRifDistinta
             Dim StileBaseNoBold As New Siberix.Report.Text.Style(New Siberix.Graphics.Font("Arial", 8), Siberix.Graphics.Brushes.Black)
             Dim NumeroColonne As Integer = 0
             Dim SettimanaPrec As String = ""
+            Dim AnnoPrec As String = ""
             Dim QuantitaInOrdineSet As Decimal = 0
             Dim QuantitaResiduaSet As Decimal = 0
 
@@ -634,10 +635,10 @@ Public Class ReportLineaProduzioneConRifDistinta
             ' Running week totals are reset after each subtotal, so they always cover only the
             ' current group.
             For Each Dati In MyDataTable.Rows
-                ' Rows arrive sorted by ANNO, SETTIMANA, so a change of SETTIMANA ends a group and
+                ' Rows arrive sorted by ANNO, SETTIMANA, so a change of either ends a group and
                 ' its subtotal row is written before the first row of the next group. The first
                 ' row never triggers a subtotal because SettimanaPrec is still blank.
-                If SettimanaPrec.Trim <> "" AndAlso SettimanaPrec <> Dati("SETTIMANA") Then
+                If SettimanaPrec.Trim <> "" AndAlso (SettimanaPrec <> Dati("SETTIMANA") OrElse AnnoPrec <> (Dati("ANNO") & "")) Then
                     PDF_Body_Dati_TotSettimana(DBData, Table, SettimanaPrec, QuantitaInOrdineSet, QuantitaResiduaSet)
                     QuantitaInOrdineSet = 0
                     QuantitaResiduaSet = 0
@@ -954,6 +955,7 @@ Public Class ReportLineaProduzioneConRifDistinta
                 ' Stored after the row is written so the next row can detect the end of this
                 ' week's group.
                 SettimanaPrec = Dati("SETTIMANA")
+                AnnoPrec = Dati("ANNO") & ""
             Next
 
             ' Senza questo IF saltano tutti i totali sull'ultima settimana
