@@ -480,6 +480,7 @@ Public Class ST_ReportFattibilitaPerLinea
             Dim OdbcDataTableOrdini As OdbcDataAdapter
             Dim Sqlstring As String
             Dim SettimanaClassificazioneCorrente As String
+            Dim AnnoClassificazioneCorrente As String = ""
             Dim QuantitaInOrdineSett As Decimal
 
             Dim QuantitaResiduaSett As Decimal
@@ -531,7 +532,7 @@ Public Class ST_ReportFattibilitaPerLinea
                     ' A new week begins here, so the previous week's totals row is printed before
                     ' the first order of the new week. The accumulators are then reset for the new
                     ' week.
-                    If SettimanaClassificazioneCorrente <> rigaOrdine("SETTIMANA") Then
+                    If SettimanaClassificazioneCorrente <> rigaOrdine("SETTIMANA") OrElse AnnoClassificazioneCorrente <> (rigaOrdine("ANNO") & "") Then
                         'STAMPO DATI PER CAMBIAMENTO SETTIMANA
                         PDF_Body_Dati_TotSettimana(DBData, Table, SettimanaClassificazioneCorrente, QuantitaInOrdineSett, QuantitaResiduaSett)
                         QuantitaInOrdineSett = 0
@@ -788,6 +789,7 @@ Public Class ST_ReportFattibilitaPerLinea
                 ' The current week is stored only after the order row is built. The next iteration
                 ' compares against it to decide whether a totals row is due.
                 SettimanaClassificazioneCorrente = rigaOrdine("SETTIMANA")
+                AnnoClassificazioneCorrente = rigaOrdine("ANNO") & ""
                 Dim Mancanti As PWKernel.FunzioniLogistica.Mancante
                 Dim FunzioniLogistica As New PWKernel.FunzioniLogistica(Login)
                 Dim listaMancanti As List(Of PWKernel.FunzioniLogistica.Mancante)
