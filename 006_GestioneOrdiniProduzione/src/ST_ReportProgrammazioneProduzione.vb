@@ -493,6 +493,7 @@ Public Class ST_ReportProgrammazioneProduzione
             'Ciclo di ogni settimana del mese "DataSelezionata"
             Dim NonPrimaSettimana As Boolean = True
             Dim DataInizioSettimana As Date
+            Dim PrimoLunedi As Date
             ' There are always six rows, whatever the month. That covers the longest case: a
             ' 31-day month starting on Sunday puts the 1st in cell 7 and the 31st in cell 37,
             ' which is in row six. A 28-day month starting on Monday fills rows 1-4, and rows
@@ -511,6 +512,7 @@ Public Class ST_ReportProgrammazioneProduzione
                         Case Else
                             DataInizioSettimana = PrimoDaStampare.AddDays(-(Integer.Parse(PrimoDaStampare.DayOfWeek) - 1))
                     End Select
+                    PrimoLunedi = DataInizioSettimana
                     NonPrimaSettimana = False
                 End If
                 'Ciclo di ogni giorno della settimana
@@ -637,17 +639,24 @@ Public Class ST_ReportProgrammazioneProduzione
 
             Dim Testo As String = ""
 
+            ' The grid's weeks in the order of its rows, one Monday after another: across a year
+            ' end, week 52 or 53 comes before week 1.
+            Dim OrdineSettimane As New ArrayList
+            For g As Integer = 0 To 35 Step 7
+                If HashTotSettimanaEffettuate.ContainsKey(Utility.WeekOfYear(PrimoLunedi.AddDays(g))) Then OrdineSettimane.Add(Utility.WeekOfYear(PrimoLunedi.AddDays(g)))
+            Next
+
             Row = Table.AddRow()
             Cell = Row.AddCell()
             Cell.Width = New RelativeWidth(2)
             Cell.Paddings.Top = 1
             Cell.Alignment.Vertical = Alignment.Top
             Dim PrimaVolta As Boolean = False
-            ' There is one cell per SortedList entry, in ascending week-number order rather
-            ' than grid order. With six grid weeks the row width is 2 + 6×14 + 14 for the
-            ' month total = 100, matching the grid. PrimaVolta is False only for the first
-            ' entry, so that cell has no left border.
-            For Each MyEntry As DictionaryEntry In HashTotSettimanaEffettuate
+            ' There is one cell per grid week, in the order of the grid's rows. With six grid
+            ' weeks the row width is 2 + 6×14 + 14 for the month total = 100, matching the
+            ' grid. PrimaVolta is False only for the first week, so that cell has no left
+            ' border.
+            For Each Settimana As Integer In OrdineSettimane
                 Cell = Row.AddCell()
                 Cell.Width = New RelativeWidth(14)
                 Cell.Paddings.Vertical = 1
@@ -668,7 +677,7 @@ Public Class ST_ReportProgrammazioneProduzione
                 ' Decimal.Parse reads either one through its string form in the current
                 ' culture. "N2" gives two decimals with group separators, e.g. 1234.5 prints
                 ' as "1,234.50" under an English culture.
-                Testo = Testo & " " & MyEntry.Key & Environment.NewLine & Decimal.Parse(MyEntry.Value).ToString("N2")
+                Testo = Testo & " " & Settimana & Environment.NewLine & Decimal.Parse(HashTotSettimanaEffettuate(Settimana)).ToString("N2")
 
                 Text.AddContent(Testo)
                 PrimaVolta = True
@@ -721,7 +730,7 @@ Public Class ST_ReportProgrammazioneProduzione
             ' Reset so the remaining-hours row repeats the done-hours layout, with the first
             ' week cell again without a left border.
             PrimaVolta = False
-            For Each MyEntry As DictionaryEntry In HashTotSettimanaResidue
+            For Each Settimana As Integer In OrdineSettimane
                 Cell = Row.AddCell()
                 Cell.Width = New RelativeWidth(14)
                 Cell.Paddings.Vertical = 1
@@ -738,7 +747,7 @@ Public Class ST_ReportProgrammazioneProduzione
                 Else
                     Testo = "Sett."
                 End If
-                Testo = Testo & " " & MyEntry.Key & Environment.NewLine & Decimal.Parse(MyEntry.Value).ToString("N2")
+                Testo = Testo & " " & Settimana & Environment.NewLine & Decimal.Parse(HashTotSettimanaResidue(Settimana)).ToString("N2")
 
                 Text.AddContent(Testo)
                 PrimaVolta = True
