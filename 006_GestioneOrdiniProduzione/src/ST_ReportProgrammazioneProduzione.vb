@@ -1069,14 +1069,13 @@ Public Class ST_ReportProgrammazioneProduzione
                 End If
             End If
 
-            ' This must stay the last step of the Try. It runs only when everything above
-            ' succeeds, because any exception jumps straight to the Catch. The caller never
-            ' advances its own date.
-            DataGiorno = DataGiorno.AddDays(1)
-
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+        Finally
+            ' The caller never advances its own date, so the next cell's day is set here also
+            ' when this cell failed.
+            DataGiorno = DataGiorno.AddDays(1)
         End Try
     End Sub
 
