@@ -276,15 +276,15 @@ Partial Public Class ProgrammazioneProduzione
 
             TabPrincipale.Rows.Add(Riga)
 
-            ' DataGiorno is ByRef and is advanced for the caller only when drawing succeeds. An
-            ' exception earlier leaves it unchanged.
-            DataGiorno = DataGiorno.AddDays(1)
-
             CellPrincipale.Controls.Add(TabPrincipale)
 
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+        Finally
+            ' DataGiorno is ByRef: the caller's next cell takes the next day also when this one
+            ' failed.
+            DataGiorno = DataGiorno.AddDays(1)
         End Try
     End Sub
 
