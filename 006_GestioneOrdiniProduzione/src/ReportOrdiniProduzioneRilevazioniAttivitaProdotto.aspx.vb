@@ -93,10 +93,9 @@ Public Class ReportRilevazioniProdRaggr
             Dim LogoVelvoro As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Immagine, "GENERIC", "", "", 0, "") & "LogoVelvoro.jpg"
             If System.IO.File.Exists(LogoVelvoro) = True Then
                 Dim ImageOriginal As System.Drawing.Image = System.Drawing.Image.FromFile(LogoVelvoro)
-                ' The logo is stretched to 105x70 whatever its proportions. Graphics.FromImage
-                ' throws for indexed pixel formats, and the catch below then drops the whole
-                ' header, title included.
-                Dim ImageThumb As System.Drawing.Image = New System.Drawing.Bitmap(105, 70, ImageOriginal.PixelFormat)
+                ' The logo is stretched to 105x70 whatever its proportions, into a bitmap of the
+                ' default format, which Graphics.FromImage takes also for an indexed logo.
+                Dim ImageThumb As System.Drawing.Image = New System.Drawing.Bitmap(105, 70)
                 Dim ElementoGrafico As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(ImageThumb)
                 ElementoGrafico.PixelOffsetMode = System.Drawing.Drawing2D.PixelOffsetMode.HighQuality
                 ElementoGrafico.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic

@@ -91,7 +91,7 @@ Public Class ReportProgrammaSettimanale
 
 				' The logo is drawn into a fixed 105 x 70 bitmap, so its aspect ratio is not kept.
 				' The quality settings below apply to that scaling.
-				Dim ImgResized As System.Drawing.Image = New System.Drawing.Bitmap(105, 70, Img.PixelFormat)
+				Dim ImgResized As System.Drawing.Image = New System.Drawing.Bitmap(105, 70)
 				Dim gr_dest As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(ImgResized)
 				gr_dest.PixelOffsetMode = System.Drawing.Drawing2D.PixelOffsetMode.HighQuality
 				gr_dest.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic

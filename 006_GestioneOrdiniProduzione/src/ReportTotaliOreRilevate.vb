@@ -83,9 +83,10 @@ Public Class ReportTotaliOreRilevate
             Dim FileLogo As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Images, "GENERIC", "", "", 0, "") & "LogoAzienda.jpg"
             If System.IO.File.Exists(FileLogo) Then
                 Dim ImgTmp As System.Drawing.Image = System.Drawing.Image.FromFile(FileLogo)
-                ' The logo is always stretched to 105x70, whatever its aspect ratio, keeping the
-                ' source pixel format.
-                Dim NewImage As System.Drawing.Image = New System.Drawing.Bitmap(105, 70, ImgTmp.PixelFormat)
+                ' The logo is always stretched to 105x70, whatever its aspect ratio, into a
+                ' bitmap of the default format, which Graphics.FromImage takes also for an
+                ' indexed logo.
+                Dim NewImage As System.Drawing.Image = New System.Drawing.Bitmap(105, 70)
 
                 Dim SourceGraphics As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(NewImage)
                 SourceGraphics.PixelOffsetMode = System.Drawing.Drawing2D.PixelOffsetMode.HighQuality

@@ -111,7 +111,7 @@ Public Class VELVORO_ReportScartiProd
                 Dim OldImg As Image = Image.FromFile(logo)
                 ' The logo is redrawn into a fixed 105x70 box whatever its original size, so its
                 ' aspect ratio is not preserved.
-                Dim NewImg As Image = New Bitmap(105, 70, OldImg.PixelFormat)
+                Dim NewImg As Image = New Bitmap(105, 70)
                 Dim gr As Graphics = Graphics.FromImage(NewImg)
                 gr.PixelOffsetMode = Drawing2D.PixelOffsetMode.HighQuality
                 gr.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
