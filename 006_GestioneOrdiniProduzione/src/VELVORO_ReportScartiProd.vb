@@ -119,6 +119,8 @@ Public Class VELVORO_ReportScartiProd
 
                 Dim r As New Rectangle(0, 0, 105, 70)
                 gr.DrawImage(OldImg, r)
+                gr.Dispose()
+                OldImg.Dispose()
 
                 Dim imageGR As Siberix.Graphics.Image
                 imageGR = New Siberix.Graphics.Image(NewImg)
