@@ -66,7 +66,16 @@ Public Class VELVORO_ReportScartiProd
                 ' The codes are not trimmed, so a space after a comma stays part of that line's
                 ' code in the queries and the titles.
                 Dim arrLinee() As String = LineaSel.Split(",")
+                Dim PrimaLinea As Boolean = True
                 For Each singolaLinea As String In arrLinee
+                    ' From the second line on, a new section with its own footer keeps each header apart.
+                    If Not PrimaLinea Then
+                        section = report.AddSection()
+                        section.PageSize = Siberix.Report.PageSizes.A4
+                        section.PageOrientation = Siberix.Report.PageOrientation.Landscape
+                        GeneraReportPDF_Footer(section)
+                    End If
+                    PrimaLinea = False
                     GeneraReportPDF_Header(section, DBData, AnnoSel, ImpiantoSel, singolaLinea)
 
                     Dim Container As Siberix.Report.IContainer
