@@ -66,9 +66,8 @@ Public Class VELVORO_ReportLineaProduzione
             ' the same file.
             Dim IndirizzoFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Cartella_GENERIC, "GENERIC", "", "", 0, "") _
             & "ReportLineaProduzione_" & LineaProduzione & ".pdf"
-            ' Errors inside VELVORO_PDF are logged there and not rethrown, so the path is
-            ' returned even when the file was not written. Nothing comes back only when opening a
-            ' connection or building the path fails.
+            ' Errors inside VELVORO_PDF are logged there and passed on, so Nothing comes back
+            ' when opening a connection, building the path or writing the file fails.
             VELVORO_PDF(DBData, DBSys, IndirizzoFile, LineaProduzione, FiltraSettimana, FiltraAnno)
             DBSys.Close()
             DBData.Close()
@@ -119,6 +118,7 @@ Public Class VELVORO_ReportLineaProduzione
             Report.Publish(IndirizzoFile, FileFormat.PDF)
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
 
@@ -213,6 +213,7 @@ Public Class VELVORO_ReportLineaProduzione
             VELVORO_PDF_Stampa_Dati(DBData, TablePrincipaleDatiProdotti, LineaProduzione, FiltraSettimana, FiltraAnno)
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
 
@@ -430,8 +431,8 @@ Public Class VELVORO_ReportLineaProduzione
             DTOrd.SelectCommand.Parameters.AddWithValue("LINEAPRODUZIONE", LineaProduzione & "")
             If Trim(FiltraSettimana) <> "" And Trim(FiltraAnno) <> "" Then
                 ' These values are parsed only when both filters are filled in. A non-numeric week
-                ' or year throws here. The error is logged and the body gets no rows, but
-                ' VELVORO_PDF still publishes the PDF with its header and footer.
+                ' or year throws here. The error is logged and passed on, so no PDF is
+                ' published.
                 DTOrd.SelectCommand.Parameters.AddWithValue("SETTIMANA", Integer.Parse(FiltraSettimana))
                 DTOrd.SelectCommand.Parameters.AddWithValue("ANNO", Integer.Parse(FiltraAnno))
                 DTOrd.SelectCommand.Parameters.AddWithValue("ANNOPRECEDENTE", Integer.Parse(FiltraAnno))
@@ -624,6 +625,7 @@ Public Class VELVORO_ReportLineaProduzione
             Next
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
 #End Region
