@@ -117,4 +117,12 @@ Public Class OrdiniAltriJobsTests
         Dim Testo = TestoPdf(Inizio)
         Assert.True(Testo.Contains("Impianto PRESSA1") AndAlso Testo.Contains("990088"), Testo & Log())
     End Sub
+
+    ' January 2027 opens the planning print's grid on Monday 28 December 2026, week 53: its weekly totals follow the grid's rows.
+    <Fact>
+    Public Sub MonthlyPlanningReportTotalsTheWeeksInTheGridOrder()
+        Schermo(New GestioneOrdiniProduzione.ProgrammazioneProduzione, "app=GestioneOrdiniProduzione&page=8&azione=reportprogrammazioneproduzione&impiantoprod=PRESSA1&anno=2027&mese=1")
+        Dim Testo = TestoPdf(Inizio)
+        Assert.True(Testo.Contains("Settimana 53Settimana 1Settimana 2"), Testo & Log())
+    End Sub
 End Class
