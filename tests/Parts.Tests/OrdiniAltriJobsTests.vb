@@ -125,4 +125,17 @@ Public Class OrdiniAltriJobsTests
         Dim Testo = TestoPdf(Inizio)
         Assert.True(Testo.Contains("Settimana 53Settimana 1Settimana 2"), Testo & Log())
     End Sub
+
+    ' Two recordings today of one order of 40 pieces (11 and 22 made): the report grouped by machine orders 40, not 40 per recording.
+    <Fact>
+    Public Sub GroupedRecordingsReportCountsAnOrderOnce()
+        Dim O = Ordine("990089")
+        For Each Q In {11, 22}
+            Sql("INSERT INTO dt_ordprz_ril (CHIAVEORDINE, CHIAVEFASE, CODICEPRODOTTO, REPARTO, LINEAPRODUZIONE, CENTRODILAVORO, DATAORAINIZIO, DATAORAFINE, QUANTITA, TOTALEORE, NUMDIPENDENTI, STATO, DITTA) VALUES (?, ?, 'PRD-OP1', '', 'LTST', 'PRESSA1', NOW(), NOW(), ?, 2, 1, '', '01')", O(0), O(1), Q)
+        Next
+        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "generareportrilevazioniprodraggr&confermato=true&giornoda=" & Today.ToString("yyyyMMdd") & "&giornoa=" & Today.ToString("yyyyMMdd") & "&reparto=")
+        Dim Testo = TestoPdf(Inizio)
+        ' persons 1.000000, ordered 40, made 33
+        Assert.True(Testo.Contains("Supporto motore1.0000004033"), Testo & Log())
+    End Sub
 End Class
