@@ -138,4 +138,15 @@ Public Class OrdiniAltriJobsTests
         ' persons 1.000000, ordered 40, made 33
         Assert.True(Testo.Contains("Supporto motore1.0000004033"), Testo & Log())
     End Sub
+
+    ' Two orders of 40 entered for delivery in week 10, one of 2024 and one of 2025: the line report totals each week of each year.
+    <Fact>
+    Public Sub LineReportTotalsTheSameWeekOfTwoYearsApart()
+        For Each D In {"20240306", "20250305"}
+            Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "inserisciordine&confermato=true&numeroordine=99008" & D.Substring(3, 1) & "&dataordine=20240115&prodotto=PRD-OP1&magazzino=MAGT1&quantita=40&lineaproduzione=LTST&dataconsegnarichiesta=" & D)
+        Next
+        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "generareportlineaprod&confermato=true&cercalineaproduzione=LTST&settimana=&anno=&cercacommessa=")
+        Dim Testo = TestoPdf(Inizio)
+        Assert.True(Text.RegularExpressions.Regex.Matches(Testo, "Totale settimana 1040\.00").Count = 2, Testo & Log())
+    End Sub
 End Class
