@@ -570,11 +570,11 @@ Inherits System.Web.UI.UserControl
                 ' per-unit figure.
                 NewCell.Controls.Add(New Literal() With {.Text = Utility.ConvertFromHHCCToHHMM(Ordine.TempoTotalePrevisto)})
                 NewCell.Controls.Add(New Literal() With {.Text = "&nbsp;", .Mode = LiteralMode.PassThrough})
-                ' Per-unit time is total planned hours times 3600, divided by ordered quantity,
-                ' giving seconds. For example, 2.5 hours over 10 units is 9000 / 10 = 900 seconds
+                ' Per-unit time, shown when the ordered quantity is above zero, is total planned
+                ' hours times 3600, divided by ordered quantity, giving seconds. For example, 2.5 hours over 10 units is 9000 / 10 = 900 seconds
                 ' per unit of the product's unit of measure. The product loaded at the top
                 ' supplies that unit.
-                NewCell.Controls.Add(New Label() With {.Text = "(" & TimeSpan.FromSeconds(CType((Ordine.TempoTotalePrevisto * 3600) / Ordine.Quantita, Double)).ToFormattedString(True, False) & " / " & prodotto.UnitaMisura & ")", .ForeColor = Colors.ColorFromHEX("#5b5b5b")})
+                If Ordine.Quantita > 0 Then NewCell.Controls.Add(New Label() With {.Text = "(" & TimeSpan.FromSeconds(CType((Ordine.TempoTotalePrevisto * 3600) / Ordine.Quantita, Double)).ToFormattedString(True, False) & " / " & prodotto.UnitaMisura & ")", .ForeColor = Colors.ColorFromHEX("#5b5b5b")})
             Else
                 NewCell.Text = "-"
             End If
