@@ -844,7 +844,7 @@ Public Class Dordavio_DistintaPrelievo
                     Text_L_L_L_L_L_R.Alignment.Horizontal = Alignment.Right
                     Cell_L_L_L_L_L_R.Width = New RelativeWidth(30)
 
-                    Dim TempoSec As Decimal = (ObjOrdPrz.TempoTotalePrevisto * 3600) / ObjOrdPrz.Quantita
+                    Dim TempoSec As Decimal = If(ObjOrdPrz.Quantita > 0, (ObjOrdPrz.TempoTotalePrevisto * 3600) / ObjOrdPrz.Quantita, 0D)
 
                     If TempoSec > 0 Then
 
