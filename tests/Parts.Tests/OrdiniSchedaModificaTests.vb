@@ -84,6 +84,16 @@ Public Class OrdiniSchedaModificaTests
         Assert.True(CDec(Sql("SELECT COALESCE(SUM(QUANTITA), 0) FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1' AND MAGAZZINO='TRANSITO' AND CAUSALE='PRELPROD' AND CHIAVEORDINE=?", K)) = 200D, Finestra & Html & Log())
     End Sub
 
+    ' An order whose quantity is changed to 12.5 opens its picking window on 12.5.
+    <Fact>
+    Public Sub PickingWindowOpensOnAFractionalQuantity()
+        Dim K = CInt(Versamenti("Ordine", "990066"))
+        Versamenti("Componente", K)
+        Operazioni(App & "2&azione=modificaordine&confermato=true&chiaveordine=" & K & "&magazzino=MAGT1&quantita=12.5&lineaproduzione=LTST&dataconsegnarichiesta=20240405")
+        Dim Finestra = Operazioni(Clic(Scheda(TabInModifica(K, "distinta")), {"azione=prelievoperproduzione&"}))
+        Assert.True(Regex.IsMatch(Finestra, "value=""12[.,]5"" name=""\w+\$TextPrelievoPer"""), Finestra & Log())
+    End Sub
+
     ' The seed's deposit causale takes the pieces out of process (AGGQUANTITAINLAVORAZIONE -); with corrections enabled a declared
     ' recording's menu offers its deposits window, whose delete button removes the deposit and puts them back in process.
     <Fact>
