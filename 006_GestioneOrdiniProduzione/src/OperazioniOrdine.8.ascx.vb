@@ -240,7 +240,7 @@ Partial Public Class OperazioniOrdine
                     ' The rounding decimals come from the unit-of-measure table for the specific
                     ' unit, and the stored specific quantity is shown with them.
                     DecimaliArrotondamento = Utility.GetCodeValue(DBData, "an_unitmisura", SpecUM.Valore, "CODICE", "DECIMALIARROTONDAMENTO", True, Nothing, "", -1) & ""
-                    Integer.TryParse(DecimaliArrotondamento, NumeroDecimali)
+                    If Not Integer.TryParse(DecimaliArrotondamento, NumeroDecimali) Then NumeroDecimali = NumeroDecimaliQuantita
 
 
                     CasellaTesto = New System.Web.UI.WebControls.TextBox() With {.ID = "TextQuantitaSpecifica", .CssClass = "InputRedRight", .Width = Unit.Percentage(35)}
