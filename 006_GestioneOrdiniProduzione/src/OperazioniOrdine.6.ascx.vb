@@ -508,8 +508,8 @@ Partial Public Class OperazioniOrdine
     End Function
 
     ''' <summary>
-    ''' Same steps as the LT version except for the FTP folder. Both build the same local path, so
-    ''' they append to the same file.
+    ''' Same steps as the LT version except for the FTP folder. Both build the same local path, and
+    ''' each empties it before writing.
     ''' </summary>
     Private Function EliminaOrdineProduzione_SB(ByVal ChiaveOrdine As Integer) As Boolean
         Dim DBAzienda As Odbc.OdbcConnection = New Odbc.OdbcConnection()
@@ -524,8 +524,10 @@ Partial Public Class OperazioniOrdine
             Dim ftpPwd As String = "<FTP_PASSWORD>"
             Dim cNomeFile As String = "orprg.txt"
 
-            ' Same local file as the LT version. Records from either mode end up in one upload.
+            ' Same local file as the LT version. Any file left by earlier calls is removed first,
+            ' so only this call's records are uploaded.
             Dim cPath As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Generic) & cNomeFile
+            If File.Exists(cPath) Then File.Delete(cPath)
             Dim Kernel As New PWKernel.FunzioniRichieste(Login)
 
             Dim ListaRichRigaOrdLegame As ArrayList = Kernel.RecuperaRichiestaRigaOrdineLegameDaChiaveRigaOrdine(DBAzienda, TBAzienda, 0, ChiaveOrdine, TelnoVan.TelnoVan.TipoOrdine.ordineproduzione)
@@ -546,29 +548,31 @@ Partial Public Class OperazioniOrdine
                                     fs = New FileStream(cPath, System.IO.FileMode.Create, System.IO.FileAccess.Write)
                                 End If
                                 Dim sw As StreamWriter = New StreamWriter(fs, System.Text.Encoding.ASCII)
-                                Dim Valore As String = "ETRA01"
-                                Dim TipoOrdine As String = ""
-                                Dim NumOrdine As String = ""
-                                Dim NumRiga As String = ""
-                                Dim Semaforo As String = ""
+                                Try
+                                    Dim Valore As String = "ETRA01"
+                                    Dim TipoOrdine As String = ""
+                                    Dim NumOrdine As String = ""
+                                    Dim NumRiga As String = ""
+                                    Dim Semaforo As String = ""
 
-                                If RigaOrdineDiVendita.Commessa.StartsWith("CL") Then
-                                    TipoOrdine = "T"
-                                    NumOrdine = RigaOrdineDiVendita.Commessa.Replace("CL", "")
-                                    NumRiga = "000"
-                                    Semaforo = "C"
-                                ElseIf RigaOrdineDiVendita.Commessa.StartsWith("AC") Then
-                                    TipoOrdine = "A"
-                                    NumOrdine = RigaOrdineDiVendita.Commessa.Replace("AC", "").Substring(0, 6)
-                                    NumRiga = RigaOrdineDiVendita.Commessa.Replace("AC", "").Substring(7, 3)
-                                    Semaforo = "C"
-                                End If
+                                    If RigaOrdineDiVendita.Commessa.StartsWith("CL") Then
+                                        TipoOrdine = "T"
+                                        NumOrdine = RigaOrdineDiVendita.Commessa.Replace("CL", "")
+                                        NumRiga = "000"
+                                        Semaforo = "C"
+                                    ElseIf RigaOrdineDiVendita.Commessa.StartsWith("AC") Then
+                                        TipoOrdine = "A"
+                                        NumOrdine = RigaOrdineDiVendita.Commessa.Replace("AC", "").Substring(0, 6)
+                                        NumRiga = RigaOrdineDiVendita.Commessa.Replace("AC", "").Substring(7, 3)
+                                        Semaforo = "C"
+                                    End If
 
-                                sw.WriteLine(Valore & TipoOrdine & NumOrdine & NumRiga & Semaforo)
-
-                                sw.Close()
-                                fs.Dispose()
-                                fs.Close()
+                                    sw.WriteLine(Valore & TipoOrdine & NumOrdine & NumRiga & Semaforo)
+                                Finally
+                                    sw.Close()
+                                    fs.Dispose()
+                                    fs.Close()
+                                End Try
                             End If
                         End If
                     End If
