@@ -228,8 +228,8 @@ Partial Public Class OperazioniOrdine
                 ContaRiferimenti = ContaRiferimenti + 1
             End If
 
-            ' This selects the open programs of orders for the same product and line. A program
-            ' needs quantity left and a state other than 'F'. Its order must pass the same test
+            ' This selects the open programs, other than the reading's own (the first row), of orders
+            ' for the same product and line. A program needs quantity left and a state other than 'F'. Its order must pass the same test
             ' unless it is the reading's own order, which is kept even when full or closed. The
             ' ORDER BY decides which programs get quantity first.
             Dim SQL As String = "SELECT dt_ordprz.CHIAVE as CHIAVEORDINE,dt_ordprz.NUMEROORDINE,dt_ordprz.DATAORDINE,dt_ordprz.STATOORDINE,dt_ordprz.CODICEPRODOTTO,dt_ordprz.DATACONSEGNARICHIESTA,dt_ordprz.QUANTITA as QUANTITAORDINE,"
@@ -243,6 +243,7 @@ Partial Public Class OperazioniOrdine
             End If
             SQL = SQL & " FROM dt_ordprz inner join dt_ordprz_prog ON dt_ordprz_prog.CHIAVEORDINE=dt_ordprz.CHIAVE"
             SQL = SQL & " WHERE  dt_ordprz.CODICEPRODOTTO=? AND dt_ordprz.LINEAPRODUZIONE=?"
+            SQL = SQL & " AND dt_ordprz_prog.CHIAVE<>?"
 
             If SommaQProdottaSuSelezionata Then ' SELEZIONARE ANCHE GLI ORDINI CHE SONO IN RIENTRO SCARTI PER IL QUALE POSSO SCEGLIERE LA RIDUZIONE DELLE PRODOTTE NEL CALCOLO DELLE ORE SCARTATE DEL RIENTRO SCARTI GENERATO
                 SQL = SQL & " AND (dt_ordprz_prog.QUANTITA>(dt_ordprz_prog.QUANTITAPRODOTTA - dt_ordprz_prog.QUANTITASCARTI) AND dt_ordprz_prog.STATOPROGRAMMA<>'F')"
@@ -255,6 +256,7 @@ Partial Public Class OperazioniOrdine
             Dim CMD As New OdbcDataAdapter(SQL, CN)
             CMD.SelectCommand.Parameters.AddWithValue("CODICEPRODOTTO", Rilevazione.CodiceProdotto & "")
             CMD.SelectCommand.Parameters.AddWithValue("LINEAPRODUZIONE", Rilevazione.LineaProduzione & "")
+            CMD.SelectCommand.Parameters.AddWithValue("CHIAVEPROGRAMMA", Rilevazione.ChiaveProgramma)
             Dim dtOrdiniProgrammaOTerzista As New DataTable
             Dim dtrOrdiniProgrammaOTerzista As IDataReader
 
@@ -312,14 +314,7 @@ Partial Public Class OperazioniOrdine
                 TabellaCella = New WebControls.TableCell
                 TabellaCella.Width = WebControls.Unit.Pixel(90)
                 TabellaCella.HorizontalAlign = WebControls.HorizontalAlign.Right
-                ' The reading's own program can come back from this query as well, and its
-                ' produced figure is then shown without this reading. Example: stored 620 with a
-                ' reading of 100 shows 520.
-                If Rilevazione.ChiaveProgramma = dtrOrdiniProgrammaOTerzista("CHIAVEPROGRAMMA") Then
-                    TabellaCella.Text = Decimal.Parse(dtrOrdiniProgrammaOTerzista("QUANTITAPRODOTTAPROGRAMMA") - QuantitaTotaleOrdine).ToString("N0")
-                Else
-                    TabellaCella.Text = Decimal.Parse(dtrOrdiniProgrammaOTerzista("QUANTITAPRODOTTAPROGRAMMA")).ToString("N0")
-                End If
+                TabellaCella.Text = Decimal.Parse(dtrOrdiniProgrammaOTerzista("QUANTITAPRODOTTAPROGRAMMA")).ToString("N0")
                 TabellaRiga.Cells.Add(TabellaCella)
                 TabellaCella = New WebControls.TableCell
                 TabellaCella.Width = WebControls.Unit.Pixel(90)
