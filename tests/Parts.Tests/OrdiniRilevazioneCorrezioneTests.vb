@@ -1,0 +1,29 @@
+' 006 production-order corrections as the order's windows post them: a recording's edit refuses more defects than its pieces
+' (orders 99004x, removed by OrdiniJobsTests).
+Public Class OrdiniRilevazioneCorrezioneTests
+    Implements IDisposable
+    Private Const Op = "app=GestioneOrdiniProduzione&page=2&container1=C1&container2=C2&container3=C3&azione="
+    Private ReadOnly Base As New OrdiniSchedaModificaTests
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Base.Dispose()
+    End Sub
+
+    ' The helpers of OrdiniSchedaModificaTests and OrdiniVersamentiTests, called as they are.
+    Private Shared Function Aiuto(Classe As Type, Nome As String, ParamArray Valori As Object()) As Object
+        Return Classe.GetMethod(Nome, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Valori)
+    End Function
+
+    Private Shared Function Operazioni(Query As String) As String
+        Return CStr(Aiuto(GetType(OrdiniSchedaModificaTests), "Operazioni", Query))
+    End Function
+
+    <Fact>
+    Public Sub RecordingEditRefusesMoreDefectsThanPieces()
+        Dim KR = CType(Aiuto(GetType(OrdiniSchedaModificaTests), "OrdineRilevato", "990046", 2), Integer()), K = KR(0), R = KR(1)
+        Dim D = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordprz_dif WHERE CHIAVERILEVAZIONE=?", R))
+        Dim Finestra = Operazioni(Op & "modificarilevazione&chiaveordine=" & K & "&chiaverilevazione=" & R)
+        Dim Html = Operazioni(Clic(Finestra, {"azione=modificarilevazione&", "confermato=true"}, New Dictionary(Of String, String) From {{"_TextNumDif" & D, "50"}}))
+        Assert.True(CDec(Sql("SELECT NUMERODIFETTOSITA FROM dt_ordprz_dif WHERE CHIAVE=?", D)) = 2D, Finestra & Html & Log())
+    End Sub
+End Class
