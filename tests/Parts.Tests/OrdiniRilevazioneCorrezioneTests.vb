@@ -1,4 +1,5 @@
-' 006 production-order corrections as the order's windows post them: a recording's edit refuses more defects than its pieces
+' 006 production-order corrections as the order's windows post them: a recording's edit refuses more defects than its pieces,
+' and a program whose recorded pieces are all deposited, given a new quantity in the release window, is in progress again
 ' (orders 99004x, removed by OrdiniJobsTests).
 Public Class OrdiniRilevazioneCorrezioneTests
     Implements IDisposable
@@ -25,5 +26,15 @@ Public Class OrdiniRilevazioneCorrezioneTests
         Dim Finestra = Operazioni(Op & "modificarilevazione&chiaveordine=" & K & "&chiaverilevazione=" & R)
         Dim Html = Operazioni(Clic(Finestra, {"azione=modificarilevazione&", "confermato=true"}, New Dictionary(Of String, String) From {{"_TextNumDif" & D, "50"}}))
         Assert.True(CDec(Sql("SELECT NUMERODIFETTOSITA FROM dt_ordprz_dif WHERE CHIAVE=?", D)) = 2D, Finestra & Html & Log())
+    End Sub
+
+    <Fact>
+    Public Sub ChangedProgramWithItsPiecesDepositedIsInProgressAgain()
+        Dim KR = CType(Aiuto(GetType(OrdiniSchedaModificaTests), "OrdineRilevato", "990047", 0), Integer()), K = KR(0), R = KR(1)
+        Aiuto(GetType(OrdiniVersamentiTests), "Versa", K, R, 40, 0)
+        Dim F = CInt(Sql("SELECT CHIAVEFASE FROM dt_ordprz_ril WHERE CHIAVE=?", R)), P = CInt(Sql("SELECT CHIAVEPROGRAMMA FROM dt_ordprz_ril WHERE CHIAVE=?", R))
+        Dim Finestra = Operazioni(Op & "rilasciaordine&chiaveordine=" & K & "&chiavefase=" & F)
+        Dim Html = Operazioni(Clic(Finestra, {"azione=rilasciaordine&", "confermato=true"}, New Dictionary(Of String, String) From {{"_TextQuantitaProg" & P, "50"}}))
+        Assert.True(CStr(Sql("SELECT STATOPROGRAMMA FROM dt_ordprz_prog WHERE CHIAVE=?", P)) = "I", Finestra & Html & Log())
     End Sub
 End Class
