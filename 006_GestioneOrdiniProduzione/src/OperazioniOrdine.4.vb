@@ -401,11 +401,13 @@ Partial Public Class OperazioniOrdine
 
                     End If
                     TransazioneOrdiniRilasciato.Commit()
+                    TransazioneOrdiniRilasciato = Nothing
                     DBRstOrdiniRilasciato.Close()
                 End If
             End If
 
             TransazioneOrdini.Commit()
+            TransazioneOrdini = Nothing
             DBRstOrdini.Close()
 
             DBRstFasiOrdine.Close()
