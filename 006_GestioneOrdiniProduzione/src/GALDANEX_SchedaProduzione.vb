@@ -1028,11 +1028,9 @@ Public Class GALDANEX_SchedaProduzione
                         Dim Trovato As Boolean = False
                         For Each CLL In RilevazioniCambioLottoComponenteGALDANEX
                             Dim RilevazioneCambioLottoComponenteGALDANEX As PWKernel.FunzioniOrdiniProduzione.RilevazioneCambioLottoComponenteGALDANEX = CLL
-                            ' This matches the lot number against every lot-change record for
-                            ' the order, not only those of the current component. A lot
-                            ' recorded as changed on any component is therefore skipped here
-                            ' for this component too.
-                            If RilevazioneCambioLottoComponenteGALDANEX.NumeroLottoInterno = Lotto.LottoInterno Then
+                            ' This matches the lot number against the lot-change records of
+                            ' the current component only.
+                            If RilevazioneCambioLottoComponenteGALDANEX.Componente = Componente.Chiave AndAlso RilevazioneCambioLottoComponenteGALDANEX.NumeroLottoInterno = Lotto.LottoInterno Then
                                 Trovato = True
                             End If
                         Next
