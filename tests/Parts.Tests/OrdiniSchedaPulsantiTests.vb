@@ -89,6 +89,15 @@ Public Class OrdiniSchedaPulsantiTests
         Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_note WHERE CHIAVE=?", K)) = 0, Finestra & Html & Log())
     End Sub
 
+    ' A note whose text holds "<" is drawn by the notes tab as it was typed.
+    <Fact>
+    Public Sub NotesTabDrawsTheNoteAsTyped()
+        Dim Finestra = Operazioni(Clic(Tab("990085", "note"), {"azione=inseriscinotatestata&"}))
+        Dim Html = Operazioni(Clic(Finestra, {"azione=inseriscinotatestata&", "confermato=true"}, New Dictionary(Of String, String) From {{"_TextNota", "Nota pulsanti: foro A<B"}}))
+        Html = Scheda(Clic(Scheda(Clic(Html, "script")), {"azione=caricatabellanote&"}))
+        Assert.True(Html.Contains("Nota pulsanti: foro A&lt;B"), Html & Log())
+    End Sub
+
     Private Shared Sub Abilita(Funzione As String)
         Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneOrdiniProduzione', ?, 'true')", Funzione)
     End Sub
