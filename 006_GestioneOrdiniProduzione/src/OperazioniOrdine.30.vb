@@ -248,7 +248,7 @@ Partial Public Class OperazioniOrdine
                         ' product, and only now that something will actually print.
                         If chiaveEtich <= 0 Then
                             chiaveEtich = FunzioniEtichette.InserisciEtichetta(cn, tr, FunzioniEtichette.TipoEtichetta.ETICHETTA_LOTTO, _
-                                                 objArticolo.Codice, testatalottoEstraibile, "NR", qta, FunzioniEtichette.TipoRiferimento.VERSAMENTO_PRODUZIONE, _
+                                                 objArticolo.Codice, testatalottoEstraibile, "NR", 0, FunzioniEtichette.TipoRiferimento.VERSAMENTO_PRODUZIONE, _
                                                    0, objOrdinePrev.Chiave, "")
 
                             If chiaveEtich <= 0 Then Throw New Exception("er_inserisciEtichetta_KOrdineProd_" & objOrdinePrev.Chiave)
