@@ -120,9 +120,9 @@ Partial Public Class FunzioniStampe
                 If ObjOrdPrz.ListaNote IsNot Nothing AndAlso ObjOrdPrz.ListaNote.Count > 0 Then
                     ObjNota = ObjOrdPrz.ListaNote(0)
                     ' The note's pa value must hold at least five pipe-separated fields: name,
-                    ' street, locality, CAP and nation. With fewer fields, Split indexing throws
-                    ' and the whole function returns False.
-                    If If(ObjNota.pa, "").Trim <> "" AndAlso If(ObjNota.pa, "").Trim.Contains("|") Then
+                    ' street, locality, CAP and nation. With fewer fields the address tags stay
+                    ' empty.
+                    If If(ObjNota.pa, "").Trim <> "" AndAlso If(ObjNota.pa, "").Trim.Contains("|") AndAlso ObjNota.pa.Split("|").Length >= 5 Then
                         Parametri &= "<ELE></ELE>"
                         Parametri &= "<RAGSOCIALE>" & Utility.ValidateString(ObjNota.pa.Split("|")(0), TelnoVan.TelnoVan.MatchType.Espressione) & "</RAGSOCIALE>"
                         Parametri &= "<INDI>" & Utility.ValidateString(ObjNota.pa.Split("|")(1), TelnoVan.TelnoVan.MatchType.Espressione) & "</INDI>"
@@ -227,9 +227,9 @@ Partial Public Class FunzioniStampe
                 Dim ListaNote As ArrayList = ObjFunzioniDDTFornitore.PrelevaNoteRigaDDT(DBData, DBdataTran, ObjRigaDDTFor.Chiave, FunzioniCommenti.ModalitaRestituzioneNota.Html)
                 If ListaNote IsNot Nothing AndAlso ListaNote.Count > 0 Then
                     For Each ObjNotaRiga As FunzioniCommenti.Nota In ListaNote
-                        ' Only the first note whose pa contains a pipe is used. If notes exist but
-                        ' none has a pipe, no header tags are written at all.
-                        If If(ObjNotaRiga.pa, "").Trim <> "" AndAlso If(ObjNotaRiga.pa, "").Trim.Contains("|") Then
+                        ' Only the first note whose pa holds five pipe-separated fields is used. If
+                        ' notes exist but none has them, no header tags are written at all.
+                        If If(ObjNotaRiga.pa, "").Trim <> "" AndAlso If(ObjNotaRiga.pa, "").Trim.Contains("|") AndAlso ObjNotaRiga.pa.Split("|").Length >= 5 Then
                             Parametri &= "<ELE></ELE>" ' sarà valorizzato dal GTF
                             Parametri &= "<RAGSOCIALE>" & Utility.ValidateString(ObjNotaRiga.pa.Split("|")(0), TelnoVan.TelnoVan.MatchType.Espressione) & "</RAGSOCIALE>"
                             Parametri &= "<INDI>" & Utility.ValidateString(ObjNotaRiga.pa.Split("|")(1), TelnoVan.TelnoVan.MatchType.Espressione) & "</INDI>"
