@@ -207,8 +207,8 @@ Partial Public Class OperazioniOrdine
             StringaPostBack += "&cercalineaprod=" & If(Request.Item("cercalineaprod"), "").Trim
             StringaPostBack += "&cercasettimana=" & If(Request.Item("cercasettimana"), "").Trim
             StringaPostBack += "&cercagiorno=" & If(Request.Item("cercagiorno"), "").Trim
-            StringaPostBack += "&findnumeroordine=" & If(Request.Item("findnumeroordine"), "").Trim
-            StringaPostBack += "&findprodotto=" & If(Request.Item("findprodotto"), "").Trim
+            StringaPostBack += "&findnumeroordine=" & System.Web.HttpUtility.JavaScriptStringEncode(If(Request.Item("findnumeroordine"), "").Trim)
+            StringaPostBack += "&findprodotto=" & System.Web.HttpUtility.JavaScriptStringEncode(If(Request.Item("findprodotto"), "").Trim)
             StringaPostBack += "&findlotto=" & If(Request.Item("findlotto"), "").Trim
             StringaPostBack += "&kversamento=" & If(Request.Item("kversamento"), "").Trim
             Me.GeneraUrl(StringaPostBack, True, True, False)
