@@ -360,9 +360,9 @@ Partial Public Class OperazioniOrdine
                     ActionUp &= "if($('" & ClientID & "_BtnP_" & VersProd.Chiave & "_" & RigheVar + r & "') != undefined)" & _
                         "{$('" & ClientID & "_BtnP_" & VersProd.Chiave & "_" & RigheVar + r & "').hide();}"
                     ' The last spare row's plus stays hidden once the posted list contains
-                    ' NMaxVarianti. Otherwise plus is hidden when the next row is already listed
+                    ' that row. Otherwise plus is hidden when the next row is already listed
                     ' as shown. With attiva 0 it also stays hidden on the first spare row.
-                    If r <> NMaxVarianti OrElse Not ("," & (Request.Item("hdrighe_" & VersProd.Chiave) & "").Trim & ",").Contains("," & NMaxVarianti & ",") Then
+                    If r <> NMaxVarianti OrElse Not ("," & (Request.Item("hdrighe_" & VersProd.Chiave) & "").Trim & ",").Contains("," & RigheVar + r & ",") Then
                         If attiva = 0 Then
                             If ("," & (Request.Item("hdrighe_" & VersProd.Chiave) & "").Trim & ",").Contains("," & RigheVar + r + 1 & ",") Then
                                 btnP.Attributes.Add("style", "display:none;")
