@@ -265,7 +265,7 @@ Partial Public Class OperazioniOrdine
                             TextQuantita.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'number');")
                             TextQuantita.CssClass = "InputWhiteRight"
                             If (Request("qtaetich_" & OrdineProduzione.Chiave & "_" & konfig.Chiave & "_" & i) & "").Trim <> "" Then
-                                TextQuantita.Text = Integer.Parse(Request("qtaetich_" & OrdineProduzione.Chiave & "_" & konfig.Chiave & "_" & i), Globalization.NumberStyles.None)
+                                TextQuantita.Text = Integer.Parse(Trim(Request("qtaetich_" & OrdineProduzione.Chiave & "_" & konfig.Chiave & "_" & i)), Globalization.NumberStyles.None)
                             Else
                                 If numerocopie = 1 Then
                                     If konfig.modCopie = FunzioniStampe.enumModalitaCopie.Nessuna Then

@@ -323,7 +323,7 @@ Partial Public Class OperazioniOrdine
                             TextBoxEtich.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'number');")
                             TextBoxEtich.CssClass = "InputWhiteRight"
                             If (Request("qtaetich_" & VersLoop.Chiave & "_" & ConfiguraStampaLoop.Chiave & "_" & e) & "").Trim <> "" Then
-                                TextBoxEtich.Text = Integer.Parse(Request("qtaetich_" & VersLoop.Chiave & "_" & ConfiguraStampaLoop.Chiave & "_" & e), Globalization.NumberStyles.None)
+                                TextBoxEtich.Text = Integer.Parse(Trim(Request("qtaetich_" & VersLoop.Chiave & "_" & ConfiguraStampaLoop.Chiave & "_" & e)), Globalization.NumberStyles.None)
                             Else
                                 If MaxRange = 1 Then
                                     If ConfiguraStampaLoop.modCopie = FunzioniStampe.enumModalitaCopie.NelleCopieNonStampareNulla Then

@@ -180,7 +180,7 @@ Partial Public Class OperazioniOrdine
                             Testo.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'number');")
                             Testo.CssClass = "InputWhiteRight"
                             If (Request("qtaetich_" & oEle.Chiave & "_" & oElc.Chiave & "_" & NumEtichetta) & "").Trim <> "" Then
-                                Testo.Text = CStr(Integer.Parse(Request("qtaetich_" & oEle.Chiave & "_" & oElc.Chiave & "_" & NumEtichetta), System.Globalization.NumberStyles.None))
+                                Testo.Text = CStr(Integer.Parse(Trim(Request("qtaetich_" & oEle.Chiave & "_" & oElc.Chiave & "_" & NumEtichetta)), System.Globalization.NumberStyles.None))
                             Else
                                 If NumEtich = 1 Then
                                     Testo.Text = CStr(1)

@@ -209,7 +209,7 @@ Partial Public Class OperazioniEtichette
                     TextBoxInput.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'" & "number" & "');")
                     TextBoxInput.CssClass = "InputWhiteRight"
                     If Not If(Request("qtaetich_" & ObjRigaDDtForn.Prodotto & "_" & ObjRigaDDtForn.ChiaveTestataLotto & "_" & ConfigurazioneStampa.Chiave & "_" & i), "").Trim = "" Then
-                        TextBoxInput.Text = System.Int32.Parse(Request("qtaetich_" & ObjRigaDDtForn.Prodotto & "_" & ObjRigaDDtForn.ChiaveTestataLotto & "_" & ConfigurazioneStampa.Chiave & "_" & i), System.Globalization.NumberStyles.None)
+                        TextBoxInput.Text = System.Int32.Parse(Trim(Request("qtaetich_" & ObjRigaDDtForn.Prodotto & "_" & ObjRigaDDtForn.ChiaveTestataLotto & "_" & ConfigurazioneStampa.Chiave & "_" & i)), System.Globalization.NumberStyles.None)
                     Else
                         If NumEtichetteToStamp = 1 Then
                             If ConfigurazioneStampa.modCopie = PWKernel.FunzioniStampe.enumModalitaCopie.Nessuna Then
