@@ -69,8 +69,8 @@ Partial Public Class OperazioniOrdine
                 Dim nomeoriginale As String = (Me.Request("originaluploadedfile") & "").ToString().Substring((Me.Request("originaluploadedfile") & "").LastIndexOf("\") + 1, If((Me.Request("originaluploadedfile") & "").LastIndexOf(".") >= 0, (Me.Request("originaluploadedfile") & "").LastIndexOf("."), (Me.Request("originaluploadedfile") & "").Length) - (Me.Request("originaluploadedfile") & "").LastIndexOf("\") - 1)
                 If (Me.Request("originaluploadedfile") & "").LastIndexOf(".") >= 0 Then Estensione = (Me.Request("originaluploadedfile") & "").Substring((Me.Request("originaluploadedfile") & "").LastIndexOf("."), (Me.Request("originaluploadedfile") & "").Length - (Me.Request("originaluploadedfile") & "").LastIndexOf("."))
 
-                Dim cTempFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp, "GENERIC", "", "", 0, "") & "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
-                Dim TempFileName As String = "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
+                Dim TempFileName As String = "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & "_" & System.Guid.NewGuid().ToString("N") & ".tmp"
+                Dim cTempFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp, "GENERIC", "", "", 0, "") & TempFileName
                 Dim cFileUpload As FileUpload.FileUpload
                 cFileUpload = New FileUpload.FileUpload(Me.Login, "UpLoad", ID, TempFileName, False)
                 cFileUpload.Width = 300
@@ -98,8 +98,8 @@ Partial Public Class OperazioniOrdine
                 End If
             Else
 
-                Dim cTempFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp, "GENERIC", "", "", 0, "") & "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
-                Dim TempFileName As String = "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
+                Dim TempFileName As String = "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & "_" & System.Guid.NewGuid().ToString("N") & ".tmp"
+                Dim cTempFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp, "GENERIC", "", "", 0, "") & TempFileName
                 Dim cFileUpload As FileUpload.FileUpload
                 cFileUpload = New FileUpload.FileUpload(Me.Login, "UpLoad", ID, TempFileName, False)
                 cFileUpload.Width = 300
