@@ -299,8 +299,8 @@ Partial Public Class OperazioniFatture
                 If Request("originaluploadedfile") & "" <> "" AndAlso Request("originaluploadedfile") & "" <> "undefined" AndAlso Request("originaluploadedfile") & "" <> "null" Then
                     Dim Temp As String = (Request("originaluploadedfile") & "").ToString.Substring((Request("originaluploadedfile") & "").LastIndexOf("\") + 1, If((Request("originaluploadedfile") & "").LastIndexOf(".") >= 0, (Request("originaluploadedfile") & "").LastIndexOf("."), (Request("originaluploadedfile") & "").Length) - (Request("originaluploadedfile") & "").LastIndexOf("\") - 1)
 
-                    Dim TempFileName As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.FatturePATH, "GENERIC", "", "", 0, "") & "temp_" & Date.Now.ToString("yyyMMddhhmmss") & ".tmp"
-                    Dim TempFileNameURL As String = "temp_" & Date.Now.ToString("yyyMMddhhmmss") & ".tmp"
+                    Dim TempFileNameURL As String = "temp_" & Date.Now.ToString("yyyMMddhhmmss") & "_" & System.Guid.NewGuid().ToString("N") & ".tmp"
+                    Dim TempFileName As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.FatturePATH, "GENERIC", "", "", 0, "") & TempFileNameURL
                     Dim UpLoadFile As New FileUpload.FileUpload(Login, "UpLoad", Me.ID, TempFileNameURL, False)
                     UpLoadFile.Width = 300
                     Dim Url__1 As String = Url
@@ -312,8 +312,8 @@ Partial Public Class OperazioniFatture
                         CaratteriValidi = True
                     End If
                 Else
-                    Dim TempFileName As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.FatturePATH, "GENERIC", "", "", 0, "") & "temp_" & Date.Now.ToString("yyyMMddhhmmss") & ".tmp"
-                    Dim TempFileNameURL As String = "temp_" & Date.Now.ToString("yyyMMddhhmmss") & ".tmp"
+                    Dim TempFileNameURL As String = "temp_" & Date.Now.ToString("yyyMMddhhmmss") & "_" & System.Guid.NewGuid().ToString("N") & ".tmp"
+                    Dim TempFileName As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.FatturePATH, "GENERIC", "", "", 0, "") & TempFileNameURL
                     Dim UpLoadFile As New FileUpload.FileUpload(Login, "UpLoad", Me.ID, TempFileNameURL, False)
                     UpLoadFile.Width = 300
                     Dim Url__1 As String = Url

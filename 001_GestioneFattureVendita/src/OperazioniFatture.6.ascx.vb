@@ -446,8 +446,8 @@ Partial Public Class OperazioniFatture
                 ' length and throws, so the upload table is not added to the window.
                 Dim FileName As String = (Request("originaluploadedfile") & "").ToString.Substring((Request("originaluploadedfile") & "").LastIndexOf("\") + 1, (Request("originaluploadedfile") & "").LastIndexOf(".") - (Request("originaluploadedfile") & "").LastIndexOf("\") - 1)
 
-                Dim Percorso As String = Utility.CreatePath(TypePath.FolderTemp, , , , , ) & "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
-                Dim NomeTemp As String = "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
+                Dim NomeTemp As String = "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & "_" & System.Guid.NewGuid().ToString("N") & ".tmp"
+                Dim Percorso As String = Utility.CreatePath(TypePath.FolderTemp, , , , , ) & NomeTemp
 
                 Dim FileUploadArchiviaAllegato As New FileUpload.FileUpload(Login, "UpLoad", Me.ID, NomeTemp, False)
                 FileUploadArchiviaAllegato.Width = 300
@@ -467,8 +467,8 @@ Partial Public Class OperazioniFatture
                     Attenzione = True
                 End If
             Else
-                Dim Percorso As String = Utility.CreatePath(TypePath.FolderTemp, , , , , ) & "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
-                Dim NomeTemp As String = "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
+                Dim NomeTemp As String = "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & "_" & System.Guid.NewGuid().ToString("N") & ".tmp"
+                Dim Percorso As String = Utility.CreatePath(TypePath.FolderTemp, , , , , ) & NomeTemp
 
                 Dim FileUploadArchiviaAllegato As New FileUpload.FileUpload(Login, "UpLoad", Me.ID, NomeTemp, False)
                 FileUploadArchiviaAllegato.Width = 300
