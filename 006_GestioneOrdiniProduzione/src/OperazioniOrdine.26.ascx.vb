@@ -481,7 +481,7 @@ Partial Public Class OperazioniOrdine
             Dim RicercaFase As New PopUpRicerca.PopupRicerca(Login, "RicercaFase", "an_prz_fasi", Me.ClientID & "_Container4", Login.DBAziendaString, Application, Me.ClientID & "_Container5", False, Nothing) With
             {
                 .Width = Unit.Percentage(90),
-                .Value = If((Request("reparto") & "").Trim <> "", Request("reparto"), ""),
+                .Value = If((Request("fasi") & "").Trim <> "", Request("fasi"), ""),
                 .SelectionMode = PopUpRicerca.PopupRicerca.SelectionType.Multiple
             }
 
