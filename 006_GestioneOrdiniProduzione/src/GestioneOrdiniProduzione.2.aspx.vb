@@ -104,7 +104,7 @@ Partial Public Class OperazioniOrdine
                                     'PROPONGO numero di etichette valido se esiste gruppo imballi e ha la capacita
                                     'controllo gruppoimballo e capacita
                                     gruppoimballi = FunzioniAnagrafiche.RecuperaGruppoImballi(DBdata, imballo.GruppoImballo)
-                                    If gruppoimballi.Codice.Trim <> "" AndAlso gruppoimballi.Capacita > 0 Then
+                                    If (gruppoimballi.Codice & "").Trim <> "" AndAlso gruppoimballi.Capacita > 0 Then
                                         restoquantitaperetichetta += gruppoimballi.Capacita
                                     End If
                                     'se il residuo = 0 allora quantitaperetichetta e numeroetichette saranno sensati

@@ -111,7 +111,7 @@ Partial Public Class OperazioniEtichette
                             Dim ImballoInfo As FunzioniAnagrafiche.GruppoImballi = FunzioniAnagrafiche.RecuperaGruppoImballi(DBData, ImballoProdotto.GruppoImballo)
 
 
-                            If ImballoInfo.Codice.Trim <> "" AndAlso ImballoInfo.Capacita > 0 Then
+                            If (ImballoInfo.Codice & "").Trim <> "" AndAlso ImballoInfo.Capacita > 0 Then
                                 CapacitaImballo += ImballoInfo.Capacita
                             End If
 

@@ -80,7 +80,7 @@ Partial Public Class OperazioniEtichette
                     If ConfigurazioneStampa.modCopie = PWKernel.FunzioniStampe.enumModalitaCopie.PerImballo Then
                         If ImballoDF.Chiave > 0 Then
                             Dim ObjGI As PWKernel.FunzioniAnagrafiche.GruppoImballi = FunzioniAnagrafiche.RecuperaGruppoImballi(DBData, ImballoDF.GruppoImballo)
-                            If ObjGI.Codice.Trim <> "" AndAlso ObjGI.Capacita > 0 Then
+                            If (ObjGI.Codice & "").Trim <> "" AndAlso ObjGI.Capacita > 0 Then
                                 ImballoPz = ImballoPz + ObjGI.Capacita
                             End If
                             If ImballoPz > 0 AndAlso ObjRigaDDtForn.Quantita Mod ImballoPz = 0 Then
