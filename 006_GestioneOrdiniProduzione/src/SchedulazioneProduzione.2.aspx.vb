@@ -86,7 +86,7 @@ Partial Public Class SchedulazioneProduzione
         If Righemancanti = 1 AndAlso Utility.IsDate(RigaOrdine.DataConsegnaRichiesta) Then
             If RigaMancante.TipoLineaApprovvigionamento = "P" Then
                 'Se mancante interno, questo può essere prodotto su una settimana <= rispetto alla data di consegna richiesta
-                Dim CmdProd As OdbcCommand = New OdbcCommand("SELECT COALESCE(SUM(QUANTITA),0.0) FROM vl_ordprz_prog WHERE " &
+                Using CmdProd As OdbcCommand = New OdbcCommand("SELECT COALESCE(SUM(QUANTITA),0.0) FROM vl_ordprz_prog WHERE " &
                                                              Utility.SQL_DittaStato(True, True, "DITTA") &
                                                              " AND CODICEPRODOTTO = ? AND STATOPROGRAMMA NOT IN ('F','')  AND " &
                                                              Utility.SQL_ConvertDateToInt("DATAFINE") & " <= " & RigaOrdine.DataConsegnaRichiesta, DBData)
@@ -102,6 +102,7 @@ Partial Public Class SchedulazioneProduzione
                     InfoRil.MancanteOrdine = False
                     InfoRil.MancanteSettimana = True
                 End If
+                End Using
             Else
                 'Se mancante esterno, questo può essere richiesto o consegnato con la data di consegna richiesta
                 If (RigaMancante.QuantitaMancanteSuOrdine <= RigaMancante.QtaApprovv) AndAlso Utility.IsDate(RigaMancante.DataPrimoApprovv) AndAlso RigaMancante.DataPrimoApprovv < RigaOrdine.DataConsegnaRichiesta Then
@@ -195,7 +196,7 @@ Partial Public Class SchedulazioneProduzione
         If Righemancanti = 1 AndAlso Utility.IsDate(RigaOrdine.DataConsegnaRichiesta) Then
             If RigaMancante.TipoLineaApprovvigionamento = "P" Then
                 'Se mancante interno, questo può essere prodotto su una settimana <= rispetto alla data di consegna richiesta
-                Dim CmdProd As OdbcCommand = New OdbcCommand("SELECT COALESCE(SUM(QUANTITA),0.0) FROM vl_ordprz_prog WHERE " &
+                Using CmdProd As OdbcCommand = New OdbcCommand("SELECT COALESCE(SUM(QUANTITA),0.0) FROM vl_ordprz_prog WHERE " &
                                                         Utility.SQL_DittaStato(True, True, "DITTA") &
                                                         " AND CODICEPRODOTTO = ? AND STATOPROGRAMMA NOT IN ('F','')  AND " &
                                                             Utility.SQL_ConvertDateToInt("DATAFINE") & " <= " & RigaOrdine.DataConsegnaRichiesta, DBData)
@@ -205,6 +206,7 @@ Partial Public Class SchedulazioneProduzione
                     InfoEff.MancanteOrdine = False
                     InfoEff.MancanteSettimana = True
                 End If
+                End Using
             Else
                 'Se mancante esterno, questo può essere richiesto o consegnato con la data di consegna richiesta
                 If (RigaMancante.QuantitaMancanteSuOrdine <= RigaMancante.QtaApprovv) AndAlso Utility.IsDate(RigaMancante.DataPrimoApprovv) AndAlso RigaMancante.DataPrimoApprovv < RigaOrdine.DataConsegnaRichiesta Then
@@ -349,7 +351,7 @@ Partial Public Class SchedulazioneProduzione
             'Se il tempo di attrezzaggio è da calcolare, verifico se c'è un ordine relativo alla stessa fase
             'se c'è, annullo il tempo di attrezzaggio e lo segnalo nella successiva lettura del tempo
             If (InfoEff.TempoAttrezzaggio > 0) Then
-                Dim CalcolaTempoPossibileFine = "(CASE WHEN " & Utility.SQL_DateDiff("DATAINIZIO", DateColType.DateTimeCol, "DATAFINE", DateColType.DateTimeCol, DatePart.Minute) & " < 60 THEN " & Utility.SQL_DateAdd("DATAINIZIO", DateColType.DateCol, DatePart.Minute, "60") & " ELSE DATAFINE END)"
+                Dim CalcolaTempoPossibileFine = "(CASE WHEN " & Utility.SQL_DateDiff("DATAINIZIO", DateColType.NotSet, "DATAFINE", DateColType.NotSet, DatePart.Minute) & " < 60 THEN " & Utility.SQL_DateAdd("DATAINIZIO", DateColType.NotSet, DatePart.Minute, "60") & " ELSE DATAFINE END)"
                 ' Looks for the program on the same plant that started last before this one.
                 ' Programs whose end reaches this start come first. Programs shorter than 60
                 ' minutes count as ending 60 minutes after their start. Only the first row is
@@ -360,7 +362,7 @@ Partial Public Class SchedulazioneProduzione
                     "WHEN " & CalcolaTempoPossibileFine & " >= '" & RigaProgramma.DataInizio.ToSQLDateTime & "' THEN DATAINIZIO ELSE " & CalcolaTempoPossibileFine & " END " &
                     " DESC,DATAINIZIO DESC" & Utility.SQL_Paginate(0, 1)
 
-                Dim CmdImpegno As New OdbcCommand(sqlCmd, DBData)
+                Using CmdImpegno As New OdbcCommand(sqlCmd, DBData)
                 CmdImpegno.Parameters.AddWithValue("@IMPIANTO", If(RigaProgramma.Impianto, String.Empty))
                 Dim ImpegnoOra As String = CmdImpegno.ExecuteScalar
                 ' ExecuteScalar gives Nothing when no earlier program exists. Nothing compares
@@ -375,6 +377,7 @@ Partial Public Class SchedulazioneProduzione
                 Else
                     InfoEff.CalcolaAttrezzaggio = False
                 End If
+                End Using
             End If
         Else
             'Se non esiste un programma, imposta il numero di operai pari a quelli dell'impianto, visto che la fase non ha una sua determinazione
