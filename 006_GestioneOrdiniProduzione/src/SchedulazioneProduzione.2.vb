@@ -290,8 +290,8 @@ Partial Public Class SchedulazioneProduzione
           ' A pause applies only on days within DataDa..DataA inclusive; its overlap is taken on
           ' minutes within the day.
           If G.Data < Pausa.DataDa OrElse G.Data > Pausa.DataA Then Continue For
-          MinutiPause += Math.Max(0, Math.Min(MinutiFine Mod MinutiPerGG, Pausa.Fine) _
-                          - Math.Max(MinutiInizio Mod MinutiPerGG, Pausa.Inizio))
+          MinutiPause += Math.Max(0, Math.Min(MinutiFine - J * MinutiPerGG, Pausa.Fine) _
+                          - Math.Max(MinutiInizio - J * MinutiPerGG, Pausa.Inizio))
         Next
         Dim Coeff As Decimal = 1
         ' The last matching entry in list order sets the coefficient. Efficiency is a percentage,
@@ -353,7 +353,7 @@ Partial Public Class SchedulazioneProduzione
     If Giorni.Count = 0 Then Return Nothing
     If Minuti < 0 Then Return Giorni(0).ObjData
     ' Past the end clamps to midnight of the last day, not to its end.
-    If Minuti > Giorni.Count * MinutiPerGG Then Return Giorni(Giorni.Count - 1).ObjData
+    If Minuti >= Giorni.Count * MinutiPerGG Then Return Giorni(Giorni.Count - 1).ObjData
     Dim Data As Date = Giorni(Minuti \ MinutiPerGG).ObjData
     Data = Data.Add(TimeSpan.FromMinutes(Minuti Mod MinutiPerGG))
     Return Data
