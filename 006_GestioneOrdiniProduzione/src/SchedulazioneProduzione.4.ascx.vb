@@ -196,7 +196,7 @@ Partial Public Class SchedulazioneProduzione
                         Try
                             If QTrans IsNot Nothing Then QTrans.Rollback()
                         Catch ex2 As Exception
-                            Utility.LogRecord(ex, Login.Utente)
+                            Utility.LogRecord(ex2, Login.Utente)
                         End Try
                         QTrans = Nothing
                     End Try
@@ -246,6 +246,7 @@ Partial Public Class SchedulazioneProduzione
 
                 Dim Eff = Me.FunzioniOrdiniProduzione.RecuperaEffImpiantoTraDate(QConnection, ImpiantoSel.Codice, VisSchedDataDa, VisSchedDataA)
                 Try
+                    QTrans = QConnection.BeginTransaction
                     'Eliminazione
                     For Each effimp In Eff
                         If InfoSched.DataInizio.ToInt <= effimp.DataDa Then
@@ -274,15 +275,20 @@ Partial Public Class SchedulazioneProduzione
                         If Not Me.FunzioniOrdiniProduzione.InserisciEffImpianto(QConnection, QTrans, ImpiantoSel.Codice, InfoSched.Giorni.Last.objData.AddDays(1).ToInt, effimpianto) > 0 Then Throw New Exception("er_InserisciEffImpianto_" & ImpiantoSel.Codice & "_" & InfoSched.Giorni.Last.objData.AddDays(1).ToInt)
                     End If
 
+                    QTrans.Commit()
+                    QTrans = Nothing
                 Catch ex As Exception
                     mstRet.Add((If(Language.ContainsKey("er_ModificaEffi"), Language("er_ModificaEffi"), "er_ModificaEffi")))
                     Utility.LogRecord(ex, Login.Utente)
+                    If QTrans IsNot Nothing Then QTrans.Rollback()
+                    QTrans = Nothing
                 End Try
 
                 'Aggiornamento gestionale
                 If Me.ListaParametri.ContainsKey("MODALITAELCO") AndAlso Boolean.Parse(Me.ListaParametri("MODALITAELCO")) AndAlso Me.ListaParametri.ContainsKey("ESCLUDIMAGAMODALITAELCO") Then
                     For Each chiaveOrd In ListaOrdiniAggiornati
                         Dim NumeroOrdine As String = ""
+                        QTrans_AS400 = Nothing
                         Try
                             QAS400_MSC.ConnectionString = Login.DBAzienda2String
                             QAS400_MSC.Open()
