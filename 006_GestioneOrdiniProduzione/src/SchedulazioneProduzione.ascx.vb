@@ -603,7 +603,7 @@ Partial Public Class SchedulazioneProduzione
             Dim StrCreaScript As String = SRTRad &
                 "IniziaGestioneSchedulazione('" & Me.ClientID & "','" &
                 "ContSched'," & OrePerSchermata & "," &
-                JsonConvert.SerializeObject(InfoSched) & ",'" &
+                JsonConvert.SerializeObject(InfoSched, New JsonSerializerSettings With {.StringEscapeHandling = StringEscapeHandling.EscapeHtml}) & ",'" &
                 CodiceCoeffUtente(CoeffDispUtente) & "'," &
                 (ModalitaScheda = TelnoVan.TelnoVan.ModalitaScheda.Modifica).ToString().ToLower() & ",'" &
                 HttpUtility.JavaScriptStringEncode(UltimoStato) &
