@@ -279,8 +279,8 @@ Partial Public Class SchedulazioneProduzione
             ' verifica se è da disattivare la modifica degli ordini a schedulazione
             AbilitaModifica = Not ListaFunzioni.GetFlag("DISABILITASCHEDORD")
 
-            ' Example: NumeroDecimali 3 gives "0###", and 0 gives "0".
-            StrFormatoDecimali = "0" & If(NumeroDecimali > 0, String.Join("", Enumerable.Repeat("#", NumeroDecimali)), "")
+            ' Example: NumeroDecimali 3 gives "0.###", and 0 gives "0".
+            StrFormatoDecimali = "0" & If(NumeroDecimali > 0, "." & String.Join("", Enumerable.Repeat("#", NumeroDecimali)), "")
             ' This format uses a comma as decimal separator for display. FormatoNumJs keeps a dot
             ' for values written into script.
             FormatoDecimali = New System.Globalization.NumberFormatInfo() With {.NumberDecimalSeparator = ",", .NumberGroupSeparator = ""}
