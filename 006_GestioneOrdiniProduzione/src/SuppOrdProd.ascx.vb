@@ -316,10 +316,10 @@ Partial Public Class SchedaOrdine
 
 
             Cella = New TableCell
-            ' Row one has six cells whose widths total 100% (10+20+10+20+10+30). When neither
-            ' commessa flag is set, the product spans 3 columns so this row still fills six
+            ' Row one has six cells whose widths total 100% (10+20+10+20+10+30). When the two
+            ' commessa flags are not both set, the product spans 3 columns so this row still fills six
             ' columns with no commessa cells.
-            If Not ModalitaCommessa AndAlso Not MostraCommessa Then
+            If Not (ModalitaCommessa AndAlso MostraCommessa) Then
                 Cella.ColumnSpan = 3
             End If
             Cella.CssClass = "LinkCell textTruncate"
@@ -374,8 +374,8 @@ Partial Public Class SchedaOrdine
 
             Return Tabella
         Catch ex As Exception
-            ' The error is logged here; the tab builder further down returns Nothing without
-            ' logging.
+            ' The error is logged here; the tab builder further down also logs and returns
+            ' Nothing.
             Utility.LogRecord(ex, Login.Utente)
             Return Nothing
         End Try
@@ -573,8 +573,10 @@ Partial Public Class SchedaOrdine
                     ' This sums the label quantities for this order's key under the
                     ' production-order label type.
                     Dim qStr As String = "SELECT SUM(QUANTITA) as QUANTITA FROM dt_label WHERE TIPORIFERIMENTO=" & PWKernel.FunzioniEtichette.TipoRiferimento.ProduzioneInterna & " AND CHIAVETESTATARIFERIMENTO=" & Ordine.Chiave
-                    Dim DbComm = New OdbcCommand(qStr, DBData)
-                    Dim RisultatoQuery = DbComm.ExecuteScalar()
+                    Dim RisultatoQuery As Object
+                    Using DbComm = New OdbcCommand(qStr, DBData)
+                        RisultatoQuery = DbComm.ExecuteScalar()
+                    End Using
                     Dim QuantitaEtichette As Decimal = 0
                     ' SUM returns DBNull when no label row matches, so the quantity stays 0, and
                     ' by the rule below that alone shows the asterisk.
@@ -622,7 +624,8 @@ Partial Public Class SchedaOrdine
 
             Return ListaTab
         Catch ex As Exception
-            ' Any failure, from flag parsing to the database queries, ends here without logging.
+            ' Any failure, from flag parsing to the database queries, ends here and is logged.
+            Utility.LogRecord(ex, Login.Utente)
             Return Nothing
         End Try
     End Function
