@@ -18,6 +18,8 @@ Public Class VELVORO_DocumentoCarichiDaTerzista
 
     Private FunzioniOrdiniProduzione As PWKernel.FunzioniOrdiniProduzione
     Private FunzioniProdotti As PWKernel.FunzioniProdotti
+    ' Set when the data rows of the body could not all be written.
+    Private DatiIncompleti As Boolean
 
     Public Sub New(ByVal LoginValue As TelnoVan.TelnoVan.StrutturaLogin, ByVal LanguageValue As System.Collections.Generic.Dictionary(Of String, String))
         Login = LoginValue
@@ -67,7 +69,9 @@ Public Class VELVORO_DocumentoCarichiDaTerzista
             Dim PathDocumentoGenerato As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.TemporaryPath, "GENERIC", "", "", 0, "") & NomeDocumentoGenerato
             'Genera il nuovo report
             Dim rpt As New Siberix.Report.Report
+            DatiIncompleti = False
             GeneraDocumentoPDF(DBData, rpt, ChiaveDocumento)
+            If DatiIncompleti Then Return ""
             rpt.Publish(PathDocumentoGenerato, Siberix.Report.FileFormat.PDF)
             Return Utility.CryptData(PathDocumentoGenerato)
         Catch ex As Exception
@@ -78,7 +82,7 @@ Public Class VELVORO_DocumentoCarichiDaTerzista
 
     ''' <summary>
     ''' Builds the whole layout into Report. Every step logs and swallows its own errors, so Publish
-    ''' still runs afterwards on whatever part of the layout was built.
+    ''' still runs afterwards on whatever part of the layout was built, unless the data rows failed.
     ''' </summary>
     Private Sub GeneraDocumentoPDF(ByRef DBData As System.Data.Odbc.OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal ChiaveDocumento As Integer)
         Try
@@ -347,9 +351,8 @@ Public Class VELVORO_DocumentoCarichiDaTerzista
                 ' Order details, namely line, number and date, come from the production order and
                 ' not from the document row. CHIAVEORDINE must convert to Integer.
                 Dim OrdineProduzione As PWKernel.FunzioniOrdiniProduzione.OrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(DBData, CInt(RigheDati.Current("CHIAVEORDINE")), False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
-                ' Aborts the rest of the loop. The Catch below only logs, so the rows already
-                ' added stay in the table and the document is still published without the
-                ' remaining rows or the last total.
+                ' Aborts the rest of the loop. The Catch below logs and marks the data as
+                ' incomplete, so the document is not published.
                 If OrdineProduzione.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaOrdineProduzione")
 
                 ' A product change is detected by comparing with the code of the previous row.
@@ -441,6 +444,7 @@ Public Class VELVORO_DocumentoCarichiDaTerzista
             If Contatore > 1 Then GeneraDocumentoPDF_Body_Dati_TotaleProdotto(DBData, Table, TotaleProdotto)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            DatiIncompleti = True
         End Try
     End Sub
     ''' <summary>
