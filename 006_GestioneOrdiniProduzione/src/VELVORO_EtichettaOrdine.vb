@@ -1452,10 +1452,9 @@ Public Class VELVORO_EtichettaOrdine
                 Else
                     MsgData = "datavers"
                 End If
-                ' The versamento time is turned to text with CStr and parsed back with "dd/MM/yyyy
-                ' HH:mm:ss". This only succeeds when that text matches the pattern exactly. Any
-                ' other form throws, and the whole label is dropped with a False return.
-                MsgData = MsgData & ": " & Date.ParseExact(CStr(ObjVersamento.DataOra), "dd/MM/yyyy HH:mm:ss", New System.Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy HH:mm:ss")
+                ' The versamento time is formatted directly as "dd/MM/yyyy HH:mm:ss" with the
+                ' invariant culture, so the separators do not depend on the server culture.
+                MsgData = MsgData & ": " & ObjVersamento.DataOra.ToString("dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture)
                 Text.AddContent(MsgData)
             Else
                 Text.AddContent(" ")
