@@ -280,7 +280,7 @@ Public Class VELVORO_ReportScartiProd
                 HashQuantitaNonRecuperati.Add(Integer.Parse(Rec("MESE")), Rec("QUANTITANONRECUPERATA"))
 
                 'calcolo il valore degli scarti lordi e aggiungo alla hash
-                Dim ValoreScartiLordo As Decimal = Rec("QUANTITASCARTI") / Rec("QUANTITAPRODOTTA") * 1000000
+                Dim ValoreScartiLordo As Decimal = If(CDec(Rec("QUANTITAPRODOTTA")) <> 0, Rec("QUANTITASCARTI") / Rec("QUANTITAPRODOTTA") * 1000000, 0)
                 HashScartiLordiAnno.Add(Integer.Parse(Rec("MESE")), ValoreScartiLordo)
 
                 'verifico se è il massimo o il minore
@@ -451,8 +451,9 @@ Public Class VELVORO_ReportScartiProd
             Dim r As New Rectangle(0, 0, 580, 300)
             gr.DrawImage(OldImg, r)
             ' Image.FromFile keeps the PNG locked until the image is disposed. Disposing it here
-            ' lets the next report run overwrite the same chart file.
+            ' lets the chart file be removed once it has been copied.
             OldImg.Dispose()
+            System.IO.File.Delete(RecuperoPathImg)
 
             Dim imageGR As Siberix.Graphics.Image
             imageGR = New Siberix.Graphics.Image(NewImg)
@@ -1041,9 +1042,9 @@ Public Class VELVORO_ReportScartiProd
 
             cht.ChartAreas.Add(ca)
 
-            ' The PNG name depends only on the line code, so each run overwrites the previous
-            ' image for the same line.
-            Dim strFilename As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Generic, "GENERIC", "", "", 0, "") & "ReportScartiProd_" & LineaSel & "_Grafico1.png"
+            ' The PNG name carries the line code and a unique suffix, so each run writes its own
+            ' image.
+            Dim strFilename As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Generic, "GENERIC", "", "", 0, "") & "ReportScartiProd_" & LineaSel & "_" & Guid.NewGuid().ToString("N") & "_Grafico1.png"
             cht.SaveImage(strFilename, System.Web.UI.DataVisualization.Charting.ChartImageFormat.Png)
             cht.Dispose()
 
@@ -1130,6 +1131,7 @@ Public Class VELVORO_ReportScartiProd
 
             Dim strFilename As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Generic, "GENERIC", "", "", 0, "") & "ReportScartiProd_" & LineaSel & "_Grafico2.png"
             cht.SaveImage(strFilename, System.Web.UI.DataVisualization.Charting.ChartImageFormat.Png)
+            cht.Dispose()
 
             Return strFilename
         Catch ex As Exception
