@@ -194,6 +194,7 @@ Public Class VELVORO_ReportXlsCarichiDaTerzista
 
         Catch tr As Exception
             Utility.LogRecord(tr, "PWNET")
+            Throw
         End Try
     End Sub
 
@@ -582,8 +583,8 @@ Public Class VELVORO_ReportXlsCarichiDaTerzista
                 ' Recupero l'ordine di produzione
                 '----------------------
                 Dim OP As PWKernel.FunzioniOrdiniProduzione.OrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(DBData, RigaTabella("CHIAVEORDINE"), False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Nessuna)
-                ' A production order that cannot be read throws. The Catch below then ends the
-                ' loop, so rows already added stay in the sheet and the rest are left out.
+                ' A production order that cannot be read throws. The Catch below logs it and
+                ' passes it on, so the report as a whole fails.
                 If OP.Chiave <= 0 Then
                     Throw New Exception("er_RecuperaRigaOrdineProduzione")
                 End If
@@ -634,7 +635,7 @@ Public Class VELVORO_ReportXlsCarichiDaTerzista
                 World.RowSpan = 0
                 World.StyleName = "styleblack"
                 ' DataOrdine is expected in yyyyMMdd form, like the document date. A value that
-                ' does not parse throws and ends the body at this row.
+                ' does not parse throws and fails the whole report.
                 Riga.Add(Date.ParseExact(OP.DataOrdine, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy"))
                 Cella.Add(ContaRighe & "/" & ContaCelle, World)
                 ContaCelle += 1
@@ -686,7 +687,7 @@ Public Class VELVORO_ReportXlsCarichiDaTerzista
 
         Catch tr As Exception
             Utility.LogRecord(tr, Login.Utente)
-            Return
+            Throw
         End Try
     End Sub
 End Class
