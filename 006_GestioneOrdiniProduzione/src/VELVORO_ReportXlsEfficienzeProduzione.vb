@@ -26,8 +26,8 @@ Public Class VELVORO_ReportXlsEfficienzeProduzione
             Dim Righe As New ArrayList
             Dim Cella As New Hashtable
             Dim ContaRighe As Integer = 0
-            ' GeneraExcel and its helpers catch and log their own errors, so a failed query still
-            ' yields a file with only the header row, and a path is still returned.
+            ' An error while building the body rows is logged and passed on by GeneraExcel, so a
+            ' failed query makes this method return "" instead of a header-only file.
             GeneraExcel(DBData, Righe, Cella, ContaRighe, DataInizio, DataFine, Reparto, LineaProduzione)
             Dim myExcelMaker As New ExcelMaker.ExcelMaker
             'Excel Maker
@@ -96,6 +96,7 @@ Public Class VELVORO_ReportXlsEfficienzeProduzione
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
     Private Function GeneraExcel_CreaStile() As ArrayList
@@ -332,7 +333,7 @@ Public Class VELVORO_ReportXlsEfficienzeProduzione
                 Parametri.Add(Reparto)
             End If
             ' Boolean.Parse accepts only "True" or "False", ignoring case. Any other value throws,
-            ' and the catch below leaves the sheet with just the header.
+            ' and the catch below logs it and passes it on, so the report fails.
             If ListaFunzioni.ContainsKey("LINEEAUTORIZZATETUTTE") AndAlso Boolean.Parse(ListaFunzioni("LINEEAUTORIZZATETUTTE")) Then
                 'Nessun filtro
             ElseIf ListaFunzioni.ContainsKey("LINEEAUTORIZZATE") Then
@@ -519,6 +520,7 @@ Public Class VELVORO_ReportXlsEfficienzeProduzione
             RowEfficienze.Close()
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
+            Throw
         End Try
     End Sub
 End Class
