@@ -17,6 +17,7 @@ Public Class GALDANEX_ParametriCombinazione
     Dim Utility As TelnoVan.TelnoVan
 
     Private ChiaveCombinazione As String = ""
+    Private ErroreRighe As Boolean = False
 
     Private FunzioniOrdiniProduzione As FunzioniOrdiniProduzione
     Private FunzioniProdotti As FunzioniProdotti
@@ -68,6 +69,7 @@ Public Class GALDANEX_ParametriCombinazione
         Try
 
             ChiaveCombinazione = ChiaveCombinazioneValue
+            ErroreRighe = False
 
             Dim NomeFile As String = "ParametriCombinazione_"
             ' The name carries only the day, in eight digits with no separators, so every print on
@@ -81,9 +83,9 @@ Public Class GALDANEX_ParametriCombinazione
 
             Dim Report As New Siberix.Report.Report()
             ' Every builder below catches and logs its own exceptions. A failure while building
-            ' the rows still lets Publish run, and a non-empty path comes back for a partial or
-            ' empty PDF.
+            ' the rows is recorded, so Publish does not run and an empty string comes back.
             GeneraPDFParametriCombinazione_GALDANEX(DBData, Report)
+            If ErroreRighe Then Return ""
 
             Report.Publish(pathFile, Siberix.Report.FileFormat.PDF)
 
@@ -525,6 +527,7 @@ Public Class GALDANEX_ParametriCombinazione
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            ErroreRighe = True
         End Try
     End Sub
 
