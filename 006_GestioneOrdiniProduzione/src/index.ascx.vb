@@ -218,9 +218,9 @@ Partial Public Class OperazioniOrdine
       If (Request.Item("quantita") & "").Trim <> "" Then
         Input2.Text = Request.Item("quantita")
       ElseIf (Request.Item("azione") & "").Trim <> "creaordinecambiocodice" AndAlso OrdineProduzione.Chiave > 0 Then
-        ' Math.Round uses banker's rounding here. For example, 2.5 shows as 2, 3.5 as 4, and
-        ' 12.4 as 12.
-        Input2.Text = Math.Round(OrdineProduzione.Quantita, 0)
+        ' The stored quantity is shown as it is, fractional part included: 12.4 shows as 12.4,
+        ' 100 as 100. A copy, whose checks take whole numbers only, still shows it rounded.
+        Input2.Text = If((Request.Item("azione") & "").Trim = "copiaordine", CStr(Math.Round(OrdineProduzione.Quantita, 0)), OrdineProduzione.Quantita.ToString("0.######"))
       End If
       Cella.Controls.Add(Input2)
       TestataRiga.Cells.Add(Cella)
