@@ -410,9 +410,9 @@ Partial Public Class OperazioniOrdine
             Row.Cells.Add(Cell)
             Table.Rows.Add(Row)
             '-----------------------------------------------------------------------------------------------------
-            'Se la valorizzazione del tag "chiavefase" della querystring passata alla pagina è maggiore di 0
+            'Se la chiave della fase recuperata è maggiore di 0
             '-----------------------------------------------------------------------------------------------------
-            If Not String.IsNullOrEmpty((Request("chiavefase") & "").Trim) AndAlso Integer.Parse((Request("chiavefase") & "").Trim) > 0 Then
+            If ObjFase.Chiave > 0 Then
                 Row = New System.Web.UI.WebControls.TableRow()
                 'Modifico cell per nuova riga con la descrizione della variante della fase
                 Cell = New System.Web.UI.WebControls.TableCell()
