@@ -509,10 +509,10 @@ Partial Public Class FunzioniHR
             Dim Lista As New List(Of AnagraficaVisitaMedica)
 
             Dim Sql As String = "SELECT * FROM an_hr_vismed WHERE (DITTA='' OR DITTA IS NULL OR DITTA='" & Login.Azienda & "')"
-            ' Only the outer catalogue query filters by DITTA. The link table is matched on
-            ' employee code alone. Because IN is used, a check linked several times to the
-            ' employee appears only once.
-            Sql &= " AND CHIAVE IN (SELECT CHIAVEANAGRAFICA FROM dt_hr_dip_vismed WHERE CODDIPENDENTE = '" & If(Dipendente, "").Replace("'", "''") & "')"
+            ' Both the catalogue query and the link table are filtered by DITTA. The link table is
+            ' matched on company and employee code. Because IN is used, a check linked several
+            ' times to the employee appears only once.
+            Sql &= " AND CHIAVE IN (SELECT CHIAVEANAGRAFICA FROM dt_hr_dip_vismed WHERE (DITTA='' OR DITTA IS NULL OR DITTA='" & Login.Azienda & "') AND CODDIPENDENTE = '" & If(Dipendente, "").Replace("'", "''") & "')"
 
             Dim RigheDati As IEnumerator(Of DataRow) = Utility.GetIEnumerator(DBdata, DBdataTran, Sql, Nothing)
             If RigheDati Is Nothing Then Throw New Exception("er_GetIEnumerator_" & Sql)
