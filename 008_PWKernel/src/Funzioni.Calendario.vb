@@ -32,10 +32,10 @@ Partial Public Class FunzioniCalendario
         Try
             Dim NumberOfDay As Integer = 0
             If DataInizio > Date.MinValue AndAlso DataFine > Date.MinValue Then
-                ' The Double day difference is converted to Integer. The loop then walks from the
+                ' The day difference is taken between the dates, times ignored. The loop then walks from the
                 ' end date back to the day after the start. The start day is excluded and the end
                 ' day is included: Mon to Fri checks Tue, Wed, Thu and Fri.
-                Dim tempGGtraDate As Integer = DataFine.Subtract(DataInizio).TotalDays
+                Dim tempGGtraDate As Integer = CInt(DataFine.Date.Subtract(DataInizio.Date).TotalDays)
                 Dim DayCounter As Integer = 0
                 Dim ExpCal As GiornoCalendarioProduzione
                 ExpCal = New GiornoCalendarioProduzione
