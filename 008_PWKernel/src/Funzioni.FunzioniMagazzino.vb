@@ -163,9 +163,9 @@ Partial Public Class FunzioniMagazzino
             ' NATURATRANSAZIONE and CONDIZIONECONSEGNA are not in the SET list, so an edit keeps
             ' the values written at insert time.
             MySQL = MySQL & " CAUSALECOLLEGATA='" & Utility.ValidateString(CausaleCollegata, MatchType.PartialText) & "'"
-            ' Rows are matched on CODICE alone. DITTA is rewritten from Login and is not used as a
-            ' filter. If more or fewer than one row matches, the count check below fails the call.
-            MySQL = MySQL & " WHERE CODICE=?"
+            ' Rows are matched on CODICE among the shared rows and those of the DITTA taken from
+            ' Login. If more or fewer than one row matches, the count check below fails the call.
+            MySQL = MySQL & " WHERE (DITTA='' OR DITTA IS NULL OR DITTA=?) AND CODICE=?"
             ' Esegui la query di aggiornamento
             Dim CMD As OdbcCommand = New OdbcCommand(MySQL, DBdata, DBdataTran)
             CMD.Parameters.AddWithValue("@PWUTENTE", Login.Utente & "")
@@ -186,6 +186,7 @@ Partial Public Class FunzioniMagazzino
             CMD.Parameters.AddWithValue("@AGGMOVIMENTIDISPONIBILI", AggMovimentiDisponibili & "")
             ' CODICE is added last because its ? sits in the WHERE clause, after all the SET
             ' markers. Moving this line would shift every value into the wrong column.
+            CMD.Parameters.AddWithValue("@WHEREDITTA", Login.Azienda & "")
             CMD.Parameters.AddWithValue("@CODICE", Codice & "")
             Dim numRec As Integer
             numRec = CMD.ExecuteNonQuery()
@@ -237,7 +238,7 @@ Partial Public Class FunzioniMagazzino
         Try
             ' Crea la stringa delle condizioni
             Dim MyWhere As StringCollection = New StringCollection
-            MyWhere.Add("CODICE='" & Utility.ValidateString(Codice, MatchType.Integer) & "'")
+            MyWhere.Add("CODICE='" & Utility.ValidateString(Codice, MatchType.PartialText) & "'")
             ' Esegui la cancellazione del record
             Dim numRec As Integer
             numRec = Utility.DeleteRecord(DBdata, DBdataTran, "an_causalimaga", MyWhere, True)
