@@ -165,6 +165,7 @@ Partial Public Class FunzioniAllestimentiVendita
                             If SbloccaContatore(DBdata, DBdataTran, True, "SessionID") = False Then
                                 Throw New Exception("er_SbloccaContatore")
                             End If
+                            Throw New Exception("er_CreaTestataAllestimentoVendita_" & ordineRighe.Chiave)
                         End If
 
                     Else
@@ -541,6 +542,7 @@ Partial Public Class FunzioniAllestimentiVendita
             ' Every failure ends up here and is logged, and the function returns False.
             ' AllestimentiCreati may already hold the keys of headers created before the failure.
             Utility.LogRecord(ex, Me.Login.Utente)
+            MyDBData.Close()
             Return False
         End Try
 
