@@ -171,13 +171,19 @@ Partial Public Class FunzioniAllestimentiVendita
             If CalcolaDataSpedAuto AndAlso (DataMassimaSpedizione <> Date.MaxValue) Then
                 ' The shipping date is written only when auto calculation is on and at least one
                 ' valid order-line date was found. Every other field is passed from DatiTestata as
-                ' read before the loop.
-                Me.ModificaTestataAllestimentoVendita(DBdata, DBdataTran, DatiTestata.Chiave, DatiTestata.NumeroAllestimento,
+                ' read again after the header totals were recomputed.
+                DatiTestata = RecuperaTestataAllestimentoVendita(DBdata, DBdataTran, ChiaveAllestimento)
+                If DatiTestata.Chiave <= 0 Then
+                    Throw New Exception("er_RecuperaTestataAllestimentoVendita_" & ChiaveAllestimento)
+                End If
+                If Not (Me.ModificaTestataAllestimentoVendita(DBdata, DBdataTran, DatiTestata.Chiave, DatiTestata.NumeroAllestimento,
                                                       DatiTestata.Intestatario, DatiTestata.Causale, DatiTestata.Valuta,
                                                       DatiTestata.IndirizzoAlternativo, DatiTestata.ModalitaPagamento, DatiTestata.ModalitaConsegna, DatiTestata.ModalitaSpedizione,
                                                       DatiTestata.DataConsegna, DatiTestata.Vettore, DatiTestata.TipoSped, DatiTestata.ScontoPagamento, DataMassimaSpedizione,
                                                       DatiTestata.DettagliRitiro, DatiTestata.AspettoBeni1, DatiTestata.AspettoBeni2, DatiTestata.Rotta,
-                                                      DatiTestata.ColliSfusi, DatiTestata.Pallet, DatiTestata.TotaleColli, DatiTestata.PesoNetto, DatiTestata.PesoLordo, DatiTestata.PesoPallet, DatiTestata.TotaleVolume, DatiTestata.PalletTeorici)
+                                                      DatiTestata.ColliSfusi, DatiTestata.Pallet, DatiTestata.TotaleColli, DatiTestata.PesoNetto, DatiTestata.PesoLordo, DatiTestata.PesoPallet, DatiTestata.TotaleVolume, DatiTestata.PalletTeorici)) Then
+                    Throw New Exception("er_ModificaTestataAllestimentoVendita")
+                End If
             End If
             '######################################################### DataSpedizione ########################################################
             '#################################################################################################################################
