@@ -302,6 +302,7 @@ Partial Public Class FunzioniAllestimentiVendita
     End Function
 
     Public Function ControllaAllestimentiApertiAnomali(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByRef dbDataRead As OdbcConnection) As Boolean
+        Dim Reader As OdbcDataReader = Nothing
         Try
             Dim ObjFunDDT As New FunzioniDDTVendita(Login)
             ' Candidates are preparations with at least one type-1 row whose order row is already
@@ -318,7 +319,7 @@ Partial Public Class FunzioniAllestimentiVendita
             Cmd.Parameters.AddWithValue("@Ditta1", If(Me.Login.Azienda, ""))
             Cmd.Parameters.AddWithValue("@Ditta2", If(Me.Login.Azienda, ""))
             Cmd.Parameters.AddWithValue("@Ditta3", If(Me.Login.Azienda, ""))
-            Dim Reader As OdbcDataReader = Cmd.ExecuteReader()
+            Reader = Cmd.ExecuteReader()
 
             While Reader.Read()
                 Sql = "SELECT COUNT(*) FROM dt_allven_rows WHERE DITTA=? AND TIPORIGA=" & CStr(1) & " AND CHIAVEALLESTIMENTO =?"
@@ -366,6 +367,8 @@ Partial Public Class FunzioniAllestimentiVendita
         Catch ex As Exception
             Me.Utility.LogRecord(ex, Me.Login.Utente)
             Return False
+        Finally
+            If Reader IsNot Nothing AndAlso Not Reader.IsClosed Then Reader.Close()
         End Try
     End Function
 
