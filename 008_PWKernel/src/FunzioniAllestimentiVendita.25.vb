@@ -66,8 +66,9 @@ Partial Public Class FunzioniAllestimentiVendita
                 ' Credit belongs to the billing customer. When the element bills to another
                 ' code, that customer's record is loaded and checked instead.
                 If Trim(Ele.Codice) <> Trim(Ele.ClienteFatturazione) Then
-                    Ele = FunzioniELE.PrelevaAnagraficaElementi(DBData, DBDataTran, Trim(Ele.ClienteFatturazione), FunzioniElementi.ModalitaRecuperoindirizzi.NonRecuperare, False, True, False, False, False)
-                    If Trim(Ele.Codice) = "" Then Throw New Exception("er_PrelevaAnagraficaElementi_" & Trim(Ele.ClienteFatturazione))
+                    Dim CodiceFatturazione As String = Trim(Ele.ClienteFatturazione)
+                    Ele = FunzioniELE.PrelevaAnagraficaElementi(DBData, DBDataTran, CodiceFatturazione, FunzioniElementi.ModalitaRecuperoindirizzi.NonRecuperare, False, True, False, False, False)
+                    If Trim(Ele.Codice) = "" Then Throw New Exception("er_PrelevaAnagraficaElementi_" & CodiceFatturazione)
                 End If
                 ' Eseguo il controllo sul fido solo se l'elemento ha un fido
                 If Ele.AttributiFinanziari.Codice > 0 Then
@@ -87,9 +88,11 @@ Partial Public Class FunzioniAllestimentiVendita
                     Dim stringaTIPTR As String = FunzioniELE.CalcolaTipiDocFidoTempoReale(DBData, DBDataTran, FunzioneDaControllare, tipobloccoutilizzato)
                     Dim valoretr As Decimal = 0
                     Dim queryTR As String = "SELECT SUM(VALORE) from vl_fidi_calc WHERE ELEMENTO=? AND TIPODOC IN (" & stringaTIPTR & ")"
-                    Dim cmdTR As New OdbcCommand(queryTR, DBData, DBDataTran)
-                    cmdTR.Parameters.AddWithValue("ELEMENTO", Trim(Ele.Codice))
-                    Dim VALTR As Object = cmdTR.ExecuteScalar()
+                    Dim VALTR As Object
+                    Using cmdTR As New OdbcCommand(queryTR, DBData, DBDataTran)
+                        cmdTR.Parameters.AddWithValue("ELEMENTO", Trim(Ele.Codice))
+                        VALTR = cmdTR.ExecuteScalar()
+                    End Using
                     ' A NULL sum means no matching documents, so only ValoreDaAggiungere
                     ' counts.
                     If Not VALTR Is DBNull.Value AndAlso VALTR IsNot Nothing Then
@@ -212,14 +215,16 @@ Partial Public Class FunzioniAllestimentiVendita
                         Res.Parametri2 = RigaRP.DescrizioneProdotto
                     End If
                 End If
-                Res.Nota = ""
-                Res.Messaggi = FunzioniPW.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, Res.Parametri, Res.Nota)
-                If Res.Messaggi.Contains("be_") Then
-                    BlkB.Add("PR_" & Res.Parametri, Res.Clone)
-                ElseIf Res.Messaggi.Contains("ba_") Then
-                    BlkBN.Add("PR_" & Res.Parametri, Res.Clone)
-                Else
-                    BlkAcc.Add("PR_" & Res.Parametri, Res.Clone)
+                If Res.Parametri <> "" Then
+                    Res.Nota = ""
+                    Res.Messaggi = FunzioniPW.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, Res.Parametri, Res.Nota)
+                    If Res.Messaggi.Contains("be_") Then
+                        BlkB.Add("PR_" & Res.Parametri, Res.Clone)
+                    ElseIf Res.Messaggi.Contains("ba_") Then
+                        BlkBN.Add("PR_" & Res.Parametri, Res.Clone)
+                    Else
+                        BlkAcc.Add("PR_" & Res.Parametri, Res.Clone)
+                    End If
                 End If
             ElseIf ListaChiaviRighe <> "" OrElse Elemento <> "" Then
                 If PosizioneRighe = PosizioneRiga.Testata Then
