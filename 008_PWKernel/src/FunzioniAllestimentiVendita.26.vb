@@ -93,7 +93,7 @@ Partial Public Class FunzioniAllestimentiVendita
 						End If
 					Next
 					'blocco consegna parziale
-					If Not BlkCnsParRow AndAlso ParFin.BlkCnsParOrd <> TelnoVan.TelnoVan.TipoBloccoMov.blocco_nocheck Then
+					If Not BlkCnsParRow AndAlso ParFin.BlkCnsParOrd <> TelnoVan.TelnoVan.TipoBloccoMov.blocco_nocheck AndAlso ListaOrdini <> "," Then
 						Dim cmd As OdbcCommand
 						' Only TIPORIGA 1 and 5 count toward order completeness. The trimmed
 						' list gives an IN clause such as "12,3".
@@ -122,6 +122,8 @@ Partial Public Class FunzioniAllestimentiVendita
 								End If
 							End If
 						End While
+						rsRowOrd.Close()
+						cmd.Dispose()
 					End If
 				End If
 			End If
@@ -295,9 +297,9 @@ Partial Public Class FunzioniAllestimentiVendita
 					ListaOrdini &= [to].NumeroOrdine & ","
 				Next
 				ResOrd.Parametri = ListaOrdini.TrimEnd(",").Replace(",", ", ")
-				' Both entries share the "OD_" prefix, so the key depends only on the joined
-				' numbers.
-				HashControllo.Add("OD_" & ResOrd.Parametri, ResOrd.Clone)
+				' Both entries share the "OD_" prefix; the order entry adds "ord_" after it, so
+				' its key differs from the picking entry's.
+				HashControllo.Add("OD_ord_" & ResOrd.Parametri, ResOrd.Clone)
 			End If
 		Catch ex As Exception
 			Me.Utility.LogRecord(ex, Login.Utente)
