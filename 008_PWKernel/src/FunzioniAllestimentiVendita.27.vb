@@ -397,7 +397,7 @@ Partial Public Class FunzioniAllestimentiVendita
                     If Not AllestimentoDaUnire.Trim = String.Empty Then
 
                         'Predispongo i riferimenti
-                        If AllestimentoDaUnire = AllestimentoBase Then
+                        If AllestimentoDaUnire.Trim = AllestimentoBase.Trim Then
                             'Non faccio niente
                         Else
                             'Qui eseguo le transazioni da compiere
