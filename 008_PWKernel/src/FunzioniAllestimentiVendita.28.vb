@@ -429,7 +429,7 @@ Partial Public Class FunzioniAllestimentiVendita
                                         'sommatoria della quantita' tecnica 
                                         If ObjProdotto.RapportoUnitaMisura <> 0 Then
                                             'sommo la quantita in qta tecnica
-                                            RigaADRAlles.QtaTecnica += CDbl(RecRiga.Quantita) * ObjProdotto.RapportoUnitaMisura
+                                            RigaADRAlles.QtaTecnica += CDbl(RecRiga.Quantita) / ObjProdotto.RapportoUnitaMisura
                                         End If
                                         ' Per Utilizzo adr LimitedQty non si calcola rischio
                                         If UtilizzaADR = FunzioniProdotti.UtilizzareAdr.Usare Then
@@ -446,7 +446,7 @@ Partial Public Class FunzioniAllestimentiVendita
                                         RigaADRAlles.KAll = KAll
                                         RigaADRAlles.CategAdr = CategoriaAdrTestata
                                         RigaADRAlles.CodOnu = CodONUTestata
-                                        RigaADRAlles.QtaTot = RecRiga.Peso
+                                        RigaADRAlles.QtaTot = ObjProdotto.Volume / 1000 'peso della confezione in litri
                                         RigaADRAlles.UtilizzoADR = UtilizzaADR
                                         RigaADRAlles.UMTecnica = UnitaDiMisura
                                         ' sommatoria della quantita' tecnica 
