@@ -75,12 +75,12 @@ Partial Public Class FunzioniAllestimentiVendita
             ' When no company is set the value is empty, so only rows without a company match.
             Comando.Parameters.AddWithValue("@DITTA", If(Login.Azienda, String.Empty))
 
-            ' The scalar is converted to Integer implicitly. Errors here are logged and give 0,
-            ' and only a failure to open the connection in the one-argument overload gives -1.
+            ' The scalar is converted to Integer implicitly. Errors here are logged and give -1,
+            ' as in the other overloads.
             Return Comando.ExecuteScalar
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return 0
+            Return -1
         End Try
     End Function
 #End Region
