@@ -439,9 +439,9 @@ Partial Public Class FunzioniAllestimentiVendita
 
         Catch pE As Exception
             Utility.LogRecord(pE, Login.Utente)
-            ' On error this overload returns 0, the same value as "not found". Only the overloads
-            ' that open their own connection return -1.
-            Return 0
+            ' On error this overload returns -1, like the other overloads, so it is not mistaken
+            ' for "not found".
+            Return -1
         End Try
     End Function
 #End Region
