@@ -30,7 +30,7 @@ Partial Public Class FunzioniAllestimentiVendita
                 Dim Chiavi() As String = ListaChiaviAllestimenti.Split(",")
                 ' MIN returns the lowest route already held by any listed document. COALESCE gives
                 ' an empty string when none has one, and that triggers drawing a new number below.
-                Dim sSQL As String = "SELECT COALESCE(MIN(ROTTA),'') AS ROTTA FROM dt_allven_head WHERE CHIAVE IN (" & String.Join(",", Enumerable.Repeat("?", Chiavi.Length)) & ")"
+                Dim sSQL As String = "SELECT COALESCE(MIN(NULLIF(ROTTA,'')),'') AS ROTTA FROM dt_allven_head WHERE CHIAVE IN (" & String.Join(",", Enumerable.Repeat("?", Chiavi.Length)) & ")"
 
                 Dim CmdRecord As OdbcCommand
                 CmdRecord = Nothing
@@ -715,7 +715,9 @@ Partial Public Class FunzioniAllestimentiVendita
             DBdata.Open()
             DBdataTran = DBdata.BeginTransaction()
 
-            Return InserisciFasciaOrariaRitiro(DBdata, DBdataTran, ChiaveAllestimento, Lunedi, Martedi, Mercoledi, Giovedi, Venerdi, Sabato, Domenica)
+            Dim Cod As Integer = InserisciFasciaOrariaRitiro(DBdata, DBdataTran, ChiaveAllestimento, Lunedi, Martedi, Mercoledi, Giovedi, Venerdi, Sabato, Domenica)
+            If Cod <> -1 Then DBdataTran.Commit()
+            Return Cod
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             ' Runs only when an exception escapes. The inner overload catches its own errors and
