@@ -459,6 +459,11 @@ Partial Public Class FunzioniAllestimentiVendita
             DBdataTran = DBdata.BeginTransaction()
 
             EliminaFasciaRitiro = EliminaFasciaRitiro(DBdata, DBdataTran, Chiave)
+            If EliminaFasciaRitiro Then
+                DBdataTran.Commit()
+            Else
+                DBdataTran.Rollback()
+            End If
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             If DBdataTran IsNot Nothing Then
@@ -501,6 +506,11 @@ Partial Public Class FunzioniAllestimentiVendita
             DBdataTran = DBdata.BeginTransaction()
 
             EliminaFasciaRitiroDaKAllestimento = EliminaFasciaRitiroDaKAllestimento(DBdata, DBdataTran, ChiaveAllestimento)
+            If EliminaFasciaRitiroDaKAllestimento Then
+                DBdataTran.Commit()
+            Else
+                DBdataTran.Rollback()
+            End If
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             If DBdataTran IsNot Nothing Then
@@ -548,6 +558,11 @@ Partial Public Class FunzioniAllestimentiVendita
             DBdataTran = DBdata.BeginTransaction()
 
             AggiungiFasciRitiroAAllestimento = AggiungiFasciRitiroAAllestimento(DBdata, DBdataTran, ChiaveAllestimento, KAllestimentoOri, ChiaveOrdine)
+            If AggiungiFasciRitiroAAllestimento Then
+                DBdataTran.Commit()
+            Else
+                DBdataTran.Rollback()
+            End If
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             If DBdataTran IsNot Nothing Then
