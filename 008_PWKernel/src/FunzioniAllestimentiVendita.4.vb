@@ -178,6 +178,10 @@ Partial Public Class FunzioniAllestimentiVendita
             End If
             Utility.LogRecord(ex, Login.Utente)
             SettaTipoSped = False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then
+                DBData.Close()
+            End If
         End Try
     End Function
 
@@ -232,6 +236,10 @@ Partial Public Class FunzioniAllestimentiVendita
             End If
             Utility.LogRecord(ex, Login.Utente)
             SettaFlagStampatoTestataAllestimentoVendita = False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then
+                DBData.Close()
+            End If
         End Try
     End Function
 
@@ -567,6 +575,10 @@ Partial Public Class FunzioniAllestimentiVendita
             End If
 
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then
+                DBData.Close()
+            End If
         End Try
     End Function
 
