@@ -203,6 +203,8 @@ Partial Public Class FunzioniAllestimentiVendita
 
             Utility.LogRecord(ex)
             Return False
+        Finally
+            If DBTestata.State <> ConnectionState.Closed Then DBTestata.Close()
         End Try
 
     End Function
