@@ -95,6 +95,10 @@ Partial Public Class FunzioniAllestimentiVendita
 
                     PesoUnitario = PesoUnitarioVendita
 
+                    ' PesoUnitarioVendita already covers the whole QuantitaVendita, so it is the
+                    ' row weight.
+                    PesoRigaAllestimento = PesoUnitarioVendita
+
                 Else
 
                     Dim Prodotto As FunzioniProdotti.Prodotto
@@ -125,13 +129,13 @@ Partial Public Class FunzioniAllestimentiVendita
                         ' 1.0000 per unit, rounded to 4 decimals.
                         PesoUnitario = Math.Round((PesoUnitarioMP * Fattore), 4)
 
+                        ' For example, a unit weight of 1.0000 with Quantita 3 gives a row weight of
+                        ' 3.0000.
+                        PesoRigaAllestimento = PesoUnitario * Quantita
+
                     End If
 
                 End If
-
-                ' For example, a unit weight of 1.0000 with Quantita 3 gives a row weight of
-                ' 3.0000.
-                PesoRigaAllestimento = PesoUnitario * Quantita
 
             End If
 
