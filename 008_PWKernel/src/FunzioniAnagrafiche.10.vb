@@ -460,7 +460,7 @@ Partial Public Class FunzioniAnagrafiche
                 Cmd = New OdbcCommand(strSQL, DBData, DBDataTran)
             End If
             Cmd.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
-            Dim DBRead As OdbcDataReader = Cmd.ExecuteReader
+            Using DBRead As OdbcDataReader = Cmd.ExecuteReader
 
             Dim Dato As New CaricoLinea
             ' The result is nested as rc(CODICE)(ANNO)(SETTIMANA) = CaricoLinea. Keys are the
@@ -476,6 +476,7 @@ Partial Public Class FunzioniAnagrafiche
                 If Not rc(DBRead("CODICE"))(DBRead("ANNO")).ContainsKey(DBRead("SETTIMANA")) Then Dato = RiempiStrutturaCaricoLinea(DBRead) : rc(DBRead("CODICE"))(DBRead("ANNO"))(DBRead("SETTIMANA")) = Dato
             End While
             Return rc
+            End Using
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
