@@ -81,6 +81,7 @@ Partial Public Class FunzioniAnagrafiche
                     Collezione(rsDati("CODICE"))(rsDati("ANNO"))(rsDati("SETTIMANA")) = TmpCarico
                 End If
             Loop
+            rsDati.Close()
 
             'restituisco la collezione
             RecuperaCarichiLinea = Collezione
@@ -180,13 +181,12 @@ Partial Public Class FunzioniAnagrafiche
             End Select
             sSQL &= Anno & ","
             sSQL &= Settimana & ","
-            ' The decimal is rounded to six places, then every dot is stripped and each comma
-            ' becomes a dot, so the text only comes out right when the current culture writes
-            ' decimals with a comma. For example, 2.1234567 rounds to 2.123457, is written
-            ' "2,123457" and goes into the SQL as 2.123457.
-            sSQL &= Math.Round(CapacitaDisponibile, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
-            sSQL &= Math.Round(CapacitaPrevista, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
-            sSQL &= Math.Round(CapacitaAttuale, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ")"
+            ' The decimal is rounded to six places, then written with the invariant culture, so
+            ' the decimal separator is always a dot whatever the current culture. For example,
+            ' 2.1234567 rounds to 2.123457 and goes into the SQL as 2.123457.
+            sSQL &= Math.Round(CapacitaDisponibile, 6, MidpointRounding.AwayFromZero).ToString(Globalization.CultureInfo.InvariantCulture) & ","
+            sSQL &= Math.Round(CapacitaPrevista, 6, MidpointRounding.AwayFromZero).ToString(Globalization.CultureInfo.InvariantCulture) & ","
+            sSQL &= Math.Round(CapacitaAttuale, 6, MidpointRounding.AwayFromZero).ToString(Globalization.CultureInfo.InvariantCulture) & ")"
 
             Dim cmdDati As New Odbc.OdbcCommand(sSQL, DBData, DBDataTran)
             ' Exactly one row must be written. Any other count is treated as a failure, so the
