@@ -543,9 +543,16 @@ Partial Public Class FunzioniAnagrafiche
 
 
             'Rileggo la chiave dell'ultimo record inserito.
-            Comando = New OdbcCommand("SELECT MAX(CHIAVE) FROM pw_causven_def", DBdata, DBdataTran)
-            ' The new key is read back as the highest CHIAVE in the table. It is read on the same
-            ' connection and transaction as the insert.
+            Comando = New OdbcCommand("SELECT MAX(CHIAVE) FROM pw_causven_def WHERE PWUTENTE=? AND PWPROGRAMMA=? AND DITTA=? AND LOCAEST=? AND NAZIONE=? AND CAUSALE=? AND CLIENTE=?", DBdata, DBdataTran)
+            Comando.Parameters.AddWithValue("@PWUTENTE", If(Login.Utente, ""))
+            Comando.Parameters.AddWithValue("@PWPROGRAMMA", If(Login.ApplicazioneDelTab, ""))
+            Comando.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
+            Comando.Parameters.AddWithValue("@LOCAEST", CInt(LocaEst))
+            Comando.Parameters.AddWithValue("@NAZIONE", If(Nazione, ""))
+            Comando.Parameters.AddWithValue("@CAUSALE", If(Causale, ""))
+            Comando.Parameters.AddWithValue("@CLIENTE", If(Cliente, ""))
+            ' The new key is read back as the highest CHIAVE among the rows holding the values just
+            ' inserted. It is read on the same connection and transaction as the insert.
             Dim ValoreChiave As Integer = Comando.ExecuteScalar
 
             InserisciCausaleVenditaDefault = ValoreChiave
