@@ -212,10 +212,11 @@ Partial Public Class FunzioniAnagrafiche
             While DBRead.Read
                 ' Rows with a blank or NULL code are skipped so they never become keys.
                 If (DBRead.Item("CODICE") & "").TRIM <> "" Then
-                    ' The key is the untrimmed CODICE. A duplicate code, for example shared and
-                    ' company-specific rows with the same code, makes Add throw, and the whole
-                    ' list is lost as Nothing.
-                    lista.Add(DBRead.Item("CODICE"), RiempiStrutturaCausaleAcquisto(DBRead))
+                    ' The key is the untrimmed CODICE. When shared and company-specific rows have
+                    ' the same code, the company-specific row is kept.
+                    If Not lista.ContainsKey(DBRead.Item("CODICE")) OrElse (DBRead.Item("DITTA") & "").Trim <> "" Then
+                        lista(DBRead.Item("CODICE")) = RiempiStrutturaCausaleAcquisto(DBRead)
+                    End If
                 End If
             End While
             DBRead.Close()
@@ -380,11 +381,14 @@ Partial Public Class FunzioniAnagrafiche
             ' Read directly instead of filling a table, because only the first row is needed.
             Dim DBRead As OdbcDataReader = Comm.ExecuteReader
             Dim Causale As String = ""
-            While DBRead.Read
-                Causale = DBRead.Item("CAUSALE")
-                Exit While
-            End While
-            DBRead.Close()
+            Try
+                While DBRead.Read
+                    Causale = DBRead.Item("CAUSALE")
+                    Exit While
+                End While
+            Finally
+                DBRead.Close()
+            End Try
             Return Causale
 
         Catch ex As Exception
