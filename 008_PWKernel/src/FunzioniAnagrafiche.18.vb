@@ -318,14 +318,15 @@ Partial Public Class FunzioniAnagrafiche
             Dim TabellaCausali As New DataTable
             DBRead.Fill(TabellaCausali)
 
-            ' One match means present and none means absent. Two or more matches throw, and the
-            ' catch logs this and returns False, the same result as absent.
+            ' One match means present and none means absent. Two or more matches are logged and
+            ' reported as present.
             If TabellaCausali.Rows.Count = 1 Then
                 Return True
             ElseIf TabellaCausali.Rows.Count = 0 Then
                 Return False
             Else
-                Throw New Exception("er_presenzaCausaleAcquistoDefault_" & LocaEst & "_" & Nazione & "_" & TipoOrdine & "_" & Cespite & "_" & Sede)
+                Utility.LogRecord(New Exception("er_presenzaCausaleAcquistoDefault_" & LocaEst & "_" & Nazione & "_" & TipoOrdine & "_" & Cespite & "_" & Sede), Login.Utente)
+                Return True
             End If
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
