@@ -146,9 +146,10 @@ Partial Public Class FunzioniAnagrafiche
             Dim DBRead As IDataReader = Tabella.CreateDataReader()
             While DBRead.Read
                 If (DBRead("CODICE") & "").Trim <> "" Then
-                    ' A code present both as shared and for this company is a duplicate key. Add
-                    ' then throws and the call returns Nothing.
-                    ElencoPausePrz.Add(DBRead("CODICE"), RiempiStrutturaPausaProduzione(DBRead))
+                    ' A code present both as shared and for this company keeps the company row.
+                    If Not ElencoPausePrz.ContainsKey(DBRead("CODICE")) OrElse (DBRead("DITTA") & "").Trim <> "" Then
+                        ElencoPausePrz(DBRead("CODICE")) = RiempiStrutturaPausaProduzione(DBRead)
+                    End If
                 End If
 
             End While
