@@ -82,14 +82,14 @@ Partial Public Class FunzioniAnagrafiche
                         Else
                             mySQL += Utility.Convert_BooleanToInt(Boolean.Parse(ConfigurazioneCampo.ValoreInputato.ToString.ToLower)) & ","
                         End If
-                    Case TipologiaCampo.Numerico, TipologiaCampo.Importo
+                    Case TipologiaCampo.Numerico
                         If (ConfigurazioneCampo.ValoreInputato & "").trim <> "" Then
                             'Potrebbe non essere numerico
                             mySQL += Utility.ValidateString(Integer.Parse(ConfigurazioneCampo.ValoreInputato), MatchType.Alfanumerico) & ","
                         Else
                             mySQL += "0,"
                         End If
-                    Case TipologiaCampo.NumericoDecimale
+                    Case TipologiaCampo.NumericoDecimale, TipologiaCampo.Importo
                         If (ConfigurazioneCampo.ValoreInputato & "").trim <> "" Then
                             'Potrebbe non essere numerico
                             mySQL += Utility.ValidateString(ConfigurazioneCampo.ValoreInputato.ToString.Replace(",", "."), MatchType.Alfanumerico) & ","
@@ -224,13 +224,13 @@ Partial Public Class FunzioniAnagrafiche
                         Else
                             mySQL = mySQL & ConfigurazioneCampo.Campo & "=" & Utility.Convert_BooleanToInt(Boolean.Parse(ConfigurazioneCampo.ValoreInputato.ToString.ToLower)) & ","
                         End If
-                    Case TipologiaCampo.Numerico, TipologiaCampo.Importo
+                    Case TipologiaCampo.Numerico
                         If (ConfigurazioneCampo.ValoreInputato & "").trim <> "" Then
                             mySQL = mySQL & ConfigurazioneCampo.Campo & "=" & Utility.ValidateString(Integer.Parse(ConfigurazioneCampo.ValoreInputato), MatchType.Alfanumerico) & ","
                         Else
                             mySQL = mySQL & ConfigurazioneCampo.Campo & "=0,"
                         End If
-                    Case TipologiaCampo.NumericoDecimale
+                    Case TipologiaCampo.NumericoDecimale, TipologiaCampo.Importo
                         If (ConfigurazioneCampo.ValoreInputato & "").trim <> "" Then
                             'Potrebbe non essere numerico
                             mySQL = mySQL & ConfigurazioneCampo.Campo & "=" & Utility.ValidateString(ConfigurazioneCampo.ValoreInputato.ToString.Replace(",", "."), MatchType.Alfanumerico) & ","
@@ -727,7 +727,7 @@ Partial Public Class FunzioniAnagrafiche
         Dim DBTran As Odbc.OdbcTransaction = Nothing
         Try
             ''--- Apre DB ---
-            DBaziendale.ConnectionString = Login.DBAziendaString
+            DBaziendale.ConnectionString = DBConnString
             DBaziendale.Open()
             DBTran = DBaziendale.BeginTransaction
 
