@@ -327,7 +327,7 @@ Partial Public Class FunzioniAnagrafiche
 
         Try
             Dim tmpRegIva As New RegistroIVA
-            Dim tmpSQL As String = "SELECT * FROM an_registriiva WHERE (DITTA='' OR DITTA='" & Login.Azienda & "')"
+            Dim tmpSQL As String = "SELECT * FROM an_registriiva WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')"
             tmpSQL = tmpSQL & " AND CODICE='" & Utility.ValidateString(Codice & "", MatchType.SQL) & "'"
 
             tmpDBCommand = New OdbcCommand(tmpSQL, DBdata)
