@@ -9,7 +9,7 @@ Partial Public Class FunzioniAnagrafiche
     Public Function RecuperaSpeseDiSpedizionePerCliente(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ClienteFatt As String, ByVal ClienteSpedizione As String, ByVal Nazione As String, ByVal CategApp As String) As ArrayList
         Try
             Dim Query As String = ""
-            Query = "SELECT * FROM an_paraSpeseSped WHERE NAZIONE=? AND "
+            Query = "SELECT * FROM an_paraSpeseSped WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO<>'A') AND NAZIONE=? AND "
             ' Each branch matches exactly one kind of rule: generic (all three blank), ship-to
             ' customer only, billing customer only, or category only. A row that fills two of
             ' these fields is never returned.
@@ -28,9 +28,10 @@ Partial Public Class FunzioniAnagrafiche
             Else
                 CMD = New OdbcCommand(Query, DBdata, DBdataTran)
             End If
-            ' ODBC binds parameters by position, not by name. These four must be added in the same
-            ' order as the ? marks: country, ship-to customer, billing customer, category. A null
+            ' ODBC binds parameters by position, not by name. These five must be added in the same
+            ' order as the ? marks: company, country, ship-to customer, billing customer, category. A null
             ' argument becomes blank, so it matches the generic branch.
+            CMD.Parameters.AddWithValue("@Ditta", If(Me.Login.Azienda, ""))
             CMD.Parameters.AddWithValue("@Nazione", If(Nazione, ""))
             CMD.Parameters.AddWithValue("@ClienteSpedizione", If(ClienteSpedizione, ""))
             CMD.Parameters.AddWithValue("@ClienteFatt", If(ClienteFatt, ""))
