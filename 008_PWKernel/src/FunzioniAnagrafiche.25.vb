@@ -29,7 +29,8 @@ Partial Public Class FunzioniAnagrafiche
             ' The new key is the current maximum plus one, read inside the caller's transaction.
             ' For example, a maximum of 41 means the row is inserted with key 42.
             dbCmd = New OdbcCommand("SELECT MAX(CHIAVE) FROM an_paraspesesped", DBdata, DBdataTran)
-            Chiave = dbCmd.ExecuteScalar
+            Dim MaxChiave As Object = dbCmd.ExecuteScalar
+            Chiave = If(MaxChiave Is Nothing OrElse IsDBNull(MaxChiave), 0, CInt(MaxChiave))
 
             Dim SQLInsert As String
             SQLInsert = "INSERT INTO an_paraspesesped (INUSE,USERINUSE,PRGINUSE,PWDATA,PWUTENTE,PWPROGRAMMA,STATO,DITTA,CHIAVE,CHIAVEPADRE,NAZIONE," &
