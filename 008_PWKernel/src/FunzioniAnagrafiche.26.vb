@@ -150,16 +150,16 @@ Partial Public Class FunzioniAnagrafiche
                                     ' test above is what keeps this from failing.
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                ' The flag is overwritten by every row that matches this round,
-                                ' including rows whose charge item was already taken and was
-                                ' skipped above. The last matching row therefore decides it, and
-                                ' with the DESC sort that is the matching row with the lowest
-                                ' VALOREORDINE. For example, an order of 800 matches two rows: one
-                                ' at 500 with the flag set and one at 0 without it. The 0 row is
-                                ' read last, so the search goes on. A NULL in ESCLUDILIVELLISUP
-                                ' cannot be converted to Boolean. It throws, and the whole call
-                                ' ends in the Catch, returning Nothing.
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                ' Any row that matches this round with the flag set ends the
+                                ' search after the round, including rows whose charge item was
+                                ' already taken and was skipped above. A later matching row
+                                ' without the flag does not clear it. For example, an order of 800
+                                ' matches two rows: one at 500 with the flag set and one at 0
+                                ' without it. The search still ends after this round. A NULL in
+                                ' ESCLUDILIVELLISUP cannot be converted to Boolean. Unless the
+                                ' flag is already set, it throws, and the whole call ends in the
+                                ' Catch, returning Nothing.
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -617,11 +617,9 @@ Partial Public Class FunzioniAnagrafiche
                 ' digits.
                 selectString += " AND NAZIONE=" & codNazione
                 selectString += " AND VALOREORDINE<=" & valOrdine.ToString.Replace(",", ".")
-                ' Keeps only rows not tied to an invoicing customer. Rows whose CLIENTE is NULL do
-                ' not satisfy = '' in SQL and are left out as well. CLIENTESPEDIZIONE is not
-                ' filtered. A row with a shipping customer, blank CLIENTE and this NAZIONE
-                ' therefore also applies here to orders for any shipping customer.
-                selectString += " AND CLIENTE=''"
+                ' Keeps only rows tied to neither an invoicing customer nor a shipping customer.
+                ' A NULL or empty value in either column counts as not tied.
+                selectString += " AND (CLIENTE IS NULL OR CLIENTE='') AND (CLIENTESPEDIZIONE IS NULL OR CLIENTESPEDIZIONE='')"
 
                 selectString += " ORDER BY VALOREORDINE DESC"
 
