@@ -295,6 +295,11 @@ Partial Public Class FunzioniAnagrafiche
 
             Dim listaSpeseAggAuto As SortedList = RicalcolaSpeseAggAuto(DBdata, DBdataTran, cn, cnTrans, codCliente, codClienteSpedizione, causaleVendita, Valuta, TipoDocumento, ChiaveDocumento, listaSpeseAgg)
 
+            If listaSpeseAggAuto Is Nothing Then
+                cnTrans.Rollback()
+                Return Nothing
+            End If
+
             cnTrans.Commit()
             cn.Close()
 
