@@ -413,11 +413,10 @@ Partial Public Class FunzioniAnagrafiche
             'se c'è almeno un elemento allora ok
             Do While dr.Read
                 If (dr.Item("CODICE") & "").Trim <> "" Then
-                    ' SortedList.Add throws on a duplicate key, so the same trimmed code
-                    ' appearing twice makes the whole method log and return Nothing. Two
-                    ' examples are a shared row and a company row, or "A1" and "A1 ". Rows
-                    ' with a blank code are skipped.
-                    risultato.Add((dr.Item("CODICE") & "").Trim, RiempiStrutturaVoceDiSpesa(dr))
+                    ' When the same trimmed code appears twice, a company row takes the
+                    ' place of a shared row, and a shared row never replaces an existing
+                    ' entry. Rows with a blank code are skipped.
+                    If Not risultato.ContainsKey((dr.Item("CODICE") & "").Trim) OrElse (dr.Item("DITTA") & "").Trim <> "" Then risultato((dr.Item("CODICE") & "").Trim) = RiempiStrutturaVoceDiSpesa(dr)
                 End If
             Loop
 
@@ -612,15 +611,17 @@ Partial Public Class FunzioniAnagrafiche
             strSQL += " ASSOGGETTAMENTOIVAVENDITA='" & Utility.ValidateString(CodAssoggIvaVendite, MatchType.Comune) & "',"
             strSQL += " CONSIDERAINCALCOLOPROVV='" & Utility.ValidateString(ConsideraInCalProvv, MatchType.Comune) & "'"
 
-            ' The row is matched on CODICE alone, with no DITTA condition. If the code exists
-            ' for more than one company, more than one row is touched, the count check throws,
-            ' and the caller rolls back. CODICE and DITTA themselves are never changed.
-            strSQL += " WHERE CODICE='" & Utility.ValidateString(Codice, MatchType.Comune) & "'"
+            ' The row of the current company is updated. Only when it does not exist is the
+            ' shared row (DITTA blank) updated. CODICE and DITTA themselves are never changed.
+            Dim strWhere As String = " WHERE CODICE='" & Utility.ValidateString(Codice, MatchType.Comune) & "'"
 
-            Dim CmdWr As New Odbc.OdbcCommand(strSQL, DBdata, DBdataTran)
+            Dim CmdWr As New Odbc.OdbcCommand(strSQL & strWhere & " AND DITTA=?", DBdata, DBdataTran)
+            CmdWr.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
+            Dim NumRec As Integer = CmdWr.ExecuteNonQuery
+            If NumRec = 0 Then NumRec = New Odbc.OdbcCommand(strSQL & strWhere & " AND (DITTA IS NULL OR DITTA='')", DBdata, DBdataTran).ExecuteNonQuery
             ' The exception carries no message, so the log entry does not show which code
             ' failed.
-            If CmdWr.ExecuteNonQuery <> 1 Then Throw New Exception()
+            If NumRec <> 1 Then Throw New Exception()
 
             'ritorno positivo
             Return True
