@@ -416,7 +416,7 @@ Partial Public Class FunzioniAnagrafiche
       DbData.ConnectionString = Login.DBAziendaString
       DbData.Open()
 
-      Dim ret As stResult = ControllaPresenzaFasiStampaggio(CodiceFase)
+      Dim ret As stResult = ControllaPresenzaFasiStampaggio(DbData, Nothing, CodiceFase)
 
       Return ret
     Catch ex As Exception
