@@ -16,6 +16,7 @@ Partial Public Class FunzioniAnagrafiche
             Sqlstr = Sqlstr & "ABI=?,"
             Sqlstr = Sqlstr & "CAB=?,"
             Sqlstr = Sqlstr & "LOCALITA='" & Utility.ValidateString(Localita, TelnoVan.TelnoVan.MatchType.Stringa) & "',"
+            Sqlstr = Sqlstr & "PROVINCIA=?,"
             Sqlstr = Sqlstr & "INDIRIZZO='" & Utility.ValidateString(Indirizzo, TelnoVan.TelnoVan.MatchType.Stringa) & "',"
             Sqlstr = Sqlstr & "CIVICO='" & Utility.ValidateString(Civico, TelnoVan.TelnoVan.MatchType.Stringa) & "',"
             Sqlstr = Sqlstr & "CAP='" & Utility.ValidateString(Cap, TelnoVan.TelnoVan.MatchType.Stringa) & "',"
@@ -31,6 +32,7 @@ Partial Public Class FunzioniAnagrafiche
             Comando.Parameters.AddWithValue("@CODICE", Codice & "")
             Comando.Parameters.AddWithValue("@ABI", Abi & "")
             Comando.Parameters.AddWithValue("@CAB", Cab & "")
+            Comando.Parameters.AddWithValue("@PROVINCIA", Provincia & "")
             Comando.Parameters.AddWithValue("@NAZIONE", Nazione & "")
             Comando.Parameters.AddWithValue("@OLDABI", OldAbi & "")
             Comando.Parameters.AddWithValue("@OLDCAB", OldCab & "")
