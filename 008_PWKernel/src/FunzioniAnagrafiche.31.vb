@@ -245,13 +245,14 @@ Partial Public Class FunzioniAnagrafiche
             Next
 
             'an_magazzini, warehouse when site					
-            sql = "SELECT CODICE FROM an_magazzini WHERE CODICEELEMENTOASSOCIATO=? AND TIPOELEMENTOASSOCIATO='FORNITORE'"
+            sql = "SELECT CODICE FROM an_magazzini WHERE CODICEELEMENTOASSOCIATO=? AND TIPOELEMENTOASSOCIATO='FORNITORE' AND CODICE=?"
             Comando = New OdbcCommand(sql, DBdata, DBdataTran)
             Comando.Parameters.AddWithValue("OldCodice", OldCodice & "")
+            Comando.Parameters.AddWithValue("OldCodiceMagazzino", OldCodice & "")
             ' The warehouse block runs only when an_magazzini has a row linked to OldCodice as a
-            ' supplier. The CODICE read here is only tested for being non-empty. Every update
-            ' below matches on OldCodice itself, so the block relies on the linked warehouse
-            ' having the same code as its supplier. Example: supplier F001 linked to warehouse
+            ' supplier and coded OldCodice as well. The CODICE read here is only tested for being
+            ' non-empty. Every update below matches on OldCodice itself, so the block applies only
+            ' when the linked warehouse has the same code as its supplier. Example: supplier F001 linked to warehouse
             ' F001, renamed to F002, ends with both the supplier and the warehouse coded F002.
             If (Comando.ExecuteScalar & "").Trim <> "" Then
 
@@ -467,6 +468,14 @@ Partial Public Class FunzioniAnagrafiche
                 Comando.Parameters.AddWithValue("OldCodice", OldCodice & "")
                 If Comando.ExecuteNonQuery() < 0 Then Throw New Exception("er_RicodificaMagazzino_an_magazzini)_OLD_" & OldCodice & "_NEW_" & NewCodice)
             End If
+
+            ' Warehouses linked to the supplier under a different code keep their code and only
+            ' take the new supplier code as their link.
+            sql = "UPDATE an_magazzini SET CODICEELEMENTOASSOCIATO=? WHERE CODICEELEMENTOASSOCIATO=? AND TIPOELEMENTOASSOCIATO='FORNITORE'"
+            Comando = New OdbcCommand(sql, DBdata, DBdataTran)
+            Comando.Parameters.AddWithValue("NewCodice", NewCodice & "")
+            Comando.Parameters.AddWithValue("OldCodice", OldCodice & "")
+            If Comando.ExecuteNonQuery() < 0 Then Throw New Exception("er_RicodificaMagazzino_an_magazzini)_OLD_" & OldCodice & "_NEW_" & NewCodice)
 
             Return True
         Catch ex As Exception
