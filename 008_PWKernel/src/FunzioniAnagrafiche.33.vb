@@ -311,7 +311,7 @@ Partial Public Class FunzioniAnagrafiche
             Dim sc As New StringCollection
             sc.Add("CODICE=" & CStr(Cmx.CodiceColore))
             If UsaDitta Then
-                sc.Add("(DITTA='" & Login.Azienda & "' OR DITTA='')")
+                sc.Add("(DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')")
             End If
             If Utility.DeleteRecord(DBdata, DBdataTran, "pw_color", sc, True) <= 0 Then Throw New Exception("er_delete_pw_color_" & Codice)
             Return True
