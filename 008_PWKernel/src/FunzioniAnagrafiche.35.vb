@@ -530,11 +530,13 @@ Partial Public Class FunzioniAnagrafiche
 
     End Function
     ''' <summary>
-    ''' Opens and closes its own company connection for this single lookup.
+    ''' With a transaction, the lookup runs on that transaction's connection. Otherwise it opens
+    ''' and closes its own company connection for this single lookup.
     ''' </summary>
     Public Function RecuperaMotivazione(ByRef DBDataTran As Odbc.OdbcTransaction, Codice As String) As Motivazione
         Dim Conn As New Odbc.OdbcConnection
         Try
+            If Not DBDataTran Is Nothing Then Return RecuperaMotivazione(DBDataTran.Connection, DBDataTran, Codice)
             Conn.ConnectionString = Login.DBAziendaString
             Conn.Open()
 
