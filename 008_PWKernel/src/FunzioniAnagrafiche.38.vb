@@ -419,9 +419,9 @@ Partial Public Class FunzioniAnagrafiche
             Dim RetValue As New TipoDocTrasm
             Dim strSQL As String
 
-            ' Matches rows shared by all companies (empty DITTA) and rows for the current
+            ' Matches rows shared by all companies (null or empty DITTA) and rows for the current
             ' company. The code is validated before being put into the SQL text.
-            strSQL = "SELECT * FROM an_tipodoc_trasm WHERE (DITTA='' OR DITTA='" & Login.Azienda & "')"
+            strSQL = "SELECT * FROM an_tipodoc_trasm WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')"
             strSQL &= " AND CODICE='" & Utility.ValidateString((Codice) & "", TelnoVan.TelnoVan.MatchType.Alphanumeric) & "'"
 
             Dim DBCommand As OdbcCommand = Nothing
