@@ -471,12 +471,12 @@ Partial Public Class FunzioniAnagrafiche
 
             Dim DBRead As IDataReader = DataT.CreateDataReader
 
-            ' If several rows match, the last one's BANCAAPPOGGIO wins. A NULL BANCAAPPOGGIO makes
-            ' CStr throw, and that error, like any other, returns "". ControllaBancaCigCup reads
-            ' "" as no bank bound and lets the document through.
+            ' If several rows match, the last one's BANCAAPPOGGIO wins. A NULL BANCAAPPOGGIO gives
+            ' "", which ControllaBancaCigCup reads as no bank bound. Any error is passed to the
+            ' caller, so ControllaBancaCigCup does not let the document through.
             While DBRead.Read
 
-                strout = CStr(DBRead("BANCAAPPOGGIO"))
+                strout = DBRead("BANCAAPPOGGIO").ToString()
 
             End While
 
@@ -487,7 +487,7 @@ Partial Public Class FunzioniAnagrafiche
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
 
-            Return ""
+            Throw
         End Try
     End Function
     Public Function ControllaBancaCigCup(ByVal Provenienza As String, ByVal Cig As String, ByVal Cup As String, ByVal BancaApp As String, ByVal KScad As Integer) As Boolean
@@ -534,7 +534,7 @@ Partial Public Class FunzioniAnagrafiche
                     (Cup & "").Trim <> "" Then
 
                     'verifico se il cig/cup hanno impostata una banca
-                    Dim banca As String = Me.RecuperaBancaBloccoDaCigCup(DBData, Cig, Cup)
+                    Dim banca As String = Me.RecuperaBancaBloccoDaCigCup(DBData, Nothing, Cig, Cup)
 
                     ' A bank bound to the CIG/CUP pair must match BancaApp exactly after trimming,
                     ' or the document is blocked.
@@ -589,7 +589,7 @@ Partial Public Class FunzioniAnagrafiche
                             (fattura.Cup & "").Trim <> "" Then
 
                             'verifico se il cig/cup hanno impostata una banca
-                            Dim banca As String = Me.RecuperaBancaBloccoDaCigCup(DBData, fattura.Cig, fattura.Cup)
+                            Dim banca As String = Me.RecuperaBancaBloccoDaCigCup(DBData, Nothing, fattura.Cig, fattura.Cup)
 
                             If (banca & "").Trim <> "" Then
 
