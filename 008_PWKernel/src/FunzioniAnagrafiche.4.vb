@@ -217,7 +217,9 @@ Partial Public Class FunzioniAnagrafiche
                 Sql &= " PWPROGRAMMA='" & Me.Login.ApplicazioneDelTab & "',"
                 Sql &= " STAMPAGGIO=0"
                 Sql &= " WHERE STAMPAGGIO=1 AND CODICE<>'" & Me.Utility.ValidateString(Codice, TelnoVan.TelnoVan.MatchType.Stringa_SQL) & "'"
+                Sql &= " AND (DITTA IS NULL OR DITTA='' OR DITTA=?)"
                 cmd = New OdbcCommand(Sql, DBdata, DBdataTran)
+                cmd.Parameters.AddWithValue("@DITTA", Me.Login.Azienda & "")
                 ' Same rule for STAMPAGGIO: exactly one other row with STAMPAGGIO=1 must be
                 ' cleared. Otherwise the method returns False and the new phase is rolled back
                 ' with it.
