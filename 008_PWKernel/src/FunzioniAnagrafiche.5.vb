@@ -390,8 +390,8 @@ Partial Public Class FunzioniAnagrafiche
       SQLString &= " SOMMAORDINI='" & SommaOrdini.ToString.ToLower & "',"
       SQLString &= " PEZZIORA=" & Math.Round(PezziOra, 6).ToString.Replace(",", ".") & ","
       SQLString &= " NUMEROOPERAI=" & Math.Round(NumeroOperai, 2).ToString.Replace(",", ".") & ","
-      ' Here the tolerance is rounded to 4 decimals, while the insert rounds it to 6.
-      SQLString &= " TOLLERANZAQUANTITAVERSAMENTO=" & Math.Round(TolleranzaQuantitaVersamento, 4).ToString.Replace(",", ".") & ","
+      ' Here the tolerance is rounded to 6 decimals, as the insert does.
+      SQLString &= " TOLLERANZAQUANTITAVERSAMENTO=" & Math.Round(TolleranzaQuantitaVersamento, 6).ToString.Replace(",", ".") & ","
       SQLString &= " NUMEROMACCHINE=" & NumeroMacchine & ","
       SQLString &= " REPARTO='" & Utility.ValidateString(If(Reparto, ""), TelnoVan.TelnoVan.MatchType.String) & "',"
       SQLString &= " CODMAGA='" & Utility.ValidateString(If(CodMagazzino, ""), TelnoVan.TelnoVan.MatchType.String) & "',"
