@@ -134,7 +134,7 @@ Partial Public Class FunzioniAnagraficheCoge
                 End If
                 RDR = Cmd.ExecuteReader
                 Do While RDR.Read
-                    If (RDR.Item(Campo) & "").Trim <> "" AndAlso ListaContiEsclusi.Contains((RDR.Item(Campo) & "").Trim) = False Then ListaContiEsclusi = ListaContiEsclusi & (RDR.Item(Campo) & "").Trim & ","
+                    If (RDR.Item(Campo) & "").Trim <> "" AndAlso ("," & ListaContiEsclusi & ",").Contains("," & (RDR.Item(Campo) & "").Trim & ",") = False Then ListaContiEsclusi = ListaContiEsclusi & (RDR.Item(Campo) & "").Trim & ","
                 Loop
                 RDR.Close()
             End If
@@ -152,7 +152,7 @@ Partial Public Class FunzioniAnagraficheCoge
                 End If
                 RDR = Cmd.ExecuteReader
                 Do While RDR.Read
-                    If (RDR.Item(Campo) & "").Trim <> "" AndAlso ListaCCostoEsclusi.Contains((RDR.Item(Campo) & "").Trim) = False Then ListaCCostoEsclusi = ListaCCostoEsclusi & (RDR.Item(Campo) & "").Trim & ","
+                    If (RDR.Item(Campo) & "").Trim <> "" AndAlso ("," & ListaCCostoEsclusi & ",").Contains("," & (RDR.Item(Campo) & "").Trim & ",") = False Then ListaCCostoEsclusi = ListaCCostoEsclusi & (RDR.Item(Campo) & "").Trim & ","
                 Loop
                 RDR.Close()
             End If
@@ -170,7 +170,7 @@ Partial Public Class FunzioniAnagraficheCoge
                 End If
                 RDR = Cmd.ExecuteReader
                 Do While RDR.Read
-                    If (RDR.Item(Campo) & "").Trim <> "" AndAlso ListaVCostoEsclusi.Contains((RDR.Item(Campo) & "").Trim) = False Then ListaVCostoEsclusi = ListaVCostoEsclusi & (RDR.Item(Campo) & "").Trim & ","
+                    If (RDR.Item(Campo) & "").Trim <> "" AndAlso ("," & ListaVCostoEsclusi & ",").Contains("," & (RDR.Item(Campo) & "").Trim & ",") = False Then ListaVCostoEsclusi = ListaVCostoEsclusi & (RDR.Item(Campo) & "").Trim & ","
                 Loop
                 RDR.Close()
             End If
@@ -188,7 +188,7 @@ Partial Public Class FunzioniAnagraficheCoge
                 End If
                 RDR = Cmd.ExecuteReader
                 Do While RDR.Read
-                    If (RDR.Item(Campo) & "").Trim <> "" AndAlso ListaFornitorisEsclusi.Contains((RDR.Item(Campo) & "").Trim) = False Then ListaFornitorisEsclusi = ListaFornitorisEsclusi & (RDR.Item(Campo) & "").Trim & ","
+                    If (RDR.Item(Campo) & "").Trim <> "" AndAlso ("," & ListaFornitorisEsclusi & ",").Contains("," & (RDR.Item(Campo) & "").Trim & ",") = False Then ListaFornitorisEsclusi = ListaFornitorisEsclusi & (RDR.Item(Campo) & "").Trim & ","
                 Loop
                 RDR.Close()
             End If
