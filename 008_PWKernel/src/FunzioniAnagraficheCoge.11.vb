@@ -324,7 +324,7 @@ Partial Public Class FunzioniAnagraficheCoge
                     " WHEN OPERATORE = '<' AND (VALOREA > " & ValoreAStr & " OR VALOREA > " & ValoreDaStr & " AND VALOREA <" & ValoreAStr & ") THEN 1" & _
                     " WHEN OPERATORE = '<=' AND (VALOREA >= " & ValoreAStr & " OR VALOREA BETWEEN " & ValoreDaStr & " AND " & ValoreAStr & ") THEN 1" & _
                     " WHEN OPERATORE = '>' AND (VALOREDA < " & ValoreDaStr & " OR VALOREDA > " & ValoreDaStr & " AND VALOREDA <" & ValoreAStr & ") THEN 1" & _
-                    " WHEN OPERATORE = '>=' AND (VALOREDA >= " & ValoreDaStr & " OR VALOREDA BETWEEN " & ValoreDaStr & " AND " & ValoreAStr & ") THEN 1" & _
+                    " WHEN OPERATORE = '>=' AND (VALOREDA <= " & ValoreDaStr & " OR VALOREDA BETWEEN " & ValoreDaStr & " AND " & ValoreAStr & ") THEN 1" & _
                     " WHEN OPERATORE = '><' AND (" & _
                     "                       VALOREDA > " & ValoreDaStr & " AND VALOREDA <" & ValoreAStr & _
                     "                    OR VALOREA  > " & ValoreDaStr & " AND VALOREA  <" & ValoreAStr & _
