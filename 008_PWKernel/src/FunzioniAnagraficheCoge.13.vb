@@ -21,7 +21,10 @@ Partial Public Class FunzioniAnagraficheCoge
                 SQLString += " AND (STATO IS NULL OR STATO = '') "
             End If
             ' A substring match, e.g. "123" also finds "IT01234". An empty or Nothing PartitaIva
-            ' becomes '%%', which matches every row whose PARTITAIVA is not NULL.
+            ' returns an empty result without querying.
+            If (PartitaIva & "").Trim() = "" Then
+                Return ""
+            End If
             SQLString += " AND PARTITAIVA like '%" & Utility.ValidateString((PartitaIva & "").Trim(), MatchType.NoApici) & "%'"
             Dim DBCommand As OdbcCommand
             ' When a transaction is open on the connection, ADO.NET requires the command to be
