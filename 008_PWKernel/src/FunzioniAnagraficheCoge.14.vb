@@ -540,6 +540,7 @@ Partial Public Class FunzioniAnagraficheCoge
             Dim Ssql As String = "SELECT STATO FROM an_contige WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" & Login.Azienda & "') AND CODICE = '" & Utility.ValidateString(CodiceConto.Trim) & "'"
 
             Dim DBDataAdapter As New OdbcDataAdapter(Ssql, DBdata)
+            DBDataAdapter.SelectCommand.Transaction = DBdataTran
             Dim DBDataTable As New DataTable
 
             DBDataAdapter.Fill(DBDataTable)
@@ -547,7 +548,7 @@ Partial Public Class FunzioniAnagraficheCoge
             ' If several rows match, for example one for this company and one shared, the last
             ' row read is returned. No row returns "".
             For Each DBMyRow As Object In DBDataTable.Rows
-                Result = DBMyRow("STATO")
+                Result = DBMyRow("STATO") & ""
             Next
 
             Return Result
