@@ -486,8 +486,8 @@ Partial Public Class FunzioniAnagraficheCoge
                 .SegnoRecordDest = RigheDati.Current("SEGNORECORDDEST"),
                 .CausCont = RigheDati.Current("CAUSCONT"),
                 .CausContDest = RigheDati.Current("CAUSCONTDEST"),
-                .VoceDiCosto = (CStr(RigheDati.Current("VOCEDICOSTO")) & "").Split({","c}, StringSplitOptions.RemoveEmptyEntries).ToList,
-                .CentroDiCosto = (CStr(RigheDati.Current("CENTRODICOSTO")) & "").Split({","c}, StringSplitOptions.RemoveEmptyEntries).ToList,
+                .VoceDiCosto = (RigheDati.Current("VOCEDICOSTO").ToString & "").Split({","c}, StringSplitOptions.RemoveEmptyEntries).ToList,
+                .CentroDiCosto = (RigheDati.Current("CENTRODICOSTO").ToString & "").Split({","c}, StringSplitOptions.RemoveEmptyEntries).ToList,
                 .DataDaUtilizzare = RigheDati.Current("DATADAUTIL")
             }
 
