@@ -154,7 +154,10 @@ Partial Public Class FunzioniAnagraficheCoge
             ' not match AB.
             Testo &= " AND ((UTENTIABILITATI = '' AND GRUPPIABILITATI = '')" &
                     " OR CONCAT(',',UTENTIABILITATI,',') LIKE '%," & Utility.ValidateString(If(Utente, "").Trim(), TelnoVan.TelnoVan.MatchType.IsEqual) & ",%'"
-            Testo &= " OR CONCAT(',',GRUPPIABILITATI,',') LIKE '%," & Utility.ValidateString(If(Gruppo, "").Trim(), TelnoVan.TelnoVan.MatchType.IsEqual) & ",%')"
+            If If(Gruppo, "").Trim() <> "" Then
+                Testo &= " OR CONCAT(',',GRUPPIABILITATI,',') LIKE '%," & Utility.ValidateString(If(Gruppo, "").Trim(), TelnoVan.TelnoVan.MatchType.IsEqual) & ",%'"
+            End If
+            Testo &= ")"
             Dim Righe As Collections.Generic.IEnumerator(Of DataRow) = Utility.GetIEnumerator(DBData, DBDataTran, Testo)
             Dim Modelli As New List(Of ModelloVisualizzazioneIndici)
             ' A row that fails to map adds Nothing to the list rather than being skipped.
@@ -262,14 +265,16 @@ Partial Public Class FunzioniAnagraficheCoge
             End If
             ' A Nothing code is treated as "", and the code is trimmed before the comparison.
             Query &= " AND CODICE = '" & Utility.ValidateString(If(Codice, "").Trim(), TelnoVan.TelnoVan.MatchType.IsEqual) & "'"
+            Query &= " ORDER BY CASE WHEN DITTA = ? THEN 1 ELSE 0 END"
             MyIComm = New Odbc.OdbcCommand(Query, DBData, DBDataTran)
+            MyIComm.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
             MyDataAdapter = New Odbc.OdbcDataAdapter(MyIComm)
             MyDataTable = New DataTable
             MyDataAdapter.Fill(MyDataTable)
             MyRecords = MyDataTable.Rows.GetEnumerator()
             Dim Indice As New IndiceDiBilancio()
-            ' If several rows match, the last one read wins. There is no ORDER BY, so which row
-            ' that is depends on the database. With no rows, an empty IndiceDiBilancio is returned
+            ' If several rows match, the last one read wins. Company rows are sorted after shared
+            ' rows, so the company row wins. With no rows, an empty IndiceDiBilancio is returned
             ' rather than Nothing.
             While MyRecords.MoveNext
                 Indice = RiempiStrutturaIndiceBilancio(MyRecords)
