@@ -188,7 +188,10 @@ Partial Public Class FunzioniAnagraficheCoge
 
     Catch objException As Exception
       Utility.LogRecord(objException, Login.Utente)
+      If DBDataTran IsNot Nothing Then DBDataTran.Rollback()
       Return False
+    Finally
+      If DBData.State <> ConnectionState.Closed Then DBData.Close()
     End Try
 
   End Function
@@ -242,6 +245,8 @@ Partial Public Class FunzioniAnagraficheCoge
       ' Undoes any unlock work done before the failure.
       If DBDataTran IsNot Nothing Then DBDataTran.Rollback()
       Return False
+    Finally
+      If DBData.State <> ConnectionState.Closed Then DBData.Close()
     End Try
   End Function
 
@@ -499,6 +504,7 @@ Partial Public Class FunzioniAnagraficheCoge
       DBDataTran = DBData.BeginTransaction()
 
       Dim ret As Boolean = SaldaFinanziamento(DBData, DBDataTran, Chiave, DataSaldo)
+      If Not ret Then Throw New Exception("er_SaldaFinanziamento_" & Chiave)
 
       'Concludo la transazione
       DBDataTran.Commit()
@@ -587,6 +593,7 @@ Partial Public Class FunzioniAnagraficheCoge
       '------------------------
       'Effettuo la chiamata alla funzione DB
       Dim ret As Boolean = RiapriFinanziamento(DBData, DBDataTran, Chiave, DaSaldoRiga)
+      If Not ret Then Throw New Exception("er_RiapriFinanziamento_" & Chiave)
 
       '---------------------------------
       ' Concludo la transazione
