@@ -235,7 +235,7 @@ Partial Public Class FunzioniAnagraficheCoge
 			Return VerificaUtilizzoContoRiepilogo(DBData, _DBDataTran, CodContoRiep, Piano)
 		Catch ex As Exception
 			Utility.LogRecord(ex, Login.Utente)
-			Return False
+			Return "er_verificautilizzocontoriepilogo"
 		Finally
 			If DBData.State <> 0 Then DBData.Close()
 		End Try
@@ -246,7 +246,7 @@ Partial Public Class FunzioniAnagraficheCoge
 			Return VerificaUtilizzoContoRiepilogo(DBdata, Nothing, CodContoRiep, Piano)
 		Catch ex As Exception
 			Utility.LogRecord(ex, Login.Utente)
-			Return False
+			Return "er_verificautilizzocontoriepilogo"
 		End Try
 	End Function
 
@@ -338,7 +338,7 @@ Partial Public Class FunzioniAnagraficheCoge
 			Dim PianoRicl1 As Integer = FunzioniPWeb.RecuperaValoreDefConfConta(DBdata, DBdataTran, "PIANORICL1")
 			Dim PianoRicl2 As Integer = FunzioniPWeb.RecuperaValoreDefConfConta(DBdata, DBdataTran, "PIANORICL2")
 			Dim PianoRicl3 As Integer = FunzioniPWeb.RecuperaValoreDefConfConta(DBdata, DBdataTran, "PIANORICL3")
-			Return VerificaUtilizzoContoRiepilogoDaPadre(DBdata, Nothing, CodContoRiep, DataDa, DataA, HashFiltri, ColonnaData, SezConto, StrCausaliDaEscl, LivelloRiclassificato, PianoRicl1, PianoRicl2, PianoRicl3, StampaContiCogeVuoti)
+			Return VerificaUtilizzoContoRiepilogoDaPadre(DBdata, DBdataTran, CodContoRiep, DataDa, DataA, HashFiltri, ColonnaData, SezConto, StrCausaliDaEscl, LivelloRiclassificato, PianoRicl1, PianoRicl2, PianoRicl3, StampaContiCogeVuoti)
 		Catch ex As Exception
 			Utility.LogRecord(ex, Login.Utente)
 			Return False
