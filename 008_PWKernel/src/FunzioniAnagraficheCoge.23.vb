@@ -54,6 +54,7 @@ Partial Public Class FunzioniAnagraficheCoge
                     'Issue 3432: aggiunte apici dopo CONTORIEPILOGOA... anche per PianoRicl2 e 3 (mancavano ed i dati non venivano stampati nei pdf)
                     strsql &= " AND ((LIVELLORICL=" & LivelloRiclassificato & " AND CONTORIEPILOGOA" & LivelloRiclassificato & "<>'')" & " OR (LIVELLORICL=0" & " AND CONTORIEPILOGOA" & LivelloRiclassificato & "=''))"
                 Else
+                    strsql &= " AND PIANO=?"
                     strsql &= " AND LIVELLORICL=" & LivelloRiclassificato
                 End If
             End If
@@ -70,6 +71,7 @@ Partial Public Class FunzioniAnagraficheCoge
             ' before CODICE, matching their order in the SQL text.
             cmdLeggi.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
             cmdLeggi.Parameters.AddWithValue("@CODICE", CodContoRiep & "")
+            If PianoRicl <> 0 Then cmdLeggi.Parameters.AddWithValue("@PIANO", PianoRicl)
             Dim localDA As New Odbc.OdbcDataAdapter(cmdLeggi)
             Dim localDT As New DataTable
             localDA.Fill(localDT)
@@ -98,9 +100,9 @@ Partial Public Class FunzioniAnagraficheCoge
                 Next
             Else
                 'Eseguo la ricerca ricorsiva dei contiRiepilogo figli (se esistono)
-                Dim arrayContiRipFiglio As ArrayList = RecuperaContiRiepFigli(DBdata, DBdataTran, CodContoRiep, 0, False)
-                ' Children are fetched with plan 0 here, while the array version passes the
-                ' plan chosen for the level.
+                Dim arrayContiRipFiglio As ArrayList = RecuperaContiRiepFigli(DBdata, DBdataTran, CodContoRiep, PianoRicl, False)
+                ' Children are fetched with the plan chosen for the level, as in the array
+                ' version.
                 If arrayContiRipFiglio IsNot Nothing AndAlso arrayContiRipFiglio.Count > 0 Then
                     'ciclo gli array dei figli
                     Dim TrovatoContoRiep As Boolean = False
@@ -177,7 +179,7 @@ Partial Public Class FunzioniAnagraficheCoge
     ''' <summary>
     ''' Adds CodContoRiep to ArrayContiRiepToPrint when one of its mapped ledger accounts has a
     ''' non-zero balance, simulated amounts included. It then walks every child summary account
-    ''' and adds the parent again if TrovatoContoRiep is True after a child. The Contains checks
+    ''' and adds the parent again if that child or one of its descendants was found. The Contains checks
     ''' keep the list free of duplicates.
     ''' </summary>
     Public Sub VerificaUtilizzoContoRiepilogoDaPadreArray(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByRef ArrayContiRiepToPrint As ArrayList, ByVal CodContoRiep As String, ByVal DataDa As Integer, ByVal DataA As Integer, ByVal HashFiltri As Hashtable, ByVal ColonnaData As String, ByVal SezConto As SezConto, ByVal StrCausaliDaEscl As String, ByVal LivelloRiclassificato As Integer, ByVal PianoRicl1 As Integer, ByVal PianoRicl2 As Integer, ByVal PianoRicl3 As Integer, ByVal HashContiValoreSimAmmo As Dictionary(Of String, Decimal), ByVal HashContiValoreSimRatRis As Dictionary(Of String, Decimal), Optional ByVal StampaContiCogeVuoti As Boolean = False, Optional ByRef TrovatoContoRiep As Boolean = False)
@@ -301,13 +303,13 @@ Partial Public Class FunzioniAnagraficheCoge
             If arrayContiRipFiglio IsNot Nothing AndAlso arrayContiRipFiglio.Count > 0 Then
                 'ciclo gli array dei figli
                 For Each tmpConto As ContoRiepilogo In arrayContiRipFiglio
-                    VerificaUtilizzoContoRiepilogoDaPadreArray(DBdata, DBdataTran, ArrayContiRiepToPrint, tmpConto.Codice, DataDa, DataA, HashFiltri, ColonnaData, SezConto, StrCausaliDaEscl, LivelloRiclassificato, PianoRicl1, PianoRicl2, PianoRicl3, HashContiValoreSimAmmo, HashContiValoreSimRatRis, StampaContiCogeVuoti, TrovatoContoRiep)
+                    Dim TrovatoFiglio As Boolean = False
+                    VerificaUtilizzoContoRiepilogoDaPadreArray(DBdata, DBdataTran, ArrayContiRiepToPrint, tmpConto.Codice, DataDa, DataA, HashFiltri, ColonnaData, SezConto, StrCausaliDaEscl, LivelloRiclassificato, PianoRicl1, PianoRicl2, PianoRicl3, HashContiValoreSimAmmo, HashContiValoreSimRatRis, StampaContiCogeVuoti, TrovatoFiglio)
                     'aggiuno il conto padre all'array dei conti (solo se è stato aggiunto qualche conto figlio!!!)
-                    If TrovatoContoRiep = True Then
-                        ' TrovatoContoRiep is ByRef and shared by the whole walk. It is only
-                        ' ever set to True here, never back to False. Once any account sets
-                        ' it, this parent and every parent reached later in the same walk are
-                        ' added too.
+                    If TrovatoFiglio = True Then
+                        ' Each child gets its own flag; a found child also sets
+                        ' TrovatoContoRiep so the caller's parent is added in turn.
+                        TrovatoContoRiep = True
                         If ArrayContiRiepToPrint.Contains(CodContoRiep) = False Then
                             ArrayContiRiepToPrint.Add(CodContoRiep)
                         End If
