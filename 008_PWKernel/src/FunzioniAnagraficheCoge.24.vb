@@ -192,6 +192,7 @@ Partial Public Class FunzioniAnagraficheCoge
                 End If
             Else
                 sSQL = sSQL & " AND CONTORIEPILOGOA" & LivelloRicl & "='" & Utility.ValidateString(CodContoRiep & "", MatchType.SimpleMatch) & "'"
+                sSQL = sSQL & " AND PIANO=?"
             End If
 
             If SezConto <> FunzioniAnagraficheCoge.SezConto.Nessuno Then
@@ -205,6 +206,7 @@ Partial Public Class FunzioniAnagraficheCoge
             Else
                 oDbCommand = New System.Data.Odbc.OdbcCommand(sSQL, DBdata, DBdataTran)
             End If
+            If Piano <> 0 Then oDbCommand.Parameters.AddWithValue("@PIANO", Piano)
             Dim oDbDataAdapter As New System.Data.Odbc.OdbcDataAdapter(oDbCommand)
             Dim oDataTable As New System.Data.DataTable
 
