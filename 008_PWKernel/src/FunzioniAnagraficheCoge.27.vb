@@ -83,13 +83,13 @@ Partial Public Class FunzioniAnagraficheCoge
 
     ''' <summary>
     ''' Only the first twelve values are copied and any extra are ignored. An array shorter than
-    ''' eleven leaves Valori as Nothing rather than a zero-filled array.
+    ''' twelve leaves Valori as Nothing rather than a zero-filled array.
     ''' </summary>
     Public Sub New(_Indice As String, _Anno As Integer, _Valori() As Decimal, Optional _CentroDiCosto As String = Nothing)
       Anno = _Anno
       Indice = _Indice
       CentroDiCosto = _CentroDiCosto
-      If _Valori.Length >= 11 Then
+      If _Valori.Length >= 12 Then
         ReDim Valori(11)
         For i = 0 To 11
           Valori(i) = _Valori(i)
