@@ -46,6 +46,7 @@ Partial Public Class FunzioniAnagraficheCoge
     ''' when one is given.
     ''' </summary>
     Public Function RecuperaAllegatiFinanziamento(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal KFinan As Integer, Optional ByVal TipoDocumento As String = Nothing) As ArrayList
+        Dim DbRR As OdbcDataReader = Nothing
         Try
             Dim AllegatiFinanziamento As New ArrayList
             Dim strSQL As String = "SELECT * FROM dt_finan_all WHERE DITTA='" & Login.Azienda & "' AND KFINAN=" & KFinan
@@ -62,13 +63,14 @@ Partial Public Class FunzioniAnagraficheCoge
             ' ODBC binds "?" by position, so the parameter name does not matter.
             If If(TipoDocumento, "").Trim <> "" Then DbCommand.Parameters.AddWithValue("@TIPODOCUMENTO", TipoDocumento)
 
-            Dim DbRR As OdbcDataReader = DbCommand.ExecuteReader()
+            DbRR = DbCommand.ExecuteReader()
             While DbRR.Read()
                 AllegatiFinanziamento.Add(RiempiStrutturaAllegatoFinanziamento(DbRR))
             End While
             DbRR.Close()
             Return AllegatiFinanziamento
         Catch ex As Exception
+            If DbRR IsNot Nothing AndAlso Not DbRR.IsClosed Then DbRR.Close()
             Utility.LogRecord(ex, Login.Utente)
             Return Nothing
         End Try
