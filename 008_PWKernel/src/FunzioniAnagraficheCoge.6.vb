@@ -192,7 +192,7 @@ Partial Public Class FunzioniAnagraficheCoge
             Else
                 Query += " AND ANNO = " & Anno
             End If
-            If FiltraXCashflow Then Query += " AND USAINCASHFLOW = " & UsaInCashflow
+            If FiltraXCashflow Then Query += " AND USAINCASHFLOW = " & Utility.Convert_BooleanToInt(UsaInCashflow)
 
             Dim cmd As OdbcCommand = Nothing
             If DBDataTran Is Nothing Then
