@@ -147,7 +147,7 @@ Partial Public Class FunzioniAnagraficheCoge
             CurrConn.ConnectionString = Login.DBAziendaString
             CurrConn.Open()
 
-            Dim Ris As ArrayList = RecuperaListaBudgetMaxRevAssolutaInAnno(CurrConn, Nothing, Anno, ApplicaOrdineCDC_VDC_FORN, False)
+            Dim Ris As ArrayList = RecuperaListaBudgetMaxRevAssolutaInAnno(CurrConn, Nothing, Anno, ApplicaOrdineCDC_VDC_FORN, ApplicaOrdineTipoVal)
 
             CurrConn.Close()
 
@@ -167,7 +167,7 @@ Partial Public Class FunzioniAnagraficheCoge
                                                             Optional ByVal ApplicaOrdineCDC_VDC_FORN As Boolean = False,
                                                             Optional ByVal ApplicaOrdineTipoVal As Boolean = False) As ArrayList
         Try
-            Return RecuperaListaBudgetMaxRevAssolutaInAnno(DBData, Nothing, Anno, ApplicaOrdineCDC_VDC_FORN, False)
+            Return RecuperaListaBudgetMaxRevAssolutaInAnno(DBData, Nothing, Anno, ApplicaOrdineCDC_VDC_FORN, ApplicaOrdineTipoVal)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return Nothing
@@ -278,7 +278,7 @@ Partial Public Class FunzioniAnagraficheCoge
                 ' BudgetCosto. Anything else closes the group. This gathers every row of a group
                 ' only because the list is requested sorted by cost centre, cost item and
                 ' valuation type.
-                If CentroDiCosto = BudgetTemp.CentroDiCosto AndAlso VoceDiCosto = BudgetTemp.VoceDiCosto AndAlso _
+                If PrimoGiro = False AndAlso CentroDiCosto = BudgetTemp.CentroDiCosto AndAlso VoceDiCosto = BudgetTemp.VoceDiCosto AndAlso _
                    (((TipoValorizzazione = 0 OrElse TipoValorizzazione = TipoValorizzazioneBudget.CostiERicavi) = BudgetTemp.BudgetCosto)) Then
                     'Ok aggrego sulla riga
 
