@@ -208,6 +208,7 @@ Partial Public Class FunzioniAnagraficheCoge
             DBDataTran = DBData.BeginTransaction
 
             Dim Chiave As Integer = CreaNuovoFinanziamento(DBData, DBDataTran, Numero, Conto, Descrizione, Banca, DataContratto, NumRate, TipoTasso, Valuta, Cambio, ImportoTot, PercInter, GGPag, PagFineMese, DataInizioPag, CadenzaPagamento)
+            If Chiave <= 0 Then Throw New Exception("er_CreaNuovoFinanziamento_" & Numero)
 
             DBDataTran.Commit()
             DBData.Close()
@@ -342,9 +343,9 @@ Partial Public Class FunzioniAnagraficheCoge
 
             ' The first instalment keeps the start date exactly as it is. Later ones get the day
             ' forced to GGPag, or to the last day of the month. A GGPag larger than the month
-            ' length, such as 31 in April, throws here, and an empty string is returned.
+            ' length, such as 31 in April, is limited to the last day of that month.
             If NumRata > 0 Then
-                If PagFineMese Then GGPagAppo = DateTime.DaysInMonth(DataScad.Year, DataScad.Month)
+                If PagFineMese OrElse GGPagAppo > DateTime.DaysInMonth(DataScad.Year, DataScad.Month) Then GGPagAppo = DateTime.DaysInMonth(DataScad.Year, DataScad.Month)
                 DataScad = New DateTime(DataScad.Year, DataScad.Month, GGPagAppo)
             End If
 
