@@ -92,7 +92,7 @@ Partial Public Class FunzioniAttrezzature
 
             Dim Lista As New ArrayList
             Dim stringa As String
-            stringa = "SELECT DISTINCT CODICEPRODOTTOFINALE FROM an_prod WHERE (STATO IS NULL OR STATO='') AND (DITTA IS NULL OR DITTA='' OR DITTA=?)"
+            stringa = "SELECT DISTINCT CODICEFINALE AS CODICEPRODOTTOFINALE FROM an_prod_attr_apr WHERE (STATO IS NULL OR STATO='') AND (DITTA IS NULL OR DITTA='' OR DITTA=?)"
             stringa = stringa & " AND  CODICEATTREZZATURA=?"
 
             Dim iReader As Odbc.OdbcCommand = Nothing
