@@ -628,6 +628,7 @@ Partial Public Class FunzioniAttrezzature
 
             ' The company transaction is committed before the archive one.
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBDataTranArc.Commit()
             DBData.Close()
             DBDataArc.Close()
@@ -635,7 +636,7 @@ Partial Public Class FunzioniAttrezzature
             Return ChiaveDocContManuten
 
         Catch ex As Exception
-            ' The failure is logged first, then both transactions are rolled back. The method
+            ' The failure is logged first, then any transaction not yet committed is rolled back. The method
             ' returns 0 so callers can test for a missing key.
             Utility.LogRecord(ex, Login.Utente)
             If DBDataTran IsNot Nothing Then
