@@ -318,7 +318,8 @@ Partial Public Class FunzioniAttrezzature
             Comando &= " STRUMENTO='" & Utility.ValidateString(If(Strumento, ""), TelnoVan.TelnoVan.MatchType.Stringa) & "',"
             Comando &= " LIVELLOANALISI='" & Utility.ValidateString(If(LivelloAnalisi, ""), TelnoVan.TelnoVan.MatchType.Stringa) & "',"
             Comando &= " NOTE='" & Utility.ValidateString(If(Note, ""), TelnoVan.TelnoVan.MatchType.Stringa) & "'"
-            Comando &= " WHERE CODICE='" & Utility.ValidateString(If(Codice, ""), TelnoVan.TelnoVan.MatchType.Stringa) & "'"
+            Comando &= " WHERE DITTA='" & Login.Azienda & "'"
+            Comando &= " AND CODICE='" & Utility.ValidateString(If(Codice, ""), TelnoVan.TelnoVan.MatchType.Stringa) & "'"
 
             Dim Comm As New OdbcCommand(Comando, DBdata, DBdataTran)
             ' Zero rows means no analysis has this code. Either that or more than one row
