@@ -136,6 +136,7 @@ Partial Public Class FunzioniCalendario
         ' comes back as Nothing.
         lista.Add(odbRead.Item("CHIAVE"), riempiStrutturaTipoCalendar(odbRead))
       End While
+      odbRead.Close()
       Return lista
     Catch ex As Exception
       Utility.LogRecord(ex, Login.Utente)
