@@ -143,6 +143,7 @@ Partial Public Class FunzioniCalendario
             Dim Sql As String = ""
             Dim Cmd As Odbc.OdbcCommand
             If ChiaveRiga <= 0 Then
+                ChiaveRiga = 1
                 Sql = "SELECT MAX(CHIAVE) FROM dt_calendar_prz"
                 Cmd = New Odbc.OdbcCommand(Sql, DBdata, DBdataTran)
                 Dim ChiaveStr As String = Cmd.ExecuteScalar() & ""
@@ -237,10 +238,23 @@ Partial Public Class FunzioniCalendario
             Cmd.Parameters.AddWithValue("@PWUTENTE", Login.Utente & "")
             Cmd.Parameters.AddWithValue("@PWPROGRAMMA", Login.ApplicazioneDelTab & "")
             If Cmd.ExecuteNonQuery() <> 1 Then Throw New Exception("er_update_dt_calendario_produzione_" & Giorno.Chiave)
-            ' Only a change of day type triggers renumbering; a change of OreLav alone leaves the
-            ' following numbers untouched. The edited day keeps its own number, since the recount
+            ' A change of day type, or of OreLav between zero and above zero, triggers renumbering.
+            ' The edited day first gets its number from the previous days, since the recount
             ' starts from it.
-            If TipoGiorno <> Giorno.TipoGiorno Then
+            If TipoGiorno <> Giorno.TipoGiorno OrElse (OreLav > 0) <> (Giorno.OreLavorative > 0) Then
+                Dim ProgrGiorno As Integer = 1
+                Sql = "SELECT MAX(PROGRESSIVO) FROM dt_calendar_prz WHERE IMPIANTO=? AND DATA<?"
+                Cmd = New Odbc.OdbcCommand(Sql, DBdata, DBdataTran)
+                Cmd.Parameters.AddWithValue("@IMPIANTO", Impianto & "")
+                Cmd.Parameters.AddWithValue("@DATA", Data)
+                Dim ProgrStr As String = Cmd.ExecuteScalar() & ""
+                If ProgrStr <> "" Then ProgrGiorno = Integer.Parse(ProgrStr)
+                If TipoGiorno = TipoGiornoCalendario.Lavorativo AndAlso OreLav > 0 Then ProgrGiorno += 1
+                Sql = "UPDATE dt_calendar_prz SET PROGRESSIVO=? WHERE CHIAVE=?"
+                Cmd = New Odbc.OdbcCommand(Sql, DBdata, DBdataTran)
+                Cmd.Parameters.AddWithValue("@PROGRESSIVO", ProgrGiorno)
+                Cmd.Parameters.AddWithValue("@CHIAVE", Giorno.Chiave)
+                If Cmd.ExecuteNonQuery() <> 1 Then Throw New Exception("er_update_dt_calendario_produzione_" & Giorno.Chiave)
                 If Not RicalcolaProgressivoCalendario(DBdata, DBdataTran, Data, Impianto) Then Throw New Exception("er_RicalcolaProgressivoCalendario")
             End If
             Return True
@@ -285,7 +299,7 @@ Partial Public Class FunzioniCalendario
             ' Rows with an empty DITTA are included along with the current company's.
             Dim Sql As String = "SELECT * FROM dt_calendar_prz WHERE (DITTA='' OR DITTA=?)"
             Sql += " AND IMPIANTO=?"
-            Sql += " AND DATA>=" & Data
+            Sql += " AND DATA>=" & Data & " ORDER BY DATA"
 
             Dim Cmd As New Odbc.OdbcCommand(Sql, DBdata, DBdataTran)
             Cmd.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
