@@ -365,6 +365,12 @@ Partial Public Class FunzioniCalendario
             ' MAX of 41 gives key 42. On an empty table MAX is NULL, the concatenation below
             ' yields "", and the key stays 1. A successful insert therefore never returns 0, which
             ' lets 0 mean failure.
+            ' Every row is touched first, which takes write locks held until the transaction ends.
+            ' A concurrent insert therefore waits here and then reads the updated MAX.
+            Stringa = "UPDATE dt_calendar_para SET CHIAVE=CHIAVE"
+            Dim Blocco As New Odbc.OdbcCommand(Stringa, DBdata, DBdataTran)
+            Blocco.ExecuteNonQuery()
+
             Stringa = "SELECT MAX(CHIAVE) FROM dt_calendar_para"
 
             Dim Comando As New Odbc.OdbcCommand(Stringa, DBdata, DBdataTran)
