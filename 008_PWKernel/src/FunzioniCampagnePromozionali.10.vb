@@ -71,7 +71,7 @@ Partial Public Class FunzioniCampagnePromozionali
         Try
             DBdata.Open()
 
-            RecuperaPromozioniDaApplicareSuOrdine(DBdata, ChiaveOrdine, HashDettagli, HashDettagliNonAppl)
+            If Not RecuperaPromozioniDaApplicareSuOrdine(DBdata, ChiaveOrdine, HashDettagli, HashDettagliNonAppl) Then Return False
 
             DBdata.Close()
 
@@ -134,7 +134,7 @@ Partial Public Class FunzioniCampagnePromozionali
         Try
             DBdata.Open()
 
-            RecuperaPromozioniDaApplicareSuTransitoOrdini(DBdata, CodiceCliente, CausaleVendita, HashDettagli, HashDettagliNonAppl, ChiaveListino)
+            If Not RecuperaPromozioniDaApplicareSuTransitoOrdini(DBdata, CodiceCliente, CausaleVendita, HashDettagli, HashDettagliNonAppl, ChiaveListino) Then Return False
 
             DBdata.Close()
 
@@ -262,7 +262,7 @@ Partial Public Class FunzioniCampagnePromozionali
         Try
             DBdata.Open()
 
-            RecuperaPromozioniDaApplicareSuDDT(DBdata, ChiaveDDT, HashDettagli, HashDettagliNonAppl)
+            If Not RecuperaPromozioniDaApplicareSuDDT(DBdata, ChiaveDDT, HashDettagli, HashDettagliNonAppl) Then Return False
 
             DBdata.Close()
 
@@ -323,7 +323,7 @@ Partial Public Class FunzioniCampagnePromozionali
         Try
             DBdata.Open()
 
-            RecuperaPromozioniDaApplicareSuTransitoDDT(DBdata, CodiceCliente, CausaleVendita, Valuta, HashDettagli, HashDettagliNonAppl)
+            If Not RecuperaPromozioniDaApplicareSuTransitoDDT(DBdata, CodiceCliente, CausaleVendita, Valuta, HashDettagli, HashDettagliNonAppl) Then Return False
 
             DBdata.Close()
 
@@ -452,7 +452,7 @@ Partial Public Class FunzioniCampagnePromozionali
         Try
             DBdata.Open()
 
-            RecuperaPromozioniDaApplicareSuFattura(DBdata, ChiaveFattura, HashDettagli, HashDettagliNonAppl)
+            If Not RecuperaPromozioniDaApplicareSuFattura(DBdata, ChiaveFattura, HashDettagli, HashDettagliNonAppl) Then Return False
 
             DBdata.Close()
 
@@ -510,7 +510,7 @@ Partial Public Class FunzioniCampagnePromozionali
         Try
             DBdata.Open()
 
-            RecuperaPromozioniDaApplicareSuTransitoFatture(DBdata, CodiceCliente, CausaleVendita, HashDettagli, HashDettagliNonAppl)
+            If Not RecuperaPromozioniDaApplicareSuTransitoFatture(DBdata, CodiceCliente, CausaleVendita, HashDettagli, HashDettagliNonAppl) Then Return False
 
             DBdata.Close()
 
