@@ -476,13 +476,13 @@ Partial Public Class FunzioniCampagnePromozionali
                     Dim Riga As String
                     Do While Lettore.Peek <> -1
                         Riga = Lettore.ReadLine()
-                        TestoDocumentoAttuale &= Riga
+                        TestoDocumentoAttuale &= Riga & If(Lettore.Peek <> -1, Environment.NewLine, "")
                     Loop
                     Lettore.Close()
                 End If
                 ' The draft's image list is carried over so the new current text has the same
                 ' attached images.
-                Dim Res As Integer = InserisciTestoCampagna(DBdata, DBdataTran, DBArchivio, DBArchivioTran, ChiaveCampagna, TipoTestoCampagna.Attuale, Lingua, TestoDocumentoAttuale, TestoCampagnaTem.ImmaginiAllegate)
+                Dim Res As Integer = InserisciTestoCampagna(DBdata, DBdataTran, DBArchivio, DBArchivioTran, ChiaveCampagna, TipoTestoCampagna.Attuale, Lingua, System.Web.HttpUtility.UrlEncode(TestoDocumentoAttuale), TestoCampagnaTem.ImmaginiAllegate)
                 If Res <= 0 Then Throw New Exception("er_InserisciTestoCampagna")
             End If
 
