@@ -351,9 +351,9 @@ Partial Public Class FunzioniCampagnePromozionali
         Dim DBdata As New OdbcConnection(Login.DBAziendaString)
         Try
             DBdata.Open()
-            RecuperaPromozioniDaApplicareSuOfferta(DBdata, ChiaveOfferta, HashDettagli, HashDettagliNonAppl)
+            Dim MyRet As Boolean = RecuperaPromozioniDaApplicareSuOfferta(DBdata, ChiaveOfferta, HashDettagli, HashDettagliNonAppl)
             DBdata.Close()
-            Return True
+            Return MyRet
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return False
@@ -395,9 +395,9 @@ Partial Public Class FunzioniCampagnePromozionali
         Dim DBdata As New OdbcConnection(Login.DBAziendaString)
         Try
             DBdata.Open()
-            RecuperaPromozioniDaApplicareSuTransitoOfferte(DBdata, CodiceCliente, CausaleVendita, HashDettagli, HashDettagliNonAppl, ChiaveListino)
+            Dim MyRet As Boolean = RecuperaPromozioniDaApplicareSuTransitoOfferte(DBdata, CodiceCliente, CausaleVendita, HashDettagli, HashDettagliNonAppl, ChiaveListino)
             DBdata.Close()
-            Return True
+            Return MyRet
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return False
