@@ -458,7 +458,7 @@ Partial Public Class FunzioniCampagnePromozionali
 
             'Se dobbiamo inserire le descrizioni in multilingua e non abbiamo il valore della descrizione
             'in italiano (lingua di deafult), utilizziamo quella comunque presente
-            If (MultiLingua AndAlso DescrizioniInLingua IsNot Nothing AndAlso Descrizione Is Nothing) Then
+            If (MultiLingua AndAlso DescrizioniInLingua IsNot Nothing AndAlso String.IsNullOrEmpty(Descrizione)) Then
                 Dim DescrLingua As FunzioniLingue.StrutturaLingua
 
                 For Each Lingua In DescrizioniInLingua
