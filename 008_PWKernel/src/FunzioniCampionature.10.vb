@@ -261,6 +261,26 @@ Partial Public Class FunzioniCampionature
 
     End Function
 
+    Private Function SbloccaRecordRichiesta_Chiave(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ChiaveRichiesta As Integer) As Boolean
+
+        Try
+
+            Dim KeyFree As New System.Collections.Specialized.StringCollection
+            KeyFree.Add("CHIAVE=" & ChiaveRichiesta)
+            KeyFree.Add("USERINUSE='" & Login.SessionID & "'")
+            KeyFree.Add("PRGINUSE='GestioneCampionature'")
+
+            Return Utility.DBRecordLock(DBdata, DBdataTran, "dt_camp_rich", KeyFree, False, "SessionID", "GestioneCampionature", True)
+
+        Catch ex As Exception
+
+            Utility.LogRecord(ex, Login.Utente)
+            Return False
+
+        End Try
+
+    End Function
+
     ''' <summary>
     ''' This works in its own connection and transaction. The lock read and any lock taken or
     ''' released are committed together.
@@ -312,11 +332,10 @@ Partial Public Class FunzioniCampionature
                 ' A lock held by another session forces view mode, whatever mode was requested.
                 If RecordLock.UserCode <> Login.SessionID Then Return ModalitaScheda.Visualizza
 
-                ' Returning to view mode on an owned lock calls SbloccaRecordRichiesta without a
-                ' request key. That frees every dt_camp_rich lock of this session under
-                ' GestioneCampionature, not just this request. If the release fails the card stays
-                ' in edit mode.
-                If ModalitaDaImpostare.ToLower = "visualizza" AndAlso SbloccaRecordRichiesta(DBdata, DBdataTran, False) Then
+                ' Returning to view mode on an owned lock frees only this request's dt_camp_rich
+                ' lock held by this session under GestioneCampionature. If the release fails the
+                ' card stays in edit mode.
+                If ModalitaDaImpostare.ToLower = "visualizza" AndAlso SbloccaRecordRichiesta_Chiave(DBdata, DBdataTran, ChiaveRichiesta) Then
                     Return ModalitaScheda.Visualizza
                 Else
                     Return ModalitaScheda.Modifica
@@ -373,7 +392,12 @@ Partial Public Class FunzioniCampionature
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
+            If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
             Return Nothing
+
+        Finally
+
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
 
         End Try
 
@@ -451,7 +475,7 @@ Partial Public Class FunzioniCampionature
                 ' "240037" gives NumeroRich 37 from everything after the first two characters and
                 ' AnnoContatore 2024 from the leading "24".
                 Dim NumeroRich As Integer = Integer.Parse(NumeroRichiesta.Remove(0, 2))
-                Dim AnnoContatore As Integer = DateTime.ParseExact(Integer.Parse(NumeroRichiesta.Substring(0, 2)), "yy", New DateTimeFormatInfo).ToString("yyyy")
+                Dim AnnoContatore As Integer = (DateTime.Today.Year \ 100) * 100 + Integer.Parse(NumeroRichiesta.Substring(0, 2))
 
                 ' When the number is not confirmed the stored counter is never changed; only a
                 ' lock on the CMPRIC row for that year is released.
