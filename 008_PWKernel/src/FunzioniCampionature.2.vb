@@ -113,7 +113,10 @@ Partial Public Class FunzioniCampionature
             Utility.LogRecord(ex, Login.Utente)
             ' On failure this rolls back the transaction passed in by the caller, so any earlier
             ' work the caller did in that transaction is lost too.
-            If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
+            If DBdataTran IsNot Nothing Then
+                DBdataTran.Rollback()
+                DBdataTran = Nothing
+            End If
             Return False
         End Try
     End Function
@@ -531,21 +534,21 @@ Partial Public Class FunzioniCampionature
             DBArchivio.ConnectionString = Login.DBArchivioString
             DBArchivio.Open()
             ' Company data and archive have separate connections and transactions. Both stay open
-            ' until the inner call finishes, and the company database is committed first.
+            ' until the inner call finishes, and the archive is committed first.
             DBArchivioTran = DBArchivio.BeginTransaction()
 
             If InserisciAllegatoopportunita(DBdata, DBdataTran, DBArchivio, DBArchivioTran, Chiaveopportunita, DescrizioneAllegato, NumeroDocumento, DataDocumento, TipoDocumento, OriginalUploadedFile, FileTemporaneo) = False Then Throw New Exception("er_InserisciAllegatoopportunita")
 
-            DBdataTran.Commit()
             DBArchivioTran.Commit()
+            DBdataTran.Commit()
 
             DBdata.Close()
             DBArchivio.Close()
             Return True
 
         Catch ex As Exception
-            If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
-            If DBArchivioTran IsNot Nothing Then DBArchivioTran.Rollback()
+            If DBdataTran IsNot Nothing AndAlso DBdataTran.Connection IsNot Nothing Then DBdataTran.Rollback()
+            If DBArchivioTran IsNot Nothing AndAlso DBArchivioTran.Connection IsNot Nothing Then DBArchivioTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
         Finally
