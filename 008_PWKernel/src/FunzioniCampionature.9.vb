@@ -313,11 +313,13 @@ Partial Public Class FunzioniCampionature
 
             Dim sSQL As String = "SELECT COUNT(*) FROM dt_camp_stec WHERE CHIAVERICHIESTA=" & SpecificaTecnica.ChiaveRichiesta & " AND CHIAVEMODELLO=" & SpecificaTecnica.ChiaveModello & " AND SEZIONE=" & SpecificaTecnica.Sezione & " AND ORDINE=" & OrdineNuovo
             Dim Stm As Odbc.OdbcCommand = New Odbc.OdbcCommand(sSQL, DBdata, DBdataTran)
-            If Stm.ExecuteScalar >= 1 Then
-                ' Shifts the lines in the range (OrdineAttuale, OrdineNuovo] up by one. For
+            If OrdineNuovo <> OrdineAttuale AndAlso Stm.ExecuteScalar >= 1 Then
+                ' Moving down shifts the lines in the range (OrdineAttuale, OrdineNuovo] up by one. For
                 ' example, moving a line from 2 to 4 makes the old 3 and 4 become 2 and 3, and the
                 ' edited line then takes 4.
                 Dim sSQLoreder = "UPDATE dt_camp_stec SET ORDINE=ORDINE-1  WHERE CHIAVERICHIESTA=" & SpecificaTecnica.ChiaveRichiesta & " AND CHIAVEMODELLO=" & SpecificaTecnica.ChiaveModello & " AND SEZIONE=" & SpecificaTecnica.Sezione & " AND ORDINE>" & OrdineAttuale & " AND ORDINE<=" & OrdineNuovo
+                ' Moving up shifts the lines in the range [OrdineNuovo, OrdineAttuale) down by one.
+                If OrdineNuovo < OrdineAttuale Then sSQLoreder = "UPDATE dt_camp_stec SET ORDINE=ORDINE+1  WHERE CHIAVERICHIESTA=" & SpecificaTecnica.ChiaveRichiesta & " AND CHIAVEMODELLO=" & SpecificaTecnica.ChiaveModello & " AND SEZIONE=" & SpecificaTecnica.Sezione & " AND ORDINE>=" & OrdineNuovo & " AND ORDINE<" & OrdineAttuale
                 Stm = New Odbc.OdbcCommand(sSQLoreder, DBdata, DBdataTran)
                 If Not Stm.ExecuteNonQuery() >= 1 Then
                     Throw New Exception("er_ModificaSpecificaTecnicaOrdineElementi")
