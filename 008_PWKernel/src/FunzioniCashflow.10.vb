@@ -396,7 +396,7 @@ Partial Public Class FunzioniCashflow
 
             Dim Query = "INSERT INTO dt_cashflow_docs (INUSE, USERINUSE, PRGINUSE, PWDATA, PWUTENTE, PWPROGRAMMA, DITTA, STATO, CHIAVE, CHIAVEBUDGET, ORIGINE, ANNO, DATA, CHIAVEDOC, NUMDOC, DATADOC, CENTRODICOSTO, VOCEDICOSTO, ELEMENTO, VALORE) " +
                  "SELECT INUSE, USERINUSE, PRGINUSE, PWDATA, PWUTENTE, PWPROGRAMMA, DITTA, STATO, CHIAVE, CHIAVEBUDGET, ORIGINE, ANNO, DATA, CHIAVEDOC, NUMDOC, DATADOC, CENTRODICOSTO, VOCEDICOSTO, ELEMENTO, VALORE " +
-                 "FROM tm_cashflow_docs "
+                 "FROM tm_cashflow_docs WHERE " & Utility.SQL_DittaStato(True, True, "DITTA", "")
             Dim dbCmd As New OdbcCommand(Query, DBData, DBDataTran)
             If (dbCmd.ExecuteNonQuery() < 0) Then
                 Throw New Exception("er_INSERT INTO dt_cashflow_docs FROM tm_cashflow_docs")
