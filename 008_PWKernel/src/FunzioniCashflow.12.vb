@@ -138,6 +138,8 @@ Partial Public Class FunzioniCashflow
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return stResult.ERROR
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
 
@@ -226,6 +228,8 @@ Partial Public Class FunzioniCashflow
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return stResult.ERROR
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
 
