@@ -102,7 +102,7 @@ Partial Public Class FunzioniCashflow
                     If escludiVuote AndAlso String.IsNullOrEmpty(FiltroDaTipo(FiltroApp)) Then Continue For
                     toRet.Add(FiltroApp, New ValoreFiltro With {
                         .Modalita = ModalitaFiltroDaTipo(FiltroApp),
-                        .Valore = FiltroDaTipo(FiltroApp).Split(",")
+                        .Valore = If(FiltroDaTipo(FiltroApp), "").Split(",")
                         })
                 Next
                 Return toRet
