@@ -17,9 +17,9 @@ Partial Public Class FunzioniCashflow
             ' nothing.
             If Login.validLicense = False Then Throw New Exception("er_validLicense")
             'Ci devono essere dei Mastrini associati al gruppo
-            Dim MastriniDaAggiornare As ArrayList = RecuperaListaMastriniDaGruppo(DBData, DBDataTran, CodiceGruppo, False)
-            ' Passing False for the state filter also picks up cancelled accounts, so they lose
-            ' the link too.
+            Dim MastriniDaAggiornare As ArrayList = RecuperaListaMastriniDaGruppo(DBData, DBDataTran, CodiceGruppo, True)
+            ' Passing True for the state filter picks up only active accounts; cancelled accounts
+            ' lose the link too, through the direct update below.
             If Not MastriniDaAggiornare Is Nothing AndAlso MastriniDaAggiornare.Count > 0 Then
                 For Each Mastrino As Mastrino In MastriniDaAggiornare
                     'Lo modifichiamo per togliere il codice gruppo
@@ -28,6 +28,12 @@ Partial Public Class FunzioniCashflow
                                         Mastrino.PosticipoScad, Mastrino.ExtraCont) = False Then Throw New Exception("er_ModificaMastrino_" & Mastrino.CodiceConto)
                 Next
             End If
+            Dim ComandoAnnullati As New OdbcCommand("UPDATE an_liquid_mastr SET PWDATA = CURRENT_TIMESTAMP, PWUTENTE = ?, PWPROGRAMMA = ?, CODICEGRUPPO = '' WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = ?) AND CODICEGRUPPO = ?", DBData, DBDataTran)
+            AggiungiParametroSQL(ComandoAnnullati, "@PWUTENTE", Login.Utente)
+            AggiungiParametroSQL(ComandoAnnullati, "@PWPROGRAMMA", Login.ApplicazioneDelTab)
+            AggiungiParametroSQL(ComandoAnnullati, "@DITTA", Login.Azienda)
+            AggiungiParametroSQL(ComandoAnnullati, "@CODICEGRUPPO", Utility.ValidateString(CodiceGruppo, TelnoVan.TelnoVan.MatchType.StringaAlfaNumerica))
+            ComandoAnnullati.ExecuteNonQuery()
             'Ci devono essere dei Parametri associati al gruppo
             Dim ParametriDaAggiornare As ArrayList = RecuperaListaParametriDaGruppo(DBData, DBDataTran, CodiceGruppo, False)
             If Not ParametriDaAggiornare Is Nothing AndAlso ParametriDaAggiornare.Count > 0 Then
@@ -518,7 +524,7 @@ Partial Public Class FunzioniCashflow
         Try
             If Login.validLicense = False Then Throw New Exception("er_validLicense")
             Dim Condizione As New Collections.Specialized.StringCollection
-            Condizione.Add("(DITTA IS NULL OR DITTA = '" & Login.Azienda & "')")
+            Condizione.Add("(DITTA IS NULL OR DITTA = '' OR DITTA = '" & Login.Azienda & "')")
             Condizione.Add("(STATO IS NULL OR STATO = '')")
             Condizione.Add("CODICECONTO = '" & Utility.ValidateString(Codice, TelnoVan.TelnoVan.MatchType.StringaAlfaNumerica) & "'")
             If Utility.SetFlag(DBData, DBDataTran, _
