@@ -440,19 +440,18 @@ Partial Public Class FunzioniCashflow
             sSQL &= " DITTA = '" & Login.Azienda & "', "
             sSQL &= " STATO = '',"
             sSQL &= " TIPOCALC = " & TipoCalc & ","
-            ' CodGruppo, CodGruppoIva and TipoModPag go to ValidateString exactly as given. They
-            ' do not get the Trim and Nothing-to-empty step that the other strings get here and in
-            ' the insert.
-            sSQL &= " CODGRUPPO = '" & Utility.ValidateString(CodGruppo, MatchType.Generico) & "',"
+            ' CodGruppo, CodGruppoIva and TipoModPag get the same Trim and Nothing-to-empty step
+            ' that the other strings get here and in the insert.
+            sSQL &= " CODGRUPPO = '" & Utility.ValidateString((CodGruppo & "").Trim(), MatchType.Generico) & "',"
             sSQL &= " SEGNO = " & Segno & ","
             sSQL &= " TIPOPOSTSCAD = " & TipoPostScad & ","
             sSQL &= " POSTSCAD = " & PostScad & ","
             ' The same rounding and separator rule as in the insert applies here, so both paths
             ' store PERCRISC the same way.
             sSQL &= " PERCRISC = " & Math.Round(PercRisc, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
-            sSQL &= " CODGRUPPOIVA = '" & Utility.ValidateString(CodGruppoIva, MatchType.Generico) & "',"
+            sSQL &= " CODGRUPPOIVA = '" & Utility.ValidateString((CodGruppoIva & "").Trim(), MatchType.Generico) & "',"
             sSQL &= " MODALITAMODPAG = " & ModalitaTipoModPag & ","
-            sSQL &= " TIPOMODPAG = '" & Utility.ValidateString(TipoModPag, MatchType.Generico) & "',"
+            sSQL &= " TIPOMODPAG = '" & Utility.ValidateString((TipoModPag & "").Trim(), MatchType.Generico) & "',"
             sSQL &= " MODALITACAUSALI = " & ModalitaCausali & ","
             sSQL &= " CAUSALI = '" & Utility.ValidateString((Causali & "").Trim(), MatchType.Generico) & "',"
             sSQL &= " MODALITABANCHE = " & ModalitaBanche & ","
