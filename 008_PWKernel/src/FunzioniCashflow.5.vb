@@ -273,18 +273,20 @@ Partial Public Class FunzioniCashflow
                 Return DataLiquid_DatElab
             End If
             ' DataLiquid holds only month and day (MMdd).
-            Dim DataLiquid_DatLiquid As Date = Date.ParseExact(ObjLiqProv.DataLiquid, "MMdd", New Globalization.DateTimeFormatInfo())
+            Dim DataLiquid_DatLiquid As Date = Date.ParseExact("2000" & ObjLiqProv.DataLiquid, "yyyyMMdd", New Globalization.DateTimeFormatInfo())
 
-            ' Only the months are compared. If the invoice month is later than the settlement
+            ' The months are compared first. If the invoice month is later than the settlement
             ' month, payment falls in the next year. For example, an invoice of 20241120 with
             ' DataLiquid "0131" gives 2025-01-31, and an invoice of 20240315 with "0610" gives
-            ' 2024-06-10. Within the same month the year stays unchanged.
-            If DataLiquid_DatElab.Month > DataLiquid_DatLiquid.Month Then
+            ' 2024-06-10. Within the same month, payment falls in the next year only when the
+            ' invoice day is later than the settlement day.
+            If DataLiquid_DatElab.Month > DataLiquid_DatLiquid.Month OrElse _
+               (DataLiquid_DatElab.Month = DataLiquid_DatLiquid.Month AndAlso DataLiquid_DatElab.Day > DataLiquid_DatLiquid.Day) Then
                 DataLiquid_DatElab = DataLiquid_DatElab.AddYears(1)
             End If
 
 
-            DataLiquid_DatElab = New Date(DataLiquid_DatElab.Year, DataLiquid_DatLiquid.Month, DataLiquid_DatLiquid.Day)
+            DataLiquid_DatElab = New Date(DataLiquid_DatElab.Year, DataLiquid_DatLiquid.Month, Min(DataLiquid_DatLiquid.Day, Date.DaysInMonth(DataLiquid_DatElab.Year, DataLiquid_DatLiquid.Month)))
             Return DataLiquid_DatElab
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -325,10 +327,10 @@ Partial Public Class FunzioniCashflow
     End Function
 
     ''' <summary>
-    ''' Returns the CHIAVE of the first active period that contains either DataIni or DataFine.
+    ''' Returns the CHIAVE of the first active period that contains either DataIni or DataFine,
+    ''' or that lies entirely between them.
     ''' It returns 0 when there is none, because ExecuteScalar gives Nothing and that converts
-    ''' to 0, and it returns -1 on error. Only the two endpoints are tested against the stored
-    ''' ranges.
+    ''' to 0, and it returns -1 on error.
     ''' </summary>
     Public Function ControllaOverlapDate( _
                         ByRef DBData As OdbcConnection, _
@@ -351,6 +353,7 @@ Partial Public Class FunzioniCashflow
             If Utility.IsDate(DataFine) Then ValoreFine = DataFine.Substring(4, 4) _
             Else ValoreFine = DataFine
             SQLString &= " OR (DATADA <= ? AND DATAA >= ?)"
+            SQLString &= " OR (DATADA >= ? AND DATAA <= ?)"
 
             SQLString &= " )"
             ' When editing, pass the period's own key so that it is not reported as
@@ -364,12 +367,14 @@ Partial Public Class FunzioniCashflow
                 cmd = New OdbcCommand(SQLString, DBData, DBDataTran)
             End If
             ' ODBC parameters are positional, so the names are ignored. The order must match
-            ' the ? placeholders: DITTA, start twice, then end twice.
+            ' the ? placeholders: DITTA, start twice, end twice, then start and end.
             cmd.Parameters.AddWithValue("@DITTA", If(Login.Azienda, String.Empty))
             cmd.Parameters.AddWithValue("@DATADA_INI", ValoreIni)
             cmd.Parameters.AddWithValue("@DATAA_INI", ValoreIni)
             cmd.Parameters.AddWithValue("@DATADA_FINE", ValoreFine)
             cmd.Parameters.AddWithValue("@DATAA_FINE", ValoreFine)
+            cmd.Parameters.AddWithValue("@DATADA_DENTRO", ValoreIni)
+            cmd.Parameters.AddWithValue("@DATAA_DENTRO", ValoreFine)
             Dim Chiave As Integer = cmd.ExecuteScalar()
             Return Chiave
         Catch ex As Exception
