@@ -230,7 +230,7 @@ Partial Public Class FunzioniCashflow
                                 Case FunzioniCashflow.TipoPeriodo.Colonna
                                     StrSQL &= " AND DATA = " & Data
                                 Case FunzioniCashflow.TipoPeriodo.Dopo
-                                    StrSQL &= "AND DATA > " & Data
+                                    StrSQL &= " AND DATA > " & Data
                             End Select
                         Case FunzioniCashflow.TipoRaggr.Settimana
                             Select Case TipoPeriodo
@@ -239,7 +239,7 @@ Partial Public Class FunzioniCashflow
                                 Case FunzioniCashflow.TipoPeriodo.Colonna
                                     StrSQL &= " AND ANNO = " & Anno & " AND SETTIMANA = " & Settimana
                                 Case FunzioniCashflow.TipoPeriodo.Dopo
-                                    StrSQL &= " AND (ANNO > " & Anno & "OR (ANNO = " & Anno & " AND SETTIMANA > " & Settimana & "))"
+                                    StrSQL &= " AND (ANNO > " & Anno & " OR (ANNO = " & Anno & " AND SETTIMANA > " & Settimana & "))"
                             End Select
                         Case FunzioniCashflow.TipoRaggr.Mese
                             Select Case TipoPeriodo
