@@ -78,8 +78,15 @@ Partial Public Class FunzioniCespiti
             Return ProssimoNumero
 
         Catch ex As Exception
+            If DBdataTran Is Nothing = False Then
+                DBdataTran.Rollback()
+            End If
             Utility.LogRecord(ex, Login.Utente)
             Return Nothing
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then
+                DBdata.Close()
+            End If
         End Try
 
     End Function
@@ -142,8 +149,15 @@ Partial Public Class FunzioniCespiti
             Return True
 
         Catch ex As Exception
+            If DBdataTran Is Nothing = False Then
+                DBdataTran.Rollback()
+            End If
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then
+                DBdata.Close()
+            End If
         End Try
 
     End Function
@@ -316,7 +330,7 @@ Partial Public Class FunzioniCespiti
     End Function
 
     ''' <summary>
-    ''' Fills one Cespite from the current row. Every column except NOTA is converted directly, so a
+    ''' Fills one Cespite from the current row. Every column except NOTA and DITTA is converted directly, so a
     ''' DBNull in any of them throws and Nothing is returned.
     ''' </summary>
     Private Function RiempiStrutturaCespite(ByVal RigheDati As IEnumerator, ByVal ModalitaRestituzioneNota As FunzioniCommenti.ModalitaRestituzioneNota) As Cespite
@@ -332,7 +346,7 @@ Partial Public Class FunzioniCespiti
             Cespite.PWUtente = CStr(RigheDati.Current("PWUTENTE"))
             Cespite.PWProgramma = CStr(RigheDati.Current("PWPROGRAMMA"))
             Cespite.Stato = CStr(RigheDati.Current("STATO"))
-            Cespite.Ditta = CStr(RigheDati.Current("DITTA"))
+            Cespite.Ditta = CStr(RigheDati.Current("DITTA") & "")
             Cespite.CodiceProdotto = CStr(RigheDati.Current("CODICEPRODOTTO"))
             Cespite.CodiceAlias1 = CStr(RigheDati.Current("CODICEALIAS1"))
             Cespite.CodiceAlias2 = CStr(RigheDati.Current("CODICEALIAS2"))
