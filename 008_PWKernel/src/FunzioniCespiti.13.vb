@@ -156,10 +156,9 @@ Partial Public Class FunzioniCespiti
             End If
 
             If ChiaveRigaOrdine <> "" Then
-                ' This is a plain substring match, unlike the delimited match in
-                ' RecuperaAttivitaOrdineDaChiaveOrdine, so a key of 1 also matches a stored
-                ' "12,15". Every matching row is returned.
-                SQLString = SQLString & " AND CHIAVERIGAORDINE LIKE '%" & Replace(ChiaveRigaOrdine, "'", "''") & "%'"
+                ' This uses the same delimited match as RecuperaAttivitaOrdineDaChiaveOrdine, so a
+                ' key of 1 does not match a stored "12,15". Every matching row is returned.
+                SQLString = SQLString & " AND (CHIAVERIGAORDINE='" & Replace(ChiaveRigaOrdine, "'", "''") & "' OR CHIAVERIGAORDINE LIKE '%," & Replace(ChiaveRigaOrdine, "'", "''") & "' OR CHIAVERIGAORDINE LIKE '" & Replace(ChiaveRigaOrdine, "'", "''") & ",%' OR CHIAVERIGAORDINE LIKE '%," & Replace(ChiaveRigaOrdine, "'", "''") & ",%')"
             End If
 
             Dim DbCommand As Odbc.OdbcCommand = Nothing
