@@ -423,6 +423,8 @@ Partial Public Class FunzioniCespiti
             If DBdatatran Is Nothing = False Then DBdatatran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
     End Function
 
