@@ -325,10 +325,10 @@ Partial Public Class FunzioniCespiti
             _sqlQuery = _sqlQuery & " (STATO='' OR STATO IS NULL) AND CESPITE=?"
 
             ' The year filter applies only when Anno > 0. OperatoreConfrontoAnno is placed between
-            ' ANNO and the number, so it must be a comparison operator. For example, Anno=2020
-            ' with "<=" gives " AND ANNO<=2020".
+            ' ANNO and the number, so it must be a comparison operator, and an empty one means "=".
+            ' For example, Anno=2020 with "<=" gives " AND ANNO<=2020".
             If Anno > 0 Then
-                _sqlQuery = _sqlQuery & " AND ANNO" & OperatoreConfrontoAnno & Anno
+                _sqlQuery = _sqlQuery & " AND ANNO" & If(OperatoreConfrontoAnno = "", "=", OperatoreConfrontoAnno) & Anno
             End If
 
             ' A positive key filters on that invoice cost. A negative key, for example -1, keeps
