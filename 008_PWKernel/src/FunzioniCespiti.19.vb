@@ -226,6 +226,8 @@ Partial Public Class FunzioniCespiti
             Utility.LogRecord(ex, Login.Utente)
             Return False
 
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
 
     End Function
@@ -280,6 +282,8 @@ Partial Public Class FunzioniCespiti
             Utility.LogRecord(ex, Login.Utente)
             Return False
 
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
 
     End Function
@@ -664,19 +668,24 @@ Partial Public Class FunzioniCespiti
 
             Dim mODBCcommand As OdbcCommand = New OdbcCommand(mSQLString, DBdata, DBdataTran)
             mODBCcommand.Parameters.AddWithValue("@CESPITE", If(Cespite, ""))
-            Dim mODBCReader As OdbcDataReader = mODBCcommand.ExecuteReader
-            While mODBCReader.Read
+            Dim mListaChiavi As New List(Of Integer)
+            Using mODBCReader As OdbcDataReader = mODBCcommand.ExecuteReader
+                While mODBCReader.Read
+                    mListaChiavi.Add(CInt(mODBCReader("CHIAVE")))
+                End While
+            End Using
+            For Each mChiave As Integer In mListaChiavi
                 ' Recalculation is off and no origin key is passed, so each call removes only
                 ' its own key and refreshes the asset summary. Any closed or posted record
                 ' stops the loop.
                 If Not EliminaAmmortamento(DBdata,
                                             DBdataTran,
-                                            mODBCReader("CHIAVE"),
+                                            mChiave,
                                             UsaDitta,
                                             ListaParametriCespiti,
-                                            False) Then Throw New Exception("er_EliminaAmmortamento_" & mODBCReader("CHIAVE"))
+                                            False) Then Throw New Exception("er_EliminaAmmortamento_" & mChiave)
 
-            End While
+            Next
 
             Return True
 
@@ -740,7 +749,7 @@ Partial Public Class FunzioniCespiti
             If Anno > 0 Then mSQLString &= " AND ANNO=" & Anno
 
             Dim mODBCcommand As OdbcCommand = New OdbcCommand(mSQLString, DBdata, DBdataTran)
-            Dim mODBCReader As OdbcDataReader = mODBCcommand.ExecuteReader
+            Using mODBCReader As OdbcDataReader = mODBCcommand.ExecuteReader
             While mODBCReader.Read
                 ' Each record is deleted without recalculation. The first failure stops the
                 ' loop, and earlier deletions stay pending in the caller's transaction.
@@ -752,6 +761,7 @@ Partial Public Class FunzioniCespiti
                                             False) Then Throw New Exception("er_EliminaAmmortamento_" & mODBCReader("CHIAVE"))
 
             End While
+            End Using
 
             Return True
 
