@@ -599,6 +599,7 @@ Partial Public Class FunzioniCespiti
 
             ' The company transaction commits before the archive one.
             DBTran.Commit()
+            DBTran = Nothing
             DBData.Close()
             DBTranArchivio.Commit()
             DBDataArchivio.Close()
