@@ -24,12 +24,17 @@ Partial Public Class FunzioniCespiti
             If Anno > 0 Then sSQL += " AND ANNO=" & Anno
             Dim cmdArrivi As OdbcCommand = New OdbcCommand(sSQL, DBdata, DBdataTran)
             If UsaDitta Then cmdArrivi.Parameters.AddWithValue("DITTA", If(Login.Azienda, ""))
-            Dim drArrivi As OdbcDataReader = cmdArrivi.ExecuteReader()
-            While drArrivi.Read()
-                If Not EliminaAmmortamento(DBdata, DBdataTran, CInt(drArrivi.Item("CHIAVE")), UsaDitta, ListaParametriCespiti, False, 0) Then
-                    Throw New Exception("er_EliminaAmmortamento_" & drArrivi.Item("CHIAVE"))
+            Dim ListaChiavi As New List(Of Integer)
+            Using drArrivi As OdbcDataReader = cmdArrivi.ExecuteReader()
+                While drArrivi.Read()
+                    ListaChiavi.Add(CInt(drArrivi.Item("CHIAVE")))
+                End While
+            End Using
+            For Each Chiave As Integer In ListaChiavi
+                If Not EliminaAmmortamento(DBdata, DBdataTran, Chiave, UsaDitta, ListaParametriCespiti, False, 0) Then
+                    Throw New Exception("er_EliminaAmmortamento_" & Chiave)
                 End If
-            End While
+            Next
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -213,8 +218,8 @@ Partial Public Class FunzioniCespiti
             If UsaDitta Then cmdMyCom.Parameters.AddWithValue("DITTA", If(Login.Azienda, ""))
             drMyDati = cmdMyCom.ExecuteReader()
 
-            ' The aggregate query returns exactly one row, so this loop runs once.
-            While drMyDati.Read
+            ' The aggregate query returns exactly one row, so it is read once.
+            If drMyDati.Read Then
 
                 sSQL = "UPDATE an_prod_cesp SET"
                 If Not drMyDati("VALORETOTCESPITE") Is System.DBNull.Value Then
@@ -246,6 +251,8 @@ Partial Public Class FunzioniCespiti
                 sSQL += " WHERE CODICEPRODOTTO=?"
                 If UsaDitta Then sSQL += " AND (DITTA IS NULL OR DITTA='' OR DITTA=?) "
 
+                drMyDati.Close()
+
                 If DBDataTran Is Nothing Then
                     cmdMyCom = New OdbcCommand(sSQL, DBData)
                 Else
@@ -259,7 +266,8 @@ Partial Public Class FunzioniCespiti
                 If cmdMyCom.ExecuteNonQuery <> 1 Then
                     Throw New Exception("er_AggiornaAmmortamentoCespite_" + CodiceCespite)
                 End If
-            End While
+            End If
+            If Not drMyDati.IsClosed Then drMyDati.Close()
             Return True
 
         Catch ex As Exception
