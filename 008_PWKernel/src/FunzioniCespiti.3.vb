@@ -457,7 +457,10 @@ Partial Public Class FunzioniCespiti
             End If
 
             'Prelevo la chiave inserita.
-            xcm = New System.Data.Odbc.OdbcCommand("SELECT MAX(CHIAVE) FROM dt_cespiti_prat", DBdata, DBdataTran)
+            xcm = New System.Data.Odbc.OdbcCommand("SELECT MAX(CHIAVE) FROM dt_cespiti_prat WHERE CHIAVERICHIESTA=? AND NUMERO=? AND UTENTEIMMISSIONE=?", DBdata, DBdataTran)
+            xcm.Parameters.AddWithValue("?", NuovaRichiesta.Chiave)
+            xcm.Parameters.AddWithValue("?", Contatore & "")
+            xcm.Parameters.AddWithValue("?", Login.Utente & "")
             ' CInt converts the scalar. A DBNull result throws and is returned as -1.
             Dim ChiavePraticaInserita As Integer = CInt(xcm.ExecuteScalar)
             Return ChiavePraticaInserita
