@@ -148,7 +148,9 @@ Partial Public Class FunzioniCespiti
                     If ModalitaDaImpostare.ToLower = "visualizza" Then
                         ' Switching to view mode releases this session's own lock. If the release
                         ' fails, the lock is still held, so the card stays in edit mode.
-                        If SbloccaRecordPratica(DBdata, DBdataTran, False, UsaDitta) = True Then
+                        Filtro.Add("USERINUSE='" & Login.SessionID & "'")
+                        Filtro.Add("PRGINUSE='GestioneCespiti'")
+                        If Utility.DBRecordLock(DBdata, DBdataTran, "dt_cespiti_prat", Filtro, False, "SessionID", "GestioneCespiti", UsaDitta) = True Then
                             Modalita = TelnoVan.TelnoVan.ModalitaScheda.Visualizza
                         Else
                             Modalita = TelnoVan.TelnoVan.ModalitaScheda.Modifica
@@ -340,6 +342,7 @@ Partial Public Class FunzioniCespiti
             ' The two commits are separate operations: the company database is committed first,
             ' then the archive.
             DBTran1.Commit()
+            DBTran1 = Nothing
             DBTran2.Commit()
             DBData1.Close()
             DBData2.Close()
