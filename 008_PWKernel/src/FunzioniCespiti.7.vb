@@ -529,15 +529,18 @@ Partial Public Class FunzioniCespiti
             Else
                 'Fix 20170622 (reperisce l'ultima chiave inserita)
 
-                SqlQuery = "SELECT MAX(CHIAVE) FROM dt_cespiti_prat_att"
-                ' The new key is taken as the highest CHIAVE among rows matching the same company
-                ' filter, inside the same transaction. This relies on CHIAVE growing with each
-                ' insert. Without UsaDitta the whole table is searched.
+                SqlQuery = "SELECT MAX(CHIAVE) FROM dt_cespiti_prat_att WHERE CHIAVEPRATICA=? AND PWUTENTE=?"
+                ' The new key is taken as the highest CHIAVE among rows of the same practice
+                ' written by the same user and matching the same company filter, inside the same
+                ' transaction. This relies on CHIAVE growing with each insert. Without UsaDitta
+                ' the company is not filtered.
                 If UsaDitta Then
-                    SqlQuery = SqlQuery & " WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) "
+                    SqlQuery = SqlQuery & " AND (DITTA IS NULL OR DITTA='' OR DITTA=?) "
                 End If
 
                 CMD = New Odbc.OdbcCommand(SqlQuery, DBdata, DBdataTran)
+                CMD.Parameters.AddWithValue("CHIAVEPRATICA", ChiavePratica)
+                CMD.Parameters.AddWithValue("PWUTENTE", Login.Utente & "")
                 If UsaDitta Then CMD.Parameters.AddWithValue("DITTA", Login.Azienda & "")
                 Dim ChiaveAttivita As Integer = CMD.ExecuteScalar
 
