@@ -305,10 +305,11 @@ Partial Public Class FunzioniCespiti
             ' Anything other than one inserted row is treated as a failure and returns -1.
             If DBcomand.ExecuteNonQuery <> 1 Then Throw New Exception()
 
-            ' The new request's number is the highest CHIAVE seen on this connection and
-            ' transaction right after the insert. Callers treat it as the key of the row just
-            ' added.
-            DBcomand = New OdbcCommand("SELECT MAX(CHIAVE) FROM dt_cespiti_ric", DBdata, DBdataTran)
+            ' The new request's number is the highest CHIAVE written by this user and program,
+            ' read on this connection and transaction right after the insert. Callers treat it as
+            ' the key of the row just added.
+            DBcomand = New OdbcCommand("SELECT MAX(CHIAVE) FROM dt_cespiti_ric WHERE PWUTENTE=? AND PWPROGRAMMA=? AND UTENTEIMMISSIONE=?", DBdata, DBdataTran)
+            AggiungiParametriRichiesta(DBcomand, New List(Of String) From {Login.Utente, Login.ApplicazioneDelTab, Login.Utente})
             Dim NuovaChiave As Integer = DBcomand.ExecuteScalar
             Return NuovaChiave
         Catch Err As Exception
@@ -398,7 +399,8 @@ Partial Public Class FunzioniCespiti
             AggiungiParametriRichiesta(DBcomand, Parametri)
             If DBcomand.ExecuteNonQuery <> 1 Then Throw New Exception()
 
-            DBcomand = New OdbcCommand("SELECT MAX(CHIAVE) FROM dt_cespiti_ric", DBdata, DBdataTran)
+            DBcomand = New OdbcCommand("SELECT MAX(CHIAVE) FROM dt_cespiti_ric WHERE PWUTENTE=? AND PWPROGRAMMA=? AND UTENTEIMMISSIONE=?", DBdata, DBdataTran)
+            AggiungiParametriRichiesta(DBcomand, New List(Of String) From {Login.Utente, Login.ApplicazioneDelTab, UtenteImmissione})
             Dim NuovaChiave As Integer = DBcomand.ExecuteScalar
             Return NuovaChiave
         Catch Err As Exception
@@ -620,6 +622,7 @@ Partial Public Class FunzioniCespiti
             If EliminaNuovaRichiesta(DBAzienda, DBTranAzienda, DBArchivio, DBTranArchivio, Chiave, UsaDitta) = False Then Throw New Exception("Er_Delete")
 
             DBTranAzienda.Commit()
+            DBTranAzienda = Nothing
             DBAzienda.Close()
             DBTranArchivio.Commit()
             DBArchivio.Close()
@@ -627,7 +630,7 @@ Partial Public Class FunzioniCespiti
             Return True
         Catch Err As Exception
             ' Rollback runs in reverse order of opening: archive first, then company. Each
-            ' rollback runs only if its transaction was actually started.
+            ' rollback runs only if its transaction was actually started and not yet committed.
             If DBTranArchivio IsNot Nothing Then DBTranArchivio.Rollback()
             If DBTranAzienda IsNot Nothing Then DBTranAzienda.Rollback()
             Utility.LogRecord(Err, Login.Utente)
