@@ -36,6 +36,9 @@ Partial Public Class FunzioniCicliProduzione
             If Not DBArchivioTran Is Nothing Then DBArchivioTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
+            If DBArchivio.State <> ConnectionState.Closed Then DBArchivio.Close()
         End Try
     End Function
 
@@ -83,12 +86,12 @@ Partial Public Class FunzioniCicliProduzione
                             If CodiceDocumentoCopia = 0 Then Throw New Exception("er_copiaallegato")
 
                         Case FunzioniDocumentale.TipoPercorso.Relativo
-                            Dim NuovoFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Document, DocProperty.TipoDocumento, "", "", 0, "") & "Allegato_" & System.DateTime.Now.ToString("yyyyMMddHHmmss") & "." & DocProperty.Mime
+                            Dim NuovoFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Document, DocProperty.TipoDocumento, "", "", 0, "") & "Allegato_" & System.DateTime.Now.ToString("yyyyMMddHHmmss") & "_" & Guid.NewGuid.ToString("N") & "." & DocProperty.Mime
                             CodiceDocumentoCopia = DocFunction.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, NuovoFile, DocProperty.File, DocProperty.AliasCodice, DocProperty.Descrizione, DocProperty.TipoDocumento, DocProperty.Numero, DocProperty.TipoRiferimento, ChiaveFaseNew, Login.Utente, DocProperty.Versione, DocProperty.Mime, DateTime.Today.ToString("yyyyMMdd"), DocProperty.TipoPercorso, DocProperty.Comunicazione, DocProperty.EleIntestatario, 0)
                             If CodiceDocumentoCopia = 0 Then Throw New Exception("er_copiaallegato")
 
                         Case FunzioniDocumentale.TipoPercorso.Database
-                            Dim NuovoFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.DataBase, "GENERIC", "", "", 0, "") & "Allegato_" & System.DateTime.Now.ToString("yyyyMMddHHmmss") & "." & DocProperty.Mime
+                            Dim NuovoFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.DataBase, "GENERIC", "", "", 0, "") & "Allegato_" & System.DateTime.Now.ToString("yyyyMMddHHmmss") & "_" & Guid.NewGuid.ToString("N") & "." & DocProperty.Mime
                             Dim Result As Boolean = DocFunction.RecuperaFileFromDatabase(DBArchivio, DBArchivioTran, DocProperty.Codice, NuovoFile)
                             If Result = False Then Throw New Exception("er_RecuperaFileFromDatabase")
 
@@ -133,14 +136,18 @@ Partial Public Class FunzioniCicliProduzione
                             ByVal CodiceProdotto As String
                         ) As Boolean
         Dim DBData As New OdbcConnection
-        DBData.ConnectionString = Login.DBAziendaString
-        DBData.Open()
+        Try
+            DBData.ConnectionString = Login.DBAziendaString
+            DBData.Open()
 
-        Dim Result As Boolean = ControllaEriditarietaFasi(DBData, Nothing, ObjFase, ObjAnagraficaSpecifica, CodiceProdotto)
+            Dim Result As Boolean = ControllaEriditarietaFasi(DBData, Nothing, ObjFase, ObjAnagraficaSpecifica, CodiceProdotto)
 
-        DBData.Close()
+            DBData.Close()
 
-        Return Result
+            Return Result
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
+        End Try
     End Function
     Public Function ControllaEriditarietaFasi(
                             ByRef DBdata As OdbcConnection,
@@ -161,7 +168,7 @@ Partial Public Class FunzioniCicliProduzione
 
         Dim CondizioniWhere As String = ""
         Dim CondizioniJoin As String = ""
-        Dim Matches As MatchCollection = Regex.Matches(ObjFase.CondizioneEreditato, "\[([A-Za-z0-9_]+\.){0,1}([A-Za-z0-9]+)([=<>]{0,2})?(\{.*\}){0,1}\]")
+        Dim Matches As MatchCollection = Regex.Matches(ObjFase.CondizioneEreditato, "\[?([A-Za-z0-9_]+\.){0,1}([A-Za-z0-9]+)\[?(IN|[=<>]{0,2})?(?:\{([^{}]*)\}){0,1}\]")
         If Matches Is Nothing Then Throw New Exception("er_no_match_" & ObjAnagraficaSpecifica.Codice)
 
         For Each M As Match In Matches
@@ -174,7 +181,7 @@ Partial Public Class FunzioniCicliProduzione
             CondizioniJoin = CondizioniJoin & "PA." & Campo & " = IO." & Campo & " AND "
 
             Select Case Operatore
-                Case "><"
+                Case "><", "IN"
                     CondizioniWhere = CondizioniWhere & " " & Tabella & Campo & " IN (" & Valore & ") AND "
 
                 Case "<>"
@@ -357,7 +364,7 @@ Partial Public Class FunzioniCicliProduzione
                             Select Case ObjAnagraficaSpecifica.TipoDatoEreditato
                                 Case FunzioniAnagrafiche.TipoDatoEreditato.Numerico
                                     '--- trasformo il Result in un decimal
-                                    Dim ValoreEsistente As String = Decimal.Parse(ObjSpecifica.Valore).ToString("N" & ObjAnagraficaSpecifica.Decimali)
+                                    Dim ValoreEsistente As String = Decimal.Parse(ObjSpecifica.Valore.Replace(".", ",")).ToString("N" & ObjAnagraficaSpecifica.Decimali)
                                     Dim ValoreCalcolato As String = Decimal.Parse(Result.Replace(".", ",")).ToString("N" & ObjAnagraficaSpecifica.Decimali)
                                     If ValoreEsistente <> ValoreCalcolato AndAlso (ObjSpecifica.Segnalazione.Contains("er_valoredifferente") OrElse ObjSpecifica.Segnalazione.Contains("at_valoredifferente")) Then
                                         '--- Errore nel determinare la condizione di gestione dei valori
