@@ -349,11 +349,12 @@ Partial Public Class FunzioniCicliProduzione
             DBdataTran = DBdata.BeginTransaction
 
             'inserisco Specifica
-            If AggiungiSpecificaCiclo(DBdata, DBdataTran, ChiaveFase, CodiceSpecifica, Formula, Valore, Sequenza, Master) <= 0 Then Throw New Exception("er_AggiungiSpecificaCiclo")
+            Dim Chiave As Integer = AggiungiSpecificaCiclo(DBdata, DBdataTran, ChiaveFase, CodiceSpecifica, Formula, Valore, Sequenza, Master)
+            If Chiave <= 0 Then Throw New Exception("er_AggiungiSpecificaCiclo")
 
             DBdataTran.Commit()
             DBdata.Close()
-            Return True
+            Return Chiave
 
         Catch ex As Exception
             If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
