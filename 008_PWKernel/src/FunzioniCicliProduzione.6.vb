@@ -89,7 +89,7 @@ Partial Public Class FunzioniCicliProduzione
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return Nothing
+            Throw
         End Try
     End Function
 
