@@ -44,7 +44,7 @@ Partial Public Class FunzioniCicliProduzione
             Return Fase
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return New FaseCicloProduzione
+            Throw
         End Try
     End Function
 
@@ -273,14 +273,14 @@ Partial Public Class FunzioniCicliProduzione
                                             ByVal AggiornaTempoApprovvigionamento As Boolean, ByVal AutoProgramma As Boolean, _
                                             ByVal TipoCodice As TipoCodice, ByVal Master As Boolean) As Integer
         Try
-            Dim TempoAttrezzaggio As Date = Date.ParseExact(OreAttrezzaggio.ToString.PadLeft(2, "0"c) & ":" & MinutiAttrezzaggio.ToString.PadLeft(2, "0"c) & ":" & SecondiAttrezzaggio.ToString.PadLeft(2, "0"c), "HH:mm:ss", New System.Globalization.DateTimeFormatInfo)
-            Dim TempoManodopera As Date = Date.ParseExact(OreManodopera.ToString.PadLeft(2, "0"c) & ":" & MinutiManodopera.ToString.PadLeft(2, "0"c) & ":" & SecondiManodopera.ToString.PadLeft(2, "0"c), "HH:mm:ss", New System.Globalization.DateTimeFormatInfo)
-            Dim TempoMacchina As Date = Date.ParseExact(OreMacchina.ToString.PadLeft(2, "0"c) & ":" & MinutiMacchina.ToString.PadLeft(2, "0"c) & ":" & SecondiMacchina.ToString.PadLeft(2, "0"c), "HH:mm:ss", New System.Globalization.DateTimeFormatInfo)
-            Dim TempoSovrapposizione As Date = Date.ParseExact(OreSovrapposizione.ToString.PadLeft(2, "0"c) & ":" & MinutiSovrapposizione.ToString.PadLeft(2, "0"c) & ":" & SecondiSovrapposizione.ToString.PadLeft(2, "0"c), "HH:mm:ss", New System.Globalization.DateTimeFormatInfo)
-            Dim TempoAttrezzaggioDecimal As Decimal = TempoAttrezzaggio.TimeOfDay.TotalHours
-            Dim TempoManodoperaDecimal As Decimal = TempoManodopera.TimeOfDay.TotalHours
-            Dim TempoMacchinaDecimal As Decimal = TempoMacchina.TimeOfDay.TotalHours
-            Dim TempoSovrapposizioneDecimal As Decimal = TempoSovrapposizione.TimeOfDay.TotalHours
+            Dim TempoAttrezzaggio As TimeSpan = TimeSpan.FromHours(CDbl(OreAttrezzaggio)) + TimeSpan.FromMinutes(CDbl(MinutiAttrezzaggio)) + TimeSpan.FromSeconds(CDbl(SecondiAttrezzaggio))
+            Dim TempoManodopera As TimeSpan = TimeSpan.FromHours(CDbl(OreManodopera)) + TimeSpan.FromMinutes(CDbl(MinutiManodopera)) + TimeSpan.FromSeconds(CDbl(SecondiManodopera))
+            Dim TempoMacchina As TimeSpan = TimeSpan.FromHours(CDbl(OreMacchina)) + TimeSpan.FromMinutes(CDbl(MinutiMacchina)) + TimeSpan.FromSeconds(CDbl(SecondiMacchina))
+            Dim TempoSovrapposizione As TimeSpan = TimeSpan.FromHours(CDbl(OreSovrapposizione)) + TimeSpan.FromMinutes(CDbl(MinutiSovrapposizione)) + TimeSpan.FromSeconds(CDbl(SecondiSovrapposizione))
+            Dim TempoAttrezzaggioDecimal As Decimal = CDec(TempoAttrezzaggio.TotalHours)
+            Dim TempoManodoperaDecimal As Decimal = CDec(TempoManodopera.TotalHours)
+            Dim TempoMacchinaDecimal As Decimal = CDec(TempoMacchina.TotalHours)
+            Dim TempoSovrapposizioneDecimal As Decimal = CDec(TempoSovrapposizione.TotalHours)
             Dim Ris As Integer
             Ris = AggiungiFaseAlCiclo(DBdata, DBdataTran, Codice, FaseProduzione, CentroDiLavoro, _
                                       TempoAttrezzaggioDecimal, TempoManodoperaDecimal, NumeroAddetti, _
