@@ -217,6 +217,7 @@ Public Class FunzioniCommenti
                                                                          TelnoVan.TelnoVan.MatchType.Totale)) & "'"
 
             '--- scorro la tabella hash dei codici (i valori da settare nei campi codici dell'anagrafica)
+            Dim ParametriCodice As New ArrayList
             For Each ValoreCampoCodice As Object In Codici
                 FieldStrDaInserire &= "," & ValoreCampoCodice.key
                 If ValoreCampoCodice.value.GetType Is GetType(String) Then
@@ -226,12 +227,18 @@ Public Class FunzioniCommenti
                     ValueStrDaInserire &= "," & ValoreCampoCodice.value.ToString.Replace(",", ".")
                 ElseIf ValoreCampoCodice.value.GetType Is GetType(Boolean) Then
                     ValueStrDaInserire &= "," & Utility.Convert_BooleanToInt(ValoreCampoCodice.value)
+                Else
+                    ValueStrDaInserire &= ",?"
+                    ParametriCodice.Add(ValoreCampoCodice.value)
                 End If
             Next
             Dim SQLQuery As String = "INSERT INTO " & Tabella & "(" & FieldStrDaInserire & ") VALUES (" & ValueStrDaInserire.Replace(vbNullChar, "") & ")"
 
             '--- preparo e lancio la query
             Dim SQLCmd As New Data.Odbc.OdbcCommand(SQLQuery, DBdata, DBdataTran)
+            For Each ParametroCodice As Object In ParametriCodice
+                SQLCmd.Parameters.AddWithValue("P" & SQLCmd.Parameters.Count, ParametroCodice)
+            Next
             Dim RowCont As Integer = SQLCmd.ExecuteNonQuery
 
             If RowCont <> 1 Then Throw New Exception("impossibile inserire commento")
@@ -375,7 +382,7 @@ Public Class FunzioniCommenti
             If DBdataTran IsNot Nothing Then SQLCmd = New Data.Odbc.OdbcCommand(SQLQuery, DBdata, DBdataTran) _
             Else SQLCmd = New Data.Odbc.OdbcCommand(SQLQuery, DBdata)
 
-            Dim DBReader As System.Data.Odbc.OdbcDataReader = SQLCmd.ExecuteReader
+            Using DBReader As System.Data.Odbc.OdbcDataReader = SQLCmd.ExecuteReader
 
             Do While DBReader.Read
                 Dim DBRow As Nota
@@ -404,6 +411,7 @@ Public Class FunzioniCommenti
             Loop
 
             DBReader.Close()
+            End Using
         Catch ex As Exception
             Utility.LogRecord(ex, Login.ApplicazioneDelTab)
             Return Nothing
@@ -487,7 +495,7 @@ Public Class FunzioniCommenti
             If DBdataTran IsNot Nothing Then SQLCmd = New Data.Odbc.OdbcCommand(SQLQuery, DBdata, DBdataTran) _
             Else SQLCmd = New Data.Odbc.OdbcCommand(SQLQuery, DBdata)
 
-            Dim DBReader As System.Data.Odbc.OdbcDataReader = SQLCmd.ExecuteReader
+            Using DBReader As System.Data.Odbc.OdbcDataReader = SQLCmd.ExecuteReader
 
             Do While DBReader.Read
                 PrelevaNota.Chiave = DBReader("CHIAVE")
@@ -508,9 +516,11 @@ Public Class FunzioniCommenti
                     Next
                     PrelevaNota.CampiCodice = HashCampiCodice
                 End If
+                Exit Do
             Loop
 
             DBReader.Close()
+            End Using
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return Nothing
