@@ -94,6 +94,12 @@ Partial Public Class FunzioniCommessa
             Risultato = Chiave
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Try
+                If DBdataTran IsNot Nothing AndAlso DBdataTran.Connection IsNot Nothing Then DBdataTran.Rollback()
+            Catch
+            End Try
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
         Return Risultato
     End Function
