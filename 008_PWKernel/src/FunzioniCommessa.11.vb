@@ -37,16 +37,18 @@ Partial Public Class FunzioniCommessa
             ' Every write below passes AzioneSuiCosti.Aggiunta. The previous figures are cleared
             ' first so that a rerun starts from zero instead of adding onto the last result.
             If CalcoloTemp = True Then
-                stm = "DELETE FROM tm_comm_costi WHERE COMMESSA=?"
+                stm = "DELETE FROM tm_comm_costi"
+                If CommessaSel <> "" Then stm &= " WHERE COMMESSA=?"
                 cmd = New Odbc.OdbcCommand(stm, DBdata, DBdataTran)
-                ' An empty or Nothing selection deletes only the rows whose COMMESSA is ''. It
-                ' does not act as a wildcard.
-                cmd.Parameters.AddWithValue("COMMESSA", If(CommessaSel, ""))
+                ' An empty or Nothing selection deletes the rows of every job. It
+                ' acts as a wildcard.
+                If CommessaSel <> "" Then cmd.Parameters.AddWithValue("COMMESSA", CommessaSel)
                 nRecord = cmd.ExecuteNonQuery()
             Else
-                stm = "DELETE FROM dt_commes_costi WHERE COMMESSA=?"
+                stm = "DELETE FROM dt_commes_costi"
+                If CommessaSel <> "" Then stm &= " WHERE COMMESSA=?"
                 cmd = New Odbc.OdbcCommand(stm, DBdata, DBdataTran)
-                cmd.Parameters.AddWithValue("COMMESSA", If(CommessaSel, ""))
+                If CommessaSel <> "" Then cmd.Parameters.AddWithValue("COMMESSA", CommessaSel)
                 nRecord = cmd.ExecuteNonQuery()
 
                 ' In final mode the cost columns of the job detail rows are zeroed as well. The
@@ -56,9 +58,9 @@ Partial Public Class FunzioniCommessa
                 stm &= " COSTODERIVATOACQUISTI=0,COSTODERIVATOCONTOLAVORO=0,COSTODERIVATOPRODUZIONE=0,COSTODERIVATOMATERIALE=0,TOTALECOSTODERIVATO=0,"
                 stm &= " COSTOACQUISTIDACONF=0,COSTOCONTOLAVORODACONF=0,TOTALECOSTOPROPRIODACONF=0,"
                 stm &= " COSTODERIVATOACQUISTIDACONF=0,COSTODERIVATOCONTOLAVORODACONF=0,TOTALECOSTODERIVATODACONF=0"
-                stm &= " WHERE CODICECOMMESSA=?"
+                If CommessaSel <> "" Then stm &= " WHERE CODICECOMMESSA=?"
                 cmd = New Odbc.OdbcCommand(stm, DBdata, DBdataTran)
-                cmd.Parameters.AddWithValue("CODICECOMMESSA", If(CommessaSel, ""))
+                If CommessaSel <> "" Then cmd.Parameters.AddWithValue("CODICECOMMESSA", CommessaSel)
                 nRecord = cmd.ExecuteNonQuery()
             End If
 
@@ -146,7 +148,7 @@ Partial Public Class FunzioniCommessa
                         Dim codiceComponente As String = DettaglioComponente.CodiceCompleto
                         'tolgo il codice della commessa padre
                         If codiceComponente.StartsWith(CodiceCommessaOV & "-") Then
-                            codiceComponente = codiceComponente.Substring(0, 11)
+                            codiceComponente = codiceComponente.Substring(CodiceCommessaOV.Length + 1)
                         End If
                         ' Codes of 18 characters or more are cut to their first 18. Shorter codes
                         ' are written as an empty component code.
@@ -370,7 +372,7 @@ Partial Public Class FunzioniCommessa
 
                                 'devo inserire il costo dell'ordine, anche nella tabella dei costi consuntivi (dt_commes_costi)
                                 If CalcoloTemp = False Then
-                                    If Not CYVINOR_CalCosti_CostiComm_AggCostoComponente(DBdata, DBdataTran, kComponente, qtaCompetenza * PrezzoEuro, CYVINOR_TipoCostoXCalcolo.Acquisto, statoAvanz) Then
+                                    If Not CYVINOR_CalCosti_CostiComm_AggCostoComponente(DBdata, DBdataTran, kComponente, QtaDaEvadereOV * PrezzoEuro, CYVINOR_TipoCostoXCalcolo.Acquisto, statoAvanz) Then
                                         Throw New Exception("er_CYVINOR_CalcoloCostiCommessa_AggCostoComponente_ADD_OA")
                                     End If
 
@@ -587,7 +589,7 @@ Partial Public Class FunzioniCommessa
                         Dim codiceComponente As String = DettaglioComponente.CodiceCompleto
                         'tolgo il codice della commessa padre
                         If codiceComponente.StartsWith(codCommessa & "-") Then
-                            codiceComponente = codiceComponente.Substring(0, 11)
+                            codiceComponente = codiceComponente.Substring(codCommessa.Length + 1)
                         End If
                         If codiceComponente.Length >= 18 Then
                             codiceComponente = codiceComponente.Substring(0, 18)
@@ -766,7 +768,7 @@ Partial Public Class FunzioniCommessa
 
                             'devo inserire il costo dell'ordine, anche nella tabella dei costi consuntivi (dt_commes_costi)
                             If CalcoloTemp = False Then
-                                If Not CYVINOR_CalCosti_CostiComm_AggCostoComponente(DBdata, DBdataTran, kComponente, qtaCompetenza * prezzoEuro, CYVINOR_TipoCostoXCalcolo.ContoLavoro, statoAvanzamento) Then
+                                If Not CYVINOR_CalCosti_CostiComm_AggCostoComponente(DBdata, DBdataTran, kComponente, QtaDaEvadereOC * prezzoEuro, CYVINOR_TipoCostoXCalcolo.ContoLavoro, statoAvanzamento) Then
                                     Throw New Exception("er_CYVINOR_CalcoloCostiCommessa_AggCostoComponente_ADD_ORDINE")
                                 End If
                             End If
