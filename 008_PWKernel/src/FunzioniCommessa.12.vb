@@ -136,8 +136,8 @@ Partial Public Class FunzioniCommessa
     End Function
 
     ''' <summary>
-    ''' Sums the top-level detail rows of one job-order row into that row, then copies the same
-    ''' totals onto its job order. It uses the caller's transaction and neither commits nor rolls
+    ''' Sums the top-level detail rows of one job-order row into that row, then writes the sum of
+    ''' all its job order's rows onto the job order. It uses the caller's transaction and neither commits nor rolls
     ''' back.
     ''' </summary>
     Public Function AggiornaCostiRigheCommessa_CYVINOR(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal ChiaveRigaCommessa As String) As Boolean
@@ -214,6 +214,32 @@ Partial Public Class FunzioniCommessa
             ' Without a job-order code the job order is left untouched and the method still
             ' succeeds.
             If CodiceCommessa <> "" Then
+                StringaSelect = "SELECT * FROM dt_commes_rows WHERE CODICECOMMESSA=?"
+                Comando = New Odbc.OdbcCommand(StringaSelect, DBdata, DBdataTran)
+                Comando.Parameters.AddWithValue("CODICECOMMESSA", CodiceCommessa)
+                DataAdapterRighe = New Odbc.OdbcDataAdapter(Comando)
+                DataTableRighe = New DataTable
+                DataAdapterRighe.Fill(DataTableRighe)
+                CostoDerivatoAcquisti = 0
+                CostoDerivatoContoLavoro = 0
+                CostoDerivatoProduzione = 0
+                CostoDerivatoMateriale = 0
+                CostoDerivatoTotale = 0
+                CostoDerivatoAcquistiDaConf = 0
+                CostoDerivatoContoLavoroDaConf = 0
+                CostoDerivatoTotaleDaConf = 0
+                Righe = DataTableRighe.Rows.GetEnumerator
+                While Righe.MoveNext
+                    CostoDerivatoAcquisti += Righe.Current.Item("COSTODERIVATOACQUISTI")
+                    CostoDerivatoContoLavoro += Righe.Current.Item("COSTODERIVATOCONTOLAVORO")
+                    CostoDerivatoProduzione += Righe.Current.Item("COSTODERIVATOPRODUZIONE")
+                    CostoDerivatoMateriale += Righe.Current.Item("COSTODERIVATOMATERIALE")
+                    CostoDerivatoTotale += Righe.Current.Item("TOTALECOSTODERIVATO")
+                    CostoDerivatoAcquistiDaConf += Righe.Current.Item("COSTODERIVATOACQUISTIDACONF")
+                    CostoDerivatoContoLavoroDaConf += Righe.Current.Item("COSTODERIVATOCONTOLAVORODACONF")
+                    CostoDerivatoTotaleDaConf += Righe.Current.Item("TOTALECOSTODERIVATODACONF")
+                End While
+
                 StringaSelect = "UPDATE dt_commes SET "
                 StringaSelect &= " COSTODERIVATOACQUISTI = " & CostoDerivatoAcquisti.ToString.Replace(",", ".") & ","
                 StringaSelect &= " COSTODERIVATOCONTOLAVORO = " & CostoDerivatoContoLavoro.ToString.Replace(",", ".") & ","
