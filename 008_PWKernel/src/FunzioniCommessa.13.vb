@@ -324,7 +324,7 @@ Partial Public Class FunzioniCommessa
                     ' written.
                     Dim importoImputato As Decimal = dbEnumeratoreR.Current("VALOREFATTURATO") / dbEnumeratoreR.Current("CODICECOMMESSA").ToString.Split(",").Count
                     For Each commessa As String In dbEnumeratoreR.Current("CODICECOMMESSA").ToString.Split(",")
-                        If ElencoCommesse.IndexOf(commessa) = -1 Then Continue For
+                        If Array.IndexOf(ElencoCommesse.Split(","c), commessa) = -1 Then Continue For
 
                         sqlDammi = "INSERT INTO cyvinor_tm_comm_report (INUSE,USERINUSE,PRGINUSE,PWUTENTE,PWPROGRAMMA,DITTA,TIPORIGA,CODICESPESA,DATAMOVIMENTO,SEGNO,COMMESSA,PRODOTTO,DESCRIZIONE,CARATTERISTICHE,QUANTITA,PREZZO,PRENOTAZIONE,RIDISTRIBUZIONE,TIPOORDINE,NUMEROORDINE,DATAORDINE,NUMEROFATTURA,DATAFATTURA) VALUES "
                         ' TIPORIGA 'V' rows have quantity 1, with the share as price.
@@ -356,15 +356,14 @@ Partial Public Class FunzioniCommessa
                 dbCommand.ExecuteNonQuery()
             End While
 
-            ' This runs only when dataFine is after 20101231. With an open end date (0), the
-            ' movements of adjusted jobs after 2010 are not added.
-            If dataFine > 20101231 AndAlso stringaCommesseFatturate <> "" Then
+            ' This runs only when dataFine is open (0) or after 20101231.
+            If (dataFine = 0 OrElse dataFine > 20101231) AndAlso stringaCommesseFatturate <> "" Then
                 'movimenti dal 2011 delle commesse rettificate
                 dbCommand = New Odbc.OdbcCommand("", DBdata)
                 sqlDammi = "SELECT * FROM dt_maga_mov WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') AND (STATO IS NULL OR STATO='') AND "
                 sqlDammi = sqlDammi & " CODICECOMMESSA  IN (" & SegnapostiElenco(dbCommand, stringaCommesseFatturate) & ")"
                 sqlDammi = sqlDammi & " AND CAUSALE IN (" & SegnapostiElenco(dbCommand, CausaliAccettate.ToString) & ")"
-                sqlDammi = sqlDammi & " AND DATA >=20110101"
+                sqlDammi = sqlDammi & " AND DATA >=" & Math.Max(dataInizio, 20110101)
                 If dataFine > 0 Then sqlDammi = sqlDammi & " AND DATA <=" & dataFine
                 sqlDammi = sqlDammi & " ORDER BY VOCEDICOSTO"
                 dbCommand.CommandText = sqlDammi
@@ -576,7 +575,7 @@ Partial Public Class FunzioniCommessa
                         ' Uses the same even split across the order row's jobs as the main
                         ' section.
                         For Each commessa As String In dbEnumeratoreR.Current("CODICECOMMESSA").ToString.Split(",")
-                            If ElencoCommesse.IndexOf(commessa) = -1 Then Continue For
+                            If Array.IndexOf(ElencoCommesse.Split(","c), commessa) = -1 Then Continue For
 
                             sqlDammi = "INSERT INTO cyvinor_tm_comm_report (INUSE,USERINUSE,PRGINUSE,PWUTENTE,PWPROGRAMMA,DITTA,TIPORIGA,CODICESPESA,DATAMOVIMENTO,SEGNO,COMMESSA,PRODOTTO,DESCRIZIONE,CARATTERISTICHE,QUANTITA,PREZZO,PRENOTAZIONE,RIDISTRIBUZIONE,TIPOORDINE,NUMEROORDINE,DATAORDINE,NUMEROFATTURA,DATAFATTURA) VALUES "
                             sqlDammi = sqlDammi & "(0,'" & Login.SessionID & "','','','','" & Login.Azienda & "','V',''," & annoMeseRegistrazione & ",'" & "+" & "',?,"
