@@ -329,17 +329,20 @@ Partial Public Class FunzioniCommessa
                CmdOp = CmdSql.ExecuteReader
                ' When several invoice rows match, the last one read is kept. When none match,
                ' DataFat stays empty and ParseExact below throws, so the method returns False.
-               Do While CmdOp.Read
-                  NumFat = CmdOp("NUMEROFATTURA")
-                  DataFat = CmdOp("DATAFATTURA")
-               Loop
-               CmdOp.Close()
+               Try
+                  Do While CmdOp.Read
+                     NumFat = CmdOp("NUMEROFATTURA")
+                     DataFat = CmdOp("DATAFATTURA")
+                  Loop
+               Finally
+                  CmdOp.Close()
+               End Try
                Dim ar As New ArrayList
                ar.Add(iEnumerator2.Current("CODICECOMMESSA"))
                ar.Add(iEnumerator.Current("NUMEROORDINE"))
                ' Each order number is listed once, separated by commas; the trailing comma is
                ' removed before returning.
-               Dim iErrore As Integer = ElencoOrdiniTotali.IndexOf(iEnumerator.Current("NUMEROORDINE"))
+               Dim iErrore As Integer = Array.IndexOf(ElencoOrdiniTotali.Split(","c), iEnumerator.Current("NUMEROORDINE") & "")
                If iErrore = -1 Then
                   ElencoOrdiniTotali = ElencoOrdiniTotali & iEnumerator.Current("NUMEROORDINE") & ","
                End If
