@@ -157,7 +157,8 @@ Partial Public Class FunzioniCommessa
                 'O prendo la data di chiusura della commessa o la data di oggi
                 Dim DataCalcoloCosti = CInt(Date.Now.ToString("yyyyMMdd"))
                 ' Costs are dated at the closing date for a closed job, otherwise today, both as
-                ' yyyyMMdd integers. A component's latest movement date can replace this below.
+                ' yyyyMMdd integers. A component's latest movement date can replace it for that
+                ' component's lookup below.
                 If objTestataCommessa.DataChiusura > 0 Then
                     DataCalcoloCosti = objTestataCommessa.DataChiusura
                 End If
@@ -188,6 +189,7 @@ Partial Public Class FunzioniCommessa
                     ' be added to directly.
                     CostoStandardFase = Nothing
                     Dim QtaMancante = QtaEquivalente 'inizio la quantita da recuperare nei movimenti
+                    DataIntervento = 0
 
                     'qua prendo tutti i movimenti dove è stato scaricato il componente
                     ListaMovimentiComponenti = objFunzioniMagazzino.RecuperaMovimentiMagazzinoDaChiaveDettaglioRigaCommessa(dbDataRead, CInt(objDataRowSource("CHIAVE")), False)
@@ -211,7 +213,7 @@ Partial Public Class FunzioniCommessa
                                 'qua prendo i dati dalla tabella temporanea
                                 strSQL = "SELECT * FROM " & tabellaTmpCosti(CalcolaCostiPuntuali) & " WHERE KMOVMAGA=" & ObjMovimentoComponenteOrigine.Chiave
                                 odbcCommand = New OdbcCommand(strSQL, dbDataRead)
-                                Dim ObjDataReaderCommessa As OdbcDataReader = odbcCommand.ExecuteReader()
+                                Using ObjDataReaderCommessa As OdbcDataReader = odbcCommand.ExecuteReader()
                                 Do While ObjDataReaderCommessa.Read
                                     ' Each temp value is turned into a per-unit cost by dividing
                                     ' by the temp row's QUANTITA, then applied to the quantity
@@ -277,6 +279,7 @@ Partial Public Class FunzioniCommessa
                                     QtaMancante = QtaMancante - QtaAPrezzo
                                 Loop
                                 ObjDataReaderCommessa.Close()
+                                End Using
                                 ' Scanning stops once the required quantity is covered. With
                                 ' QtaEquivalente zero, the first movement that reads a temp row
                                 ' ends the scan after adding zero.
@@ -288,7 +291,7 @@ Partial Public Class FunzioniCommessa
                             'qua prendo i dati dalla tabella temporanea
                             strSQL = "SELECT * FROM " & tabellaTmpCosti(CalcolaCostiPuntuali) & " WHERE KMOVMAGA=" & ObjMovimentoComponente.Chiave
                             odbcCommand = New OdbcCommand(strSQL, dbDataRead)
-                            Dim ObjDataReaderCommessa As OdbcDataReader = odbcCommand.ExecuteReader()
+                            Using ObjDataReaderCommessa As OdbcDataReader = odbcCommand.ExecuteReader()
                             Do While ObjDataReaderCommessa.Read
                                 CostoStandardFase.CPManodopera = CostoStandardFase.CPManodopera + ObjDataReaderCommessa("CPMANODOPERA") / ObjDataReaderCommessa("QUANTITA") * QtaAPrezzo
                                 CostoStandardFase.CPMacchina = CostoStandardFase.CPMacchina + ObjDataReaderCommessa("CPMACCHINA") / ObjDataReaderCommessa("QUANTITA") * QtaAPrezzo
@@ -337,6 +340,7 @@ Partial Public Class FunzioniCommessa
                                 QtaMancante = QtaMancante - QtaAPrezzo
                             Loop
                             ObjDataReaderCommessa.Close()
+                            End Using
                             If QtaMancante <= 0 Then Exit For
                         End If
                     Next
@@ -346,13 +350,14 @@ Partial Public Class FunzioniCommessa
                     ' adds 10.
                     If QtaMancante > 0 Then
                         'per la quanità mancante devo prendere il costo standard piu recente
+                        Dim DataCostoStandard As Integer = DataCalcoloCosti
                         If Utility.IsDate(CStr(DataIntervento)) Then
-                            DataCalcoloCosti = DataIntervento
+                            DataCostoStandard = DataIntervento
                         End If
                         ' The lookup uses warehouse CodiceMagazzinoManuale and the table chosen by
                         ' tabellaCostiEff for the same CalcolaCostiPuntuali flag as the rest of
                         ' the run.
-                        Dim CostoStandardPiuRecente = objFunzioniProdotti.RecuperaLastCostoStandard(dbDataRead, tabellaCostiEff(CalcolaCostiPuntuali), CType(objDataRowSource("CODICEPRODOTTO"), String), CodiceMagazzinoManuale, DataCalcoloCosti, "", False)
+                        Dim CostoStandardPiuRecente = objFunzioniProdotti.RecuperaLastCostoStandard(dbDataRead, tabellaCostiEff(CalcolaCostiPuntuali), CType(objDataRowSource("CODICEPRODOTTO"), String), CodiceMagazzinoManuale, DataCostoStandard, "", False)
                         CostoStandardFase.CPManodopera = CostoStandardFase.CPManodopera + CostoStandardPiuRecente.CPManodopera * QtaMancante
                         CostoStandardFase.CPMacchina = CostoStandardFase.CPMacchina + CostoStandardPiuRecente.CPMacchina * QtaMancante
                         CostoStandardFase.CPIndiretto = CostoStandardFase.CPIndiretto + CostoStandardPiuRecente.CPIndiretto * QtaMancante
@@ -479,7 +484,7 @@ Partial Public Class FunzioniCommessa
                         'qua prendo i dati dalla tabella temporanea
                         strSQL = "SELECT * FROM " & tabellaTmpCosti(CalcolaCostiPuntuali) & " WHERE KMOVMAGA = " & objDataRowMovCom("CHIAVE")
                         odbcCommand = New OdbcCommand(strSQL, dbDataRead)
-                        Dim ObjDataReaderCommessa As OdbcDataReader = odbcCommand.ExecuteReader()
+                        Using ObjDataReaderCommessa As OdbcDataReader = odbcCommand.ExecuteReader()
                         ' Row loads are priced on their full quantity. Unlike components, there is
                         ' no remaining quantity to cap against.
                         Dim QtaApprovvigionata As Decimal = CDec(objDataRowMovCom("QUANTITA"))
@@ -510,6 +515,7 @@ Partial Public Class FunzioniCommessa
                             End Select
                         Loop
                         ObjDataReaderCommessa.Close()
+                        End Using
                     Next
                     'manodopera e macchina
                     Dim giortempo = objFunzioniOrdini.CalcolaCostiManodoperaMacchinaRilevazioniLavorazioni(dbDataRead, objRigheCommessa.CodiceCommessa, 0, objRigheCommessa.CodiceProdotto, PWParametri, Date.MinValue, Date.MinValue)
