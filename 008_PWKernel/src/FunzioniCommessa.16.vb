@@ -105,9 +105,9 @@ Partial Public Class FunzioniCommessa
             strSQL = strSQL & " COSTOCONTOLAVORO = " & Math.Round(objCostoEff.CPLavEsterna, 6).ToString.Replace(",", ".") & ","
             strSQL = strSQL & " COSTOPRODUZIONE = " & Math.Round(objCostoEff.CPManodopera + objCostoEff.CPMacchina, 6).ToString.Replace(",", ".") & ","
             strSQL = strSQL & " TOTALECOSTOPROPRIO = " & Math.Round(objCostoEff.CPMateriale + objCostoEff.CPLavEsterna + objCostoEff.CPManodopera + objCostoEff.CPMacchina, 6).ToString.Replace(",", ".") & ","
-            strSQL = strSQL & " COSTODERIVATOACQUISTIDACONF = " & Math.Round(objCostoEff.Commesse_CPMaterialeDaConf, 6).ToString.Replace(",", ".") & ","
-            strSQL = strSQL & " COSTODERIVATOCONTOLAVORODACONF = " & Math.Round(objCostoEff.Commesse_CPLavEsternaDaConf, 6).ToString.Replace(",", ".") & ","
-            strSQL = strSQL & " TOTALECOSTODERIVATODACONF = " & Math.Round(objCostoEff.Commesse_CPMaterialeDaConf + objCostoEff.Commesse_CPLavEsternaDaConf, 6).ToString.Replace(",", ".")
+            strSQL = strSQL & " COSTOACQUISTIDACONF = " & Math.Round(objCostoEff.Commesse_CPMaterialeDaConf, 6).ToString.Replace(",", ".") & ","
+            strSQL = strSQL & " COSTOCONTOLAVORODACONF = " & Math.Round(objCostoEff.Commesse_CPLavEsternaDaConf, 6).ToString.Replace(",", ".") & ","
+            strSQL = strSQL & " TOTALECOSTOPROPRIODACONF = " & Math.Round(objCostoEff.Commesse_CPMaterialeDaConf + objCostoEff.Commesse_CPLavEsternaDaConf, 6).ToString.Replace(",", ".")
             strSQL = strSQL & " WHERE CHIAVE=" & ChiaveRiga
 
             Dim cmd As New OdbcCommand(strSQL, DBdata, DBdataTran)
@@ -292,7 +292,7 @@ Partial Public Class FunzioniCommessa
                 While objDRVal.Read
                     ValoreIniziale = CDec(objDRVal("VALORE12"))
                     QuantitaIniziale = CDec(objDRVal("QUANTITA12"))
-                    tempAnno = CInt(objDRVal("ANNO"))
+                    tempAnno = CInt(objDRVal("ANNO")) + 1
                     Exit While
                 End While
                 objDRVal.Close()
