@@ -300,9 +300,9 @@ Partial Public Class FunzioniCommessa
                                     End If
 
                                     ' Completato can only turn True again here, when those
-                                    ' quantities plus both in-transit ones, read from the advance
-                                    ' row, sum to zero.
-                                    If QuantitaInOrdineAcquistoPadre + QuantitaInOrdineContoLavoroPadre + QuantitaInLavorazionePadre + PadriAnticipiENum.Current.Item("QUANTITAINORDINEACQUISTOINTRANSITO") + PadriAnticipiENum.Current.Item("QUANTITAINORDINECONTOLAVOROINTRANSITO") = 0 Then
+                                    ' quantities plus the in-preparation and both in-transit ones,
+                                    ' read from the advance row, sum to zero.
+                                    If QuantitaInOrdineAcquistoPadre + QuantitaInOrdineContoLavoroPadre + QuantitaInLavorazionePadre + PadriAnticipiENum.Current.Item("QUANTITAINALLESTIMENTO") + PadriAnticipiENum.Current.Item("QUANTITAINORDINEACQUISTOINTRANSITO") + PadriAnticipiENum.Current.Item("QUANTITAINORDINECONTOLAVOROINTRANSITO") = 0 Then
                                         Completato = True
                                     End If
 
