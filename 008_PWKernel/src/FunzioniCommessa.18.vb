@@ -62,8 +62,8 @@ Partial Public Class FunzioniCommessa
             ElencoRigheOrdini = Nothing
             OdbcCmd = Nothing
             ' Each original request first gets a new request on the destination detail with its
-            ' full Quantita, before its links are read and regardless of QtaTrasferita. Only the
-            ' link and quantity updates below decide how much actually moves.
+            ' full Quantita, before its links are read. Once the links are handled, the new
+            ' request is set to the quantity actually moved, or removed when nothing moved.
             For Each R_Ele In ElencoRichieste
 
                 'Inserisci richiesta
@@ -128,6 +128,10 @@ Partial Public Class FunzioniCommessa
                         End If
 
                     Next
+
+                    If Not AllineaRichiestaDestinazione(DBData, DBDataTran, U, ChiaveRichiesta, R_Ele, R_Ele.Quantita - RestaQta) Then
+                        Throw New Exception("er_AllineaRichiestaDestinazione_" & ChiaveRichiesta)
+                    End If
 
                 ElseIf R_Ele.QuantitaRicevuta > 0 AndAlso QtaDaTrasf > 0 Then
                     'Se hai delle qta ricevute, quelle in transito lasci con qta pari a non ricevuta/non evasa e gestisci bollettazione (verifica su quante qta tenute in transito).
@@ -318,8 +322,18 @@ Partial Public Class FunzioniCommessa
                         Throw New Exception("er_EliminaRichiesta_" & R_Ele.Chiave)
                     End If
 
+                    If Not AllineaRichiestaDestinazione(DBData, DBDataTran, U, ChiaveRichiesta, R_Ele, R_Ele.Quantita - RestaQta) Then
+                        Throw New Exception("er_AllineaRichiestaDestinazione_" & ChiaveRichiesta)
+                    End If
+
                     'Esci se hai trasferito tutta la qta
                     If QtaDaTrasf = 0 Then Exit For
+
+                Else
+
+                    If Not AllineaRichiestaDestinazione(DBData, DBDataTran, U, ChiaveRichiesta, R_Ele, 0D) Then
+                        Throw New Exception("er_AllineaRichiestaDestinazione_" & ChiaveRichiesta)
+                    End If
 
                 End If
 
@@ -334,6 +348,13 @@ Partial Public Class FunzioniCommessa
             Return False
         End Try
 
+    End Function
+
+    'Allinea la richiesta di destinazione alla quantita' effettivamente spostata
+    Private Function AllineaRichiestaDestinazione(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal U As PWKernel.FunzioniRichieste, ByVal ChiaveRichiesta As Integer, ByVal R_Ele As FunzioniRichieste.Richiesta, ByVal QtaSpostata As Decimal) As Boolean
+        If QtaSpostata = R_Ele.Quantita Then Return True
+        If QtaSpostata <= 0 Then Return U.EliminaRichiesta(DBData, DBDataTran, ChiaveRichiesta, False)
+        Return U.ModificaRichiesta(DBData, DBDataTran, ChiaveRichiesta, R_Ele.UnitaMisura, QtaSpostata, "", R_Ele.LineaProduzione, R_Ele.DataEvasione)
     End Function
 
     ''' <summary>
