@@ -149,6 +149,7 @@ Partial Public Class FunzioniCommessa
             DBData.Open()
             DBDataTran = DBData.BeginTransaction
             Dim retval As String = SlegaCommessa(DBData, DBDataTran, ChiaveOrdine, TipoOrdine, ChiaveRiga)
+            If retval <> "ok_slegalegamecommessa" Then Throw New Exception(retval)
             DBDataTran.Commit()
             DBData.Close()
             Return retval
@@ -402,7 +403,9 @@ Partial Public Class FunzioniCommessa
             Dim retval As Boolean = InserisciAllegato(DBdata, DBdataTran, DBArchivio, DBArchivioTran, ChiaveCommessa, DescrizioneAllegato, NumeroDocumento, DataDocumento, TipoDocumento, OriginalUploadedFile, FileTemporaneo)
             If Not retval Then Throw New Exception("er_InserisciAllegatoCommessa")
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
             DBdata.Close()
             DBArchivio.Close()
             Return retval
