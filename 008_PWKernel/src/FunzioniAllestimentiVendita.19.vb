@@ -422,6 +422,7 @@ Partial Public Class FunzioniAllestimentiVendita
                             If SbloccaContatore(DBdata, DBdataTran, True, "SessionID") = False Then
                                 Throw New Exception("er_SbloccaContatore")
                             End If
+                            Throw New Exception("er_CreaTestataAllestimentoVendita_" & rigaTran.CodiceElemento)
                         End If
                     Else
                         'Recupero i dati della testata esistente
