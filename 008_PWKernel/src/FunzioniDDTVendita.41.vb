@@ -9,10 +9,9 @@ Partial Public Class FunzioniDDTVendita
       If If(NuovaRotta, "").Trim = "" Then
         Dim ChiaviDDT() As String = ListaChiaviDDT.Split(","c)
         ' ODBC binds "?" placeholders by position and ignores parameter names, so there is one
-        ' placeholder per key. MIN skips NULL routes, and COALESCE turns "no route at all" into
-        ' ''. A note whose ROTTA is an empty string sorts first, so MIN yields '' and a new number
-        ' is drawn even when other notes already have a route.
-        Dim strSQL As String = "SELECT COALESCE(MIN(ROTTA),'') AS ROTTA FROM dt_ddtven_head WHERE CHIAVE IN (" & String.Join(",", Enumerable.Repeat("?", ChiaviDDT.Length)) & ")"
+        ' placeholder per key. MIN skips NULL and empty routes, and COALESCE turns "no route at
+        ' all" into ''.
+        Dim strSQL As String = "SELECT COALESCE(MIN(NULLIF(ROTTA,'')),'') AS ROTTA FROM dt_ddtven_head WHERE CHIAVE IN (" & String.Join(",", Enumerable.Repeat("?", ChiaviDDT.Length)) & ")"
         Dim cmd As OdbcCommand = Nothing
         If DBdataTran Is Nothing Then
           cmd = New OdbcCommand(strSQL, DBdata)
