@@ -463,6 +463,7 @@ Partial Public Class FunzioniDDTVendita
       DBdataTran = DBdata.BeginTransaction
 
       InserisciFasciaOrariaRitiro = InserisciFasciaOrariaRitiro(DBdata, DBdataTran, ChiaveDDT, Lunedi, Martedi, Mercoledi, Giovedi, Venerdi, Sabato, Domenica)
+      If InserisciFasciaOrariaRitiro <> -1 Then DBdataTran.Commit()
     Catch ex As Exception
       Utility.LogRecord(ex, Login.Utente)
       ' Logging comes before the rollback, so the error is recorded even if the rollback throws.
