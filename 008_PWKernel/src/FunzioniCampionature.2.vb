@@ -582,8 +582,9 @@ Partial Public Class FunzioniCampionature
 
             nomefile = OriginalUploadedFile & ""
             ' This takes the text from the last dot to the end, dot included, so
-            ' "C:\doc\offerta.pdf" gives ".pdf". A name with no dot gets an empty extension.
-            FileEstensione = If(nomefile.LastIndexOf(".") >= 0, nomefile.Substring(nomefile.LastIndexOf("."), nomefile.Length - nomefile.LastIndexOf(".")), "")
+            ' "C:\doc\offerta.pdf" gives ".pdf". A name with no dot after the last backslash
+            ' gets an empty extension.
+            FileEstensione = If(nomefile.LastIndexOf(".") > nomefile.LastIndexOf("\"), nomefile.Substring(nomefile.LastIndexOf("."), nomefile.Length - nomefile.LastIndexOf(".")), "")
             ' This keeps only the part after the last backslash, so a full client path becomes
             ' "offerta.pdf". A name without a backslash is kept whole.
             nomefile = nomefile.ToString.Substring(nomefile.LastIndexOf("\") + 1)
