@@ -308,9 +308,11 @@ Partial Public Class FunzioniCampionature
             ' Rows after the old position, up to and including the new one, move back by one. For
             ' example, moving an item from 2 to 5 turns 3,4,5 into 2,3,4, and the final UPDATE
             ' then puts the item at 5.
-            If MyCommand.ExecuteScalar >= 1 Then
+            ' Moving up, rows from the new position up to the old one, excluded, move on by one.
+            If OrdineNuovo <> OrdineAttuale AndAlso MyCommand.ExecuteScalar >= 1 Then
                 Sql = "UPDATE an_camp_mod_det SET ORDINE=ORDINE-1  WHERE CHIAVEMODELLO=" & CLng(ChiaveModello)     ' In quella posizione esistono già dei dati, aggiorno gli altri
                 Sql = Sql & " AND SEZIONE=" & Sezione & " AND ORDINE>" & OrdineAttuale & " AND ORDINE<=" & OrdineNuovo
+                If OrdineNuovo < OrdineAttuale Then Sql = "UPDATE an_camp_mod_det SET ORDINE=ORDINE+1  WHERE CHIAVEMODELLO=" & CLng(ChiaveModello) & " AND SEZIONE=" & Sezione & " AND ORDINE>=" & OrdineNuovo & " AND ORDINE<" & OrdineAttuale
                 MyCommand = New Data.Odbc.OdbcCommand(Sql, DBdata, DBdataTran)
                 If MyCommand.ExecuteNonQuery < 1 Then Throw New Exception("er_ModificaDettaglioModello_OrdineElementi")
             End If
