@@ -331,10 +331,9 @@ Partial Public Class FunzioniCampionature
                 ' The comparison ignores case. If the unlock fails, the record stays locked and
                 ' edit mode is returned.
                 If ModalitaDaImpostare.ToLower = "visualizza" Then
-                    ' Passing False releases every lock this session holds under
-                    ' GestioneCampionature, not only this opportunity, because the filter has no
-                    ' CHIAVE condition.
-                    If SbloccaRecordopportunita(DBdata, DBdataTran, False, "SessionID") Then
+                    ' This releases only this opportunity's lock held by this session under
+                    ' GestioneCampionature.
+                    If Utility.DBRecordLock(DBdata, DBdataTran, "dt_camp_nopp", New Specialized.StringCollection From {"CHIAVE=" & Chiaveopportunita, "USERINUSE='" & Login.SessionID & "'", "PRGINUSE='GestioneCampionature'"}, False, "SessionID", "GestioneCampionature", True) Then
                         Return ModalitaScheda.Visualizza
                     Else
                         Return ModalitaScheda.Modifica
