@@ -349,7 +349,7 @@ Partial Public Class FunzioniCicliProduzione
             ' The extension runs from the last dot to the end. For example, "C:\tmp\disegno.pdf"
             ' gives ".pdf", and "pdf" once the dot is removed below. A name with no dot gets an
             ' empty extension.
-            EstensioneFile = If(PercorsoOrigine.LastIndexOf(".") >= 0, PercorsoOrigine.Substring(PercorsoOrigine.LastIndexOf("."), PercorsoOrigine.Length - PercorsoOrigine.LastIndexOf(".")), "")
+            EstensioneFile = If(NomeFileOrigine.LastIndexOf(".") >= 0, NomeFileOrigine.Substring(NomeFileOrigine.LastIndexOf("."), NomeFileOrigine.Length - NomeFileOrigine.LastIndexOf(".")), "")
             ' The temporary path arrives encrypted and is decrypted before being handed to the
             ' archive.
             PercorsoTemporaneo = Utility.DecryptData(FileTemporaneo)
