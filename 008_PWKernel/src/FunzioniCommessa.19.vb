@@ -439,7 +439,7 @@ Partial Public Class FunzioniCommessa
             ' The extension is taken from the last dot, dot included. For "C:\doc\offerta.pdf"
             ' this gives ".pdf", passed on as "pdf". A name with no dot gets an empty
             ' extension.
-            Dim ext As String = If(filepath.LastIndexOf(".") >= 0, filepath.Substring(filepath.LastIndexOf("."), filepath.Length - filepath.LastIndexOf(".")), "")
+            Dim ext As String = If(filepath.LastIndexOf(".") > filepath.LastIndexOf("\"), filepath.Substring(filepath.LastIndexOf("."), filepath.Length - filepath.LastIndexOf(".")), "")
             ' This is the part after the last backslash. With no backslash, the whole string is
             ' used.
             Dim OrigName As String = filepath.ToString.Substring(filepath.LastIndexOf("\") + 1)
