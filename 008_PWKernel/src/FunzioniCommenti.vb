@@ -595,7 +595,7 @@ Public Class FunzioniCommenti
             If DBdataTran IsNot Nothing Then SQLCmd = New Data.Odbc.OdbcCommand(SQLQuery, DBdata, DBdataTran) _
             Else SQLCmd = New Data.Odbc.OdbcCommand(SQLQuery, DBdata)
             SQLCmd.Parameters.AddWithValue("CHIAVE", Chiave)
-            Dim DBReader As Data.Odbc.OdbcDataReader = SQLCmd.ExecuteReader
+            Using DBReader As Data.Odbc.OdbcDataReader = SQLCmd.ExecuteReader
 
             '--- read data
             Do While DBReader.Read
@@ -620,6 +620,7 @@ Public Class FunzioniCommenti
             Loop
 
             DBReader.Close()
+            End Using
         Catch ex As Exception
             Utility.LogRecord(ex, Login.ApplicazioneDelTab)
             Return Nothing
