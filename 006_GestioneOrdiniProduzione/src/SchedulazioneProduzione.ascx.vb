@@ -196,8 +196,8 @@ Partial Public Class SchedulazioneProduzione
                 'Cerco di recuperare il codice prodotto dell'ultimo elemento programmato dell'impianto 
                 'o se questo non esiste quello a piu recente data di fine dell'impianto
                 Dim DataFineSql As String = "(CASE WHEN " &
-                        Utility.SQL_DateDiff("DATAINIZIO", TelnoVan.TelnoVan.DateColType.Column, "DATAFINE", TelnoVan.TelnoVan.DateColType.Column, TelnoVan.TelnoVan.DatePart.Minute) & " < 60 THEN " &
-                        Utility.SQL_DateAdd("DATAINIZIO", TelnoVan.TelnoVan.DateColType.ColumnDateTime, TelnoVan.TelnoVan.DatePart.Minute, "60") &
+                        Utility.SQL_DateDiff("DATAINIZIO", TelnoVan.TelnoVan.DateColType.NotSet, "DATAFINE", TelnoVan.TelnoVan.DateColType.NotSet, TelnoVan.TelnoVan.DatePart.Minute) & " < 60 THEN " &
+                        Utility.SQL_DateAdd("DATAINIZIO", TelnoVan.TelnoVan.DateColType.NotSet, TelnoVan.TelnoVan.DatePart.Minute, "60") &
                         " ELSE DATAFINE END)"
                 ' Runs started before the range are ranked in two groups. Those still running at
                 ' the range start come first, latest start first; the rest follow by latest end.
