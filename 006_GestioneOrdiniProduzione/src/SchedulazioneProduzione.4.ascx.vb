@@ -60,6 +60,7 @@ Partial Public Class SchedulazioneProduzione
                                     QTrans_AS400 = QAS400_MSC.BeginTransaction
                                     Me.FunzioniOrdiniProduzione.AggiornaOrdineAS400(QConnection, QTrans, QAS400_MSC, QTrans_AS400, ProgToDelete.ChiaveOrdine)
                                     QTrans_AS400.Commit()
+                                    QTrans_AS400 = Nothing
                                     QAS400_MSC.Close()
                                 End If
                             End If
