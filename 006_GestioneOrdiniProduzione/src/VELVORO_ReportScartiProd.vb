@@ -724,7 +724,7 @@ Public Class VELVORO_ReportScartiProd
                 textIntestazione = cellaIntestazione.AddText()
                 textIntestazione.Style = styleTesto
                 textIntestazione.Alignment = Siberix.Report.TextAlignment.Right
-                If HashQuantitaScarti.ContainsKey(I) AndAlso HashQuantitaScarti(I) > 0 Then
+                If HashQuantitaScarti.ContainsKey(I) AndAlso HashQuantitaScarti(I) > 0 AndAlso HashQuantitaProd(I) <> 0 Then
                     ' The ppm value is printed only when the month has scrap. This keeps empty
                     ' months blank and skips the division for months with no production row.
                     textIntestazione.AddContent(Decimal.Parse(HashQuantitaScarti(I) / HashQuantitaProd(I) * 1000000).ToString("N0"))
@@ -847,7 +847,7 @@ Public Class VELVORO_ReportScartiProd
                 textIntestazione = cellaIntestazione.AddText()
                 textIntestazione.Style = styleTesto
                 textIntestazione.Alignment = Siberix.Report.TextAlignment.Right
-                If HashQuantitaNonRecuperati.ContainsKey(I) AndAlso HashQuantitaNonRecuperati(I) > 0 Then
+                If HashQuantitaNonRecuperati.ContainsKey(I) AndAlso HashQuantitaNonRecuperati(I) > 0 AndAlso HashQuantitaProd(I) <> 0 Then
                     textIntestazione.AddContent(Decimal.Parse(HashQuantitaNonRecuperati(I) / HashQuantitaProd(I) * 1000000).ToString("N0"))
                 Else
                     textIntestazione.AddContent(" ")
@@ -2029,7 +2029,7 @@ Public Class VELVORO_ReportScartiProd
                 Colonna.StyleName = "DecimalStyle"
                 ' The ppm value is written only when the month has scrap. Otherwise it is 0, which
                 ' also avoids the division for months with no production row.
-                If HashQuantitaScarti.ContainsKey(I) AndAlso HashQuantitaScarti(I) > 0 Then
+                If HashQuantitaScarti.ContainsKey(I) AndAlso HashQuantitaScarti(I) > 0 AndAlso HashQuantitaProd(I) <> 0 Then
                     Riga.Add(Decimal.Parse(HashQuantitaScarti(I) / HashQuantitaProd(I) * 1000000))
                 Else
                     Riga.Add(0)
@@ -2127,7 +2127,7 @@ Public Class VELVORO_ReportScartiProd
                 Colonna.CellSpan = 0
                 Colonna.RowSpan = 0
                 Colonna.StyleName = "DecimalStyle"
-                If HashQuantitaNonRecuperati.ContainsKey(I) AndAlso HashQuantitaNonRecuperati(I) > 0 Then
+                If HashQuantitaNonRecuperati.ContainsKey(I) AndAlso HashQuantitaNonRecuperati(I) > 0 AndAlso HashQuantitaProd(I) <> 0 Then
                     Riga.Add(Decimal.Parse(HashQuantitaNonRecuperati(I) / HashQuantitaProd(I) * 1000000))
                 Else
                     Riga.Add(0)
