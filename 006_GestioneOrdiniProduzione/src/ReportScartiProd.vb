@@ -288,7 +288,7 @@ Public Class ReportScartiProd
 
         ' Gross ppm is scrapped over produced times one million. Example: 45 scrapped out of
         ' 15,000 produced gives 3,000 ppm.
-        Dim ValoreScartoLordo As Decimal = ((DataReader.Current.Item("QUANTITASCARTI") / DataReader.Current.Item("QUANTITAPRODOTTA")) * 1000000)
+        Dim ValoreScartoLordo As Decimal = If(CDec(DataReader.Current.Item("QUANTITAPRODOTTA")) <> 0, (DataReader.Current.Item("QUANTITASCARTI") / DataReader.Current.Item("QUANTITAPRODOTTA")) * 1000000, 0)
         HashScartiLordiAnno.Add(CInt(DataReader.Current.Item("MESE")), ValoreScartoLordo)
 
         ' 0 serves as "not set yet". A month at exactly 0 ppm is therefore replaced as the minimum
@@ -766,9 +766,9 @@ Public Class ReportScartiProd
         CurrText = BodyCell.AddText()
         CurrText.Style = StyleCellData
         CurrText.Alignment = Siberix.Report.TextAlignment.Right
-        If HashQuantitaScarti.ContainsKey(Mese) AndAlso HashQuantitaScarti(Mese) > 0 Then
-          ' Only scrap above 0 is checked, so produced quantity for the same month is expected to
-          ' be above 0. Example: 45 / 15,000 * 1,000,000 prints 3,000.
+        If HashQuantitaScarti.ContainsKey(Mese) AndAlso HashQuantitaScarti(Mese) > 0 AndAlso HashQuantitaProd(Mese) <> 0 Then
+          ' A month with scrap but nothing produced is left blank, as the ppm needs a produced
+          ' quantity. Example: 45 / 15,000 * 1,000,000 prints 3,000.
           CurrText.AddContent(Decimal.Parse((HashQuantitaScarti(Mese) / HashQuantitaProd(Mese)) * 1000000).ToString("N0"))
         Else
           CurrText.AddContent(" ")
@@ -883,7 +883,7 @@ Public Class ReportScartiProd
         CurrText = BodyCell.AddText()
         CurrText.Style = StyleCellData
         CurrText.Alignment = Siberix.Report.TextAlignment.Right
-        If HashQuantitaNonRecuperati.ContainsKey(Mese) AndAlso HashQuantitaNonRecuperati(Mese) > 0 Then
+        If HashQuantitaNonRecuperati.ContainsKey(Mese) AndAlso HashQuantitaNonRecuperati(Mese) > 0 AndAlso HashQuantitaProd(Mese) <> 0 Then
           CurrText.AddContent(Decimal.Parse((HashQuantitaNonRecuperati(Mese) / HashQuantitaProd(Mese)) * 1000000).ToString("N0"))
         Else
           CurrText.AddContent(" ")
@@ -2019,7 +2019,7 @@ Public Class ReportScartiProd
         CellProp.CellSpan = 0
         CellProp.RowSpan = 0
         CellProp.StyleName = "DecimalStyle"
-        If HashQuantitaScarti.ContainsKey(Mese) AndAlso HashQuantitaScarti(Mese) > 0 Then
+        If HashQuantitaScarti.ContainsKey(Mese) AndAlso HashQuantitaScarti(Mese) > 0 AndAlso HashQuantitaProd(Mese) <> 0 Then
           RigaDati.Add(Decimal.Parse((HashQuantitaScarti(Mese) / HashQuantitaProd(Mese)) * 1000000))
         Else
           RigaDati.Add(0)
@@ -2107,7 +2107,7 @@ Public Class ReportScartiProd
         CellProp.CellSpan = 0
         CellProp.RowSpan = 0
         CellProp.StyleName = "DecimalStyle"
-        If HashQuantitaNonRecuperati.ContainsKey(Mese) AndAlso HashQuantitaNonRecuperati(Mese) > 0 Then
+        If HashQuantitaNonRecuperati.ContainsKey(Mese) AndAlso HashQuantitaNonRecuperati(Mese) > 0 AndAlso HashQuantitaProd(Mese) <> 0 Then
           RigaDati.Add(Decimal.Parse((HashQuantitaNonRecuperati(Mese) / HashQuantitaProd(Mese)) * 1000000))
         Else
           RigaDati.Add(0)
