@@ -477,6 +477,7 @@ Public Class VELVORO_ReportScartiProd
             r = New Rectangle(0, 0, 300, 300)
             gr.DrawImage(OldImg, r)
             OldImg.Dispose()
+            System.IO.File.Delete(RecuperoPathImg)
 
             imageGR = New Siberix.Graphics.Image(NewImg)
             imageGR.Preferences.Compressor = New Siberix.Graphics.Image.Compressors.FlateCompressor
@@ -1129,7 +1130,7 @@ Public Class VELVORO_ReportScartiProd
             ca = New System.Web.UI.DataVisualization.Charting.ChartArea()
             cht.ChartAreas.Add(ca)
 
-            Dim strFilename As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Generic, "GENERIC", "", "", 0, "") & "ReportScartiProd_" & LineaSel & "_Grafico2.png"
+            Dim strFilename As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Generic, "GENERIC", "", "", 0, "") & "ReportScartiProd_" & LineaSel & "_" & Guid.NewGuid().ToString("N") & "_Grafico2.png"
             cht.SaveImage(strFilename, System.Web.UI.DataVisualization.Charting.ChartImageFormat.Png)
             cht.Dispose()
 
