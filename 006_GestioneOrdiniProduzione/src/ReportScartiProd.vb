@@ -467,6 +467,7 @@ Public Class ReportScartiProd
       NewGraphics.DrawImage(mybmp, recrDestination)
       NewGraphics.Dispose()
       mybmp.Dispose()
+      System.IO.File.Delete(ImmagineStr)
 
       CurrImage = New Siberix.Graphics.Image(NewImage)
       ' Flate is lossless, so chart lines and labels keep sharp edges in the PDF.
@@ -501,6 +502,7 @@ Public Class ReportScartiProd
         NewGraphics.DrawImage(mybmp, recrDestination)
         NewGraphics.Dispose()
         mybmp.Dispose()
+        System.IO.File.Delete(ImmagineStr)
         CurrImage = New Siberix.Graphics.Image(NewImage)
         CurrImage.Preferences.Compressor = New Siberix.Graphics.Image.Compressors.FlateCompressor
         Cell.AddImage(CurrImage)
@@ -1082,9 +1084,9 @@ Public Class ReportScartiProd
 
       Chart.ChartAreas.Add(Area)
 
-      ' The path depends only on LineaSel, so every run for the same line rewrites the same file.
+      ' The name carries a unique suffix, so each run writes its own file.
       ' The PDF reads the image back from this path right after saving.
-      ImageFilePath = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.CartellaTemporanei, "GENERIC") & "ReportScartiProd_" & LineaSel & "_Grafico1.png"
+      ImageFilePath = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.CartellaTemporanei, "GENERIC") & "ReportScartiProd_" & LineaSel & "_" & Guid.NewGuid().ToString("N") & "_Grafico1.png"
       Chart.SaveImage(ImageFilePath, System.Web.UI.DataVisualization.Charting.ChartImageFormat.Png)
 
       Return ImageFilePath
@@ -1179,7 +1181,7 @@ Public Class ReportScartiProd
       Chart.ChartAreas.Add(Area)
 
       'salvo e restituisco la stringa di salvataggio della immagine stessa
-      ImageFilePath = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.CartellaTemporanei, "GENERIC") & "ReportScartiProd_" & LineaSel & "_Grafico2.png"
+      ImageFilePath = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.CartellaTemporanei, "GENERIC") & "ReportScartiProd_" & LineaSel & "_" & Guid.NewGuid().ToString("N") & "_Grafico2.png"
       Chart.SaveImage(ImageFilePath, System.Web.UI.DataVisualization.Charting.ChartImageFormat.Png)
 
       Return ImageFilePath
