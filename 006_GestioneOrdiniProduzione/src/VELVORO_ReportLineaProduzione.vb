@@ -534,7 +534,7 @@ Public Class VELVORO_ReportLineaProduzione
                 CellaText.Alignment.Horizontal = Alignment.Right
                 ' The ordered quantity uses plain "N", so its decimals follow the current culture
                 ' rather than NumeroDecimali. A value that does not parse throws, which stops the
-                ' loop at this row, so only the earlier rows appear.
+                ' loop at this row, and the PDF is not published.
                 CellaText.AddContent(Decimal.Parse(row("QUANTITA") & "").ToString("N"))
 
                 Cella = RigaProdotto.AddCell()
