@@ -48,6 +48,16 @@ Public Class OrdiniSchedaPulsantiTests
         Assert.True(CDec(Sql("SELECT QUANTITA FROM dt_ordprz WHERE CHIAVE=?", Ordine("990081"))) = 120D, Finestra & Html & Log())
     End Sub
 
+    ' An order of 12.4 pieces: its edit window, confirmed with the quantity it shows, keeps the 12.4.
+    <Fact>
+    Public Sub HeaderToolbarKeepsAFractionalQuantity()
+        Dim K = CInt(Da(Of OrdiniVersamentiTests)("Ordine", "990079"))
+        Sql("UPDATE dt_ordprz SET QUANTITA=12.4 WHERE CHIAVE=?", K)
+        Dim Finestra = Operazioni(Clic(Tab(K, "testata"), {"azione=modificaordine&"}))
+        Dim Html = Operazioni(Clic(Finestra, {"azione=modificaordine&", "confermato=true"}))
+        Assert.True(CDec(Sql("SELECT QUANTITA FROM dt_ordprz WHERE CHIAVE=?", K)) = 12.4D, Finestra & Html & Log())
+    End Sub
+
     <Fact>
     Public Sub HeaderToolbarAddsAReference()
         Dim Finestra = Operazioni(Clic(Tab("990082", "testata"), {"azione=gestiscireferenze&"}))
