@@ -269,9 +269,9 @@ Partial Public Class FunzioniAttrezzature
             ' Any row count other than 1 counts as failure.
             If ris <> 1 Then Throw New Exception("er_inseriscirigaallegato")
 
-            ' Returns the affected-row count, so 1 on success and -1 on failure. It does not
-            ' return the CHIAVE computed above, and callers pass this value on as their "key".
-            Return ris
+            ' Returns the CHIAVE computed above on success and -1 on failure. Callers pass this
+            ' value on as their "key".
+            Return key
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return -1
@@ -301,10 +301,12 @@ Partial Public Class FunzioniAttrezzature
             ' numeric.
             Dim chiave As Integer = InserisciAllegatoContrManuten(DBdata, DBdataTran, DBArchivio, DBArchivioTran, ChiaveContrManuten, DescrizioneAllegato, NumeroDocumento, DataDocumento, TipoDocumento, OriginalUploadedFile, FileTemporaneo)
             If chiave <= 0 Then Throw New Exception("er_InserisciAllegatoContrManuten")
-            ' Commits run only after the inner call reports success. The company database commits
-            ' before the archive, as two separate commits.
-            DBdataTran.Commit()
+            ' Commits run only after the inner call reports success. The archive commits
+            ' before the company database, as two separate commits.
             DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
+            DBdataTran.Commit()
+            DBdataTran = Nothing
             DBdata.Close()
             DBArchivio.Close()
 
@@ -359,7 +361,7 @@ Partial Public Class FunzioniAttrezzature
             '---------DATI-----------
             Dim key As Integer = InserisciAllegatoContrManuten_Dati(DBdata, DBdataTran, ChiaveContrManuten, ID_Documentale, DescrizioneAllegato, TipoDocumento, "")
 
-            ' key is the row count from the insert, so a successful call returns 1.
+            ' key is the CHIAVE of the inserted row, so a successful call returns it.
             If key <= 0 Then Throw New Exception("er_inserisciallegato")
             Return key
 
