@@ -399,6 +399,7 @@ Partial Public Class FunzioniAttrezzature
                                   DataDocumento, TipoDocumento) Then Throw New Exception("er_ModificaAllegato")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()
@@ -492,6 +493,7 @@ Partial Public Class FunzioniAttrezzature
             If Not EliminaAllegatoContrManuten(DBdata, DBdataTran, DBArchivio, DBArchivioTran, Chiave) Then Throw New Exception("er_EliminaAllegatoContrManuten")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()
