@@ -102,6 +102,7 @@ Partial Public Class FunzioniAnagraficheCoge
             End If
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
 
             DBData.Close()
@@ -222,6 +223,7 @@ Partial Public Class FunzioniAnagraficheCoge
             End If
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
 
             DBData.Close()
@@ -314,6 +316,7 @@ Partial Public Class FunzioniAnagraficheCoge
             If Not EliminaAllegatoFinanziamento(DBData, DBDataTran, DBArchivio, DBArchivioTran, Chiave) Then Throw New Exception("er_EliminaAllegatoFinanziamento_" & Chiave)
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
 
             DBData.Close()
