@@ -381,6 +381,7 @@ Partial Public Class FunzioniAttrezzature
 
             Dim Condizione As New Collections.Specialized.StringCollection
 
+            Condizione.Add("DITTA='" & Login.Azienda & "'")
             Condizione.Add("CODICE='" & Utility.ValidateString(If(CodiceAnalisi, ""), TelnoVan.TelnoVan.MatchType.Stringa) & "'")
 
             If Utility.DeleteRecord(DBdata, DBdataTran, "an_attr_anco", Condizione, True) <> 1 Then
