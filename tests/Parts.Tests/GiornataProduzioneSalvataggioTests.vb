@@ -41,4 +41,27 @@ Public Class GiornataProduzioneSalvataggioTests
             Sql("DELETE FROM dt_calendar_prz WHERE IMPIANTO='PRESSA1' AND DATA=?", Oggi) : Base.Dispose()
         End Try
     End Sub
+
+    ' The same window on a working day of no hours between two working days (numbers 5 and 6): 8 hours make it a day that counts,
+    ' so it takes number 6 after the day before and the next day moves on to 7.
+    <Fact>
+    Public Sub DayGivenHoursIsNumberedAfterThePreviousDay()
+        Dim Base As New OrdiniTests
+        Dim Oggi = CInt(Today.ToString("yyyyMMdd")), Ieri = CInt(Today.AddDays(-1).ToString("yyyyMMdd")), Domani = CInt(Today.AddDays(1).ToString("yyyyMMdd"))
+        Try
+            Sql("INSERT INTO dt_calendar_prz (DATA, IMPIANTO, TIPOGIORNO, ORELAVORATIVE, PROGRESSIVO, ANNO) VALUES (?, 'PRESSA1', 'L', 8, 5, ?)", Ieri, Today.Year)
+            Sql("INSERT INTO dt_calendar_prz (DATA, IMPIANTO, TIPOGIORNO, ORELAVORATIVE, PROGRESSIVO, ANNO) VALUES (?, 'PRESSA1', 'L', 0, 5, ?)", Oggi, Today.Year)
+            Sql("INSERT INTO dt_calendar_prz (DATA, IMPIANTO, TIPOGIORNO, ORELAVORATIVE, PROGRESSIVO, ANNO) VALUES (?, 'PRESSA1', 'L', 8, 6, ?)", Domani, Today.Year)
+            Dim Pagina = Function(Query As String) Schermo(New GestioneOrdiniProduzione.ProgrammazioneProduzione, Query)
+            Dim Calendario = Pagina("app=GestioneOrdiniProduzione&page=8&azione=caricatabella&impiantoprod=PRESSA1&anno=" & Today.Year & "&mese=" & Today.Month & "&container1=C1&container2=C2&container3=C3")
+            Dim Finestra = Pagina(Clic(Calendario, {"azione=impostagiornataproduzione&", "datainizio=" & Oggi & "&"}))
+            Dim Valori As New Dictionary(Of String, String) From {{"TextOreLavorative", "8"}, {"TextOraInizio", "6"}, {"TextMinutiInizio", "0"}, {"TextOraFine", "14"}, {"TextMinutiFine", "0"}}
+            Dim Invio = Regex.Match(Finestra, "'EnterKey':'([^']+)'").Groups(1).Value
+            Dim Html = Pagina(Clic(Calendario & Finestra, Invio, "", Valori))
+            Dim Numeri = Sql("SELECT CONCAT(MAX(CASE WHEN DATA=? THEN PROGRESSIVO END), ' ', MAX(CASE WHEN DATA=? THEN PROGRESSIVO END)) FROM dt_calendar_prz WHERE IMPIANTO='PRESSA1'", Oggi, Domani) & ""
+            Assert.True(Numeri = "6 7", Numeri & Html & Log())
+        Finally
+            Sql("DELETE FROM dt_calendar_prz WHERE IMPIANTO='PRESSA1' AND DATA IN (?, ?, ?)", Ieri, Oggi, Domani) : Base.Dispose()
+        End Try
+    End Sub
 End Class
