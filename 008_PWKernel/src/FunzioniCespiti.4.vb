@@ -472,6 +472,7 @@ Partial Public Class FunzioniCespiti
             End If
 
             DBTran1.Commit()
+            DBTran1 = Nothing
             DBTran2.Commit()
             DBData1.Close()
             DBData2.Close()
@@ -553,6 +554,7 @@ Partial Public Class FunzioniCespiti
             End If
 
             DBTran1.Commit()
+            DBTran1 = Nothing
             DBTran2.Commit()
             DBData1.Close()
             DBData2.Close()
