@@ -169,6 +169,7 @@ Partial Public Class FunzioniCespiti
                 Throw New Exception("er_InserisciAllegatoPratica")
             Else
                 DbTranDatiCespiti.Commit()
+                DbTranDatiCespiti = Nothing
                 DbTranArchivio.Commit()
                 DbDatiCespiti.Close()
                 DbArchivio.Close()
@@ -285,6 +286,7 @@ Partial Public Class FunzioniCespiti
                 Throw New Exception("er_ModificaAllegatoPratica")
             Else
                 DbTranDatiCespiti.Commit()
+                DbTranDatiCespiti = Nothing
                 DbTranArchivio.Commit()
                 DbDatiCespiti.Close()
                 DbArchivio.Close()
@@ -375,6 +377,7 @@ Partial Public Class FunzioniCespiti
                 Throw New Exception("er_EliminaAllegato")
             Else
                 DbTranDatiCespiti.Commit()
+                DbTranDatiCespiti = Nothing
                 DbTranArchivio.Commit()
                 DbDatiCespiti.Close()
                 DbArchivio.Close()
