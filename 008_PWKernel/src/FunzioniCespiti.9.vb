@@ -345,6 +345,7 @@ Partial Public Class FunzioniCespiti
             If Chiave <= 0 Then Throw New Exception("er_InserisciAllegatoPratica")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()
@@ -493,6 +494,7 @@ Partial Public Class FunzioniCespiti
             If RitornoModifica = False Then Throw New Exception("er_ModificaAllegatoPratica")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()
@@ -589,6 +591,7 @@ Partial Public Class FunzioniCespiti
             If RitornoElimina = False Then Throw New Exception("er_EliminaAllegatoAttivitaPratica_" & ChiaveAllegato)
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()
