@@ -802,6 +802,7 @@ Partial Public Class FunzioniCespiti
             End If
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBData.Close()
 
             DBSysTran.Commit()
