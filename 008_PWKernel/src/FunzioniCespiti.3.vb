@@ -736,7 +736,9 @@ Partial Public Class FunzioniCespiti
                     'Stavo già bloccando il record (anche in questa sessione)
                     If ModalitaDaImpostare.ToLower = "visualizza" Then
                         'Sblocco il record se modalita Visualizza in quanto io avevo già bloccato il record. solo visualizzazione dati.
-                        If SbloccaRecordNuovaRichiesta(DBdata, DBdataTran, False, UsaDitta, "SessionID") = True Then
+                        ListaCampiChiaveNuovaRichiesta.Add("USERINUSE='" & Login.SessionID & "'")
+                        ListaCampiChiaveNuovaRichiesta.Add("PRGINUSE='GestioneCespiti'")
+                        If Utility.DBRecordLock(DBdata, DBdataTran, "dt_cespiti_ric", ListaCampiChiaveNuovaRichiesta, False, "SessionID", "GestioneCespiti", UsaDitta) = True Then
                             ImpostaModalitaSchedaNuovaRichiesta = TelnoVan.TelnoVan.ModalitaScheda.Visualizza
                         Else
                             ImpostaModalitaSchedaNuovaRichiesta = TelnoVan.TelnoVan.ModalitaScheda.Modifica
