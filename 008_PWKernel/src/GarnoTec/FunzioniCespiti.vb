@@ -323,9 +323,12 @@ Partial Public Class FunzioniCespiti
             If SQLCommand.ExecuteNonQuery <> 1 Then
                 Throw New Exception
             End If
-            ' The new key is read back as the highest CHIAVE in the table, on the same connection
-            ' and transaction as the insert.
-            SQLCommand = New Data.Odbc.OdbcCommand("SELECT MAX(CHIAVE) FROM dt_cespiti_prat", DBdata, DBdataTran)
+            ' The new key is read back as the highest CHIAVE of this request, number and user, on
+            ' the same connection and transaction as the insert.
+            SQLCommand = New Data.Odbc.OdbcCommand("SELECT MAX(CHIAVE) FROM dt_cespiti_prat WHERE CHIAVERICHIESTA=? AND NUMERO=? AND UTENTEIMMISSIONE=?", DBdata, DBdataTran)
+            SQLCommand.Parameters.AddWithValue("?", ChiaveRichiesta)
+            SQLCommand.Parameters.AddWithValue("?", If(Numero, ""))
+            SQLCommand.Parameters.AddWithValue("?", If(Login.Utente, ""))
             Dim Result As Integer = SQLCommand.ExecuteScalar
             ' Only a case linked to a ticket writes a ticket activity; if that fails the method
             ' returns -1, so the wrapping transaction also drops the case row.
