@@ -29,4 +29,13 @@ Public Class CespitiMagazzinoTests
         Assert.Contains("""errorDescription"":[""Il prodotto non è un cespite""]", Send("GET", "Warehouse.svc/GetAssetInfo?AssetCode=TSCS2&AssetLot=", Nothing, H).Body)
         Assert.Contains("""errorDescription"":[""Prodotto non presente""]", Send("GET", "Warehouse.svc/GetAssetInfo?AssetCode=TSCSX&AssetLot=", Nothing, H).Body)
     End Sub
+
+    <Fact>
+    Public Sub AssetSharedByAllCompanies()
+        Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, CESPITE, DITTA, PWDATA) VALUES ('TSCS3', 'Carrello elevatore', 'NR', 1, '01', NOW())")
+        Sql("INSERT INTO an_prod_cesp (CODICEPRODOTTO, DESCCESPITE, DITTA) VALUES ('TSCS3', 'Carrello elevatore', NULL)")
+        Dim R = Send("GET", "Warehouse.svc/GetAssetInfo?AssetCode=TSCS3&AssetLot=", Nothing, H)
+        Assert.Equal("false", JsonValue(R.Body, "error"))
+        Assert.Equal("TSCS3", JsonValue(R.Body, "ProductCode"))
+    End Sub
 End Class
