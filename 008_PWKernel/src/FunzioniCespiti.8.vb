@@ -26,8 +26,11 @@ Partial Public Class FunzioniCespiti
 
             Return True
         Catch ex As Exception
+            If DBDataTran IsNot Nothing Then DBDataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
 
