@@ -353,14 +353,19 @@ Partial Public Class FunzioniCespiti
             End If
             Dim Comando As New OdbcCommand(Sql, DBdata, DBdataTran)
             If UsaDitta Then Comando.Parameters.AddWithValue("DITTA", If(Login.Azienda, ""))
-            Dim Reader As OdbcDataReader = Comando.ExecuteReader
-            While Reader.Read
+            Dim ListaChiavi As New List(Of Integer)
+            Using Reader As OdbcDataReader = Comando.ExecuteReader
+                While Reader.Read
+                    ListaChiavi.Add(CInt(Reader("CHIAVE")))
+                End While
+            End Using
+            For Each Chiave As Integer In ListaChiavi
                 ' A failure on any cost stops the loop. Costs deleted before it stay deleted until
                 ' the caller rolls back.
-                If Not EliminaCostoFattura(DBdata, DBdataTran, Reader("CHIAVE"), UsaDitta, ListaParametriCespiti) Then
-                    Throw New Exception("er_EliminaCostoFattura_" & Reader("CHIAVE"))
+                If Not EliminaCostoFattura(DBdata, DBdataTran, Chiave, UsaDitta, ListaParametriCespiti) Then
+                    Throw New Exception("er_EliminaCostoFattura_" & Chiave)
                 End If
-            End While
+            Next
 
             Return True
         Catch ex As Exception
