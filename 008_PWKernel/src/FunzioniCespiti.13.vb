@@ -266,17 +266,21 @@ Partial Public Class FunzioniCespiti
             End If
             ' Exactly one inserted row is required. Any other count aborts before the key is read.
             If DbCommand.ExecuteNonQuery() <> 1 Then Throw New Exception
-            ' The new key is read back as the highest CHIAVE visible inside the same transaction.
-            ' With UsaDitta set, only this company's rows and rows with no company are considered.
-            SQLString = "SELECT MAX(CHIAVE) FROM an_prod_cesp_ord"
+            ' The new key is read back as the highest CHIAVE of this activity, order and user
+            ' visible inside the same transaction. With UsaDitta set, only this company's rows and
+            ' rows with no company are considered.
+            SQLString = "SELECT MAX(CHIAVE) FROM an_prod_cesp_ord WHERE CHIAVEATTIVITAPRATICA=? AND CHIAVEORDINE=? AND PWUTENTE=?"
             If UsaDitta Then
-                SQLString = SQLString & " WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') "
+                SQLString = SQLString & " AND (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') "
             End If
             If DBdataTran Is Nothing Then
                 DbCommand = New Odbc.OdbcCommand(SQLString, DBdata)
             Else
                 DbCommand = New Odbc.OdbcCommand(SQLString, DBdata, DBdataTran)
             End If
+            DbCommand.Parameters.AddWithValue("CHIAVEATTIVITAPRATICA", ChiaveAttivitaPratica)
+            DbCommand.Parameters.AddWithValue("CHIAVEORDINE", ChiaveOrdine)
+            DbCommand.Parameters.AddWithValue("PWUTENTE", Login.Utente & "")
             Dim Chiave As Integer = DbCommand.ExecuteScalar()
 
             Dim Legame As New FunzioniLegami(Login)
