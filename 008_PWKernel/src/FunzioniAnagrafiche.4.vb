@@ -200,12 +200,14 @@ Partial Public Class FunzioniAnagrafiche
                 Sql &= " PWPROGRAMMA='" & Me.Login.ApplicazioneDelTab & "',"
                 Sql &= " STOCCAGGIODEF=0"
                 Sql &= " WHERE STOCCAGGIODEF=1 AND CODICE<>'" & Me.Utility.ValidateString(Codice, TelnoVan.TelnoVan.MatchType.Stringa_SQL) & "'"
+                Sql &= " AND (DITTA IS NULL OR DITTA='' OR DITTA=?)"
                 cmd = New OdbcCommand(Sql, DBdata, DBdataTran)
+                cmd.Parameters.AddWithValue("@DITTA", Me.Login.Azienda & "")
                 ' This update must change exactly one row. If no other phase has STOCCAGGIODEF=1,
                 ' ExecuteNonQuery returns 0; if two or more do, it returns more than 1. Either way
                 ' the exception makes the method return False, and the wrapper rolls back the
-                ' insert as well. The WHERE has no DITTA or STATO condition, so the count covers
-                ' every row in the table.
+                ' insert as well. The WHERE has no STATO condition, so the count covers every row
+                ' of this company and the shared ones.
                 If cmd.ExecuteNonQuery <> 1 Then Throw New Exception("er_ModificaStoccaggioDef")
             End If
             ' This follows the same order and rule as the stocking update above. It is meaningful
@@ -380,7 +382,9 @@ Partial Public Class FunzioniAnagrafiche
                 Sql &= " PWPROGRAMMA='" & Me.Login.ApplicazioneDelTab & "',"
                 Sql &= " STOCCAGGIODEF=0"
                 Sql &= " WHERE STOCCAGGIODEF=1 AND CODICE<>'" & Me.Utility.ValidateString(Codice, TelnoVan.TelnoVan.MatchType.Stringa_SQL) & "'"
+                Sql &= " AND (DITTA IS NULL OR DITTA='' OR DITTA=?)"
                 cmd = New OdbcCommand(Sql, DBdata, DBdataTran)
+                cmd.Parameters.AddWithValue("@DITTA", Me.Login.Azienda & "")
                 ' Exactly one other row with STOCCAGGIODEF=1 must be cleared. Zero or several
                 ' matches make the method return False, and the wrapper also rolls back the edit
                 ' made above.
@@ -393,7 +397,9 @@ Partial Public Class FunzioniAnagrafiche
                 Sql &= " PWPROGRAMMA='" & Me.Login.ApplicazioneDelTab & "',"
                 Sql &= " STAMPAGGIO=0"
                 Sql &= " WHERE STAMPAGGIO=1 AND CODICE<>'" & Me.Utility.ValidateString(Codice, TelnoVan.TelnoVan.MatchType.Stringa_SQL) & "'"
+                Sql &= " AND (DITTA IS NULL OR DITTA='' OR DITTA=?)"
                 cmd = New OdbcCommand(Sql, DBdata, DBdataTran)
+                cmd.Parameters.AddWithValue("@DITTA", Me.Login.Azienda & "")
                 ' Exactly one other row with STAMPAGGIO=1 must be cleared. Any other count returns
                 ' False and the whole edit is rolled back by the wrapper.
                 If cmd.ExecuteNonQuery <> 1 Then Throw New Exception("er_ModificaStampaggioDef")
