@@ -781,14 +781,15 @@ Partial Public Class FunzioniAnagrafiche
             DS = New Data.DataTable
             Adattatore.Fill(DS)
 
-            ' Only exactly one match returns True. Two or more matches are logged as an error and
-            ' also return False, so False does not always mean absent.
+            ' One match means present and none means absent. Two or more matches are logged and
+            ' reported as present.
             If DS.Rows.Count = 1 Then
                 Return True
             ElseIf DS.Rows.Count = 0 Then
                 Return False
             Else
-                Throw New Exception("er_presenzaCausaleVenditaDefault_" & LocaEst & "_" & Nazione)
+                Utility.LogRecord(New Exception("er_presenzaCausaleVenditaDefault_" & LocaEst & "_" & Nazione), Login.Utente)
+                Return True
             End If
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
