@@ -192,7 +192,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -219,7 +219,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -244,7 +244,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -272,7 +272,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -297,7 +297,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -322,7 +322,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -347,7 +347,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -414,7 +414,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -439,7 +439,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -464,7 +464,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -489,7 +489,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -514,7 +514,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -539,7 +539,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -564,7 +564,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -589,7 +589,7 @@ Partial Public Class FunzioniAnagrafiche
                                     End If
                                     spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                 End If
-                                esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                             End If
                         End If
                     End If
@@ -659,7 +659,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -686,7 +686,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -713,7 +713,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -740,7 +740,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -767,7 +767,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -794,7 +794,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -821,7 +821,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -848,7 +848,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -878,7 +878,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -905,7 +905,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -932,7 +932,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -959,7 +959,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -986,7 +986,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -1013,7 +1013,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -1040,7 +1040,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
@@ -1067,7 +1067,7 @@ Partial Public Class FunzioniAnagrafiche
                                         End If
                                         spese.Add(iEnum.Current("VOCESPESA"), spesa)
                                     End If
-                                    esclLivelliSup = iEnum.Current("ESCLUDILIVELLISUP")
+                                    esclLivelliSup = esclLivelliSup OrElse CBool(iEnum.Current("ESCLUDILIVELLISUP"))
                                 End If
                             End If
                         End If
