@@ -297,7 +297,7 @@ Partial Public Class OperazioniFatture
                 Dim CaratteriValidi As Boolean = False
 
                 If Request("originaluploadedfile") & "" <> "" AndAlso Request("originaluploadedfile") & "" <> "undefined" AndAlso Request("originaluploadedfile") & "" <> "null" Then
-                    Dim Temp As String = (Request("originaluploadedfile") & "").ToString.Substring((Request("originaluploadedfile") & "").LastIndexOf("\") + 1, If((Request("originaluploadedfile") & "").LastIndexOf(".") >= 0, (Request("originaluploadedfile") & "").LastIndexOf("."), (Request("originaluploadedfile") & "").Length) - (Request("originaluploadedfile") & "").LastIndexOf("\") - 1)
+                    Dim Temp As String = (Request("originaluploadedfile") & "").ToString.Substring((Request("originaluploadedfile") & "").LastIndexOf("\") + 1, If((Request("originaluploadedfile") & "").LastIndexOf(".") > (Request("originaluploadedfile") & "").LastIndexOf("\"), (Request("originaluploadedfile") & "").LastIndexOf("."), (Request("originaluploadedfile") & "").Length) - (Request("originaluploadedfile") & "").LastIndexOf("\") - 1)
 
                     Dim TempFileNameURL As String = "temp_" & Date.Now.ToString("yyyMMddhhmmss") & "_" & System.Guid.NewGuid().ToString("N") & ".tmp"
                     Dim TempFileName As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.FatturePATH, "GENERIC", "", "", 0, "") & TempFileNameURL
@@ -463,7 +463,7 @@ Partial Public Class OperazioniFatture
 
             If (Request("tipodocumento") & "").ToString.ToLower = "immagine" AndAlso (Request("azione") & "").Trim <> "modificaallegato" Then
                 Dim Temp As String = Request("originaluploadedfile") & ""
-                Dim Estensione As String = If(Temp.LastIndexOf(".") >= 0, Temp.Substring(Temp.LastIndexOf("."), Temp.Length - Temp.LastIndexOf(".")), "")
+                Dim Estensione As String = If(Temp.LastIndexOf(".") > Temp.LastIndexOf("\"), Temp.Substring(Temp.LastIndexOf("."), Temp.Length - Temp.LastIndexOf(".")), "")
                 If Not TelnoVan.TelnoVan.IsImage(Estensione.TrimStart("."c)) Then
                     Return "at_immaginetipodocumento"
                 End If

@@ -354,8 +354,8 @@ Partial Public Class OperazioniFattureProforma
                 If (If(Request("originaluploadedfile"), "") <> "" AndAlso If(Request("originaluploadedfile"), "") <> "undefined" AndAlso If(Request("originaluploadedfile"), "") <> "null") Then
                     ' The file name is the text between the last "\" and the last ".", so
                     ' "C:\docs\report.v2.pdf" gives "report.v2". With no "\" the start is 0. With
-                    ' no "." the whole name is kept.
-                    Dim FileName As String = (If(Request("originaluploadedfile"), "")).ToString.Substring((If(Request("originaluploadedfile"), "")).LastIndexOf("\") + 1, If((If(Request("originaluploadedfile"), "")).LastIndexOf(".") >= 0, (If(Request("originaluploadedfile"), "")).LastIndexOf("."), (If(Request("originaluploadedfile"), "")).Length) - (If(Request("originaluploadedfile"), "")).LastIndexOf("\") - 1)
+                    ' no "." after the last "\" the whole name is kept.
+                    Dim FileName As String = (If(Request("originaluploadedfile"), "")).ToString.Substring((If(Request("originaluploadedfile"), "")).LastIndexOf("\") + 1, If((If(Request("originaluploadedfile"), "")).LastIndexOf(".") > (If(Request("originaluploadedfile"), "")).LastIndexOf("\"), (If(Request("originaluploadedfile"), "")).LastIndexOf("."), (If(Request("originaluploadedfile"), "")).Length) - (If(Request("originaluploadedfile"), "")).LastIndexOf("\") - 1)
                     Dim TempFilePath As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.TemporaryFolder, "GENERIC", "", "", 0, "") & "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
                     Dim TempFileName = "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & ".tmp"
                     Dim FileUploadObject As New FileUpload.FileUpload(Login, "UpLoad", Me.ID, TempFileName, False)
@@ -565,10 +565,10 @@ Partial Public Class OperazioniFattureProforma
             ' case-insensitively, and the action is not an edit.
             If (If(Request("tipodocumento"), "")).ToString.ToLower = "immagine" AndAlso (If(Request("azione"), "")).Trim <> "modificaallegatoproforma" Then
                 Dim OriginalFile As String = If(Request("originaluploadedfile"), "")
-                ' With no "." in the original name the extension is empty, which gives
+                ' With no "." after the last "\" the extension is empty, which gives
                 ' at_immaginetipodocumento. The extension keeps its dot and is compared
                 ' lower-cased, so "Photo.JPG" yields ".jpg" and passes.
-                Dim Estensione As String = If(OriginalFile.LastIndexOf(".") >= 0, OriginalFile.Substring(OriginalFile.LastIndexOf("."), OriginalFile.Length - OriginalFile.LastIndexOf(".")), "")
+                Dim Estensione As String = If(OriginalFile.LastIndexOf(".") > OriginalFile.LastIndexOf("\"), OriginalFile.Substring(OriginalFile.LastIndexOf("."), OriginalFile.Length - OriginalFile.LastIndexOf(".")), "")
                 If Not (Estensione.ToLower = ".jpg" Or Estensione.ToLower = ".jpeg" Or Estensione.ToLower = ".bmp" Or Estensione.ToLower = ".gif" Or Estensione.ToLower = ".png") Then
                     Return "at_immaginetipodocumento"
                 End If

@@ -64,10 +64,10 @@ Partial Public Class OperazioniOrdine
             If Me.Request("originaluploadedfile") & "" <> "" AndAlso Me.Request("originaluploadedfile") & "" <> "undefined" AndAlso Me.Request("originaluploadedfile") & "" <> "null" Then
                 ' Takes the text between the last "\" and the last ".". For example,
                 ' "C:\dati\piano.xlsx" gives "piano" and an extension of ".xlsx". With no
-                ' backslash the start is 0. A name with no dot is kept whole, with an empty
-                ' extension.
-                Dim nomeoriginale As String = (Me.Request("originaluploadedfile") & "").ToString().Substring((Me.Request("originaluploadedfile") & "").LastIndexOf("\") + 1, If((Me.Request("originaluploadedfile") & "").LastIndexOf(".") >= 0, (Me.Request("originaluploadedfile") & "").LastIndexOf("."), (Me.Request("originaluploadedfile") & "").Length) - (Me.Request("originaluploadedfile") & "").LastIndexOf("\") - 1)
-                If (Me.Request("originaluploadedfile") & "").LastIndexOf(".") >= 0 Then Estensione = (Me.Request("originaluploadedfile") & "").Substring((Me.Request("originaluploadedfile") & "").LastIndexOf("."), (Me.Request("originaluploadedfile") & "").Length - (Me.Request("originaluploadedfile") & "").LastIndexOf("."))
+                ' backslash the start is 0. A name with no dot after the last backslash is kept
+                ' whole, with an empty extension.
+                Dim nomeoriginale As String = (Me.Request("originaluploadedfile") & "").ToString().Substring((Me.Request("originaluploadedfile") & "").LastIndexOf("\") + 1, If((Me.Request("originaluploadedfile") & "").LastIndexOf(".") > (Me.Request("originaluploadedfile") & "").LastIndexOf("\"), (Me.Request("originaluploadedfile") & "").LastIndexOf("."), (Me.Request("originaluploadedfile") & "").Length) - (Me.Request("originaluploadedfile") & "").LastIndexOf("\") - 1)
+                If (Me.Request("originaluploadedfile") & "").LastIndexOf(".") > (Me.Request("originaluploadedfile") & "").LastIndexOf("\") Then Estensione = (Me.Request("originaluploadedfile") & "").Substring((Me.Request("originaluploadedfile") & "").LastIndexOf("."), (Me.Request("originaluploadedfile") & "").Length - (Me.Request("originaluploadedfile") & "").LastIndexOf("."))
 
                 Dim TempFileName As String = "temp_" & System.DateTime.Now.ToString("yyyMMddhhmmss") & "_" & System.Guid.NewGuid().ToString("N") & ".tmp"
                 Dim cTempFile As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp, "GENERIC", "", "", 0, "") & TempFileName

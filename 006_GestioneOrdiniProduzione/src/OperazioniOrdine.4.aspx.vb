@@ -153,7 +153,7 @@ Partial Public Class OperazioniOrdine
                 Cell2.ColumnSpan = 2
                 Dim mostrasplittacaratteri As Boolean = False
                 If Request("originaluploadedfile") & "" <> "" AndAlso Request("originaluploadedfile") & "" <> "undefined" AndAlso Request("originaluploadedfile") & "" <> "null" Then
-                    Dim Nomefile As String = (Request("originaluploadedfile") & "").ToString.Substring((Request("originaluploadedfile") & "").LastIndexOf("\") + 1, If((Request("originaluploadedfile") & "").LastIndexOf(".") >= 0, (Request("originaluploadedfile") & "").LastIndexOf("."), (Request("originaluploadedfile") & "").Length) - (Request("originaluploadedfile") & "").LastIndexOf("\") - 1)
+                    Dim Nomefile As String = (Request("originaluploadedfile") & "").ToString.Substring((Request("originaluploadedfile") & "").LastIndexOf("\") + 1, If((Request("originaluploadedfile") & "").LastIndexOf(".") > (Request("originaluploadedfile") & "").LastIndexOf("\"), (Request("originaluploadedfile") & "").LastIndexOf("."), (Request("originaluploadedfile") & "").Length) - (Request("originaluploadedfile") & "").LastIndexOf("\") - 1)
                     Dim PathFileTemp As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.GENERICO, "GENERIC", "", "", 0, "") & "temp_" & Date.Now.ToString("yyyMMddhhmmss") & ".tmp"
                     Dim IdFile As String = "temp_" & Date.Now.ToString("yyyMMddhhmmss") & ".tmp"
                     Dim Upload As New FileUpload.FileUpload(Login, "UpLoad", Me.ID, IdFile, False)
@@ -298,7 +298,7 @@ Partial Public Class OperazioniOrdine
             If (Request("tipodocumento") & "").ToString.ToLower = "immagine" Then
                 If (Request("azione") & "").Trim <> "modificaallegato" Then
                     Dim file As String = (Request("originaluploadedfile") & "")
-                    Dim estensione As String = If(file.LastIndexOf(".") >= 0, file.Substring(file.LastIndexOf("."), file.Length - file.LastIndexOf(".")), "")
+                    Dim estensione As String = If(file.LastIndexOf(".") > file.LastIndexOf("\"), file.Substring(file.LastIndexOf("."), file.Length - file.LastIndexOf(".")), "")
                     If Not (estensione.ToLower = ".jpg" Or estensione.ToLower = ".jpeg" Or estensione.ToLower = ".bmp" Or estensione.ToLower = ".gif" Or estensione.ToLower = ".png") Then
                         Return "at_immaginetipodocumento"
                     End If

@@ -135,8 +135,8 @@ Partial Public Class FunzioniAnagraficheCoge
             Dim Documentale As New FunzioniDocumentale(Login)
             Dim OriginalFile As String = If(OriginalUploadedFile, "")
             ' Everything from the last dot onward is the extension, so "C:\doc\contratto.pdf"
-            ' gives ".pdf". A name with no dot gets an empty extension.
-            Dim ext As String = If(OriginalFile.LastIndexOf(".") >= 0, OriginalFile.Substring(OriginalFile.LastIndexOf("."), OriginalFile.Length - OriginalFile.LastIndexOf(".")), "")
+            ' gives ".pdf". A name with no dot after the last backslash gets an empty extension.
+            Dim ext As String = If(OriginalFile.LastIndexOf(".") > OriginalFile.LastIndexOf("\"), OriginalFile.Substring(OriginalFile.LastIndexOf("."), OriginalFile.Length - OriginalFile.LastIndexOf(".")), "")
             ' Everything after the last backslash is the file name, so "C:\doc\contratto.pdf"
             ' gives "contratto.pdf". With no backslash, -1 + 1 = 0 keeps the whole string.
             Dim NomeFile As String = OriginalFile.ToString.Substring(OriginalFile.LastIndexOf("\") + 1)

@@ -336,7 +336,7 @@ Partial Public Class FunzioniAttrezzature
 
             Dim Nome As String = OriginalUploadedFile & ""
             'Estensione
-            Dim Estensione As String = If(Nome.LastIndexOf(".") >= 0, Nome.Substring(Nome.LastIndexOf("."), Nome.Length - Nome.LastIndexOf(".")), "")
+            Dim Estensione As String = If(Nome.LastIndexOf(".") > Nome.LastIndexOf("\"), Nome.Substring(Nome.LastIndexOf("."), Nome.Length - Nome.LastIndexOf(".")), "")
 
             'Nome senza percorso
             Dim NomeSenzaPercorso As String = Nome.ToString.Substring(Nome.LastIndexOf("\") + 1)

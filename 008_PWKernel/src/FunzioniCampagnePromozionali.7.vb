@@ -20,9 +20,9 @@ Partial Public Class FunzioniCampagnePromozionali
 
             ' Creo il path da inserire in tabella
             Dim FunzioniDocumentale As New FunzioniDocumentale(Login)
-            ' The extension keeps its dot, so "foto.jpg" gives ".jpg". A name without a dot gets
-            ' an empty extension.
-            Dim Estensione As String = If(OriginalPath.LastIndexOf(".") >= 0, OriginalPath.Substring(OriginalPath.LastIndexOf("."), OriginalPath.Length - OriginalPath.LastIndexOf(".")), "")
+            ' The extension keeps its dot, so "foto.jpg" gives ".jpg". A name without a dot after
+            ' the last backslash gets an empty extension.
+            Dim Estensione As String = If(OriginalPath.LastIndexOf(".") > OriginalPath.LastIndexOf("\"), OriginalPath.Substring(OriginalPath.LastIndexOf("."), OriginalPath.Length - OriginalPath.LastIndexOf(".")), "")
             Dim NomeFileRelativo As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Documentale, TipoDocumento, "", "", 0, "") & "Immagine_" & Date.Now.ToString("yyyyMMddHHmmss") & Estensione.ToString
             ' The temporary upload path arrives encrypted and is decrypted before the archive
             ' reads it.
@@ -424,7 +424,7 @@ Partial Public Class FunzioniCampagnePromozionali
 
             ' Salvo il nuovo file con l'estensione originale
             ' Salvo fisicamente il file 
-            Dim Estensione As String = If((OriginalUploadedFile & "").LastIndexOf(".") >= 0, (OriginalUploadedFile & "").Substring((OriginalUploadedFile & "").LastIndexOf("."), (OriginalUploadedFile & "").Length - (OriginalUploadedFile & "").LastIndexOf(".")), "")
+            Dim Estensione As String = If((OriginalUploadedFile & "").LastIndexOf(".") > (OriginalUploadedFile & "").LastIndexOf("\"), (OriginalUploadedFile & "").Substring((OriginalUploadedFile & "").LastIndexOf("."), (OriginalUploadedFile & "").Length - (OriginalUploadedFile & "").LastIndexOf(".")), "")
             ' The stored name is the document-type path, "Allegato_", a 14-digit timestamp down to
             ' the second, then the original extension.
             Dim NomeFileRelativo As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Documentale, TipoDocumento, "", "", 0, "") & "Allegato_" & Date.Now.ToString("yyyyMMddHHmmss") & Estensione.ToString

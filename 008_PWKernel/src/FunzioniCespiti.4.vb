@@ -390,8 +390,9 @@ Partial Public Class FunzioniCespiti
             Dim PathLavorazione As String = OriginalUploadedFile
             If PathLavorazione Is Nothing Then PathLavorazione = ""
             ' The extension runs from the last dot to the end, e.g. "C:\doc\fattura.pdf" gives
-            ' ".pdf". A path with no dot, or an empty one, gives an empty extension.
-            Dim Estensione As String = If(PathLavorazione.LastIndexOf(".") >= 0, PathLavorazione.Substring(PathLavorazione.LastIndexOf("."), PathLavorazione.Length - PathLavorazione.LastIndexOf(".")), "")
+            ' ".pdf". A path with no dot after the last backslash, or an empty one, gives an empty
+            ' extension.
+            Dim Estensione As String = If(PathLavorazione.LastIndexOf(".") > PathLavorazione.LastIndexOf("\"), PathLavorazione.Substring(PathLavorazione.LastIndexOf("."), PathLavorazione.Length - PathLavorazione.LastIndexOf(".")), "")
             ' The name is everything after the last backslash, e.g. "fattura.pdf". A path without
             ' a backslash is used whole.
             Dim NomeOriginale As String = PathLavorazione.ToString.Substring(PathLavorazione.LastIndexOf("\") + 1)

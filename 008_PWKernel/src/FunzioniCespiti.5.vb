@@ -214,7 +214,7 @@ Partial Public Class FunzioniCespiti
 
             Dim fd As New FunzioniDocumentale(Login)
             Dim NomeFile As String = OriginalUploadedFile & ""
-            Dim Estensione As String = If(NomeFile.LastIndexOf(".") >= 0, NomeFile.Substring(NomeFile.LastIndexOf("."), NomeFile.Length - NomeFile.LastIndexOf(".")), "")
+            Dim Estensione As String = If(NomeFile.LastIndexOf(".") > NomeFile.LastIndexOf("\"), NomeFile.Substring(NomeFile.LastIndexOf("."), NomeFile.Length - NomeFile.LastIndexOf(".")), "")
             Dim NomeFileSenzaPercorso As String = NomeFile.ToString.Substring(NomeFile.LastIndexOf("\") + 1)
             Dim SourceFile As String = Utility.DecryptData(FileTemporaneo)
 

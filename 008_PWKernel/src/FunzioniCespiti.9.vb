@@ -395,9 +395,9 @@ Partial Public Class FunzioniCespiti
             Dim FunzioniDocumentale As New FunzioniDocumentale(Login)
             Dim nomeoriginale As String = OriginalUploadedFile & "", estensione As String, percorsocardata As String
             ' The extension keeps its dot and runs from the last "." to the end:
-            ' "C:\doc\fattura.pdf" gives ".pdf", later passed as "pdf". A name with no dot gets
-            ' an empty extension.
-            estensione = If(nomeoriginale.LastIndexOf(".") >= 0, nomeoriginale.Substring(nomeoriginale.LastIndexOf("."), nomeoriginale.Length - nomeoriginale.LastIndexOf(".")), "")
+            ' "C:\doc\fattura.pdf" gives ".pdf", later passed as "pdf". A name with no dot after the
+            ' last backslash gets an empty extension.
+            estensione = If(nomeoriginale.LastIndexOf(".") > nomeoriginale.LastIndexOf("\"), nomeoriginale.Substring(nomeoriginale.LastIndexOf("."), nomeoriginale.Length - nomeoriginale.LastIndexOf(".")), "")
 
             ' Only the part after the last backslash is kept, e.g. "fattura.pdf". With no
             ' backslash the index becomes 0 and the whole name is used.

@@ -23,9 +23,9 @@ Partial Public Class FunzioniDDTFornitore
             Dim FunzioniProdotto As New FunzioniProdotti(Login)
             Dim FunzioniAnagrafiche As New FunzioniAnagrafiche(Login)
             Dim FunzioniControlloQualita As New FunzioniControlloQualita(Login)
-            ' The extension keeps its dot, so "C:\in\ddt.txt" gives ".txt". A path with no dot
-            ' gives an empty extension.
-            Dim Estensione As String = If(OriginalPath.LastIndexOf(".") >= 0, OriginalPath.Substring(OriginalPath.LastIndexOf("."), OriginalPath.Length - OriginalPath.LastIndexOf(".")), "")
+            ' The extension keeps its dot, so "C:\in\ddt.txt" gives ".txt". A path with no dot after
+            ' the last backslash gives an empty extension.
+            Dim Estensione As String = If(OriginalPath.LastIndexOf(".") > OriginalPath.LastIndexOf("\"), OriginalPath.Substring(OriginalPath.LastIndexOf("."), OriginalPath.Length - OriginalPath.LastIndexOf(".")), "")
             Dim NomeFile As String = Utility.CreatePath(TypePath.PWTemp, "FILETXT", "", "", 0, "") & "TxtDDTFor_" & Date.Now.ToString("yyyyMMddhhmmss") & Estensione.ToString
             Dim FunzioniDocumentale As New FunzioniDocumentale(Login)
             Dim IDDocumento As Integer = FunzioniDocumentale.SalvaFile(NomeFile, TempFile, 0, "Importazione Righe DDT Fornitore", "IMDF", "", "", "", Login.Utente, 0, Estensione.Replace(".", ""), CInt(Date.Now.ToString("yyyMMdd")), FunzioniDocumentale.TipoPercorso.PWArchivio, 0, "", 0)

@@ -34,8 +34,8 @@ Partial Public Class FunzioniDDTTrasporto
             'Determino estensione 
             Dim filename As String = If(OriginalUploadedFile, "")
             ' Takes everything from the last dot onward, e.g. "C:\tmp\bolla.pdf" gives ".pdf". A name
-            ' without a dot gets an empty extension.
-            Dim Estensione As String = If(filename.LastIndexOf(".") >= 0, filename.Substring(filename.LastIndexOf("."), filename.Length - filename.LastIndexOf(".")), "")
+            ' without a dot after the last backslash gets an empty extension.
+            Dim Estensione As String = If(filename.LastIndexOf(".") > filename.LastIndexOf("\"), filename.Substring(filename.LastIndexOf("."), filename.Length - filename.LastIndexOf(".")), "")
             ' When there is no backslash, LastIndexOf gives -1, so the start is 0 and the whole
             ' name is kept. "C:\tmp\bolla.pdf" gives "bolla.pdf".
             Dim NomeFileOriginale As String = filename.ToString().Substring(filename.LastIndexOf("\") + 1)

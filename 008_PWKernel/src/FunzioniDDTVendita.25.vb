@@ -875,8 +875,8 @@ Partial Public Class FunzioniDDTVendita
             FunzioniDocumentale = New FunzioniDocumentale(Me.Login)
             ' The extension runs from the last dot to the end, dot included: "C:\docs\bolla.pdf"
             ' gives ".pdf", which SalvaFile receives as "pdf" once the dot is removed. If the name
-            ' has no dot, the extension is empty.
-            Estensione = If(("" & OriginalUploadedFile).LastIndexOf(".") >= 0, ("" & OriginalUploadedFile).Substring(("" & OriginalUploadedFile).LastIndexOf("."), ("" & OriginalUploadedFile).Length - ("" & OriginalUploadedFile).LastIndexOf(".")), "")
+            ' has no dot after the last backslash, the extension is empty.
+            Estensione = If(("" & OriginalUploadedFile).LastIndexOf(".") > ("" & OriginalUploadedFile).LastIndexOf("\"), ("" & OriginalUploadedFile).Substring(("" & OriginalUploadedFile).LastIndexOf("."), ("" & OriginalUploadedFile).Length - ("" & OriginalUploadedFile).LastIndexOf(".")), "")
             ' The file name is everything after the last backslash: "C:\docs\bolla.pdf" gives
             ' "bolla.pdf". With no backslash, LastIndexOf returns -1, so the start index is 0 and
             ' the whole string is kept.

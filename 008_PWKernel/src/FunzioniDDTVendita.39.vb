@@ -500,8 +500,8 @@ Partial Public Class FunzioniDDTVendita
             Dim ContenutoBinarioFile As String = ""
             Dim OriginalNomeFile As String = OriginalUploadedFile & ""
             ' The extension keeps its leading dot, e.g. "C:\in\scan.pdf" gives ".pdf", and a name
-            ' without a dot gets an empty extension.
-            EstensioneFileAnteprima = If(OriginalNomeFile.LastIndexOf(".") >= 0, OriginalNomeFile.Substring(OriginalNomeFile.LastIndexOf("."), OriginalNomeFile.Length - OriginalNomeFile.LastIndexOf(".")), "")
+            ' without a dot after the last backslash gets an empty extension.
+            EstensioneFileAnteprima = If(OriginalNomeFile.LastIndexOf(".") > OriginalNomeFile.LastIndexOf("\"), OriginalNomeFile.Substring(OriginalNomeFile.LastIndexOf("."), OriginalNomeFile.Length - OriginalNomeFile.LastIndexOf(".")), "")
             ' A name without a backslash gives -1 + 1 = 0 here, so the whole string is kept as
             ' the file name.
             NomeFile = OriginalNomeFile.ToString.Substring(OriginalNomeFile.LastIndexOf("\") + 1)

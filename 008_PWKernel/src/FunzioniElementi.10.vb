@@ -170,8 +170,8 @@ Partial Public Class FunzioniElementi
        Try
            If OriginalUpLoadedFile & "" <> "" Then
                ' The extension runs from the last dot and keeps the dot, so "card.front.jpg"
-               ' gives ".jpg". A name with no dot gets an empty extension.
-               Dim Estensione As String = If(OriginalUpLoadedFile.LastIndexOf(".") >= 0, OriginalUpLoadedFile.Substring(OriginalUpLoadedFile.LastIndexOf("."), OriginalUpLoadedFile.Length - OriginalUpLoadedFile.LastIndexOf(".")), "")
+               ' gives ".jpg". A name with no dot after the last backslash gets an empty extension.
+               Dim Estensione As String = If(OriginalUpLoadedFile.LastIndexOf(".") > OriginalUpLoadedFile.LastIndexOf("\"), OriginalUpLoadedFile.Substring(OriginalUpLoadedFile.LastIndexOf("."), OriginalUpLoadedFile.Length - OriginalUpLoadedFile.LastIndexOf(".")), "")
                ' The stored name is "Tessera_" plus the contact code plus the extension, for
                ' example code 42 with ".png" gives "Tessera_42.png".
                Dim FileName As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.typeElementi, "IMMAGINE", TipoElemento & "", Elemento & "", 0, "") & "Tessera_" & Codice & Estensione.ToString

@@ -184,7 +184,7 @@ Partial Public Class FunzioniElementi
 
             Dim LocalDocumentaleFunction As New FunzioniDocumentale(Login)
             Dim FileUpload As String = OriginalUploadedFile & ""
-            Dim Estensione As String = If(FileUpload.LastIndexOf(".") >= 0, FileUpload.Substring(FileUpload.LastIndexOf("."), FileUpload.Length - FileUpload.LastIndexOf(".")), "")
+            Dim Estensione As String = If(FileUpload.LastIndexOf(".") > FileUpload.LastIndexOf("\"), FileUpload.Substring(FileUpload.LastIndexOf("."), FileUpload.Length - FileUpload.LastIndexOf(".")), "")
             Dim NomeFile As String = FileUpload.ToString.Substring(FileUpload.LastIndexOf("\") + 1)
             Dim FileTemp As String = Utility.DecryptData(FileTemporaneo)
             Dim ChiaveDocumento As Integer = LocalDocumentaleFunction.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, NomeFile, FileTemp, 0, DescrizioneAllegato, TipoDocumento & "", NumeroDocumento, "ELEMENTO", CodiceElemento, Login.Utente & "", 0, Estensione.Replace(".", ""), DataDocumento, FunzioniDocumentale.TipoPercorso.PWArchivio, 0, CodiceElemento, 0)

@@ -180,9 +180,9 @@ Partial Public Class FunzioniFattureFornitore
             Dim DocumentaleFunzioni As New FunzioniDocumentale(Login)
             ' For "C:\docs\fattura.pdf" this gives the name "fattura.pdf" and the extension
             ' ".pdf", which is passed on as "pdf". A path without "\" keeps the whole string. A
-            ' name without "." gets an empty extension.
+            ' name without "." after the last "\" gets an empty extension.
             Dim Estensione As String = OriginalUploadedFile, NomeFileOrigine As String = OriginalUploadedFile.ToString.Substring(OriginalUploadedFile.LastIndexOf("\") + 1)
-            Estensione = If(Estensione.LastIndexOf(".") >= 0, Estensione.Substring(Estensione.LastIndexOf("."), Estensione.Length - Estensione.LastIndexOf(".")), "")
+            Estensione = If(Estensione.LastIndexOf(".") > Estensione.LastIndexOf("\"), Estensione.Substring(Estensione.LastIndexOf("."), Estensione.Length - Estensione.LastIndexOf(".")), "")
             Dim NomeDocumento As String = Utility.DecryptData(FileTemporaneo)
             Dim CodiceDocumento As Integer = DocumentaleFunzioni.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, NomeFileOrigine, NomeDocumento, 0, DescrizioneAllegato, TipoDocumento, NumeroDocumento, "FATTURAFORNITORE", ChiaveFattura, Login.Utente, 0, Estensione.Replace(".", ""), DataDocumento, FunzioniDocumentale.TipoPercorso.PWArchivio, 0, Destinatario.CodiceElemento, 0)
             ' A document code of 0 is treated as a failed save.

@@ -136,8 +136,8 @@ Partial Public Class FunzioniFattureProforma
 
             ' Takes the extension from the last dot to the end, so "C:\docs\offerta.pdf" gives
             ' ".pdf", and SalvaFile later receives "pdf" once the dot is removed. A name with no
-            ' dot, or a null name turned into "", gets an empty extension.
-            Estensione = If(Estensione.LastIndexOf(".") >= 0, Estensione.Substring(Estensione.LastIndexOf("."), Estensione.Length - Estensione.LastIndexOf(".")), "")
+            ' dot after the last backslash, or a null name turned into "", gets an empty extension.
+            Estensione = If(Estensione.LastIndexOf(".") > Estensione.LastIndexOf("\"), Estensione.Substring(Estensione.LastIndexOf("."), Estensione.Length - Estensione.LastIndexOf(".")), "")
             ' Keeps only the part after the last backslash: "C:\docs\offerta.pdf" becomes
             ' "offerta.pdf". With no backslash, LastIndexOf gives -1, the start index becomes 0,
             ' and the whole string is kept.

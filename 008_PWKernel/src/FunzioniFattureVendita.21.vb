@@ -18,9 +18,9 @@ Partial Public Class FunzioniFattureVendita
             Dim NomeFile As String = ""
             Dim UploadedFile As String = If(OriginalUploadedFile, "")
             ' The extension runs from the last dot to the end, so "C:\doc\fattura.pdf" gives
-            ' ".pdf". A name with no dot (including Nothing, which became empty above) gets an
-            ' empty extension.
-            Dim Estensione As String = If(UploadedFile.LastIndexOf(".") >= 0, UploadedFile.Substring(UploadedFile.LastIndexOf("."), UploadedFile.Length - UploadedFile.LastIndexOf(".")), "")
+            ' ".pdf". A name with no dot after the last backslash (including Nothing, which became
+            ' empty above) gets an empty extension.
+            Dim Estensione As String = If(UploadedFile.LastIndexOf(".") > UploadedFile.LastIndexOf("\"), UploadedFile.Substring(UploadedFile.LastIndexOf("."), UploadedFile.Length - UploadedFile.LastIndexOf(".")), "")
             ' The file name is the text after the last backslash, so the path above gives
             ' "fattura.pdf". With no backslash, LastIndexOf returns -1, the start is 0, and
             ' the whole string is kept.

@@ -164,8 +164,8 @@ Partial Public Class FunzioniHR
             ' Appending "" turns Nothing into an empty string before the string methods run.
             Dim OrUploadedFile As String = OriginalUploadedFile & ""
             ' The extension is taken from the last "." onward, so "C:\docs\cv.pdf" gives ".pdf". A
-            ' name with no "." gets an empty extension.
-            Dim Estensione As String = If(OrUploadedFile.LastIndexOf(".") >= 0, OrUploadedFile.Substring(OrUploadedFile.LastIndexOf("."), OrUploadedFile.Length - OrUploadedFile.LastIndexOf(".")), "")
+            ' name with no "." after the last "\" gets an empty extension.
+            Dim Estensione As String = If(OrUploadedFile.LastIndexOf(".") > OrUploadedFile.LastIndexOf("\"), OrUploadedFile.Substring(OrUploadedFile.LastIndexOf("."), OrUploadedFile.Length - OrUploadedFile.LastIndexOf(".")), "")
             ' With no "\" the index is -1 + 1 = 0, so the whole name is kept.
             Dim Descrizione As String = OrUploadedFile.ToString.Substring(OrUploadedFile.LastIndexOf("\") + 1)
             ' The temporary file path arrives encrypted and must be decrypted before it can be

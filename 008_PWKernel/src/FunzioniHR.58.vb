@@ -494,9 +494,9 @@ Partial Public Class FunzioniHR
 
             Dim NomeFile As String = OriginalUploadedFile & ""
             ' Takes the extension from the last dot, including the dot: "report.v2.pdf" gives
-            ' ".pdf", which becomes "pdf" once the dot is removed below. A name with no dot gets
-            ' an empty extension.
-            Dim ProprieFileName As String = If(NomeFile.LastIndexOf(".") >= 0, NomeFile.Substring(NomeFile.LastIndexOf("."), NomeFile.Length - NomeFile.LastIndexOf(".")), "")
+            ' ".pdf", which becomes "pdf" once the dot is removed below. A name with no dot after
+            ' the last backslash gets an empty extension.
+            Dim ProprieFileName As String = If(NomeFile.LastIndexOf(".") > NomeFile.LastIndexOf("\"), NomeFile.Substring(NomeFile.LastIndexOf("."), NomeFile.Length - NomeFile.LastIndexOf(".")), "")
             'Uso il nome del file originale senza il path
             Dim OrginalFileName As String = NomeFile.ToString.Substring(NomeFile.LastIndexOf("\") + 1)
             ' FileTemporaneo arrives encrypted and is decrypted here into the path handed to

@@ -282,8 +282,9 @@ Partial Public Class FunzioniHR
             'salvataggio allegato come nuovo documento
             Dim OriginalFileName As String = If(OriginalUploadedFile, "")
             ' The extension is taken from the last dot, so "C:\tmp\cert.pdf" gives ".pdf",
-            ' which is passed on as "pdf". A name without a dot gets an empty extension.
-            Dim Estensione As String = If(OriginalFileName.LastIndexOf(".") >= 0, OriginalFileName.Substring(OriginalFileName.LastIndexOf("."), (OriginalFileName.Length - OriginalFileName.LastIndexOf("."))), "")
+            ' which is passed on as "pdf". A name without a dot after the last backslash gets an
+            ' empty extension.
+            Dim Estensione As String = If(OriginalFileName.LastIndexOf(".") > OriginalFileName.LastIndexOf("\"), OriginalFileName.Substring(OriginalFileName.LastIndexOf("."), (OriginalFileName.Length - OriginalFileName.LastIndexOf("."))), "")
             ' Only the part after the last backslash is kept: "C:\tmp\cert.pdf" becomes
             ' "cert.pdf". A name with no backslash is kept whole.
             Dim OnlyFileName As String = OriginalFileName.ToString.Substring(OriginalFileName.LastIndexOf("\") + 1)

@@ -266,9 +266,9 @@ Partial Public Class FunzioniHR
 
             Dim sFile As String = OriginalUploadedFile & ""
             ' The extension runs from the last dot, and the file name is whatever follows the last
-            ' backslash. "C:\docs\cv.pdf" gives ".pdf" and "cv.pdf". A name with no dot gets an
-            ' empty extension.
-            Dim sExt As String = If(sFile.LastIndexOf(".") >= 0, sFile.Substring(sFile.LastIndexOf("."), sFile.Length - sFile.LastIndexOf(".")), "")
+            ' backslash. "C:\docs\cv.pdf" gives ".pdf" and "cv.pdf". A name with no dot after the
+            ' last backslash gets an empty extension.
+            Dim sExt As String = If(sFile.LastIndexOf(".") > sFile.LastIndexOf("\"), sFile.Substring(sFile.LastIndexOf("."), sFile.Length - sFile.LastIndexOf(".")), "")
             Dim sFileName As String = sFile.ToString.Substring(sFile.LastIndexOf("\") + 1)
             ' The temporary file path arrives encrypted and must be decrypted before SalvaFile can
             ' read the file.

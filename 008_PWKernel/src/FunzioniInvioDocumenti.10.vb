@@ -243,8 +243,9 @@ Partial Public Class FunzioniInvioDocumenti
             ' Concatenating with "" turns Nothing into an empty string before the Substring calls.
             Dim NomeFileDirectory As String = OriginalUploadedFile & ""
             ' This takes the extension from the last dot onward, dot included:
-            ' "C:\tmp\verbale.pdf" gives ".pdf". A name with no dot gets an empty extension.
-            Dim NomeFileSoloEstensione As String = If(NomeFileDirectory.LastIndexOf(".") >= 0, NomeFileDirectory.Substring(NomeFileDirectory.LastIndexOf("."), NomeFileDirectory.Length - NomeFileDirectory.LastIndexOf(".")), "")
+            ' "C:\tmp\verbale.pdf" gives ".pdf". A name with no dot after the last backslash gets an
+            ' empty extension.
+            Dim NomeFileSoloEstensione As String = If(NomeFileDirectory.LastIndexOf(".") > NomeFileDirectory.LastIndexOf("\"), NomeFileDirectory.Substring(NomeFileDirectory.LastIndexOf("."), NomeFileDirectory.Length - NomeFileDirectory.LastIndexOf(".")), "")
             ' This keeps everything after the last backslash, extension included:
             ' "C:\tmp\verbale.pdf" gives "verbale.pdf". A name with no backslash is kept whole.
             Dim NomeFileSenzaEstensione As String = NomeFileDirectory.ToString.Substring(NomeFileDirectory.LastIndexOf("\") + 1)

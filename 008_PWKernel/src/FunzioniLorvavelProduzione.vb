@@ -439,7 +439,7 @@ Public Class FunzioniLorvavelProduzione
         Try
             Dim FunzioniDocumentale As New FunzioniDocumentale(Login)
             Dim TmpString As String = If(OriginalUploadedFile, "")
-            Dim FileExt As String = If(TmpString.LastIndexOf(".") >= 0, TmpString.Substring(TmpString.LastIndexOf("."), TmpString.Length - TmpString.LastIndexOf(".")), "")
+            Dim FileExt As String = If(TmpString.LastIndexOf(".") > TmpString.LastIndexOf("\"), TmpString.Substring(TmpString.LastIndexOf("."), TmpString.Length - TmpString.LastIndexOf(".")), "")
             Dim OriginalFileName As String = TmpString.ToString.Substring(TmpString.LastIndexOf("\") + 1)
 
             Dim FilePath As String = Utility.DecryptData(FileTemporaneo)

@@ -167,9 +167,9 @@ Partial Public Class FunzioniMagazzino
             Dim objGestioneDocumentale As New FunzioniDocumentale(Login)
             OriginalUploadedFile = If(OriginalUploadedFile, "")
             ' The extension is everything from the last dot to the end, dot included, so
-            ' "C:\docs\ordine.v2.pdf" gives ".pdf". With no dot, or with an empty path, the
-            ' extension is empty.
-            Dim Estensione As String = If(OriginalUploadedFile.LastIndexOf(".") >= 0, OriginalUploadedFile.Substring(OriginalUploadedFile.LastIndexOf("."), OriginalUploadedFile.Length - OriginalUploadedFile.LastIndexOf(".")), "")
+            ' "C:\docs\ordine.v2.pdf" gives ".pdf". With no dot after the last backslash, or with an
+            ' empty path, the extension is empty.
+            Dim Estensione As String = If(OriginalUploadedFile.LastIndexOf(".") > OriginalUploadedFile.LastIndexOf("\"), OriginalUploadedFile.Substring(OriginalUploadedFile.LastIndexOf("."), OriginalUploadedFile.Length - OriginalUploadedFile.LastIndexOf(".")), "")
             ' The file name is the text after the last backslash: "ordine.v2.pdf" in the same
             ' example. With no backslash the start index is -1 + 1 = 0, and the whole string is
             ' kept.

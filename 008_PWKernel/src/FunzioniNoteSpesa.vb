@@ -1753,9 +1753,10 @@ Public Class FunzioniNoteSpesa
             Dim OriginalFilename As String = If(OriginalUploadedFile, "")
             ' The extension is everything from the last "."
             ' onward, and the proposed name is everything after the last "\". "doc\ricevuta.pdf"
-            ' gives ".pdf", passed on as "pdf", and the name "ricevuta.pdf". Without a dot the
-            ' extension is empty. A Nothing file name makes LastIndexOf throw and the insert fail.
-            Dim ExtensionFile As String = If(OriginalFilename.LastIndexOf(".") >= 0, OriginalFilename.Substring(OriginalFilename.LastIndexOf("."), OriginalFilename.Length - OriginalFilename.LastIndexOf(".")), "")
+            ' gives ".pdf", passed on as "pdf", and the name "ricevuta.pdf". Without a dot after the
+            ' last "\" the extension is empty. A Nothing file name makes LastIndexOf throw and the
+            ' insert fail.
+            Dim ExtensionFile As String = If(OriginalFilename.LastIndexOf(".") > OriginalFilename.LastIndexOf("\"), OriginalFilename.Substring(OriginalFilename.LastIndexOf("."), OriginalFilename.Length - OriginalFilename.LastIndexOf(".")), "")
             Dim FileNameProposto As String = OriginalFilename.ToString.Substring(OriginalFilename.LastIndexOf("\") + 1)
             Dim FileTemporaneoDec As String = Utility.DecryptData(FileTemporaneo)
             Dim DescrizioneFile As String = "Allegato NotaSpesa"

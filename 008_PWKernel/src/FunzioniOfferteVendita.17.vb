@@ -149,8 +149,9 @@ Partial Public Class FunzioniOfferteVendita
             ' Aggiungo il file al documentale
             Dim OriginalFile As String = (If(OriginalUploadedFile, ""))
             ' The extension keeps everything from the last dot, dot included, e.g.
-            ' "C:\doc\offerta.v2.pdf" gives ".pdf". A name with no dot gets an empty extension.
-            Dim Ext As String = If(OriginalFile.LastIndexOf(".") >= 0, OriginalFile.Substring(OriginalFile.LastIndexOf("."), OriginalFile.Length - OriginalFile.LastIndexOf(".")), "")
+            ' "C:\doc\offerta.v2.pdf" gives ".pdf". A name with no dot after the last backslash gets
+            ' an empty extension.
+            Dim Ext As String = If(OriginalFile.LastIndexOf(".") > OriginalFile.LastIndexOf("\"), OriginalFile.Substring(OriginalFile.LastIndexOf("."), OriginalFile.Length - OriginalFile.LastIndexOf(".")), "")
 
             ' Only the part after the last backslash is kept, e.g. "C:\doc\offerta.pdf" gives
             ' "offerta.pdf". A name with no backslash is kept whole.

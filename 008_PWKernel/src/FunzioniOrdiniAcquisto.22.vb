@@ -275,8 +275,8 @@ Partial Public Class FunzioniOrdiniAcquisto
             ' Salvo file
             Dim NomeTemp As String = OriginalUploadedFile & ""
             ' The extension runs from the last dot to the end. For "C:\temp\offerta.pdf" it is
-            ' ".pdf". A name with no dot gets an empty extension.
-            Dim Estensione As String = If(NomeTemp.LastIndexOf(".") >= 0, NomeTemp.Substring(NomeTemp.LastIndexOf("."), NomeTemp.Length - NomeTemp.LastIndexOf(".")), "")
+            ' ".pdf". A name with no dot after the last backslash gets an empty extension.
+            Dim Estensione As String = If(NomeTemp.LastIndexOf(".") > NomeTemp.LastIndexOf("\"), NomeTemp.Substring(NomeTemp.LastIndexOf("."), NomeTemp.Length - NomeTemp.LastIndexOf(".")), "")
             ' This keeps only the text after the last backslash, for example "offerta.pdf".
             ' With no backslash, LastIndexOf gives -1, the start index is 0, and the whole
             ' name is kept.

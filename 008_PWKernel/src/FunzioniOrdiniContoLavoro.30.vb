@@ -202,9 +202,9 @@ Partial Public Class FunzioniOrdiniContoLavoro
             Dim EstensioneFile As String = ""
             Dim FileUpload As String = OriginalUploadedFile & ""
             ' The extension runs from the last dot onward. For example, "C:\tmp\report.pdf" gives
-            ' ".pdf", passed on as "pdf", and Allegato becomes "report.pdf". A name with no dot gets
-            ' an empty extension.
-            EstensioneFile = If(FileUpload.LastIndexOf(".") >= 0, FileUpload.Substring(FileUpload.LastIndexOf("."), FileUpload.Length - FileUpload.LastIndexOf(".")), "")
+            ' ".pdf", passed on as "pdf", and Allegato becomes "report.pdf". A name with no dot
+            ' after the last backslash gets an empty extension.
+            EstensioneFile = If(FileUpload.LastIndexOf(".") > FileUpload.LastIndexOf("\"), FileUpload.Substring(FileUpload.LastIndexOf("."), FileUpload.Length - FileUpload.LastIndexOf(".")), "")
             Dim Allegato As String = FileUpload.ToString.Substring(FileUpload.LastIndexOf("\") + 1)
             ' The source path comes from passing FileTemporaneo through Utility.DecryptData.
             ' OriginalUploadedFile supplies only the name and the extension.

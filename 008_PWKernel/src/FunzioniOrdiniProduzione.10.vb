@@ -362,8 +362,9 @@ Partial Public Class FunzioniOrdiniProduzione
             Dim NomeCorto As String = If(OriginalUploadedFile Is Nothing, "", OriginalUploadedFile)
             ' Ext runs from the last "." to the end. For example, "C:\Doc\ordine.pdf" gives
             ' ".pdf", which becomes "pdf" after the Replace passed to SalvaFile. A name with no
-            ' ".", including Nothing turned into "" above, gets an empty extension.
-            Dim Ext As String = If(NomeCorto.LastIndexOf(".") >= 0, NomeCorto.Substring(NomeCorto.LastIndexOf("."), NomeCorto.Length - NomeCorto.LastIndexOf(".")), "")
+            ' "." after the last "\", including Nothing turned into "" above, gets an empty
+            ' extension.
+            Dim Ext As String = If(NomeCorto.LastIndexOf(".") > NomeCorto.LastIndexOf("\"), NomeCorto.Substring(NomeCorto.LastIndexOf("."), NomeCorto.Length - NomeCorto.LastIndexOf(".")), "")
             ' Keeps the text after the last "\": "C:\Doc\ordine.pdf" gives "ordine.pdf". With no
             ' backslash, LastIndexOf gives -1, so the whole name is kept.
             Dim NomeLungo As String = NomeCorto.ToString.Substring(NomeCorto.LastIndexOf("\") + 1)

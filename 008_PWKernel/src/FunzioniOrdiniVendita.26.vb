@@ -393,8 +393,9 @@ Partial Public Class FunzioniOrdiniVendita
             Dim Documenti As New FunzioniDocumentale(Login)
             Dim TempString As String = If(OriginalUploadedFile, "")
             ' The extension runs from the last dot: "C:\tmp\offer.v2.pdf" gives ".pdf". A name
-            ' without a dot, or a null name turned into "", gets an empty extension.
-            Dim Estensione As String = If(TempString.LastIndexOf(".") >= 0, TempString.Substring(TempString.LastIndexOf("."), TempString.Length - TempString.LastIndexOf(".")), "")
+            ' without a dot after the last backslash, or a null name turned into "", gets an empty
+            ' extension.
+            Dim Estensione As String = If(TempString.LastIndexOf(".") > TempString.LastIndexOf("\"), TempString.Substring(TempString.LastIndexOf("."), TempString.Length - TempString.LastIndexOf(".")), "")
             ' Keeps the text after the last backslash, giving "offer.v2.pdf". With no backslash,
             ' LastIndexOf gives -1 and the whole name is kept.
             Dim NomeFileCliente As String = TempString.ToString.Substring(TempString.LastIndexOf("\") + 1)

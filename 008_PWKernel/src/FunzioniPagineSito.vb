@@ -1820,8 +1820,8 @@ Public Class FunzioniPagineSito
             Dim temp As String = If(OriginalUploadedFile, "")
             ' The extension starts at the last dot and the name starts after the last
             ' backslash. Example: "C:\docs\offerta.v2.pdf" gives ".pdf" and "offerta.v2.pdf".
-            ' A name without a dot gets an empty extension.
-            Dim ext As String = If(temp.LastIndexOf(".") >= 0, temp.Substring(temp.LastIndexOf("."), temp.Length - temp.LastIndexOf(".")), "")
+            ' A name without a dot after the last backslash gets an empty extension.
+            Dim ext As String = If(temp.LastIndexOf(".") > temp.LastIndexOf("\"), temp.Substring(temp.LastIndexOf("."), temp.Length - temp.LastIndexOf(".")), "")
             Dim nomeFile As String = temp.ToString.Substring(temp.LastIndexOf("\") + 1)
             Dim _file As String = Utility.DecryptData(FileTemporaneo)
 
@@ -2596,7 +2596,7 @@ Public Class FunzioniPagineSito
             Dim CodiceDoc As Long = 0
 
             Dim temp As String = If(OriginalUploadedFile, "")
-            Dim ext As String = If(temp.LastIndexOf(".") >= 0, temp.Substring(temp.LastIndexOf("."), temp.Length - temp.LastIndexOf(".")), "")
+            Dim ext As String = If(temp.LastIndexOf(".") > temp.LastIndexOf("\"), temp.Substring(temp.LastIndexOf("."), temp.Length - temp.LastIndexOf(".")), "")
             ' Name pattern: the IMMAGINE folder, then "Header_", a yyyyMMddHHmmss timestamp
             ' and the uploaded extension, for example Header_<yyyyMMddHHmmss>.jpg. Two uploads
             ' within the same second get the same name.
@@ -2850,7 +2850,7 @@ Public Class FunzioniPagineSito
             Dim CodiceDoc As Long = 0
 
             Dim temp As String = If(OriginalUploadedFile, "")
-            Dim ext As String = If(temp.LastIndexOf(".") >= 0, temp.Substring(temp.LastIndexOf("."), temp.Length - temp.LastIndexOf(".")), "")
+            Dim ext As String = If(temp.LastIndexOf(".") > temp.LastIndexOf("\"), temp.Substring(temp.LastIndexOf("."), temp.Length - temp.LastIndexOf(".")), "")
             Dim nomeFile As String = Utility.CreatePath(TypePath.homeAbsolutePath, "IMMAGINE", "", "", 0, "") & "Header_" & Date.Now.ToString("yyyyMMddHHmmss") & ext.ToString
             Dim _file As String = Utility.DecryptData(FileTemporaneo)
 

@@ -80,8 +80,9 @@ Partial Public Class FunzioniPremi
 
             Dim NomeFileCaricato As String = OriginalUploadedFile & ""
             ' Estensione keeps the leading dot, for example "C:\tmp\a.b.pdf" gives ".pdf" and
-            ' OriginalFileName gives "a.b.pdf". A name without a dot gets an empty extension.
-            Dim Estensione As String = If(NomeFileCaricato.LastIndexOf(".") >= 0, NomeFileCaricato.Substring(NomeFileCaricato.LastIndexOf("."), NomeFileCaricato.Length - NomeFileCaricato.LastIndexOf(".")), "")
+            ' OriginalFileName gives "a.b.pdf". A name without a dot after the last backslash gets
+            ' an empty extension.
+            Dim Estensione As String = If(NomeFileCaricato.LastIndexOf(".") > NomeFileCaricato.LastIndexOf("\"), NomeFileCaricato.Substring(NomeFileCaricato.LastIndexOf("."), NomeFileCaricato.Length - NomeFileCaricato.LastIndexOf(".")), "")
             Dim OriginalFileName As String = NomeFileCaricato.ToString.Substring(NomeFileCaricato.LastIndexOf("\") + 1)
 
             Dim CodiceDocumento As Integer

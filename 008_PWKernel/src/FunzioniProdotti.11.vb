@@ -265,7 +265,7 @@ Partial Public Class FunzioniProdotti
             'descrizione allegato: per gli allegati è la descrizione (riga) + eventuale descrizione multilingua
             DescrizioneFile = DescrizioneAllegato
             OriginalUploadedFile &= ""
-            Dim EstensioneFileVoce As String = If(OriginalUploadedFile.LastIndexOf(".") >= 0, OriginalUploadedFile.Substring(OriginalUploadedFile.LastIndexOf("."), OriginalUploadedFile.Length - OriginalUploadedFile.LastIndexOf(".")), "")
+            Dim EstensioneFileVoce As String = If(OriginalUploadedFile.LastIndexOf(".") > OriginalUploadedFile.LastIndexOf("\"), OriginalUploadedFile.Substring(OriginalUploadedFile.LastIndexOf("."), OriginalUploadedFile.Length - OriginalUploadedFile.LastIndexOf(".")), "")
             If EstensioneFileVoce <> "" Then DescrizioneFile = DescrizioneFile.Replace(EstensioneFileVoce, "")
 
 

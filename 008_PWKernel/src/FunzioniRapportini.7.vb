@@ -610,9 +610,9 @@ Partial Public Class FunzioniRapportini
 
             Dim DescrizioneFilesolotitolo As String = OriginalUploadedFile & ""
             ' Extension taken from the last dot to the end. For example, "C:\dati\foto.jpg" gives
-            ' ".jpg", and SalvaFile later receives "jpg". A name without a dot gets an empty
-            ' extension.
-            Dim DescrizioneFile As String = If(DescrizioneFilesolotitolo.LastIndexOf(".") >= 0, DescrizioneFilesolotitolo.Substring(DescrizioneFilesolotitolo.LastIndexOf("."), DescrizioneFilesolotitolo.Length - DescrizioneFilesolotitolo.LastIndexOf(".")), "")
+            ' ".jpg", and SalvaFile later receives "jpg". A name without a dot after the last
+            ' backslash gets an empty extension.
+            Dim DescrizioneFile As String = If(DescrizioneFilesolotitolo.LastIndexOf(".") > DescrizioneFilesolotitolo.LastIndexOf("\"), DescrizioneFilesolotitolo.Substring(DescrizioneFilesolotitolo.LastIndexOf("."), DescrizioneFilesolotitolo.Length - DescrizioneFilesolotitolo.LastIndexOf(".")), "")
 
             ' The part after the last backslash, e.g. "foto.jpg". A name with no backslash is kept
             ' whole.

@@ -102,8 +102,8 @@ Partial Public Class FunzioniReclami
             ' Appending "" turns Nothing into an empty string.
             Dim OriginalFile As String = OriginalUploadedFile & ""
             ' Estensione keeps the dot. For "C:\doc\report.pdf" it is ".pdf", and fileName is
-            ' "report.pdf". A name with no dot gets an empty extension.
-            Dim Estensione As String = If(OriginalFile.LastIndexOf(".") >= 0, OriginalFile.Substring(OriginalFile.LastIndexOf("."), OriginalFile.Length - OriginalFile.LastIndexOf(".")), "")
+            ' "report.pdf". A name with no dot after the last backslash gets an empty extension.
+            Dim Estensione As String = If(OriginalFile.LastIndexOf(".") > OriginalFile.LastIndexOf("\"), OriginalFile.Substring(OriginalFile.LastIndexOf("."), OriginalFile.Length - OriginalFile.LastIndexOf(".")), "")
             ' With no backslash, LastIndexOf gives -1, so the whole name is kept.
             Dim fileName As String = OriginalFile.ToString.Substring(OriginalFile.LastIndexOf("\") + 1)
             Dim DecryptedFileNameDoc = Utility.DecryptData(FileTemporaneo)

@@ -408,7 +408,7 @@ Partial Public Class FunzioniTicket
             Dim OrigUploadedClean As String = If(OriginalUploadedFile, "")
             ' The extension keeps its dot and the file name drops the folder path, with the system's
             ' separator. For example, "/dir/report.pdf" gives ".pdf" and "report.pdf".
-            Dim Estensione As String = If(OrigUploadedClean.LastIndexOf(".") >= 0, OrigUploadedClean.Substring(OrigUploadedClean.LastIndexOf("."), OrigUploadedClean.Length - OrigUploadedClean.LastIndexOf(".")), "")
+            Dim Estensione As String = If(OrigUploadedClean.LastIndexOf(".") > OrigUploadedClean.LastIndexOf("\"), OrigUploadedClean.Substring(OrigUploadedClean.LastIndexOf("."), OrigUploadedClean.Length - OrigUploadedClean.LastIndexOf(".")), "")
             Dim NomeFile As String = IO.Path.GetFileName(OrigUploadedClean)
             ' The temporary file path arrives encrypted and is decrypted before it is handed to
             ' SalvaFile.

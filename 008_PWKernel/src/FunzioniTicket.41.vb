@@ -187,7 +187,7 @@ Partial Public Class FunzioniTicket
             Dim FileOriginale As String = If(OriginalUploadedFile, "")
             ' The extension keeps its dot: for "C:\doc\report.pdf" it is ".pdf", and the SalvaFile
             ' call strips it to "pdf". The name after the last backslash is "report.pdf".
-            Dim Estensione As String = If(FileOriginale.LastIndexOf(".") >= 0, FileOriginale.Substring(FileOriginale.LastIndexOf("."), FileOriginale.Length - FileOriginale.LastIndexOf(".")), "")
+            Dim Estensione As String = If(FileOriginale.LastIndexOf(".") > FileOriginale.LastIndexOf("\"), FileOriginale.Substring(FileOriginale.LastIndexOf("."), FileOriginale.Length - FileOriginale.LastIndexOf(".")), "")
             Dim NomeFile As String = FileOriginale.ToString.Substring(FileOriginale.LastIndexOf("\") + 1)
             ' The temporary file path arrives encrypted and is decrypted before being handed to
             ' the archive.

@@ -213,7 +213,7 @@ Partial Public Class FunzioniCalendario
             Dim Estensione As String
             Dim NomeFIleOriginale As String = OriginalUploadedFile & ""
             Estensione = ""
-            If NomeFIleOriginale.LastIndexOf(".") >= 0 Then Estensione = NomeFIleOriginale.Substring(NomeFIleOriginale.LastIndexOf("."), NomeFIleOriginale.Length - NomeFIleOriginale.LastIndexOf("."))
+            If NomeFIleOriginale.LastIndexOf(".") > NomeFIleOriginale.LastIndexOf("\") Then Estensione = NomeFIleOriginale.Substring(NomeFIleOriginale.LastIndexOf("."), NomeFIleOriginale.Length - NomeFIleOriginale.LastIndexOf("."))
             Dim NomeFileSenzaEstensione As String = NomeFIleOriginale.ToString.Substring(NomeFIleOriginale.LastIndexOf("\") + 1)
             Dim NomeTemporaneoFile As String = Utility.DecryptData(FileTemporaneo)
 

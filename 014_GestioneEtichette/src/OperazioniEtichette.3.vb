@@ -267,13 +267,11 @@ Partial Public Class OperazioniEtichette
             If Not (Request("originaluploadedfile") & "" = "") AndAlso Not (Request("originaluploadedfile") & "" = "undefined") AndAlso Not (Request("originaluploadedfile") & "" = "null") Then
                 ' Takes the text between the last backslash and the last dot. Example:
                 ' "C:\dati\config.xlsx" gives start 8 and length 14 - 7 - 1 = 6, so "config". A
-                ' name with no dot is kept whole, with an empty extension. A name with its last
-                ' dot before the last backslash gives a negative length. Substring then throws,
-                ' the catch below only logs, and the window is not built.
-                Dim FileName As String = (Request("originaluploadedfile") & "").ToString.Substring((Request("originaluploadedfile") & "").LastIndexOf("\") + 1, If((Request("originaluploadedfile") & "").LastIndexOf(".") >= 0, (Request("originaluploadedfile") & "").LastIndexOf("."), (Request("originaluploadedfile") & "").Length) - (Request("originaluploadedfile") & "").LastIndexOf("\") - 1)
+                ' name with no dot after the last backslash is kept whole, with an empty extension.
+                Dim FileName As String = (Request("originaluploadedfile") & "").ToString.Substring((Request("originaluploadedfile") & "").LastIndexOf("\") + 1, If((Request("originaluploadedfile") & "").LastIndexOf(".") > (Request("originaluploadedfile") & "").LastIndexOf("\"), (Request("originaluploadedfile") & "").LastIndexOf("."), (Request("originaluploadedfile") & "").Length) - (Request("originaluploadedfile") & "").LastIndexOf("\") - 1)
                 ' The extension keeps its leading dot, e.g. ".xlsx". The checks below compare it
                 ' lowercased, so ".XLSX" also passes.
-                If (Request("originaluploadedfile") & "").LastIndexOf(".") >= 0 Then TipoMattoni = (Request("originaluploadedfile") & "").Substring((Request("originaluploadedfile") & "").LastIndexOf(".") _
+                If (Request("originaluploadedfile") & "").LastIndexOf(".") > (Request("originaluploadedfile") & "").LastIndexOf("\") Then TipoMattoni = (Request("originaluploadedfile") & "").Substring((Request("originaluploadedfile") & "").LastIndexOf(".") _
                                                                                                , (Request("originaluploadedfile") & "").Length - (Request("originaluploadedfile") & "").LastIndexOf("."))
                 ' TempFile is the full server path, and VirtualFile is the same "temp_..." name
                 ' handed to the upload control. The path is sent to the client only through

@@ -633,8 +633,9 @@ Partial Public Class FunzioniResiComm
             Dim TmpOriginalFile As String = OriginalUploadedFile
             If TmpOriginalFile Is Nothing Then TmpOriginalFile = ""
             ' The extension runs from the last dot to the end, so "C:\Temp\foto.jpg" gives ".jpg".
-            ' A name with no dot, including Nothing turned into "" above, gets an empty extension.
-            Dim FileExtension As String = If(TmpOriginalFile.LastIndexOf(".") >= 0, TmpOriginalFile.Substring(TmpOriginalFile.LastIndexOf("."), TmpOriginalFile.Length - TmpOriginalFile.LastIndexOf(".")), "")
+            ' A name with no dot after the last backslash, including Nothing turned into "" above,
+            ' gets an empty extension.
+            Dim FileExtension As String = If(TmpOriginalFile.LastIndexOf(".") > TmpOriginalFile.LastIndexOf("\"), TmpOriginalFile.Substring(TmpOriginalFile.LastIndexOf("."), TmpOriginalFile.Length - TmpOriginalFile.LastIndexOf(".")), "")
             ' With no backslash LastIndexOf gives -1, so the +1 starts at 0 and the whole string
             ' is kept. "foto.jpg" stays "foto.jpg", and "C:\Temp\foto.jpg" becomes "foto.jpg".
             Dim FileNameWEx As String = TmpOriginalFile.ToString.Substring(TmpOriginalFile.LastIndexOf("\") + 1)
