@@ -306,7 +306,7 @@ Partial Public Class FunzioniCommessa
     End Function
 
     ''' <summary>
-    ''' Unlike the other wrappers, this one has no Finally block.
+    ''' Like the other wrappers, it closes the connection in a Finally block.
     ''' </summary>
     Public Function AggiornaRevisioneCommessa(ByVal CodiceCommessa As String, ByVal Revisione As Integer) As Boolean
         Dim DBdata As New Odbc.OdbcConnection
@@ -325,6 +325,8 @@ Partial Public Class FunzioniCommessa
             If Not DBdataTran Is Nothing Then DBdataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> 0 Then DBdata.Close()
         End Try
     End Function
 
