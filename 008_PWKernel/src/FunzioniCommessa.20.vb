@@ -543,10 +543,10 @@ Partial Public Class FunzioniCommessa
             strSQL += " USERRICHELAB='" & Utility.ValidateString(If(userRichElab, ""), MatchType.SQL) & "',"
             strSQL += " STATOELAB=" & CInt(statoElab) & ","
             strSQL += " RISULTATO='" & Utility.ValidateString(If(risultato, ""), MatchType.SQL) & "'"
-            ' This WHERE has no DITTA filter, unlike the read in recuperaRiepAnalisiCosti. If rows
-            ' of several companies share code and type, more than one row is updated, the count
-            ' check fails and the caller rolls back.
-            strSQL += " WHERE CODECOMMESSA=?"
+            ' This WHERE uses the same DITTA filter as the read in recuperaRiepAnalisiCosti, so
+            ' rows of other companies sharing code and type are not touched.
+            strSQL += " WHERE (DITTA='" & Login.Azienda & "' OR DITTA='' OR DITTA IS NULL)"
+            strSQL += " AND CODECOMMESSA=?"
             strSQL += " AND TIPOANALISI=" & CInt(tipoAnalisi)
 
             Dim cmdRiep As OdbcCommand = New OdbcCommand(strSQL, DBdata, DBdataTran)
