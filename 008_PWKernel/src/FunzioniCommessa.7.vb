@@ -103,8 +103,8 @@ Partial Public Class FunzioniCommessa
     End Function
 
     ''' <summary>
-    ''' Row-based variant of the formula above. Reserved quantities are not subtracted in this
-    ''' overload.
+    ''' Row-based variant of the formula above. Reserved quantities are subtracted when
+    ''' IncludiPrenotata is True.
     ''' </summary>
     Public Function CalcolaQtaMancanteSuDettaglioRigaCommessaNoOrdini(ByVal RigheDati As IEnumerator(Of DataRow), Optional ByVal IncludiPrenotata As Boolean = True) As Decimal
         Try
@@ -114,6 +114,7 @@ Partial Public Class FunzioniCommessa
             Else
                 QtaInCommessa = Double.Parse(RigheDati.Current("QUANTITA")) - (Double.Parse(RigheDati.Current("QUANTITAINCOMMESSA")) + Double.Parse(RigheDati.Current("QTAEREDITATA")) + Double.Parse(RigheDati.Current("QTAEREDITATAACQ")) + Double.Parse(RigheDati.Current("QUANTITAINALLESTIMENTO")))
             End If
+            If IncludiPrenotata = True Then QtaInCommessa = QtaInCommessa - Double.Parse(RigheDati.Current("QTAPRENOTATA")) - Double.Parse(RigheDati.Current("QTAPRENOTATAEREDITATA"))
             Return QtaInCommessa
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
