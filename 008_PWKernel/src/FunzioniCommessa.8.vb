@@ -116,7 +116,7 @@ Partial Public Class FunzioniCommessa
                         Else
                             ' This detail no longer contributes to the row, so its key is removed
                             ' from the row's origin key list.
-                            Dim NewListaChiaveDettaglio As String = ("," & RigaListaMovimentazione.ListaChiaviRigheOrigine & ",").Replace("," & RigaDettaglio.Chiave & ",", "").Trim(","c)
+                            Dim NewListaChiaveDettaglio As String = ("," & RigaListaMovimentazione.ListaChiaviRigheOrigine & ",").Replace("," & RigaDettaglio.Chiave & ",", ",").Trim(","c)
                             If Not FunzioniMagazzino.ModificaQtaOrigineRigaListaMovimentazione( _
                             DBData, _
                             DBDataTran, _
