@@ -392,6 +392,7 @@ Partial Public Class FunzioniCommessa
             ' The two commits are separate: the company database is committed first, then the
             ' archive.
             DBDataAzienda_Tran.Commit()
+            DBDataAzienda_Tran = Nothing
             DBDataArchivio_Tran.Commit()
             DBDataAzienda.Close()
             DBDataArchivio.Close()
