@@ -108,6 +108,7 @@ Partial Public Class FunzioniContabilita
             Sql = "Select MAX(NUMREG) FROM dt_coge_lg"
             Dispcmd = New OdbcCommand(Sql, DBdata, DBdataTran)
             Dim ris As Object = Dispcmd.ExecuteScalar()
+            Dispcmd.Dispose()
             If Not ris Is DBNull.Value Then NumReg = Integer.Parse(CStr(ris)) + 1
             Dim ObjAnaElem As FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(DBDataRead, If(CodElemento, "").Trim(), FunzioniElementi.ModalitaRecuperoindirizzi.NonRecuperare, False, True, False, False, False)
             If If(ObjAnaElem.Codice, "").Trim() = "" Then Throw New Exception("er_PrelevaAnagraficaElementi_" & If(CodElemento, "").Trim)
@@ -190,6 +191,7 @@ Partial Public Class FunzioniContabilita
                 End If
                 'inserisco la riga di insoluto
                 If InserisciRecordGiornale(DBdata, DBdataTran, SegnoRigaIntestatario, False, NumReg, NumRiga, If(ObjCausCont.Codice, "").Trim(), "C", Descrizione, Codicevaluta, ImportoValutaTesta, ImportoValutaAziendaTesta, Cambio, CodConto, DataDoc, ObjScad.NumeroFattura, DataReg, DataReg, "", 0, NumPro, "", "", "", "", 0, 0, 0, 0, "", 0, ChiaveTestata, False, SezRegistrazione.PrimaNota, DescConto, 0, If(ObjCausCont.CodContatoreNumProto, "").Trim) <= 0 Then Throw New Exception("er_inserisciRecordGiornale_CONTROPARTITA")
+                NumRiga += 1
                 'INSERISCO IN SCADENZIARIO l'imperto scaduto
                 Dim KScadNuovaRiga As Integer = FunzioniScadenziari.InserisciRigaScadenziario_Dati(DBdata, DBdataTran, 0, ModPagam, ObjScad.Valuta, ObjScad.Importo, DataReg, ObjScad.TipoRata, ObjScad.Intestatario, ObjScad.NumeroFattura, DataDoc, 0, ObjScad.Causale, ObjScad.Segno, "", ObjScad.BancaAppoggio, ObjScad.BancaCliente, CodCausRegInsoluto, ObjScad.TipoScadenziario, Cambio, False, ObjScad.Chiave, 0, ObjScad.DataScadenza)
                 If KScadNuovaRiga <= 0 Then Throw New Exception("er_InserisciRigaScadenziarioFatturaVendita_Dati_" & ObjScad.Chiave)
@@ -323,6 +325,7 @@ Partial Public Class FunzioniContabilita
             Sql = "Select MAX(NUMREG) FROM dt_coge_lg"
             Dispcmd = New OdbcCommand(Sql, DBdata, DBdataTran)
             Dim ris As Object = Dispcmd.ExecuteScalar()
+            Dispcmd.Dispose()
             ' MAX returns DBNull on an empty table, which leaves NumReg at 1.
             If Not ris Is DBNull.Value Then NumReg = Integer.Parse(CStr(ris)) + 1
 
