@@ -411,7 +411,7 @@ Partial Public Class FunzioniContabilita
                     RigaReg += 1
                     'Inserisco la contropartita del conto transitorio
                     If InserisciRecordGiornale(DBdata, DBdataTran, SegnoCont, False, NumRegProvvisorio, RigaReg, (ObjCausale.Codice & "").Trim, "C", "",
-                                               AntBan.Valuta, ImportoBase, ImportoApp, Cambio, ContoAntBaseApp,
+                                               Valuta, ImportoBase, ImportoApp, Cambio, ContoAntBaseApp,
                                                CInt(Date.Now.ToString("yyyyMMdd")), NumDocPass, DataRegistrazione, DataRegistrazione, "",
                                                0, "", "", "", "", "",
                                                Decimal.Zero, Decimal.Zero, Decimal.Zero, Decimal.Zero, "", 0, NumRegTestata, False,
