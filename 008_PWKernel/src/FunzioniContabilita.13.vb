@@ -108,6 +108,7 @@ Partial Public Class FunzioniContabilita
                                                                 DataDoc, NumDoc, DataRegistrazione, DataRegistrazione, "", 0, "", "", "", "", "", 0, 0, 0, 0, "", 0, 0, False, _
                                                                SezRegistrazione.PrimaNota, DescConto, 0, Trim(CausaleContabile.CodContatoreNumProto))
             If KregTestata <= 0 Then Throw New Exception("er_inserisciRecordGiornale_TESTATA")
+            Dim ImportoTestata As Decimal = ImportoAbbuono, ImportoValutaAziendaTestata As Decimal = ImportoValutaAzienda
 
             ' The header takes its own key as its header key. Counter lines pass KregTestata so
             ' they are grouped under it.
@@ -246,7 +247,7 @@ Partial Public Class FunzioniContabilita
                 ' Analytics go on the header only when the causal does not exclude them and
                 ' ContoAbbuono uses analytics.
                 If InserisciRecordGiornaleCoAn(DBdata, DBdataTran, KregTestata, ContoAbbuono, ContoAbbuono, _
-                             CentroDiCosto, VoceDiCosto, ImportoAbbuono, ImportoValutaAzienda, DataRegistrazione, DataRegistrazione, SegnoCausale, "", "") <= 0 Then Throw New Exception("er_InserisciRecordGiornaleCoAnAbbuono")
+                             CentroDiCosto, VoceDiCosto, ImportoTestata, ImportoValutaAziendaTestata, DataRegistrazione, DataRegistrazione, SegnoCausale, "", "") <= 0 Then Throw New Exception("er_InserisciRecordGiornaleCoAnAbbuono")
             End If
             'Aggiorno KcontaAbbuono 
             If FunzioniScadenziari.AggiornaKContaAbbuono(DBdata, DBdataTran, Trim(ListaChiaviAbbuoni), KregTestata) = False Then Throw New Exception("er_AggiornaKContaAbbuono_" & Trim(ListaChiaviAbbuoni))
