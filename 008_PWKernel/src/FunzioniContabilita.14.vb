@@ -381,7 +381,6 @@ Partial Public Class FunzioniContabilita
             DBdata.Open()
 
 
-            Dim ErrorMessage As String = ""
             Dim HashAsoggetamentoFiscale As SortedList = Me.FunzioniAnagrafiche.RecuperaHashAssoggettamentoFiscale(DBDataRead)
 
             'creo il file di contabilita Contabilita.txt e lo apro in scrittura
@@ -410,9 +409,7 @@ Partial Public Class FunzioniContabilita
                     ' Empty entries, such as from a trailing comma, are skipped but still open and
                     ' commit an empty transaction.
                     If NumeroFattura <> "" Then
-                        ErrorMessage = GALDANEX_IbmACG_TransferToContabilita_Row(DBdata, DBdataTran, DBDataRead, wSW, CInt(NumeroFattura), progr, HashAsoggetamentoFiscale, ListaKFattBollo)
-                        If (ErrorMessage & "").Trim <> "" Then
-                            wSW.Close()
+                        If Not GALDANEX_IbmACG_TransferToContabilita_Row(DBdata, DBdataTran, DBDataRead, wSW, CInt(NumeroFattura), progr, HashAsoggetamentoFiscale, ListaKFattBollo) Then
                             Throw New Exception("er_GALDANEX_IbmACG_TransferToContabilita_row")
                         End If
                         ' progr counts only the invoices actually written, so it stays consecutive
