@@ -327,7 +327,9 @@ Partial Public Class FunzioniContabilita
                     ' The destination is committed before the source. The sent flag set in
                     ' DBData becomes durable only after the exported rows exist in DBDest.
                     TranDBDest.Commit()
+                    TranDBDest = Nothing
                     TranDbData.Commit()
+                    TranDbData = Nothing
                     RegistrazioneTransferita = RegistrazioneTransferita + 1
                     If ChiaveTask > 0 Then
                         If Not FunzioniPegasoWeb.aggJobMonitorState(DBSys, ChiaveTask, FunzioniPegasoWeb.jobsState.inCorso, RegistrazioneTransferita & "-" & ListaFatture.Count, "") Then
@@ -340,9 +342,11 @@ Partial Public Class FunzioniContabilita
                     Utility.LogRecord(ExRow, "GALDANEX_ExpMesonic")
                     If TranDBDest IsNot Nothing Then
                         TranDBDest.Rollback()
+                        TranDBDest = Nothing
                     End If
                     If TranDbData IsNot Nothing Then
                         TranDbData.Rollback()
+                        TranDbData = Nothing
                     End If
                 End Try
             Next
