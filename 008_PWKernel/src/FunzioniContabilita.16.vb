@@ -160,7 +160,7 @@ Partial Public Class FunzioniContabilita
                 Dim Testoregistrazione As String = "Fattura N. " & TestataFattura.NumeroFattura
                 ' DataCompetenza is read as yyyyMMdd, and characters 4–5 give the month. A value
                 ' shorter than 6 digits throws and the invoice fails.
-                Dim Esito As Boolean = WinLine_InsertTranReg(DBDest, DBDestTran, "TRANS_REG_VEN", causalecontabile, Data, ContoDare, Contoavere, Importo, Numeroregistrazione, Rigaimposta, Meseimposta, CodiceImposta, ImportoImposta, Numerodocumento, Numeroprotocollo, ValutaEstera, ImportoValutaEst, CausaleVendita, "B", Numeroregistrazione, Testoregistrazione, Integer.Parse(TestataFattura.DataCompetenza.ToString.Substring(4, 2)))
+                Dim Esito As Boolean = WinLine_InsertTranReg(DBDest, DBDestTran, "TRANS_REG_VEN", causalecontabile, Data, ContoDare, Contoavere, Importo, Numeroregistrazione, Rigaimposta, Meseimposta, CodiceImposta, ImportoImposta, Numerodocumento, Numeroprotocollo, ValutaEstera, ImportoValutaEst, CausaleVendita, LordoNettoVE, Numeroregistrazione, Testoregistrazione, Integer.Parse(TestataFattura.DataCompetenza.ToString.Substring(4, 2)))
                 If Esito = False Then
                     Throw New Exception("er_InsertTranMesoReg")
                 End If
@@ -225,6 +225,18 @@ Partial Public Class FunzioniContabilita
 
                         CodiceImposta = "1"
                         ImportoImposta = importoservizio1
+                        If Login.ValutaAzienda <> TestataFattura.Valuta Then
+                            Dim tasso1 As Decimal = 0
+                            ImportoValutaEst = Importo
+                            Importo = Utility.CambioValuta(DBdataread, Login.ValutaAzienda, TestataFattura.Valuta, TestataFattura.DataFattura, ImportoValutaEst, tasso1)
+                            If tasso1 = 0 Then
+                                Throw New Exception("er_CambioUtilizzato")
+                            End If
+                            ImportoImposta = Utility.CambioValuta(DBdataread, Login.ValutaAzienda, TestataFattura.Valuta, TestataFattura.DataFattura, importoservizio1, tasso1)
+                            If tasso1 = 0 Then
+                                Throw New Exception("er_CambioUtilizzato")
+                            End If
+                        End If
                         Esito = WinLine_InsertTranReg(DBDest, DBDestTran, "TRANS_REG_VEN", causalecontabile, Data, ContoDare, Contoavere, Importo, Numeroregistrazione, Rigaimposta, Meseimposta, CodiceImposta, ImportoImposta, Numerodocumento, Numeroprotocollo, ValutaEstera, ImportoValutaEst, CausaleVendita, "B", Numeroregistrazione, "", Integer.Parse(TestataFattura.DataCompetenza.ToString.Substring(4, 2)))
                         If Esito = False Then
                             Throw New Exception("er_InsertTranMesoReg")
