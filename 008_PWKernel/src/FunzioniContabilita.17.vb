@@ -165,7 +165,7 @@ Partial Public Class FunzioniContabilita
             End If
             Comando.Parameters.AddWithValue("@mesocomp", MesoComp & "")
 
-            Dim DR As OdbcDataReader = Comando.ExecuteReader
+            Using DR As OdbcDataReader = Comando.ExecuteReader
 
             Do While DR.Read
                 ' Maps c009 to c010. Hashtable.Add throws on a repeated key, so a duplicate c009
@@ -173,7 +173,7 @@ Partial Public Class FunzioniContabilita
                 hash.Add(DR.Item("c009"), DR.Item("c010"))
             Loop
 
-            DR.Close()
+            End Using
 
             Return hash
 
@@ -236,14 +236,14 @@ Partial Public Class FunzioniContabilita
             End If
             Comando.Parameters.AddWithValue("@mesocomp", MesoComp & "")
 
-            Dim DR As OdbcDataReader = Comando.ExecuteReader
+            Using DR As OdbcDataReader = Comando.ExecuteReader
 
             Do While DR.Read
                 ' Maps c000 to c017. A repeated c000 throws, and the method returns Nothing.
                 hash.Add(DR.Item("c000"), DR.Item("c017"))
             Loop
 
-            DR.Close()
+            End Using
 
             Return hash
 
