@@ -172,21 +172,21 @@ Partial Public Class FunzioniContabilita
                             Throw New Exception("er_CentroDiCostoNonTrovato_RigaFatVen_" & riga.Chiave)
                         End If
 
-                        ' DettaglioRighe maps "account-VATcode" to an inner table of
+                        ' DettaglioRighe maps "account-voice-VATcode" to an inner table of
                         ' "costcentre-voice" totals. Keys are joined with "-" and later split on
                         ' '-' taking parts 0 and 1, so none of these codes may contain a hyphen.
-                        If DettaglioRighe.ContainsKey(ImpostaKey & "-" & riga.CodiceIva) Then
-                            Dim Dettaglio As Hashtable = DettaglioRighe.Item(ImpostaKey & "-" & riga.CodiceIva)
+                        If DettaglioRighe.ContainsKey(ImpostaKey & "-" & voceRiga & "-" & riga.CodiceIva) Then
+                            Dim Dettaglio As Hashtable = DettaglioRighe.Item(ImpostaKey & "-" & voceRiga & "-" & riga.CodiceIva)
                             If Dettaglio.ContainsKey(CentroDiCostoRiga & "-" & voceRiga) Then
                                 Dettaglio(CentroDiCostoRiga & "-" & voceRiga) += totaleAz
                             Else
                                 Dettaglio.Add(CentroDiCostoRiga & "-" & voceRiga, totaleAz)
                             End If
-                            DettaglioRighe.Item(ImpostaKey & "-" & riga.CodiceIva) = Dettaglio
+                            DettaglioRighe.Item(ImpostaKey & "-" & voceRiga & "-" & riga.CodiceIva) = Dettaglio
                         Else
                             Dim Dettaglio As New Hashtable
                             Dettaglio.Add(CentroDiCostoRiga & "-" & voceRiga, totaleAz)
-                            DettaglioRighe.Add(ImpostaKey & "-" & riga.CodiceIva, Dettaglio)
+                            DettaglioRighe.Add(ImpostaKey & "-" & voceRiga & "-" & riga.CodiceIva, Dettaglio)
                         End If
 
 
@@ -391,13 +391,13 @@ Partial Public Class FunzioniContabilita
 
                             ' The ODBC driver binds "?" placeholders by position, so the two
                             ' parameters must be added in this order; their names are ignored. The
-                            ' mesoyear filter is computed from the current system year, not from
-                            ' the invoice date.
-                            sql = "SELECT c005 FROM v005 WHERE c002 = ? AND mesoyear=" & (1368 + ((DateTime.Now.Year - 2014) * 12)) & " AND mesocomp=?"
+                            ' mesoyear filter is computed from the year of the competence date.
+                            sql = "SELECT c005 FROM v005 WHERE c002 = ? AND mesoyear=" & (1368 + ((Integer.Parse(TestataFattura.DataCompetenza.ToString.Substring(0, 4)) - 2014) * 12)) & " AND mesocomp=?"
                             cmdRead = New OdbcCommand(sql, DBDest, DBDestTran)
                             cmdRead.Parameters.AddWithValue("@c002", ContoCosto)
                             cmdRead.Parameters.AddWithValue("@mesocomp", Login.Azienda)
                             COI = (cmdRead.ExecuteScalar & "").Trim
+                            cmdRead.Dispose()
 
                             ' Every revenue account must resolve to a non-empty tax code in the
                             ' destination table for this company.
@@ -413,10 +413,10 @@ Partial Public Class FunzioniContabilita
                             Dim CCriga As Hashtable = Nothing
                             Dim totale As Integer = 0
                             Dim TotaleArrotondamento As Decimal = 0
-                            ' Splits are found by "account-VATcode". When the pair is missing, no
+                            ' Splits are found by "account-voice-VATcode". When the key is missing, no
                             ' cost-centre rows are written for this bucket.
-                            If DettaglioRighe.Contains(ContoCosto & "-" & CodiceIVA.key) Then
-                                CCriga = DettaglioRighe(ContoCosto & "-" & CodiceIVA.key)
+                            If DettaglioRighe.Contains(ContoCosto & "-" & ContoImposta & "-" & CodiceIVA.key) Then
+                                CCriga = DettaglioRighe(ContoCosto & "-" & ContoImposta & "-" & CodiceIVA.key)
                             End If
                             If Not CCriga Is Nothing Then
                                 totale = 0
@@ -427,7 +427,7 @@ Partial Public Class FunzioniContabilita
                                     Dim Importo As Decimal = cc.Value
                                     totale += 1
                                     If totale = CCriga.Count Then TotaleArrotondamento = Arrotondamento
-                                    Importo += Arrotondamento
+                                    Importo += TotaleArrotondamento
                                     If Not WinLine_InsertTranReg_Co(DBDest, DBDestTran, "TRANS_REG_VEN_CO", cc.Key.ToString.Split("-"c)(0), cc.Key.ToString.Split("-"c)(1), Importo, PROG, pCENTROCOSTO, RIGA, Causale, TestataFattura.DataCompetenza) Then
                                         Throw New Exception("er_InsertTranMesoReg")
                                     End If
@@ -527,7 +527,7 @@ Partial Public Class FunzioniContabilita
                 Dim listaScadenze As ArrayList = fattureVendita.RecuperaListaScadenzeFattura(DBdata, DBdataTran, TestataFattura.Chiave)
 
                 ' Manual instalments, when present, replace the schedule computed from the payment
-                ' mode. The computed schedule spreads Totale minus advances, plus VAT.
+                ' mode. The computed schedule spreads Totale minus advances, plus VAT net of split payment.
                 If Not listaScadenze Is Nothing AndAlso listaScadenze.Count > 0 Then
 
                     For Each scadenzaModManuale As FunzioniFattureVendita.ScadenzaFatturaVendita In listaScadenze
@@ -562,7 +562,7 @@ Partial Public Class FunzioniContabilita
 
                     ' The computed schedule passes VAT separately, so each instalment amount is
                     ' rata plus VAT.
-                    listaScadenze = fmodalita.CalcoloScadenze(DBDataRead, TestataFattura.DataFattura, ModalitaPagamento, TestataFattura.Totale - TestataFattura.TotaleAcconti, TestataFattura.TotaleImposte, AttributoFinanziario, 0, 0)
+                    listaScadenze = fmodalita.CalcoloScadenze(DBDataRead, TestataFattura.DataFattura, ModalitaPagamento, TestataFattura.Totale - TestataFattura.TotaleAcconti, TestataFattura.TotaleImposte - TestataFattura.TotaleImpSplit, AttributoFinanziario, 0, 0)
 
 
                     If Not listaScadenze Is Nothing AndAlso listaScadenze.Count > 0 Then
