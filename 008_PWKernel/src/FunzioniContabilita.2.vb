@@ -348,6 +348,7 @@ Partial Public Class FunzioniContabilita
             DBDestTran = DBDest.BeginTransaction()
             If Not (TransferToContabilita_PagClie(DBData, DBDataTran, DBDest, DBDestTran, SoftwareCont, DataInizio, DataFine, EscludiGiaTrasferite, Errore)) Then Throw New Exception("er_TransferToContabilita_PagClie")
             DBDestTran.Commit()
+            DBDestTran = Nothing
             DBDest.Close()
             DBDataTran.Commit()
             DBData.Close()
