@@ -178,9 +178,16 @@ Partial Public Class FunzioniContabilita
                         End If
                     End If
 
+                    Dim ImportoScadValuta As Decimal = ImportoScad
+                    If Login.ValutaAzienda <> ObjEffetto.Valuta Then
+                        Dim cambioScad As Decimal = 0
+                        ImportoScad = Utility.CambioValuta(DBdata, DBdataTran, Login.ValutaAzienda, ObjEffetto.Valuta, ObjEffetto.DataDoc, ImportoScad, cambioScad)
+                        If cambioScad = 0 Then Throw New Exception("er_CambioUtilizzato")
+                    End If
+
                     scritt = WinLine_InsertTranReg_Pa(DBDest, DBDestTran, "TRANS_REG_INCLIE_PA", _
                                                         Tracciabilta, ImportoScad, 0, contaRegistrazioni, _
-                                                         TIPO_RIGA, "", P_IdParam, ImportoScad)
+                                                         TIPO_RIGA, "", P_IdParam, ImportoScadValuta)
                     If scritt = False Then Throw New Exception("er_InsertTranMesoReg_Pa")
 
                     'aggiungo la riga sul file di Trace
