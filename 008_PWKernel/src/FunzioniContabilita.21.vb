@@ -288,7 +288,7 @@ Partial Public Class FunzioniContabilita
                             ' Amounts are written in cents. "N2" adds culture separators and both
                             ' "." and "," are stripped, so 1,234.56 or 1.234,56 becomes
                             ' "00000123456".
-                            DatiFile = DatiFile & preziva.ToString("N2").Replace(".", "").Replace(",", "").PadLeft(11, "0")
+                            DatiFile = DatiFile & Math.Abs(preziva).ToString("N2").Replace(".", "").Replace(",", "").PadLeft(11, "0")
                             'vedo se il pagamento è a credito 
                             If preziva > 0 Then
                                 If CausaleVendita.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.NotaAccredito Then
@@ -300,7 +300,7 @@ Partial Public Class FunzioniContabilita
                                 DatiFile = DatiFile & "-"
                             End If
 
-                            DatiFile = DatiFile & calcolo_iva.ToString("N2").Replace(".", "").Replace(",", "").PadLeft(11, "0")
+                            DatiFile = DatiFile & Math.Abs(calcolo_iva).ToString("N2").Replace(".", "").Replace(",", "").PadLeft(11, "0")
                             'vedo se l'iva è a credito 
                             If calcolo_iva > 0 Then
                                 If CausaleVendita.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.NotaAccredito Then
