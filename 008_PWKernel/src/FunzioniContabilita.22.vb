@@ -532,7 +532,7 @@ Partial Public Class FunzioniContabilita
             strSQL = strSQL & "GVCO200F WHERE NURIF= " & Long.Parse(NumFatturaOnlyNum) & " AND CONTO=?"
             Dim comandoSQL As New OdbcCommand(strSQL, DBAS400, DBAS400Tran)
             comandoSQL.Parameters.AddWithValue("?", If(CodConto, ""))
-            Dim Record As OdbcDataReader = comandoSQL.ExecuteReader()
+            Using Record As OdbcDataReader = comandoSQL.ExecuteReader()
             While (Record.Read())
                 strSQL = "UPDATE "
                 If LibreriaContabilita <> "" Then strSQL = strSQL & LibreriaContabilita & "."
@@ -540,6 +540,7 @@ Partial Public Class FunzioniContabilita
                 comandoSQL = New OdbcCommand(strSQL, DBAS400, DBAS400Tran)
                 comandoSQL.ExecuteNonQuery()
             End While
+            End Using
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, "AS400_ACG_TransfFor_ann")
