@@ -338,8 +338,8 @@ Partial Public Class FunzioniContabilita
                         Utility.LogRecord(ex, "AS400_ACG_TransfFor")
                         ' Both transactions are rolled back so neither database keeps a partial
                         ' posting for this invoice.
-                        If TLock.Connection IsNot Nothing AndAlso TLock IsNot Nothing Then TLock.Rollback()
-                        If TLock2.Connection IsNot Nothing AndAlso TLock2 IsNot Nothing Then TLock2.Rollback()
+                        If TLock IsNot Nothing AndAlso TLock.Connection IsNot Nothing Then TLock.Rollback()
+                        If TLock2 IsNot Nothing AndAlso TLock2.Connection IsNot Nothing Then TLock2.Rollback()
                     End Try
                 End If
             Next
