@@ -44,13 +44,9 @@ Partial Public Class FunzioniContabilita
                 Case TipoMovContabile.Contropartite
                     TipoRegistro = "G"
                     If ObjCausale.TipoCausale = FunzioniAnagrafiche.TipoCausaleAcquisto.NotaCredFornitoreServizi OrElse ObjCausale.TipoCausale = FunzioniAnagrafiche.TipoCausaleAcquisto.NotaCreditoFornitore Then
-                        If Imponibile < 0 Then DareAvere = "D" Else DareAvere = "A"
+                        DareAvere = "A"
                     Else
-                        If Imponibile < 0 Then
-                            DareAvere = "A"
-                        Else
-                            DareAvere = "D"
-                        End If
+                        DareAvere = "D"
                     End If
                 Case TipoMovContabile.IVA
                     TipoRegistro = "I"
@@ -430,8 +426,8 @@ Partial Public Class FunzioniContabilita
                             ' rolled back, so only a transaction still open is rolled back here. A
                             ' failing invoice is logged and skipped, the loop moves on, and the
                             ' function still returns True.
-                            If DBDataTran.Connection IsNot Nothing AndAlso DBDataTran IsNot Nothing Then DBDataTran.Rollback()
-                            If DBDestTran.Connection IsNot Nothing AndAlso DBDestTran IsNot Nothing Then DBDestTran.Rollback()
+                            If DBDataTran IsNot Nothing AndAlso DBDataTran.Connection IsNot Nothing Then DBDataTran.Rollback()
+                            If DBDestTran IsNot Nothing AndAlso DBDestTran.Connection IsNot Nothing Then DBDestTran.Rollback()
                         End Try
                     End If
                 Next
@@ -449,7 +445,7 @@ Partial Public Class FunzioniContabilita
 
     ''' <summary>
     ''' This returns True when the invoice is already in CGMOV00F, after adding a notification in
-    ''' the invoice transaction. On any error it returns False, the same as not posted.
+    ''' the invoice transaction. On any error it logs and rethrows to the caller.
     ''' </summary>
     Private Function Lorrenix_JGalileo_Transf_CheckEsist(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, _
                                                      ByVal DBDest As OdbcConnection, ByRef DBDestTran As OdbcTransaction, _
@@ -487,7 +483,7 @@ Partial Public Class FunzioniContabilita
             Return Esiste
         Catch ex As Exception
             Utility.LogRecord(ex, "Lorrenix_JGalileo")
-            Return False
+            Throw
         End Try
     End Function
 
