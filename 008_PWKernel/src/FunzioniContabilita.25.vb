@@ -535,6 +535,12 @@ Partial Public Class FunzioniContabilita
             ' with its transaction must be kept.
             Dim Test As Boolean = Lorrenix_JGalileo_Transf_INTRA(DBDesti, DBdataTrani, DbDatasourcei, DBDestTrani, DBdatai, ListaChiavi, LibreriaContabilita, AggiornaTestata)
 
+            If Test = False Then
+                DBdataTrani.Rollback()
+                DBDestTrani.Rollback()
+                Return False
+            End If
+
             DBdataTrani.Commit()
             DBDestTrani.Commit()
             DBDesti.Close()
