@@ -45,6 +45,8 @@ Partial Public Class FunzioniContabilita
                                                                 TestataFattura, HashCausaliVendita,
                                                                 HashAssoggettamentoFiscale, hashNazioni, LibreriaContabilita, objIntestatario, AggiornaTestata)
 
+            If Not Ritorno Then Throw New Exception("er_Lorrenix_JGalileo_Transf_INTRA_" & TestataFattura.Chiave)
+
             DBDataTran.Commit()
             DBDestTran.Commit()
 
@@ -108,6 +110,8 @@ Partial Public Class FunzioniContabilita
             Dim Ritorno As Boolean = Lorrenix_JGalileo_Transf_INTRA(DBdata, DBdataTran, DBDest, DBDestTran, DBdataRead,
                                                                 TestataFattura, HashCausaliVendita,
                                                                 HashAssoggettamentoFiscale, hashNazioni, LibreriaContabilita, objIntestatario, AggiornaTestata)
+
+            If Not Ritorno Then Throw New Exception("er_Lorrenix_JGalileo_Transf_INTRA_" & TestataFattura.Chiave)
 
             DBdataTran.Commit()
             DBDestTran.Commit()
