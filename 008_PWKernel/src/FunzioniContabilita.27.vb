@@ -160,7 +160,7 @@ Partial Public Class FunzioniContabilita
                                 SQLCmd = New OdbcCommand(SQLstring, DBDest, transDest)
                                 SQLCmd.Parameters.AddWithValue("@DTDOCM", objFattura.Data)
                                 SQLCmd.Parameters.AddWithValue("@NRDOCM", Utility.ValidateString(strNumCGMOV00F, TelnoVan.TelnoVan.MatchType.DateEng))
-                                SQLCmd.Parameters.AddWithValue("@TPGICM", CStr(CInt(LocaEst)))
+                                SQLCmd.Parameters.AddWithValue("@TPGICM", (objCausale.CodRegIva & "").Trim)
                                 objCount = SQLCmd.ExecuteScalar
 
                                 ' A missing count result is treated as a failure of this invoice.
@@ -299,7 +299,7 @@ Partial Public Class FunzioniContabilita
 
         Catch ex As Exception
             Me.Utility.LogRecord(ex, "Lorrenix_JGalileo")
-            Return False
+            Throw
         End Try
 
     End Function
