@@ -325,12 +325,13 @@ Partial Public Class FunzioniContabilita
 
             ' ODBC parameters bind by position, so the AddWithValue calls must follow the order of
             ' the "?" marks. The "@" names are not matched.
-            Dim CMDChk As New OdbcCommand(Sql, DBdata)
-            CMDChk.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
-            CMDChk.Parameters.AddWithValue("@NUMDOC", (NumDocCoge & "").Trim)
-            CMDChk.Parameters.AddWithValue("@CAUSCONT", (objCausaleContab.Codice & "").Trim)
-            CMDChk.Parameters.AddWithValue("@CODCONTO", (Anagrafica.AttributiFinanziari.ContoStandard & "").Trim)
-            If CMDChk.ExecuteScalar > 0 Then Return "er_regpresenteincoge"
+            Using CMDChk As New OdbcCommand(Sql, DBdata)
+                CMDChk.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
+                CMDChk.Parameters.AddWithValue("@NUMDOC", (NumDocCoge & "").Trim)
+                CMDChk.Parameters.AddWithValue("@CAUSCONT", (objCausaleContab.Codice & "").Trim)
+                CMDChk.Parameters.AddWithValue("@CODCONTO", (Anagrafica.AttributiFinanziari.ContoStandard & "").Trim)
+                If CMDChk.ExecuteScalar > 0 Then Return "er_regpresenteincoge"
+            End Using
 
             Return ""
 
