@@ -77,6 +77,7 @@ Partial Public Class FunzioniContabilita
             If Not TransferToContabilita_RibaClie(DBData, DBDataTran, DBDest, DBDestTran, SoftwareCont, ListaChiaviEffetti, Errore) Then Throw New Exception("er_TransferToContabilita_EffClie")
 
             DBDestTran.Commit()
+            DBDestTran = Nothing
             DBDest.Close()
             DBDataTran.Commit()
             DBData.Close()
@@ -264,6 +265,7 @@ Partial Public Class FunzioniContabilita
                             StrErrore = AS400_ACG_TransfFor_CheckDati(DBdata, ChiaveFatture, hshCausali, NumeroFattura)
 
                     End Select
+                    If (StrErrore & "").Trim <> "" Then Exit For
                 End If
             Next
 
