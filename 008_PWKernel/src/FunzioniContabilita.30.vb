@@ -422,7 +422,7 @@ Partial Public Class FunzioniContabilita
                                 End Try
                             End If
                             Utility.LogRecord(ex, "PegasoWeb_Transf")
-                            If Not (Transazione.Connection Is Nothing) AndAlso Not Transazione Is Nothing Then Transazione.Rollback()
+                            If Not Transazione Is Nothing AndAlso Not (Transazione.Connection Is Nothing) Then Transazione.Rollback()
                         End Try
                     End If
                 Next
