@@ -64,10 +64,9 @@ Partial Public Class FunzioniContabilita
                     ' and all copies must stay alike.
                     If ContoChildGrp.SezConto = FunzioniAnagraficheCoge.SezConto.Passivo OrElse ContoChildGrp.SezConto = FunzioniAnagraficheCoge.SezConto.Ricavi Then
                         If Not CalcolaSaldi(DBdata, DBdataTran, FiltroStampaValuta, "", (ContoChildGrp.Codice & "").Trim, FiltroSezReg, "", StrCausaliDaEscl, TotaleAvere, TotaleDare, DataCalcoloDa, DataCalcoloA, UltimoSaldo, ColonnaData) Then
-                            ' A failed balance is thrown here and only logged by the Catch below.
-                            ' The method then returns normally with the totals holding whatever
-                            ' was added before the failure, so the caller cannot tell a partial
-                            ' sum from a full one.
+                            ' A failed balance is thrown here, logged by the Catch below and
+                            ' passed on to the caller, so a partial sum is never returned as a
+                            ' full one.
                             Throw New Exception("er_CalcolaSaldi")
                         End If
                     Else
@@ -313,6 +312,7 @@ Partial Public Class FunzioniContabilita
         Catch Exp As Exception
             'loggo l'errore
             Me.Utility.LogRecord(Exp, Me.Login.Utente)
+            Throw
         Finally
 
             If DBaziendaLocal.State <> ConnectionState.Closed Then
