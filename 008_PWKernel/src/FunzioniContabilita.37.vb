@@ -543,6 +543,11 @@ Partial Public Class FunzioniContabilita
             DBdataTran = DBdata.BeginTransaction
 
             Dim NewProto As String = CalcolaNumProtocollo(DBdata, DBdataTran, ObjCausCont, DataDoc, OldProtocollo, OldDataDoc, OldCausaleCont, ContatoreDefinitivo, NoSblocco, ListConfNumProto, CodContatoreProto)
+            If NewProto = "" Then Throw New Exception("er_CalcolaNumProtocollo")
+
+            DBdataTran.Commit()
+            DBdata.Close()
+
             Return NewProto
 
         Catch ex As Exception
