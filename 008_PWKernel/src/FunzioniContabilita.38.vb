@@ -339,9 +339,9 @@ Partial Public Class FunzioniContabilita
 
             Dim cmdContTes As OdbcCommand = Nothing
             Dim Parametri As New List(Of String)
-            ' Only the existence of a matching row matters; the first NUMPRIVA returned is not
+            ' Only the existence of a matching row matters; the constant returned is not
             ' otherwise used.
-            Dim strCount As String = "SELECT NUMPRIVA FROM dt_coge_lg"
+            Dim strCount As String = "SELECT 1 FROM dt_coge_lg"
             ' Rows with a blank company match every company, and only rows with a blank STATO
             ' take part in the check.
             strCount = strCount & " WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') "
@@ -366,8 +366,8 @@ Partial Public Class FunzioniContabilita
             Next
 
             ' When no row matches, ExecuteScalar returns Nothing, which & "" turns into an
-            ' empty string, meaning the number is free. A matching row whose number is blank
-            ' also counts as free.
+            ' empty string, meaning the number is free. Any matching row returns 1, so the
+            ' number counts as taken.
             If (cmdContTes.ExecuteScalar() & "").Trim() = "" Then
                 Return True
             Else
