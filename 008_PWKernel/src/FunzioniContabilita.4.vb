@@ -209,7 +209,7 @@ Partial Public Class FunzioniContabilita
                                 ' ensures later tax lines are ignored.
                                 CauscontNew = If(objFattura.CausCont, "").Trim()
                                 AppImposte = FunzioniFattureFornitore.RecuperaListaCoGeImposteFat(DBDataReadOdbc, Trans, objFattura.Chiave)
-                                If Not AppImposte Is Nothing OrElse AppImposte.Count > 0 Then
+                                If Not AppImposte Is Nothing AndAlso AppImposte.Count > 0 Then
                                     For Each TmpRiga In AppImposte
                                         Dim ObjImposta As FunzioniFattureFornitore.CoGeImposteFat = TmpRiga
                                         If If(ObjImposta.CodIva, "").Trim() <> "" Then
@@ -430,7 +430,7 @@ Partial Public Class FunzioniContabilita
                             End If
 
                             Utility.LogRecord(ex, "PegasoWeb_TransfFor")
-                            If Trans.Connection IsNot Nothing AndAlso Trans IsNot Nothing Then
+                            If Trans IsNot Nothing AndAlso Trans.Connection IsNot Nothing Then
                                 Trans.Rollback()
                             End If
                         End Try
