@@ -247,8 +247,8 @@ Partial Public Class FunzioniContabilita
             Dim SQL As String
 
             SQL = "UPDATE dt_coge_lg_save"
-            ' The two ? placeholders are PWUTENTE then PWPROGRAMMA, and must be bound in that
-            ' order below.
+            ' The three ? placeholders are PWUTENTE, PWPROGRAMMA then STATOREG, and must be bound
+            ' in that order below.
             SQL &= " SET PWUTENTE=?,"
             SQL &= " PWDATA=CURRENT_TIMESTAMP,"
             SQL &= " PWPROGRAMMA=?,"
@@ -280,12 +280,14 @@ Partial Public Class FunzioniContabilita
             SQL &= " IMPOSTAMOV=" & Math.Round(ImpostaMov, 2).ToString.Replace(",", ".") & ","                 ''IMPOSTAMOV
             SQL &= " IMPONIBILEMOVVALAZ=" & Math.Round(ImponibileMovValAz, 2).ToString.Replace(",", ".") & ","         ''IMPONIBILEMOVVALAZ
             SQL &= " IMPOSTAMOVVALAZ=" & Math.Round(ImpostaMovValAz, 2).ToString.Replace(",", ".") & ","             ''IMPOSTAMOVVALAZ
-            SQL &= " PERCINDETR=" & PercIndetr
+            SQL &= " PERCINDETR=" & PercIndetr & ","
+            SQL &= " STATOREG=?"                                                    ''STATOREG
             SQL &= " WHERE CHIAVE=" & Kreg
 
             Dim MyComm As New OdbcCommand(SQL, DBdata, DBdataTran)
             MyComm.Parameters.AddWithValue("PWUTENTE", Login.Utente & "")
             MyComm.Parameters.AddWithValue("PWPROGRAMMA", Login.ApplicazioneDelTab & "")
+            MyComm.Parameters.AddWithValue("STATOREG", If(StatoReg, ""))
             ' A key that matches no row counts as a failure.
             If MyComm.ExecuteNonQuery <= 0 Then
                 Throw New Exception("er_ModificaRecordTestataSave")
