@@ -144,8 +144,10 @@ Partial Public Class FunzioniContabilita
 
             'cancellazione delle righe collegate
             Dim arrRows As ArrayList = RecuperaRigheRateoRiscontoDaKRateoRisconto(DBdata, DBdataTran, ObJTestataRatRis.Chiave, AvanzamentoContabilizzazione.Nessuno)
-            ' A Nothing or empty list deletes no rows and carries on to the posting and the
-            ' heading.
+            ' An empty list deletes no rows and carries on to the posting and the heading.
+            If arrRows Is Nothing Then
+                Throw New Exception("er_RecuperaRigheRateoRiscontoDaKRateoRisconto_" & ObJTestataRatRis.Chiave)
+            End If
             If Not arrRows Is Nothing AndAlso arrRows.Count > 0 Then
                 For Each myRiga As RigaRateoRisconto In arrRows
                     If Not EliminaRigaRateoRiscontro(DBdata, DBdataTran, myRiga) Then
@@ -224,6 +226,9 @@ Partial Public Class FunzioniContabilita
             Dim iCompl As Integer = 0
             'recuepro righe per ricontarle 
             Dim arrRows As ArrayList = RecuperaRigheRateoRiscontoDaKRateoRisconto(DBdata, DBdataTran, Chiave, AvanzamentoContabilizzazione.Nessuno)
+            If arrRows Is Nothing Then
+                Throw New Exception("er_RecuperaRigheRateoRiscontoDaKRateoRisconto_" & Chiave)
+            End If
             If Not arrRows Is Nothing AndAlso arrRows.Count > 0 Then
                 For Each myRiga As RigaRateoRisconto In arrRows
                     ' Rows in any other progress state match no Case, so they are not counted and
