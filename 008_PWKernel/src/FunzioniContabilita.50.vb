@@ -206,7 +206,7 @@ Partial Public Class FunzioniContabilita
                 End While
                 ' The month still open when the loop ends is written here, together with the
                 ' leftover residual.
-                If ImportoPeriodiPrecedenti > 0 OrElse ImportoResiduo > 0 Then
+                If ImportoPeriodiPrecedenti <> 0 OrElse ImportoResiduo <> 0 Then
                     If InserisciRigaRateoRisconto(DBdata, DBdataTran, ObjRateoRisconto.Chiave, DataCalcolo.ToString("yyyyMMdd"), DataFine.ToString("yyyyMMdd"), ImportoPeriodiPrecedenti + ImportoResiduo, ImportoVaPeriodiPrecedenti + ImportoVaResiduo) <= 0 Then Throw New Exception("er_InserisciRigaRateoRisconto_KRateo_" & ObjRateoRisconto.Chiave)
                 End If
 
