@@ -173,7 +173,8 @@ Partial Public Class FunzioniContabilita
             Dim Estratto As Boolean = False
 
             ' A Nothing result from the header lookup, which is how that lookup reports an
-            ' error, is handled like an empty list. Deletion then goes on to the dt_speso row.
+            ' error, stops the deletion before the dt_speso row is removed.
+            If RigheTestata Is Nothing Then Throw New Exception("er_RecuperaListaTestataSpesometroDaKEstrazione_" & KEstrazione)
             If RigheTestata IsNot Nothing AndAlso RigheTestata.Count > 0 Then
 
                 For Each Riga1 As FunzioniContabilita.TestataSpesometro In RigheTestata
