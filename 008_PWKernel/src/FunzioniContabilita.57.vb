@@ -379,13 +379,15 @@ Partial Public Class FunzioniContabilita
             SQL &= " PWDATA=CURRENT_TIMESTAMP,"
             SQL &= " PWPROGRAMMA=?,"
             SQL &= " LASTPAGEPRINT=" & LastPagePrint
-            ' Rows are matched on year and period only, with no company or key filter. Every
-            ' matching row gets the new page number.
+            ' Rows are matched on year and period, limited to rows with no company or the current
+            ' company and with an empty STATO. Every matching row gets the new page number.
             SQL &= " WHERE ANNO=" & AnnoCont & " AND PERIODO=" & Periodo
+            SQL &= " AND (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='')"
             Dim oSQLComm As OdbcCommand = Nothing
             oSQLComm = New OdbcCommand(SQL, DBdata, DBdataTran)
             oSQLComm.Parameters.AddWithValue("@Utente", Login.Utente & "")
             oSQLComm.Parameters.AddWithValue("@Programma", Login.ApplicazioneDelTab & "")
+            oSQLComm.Parameters.AddWithValue("@Azienda", Login.Azienda & "")
             ' Zero rows updated counts as failure. Updating a period that was never stored
             ' therefore returns False, and the outer overload rolls back.
             If oSQLComm.ExecuteNonQuery() <= 0 Then Throw New Exception("er_ModificaInfoLiquidazione_" & AnnoCont & "_" & Periodo)
