@@ -173,7 +173,7 @@ Partial Public Class FunzioniContabilita
             StringaSQL = "SELECT COUNT(*) FROM dt_calc_conai WHERE " & _
                             "(DITTA IS NULL OR DITTA='' OR DITTA=?) "
             StringaSQL &= " AND DATADA>=" & DataInizio
-            StringaSQL &= " AND DATADA<=" & DataInizio
+            StringaSQL &= " AND DATADA<=" & DataFine
             ' A key of zero or less excludes nothing. A positive key leaves out the summary being
             ' edited, so it is not counted against itself.
             If KDaEscludere > 0 Then
@@ -193,7 +193,7 @@ Partial Public Class FunzioniContabilita
 
             StringaSQL = "SELECT COUNT(*) FROM dt_calc_conai WHERE " & _
                             "(DITTA IS NULL OR DITTA='' OR DITTA=?)"
-            StringaSQL &= " AND DATAA>=" & DataFine
+            StringaSQL &= " AND DATAA>=" & DataInizio
             StringaSQL &= " AND DATAA<=" & DataFine
             If KDaEscludere > 0 Then
                 StringaSQL &= " AND CHIAVE<>" & KDaEscludere
