@@ -134,11 +134,12 @@ Partial Public Class FunzioniContabilita
                 ' numbering starts at 1. The incremented value goes back to the caller through
                 ' ByRef.
                 Dim Str = "Select MAX(NUMREG) FROM dt_coge_lg"
-                Dim Comm As New Odbc.OdbcCommand(Str, DBdata, DBdataTran)
-                Dim conto = Comm.ExecuteScalar
-                If Not conto Is DBNull.Value Then
-                    ContaRegistrazioni = Integer.Parse(conto)
-                End If
+                Using Comm As New Odbc.OdbcCommand(Str, DBdata, DBdataTran)
+                    Dim conto = Comm.ExecuteScalar
+                    If Not conto Is DBNull.Value Then
+                        ContaRegistrazioni = Integer.Parse(conto)
+                    End If
+                End Using
             End If
 
             'Aggiornamento contatore numero registrazioni
