@@ -125,14 +125,14 @@ Partial Public Class FunzioniContabilita
                 End If
 
                 Dim DataInizioComp As DateTime
-                DataInizioComp = TelnoVan.Extensions.DateTimeExtensions.DateFromString(DrSQLDaContabilizzare.Current("DATAINICOMP")).AddMonths(1)
+                DataInizioComp = TelnoVan.Extensions.DateTimeExtensions.DateFromString(DrSQLDaContabilizzare.Current("DATAINICOMP"))
                 Dim DataFineComp As DateTime
                 DataFineComp = TelnoVan.Extensions.DateTimeExtensions.DateFromString(DrSQLDaContabilizzare.Current("MAXDATA"))
 
                 Dim MeseInizio As Integer = CInt(DrSQLDaContabilizzare.Current("DATAINICOMP").ToString.Substring(4, 2))
                 ' For example, DATAINICOMP 20230315 and MAXDATA 20240630 give 2023 months 3..12,
-                ' then 2024 months 1..6. The year range starts one month after DATAINICOMP, but
-                ' the first month is the stored one.
+                ' then 2024 months 1..6. The year range and the first month both come from
+                ' DATAINICOMP.
                 For AnnoRatRis As Integer = DataInizioComp.Year To DataFineComp.Year
 
                     Dim KeyRateo As String = AnnoRatRis & "_" & Conto
@@ -220,7 +220,7 @@ Partial Public Class FunzioniContabilita
 
                     ' Only rows linked to a journal registration are simulated. Rows with no
                     ' KREGCONTFATT are skipped without error.
-                    If DrSQLDaContabilizzare.Current("KREGCONTFATT") > 0 Then
+                    If Not IsDBNull(DrSQLDaContabilizzare.Current("KREGCONTFATT")) AndAlso DrSQLDaContabilizzare.Current("KREGCONTFATT") > 0 Then
                         Dim RecordGiornale As FunzioniContabilita.RecordGiornale = RecuperaRecordGiornale(DBData, DbdataTran, CInt(DrSQLDaContabilizzare.Current("KREGCONTFATT")))
                         If RecordGiornale.Chiave <= 0 Then Throw New Exception("er_RecuperaRecordGiornale_" & DrSQLDaContabilizzare.Current("KREGCONTFATT"))
 
@@ -275,20 +275,20 @@ Partial Public Class FunzioniContabilita
                             End If
 
 
-                            Dim KeyRateoCDR As String = Y & "_" & ContoDefRateoAtt
+                            Dim KeyRateoCDR As String = Y & "_" & ContoDefRiscAtt
                             If Not HashValoriSaldiOriginali.TryGetValue(KeyRateoCDR, SaldoContoRateiCDR) Then
                                 SaldoContoRateiCDR = New SaldoConto With {
                                                                            .Anno = Y,
-                                                                           .CodConto = ContoDefRateoAtt
+                                                                           .CodConto = ContoDefRiscAtt
                                                                            }
                             End If
 
 
-                            Dim KeyRisconto As String = Y & "_" & ContoDefRateoPas
+                            Dim KeyRisconto As String = Y & "_" & ContoDefRiscPas
                             If Not HashValoriSaldiOriginali.TryGetValue(KeyRisconto, SaldoContoRisconti) Then
                                 SaldoContoRisconti = New SaldoConto With {
                                                                            .Anno = Y,
-                                                                           .CodConto = ContoDefRateoPas
+                                                                           .CodConto = ContoDefRiscPas
                                                                            }
                             End If
 
