@@ -70,10 +70,10 @@ Partial Public Class FunzioniContabilita
                         End If
 
                         If Login.ValutaAzienda <> CStr(myRow("VALUTA") & "").trim Then
-                            Utility.CambioValuta(DBData, Login.ValutaAzienda, CStr(myRow("VALUTA") & "").Trim, CInt(Date.Today.ToIntStr), 1, IncidenzaTemp)
+                            Utility.CambioValuta(DBData, Login.ValutaAzienda, CStr(myRow("VALUTA") & "").Trim, DataFine, 1, IncidenzaTemp)
                             ' Divides by the rate left in IncidenzaTemp and rounds to cents:
-                            ' 100.00 at 1.1 gives 90.91. The rate is today's, not the one for
-                            ' DataFine, so runs on different days can give different totals. A
+                            ' 100.00 at 1.1 gives 90.91. The rate is the one for DataFine, so
+                            ' runs on different days give the same totals. A
                             ' zero rate makes the division throw, and the whole result becomes
                             ' Nothing.
                             Valore = Math.Round(Valore / IncidenzaTemp, 2, MidpointRounding.AwayFromZero)
@@ -144,7 +144,7 @@ Partial Public Class FunzioniContabilita
                             If (DatiConto.Codice & "").Trim = "" Then Throw New Exception("er_RecuperaConto_" & CStr(myRow("CONTO") & "").trim)
 
                             If Login.ValutaAzienda <> CStr(myRow("VALUTA") & "").trim Then
-                                Utility.CambioValuta(DBData, Login.ValutaAzienda, CStr(myRow("VALUTA") & "").Trim, CInt(Date.Today.ToIntStr), 1, IncidenzaTemp)
+                                Utility.CambioValuta(DBData, Login.ValutaAzienda, CStr(myRow("VALUTA") & "").Trim, DataFine, 1, IncidenzaTemp)
                                 Valore = Math.Round(Valore / IncidenzaTemp, 2, MidpointRounding.AwayFromZero)
                             End If
 
