@@ -111,6 +111,7 @@ Partial Public Class FunzioniContabilita
                 Comm = New OdbcCommand(Sql_001, DBData)
                 Comm.Parameters.AddWithValue("DITTA", Login.Azienda)
                 Dim NumeroScaduteNonApagate As Object = Comm.ExecuteScalar()
+                Comm.Dispose()
                 ' An invoice counts only once every one of its last instalments is fully settled.
                 ' Partly paid invoices are ignored.
                 If NumeroScaduteNonApagate > 0 Then Continue Do 'esiste una scadenza non completamente abbuonata e pagata
@@ -121,6 +122,7 @@ Partial Public Class FunzioniContabilita
                 Comm = New OdbcCommand(Sql_001, DBData)
                 Comm.Parameters.AddWithValue("DITTA", Login.Azienda)
                 Dim UltimaData As Object = Comm.ExecuteScalar()
+                Comm.Dispose()
                 ' If there are no payment rows, MAX returns NULL and the date stays 0, so the
                 ' document is skipped below.
                 If Not UltimaData Is DBNull.Value AndAlso Integer.TryParse(UltimaData, UltimaDataPagamento) Then
