@@ -548,8 +548,8 @@ Partial Public Class FunzioniContabilita
                 NumDoc = CausaleContabile.NumDocDef
             End If
             'AGGIORNA NUMERO DI PROTOCOLLO SE NON COMPILATO
-            If (NumProto & "").Trim = "" AndAlso CausaleContabile.TipoContNumDoc = PWKernel.FunzioniAnagrafiche.TipoContatore.Manuale Then
-                NumDoc = CausaleContabile.NumDocDef
+            If (NumProto & "").Trim = "" AndAlso CausaleContabile.TipoContNumProto = PWKernel.FunzioniAnagrafiche.TipoContatore.Manuale Then
+                NumProto = CausaleContabile.NumProtoDef
             End If
 
             'RISOLVE LE DESCRIZIONI RIGA
@@ -708,7 +708,7 @@ Partial Public Class FunzioniContabilita
                     ' For an automatic counter the number is drawn, checked against the mandatory
                     ' flag, written onto the charge header and then the counter is advanced, in
                     ' that order.
-                    NumDoc = CalcolaNumDoc(DBdata, DBdataTran, CausaleContabile, DataDoc, "", 0, "", True, False, Nothing)
+                    NumDoc = CalcolaNumDoc(DBdata, DBdataTran, CausaleContabile, DataDocSpese, "", 0, "", True, False, Nothing)
                     If (NumDoc & "").Trim = "" AndAlso CausaleContabile.ObbNumDoc Then
                         Throw New Exception("er_obbnumdoc")
                     End If
