@@ -307,9 +307,10 @@ Partial Public Class FunzioniControlloQualita
             sql &= " STRUMENTO='" & Utility.ValidateString(Strumento & "", MatchType.SQLString) & "',"
             sql &= " LIVELLOANALISI='" & Utility.ValidateString(LivelloAnalisi & "", MatchType.SQLString) & "',"
             sql &= " NOTE='" & Utility.ValidateString(Note & "", MatchType.SQLString) & "'"
-            ' The row is matched on CODICE alone, and CODICE itself is never rewritten, so a code
-            ' cannot be renamed through this method.
-            sql &= " WHERE CODICE='" & Utility.ValidateString(Codice & "", MatchType.SQLString) & "'"
+            ' The row is matched on the company and CODICE, and CODICE itself is never rewritten,
+            ' so a code cannot be renamed through this method.
+            sql &= " WHERE DITTA='" & Login.Azienda & "'"
+            sql &= " AND CODICE='" & Utility.ValidateString(Codice & "", MatchType.SQLString) & "'"
             Dim cmd As New OdbcCommand(sql, DBdata, DBdataTran)
             Dim righeModificate As Integer = cmd.ExecuteNonQuery()
             ' An unknown code updates zero rows and yields False, which makes the wrapper roll
