@@ -54,6 +54,8 @@ Partial Public Class FunzioniControlloQualita
             DBdataTran = DBdata.BeginTransaction
 
             ImpostaModalitaCapitolatoControllo = ImpostaModalitaCapitolatoControllo(DBdata, DBdataTran, ChiaveOrdine, RecordLock, ModalitaDaImpostare)
+            ' The inner overload decides Modify or ReadOnly; Nothing (0) comes only from its error path.
+            If ImpostaModalitaCapitolatoControllo = Nothing Then Throw New Exception("er_ImpostaModalitaCapitolatoControllo")
 
             DBdataTran.Commit()
 
