@@ -22,10 +22,10 @@ Partial Public Class FunzioniControlloQualita
             Dim PWTab As New DataTable
             PWAdp.Fill(PWTab)
 
-            ' Product-level specifications take precedence. The family query runs only when no row
-            ' matches the product, and the two sets are never merged. If neither query matches,
+            ' Product-level specifications take precedence. The family query runs when the product
+            ' is blank or no row matches it, and the two sets are never merged. If neither query matches,
             ' the result is an empty list; on error it is Nothing.
-            If PWTab.Rows.Count > 0 Then
+            If PWTab.Rows.Count > 0 AndAlso (Prodotto & "").Trim <> "" Then
                 For Each PWRow As DataRow In PWTab.Rows
                     result.Add(RiempiStrutturaCapitolatoControllo(PWRow))
                 Next
