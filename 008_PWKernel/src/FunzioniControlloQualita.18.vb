@@ -58,7 +58,7 @@ Partial Public Class FunzioniControlloQualita
 
                 'Cerco questa giacenza per sapere se posso eliminare o no e quindi con che qta sfonda il controllo qualita
                 MagazzinoCollaudo = ""
-                If Trim(InfoMagazzino.Codice) <> "" Then
+                If Trim(InfoMagazzino.magazzinoCollaudo) <> "" Then
                     MagazzinoCollaudo = InfoMagazzino.magazzinoCollaudo
                 ElseIf Login.ParametriAziendali.ContainsKey("MAGAZZINOCOLLAUDO") AndAlso (Login.ParametriAziendali("MAGAZZINOCOLLAUDO") & "").Trim <> "" Then
                     MagazzinoCollaudo = Login.ParametriAziendali("MAGAZZINOCOLLAUDO")
