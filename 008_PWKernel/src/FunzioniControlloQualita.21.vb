@@ -297,7 +297,7 @@ Partial Public Class FunzioniControlloQualita
 #Region "Campioni"
     ''' <summary>
     ''' Reads the row the enumerator currently points at, so the caller must have called MoveNext
-    ''' first. On any exception it logs and returns Nothing.
+    ''' first. On any exception it logs and rethrows, so the calling function fails as a whole.
     ''' </summary>
     Private Function RiempiStrutturaCampioneControlloQualitaLotti(ByVal RigheDati As IEnumerator) As CampioneControlloQualitaLotti
         Try
@@ -326,6 +326,7 @@ Partial Public Class FunzioniControlloQualita
             Return Campione
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Function
     ''' <summary>
