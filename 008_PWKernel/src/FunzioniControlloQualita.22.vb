@@ -135,11 +135,6 @@ Partial Public Class FunzioniControlloQualita
             SQLString &= " SET PWDATA=CURRENT_TIMESTAMP,"
             SQLString &= " PWUTENTE='" & Login.Utente & "',"
             SQLString &= " PWPROGRAMMA='" & Login.ApplicazioneDelTab & "',"
-            If Esito = EsitoRilevazioneCampione.Positivo Then
-                SQLString &= " ESITO='P',"
-            ElseIf Esito = EsitoRilevazioneCampione.Negativo Then
-                SQLString &= " ESITO='N',"
-            End If
             ' If Esito is none of the four values, no ESITO assignment is added and the stored
             ' outcome stays as it was.
             Select Case Esito
