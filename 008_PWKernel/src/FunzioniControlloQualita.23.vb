@@ -469,6 +469,7 @@ Partial Public Class FunzioniControlloQualita
 
             ' The data transaction is committed before the archive one.
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()
