@@ -144,7 +144,7 @@ Partial Public Class FunzioniControlloQualita
                 ' archiving returns 0.
                 DescrizioneFile &= "Rapporto non conformità " & Rapporto.NumeroRapporto & " del " & Date.ParseExact(Rapporto.DataRapporto, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy")
             Else
-                DescrizioneFile &= "Noncompliance's report" & Rapporto.NumeroRapporto & " date " & Date.ParseExact(Rapporto.DataRapporto, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy")
+                DescrizioneFile &= "Noncompliance's report " & Rapporto.NumeroRapporto & " date " & Date.ParseExact(Rapporto.DataRapporto, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).ToString("dd/MM/yyyy")
             End If
 
             Dim ChiaveDocumento As Integer
@@ -210,6 +210,8 @@ Partial Public Class FunzioniControlloQualita
             If Not DbDataTran Is Nothing Then DbDataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
 
@@ -433,8 +435,11 @@ Partial Public Class FunzioniControlloQualita
             DBData.Close()
             Return Cont
         Catch ex As Exception
+            If Not DbDataTran Is Nothing Then DbDataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return Nothing
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
 
@@ -474,8 +479,11 @@ Partial Public Class FunzioniControlloQualita
             DBData.Close()
             Return True
         Catch ex As Exception
+            If Not DbDataTran Is Nothing Then DbDataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
 
@@ -487,10 +495,9 @@ Partial Public Class FunzioniControlloQualita
                 ' Inverse of the number built in RecuperaProssimoContatoreNumeroRapportoNc: the
                 ' characters after the two-digit year are the counter, so "310007" gives 7.
                 Dim ContPassat As Integer = Integer.Parse(NumeroRapportoNC.Remove(0, 2))
-                ' The two-digit prefix is widened to a four-digit year by the two-digit-year rule
-                ' of the calendar in DateTimeFormatInfo, so it must land on the same year the
-                ' counter was taken for.
-                Dim AnnoPassat As Integer = CInt(Date.ParseExact(CStr(Integer.Parse(NumeroRapportoNC.Substring(0, 2))), "yy", New System.Globalization.DateTimeFormatInfo).ToString("yyyy"))
+                ' The two-digit prefix is widened to a four-digit year with the current century,
+                ' so it must land on the same year the counter was taken for.
+                Dim AnnoPassat As Integer = Integer.Parse(Date.Today.ToString("yyyy", CultureInfo.InvariantCulture).Substring(0, 2) & NumeroRapportoNC.Substring(0, 2))
 
                 '--------------------- Numero Rapporto NC 
                 If Confermato Then
