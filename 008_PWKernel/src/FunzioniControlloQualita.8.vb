@@ -101,6 +101,7 @@ Partial Public Class FunzioniControlloQualita
                 If RGiacenzaLotto.Chiave <= 0 Then Throw New Exception("er_GiacenzaLottoFittizio")
                 'SETTO LA CHIAVE DEL LOTTO DA PRELEVARE (CHE ORA è LA GIACENZA LOTTO FITTIZIA) QUINDI AVANTI!
                 ChiaveLottoPrelievo = RGiacenzaLotto.Chiave
+                ChiaveTestataLotto = RTestataLR.Chiave
             End If
 
             ' From here on, the withdrawal needs a positive batch-stock key. It comes either from
