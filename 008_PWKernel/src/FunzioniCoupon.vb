@@ -237,7 +237,7 @@ Public Class FunzioniCoupon
             Return TestataCoupon
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
-            Return Nothing
+            Throw
         End Try
     End Function
 
@@ -454,7 +454,7 @@ Public Class FunzioniCoupon
             CodiceCoupon = DbTable(DateTime.Now.Hour)
 
             Select Case DateTime.Now.DayOfYear
-                Case Is > 300
+                Case Is >= 300
                     CodiceCoupon += "Z"
                 Case Is >= 200
                     CodiceCoupon += "Y"
@@ -464,7 +464,7 @@ Public Class FunzioniCoupon
                     CodiceCoupon += "W"
             End Select
             CodiceCoupon += DateTime.Now.DayOfYear.ToString.PadLeft(3, "0"c).Remove(0, 1)
-            CodiceCoupon &= DbTable(Integer.Parse(DateTime.Now.Year.ToString.Remove(0, 2)))
+            CodiceCoupon &= DbTable(Integer.Parse(DateTime.Now.Year.ToString.Remove(0, 2)) Mod DbTable.Length)
             CodiceCoupon += (DateTime.Now.Minute + Somma).ToString.PadLeft(2, "0"c)
 
             SQLString = "INSERT INTO dt_coupon (INUSE,USERINUSE,PRGINUSE,PWDATA,PWUTENTE,PWPROGRAMMA,DITTA,STATO,"
@@ -520,7 +520,7 @@ Public Class FunzioniCoupon
         Try
             Dim TestataCoupon As New Coupon
             If DBTran Is Nothing Then
-                TestataCoupon = RecuperaCoupon(DBConn, ChiaveCoupon)
+                TestataCoupon = RecuperaCoupon(DBConn, Nothing, ChiaveCoupon)
             Else
                 TestataCoupon = RecuperaCoupon(DBConn, DBTran, ChiaveCoupon)
             End If
