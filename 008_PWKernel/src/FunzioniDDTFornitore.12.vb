@@ -154,6 +154,7 @@ Partial Public Class FunzioniDDTFornitore
                 Throw New Exception("er_UPDATE_dt_ddtfor_rows_CHIAVELOTTO_" & LottoStr.Chiave)
             End If
             Dim CollectionRigheImpegniCollegate As New Hashtable
+            Dim RicalcolaUbi As Boolean = False
             'Elaboriamo la lista dei movimenti emportato
             Dim ListaMovimenti As ArrayList = Magazzini.RecuperaMovimentiMagazzinoDaChiaveRigaDDT(DBdata, DBDataTran, RigaDDT.ChiaveDDT, TipoDDT.DDT, RigaDDT.Chiave)
             For Each Movimento As FunzioniMagazzino.MovimentoMagazzino In ListaMovimenti
@@ -185,6 +186,7 @@ Partial Public Class FunzioniDDTFornitore
                     End Select
                     ' CodiceMg stays empty only if neither case matched.
                     If (CodiceMg & "").Trim <> "" Then
+                        If UbicazioniImpegno OrElse UbicazioniDDT Then RicalcolaUbi = True
                         'MODIFICHIAMO IL MOVIMENTO MAGAZZINO
                         If Not Magazzini.ModificaMovimentoMagazzino(DBdata, DBDataTran, Movimento.Chiave, Movimento.Quantita, Movimento.Prezzo, Movimento.Data, Movimento.CodiceElemento, ChiaveLotto, False, CodiceMg) Then
                             Throw New Exception("er_ModificaMovimentoMagazzino")
@@ -260,9 +262,9 @@ Partial Public Class FunzioniDDTFornitore
                     Throw New Exception("er_ricalcolaGiacenzeLotto_" & TestataLotto.Chiave)
                 End If
             End If
-            ' These flags hold the values set for the last matching movement. With no matching
-            ' movement they are False and location stock is not recalculated.
-            If UbicazioniImpegno Or UbicazioniDDT Then
+            ' Set when any moved movement involved a location-managed warehouse. With no such
+            ' movement it is False and location stock is not recalculated.
+            If RicalcolaUbi Then
                 If Not Magazzini.RicalcolaGiacenzeUbi(DBdata, DBDataTran, RigaDDT.Prodotto, "", "") Then
                     Throw New Exception("er_RicalcolaGiacenzeUbi_" & RigaDDT.Prodotto)
                 End If
