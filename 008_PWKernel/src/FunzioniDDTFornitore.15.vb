@@ -87,14 +87,14 @@ Partial Public Class FunzioniDDTFornitore
 				SQLString = SQLString & " GROUP BY CHIAVERIGADDT"
 			End If
 			Dim objCMD As Odbc.OdbcCommand = New Odbc.OdbcCommand(SQLString, dbData, dbDataTran)
-			Dim objDR As Odbc.OdbcDataReader = objCMD.ExecuteReader
+			Using objDR As Odbc.OdbcDataReader = objCMD.ExecuteReader
 			' Because of GROUP BY, no row comes back when nothing is linked to this line. QtaEvasa
 			' and ValoreFatturato then stay 0 and the status becomes 'N'.
 			While objDR.Read
 				QtaEvasa = objDR("QTATOT")
 				ValoreFatturato = objDR("VATOT")
 			End While
-			objDR.Close()
+			End Using
 
 			Dim StrSQL As String = "UPDATE dt_ddtfor_rows"
 			StrSQL = StrSQL & " SET"
@@ -252,6 +252,7 @@ Partial Public Class FunzioniDDTFornitore
 			DBDataTran = DBData.BeginTransaction
 
 			Dim Check As Boolean = OrdinaRigheSpostaInAlto(DBData, DBDataTran, ChiaveRiga)
+			If Not Check Then Throw New Exception("er_OrdinaRigheSpostaInAlto")
 
 			DBDataTran.Commit()
 			DBData.Close()
@@ -322,6 +323,7 @@ Partial Public Class FunzioniDDTFornitore
 			DBDataTran = DBData.BeginTransaction
 
 			Dim Check As Boolean = OrdinaRigheSpostaInBasso(DBData, DBDataTran, ChiaveRiga)
+			If Not Check Then Throw New Exception("er_OrdinaRigheSpostaInBasso")
 
 			DBDataTran.Commit()
 
