@@ -258,7 +258,7 @@ Partial Public Class FunzioniDDTFornitore
 
                 If RigaDDTInTransito.ChiaveOrdine > 0 AndAlso RigaDDTInTransito.TipoOrdine = TipoOrdine.OrdineAcquisto Then
                     'SALDO PER RIGA
-                    If stringa.IndexOf(StringaSerial) = -1 Then
+                    If StringaSerial <> "" AndAlso ("," & stringa).IndexOf("," & StringaSerial & ",") = -1 Then
                         stringa = stringa & StringaSerial & ","
                     End If
                 ElseIf RigaDDTInTransito.ChiaveOrdine > 0 AndAlso RigaDDTInTransito.TipoOrdine = TipoOrdine.OrdineContoLavoro Then
