@@ -295,7 +295,7 @@ Partial Public Class FunzioniDDTFornitore
             Else
                 Comando = New OdbcCommand(Stringa, DBData, DBDataTran)
             End If
-            Dim Rec As OdbcDataReader = Comando.ExecuteReader
+            Using Rec As OdbcDataReader = Comando.ExecuteReader
             Do While Rec.Read
                 ' Rows with a NULL or blank CHIAVEDDT are skipped.
                 If (Rec("CHIAVEDDT") & "").ToString.Trim <> "" Then
@@ -306,6 +306,7 @@ Partial Public Class FunzioniDDTFornitore
                     End If
                 End If
             Loop
+            End Using
 
             Return Risultato
         Catch ex As Exception
