@@ -198,6 +198,10 @@ Partial Public Class FunzioniDDTFornitore
             If Not DBdataTran Is Nothing Then DBdataTran.Rollback()
             Me.Utility.LogRecord(ex, Me.Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> 0 Then
+                DBdata.Close()
+            End If
         End Try
     End Function
     Public Function SettaEtichetteStampateRigheDDTFor(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal NumeroEtichette As Integer, _
@@ -243,6 +247,10 @@ Partial Public Class FunzioniDDTFornitore
             If Not DBdataTran Is Nothing Then DBdataTran.Rollback()
             Me.Utility.LogRecord(ex, Me.Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> 0 Then
+                DBdata.Close()
+            End If
         End Try
     End Function
     Public Function SettaEtichetteStampateRigaDDTFor(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal NumeroEtichette As Integer, _
@@ -286,6 +294,10 @@ Partial Public Class FunzioniDDTFornitore
             If Not DBdataTran Is Nothing Then DBdataTran.Rollback()
             Me.Utility.LogRecord(ex, Me.Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> 0 Then
+                DBdata.Close()
+            End If
         End Try
     End Function
     Public Function SettaFlagNascostoRigheDDTFor(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Nascosto As Boolean, _
