@@ -178,10 +178,11 @@ Partial Public Class FunzioniDDTFornitore
             ' posted, and then the row is rewritten with the load warehouse and lot.
             For Each objRiga As RigaDDT In righe
 
-                ' The per-row warehouse values are reset so that a row never inherits the collaudo
-                ' warehouse of the row before it.
+                ' The per-row warehouse and lot values are reset so that a row never inherits the
+                ' collaudo warehouse or the load lot of the row before it.
                 objMagaCO = Nothing
                 MagazzinoCollaudo = ""
+                objGIACDesti = New FunzioniControlloQualita.GiacenzaLotto
                 ' Non-goods rows get no movement, no row update and no drop-shipment handling.
                 If objRiga.TipoRiga <> TelnoVan.TelnoVan.TipoRigaCicloAttivo.Merce Then Continue For
                 ' Rows unloaded elsewhere are left untouched, including their
@@ -995,7 +996,8 @@ Partial Public Class FunzioniDDTFornitore
                 ' inlined as a literal after ValidateString, and the two keys are integers.
                 sSQL &= " MAGAZZINODESTINAZIONE='" & Utility.ValidateString(objMagaRP.Codice, TelnoVan.TelnoVan.MatchType.uguale) & "',"
                 ' CHIAVELOTTO is the load-warehouse lot record that the QC path finds or creates.
-                sSQL &= " CHIAVELOTTO=" & objGIACDesti.Chiave
+                ' On the direct path the row keeps its own lot key.
+                sSQL &= " CHIAVELOTTO=" & If(objGIACDesti.Chiave > 0, objGIACDesti.Chiave, objRiga.ChiaveLotto)
                 sSQL &= " WHERE CHIAVE=" & objRiga.Chiave
                 ' OdbcCommand binds parameters by position, not by name. The AddWithValue calls
                 ' must stay in the same order as the ? markers: PWUTENTE first, then PWPROGRAMMA.
