@@ -183,6 +183,9 @@ Partial Public Class FunzioniDDTFornitore
             DBDataTran = DBData.BeginTransaction
 
             Dim Ris As Boolean = Me.ModificaConfermaArrivo(DBData, DBDataTran, KDdtForn, NewDataArrivoEff)
+            If Not Ris Then
+                Throw New Exception("er_ModificaConfermaArrivo_" & KDdtForn)
+            End If
             DBDataTran.Commit()
 
             DBData.Close()
