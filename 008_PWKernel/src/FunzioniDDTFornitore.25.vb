@@ -246,8 +246,8 @@ Partial Public Class FunzioniDDTFornitore
                 sSQL &= " ORDINECOLLEGATO='" & Utility.ValidateString(ObjRiga.OrdineCollegato) & "',"
                 sSQL &= " CHIAVERIGAORDINE=" & ChiaveRigaOrdine & ","
                 ' Lotti is filled only by the lot resolution above; when that step does not run,
-                ' LOTTI is written as an empty string.
-                sSQL &= " LOTTI='" & Utility.ValidateString(Lotti) & "',"
+                ' or resolves no lots, the stored lot codes are kept.
+                sSQL &= " LOTTI='" & Utility.ValidateString(If(Lotti <> "", Lotti, ObjRiga.Lotti)) & "',"
                 sSQL &= " CHIAVILOTTI='" & Utility.ValidateString(ChiaviLotti) & "',"
                 sSQL &= " QUANTITA=" & Round(Quantita, 6).ToString.Replace(",", ".") & ","
                 sSQL &= " ESITO=" & Integer.Parse(Esito)
