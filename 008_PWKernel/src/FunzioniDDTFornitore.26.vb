@@ -26,14 +26,14 @@ Partial Public Class FunzioniDDTFornitore
             ' The extension keeps its dot, so "C:\in\ddt.txt" gives ".txt". A path with no dot after
             ' the last backslash gives an empty extension.
             Dim Estensione As String = If(OriginalPath.LastIndexOf(".") > OriginalPath.LastIndexOf("\"), OriginalPath.Substring(OriginalPath.LastIndexOf("."), OriginalPath.Length - OriginalPath.LastIndexOf(".")), "")
-            Dim NomeFile As String = Utility.CreatePath(TypePath.PWTemp, "FILETXT", "", "", 0, "") & "TxtDDTFor_" & Date.Now.ToString("yyyyMMddhhmmss") & Estensione.ToString
+            Dim NomeFile As String = Utility.CreatePath(TypePath.PWTemp, "FILETXT", "", "", 0, "") & "TxtDDTFor_" & Date.Now.ToString("yyyyMMddHHmmss") & Estensione.ToString
             Dim FunzioniDocumentale As New FunzioniDocumentale(Login)
             Dim IDDocumento As Integer = FunzioniDocumentale.SalvaFile(NomeFile, TempFile, 0, "Importazione Righe DDT Fornitore", "IMDF", "", "", "", Login.Utente, 0, Estensione.Replace(".", ""), CInt(Date.Now.ToString("yyyMMdd")), FunzioniDocumentale.TipoPercorso.PWArchivio, 0, "", 0)
             ' A zero ID means the archive copy was not saved, so no lines are staged.
             If IDDocumento = 0 Then Throw New Exception("er_SalvaFile")
 
             If Tipo = TipoImportTXT.NoOrdine Then
-                Dim strReader As New FileIO.TextFieldParser(TempFile, Encoding.GetEncoding("iso-8859-1"))
+                Using strReader As New FileIO.TextFieldParser(TempFile, Encoding.GetEncoding("iso-8859-1"))
                 strReader.SetDelimiters(New String() {","})
                 strReader.HasFieldsEnclosedInQuotes = True
 
@@ -70,9 +70,10 @@ Partial Public Class FunzioniDDTFornitore
                 End While
 
                 strReader.Close()
+                End Using
             ElseIf Tipo = TipoImportTXT.RicezioneTerzista OrElse Tipo = TipoImportTXT.RicezioneFornitore Then
 
-                Dim strReader As New System.IO.StreamReader(TempFile, System.Text.Encoding.ASCII)
+                Using strReader As New System.IO.StreamReader(TempFile, System.Text.Encoding.GetEncoding("iso-8859-1"))
 
                 Dim filafiltrata As Boolean = False
                 Dim priRiga As Boolean = True
@@ -168,6 +169,7 @@ Partial Public Class FunzioniDDTFornitore
                 End While
 
                 strReader.Close()
+                End Using
 
             End If
 
@@ -223,6 +225,9 @@ Partial Public Class FunzioniDDTFornitore
         Finally
             If DBdata.State <> ConnectionState.Closed Then
                 DBdata.Close()
+            End If
+            If DBdata2.State <> ConnectionState.Closed Then
+                DBdata2.Close()
             End If
 
         End Try
