@@ -58,7 +58,9 @@ Partial Public Class FunzioniDDTFornitore
         SQLOrdini &= " AND MAGAZZINO='" & Utility.ValidateString(FiltraMagazzino, TelnoVan.TelnoVan.MatchType.Stringa_Libera) & "'"
       End If
 
-      SQLOrdini &= " AND MAGAZZINO NOT IN ('" & If(Login.MagazziniNonAutorizzati, "").Trim.Replace(",", "','") & "')"
+      If If(Login.MagazziniNonAutorizzati, "").Trim <> "" Then
+        SQLOrdini &= " AND MAGAZZINO NOT IN ('" & If(Login.MagazziniNonAutorizzati, "").Trim.Replace(",", "','") & "')"
+      End If
 
       If FiltraNumeroOrdine <> "" Then
         SQLOrdini &= " AND NUMEROORDINE LIKE '%" & Utility.ValidateString(FiltraNumeroOrdine, TelnoVan.TelnoVan.MatchType.Stringa_Libera) & "%'"
@@ -212,7 +214,7 @@ Partial Public Class FunzioniDDTFornitore
         StringaSQL &= " AND CHIAVEORDINE = " & FiltraChiaveOrdine
       End If
       If CercaRiferimenti <> "" Then
-        StringaSQL &= " AND RIFERIMENTI LIKE '%" & Utility.ValidateString(CercaRiferimenti, TelnoVan.TelnoVan.MatchType.Stringa_Libera) & "%'"
+        StringaSQL &= " AND RIFERIMENTI LIKE '%" & Utility.ValidateString(CercaRiferimenti, TelnoVan.TelnoVan.MatchType.Stringa_Libera).Replace("{", "{{").Replace("}", "}}") & "%'"
       End If
       If Utility.IsDate(FiltraDataOrdineDa) Then
         StringaSQL &= " AND DATAORDINE>=" & FiltraDataOrdineDa
@@ -221,7 +223,7 @@ Partial Public Class FunzioniDDTFornitore
         StringaSQL &= " AND DATAORDINE<=" & FiltraDataOrdineA
       End If
       If (ModPag & "").Trim <> "" Then
-        StringaSQL &= " AND MODALITAPAGAMENTO='" & (ModPag & "").Trim.Replace("'", "''") & "'"
+        StringaSQL &= " AND MODALITAPAGAMENTO='" & (ModPag & "").Trim.Replace("'", "''").Replace("{", "{{").Replace("}", "}}") & "'"
       End If
 
       Dim SQLAcq, SQLTer As String
@@ -436,6 +438,12 @@ Partial Public Class FunzioniDDTFornitore
 			Statement &= " WHERE CHIAVE=" & ChiaveDDT
 			Dim cmd As New OdbcCommand(Statement, DBdata, DBdataTran)
 			If cmd.ExecuteNonQuery <> 1 Then Throw New Exception("er_RendiNonFatturabileDDT")
+
+			Statement = "UPDATE dt_ddtfor_rows"
+			Statement &= " SET AVANZAMETOFATTURAZIONE='C'"
+			Statement &= " WHERE CHIAVEDDT=" & ChiaveDDT
+			cmd = New OdbcCommand(Statement, DBdata, DBdataTran)
+			cmd.ExecuteNonQuery()
 
 			Return True
 		Catch ex As Exception
