@@ -97,7 +97,7 @@ Partial Public Class FunzioniDDTFornitore
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
-            Return Nothing
+            Throw
 
         End Try
 
@@ -255,7 +255,7 @@ Partial Public Class FunzioniDDTFornitore
                     If noteEl.CampiCodice("TIPONOTA") = FunzioniCommenti.TipoNota.Commerciale Then TipoNotaRientro = FunzioniCommenti.TipoNota.Commerciale
                     With noteEl
                         'RIPORTA NOTA SOLO SE ?
-                        If (TipoNotaRientro = FunzioniCommenti.TipoNota.Commerciale AndAlso tmp.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso Boolean.Parse(tmp("RIPORTONOTECOMMERCIALI"))) OrElse (((.CampiCodice("TIPIDOCUMENTO") & "").trim <> "") AndAlso (.CampiCodice("TIPIDOCUMENTO").ToString.IndexOf(TipoNota_FOR) <> -1)) Then
+                        If (TipoNotaRientro = FunzioniCommenti.TipoNota.Commerciale AndAlso tmp.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso If(tmp("RIPORTONOTECOMMERCIALI"), "").Trim() <> "" AndAlso Boolean.Parse(tmp("RIPORTONOTECOMMERCIALI"))) OrElse (((.CampiCodice("TIPIDOCUMENTO") & "").trim <> "") AndAlso (.CampiCodice("TIPIDOCUMENTO").ToString.IndexOf(TipoNota_FOR) <> -1)) Then
                             ' Notes are attached to the key of the header just inserted, in
                             ' position "FONDO". They share the caller's transaction, so a failure
                             ' here rolls back the header too.
