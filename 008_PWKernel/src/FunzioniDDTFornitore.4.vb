@@ -99,6 +99,8 @@ Partial Public Class FunzioniDDTFornitore
             If DbDatiTran IsNot Nothing Then DbDatiTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             SettaFlagStampatoTestataDDTFornitore = False
+        Finally
+            If DbDati.State <> ConnectionState.Closed Then DbDati.Close()
         End Try
     End Function
     ''' <summary>
@@ -139,6 +141,8 @@ Partial Public Class FunzioniDDTFornitore
             If DbDatiTran IsNot Nothing Then DbDatiTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             SettaFlagInviato = False
+        Finally
+            If DbDati.State <> ConnectionState.Closed Then DbDati.Close()
         End Try
     End Function
     Public Function SettaFlagInviato(ByRef DBdata As System.Data.Odbc.OdbcConnection,
