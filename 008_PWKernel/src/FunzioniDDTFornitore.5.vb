@@ -232,9 +232,9 @@ Partial Public Class FunzioniDDTFornitore
                 End If
 
                 If Trim(objRigaDDT.CodiceCommessa) <> "" Then
-                    ' A job code is appended with a trailing comma only if "code," is not already
-                    ' in the string, so codes appear once in first-seen order.
-                    If Riferimenti.IndexOf(objRigaDDT.CodiceCommessa & ",") = -1 Then Riferimenti &= objRigaDDT.CodiceCommessa & ","
+                    ' A job code is appended with a trailing comma only if it is not already one of
+                    ' the listed codes, so codes appear once in first-seen order.
+                    If ("," & Riferimenti).IndexOf("," & objRigaDDT.CodiceCommessa & ",") = -1 Then Riferimenti &= objRigaDDT.CodiceCommessa & ","
                 End If
 
                 If Trim(objRigaDDT.CodiceCommessa) <> "" Then
