@@ -325,6 +325,8 @@ Partial Public Class FunzioniDDTFornitore
             If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
     End Function
 
