@@ -217,7 +217,7 @@ Partial Public Class FunzioniDDTFornitore
             While i.MoveNext
 
                 Dim ArrayNote As ArrayList = Nothing
-                If RecuperaNote Then ArrayNote = PrelevaNoteRigaDDT(DBdata, DBdataTran, i.Current.Item("CHIAVE"), FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                If RecuperaNote Then ArrayNote = PrelevaNoteRigaDDT(DBdata, DBdataTran, i.Current.Item("CHIAVE"), ModalitaRecuperaNote)
                 app = RiempiStrutturaRigaDDT(i, ArrayNote)
 
             End While
@@ -310,7 +310,7 @@ Partial Public Class FunzioniDDTFornitore
             Dim i As IEnumerator = MyDT.Rows.GetEnumerator
             While i.MoveNext
                 Dim ArrayNote As ArrayList = Nothing
-                If RecuperaNote Then ArrayNote = PrelevaNoteRigaDDT(DBdata, DBdataTran, i.Current("CHIAVE"), FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                If RecuperaNote Then ArrayNote = PrelevaNoteRigaDDT(DBdata, DBdataTran, i.Current("CHIAVE"), ModalitaRecuperaNote)
                 app.Add(RiempiStrutturaRigaDDT(i, ArrayNote))
             End While
 
@@ -394,7 +394,7 @@ Partial Public Class FunzioniDDTFornitore
             Dim i As IEnumerator = MyDT.Rows.GetEnumerator
             While i.MoveNext
                 Dim ArrayNote As ArrayList = Nothing
-                If RecuperaNote Then ArrayNote = PrelevaNoteRigaDDT(DBdata, DBdataTran, i.Current("CHIAVE"), FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                If RecuperaNote Then ArrayNote = PrelevaNoteRigaDDT(DBdata, DBdataTran, i.Current("CHIAVE"), ModalitaRecuperaNote)
                 app.Add(RiempiStrutturaRigaDDT(i, ArrayNote))
             End While
             Return app
