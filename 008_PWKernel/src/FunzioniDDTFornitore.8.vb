@@ -52,7 +52,7 @@ Partial Public Class FunzioniDDTFornitore
                 Dim NoteStrutturate As ArrayList = Nothing
                 If RecuperaNote Then
                     ' Notes are read with one extra query per row, keyed by the row's CHIAVE.
-                    NoteStrutturate = PrelevaNoteRigaDDT(DBdata, DBdataTran, CInt(Riga.Item("CHIAVE")), FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                    NoteStrutturate = PrelevaNoteRigaDDT(DBdata, DBdataTran, CInt(Riga.Item("CHIAVE")), ModalitaRecuperaNote)
                 End If
                 ListaRigheDDT.Add(RiempiStrutturaRigaDDT(Riga, NoteStrutturate))
             Next
@@ -262,7 +262,7 @@ Partial Public Class FunzioniDDTFornitore
                                                         HstNoteOrdini, HstChiaviRigheOrdini, ChiaveMovimentoMagazzino, _
                                                         ComportamentoCausale, _
                                                         CreaComponenteInCommessa, ChiaveStazione, _
-                                                        0, 0, NotaMovMaga)
+                                                        ChiavePrebolla, ChiaveRigaPrebolla, NotaMovMaga)
             If ChiaveRiga <= 0 Then
                 Throw New Exception("er_InserisciRigaDDTFornitore")
             End If
