@@ -1517,7 +1517,7 @@ Partial Public Class FunzioniDDTFornitore
                                     objMaga_Destinazione, CodiceProdotto, FunzioniMagazzino.ComportamentoCausale.RicezioneMerceTerzista, UnitaMisura, Quantita, PrezzoMerce, objDDT.DataMovimenti, Riferimento, _
                                     objDDT.Fornitore, objDDT.Chiave, KeyRigaDDT, objDDT.NumeroDDT, objDDT.DataDDT, TelnoVan.TelnoVan.TipoDDT.DDTDiLavoroEsterno, ChiaveOrdine, _
                                     ChiaveRigaOrdine, TestataOrdineContoLavoro.NumeroOrdine, TestataOrdineContoLavoro.DataOrdine, TelnoVan.TelnoVan.TipoOrdine.ContoLavoro, 0, 0, TelnoVan.TelnoVan.TipoFattura.NonDefinita, "", 0, "", 0, _
-                                    0, RigaOrdineContoLavoro.VoceDiCosto, 0, objLottoProdotto.Chiave, objLottoProdotto.ChiaveTestataLotto, 0, NotaMovMaga, RigaOrdineContoLavoro.Magazzino, MagazzinoUbicazione_1, 0)
+                                    ChiaveMovimentoScarico, RigaOrdineContoLavoro.VoceDiCosto, 0, objLottoProdotto.Chiave, objLottoProdotto.ChiaveTestataLotto, 0, NotaMovMaga, RigaOrdineContoLavoro.Magazzino, MagazzinoUbicazione_1, 0)
                                 If ChiaveInsMovimentoMerce <= 0 Then
                                     Throw New Exception("er_InserisciMovimentoMagazzinoConComportamentoCausale")
                                 End If
@@ -1629,7 +1629,7 @@ Partial Public Class FunzioniDDTFornitore
                                         Dim ChiaveTestataLottoRecupero As Integer = objFunzioniControlloQualita.InserisciTestataLotto(DBdata, DBdataTran, FunzioniControlloQualita.TipoLotto.Produzione, _
                                                                                              "Rec. " & RigaOrdineContoLavoro.NumeroOrdine, "", DistintaRigaOrdineContoLavoro.Prodotto, _
                                                                                              DistintaRigaOrdineContoLavoro.Magazzino, objDDT.DataMovimenti, 0, QuantitaImPrelevata, _
-                                                                                             FunzioniControlloQualita.TipoRiferimentoOrigineLotto.DDTFornitore, objDDT.Chiave, KeyRigaDDT, "")
+                                                                                             FunzioniControlloQualita.TipoRiferimentoOrigineLotto.DDTFornitore, KeyRigaDDT, objDDT.Chiave, "")
                                         If ChiaveTestataLottoRecupero <= 0 Then
                                             Throw New Exception("er_ChiaveTestataLottoRecupero")
                                         End If
