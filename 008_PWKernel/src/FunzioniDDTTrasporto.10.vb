@@ -270,7 +270,7 @@ Partial Public Class FunzioniDDTTrasporto
 
             ' Quantita is added to the quantity already closed, so a negative value reduces it.
             ' For example, closed 3 and Quantita -3 gives 0.
-            Dim nuovaQuantita As Double = RigaOrigine.QuantitaChiuduraDDT + Quantita
+            Dim nuovaQuantita As Double = System.Math.Round(RigaOrigine.QuantitaChiuduraDDT + Quantita, 6)
             Dim Stringa As String
 
             Stringa = "UPDATE dt_ddttra_rows"
@@ -285,7 +285,7 @@ Partial Public Class FunzioniDDTTrasporto
             ' quantity gets 'C' rather than 'P'. For example, with row quantity 5, already closed
             ' 3, and Quantita 2, nuovaQuantita is 5 and the status becomes 'C'. A closed quantity
             ' back at exactly 0 gives 'A'.
-            If nuovaQuantita = RigaOrigine.Quantita Then
+            If nuovaQuantita = System.Math.Round(RigaOrigine.Quantita, 6) Then
                 Stringa += " STATODDT='C'"
             ElseIf nuovaQuantita > 0 Then
                 Stringa += " STATODDT='P'"
