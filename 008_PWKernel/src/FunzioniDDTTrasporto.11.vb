@@ -631,6 +631,8 @@ Partial Public Class FunzioniDDTTrasporto
                 If Integer.TryParse(ChiaveTesto.Trim, ChiaveNumero) Then ChiaviValide.Add(ChiaveNumero.ToString)
             Next
 
+            If ChiaviValide.Count = 0 Then Return Righe
+
             Sql &= " AND CHIAVE IN (" & String.Join(",", ChiaviValide) & ")"
 
             ' Apro il DataSet contenente la tabella principale
