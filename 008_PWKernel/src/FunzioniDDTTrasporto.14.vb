@@ -139,6 +139,7 @@ Partial Public Class FunzioniDDTTrasporto
                                 ' commessa, so B gets 3; the remaining 3 go to the unlinked row
                                 ' after the loop.
                                 QtaDaElaborareTemp = CType(Math.Min(QtaDaElaborare, DettaglioRigaOrdine.QuantitaNecessaria - DettaglioRigaOrdine.QuantitaInviata), Decimal)
+                                If QtaDaElaborareTemp < 0 Then QtaDaElaborareTemp = 0
                                 DettaglioRigaCommessa = New FunzioniCommessa.DettaglioRigaCommessa
                                 If DettaglioRigaOrdine.ChiaveDettaglioRigaCommessa > 0 Then
                                     DettaglioRigaCommessa = FunzioniCommessa.RecuperaDettaglioRigaCommessa(DBNewData, DettaglioRigaOrdine.ChiaveDettaglioRigaCommessa)
@@ -369,6 +370,7 @@ Partial Public Class FunzioniDDTTrasporto
                 Dim ListaCodPallet As New Dictionary(Of Integer, String)
                 Dim ListaCodBox As New Dictionary(Of Integer, String)
                 Dim ListaRigheNewPackingList As New Dictionary(Of String, Integer)
+                Dim ListaRigheListaMovElaborate As New Dictionary(Of Integer, Integer)
                 Dim ListaRigheDDTTrasporto As ArrayList
                 Dim ArErroriPackingList As ArrayList = Nothing
 
@@ -412,6 +414,11 @@ Partial Public Class FunzioniDDTTrasporto
                     If RigaListaMovimentazione.Chiave <= 0 Then
                         Throw New Exception("er_RecuperaRigaListaMovimentazione_" & tmpRigaDDT.Prodotto)
                     End If
+
+                    ' The picks of a list row are packed only once, under the first note row that
+                    ' refers to it.
+                    If ListaRigheListaMovElaborate.ContainsKey(RigaListaMovimentazione.Chiave) Then Continue For
+                    ListaRigheListaMovElaborate.Add(RigaListaMovimentazione.Chiave, tmpRigaDDT.Chiave)
 
                     Dim ACPallet As String = ""
                     Dim ACBox As String = ""
