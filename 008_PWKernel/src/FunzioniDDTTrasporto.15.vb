@@ -212,6 +212,8 @@ Partial Public Class FunzioniDDTTrasporto
                                 htTestataLotto_NELOOP.Add(prel.ChiaveTestataLotto, TestataLotto)
                             End If
 
+                            GiacenzaLotto.QuantitaDisponibile = GiacenzaLotto.QuantitaDisponibile - prel.Quantita
+
                             htGiacenzeLotto(prel.ChiaveTestataLotto & "-" & prel.Magazzino) = GiacenzaLotto
 
                             'tiene traccia delle quantita associate a un determinato prodotto - testata lotto
@@ -223,11 +225,14 @@ Partial Public Class FunzioniDDTTrasporto
 
                             ' A withdrawal is flagged when its lot has no stock record for the
                             ' warehouse, or when the available quantity is below zero and the lot
-                            ' is not fictitious. The available quantity is used as read; the
-                            ' withdrawn quantities are only summed for the report.
+                            ' is not fictitious. The available quantity is reduced by each
+                            ' withdrawal, so several rows on the same lot add up.
                             If (GiacenzaLotto.Chiave <= 0) OrElse (GiacenzaLotto.QuantitaDisponibile < 0 AndAlso Not (TestataLotto.TipoLotto = FunzioniControlloQualita.TipoLotto.Fittizio)) Then
 
                                 Dim QuantitaTotaleProdottoTestataLotto As Decimal = 0
+                                ' The report gives the available quantity as read, before this
+                                ' note's withdrawals.
+                                Dim GiacenzaLottoLetta As FunzioniControlloQualita.GiacenzaLotto = CType(htGiacenzeLotto_NELOOP(prel.ChiaveTestataLotto & "-" & prel.Magazzino), FunzioniControlloQualita.GiacenzaLotto)
                                 If htQuantitaDistintaProdotto.ContainsKey(riga.Prodotto.Trim & "-" & prel.ChiaveTestataLotto) Then
                                     QuantitaTotaleProdottoTestataLotto = htQuantitaDistintaProdotto(riga.Prodotto.Trim & "-" & prel.ChiaveTestataLotto)
                                 End If
@@ -237,9 +242,9 @@ Partial Public Class FunzioniDDTTrasporto
                                 ' lot;available;total withdrawn;giacenzalotto. Example: rows
                                 ' taking 3 and 2 from the same lot report 5.
                                 If htNegativi.ContainsKey(riga.Prodotto.Trim & "-" & prel.ChiaveTestataLotto) Then
-                                    htNegativi(riga.Prodotto.Trim & "-" & prel.ChiaveTestataLotto) = riga.Prodotto & ";" & riga.MagazzinoOrigine & ";" & GiacenzaLotto.LottoInterno & ";" & GiacenzaLotto.QuantitaDisponibile & ";" & QuantitaTotaleProdottoTestataLotto & ";" & "giacenzalotto"
+                                    htNegativi(riga.Prodotto.Trim & "-" & prel.ChiaveTestataLotto) = riga.Prodotto & ";" & riga.MagazzinoOrigine & ";" & GiacenzaLotto.LottoInterno & ";" & GiacenzaLottoLetta.QuantitaDisponibile & ";" & QuantitaTotaleProdottoTestataLotto & ";" & "giacenzalotto"
                                 Else
-                                    htNegativi.Add(riga.Prodotto.Trim & "-" & prel.ChiaveTestataLotto, riga.Prodotto & ";" & riga.MagazzinoOrigine & ";" & GiacenzaLotto.LottoInterno & ";" & GiacenzaLotto.QuantitaDisponibile & ";" & QuantitaTotaleProdottoTestataLotto & ";" & "giacenzalotto")
+                                    htNegativi.Add(riga.Prodotto.Trim & "-" & prel.ChiaveTestataLotto, riga.Prodotto & ";" & riga.MagazzinoOrigine & ";" & GiacenzaLotto.LottoInterno & ";" & GiacenzaLottoLetta.QuantitaDisponibile & ";" & QuantitaTotaleProdottoTestataLotto & ";" & "giacenzalotto")
                                 End If
 
                                 eseguiControllo = False
