@@ -147,14 +147,16 @@ Partial Public Class FunzioniDDTTrasporto
                         Result.Parametri = Riga.Prodotto
                     End If
                 End If
-                Result.Nota = ""
-                Result.Messaggi = FunzWeb.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, Result.Parametri, Result.Nota)
-                If Result.Messaggi.Contains("be_") Then
-                    Hash_ProdottoBLOCCANTE.Add("PR_" & Result.Parametri, Result.Clone)
-                ElseIf Result.Messaggi.Contains("ba_") Then
-                    Hash_ProdottoBLOCCANTE_IGNORABILE.Add("PR_" & Result.Parametri, Result.Clone)
-                Else
-                    Hash_ProdottoOK.Add("PR_" & Result.Parametri, Result.Clone)
+                If Result.Parametri <> "" Then
+                    Result.Nota = ""
+                    Result.Messaggi = FunzWeb.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, Result.Parametri, Result.Nota)
+                    If Result.Messaggi.Contains("be_") Then
+                        Hash_ProdottoBLOCCANTE.Add("PR_" & Result.Parametri, Result.Clone)
+                    ElseIf Result.Messaggi.Contains("ba_") Then
+                        Hash_ProdottoBLOCCANTE_IGNORABILE.Add("PR_" & Result.Parametri, Result.Clone)
+                    Else
+                        Hash_ProdottoOK.Add("PR_" & Result.Parametri, Result.Clone)
+                    End If
                 End If
 
 
