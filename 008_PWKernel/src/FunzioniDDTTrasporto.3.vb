@@ -187,6 +187,8 @@ Partial Public Class FunzioniDDTTrasporto
             Utility.LogRecord(ex, Login.Utente)
             Return False
 
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
 
     End Function
@@ -333,6 +335,8 @@ Partial Public Class FunzioniDDTTrasporto
             Utility.LogRecord(ex, Login.Utente)
             Return False
 
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
 
     End Function
@@ -582,7 +586,7 @@ Partial Public Class FunzioniDDTTrasporto
                     If aCount IsNot DBNull.Value AndAlso aCount IsNot Nothing AndAlso Integer.Parse(aCount) > 0 Then
                         'AGGIUNTA 20/02/2014 METODO PER LA CONFIGURAZIONE DEL CONTATORE NUMERI DDT VENDITA
                         Dim objDDTVen As New FunzioniDDTVendita(Login)
-                        objDDTVen.ControllaNumeroDDTVendita(DBdata, DBDataTran, NumeroDDT, DataDDT, ObjCausale, ChiaveDDT, False)
+                        aRetStr = objDDTVen.ControllaNumeroDDTVendita(DBdata, DBDataTran, NumeroDDT, DataDDT, ObjCausale, ChiaveDDT, False)
                         Return aRetStr
                     End If
                 End If
