@@ -193,7 +193,7 @@ Partial Public Class FunzioniDDTTrasporto
             If Documento.Codice > 0 Then
                 'se il documento e' in stato da eliminare lo cancello fisicamente
                 If Documento.Versione = -1 Then
-                    MyDoc.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, Documento)
+                    If Not MyDoc.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, Documento) Then Throw New Exception("er_EliminaFile_" & Documento.Codice)
                 Else
                     'tolgo il flag di inviato sul documento nell'area di invio mail
                     If Not MyInvioDoc.EliminaListaDocumentiDaAreaDiInvioMail(DBdata, DBdataTran, Documento.Codice, False) Then
@@ -266,7 +266,7 @@ Partial Public Class FunzioniDDTTrasporto
 
             'salvo il documento principale
             Dim ChiaveDocumento As Integer = MyDoc.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, Utility.ValidateString(NomeFileDestinazione, TelnoVan.TelnoVan.MatchType.FileSystemName), IndirizzoFileTemporaneo, TestataDoc.Chiave, _
-                         StringaDescrittiva, CodRegistroDDT, TestataDoc.NumeroDDT, TipoOggetto, TestataDoc.Chiave, Login.Utente, Progressivo, "pdf", TestataDoc.DataDDT, FunzioniDocumentale.TipoPercorso.PWArchivio, 0, TestataDoc.CodiceElemento, 0)
+                         StringaDescrittiva, CodRegistroDDT, TestataDoc.NumeroDDT, TipoOggetto, TestataDoc.Chiave, Login.Utente, Progressivo, estensioneDaUsare, TestataDoc.DataDDT, FunzioniDocumentale.TipoPercorso.PWArchivio, 0, TestataDoc.CodiceElemento, 0)
             If ChiaveDocumento <= 0 Then
                 Throw New Exception("er_SalvaFile")
             End If
