@@ -347,16 +347,16 @@ Partial Public Class FunzioniDDTTrasporto
             Dim RigoDati As RigaDDT
             For Each RigoDati In ArrRigheDati
                 If RigoDati.ChiaveOrdineContoLavoro <> 0 Then
-                    ' Each key is stored followed by a comma, and the search looks for "key," so
-                    ' that a key already in the list is not added again.
-                    If KoContoLavoro.IndexOf(RigoDati.ChiaveOrdineContoLavoro & ",") = -1 Then
+                    ' Each key is stored followed by a comma, and the search looks for ",key," in
+                    ' the list with a leading comma, so that a key already in the list is not added again.
+                    If ("," & KoContoLavoro).IndexOf("," & RigoDati.ChiaveOrdineContoLavoro & ",") = -1 Then
                         KoContoLavoro = KoContoLavoro & RigoDati.ChiaveOrdineContoLavoro & ","
                     End If
                 End If
                 ' If() turns a Nothing job code into "", so a row without a code is skipped
                 ' instead of failing on Trim.
                 If If(RigoDati.CodiceCommessa, "").Trim <> "" Then
-                    If KoCommessa.IndexOf(RigoDati.CodiceCommessa & ",") = -1 Then
+                    If ("," & KoCommessa).IndexOf("," & RigoDati.CodiceCommessa & ",") = -1 Then
                         KoCommessa = KoCommessa & RigoDati.CodiceCommessa & ","
                     End If
                 End If
