@@ -96,7 +96,7 @@ Partial Public Class FunzioniDDTTrasporto
 
             ' This reads rows whose company is unset or equals the logged company, and whose
             ' status is NULL or empty.
-            Dim Sql As String = "SELECT * FROM dt_ddttra_tran WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='')"
+            Dim Sql As String = "SELECT * FROM dt_ddttra_rows WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='')"
             ' The TIPORIGA placeholders come before the CHIAVE placeholders both in the text and
             ' in the parameter collection. Swapping these two lines would bind keys to row types.
             If Not FiltroTipoRiga = "" Then Sql = Sql & " AND TIPORIGA IN (" & AggiungiParametriLista(ODcmd, FiltroTipoRiga, "TIPORIGA") & ")"
