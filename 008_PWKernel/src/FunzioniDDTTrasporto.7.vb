@@ -77,8 +77,9 @@ Partial Public Class FunzioniDDTTrasporto
                 If (Prodotto.Codice & "").Trim = "" Then Throw New Exception("er_PrelevaProdotto")
                 ' This is the weight of the whole line, the converted unit weight times the
                 ' quantity. Example: 0.25 per unit for 8 units gives 2.
-                PesoProdotto = Utility.ConversionePesoProdotti(Prodotto.UnitaMisuraPeso, Prodotto.Peso) * Quantita
+                PesoProdotto = Utility.ConversionePesoProdotti(Prodotto.UnitaMisuraPeso, Prodotto.Peso)
                 If PesoProdotto = -1 Then Throw New Exception("er_ConversionePesoProdotti")
+                PesoProdotto = PesoProdotto * Quantita
             End If
 
             Dim FunzioniAnagrafiche As New FunzioniAnagrafiche(Login)
@@ -390,7 +391,7 @@ Partial Public Class FunzioniDDTTrasporto
 
                                 ' se il prodotto è tracciato e il sistema prevede gestione lotti  
                                 ' effettuo prelievi dai lotti presenti, se non ci se nessuno lotto disponibile effettuo prelievo libero
-                                If ParametriControlloQualita.Tracciabilita AndAlso ArrayPrelieviDaLotto IsNot Nothing Then
+                                If ParametriControlloQualita.Tracciabilita AndAlso ArrayPrelieviDaLotto IsNot Nothing AndAlso ArrayPrelieviDaLotto.Count > 0 Then
 
                                     ' Inserisco i prelievi
                                     For Each Prelievi As FunzioniControlloQualita.Prelievo In ArrayPrelieviDaLotto
