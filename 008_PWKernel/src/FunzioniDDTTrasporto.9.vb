@@ -174,7 +174,7 @@ Partial Public Class FunzioniDDTTrasporto
                             If Not appFunzioniOrdiniContoLavoro.AggiornaQuantitaDistintaRigaOrdineContoLavoro(DBdata, DBdataTran, RigaDDT.ChiaveDistintaRigaOrdineContoLavoro, -RigaDDT.Quantita, 0, 0, True) Then Throw New Exception("er_AggiornaQuantitaDistintaRigaOrdineContoLavoro")
                         Else
                             'prima metto aggiornando la distinta di quantita positive
-                            If Not appFunzioniOrdiniContoLavoro.AggiornaQuantitaDistintaRigaOrdineContoLavoro(DBdata, DBdataTran, RigaDDT.ChiaveDistintaRigaOrdineContoLavoro, RigaDDT.Quantita, 0, 0, True) Then Throw New Exception("er_AggiornaQuantitaDistintaRigaOrdineContoLavoro")
+                            If Not appFunzioniOrdiniContoLavoro.AggiornaQuantitaDistintaRigaOrdineContoLavoro(DBdata, DBdataTran, RigaDDT.ChiaveDistintaRigaOrdineContoLavoro, -RigaDDT.Quantita, 0, 0, True) Then Throw New Exception("er_AggiornaQuantitaDistintaRigaOrdineContoLavoro")
                         End If
                         If Not appFunzioniOrdiniContoLavoro.AggiornaQuantitaDistintaRigaOrdineContoLavoro(DBdata, DBdataTran, RigaDDT.ChiaveDistintaRigaOrdineContoLavoro, Quantita, 0, 0, True) Then Throw New Exception("er_AggiornaQuantitaDistintaRigaOrdineContoLavoro")
 
