@@ -98,7 +98,7 @@ Partial Public Class FunzioniDDTVendita
                 Dim ArrayNote As ArrayList = Nothing
                 If RecuperaNote Then
                     Dim chiaveRiga As Integer = CInt(RigheDati.Current("CHIAVE"))
-                    ArrayNote = PrelevaNoteRigaInTransito(DBdata, DBdataTran, chiaveRiga, FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                    ArrayNote = PrelevaNoteRigaInTransito(DBdata, DBdataTran, chiaveRiga, ModalitaRecuperaNote)
                 End If
 
                 arrayRighe.Add(RiempiStrutturaRigaDDTVenditaInTransito(RigheDati, ArrayNote))
