@@ -257,7 +257,7 @@ Partial Public Class FunzioniDDTVendita
       ' the weight becomes 0.
       If Utility.GetCodeValue(DBdata2, "an_unitmisurapeso", UMVendita, "CODICE", "CODICE", True).ToString & "" <> "" Then
         Dim PesoDaCalcolare As Decimal
-        PesoDaCalcolare = Utility.ConversionePesoProdotti(DBdata2, RigaOrigine.UMVendita, QuantitaVendita)
+        PesoDaCalcolare = Utility.ConversionePesoProdotti(DBdata2, UMVendita, QuantitaVendita)
         If PesoDaCalcolare = -1 Then Throw New Exception("er_ ConversionePesoProdotti")
         Peso = PesoDaCalcolare
       Else
