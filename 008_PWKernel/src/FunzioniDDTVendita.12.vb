@@ -79,6 +79,8 @@ Partial Public Class FunzioniDDTVendita
             If ChiaveTestata <= 0 Then Throw New Exception("er_CreaNuovoDDTVenditaDaRigheInTransito")
 
             DBArchivioTran.Commit()
+            ' A committed transaction can no longer be rolled back.
+            DBArchivioTran = Nothing
             DBArchivio.Close()
 
             DBdataRead.Close()
