@@ -162,12 +162,12 @@ Partial Public Class FunzioniDDTVendita
                                     If ghostNegative.ContainsKey(riga.Prodotto.Trim & "-" & prel.ChiaveTestataLotto) Then
                                         ' Field 4 holds the accumulated quantity. For example, if
                                         ' the entry already holds 5 and this withdrawal takes 3,
-                                        ' field 4 becomes 8. The first entry for a key stores the
-                                        ' full row quantity instead.
+                                        ' field 4 becomes 8. The first entry for a key stores that
+                                        ' withdrawal's quantity.
                                         Dim oldQuantita As Decimal = Decimal.Parse(ghostNegative(riga.Prodotto.Trim & "-" & prel.ChiaveTestataLotto).split(";")(4))
                                         ghostNegative(riga.Prodotto.Trim & "-" & prel.ChiaveTestataLotto) = riga.Prodotto & ";" & riga.Magazzino & ";" & GiacLotto.LottoInterno & ";" & GlInterno.QuantitaDisponibile & ";" & (prel.Quantita + oldQuantita) & ";giacenzalotto"
                                     Else
-                                        ghostNegative.Add(riga.Prodotto.Trim & "-" & prel.ChiaveTestataLotto, riga.Prodotto & ";" & riga.Magazzino & ";" & GiacLotto.LottoInterno & ";" & GlInterno.QuantitaDisponibile & ";" & riga.Quantita & ";giacenzalotto")
+                                        ghostNegative.Add(riga.Prodotto.Trim & "-" & prel.ChiaveTestataLotto, riga.Prodotto & ";" & riga.Magazzino & ";" & GiacLotto.LottoInterno & ";" & GlInterno.QuantitaDisponibile & ";" & prel.Quantita & ";giacenzalotto")
                                     End If
                                     ' A flagged lot skips the warehouse-level check for this row,
                                     ' so one row produces lot entries or a warehouse entry, never
@@ -210,7 +210,7 @@ Partial Public Class FunzioniDDTVendita
                         ' not from the reduced value.
                         GiacMagActual = DirectCast(ghostGiacProdottoMagAgg(riga.Magazzino & "-" & riga.Prodotto.Trim), FunzioniMagazzino.GiacenzaProdottoAMagazzino)
 
-                        ghostGiacProdottoMag(riga.Prodotto.Trim()) = GiacProdotto
+                        ghostGiacProdottoMag(riga.Magazzino & "-" & riga.Prodotto.Trim) = GiacProdotto
 
                         If ghostQta.ContainsKey(riga.Prodotto.Trim()) Then
                             ghostQta(riga.Prodotto.Trim()) += riga.Quantita
