@@ -198,7 +198,7 @@ Partial Public Class FunzioniDDTVendita
             For Each Nota As FunzioniCommenti.Nota In ObjRigaOrdine.ListaNote
                 ' Only user and reference notes flagged to be carried onto the delivery note are
                 ' copied. Their invoice flag is passed through unchanged.
-                If ((Nota.CampiCodice("TIPONOTA") = FunzioniCommenti.TipoNota.Utente OrElse Nota.CampiCodice("TIPONOTA") = FunzioniCommenti.TipoNota.Referenza) AndAlso Nota.CampiCodice("RIPORTASUDDT")) Then
+                If ChiaveRigaDDT > 0 AndAlso ((Nota.CampiCodice("TIPONOTA") = FunzioniCommenti.TipoNota.Utente OrElse Nota.CampiCodice("TIPONOTA") = FunzioniCommenti.TipoNota.Referenza) AndAlso Nota.CampiCodice("RIPORTASUDDT")) Then
                     If Not InserisciNotaRigaDDT(DBdata, DBdataTran, ChiaveRigaDDT, objTestataDDT.Chiave, Nota.Nota, Nota.CampiCodice("TIPONOTA"), Nota.CampiCodice("RIPORTASUDDT"), Nota.CampiCodice("RIPORTASUFATTURA")) Then Throw New Exception("er_InserisciNotaRigaDDT")
                 End If
             Next
