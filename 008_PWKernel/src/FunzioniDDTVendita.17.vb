@@ -453,7 +453,7 @@ Partial Public Class FunzioniDDTVendita
 
         ' Order progress is updated only after the row and its movements exist.
         If ChiaveRigaOrdine > 0 Then
-            If ord.aggAvanzBolleRigaOrdVen(DBdata, DBdataTran, ChiaveRigaOrdine, True) = False Then Throw New Exception("er_aggAvanzBolleRigaOrdVen_" & ChiaveRigaOrdine)
+            If ord.aggAvanzBolleRigaOrdVen(DBdata, DBdataTran, ChiaveRigaOrdine, AggiornaAvanzamentoTestataOrdineVendita) = False Then Throw New Exception("er_aggAvanzBolleRigaOrdVen_" & ChiaveRigaOrdine)
         End If
 
         ' Callers adding several rows can pass False and update the header once.
