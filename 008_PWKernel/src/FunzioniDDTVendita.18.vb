@@ -206,19 +206,11 @@ Partial Public Class FunzioniDDTVendita
                                                       ByVal CodiceProdotto As String, _
                                                       ByVal Coefficiente As Decimal) As Boolean
         Try
-            ' The key is the table-wide maximum plus one, or 1 when the table is empty. It is read
-            ' inside the caller's transaction before the insert.
-            Dim ChiaveDistinta As Integer = 1
-            Dim SQLString As String = "SELECT MAX(CHIAVE) FROM dt_ddtven_rows_dis"
-            Dim DBCommand As OdbcCommand = New OdbcCommand(SQLString, DBdata, DBdataTran)
-            Dim MaxKey As String = DBCommand.ExecuteScalar & ""
-            If MaxKey <> "" Then
-                ChiaveDistinta = Integer.Parse(MaxKey) + 1
-            End If
-
+            ' The key is the table-wide maximum plus one, or 1 when the table is empty. It is
+            ' computed inside the same INSERT, within the caller's transaction.
             'istruzione insert into dt_ddtven_rows_dis
 
-            SQLString = "INSERT INTO dt_ddtven_rows_dis (INUSE,USERINUSE,PRGINUSE,PWDATA,PWUTENTE,PWPROGRAMMA,DITTA,STATO,CHIAVE," & _
+            Dim SQLString As String = "INSERT INTO dt_ddtven_rows_dis (INUSE,USERINUSE,PRGINUSE,PWDATA,PWUTENTE,PWPROGRAMMA,DITTA,STATO,CHIAVE," & _
                             "CHIAVERIGA,PRODOTTO,COEFFICIENTE)"
 
             ' Unlike the row insert, USERINUSE is left empty here, because this key is not read
@@ -228,9 +220,9 @@ Partial Public Class FunzioniDDTVendita
             SQLString = SQLString & "'" & Utility.ValidateString(Login.Azienda, TelnoVan.TelnoVan.MatchType.ConvertNumber) & "','',"
             ' The coefficient goes through the same comma-to-dot swap, so the SQL number literal
             ' does not depend on the culture.
-            SQLString = SQLString & CStr(ChiaveDistinta) & ",?,?," & Coefficiente.ToString.Replace(",", ".") & ")"
+            SQLString = SQLString & "(SELECT COALESCE(MAX(CHIAVE)+1,1) FROM dt_ddtven_rows_dis AS NEWK),?,?," & Coefficiente.ToString.Replace(",", ".") & ")"
 
-            DBCommand = New OdbcCommand(SQLString, DBdata, DBdataTran)
+            Dim DBCommand As New OdbcCommand(SQLString, DBdata, DBdataTran)
             DBCommand.Parameters.AddWithValue("?", ChiaveRigaDDT & "")
             DBCommand.Parameters.AddWithValue("?", CodiceProdotto & "")
             If DBCommand.ExecuteNonQuery <> 1 Then Throw New Exception("er_InserisciRigaDDTVendita_Distinta")
