@@ -379,7 +379,7 @@ Partial Public Class FunzioniDDTVendita
                 If RecuperaNote Then
                     ' Each row costs one more note lookup, on the same connection and
                     ' transaction as the row query.
-                    Note = RecuperaNoteRigaDDT(DBdata, DBdataTran, myRow("CHIAVE"), FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                    Note = RecuperaNoteRigaDDT(DBdata, DBdataTran, myRow("CHIAVE"), ModalitaRecuperaNote)
                 End If
                 Ris.Add(RiempiStrutturaRigaDDTVendita(myRow, Note))
 
@@ -463,7 +463,7 @@ Partial Public Class FunzioniDDTVendita
 
                 Dim Note As ArrayList = Nothing
                 If RecuperaNote Then
-                    Note = RecuperaNoteRigaDDT(DBdata, DBdataTran, myRow("CHIAVE"), FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                    Note = RecuperaNoteRigaDDT(DBdata, DBdataTran, myRow("CHIAVE"), ModalitaRecuperaNote)
                 End If
                 Ris.Add(RiempiStrutturaRigaDDTVendita(myRow, Note))
 
@@ -582,7 +582,7 @@ Partial Public Class FunzioniDDTVendita
 
                 Dim Note As ArrayList = Nothing
                 If RecuperaNote Then
-                    Note = RecuperaNoteRigaDDT(DBdata, DBdataTran, myRow("CHIAVE"), FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                    Note = RecuperaNoteRigaDDT(DBdata, DBdataTran, myRow("CHIAVE"), ModalitaRecuperaNote)
                 End If
                 Ris.Add(RiempiStrutturaRigaDDTVendita(myRow, Note))
 
