@@ -209,6 +209,8 @@ Partial Public Class FunzioniDDTVendita
 			If Not Transazione Is Nothing Then Transazione.Rollback()
 			Utility.LogRecord(ex, Login.Utente)
 			Return False
+		Finally
+			If cn.State <> ConnectionState.Closed Then cn.Close()
 		End Try
 	End Function
 	Public Function ModificaRiferimentiRigheDDT(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveOrdine As Integer, ByVal OldRiferimenti As String, ByVal OldDataRiferimenti As Integer, ByVal NewRiferimenti As String, ByVal NewDataRiferimenti As Integer) As Boolean
@@ -270,6 +272,8 @@ Partial Public Class FunzioniDDTVendita
 			If Not Transazione Is Nothing Then Transazione.Rollback()
 			Utility.LogRecord(ex, Login.Utente)
 			Return False
+		Finally
+			If cn.State <> ConnectionState.Closed Then cn.Close()
 		End Try
 	End Function
 	Public Function AssociaCommessaARigheDDT(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaviRigheOrdine As String, ByVal Commessa As String) As Boolean
@@ -325,6 +329,8 @@ Partial Public Class FunzioniDDTVendita
 			If Not Transazione Is Nothing Then Transazione.Rollback()
 			Utility.LogRecord(ex, Login.Utente)
 			Return False
+		Finally
+			If cn.State <> ConnectionState.Closed Then cn.Close()
 		End Try
 	End Function
 	Public Function DissociaCommessaDaRigheDDT(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaviRigheDDT As String) As Boolean
