@@ -206,7 +206,7 @@ Partial Public Class FunzioniDDTVendita
             Campi.Add("ELEMENTO='" & (Elemento & "").Replace("'", "''") & "'")
             ' No affected row counts as failure, so unbinding a promotion the customer does not
             ' have returns False.
-            If Utility.SetFlag(Login.DBAziendaString, "dt_ddtven_tran", 0, "PROMOZIONE", Campi) <= 0 Then Throw New Exception("er_SlegaPromozioneInTransito_CodEle_" & Elemento & "_KDP_" & ChiaveDettaglioPromozione)
+            If Utility.SetFlag(DBData, DBDataTran, "dt_ddtven_tran", 0, "PROMOZIONE", Campi) <= 0 Then Throw New Exception("er_SlegaPromozioneInTransito_CodEle_" & Elemento & "_KDP_" & ChiaveDettaglioPromozione)
             Return True
 
         Catch ex As Exception
