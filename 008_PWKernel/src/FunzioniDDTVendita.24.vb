@@ -258,7 +258,7 @@ Partial Public Class FunzioniDDTVendita
     End Function
 
     ''' <summary>
-    ''' SetFlag receives only the connection string; DBData and DBDataTran are not passed to it.
+    ''' The update runs on DBData inside DBDataTran, so it commits or rolls back with the caller.
     ''' </summary>
     Public Function SlegaPromozione(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal ChiaveDDT As Integer, ByVal ChiaveDettaglioPromozione As Integer) As Boolean
         Try
@@ -270,7 +270,7 @@ Partial Public Class FunzioniDDTVendita
 
             ' A result of 0 counts as failure, so a DDT with no row linked to the promotion
             ' returns False.
-            If Utility.SetFlag(Login.DBAziendaString, "dt_ddtven_rows", 0, "PROMOZIONE", listacampi) <= 0 Then
+            If Utility.SetFlag(DBData, DBDataTran, "dt_ddtven_rows", 0, "PROMOZIONE", listacampi) <= 0 Then
                 Throw New Exception("er_SlegaPromozione_KD_" & ChiaveDDT & "_KDP_" & ChiaveDettaglioPromozione)
             End If
             Return True
