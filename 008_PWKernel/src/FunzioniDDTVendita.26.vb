@@ -456,7 +456,7 @@ Partial Public Class FunzioniDDTVendita
 			If (DataFattura = 0) AndAlso (objRigaDDTVen_Ori.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.Descrittiva) Then
 				Qry += " AVANZAMENTOFATTURAZIONE='N',"
 			Else
-				If (qtaEvasa = objRigaDDTVen_Ori.Quantita) Then
+				If (qtaEvasa = objRigaDDTVen_Ori.Quantita) OrElse (objRigaDDTVen_Ori.Quantita > 0 AndAlso qtaEvasa > objRigaDDTVen_Ori.Quantita) Then
 					Qry += " AVANZAMENTOFATTURAZIONE='C',"
 				ElseIf (qtaEvasa > 0) Then
 					Qry += " AVANZAMENTOFATTURAZIONE='P',"
