@@ -158,8 +158,9 @@ Partial Public Class FunzioniDDTVendita
 
                 If gestioneImballiTRAD Then
                     ' Used when nothing was copied: partial quantity, no packaging on the order,
-                    ' or assigned quantity not matching.
-                    If Not RicalcolaGruppoImballiRigaDDT(dbDataRead, DBdata, DBdataTran, ChiaveRigaDDT, True, False) Then Throw New Exception("er_RicalcolaGruppoImballiRigaDDT")
+                    ' or assigned quantity not matching. The header is updated here, after the row's
+                    ' packages exist.
+                    If Not RicalcolaGruppoImballiRigaDDT(dbDataRead, DBdata, DBdataTran, ChiaveRigaDDT, True, True) Then Throw New Exception("er_RicalcolaGruppoImballiRigaDDT")
                 End If
             ElseIf ObjRigaOrdine.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.riga_commento OrElse ObjRigaOrdine.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.riga_descrittiva Then
                 ' Comment and descriptive rows get zero weight. Their sales quantity is the

@@ -480,7 +480,7 @@ Partial Public Class FunzioniDDTVendita
                     Dim ChiaveImballoEsterno As Integer
                     ' Passing 0 as the forced quantity lets the group quantity be computed from
                     ' the line quantity and the group capacity.
-                    ChiaveImballoEsterno = Me.InserisciGruppoImballiRigaDDT(dbDataRead, DBdata, DBdataTran, RigaDDT.Chiave, RigaDDT.ChiaveDDT, ImballoProdotto.GruppoImballo, QuantitaRidistribuire, 0, RigaDDT.NumeroDDT, RigaDDT.DataDDT, RigaDDT.CodiceIntestatario, True, True, True)
+                    ChiaveImballoEsterno = Me.InserisciGruppoImballiRigaDDT(dbDataRead, DBdata, DBdataTran, RigaDDT.Chiave, RigaDDT.ChiaveDDT, ImballoProdotto.GruppoImballo, QuantitaRidistribuire, 0, RigaDDT.NumeroDDT, RigaDDT.DataDDT, RigaDDT.CodiceIntestatario, AggiornaRigaDDT, AggiornaDDT, True)
                     If ChiaveImballoEsterno <= 0 Then Throw New Exception("er_InserisciGruppoImballiRigaDDT")
                     InseritoImballo = True
                     Exit For
