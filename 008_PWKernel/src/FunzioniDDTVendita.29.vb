@@ -299,8 +299,8 @@ Partial Public Class FunzioniDDTVendita
                     ImballoProdotto.ModalitaUtilizzo = FunzioniProdotti.ModalitaUtilizzoImballo.PerAll) Then
                     If ((ImballoProdotto.GruppoImballo & "").Trim <> "") Then
                         ' A forced quantity of 0 lets the package count come from the capacity.
-                        ' Passing True makes the insert also refresh the line's packages.
-                        If (Not Me.InserisciGruppoImballiRigaDDTInTransito(DBdata, DBdataTran, Riga.Chiave, ImballoProdotto.GruppoImballo, TotaleQuantitaBase, 0, True)) Then Throw New Exception("er_InserisciGruppoImballiRigaDDTInTransito")
+                        ' Passing False leaves the line's packages to the update below.
+                        If (Not Me.InserisciGruppoImballiRigaDDTInTransito(DBdata, DBdataTran, Riga.Chiave, ImballoProdotto.GruppoImballo, TotaleQuantitaBase, 0, False)) Then Throw New Exception("er_InserisciGruppoImballiRigaDDTInTransito")
                         ImballoAssegnato = True
                         Exit For
                     End If
