@@ -576,7 +576,7 @@ Partial Public Class FunzioniDDTVendita
             ' The comparison is against the values read before the update. A change in gross
             ' weight or volume triggers ADR recalculation when enabled and resets the computed
             ' carrier flag.
-            If objTestata.PesoLordo <> PesoLordo OrElse objTestata.TotaleVolume <> VolumeTeorico Then
+            If objTestata.PesoLordo <> PesoLordo OrElse objTestata.TotaleVolumeTeorico <> VolumeTeorico Then
                 Dim arrPW As Dictionary(Of String, String) = Utility.GetParameters("GestioneProdotti", "", True)
                 Dim abilitazioneAdr As Boolean
                 ' A missing or blank parameter means disabled. Text other than True or False makes
