@@ -379,8 +379,8 @@ Partial Public Class FunzioniDDTVendita
                     GiacenzeMagazzinoProdottoAppoggio = New FunzioniMagazzino.GiacenzaProdottoAMagazzino
 
                     ' Stock is read once per warehouse-product pair and then reused from the
-                    ' cache. A product appearing on several rows therefore keeps the stock value
-                    ' from its first read.
+                    ' cache. A product appearing on several rows therefore has its cached stock
+                    ' reduced by each row's quantity.
                     If tableHashGiacenzeWithProdotto.ContainsKey(rigaallest.Magazzino & "-" & rigaallest.Prodotto.Trim) Then
                         GiacenzeMagazzinoProdotto = tableHashGiacenzeWithProdotto.Item(rigaallest.Magazzino & "-" & rigaallest.Prodotto.Trim)
                     Else
@@ -391,7 +391,8 @@ Partial Public Class FunzioniDDTVendita
 
                     GiacenzeMagazzinoProdottoAppoggio = tableHashGiacenzeWithProdottoApp.Item(rigaallest.Magazzino & "-" & rigaallest.Prodotto.Trim)
 
-                    tableHashGiacenzeWithProdotto.Item(rigaallest.Prodotto.Trim) = GiacenzeMagazzinoProdotto
+                    GiacenzeMagazzinoProdotto.Quantita = GiacenzeMagazzinoProdotto.Quantita - rigaallest.Quantita
+                    tableHashGiacenzeWithProdotto.Item(rigaallest.Magazzino & "-" & rigaallest.Prodotto.Trim) = GiacenzeMagazzinoProdotto
 
                     ' Quantities are summed per trimmed product code across all rows, whatever the
                     ' warehouse. Rows of 5 and 3 for the same product give 8.
