@@ -32,8 +32,14 @@ Partial Public Class FunzioniDDTVendita
             Return Risultato
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            ' When the connection cannot be opened, the result is an empty Hashtable without the
-            ' four type keys.
+            ' When the connection cannot be opened, the result holds only Nessuno, with an
+            ' ArrayList holding a single "er_controllablocchi" entry.
+            Risultato = New Hashtable
+            Dim Risultato_Singolo As New TelnoVan.TelnoVan.ResultBlk
+            Risultato_Singolo.Messaggi = "er_controllablocchi"
+            Dim ListaMessaggi As New ArrayList
+            ListaMessaggi.Add(Risultato_Singolo)
+            Risultato.Add(TipoBloccoMov.Nessuno, ListaMessaggi)
             Return Risultato
         Finally
             If Not DBData.State = ConnectionState.Closed Then DBData.Close()
@@ -372,12 +378,13 @@ Partial Public Class FunzioniDDTVendita
                     ' Only one level is followed here: the credit limit is read from the billing
                     ' customer and never from that customer's own billing customer.
                     If Trim(RecuperoAnagraficaElemento.Codice) <> Trim(RecuperoAnagraficaElemento.ClienteFatturazione) Then
+                        Dim CodiceClienteFatturazione As String = Trim(RecuperoAnagraficaElemento.ClienteFatturazione)
                         RecuperoAnagraficaElemento = FunzioniElement.PrelevaAnagraficaElementi(DBData, DBDataTran, _
                                                                                                Trim(RecuperoAnagraficaElemento.ClienteFatturazione), _
                                                                                                FunzioniElementi.ModalitaRecuperoindirizzi.NonRecuperare, _
                                                                                                False, True, False, False, False)
                         If Trim(RecuperoAnagraficaElemento.Codice) = "" Then
-                            Throw New Exception("er_PrelevaAnagraficaElementi_" & Trim(RecuperoAnagraficaElemento.ClienteFatturazione))
+                            Throw New Exception("er_PrelevaAnagraficaElementi_" & CodiceClienteFatturazione)
                         End If
                     End If
                 End If
@@ -417,7 +424,7 @@ Partial Public Class FunzioniDDTVendita
                     ' failure ends in the catch as er_controllablocchi.
                     Dim ComandoAcquisizioneElementi As String = "SELECT SUM(VALORE) from vl_fidi_calc WHERE ELEMENTO=? AND TIPODOC IN (" & TipDocFido & ")"
 
-                    Dim OdbcCmd As New OdbcCommand(ComandoAcquisizioneElementi, DBData, DBDataTran)
+                    Using OdbcCmd As New OdbcCommand(ComandoAcquisizioneElementi, DBData, DBDataTran)
                     ' OdbcCommand binds parameters by position to the "?" markers, so the name
                     ' "@ELEMENTO" has no effect. The order of AddWithValue calls must follow the
                     ' markers.
@@ -429,6 +436,7 @@ Partial Public Class FunzioniDDTVendita
                     If ris IsNot DBNull.Value AndAlso ris IsNot Nothing Then
                         valore = Decimal.Parse(ris)
                     End If
+                    End Using
 
                     ' ValoreDaAggiungere is the amount the current change adds to the customer's
                     ' exposure, on top of the documents already counted in vl_fidi_calc.
