@@ -75,14 +75,16 @@ Partial Public Class FunzioniDDTVendita
                     End If
                 End If
 
-                resControllo.Nota = ""
-                resControllo.Messaggi = oFunzioniPW.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, resControllo.Parametri, resControllo.Nota)
-                If resControllo.Messaggi.Contains("be_") Then
-                    Call HashErrors.Add("PR_" & resControllo.Parametri, resControllo.Clone)
-                ElseIf resControllo.Messaggi.Contains("ba_") Then
-                    Call HashBloccoElab.Add("PR_" & resControllo.Parametri, resControllo.Clone)
-                Else
-                    Call HashAttenzioni.Add("PR_" & resControllo.Parametri, resControllo.Clone)
+                If resControllo.Parametri <> "" Then
+                    resControllo.Nota = ""
+                    resControllo.Messaggi = oFunzioniPW.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, resControllo.Parametri, resControllo.Nota)
+                    If resControllo.Messaggi.Contains("be_") Then
+                        Call HashErrors.Add("PR_" & resControllo.Parametri, resControllo.Clone)
+                    ElseIf resControllo.Messaggi.Contains("ba_") Then
+                        Call HashBloccoElab.Add("PR_" & resControllo.Parametri, resControllo.Clone)
+                    Else
+                        Call HashAttenzioni.Add("PR_" & resControllo.Parametri, resControllo.Clone)
+                    End If
                 End If
             ElseIf ListaChiaviRighe <> "" OrElse (Elemento <> "" AndAlso Causale <> "" AndAlso Magazzino <> "" AndAlso Valuta <> "") Then
                 'carica i prodotti interessati
@@ -266,8 +268,7 @@ Partial Public Class FunzioniDDTVendita
             Dim strElenco As String = ""
             ' An error or block is raised only when more than one distinct order is involved.
             ' With a single order, even one whose check returned "be_", the order is listed
-            ' under warnings. With no orders at all, a warning is still filed under the key
-            ' "OD_" with an empty list.
+            ' under warnings. With no orders at all, nothing is filed.
             If setErrors.Count > 0 AndAlso setListaTotOrdini.Count > 1 Then 'solo pù di un ordine
                 resControllo.Messaggi = "be_ordinddt"
 
@@ -298,7 +299,7 @@ Partial Public Class FunzioniDDTVendita
                 ' Only the orders whose check returned "ba_" are listed here, and none from
                 ' the error set.
                 Call HashBloccoElab.Add("OD_" & resControllo.Parametri, resControllo.Clone)
-            Else
+            ElseIf setListaTotOrdini.Count > 0 Then
                 'carica il numero degli ordini (solo testata)
                 For Each chiaveOrd In setListaTotOrdini
                     Dim testataOrdine As FunzioniOrdiniVendita.TestataOrdineVendita = oFunzioniOrdiniVendita.RecuperaTestataOrdineVendita(DBData, DBDataTran, chiaveOrd)
