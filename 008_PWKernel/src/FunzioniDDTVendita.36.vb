@@ -278,10 +278,9 @@ Partial Public Class FunzioniDDTVendita
             SQLSTRING = SQLSTRING & " STATO=''," ' azzero lo stato del record eliminato quando riaggiungiamo la bolla al documento
             If (NumeroDoc Is Nothing OrElse NumeroDoc.Trim = "") = False Then
                 If (ListaDocCaricati Is Nothing OrElse ListaDocCaricati.Trim = "") = False Then
-                    ' This is a substring check on the comma-separated text. A number contained in
-                    ' one already listed (e.g. "12" inside "112") counts as present and is not
-                    ' appended.
-                    If ListaDocCaricati.Contains(NumeroDoc) = False Then
+                    ' The comma-separated text is split and each entry is compared whole. A number
+                    ' contained in one already listed (e.g. "12" inside "112") is still appended.
+                    If Array.IndexOf(ListaDocCaricati.Split(","c), NumeroDoc) < 0 Then
                         ' Appends with a comma separator, e.g. "101,102" plus "103" becomes
                         ' "101,102,103".
                         SQLSTRING = SQLSTRING & " LISTADOC='" & Utility.ValidateString(ListaDocCaricati & "," & NumeroDoc, TelnoVan.TelnoVan.MatchType.Sql) & "',"
