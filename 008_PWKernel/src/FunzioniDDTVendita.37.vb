@@ -411,6 +411,10 @@ Partial Public Class FunzioniDDTVendita
             If dbDataTran IsNot Nothing Then dbDataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If dbData.State <> ConnectionState.Closed Then
+                dbData.Close()
+            End If
         End Try
     End Function
 
