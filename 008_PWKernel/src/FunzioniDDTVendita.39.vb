@@ -159,9 +159,9 @@ Partial Public Class FunzioniDDTVendita
     Public Function RecuperaHashClieFattKDDT(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, _
                             ByVal DataDDTDa As Integer, ByVal DataDDTA As Integer, _
                             ByVal FiltroClieSped As String, ByVal FiltroNazione As Integer, ByVal FiltroLocEstEu As FunzioniAnagrafiche.LocaEst) As Dictionary(Of String, ArrayList)
+        Dim DRead As OdbcDataReader = Nothing
         Try
             Dim strSql As String = ""
-            Dim DRead As OdbcDataReader = Nothing
             Dim Cmd As OdbcCommand = Nothing
 
             Dim Risultato As New Dictionary(Of String, ArrayList)
@@ -238,6 +238,8 @@ Partial Public Class FunzioniDDTVendita
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return Nothing
+        Finally
+            If DRead IsNot Nothing AndAlso DRead.IsClosed = False Then DRead.Close()
         End Try
     End Function
 
