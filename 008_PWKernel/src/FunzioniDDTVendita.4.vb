@@ -395,6 +395,8 @@ Partial Public Class FunzioniDDTVendita
             If Not DBDataTran Is Nothing Then DBDataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
 
     End Function
@@ -449,6 +451,8 @@ Partial Public Class FunzioniDDTVendita
             If Not DBDataTran Is Nothing Then DBDataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
 
     End Function
