@@ -113,8 +113,8 @@ Partial Public Class FunzioniDDTVendita
                 If TestataAttuale.Causale <> Causale Then
                     Dim nuovaCausale As FunzioniAnagrafiche.CausaleVendita = FunzAnagrafiche.RecuperaCausaleVendita(dbDataRead, Causale)
                     If (nuovaCausale.Codice & "").Trim = "" Then Throw New Exception("er_RecuperaCausaleVendita_" & Causale)
-                    Dim vecchiaCausale As FunzioniAnagrafiche.CausaleVendita = FunzAnagrafiche.RecuperaCausaleVendita(dbDataRead, Causale)
-                    If (vecchiaCausale.Codice & "").Trim = "" Then Throw New Exception("er_RecuperaCausaleVendita_" & Causale)
+                    Dim vecchiaCausale As FunzioniAnagrafiche.CausaleVendita = FunzAnagrafiche.RecuperaCausaleVendita(dbDataRead, TestataAttuale.Causale)
+                    If (vecchiaCausale.Codice & "").Trim = "" Then Throw New Exception("er_RecuperaCausaleVendita_" & TestataAttuale.Causale)
                     ' When the reason type changes, every row is deleted and inserted again under
                     ' the new reason. Delete and insert run in the same transaction, so a failure
                     ' on any row leaves nothing half done once the caller rolls back.
