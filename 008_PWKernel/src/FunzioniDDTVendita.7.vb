@@ -347,7 +347,7 @@ Partial Public Class FunzioniDDTVendita
                 IndirizzoFatturazione = AnagraficaClienteFatturazione.Indirizzi(0)
 
                 'Indirizzo spedizione (usa quello del DDT, se impostato nella testata, quello di default dell'intestatario altrimenti)
-                If Testata.IndirizzoAlternativo <> "" AndAlso Testata.IndirizzoAlternativo <> "0" Then
+                If Testata.IndirizzoAlternativo.Trim() <> "" AndAlso Testata.IndirizzoAlternativo.Trim() <> "0" Then
                     ' Blank or "0" means no alternative address, so the holder's default is used
                     ' instead. Other text must convert to an integer address key.
                     IndirizzoSpedizione = FunzEl.PrelevaAnagraficaIndirizzo(DBdata, DBdataTran, CType(Testata.IndirizzoAlternativo, Integer))
