@@ -149,6 +149,7 @@ Partial Public Class FunzioniDDTVendita
                                     End If
                                 End If
                             End While
+                            MyReader.Close()
                         End If
                     End If
                 End If
@@ -250,6 +251,7 @@ Partial Public Class FunzioniDDTVendita
                         While MyReader.Read
                             RigheScaricate.Add(MyReader("CHIAVERIGAORDINE"))
                         End While
+                        MyReader.Close()
 
                         sSQL = "SELECT CHIAVEORDINE,CHIAVE,NUMEROORDINE,ORDINAMENTO FROM dt_ordven_rows WHERE CHIAVEORDINE=" & _
                             RigaOrdine.ChiaveOrdine & " AND TIPORIGA IN (" & _
@@ -288,6 +290,7 @@ Partial Public Class FunzioniDDTVendita
                                 End If
                             End If
                         End While
+                        MyReader.Close()
                     End If
                 End If
             End If
@@ -450,6 +453,7 @@ Partial Public Class FunzioniDDTVendita
                                     RigheScaricate.Add(MyReader("CHIAVERIGAORDINE"))
                                 End If
                             End While
+                            MyReader.Close()
 
                             ' When no other row of the same order stays on this DDT, no
                             ' order-level entry is made.
@@ -482,6 +486,7 @@ Partial Public Class FunzioniDDTVendita
                                         End If
                                     End If
                                 End While
+                                MyReader.Close()
                             End If
                         End If
                     End If
