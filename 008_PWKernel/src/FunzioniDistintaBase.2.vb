@@ -331,6 +331,7 @@ Partial Public Class FunzioniDistintaBase
                          " AND (STATO IS NULL OR STATO='')"
                 StrSql = StrSql & " AND LINEAPRODUZIONE='" & Utility.ValidateString(LineaProduzione & "", TelnoVan.TelnoVan.MatchType.SQL) & "'"
                 StrSql &= " AND PADRE='" & Utility.ValidateString(Padre & "", TelnoVan.TelnoVan.MatchType.SQL) & "'"
+                StrSql &= " AND (CODICE LIKE 'M.%' OR CODICE LIKE 'S.%' OR CODICE LIKE 'F.%'  OR CODICE LIKE 'G.%' OR CODICE LIKE 'CSA.%')"
                 Dim codiciEsclusi As String() = listaCodicePrescrizioneEscluse.Split(","c)
                 ' One "?" is generated per excluded code, and the loop below adds the values in
                 ' the same order, because ODBC placeholders are positional. With no base
