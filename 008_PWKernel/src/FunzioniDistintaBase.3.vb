@@ -274,6 +274,8 @@ Partial Public Class FunzioniDistintaBase
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If Not (DBdata.State = Data.ConnectionState.Closed) Then DBdata.Close()
         End Try
     End Function
     Public Function RecuperaElencoPadri(ByRef DBdata As System.Data.Odbc.OdbcConnection, ByVal CodiceComponente As String, ByVal ElencoPadri As System.Collections.ArrayList, ByVal DataValidita As Integer) As Boolean
@@ -301,11 +303,13 @@ Partial Public Class FunzioniDistintaBase
             Dim Dati As New System.Data.DataTable
             DatiAdapter.Fill(Dati)
 
-            ' Each parent is recursed into even when it is already in ElencoPadri. Contains only
-            ' keeps the list free of duplicates.
+            ' A parent already in ElencoPadri is not recursed into again, so each ancestor is
+            ' walked once and the list stays free of duplicates.
             For Each item As Object In Dati.Rows
                 If ElencoPadri.Contains(item("PADRE")) = False Then
                     ElencoPadri.Add(item("PADRE"))
+                Else
+                    Continue For
                 End If
 
                 ' A failure anywhere below makes the whole call return False. ElencoPadri keeps
