@@ -37,6 +37,8 @@ Partial Public Class FunzioniDistintaBase
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBSINCRODATI.State <> ConnectionState.Closed Then DBSINCRODATI.Close()
         End Try
 
     End Function
@@ -185,6 +187,7 @@ Partial Public Class FunzioniDistintaBase
 
             ' A Nothing code is searched as an empty string.
             SQLString &= " AND CODICE='" & Utility.ValidateString(If(Figlio, ""), CType(4, TelnoVan.TelnoVan.MatchType)) & "'"
+            SQLString &= " AND LINEAPRODUZIONE='" & Utility.ValidateString(If(LineaProduzione, ""), CType(4, TelnoVan.TelnoVan.MatchType)) & "'"
 
             If Utility.IsDate(DataValidita) Then
                 SQLString &= " AND DATAINIZIO<=" & DataValidita & " AND " _
@@ -635,7 +638,8 @@ Partial Public Class FunzioniDistintaBase
             ' would become its own parent.
             SQLString = "UPDATE dt_distin SET PADRE = '" + Utility.ValidateString(CodiceFiglio, CType(4, TelnoVan.TelnoVan.MatchType)) + "' " &
                         "WHERE PADRE = '" + Utility.ValidateString(CodicePadre, CType(4, TelnoVan.TelnoVan.MatchType)) + "' " &
-                        "  AND CODICE <> '" + Utility.ValidateString(CodiceFiglio, CType(4, TelnoVan.TelnoVan.MatchType)) + "'"
+                        "  AND CODICE <> '" + Utility.ValidateString(CodiceFiglio, CType(4, TelnoVan.TelnoVan.MatchType)) + "'" &
+                        "  AND DITTA = '" + Login.Azienda + "'"
 
             DBdataCmd = New OdbcCommand(SQLString, DBdata, DBdataTran)
 
