@@ -92,7 +92,7 @@ Partial Public Class FunzioniDistintaBase
                                              FaseProduzioneAssociata,
                                              LineaProduzione,
                                              ImpegnaSotto,
-                                             False) Then
+                                             Escludi) Then
                 Throw New Exception("er_AggiungiFiglioAlternativo " & CodiceFiglio)
             End If
             ' The list read before any write is reused, so children are copied with their original
@@ -411,7 +411,7 @@ Partial Public Class FunzioniDistintaBase
                                              FaseProduzioneAssociata,
                                              LineaProduzione,
                                              ImpegnaSotto,
-                                             False) Then
+                                             Escludi) Then
                 Throw New Exception("er_AggiungiFiglioAlternativo " & CodiceNonno & " " & CodicePadre)
             End If
             ' The child takes the sequence returned for CodicePadre instead of its old one.
@@ -502,19 +502,22 @@ Partial Public Class FunzioniDistintaBase
             Dim listaPrincipale As IEnumerator(Of DataRow) = DTDBtemp.Rows.GetEnumerator
             Dim listaLivelli As New List(Of Integer)
             Do While listaPrincipale.MoveNext
-                ' listaCompAnaliz is ByRef and grows as parents are visited. Codes added in one
-                ' branch stay in the NOT IN filters of every later query, including sibling
-                ' branches, not only deeper calls.
-                listaCompAnaliz &= listaPrincipale.Current!PADRE & ","
-                listaLivelli.Add(RecuperaPadriXLivelloAttuale(DBdata, DBdataTran, listaPrincipale.Current!PADRE, listaCompAnaliz))
+                ' Each standard parent gets its own copy of the visited list, so codes reached in
+                ' one branch do not filter a sibling branch; the path alone still stops cycles.
+                Dim listaRamo As String = listaCompAnaliz & listaPrincipale.Current!PADRE & ","
+                listaLivelli.Add(RecuperaPadriXLivelloAttuale(DBdata, DBdataTran, listaPrincipale.Current!PADRE, listaRamo))
             Loop
-            ' Alternative parents are read without the validity-date filter and without the
-            ' visited list. Only the ESCLUDI='false' condition limits them.
+            ' Alternative parents are read without the validity-date filter. Besides the
+            ' ESCLUDI='false' condition, codes on the visited list are skipped.
             sql = "SELECT DISTINCT PADRE FROM dt_distin_alt WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') "
             sql &= " AND CODICE=? AND ESCLUDI='false'"
+            sql &= " AND PADRE NOT IN(" & String.Join(",", esclusi.Select(Function(x) "?")) & ")"
             comm = New OdbcCommand(sql, DBdata, DBdataTran)
             comm.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
             comm.Parameters.AddWithValue("@CODICE", If(CodiceComponente, ""))
+            For Each codiceEscluso In esclusi
+                comm.Parameters.AddWithValue("@ESCLUSO", codiceEscluso)
+            Next
             da = New Odbc.OdbcDataAdapter(comm)
             Dim DTDBtemp_alt As New DataTable
             da.Fill(DTDBtemp_alt)
