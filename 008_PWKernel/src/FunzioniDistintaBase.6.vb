@@ -255,8 +255,8 @@ Partial Public Class FunzioniDistintaBase
     End Function
 
     ''' <summary>
-    ''' listaPadri is changed in place and codes are never removed from it, so it keeps every code
-    ''' visited during the walk. Any child already in it makes the check fail. Errors are logged at
+    ''' listaPadri is changed in place: each code is added on entry and removed once its branch has
+    ''' been checked, so it holds the current path. Any child already in it makes the check fail. Errors are logged at
     ''' each recursion level, and the result is False.
     ''' </summary>
     Public Function CheckNoLoopDistinta(ByRef dbData As Odbc.OdbcConnection, ByVal codeProd As String, ByVal dataValidita As Integer, ByVal lineaPrz As String, ByVal listaPadri As ArrayList) As Boolean
@@ -270,6 +270,7 @@ Partial Public Class FunzioniDistintaBase
                 End If
                 If Not CheckNoLoopDistinta(dbData, figlio.Codice, dataValidita, lineaPrz, listaPadri) Then Throw New Exception("er_CHECK_PADRE_" & codeProd & "_FIGLIO_" & figlio.Codice)
             Next
+            listaPadri.RemoveAt(listaPadri.Count - 1)
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
