@@ -192,21 +192,22 @@ Partial Public Class FunzioniDistintaBase
                         ' children are returned instead of the component itself. The alternative
                         ' row supplies only the flag, and the recursion uses the base row's CODICE
                         ' and coefficient.
-                        If Boolean.Parse(objrowDi.Current("IMPEGNASOTTO") & "") Then ' Componente Produzione Interna: Se Produzione Esterna non impegna mai sotto.
-                            ' The coefficient is multiplied into the DataTable row itself. Each
-                            ' row is visited once, so the scaling is applied only once. For
+                        If (objrowDi.Current("IMPEGNASOTTO") & "").Trim <> "" AndAlso Boolean.Parse(objrowDi.Current("IMPEGNASOTTO") & "") Then ' Componente Produzione Interna: Se Produzione Esterna non impegna mai sotto.
+                            ' The coefficient is multiplied into a local copy, so the DataTable
+                            ' row keeps its own value and the scaling is applied only once. For
                             ' example, a parent coefficient of 2 and a row coefficient of 3 give
                             ' 6, and a grandchild with coefficient 4 then comes back as 24.
-                            If CoefficientePadre <> 1 Then objrow.Current("COEFFICIENTE") = objrow.Current("COEFFICIENTE") * CoefficientePadre
+                            Dim CoefficienteComponente As Decimal = objrow.Current("COEFFICIENTE")
+                            If CoefficientePadre <> 1 Then CoefficienteComponente = CoefficienteComponente * CoefficientePadre
                             ' If the recursive call fails it returns Nothing, the For Each then
                             ' throws, and this whole call also returns Nothing. A failure anywhere
                             ' in the tree therefore voids the entire result.
-                            Dim ObjListaProdotti As ArrayList = RecuperaFigli(DBdata, DBdataTran, objrow.Current("CODICE"), DataValidita, LineaProduzione, objrow.Current("COEFFICIENTE"), IncludiFittizi)
+                            Dim ObjListaProdotti As ArrayList = RecuperaFigli(DBdata, DBdataTran, objrow.Current("CODICE"), DataValidita, LineaProduzione, CoefficienteComponente, IncludiFittizi)
                             For Each objProdotto As DistintaBase In ObjListaProdotti
                                 ObjListaFigli.Add(objProdotto)
                             Next
                         Else
-                            If Not Boolean.Parse(objrowDi.Current("ESCLUDI") & "") Then
+                            If Not ((objrowDi.Current("ESCLUDI") & "").Trim <> "" AndAlso Boolean.Parse(objrowDi.Current("ESCLUDI") & "")) Then
                                 Dim ComponenteFittizio As Boolean = False
                                 If CercaProdottiFittizi Then
                                     Dim ObjProdotto As FunzioniProdotti.Prodotto
@@ -252,7 +253,9 @@ Partial Public Class FunzioniDistintaBase
                             Next
                         Else
                             If CoefficientePadre <> 1 Then objrow.Current("COEFFICIENTE") = objrow.Current("COEFFICIENTE") * CoefficientePadre
-                            ObjListaFigli.Add(RiempiStrutturaDistintaBase(objrow))
+                            Dim ObjComponente As DistintaBase = RiempiStrutturaDistintaBase(objrow)
+                            If ObjComponente.Codice Is Nothing Then Throw New Exception("er_objComp_" & objrow.Current("CODICE"))
+                            ObjListaFigli.Add(ObjComponente)
                         End If
                     End If
                 Else
@@ -266,7 +269,7 @@ Partial Public Class FunzioniDistintaBase
                         If ObjProdotto.LivelloProd = FunzioniProdotti.LivelloProdotto.Fittizio Then ComponenteFittizio = True
                     End If
                     If ComponenteFittizio Then
-                        Dim ObjListaProdotti As ArrayList = RecuperaFigli(DBdata, DBdataTran, objrow.Current("CODICE"), DataValidita, LineaProduzione, objrow.Current("COEFFICIENTE"), IncludiFittizi)
+                        Dim ObjListaProdotti As ArrayList = RecuperaFigli(DBdata, DBdataTran, objrow.Current("CODICE"), DataValidita, LineaProduzione, objrow.Current("COEFFICIENTE") * CoefficientePadre, IncludiFittizi)
                         For Each objProdotto As DistintaBase In ObjListaProdotti
                             ObjListaFigli.Add(objProdotto)
                         Next
@@ -358,6 +361,8 @@ Partial Public Class FunzioniDistintaBase
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If Not (DBData.State = ConnectionState.Closed) Then DBData.Close()
         End Try
     End Function
 
