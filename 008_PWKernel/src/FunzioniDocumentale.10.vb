@@ -203,9 +203,10 @@ Partial Public Class FunzioniDocumentale
             Dim Documento As Byte() = CType(ObjCmd.ExecuteScalar, Byte())
             If Documento Is Nothing Then Throw New Exception("er_RecuperaFileFromDatabase")
 
-            Dim DocumentoFS As New IO.FileStream(IndirizzoDestinazione, IO.FileMode.CreateNew)
-            DocumentoFS.Write(Documento, 0, Documento.Length)
-            DocumentoFS.Close()
+            Using DocumentoFS As New IO.FileStream(IndirizzoDestinazione, IO.FileMode.CreateNew)
+                DocumentoFS.Write(Documento, 0, Documento.Length)
+                DocumentoFS.Close()
+            End Using
 
             Return True
 
