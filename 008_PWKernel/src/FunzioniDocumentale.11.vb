@@ -306,14 +306,14 @@ Partial Public Class FunzioniDocumentale
                     Else
                         Select Case NewStatoInvio
                             Case StatoInvioDocumento.InAreaTransito, StatoInvioDocumento.InAreaTransitoAltraVersione
-                                ConvertiStatoInvio_DaEnumeratore_ACodice(StatoInvioDocumento.InAreaTransitoAltraVersione)
+                                NewStatoInvioTestata = ConvertiStatoInvio_DaEnumeratore_ACodice(StatoInvioDocumento.InAreaTransitoAltraVersione)
                             Case StatoInvioDocumento.InCodaInvio, StatoInvioDocumento.InCodaInvioAltraVersione
-                                ConvertiStatoInvio_DaEnumeratore_ACodice(StatoInvioDocumento.InCodaInvioAltraVersione)
+                                NewStatoInvioTestata = ConvertiStatoInvio_DaEnumeratore_ACodice(StatoInvioDocumento.InCodaInvioAltraVersione)
                             Case StatoInvioDocumento.Inviato, StatoInvioDocumento.InviatoAltraVersione
-                                ConvertiStatoInvio_DaEnumeratore_ACodice(StatoInvioDocumento.InviatoAltraVersione)
+                                NewStatoInvioTestata = ConvertiStatoInvio_DaEnumeratore_ACodice(StatoInvioDocumento.InviatoAltraVersione)
+                            Case Else
+                                NewStatoInvioTestata = ConvertiStatoInvio_DaEnumeratore_ACodice(NewStatoInvio)
                         End Select
-
-                        NewStatoInvioTestata = ConvertiStatoInvio_DaEnumeratore_ACodice(NewStatoInvio)
                     End If
 
                     ' TipoRiferimento selects the header table, and AliasCodice is its CHIAVE.
