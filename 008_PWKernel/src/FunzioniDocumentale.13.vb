@@ -70,9 +70,19 @@ Partial Public Class FunzioniDocumentale
             Dim Chiave As Integer = 0
 
             ' The key is read back as the highest CHIAVE visible to this connection and
-            ' transaction. This relies on the row just inserted holding that value.
-            SQLString = "SELECT MAX(CHIAVE) FROM dt_arch_labelts"
+            ' transaction among unanalysed rows of this user with the same identifying fields.
+            SQLString = "SELECT MAX(CHIAVE) FROM dt_arch_labelts WHERE PWUTENTE=? AND TIPORIF=? AND IDRIF=? AND NUMERODOC=?"
+            SQLString &= " AND DATADOC=? AND INTESTATARIODOC=? AND PROTOCOLLODOC=? AND TIPODOC=? AND DESCDOC=? AND ANALIZZATA=0"
             CMDInsert = New System.Data.Odbc.OdbcCommand(SQLString, DBdata, DBdataTran)
+            CMDInsert.Parameters.AddWithValue("@PWUTENTE", If(Etichetta.pwUtente, ""))
+            CMDInsert.Parameters.AddWithValue("@TIPORIF", If(Etichetta.TipoRif, ""))
+            CMDInsert.Parameters.AddWithValue("@IDRIF", If(Etichetta.IDRif, ""))
+            CMDInsert.Parameters.AddWithValue("@NUMERODOC", If(Etichetta.NumeroDoc, ""))
+            CMDInsert.Parameters.AddWithValue("@DATADOC", Etichetta.DataDoc)
+            CMDInsert.Parameters.AddWithValue("@INTESTATARIODOC", If(Etichetta.IntestatarioDoc, ""))
+            CMDInsert.Parameters.AddWithValue("@PROTOCOLLODOC", If(Etichetta.ProtocolloDoc, ""))
+            CMDInsert.Parameters.AddWithValue("@TIPODOC", If(Etichetta.TipoDoc, ""))
+            CMDInsert.Parameters.AddWithValue("@DESCDOC", If(Etichetta.DescDoc, ""))
 
             Dim objChiave As Object
             objChiave = CMDInsert.ExecuteScalar
