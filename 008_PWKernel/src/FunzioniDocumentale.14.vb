@@ -368,14 +368,20 @@ Partial Public Class FunzioniDocumentale
             'apro la transaction
             DBTran = DBData.BeginTransaction
 
-            ' The inner overload deletes the rows and then the page files. A later commit failure
-            ' rolls back the rows, but the files are not restored.
-            If Not DeleteTempScanDoc(DBData, DBTran, kDoc) Then Throw New Exception("er_DeleteTempScanDoc")
+            ' The page files to remove are collected here and deleted only after the commit
+            ' below, so a failed commit leaves both the rows and the files in place.
+            Dim listaPageFileToDelete As New ArrayList
+            If Not DeleteTempScanDoc(DBData, DBTran, kDoc, listaPageFileToDelete) Then Throw New Exception("er_DeleteTempScanDoc")
 
             DBTran.Commit()
             ' This close is explicit on success. The Finally block checks the state, so the
             ' connection is not closed twice.
             DBData.Close()
+
+            'cancello i file fisici
+            For Each Page As TempScanDoc_Page In listaPageFileToDelete
+                DeleteTempScanDoc_Page_file(Page)
+            Next
             Return True
 
         Catch ex As Exception
