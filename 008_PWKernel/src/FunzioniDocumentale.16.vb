@@ -261,13 +261,15 @@ Partial Public Class FunzioniDocumentale
         Try
             DBSocieta.ConnectionString = Login.DBString
             DBSocieta.Open()
-            ' Unlike the group-only lookup, this query does not add an AZIENDA condition on
-            ' memberships.
+            ' Like the group-only lookup, memberships are limited to the company the session is
+            ' logged into.
             Dim SQLString As String = "select pw_accessi.GRUPPO from pw_accessi "
             SQLString &= " JOIN an_gruppi on pw_accessi.GRUPPO = an_gruppi.CODICE "
             SQLString &= " WHERE UTENTE=?"
+            SQLString &= " AND AZIENDA = ?"
             Dim CMD As Odbc.OdbcCommand = New Odbc.OdbcCommand(SQLString, DBSocieta)
             CMD.Parameters.AddWithValue("@UTENTE", Utente & "")
+            CMD.Parameters.AddWithValue("@AZIENDA", Login.Azienda & "")
             Dim DataAdapter As New Odbc.OdbcDataAdapter(CMD)
             Dim DataTable As New DataTable
             DataAdapter.Fill(DataTable)
