@@ -358,8 +358,8 @@ Partial Public Class FunzioniDocumentale
             While (Riga.MoveNext)
                 Dim ElementiListaTipiDoc() As String = Riga.Current("TIPIDOC").ToString.Split(",")
                 For Each DocTMP As String In ElementiListaTipiDoc
-                    If ListaDocAutorizzati.Contains(DocTMP) Then
-                        If Not ListaGruppiAutorizzati.Contains(Riga.Current("CODICE")) Then
+                    If DocTMP <> "" AndAlso ("," & ListaDocAutorizzati & ",").Contains("," & DocTMP & ",") Then
+                        If Not ("," & ListaGruppiAutorizzati).Contains("," & Riga.Current("CODICE").ToString & ",") Then
                             ListaGruppiAutorizzati = ListaGruppiAutorizzati & Riga.Current("CODICE") & ","
                         End If
                     End If
