@@ -341,6 +341,7 @@ Partial Public Class FunzioniDocumentale
                 Case Spool_ElementoAssociato.Prodotto
                     SQLString += "'PRODOTTO',"
                 Case Else
+                    SQLString += "'',"
             End Select
             SQLString += "'" & Utility.ValidateString(CarattereTerminazione) & "',"
             SQLString += TipoImport & ","
