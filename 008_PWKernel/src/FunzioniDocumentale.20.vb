@@ -25,9 +25,8 @@ Partial Public Class FunzioniDocumentale
       Dim Righe As IEnumerator(Of DataRow) = table.Rows.GetEnumerator
       Dim TmpResult As New List(Of String)
       While Righe.MoveNext
-        ' A NULL MIME value cannot be converted to String. One such row makes the whole method
-        ' return Nothing.
-        TmpResult.Add(Righe.Current("MIME"))
+        ' A NULL MIME value cannot be converted to String, so such a row is skipped.
+        If Not IsDBNull(Righe.Current("MIME")) Then TmpResult.Add(Righe.Current("MIME"))
       End While
       Result = TmpResult
     Catch ex As Exception
@@ -133,9 +132,9 @@ Partial Public Class FunzioniDocumentale
       Result.DescRif = RigheDati.Current("DESCRIF") & ""
       Result.Condizioni = RigheDati.Current("CONDIZIONI") & ""
       ' FILTRADITTA and FILTRASTATO are assigned without the & "" guard. A NULL in either column
-      ' throws, and this method returns Nothing for the row.
-      Result.FiltraDitta = RigheDati.Current("FILTRADITTA")
-      Result.FiltraStato = RigheDati.Current("FILTRASTATO")
+      ' leaves the field at its default value.
+      If Not IsDBNull(RigheDati.Current("FILTRADITTA")) Then Result.FiltraDitta = RigheDati.Current("FILTRADITTA")
+      If Not IsDBNull(RigheDati.Current("FILTRASTATO")) Then Result.FiltraStato = RigheDati.Current("FILTRASTATO")
       Result.Obbligatorio = RigheDati.Current("OBBLIGATORIO") & ""
       Result.Ordine = RigheDati.Current("ORDINE") & ""
       Result.DipendenzaCampo = RigheDati.Current("DIPENDENZACAMPO") & ""
@@ -204,13 +203,14 @@ Partial Public Class FunzioniDocumentale
       SQL &= " TIPODOC = '" & Utility.ValidateString((TipoDoc & "").Trim, CType(4, MatchType)) & "' "
       SQL &= " )"
       SQL &= " AND CAMPO = '" & Utility.ValidateString((Campo & "").Trim, CType(4, MatchType)) & "'"
+      SQL &= " ORDER BY TIPODOC"
       Dim Righe As IEnumerator(Of DataRow) = Utility.GetIEnumerator(DBData, DBDataTran, SQL, Nothing)
       If Righe Is Nothing Then Throw New Exception("er_GetIEnumerator_" & SQL)
       Dim Tmp As New ConfigPAggDoc
       Result = Nothing
-      ' Each matching row overwrites Result, so the last row read wins. The query has no ORDER BY,
-      ' so when a category-wide row and a TipoDoc row both match Campo, the database's row order
-      ' decides which one is returned.
+      ' Each matching row overwrites Result, so the last row read wins. The query is ordered by
+      ' TIPODOC, so when a category-wide row and a TipoDoc row both match Campo, the TipoDoc row
+      ' is returned.
       While Righe.MoveNext = True
         Tmp = RiempiStrutturaConfigPAggDoc(Righe)
         Result = Tmp
@@ -344,6 +344,7 @@ Partial Public Class FunzioniDocumentale
       ' Lingua is lowered but not trimmed. A Nothing Lingua throws here and ends in a Nothing
       ' result.
       SQLString &= " AND LINGUA='" & Utility.ValidateString(Lingua.ToLower, CType(4, MatchType)) & "'"
+      SQLString &= " ORDER BY TIPODOC"
       Dim DBCommand As OdbcCommand = Nothing
       If DBDataTran Is Nothing Then
         DBCommand = New OdbcCommand(SQLString, DBData)
@@ -356,9 +357,9 @@ Partial Public Class FunzioniDocumentale
       Dim Righe As IEnumerator(Of DataRow) = table.Rows.GetEnumerator
       Dim TmpResult As New Hashtable
       While Righe.MoveNext = True
-        ' Hashtable.Add throws on a repeated CAMPO. If a category-wide row and a TipoDoc row in
-        ' the same language both describe a field, the whole call therefore returns Nothing.
-        TmpResult.Add(Righe.Current("CAMPO"), Righe.Current("DESCRIZIONE"))
+        ' A repeated CAMPO overwrites the earlier entry. If a category-wide row and a TipoDoc row in
+        ' the same language both describe a field, the TipoDoc row, read last, is kept.
+        TmpResult(Righe.Current("CAMPO")) = Righe.Current("DESCRIZIONE")
       End While
       Result = TmpResult
     Catch ex As Exception
