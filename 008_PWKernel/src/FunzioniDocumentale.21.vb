@@ -151,8 +151,8 @@ Partial Public Class FunzioniDocumentale
                                 ' Decimal.Parse and ToString use the current culture, and the
                                 ' comma is then swapped for a dot. For example, "3,14159265" under
                                 ' an Italian culture becomes 3.141593 and is stored as "3.141593".
-                                ' An empty value throws, and the whole table is lost.
-                                Value = Math.Round(Decimal.Parse(Value), 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
+                                ' An empty value is kept as an empty string.
+                                If Value <> "" Then Value = Math.Round(Decimal.Parse(Value), 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                             Case TelnoVan.TelnoVan.TipologiaCampo.URL
                                 Value = Utility.ValidateString(Value, TelnoVan.TelnoVan.MatchType.UrlWebSite)
                         End Select
