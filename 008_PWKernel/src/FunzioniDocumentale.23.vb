@@ -75,13 +75,17 @@ Partial Public Class FunzioniDocumentale
                 DADocs = New OdbcDataAdapter(cmbDB)
                 dt = New DataTable
                 DADocs.Fill(dt)
+                Dim tipiFiltro As New List(Of String)
                 For Each _irow As DataRow In dt.Rows
                     If Not Boolean.Parse(CStr(_irow("GRUPPO"))) Then
-                        Result = Result & " AND TIPO IN ('" & TestoSQL((Filtri.TipoDoc & "").Trim).Replace(",", "','") & "')"
+                        tipiFiltro.Add((Filtri.TipoDoc & "").Trim)
                     Else
-                        Result = Result & " AND TIPO IN ('" & TestoSQL((_irow("TIPIDOC") & "").Trim).Replace(",", "','") & "')"
+                        tipiFiltro.Add((_irow("TIPIDOC") & "").Trim)
                     End If
                 Next
+                If tipiFiltro.Count > 0 Then
+                    Result = Result & " AND TIPO IN ('" & TestoSQL(String.Join(",", tipiFiltro)).Replace(",", "','") & "')"
+                End If
             End If
 
             If (Filtri.NumeroDoc & "").Trim <> "" Then
@@ -212,7 +216,7 @@ Partial Public Class FunzioniDocumentale
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Result = ""
+            Result = " AND TIPO=''"
         End Try
 
         Return Result
