@@ -51,7 +51,7 @@ Partial Public Class FunzioniDocumentale
             ConData.Obsoleto = RigheDati.Current.Item("OBSOLETO")
             ConData.CodiceVersioneAtt = RigheDati.Current.Item("CODICEVERSIONEATT")
             ConData.StatoInvio = ConvertiStatoInvio_DaCodice_AEnumeratore(RigheDati.Current.Item("STATOINVIO"))
-            Select Case RigheDati.Current.Item("CONTROLLOFILE")
+            Select Case RigheDati.Current.Item("CONTROLLOFILE") & ""
                 Case "C"
                     ConData.ControlloFile = FunzioniDocumentale.ControlloFile.Corretto
                 Case "E"
