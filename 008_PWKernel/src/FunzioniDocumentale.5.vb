@@ -108,9 +108,8 @@ Partial Public Class FunzioniDocumentale
         Try
             Dim ritorno As FunzioniDocumentale.DocumentProperty
 
-            ' Same company filter as the communication list, but with no CODICEVERSIONEATT
-            ' condition here.
-            Dim StrSql As String = "SELECT * FROM dt_arch WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?)"
+            ' Same company filter and CODICEVERSIONEATT condition as the communication list.
+            Dim StrSql As String = "SELECT * FROM dt_arch WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND CODICE = CODICEVERSIONEATT"
             StrSql &= " AND CHIAVETICKET = " & ChiaveTicket
 
             Dim cmmData As OdbcCommand = Nothing
@@ -221,13 +220,16 @@ Partial Public Class FunzioniDocumentale
                 Case FunzioniDocumentale.TipoPercorso.Database
                     Dim NomeFile As String = Doc.File
                     If If(NomeFile, "").Trim = "" Then
-                        ' Without a stored name, the Mime value is appended whole as the
-                        ' extension.
-                        NomeFile = "Doc." & Doc.Mime
+                        ' Without a stored name, the text before the first colon of Mime is
+                        ' appended as the extension.
+                        NomeFile = "Doc." & Doc.Mime.Split(":"c)(0)
                     End If
                     PercorsoFileTemp = Utility.CreatePath(TypePath.Path_Temp, , , , , ) & NomeFile
-                    ' An existing temp file with this name is returned as is, without reading
-                    ' the database again.
+                    ' An existing temp file with this name is replaced by the content read
+                    ' from the database.
+                    If (File.Exists(PercorsoFileTemp)) Then
+                        File.Delete(PercorsoFileTemp)
+                    End If
                     If (Not File.Exists(PercorsoFileTemp)) Then
                         If (RecuperaFileFromDatabase(DBArch, DBArchTran, Doc.Codice, PercorsoFileTemp) = False) Then
                             Throw New Exception("er_RecuperaFileFromDatabase_" & Doc.Codice)
