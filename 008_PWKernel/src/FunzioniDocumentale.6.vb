@@ -191,7 +191,8 @@ Partial Public Class FunzioniDocumentale
             Dim myAryList As ArrayList = New ArrayList
             If Sovrascrivi = False AndAlso File.Exists(FileDestinatario) Then
                 CodeDoc = Utility.GetCodeValue(Login.DBAziendaString, "dt_arch", FileDestinatario, "PERCORSO", "CODICE", False, Nothing, "")
-                myAryList.Add(Long.Parse(CodeDoc))
+                Dim CodiceTrovato As Long
+                If Long.TryParse(Convert.ToString(CodeDoc), CodiceTrovato) Then myAryList.Add(CodiceTrovato)
                 Return UploadErrors.NotUploaded
             Else
                 File.Copy(FileSorgente, FileDestinatario, Sovrascrivi)
@@ -219,22 +220,23 @@ Partial Public Class FunzioniDocumentale
             ' throws and the method returns False.
             Dim intDim As Integer = objFileToUpload.Length
             '--------------------------------------------------------
-            Dim myStream As New FileStream(FilePathOrigine, FileMode.Open)
             Dim vFile() As Byte = Nothing
-            If CriptaFile Then
-                'CRIPTO IL CONTENUTO DEL DOCUMENTO
-                Dim objFM As New FileManager.FileManager(Login)
-                objFM.Load(myStream, objDoc.ToCryptDocument(Login))
-                Using memoryStream As MemoryStream = objFM.CryptToStream(0)
-                    ReDim vFile(memoryStream.Length - 1)
-                    Dim r As Integer = memoryStream.Read(vFile, 0, memoryStream.Length)
-                End Using
-            Else
-                'LASCIO IL CONTENUTO DEL DOCUMENTO INALTERATO
-                ReDim vFile(myStream.Length - 1)
-                Dim Dim1 As Integer = myStream.Read(vFile, 0, CInt(myStream.Length))
-            End If
-            myStream.Close()
+            Using myStream As New FileStream(FilePathOrigine, FileMode.Open)
+                If CriptaFile Then
+                    'CRIPTO IL CONTENUTO DEL DOCUMENTO
+                    Dim objFM As New FileManager.FileManager(Login)
+                    objFM.Load(myStream, objDoc.ToCryptDocument(Login))
+                    Using memoryStream As MemoryStream = objFM.CryptToStream(0)
+                        ReDim vFile(memoryStream.Length - 1)
+                        Dim r As Integer = memoryStream.Read(vFile, 0, memoryStream.Length)
+                    End Using
+                Else
+                    'LASCIO IL CONTENUTO DEL DOCUMENTO INALTERATO
+                    ReDim vFile(myStream.Length - 1)
+                    Dim Dim1 As Integer = myStream.Read(vFile, 0, CInt(myStream.Length))
+                End If
+                myStream.Close()
+            End Using
             ' An empty file gives a zero-length array, so it is rejected here instead of
             ' storing an empty document.
             If vFile Is Nothing OrElse vFile.Length <= 0 Then Throw New Exception("er_LeggiFile.Read_" & FilePathOrigine)
@@ -333,6 +335,7 @@ Partial Public Class FunzioniDocumentale
             Dim NewCodiceDoc As Long = SovraScriviFile(dbData, dbDataTran, dbArchivio, dbArchivioTran, Codice, FileTemporaneo, CodiceProprietario, Versione, Mime, Percorso, TipoPercorso)
             If NewCodiceDoc = 0 Then Throw New Exception("er_SovraScriviFile")
             dbDataTran.Commit()
+            dbDataTran = Nothing
             dbArchivioTran.Commit()
             dbData.Close()
             SovraScriviFile = NewCodiceDoc
