@@ -56,7 +56,7 @@ Partial Public Class FunzioniDocumentale
                                             End If
                                         End If
                                     Else
-                                        SQLPostCampiDef &= "," & HashPArchSost.Item((ItmLista.Campo & "").Trim.ToUpper)
+                                        SQLPostCampiDef &= "," & Appoggio.ToString.Replace(",", ".")
                                     End If
                                 Case TipologiaCampo.Numerico
                                     Dim PW_Convert As String = HashPArchSost.Item((ItmLista.Campo & "").Trim.ToUpper)
