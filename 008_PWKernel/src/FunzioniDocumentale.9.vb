@@ -79,8 +79,8 @@ Partial Public Class FunzioniDocumentale
                                     Dim appoconv As Decimal = 0
                                     ' An unparsable value is rejected if the field is mandatory.
                                     ' Otherwise the configured default is written, or 0 when there
-                                    ' is no default. When parsing succeeds, the original text, not
-                                    ' the parsed number, goes into the statement.
+                                    ' is no default. When parsing succeeds, the parsed number goes
+                                    ' into the statement with a dot separator.
                                     If Not Decimal.TryParse(appoc, appoconv) Then
                                         If objConf.Obbligatorio Then Throw New Exception("er_OBBLIGATORIO_" & (objConf.Campo))
                                         If (objConf.ValorDefault & "").Trim <> "" Then
@@ -89,7 +89,7 @@ Partial Public Class FunzioniDocumentale
                                             strValueFIELDS &= "," & (objConf.Campo & "").Trim & "=0"
                                         End If
                                     Else
-                                        strValueFIELDS &= "," & (objConf.Campo & "").Trim & "=" & HashPArchSost((objConf.Campo & "").Trim.ToUpper)
+                                        strValueFIELDS &= "," & (objConf.Campo & "").Trim & "=" & appoconv.ToString(System.Globalization.CultureInfo.InvariantCulture)
                                     End If
                                 Case TelnoVan.TelnoVan.TipologiaCampo.Intero
                                     Dim appoc As String = HashPArchSost((objConf.Campo & "").Trim.ToUpper)
