@@ -182,15 +182,16 @@ Partial Public Class FunzioniDocumentale
     Public Function RecuperaListaTipiDoc(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction) As String
 
         Try
-            ' This query has no DITTA or STATO filter, unlike the lookups below. Codes of every
-            ' company and every state are therefore returned.
-            Dim strSql As String = "SELECT DISTINCT CODICE FROM an_tipidoc"
+            ' Like the lookups below, only active codes of the logged company and shared codes
+            ' are returned.
+            Dim strSql As String = "SELECT DISTINCT CODICE FROM an_tipidoc WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='')"
             Dim Comando As OdbcCommand = Nothing
             If DBdataTran Is Nothing Then
                 Comando = New OdbcCommand(strSql, DBdata)
             Else
                 Comando = New OdbcCommand(strSql, DBdata, DBdataTran)
             End If
+            Comando.Parameters.AddWithValue("DITTA", Login.Azienda & "")
             Dim Reader As OdbcDataReader = Comando.ExecuteReader
             Dim Lista As String = ""
             Do While Reader.Read
