@@ -190,6 +190,7 @@ Partial Public Class FunzioniElementi
                                                                       CInt(Date.Today.ToString("yyyyMMdd")), FunzioniDocumentale.TipoPercorso.Relativo, 0, "", 0)
                Else
                    Dim okDeleted As Boolean = Documentale.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, NumeroImmagine)
+                   If okDeleted = False Then Throw New Exception("er_salvaimmagine")
 
                    NumeroDocumento = Documentale.SalvaFile(DBdata, DBdataTran,
                                                            DBArchivio, DBArchivioTran,
