@@ -303,7 +303,8 @@ Partial Public Class FunzioniElementi
             Return True
 
         Catch ex As Exception
-            ' This overload returns False without logging. The caller gets no exception.
+            ' This overload logs the error and returns False. The caller gets no exception.
+            Call Utility.LogRecord(ex, Login.Utente)
             Return False
         End Try
     End Function
@@ -528,10 +529,10 @@ Partial Public Class FunzioniElementi
                                    "WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) " & _
                                    "AND ELEMENTO=? " & _
                                    "AND TIPOELEMENTO=?"
-            ' This query finds existing periods that contain the new start date. The next one does
-            ' the same for the new end date. Bounds are inclusive, so an existing 10 to 20 and a
-            ' new 20 to 30 count as overlapping.
-            strSQL &= " AND DATAINIZIO<=" & DataInizio
+            ' This query finds existing periods that share at least one day with the new period.
+            ' The next one finds those that contain the new end date. Bounds are inclusive, so an
+            ' existing 10 to 20 and a new 20 to 30 count as overlapping.
+            strSQL &= " AND DATAINIZIO<=" & DataFine
             strSQL &= " AND DATAFINE>=" & DataInizio
 
             'Se trovo qualcosa buco la verifica
