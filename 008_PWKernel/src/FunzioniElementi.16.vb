@@ -132,7 +132,7 @@ Partial Public Class FunzioniElementi
             sSQL &= Utility.Convert_BooleanToInt(Liquidazione) & ","
             ' Unlike the other amounts, this uses AwayFromZero rounding at 6 decimals. For
             ' example, 0.0000005 becomes 0.000001.
-            sSQL &= Math.Round(CapitaleSociale, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            sSQL &= Math.Round(CapitaleSociale, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
             sSQL &= TipoSocieta & ","
             sSQL &= "'" & Utility.ValidateString((CausaleAcqDef & "").Trim, MatchType.Between) & "',"
             sSQL &= "'" & Utility.ValidateString((CausaleVenDef & "").Trim, MatchType.Between) & "',"
