@@ -189,7 +189,7 @@ Partial Public Class FunzioniElementi
             Stringa += " UFFICIOREA= '" & Me.Utility.ValidateString((UfficioREA & "").Trim, TelnoVan.TelnoVan.MatchType.SqlText) & "',"
             Stringa += " SOCIOUNICO= " & Me.Utility.Convert_BooleanToInt(SocioUnico) & ","
             Stringa += " LIQUIDAZIONE= " & Me.Utility.Convert_BooleanToInt(Liquidazione) & ","
-            Stringa += " CAPITALESOCIALE= " & Math.Round(CapitaleSociale, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            Stringa += " CAPITALESOCIALE= " & Math.Round(CapitaleSociale, 6, MidpointRounding.AwayFromZero).ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
             Stringa += " TIPOSOCIETA= " & CInt(TipoSocieta) & ","
             Stringa += " CAUSALEACQDEF= '" & Me.Utility.ValidateString((CausaleAcqDef & "").Trim, TelnoVan.TelnoVan.MatchType.SqlText) & "',"
             Stringa += " CAUSALEVENDEF= '" & Me.Utility.ValidateString((CausaleVenDef & "").Trim, TelnoVan.TelnoVan.MatchType.SqlText) & "',"
