@@ -174,11 +174,11 @@ Partial Public Class FunzioniElementi
             oAdapter.Fill(Tabella)
             Dim i As IEnumerator = Tabella.Rows.GetEnumerator
             Do While i.MoveNext
-                ' DOCDABLOC is the key, and Dictionary.Add throws on a repeated key. A
-                ' document type configured both for all companies (empty or null DITTA) and
-                ' for this company matches twice. The whole call then logs the error and
-                ' returns Nothing rather than a partial dictionary.
-                Hash.Add(i.Current("DOCDABLOC"), RiempiStrutturaConfigBlocchiElemento(i))
+                ' DOCDABLOC is the key. A document type configured both for all companies
+                ' (empty or null DITTA) and for this company matches twice; the row of this
+                ' company takes precedence over the one for all companies.
+                If Hash.ContainsKey(i.Current("DOCDABLOC")) AndAlso i.Current("DITTA").ToString.Trim = "" Then Continue Do
+                Hash(i.Current("DOCDABLOC")) = RiempiStrutturaConfigBlocchiElemento(i)
             Loop
             Return Hash
 
