@@ -253,11 +253,11 @@ Partial Public Class FunzioniElementi
                     Sql = "UPDATE dt_ordven_head "
                     Sql = Sql & SqlSet
                     Sql = Sql & " WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') AND (STATO IS NULL OR STATO='')"
-                    ' A sales order is skipped when any progress field is 'C', when
-                    ' AVANZAMENTOALLESTIMENTO is 'N', or when any of its vl_allven_rows has
+                    ' A sales order is skipped when any progress field is 'C', or when it is
+                    ' partly prepared and any of its vl_allven_rows has
                     ' AVANZAMENTOBOLLETTAZIONE = 'N'.
                     Sql = Sql & " AND (AVANZAMENTOALLESTIMENTO <> 'C' AND AVANZAMENTOBOLLETTAZIONE <> 'C' AND AVANZAMENTOFATTURAZIONE <> 'C') AND INTESTATARIO = '" & Replace(Codice, "'", "''") & "'"
-                    Sql = Sql & " AND (AVANZAMENTOALLESTIMENTO <> 'N' AND (SELECT COUNT(*) FROM vl_allven_rows WHERE CHIAVEORDINE = dt_ordven_head.CHIAVE AND AVANZAMENTOBOLLETTAZIONE = 'N') = 0)"
+                    Sql = Sql & " AND (AVANZAMENTOALLESTIMENTO = 'N' OR (SELECT COUNT(*) FROM vl_allven_rows WHERE CHIAVEORDINE = dt_ordven_head.CHIAVE AND AVANZAMENTOBOLLETTAZIONE = 'N') = 0)"
                     Sql = Sql & " AND " & SqlCondition & ")"
 
                     myCmd = New Odbc.OdbcCommand(Sql, DBdata, DBdataTran)
