@@ -212,8 +212,7 @@ Partial Public Class FunzioniElementi
             If DBDataTran Is Nothing Then Comando = New Odbc.OdbcCommand(Stm, DBdata) _
             Else Comando = New Odbc.OdbcCommand(Stm, DBdata, DBDataTran)
 
-            Dim MyRs As Odbc.OdbcDataReader
-            MyRs = Comando.ExecuteReader
+            Using MyRs As Odbc.OdbcDataReader = Comando.ExecuteReader
 
 
             Dim ContoStandard As String = ""
@@ -229,6 +228,7 @@ Partial Public Class FunzioniElementi
             MyRs.Close()
 
             Return ContoStandard
+            End Using
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return Nothing
