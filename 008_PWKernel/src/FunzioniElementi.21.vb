@@ -412,7 +412,7 @@ Partial Public Class FunzioniElementi
             LeggiScadenzaCliente.Parameters.AddWithValue("@ELEMENTO", Utility.ValidateString(Elemento, TelnoVan.TelnoVan.MatchType.SOLO_NUMERI_LETTERE_SPAZI) & "")
             LeggiScadenzaCliente.Parameters.AddWithValue("@TIPOELEMENTO", Utility.ValidateString(TipoElemento, TelnoVan.TelnoVan.MatchType.SOLO_NUMERI_LETTERE_SPAZI) & "")
             LeggiScadenzaCliente.Parameters.AddWithValue("@CAMPO", Utility.ValidateString(Campo, TelnoVan.TelnoVan.MatchType.SOLO_NUMERI_LETTERE_SPAZI) & "")
-            LeggiScadenzaCliente.Parameters.AddWithValue("@VALORE", Utility.ValidateString(Valore, TelnoVan.TelnoVan.MatchType.SOLO_NUMERI_LETTERE_SPAZI) & "")
+            LeggiScadenzaCliente.Parameters.AddWithValue("@VALORE", Valore & "")
             If LeggiScadenzaCliente.ExecuteNonQuery <= 0 Then Throw New Exception("er_inserisciparametroaggiuntivo")
 
 
