@@ -240,7 +240,7 @@ Partial Public Class FunzioniElementi
             End If
             CmdRow.Parameters.AddWithValue("@CODICE", Nazione & "")
 
-            Dim myRow As System.Data.Odbc.OdbcDataReader = CmdRow.ExecuteReader()
+            Using myRow As System.Data.Odbc.OdbcDataReader = CmdRow.ExecuteReader()
             If myRow.Read() Then
                 ' For a non-EU country no check is made and the result is "", which means
                 ' accepted.
@@ -346,6 +346,7 @@ Partial Public Class FunzioniElementi
                     If PartitaIva.Substring(2, PartitaIva.Length - 2).Length < kmin OrElse PartitaIva.Substring(2, PartitaIva.Length - 2).Length > kmax Then Return "er_lunghezzapartitaiva"
 
                     PartitaIva = PartitaIva.Replace(myRow("PREFISSONAZIONE2").ToString.ToUpper, "")
+                    myRow.Close()
 
                     ' Records with a blank or NULL DITTA are shared across companies and count
                     ' as duplicates together with the current company's records.
@@ -378,6 +379,7 @@ Partial Public Class FunzioniElementi
                 ' An unknown country code is rejected before any uniqueness check.
                 Return "at_nazione"
             End If
+            End Using
 
             Return ""
         Catch ex As Exception
@@ -509,9 +511,9 @@ Partial Public Class FunzioniElementi
                                  ByVal Nazione As String,
                                  ByVal CodElementoEscl As String,
                                  ByRef EleControllo As String) As String
+        Dim myrow As OdbcDataReader = Nothing
         Try
 
-            Dim myrow As OdbcDataReader
             Dim cmd As OdbcCommand
 
             ' CODICE is excluded only when a code is given. Values are passed through
@@ -550,6 +552,10 @@ Partial Public Class FunzioniElementi
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return "er_ControllaUtilizzoContoCoge"
+        Finally
+            If myrow IsNot Nothing AndAlso Not myrow.IsClosed Then
+                myrow.Close()
+            End If
         End Try
     End Function
 
