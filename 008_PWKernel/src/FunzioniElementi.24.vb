@@ -459,6 +459,7 @@ Partial Public Class FunzioniElementi
                         CampiValore.Add("UTENTECREAZIONE", Login.Utente)
                         CampiValore.Add("DATASCADENZA", DataScadenza)
                         CampiValore.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+                        CampiValore.Add("TIPONOTA", NotaOrigine.CampiCodice("TIPONOTA"))
 
                         If funzioniN.InserisciNuovoCommento(DBdata, DBdataTran, "an_enti_note", CampiValore, LinguaItem.Valore, True, "", False, "", False) <= 0 Then Throw New Exception("er_InserisciNuovoCommento")
                     End If
