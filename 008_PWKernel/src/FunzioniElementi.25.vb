@@ -285,10 +285,15 @@ Partial Public Class FunzioniElementi
                 DbCommand.Parameters.AddWithValue("@Programma", Login.ApplicazioneDelTab & "")
                 DbCommand.Parameters.AddWithValue("@Ditta", Ditta & "")
                 DbCommand.Parameters.AddWithValue("@CodiceElemento", CodiceElemento & "")
-                ' Exactly one row must change. Zero rows fail the call, for example when the row
-                ' found above has a different DITTA than the Ditta argument; several rows fail it
-                ' too.
-                If DbCommand.ExecuteNonQuery <> 1 Then
+                ' At most one row must change. Zero rows, for example when the row found above has
+                ' a different DITTA than the Ditta argument, mean the row is inserted instead;
+                ' several rows fail the call.
+                Dim RigheAggiornate As Integer = DbCommand.ExecuteNonQuery
+                If RigheAggiornate = 0 Then
+                    If Not InserisciRegoleInvioDoc(DBdata, DBdataTran, Ditta, CodiceElemento, InoltroIntestatario, InoltroClienteFatturazione, InoltroCapozona, InoltroAgente, InoltroAssociazione, InoltroConsorzio, InoltroNegozio, InoltroDefaultLivelliInf) Then
+                        Throw New Exception("er_InserisciRegoleInvioDoc")
+                    End If
+                ElseIf RigheAggiornate <> 1 Then
                     Throw New Exception("er_update_an_enti_regoleinviodoc")
                 End If
             Else
@@ -345,10 +350,16 @@ Partial Public Class FunzioniElementi
         Try
             'Elimina Configurazione
             Dim TestoWHERE As New System.Collections.Specialized.StringCollection
-            TestoWHERE.Add("(DITTA='" & Utility.ValidateString(Login.Azienda & "", CType(4, MatchType)) & "' OR DITTA='')")
+            TestoWHERE.Add("DITTA='" & Utility.ValidateString(Login.Azienda & "", CType(4, MatchType)) & "'")
             TestoWHERE.Add("CODICEELEMENTO='" & Utility.ValidateString(CodiceElemento & "", CType(4, MatchType)) & "'")
+            ' The company row is deleted if present, otherwise the empty-DITTA row.
+            Dim RigheEliminate As Integer = Utility.DeleteRecord(DBdata, DBdataTran, "an_enti_rinv", TestoWHERE, True)
+            If RigheEliminate = 0 Then
+                TestoWHERE(0) = "DITTA=''"
+                RigheEliminate = Utility.DeleteRecord(DBdata, DBdataTran, "an_enti_rinv", TestoWHERE, True)
+            End If
             ' Any result other than 1 fails the call, and the wrapper then rolls back.
-            If Not Utility.DeleteRecord(DBdata, DBdataTran, "an_enti_rinv", TestoWHERE, True) = 1 Then
+            If Not RigheEliminate = 1 Then
                 Throw New Exception("er_delete_an_enti_rinv")
             End If
 
