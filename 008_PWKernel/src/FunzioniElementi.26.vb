@@ -680,7 +680,7 @@ Partial Public Class FunzioniElementi
                 MySql = MySql.Trim.TrimEnd(",")
 
                 MySql = MySql & " WHERE CODICE=? "
-                If MantieniPotenClie Then MySql = MySql & " AND CODICE=?"
+                If MantieniPotenClie Then MySql = MySql & " OR CODICE=?"
                 MyCom = New OdbcCommand(MySql, DBdata, DBdataTran)
                 For Each Valore As Object In ValoriCampi
                     MyCom.Parameters.AddWithValue("?", Valore)
