@@ -7,18 +7,17 @@ Partial Public Class FunzioniElementi
 
     Public Function AggiungiALista(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveLista As Integer, ByVal CodiceEntita As String) As Boolean
         Try
-            Dim SQL As String = "SELECT ELEMENTIESCLUSI FROM  dt_entilist WHERE CHIAVE=" & ChiaveLista & " AND ELEMENTIESCLUSI LIKE ?"
+            Dim SQL As String = "SELECT ELEMENTIESCLUSI FROM  dt_entilist WHERE CHIAVE=" & ChiaveLista & " AND CONCAT(',',ELEMENTIESCLUSI,',') LIKE ?"
             Dim dbCMD As New OdbcCommand(SQL, DBdata, DBdataTran)
-            dbCMD.Parameters.AddWithValue("CODICE", "%" & CodiceEntita & "%")
+            dbCMD.Parameters.AddWithValue("CODICE", "%," & CodiceEntita & ",%")
             Dim Ris As String = dbCMD.ExecuteScalar()
 
             ' ExecuteScalar gives Nothing when no row matches, and VB compares Nothing as equal to
             ' "", so a code that is not excluded falls through to the Else branch.
             If Ris <> "" Then
                 'tolgo l'elemento dagli elementi esclusi
-                Ris = Ris.Replace(CodiceEntita, "")
-                ' Removing the code leaves a doubled separator, e.g. "A,B,C" without "B" becomes
-                ' "A,,C" and then "A,C".
+                Ris = ("," & Ris & ",").Replace("," & CodiceEntita & ",", ",").Trim(","c)
+                ' Empty entries left in the stored text are collapsed, e.g. "A,,C" becomes "A,C".
                 Ris = Ris.Replace(",,", ",")
                 SQL = "UPDATE dt_entilist SET  ELEMENTIESCLUSI =? WHERE CHIAVE=" & ChiaveLista
                 dbCMD = New OdbcCommand(SQL, DBdata, DBdataTran)
@@ -168,7 +167,7 @@ Partial Public Class FunzioniElementi
             Dim Str() As String = NuoviElementi.Split(",")
             For Each el As String In Str
                 ' Codes already found in the stored text are not appended again.
-                If Elementi.IndexOf(el) = -1 Then
+                If el <> "" AndAlso ("," & Elementi).IndexOf("," & el & ",") = -1 Then
                     Elementi &= el & ","
                 End If
             Next
