@@ -49,10 +49,9 @@ Partial Public Class FunzioniElementi
                         ' If several rows share the key, the last one wins. If none exists, both
                         ' values stay "", so nothing is excluded or added.
                         For Each recL As DataRow In Tbl.Rows
-                            ' A NULL in either column cannot be converted to String. The exception
-                            ' reaches the Catch, and the function returns Nothing.
-                            elementiAggiunti = recL("ELEMENTIAGGIUNTI")
-                            elementiEsclusi = recL("ELEMENTIESCLUSI")
+                            ' A NULL in either column becomes an empty string.
+                            elementiAggiunti = recL("ELEMENTIAGGIUNTI") & ""
+                            elementiEsclusi = recL("ELEMENTIESCLUSI") & ""
                         Next
                         ' True means no filter has run yet for this list. The first filter that
                         ' runs seeds ArrClientiCalcolati, and every later one keeps only codes
@@ -883,10 +882,10 @@ Partial Public Class FunzioniElementi
                             ' With FiltraEleEsclusi False, the list's exclusions are ignored and
                             ' every filtered code is kept.
                             If FiltraEleEsclusi Then
-                                ' The test searches for the code as a substring of the raw
-                                ' comma-separated text, not entry by entry. For example, with
-                                ' excluded "AB12,CD3", code "B1" is also treated as excluded.
-                                If elementiEsclusi.IndexOf(C) = -1 Then
+                                ' The test compares the code with each entry of the
+                                ' comma-separated text. For example, with excluded "AB12,CD3",
+                                ' code "B1" is not treated as excluded.
+                                If Array.IndexOf(elementiEsclusi.Split(","), C) = -1 Then
                                     ' Codes already collected from an earlier list are not added
                                     ' again.
                                     If Not MTN.Contains(C) Then MTN.Add(C)
@@ -899,15 +898,14 @@ Partial Public Class FunzioniElementi
 
                         Next
                         ' Manually added entries are appended after exclusion, so they are kept
-                        ' even when they also appear in the excluded text. Unlike the filtered
-                        ' codes, they are not checked against MTN, so one may appear more than
-                        ' once.
+                        ' even when they also appear in the excluded text. Like the filtered
+                        ' codes, they are checked against MTN, so each appears only once.
                         If elementiAggiunti <> "" Then
                             Dim arrElemAgg As String() = elementiAggiunti.Split(",")
                             For Each cliL As String In arrElemAgg
                                 ' Blank segments from doubled or trailing commas are skipped. The
                                 ' remaining codes are not trimmed.
-                                If cliL <> "" Then
+                                If cliL <> "" AndAlso Not MTN.Contains(cliL) Then
                                     MTN.Add(cliL)
                                 End If
                             Next
