@@ -411,6 +411,7 @@ Partial Public Class FunzioniContabilita
             DBDestTran = DBDest.BeginTransaction()
             If Not (TransferToContabilita_PagClie(DBData, DBDataTran, DBDest, DBDestTran, SoftwareCont, ListaChiaviPagamenti, Errore)) Then Throw New Exception("er_TransferToContabilita_PagClie")
             DBDestTran.Commit()
+            DBDestTran = Nothing
             DBDest.Close()
             DBDataTran.Commit()
             DBData.Close()
@@ -466,6 +467,7 @@ Partial Public Class FunzioniContabilita
             If Not (TransferToContabilita_RibaClie(DBData, DBDataTran, DBDest, DBDestTran, SoftwareCont, DataInizio, DataFine, EscludiGiaTrasferite, Errore)) Then Throw New Exception("er_TransferToContabilita_RibaClie")
 
             DBDestTran.Commit()
+            DBDestTran = Nothing
             DBDest.Close()
             DBDataTran.Commit()
             DBData.Close()
