@@ -421,7 +421,7 @@ Partial Public Class FunzioniContabilita
 
                 Catch ex As Exception
                     Utility.LogRecord(ex, "GALDANEX_IbmACG_TransferToContabilita")
-                    If Not DBdataTran.Connection Is Nothing AndAlso DBdataTran IsNot Nothing Then
+                    If DBdataTran IsNot Nothing AndAlso DBdataTran.Connection IsNot Nothing Then
                         DBdataTran.Rollback()
                     End If
                 End Try

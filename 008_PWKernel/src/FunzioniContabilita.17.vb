@@ -437,10 +437,10 @@ Partial Public Class FunzioniContabilita
                             ' After Commit the transaction's Connection becomes Nothing. A failure
                             ' after both commits, such as the progress update, therefore does not
                             ' try a rollback.
-                            If TranDataSend.Connection IsNot Nothing AndAlso TranDataSend IsNot Nothing Then
+                            If TranDataSend IsNot Nothing AndAlso TranDataSend.Connection IsNot Nothing Then
                                 TranDataSend.Rollback()
                             End If
-                            If TranDest.Connection IsNot Nothing AndAlso TranDest IsNot Nothing Then
+                            If TranDest IsNot Nothing AndAlso TranDest.Connection IsNot Nothing Then
                                 TranDest.Rollback()
                             End If
                         End Try

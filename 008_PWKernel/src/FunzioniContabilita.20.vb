@@ -450,8 +450,8 @@ Partial Public Class FunzioniContabilita
                             ' error raised after both commits, such as a failed progress
                             ' update, skips both rollbacks and the invoice stays transferred
                             ' and flagged.
-                            If Not DBdataTran.Connection Is Nothing AndAlso Not DBdataTran Is Nothing Then DBdataTran.Rollback()
-                            If Not DBDestTran.Connection Is Nothing AndAlso Not DBDestTran Is Nothing Then DBDestTran.Rollback()
+                            If Not DBdataTran Is Nothing AndAlso Not DBdataTran.Connection Is Nothing Then DBdataTran.Rollback()
+                            If Not DBDestTran Is Nothing AndAlso Not DBDestTran.Connection Is Nothing Then DBDestTran.Rollback()
                         End Try
                     End If
                 Next
