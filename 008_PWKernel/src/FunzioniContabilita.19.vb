@@ -338,6 +338,7 @@ Partial Public Class FunzioniContabilita
             Condizione = "SELECT MAX(Numeroregistrazione) FROM TRANS_REG_INCLIE"
             RsDest = New OdbcCommand(Condizione, DBDest, DBDestTran)
             Dim NumeroMax = RsDest.ExecuteScalar
+            RsDest.Dispose()
 
             If NumeroMax IsNot DBNull.Value Then
                 contaRegistrazioni = Integer.Parse(NumeroMax) + 1
@@ -360,6 +361,7 @@ Partial Public Class FunzioniContabilita
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, "GARROREL_ExpMesonic")
+            Errore = ex.Message
             Return False
         End Try
     End Function
