@@ -276,10 +276,17 @@ Partial Public Class FunzioniContabilita
 
                         End If
 
-                        ' ImportoScad is the paid value as stored on the payment. Unlike
-                        ' ImportoReg, it is not passed through the exchange conversion.
+                        ' ImportoScad is the paid value as stored on the payment. Like
+                        ' ImportoReg, it is converted to company currency, and the stored value
+                        ' goes in the currency amount.
+                        Dim ImportoScadValuta As Decimal = ImportoScad
+                        If Login.ValutaAzienda <> TestataPag.Valuta Then
+                            Dim cambioScad As Decimal = 0
+                            ImportoScad = Utility.CambioValuta(DBdata, DBdataTran, Login.ValutaAzienda, TestataPag.Valuta, TestataPag.DataDoc, ImportoScad, cambioScad)
+                            If cambioScad = 0 Then Throw New Exception("er_CambioUtilizzato")
+                        End If
                         inserito = WinLine_InsertTranReg_Pa(DBDest, DBDestTran, "TRANS_REG_INCLIE_PA", NumeroDocumento, ImportoScad, 0, contaRegistrazioni, _
-                                                         InsertFattura, "", Protocollo, ImportoScad)
+                                                         InsertFattura, "", Protocollo, ImportoScadValuta)
                         If Not inserito Then Throw New Exception("er_InsertTranMesoReg_Pa")
                         'INSERISCO2 DATI DELLA TRACCIABILITA
                         Dim FlagIncassoPagamentoTRC As Integer = 1
