@@ -203,7 +203,7 @@ Partial Public Class FunzioniContabilita
                             Dim CentroCostoHash As String = VoceHash.Key.ToString.Split(","c)(1)
 
                             '2. Ricerca voce di costo per conto contatbile
-                            Dim QueryCost As String = "SELECT c011 FROM v005 WHERE c002 = ? AND mesoyear=" & 1368 + (DateTime.Now.Year - 2014) * 12 & " AND mesocomp=?"
+                            Dim QueryCost As String = "SELECT c011 FROM v005 WHERE c002 = ? AND mesoyear=" & 1368 + (Integer.Parse(TestataFattura.Data.ToString.Substring(0, 4)) - 2014) * 12 & " AND mesocomp=?"
                             Dim CommandRefVC As New Odbc.OdbcCommand(QueryCost, DBDest, DBDestTran)
                             CommandRefVC.Parameters.AddWithValue("@c002", contoS)
                             CommandRefVC.Parameters.AddWithValue("@mesocomp", Login.Azienda)
@@ -240,7 +240,7 @@ Partial Public Class FunzioniContabilita
                             End If
 
                             '3. Ricerca conto di costo da voce di costo
-                            QueryCost = "SELECT c005 FROM v005 WHERE c002 = ? AND mesoyear=" & 1368 + (DateTime.Now.Year - 2014) * 12 & " AND mesocomp=?"
+                            QueryCost = "SELECT c005 FROM v005 WHERE c002 = ? AND mesoyear=" & 1368 + (Integer.Parse(TestataFattura.Data.ToString.Substring(0, 4)) - 2014) * 12 & " AND mesocomp=?"
                             CommandRefVC = New Odbc.OdbcCommand(QueryCost, DBDest, DBDestTran)
                             CommandRefVC.Parameters.AddWithValue("@c002", contoS)
                             CommandRefVC.Parameters.AddWithValue("@mesocomp", Login.Azienda)
