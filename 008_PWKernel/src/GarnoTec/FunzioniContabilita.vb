@@ -171,7 +171,7 @@ Partial Public Class FunzioniContabilita
                 Dim Note As String = "Fattura N. " & TestataFattura.Numero
                 ' The last argument is the month taken from a yyyyMMdd date, e.g. 20240315 gives
                 ' 3. Data must therefore have eight digits, or this throws.
-                If Not WinLine_InsertTranReg(DBDest, DBDestTran, "TRANS_REG_FOR", Causale, DataDocumento, ConfermaFatt, Conto, ImponibileEuro, CausaleMov, NumeroRegistrazione, ProgrImposta, CodImposta, ImportoImposta, TestataFattura.Numero, TestataFattura.Numero, Cambio, ImponibileVal, Nothing, "B", CausaleMov, Note, Integer.Parse(TestataFattura.Data.ToString.Substring(4, 2))) Then
+                If Not WinLine_InsertTranReg(DBDest, DBDestTran, "TRANS_REG_FOR", Causale, DataDocumento, ConfermaFatt, Conto, ImponibileEuro, CausaleMov, NumeroRegistrazione, ProgrImposta, CodImposta, ImportoImposta, TestataFattura.Numero, TestataFattura.Numero, Cambio, ImponibileVal, Nothing, DareAvere, CausaleMov, Note, Integer.Parse(TestataFattura.Data.ToString.Substring(4, 2))) Then
                     Throw New Exception("er_InsertTranMesoReg")
                 End If
 
