@@ -327,7 +327,7 @@ Partial Public Class FunzioniContabilita
                             If CountIva = Iva.Count Then
                                 'la somma degli imporbi ivati meno lo sconto
 
-                                DatiFile = DatiFile & ((TestataFatturaVendita.TotaleValAzienda + TestataFatturaVendita.TotaleImposte) - TestataFatturaVendita.vaScontoPag).ToString("N2").Replace(".", "").Replace(",", "").PadLeft(11, "0")
+                                DatiFile = DatiFile & Math.Abs((TestataFatturaVendita.TotaleValAzienda + TestataFatturaVendita.TotaleImposte) - TestataFatturaVendita.vaScontoPag).ToString("N2").Replace(".", "").Replace(",", "").PadLeft(11, "0")
                                 'vedo se il pagamento è a credito 
                             Else
                                 DatiFile = DatiFile & "00000000000"
