@@ -179,6 +179,7 @@ Partial Public Class FunzioniContabilita
 
                 For Each Riga1 As FunzioniContabilita.TestataSpesometro In RigheTestata
                     RigheDettaglio = RecuperaListaRigheSpesometroDaKTestata(DBdata, DBdataTran, Riga1.Chiave)
+                    If RigheDettaglio Is Nothing Then Throw New Exception("er_RecuperaListaRigheSpesometroDaKTestata_" & Riga1.Chiave)
                     If RigheDettaglio IsNot Nothing AndAlso RigheDettaglio.Count > 0 Then
                         For Each Riga2 As FunzioniContabilita.RigaSpesometro In RigheDettaglio
                             If Not EliminaRigaSpesometro(DBdata, DBdataTran, Riga2.Chiave) Then Throw New Exception("er_EliminaRigaSpesometro_" & Riga2.Chiave)
