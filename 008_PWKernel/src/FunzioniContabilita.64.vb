@@ -117,10 +117,11 @@ Partial Public Class FunzioniContabilita
 
 
                 If Login.ValutaAzienda <> (DrSQLDaContabilizzare.Current("VALUTA") & "").trim Then
-                    ' The rate is taken for today, not for the row's dates. Cambio carries over
+                    ' The rate is the one for 31 December of the end year, not for the row's
+                    ' dates, so runs on different days give the same totals. Cambio carries over
                     ' from earlier rows, and a zero rate makes the Decimal division throw, which
                     ' aborts the whole run. Example: 1000 divided by a rate of 1.25 gives 800.00.
-                    Utility.CambioValuta(DBIndici, Login.ValutaAzienda, (DrSQLDaContabilizzare.Current("VALUTA") & "").trim, TelnoVan.Extensions.DateTimeExtensions.ToIntStr(Date.Today), 1, Cambio)
+                    Utility.CambioValuta(DBIndici, Login.ValutaAzienda, (DrSQLDaContabilizzare.Current("VALUTA") & "").trim, TelnoVan.Extensions.DateTimeExtensions.ToIntStr(DataFineSrc), 1, Cambio)
                     ImportoTot = Math.Round(ImportoTot / Cambio, 2, MidpointRounding.AwayFromZero)
                 End If
 
@@ -246,7 +247,7 @@ Partial Public Class FunzioniContabilita
                         If (RecConto.Codice & "").Trim = "" Then Throw New Exception("er_RecuperaConto_" & (DrSQLDaContabilizzare.Current("CONTO") & "").trim)
 
                         If Login.ValutaAzienda <> (DrSQLDaContabilizzare.Current("VALUTA") & "").trim Then
-                            Utility.CambioValuta(DBIndici, Login.ValutaAzienda, (DrSQLDaContabilizzare.Current("VALUTA") & "").trim, TelnoVan.Extensions.DateTimeExtensions.ToIntStr(Date.Today), 1, Cambio)
+                            Utility.CambioValuta(DBIndici, Login.ValutaAzienda, (DrSQLDaContabilizzare.Current("VALUTA") & "").trim, TelnoVan.Extensions.DateTimeExtensions.ToIntStr(DataFineSrc), 1, Cambio)
                             ImportoTot = Math.Round(ImportoTot / Cambio, 2, MidpointRounding.AwayFromZero)
                         End If
 
