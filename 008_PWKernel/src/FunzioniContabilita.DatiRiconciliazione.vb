@@ -266,6 +266,7 @@ Partial Public Class FunzioniContabilita
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         Finally
             If DBdata.State <> ConnectionState.Closed Then
                 DBdata.Close()
@@ -278,6 +279,7 @@ Partial Public Class FunzioniContabilita
             CalcolaSaldoContoRiepLiv0(DBdata, Nothing, CodConto, FiltroStampaValuta, FiltroSezReg, TotDare, TotAvere, DataCalcoloDa, DataCalcoloA, UltimoSaldo, ColonnaData, SezConto, StrCausaliDaEscl, LivelloRiclassificato)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
