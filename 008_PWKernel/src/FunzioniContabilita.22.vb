@@ -367,11 +367,7 @@ Partial Public Class FunzioniContabilita
                 Case TipoMovContabile.Testata : TicoRegi = "C" : If ObjCausale.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.NotaAccredito Then DareAvere = "A" Else DareAvere = "D"
                 Case TipoMovContabile.Contropartite
                     TicoRegi = "G"
-                    If ObjCausale.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.NotaAccredito Then
-                        If Imponibile < 0 Then DareAvere = "A" Else DareAvere = "D"
-                    Else
-                        If Imponibile < 0 Then DareAvere = "D" Else DareAvere = "A"
-                    End If
+                    If ObjCausale.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.NotaAccredito Then DareAvere = "D" Else DareAvere = "A"
                 Case TipoMovContabile.IVA : TicoRegi = "I" : If ObjCausale.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.NotaAccredito Then DareAvere = "D" Else DareAvere = "A"
                 Case TipoMovContabile.AutoFatture : TicoRegi = "V" : If ObjCausale.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.NotaAccredito Then DareAvere = "D" Else DareAvere = "A"
             End Select
@@ -382,9 +378,7 @@ Partial Public Class FunzioniContabilita
             End If
 
             ' Amounts are written as absolute values, so a negative amount is carried only by
-            ' swapping D and A here. For Contropartite the sign was already used above, so the two
-            ' swaps cancel out. An invoice counterpart is always A and a credit-note counterpart
-            ' is always D, whatever the sign.
+            ' swapping D and A here.
             If Imponibile < Decimal.Zero Then
                 If DareAvere = "A" Then DareAvere = "D" Else If DareAvere = "D" Then DareAvere = "A"
             End If
