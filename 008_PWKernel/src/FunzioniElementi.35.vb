@@ -473,9 +473,9 @@ Partial Public Class FunzioniElementi
             Quary &= " AND ELEMENTO='" & Utility.ValidateString(Elemento & "", MatchType.SQLString) & "' "
             Quary &= " AND TIPOELEMENTO='" & Utility.ValidateString(TipoElemento & "", MatchType.SQLString) & "'"
             Quary &= " AND CLASSECONAI = '" & Utility.ValidateString(ClasseConai & "", MatchType.SQLString) & "'"
-            ' This finds an existing range that contains the new start date. Both bounds are
-            ' inclusive, so an existing range 1-10 and a new start of 10 count as overlapping.
-            Quary &= " AND DATAINIZIO<=" & DataInizio
+            ' This finds an existing range that shares at least one day with the new range. Both
+            ' bounds are inclusive, so an existing range 1-10 and a new start of 10 count as overlapping.
+            Quary &= " AND DATAINIZIO<=" & DataFine
             Quary &= " AND DATAFINE>=" & DataInizio
 
             ' When editing, pass the key of the record being edited so it is not compared with
