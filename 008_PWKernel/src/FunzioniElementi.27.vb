@@ -566,7 +566,7 @@ Partial Public Class FunzioniElementi
 
             'verifico che l'elemento da eliminare non sia stato precedentemente aggiunto: se lo è lo elimino dalla lista 
             'degli aggiunti altrimenti lo metto nella lista degli esclusi
-            sSQL = "SELECT ELEMENTIAGGIUNTI FROM  dt_entilist WHERE CHIAVE=" & ChiaveLista & " AND ELEMENTIAGGIUNTI" & " LIKE CONCAT('%',?,'%')"
+            sSQL = "SELECT ELEMENTIAGGIUNTI FROM  dt_entilist WHERE CHIAVE=" & ChiaveLista & " AND CONCAT(',',ELEMENTIAGGIUNTI,',')" & " LIKE CONCAT('%,',?,',%')"
             DTCmd = New System.Data.Odbc.OdbcCommand(sSQL, DBdata, DBdataTran)
             DTCmd.Parameters.AddWithValue("@CodiceEntita", CodiceEntita & "")
             Dim Elenco As String = DTCmd.ExecuteScalar()
@@ -574,10 +574,9 @@ Partial Public Class FunzioniElementi
             ' ExecuteScalar gives Nothing when no list matches, and in VB a Nothing string equals
             ' "". So an element that is not among the added ones goes to the excluded branch.
             If Elenco <> "" Then
-                ' Removal is by plain substring, not by list item. With code 12, "5,12,7" becomes
-                ' "5,,7" and then "5,7" after the next line. A code at the start or end leaves a
-                ' leading or trailing comma: "12,5" becomes ",5".
-                Elenco = Elenco.Replace(CodiceEntita, "")
+                ' Removal is by list item. With code 12, "5,12,7" becomes "5,7" and "12,5"
+                ' becomes "5".
+                Elenco = ("," & Elenco & ",").Replace("," & CodiceEntita & ",", ",").Trim(","c)
                 Elenco = Elenco.Replace(",,", ",")
                 sSQL = "UPDATE dt_entilist SET  ELEMENTIAGGIUNTI =? WHERE CHIAVE=" & ChiaveLista
                 DTCmd = New System.Data.Odbc.OdbcCommand(sSQL, DBdata, DBdataTran)
