@@ -344,7 +344,7 @@ Partial Public Class FunzioniDDTFornitore
                 End If
 
                 If Trim(objRigaDDT.CodiceCommessa) <> "" Then
-                    If Riferimenti.IndexOf(objRigaDDT.CodiceCommessa & ",") = -1 Then Riferimenti &= objRigaDDT.CodiceCommessa & ","
+                    If ("," & Riferimenti).IndexOf("," & objRigaDDT.CodiceCommessa & ",") = -1 Then Riferimenti &= objRigaDDT.CodiceCommessa & ","
                 End If
 
                 If Trim(objRigaDDT.CodiceCommessa) <> "" Then
