@@ -263,7 +263,7 @@ Partial Public Class FunzioniDDTFornitore
                     End If
                 ElseIf RigaDDTInTransito.ChiaveOrdine > 0 AndAlso RigaDDTInTransito.TipoOrdine = TipoOrdine.OrdineContoLavoro Then
                     'SALDO PER RIGA
-                    If stringaOrdiniAcquisto.IndexOf(StringaSerial) = -1 Then
+                    If StringaSerial <> "" AndAlso ("," & stringaOrdiniAcquisto).IndexOf("," & StringaSerial & ",") = -1 Then
                         stringaOrdiniAcquisto = stringaOrdiniAcquisto & StringaSerial & ","
                     End If
                 End If
