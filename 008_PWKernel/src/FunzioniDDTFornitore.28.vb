@@ -410,6 +410,13 @@ Partial Public Class FunzioniDDTFornitore
 
             End If
 
+            ' The rows become invoiceable again, as RendiNonFatturabileDDT closed them.
+            Stringa = "UPDATE dt_ddtfor_rows"
+            Stringa = Stringa & " SET AVANZAMETOFATTURAZIONE='N'"
+            Stringa = Stringa & " WHERE CHIAVEDDT=" & ChiaveDDT
+            Comando = New OdbcCommand(Stringa, DBdata, DBdataTran)
+            Comando.ExecuteNonQuery()
+
             Return True
 
         Catch ex As Exception
