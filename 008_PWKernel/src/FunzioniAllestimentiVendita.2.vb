@@ -552,7 +552,7 @@ Partial Public Class FunzioniAllestimentiVendita
                     ' query asked for commercial notes.
                     If DCommNota.CampiCodice("TIPONOTA") = FunzioniCommenti.TipoNota.Commerciale Then
                         'se il parametro RiportoNoteCommerciali del modulo è attivo riporto anche le note commerciali sull'allestimento
-                        If ParamModulo.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso Boolean.Parse(ParamModulo("RIPORTONOTECOMMERCIALI")) Then
+                        If ParamModulo.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso If(ParamModulo("RIPORTONOTECOMMERCIALI"), "").Trim() <> "" AndAlso Boolean.Parse(ParamModulo("RIPORTONOTECOMMERCIALI")) Then
                             ' Commercial notes keep their topic, expiry date and type. They are
                             ' copied only when the module parameter RIPORTONOTECOMMERCIALI exists
                             ' and parses as True. Boolean.Parse throws on text such as "1", which

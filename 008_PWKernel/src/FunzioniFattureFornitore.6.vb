@@ -237,9 +237,10 @@ Partial Public Class FunzioniFattureFornitore
                     ' AndAlso binds tighter than OrElse, so a note is copied in two cases. The
                     ' first is a commercial note when RIPORTONOTECOMMERCIALI is present and parses
                     ' as True. The second is any note whose TIPIDOCUMENTO is non-empty and
-                    ' contains "FATTURAFORNITORE" as a substring. A parameter value that
-                    ' Boolean.Parse rejects throws and aborts the whole creation.
-                    If Not (tipoNotaDaCreare <> FunzioniCommenti.TipoNota.Commerciale OrElse Not ListaParametriFatFor.ContainsKey("RIPORTONOTECOMMERCIALI") OrElse Not Boolean.Parse(ListaParametriFatFor("RIPORTONOTECOMMERCIALI"))) OrElse (kv.CampiCodice.Item("TIPIDOCUMENTO") & "").trim() <> "" AndAlso kv.CampiCodice.Item("TIPIDOCUMENTO").ToString().IndexOf(TipoDocumento) <> -1 Then
+                    ' contains "FATTURAFORNITORE" as a substring. A blank value counts as False;
+                    ' any other value that Boolean.Parse rejects throws and aborts the whole
+                    ' creation.
+                    If Not (tipoNotaDaCreare <> FunzioniCommenti.TipoNota.Commerciale OrElse Not ListaParametriFatFor.ContainsKey("RIPORTONOTECOMMERCIALI") OrElse If(ListaParametriFatFor("RIPORTONOTECOMMERCIALI"), "").Trim() = "" OrElse Not Boolean.Parse(ListaParametriFatFor("RIPORTONOTECOMMERCIALI"))) OrElse (kv.CampiCodice.Item("TIPIDOCUMENTO") & "").trim() <> "" AndAlso kv.CampiCodice.Item("TIPIDOCUMENTO").ToString().IndexOf(TipoDocumento) <> -1 Then
                         ' Notes are added at the bottom ("FONDO"). A single failed insert aborts
                         ' the creation, and the caller's rollback then also removes the header.
                         If Not InserisciNotaTestataFatturaFornitore(DBdata, DBdataTran, Chiave, kv.pa, "FONDO", True, kv.CampiCodice.Item("ARGOMENTONOTA"), kv.CampiCodice.Item("DATASCADENZA"), tipoNotaDaCreare) Then

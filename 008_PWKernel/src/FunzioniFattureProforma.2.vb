@@ -102,10 +102,11 @@ Partial Public Class FunzioniFattureProforma
 
                     ' A commercial note is copied only when RIPORTONOTECOMMERCIALI is present and
                     ' parses as True. Any note is copied when its TIPIDOCUMENTO contains
-                    ' "FATTURAPROFORMA" as a case-sensitive substring. A parameter value that is
-                    ' not a boolean makes Boolean.Parse throw, and the whole function returns -1.
+                    ' "FATTURAPROFORMA" as a case-sensitive substring. A blank parameter counts as
+                    ' false; any other value that is not a boolean makes Boolean.Parse throw, and
+                    ' the whole function returns -1.
                     If (TipoNota = FunzioniCommenti.TipoNota.Commerciale _
-                    AndAlso Parametri.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso Boolean.Parse(Parametri("RIPORTONOTECOMMERCIALI"))) _
+                    AndAlso Parametri.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso If(Parametri("RIPORTONOTECOMMERCIALI"), "").Trim() <> "" AndAlso Boolean.Parse(Parametri("RIPORTONOTECOMMERCIALI"))) _
                     OrElse ((Nota.CampiCodice("TIPIDOCUMENTO") & "").trim <> "" AndAlso Nota.CampiCodice("TIPIDOCUMENTO").ToString.IndexOf(TipoDocumento) <> -1) Then
                         If Not InserisciNotaTestataFatturaProforma(DBdata, DBdataTran, KFattura, Nota.PosizionamentoNota, "FONDO", True, Nota.CampiCodice("ARGOMENTONOTA"), Nota.CampiCodice("DATASCADENZA"), TipoNota, False) Then Throw New Exception("er_InserisciNotaTestataFatturaProforma")
                     End If

@@ -153,9 +153,10 @@ Partial Public Class FunzioniOfferteVendita
 
                         ' A note is copied if it is commercial and the RIPORTONOTECOMMERCIALI
                         ' parameter is true, or if its TIPIDOCUMENTO text contains OFFERTAVENDITA.
-                        ' A missing parameter counts as false. A value that is neither "True" nor
-                        ' "False" makes Boolean.Parse throw, which aborts the whole creation.
-                        If (TipoNota = FunzioniCommenti.TipoNota.Commerciale AndAlso ParametriGestioneOfferta.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso Boolean.Parse(ParametriGestioneOfferta("RIPORTONOTECOMMERCIALI")) = True) OrElse _
+                        ' A missing or blank parameter counts as false. Any other value that is
+                        ' neither "True" nor "False" makes Boolean.Parse throw, which aborts the
+                        ' whole creation.
+                        If (TipoNota = FunzioniCommenti.TipoNota.Commerciale AndAlso ParametriGestioneOfferta.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso If(ParametriGestioneOfferta("RIPORTONOTECOMMERCIALI"), "").Trim() <> "" AndAlso Boolean.Parse(ParametriGestioneOfferta("RIPORTONOTECOMMERCIALI")) = True) OrElse _
                            ((RecordNota.CampiCodice("TIPIDOCUMENTO") & "").trim <> "" AndAlso RecordNota.CampiCodice("TIPIDOCUMENTO").ToString.IndexOf(TipoDoc) <> -1) Then
                             ' Every copied note goes at the bottom of the document ("FONDO"). A
                             ' failed insert aborts the whole creation.

@@ -160,7 +160,7 @@ Partial Public Class FunzioniOrdiniAcquisto
 
                     If (ElementoNota.CampiCodice.Item("TIPONOTA") = TipoNota.RiportataDaCausale) Then Continue For
 
-                    If (Origine = TipoNota.Commerciale AndAlso OpzioniParam.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso Boolean.Parse(OpzioniParam.Item("RIPORTONOTECOMMERCIALI"))) OrElse _
+                    If (Origine = TipoNota.Commerciale AndAlso OpzioniParam.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso If(OpzioniParam.Item("RIPORTONOTECOMMERCIALI"), "").Trim() <> "" AndAlso Boolean.Parse(OpzioniParam.Item("RIPORTONOTECOMMERCIALI"))) OrElse _
                         ((ElementoNota.CampiCodice.Item("TIPIDOCUMENTO") & "").trim <> "" AndAlso ElementoNota.CampiCodice.Item("TIPIDOCUMENTO").ToString.IndexOf(TipoDoc) <> -1) Then
                         '6/2/2020 PROBLEMA NOTE CLIENTE CHE COMPAIONO DOPPIE E TRIPLE IN STAMPA
                         Dim DDT As Boolean = False

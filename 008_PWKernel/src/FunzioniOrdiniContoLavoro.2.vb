@@ -536,7 +536,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                     If Item.CampiCodice("TIPONOTA") = FunzioniCommenti.TipoNota.Commerciale Then tipoNota = FunzioniCommenti.TipoNota.Commerciale
 
                     'Riporto le note commerciali se previsto dai parametri e le note dello stesso tipo del documento.
-                    If (tipoNota = FunzioniCommenti.TipoNota.Commerciale AndAlso PersDizionarioPathParameter.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso Boolean.Parse(PersDizionarioPathParameter("RIPORTONOTECOMMERCIALI"))) OrElse ((Item.CampiCodice("TIPIDOCUMENTO") & "").trim <> "" AndAlso Item.CampiCodice("TIPIDOCUMENTO").ToString.IndexOf(Chiavemastercode) <> -1) Then
+                    If (tipoNota = FunzioniCommenti.TipoNota.Commerciale AndAlso PersDizionarioPathParameter.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso If(PersDizionarioPathParameter("RIPORTONOTECOMMERCIALI"), "").Trim() <> "" AndAlso Boolean.Parse(PersDizionarioPathParameter("RIPORTONOTECOMMERCIALI"))) OrElse ((Item.CampiCodice("TIPIDOCUMENTO") & "").trim <> "" AndAlso Item.CampiCodice("TIPIDOCUMENTO").ToString.IndexOf(Chiavemastercode) <> -1) Then
 
                         Dim RiportaNotaSuDDT As Boolean = False
                         ' These flags travel with the note so that later supplier DDTs and

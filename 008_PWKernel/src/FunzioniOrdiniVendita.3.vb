@@ -124,12 +124,12 @@ Partial Public Class FunzioniOrdiniVendita
                     End If
                     ' Notes already marked RiportataDaCausale are skipped so the reason note added
                     ' above is not duplicated. A commercial note is copied only when
-                    ' RIPORTONOTECOMMERCIALI exists and parses as true; a non-boolean value there
-                    ' throws and aborts with -1. Any other note is copied only when its
-                    ' TIPIDOCUMENTO contains ORDINEVENDITA.
+                    ' RIPORTONOTECOMMERCIALI exists, is not blank and parses as true; any other
+                    ' non-boolean value there throws and aborts with -1. Any other note is copied
+                    ' only when its TIPIDOCUMENTO contains ORDINEVENDITA.
                     If objNota.CampiCodice("TIPONOTA") = FunzioniCommenti.TipoNota.RiportataDaCausale Then
                         'nel caso riportino nota da causale lo escludo perchè viene già aggiunta dalla causale
-                    ElseIf (tiponota = FunzioniCommenti.TipoNota.Commerciale AndAlso GestioneOrdiniVendita.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso Boolean.Parse(GestioneOrdiniVendita.Item("RIPORTONOTECOMMERCIALI")) = True) OrElse ((objNota.CampiCodice("TIPIDOCUMENTO") & "").trim <> "" AndAlso objNota.CampiCodice("TIPIDOCUMENTO").ToString.IndexOf(nomeArgomentoNotaTestata) <> -1) Then
+                    ElseIf (tiponota = FunzioniCommenti.TipoNota.Commerciale AndAlso GestioneOrdiniVendita.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso If(GestioneOrdiniVendita.Item("RIPORTONOTECOMMERCIALI"), "").Trim() <> "" AndAlso Boolean.Parse(GestioneOrdiniVendita.Item("RIPORTONOTECOMMERCIALI")) = True) OrElse ((objNota.CampiCodice("TIPIDOCUMENTO") & "").trim <> "" AndAlso objNota.CampiCodice("TIPIDOCUMENTO").ToString.IndexOf(nomeArgomentoNotaTestata) <> -1) Then
 
                         Dim ConfAlle As Boolean = False
                         If (objNota.CampiCodice("TIPIDOCUMENTO") & "").trim <> "" AndAlso objNota.CampiCodice("TIPIDOCUMENTO").ToString.IndexOf("ALLESTIMENTOVENDITA") <> -1 Then ConfAlle = True

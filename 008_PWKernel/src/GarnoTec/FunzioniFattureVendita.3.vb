@@ -98,7 +98,7 @@ Partial Public Class FunzioniFattureVendita
 			Dim Where As New System.Collections.Specialized.StringCollection
 			Dim Note As ArrayList
 			'' Note commerciali
-			If dictConfigurazione.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso Boolean.Parse(dictConfigurazione.Item("RIPORTONOTECOMMERCIALI")) Then
+			If dictConfigurazione.ContainsKey("RIPORTONOTECOMMERCIALI") AndAlso If(dictConfigurazione.Item("RIPORTONOTECOMMERCIALI"), "").Trim() <> "" AndAlso Boolean.Parse(dictConfigurazione.Item("RIPORTONOTECOMMERCIALI")) Then
 				Where.Clear()
 				Where.Add("ARGOMENTONOTA IN ('','SO')")
 				Where.Add("TIPONOTA = " & TipoNota.AngolareRientrata)
