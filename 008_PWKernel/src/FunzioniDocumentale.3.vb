@@ -62,7 +62,7 @@ Partial Public Class FunzioniDocumentale
                 Case Else
                     ConData.ControlloFile = FunzioniDocumentale.ControlloFile.Corretto
             End Select
-            Select Case RigheDati.Current.Item("CONTROLLOFILEUTENTE")
+            Select Case RigheDati.Current.Item("CONTROLLOFILEUTENTE") & ""
                 Case "C"
                     ConData.ControlloFileUtente = FunzioniDocumentale.ControlloFile.Corretto
                 Case "E"

@@ -50,7 +50,7 @@ Partial Public Class FunzioniInvioDocumenti
 
             DocMail.PercorsoDoc = RigheDati.Current("PERCORSODOC")
 
-            Select Case RigheDati.Current("CONTROLLOFILE")
+            Select Case RigheDati.Current("CONTROLLOFILE") & ""
                 Case "C"
                     DocMail.ControlloFile = FunzioniDocumentale.ControlloFile.Corretto
                 Case "E"
@@ -62,7 +62,7 @@ Partial Public Class FunzioniInvioDocumenti
                     DocMail.ControlloFile = FunzioniDocumentale.ControlloFile.Corretto
             End Select
 
-            Select Case RigheDati.Current("CONTROLLOFILEUTENTE")
+            Select Case RigheDati.Current("CONTROLLOFILEUTENTE") & ""
                 Case "C"
                     DocMail.ControlloFileUtente = FunzioniDocumentale.ControlloFile.Corretto
                 Case "E"
