@@ -333,13 +333,13 @@ Partial Public Class OperazioniFatture
                 Case PWKernel.FunzioniDocumentale.TipoPercorso.Database
                     Dim FileName As String = Doc.File
                     If (FileName & "").Trim = "" Then
-                        ' A document with no stored name gets "Doc." plus its MIME value, so a
-                        ' MIME of "pdf" gives "Doc.pdf".
-                        FileName = "Doc." & Doc.Mime
+                        ' A document with no stored name gets "Doc." plus its MIME value up to
+                        ' the first colon, so a MIME of "pdf" gives "Doc.pdf".
+                        FileName = "Doc." & Doc.Mime.Split(":"c)(0)
                     End If
                     Ritorno = Utility.CreatePath(TypePath.FolderTemp, , , , , ) & FileName
-                    ' If a temp file with this name already exists, it is served as it is and the
-                    ' database is not read again.
+                    ' A temp file with this name is replaced by the content read from the database.
+                    If IO.File.Exists(Ritorno) Then IO.File.Delete(Ritorno)
                     If Not IO.File.Exists(Ritorno) Then
                         If Not FunzioniDocumentale.RecuperaFileFromDatabase(Doc.Codice, Ritorno) Then
                             Throw New Exception("er_RecuperaFileFromDatabase")

@@ -331,9 +331,9 @@ Partial Public Class OperazioniFattureProforma
                     System.IO.File.Copy(Login.RootPath & "\" & DocumentProperty.File, TempFileAttached, True)
                 Case PWKernel.FunzioniDocumentale.TipoPercorso.Database
                     Dim Filename As String = DocumentProperty.File
-                    ' An empty stored name falls back to "Doc." plus the Mime value. For example,
-                    ' a Mime of "pdf" gives "Doc.pdf".
-                    If (Filename & "").Trim = "" Then Filename = "Doc." & DocumentProperty.Mime
+                    ' An empty stored name falls back to "Doc." plus the Mime value up to its first
+                    ' colon. For example, a Mime of "pdf" gives "Doc.pdf".
+                    If (Filename & "").Trim = "" Then Filename = "Doc." & DocumentProperty.Mime.Split(":"c)(0)
                     TempFileAttached = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temp, "GENERIC", "", "", 0, "") & Filename
 
                     ' Any temporary file with this name is removed first, so the database is
