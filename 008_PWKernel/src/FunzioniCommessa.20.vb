@@ -101,6 +101,7 @@ Partial Public Class FunzioniCommessa
             If result = False Then Throw New Exception("er_ModificaAllegatoPratica")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()
@@ -230,6 +231,7 @@ Partial Public Class FunzioniCommessa
             If result = False Then Throw New Exception("er_EliminaAllegato")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()

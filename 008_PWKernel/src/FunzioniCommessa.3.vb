@@ -229,6 +229,7 @@ Partial Public Class FunzioniCommessa
             ' The archive transaction commits first, then the company one. The two commits are
             ' separate steps.
             DBArchTran.Commit()
+            DBArchTran = Nothing
             DBDataWriteTran.Commit()
 
             DBArch.Close()

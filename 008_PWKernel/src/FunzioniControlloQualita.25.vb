@@ -69,6 +69,7 @@ Partial Public Class FunzioniControlloQualita
             If ChiaveDocumento <= 0 Then Throw New Exception("er_ArchiviaDocRapportoNC")
 
             DbDataTran.Commit()
+            DbDataTran = Nothing
             DbArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()
