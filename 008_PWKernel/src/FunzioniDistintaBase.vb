@@ -220,13 +220,15 @@ Partial Public Class FunzioniDistintaBase
                                     If ObjProdotto.LivelloProd = FunzioniProdotti.LivelloProdotto.Fittizio Then ComponenteFittizio = True
                                 End If
                                 If ComponenteFittizio Then
-                                    Dim ObjListaProdotti As ArrayList = RecuperaFigli(DBdata, DBdataTran, objrow.Current("CODICE"), DataValidita, LineaProduzione, objrowDi.Current("COEFFICIENTE"), IncludiFittizi)
+                                    Dim ObjListaProdotti As ArrayList = RecuperaFigli(DBdata, DBdataTran, objrow.Current("CODICE"), DataValidita, LineaProduzione, objrowDi.Current("COEFFICIENTE") * CoefficientePadre, IncludiFittizi)
                                     For Each objProdotto As DistintaBase In ObjListaProdotti
                                         ObjListaFigli.Add(objProdotto)
                                     Next
                                 Else
                                     If CoefficientePadre <> 1 Then objrowDi.Current("COEFFICIENTE") = objrowDi.Current("COEFFICIENTE") * CoefficientePadre
-                                    ObjListaFigli.Add(RiempiStrutturaDistintaBase(objrowDi))
+                                    Dim ObjComponente As DistintaBase = RiempiStrutturaDistintaBase(objrowDi)
+                                    If ObjComponente.Codice Is Nothing Then Throw New Exception("er_objComp_" & objrowDi.Current("CODICE"))
+                                    ObjListaFigli.Add(ObjComponente)
                                 End If
                             End If
                         End If
@@ -247,7 +249,7 @@ Partial Public Class FunzioniDistintaBase
                             If ObjProdotto.LivelloProd = FunzioniProdotti.LivelloProdotto.Fittizio Then ComponenteFittizio = True
                         End If
                         If ComponenteFittizio Then
-                            Dim ObjListaProdotti As ArrayList = RecuperaFigli(DBdata, DBdataTran, objrow.Current("CODICE"), DataValidita, LineaProduzione, objrow.Current("COEFFICIENTE"), IncludiFittizi)
+                            Dim ObjListaProdotti As ArrayList = RecuperaFigli(DBdata, DBdataTran, objrow.Current("CODICE"), DataValidita, LineaProduzione, objrow.Current("COEFFICIENTE") * CoefficientePadre, IncludiFittizi)
                             For Each objProdotto As DistintaBase In ObjListaProdotti
                                 ObjListaFigli.Add(objProdotto)
                             Next
@@ -275,7 +277,9 @@ Partial Public Class FunzioniDistintaBase
                         Next
                     Else
                         If CoefficientePadre <> 1 Then objrow.Current("COEFFICIENTE") = objrow.Current("COEFFICIENTE") * CoefficientePadre
-                        ObjListaFigli.Add(RiempiStrutturaDistintaBase(objrow))
+                        Dim ObjComponente As DistintaBase = RiempiStrutturaDistintaBase(objrow)
+                        If ObjComponente.Codice Is Nothing Then Throw New Exception("er_objComp_" & objrow.Current("CODICE"))
+                        ObjListaFigli.Add(ObjComponente)
                     End If
                 End If
                 ' This collects the code of every base row, including replaced and excluded ones.
@@ -323,13 +327,15 @@ Partial Public Class FunzioniDistintaBase
                         If ObjProdotto.LivelloProd = FunzioniProdotti.LivelloProdotto.Fittizio Then ComponenteFittizio = True
                     End If
                     If ComponenteFittizio Then
-                        Dim ObjListaProdotti As ArrayList = RecuperaFigli(DBdata, DBdataTran, objrowDi.Current("CODICE"), DataValidita, LineaProduzione, objrowDi.Current("COEFFICIENTE"), IncludiFittizi)
+                        Dim ObjListaProdotti As ArrayList = RecuperaFigli(DBdata, DBdataTran, objrowDi.Current("CODICE"), DataValidita, LineaProduzione, objrowDi.Current("COEFFICIENTE") * CoefficientePadre, IncludiFittizi)
                         For Each objProdotto As DistintaBase In ObjListaProdotti
                             ObjListaFigli.Add(objProdotto)
                         Next
                     Else
                         If CoefficientePadre <> 1 Then objrowDi.Current("COEFFICIENTE") = objrowDi.Current("COEFFICIENTE") * CoefficientePadre
-                        ObjListaFigli.Add(RiempiStrutturaDistintaBase(objrowDi))
+                        Dim ObjComponente As DistintaBase = RiempiStrutturaDistintaBase(objrowDi)
+                        If ObjComponente.Codice Is Nothing Then Throw New Exception("er_objComp_" & objrowDi.Current("CODICE"))
+                        ObjListaFigli.Add(ObjComponente)
                     End If
                 End While
             End If
