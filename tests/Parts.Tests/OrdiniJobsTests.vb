@@ -172,4 +172,15 @@ Public Class OrdiniJobsTests
             Sql("DELETE FROM dt_ordprz_ril WHERE CODICECOMMESSA='CTST-1'") : Sql("DELETE FROM an_prz_reparti WHERE CODICE='RTST'")
         End Try
     End Sub
+
+    ' A phantom under a phantom is expanded with both coefficients: the screw comes into the order's bill 2 x 3 x 4 = 24 times a piece.
+    <Fact>
+    Public Sub PhantomUnderPhantomTakesBothCoefficients()
+        Sql("INSERT INTO an_prod (CODICE, DESCRIZIONE, UM, UMTECNICA, RAPPORTOUM, LIVELLOPROD, DITTA, PWDATA) VALUES ('FIT-OJ1', 'Gruppo fittizio', 'PZ', 'PZ', 1, 0, '01', NOW()), ('FIT-OJ2', 'Sottogruppo fittizio', 'PZ', 'PZ', 1, 0, '01', NOW())")
+        Sql("UPDATE an_prod SET LIVELLOPROD=3 WHERE CODICE='CMP-OJ1'") : Sql("INSERT IGNORE INTO an_unitmisura (CODICE, DESCRIZIONE, DITTA) VALUES ('PZ', 'Pezzi', '01')")
+        Sql("INSERT INTO dt_distin (PADRE, CODICE, SEQUENZA, COEFFICIENTE, DATAINIZIO, DATAFINE, DITTA) VALUES ('PRD-OP1', 'FIT-OJ1', 10, 2, 20000101, 99991231, '01'), ('FIT-OJ1', 'FIT-OJ2', 10, 3, 20000101, 99991231, '01'), ('FIT-OJ2', 'CMP-OJ1', 10, 4, 20000101, 99991231, '01')")
+        Dim K = Crea("990014")
+        Assert.True(K > 0, Log())
+        Assert.Equal(24D, CDec(Sql("SELECT COEFFICIENTE FROM dt_ordprz_dis WHERE CHIAVEORDINE=? AND CODICEPRODOTTO='CMP-OJ1'", K)))
+    End Sub
 End Class
