@@ -287,17 +287,16 @@ Partial Public Class FunzioniDistintaBase
 
                         ' IMPEGNASOTTO and ESCLUDI are stored as text and go through
                         ' Boolean.Parse, so they must read "true" or "false" (any case). An empty
-                        ' or NULL value throws, and the whole call returns Nothing.
-                        If Boolean.Parse(DBReader2.Current("IMPEGNASOTTO") & "") Then
+                        ' or NULL value counts as False.
+                        If (DBReader2.Current("IMPEGNASOTTO") & "").Trim <> "" AndAlso Boolean.Parse(DBReader2.Current("IMPEGNASOTTO") & "") Then
                             ' For IMPEGNASOTTO the prescription itself is not added. Its own
                             ' children are added instead, using the base row's coefficient scaled
                             ' by the parent. For example, coefficient 2 with CoefficientePadre 3
                             ' passes 6 down.
-                            If CoefficientePadre <> 1 Then DBReader.Current("COEFFICIENTE") = DBReader.Current("COEFFICIENTE") * CoefficientePadre
-                            For Each oFiglio As DistintaBase In RecuperaFigli(DBdata, DBdataTran, DBReader.Current("CODICE"), DataValidita, LineaProduzione, DBReader.Current("COEFFICIENTE"), False)
+                            For Each oFiglio As DistintaBase In RecuperaFigli(DBdata, DBdataTran, DBReader.Current("CODICE"), DataValidita, LineaProduzione, DBReader.Current("COEFFICIENTE") * CoefficientePadre, False)
                                 FigliDaEscludere.Add(oFiglio)
                             Next
-                        ElseIf Boolean.Parse(DBReader2.Current("ESCLUDI") & "") Then
+                        ElseIf (DBReader2.Current("ESCLUDI") & "").Trim <> "" AndAlso Boolean.Parse(DBReader2.Current("ESCLUDI") & "") Then
                             'Escludo componente
                         Else
                             If CoefficientePadre <> 1 Then DBReader2.Current("COEFFICIENTE") = DBReader2.Current("COEFFICIENTE") * CoefficientePadre
