@@ -318,7 +318,7 @@ Partial Public Class FunzioniFattureFornitore
                 ' only taken off the mail-sending and transit areas. In both cases the next
                 ' version is Versione + 1, so -1 becomes 0.
                 If DocumentoAssociato.Versione = -1 Then
-                    FunzioniDocumentale.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocumentoAssociato)
+                    If Not FunzioniDocumentale.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocumentoAssociato) Then Throw New Exception("er_EliminaFile_" & DocumentoAssociato.Codice)
                 Else
                     If FunzioniInvioDocumenti.EliminaListaDocumentiDaAreaDiInvioMail(DBdata, DBdataTran, CStr(DocumentoAssociato.Codice), False) = False Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiInvioMail_" & DocumentoAssociato.Codice)
                     If FunzioniInvioDocumenti.EliminaListaDocumentiDaAreaDiTransito(DBdata, DBdataTran, CStr(DocumentoAssociato.Codice), False) = False Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiTransito_" & DocumentoAssociato.Codice)

@@ -70,7 +70,7 @@ Partial Public Class FunzioniFattureProforma
                 ' version becomes -1 + 1 = 0, so the new file name gets no version suffix.
                 If CurrDoc.Versione = -1 Then
                     'è un doc eliminato logicamente
-                    DocFun.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, CurrDoc)
+                    If Not DocFun.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, CurrDoc) Then Throw New Exception("er_EliminaFile_" & CurrDoc.Codice)
                 Else
                     ' A live earlier version is taken out of the e-mail sending and transit areas
                     ' before the new version replaces it.

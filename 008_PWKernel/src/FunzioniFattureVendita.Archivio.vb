@@ -35,7 +35,7 @@ Partial Public Class FunzioniFattureVendita
             Dim CurrDoc As FunzioniDocumentale.DocumentProperty = DocFun.PrelevaDocumentoDaChiaveDoc(DBdata, DBdataTran, Fatt.Chiave, "FATTURAVENDITA")
             If CurrDoc.Codice > 0 Then
                 If CurrDoc.Versione = -1 Then
-                    DocFun.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, CurrDoc)
+                    If Not DocFun.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, CurrDoc) Then Throw New Exception("er_EliminaFile_" & CurrDoc.Codice)
                 ElseIf Not InvioMailFun.EliminaListaDocumentiDaAreaDiInvioMail(DBdata, DBdataTran, CurrDoc.Codice, False) OrElse Not InvioMailFun.EliminaListaDocumentiDaAreaDiTransito(DBdata, DBdataTran, CurrDoc.Codice, False) Then
                     Throw New Exception("er_EliminaListaDocumentiDaAree_" & CurrDoc.Codice)
                 End If

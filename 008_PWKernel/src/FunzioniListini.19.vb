@@ -209,7 +209,7 @@ Partial Public Class FunzioniListini
             ' areas.
             If PropDoc.Codice > 0 Then
                 If PropDoc.Versione = -1 Then
-                    FunzDoc.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, PropDoc)
+                    If Not FunzDoc.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, PropDoc) Then Throw New Exception("er_EliminaFile_" & PropDoc.Codice)
                 Else
                     '
                     'se è stato spedito o se è in fase di invio vuol dire che sta per essere o è stato inviato via mail

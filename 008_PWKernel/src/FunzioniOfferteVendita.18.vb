@@ -345,7 +345,7 @@ Partial Public Class FunzioniOfferteVendita
             If docprec.Codice > 0 Then
                 If docprec.Versione = -1 Then
                     'Se il vecchio documento è ad aspettare ad essere stampato allora lo cancello interamente
-                    oFunzioniDocumentale.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, docprec)
+                    If Not oFunzioniDocumentale.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, docprec) Then Throw New Exception("er_EliminaFile_" & docprec.Codice)
                 Else
                     'Se il vecchio documento è già stato archiviato allora rendo solo obsolete le versioni presenti in area di invio e transito
                     If Not oFunzioniInvioDocumenti.EliminaListaDocumentiDaAreaDiInvioMail(DBdata, DBdataTran, docprec.Codice, False) Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiInvioMail_" & docprec.Codice)

@@ -240,7 +240,7 @@ Partial Public Class FunzioniOrdiniAcquisto
                 ' the mail and transit areas, so the superseded file cannot be sent.
                 If DocumentProperty.Versione = -1 Then
                     'Cancello fisicamente il documento perchè non è ancora stato inviato nessun messaggio di promemoria vendita
-                    Documentale.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocumentProperty)
+                    If Not Documentale.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocumentProperty) Then Throw New Exception("er_EliminaFile_" & DocumentProperty.Codice)
                 Else
                     If Not FunzioniInvioDocumenti.EliminaListaDocumentiDaAreaDiInvioMail(DBdata, DBdataTran, DocumentProperty.Codice & "", False) Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiInvioMail_" & DocumentProperty.Codice)
                     If Not FunzioniInvioDocumenti.EliminaListaDocumentiDaAreaDiTransito(DBdata, DBdataTran, DocumentProperty.Codice & "", False) Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiTransito_" & DocumentProperty.Codice)
@@ -401,7 +401,7 @@ Partial Public Class FunzioniOrdiniAcquisto
             If DocumentProperty.Codice > 0 Then
                 If DocumentProperty.Versione = -1 Then
                     'Cancello fisicamente il documento perchè non è ancora stato inviato nessun messaggio di promemoria vendita
-                    Documentale.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocumentProperty)
+                    If Not Documentale.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocumentProperty) Then Throw New Exception("er_EliminaFile_" & DocumentProperty.Codice)
                 Else
                     If Not FunzioniInvioDocumenti.EliminaListaDocumentiDaAreaDiInvioMail(DBdata, DBdataTran, DocumentProperty.Codice & "", False) Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiInvioMail_" & DocumentProperty.Codice)
                     If Not FunzioniInvioDocumenti.EliminaListaDocumentiDaAreaDiTransito(DBdata, DBdataTran, DocumentProperty.Codice & "", False) Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiTransito_" & DocumentProperty.Codice)

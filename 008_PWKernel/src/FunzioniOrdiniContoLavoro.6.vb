@@ -378,7 +378,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                 ' saved.
                 If DocSalvato.Versione = -1 Then
                     'cancello definitivamente
-                    UtilDoc.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocSalvato)
+                    If Not UtilDoc.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocSalvato) Then Throw New Exception("er_EliminaFile_" & DocSalvato.Codice)
                 Else
                     If Not InvioDoc.EliminaListaDocumentiDaAreaDiInvioMail(DBdata, DBdataTran, DocSalvato.Codice, False) Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiInvioMail_" & DocSalvato.Codice)
                     If Not InvioDoc.EliminaListaDocumentiDaAreaDiTransito(DBdata, DBdataTran, DocSalvato.Codice, False) Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiTransito_" & DocSalvato.Codice)

@@ -205,7 +205,7 @@ Partial Public Class FunzioniOrdiniVendita
                 ' archived and is only taken out of the send and transit areas, so the new version
                 ' can replace it there.
                 If docProperty.Versione = -1 Then
-                    Funzioni.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, docProperty)
+                    If Not Funzioni.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, docProperty) Then Throw New Exception("er_EliminaFile_" & docProperty.Codice)
                 Else
                     'elimino il documento precedente dall'area di invio/transito
                     If Not FuncInvioDoc.EliminaListaDocumentiDaAreaDiInvioMail(DBdata, DBdataTran, docProperty.Codice, False) Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiInvioMail_" & docProperty.Codice)

@@ -441,7 +441,7 @@ Partial Public Class FunzioniPackingList
             ' sending area and the transit area so the old revision is not sent.
             If objDoc.Codice > 0 Then
                 If objDoc.Versione = -1 Then
-                    myFunzDoc.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, objDoc)
+                    If Not myFunzDoc.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, objDoc) Then Throw New Exception("er_EliminaFile_" & objDoc.Codice)
                 Else
                     If Not myFunzInvioDoc.EliminaListaDocumentiDaAreaDiInvioMail(DBdata, DBdataTran, CStr(objDoc.Codice), False) Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiInvioMail_" & objDoc.Codice)
                     If Not myFunzInvioDoc.EliminaListaDocumentiDaAreaDiTransito(DBdata, DBdataTran, CStr(objDoc.Codice), False) Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiTransito_" & objDoc.Codice)

@@ -406,7 +406,7 @@ Partial Public Class FunzioniPremi
                 'se per caso avessi un file precedente 
                 If DocumentProperty.Versione = -1 Then
                     'si tratta di una cancellazione logica
-                    FunzioniDoc.EliminaFile(DBData, DBDataTran, DBArch, DBArchTran, DocumentProperty)
+                    If Not FunzioniDoc.EliminaFile(DBData, DBDataTran, DBArch, DBArchTran, DocumentProperty) Then Throw New Exception("er_EliminaFile_" & DocumentProperty.Codice)
                 Else
                     'lo elimino dalla coda di invio mail
                     If Not FunzioniDocInvio.EliminaListaDocumentiDaAreaDiInvioMail(DBData, DBDataTran, DocumentProperty.Codice, False) Then
