@@ -131,7 +131,7 @@ Partial Public Class FunzioniFattureProforma
 
             Dim NomeDiv As String = "FATTURAPROFORMA"
 
-            Dim ChiaveDoc As Integer = DocFun.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, Utility.ValidateString(NomeFile, TelnoVan.TelnoVan.MatchType.AtributoFileCorretto), IndirizzoFileTemporaneo, objFattura.Chiave, Descrizione, TipoDoc, objFattura.NumeroFattura, NomeDiv, objFattura.Chiave, Login.Utente, NewVerNum, "pdf", objFattura.DataFattura, FunzioniDocumentale.TipoPercorso.PWArchivio, 0, objFattura.IntestatarioOriginale, 0)
+            Dim ChiaveDoc As Integer = DocFun.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, Utility.ValidateString(NomeFile, TelnoVan.TelnoVan.MatchType.AtributoFileCorretto), IndirizzoFileTemporaneo, objFattura.Chiave, Descrizione, TipoDoc, objFattura.NumeroFattura, NomeDiv, objFattura.Chiave, Login.Utente, NewVerNum, Estensione, objFattura.DataFattura, FunzioniDocumentale.TipoPercorso.PWArchivio, 0, objFattura.IntestatarioOriginale, 0)
             If ChiaveDoc <= 0 Then
                 Throw New Exception("er_SalvaFile")
             End If
