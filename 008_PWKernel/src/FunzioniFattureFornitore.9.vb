@@ -100,7 +100,7 @@ ByVal CalcolaApprovazione As Boolean, ByVal AggTotali As Boolean, ByVal AggDatiC
                         End If
                         'calcolo i riferimenti alle commesse
                         If Not String.IsNullOrWhiteSpace(Riga.CodiceCommessa) Then
-                            If RiferimentoCommesse.IndexOf(Riga.CodiceCommessa & ",") = -1 Then
+                            If ("," & RiferimentoCommesse).IndexOf("," & Riga.CodiceCommessa & ",") = -1 Then
                                 RiferimentoCommesse += Riga.CodiceCommessa & ","
                             End If
                             If _hshSommePerCommesse.ContainsKey(Riga.CodiceCommessa) Then
@@ -140,7 +140,7 @@ ByVal CalcolaApprovazione As Boolean, ByVal AggTotali As Boolean, ByVal AggDatiC
                         If Not String.IsNullOrWhiteSpace(Riga.CodiceCommessa) Then
                             For Each tmpCommessa As String In Riga.CodiceCommessa.Split(",")
                                 If Not String.IsNullOrWhiteSpace(tmpCommessa) Then
-                                    If RiferimentoCommesse.IndexOf(tmpCommessa & ",") = -1 Then
+                                    If ("," & RiferimentoCommesse).IndexOf("," & tmpCommessa & ",") = -1 Then
                                         RiferimentoCommesse += tmpCommessa & ","
                                     End If
                                     If _hshSommePerCommesse.ContainsKey(tmpCommessa) Then
