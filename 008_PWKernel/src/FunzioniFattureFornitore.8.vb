@@ -563,6 +563,8 @@ Partial Public Class FunzioniFattureFornitore
             End If
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBAzi.State <> ConnectionState.Closed Then DBAzi.Close()
         End Try
 
     End Function

@@ -319,6 +319,8 @@ Partial Public Class FunzioniFattureProforma
             If (Not DBdataTran Is Nothing) Then DBdataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
     End Function
 

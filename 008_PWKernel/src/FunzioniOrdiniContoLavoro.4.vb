@@ -542,6 +542,8 @@ Partial Public Class FunzioniOrdiniContoLavoro
             Utility.LogRecord(EX, Login.Utente)
             If Not TRANData Is Nothing Then TRANData.Rollback()
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
 
