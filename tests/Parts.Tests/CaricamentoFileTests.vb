@@ -97,6 +97,25 @@ Public Class CaricamentoFileTests
         End Try
     End Sub
 
+    ' 001: a signed copy that is no PDF (a signed .p7m) is recorded with its own extension, the one the archive names its mailed file with.
+    <Fact>
+    Public Sub SignedProformaKeepsTheUploadedExtension()
+        Dim L = Altri("LoginAltri"), Doc = 0
+        Try
+            Altri("PreparaRigaDDT") : Sql("INSERT INTO an_tipidoc (CODICE, DESCRIZIONE, DITTA) VALUES ('PFA', 'Proforma altri lavori', '01')")
+            Dim K = CInt(Altri("NuovaProforma", L, "PFA-0292"))
+            CaricaNellaFinestra(Function(Q) Schermo(New GestioneFattureVendita.OperazioniFattureProforma, Q, LoginSito(L)), "app=GestioneFattureVendita&page=10&container1=C1&container2=C2&container3=C3&azione=archiviadocfirmato&chiavefattura=" & K, Nothing,
+                                Function()
+                                    Doc = New PWKernel.FunzioniDocumentale(L).PrelevaDocumentoDaChiaveDoc(K, "FATTURAPROFORMA").Codice
+                                    Return Doc
+                                End Function, "Firmato.p7m")
+            Assert.Equal("p7m", New PWKernel.FunzioniDocumentale(L).ProprietaDocumento(Doc).Mime)
+        Finally
+            Sql("DELETE FROM dt_arch_filt WHERE CODICEDOCUMENTO IN (SELECT CODICE FROM dt_arch WHERE TIPO='PFA')") : Sql("DELETE FROM dt_arch WHERE TIPO='PFA'")
+            Sql("DELETE FROM dt_fatpro_all WHERE DESCRIZIONE LIKE 'Fattura Proforma PFA-0292%'") : Sql("DELETE FROM an_tipidoc WHERE CODICE='PFA'") : Altri("Pulisci")
+        End Try
+    End Sub
+
     ' 001: an attachment of the invoice (page 3 inserisciallegato), of the type, description and date the user gives in the window; a file
     ' named without a dot too.
     <Theory, InlineData("Firmato.pdf"), InlineData("Firmato")>
