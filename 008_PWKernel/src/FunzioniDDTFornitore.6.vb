@@ -185,7 +185,7 @@ Partial Public Class FunzioniDDTFornitore
                 ' A stored document with version -1 has its file deleted. Any other version is
                 ' removed from the mail sending area and the transit area instead.
                 If DocAttuale.Versione = -1 Then
-                    FunzioniInterneDocumentale.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocAttuale)
+                    If Not FunzioniInterneDocumentale.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocAttuale) Then Throw New Exception("er_EliminaFile_" & DocAttuale.Codice)
                 Else
                     If Not GestioneInvioDocumenti.EliminaListaDocumentiDaAreaDiInvioMail(DBdata, DBdataTran, DocAttuale.Codice, False) Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiInvioMail_" & DocAttuale.Codice)
 
