@@ -29,9 +29,11 @@ Partial Public Class FunzioniDDTVendita
           Dim F As New FunzioniPegasoWeb(Login)
           Dim CodiciNumDocRotta As ArrayList
           CodiciNumDocRotta = F.recuperaConfCodici(DBdata, DBdataTran, "ROTTA", "ROTTA", Nothing)
-          ' The draw uses the ROTTA counter keyed by the current four-digit year. The counter is
-          ' then set with the drawn number in the caller's transaction.
-          NuovaRotta = F.calcolaNumDoc_Contatore(DBdata, DBdataTran, CodiciNumDocRotta, Date.Now.ToString("yyyy"), True)
+          ' The draw uses the ROTTA counter keyed by the current four-digit year and skips numbers
+          ' that notes or setups already use. The counter is then set with the drawn number in the
+          ' caller's transaction.
+          NuovaRotta = CalcolaRotta(DBdata, DBdataTran)
+          If If(NuovaRotta, "").Trim = "" Then Throw New Exception("er_calcolaNumDoc_Contatore_ROTTA")
           F.SettaContatoreNumeroDoc(DBdata, DBdataTran, NuovaRotta, Date.Now.ToString("yyyy"), CodiciNumDocRotta)
         End If
       End If
