@@ -47,7 +47,7 @@ Partial Public Class FunzioniOfferteVendita
             sQuery.Add("PROMOZIONE=" & ChiaveDettaglioPromozione)
             sQuery.Add("CHIAVEOFFERTA=" & ChiaveOfferta)
 
-            If Utility.SetFlag(Login.DBAziendaString, "dt_offven_rows", 0, "PROMOZIONE", sQuery) <= 0 Then Throw New Exception("er_SlegaPromozione_KO_" & ChiaveOfferta & "_KDP_" & ChiaveDettaglioPromozione)
+            If Utility.SetFlag(DBData, DBDataTran, "dt_offven_rows", 0, "PROMOZIONE", sQuery) <= 0 Then Throw New Exception("er_SlegaPromozione_KO_" & ChiaveOfferta & "_KDP_" & ChiaveDettaglioPromozione)
 
             Return True
         Catch ex As Exception
