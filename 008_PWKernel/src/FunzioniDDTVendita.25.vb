@@ -832,6 +832,7 @@ Partial Public Class FunzioniDDTVendita
             ' data first and then the archive. Neither is committed unless every step of the inner
             ' overload succeeded.
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()

@@ -117,6 +117,7 @@ Partial Public Class FunzioniDDTVendita
 			End If
 
 			DBdataTran.Commit()
+			DBdataTran = Nothing
 			DBArchivioTran.Commit()
 			DBdata.Close()
 			DBArchivio.Close()
@@ -278,6 +279,7 @@ Partial Public Class FunzioniDDTVendita
 			End If
 
 			DBdataTran.Commit()
+			DBdataTran = Nothing
 			DBArchivioTran.Commit()
 			DBdata.Close()
 			DBArchivio.Close()

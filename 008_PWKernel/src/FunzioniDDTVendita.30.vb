@@ -188,6 +188,7 @@ Partial Public Class FunzioniDDTVendita
             ' Both transactions are committed only after the whole delivery note, rows, packaging,
             ' progress and numbering have succeeded.
             DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
             DBArchivio.Close()
 
             DBdataDDTTran.Commit()

@@ -134,6 +134,7 @@ Partial Public Class FunzioniDDTVendita
             End If
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
 
             DBData.Close()
@@ -518,6 +519,7 @@ Partial Public Class FunzioniDDTVendita
             ' The data transaction is committed before the archive one. Each connection is closed
             ' right after its commit, and Finally closes whatever is still open.
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBData.Close()
 
             DBArchivioTran.Commit()
