@@ -205,7 +205,7 @@ Partial Public Class FunzioniAllestimentiVendita
             End If
 
             'se i valori dei volumo e pesi sono cambiati allora ricalcolo se necessario gli adr e il vettore nella testata
-            If Allestimento.PesoLordo <> PesoLordo OrElse Allestimento.TotaleVolume <> VolumeComponenti Then
+            If Allestimento.PesoLordo <> PesoLordo OrElse Allestimento.TotaleVolumeTeorico <> VolumeComponenti Then
                 'controllo se devo calcolare gli adr 
                 Dim ParamGestProd As Dictionary(Of String, String) = Utility.GetParameters("GestioneProdotti", "", True)
                 Dim CalcoloADR As Boolean
