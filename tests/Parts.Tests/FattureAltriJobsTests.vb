@@ -67,6 +67,24 @@ Public Class FattureAltriJobsTests
         End Try
     End Sub
 
+    ' A staged row raised in its edit window above the delivery note row's 3 invoices the whole row: the row and the note are complete.
+    <Fact>
+    Public Sub RowInvoicedBeyondItsQuantityIsComplete()
+        Try
+            Dim L = LoginAltri(), Kr = PreparaRigaDDT()
+            Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=inseriscirigheintransito&confermatomese=true&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR&chiavirigheddt=" & Kr, L)
+            Dim Html = Schermo(New GestioneFattureVendita.AreaTransitoRigheFattura, App & "4&azione=caricatabella&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR", L)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"azione=modificarigaintransito&"}), L, True)
+            Html = Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, {"confermato=true"}, New Dictionary(Of String, String) From {{"_TextModificaQuantita", "5"}}), L, True)
+            Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=trasformarighefatturaintransito&confermato=true&intestatario=CLTSTA&cliefatt=CLTSTA&rifcliesped=CLTSTA&causale=FA&valuta=EUR&numerofattura=FTA/0103&datafattura=20240315&modalitapagamento=TSTAB&cambio=1&datadecorrenza=0", L)
+            Assert.True(CDec(Sql("SELECT QUANTITAFATTURAZIONE FROM dt_ddtven_rows WHERE CHIAVE=?", Kr)) = 5D, Html & Log())
+            Assert.Equal("C", CStr(Sql("SELECT AVANZAMENTOFATTURAZIONE FROM dt_ddtven_rows WHERE CHIAVE=?", Kr)))
+            Assert.Equal("C", CStr(Sql("SELECT AVANZAMENTOFATTURAZIONE FROM dt_ddtven_head WHERE NUMERODDT='DDTA/1'")))
+        Finally
+            Pulisci()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub EInvoiceXmlIsWritten()
         Try
