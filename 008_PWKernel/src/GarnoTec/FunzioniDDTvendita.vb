@@ -74,7 +74,9 @@ Partial Public Class FunzioniDDTVendita
 
             ' The connection and transaction opened here belong to this wrapper. Any failure rolls
             ' back, and Finally always closes the connection.
-            Return ModificaFasciaOrariaRitiro(Dbc1, DBdataTran, Chiave, Lunedi, Martedi, Mercoledi, Giovedi, Venerdi, Sabato, Domenica)
+            Dim Esito As Boolean = ModificaFasciaOrariaRitiro(Dbc1, DBdataTran, Chiave, Lunedi, Martedi, Mercoledi, Giovedi, Venerdi, Sabato, Domenica)
+            If Esito Then DBdataTran.Commit()
+            Return Esito
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             If Not DBdataTran Is Nothing Then DBdataTran.Rollback()
@@ -123,7 +125,9 @@ Partial Public Class FunzioniDDTVendita
             DBdata.Open()
             DBdataTran = DBdata.BeginTransaction()
 
-            Return EliminaFasciaRitiro(DBdata, DBdataTran, Chiave)
+            Dim Esito As Boolean = EliminaFasciaRitiro(DBdata, DBdataTran, Chiave)
+            If Esito Then DBdataTran.Commit()
+            Return Esito
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             If Not DBdataTran Is Nothing Then DBdataTran.Rollback()
@@ -155,7 +159,9 @@ Partial Public Class FunzioniDDTVendita
             DBdata.Open()
             DBdataTran = DBdata.BeginTransaction()
 
-            Return EliminaFasciaRitiroDaKDDT(DBdata, DBdataTran, ChiaveDDT)
+            Dim Esito As Boolean = EliminaFasciaRitiroDaKDDT(DBdata, DBdataTran, ChiaveDDT)
+            If Esito Then DBdataTran.Commit()
+            Return Esito
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             If Not DBdataTran Is Nothing Then DBdataTran.Rollback()
@@ -197,7 +203,9 @@ Partial Public Class FunzioniDDTVendita
             ' as the read connection.
             DBdataTran = DBdataRead.BeginTransaction
 
-            Return AggiungiFasciRitiroADDT(DBdata, DBdataRead, DBdataTran, ChiaveDDT)
+            Dim Esito As Boolean = AggiungiFasciRitiroADDT(DBdata, DBdataRead, DBdataTran, ChiaveDDT)
+            If Esito Then DBdataTran.Commit()
+            Return Esito
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             If Not DBdataTran Is Nothing Then DBdataTran.Rollback()
