@@ -154,10 +154,12 @@ Partial Public Class FunzioniDDTVendita
 
                                 GlInterno = DirectCast(ghostGiacLottoAgg(prel.ChiaveTestataLotto & "-" & prel.Magazzino), FunzioniControlloQualita.GiacenzaLotto)
 
+                                GiacLotto.QuantitaDisponibile = GiacLotto.QuantitaDisponibile - prel.Quantita
+                                ghostGiacLotto(prel.ChiaveTestataLotto & "-" & prel.Magazzino) = GiacLotto
+
                                 ' A lot counts as negative when it has no stock record or its
-                                ' stored availability is below zero. Fictitious lots are exempt
-                                ' from the availability test. The row quantity is not subtracted
-                                ' from the lot stock here.
+                                ' availability, less each withdrawal, is below zero. Fictitious
+                                ' lots are exempt from the availability test.
                                 If GiacLotto.Chiave <= 0 OrElse (GiacLotto.QuantitaDisponibile < 0 AndAlso TestataLotto.TipoLotto <> FunzioniControlloQualita.TipoLotto.Fittizio) Then
                                     If ghostNegative.ContainsKey(riga.Prodotto.Trim & "-" & prel.ChiaveTestataLotto) Then
                                         ' Field 4 holds the accumulated quantity. For example, if
