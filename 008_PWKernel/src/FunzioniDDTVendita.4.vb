@@ -185,7 +185,7 @@ Partial Public Class FunzioniDDTVendita
                 ' version stays, but is taken out of the mail and transit queues so it is not sent
                 ' again.
                 If DocProperty.Versione = -1 Then
-                    FunzioniDocumentale.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocProperty)
+                    If Not FunzioniDocumentale.EliminaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocProperty) Then Throw New Exception("er_EliminaFile_" & DocProperty.Codice)
                 Else
                     If Not FunzioniDocumentoEInvio.EliminaListaDocumentiDaAreaDiInvioMail(DBdata, DBdataTran, DocProperty.Codice, False) Then
                         Throw New Exception("er_EliminaListaDocumentiDaAreaDiInvioMail_" & DocProperty.Codice)
