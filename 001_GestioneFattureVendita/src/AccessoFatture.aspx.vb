@@ -534,6 +534,7 @@ Partial Class OperazioniFatture
             ' Commits happen only after the ZIP has been built, so an exception anywhere earlier
             ' rolls both databases back in the catch.
             TrDBData.Commit()
+            TrDBData = Nothing
             TrDbArchivioData.Commit()
 
             DBData.Close()

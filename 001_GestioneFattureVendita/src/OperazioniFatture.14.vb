@@ -459,6 +459,7 @@ Partial Public Class OperazioniFatture
                         Throw New Exception("er_EliminaFatturaVendita_" & Record("CHIAVE"))
                     End If
                     TransazioneArchivio.Commit()
+                    TransazioneArchivio = Nothing
                     TransazioneTemp.Commit()
                     Contatore += 1
                 Catch ex As Exception

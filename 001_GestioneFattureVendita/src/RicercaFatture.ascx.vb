@@ -218,6 +218,7 @@ Partial Public Class RicercaFatture
             End If
 
             TransAz.Commit()
+            TransAz = Nothing
             TransAr.Commit()
 
             ConnAz.Close()

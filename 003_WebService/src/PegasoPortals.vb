@@ -1543,6 +1543,7 @@ Public Class PegasoPortals
             Next
 
             docTransaction.Commit()
+            docTransaction = Nothing
             Transazione.Commit()
 
 

@@ -378,6 +378,7 @@ Partial Public Class Warehouse
 
                     'aggiorno il documento temporaneo
                     DBCopyTrans.Commit()
+                    DBCopyTrans = Nothing
                     DBArchivioTrans.Commit()
                 Catch ex As Exception
                     ' A specific code set before the throw is kept. Only otherwise is the generic

@@ -79,6 +79,7 @@ Partial Public Class OperazioniOrdine
                         ' The two transactions commit one after the other, archive first, not as
                         ' one atomic unit.
                         trz.Commit()
+                        trz = Nothing
                         tr.Commit()
                         ' Clearing both references keeps the handlers from rolling back
                         ' transactions that are already committed.

@@ -306,6 +306,7 @@ Partial Public Class OperazioniOreCommessa
 
             ' Commit happens only after every row is processed. The redirect then reports success.
             ConfigTrans.Commit()
+            ConfigTrans = Nothing
             TempConfigTrans.Commit()
             ConfigAzienda.Close()
             TempConfigArchivio.Close()

@@ -499,6 +499,7 @@ Partial Public Class FunzioniAllestimentiVendita
             If NewIdDoc <= 0 Then Throw New Exception("er_ArchiviaDocAllestimentoVendita")
 
             DBAziendaTrans.Commit()
+            DBAziendaTrans = Nothing
             DBArchivioTrans.Commit()
 
             DBAzienda.Close()

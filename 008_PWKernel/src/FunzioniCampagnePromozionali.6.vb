@@ -196,6 +196,7 @@ Partial Public Class FunzioniCampagnePromozionali
             If Chiave <= 0 Then Throw New Exception("er_InserisciTestoCampagna")
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()
@@ -356,6 +357,7 @@ Partial Public Class FunzioniCampagnePromozionali
             If Not EliminaTestoCampagna(DBData, DBDataTran, DBArchivio, DBArchivioTran, ChiaveCampagna, TipoTesto, Lingua) Then Throw New Exception("er_EliminaTestoCampagna")
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()
@@ -419,6 +421,7 @@ Partial Public Class FunzioniCampagnePromozionali
             If Not Ris Then Throw New Exception("er_RilasciaTestoCampagna")
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()
@@ -512,6 +515,7 @@ Partial Public Class FunzioniCampagnePromozionali
             If Not InserisciImmagineTestoCampagna(DBData, DBDataTran, DBArchivio, DBArchivioTran, ChiaveTesto, TipoDocumento, OriginalPath, FileTemporaneo) Then Throw New Exception("er_InserisciImmagineTestoCampagna")
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()

@@ -382,6 +382,7 @@ Partial Public Class FunzioniCampagnePromozionali
             If Chiave <= 0 Then Throw New Exception("er_InserisciAllegato")
 
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             DBArchivioTran.Commit()
             DBAzienda.Close()
             DBArchivio.Close()
@@ -566,6 +567,7 @@ Partial Public Class FunzioniCampagnePromozionali
 
             ' Confermo le transazioni
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             DBArchivioTran.Commit()
 
             DBAzienda.Close()

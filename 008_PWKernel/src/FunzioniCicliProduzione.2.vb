@@ -402,6 +402,7 @@ Partial Public Class FunzioniCicliProduzione
                 Then Throw New Exception("impossibile eliminare fase")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
 
             DBdata.Close()

@@ -254,6 +254,7 @@ Partial Public Class FunzioniCicliProduzione
                                               TipoImmagine) Then Throw New Exception("er_InserisciAllegatoFaseCiclo")
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
 
             DBData.Close()
@@ -491,6 +492,7 @@ Partial Public Class FunzioniCicliProduzione
             ' Both transactions commit only after the row, the archived file and any replacement
             ' default have all been handled.
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
 
             DBData.Close()

@@ -471,6 +471,7 @@ Partial Public Class FunzioniCommessa
 
             ' The main transaction is committed before the warehouse one.
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBDataTranMag.Commit()
 
             DBData.Close()

@@ -542,6 +542,7 @@ Partial Public Class FunzioniContabilita
             End If
 
             DBdataTrani.Commit()
+            DBdataTrani = Nothing
             DBDestTrani.Commit()
             DBDesti.Close()
             DbDatasourcei.Close()

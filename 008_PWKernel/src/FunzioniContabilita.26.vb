@@ -48,6 +48,7 @@ Partial Public Class FunzioniContabilita
             If Not Ritorno Then Throw New Exception("er_Lorrenix_JGalileo_Transf_INTRA_" & TestataFattura.Chiave)
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBDestTran.Commit()
 
             DBDataTrans.Close()
@@ -114,6 +115,7 @@ Partial Public Class FunzioniContabilita
             If Not Ritorno Then Throw New Exception("er_Lorrenix_JGalileo_Transf_INTRA_" & TestataFattura.Chiave)
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBDestTran.Commit()
 
             Return Ritorno

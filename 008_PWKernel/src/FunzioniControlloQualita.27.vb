@@ -605,6 +605,7 @@ Partial Public Class FunzioniControlloQualita
             If Not EliminaAllegatoRapportoNC(DB, TRDB, DBArchivio, TRDBArchivio, Chiave) Then Throw New Exception("er_EliminaAllegato")
             ' The company database is committed first, then the archive.
             TRDB.Commit()
+            TRDB = Nothing
             TRDBArchivio.Commit()
             DB.Close()
             DBArchivio.Close()

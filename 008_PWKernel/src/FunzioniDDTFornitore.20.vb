@@ -83,6 +83,7 @@ Partial Public Class FunzioniDDTFornitore
             ' Both transactions are committed only after the inner call succeeds. Any exception
             ' before this point rolls both back.
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             DBArchivioTran.Commit()
             DBAzienda.Close()
             DBArchivio.Close()
@@ -188,6 +189,7 @@ Partial Public Class FunzioniDDTFornitore
             If Ris = False Then Throw New Exception("er_EliminaAllegato")
 
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             DBArchivioTran.Commit()
             DBAzienda.Close()
             DBArchivio.Close()

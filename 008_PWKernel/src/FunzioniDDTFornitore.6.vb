@@ -148,6 +148,7 @@ Partial Public Class FunzioniDDTFornitore
 
             'committo la transazione
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()

@@ -597,6 +597,7 @@ Partial Public Class FunzioniDDTTrasporto
 
             ' Each database commits on its own, first the company, then the archive.
             DBdataTranAzienda.Commit()
+            DBdataTranAzienda = Nothing
             DBdataTranArchivio.Commit()
             DBdataAzienda.Close()
             DBdataArchivio.Close()

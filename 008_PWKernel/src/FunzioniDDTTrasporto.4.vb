@@ -149,6 +149,7 @@ Partial Public Class FunzioniDDTTrasporto
             End If
             ' The data database is committed before the archive database, in two separate commits.
             DBDatiTran.Commit()
+            DBDatiTran = Nothing
             DBArchivioTran.Commit()
 
             DBDati.Close()

@@ -347,6 +347,7 @@ Partial Public Class FunzioniDDTVendita
             End If
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchTran.Commit()
             DBData.Close()
             DBArch.Close()
@@ -458,6 +459,7 @@ Partial Public Class FunzioniDDTVendita
             End If
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchTran.Commit()
             DBData.Close()
             DBArch.Close()

@@ -42,6 +42,7 @@ Partial Public Class FunzioniDDTVendita
                 Throw New Exception("er_EliminaPOD_" & ChiavePOD)
             End If
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchTran.Commit()
             myADOConn.Close()
             myADOConnArch.Close()

@@ -427,6 +427,7 @@ Partial Public Class FunzioniDocumentale
 
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
 
             DBdata.Close()

@@ -257,6 +257,7 @@ Partial Public Class FunzioniDocumentale
             ' The data transaction commits before the archive transaction. Each is a separate
             ' commit.
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()

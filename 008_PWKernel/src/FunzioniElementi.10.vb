@@ -136,6 +136,7 @@ Partial Public Class FunzioniElementi
            ' Each database commits its own transaction in turn; no single transaction spans both.
            ' The data side commits first.
            DBDataTran.Commit()
+           DBDataTran = Nothing
            DbArchivioTran.Commit()
 
            DBData.Close()

@@ -249,6 +249,7 @@ Partial Public Class FunzioniElementi
                                                         ChiaveDocumento, DescrizioneAllegato, NumeroDocumento, DataDocumento, TipoDocumento) Then Throw New Exception("er_ModificaAllegatoPratica")
             'COMMIT E CHIUSURA CONNESSIONI
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             DBArchivioTran.Commit()
             DBAzienda.Close()
             DBArchivio.Close()
@@ -325,6 +326,7 @@ Partial Public Class FunzioniElementi
             If Not EliminaAllegato(DBAzienda, DBAziendaTran, DBArchivio, DBArchivioTran, Chiave) Then Throw New Exception("er_EliminaAllegato_" & Chiave)
             'COMMIT E CHIUSURA CONNESSIONI
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             DBArchivioTran.Commit()
             DBAzienda.Close()
             DBArchivio.Close()

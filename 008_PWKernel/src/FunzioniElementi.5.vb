@@ -541,6 +541,7 @@ Partial Public Class FunzioniElementi
             ' The commits are separate, and the company database is committed before the base
             ' database.
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBbaseTran.Commit()
             DBdata.Close()
             DBbase.Close()

@@ -180,6 +180,7 @@ Partial Public Class FunzioniElementi
                 Throw New Exception("er_EliminaElemento_" & Codice)
             Else
                 DBdataTran.Commit()
+                DBdataTran = Nothing
                 DBarchivioTran.Commit()
                 DBdata.Close()
                 DBarchivio.Close()

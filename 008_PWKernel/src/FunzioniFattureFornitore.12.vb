@@ -275,6 +275,7 @@ Partial Public Class FunzioniFattureFornitore
             If NewChiave <= 0 Then Throw New Exception("er_ArchiviaDocOrdineAcquisto")
 
             DBXTran.Commit()
+            DBXTran = Nothing
             DBArchivioTran.Commit()
 
             DBX.Close()

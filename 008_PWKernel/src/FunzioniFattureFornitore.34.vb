@@ -149,6 +149,7 @@ Partial Public Class FunzioniFattureFornitore
                 Throw New Exception("er_InserisciAllegato")
             End If
             DBDatiAziendaTran.Commit()
+            DBDatiAziendaTran = Nothing
             DBArchivioTran.Commit()
             DBDatiAzienda.Close()
             DBArchivio.Close()
@@ -262,6 +263,7 @@ Partial Public Class FunzioniFattureFornitore
                 Throw New Exception("er_ModificaAllegatoPratica")
             End If
             DBDatiAziendaTran.Commit()
+            DBDatiAziendaTran = Nothing
             DBArchivioTran.Commit()
             DBDatiAzienda.Close()
             DBArchivio.Close()
@@ -347,6 +349,7 @@ Partial Public Class FunzioniFattureFornitore
                 Throw New Exception("er_EliminaAllegato")
             End If
             DBDatiAziendaTran.Commit()
+            DBDatiAziendaTran = Nothing
             DBArchivioTran.Commit()
             DBDatiAzienda.Close()
             DBArchivio.Close()

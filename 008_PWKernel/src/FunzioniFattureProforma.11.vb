@@ -78,6 +78,7 @@ Partial Public Class FunzioniFattureProforma
             End If
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBDocumentiTran.Commit()
             DBdata.Close()
             DBDocumenti.Close()
@@ -255,6 +256,7 @@ Partial Public Class FunzioniFattureProforma
                 Throw New Exception("er_ModificaAllegatoPratica")
             End If
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()
@@ -365,6 +367,7 @@ Partial Public Class FunzioniFattureProforma
             End If
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()

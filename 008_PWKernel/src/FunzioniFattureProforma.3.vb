@@ -31,6 +31,7 @@ Partial Public Class FunzioniFattureProforma
             End If
 
             DBDatiTran.Commit()
+            DBDatiTran = Nothing
             DBArchivioTran.Commit()
 
             DBDati.Close()

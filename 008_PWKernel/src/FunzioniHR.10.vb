@@ -137,6 +137,7 @@ Partial Public Class FunzioniHR
             ' The two commits are separate and run in this order: company database first, then
             ' archive.
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
 
             DBData.Close()
@@ -320,6 +321,7 @@ Partial Public Class FunzioniHR
             If Not EliminaAllegato(DBData, DBdataTran, DBArchivio, DBArchivioTran, Chiave) Then Throw New Exception("er_EliminaAllegato")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
 
             DBData.Close()

@@ -417,6 +417,7 @@ Partial Public Class FunzioniHR
             End If
 
             DBSysTran.Commit()
+            DBSysTran = Nothing
             DBDataTran.Commit()
 
             DBSystem.Close()

@@ -168,7 +168,9 @@ Partial Public Class FunzioniHR
             If RilasciaRichiestaPermesso(DBSys, DBSysTran, DBDataRead, DBData, DBDataTran, DBAuth, DBAuthTran, Chiave, KTicketVersionePrecedente) = False Then Throw New Exception("er_RilasciaRichiestaPermesso_" & Chiave)
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBSysTran.Commit()
+            DBSysTran = Nothing
             DBAuthTran.Commit()
             DBData.Close()
             DBSys.Close()
@@ -480,7 +482,9 @@ Partial Public Class FunzioniHR
             If CambiaStatoApprovazioneRichiesta(DBDataRead, DBData, DBDataTran, DBSys, DBSysTran, DBAuth, DBAuthTran, Chiave, Esito, Nota) = False Then Throw New Exception("er_CambiaStatoApprovazioneRichiesta_" & Chiave)
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBSysTran.Commit()
+            DBSysTran = Nothing
             DBAuthTran.Commit()
             DBData.Close()
             DBSys.Close()

@@ -444,6 +444,7 @@ Partial Public Class FunzioniHR
             ' The company and archive databases use separate connections and are committed one
             ' after the other.
             DBTran.Commit()
+            DBTran = Nothing
             DBArchivioTran.Commit()
             DB.Close()
             DBArchivio.Close()

@@ -251,6 +251,7 @@ Partial Public Class FunzioniHR
             ' overload.
             If Not ChiaveCertificato > 0 Then Throw New Exception("er_InserisciCertificatoMedico")
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()

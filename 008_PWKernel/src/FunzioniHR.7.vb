@@ -232,6 +232,7 @@ Partial Public Class FunzioniHR
                 Throw New Exception("er_InserisciAllegato")
             End If
             DBdataTran.Commit()
+            DBdataTran = Nothing
             ' The company database is committed before the archive.
             DBArchivioTran.Commit()
             DBdata.Close()

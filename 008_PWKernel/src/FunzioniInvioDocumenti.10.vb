@@ -214,6 +214,7 @@ Partial Public Class FunzioniInvioDocumenti
                                                   OriginalUploadedFile, FileTemporaneo) Then Throw New Exception("er_InserisciAllegatoComunicazione")
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()
@@ -318,6 +319,7 @@ Partial Public Class FunzioniInvioDocumenti
             If Not ModificaAllegatoComunicazione(DBData, DBDataTran, DBArchivio, DBArchivioTran, CodiceComunicazione, ChiaveAllegato, ChiaveDocumento, DescrizioneAllegato, NumeroDocumento, DataDocumento, TipoDocumento) Then Throw New Exception("er_ModificaAllegatoComunicazione")
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()
@@ -400,6 +402,7 @@ Partial Public Class FunzioniInvioDocumenti
             If Not EliminaAllegatoComunicazione(DBData, DBDataTran, DBArchivio, DBArchivioTran, Chiave) Then Throw New Exception("er_EliminaAllegato")
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()

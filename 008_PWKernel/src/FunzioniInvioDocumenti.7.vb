@@ -39,6 +39,7 @@ Partial Public Class FunzioniInvioDocumenti
                 If Not EliminaListaDocumentiDaAreaDiInvioMail(DBdata, TR, Documento.Codice, False) Then Throw New Exception("er_EliminaListaDocumentiDaAreaDiTransito_" & Documento.Codice)
 
                 TR.Commit()
+                TR = Nothing
                 TRArc.Commit()
             Next
 
@@ -349,6 +350,7 @@ Partial Public Class FunzioniInvioDocumenti
 
                     End If
                     TR.Commit()
+                    TR = Nothing
                     TRArc.Commit()
                 Catch ex As Exception
                     ' A failure in one queue row is logged and rolled back, and the loop goes on

@@ -154,6 +154,7 @@ Partial Public Class FunzioniInvioDocumenti
 
             ' Each database commits its own transaction; no single transaction spans both.
             DBDataAziendaTran.Commit()
+            DBDataAziendaTran = Nothing
             DBDataArchivioTran.Commit()
             DBDataAzienda.Close()
             DBDataArchivio.Close()
@@ -277,6 +278,7 @@ Partial Public Class FunzioniInvioDocumenti
             ' Here the archive commits before the company database, which is the reverse of the
             ' order used for insert and update.
             DBDataArchivioTran.Commit()
+            DBDataArchivioTran = Nothing
             DBDataAziendaTran.Commit()
             DBDataAzienda.Close()
             DBDataArchivio.Close()
@@ -354,6 +356,7 @@ Partial Public Class FunzioniInvioDocumenti
                                               NmaxDailyMail, OraMinInvMail, Autosend, oggettoMail, corpoMail, mailSender) Then Throw New Exception("er_ModificaComunicazione_Dati_" & Codice)
 
             DBDataAziendaTran.Commit()
+            DBDataAziendaTran = Nothing
             DBDataArchivioTran.Commit()
             DBDataAzienda.Close()
             DBDataArchivio.Close()

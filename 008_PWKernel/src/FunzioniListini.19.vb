@@ -158,6 +158,7 @@ Partial Public Class FunzioniListini
             If ChiaveDoc <= 0 Then Throw New Exception("er_ArchiviaDocFatturaVendita")
 
             cnTran.Commit()
+            cnTran = Nothing
             cnTranArchivio.Commit()
             cn.Close()
             cnArchivio.Close()

@@ -419,6 +419,7 @@ Public Class FunzioniLorvavelProduzione
             DBArchivioTran = DBArchivio.BeginTransaction()
             If Not InserisciAllegato(DBAzienda, DBAziendaTran, DBArchivio, DBArchivioTran, Famiglia, OriginalUploadedFile, FileTemporaneo) Then Throw New Exception("er_InserisciAllegato")
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             DBArchivioTran.Commit()
             DBAzienda.Close()
             DBArchivio.Close()
@@ -487,6 +488,7 @@ Public Class FunzioniLorvavelProduzione
             DBArchivioTran = DBArchivio.BeginTransaction()
             If Not EliminaAllegato(DBAzienda, DBAziendaTran, DBArchivio, DBArchivioTran, Famiglia) Then Throw New Exception("er_EliminaAllegato")
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             DBArchivioTran.Commit()
             DBAzienda.Close()
             DBArchivio.Close()

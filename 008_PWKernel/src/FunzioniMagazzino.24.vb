@@ -122,6 +122,7 @@ Partial Public Class FunzioniMagazzino
             ' Commits run only after the inner call returned True. The company transaction commits
             ' before the archive one.
             objOdbcTransaction.Commit()
+            objOdbcTransaction = Nothing
             objARCOdbcTransaction.Commit()
 
             objOdbcConnection.Close()
@@ -276,6 +277,7 @@ Partial Public Class FunzioniMagazzino
             If Not ModificaAllegato(objOdbcConnection, objOdbcTransaction, objARCOdbcConnection, objARCOdbcTransaction, Chiave, ChiaveAllegato, ChiaveDocumento, DescrizioneAllegato, NumeroDocumento, CInt(DataDocumento), TipoDocumento) Then Throw New Exception("er_ModificaAllegatoPratica")
 
             objOdbcTransaction.Commit()
+            objOdbcTransaction = Nothing
             objARCOdbcTransaction.Commit()
 
             objOdbcConnection.Close()
@@ -396,6 +398,7 @@ Partial Public Class FunzioniMagazzino
             If Not EliminaAllegatoRigaInventario(objOdbcConnection, objOdbcTransaction, objARCOdbcConnection, objARCOdbcTransaction, Chiave) Then Throw New Exception("er_EliminaAllegato")
 
             objOdbcTransaction.Commit()
+            objOdbcTransaction = Nothing
             objARCOdbcTransaction.Commit()
 
             objOdbcConnection.Close()

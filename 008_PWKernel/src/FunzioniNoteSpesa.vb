@@ -1713,6 +1713,7 @@ Public Class FunzioniNoteSpesa
             ' Both transactions are committed only after the whole inner insert succeeded. Any
             ' failure before that point rolls back both.
             myTrans.Commit()
+            myTrans = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()
@@ -1843,6 +1844,7 @@ Public Class FunzioniNoteSpesa
                                           DescrizioneAllegato, NumeroDocumento, DataDocumento, TipoDocumento) = False Then Throw New Exception("er_ModificaAllegatoNotaSpesa")
 
             myTrans.Commit()
+            myTrans = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()
@@ -1960,6 +1962,7 @@ Public Class FunzioniNoteSpesa
             If EliminaAllegatoNotaSpesa(DBData, myTrans, DBArchivio, DBArchivioTran, Chiave) = False Then Throw New Exception("er_EliminaAllegato")
 
             myTrans.Commit()
+            myTrans = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()
@@ -2032,6 +2035,7 @@ Public Class FunzioniNoteSpesa
             If EliminaAllegatoRigaNotaSpesa(DBData, myTrans, DBArchivio, DBArchivioTran, ChiaveRiga) = False Then Throw New Exception("er_EliminaAllegato")
 
             myTrans.Commit()
+            myTrans = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()

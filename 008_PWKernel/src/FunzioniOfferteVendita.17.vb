@@ -98,6 +98,7 @@ Partial Public Class FunzioniOfferteVendita
 
             ' The company transaction is committed before the archive one.
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
 
             DBdata.Close()
@@ -279,6 +280,7 @@ Partial Public Class FunzioniOfferteVendita
                                 TipoDocumento) = False Then Throw New Exception("er_ModificaAllegatoPratica")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
 
             DBdata.Close()
@@ -414,6 +416,7 @@ Partial Public Class FunzioniOfferteVendita
 
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
 
             DBdata.Close()

@@ -307,6 +307,7 @@ Partial Public Class FunzioniOfferteVendita
             If chiavedoc <= 0 Then Throw New Exception("er_ArchiviaDocOffertaVendita_" & ChiaveOfferta)
 
             dbdataTran.Commit()
+            dbdataTran = Nothing
             dbdataTran1.Commit()
             dbdata.Close()
             dbdata1.Close()

@@ -40,6 +40,7 @@ Partial Public Class FunzioniOfferteVendita
 
             ' Commits run only after the copy has returned a positive key.
             Transazione.Commit()
+            Transazione = Nothing
             TransazioneArchivio.Commit()
 
             ConnessioneArchivio.Close()

@@ -435,6 +435,7 @@ Partial Public Class FunzioniOfferteVendita
             If Not EliminaOffertaVendita(DBData, DBDataTran, DBArchivio, DBArchivioTran, ChiaveOfferta) Then Throw New Exception("er_EliminaOffertaVendita")
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()

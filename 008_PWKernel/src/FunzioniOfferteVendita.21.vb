@@ -80,6 +80,7 @@ Partial Public Class FunzioniOfferteVendita
             If Not Chiave > 0 Then Throw New Exception("er_RevisioneOfferta")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
 
             DBArchivio.Close()

@@ -211,6 +211,7 @@ Partial Public Class FunzioniOrdiniAcquisto
 
             ' The company database commits first, then the archive.
             DBTran.Commit()
+            DBTran = Nothing
             DBArchivioTran.Commit()
 
             DBData.Close()
@@ -407,6 +408,7 @@ Partial Public Class FunzioniOrdiniAcquisto
             End If
 
             DBTran.Commit()
+            DBTran = Nothing
             DBArchivioTran.Commit()
 
             DBData.Close()
@@ -539,6 +541,7 @@ Partial Public Class FunzioniOrdiniAcquisto
             End If
 
             DBTran.Commit()
+            DBTran = Nothing
             DBArchivioTran.Commit()
 
             DBData.Close()

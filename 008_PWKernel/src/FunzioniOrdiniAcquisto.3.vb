@@ -517,6 +517,7 @@ Partial Public Class FunzioniOrdiniAcquisto
             ' The company transaction commits before the archive one; the two commits are separate
             ' steps.
             TransazioneAzienda.Commit()
+            TransazioneAzienda = Nothing
             TransazioneArchivio.Commit()
             ConnessioneAzienda.Close()
             ConnessioneArchivio.Close()

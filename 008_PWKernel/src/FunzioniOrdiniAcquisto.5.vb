@@ -189,6 +189,7 @@ Partial Public Class FunzioniOrdiniAcquisto
             ' Both transactions are committed only after the inner call has succeeded. On any
             ' exception, whichever transactions were actually begun are rolled back.
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchTran.Commit()
             DBData.Close()
             DbArchivio.Close()
@@ -361,6 +362,7 @@ Partial Public Class FunzioniOrdiniAcquisto
             If Archiviazione <= 0 Then Throw New Exception("er_ArchiviaConfermaOrdineFornitore_" & ChiaveOrdine)
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchTran.Commit()
             DBData.Close()
             DbArchivio.Close()

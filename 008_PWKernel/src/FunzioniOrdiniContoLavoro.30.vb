@@ -154,6 +154,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
             ' rolls back both transactions, so a failed insert leaves no attachment row and no
             ' saved file.
             DBTran.Commit()
+            DBTran = Nothing
             DBArchivioTran.Commit()
 
             DBdata.Close()
@@ -350,6 +351,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
             End If
 
             DBTran.Commit()
+            DBTran = Nothing
             DBArchivioTran.Commit()
 
             DBdata.Close()
@@ -470,6 +472,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
             End If
 
             DBTran.Commit()
+            DBTran = Nothing
             DBArchivioTran.Commit()
 
             DBdata.Close()

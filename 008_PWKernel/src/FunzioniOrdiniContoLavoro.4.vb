@@ -668,6 +668,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
             ' Both transactions are committed only after the inner delete succeeds, with the
             ' company data committed first.
             TRANData.Commit()
+            TRANData = Nothing
             TRANArchivio.Commit()
             DBData.Close()
             DBArchivio.Close()

@@ -332,6 +332,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
             If Not (IDFile > 0) Then Throw New Exception("er_ArchiviaDocOrdineContoLavoro")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
 
             DBdata.Close()
@@ -528,6 +529,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
             If Not (IDFile > 0) Then Throw New Exception("er_ArchiviaConfermaOrdineFornitore")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()

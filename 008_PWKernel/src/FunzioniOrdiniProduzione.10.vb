@@ -340,6 +340,7 @@ Partial Public Class FunzioniOrdiniProduzione
             ' Each database has its own transaction. They are committed one after the other,
             ' company first, and nothing ties the two commits together.
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()
@@ -430,6 +431,7 @@ Partial Public Class FunzioniOrdiniProduzione
             ' transactions back and returns False.
             If Not ModificaAllegato(DBdata, DBdataTran, DBarchivio, DBarchivioTran, Chiave, ChiaveAllegato, ChiaveDocumento, DescrizioneAllegato, NumeroDocumento, CInt(DataDocumento), TipoDocumento) Then Throw New Exception("er_ModificaAllegatoPratica")
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBarchivioTran.Commit()
             DBdata.Close()
             DBarchivio.Close()
@@ -533,6 +535,7 @@ Partial Public Class FunzioniOrdiniProduzione
             ' otherwise both are rolled back.
             If Not EliminaAllegato(DBdata, DBdataTran, DBArchivio, DBArchivioTran, Chiave) Then Throw New Exception("er_EliminaAllegato")
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()

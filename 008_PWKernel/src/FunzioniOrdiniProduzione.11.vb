@@ -423,6 +423,7 @@ Partial Public Class FunzioniOrdiniProduzione
 
             'COMMITTO LE MODIFICHE
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             ' Both transactions are committed only after the file has been stored and a code above
             ' 0 has come back.
             DBArchivioTran.Commit()

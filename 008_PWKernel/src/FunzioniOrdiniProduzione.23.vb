@@ -343,6 +343,7 @@ Partial Public Class FunzioniOrdiniProduzione
             End If
             ' Both transactions are committed only after the whole deletion succeeded.
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBDataArchivioTran.Commit()
             DBData.Close()
             DBDataArchivio.Close()

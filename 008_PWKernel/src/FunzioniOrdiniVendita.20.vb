@@ -416,6 +416,7 @@ Partial Public Class FunzioniOrdiniVendita
             End If
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
 
             DBdata.Close()

@@ -370,6 +370,7 @@ Partial Public Class FunzioniOrdiniVendita
             ' Both transactions are committed only after both databases took their writes. Any
             ' False from the inner call rolls back both.
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()
@@ -478,6 +479,7 @@ Partial Public Class FunzioniOrdiniVendita
                                 DataDocumento,
                                 TipoDocumento) = False Then Throw New Exception("er_ModificaAllegatoPratica")
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()

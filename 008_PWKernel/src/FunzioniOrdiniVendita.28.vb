@@ -163,6 +163,7 @@ Partial Public Class FunzioniOrdiniVendita
             'richiamata all'interno della funzione ArchiviaDocOrdineVendita (rif ¬tk 5225)
 
             DBdataInsertTran.Commit()
+            DBdataInsertTran = Nothing
             ' The company-data transaction commits first, then the archive one. They are separate
             ' transactions.
             DBArchivioTran.Commit()

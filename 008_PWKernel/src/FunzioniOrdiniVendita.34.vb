@@ -261,6 +261,7 @@ Partial Public Class FunzioniOrdiniVendita
             If Not EliminaRigheOrdineDaPromozione(DBData, DBDataTran, DBArchivio, DBArchivioTran, ChiaveOrdine, ChiaveDettaglioPromozione, AggiornaTestata) Then Throw New Exception("er_EliminaRigheOrdineDaPromozione")
             'Confermo le modifiche
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()

@@ -178,6 +178,7 @@ Partial Public Class FunzioniOrdiniVendita
                 Throw New Exception("er_EliminaOrdineVendita")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()

@@ -398,6 +398,7 @@ Partial Public Class FunzioniPackingList
             '----------------------------------------------------------------------------------------------------------------------
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()

@@ -1792,6 +1792,7 @@ Public Class FunzioniPagineSito
                                          FileTemporaneo) Then Throw New Exception("er_InserisciAllegato_" & kModello)
 
             _TranDBAzienda.Commit()
+            _TranDBAzienda = Nothing
             _TranDBArchivio.Commit()
             _DBAzienda.Close()
             _DBArchivio.Close()
@@ -2028,6 +2029,7 @@ Public Class FunzioniPagineSito
             End If
 
             _TranDBAzienda.Commit()
+            _TranDBAzienda = Nothing
             _TranDBArchivio.Commit()
             _DBAzienda.Close()
             _DBArchivio.Close()
@@ -2572,6 +2574,7 @@ Public Class FunzioniPagineSito
 
 
             _TranDBAzienda.Commit()
+            _TranDBAzienda = Nothing
             _TranDBArchivio.Commit()
             _DBAzienda.Close()
             _DBArchivio.Close()
@@ -2657,6 +2660,7 @@ Public Class FunzioniPagineSito
 
 
             _TranDBAzienda.Commit()
+            _TranDBAzienda = Nothing
             _TranDBArchivio.Commit()
             _DBAzienda.Close()
             _DBArchivio.Close()
@@ -2819,6 +2823,7 @@ Public Class FunzioniPagineSito
             If Not DalleVan_SalvaImmagineHeader(_DBAzienda, _TranDBAzienda, _DBArchivio, _TranDBArchivio, Tipo, OriginalUploadedFile, FileTemporaneo, TipoLink, Link, PaginaDipendenza, Nazione, Ordinamento) Then Throw New Exception("er_inserisciallegato")
 
             _TranDBAzienda.Commit()
+            _TranDBAzienda = Nothing
             _TranDBArchivio.Commit()
             _DBAzienda.Close()
             _DBArchivio.Close()
@@ -2906,6 +2911,7 @@ Public Class FunzioniPagineSito
             If Not DalleVan_EliminaImmagineHeader(_DBAzienda, _TranDBAzienda, _DBArchivio, _TranDBArchivio, CodiceDocumento, ChiaveImmagine) Then Throw New Exception("er_inserisciallegato")
 
             _TranDBAzienda.Commit()
+            _TranDBAzienda = Nothing
             _TranDBArchivio.Commit()
             _DBAzienda.Close()
             _DBArchivio.Close()

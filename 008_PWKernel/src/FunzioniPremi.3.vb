@@ -40,6 +40,7 @@ Partial Public Class FunzioniPremi
             End If
             'eseguo il commit in DBDati
             DBDatiTran.Commit()
+            DBDatiTran = Nothing
             DBArchivioTran.Commit()
             DBDati.Close()
             DBArchivio.Close()
@@ -181,6 +182,7 @@ Partial Public Class FunzioniPremi
                 Throw New Exception("ER_ModificaAllegatoPremio")
             End If
             DBDatatran.Commit()
+            DBDatatran = Nothing
             DBArchTran.Commit()
             DBdata.Close()
             DBArch.Close()
@@ -278,6 +280,7 @@ Partial Public Class FunzioniPremi
             End If
             'eseguo il commit in DBDati
             DBDatiTran.Commit()
+            DBDatiTran = Nothing
             DBArchivioTran.Commit()
             DBDati.Close()
             DBArchivio.Close()
@@ -359,6 +362,7 @@ Partial Public Class FunzioniPremi
             ' That value is returned to the caller as it stands.
             CodiceDocumento = ArchiviaDocPremio(DBData, DBDataTran, DBArch, DBArchTran, KPremio, IndirizzoTemp, InserisciAllegato, InserisciInTransitoInvioMail, OriginalUploaded)
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchTran.Commit()
             DBData.Close()
             DBArch.Close()
@@ -503,6 +507,7 @@ Partial Public Class FunzioniPremi
             End If
             'eseguo il commit in DBDati
             DBDatiTran.Commit()
+            DBDatiTran = Nothing
             DBArchivioTran.Commit()
             DBDati.Close()
             DBArchivio.Close()

@@ -863,6 +863,7 @@ Partial Public Class FunzioniPremi
             End If
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
 
             'Chiudo la connessione

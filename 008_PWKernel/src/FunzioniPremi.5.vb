@@ -33,6 +33,7 @@ Partial Public Class FunzioniPremi
             If Not EliminaTestoPremio(DBdata, DBdataTran, DBArchivio, DBArchivioTran, Key, TipoTesto, Lingua) Then Throw New Exception("er_EliminaTestoPremio")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()
@@ -93,6 +94,7 @@ Partial Public Class FunzioniPremi
             If Not RilasciaTestoPremio(DBdata, DBdataTran, DBArchivio, DBArchivioTran, KPremio, Lingua) Then Throw New Exception("er_RilasciaTestoPremio")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()

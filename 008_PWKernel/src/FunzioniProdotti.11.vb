@@ -215,6 +215,7 @@ Partial Public Class FunzioniProdotti
             'se è stato inserito allora va avanti
             If CodiceAllegato > 0 Then
                 myTran.Commit()
+                myTran = Nothing
                 myTranArchivio.Commit()
                 DBdata.Close()
                 DBarchivio.Close()
@@ -395,6 +396,7 @@ Partial Public Class FunzioniProdotti
                 Throw New Exception("er_ElimiaAllegato_" & Chiave)
             Else
                 myTran.Commit()
+                myTran = Nothing
                 myTranArchivio.Commit()
                 DBdata.Close()
                 DBarchivio.Close()

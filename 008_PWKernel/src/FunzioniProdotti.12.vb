@@ -209,6 +209,7 @@ Partial Public Class FunzioniProdotti
             If Not RiallineaAllegatiProdDaGriglia(DBdata, DBdataTran, DBArchivio, DBArchivioTran, CodiceProdotto, MultiLingua) Then Throw New Exception("er_RiallineaAllegatiProdDaGriglia")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()

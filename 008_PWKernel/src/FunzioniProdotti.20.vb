@@ -503,6 +503,7 @@ Partial Public Class FunzioniProdotti
             If Not AllinamentoAnagraficaGrigliaProdotto(DBAzienda, DBAziendaTran, DBArchivio, DBArchivioTran, Prodotto, Griglia, MultiLinguaDesc, MultiLinguaDescBreve, CodiceDipendeteDaTipoProd, ParametriDaCopiareGriglia, AllineaAllegati, AllineaCategorie, AllineaProdCorrelati, AllineaDistinta, AllineaListino) Then Throw New Exception("er_AllinamentoAnagraficaGrigliaProdotto")
             '
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             DBArchivioTran.Commit()
             DBAzienda.Close()
             DBArchivio.Close()

@@ -530,6 +530,7 @@ Partial Public Class FunzioniProdotti
 
             'effettua il commit della transazione
             DBTran.Commit()
+            DBTran = Nothing
 
             ' The company database commits before the archive database. Both commits happen only
             ' when the inner call returned a key above zero.

@@ -372,6 +372,7 @@ Partial Public Class FunzioniProdotti
 
             ' The two commits are separate statements, one per database.
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()

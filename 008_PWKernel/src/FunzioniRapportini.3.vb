@@ -366,6 +366,7 @@ Partial Public Class FunzioniRapportini
             If ChiaveNuovoDoc <= 0 Then Throw New Exception("er_ArchiviaDocRapportino")
             ' The data transaction is committed before the archive one.
             DBDatiTran.Commit()
+            DBDatiTran = Nothing
             DBArchivioTran.Commit()
             DBDati.Close()
             DBArchivio.Close()

@@ -577,6 +577,7 @@ Partial Public Class FunzioniRapportini
             ' The company database commits before the archive database. Each connection has its
             ' own transaction.
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             DBArchivioTran.Commit()
             DBAzienda.Close()
             DBArchivio.Close()

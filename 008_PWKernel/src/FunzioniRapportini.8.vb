@@ -150,6 +150,7 @@ Partial Public Class FunzioniRapportini
             End If
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchTran.Commit()
             DBdata.Close()
             DBArch.Close()

@@ -71,6 +71,7 @@ Partial Public Class FunzioniReclami
             If InserisciAllegatoReclamo(Connessione, Tran, ConnessioneDocumentale, TranDocumentale, KReclamo, DescrizioneAllegato, NumeroDocumento, DataDocumento, TipoDocumento, OriginalUploadedFile, FileTemporaneo, Auto) = False Then Throw New Exception("er_InserisciAllegatoReclamo")
 
             Tran.Commit()
+            Tran = Nothing
             TranDocumentale.Commit()
             Connessione.Close()
             ConnessioneDocumentale.Close()
@@ -253,6 +254,7 @@ Partial Public Class FunzioniReclami
             If EliminaAllegatoReclamo(Connessione, Tran, ConnessioneDocumentale, TranDocumentale, Chiave, EliminaFileArch) = False Then Throw New Exception("er_EliminaAllegato")
 
             Tran.Commit()
+            Tran = Nothing
             TranDocumentale.Commit()
             Connessione.Close()
             ConnessioneDocumentale.Close()

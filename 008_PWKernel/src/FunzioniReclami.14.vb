@@ -241,6 +241,7 @@ Partial Public Class FunzioniReclami
             ' company one first. Any other result rolls back both.
             If NumeroDocumento > 0 Then
                 DBDataTran.Commit()
+                DBDataTran = Nothing
                 DBDatiTran.Commit()
 
                 DBData.Close()
@@ -382,6 +383,7 @@ Partial Public Class FunzioniReclami
             If Not EliminaAllegatoSegnalazioneReclamo(DBData, DBDataTran, DBArchivio, DBArchivioTran, NumeroSegnalazione) Then Throw New Exception("er_EliminaAllegatoSegnalazioneReclamo")
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
 
             DBData.Close()

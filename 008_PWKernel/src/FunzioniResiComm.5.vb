@@ -40,6 +40,7 @@ Partial Public Class FunzioniResiComm
             ' The two commits are separate calls: the company database commits first, then the
             ' archive.
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()
@@ -183,6 +184,7 @@ Partial Public Class FunzioniResiComm
                 Throw New Exception("er_EliminaAllegato")
             End If
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()

@@ -327,6 +327,7 @@ Partial Public Class FunzioniResiComm
         Throw New Exception("er_ArchiviaDocReso")
       End If
       DBDataTran.Commit()
+      DBDataTran = Nothing
       DBArchivioTran.Commit()
       DBData.Close()
       DBArchivio.Close()

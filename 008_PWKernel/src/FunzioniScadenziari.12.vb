@@ -40,6 +40,7 @@ Partial Public Class FunzioniScadenziari
             If Me.GenerazioneSollecito(DBsys, DBdata, DBdataTran, DBArchivio, DBArchivioTran, IndirizzoFile, Intestatario, ElencoScadenze) = False Then Throw New Exception("er_GenerazioneSollecito")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
 
             DBdata.Close()
@@ -464,6 +465,7 @@ Partial Public Class FunzioniScadenziari
             If ChiaveDistinta <= 0 Then Throw New Exception("er_GenerazioneDistintaRiba")
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()

@@ -154,6 +154,7 @@ Partial Public Class FunzioniScadenziari
             If KDistintaRIBA <= 0 Then Throw New Exception("er_CreaDistintaRIBA")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
 
             DBdata.Close()
@@ -273,6 +274,7 @@ Partial Public Class FunzioniScadenziari
             If res <> ChiaveRifDocumento Then Throw New Exception("er_SovraScriviFile")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()

@@ -345,6 +345,7 @@ Partial Public Class FunzioniScadenziari
             ' The company data is committed before the archive. Both commits happen only after
             ' every step of the inner call has succeeded.
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBArchTran.Commit()
 
             DBData.Close()

@@ -26,6 +26,7 @@ Partial Public Class FunzioniScadenziari
             ' result into the rollback path.
             If EliminaDistintaSEPA(DBData, TranData, DBArch, TranArch, KSepa) = False Then Throw New Exception("er_EliminaDistintaSEPA_" & KSepa)
             TranData.Commit()
+            TranData = Nothing
             TranArch.Commit()
             DBData.Close()
             DBArch.Close()
@@ -233,6 +234,7 @@ Partial Public Class FunzioniScadenziari
             TranArch = DBArch.BeginTransaction
             If RimuoviScadDaSepa(DBData, TranData, DBArch, TranArch, KSepa, ListaScad) = False Then Throw New Exception("er_RimuoviScadDaSepa_" & KSepa)
             TranData.Commit()
+            TranData = Nothing
             TranArch.Commit()
             DBData.Close()
             DBArch.Close()
@@ -329,6 +331,7 @@ Partial Public Class FunzioniScadenziari
             Dim KDoc As Integer = RigeneraDocSepa(DBData, TranData, DBDataRead, DBSys, DBArch, TranDoc, KSepa)
             If KDoc <= 0 Then Throw New Exception("er_RigeneraDocSepa_" & KSepa)
             TranData.Commit()
+            TranData = Nothing
             TranDoc.Commit()
             DBData.Close()
             DBDataRead.Close()

@@ -379,6 +379,7 @@ Partial Public Class FunzioniTicket
                 Throw New Exception("er_InserisciAllegatoTicket")
             End If
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchTran.Commit()
             DBdata.Close()
             DBArch.Close()
@@ -502,6 +503,7 @@ Partial Public Class FunzioniTicket
                 Throw New Exception("er_ModificaAllegatoTicket")
             End If
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBdocColTran.Commit()
             DBdata.Close()
             DBdocCol.Close()

@@ -146,6 +146,7 @@ Partial Public Class FunzioniTicket
             If Not EliminaAllegatoTicket(DBAzienda, DBAziendaTran, DBArch, DBArchTran, Chiave, ChiaveDocEliminato) Then Throw New Exception("er_EliminaAllegato")
 
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             DBArchTran.Commit()
 
             DBAzienda.Close()
@@ -390,6 +391,7 @@ Partial Public Class FunzioniTicket
             If NumRecord <= 0 Then Throw New Exception("er_InserisciAllegatoTicket")
 
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             DBArchivioTran.Commit()
 
             DBAzienda.Close()

@@ -139,6 +139,7 @@ Partial Public Class FunzioniTicket
             End If
 
             PWDataTran.Commit()
+            PWDataTran = Nothing
             DBArchTran.Commit()
 
             PWData.Close()
@@ -277,6 +278,7 @@ Partial Public Class FunzioniTicket
                 Throw New Exception("er_ModificaAllegatoTicket")
             End If
             PWDataTran.Commit()
+            PWDataTran = Nothing
             DBArchTran.Commit()
 
             PWData.Close()
@@ -364,6 +366,7 @@ Partial Public Class FunzioniTicket
             End If
 
             PWDataTran.Commit()
+            PWDataTran = Nothing
             DBArchTran.Commit()
 
             PWData.Close()
@@ -445,6 +448,7 @@ Partial Public Class FunzioniTicket
             End If
 
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DbArchivioTran.Commit()
 
             DBData.Close()

@@ -353,7 +353,9 @@ Partial Public Class FunzioniTicket
                 Throw New Exception("er_CambiaStatoApprovazioneTicket_" & Chiave)
             Else
                 DBdataTran.Commit()
+                DBdataTran = Nothing
                 DBPWCondiviseTran.Commit()
+                DBPWCondiviseTran = Nothing
                 DBTicketCoreTran.Commit()
                 DBdata.Close()
                 DBPWCondiviseConnection.Close()

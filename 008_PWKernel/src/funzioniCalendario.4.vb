@@ -180,6 +180,7 @@ Partial Public Class FunzioniCalendario
             Dim Result As Int32 = InserisciAllegatoEvento(DBData, DbDataTran, dbArchivio, dbArchivioTran, kEvento, DescrizioneAllegato, NumeroDocumento, DataDocumento, TipoDocumento, OriginalUploadedFile, FileTemporaneo)
             If Result <= 0 Then Throw New Exception("er_InserisciAllegatoEvento")
             dbArchivioTran.Commit()
+            dbArchivioTran = Nothing
             DbDataTran.Commit()
             dbArchivio.Close()
             DBData.Close()
@@ -290,6 +291,7 @@ Partial Public Class FunzioniCalendario
             If ModificaAllegatoEvento(DBData, DBdataTran, DBArchivio, DBArchivioTran, ChiaveAllegato, DescrizioneAllegato, NumeroDocumento, DataDocumento, TipoDocumento) = False Then Throw New Exception("er_ModificaAllegato")
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBData.Close()
             DBArchivio.Close()
@@ -389,6 +391,7 @@ Partial Public Class FunzioniCalendario
             If EliminaAllegatoEvento(DBdata, DBdataTran, DBArchivio, DBArchivioTran, Chiave) = False Then Throw New Exception("er_EliminaAllegato_" & Chiave)
 
             DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
             DBdataTran.Commit()
             DBArchivio.Close()
             DBdata.Close()

@@ -285,6 +285,7 @@ Partial Public Class FunzioniMagazzino
 
 
             DBDatiTranAziende.Commit()
+            DBDatiTranAziende = Nothing
             DBDatiTranArchivio.Commit()
             DBDati.Close()
             DBDatiArchivio.Close()

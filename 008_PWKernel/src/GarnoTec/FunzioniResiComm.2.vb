@@ -591,6 +591,7 @@ Partial Public Class FunzioniResiComm
             ' transactions on separate connections, so once the first commit succeeds a failure on
             ' the second cannot undo it.
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBArchivioTran.Commit()
             DBdata.Close()
             DBArchivio.Close()
