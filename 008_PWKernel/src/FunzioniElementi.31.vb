@@ -158,9 +158,14 @@ Partial Public Class FunzioniElementi
     ''' matching row, an empty StoricoCliente is returned, not Nothing.
     ''' </summary>
     Public Function RecuperaStoricoClieAttxStat(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal clieOrigine As String, ByVal dataComp As Integer) As StoricoCliente
+        Return RecuperaStoricoClieAttxStat(DBdata, DBdataTran, clieOrigine, dataComp, New ArrayList)
+    End Function
+    Private Function RecuperaStoricoClieAttxStat(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal clieOrigine As String, ByVal dataComp As Integer, ByVal Visitati As ArrayList) As StoricoCliente
         Try
             'valorizza l'ultimo record inserito in an_enti_sto,
             Dim TeStorico As New StoricoCliente
+            If Visitati.Contains((clieOrigine & "").Trim) Then Return TeStorico
+            Visitati.Add((clieOrigine & "").Trim)
 
             Dim sSQL As String
             sSQL = "SELECT * FROM an_enti_sto"
@@ -192,7 +197,7 @@ Partial Public Class FunzioniElementi
                 If (TeStorico.Nuovo & "").Trim <> clieOrigine Then
                     ' If this call fails it returns Nothing. Reading Nuovo on the next line
                     ' then throws, and the whole call returns Nothing as well.
-                    Dim nextStoricoCliente As StoricoCliente = RecuperaStoricoClieAttxStat(DBdata, DBdataTran, TeStorico.Nuovo, dataComp)
+                    Dim nextStoricoCliente As StoricoCliente = RecuperaStoricoClieAttxStat(DBdata, DBdataTran, TeStorico.Nuovo, dataComp, Visitati)
                     ' The later code's entry replaces this one only when it names a non-blank
                     ' successor. Otherwise the current row is kept.
                     If (nextStoricoCliente.Nuovo & "").Trim <> "" Then
@@ -275,14 +280,13 @@ Partial Public Class FunzioniElementi
             If DBTable.Rows.Count = 0 Then
                 ListaIntestatario &= codiceIntestatario
             Else
+                ListaIntestatario &= codiceIntestatario & ","
                 While rows.MoveNext
-                    ' A row whose ORIGINE equals its NUOVO is not followed, otherwise the
-                    ' recursion would call itself with the same code.
-                    If (rows.Current("NUOVO") & "").trim <> "" AndAlso (rows.Current("NUOVO") & "").trim <> (rows.Current("ORIGINE") & "").trim Then
-                        ListaIntestatario &= rows.Current("NUOVO") & ","
+                    ' A row whose ORIGINE equals its NUOVO, or is already in the list, is not
+                    ' followed, otherwise the recursion would reach the same code again.
+                    If (rows.Current("NUOVO") & "").trim <> "" AndAlso (rows.Current("NUOVO") & "").trim <> (rows.Current("ORIGINE") & "").trim AndAlso Not CodiceGiaInLista(ListaIntestatario, rows.Current("ORIGINE") & "") Then
+                        If Not ListaIntestatario.EndsWith(",") Then ListaIntestatario &= ","
                         RecuperaStoricoIntestatarioCliente(DBdata, DBdataTran, rows.Current("ORIGINE"), ListaIntestatario)
-                    Else
-                        ListaIntestatario &= rows.Current("NUOVO") & ","
                     End If
                 End While
             End If
@@ -294,6 +298,12 @@ Partial Public Class FunzioniElementi
             Utility.LogRecord(ex, Login.Utente)
         End Try
     End Sub
+    Private Function CodiceGiaInLista(ByVal Lista As String, ByVal Codice As String) As Boolean
+        For Each c As String In (Lista & "").Split(","c)
+            If c.Trim = (Codice & "").Trim Then Return True
+        Next
+        Return False
+    End Function
     ''' <summary>
     ''' Opens its own connection and transaction. Everything is committed only if the inner call
     ''' returns a positive key, and any exception rolls it all back.
