@@ -161,13 +161,15 @@ Partial Public Class FunzioniElementi
             ' empty string, which then matches only blank-company rows.
             Comando.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
             Comando.Parameters.AddWithValue("@CODICEELEMENTO", CodiceElemento & "")
-            Dim Reader As OdbcDataReader = Comando.ExecuteReader()
-            While Reader.Read
-                ' A nation that matches more than one row makes Add throw, for example once with a
-                ' blank DITTA and once with the current company. The whole table then comes back
-                ' as Nothing rather than a partial one.
-                HashRel.Add(Reader.Item("NAZIONE"), Reader.Item("ALIAS"))
-            End While
+            Using Reader As OdbcDataReader = Comando.ExecuteReader()
+                While Reader.Read
+                    ' A nation that matches more than one row, for example once with a blank
+                    ' DITTA and once with the current company, keeps the current-company alias.
+                    If Not HashRel.ContainsKey(Reader.Item("NAZIONE")) OrElse Reader.Item("DITTA").ToString <> "" Then
+                        HashRel(Reader.Item("NAZIONE")) = Reader.Item("ALIAS")
+                    End If
+                End While
+            End Using
             RecuperaHashCodificaNazioniElemento = HashRel
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
