@@ -355,6 +355,8 @@ Partial Public Class FunzioniElementi
          Utility.LogRecord(ex, Login.Utente)
          If DBDataTran IsNot Nothing Then DBDataTran.Rollback()
          Return False
+      Finally
+         If Not DBData.State = ConnectionState.Closed Then DBData.Close()
       End Try
    End Function
    ''' <summary>
@@ -454,6 +456,8 @@ Partial Public Class FunzioniElementi
          Utility.LogRecord(ex, Login.Utente)
          If DBDataTran IsNot Nothing Then DBDataTran.Rollback()
          Return False
+      Finally
+         If Not DBData.State = ConnectionState.Closed Then DBData.Close()
       End Try
    End Function
    ''' <summary>
