@@ -498,9 +498,10 @@ Partial Public Class FunzioniElementi
             Sql += " VENERDI='" & Utility.ValidateString(Venerdi & "", MatchType.SqlString) & "',"
             Sql += " SABATO='" & Utility.ValidateString(Sabato & "", MatchType.SqlString) & "',"
             Sql += " DOMENICA='" & Utility.ValidateString(Domenica & "", MatchType.SqlString) & "' "
-            ' The WHERE clause matches on the three keys only, so every row with these keys is
-            ' updated, whatever its DITTA or STATO.
-            Sql += " WHERE CLIEFATT='" & Utility.ValidateString(CodClieFatt, MatchType.SqlString) & "'"
+            ' The WHERE clause matches on the three keys and on the current company or shared
+            ' rows, so every such row is updated, whatever its STATO.
+            Sql += " WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')"
+            Sql += " AND CLIEFATT='" & Utility.ValidateString(CodClieFatt, MatchType.SqlString) & "'"
             Sql += " AND CLIESPED='" & Utility.ValidateString(CodClieSped, MatchType.SqlString) & "'"
             Sql += " AND CODICEINDI=" & CodIndirizzo
 
