@@ -236,8 +236,8 @@ Partial Public Class FunzioniElementi
 
     ''' <summary>
     ''' This opens its own connection and transaction and commits them. The inner overload logs and
-    ''' swallows its own errors, so the rollback below is reached only by open, begin or commit
-    ''' failures.
+    ''' raises its own errors again, so the rollback below is reached by those and by open, begin or
+    ''' commit failures.
     ''' </summary>
     Public Sub CalcolaContiRiepilogoElemento(ByVal Nazione As Integer, ByVal Tipo As String,
                                              ByRef ContoRiep As String,
@@ -279,7 +279,7 @@ Partial Public Class FunzioniElementi
 
     ''' <summary>
     ''' This works out the default summary accounts for a country and element type. Every error is
-    ''' logged and swallowed, so the caller cannot tell a failure from an empty configuration. The
+    ''' logged and raised again, so the caller can tell a failure from an empty configuration. The
     ''' ByRef outputs keep whatever was set before the failure.
     ''' </summary>
     Public Sub CalcolaContiRiepilogoElemento(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal Nazione As Integer, ByVal Tipo As String,
@@ -352,6 +352,7 @@ Partial Public Class FunzioniElementi
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
