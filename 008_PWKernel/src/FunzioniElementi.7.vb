@@ -159,7 +159,7 @@ Partial Public Class FunzioniElementi
     ''' <summary>
     ''' Copies the current row of an an_enti_indi table into an AnagraficaIndirizzo. The caller must
     ''' have called MoveNext first. Only NAZIONE and PWINDATE are guarded against NULL. A failing
-    ''' conversion on any other column is logged, and the method returns Nothing.
+    ''' conversion on any other column is logged and rethrown to the caller.
     ''' </summary>
     Private Function RiempiStrutturaAnagraficaIndirizzo(ByVal RigheDati As System.Collections.IEnumerator) As AnagraficaIndirizzo
         Try
@@ -222,7 +222,7 @@ Partial Public Class FunzioniElementi
             Return ris
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return Nothing
+            Throw
         End Try
     End Function
 
