@@ -154,8 +154,13 @@ Partial Public Class FunzioniElementi
             ilen = dt.Rows.GetEnumerator()
 
             Dim ris As New ArrayList
+            Dim prefisso As String = "" & CodiceClienteMagento
 
             While ilen.MoveNext()
+
+                'scarta i codici che proseguono con altre cifre (appartengono ad un altro cliente)
+                Dim codRiga As String = (CType(ilen.Current, DataRow)("CODAS400") & "").TrimEnd()
+                If codRiga.Length > prefisso.Length AndAlso Char.IsDigit(codRiga(prefisso.Length)) Then Continue While
 
                 ris.Add(RiempiStrutturaAnagraficaIndirizzo(ilen))
 
