@@ -319,7 +319,7 @@ Partial Public Class FunzioniElementi
             ' The second alternative drops the first two characters of the given VAT number and
             ' matches that only on rows whose NAZIONE is 82. For example, "XX12345" is also looked
             ' up as "12345".
-            StrS1 &= " AND (PARTITAIVA = '" & Utility.ValidateString((PartitaIva & "").Trim, TelnoVan.TelnoVan.MatchType.UCase_equal) & "' OR (PARTITAIVA = '" & Utility.ValidateString((PartitaIva & "").Substring(2, PartitaIva.Length - 2), TelnoVan.TelnoVan.MatchType.UCase_equal) & "' AND NAZIONE = " & 82 & "))"
+            StrS1 &= " AND (PARTITAIVA = '" & Utility.ValidateString((PartitaIva & "").Trim, TelnoVan.TelnoVan.MatchType.UCase_equal) & "' OR (PARTITAIVA = '" & Utility.ValidateString(If((PartitaIva & "").Length >= 2, (PartitaIva & "").Substring(2), (PartitaIva & "").Trim), TelnoVan.TelnoVan.MatchType.UCase_equal) & "' AND NAZIONE = " & 82 & "))"
 
 
             ' An empty or blank TipoElemento means any type.
