@@ -1599,6 +1599,11 @@ Public Class FunzioniEtichette
             End If
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If ObjDatabaseAziendale.State <> ConnectionState.Closed Then
+                'Chiusura connessione database aziendale.
+                ObjDatabaseAziendale.Close()
+            End If
         End Try
     End Function
 
