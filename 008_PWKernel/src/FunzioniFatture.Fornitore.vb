@@ -203,7 +203,7 @@ Partial Public Class FunzioniFattureFornitore
                             ' the charge total, rounded to 2 decimals. Example: 300 of 1000 with
                             ' 50.00 of charges gives 15.00.
                             ComplessivoPrezzoSpeseEsplicitoInValutaDocTariffa = Math.Round((ListaVaTot.Item(T) / TotaleComplessivoDaPrendere) * ComplessivoPrezzoSpeseEsplicitoInValutaDocumento, 2, MidpointRounding.AwayFromZero)
-                            ComplessivoPrezzoSpeseEsplicitoInValutaAzTariffa = Math.Round((ListaVaTotVA.Item(T) / TotaleComplessivoDaPrendere) * ComplessivoPrezzoSpeseEsplicitoInValutaAzienda, 2, MidpointRounding.AwayFromZero)
+                            ComplessivoPrezzoSpeseEsplicitoInValutaAzTariffa = Math.Round((ListaVaTotVA.Item(T) / TotaleComplessivoVADaPrendere) * ComplessivoPrezzoSpeseEsplicitoInValutaAzienda, 2, MidpointRounding.AwayFromZero)
                         End If
                         ComplessivoPrezzoSpeseEsplicitoInValutaDocDaSuddividere = Math.Round(ComplessivoPrezzoSpeseEsplicitoInValutaDocDaSuddividere - ComplessivoPrezzoSpeseEsplicitoInValutaDocTariffa, 2, MidpointRounding.AwayFromZero)
                         ComplessivoPrezzoSpeseEsplicitoInValutaAzDaSuddividere = Math.Round(ComplessivoPrezzoSpeseEsplicitoInValutaAzDaSuddividere - ComplessivoPrezzoSpeseEsplicitoInValutaAzTariffa, 2, MidpointRounding.AwayFromZero)
