@@ -80,10 +80,10 @@ Partial Public Class FunzioniFattureFornitore
             Return ExistRR
 
         Catch ex As Exception
-            ' An error also returns False, so the caller cannot tell a failed check from an
-            ' invoice with no accruals or deferrals.
+            ' An error is logged and passed on to the caller, so a failed check is not taken
+            ' for an invoice with no accruals or deferrals.
             Utility.LogRecord(ex, Login.Utente)
-            Return False
+            Throw
         End Try
 
 
