@@ -178,11 +178,11 @@ ObjFatFor.Totaleimposte - ObjFatFor.TotaleImpSplit - (ObjFatFor.TotaleImpAcconto
                                     ImpScadDocMatch = ScadC.ValoreRata + ScadC.ValoreIva
                                 End If
                                 Dim ImpScadDocMatchEsatto As Decimal = Scad.Importo
-                                ' Unlike the first pass, a "-" sign yields a positive amount
-                                ' here. Any sign sits on the calculated side instead, which is
-                                ' negated for credit notes below.
+                                ' As in the first pass, a "-" sign makes the XML amount
+                                ' negative so it compares with the calculated amount, which is
+                                ' negated for credit notes.
                                 If Scad.Segno = "-" Then
-                                    If ImpScadDocMatchEsatto < 0 Then
+                                    If ImpScadDocMatchEsatto > 0 Then
                                         ImpScadDocMatchEsatto = ImpScadDocMatchEsatto * -1
                                     End If
                                 End If
