@@ -139,8 +139,8 @@ Partial Public Class FunzioniFattureFornitore
             .Importo = RigheDati.Current("IMPORTO")
             .Imposta = RigheDati.Current("IMPOSTA")
             .CodIva = RigheDati.Current("CODIVA")
-            .Importo = RigheDati.Current("IMPORTOVA")
-            .Imposta = RigheDati.Current("IMPOSTAVA")
+            .ImportoVa = RigheDati.Current("IMPORTOVA")
+            .ImpostaVA = RigheDati.Current("IMPOSTAVA")
          End With
          Return WContropartita
       Catch ex As Exception
@@ -393,8 +393,11 @@ Partial Public Class FunzioniFattureFornitore
    Public Function EliminaCOGEDaKFattura(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal KFattura As Integer) As Boolean
       Try
          Dim ListaScrittureCOGE As ArrayList = RecuperaListaCoGeFattura(DBData, DBDataTran, KFattura)
-         ' A Nothing list (the read failed) or an empty list counts as nothing to delete, and the
-         ' method returns True.
+         ' A Nothing list (the read failed) is an error and the method returns False. An empty
+         ' list counts as nothing to delete, and the method returns True.
+         If ListaScrittureCOGE Is Nothing Then
+            Throw New Exception("er_RecuperaListaCoGeFattura_" & KFattura)
+         End If
          If ListaScrittureCOGE IsNot Nothing AndAlso ListaScrittureCOGE IsNot DBNull.Value AndAlso ListaScrittureCOGE.Count > 0 Then
             For Each aCosto As CoGeFattura In ListaScrittureCOGE
                ' Deletion stops at the first failure. Rows already deleted stay gone unless the
