@@ -219,6 +219,9 @@ Partial Public Class FunzioniFattureFornitore
     Public Function EliminaCoAnDaKFattura(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, KFattura As Integer) As Boolean
         Try
             Dim lista As ArrayList = RecuperaListaCoAnFattura(DBData, DBDataTran, KFattura)
+            If lista Is Nothing Then
+                Throw New Exception("er_RecuperaListaCoAnFattura_" & KFattura)
+            End If
             If Not lista Is Nothing AndAlso Not lista Is System.DBNull.Value AndAlso lista.Count > 0 Then
                 For Each Riga As CoAnFattura In lista
                     If Not EliminaCoAnFattura(DBData, DBDataTran, Riga.Chiave) Then
@@ -396,6 +399,9 @@ Partial Public Class FunzioniFattureFornitore
     Public Function EliminaCespDaKFattura(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, KFattura As Integer) As Boolean
         Try
             Dim lista As ArrayList = RecuperaListaCespDaKFattura(DBData, DBDataTran, KFattura)
+            If lista Is Nothing Then
+                Throw New Exception("er_RecuperaListaCespDaKFattura_" & KFattura)
+            End If
             If Not lista Is Nothing AndAlso Not lista Is System.DBNull.Value AndAlso lista.Count > 0 Then
                 For Each Riga As CespFattura In lista
                     If Not EliminaCespFattura(DBData, DBDataTran, Riga.Chiave) Then
