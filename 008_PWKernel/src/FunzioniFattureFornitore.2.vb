@@ -170,6 +170,8 @@ Partial Public Class FunzioniFattureFornitore
             End If
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
 
