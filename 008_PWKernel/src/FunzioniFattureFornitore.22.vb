@@ -65,11 +65,13 @@ Partial Public Class FunzioniFattureFornitore
                 cmd.Parameters.AddWithValue("@CODICE", UnitaMisura & "")
 
                 ritorno = Integer.Parse(cmd.ExecuteScalar())
+                cmd.Dispose()
 
                 If ritorno > 0 Then
                     UnitaMisuraManuale = True
                     UnitaMisuraPeso = UnitaMisura
                     FattoreConversione = 1
+                    Prodotto_ = objSupportoProdotti.PrelevaProdotto(DBdataRead, Prodotto, False, False)
                 Else ' altrimenti la determino in automatico
                     UnitaMisuraManuale = False
                     Prodotto_ = objSupportoProdotti.PrelevaProdotto(DBdataRead, Prodotto, False, False)
