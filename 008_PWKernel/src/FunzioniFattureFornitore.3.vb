@@ -70,9 +70,13 @@ Partial Public Class FunzioniFattureFornitore
             StrutturaTestataFatturaFornitore.TotaleImpAcconto = RigheDati.Current("TOTALEIMPACCONTO")
             StrutturaTestataFatturaFornitore.TotaleImpSplitAcconto = RigheDati.Current("TOTALEIMPSPLITACCONTO")
             StrutturaTestataFatturaFornitore.SentContabilita = RigheDati.Current("SENTCONTABILITA")
-            ' Unlike the other flags there is no empty check here, so a null or empty
-            ' ALLINEAMENTOSCADENZE makes the whole row map to Nothing.
-            StrutturaTestataFatturaFornitore.AllineamentoScadenze = Boolean.Parse(RigheDati.Current("ALLINEAMENTOSCADENZE"))
+            ' As with the other flags, a null or empty
+            ' ALLINEAMENTOSCADENZE means False.
+            If (RigheDati.Current("ALLINEAMENTOSCADENZE") & "").trim <> "" Then
+                StrutturaTestataFatturaFornitore.AllineamentoScadenze = Boolean.Parse((RigheDati.Current("ALLINEAMENTOSCADENZE") & ""))
+            Else
+                StrutturaTestataFatturaFornitore.AllineamentoScadenze = False
+            End If
             StrutturaTestataFatturaFornitore.PreFattura = RigheDati.Current("PREFATTURA")
             StrutturaTestataFatturaFornitore.BolloVirtuale = RigheDati.Current("BOLLOVIRTUALE")
             StrutturaTestataFatturaFornitore.ImportoBollo = RigheDati.Current("IMPORTOBOLLO")
