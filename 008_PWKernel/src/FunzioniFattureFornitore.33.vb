@@ -276,6 +276,7 @@ Partial Public Class FunzioniFattureFornitore
                 If Not AggiornaStatoFatturaElettronica(DBdata, DBdataTran, DatiNotifica.Chiave, StatoFattura.Registrata) Then Throw New Exception("er_AggiornaStatoFatturaElettronica_" & DatiNotifica.Chiave)
 
                 DBdataTran1.Commit()
+                DBdataTran1 = Nothing
                 ' Runs after the archive commit, so a failure here leaves the archived
                 ' documents in place.
                 If Not ControllaErroriContabilita(dbDataRead, DBdata, DBdataTran, TestataFat, DatiNotifica) Then Throw New Exception("er_ControllaErroriContabilita_" & TestataFat.Chiave)
