@@ -139,6 +139,12 @@ Partial Public Class FunzioniFattureFornitore
                                                                       TestataOrdineContoLavoro.Riferimenti, CodiceIva, ContoStd, CentroDiCosto, VoceDiCosto,
                                                                       TestataFattura.Valuta, TestataFattura.Cambio, ValoreAssolutoVA)
                 End Select
+            Else
+                ChiaveRiga = InserisciRigaFatturaAcconto_Dati(DBdata, DBdataTran,
+                                                              TestataFattura.Chiave, ChiaveOrdine, TipoOrdine, Valore, TipoRiga, ValoreAssoluto,
+                                                              NumeroFattura, DataFattura, TipoElemento, CodiceElemento,
+                                                              "", CodiceIva, ContoStd, CentroDiCosto, VoceDiCosto,
+                                                              TestataFattura.Valuta, TestataFattura.Cambio, ValoreAssolutoVA)
             End If
 
             ' This also catches -1 from InserisciRigaFatturaAcconto_Dati, which logs its error and
@@ -711,7 +717,7 @@ Partial Public Class FunzioniFattureFornitore
             ' passing a negative amount. Example: ValoreAssoluto 500 with 200 already reversed.
             ' Valore 300 gives 500 and 'C'. Valore 100 gives 300 and 'P'. Valore -200 gives 0 and
             ' 'N'.
-            Dim NewValoreStornato As Double = RigaFattura.ValoreStornato + Valore
+            Dim NewValoreStornato As Double = Math.Round(RigaFattura.ValoreStornato + Valore, 6)
             Dim NewValoreStornatoVA As Double = RigaFattura.ValoreStornatoVA + ValoreVa
 
 
@@ -723,7 +729,7 @@ Partial Public Class FunzioniFattureFornitore
             ' The full-reversal test runs first, so a row whose ValoreAssoluto is 0 and whose new
             ' total is 0 gets 'C', not 'N'. A negative total matches no branch: AVANZAMENTOSTORNO
             ' keeps its stored value, while VALORESTORNATO is still written.
-            If NewValoreStornato = RigaFattura.ValoreAssoluto Then
+            If NewValoreStornato = Math.Round(RigaFattura.ValoreAssoluto, 6) Then
                 MyQuery &= " AVANZAMENTOSTORNO='C',"
             ElseIf NewValoreStornato > 0 Then
                 MyQuery &= " AVANZAMENTOSTORNO='P',"
