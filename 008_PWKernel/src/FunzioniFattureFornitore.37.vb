@@ -426,7 +426,7 @@ Partial Public Class FunzioniFattureFornitore
                 Dim Note As ArrayList = Nothing
                 If RecuperaNote Then
                     ' Notes are read once per row through the same connection and transaction.
-                    Note = PrelevaNoteRigaAccontoInTransito(DBdata, DBdataTran, Righe.Current("CHIAVE"))
+                    Note = PrelevaNoteRigaAccontoInTransito(DBdata, DBdataTran, Righe.Current("CHIAVE"), ModalitaRecuperaNote)
                 End If
                 ' Each pass overwrites the previous result, so when more than one row matches, the
                 ' last row read is the one returned.
@@ -540,7 +540,7 @@ Partial Public Class FunzioniFattureFornitore
             While Righe.MoveNext
                 Dim Note As ArrayList = Nothing
                 If RecuperaNote Then
-                    Note = PrelevaNoteRigaAccontoInTransito(DBdata, DBdataTran, Righe.Current("CHIAVE"))
+                    Note = PrelevaNoteRigaAccontoInTransito(DBdata, DBdataTran, Righe.Current("CHIAVE"), ModalitaRecuperaNote)
                 End If
                 ' If a row fails to map, it is logged and added to the list as Nothing, so the
                 ' list can hold Nothing entries.

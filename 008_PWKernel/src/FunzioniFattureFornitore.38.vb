@@ -474,16 +474,16 @@ Partial Public Class FunzioniFattureFornitore
         End Try
     End Function
 
-    Public Function PrelevaNoteRigaAccontoInTransito(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal ChiaveRiga As Integer) As ArrayList
+    Public Function PrelevaNoteRigaAccontoInTransito(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal ChiaveRiga As Integer, Optional ByVal ModalitaRestituzione As FunzioniCommenti.ModalitaRestituzioneNota = FunzioniCommenti.ModalitaRestituzioneNota.TextBox) As ArrayList
         Try
             Dim Commenti As New FunzioniCommenti(Login)
             Dim Where As New System.Collections.Specialized.StringCollection
             Where.Add("CHIAVERIGA=" & ChiaveRiga)
             Dim Lista As New System.Collections.Specialized.StringCollection
             Lista.Add("RIPORTASUFATTURA")
-            ' Notes are always returned in TextBox mode, with the RIPORTASUFATTURA column
-            ' included.
-            Dim Array As ArrayList = Commenti.PrelevaNote(DBdata, DBdataTran, "dt_fatfor_ractr_note", FunzioniCommenti.ModalitaRestituzioneNota.TextBox, Where, Lista, True, "", "")
+            ' Notes are returned in the mode asked, TextBox by default, with the
+            ' RIPORTASUFATTURA column included.
+            Dim Array As ArrayList = Commenti.PrelevaNote(DBdata, DBdataTran, "dt_fatfor_ractr_note", ModalitaRestituzione, Where, Lista, True, "", "")
             Return Array
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
