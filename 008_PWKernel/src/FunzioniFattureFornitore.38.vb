@@ -35,7 +35,7 @@ Partial Public Class FunzioniFattureFornitore
                 If RecuperaNote Then
                     ' Notes are read on the same connection and transaction, so they see rows this
                     ' transaction has not yet committed.
-                    Note = PrelevaNoteRigaInTransito(DBdata, DBdataTran, riga("CHIAVE"))
+                    Note = PrelevaNoteRigaAccontoInTransito(DBdata, DBdataTran, riga("CHIAVE"), ModalitaRecuperaNote)
                 End If
                 Righe.Add(RiempiStrutturaRigaFatturaAccontoInTransito(riga, Note))
             Next
