@@ -398,6 +398,7 @@ Partial Public Class FunzioniFattureFornitore
                 ' Committed after the last archive write, the SalvaFile calls above. The steps
                 ' after this point touch only DBdata and DBElementiXML.
                 DBArchivioTranForDBElem.Commit()
+                DBArchivioTranForDBElem = Nothing
 
                 If (Not ControllaErroriContabilita(DBElementiXML, DBdata, DBdataTran, TestataFatturaCreata, Notifica)) Then
                     Throw New Exception("er_ControllaErroriContabilita_" & TestataFatturaCreata.Chiave)
