@@ -402,7 +402,7 @@ Partial Public Class FunzioniFattureFornitore
                     OriPref = FunzioniProdotti.OriginePreferenziale.NonImpostato
                     Select Case Elemento_OF.TipoOrdine
                         Case TipoOrdine.OrdineAcquisto
-                            If ElencoChiaviOrdGiaFatturati.Contains(CStr(Elemento_OF.ObjRigaOrdAcq.ChiaveOrdine)) = False Then
+                            If ElencoChiaviOrdGiaFatturati.Contains("'" & CStr(Elemento_OF.ObjRigaOrdAcq.Chiave) & "'") = False Then
                                 ' Only rows whose invoicing has not started are billed. Rows with
                                 ' invoicing in progress are fetched but skipped. Quantity, price
                                 ' and VAT come straight from the order row, and both delivery note
@@ -427,7 +427,7 @@ Partial Public Class FunzioniFattureFornitore
                                 End If
                             End If
                         Case TipoOrdine.OrdineContoTerzi
-                            If ElencoChiaviOrdTerGiaFatturati.Contains(CStr(Elemento_OF.ObjRigaOrdTer.ChiaveOrdine)) = False Then
+                            If ElencoChiaviOrdTerGiaFatturati.Contains("'" & CStr(Elemento_OF.ObjRigaOrdTer.Chiave) & "'") = False Then
                                 ' This follows the same rule as purchase rows. Subcontracting rows
                                 ' always pass 0 as the kit key.
                                 If Elemento_OF.ObjRigaOrdTer.AvanzamentoFatturazione = FunzioniOrdiniContoLavoro.AvanzamentoOrdineContoLavoro.NonIniziata Then
