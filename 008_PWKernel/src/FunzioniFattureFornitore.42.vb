@@ -625,6 +625,8 @@ Partial Public Class FunzioniFattureFornitore
             If Not DBdataTran Is Nothing Then DBdataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
 
     End Function
