@@ -286,12 +286,13 @@ Partial Public Class FunzioniFattureFornitore
                                 StringaQuery = StringaQuery & " CODICEIVA=?"
                                 StringaQuery = StringaQuery & " WHERE CHIAVE=" & RigaFattura.Chiave
 
-                                Dim CMDRighe As OdbcCommand = New OdbcCommand(StringaQuery, DBdata, DBdataTran)
+                                Using CMDRighe As OdbcCommand = New OdbcCommand(StringaQuery, DBdata, DBdataTran)
                                 CMDRighe.Parameters.AddWithValue("@PWUTENTE", Login.Utente & "")
                                 CMDRighe.Parameters.AddWithValue("@PWPROGRAMMA", Login.ApplicazioneDelTab & "")
                                 CMDRighe.Parameters.AddWithValue("@CODICEIVA", CodIva)
 
                                 If Not CMDRighe.ExecuteNonQuery = 1 Then Throw New Exception("er_RicalcolaEsenzioneIVA_Riga_" & RigaFattura.Chiave)
+                                End Using
                             Next
                         End If
 
