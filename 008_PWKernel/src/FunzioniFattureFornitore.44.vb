@@ -31,9 +31,10 @@ Partial Public Class FunzioniFattureFornitore
                 .Registrata = RigheDati.Current("REGISTRATA")
             }
         Catch ex As Exception
-            ' After logging, the function ends without a Return, so the caller gets the type's
-            ' default value rather than an exception.
+            ' After logging, the exception is passed on, so the caller never gets a default value
+            ' in place of the row.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Function
 
