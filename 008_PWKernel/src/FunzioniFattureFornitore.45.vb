@@ -510,7 +510,7 @@ Partial Public Class FunzioniFattureFornitore
 
             ' Besides the state test below, a notice qualifies only if at least one of these file
             ' conditions holds.
-            strSQL += " AND ((XMLFILEPATH <> '' AND KDOCXML = 0) OR (ASSOSWFILEPATH <> '' AND KDOCASSOSW = 0) OR (ORDINARIOFILEPATH = '' AND KDOCORDINARIO = 0))"
+            strSQL += " AND ((XMLFILEPATH <> '' AND KDOCXML = 0) OR (ASSOSWFILEPATH <> '' AND KDOCASSOSW = 0) OR (ORDINARIOFILEPATH <> '' AND KDOCORDINARIO = 0))"
 
             ' VISUALIZZATA 4 counts only with a positive CHIAVEFATTURA, while VISUALIZZATA 1
             ' counts whatever CHIAVEFATTURA holds.
