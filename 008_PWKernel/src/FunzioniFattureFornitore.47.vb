@@ -598,10 +598,10 @@ Partial Public Class FunzioniFattureFornitore
             Recordset.Fill(DBTable)
             Dim DictPIva As Hashtable = New Hashtable
             For Each DBRow As Object In DBTable.Rows
-                ' Keys are trimmed before insertion. Hashtable.Add throws on a repeated key, so
-                ' two values that become equal after trimming end the pass with False. The stored
+                ' Keys are trimmed before insertion. Values that become equal after trimming
+                ' share a single entry. The stored
                 ' False value is never read.
-                DictPIva.Add((DBRow("FORNITORE") & "").Trim, False)
+                DictPIva((DBRow("FORNITORE") & "").Trim) = False
             Next
 
             Dim PIvaDaAggiornare As ArrayList = New ArrayList
