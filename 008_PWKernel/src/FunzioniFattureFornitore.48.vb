@@ -448,6 +448,7 @@ Partial Public Class FunzioniFattureFornitore
             DBDataTran = DBData.BeginTransaction
 
             Dim OK1 = LegaFatturaNotifica(DBData, DBDataTran, ChiaveFattura, ChiaveNotifica, annullaLink)
+            If Not OK1 Then Throw New Exception("er_LegaFatturaNotifica_" & ChiaveFattura)
 
             DBDataTran.Commit()
             DBData.Close()
