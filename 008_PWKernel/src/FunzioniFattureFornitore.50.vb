@@ -231,12 +231,11 @@ Partial Public Class FunzioniFattureFornitore
                                                 If Not Utility.IsDate(DataScad) Then Throw New Exception("er_Utility.IsDate_" & DataScad)
                                                 If Not Integer.TryParse(DataScad, ObjScadenza.DataScadenza) Then Throw New Exception("er_TryParse_" & DataScad)
                                             Case "ImportoPagamento"
-                                                ' The XML amount uses a dot for decimals. The dot is
-                                                ' replaced by a comma before parsing with the
-                                                ' current culture, so "150.00" becomes "150,00". A
+                                                ' The XML amount uses a dot for decimals, so it is
+                                                ' parsed with the invariant culture. A
                                                 ' detail without ImportoPagamento keeps whatever
                                                 ' Importo the new object starts with.
-                                                If Not Decimal.TryParse((XMLNodePaymentDetails.InnerText & "").Trim.Replace(".", ","), ObjScadenza.Importo) Then Throw New Exception("er_ImportoPagamento")
+                                                If Not Decimal.TryParse((XMLNodePaymentDetails.InnerText & "").Trim, NumberStyles.Number, CultureInfo.InvariantCulture, ObjScadenza.Importo) Then Throw New Exception("er_ImportoPagamento")
                                                 ' The negation relies on Segno already being set, so
                                                 ' it also covers credit notes: 150.00 is stored as
                                                 ' -150.00.
