@@ -70,9 +70,8 @@ Partial Public Class FunzioniFattureFornitore
             Dim DatiCigCup As New FunzioniFattureFornitore.DatiCigCupXML
             For Each xDOA As System.Xml.XmlNode In ListaDOA
                 If xDOA.HasChildNodes Then
-                    ' A new object is created for each block that has children. The returned value
-                    ' is therefore the last such block in document order, even if that block held
-                    ' neither code.
+                    ' A new object is created for each block that has children. The scan stops at
+                    ' the first such block that holds a code, and that block's codes are returned.
                     DatiCigCup = New FunzioniFattureFornitore.DatiCigCupXML
                     For Each xDOAEl As System.Xml.XmlNode In xDOA.ChildNodes
                         Select Case (xDOAEl.Name & "").Trim
@@ -86,6 +85,9 @@ Partial Public Class FunzioniFattureFornitore
                                 trovataCigCup = True
                         End Select
                     Next
+                    If trovataCigCup Then
+                        Exit For
+                    End If
                 End If
             Next
             ' The fallback groups are tried only while nothing has been found. Each group starts
@@ -177,22 +179,28 @@ Partial Public Class FunzioniFattureFornitore
 
                 For Each xDOA As System.Xml.XmlNode In ListaDOA
                     If xDOA.HasChildNodes Then
-                        DatiCigCup = New FunzioniFattureFornitore.DatiCigCupXML
+                        If Not TrovatiParam1 AndAlso Not TrovatiParam2 Then
+                            DatiCigCup = New FunzioniFattureFornitore.DatiCigCupXML
+                        End If
+                        Dim BloccoCig As Boolean = False
+                        Dim BloccoCup As Boolean = False
 
                         For Each xDOAEl As System.Xml.XmlNode In xDOA.ChildNodes
                             Select Case (xDOAEl.Name & "").Trim
                                 Case "TipoDato"
                                     If (xDOAEl.InnerText & "").Trim = "CIG" Then
                                         TrovatiParam1 = True
+                                        BloccoCig = True
                                     End If
                                     If (xDOAEl.InnerText & "").Trim = "CUP" Then
                                         TrovatiParam2 = True
+                                        BloccoCup = True
                                     End If
                                 Case "RiferimentoTesto"
-                                    If TrovatiParam1 Then
+                                    If BloccoCig Then
                                         DatiCigCup.CodiceCig = (xDOAEl.InnerText & "").Trim
                                     End If
-                                    If TrovatiParam2 Then
+                                    If BloccoCup Then
                                         DatiCigCup.CodiceCup = (xDOAEl.InnerText & "").Trim()
                                     End If
                             End Select
