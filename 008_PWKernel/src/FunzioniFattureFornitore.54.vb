@@ -281,7 +281,7 @@ Partial Public Class FunzioniFattureFornitore
                     ObjAssFisc = Funzioni.RecuperaAssoggettamentoFiscaleDaPercentuale(DBDataRead, ObjIVA.Aliquota, CType(ObjIVA.Natura, String).Trim, "")
                     If Not CType(ObjAssFisc.Codice, String).Trim = "" Then
                         If Not AssFiscMemorizzati.ContainsKey(ObjAssFisc.Aliquota.ToString("N6") & "#" & CType(ObjAssFisc.CodNatura, String).Trim) Then
-                            AssFiscMemorizzati.Add(ObjAssFisc.Aliquota.ToString("N6") & "#" & ObjAssFisc.CodNatura, ObjAssFisc)
+                            AssFiscMemorizzati.Add(ObjAssFisc.Aliquota.ToString("N6") & "#" & CType(ObjAssFisc.CodNatura, String).Trim, ObjAssFisc)
                         End If
                     End If
                 End If
