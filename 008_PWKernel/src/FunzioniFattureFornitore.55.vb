@@ -383,10 +383,6 @@ Partial Public Class FunzioniFattureFornitore
                     Throw New Exception("er_AggiornaStatoFatturaElettronica_" & Notifica.Chiave)
                 End If
 
-                ' The archive commit comes before the accounting check, the order progress and the
-                ' protocol counter update, so those later steps run outside this transaction.
-                TransazioneLocale.Commit()
-
                 If Not Me.ControllaErroriContabilita(DBDataRead, DBData, DBDataTran, TestataFattura, Notifica) Then
                     Throw New Exception("er_ControllaErroriContabilita_" & TestataFattura.Chiave)
                 End If
@@ -427,6 +423,12 @@ Partial Public Class FunzioniFattureFornitore
                 Throw New Exception("ER_SettaContatoreProtocolloFattura")
             End If
             'FINE AGGIORNO IL CONTATORE DI PROTOCOLLO
+
+            ' The archive commit comes after the accounting check, the order progress and the
+            ' protocol counter update, so a failure in any of them rolls it back.
+            If Not TransazioneLocale Is Nothing Then
+                TransazioneLocale.Commit()
+            End If
 
             DBDataLocal.Close()
 
