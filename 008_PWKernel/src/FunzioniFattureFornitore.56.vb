@@ -108,7 +108,7 @@ Partial Public Class FunzioniFattureFornitore
             Return VerificaPresenzaRatRisDaKfatt(DBData, KFatt)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return stResult.Falso
+            Return stResult.Errore
         Finally
             If Not DBData.State = ConnectionState.Closed Then DBData.Close()
         End Try
@@ -339,6 +339,7 @@ Partial Public Class FunzioniFattureFornitore
             ' The list uses the same company filter as the reads, so entries with an empty or null
             ' DITTA are deleted too. Rows are removed one at a time by their own key.
             Dim Lista As ArrayList = RecuperaListaRateiRiscontiDaKFatt(DBdata, DBdataTran, KFatt)
+            If Lista Is Nothing Then Throw New Exception("er_RecuperaListaRateiRiscontiDaKFatt_" & KFatt)
             If Not Lista Is Nothing AndAlso Lista.Count > 0 Then
                 For Each R As RateoRiscontoFatFor In Lista
                     If Not EliminaRateoRiscontro(DBdata, DBdataTran, R.Chiave) Then Throw New Exception("er_EliminaRateoRiscontro_" & R.Chiave)
