@@ -71,24 +71,21 @@ Partial Public Class FunzioniFattureFornitore
                 Next
             End If
             If Not ListaRateiRisconti Is Nothing AndAlso ListaRateiRisconti.Count > 0 Then
-                ' The cap is the sum of all the order's accrual amounts, not the amount of a
-                ' single accrual. It shrinks with every allocation across all accruals.
+                ' The cap is the amount of the accrual being allocated, set again for each
+                ' accrual. It shrinks with every allocation made for that accrual.
                 Dim MassimoImportoRatRis As Decimal = 0
-                For Each _RatRis As Object In ListaRateiRisconti
-                    Dim RatRis As FunzioniOrdiniAcquisto.RateoRiscontoOrdAcq = _RatRis
-                    MassimoImportoRatRis += RatRis.Importo
-                Next
                 Dim i As Integer = 0
                 For Each _RatRis As Object In ListaRateiRisconti
                     Dim RatRis As FunzioniOrdiniAcquisto.RateoRiscontoOrdAcq = _RatRis
+                    MassimoImportoRatRis = RatRis.Importo
                     For Each ContoStandard As String In RigheDaInserire
                         Dim ImportoImputazione As Decimal = ArrayContoStandard(ContoStandard)
                         Dim SaldoImputazione As Decimal = 0
                         ' Each allocation is the account's remaining amount. It is capped by what
-                        ' is left of the combined accrual total and is never below zero. Example:
-                        ' accruals of 100 and 50 give a cap of 150. With accounts A=120 and B=60,
-                        ' the first accrual gives A 120 and B 30. The second accrual gives 0 and
-                        ' 0, because the cap is spent.
+                        ' is left of the current accrual amount and is never below zero. Example:
+                        ' accruals of 100 and 50 with accounts A=120 and B=60: the first accrual
+                        ' gives A 100 and B 0, because its cap is spent. The second accrual gives
+                        ' A 20 and B 30.
                         If ImportoImputazione > MassimoImportoRatRis Then
                             SaldoImputazione = MassimoImportoRatRis
                         Else
