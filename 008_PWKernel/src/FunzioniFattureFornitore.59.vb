@@ -141,9 +141,8 @@ Partial Public Class FunzioniFattureFornitore
         Try
 
             Dim SQL As String
-            ' Each matching row gives one entry, so a distribution with several rows on this
-            ' origin gives one entry per row. The destination lookup uses DISTINCT instead.
-            SQL = "SELECT KDISTRIBUZIONE FROM dt_fatfor_redcost"
+            ' Each KDISTRIBUZIONE appears only once, as in the destination lookup.
+            SQL = "SELECT DISTINCT KDISTRIBUZIONE FROM dt_fatfor_redcost"
             SQL = SQL & " WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" & Replace(Login.Azienda, "'", "''") & "')"
             SQL = SQL & " AND (STATO IS NULL OR STATO = '') "
             ' A key of zero or less adds no filter, so passing 0 for both returns every active
@@ -414,13 +413,15 @@ Partial Public Class FunzioniFattureFornitore
             SQL = SQL & " VALORE = " & Math.Round(Valore, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
             SQL = SQL & " METODO = " & Metodo & ","
             SQL = SQL & " COLONNADEST = " & Colonna
-            ' The four line keys must match exactly one row, cancelled rows included, since
-            ' neither STATO nor DITTA is filtered here. Any other count is treated as a failure.
+            ' The four line keys must match exactly one active row visible to the company.
+            ' Any other count is treated as a failure.
             SQL = SQL & " WHERE KFATTORI = " & KFattOri & " AND KRIGAORI = " & KRigaOri & " AND KFATTDEST = " & KFattDest & " AND KRIGADEST = " & KRigaDest
+            SQL = SQL & " AND (DITTA IS NULL OR DITTA = '' OR DITTA = ?) AND (STATO IS NULL OR STATO = '')"
 
             Dim cmd As OdbcCommand = New OdbcCommand(SQL, DBData, DBDataTran)
             cmd.Parameters.AddWithValue("PWUTENTE", If(Login.Utente, ""))
             cmd.Parameters.AddWithValue("PWPROGRAMMA", If(Login.ApplicazioneDelTab, ""))
+            cmd.Parameters.AddWithValue("DITTA", If(Login.Azienda, ""))
 
             ' The same exactly-one-row rule applies as for the insert.
             If Not cmd.ExecuteNonQuery = 1 Then Throw New Exception("er_ModificaDistibuzioneCosto_" & KFattOri & "_" & KRigaOri & "_" & KFattDest & "_" & KRigaDest)
