@@ -380,6 +380,11 @@ Partial Public Class FunzioniFattureFornitore
 
             stringaSql &= ",0,0,0,0)"
 
+            ' The highest key stays locked until the transaction ends, so the key computed inside the
+            ' INSERT cannot be computed by another session at the same time.
+            Dim CmdLock As New OdbcCommand("SELECT MAX(CHIAVE) FROM dt_fatfor_head FOR UPDATE", DBdata, DBdataTran)
+            CmdLock.ExecuteScalar()
+
             Cmd = New OdbcCommand(stringaSql, DBdata, DBdataTran)
             ' ODBC binds "?" markers by position, not by name. These two values must be added in
             ' the same order as their markers in the VALUES list: MODALITAPAGAMENTO first, then
