@@ -121,7 +121,7 @@ Partial Public Class FunzioniFattureFornitore
             End Get
             Set(ByVal value As List(Of ErContabilità))
                 'Qui aggiorno entrambi per sicurezza.
-                _ErContabili = String.Join(",", value)
+                _ErContabili = String.Join(",", value.Select(Function(e) CInt(e)))
                 _ListErContabili = value
             End Set
         End Property
