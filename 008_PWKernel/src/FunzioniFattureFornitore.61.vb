@@ -471,8 +471,13 @@ Partial Public Class FunzioniFattureFornitore
             ' returns Nothing, the outer If binds "" instead.
             Dim sqlQuery As String = "SELECT CHIAVE FROM dt_fatfor_head WHERE IDESTERNO = ?"
             Dim ExecQuery As New Odbc.OdbcCommand(sqlQuery, DBData)
-            ExecQuery.Parameters.AddWithValue("@IDESTERNO", If(Utility.ValidateString(If(DocumentID, ""), TelnoVan.TelnoVan.MatchType.NumericOnly), ""))
-            Dim result As Object = ExecQuery.ExecuteScalar()
+            Dim result As Object
+            Try
+                ExecQuery.Parameters.AddWithValue("@IDESTERNO", If(Utility.ValidateString(If(DocumentID, ""), TelnoVan.TelnoVan.MatchType.NumericOnly), ""))
+                result = ExecQuery.ExecuteScalar()
+            Finally
+                ExecQuery.Dispose()
+            End Try
 
             ' If no stored invoice has this external id, a queued RegistraFattura action with a
             ' blank STATO also counts. This lets an attachment pass while its invoice is still
@@ -480,8 +485,12 @@ Partial Public Class FunzioniFattureFornitore
             If result Is Nothing OrElse result Is DBNull.Value Then
                 sqlQuery = "SELECT CHIAVE FROM ws_fatfor_ric_queue WHERE (STATO IS NULL OR STATO = '') AND AZIONE = " & CInt(AzioneMktPlatform.RegistraFattura) & " AND IDDOCUMENTO = ?"
                 ExecQuery = New Odbc.OdbcCommand(sqlQuery, DBData)
-                ExecQuery.Parameters.AddWithValue("@IDDOCUMENTO", If(Utility.ValidateString(DocumentID, TelnoVan.TelnoVan.MatchType.NumericOnly), ""))
-                result = ExecQuery.ExecuteScalar()
+                Try
+                    ExecQuery.Parameters.AddWithValue("@IDDOCUMENTO", If(Utility.ValidateString(DocumentID, TelnoVan.TelnoVan.MatchType.NumericOnly), ""))
+                    result = ExecQuery.ExecuteScalar()
+                Finally
+                    ExecQuery.Dispose()
+                End Try
 
                 ' Only when both the stored-invoice lookup and the queue lookup come back empty is
                 ' the invoice reported as missing.
