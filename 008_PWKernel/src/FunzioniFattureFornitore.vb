@@ -134,7 +134,7 @@ Partial Public Class FunzioniFattureFornitore
         Try
             MyCn.ConnectionString = Login.DBAziendaString
             MyCn.Open()
-            Dim Risultato As ArrayList = RecuperaFattureAccontoDaChiaveOrdine(MyCn, 0, ChiaveOrdine)
+            Dim Risultato As ArrayList = RecuperaFattureAccontoDaChiaveOrdine(MyCn, ChiaveOrdine, 0)
             MyCn.Close()
             Return Risultato
         Catch ex As Exception
@@ -257,7 +257,7 @@ Partial Public Class FunzioniFattureFornitore
             For Each Riga In dt.Rows
                 Dim Dati As ArrayList = Nothing
                 If RecuperaNote = True Then
-                    Dati = RecuperaNoteRigaFattura(DBdata, DBdataTran, Riga("CHIAVE"), FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                    Dati = RecuperaNoteRigaFattura(DBdata, DBdataTran, Riga("CHIAVE"), ModalitaRecuperaNote)
                 End If
                 ListaRighe.Add(RiempiStrutturaRigaFattura(Riga, Dati))
             Next
