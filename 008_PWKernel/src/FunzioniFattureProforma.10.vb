@@ -347,7 +347,8 @@ Partial Public Class FunzioniFattureProforma
             CNTD.Open()
             DBTran = CNTD.BeginTransaction()
             Dim RitornoUnaRiga As Boolean = OrdinaRigheSpostaInAltoProforma(CNTD, DBTran, ChiaveRiga)
-            ' Commit runs once the inner call returns, whether it returned True or False.
+            ' Commit runs only when the inner call returned True; otherwise the Catch rolls back.
+            If Not RitornoUnaRiga Then Throw New Exception("er_OrdinaRigheSpostaInAltoProforma")
             DBTran.Commit()
             CNTD.Close()
             Return RitornoUnaRiga
@@ -424,7 +425,8 @@ Partial Public Class FunzioniFattureProforma
             CNTD.Open()
             DBTran = CNTD.BeginTransaction()
             Dim RitornoUnaRiga As Boolean = OrdinaRigheSpostaInBassoProforma(CNTD, DBTran, ChiaveRiga)
-            ' Commit runs once the inner call returns, whatever value it returned.
+            ' Commit runs only when the inner call returned True; otherwise the Catch rolls back.
+            If Not RitornoUnaRiga Then Throw New Exception("er_OrdinaRigheSpostaInBassoProforma")
             DBTran.Commit()
             CNTD.Close()
             Return RitornoUnaRiga
