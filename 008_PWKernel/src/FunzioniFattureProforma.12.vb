@@ -174,8 +174,15 @@ Partial Public Class FunzioniFattureProforma
             Return retChiave
 
         Catch ex As Exception
+            If DBdataTran Is Nothing = False Then
+                DBdataTran.Rollback()
+            End If
             Utility.LogRecord(ex, Login.Utente)
             Return -1
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then
+                DBdata.Close()
+            End If
         End Try
     End Function
 
