@@ -410,15 +410,15 @@ Partial Public Class FunzioniFattureProforma
                   Not HashBlkBloccante.ContainsKey("PR_" & RigaOrdineCliente.Prodotto) _
                 Then
                     ResControllo.Parametri = RigaOrdineCliente.Prodotto
-                End If
-                ResControllo.Nota = ""
-                ResControllo.Messaggi = objPw.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, ResControllo.Parametri, ResControllo.Nota)
-                If ResControllo.Messaggi.Contains("be_") Then
-                    HashBlkBloccante.Add("PR_" & ResControllo.Parametri, ResControllo.Clone)
-                ElseIf ResControllo.Messaggi.Contains("ba_") Then
-                    HashBlkAvviso.Add("PR_" & ResControllo.Parametri, ResControllo.Clone)
-                Else
-                    HashBlkForzato.Add("PR_" & ResControllo.Parametri, ResControllo.Clone)
+                    ResControllo.Nota = ""
+                    ResControllo.Messaggi = objPw.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, ResControllo.Parametri, ResControllo.Nota)
+                    If ResControllo.Messaggi.Contains("be_") Then
+                        HashBlkBloccante.Add("PR_" & ResControllo.Parametri, ResControllo.Clone)
+                    ElseIf ResControllo.Messaggi.Contains("ba_") Then
+                        HashBlkAvviso.Add("PR_" & ResControllo.Parametri, ResControllo.Clone)
+                    Else
+                        HashBlkForzato.Add("PR_" & ResControllo.Parametri, ResControllo.Clone)
+                    End If
                 End If
             ElseIf ListaChiaviRighe <> "" Then
                 ' si recuperano tutte le righe delle chiavi passate
