@@ -467,7 +467,7 @@ Partial Public Class FunzioniFattureProforma
                         Else
 
                             ImportoIvatoRiga = Math.Round((ImponibileTariffa(riga) / TotaleImportoTariffaUni) * TotaleTariffaEsclusa, 2, MidpointRounding.AwayFromZero)
-                            ImportoIvatoRigaValAziend = Math.Round((ImponibileTariffaValAziend(riga) / TotaleImportoTariffaUni) * TotaleTariffaEsclusaValAziend, 2, MidpointRounding.AwayFromZero)
+                            ImportoIvatoRigaValAziend = Math.Round((ImponibileTariffaValAziend(riga) / TotaleImportoTariffaUniValAziend) * TotaleTariffaEsclusaValAziend, 2, MidpointRounding.AwayFromZero)
 
                             'sottraggo da DettaglioivafatturaTotaleImporto l'importo ricavato in modo tale che 
                             'l'ultima tariffa della fattura si becchi l'eventuale resto
