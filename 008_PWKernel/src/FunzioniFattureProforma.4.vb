@@ -106,7 +106,7 @@ Partial Public Class FunzioniFattureProforma
                         ElseIf Trim(AssoggettamentoFiscale.CodXOmaggio) <> "" Then
                             If Not htAssFisc.ContainsKey(AssoggettamentoFiscale.CodXOmaggio) Then Throw New Exception("er_AssoggettamentoFiscale_" & AssoggettamentoFiscale.CodXOmaggio)
                             AssoggettamentoFiscaleOmaggio = htAssFisc(AssoggettamentoFiscale.CodXOmaggio)
-                            CodSte = Trim(AssoggettamentoFiscale.CodXStornoOmaggio)
+                            CodSte = Trim(AssoggettamentoFiscaleOmaggio.CodXStornoOmaggio)
                         End If
                         If Trim(CodSte) = "" Then 'Il controllo non e specifico per l'omaggio, bisogna scegliere un nome parlante piu specifico
                             Throw New Exception("er_IvaStorOmaggio_" & objriga.Chiave)
