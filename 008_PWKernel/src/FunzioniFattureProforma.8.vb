@@ -25,7 +25,7 @@ Partial Public Class FunzioniFattureProforma
             End If
 
             Dim PrezzoValAzienda As Decimal = Prezzo
-            If Me.Login.ValutaAzienda <> Valuta Then
+            If Me.Login.ValutaAzienda <> Valuta AndAlso Cambio <> 0 Then
                 PrezzoValAzienda = Prezzo / Cambio
             End If
 
