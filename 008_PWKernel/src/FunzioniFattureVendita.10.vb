@@ -164,7 +164,7 @@ Partial Public Class FunzioniFattureVendita
 								Else
 									Throw New Exception("er_AssoggettamentoFiscale_" & Ass.CodXOmaggio)
 								End If
-								IvaStorno = If(Ass.CodXStornoOmaggio, "").Trim
+								IvaStorno = If(AssContoOmaggioStorno.CodXStornoOmaggio, "").Trim
 							End If
 						End If
 						' A free-goods line must resolve to a reversal VAT code, or the run fails.
@@ -253,10 +253,10 @@ Partial Public Class FunzioniFattureVendita
 						arrContImpVA.Add(Ass.Codice, vaTOTIVA)
 					End If
 				ElseIf Not Riga.Omaggio Then
-					' vaTOTImp sums the raw rounded line amount of non-free lines. Payment
-					' discounts are not deducted here.
-					vaTOTImp += Math.Round(Riga.VaTot, 2, MidpointRounding.AwayFromZero)
-					vaTOTIMPIVA += Math.Round(Riga.VaTotVa, 2, MidpointRounding.AwayFromZero)
+					' vaTOTImp sums the rounded line amount of non-free lines. Only the
+					' per-line payment discount is deducted here.
+					vaTOTImp += vaTOT
+					vaTOTIMPIVA += vaTOTIVA
 				Else 'se è una riga omaggio ...x merce ultramare VA totali nella contabilità--post_fattura
 					' Free-goods value is collected in company currency only, for TotaleOmaggi.
 					importoOmaggi += Math.Round(Riga.VaTotVa, 2, MidpointRounding.AwayFromZero)
