@@ -229,7 +229,7 @@ Partial Public Class FunzioniFattureVendita
                 End If
 
                 If EsenzioneIva > 0 Then
-                    If OldTestataFattura.EsenzioneIva > 0 Then
+                    If EsenzioneIva > 0 Then
                         Dim DiE As FunzioniElementi.DichiarazioneEsenzione
                         DiE = FunzioniElem.PrelevaDichiarazioneEsenzione(DBdata, DBdataTran, EsenzioneIva)
                         If DiE.Codice <= 0 Then
