@@ -257,7 +257,7 @@ Partial Public Class FunzioniFattureVendita
 
             While Riga.MoveNext()
                 If RecuperaNote Then
-                    Note = RecuperaNoteRigaFattura(DBdata, DBdataTran, Riga.Current("CHIAVE"), FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                    Note = RecuperaNoteRigaFattura(DBdata, DBdataTran, Riga.Current("CHIAVE"), ModalitaRecuperaNote)
                 End If
                 Righe.Add(Me.RiempiStrutturaRigaFatturaVendita(Riga, Note))
             End While
@@ -446,7 +446,7 @@ Partial Public Class FunzioniFattureVendita
 
             While Riga.MoveNext()
                 If RecuperaNote Then
-                    Note = RecuperaNoteRigaFattura(DBdata, DBdataTran, Riga.Current("CHIAVE"), FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                    Note = RecuperaNoteRigaFattura(DBdata, DBdataTran, Riga.Current("CHIAVE"), ModalitaRecuperaNote)
                 End If
                 Righe.Add(Me.RiempiStrutturaRigaFatturaVendita(Riga, Note))
             End While
