@@ -540,7 +540,7 @@ Partial Public Class FunzioniFattureVendita
             ' empty INTESTATARIO match.
             CmdSql.Parameters.AddWithValue("?", If(ObjTestataFattura.IntestatarioOriginale, ""))
 
-            Dim DbRead As OdbcDataReader = CmdSql.ExecuteReader
+            Using DbRead As OdbcDataReader = CmdSql.ExecuteReader
             While DbRead.Read = True
                 ValAccontoAccount = 0
                 result = Nothing
@@ -572,6 +572,7 @@ Partial Public Class FunzioniFattureVendita
             End While
 
             DbRead.Close()
+            End Using
 
             If IsPresent = True Then
                 Return TelnoVan.TelnoVan.stResult.FermaDoc
