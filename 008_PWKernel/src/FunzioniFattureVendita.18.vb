@@ -267,7 +267,7 @@ Partial Public Class FunzioniFattureVendita
                 sql = sql & " AND INTESTATARIO=? AND CAUSALE IN (" & String.Join(",", Enumerable.Repeat("?", Causali.Length)) & ")"
                 ' Same whole-key match as in the check above. Key 12 matches ",5,12," but not
                 ' ",112,". A down-payment invoice linked to two of this invoice's orders is
-                ' found once per order, so it can appear twice in the result list.
+                ' found once per order, but it is added to the result list only once.
                 sql = sql & " AND CONCAT(',', CHIAVIORDINE ,',') LIKE CONCAT('%,', " & KOrdine & ",',%')"
 
                 If DBdataTran Is Nothing Then
@@ -311,7 +311,7 @@ Partial Public Class FunzioniFattureVendita
 
                     ' Only invoices with a positive residual are returned. An empty list means
                     ' none; Nothing means an error.
-                    If ValoreTotOrdinato > 0 Then
+                    If ValoreTotOrdinato > 0 AndAlso Not ListaAcconti.Exists(Function(a) a.Chiave = TestataAcconto.Chiave) Then
                         ListaAcconti.Add(TestataAcconto)
                     End If
                 End While
