@@ -116,7 +116,7 @@ Partial Public Class FunzioniFattureVendita
             ' row.
             Dim Chiave As Integer = Me.InserisciRigaFatturaVendita(dbDataRead, DBdata, DBdataTran, ObjFatturaOri.Chiave, ObjFatturaOri.NumeroFattura, ObjFatturaOri.DataFattura, 0, 0, ObjRigaOrd.Chiave, ObjRigaOrd.ChiaveOrdine, ObjFatturaOri.Causale, ObjRigaOrd.Magazzino, Intestatario, ClienteFatt, ObjRigaOrd.CodiceCliente, ObjRigaOrd.Valuta,
                                                                ObjRigaOrd.DataConsegnaRichiesta, ObjRigaOrd.TipoProdotto, ObjRigaOrd.TipoRiga, ObjRigaOrd.Prodotto, ObjRigaOrd.UnitaMisura, ObjRigaOrd.Quantita, ObjRigaOrd.Prezzo, ObjRigaOrd.Sconto1, ObjRigaOrd.Sconto2, ObjRigaOrd.Sconto3, ObjRigaOrd.Sconto4, ObjRigaOrd.Sconto5, ObjRigaOrd.Sconto6, ObjRigaOrd.Sconto7, ObjRigaOrd.Sconto8, ObjRigaOrd.Sconto9, ObjRigaOrd.ScontoNC,
-                                                               ObjRigaOrd.Riferimenti, ObjRigaOrd.DataRiferimenti, ObjRigaOrd.CodiceIva, 0, 0, ObjRigaOrd.Capozona, ObjRigaOrd.ProvvigioneCapozona, ObjRigaOrd.Agente, ObjRigaOrd.ProvvigioneAgente, ObjRigaOrd.Negozio, ObjRigaOrd.ProvvigioneNegozio, "", False, ObjRigaOrd.Promozione, ObjRigaOrd.DistintaBase, ObjRigaOrd.Coupon, ObjRigaOrd.Omaggio, aggTestataFatt,
+                                                               ObjRigaOrd.Riferimenti, ObjRigaOrd.DataRiferimenti, CodIva, 0, 0, ObjRigaOrd.Capozona, ObjRigaOrd.ProvvigioneCapozona, ObjRigaOrd.Agente, ObjRigaOrd.ProvvigioneAgente, ObjRigaOrd.Negozio, ObjRigaOrd.ProvvigioneNegozio, "", False, ObjRigaOrd.Promozione, ObjRigaOrd.DistintaBase, ObjRigaOrd.Coupon, ObjRigaOrd.Omaggio, aggTestataFatt,
                                                                True, False, False, False, False, ObjRigaOrd.DescrizioneProdotto, ObjRigaOrd.Consorzio, ObjRigaOrd.Associazione, ObjRigaOrd.AreaManager, ObjFatturaOri.ScontoPagamento, ObjFatturaOri.tipoScontoPag, True, ContoApprovazione, ContoProgetto, ContoMovimentazione, ObjFatturaOri.Cambio, ObjRigaOrd.KKit, ObjRigaOrd.MegaCons, ObjRigaOrd.Commessa, ObjRigaOrd.UMVendita, ObjRigaOrd.QuantitaVendita, ObjRigaOrd.PrezzoVendita,
                                                                ObjRigaOrd.EsenteConai, MadeIn, OriPrefEu, ObjRigaOrd.ProporzionaValoreSuFatt, True)
 
@@ -287,15 +287,10 @@ Partial Public Class FunzioniFattureVendita
     End Function
     Private Function InserisciRigaFatturaVendita_Distinta(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveRigaDDT As String, ByVal CodiceProdotto As String, ByVal Coefficiente As Decimal) As Boolean
         Try
-            Dim Chiave As Integer = 1
             ' The component key is MAX+1 over the whole component table, starting at 1 when the
-            ' table is empty.
-            Dim SQLString As String = "SELECT MAX(CHIAVE) FROM dt_fatven_rows_dis"
-            Dim CMD As OdbcCommand = New OdbcCommand(SQLString, DBdata, DBdataTran)
-            Dim resString As String = CMD.ExecuteScalar & ""
-            If resString <> "" Then Chiave = Integer.Parse(resString) + 1
-
-            SQLString = "INSERT INTO dt_fatven_rows_dis (INUSE,USERINUSE,PRGINUSE,PWDATA,PWUTENTE,PWPROGRAMMA,DITTA,STATO,CHIAVE," & _
+            ' table is empty, worked out inside the INSERT.
+            Dim CMD As OdbcCommand
+            Dim SQLString As String = "INSERT INTO dt_fatven_rows_dis (INUSE,USERINUSE,PRGINUSE,PWDATA,PWUTENTE,PWPROGRAMMA,DITTA,STATO,CHIAVE," & _
                 "CHIAVERIGA,PRODOTTO,COEFFICIENTE)" & _
                 " VALUES(0,'','',"
             SQLString = SQLString & _
@@ -304,7 +299,7 @@ Partial Public Class FunzioniFattureVendita
 
             ' The coefficient is formatted with the current culture and its comma is replaced by a
             ' dot. Unlike the line values, it is not rounded.
-            SQLString = SQLString & Chiave & ",?,?," & Coefficiente.ToString.Replace(",", ".") & ")"
+            SQLString = SQLString & "(SELECT COALESCE(MAX(CHIAVE)+1,1) FROM dt_fatven_rows_dis AS NEWK),?,?," & Coefficiente.ToString.Replace(",", ".") & ")"
             CMD = New OdbcCommand(SQLString, DBdata, DBdataTran)
             ' Positional binding: the first parameter fills CHIAVERIGA and the second fills
             ' PRODOTTO. Swapping these two calls would swap the stored values.
