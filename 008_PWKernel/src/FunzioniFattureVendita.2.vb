@@ -148,9 +148,9 @@ Partial Public Class FunzioniFattureVendita
             While riga.MoveNext
                 If RecuperaNote Then
                     If DBdataTran Is Nothing Then
-                        ArrayNote = PrelevaNoteRigaInTransito(DBdata, CInt(riga.Current.Item("CHIAVE")), FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                        ArrayNote = PrelevaNoteRigaInTransito(DBdata, CInt(riga.Current.Item("CHIAVE")), ModalitaRecuperaNote)
                     Else
-                        ArrayNote = PrelevaNoteRigaInTransito(DBdata, DBdataTran, CInt(riga.Current.Item("CHIAVE")), FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                        ArrayNote = PrelevaNoteRigaInTransito(DBdata, DBdataTran, CInt(riga.Current.Item("CHIAVE")), ModalitaRecuperaNote)
                     End If
                 End If
 
