@@ -232,7 +232,7 @@ Partial Public Class FunzioniFattureVendita
                         Throw New Exception("er_CalcolaNumeroClieSped_FattDiMassa")
                     ElseIf NumeroClieSped > 1 Then
                         rifClieSped = ""
-                        ContattoRifFatturazione = 0
+                        ContattoRifSpedizione = 0
                         IndirizzoClieSped = 0
                     End If
                 End If
@@ -483,7 +483,7 @@ Partial Public Class FunzioniFattureVendita
                                             ' Cambio may already be set by an earlier invoice in
                                             ' this call; the lookup runs only while it is still 0,
                                             ' and it uses the DDT's own currency.
-                                            If Login.ValutaAzienda <> Valuta Then
+                                            If Login.ValutaAzienda <> ObjTestataDDTVendita.Valuta Then
                                                 Utility.CambioValuta(dbDataRead, Login.ValutaAzienda, ObjTestataDDTVendita.Valuta, DataFattura, 1, Cambio)
                                                 If Cambio = 0 Then
                                                     Throw New Exception("er_CambioCreaNotaAccreditoDaPremio_Intestatario_" & ObjIntestatario.Codice)
