@@ -444,15 +444,17 @@ Partial Public Class FunzioniFattureVendita
       ' The archive is committed before the company data. If the second commit fails, the archive
       ' commit stays in place.
       DBArchTran.Commit()
+      DBArchTran = Nothing
       DBarch.Close()
       DBDataTran.Commit()
+      DBDataTran = Nothing
       DBdata.Close()
       DBAnagrafiche.Close()
       Return ChiaveFat
     Catch Err As Exception
       Utility.LogRecord(Err, Login.Utente)
       ' The rollback runs after logging. Either transaction may still be Nothing if opening failed
-      ' before it began.
+      ' before it began, or once it has been committed.
       If Not DBDataTran Is Nothing Then DBDataTran.Rollback()
       If Not DBArchTran Is Nothing Then DBArchTran.Rollback()
       ' -1 is the only failure value this wrapper returns.
