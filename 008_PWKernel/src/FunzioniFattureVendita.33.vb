@@ -377,7 +377,7 @@ Partial Public Class FunzioniFattureVendita
 
                 ' From here on, a failure leaves the partly written file in place: Finally closes
                 ' the writer but does not remove the file.
-                XTW = New XmlTextWriter(NomefileCompleto, Encoding.Default)
+                XTW = New XmlTextWriter(NomefileCompleto, New UTF8Encoding(False))
                 XTW.Formatting = Formatting.Indented
 
                 XTW.WriteRaw("<?xml version=""1.0"" encoding=""UTF-8""?>")
@@ -1475,7 +1475,7 @@ Partial Public Class FunzioniFattureVendita
                         ' second to Cognome. A name without a space, or with an empty second part
                         ' as after a double space, is written as Denominazione. Example: "Mario
                         ' Rossi" gives Nome "Mario" and Cognome "Rossi".
-                        If (ObjIntestatario.RagioneSociale.IndexOf(" ") <> -1) AndAlso Trim(ObjIntestatario.RagioneSociale).Split(" "c)(1).Trim() <> "" Then
+                        If (Trim(ObjIntestatario.RagioneSociale).IndexOf(" ") <> -1) AndAlso Trim(ObjIntestatario.RagioneSociale).Split(" "c)(1).Trim() <> "" Then
                             XTW.WriteStartElement("Nome")
                             XTW.WriteRaw(Utility.ValidateString(Trim(ObjIntestatario.RagioneSociale).Split(" "c)(0), CType(20, TelnoVan.TelnoVan.MatchType)))
                             XTW.WriteEndElement()
@@ -2176,6 +2176,7 @@ Partial Public Class FunzioniFattureVendita
                     End Select
 
                     If InseritaInCausale Then
+                        incausale = Utility.ValidateString(Trim(incausale), CType(20, TelnoVan.TelnoVan.MatchType))
                         If Trim(incausale).Length <= 200 Then
                             XTW.WriteStartElement("Causale")
                             XTW.WriteRaw(Trim(incausale))
@@ -2230,6 +2231,7 @@ Partial Public Class FunzioniFattureVendita
                         RifFattEle = Trim(ObjConfigFattEle.PrefissoRifFattEle) & " "
                     End If
                     RifFattEle &= Trim(TestataFatt.RifFattEle)
+                    RifFattEle = Utility.ValidateString(Trim(RifFattEle), CType(20, TelnoVan.TelnoVan.MatchType))
 
                     If Trim(RifFattEle).Length <= 200 Then
                         XTW.WriteStartElement("Causale")
@@ -2935,7 +2937,7 @@ Partial Public Class FunzioniFattureVendita
                         End If
                     ' A supplementary invoice reads RiferimentiFatture as a single invoice key.
                     Case FunzioniAnagrafiche.TipoCausaleVendita.FattIntegrativa
-                        If Trim(TestataFatt.NumeroDDTRiferimento) <> "" Then
+                        If Trim(TestataFatt.RiferimentiFatture) <> "" Then
                             Dim fattCollegata As FunzioniFattureVendita.TestataFatturaVendita = RecuperaTestataFatturaVendita(DBdataRead, CInt(Trim(TestataFatt.RiferimentiFatture)))
 
                             If fattCollegata.Chiave <= 0 Then
