@@ -69,8 +69,14 @@ Partial Public Class FunzioniFattureVendita
 
         'Non devo riportare le note testata della fattura nella fattura elettronica se hanno toni commerciali o doganali
         Dim FirstPass As Boolean = True
+        Dim UltimaRigaEmessa As Integer = -1
+        For i As Integer = 0 To ListaRighe.Count - 1
+            If CType(ListaRighe(i), RigaFattura).TipoRiga <> TelnoVan.TelnoVan.TipoRigaCicloAttivo.Testo Then UltimaRigaEmessa = i
+        Next
+        Dim IndiceRiga As Integer = -1
         ' Every element must be a RigaFattura; CType throws InvalidCastException on anything else.
         For Each ObjRiga In ListaRighe
+            IndiceRiga += 1
             Dim ObjDatiRiga As RigaFattura = CType(ObjRiga, RigaFattura)
             'Le righe di testo non appaiono nel tracciato della fattura elettronica
             If ObjDatiRiga.TipoRiga <> TelnoVan.TelnoVan.TipoRigaCicloAttivo.Testo Then
@@ -1187,11 +1193,9 @@ Partial Public Class FunzioniFattureVendita
                 End If
 
                 'Qui vanno messe le note di fine fattura se ve ne sono, sull'ultima riga.
-                If NumeroLinea = ListaRighe.Count Then
-                    ' Footer notes go inside the line whose NumeroLinea equals ListaRighe.Count.
-                    ' That count includes text rows, which emit no line. Reversal lines, by
-                    ' contrast, advance NumeroLinea. So the match depends on the starting
-                    ' NumeroLinea and on how many text and reversal rows come before the last one.
+                If IndiceRiga = UltimaRigaEmessa Then
+                    ' Footer notes go inside the line written for the last non-text row of
+                    ' ListaRighe, whatever the text and reversal rows before it.
                     For Each objNota As FunzioniCommenti.Nota In ListaNoteTestata
                         'Se è vuoto non lo stampiamo a monitor...
                         If (objNota.pa & "").Trim = "" Then Continue For
