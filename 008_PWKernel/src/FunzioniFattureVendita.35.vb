@@ -63,12 +63,14 @@ Partial Public Class FunzioniFattureVendita
 
                 End If
 
-                ' Name and format come from the last path segment, split at dots: text before the
-                ' first dot is the name and text after it is the format. For example, "a.b.pdf"
-                ' gives "a" and "b". A name with no dot throws here.
-                NomeAllegato = If(NewUrl.Split(SlashChar)(CountSlash - 1).Split(".")(0), "").Trim
+                ' Name and format come from the last path segment, split at the last dot: text before the
+                ' last dot is the name and text after it is the format. For example, "a.b.pdf"
+                ' gives "a.b" and "pdf". A name with no dot throws here.
+                Dim NomeFile As String = NewUrl.Split(SlashChar)(CountSlash - 1)
 
-                TipoDoc = If(NewUrl.Split(SlashChar)(CountSlash - 1).Split(".")(1), "").Trim
+                NomeAllegato = If(NomeFile.Substring(0, NomeFile.LastIndexOf(".")), "").Trim
+
+                TipoDoc = If(NomeFile.Substring(NomeFile.LastIndexOf(".") + 1), "").Trim
 
             End If
 
@@ -84,17 +86,17 @@ Partial Public Class FunzioniFattureVendita
             Writer.WriteStartElement("NomeAttachment")
             ' The cut to 60 characters is made before the trim.
             If If(NomeAllegato, "").Trim.Length > 60 Then
-                Writer.WriteRaw(If(NomeAllegato, "").Substring(0, 60).Trim)
+                Writer.WriteString(If(NomeAllegato, "").Substring(0, 60).Trim)
             Else
-                Writer.WriteRaw(If(NomeAllegato, "").Trim)
+                Writer.WriteString(If(NomeAllegato, "").Trim)
             End If
             Writer.WriteEndElement() ' NomeAttachment
 
             Writer.WriteStartElement("FormatoAttachment")
             If If(TipoDoc, "").Trim.Length > 60 Then
-                Writer.WriteRaw(If(TipoDoc, "").Substring(0, 60).Trim)
+                Writer.WriteString(If(TipoDoc, "").Substring(0, 60).Trim)
             Else
-                Writer.WriteRaw(If(TipoDoc, "").Trim)
+                Writer.WriteString(If(TipoDoc, "").Trim)
             End If
             Writer.WriteEndElement() ' FormatoAttachment
             Writer.WriteStartElement("Attachment")
