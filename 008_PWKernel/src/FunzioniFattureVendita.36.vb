@@ -202,8 +202,8 @@ Partial Public Class FunzioniFattureVendita
                         Dim ObjElem As New FunzioniElementi.AnagraficaElementi
 
                         'Controllo nell'hash
-                        If HashElementi.ContainsKey(ObjElemento) Then
-                            ObjElem = HashElementi.Item(ObjElemento)
+                        If HashElementi.ContainsKey(ObjElemento.Trim) Then
+                            ObjElem = HashElementi.Item(ObjElemento.Trim)
                         Else
                             'Se non è nell'hash la carica e la mette dentro
                             ObjElem = ObjFunzioniElementi.PrelevaAnagraficaElementi(DBdata, DBdataTran, ObjElemento, FunzioniElementi.ModalitaRecuperoindirizzi.RecuperaDefault, False, True, False, True, False)
@@ -338,7 +338,7 @@ Partial Public Class FunzioniFattureVendita
                 ' WriteRaw bypasses the writer's escaping, so text values go through
                 ' Utility.ValidateString with MatchType.TagValue before they are written. Only
                 ' fixed codes and formatted numbers are written directly.
-                WRTest = New XmlTextWriter(PathFile, System.Text.Encoding.Default)
+                WRTest = New XmlTextWriter(PathFile, New System.Text.UTF8Encoding(False))
 
                 WRTest.Formatting = System.Xml.Formatting.Indented
                 ' The declaration is written raw; WriteStartDocument is not called.
@@ -1236,7 +1236,7 @@ Partial Public Class FunzioniFattureVendita
                         WRTest.WriteEndElement()
                     Else
                         ' Se lo split genera una seconda voce (primo nome, secondo cognome) altrimenti bisogna utilizzare come denominazione il nome intero
-                        If ((ObjIntestatario.RagioneSociale & "").IndexOf(" ") <> -1) AndAlso (ObjIntestatario.RagioneSociale & "").Trim.Split(" "c)(1).Trim <> "" Then
+                        If ((ObjIntestatario.RagioneSociale & "").Trim.IndexOf(" ") <> -1) AndAlso (ObjIntestatario.RagioneSociale & "").Trim.Split(" "c)(1).Trim <> "" Then
                             ' Only the first two space-separated tokens are used: "A B C"
                             ' gives Nome "A" and Cognome "B", and "C" is dropped. A double
                             ' space leaves the second token empty, so "A  B" is written whole
@@ -1704,10 +1704,12 @@ Partial Public Class FunzioniFattureVendita
                         End If
 
                         ' Header notes positioned TESTATA, except the TariffaDoganale and
-                        ' Commerciale types, are written once. They go out while the first
-                        ' non-comment row's DatiBeniServizi element is still open, after its
-                        ' DatiIVA. If every row is a comment, the same notes are written after
+                        ' Commerciale types, are written once. They go out right after the
+                        ' first non-comment row's DatiBeniServizi element is closed. If every
+                        ' row is a comment, the same notes are written after
                         ' the loop instead, so they appear exactly once either way.
+                        WRTest.WriteEndElement()
+
                         If primariga Then
 
                             For Each notatestata As FunzioniCommenti.Nota In ListaNoteTestata
@@ -1786,8 +1788,6 @@ Partial Public Class FunzioniFattureVendita
                         End If
 
                         primariga = False
-
-                        WRTest.WriteEndElement()
 
                         ' Row notes follow the row's DatiBeniServizi element, after it is
                         ' closed. A note is skipped when it is blank or when RIPORTASUFATTURA
@@ -1897,7 +1897,7 @@ Partial Public Class FunzioniFattureVendita
 
                             notatestata.pa = Utility.ValidateString(notatestata.pa.Replace("<BR/>", " ") & "", MatchType.TagValue)
 
-                            ' Same packing as the header notes written inside the first row,
+                            ' Same packing as the header notes written after the first row,
                             ' used here only when the invoice has no non-comment row.
                             If (notatestata.pa & "").Trim.Length <= LunghezzaNotaFattSemplificata Then
 
