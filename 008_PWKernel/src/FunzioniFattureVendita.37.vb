@@ -79,7 +79,7 @@ Partial Public Class FunzioniFattureVendita
                 Dim PrezzoCalc As Decimal = Riga.Prezzo
                 ' A line in another currency must carry a company price equal to price / rate,
                 ' e.g. 110 / 1.1 = 100.
-                If Login.ValutaAzienda <> Riga.Valuta Then PrezzoCalc = Riga.Prezzo / CambioFatt
+                If Login.ValutaAzienda <> Riga.Valuta AndAlso CambioFatt <> 0 Then PrezzoCalc = Riga.Prezzo / CambioFatt
                 If Math.Round(Riga.PrezzoValAzienda, NumeroDecimaliValori) <> Math.Round(PrezzoCalc, NumeroDecimaliValori) Then Throw New Exception("er_PRZVENVA_noncorretta_PrezzoValAzienda_" & Riga.Chiave)
                 If Math.Round(Riga.PrezzoVenVa, NumeroDecimaliValori) <> Math.Round(PrezzoCalc, NumeroDecimaliValori) Then Throw New Exception("er_PRZVENVA_noncorretta_PrezzoVenVa_" & Riga.Chiave)
 
