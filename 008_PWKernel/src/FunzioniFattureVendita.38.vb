@@ -388,7 +388,8 @@ Partial Public Class FunzioniFattureVendita
         End Try
     End Function
     ''' <summary>
-    ''' If the lookup returns Nothing or an empty list, nothing is deleted and True is returned.
+    ''' If the lookup returns an empty list, nothing is deleted and True is returned. If the lookup
+    ''' fails and returns Nothing, False is returned.
     ''' </summary>
     Public Function EliminaRateoRiscontroDaKFatt(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal KFatt As Integer) As Boolean
 
@@ -398,6 +399,9 @@ Partial Public Class FunzioniFattureVendita
             ' The read runs inside the same transaction, so it sees rows inserted earlier in that
             ' transaction but not yet committed.
             ListaRateiRisconti = RecuperaListaRateiRiscontiDaKFatt(DBdata, DBdataTran, KFatt)
+            If ListaRateiRisconti Is Nothing Then
+                Throw New Exception("er_RecuperaListaRateiRiscontiDaKFatt_" & KFatt)
+            End If
             If ListaRateiRisconti Is Nothing = False AndAlso ListaRateiRisconti.Count > 0 Then
                 For Each RR As RateoRiscontoFatVen In ListaRateiRisconti
                     ' The loop stops at the first failed delete. Deletes already done stay pending
