@@ -266,6 +266,9 @@ Partial Public Class FunzioniFattureVendita
             ' the inner insert returns, and any exception in between rolls back.
             DBdataTran = DBdata.BeginTransaction
             Dim Temp As Integer = InserisciRigaEsenzCONAI(DBdata, DBdataTran, ChiaveFattura, ChiaveRigaFattura, CodiceCliente, ClasseConai, PercEsenzione, PesoConai, ValoreNetto, ValoreTotale, VoceSpesa, Cambio, ValoreTotaleValuta)
+            If Temp <= 0 Then
+                Throw New Exception("er_InserisciRigaEsenzCONAI")
+            End If
             DBdataTran.Commit()
             DBdata.Close()
             Return Temp
