@@ -75,6 +75,10 @@ Partial Public Class FunzioniFattureVendita
 
             Dim Chiavi As List(Of Integer) = ChiaviDaLista(ListaChiavi)
 
+            If Chiavi.Count = 0 Then
+                Return Ris
+            End If
+
             sSQL = "SELECT * FROM dt_fatven_head WHERE CHIAVE IN(" & SegnapostoChiavi(Chiavi) & ")"
 
             ' ORDER BY NUMEROFATTURA.
