@@ -176,7 +176,7 @@ Partial Public Class FunzioniFattureVendita
                                 ' Order notes with RIPORTAALLVEN set are skipped. Only notes meant
                                 ' for the delivery note but not for the preparation are copied
                                 ' from the order.
-                                If CBool(ItemNota.CampiCodice("RIPORTADDTVEN")) AndAlso Not ItemNota.CampiCodice("RIPORTAALLVEN") Then
+                                If CBool(ItemNota.CampiCodice("RIPORTADDTVEN")) AndAlso Not CBool(ItemNota.CampiCodice("RIPORTAALLVEN")) Then
                                     If Not objFunzioniDDTVendita.InserisciNotaTestataDDTVendita(DBdata, DBdataTran, ChiaveDDT, ItemNota.pa, CStr(ItemNota.CampiCodice("POSIZIONE")), CBool(ItemNota.CampiCodice("RIPORTADDTVEN")), CStr(ItemNota.CampiCodice("ARGOMENTONOTA")), CInt(ItemNota.CampiCodice("DATASCADENZA")), CInt(ItemNota.CampiCodice("TIPONOTA")), ItemNota.Chiave, ItemNota.CampiCodice("RIPORTAPKLIST"), ItemNota.CampiCodice("RIPORTAFATVEN"), ItemNota.CampiCodice("RIPORTADOCTRA")) Then
                                         Throw New Exception("er_InserisciNotaTestataAllestimentoVendita" & "_" & ChiaveDDT)
                                     End If
