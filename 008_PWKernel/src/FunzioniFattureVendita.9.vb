@@ -129,74 +129,70 @@ Partial Public Class FunzioniFattureVendita
             ' MAX over no rows gives NULL, which becomes an empty string here. An empty string
             ' means there are no earlier invoices in the year.
             Dim NumeroMax1 As String = objCommandNumeri1.ExecuteScalar() & ""
-            'se c'è ragguaglio
-            If NumeroMax1 <> "" Then
-                If CodiceSoloNumProg Then
-                    ' The new number may not be lower than the highest one dated earlier. An equal
-                    ' value passes.
-                    If (Integer.Parse(NumeroMax1) > Integer.Parse(NumeroFattura)) Then
+            If CodiceSoloNumProg Then
+                ' The new number may not be lower than the highest one dated earlier. An equal
+                ' value passes.
+                If (NumeroMax1 <> "" AndAlso Integer.Parse(NumeroMax1) > Integer.Parse(NumeroFattura)) Then
+
+                    Return False
+                End If
+
+                'altrimenti check sull'corrente
+
+                sSqlNumeri1 = "SELECT MIN(NUMEROFATTURA) FROM dt_fatven_head"
+                sSqlNumeri1 &= StrWhereNumeri1
+                'qui verifico le prec
+                sSqlNumeri1 &= " AND DATAFATTURA >'" & DataFattura & "'"
+
+                objCommandNumeri1 = New Odbc.OdbcCommand(sSqlNumeri1, DBdata)
+                If (Not DBDataTran Is Nothing) Then
+                    objCommandNumeri1 = New Odbc.OdbcCommand(sSqlNumeri1, DBdata, DBDataTran)
+                End If
+                Dim NumeroMin1 As String = objCommandNumeri1.ExecuteScalar() & ""
+                If NumeroMin1 <> "" Then
+                    'verifico se è minore dell'inserito
+                    If (Integer.Parse(NumeroMin1) < Integer.Parse(NumeroFattura)) Then
 
                         Return False
-                    End If
-
-                    'altrimenti check sull'corrente
-
-                    sSqlNumeri1 = "SELECT MIN(NUMEROFATTURA) FROM dt_fatven_head"
-                    sSqlNumeri1 &= StrWhereNumeri1
-                    'qui verifico le prec
-                    sSqlNumeri1 &= " AND DATAFATTURA >'" & DataFattura & "'"
-
-                    objCommandNumeri1 = New Odbc.OdbcCommand(sSqlNumeri1, DBdata)
-                    If (Not DBDataTran Is Nothing) Then
-                        objCommandNumeri1 = New Odbc.OdbcCommand(sSqlNumeri1, DBdata, DBDataTran)
-                    End If
-                    Dim NumeroMin1 As String = objCommandNumeri1.ExecuteScalar() & ""
-                    If NumeroMin1 <> "" Then
-                        'verifico se è minore dell'inserito
-                        If (Integer.Parse(NumeroMin1) < Integer.Parse(NumeroFattura)) Then
-
-                            Return False
-                        End If
-                        Return True
-                        'altrimenti vado bene
-                    End If
-                    Return True
-                    'altrimenti vado bene
-
-                Else
-
-                    'verifico se è maggiore dell'inserito
-                    If (Integer.Parse(NumeroMax1) > Integer.Parse(NumeroFattura.Substring(PosizioneCodice1, LunghezzaCodice1))) Then
-
-                        Return False
-                    End If
-                    'altrimenti check sull'corrente
-
-                    sSqlNumeri1 = "SELECT MIN(SUBSTRING(NUMEROFATTURA," & PosizioneCodice1 + 1 & "," & LunghezzaCodice1 & ")) FROM dt_fatven_head"
-                    sSqlNumeri1 &= StrWhereNumeri1
-                    'qui verifico le prec
-                    sSqlNumeri1 &= " AND DATAFATTURA >'" & DataFattura & "'"
-
-                    objCommandNumeri1 = New Odbc.OdbcCommand(sSqlNumeri1, DBdata)
-                    If (Not DBDataTran Is Nothing) Then
-                        objCommandNumeri1 = New Odbc.OdbcCommand(sSqlNumeri1, DBdata, DBDataTran)
-                    End If
-                    Dim NumeroMin1 As String = objCommandNumeri1.ExecuteScalar() & ""
-                    If NumeroMin1 <> "" Then
-                        'verifico se è minore dell'inserito
-                        If (Integer.Parse(NumeroMin1) < Integer.Parse(NumeroFattura.Substring(PosizioneCodice1, LunghezzaCodice1))) Then
-
-                            Return False
-                        End If
-                        Return True
-                        'altrimenti vado bene
                     End If
                     Return True
                     'altrimenti vado bene
                 End If
+                Return True
+                'altrimenti vado bene
 
+            Else
 
+                'verifico se è maggiore dell'inserito
+                If (NumeroMax1 <> "" AndAlso Integer.Parse(NumeroMax1) > Integer.Parse(NumeroFattura.Substring(PosizioneCodice1, LunghezzaCodice1))) Then
+
+                    Return False
+                End If
+                'altrimenti check sull'corrente
+
+                sSqlNumeri1 = "SELECT MIN(SUBSTRING(NUMEROFATTURA," & PosizioneCodice1 + 1 & "," & LunghezzaCodice1 & ")) FROM dt_fatven_head"
+                sSqlNumeri1 &= StrWhereNumeri1
+                'qui verifico le prec
+                sSqlNumeri1 &= " AND DATAFATTURA >'" & DataFattura & "'"
+
+                objCommandNumeri1 = New Odbc.OdbcCommand(sSqlNumeri1, DBdata)
+                If (Not DBDataTran Is Nothing) Then
+                    objCommandNumeri1 = New Odbc.OdbcCommand(sSqlNumeri1, DBdata, DBDataTran)
+                End If
+                Dim NumeroMin1 As String = objCommandNumeri1.ExecuteScalar() & ""
+                If NumeroMin1 <> "" Then
+                    'verifico se è minore dell'inserito
+                    If (Integer.Parse(NumeroMin1) < Integer.Parse(NumeroFattura.Substring(PosizioneCodice1, LunghezzaCodice1))) Then
+
+                        Return False
+                    End If
+                    Return True
+                    'altrimenti vado bene
+                End If
+                Return True
+                'altrimenti vado bene
             End If
+
 
             Return ResultBool
 
