@@ -269,16 +269,18 @@ Partial Public Class FunzioniFattureVendita
             Dim ListChiavi As New System.Collections.Specialized.StringCollection
             ' ChiaveFattura is an Integer, so the key clause needs no quotes or escaping.
             ListChiavi.Add("CHIAVE=" & CStr(ChiaveFattura))
-            ' An existing lock from any session, this one included, skips the insert and still
-            ' returns True. True therefore means the record is locked, not that this session holds
-            ' it.
-            If Not Utility.IsDBRecordLock(DBdata, DBdataTran, ListChiavi, "dt_fatven_head", True).isLock Then
+            ' An existing lock from this session skips the insert and still returns True. A lock
+            ' held by another session returns False.
+            Dim StatoLock As TelnoVan.TelnoVan.RecordLock = Utility.IsDBRecordLock(DBdata, DBdataTran, ListChiavi, "dt_fatven_head", True)
+            If Not StatoLock.isLock Then
                 If Not Utility.DBRecordLock(DBdata, DBdataTran, "dt_fatven_head", ListChiavi, True, "SessionID", "GestioneFattureVendita", True) Then
                     '------------------------------------------------------
                     'Il record risulta già bloccato, esco dalla procedura
                     '------------------------------------------------------
                     Throw New Exception("er_BloccaRecord")
                 End If
+            ElseIf StatoLock.UserCode <> Login.SessionID Then
+                Throw New Exception("er_BloccaRecord")
             End If
 
             Return True
