@@ -340,14 +340,16 @@ Partial Public Class FunzioniFattureVendita
                     End If
                 End If
 
-                ResultBlk_Prodotto.Nota = ""
-                ResultBlk_Prodotto.Messaggi = FunPW.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, ResultBlk_Prodotto.Parametri, ResultBlk_Prodotto.Nota)
-                If ResultBlk_Prodotto.Messaggi.Contains("be_") Then
-                    HasBlkAvvProd.Add("PR_" & ResultBlk_Prodotto.Parametri, ResultBlk_Prodotto.Clone)
-                ElseIf ResultBlk_Prodotto.Messaggi.Contains("ba_") Then
-                    HashAvvertonoProdotto.Add("PR_" & ResultBlk_Prodotto.Parametri, ResultBlk_Prodotto.Clone)
-                Else
-                    HashBloccanoProdotto.Add("PR_" & ResultBlk_Prodotto.Parametri, ResultBlk_Prodotto.Clone)
+                If ResultBlk_Prodotto.Parametri <> "" Then
+                    ResultBlk_Prodotto.Nota = ""
+                    ResultBlk_Prodotto.Messaggi = FunPW.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, ResultBlk_Prodotto.Parametri, ResultBlk_Prodotto.Nota)
+                    If ResultBlk_Prodotto.Messaggi.Contains("be_") Then
+                        HasBlkAvvProd.Add("PR_" & ResultBlk_Prodotto.Parametri, ResultBlk_Prodotto.Clone)
+                    ElseIf ResultBlk_Prodotto.Messaggi.Contains("ba_") Then
+                        HashAvvertonoProdotto.Add("PR_" & ResultBlk_Prodotto.Parametri, ResultBlk_Prodotto.Clone)
+                    Else
+                        HashBloccanoProdotto.Add("PR_" & ResultBlk_Prodotto.Parametri, ResultBlk_Prodotto.Clone)
+                    End If
                 End If
             ElseIf ListaChiaviRighe <> "" OrElse (Elemento <> "" AndAlso Causale <> "") Then
                 ' For Transito, ListaChiaviRighe takes priority over Elemento with Causale. For
