@@ -29,16 +29,18 @@ Public Class FunzioniFax
 	''' </summary>
 	Public Function GeneraFileZSubmit(ByRef DBGlobal As Odbc.OdbcConnection, ByVal ArrayFax As ArrayList) As String
 		Dim DBData As New Odbc.OdbcConnection
+		Dim FileFax As FileStream = Nothing
+		Dim FileFaxWrite As StreamWriter = Nothing
 		Try
 			'Apre il dataBase elementi
 			DBData.ConnectionString = Login.DBString
 			DBData.Open()
 
 			'crea il file
-			Dim NomeFile As String = Utility.CreatePath(TypePath.Relativo, "GENERIC", "", "", 0, "") & "InvioFax_" & DateTime.Now.ToString("yyyyMMddhhmmss") & ".txt"
-			Dim FileFax As New FileStream(NomeFile, FileMode.Create, FileAccess.Write)
+			Dim NomeFile As String = Utility.CreatePath(TypePath.Relativo, "GENERIC", "", "", 0, "") & "InvioFax_" & DateTime.Now.ToString("yyyyMMddHHmmss") & ".txt"
+			FileFax = New FileStream(NomeFile, FileMode.Create, FileAccess.Write)
 			' ASCII encoding writes any non-ASCII character in names or paths as "?".
-			Dim FileFaxWrite As New StreamWriter(FileFax, Encoding.ASCII)
+			FileFaxWrite = New StreamWriter(FileFax, Encoding.ASCII)
 
 			Dim FAppDocumento As New FunzioniDocumentale(Login)
 			Dim FAppElementi As New FunzioniElementi(Login)
@@ -103,6 +105,11 @@ Public Class FunzioniFax
 			Utility.LogRecord(Ex, Login.Utente)
 			Return ""
 		Finally
+			If FileFaxWrite IsNot Nothing Then
+				FileFaxWrite.Close()
+			ElseIf FileFax IsNot Nothing Then
+				FileFax.Close()
+			End If
 			If DBData.State = ConnectionState.Open Then DBData.Close()
 		End Try
 	End Function
