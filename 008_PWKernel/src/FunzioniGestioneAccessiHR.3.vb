@@ -618,7 +618,7 @@ Partial Public Class FunzioniGestioneAccessiHR
         End Try
     End Function
     ''' <summary>
-    ''' Owns the connection and transaction and commits when the inner call does not throw.
+    ''' Owns the connection and transaction and commits only if the inner overload succeeds.
     ''' </summary>
     Public Function InserisciAbilitazioniDipendentiGruppi(ByVal CodiceGruppo As String, ByVal CodiceDipendente As String) As Boolean
         Dim odbcXML As New OdbcConnection
@@ -629,6 +629,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             odbcXML.Open()
             odbcTran = odbcXML.BeginTransaction()
             Dim RiferimentoTestata As Boolean = InserisciAbilitazioniDipendentiGruppi(odbcXML, odbcTran, CodiceGruppo, CodiceDipendente)
+            If RiferimentoTestata = False Then Throw New Exception("er_InserisciAbilitazione")
             odbcTran.Commit()
             odbcXML.Close()
             Return True
@@ -646,6 +647,7 @@ Partial Public Class FunzioniGestioneAccessiHR
         Try
             odbcTran = DBdata.BeginTransaction()
             Dim RiferimentoTestata As Boolean = InserisciAbilitazioniDipendentiGruppi(DBdata, odbcTran, CodiceGruppo, CodiceUtente)
+            If RiferimentoTestata = False Then Throw New Exception("er_InserisciAbilitazione")
             odbcTran.Commit()
             Return True
 
