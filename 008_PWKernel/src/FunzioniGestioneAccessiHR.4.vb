@@ -260,8 +260,9 @@ Partial Public Class FunzioniGestioneAccessiHR
     Public Function EliminaAbilitazioniSedeZona(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal CodiceZona As String, ByVal CodiceSede As String) As Boolean
         Try
             Dim Condition As New System.Collections.Specialized.StringCollection
-            ' Both conditions are on the link table alone, with no DITTA or STATO filter, so a
-            ' link of another company with the same codes is matched too.
+            ' The conditions match only links of the current company or shared ones, as the reads
+            ' do; no STATO filter is applied.
+            Condition.Add("(DITTA IS NULL OR DITTA='' OR DITTA='" & Utility.ValidateString(Login.Azienda, MatchType.OnlyLettersNumbersAndSegni) & "')")
             Condition.Add("CODICESEDE='" & Utility.ValidateString(CodiceSede, MatchType.OnlyLettersNumbersAndSegni) & "'")
             Condition.Add("CODICEZONA='" & Utility.ValidateString(CodiceZona, MatchType.OnlyLettersNumbersAndSegni) & "'")
 
@@ -642,7 +643,7 @@ Partial Public Class FunzioniGestioneAccessiHR
 
             Dim Result As Boolean = ModificaAbilitazioniAccesso(DBData, DBDataTran, Codicegruppo, Codicedispositivo, CodiceZona)
 
-            DBDataTran.Commit()
+            If Result Then DBDataTran.Commit() Else DBDataTran.Rollback()
             DBData.Close()
 
             Return Result
@@ -694,10 +695,11 @@ Partial Public Class FunzioniGestioneAccessiHR
             Query = "UPDATE dt_accessi_abilitazione SET PWDATA=CURRENT_TIMESTAMP, PWUTENTE='" & Replace(Login.Utente, "'", "''") & "', PWPROGRAMMA='" & Replace(Login.ApplicazioneDelTab, "'", "''") & "',"
             Query += "CODICEZONA= '" & Utility.ValidateString(Codicezona, MatchType.OnlyLettersNumbersAndSegni) & "',"
             Query += "CODICEDISPOSITIVO= '" & Utility.ValidateString(Codicedispositivo, MatchType.OnlyLettersNumbersAndSegni) & "'"
-            ' Every row with this group is updated, with no DITTA or STATO filter. The check below
-            ' then turns any count other than one into False, including a group with several
-            ' zone/device links.
+            ' Every row with this group of the current company or shared is updated, with no STATO
+            ' filter. The check below then turns any count other than one into False, including a
+            ' group with several zone/device links.
             Query += "WHERE CODICEGRUPPO= '" & Utility.ValidateString(Codicegruppo, MatchType.OnlyLettersNumbersAndSegni) & "'"
+            Query += " AND (DITTA IS NULL OR DITTA='' OR DITTA='" & Utility.ValidateString(Login.Azienda, MatchType.OnlyLettersNumbersAndSegni) & "')"
 
             Dim Comando As New OdbcCommand(Query, DBData, DBDataTran)
 
