@@ -185,7 +185,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             strSQL &= "'" & Utility.ValidateString(CodiceDispositivo, MatchType.SQL) & "',"
             ' The access time is written as a literal with the year first and a 24-hour clock,
             ' rather than bound as a Date parameter.
-            strSQL &= "'" & DataAccesso.ToString("yyyy/MM/dd HH:mm:ss") & "',"
+            strSQL &= "'" & DataAccesso.ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             strSQL &= "'" & Utility.ValidateString(Evento, MatchType.SQL) & "',"
             strSQL &= "'" & Utility.ValidateString(NomeUtente, MatchType.SQL) & "',"
             strSQL &= "'" & Utility.ValidateString(UUID, MatchType.SQL) & "',"
@@ -433,7 +433,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             ' failure as False instead of throwing.
             DBdataTran.Commit()
             DBdata.Close()
-            Return True
+            Return Risultato
 
         Catch ex As Exception
             If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
@@ -456,7 +456,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             Dim Risultato As Boolean = InserisciRegolaAccesso(DBdata, DBdataTran, CodiceGruppo, CodiceZona, CodiceFasciaOraria, DataValiditaDA, DataValiditaA)
             DBdataTran.Commit()
 
-            Return True
+            Return Risultato
 
         Catch ex As Exception
             If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
