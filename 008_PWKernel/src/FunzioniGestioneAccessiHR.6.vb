@@ -603,6 +603,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             DBdataTran = DBData.BeginTransaction
             Dim Risultato As Boolean
             Risultato = ModificaAnagraficaBadgeOspite(DBData, DBdataTran, Codice, Descrizione)
+            If Not Risultato Then Throw New Exception("er_ModificaAnagraficaBadgeOspite")
             DBdataTran.Commit()
             DBData.Close()
 
@@ -625,6 +626,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             DBdataTran = DBdata.BeginTransaction
             Dim Risultato As Boolean
             Risultato = ModificaAnagraficaBadgeOspite(DBdata, DBdataTran, Codice, Descrizione)
+            If Not Risultato Then Throw New Exception("er_ModificaAnagraficaBadgeOspite")
             DBdataTran.Commit()
 
             Return True
