@@ -558,6 +558,10 @@ Partial Public Class FunzioniGestioneAccessiHR
             Dim Risultato As Integer = InserisciAnagraficaOspite(DBdata, DBdataTran, Codice, Nome, Cognome, Azienda, Note,
                                              DataDa, DataA, Referente, ChiaveTicket, StatoApprovazione, CodiceBadge, InserisciAccessoRegistroOspite, CodiceSede)
 
+            If Not Risultato Then
+                Throw New Exception("er_InserisciAnagraficaOspite")
+            End If
+
             DBdataTran.Commit()
 
             DBdata.Close()
@@ -591,6 +595,10 @@ Partial Public Class FunzioniGestioneAccessiHR
 
             Dim Risultato As Integer = InserisciAnagraficaOspite(DBdata, DBdataTran, Codice, Nome, Cognome, Azienda, Note,
                                              DataDa, DataA, Referente, ChiaveTicket, StatoApprovazione, CodiceBadge, InserisciAccessoRegistroOspite, CodiceSede)
+
+            If Not Risultato Then
+                Throw New Exception("er_InserisciAnagraficaOspite")
+            End If
 
             DBdataTran.Commit()
 
