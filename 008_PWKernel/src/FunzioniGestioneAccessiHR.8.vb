@@ -27,7 +27,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             sSQL = "SELECT * FROM dt_accessi_osp WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" & Login.Azienda & "') AND (STATO IS NULL OR STATO = '')"
             ' Data is concatenated as a bare number, so VALIDITADA and VALIDITAA are compared
             ' numerically against it.
-            sSQL &= " AND VALIDITADA >= " & Data & " AND VALIDITAA <= " & Data
+            sSQL &= " AND VALIDITADA <= " & Data & " AND VALIDITAA >= " & Data
 
             Dim cmd As Odbc.OdbcCommand = Nothing
             ' A command run on a connection with a pending local transaction must carry that
@@ -168,6 +168,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             DBDataTran = DBData.BeginTransaction
 
             Result = InserisciAbilitazioniOspitiGruppi(DBData, DBDataTran, CodiceGruppo, CodiceOspite)
+            If Not Result Then Throw New Exception("er_InserisciAbilitazione")
 
             DBDataTran.Commit()
             DBData.Close()
@@ -195,6 +196,7 @@ Partial Public Class FunzioniGestioneAccessiHR
 
             DBDataTran = DBdata.BeginTransaction
             Result = InserisciAbilitazioniOspitiGruppi(DBdata, DBDataTran, CodiceGruppo, CodiceOspite)
+            If Not Result Then Throw New Exception("er_InserisciAbilitazione")
 
             DBDataTran.Commit()
 
