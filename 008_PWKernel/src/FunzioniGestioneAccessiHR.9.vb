@@ -52,6 +52,10 @@ Partial Public Class FunzioniGestioneAccessiHR
             sSQL += "?,?,?,?,?,?,?,?,?"
 
             sSQL += ")"
+            ' Concurrent inserts take turns: the row with the highest key is updated first, and its
+            ' lock is held until the caller's transaction ends.
+            Dim LockCommand As New OdbcCommand("UPDATE dt_timbr_ospiti SET INUSE = INUSE WHERE CHIAVE = (SELECT M FROM (SELECT MAX(CHIAVE) AS M FROM dt_timbr_ospiti) AS NEWK)", DBdata, DBdataTran)
+            LockCommand.ExecuteNonQuery()
             Dim DbCommand As OdbcCommand
             DbCommand = New OdbcCommand(sSQL, DBdata, DBdataTran)
             AggiungiParametro(DbCommand, Login.SessionID)
@@ -485,6 +489,9 @@ Partial Public Class FunzioniGestioneAccessiHR
             sSQL += "?"
 
             sSQL += ")"
+            ' Same turn-taking as the guest insert: lock the row with the highest key first.
+            Dim LockCommand As New OdbcCommand("UPDATE dt_timbr_ospiti SET INUSE = INUSE WHERE CHIAVE = (SELECT M FROM (SELECT MAX(CHIAVE) AS M FROM dt_timbr_ospiti) AS NEWK)", DBData, DBDataTran)
+            LockCommand.ExecuteNonQuery()
             Dim DbCommand As OdbcCommand
             DbCommand = New OdbcCommand(sSQL, DBData, DBDataTran)
             AggiungiParametro(DbCommand, Login.SessionID)
