@@ -480,8 +480,9 @@ Partial Public Class FunzioniGestioneAccessiHR
             StringaUpdate = StringaUpdate & " CODICETIPOLOGIA= '" & Utility.ValidateString(CodiceTipologia) & "',"
             StringaUpdate = StringaUpdate & " LISTAAPPROVATORI= '" & Utility.ValidateString(ListaApprovatori) & "'"
 
-            ' The match is by CODICE only, without the DITTA filter used by the reads.
-            StringaUpdate = StringaUpdate & " WHERE CODICE = '" & Utility.ValidateString(Codice) & "'"
+            ' The match is by CODICE, with the same DITTA filter used by the reads.
+            StringaUpdate = StringaUpdate & " WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')"
+            StringaUpdate = StringaUpdate & " AND CODICE = '" & Utility.ValidateString(Codice) & "'"
             DBRecord = New OdbcCommand(StringaUpdate, DBData, DBDataTran)
             numrec = DBRecord.ExecuteNonQuery()
 
