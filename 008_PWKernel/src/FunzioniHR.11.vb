@@ -172,7 +172,8 @@ Partial Public Class FunzioniHR
                 OCComando.CommandText = String.Format(SQLScript, Utility.ValidateSQL(CodiceDipendente))
                 Responsabile = OCComando.ExecuteScalar
 
-                If Responsabile Is DBNull.Value OrElse _
+                If Responsabile Is Nothing OrElse _
+                    Responsabile Is DBNull.Value OrElse _
                     ListaResponsabili.Contains(Responsabile) Then
 
                     Exit Do
@@ -313,7 +314,8 @@ Partial Public Class FunzioniHR
 
                         PrimoResponsabilePerAppr = (dteDipendenti.Current.Item("CODICE") & "").Trim
 
-                    ElseIf (dteDipendenti.Current.Item("RESPONSABILE") & "").Trim <> "" Then
+                    ElseIf (dteDipendenti.Current.Item("RESPONSABILE") & "").Trim <> "" AndAlso _
+                        (dteDipendenti.Current.Item("RESPONSABILE") & "").Trim <> (dteDipendenti.Current.Item("CODICE") & "").Trim Then
 
                         ' Reached when the employee is not enabled, is the requester, or is
                         ' the HR employee. CodiceDipendenteOri is passed on unchanged, so the
