@@ -29,7 +29,10 @@ Partial Public Class FunzioniHR
 
             'Calendario dei turni
 
-            If EliminaTurno(DBData, DBDataTran, Codice) = False Then Throw New Exception("er_EliminaTurno_" & Codice)
+            If EliminaTurno(DBData, DBDataTran, Codice) = False Then
+                DBDataTran = Nothing
+                Throw New Exception("er_EliminaTurno_" & Codice)
+            End If
 
             DBDataTran.Commit()
             DBData.Close()
