@@ -115,10 +115,11 @@ Partial Public Class FunzioniHR
                         Case FunzioniHR.TipoAlternanza.Mensile
                             LastDayWeek = New Date(tDataMassimaTotale.Year, tDataMassimaTotale.Month, 1)
                     End Select
+                    If LastDayWeek < CurrWeekFirstDay Then LastDayWeek = CurrWeekFirstDay
 
                     ' The loop never sees a change after the maximum date, so the last period is
                     ' written here, starting at the first day of the week or month that holds the
-                    ' maximum date.
+                    ' maximum date, or at the current period start when that is later.
                     If Not ModificaSettimanaTurni_SQUADRA(DBSys, _
                                                           DBData, _
                                                           DBDataTran, _
@@ -427,9 +428,13 @@ Partial Public Class FunzioniHR
                 Dim SqlCmd As String = ""
                 Dim Cmd As OdbcCommand = Nothing
 
-                ' TotalDays counts SQL statement groups, not days, and is shared ByRef, so the
+                ' TotalDays counts SQL statements, not days, and is shared ByRef, so the
                 ' CurrDone-TotalDays progress total grows as each period is processed.
-                TotalDays += (DictInsDipTurnoCalend.Count + DictDeleteTurni.Count + ListInserTurni.Count)
+                Dim TotUpdTurni As Int32 = 0
+                For Each UpdGroup As DictionaryEntry In DictDeleteTurni
+                    TotUpdTurni += CType(UpdGroup.Value, Hashtable).Count
+                Next
+                TotalDays += (DictInsDipTurnoCalend.Count + TotUpdTurni + ListInserTurni.Count)
 
                 For Each UpdTask As DictionaryEntry In DictInsDipTurnoCalend
 
