@@ -76,9 +76,9 @@ Partial Public Class FunzioniHR
                             DataRiferimento = Utility.FirstDayOfWeek(DataRiferimento)
                             DataFine = Utility.LastDayOfWeek(DataRiferimento)
                             If DataDipendenteDa <> Nothing AndAlso DataRiferimento < DataDipendenteDa Then
-                                ' A week counts as the hire week when year and week number match.
+                                ' A week counts as the hire week when the hire date falls within it.
                                 ' The week boundaries come from Utility.
-                                If DataRiferimento.Year = DataDipendenteDa.Year AndAlso Utility.WeekOfYear(DataRiferimento) = Utility.WeekOfYear(DataDipendenteDa) Then
+                                If DataDipendenteDa <= DataFine Then
                                     DataRiferimento = DataDipendenteDa
                                 Else
                                     PeriodoValido = False
@@ -202,15 +202,6 @@ Partial Public Class FunzioniHR
                     If ListaTimbr.Count > 0 Then CheckTimbrature = (From T As Timbratura In ListaTimbr Where {OrigineTimbratura.Manuale, OrigineTimbratura.Timbratore}.Contains(T.Manuale) OrElse ({OrigineTimbratura.Allineamento, OrigineTimbratura.AllineamentoTimbratore}.Contains(T.Manuale) AndAlso T.DataOra <> T.DataOraTimbr)).Count = 0 Else CheckTimbrature = True
 
 					If CheckTimbrature = True Then
-						' Svuoto la giornata cancellando solamente le timbrature
-						If ListaTimbr.Count > 0 Then
-							' Only punches are deleted here. Justification entries stay and are
-							' reused below.
-							For Each T As Timbratura In ListaTimbr
-								If Not EliminaRegistrazione(DBData, DBDataTran, T.Chiave) Then Throw New Exception("er_EliminaRegistrazione_" & T.Chiave)
-							Next
-						End If
-
                         ListaGiust = RecuperaListaGiustificativiGiorno(DBData, DBDataTran, DatiControlloAccessi.CodDipendente, Giorno, False, False, OrigineGiustif.Nessuno, False, "", False, False, "DATAINIZIO")
                         If ListaGiust Is Nothing Then Throw New Exception("er_RecuperaListaGiustificativiGiorno_" & DatiControlloAccessi.CodDipendente & "_" & Giorno)
 
@@ -230,8 +221,8 @@ Partial Public Class FunzioniHR
                                     ' Absence and overtime entries may shape the day only when the
                                     ' employee has a team with AllineaConAssStr set, or the caller
                                     ' forces it. Otherwise the day is flagged, is not regenerated,
-                                    ' and does not extend the recalculation span, although its
-                                    ' punches were already deleted above.
+                                    ' and does not extend the recalculation span, and its punches
+                                    ' are kept.
                                     If Trim(DatiSquadra.Codice) = "" OrElse (Trim(DatiSquadra.Codice) <> "" AndAlso Not DatiSquadra.AllineaConAssStr AndAlso Not ForzaAllineamentoConGiustif) Then
                                         ErroreGruppoProvvisoria = True
                                         Exit For
@@ -247,6 +238,15 @@ Partial Public Class FunzioniHR
                                 End If
                             End If
                         Next
+
+						' Svuoto la giornata cancellando solamente le timbrature
+						If ListaTimbr.Count > 0 AndAlso (DaTimbratore OrElse Not ErroreGruppoProvvisoria) Then
+							' Only punches are deleted here. Justification entries stay and are
+							' reused below.
+							For Each T As Timbratura In ListaTimbr
+								If Not EliminaRegistrazione(DBData, DBDataTran, T.Chiave) Then Throw New Exception("er_EliminaRegistrazione_" & T.Chiave)
+							Next
+						End If
 
                         ' Reset before PresenzaFestFerieInData fills them by reference.
                         DatiFest = Nothing
@@ -407,7 +407,7 @@ Partial Public Class FunzioniHR
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return True
+            Return False
         End Try
     End Function
 
