@@ -110,8 +110,14 @@ Partial Public Class FunzioniHR
                         TBS.Remove(RigaNA & "[T]")
                     End If
                     'Qualsiasi giustificativo inizia con un'uscita...
-                    TBS.Add(tempGiust.DataInizio.ToString(RigaNA & "[A]" & Suffisso),
-                            New Timbratura With {.DataOra = tempGiust.DataInizio, .DataOraTimbr = tempGiust.DataInizio, .TipoTimbr = TipoTimbratura.Uscita})
+                    Dim ChiaveInizioAss As String = tempGiust.DataInizio.ToString(RigaNA & "[A]" & Suffisso)
+                    If TBS.ContainsKey(ChiaveInizioAss) AndAlso TBS(ChiaveInizioAss).TipoTimbr = TipoTimbratura.Entrata Then
+                        'Un'altra assenza finisce esattamente qui: le due assenze sono contigue.
+                        TBS.Remove(ChiaveInizioAss)
+                    Else
+                        TBS.Add(ChiaveInizioAss,
+                                New Timbratura With {.DataOra = tempGiust.DataInizio, .DataOraTimbr = tempGiust.DataInizio, .TipoTimbr = TipoTimbratura.Uscita})
+                    End If
 
                     'Prendo la data fine del giustificativo Ass
                     RigaNA = tempGiust.DataFine.ToString("yyyyMMddHHmmss")
@@ -127,8 +133,14 @@ Partial Public Class FunzioniHR
                         TBS.Remove(RigaNA & "[T]")
                     End If
                     'Qualsiasi giustificativo finisce con un'entrata...
-                    TBS.Add(tempGiust.DataFine.ToString(RigaNA & "[A]" & Suffisso),
-                            New Timbratura With {.DataOra = tempGiust.DataFine, .DataOraTimbr = tempGiust.DataFine, .TipoTimbr = TipoTimbratura.Entrata})
+                    Dim ChiaveFineAss As String = tempGiust.DataFine.ToString(RigaNA & "[A]" & Suffisso)
+                    If TBS.ContainsKey(ChiaveFineAss) AndAlso TBS(ChiaveFineAss).TipoTimbr = TipoTimbratura.Uscita Then
+                        'Un'altra assenza inizia esattamente qui: le due assenze sono contigue.
+                        TBS.Remove(ChiaveFineAss)
+                    Else
+                        TBS.Add(ChiaveFineAss,
+                                New Timbratura With {.DataOra = tempGiust.DataFine, .DataOraTimbr = tempGiust.DataFine, .TipoTimbr = TipoTimbratura.Entrata})
+                    End If
 
                 Next
 
@@ -304,14 +316,14 @@ Partial Public Class FunzioniHR
             '  o start 07:00:00 e end 14:00:00, start 22:00:00 e end 05:00:00 che rispetta già le condizioni
             Dim DataOraStartMagg As Date = GiornoLav.Date.Add(ObjMagg.OraInizio)
             Dim DataOraEndMagg As Date = GiornoLav.Date.Add(ObjMagg.OraFine)
-            ' Only the hour parts are compared. 22:00–06:00 ends the next day at 06:00, while
-            ' 20:30–20:10 stays on one day with its end before its start. The shift times below
+            ' The full times are compared. 22:00–06:00 ends the next day at 06:00, and
+            ' 20:30–20:10 also ends the next day at 20:10. The shift times below
             ' follow the same rule.
-            If ObjMagg.OraInizio.Hours > ObjMagg.OraFine.Hours Then DataOraEndMagg = DataOraEndMagg.AddDays(1)
+            If ObjMagg.OraInizio > ObjMagg.OraFine Then DataOraEndMagg = DataOraEndMagg.AddDays(1)
 
             Dim DataOraInizioTurno As Date = GiornoLav.Date.Add(ObjTurno.OraInizioTurno)
             Dim DataOraFineTurno As Date = GiornoLav.Date.Add(ObjTurno.OraFineTurno)
-            If ObjTurno.OraInizioTurno.Hours > ObjTurno.OraFineTurno.Hours Then DataOraFineTurno = DataOraFineTurno.AddDays(1)
+            If ObjTurno.OraInizioTurno > ObjTurno.OraFineTurno Then DataOraFineTurno = DataOraFineTurno.AddDays(1)
 
             ' Risultato is reset to Nothing at once, so Nothing is returned whenever the span does
             ' not qualify. A non-Nothing value means the surcharge applies.
