@@ -307,7 +307,7 @@ Partial Public Class FunzioniHR 'CLASSE PER IMPLEMENTARE LA LOGICA BUSINESS E AP
         Try
 
             'APRO LA CONNESSIONE
-            DBArchivio.ConnectionString = Login.DBArchivioString
+            DBArchivio.ConnectionString = Login.DBAziendaString
             DBArchivio.Open()
 
             'INIZIO LA TRANSAZIONE
