@@ -237,7 +237,7 @@ Partial Public Class FunzioniHR
                     If trovatoNotaRicalcolo Then
                         ' The hash is replaced with the notes of this single day, so ContainsKey
                         ' below sees only DataWork.
-                        HashNoteRicalcolo = RiempiHashNoteRicalcolo(DBData, DBDataTran, DataWork, DataWork, Dipendente) 'lancio dopo perchè uso la stessa hash
+                        HashNoteRicalcolo = RiempiHashNoteRicalcolo(DBData, DBDataTran, DataWork, DataWork, (dicRecap.Current("DIPENDENTE") & "").Trim) 'lancio dopo perchè uso la stessa hash
                         If HashNoteRicalcolo Is Nothing Then
                             Throw New Exception("er_RiempiHashNoteRicalcolo_" & DataWork & "_" & Dipendente)
                         End If
@@ -249,7 +249,9 @@ Partial Public Class FunzioniHR
                         dicDipendentiChiusureSet.Add((dicRecap.Current("DIPENDENTE") & "").Trim, New ArrayList)
                     End If
 
-                    If Not dicDipendentiChiusureSet((dicRecap.Current("DIPENDENTE") & "").Trim).Contains(DataRecap) Then
+                    ' True when an earlier shift row of the same employee and day was already recapped.
+                    Dim giornoGiaCalcolato As Boolean = dicDipendentiChiusureSet((dicRecap.Current("DIPENDENTE") & "").Trim).Contains(DataRecap)
+                    If Not giornoGiaCalcolato Then
                         dicDipendentiChiusureSet((dicRecap.Current("DIPENDENTE") & "").Trim).Add(DataRecap)
                     End If
 
@@ -305,6 +307,15 @@ Partial Public Class FunzioniHR
                     ' at least one row matches and MAX is not NULL. The result is True if any
                     ' record of the day has ALERT set.
                     HRFirmate = CBool(OdbcSQLC.ExecuteScalar)
+
+                    ' The per-day sums belong to the first shift row of the day only.
+                    If giornoGiaCalcolato Then
+                        OreReperibilita = 0
+                        GiorniStraord = 0
+                        OreStraoreIpn01 = 0
+                        GiustePaga = 0
+                        Abbuono = 0
+                    End If
 
                     OreLavorate = CDbl(dicRecap.Current("ORE"))
 
