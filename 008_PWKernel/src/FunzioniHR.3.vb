@@ -373,6 +373,8 @@ Partial Public Class FunzioniHR
 			If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
 			Utility.LogRecord(ex, Login.Utente)
 			Return False
+		Finally
+			If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
 		End Try
 
 	End Function
