@@ -83,6 +83,7 @@ Partial Public Class FunzioniHR
                     If TurnoInizioPausa.Subtract(TurnoInizio).TotalHours <= nSegnature Then
                         ' metto effettivamente tutta la pausa e poi calibro il rimanente
                         If Not InserisciTimbratura(DBData, DBDataTran, Dipendente, TurnoInizioPausa, TurnoInizioPausa, FunzioniHR.TipoTimbratura.Uscita, FunzioniHR.OrigineTimbratura.Manuale, "", Osservazioni, Giorno) > 0 Then Throw New Exception("er_InserisciTimbratura_INIZIO PAUSA")
+                        FineOrario = TurnoInizioPausa
                         nSegnature = nSegnature - (TurnoInizioPausa.Subtract(TurnoInizio).TotalHours)
                         ' When OreLav equals exactly the hours before the pause, nothing is
                         ' written after the pause-start exit.
@@ -238,7 +239,7 @@ Partial Public Class FunzioniHR
                     Dim OreStraord As Integer = 0
                     ' Only the first positive overtime entry gets origin Timbrature and is linked
                     ' to the first sforo. Every later entry switches to Calendario for good.
-                    Dim isWorkNight As Boolean = True
+                    Dim isWorkNight As Boolean = dtListaTimbrEff.Count > 0
                     Dim OrigineGiustif As FunzioniHR.OrigineGiustif = FunzioniHR.OrigineGiustif.Timbrature
                     ' This branch files only overtime and does not reduce DizGiust; absences are
                     ' not filed here.
