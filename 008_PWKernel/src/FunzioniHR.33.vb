@@ -316,8 +316,8 @@ Partial Public Class FunzioniHR
             ' The times are compared as zero-padded "HH:mm:ss" strings, so text order is the same
             ' as time order. A TimeSpan of 24 hours or more wraps into the next day, so 25:00
             ' becomes "01:00:00". A negative TimeSpan throws, and the catch turns that into KO.
-            Dim SOraDa As String = New Date(OraDa.Ticks).ToString("HH:mm:ss")
-            Dim SOraA As String = New Date(OraA.Ticks).ToString("HH:mm:ss")
+            Dim SOraDa As String = New Date(OraDa.Ticks).ToString("HH:mm:ss").Replace(".", ":")
+            Dim SOraA As String = New Date(OraA.Ticks).ToString("HH:mm:ss").Replace(".", ":")
 
             Dim strSQL As String = "SELECT COUNT(*) FROM an_hr_squadre_magg WHERE (DITTA IS NULL OR DITTA = '' OR DITTA ='" & Login.Azienda & "') AND (STATO IS NULL OR STATO = '')"
             strSQL += " AND CODICESQUADRA = '" & Utility.ValidateString((CodSquadra & "").Trim) & "'"
