@@ -140,12 +140,12 @@ Partial Public Class FunzioniHR
                 ' subordinate tree.
                 Dim StrAdded As Boolean = Not AlberoSottoposti Is Nothing AndAlso AlberoSottoposti.Contains((FiltroDipendente & "").Trim)
                 ' When the employee is outside the tree, the query is restricted only if
-                ' GESTISCITUTTIDIP is "False". A value of "True", or a missing or blank key, adds
+                ' GESTISCITUTTIDIP is "False" or missing or blank. A value of "True" adds
                 ' no employee condition at all. Boolean.Parse throws on any other text, and the
                 ' method then returns Nothing. ListaFunzioni must not be Nothing in that case.
                 Dim StrManage As Boolean = If(StrAdded = True, True, If(ListaFunzioni.ContainsKey("GESTISCITUTTIDIP") AndAlso
                                                                         (ListaFunzioni.Item("GESTISCITUTTIDIP") & "").Trim <> "",
-                                                                         Not Boolean.Parse((ListaFunzioni.Item("GESTISCITUTTIDIP") & "").Trim), False))
+                                                                         Not Boolean.Parse((ListaFunzioni.Item("GESTISCITUTTIDIP") & "").Trim), True))
                 If StrManage = True Then
                     ' This matches company-wide rows (no employee and no team), the employee's own
                     ' rows, and rows for the employee's team.
