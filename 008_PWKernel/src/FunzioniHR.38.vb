@@ -108,7 +108,7 @@ Partial Public Class FunzioniHR
                 Throw New Exception("er_data")
             End If
 
-            Dim SQLtext As String = "SELECT KGIUSTIF FROM dt_timbr_eff WHERE (DITTA IS NULL OR DITTA = '' OR DITTA= '" & Login.Azienda & "') AND (STATO IS NULL OR STATO = '') "
+            Dim SQLtext As String = "SELECT DISTINCT KGIUSTIF FROM dt_timbr_eff WHERE (DITTA IS NULL OR DITTA = '' OR DITTA= '" & Login.Azienda & "') AND (STATO IS NULL OR STATO = '') "
             SQLtext &= " AND DIPENDENTE = '" & Utility.ValidateString(Trim(Dipendente), MatchType.Sicuro) & "'"
             SQLtext &= " AND DATA = " & Data
             SQLtext &= " AND KGIUSTIF > 0"
