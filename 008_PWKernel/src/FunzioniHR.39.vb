@@ -114,13 +114,19 @@ Partial Public Class FunzioniHR
                                 ' 08:00-09:30, 90 minutes.
                                 OraDaIG = If(OraInizioTurnoGG > OraDaRich, OraInizioTurnoGG, OraDaRich)
                                 OraAIG = If(OraFineTurnoGG < OraARich, OraFineTurnoGG, OraARich)
-                                If Not ValInMMPresenteInputDB Then
-                                    ValInMM = OraAIG.Subtract(OraDaIG).TotalMinutes
-                                End If
-                                If InserisciGiustificativo(DBData, DBDataTran, Dipendente, DataInizio, OraDaIG, OraAIG, Giustif, Nota, ValInMM, Origine, False, StatoApprovazione, UtenteApprovazione, DataApprovazione) <= 0 Then
-                                    Throw New Exception("er_InserisciGiustificativo_" & Dipendente & "_" & OraDaIG & "_" & OraAIG)
+                                If OraDaIG < OraAIG Then
+                                    If Not ValInMMPresenteInputDB Then
+                                        ValInMM = OraAIG.Subtract(OraDaIG).TotalMinutes
+                                    End If
+                                    If InserisciGiustificativo(DBData, DBDataTran, Dipendente, DataInizio, OraDaIG, OraAIG, Giustif, Nota, ValInMM, Origine, False, StatoApprovazione, UtenteApprovazione, DataApprovazione) <= 0 Then
+                                        Throw New Exception("er_InserisciGiustificativo_" & Dipendente & "_" & OraDaIG & "_" & OraAIG)
+                                    Else
+                                        TurnoTrovato = True
+                                    End If
                                 Else
-                                    TurnoTrovato = True
+                                    ' No overlap with this shift, so the previous day is tried
+                                    ' on the next pass.
+                                    DataGiorno = DataGiorno.AddDays(-1)
                                 End If
                             Else
                                 ' The start bound is clamped into a worked segment. A start before
@@ -341,6 +347,8 @@ Partial Public Class FunzioniHR
                                             Throw New Exception("er_InserisciGiustificativo_" & Dipendente & "_" & OraDaIG & "_" & OraAIG)
                                         End If
                                     Else
+                                        OraDaIG = Nothing
+                                        OraAIG = Nothing
                                         If OraDaRich < OraInizioTurnoGG AndAlso OraARich > OraInizioTurnoGG Then
                                             OraDaIG = OraInizioTurnoGG
                                         ElseIf OraDaRich >= OraInizioTurnoGG AndAlso OraDaRich < OraInizioPausaGG Then
@@ -362,18 +370,22 @@ Partial Public Class FunzioniHR
                                         ElseIf OraARich >= OraFineTurnoGG Then
                                             OraAIG = OraFineTurnoGG
                                         End If
-                                        If Date.Compare(OraDaIG, OraAIG) <> 0 Then
-                                            ' A request touching the break is written as two
+                                        If Date.Compare(OraDaIG, Nothing) <> 0 AndAlso Date.Compare(OraDaIG, OraAIG) <> 0 Then
+                                            ' A request crossing the break is written as two
                                             ' entries whose minutes come from each piece, even
                                             ' when the caller supplied ValInMM.
-                                            If (OraDaIG <= OraInizioPausaGG AndAlso OraInizioPausaGG <= OraAIG) OrElse (OraDaIG <= OraFinePausaGG AndAlso OraFinePausaGG <= OraAIG) Then
-                                                ValInMM = OraInizioPausaGG.Subtract(OraDaIG).TotalMinutes
-                                                If InserisciGiustificativo(DBData, DBDataTran, Dipendente, DataGiorno, OraDaIG, OraInizioPausaGG, Giustif, Nota, ValInMM, Origine, False, StatoApprovazione, UtenteApprovazione, DataApprovazione) <= 0 Then
-                                                    Throw New Exception("er_InserisciGiustificativo_" & Dipendente & "_" & OraDaIG & "_" & OraAIG)
+                                            If (OraDaIG <= OraInizioPausaGG AndAlso OraInizioPausaGG < OraAIG) OrElse (OraDaIG < OraFinePausaGG AndAlso OraFinePausaGG <= OraAIG) Then
+                                                If Date.Compare(OraDaIG, OraInizioPausaGG) <> 0 Then
+                                                    Dim ValInMMUsc1 As Integer = OraInizioPausaGG.Subtract(OraDaIG).TotalMinutes
+                                                    If InserisciGiustificativo(DBData, DBDataTran, Dipendente, DataGiorno, OraDaIG, OraInizioPausaGG, Giustif, Nota, ValInMMUsc1, Origine, False, StatoApprovazione, UtenteApprovazione, DataApprovazione) <= 0 Then
+                                                        Throw New Exception("er_InserisciGiustificativo_" & Dipendente & "_" & OraDaIG & "_" & OraAIG)
+                                                    End If
                                                 End If
-                                                ValInMM = OraAIG.Subtract(OraFinePausaGG).TotalMinutes
-                                                If InserisciGiustificativo(DBData, DBDataTran, Dipendente, DataGiorno, OraFinePausaGG, OraAIG, Giustif, Nota, ValInMM, Origine, False, StatoApprovazione, UtenteApprovazione, DataApprovazione) <= 0 Then
-                                                    Throw New Exception("er_InserisciGiustificativo_" & Dipendente & "_" & OraDaIG & "_" & OraAIG)
+                                                If Date.Compare(OraFinePausaGG, OraAIG) <> 0 Then
+                                                    Dim ValInMMUsc2 As Integer = OraAIG.Subtract(OraFinePausaGG).TotalMinutes
+                                                    If InserisciGiustificativo(DBData, DBDataTran, Dipendente, DataGiorno, OraFinePausaGG, OraAIG, Giustif, Nota, ValInMMUsc2, Origine, False, StatoApprovazione, UtenteApprovazione, DataApprovazione) <= 0 Then
+                                                        Throw New Exception("er_InserisciGiustificativo_" & Dipendente & "_" & OraDaIG & "_" & OraAIG)
+                                                    End If
                                                 End If
                                             Else
                                                 If Not ValInMMPresenteInputDB Then
