@@ -218,6 +218,7 @@ Partial Public Class FunzioniHR
 
                         Dim DBAllegati As OdbcConnection = New OdbcConnection
                         Dim DBATran As OdbcTransaction = Nothing
+                        Try
 
                         DBAllegati.ConnectionString = Login.DBArchivioString
                         DBAllegati.Open()
@@ -265,6 +266,10 @@ Partial Public Class FunzioniHR
                             End If
 
                         Next
+                        DBATran.Commit()
+                        Finally
+                            DBAllegati.Dispose()
+                        End Try
                     End If
 
                 End If
