@@ -141,9 +141,11 @@ Partial Public Class FunzioniHR
                     If Assenze.Count = 0 Then Exit For
 
                     ' Each position holds a comma-separated list of overtime keys.
-                    For Each ChiaveStraord As Integer In (SolaListaOre(i) & "").Split(",")
+                    For Each ChiaveStraordTesto As String In (SolaListaOre(i) & "").Split(",")
 
-                        If (ChiaveStraord & "").Trim = "" Then Continue For
+                        If (ChiaveStraordTesto & "").Trim = "" Then Continue For
+
+                        Dim ChiaveStraord As Integer = CInt(ChiaveStraordTesto.Trim)
 
                         If Straord.ContainsKey(ChiaveStraord) Then
 
