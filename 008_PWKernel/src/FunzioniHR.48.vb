@@ -53,7 +53,7 @@ Partial Public Class FunzioniHR
                         )
                     ' A later band that opens before this point sends the covered point back to
                     ' Inizio.
-                    TimbratureComputate = New DateTime(FasciaChiusura.Ticks)
+                    TimbratureComputate = New DateTime(If(Fine < FasciaChiusura, Fine, FasciaChiusura).Ticks)
                 End If
                 ' When the span reaches another calendar day, each band is tried again anchored on
                 ' the end date. For example, span 10th 20:00–11th 08:00 with band 06:00–09:00
