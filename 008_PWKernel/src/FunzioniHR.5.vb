@@ -70,7 +70,7 @@ Partial Public Class FunzioniHR
 
             'Svuoto Lista Where
             Where.Clear()
-            Where.Add("CODICEDIPENDENTE= '" & Utility.ValidateString(CodiceElemento, MatchType.ExactString) & "'")
+            Where.Add("CODICEDIPENDENTE= '" & Utility.ValidateString((CodiceElemento & "").Trim, MatchType.ExactString) & "'")
             ' This check is only "< 0", so an employee with no group permissions still counts as
             ' restored. Only a failing SetFlag aborts.
             If Utility.SetFlag(DBData, DBDataTran, "dt_accessi_dipendentigruppi", "", "STATO", Where) < 0 Then
@@ -312,7 +312,8 @@ Partial Public Class FunzioniHR
         End Try
     End Function
     ''' <summary>
-    ''' This sets CODICEUUID on the employee row matched by CODICE only, and stamps the user,
+    ''' This sets CODICEUUID on the employee row matched by CODICE in the current company (or
+    ''' with no company), and stamps the user,
     ''' program and current time. It runs in the caller's transaction and leaves rollback to the
     ''' caller.
     ''' </summary>
@@ -326,15 +327,16 @@ Partial Public Class FunzioniHR
             Sql &= " PWDATA=CURRENT_TIMESTAMP,"
             Sql &= " PWPROGRAMMA=?,"
             Sql &= " CODICEUUID= ?"
-            Sql &= " WHERE CODICE=?"
+            Sql &= " WHERE CODICE=? AND (DITTA IS NULL OR DITTA = '' OR DITTA = ?)"
 
-            ' The ODBC "?" markers are positional, so the four parameters must be added in the
-            ' order user, program, UUID, code.
+            ' The ODBC "?" markers are positional, so the five parameters must be added in the
+            ' order user, program, UUID, code, company.
             Comando = New Odbc.OdbcCommand(Sql, DBData, DBDataTran)
             Comando.Parameters.AddWithValue("?", Login.Utente & "")
             Comando.Parameters.AddWithValue("?", Login.ApplicazioneDelTab & "")
             Comando.Parameters.AddWithValue("?", CodiceUUID & "")
             Comando.Parameters.AddWithValue("?", Codice & "")
+            Comando.Parameters.AddWithValue("?", Login.Azienda & "")
             ' An update that touches no row, such as an unknown Codice, is treated as a failure
             ' and rolled back by the outer method.
             If Comando.ExecuteNonQuery <= 0 Then
