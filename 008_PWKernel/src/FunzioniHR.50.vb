@@ -87,9 +87,9 @@ Partial Public Class FunzioniHR
                             ' The loop runs over a clone because removing from the list being
                             ' enumerated throws.
                             For Each cd As String In CType(listDip.Clone, ArrayList)
-                                ' A squad member is kept only when its trimmed code occurs in the
-                                ' ListaDipendenti text.
-                                If ListaDipendenti.IndexOf((cd & "").Trim) = -1 Then
+                                ' A squad member is kept only when its trimmed code is one of the
+                                ' comma-separated ListaDipendenti codes.
+                                If Not Array.Exists(ListaDipendenti.Split(","c), Function(s) (s & "").Trim = (cd & "").Trim) Then
                                     listDip.Remove((cd & "").Trim)
                                 End If
                             Next
@@ -242,6 +242,7 @@ Partial Public Class FunzioniHR
                     listaRegolfTotStraord.Clear()
                     listaRegolfStraordSett.Clear()
                     listaRegolfGiornErrato.Clear()
+                    listaTmbDatiGiorn.Clear()
 
                     'recupero i datihr del dipendente
                     AnagraficaSaved = PrelevaAnagraficaDatiHR(DBDataRead, (cdDip & "").Trim)
