@@ -161,10 +161,11 @@ Partial Public Class FunzioniHR
 
             '************************ Copio in dt_timbr_sto se necessario
             Condizione = "SELECT COUNT(*) FROM dt_timbr WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" + (Login.Azienda & "").Replace("'", "''") + "') AND (STATO IS NULL OR STATO = '')"
-            ' This is the only table filtered by employee unconditionally. A blank Dipendente here
-            ' matches DIPENDENTE = ''. In the tables below, a blank Dipendente drops the filter,
-            ' so every employee's rows for that day are copied.
-            Condizione = Condizione & " AND DIPENDENTE = '" & Utility.ValidateString((Dipendente & "").Trim, TelnoVan.TelnoVan.MatchType.Complete_String) & "'"
+            ' In every table, a blank Dipendente drops the employee filter, so every employee's
+            ' rows for that day are copied.
+            If (Dipendente & "").Trim() <> "" Then
+                Condizione = Condizione & " AND DIPENDENTE = '" & Utility.ValidateString((Dipendente & "").Trim, TelnoVan.TelnoVan.MatchType.Complete_String) & "'"
+            End If
             Condizione = Condizione & " AND GIORNOLAV =" & ConvertedDate
             Conta = New System.Data.Odbc.OdbcCommand(Condizione, DBData, DBDataTran)
             ' The count comes first because the INSERT below treats zero affected rows as an
@@ -176,7 +177,9 @@ Partial Public Class FunzioniHR
                 Condizione = "INSERT INTO dt_timbr_sto (INUSE, USERINUSE, PRGINUSE, PWDATA, PWUTENTE, PWPROGRAMMA, DITTA, STATO, CHIAVE, DIPENDENTE, DATAORA, DATAORATIMBR, TIPOTIMBR, MANUALE, BADGE, OSSERVAZIONI, GIORNOLAV)"
                 Condizione = Condizione & "SELECT INUSE, USERINUSE, PRGINUSE, PWDATA, PWUTENTE, PWPROGRAMMA, DITTA, STATO, CHIAVE, DIPENDENTE, DATAORA, DATAORATIMBR, TIPOTIMBR, MANUALE, BADGE, OSSERVAZIONI, GIORNOLAV"
                 Condizione = Condizione & " FROM dt_timbr WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" & (Login.Azienda & "").Replace("'", "''") & "') AND (STATO IS NULL OR STATO = '')"
-                Condizione = Condizione & " AND DIPENDENTE = '" & Utility.ValidateString((Dipendente & "").Trim, TelnoVan.TelnoVan.MatchType.Complete_String) & "'"
+                If (Dipendente & "").Trim() <> "" Then
+                    Condizione = Condizione & " AND DIPENDENTE = '" & Utility.ValidateString((Dipendente & "").Trim, TelnoVan.TelnoVan.MatchType.Complete_String) & "'"
+                End If
                 Condizione = Condizione & " AND GIORNOLAV =" & ConvertedDate
                 Conta = New System.Data.Odbc.OdbcCommand(Condizione, DBData, DBDataTran)
                 If Conta.ExecuteNonQuery() <= 0 Then
