@@ -222,11 +222,17 @@ Partial Public Class FunzioniHR
                 If htOreRes.ContainsKey(Integer.Parse(MyEnum.Current("SETT"))) = False Then htOreRes.Add(Integer.Parse(MyEnum.Current("SETT")), MaxHH_Sett - MyEnum.Current("ORE"))
             End While
             ' This fills weeks that have no recorded hours with the full MaxHH_Sett. When SettDa >
-            ' SettA the loop runs zero times, so in the year-crossing case only weeks that have
-            ' rows appear in the table.
-            For x As Integer = SettDa To SettA
+            ' SettA the weeks from SettDa to the last week of Anno - 1 and from 1 to SettA are
+            ' filled.
+            Dim SettFine As Integer = If(SettDa > SettA, Utility.WeekOfYear(New Date(Anno - 1, 12, 28)), SettA)
+            For x As Integer = SettDa To SettFine
                 If htOreRes.ContainsKey(x) = False Then htOreRes.Add(x, MaxHH_Sett)
             Next
+            If SettDa > SettA Then
+                For x As Integer = 1 To SettA
+                    If htOreRes.ContainsKey(x) = False Then htOreRes.Add(x, MaxHH_Sett)
+                Next
+            End If
 
             Return htOreRes
 
