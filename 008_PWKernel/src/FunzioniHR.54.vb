@@ -332,9 +332,11 @@ Partial Public Class FunzioniHR
             Dim RigheDati As IEnumerator(Of DataRow) = Utility.GetIEnumerator(DBdata, DBdataTran, SqlString, Nothing)
             If RigheDati Is Nothing Then Throw New Exception("er_GetIEnumerator_" & SqlString)
             Do While RigheDati.MoveNext
-                If Not ListaChiaviCorsi.Contains(RigheDati.Current("CHIAVE")) Then ListaChiaviCorsi.Add(RigheDati.Current("CHIAVE"))
-                ' Recursion continues from every child, including keys already in the list.
-                RecuperaListaChiaviCorsiDaCorsoIniziale(DBdata, DBdataTran, ListaChiaviCorsi, RigheDati.Current("CHIAVE"))
+                If Not ListaChiaviCorsi.Contains(RigheDati.Current("CHIAVE")) Then
+                    ListaChiaviCorsi.Add(RigheDati.Current("CHIAVE"))
+                    ' Recursion continues only from children whose keys were not already in the list.
+                    RecuperaListaChiaviCorsiDaCorsoIniziale(DBdata, DBdataTran, ListaChiaviCorsi, RigheDati.Current("CHIAVE"))
+                End If
             Loop
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
