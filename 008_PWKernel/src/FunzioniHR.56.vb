@@ -191,13 +191,17 @@ Partial Public Class FunzioniHR
                 xCommand = New OdbcCommand(Sql, DBdata)
             End If
 
-            Chiave = xCommand.ExecuteScalar()
+            Try
+                Chiave = xCommand.ExecuteScalar()
+            Finally
+                xCommand.Dispose()
+            End Try
 
             Return Chiave
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            ' Nothing returned as an Integer is 0, the same value as "no initial course".
-            Return Nothing
+            ' -1 marks an error, as in the overload that opens its own connection.
+            Return -1
         End Try
 
     End Function
