@@ -499,7 +499,9 @@ Partial Public Class FunzioniHR
             DBdataTran = DBData.BeginTransaction
             ' This runs in its own connection and transaction, and the commit happens only on
             ' success.
-            If Not RipristinaAnagraficaCorso(DBData, DBdataTran, Chiave) Then Throw New Exception("er_RipristinaCorsoDipendente_" & Chiave)
+            Dim Where As New StringCollection
+            Where.Add("CHIAVE = " & Chiave)
+            If Utility.SetFlag(DBData, DBdataTran, "dt_hr_dip_corsi", "", "STATO", Where) <> 1 Then Throw New Exception("er_RipristinaCorsoDipendente_" & Chiave)
             DBdataTran.Commit()
             DBData.Close()
             Return True
