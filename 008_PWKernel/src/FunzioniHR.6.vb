@@ -139,8 +139,8 @@ Partial Public Class FunzioniHR
       OdbcComm.Parameters.AddWithValue("@PWPROGRAMMA", Convert.ToString(Login.ApplicazioneDelTab))
       OdbcComm.Parameters.AddWithValue("@DITTA", Convert.ToString(Login.Azienda))
       OdbcComm.Parameters.AddWithValue("@CODICEDIPENDENTE", Convert.ToString(Utility.ValidateString(CodiceDipendente, TelnoVan.TelnoVan.MatchType.NUMBER)))
-      OdbcComm.Parameters.AddWithValue("@IBAN", Convert.ToString(Utility.ValidateString(Iban, TelnoVan.TelnoVan.MatchType.NUMBER)))
-      OdbcComm.Parameters.AddWithValue("@BANCA", Convert.ToString(Utility.ValidateString(Banca, TelnoVan.TelnoVan.MatchType.NUMBER)))
+      OdbcComm.Parameters.AddWithValue("@IBAN", Convert.ToString(Utility.ValidateString(Iban, TelnoVan.TelnoVan.MatchType.ALPHANUMERIC)))
+      OdbcComm.Parameters.AddWithValue("@BANCA", Convert.ToString(Utility.ValidateString(Banca, TelnoVan.TelnoVan.MatchType.ALPHANUMERIC)))
       ' A statement that affects no row is treated as a failure.
       If OdbcComm.ExecuteNonQuery <= 0 Then
         Throw New Exception("er_InserisciCoordinateBancarieDipendente")
@@ -190,7 +190,7 @@ Partial Public Class FunzioniHR
       SQLCmd &= " WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = ?)" & " AND CODICEDIPENDENTE=?"
 
       Dim OdbcComm As New OdbcCommand(SQLCmd, DBdata, DBdataTran)
-      OdbcComm.Parameters.AddWithValue("@PWUTENTE", Convert.ToString(Utility.ValidateString(If(Login.Utente, ""), TelnoVan.TelnoVan.MatchType.NUMBER)))
+      OdbcComm.Parameters.AddWithValue("@PWUTENTE", Convert.ToString(Login.Utente))
       OdbcComm.Parameters.AddWithValue("@PWPROGRAMMA", Convert.ToString(Login.ApplicazioneDelTab))
       OdbcComm.Parameters.AddWithValue("@IBAN", Convert.ToString(Utility.ValidateString(Iban, TelnoVan.TelnoVan.MatchType.ALPHANUMERIC)))
       OdbcComm.Parameters.AddWithValue("@BANCA", Convert.ToString(Utility.ValidateString(Banca, TelnoVan.TelnoVan.MatchType.ALPHANUMERIC)))
