@@ -249,9 +249,10 @@ Partial Public Class FunzioniHR
     Public Function EliminaAvvisoCorsoDipendente(ByRef DBData As Odbc.OdbcConnection, ByRef DBDataTran As Odbc.OdbcTransaction, ByVal ChiaveAvviso As Integer) As Boolean
         Try
             Dim myCriteria As StringCollection = New StringCollection From {"CHIAVE = " & ChiaveAvviso}
-            ' Only a count above one is rejected. Zero, for a key already gone, is treated as
-            ' success.
-            If Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_dip_corsi_avv", myCriteria, True) > 1 Then Throw New Exception("er_EliminaAvvisoCorsoDipendente_" & ChiaveAvviso)
+            ' A count above one and the error value -1 are rejected. Zero, for a key already
+            ' gone, is treated as success.
+            Dim Righe As Integer = Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_dip_corsi_avv", myCriteria, True)
+            If Righe > 1 OrElse Righe = -1 Then Throw New Exception("er_EliminaAvvisoCorsoDipendente_" & ChiaveAvviso)
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
