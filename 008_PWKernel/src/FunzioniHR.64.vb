@@ -343,9 +343,10 @@ Partial Public Class FunzioniHR
         Try
             Dim srcFilter As New Specialized.StringCollection
             srcFilter.Add("CHIAVE = " & Chiave)
-            ' Only more than one deleted row is treated as a failure. A key that matches nothing
-            ' returns True.
-            If Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_dip_corsi_sched", srcFilter, True) > 1 Then
+            ' A negative error code or more than one deleted row is treated as a failure. A key
+            ' that matches nothing returns True.
+            Dim RigheEliminate As Integer = Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_dip_corsi_sched", srcFilter, True)
+            If RigheEliminate > 1 OrElse RigheEliminate < 0 Then
                 Throw New Exception("er_EliminaSchedulazione_" & Chiave)
             End If
             Return True
@@ -562,6 +563,11 @@ Partial Public Class FunzioniHR
             Dim Schedulazione As SchedulazioneCorso = RecuperaSchedulazioneCorso(DBdata, DBdataTran, Chiave)
             If Schedulazione.Chiave <= 0 Then
                 Throw New Exception("er_RecuperaSchedulazioneCorso_" & Chiave)
+            End If
+
+            ' With no courses left to check there can be no overlap.
+            If ListaCorsiDipendente = "" Then
+                Return stResult.errFalse
             End If
 
             Dim ValIniz As String = Math.Round(Schedulazione.Inizio, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
