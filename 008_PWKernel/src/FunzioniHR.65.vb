@@ -604,9 +604,9 @@ Partial Public Class FunzioniHR
             Dim Campiwhere As New System.Collections.Specialized.StringCollection
             Campiwhere.Add("CHIAVE = '" & Chiave & "'")
             Dim Quanti As Integer = Utility.DeleteRecord(DBData, DBDataTran, "an_hr_corsi_off", Campiwhere, True)
-            ' Only more than one deleted row is an error. Removing nothing, as with an unknown
-            ' key, still returns True.
-            If Quanti > 1 Then Throw New Exception("er_EliminaOffertaCorso_" & Chiave)
+            ' A negative count or more than one deleted row is an error. Removing nothing, as with
+            ' an unknown key, still returns True.
+            If Quanti < 0 OrElse Quanti > 1 Then Throw New Exception("er_EliminaOffertaCorso_" & Chiave)
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -675,10 +675,11 @@ Partial Public Class FunzioniHR
             ' what they held before.
             Ore = Convert.ToInt32(Math.Floor(Decimale))
             Dim RemainingMinutes As Decimal = (Decimale - Ore) * 60
-            ' Convert.ToInt32 rounds to the nearest whole minute, with midpoints going to even, so
-            ' Minuti can reach 60. For example, 1.999 gives Ore 1 and 59.94 minutes, which is
-            ' stored as 60. 1.75 gives Ore 1 and Minuti 45.
+            ' Convert.ToInt32 rounds to the nearest whole minute, with midpoints going to even; a
+            ' rounded 60 is carried into the next hour. For example, 1.999 gives 59.94 minutes,
+            ' which becomes Ore 2 and Minuti 0. 1.75 gives Ore 1 and Minuti 45.
             Minuti = Convert.ToInt32(RemainingMinutes)
+            If Minuti = 60 Then Ore += 1 : Minuti = 0
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
