@@ -26,8 +26,8 @@ Partial Public Class FunzioniHR
             cmd.Parameters.Add("@OGGETTOVISITA", Odbc.OdbcType.VarChar).Value = Utility.ValidateString(If(OggettoVisita, "").Trim, TelnoVan.TelnoVan.MatchType.Testo)
             ' Esito arrives percent-encoded and is unescaped before validation, so
             ' "Idoneo%20con%20limitazioni" is stored as "Idoneo con limitazioni". Unlike the
-            ' other two text fields, it gets no null-to-empty fallback and no Trim.
-            cmd.Parameters.Add("@ESITO", Odbc.OdbcType.VarChar).Value = Utility.ValidateString(Uri.UnescapeDataString(Esito), TelnoVan.TelnoVan.MatchType.Testo)
+            ' other two text fields, it gets no Trim.
+            cmd.Parameters.Add("@ESITO", Odbc.OdbcType.VarChar).Value = Utility.ValidateString(Uri.UnescapeDataString(If(Esito, "")), TelnoVan.TelnoVan.MatchType.Testo)
             cmd.Parameters.Add("@NOTE", Odbc.OdbcType.VarChar).Value = Utility.ValidateString(If(Note, "").Trim, TelnoVan.TelnoVan.MatchType.TestoMultiLinea)
             ' Exactly one visit row must change. A missing key (0 rows) raises, which is
             ' logged, and the method returns False. This overload never commits, so the
