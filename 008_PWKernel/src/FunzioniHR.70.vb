@@ -48,7 +48,7 @@ Partial Public Class FunzioniHR
             ' <> 0); with False it counts those added by hand (= 0). A NULL CHIAVEAVVISODEF
             ' matches neither.
             CmdCheck &= " AND CHIAVEAVVISODEF " & If(AvvisiDefault, "<>", "=") & " 0"
-            Dim CmdChk As New Odbc.OdbcCommand(CmdCheck, DBData)
+            Dim CmdChk As New Odbc.OdbcCommand(CmdCheck, DBData, DBDataTran)
             CmdChk.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
             ' COUNT(*) always returns one row. Errors are logged and give False, so callers cannot
             ' tell a failed check from no reminders present.
