@@ -72,7 +72,7 @@ Partial Public Class FunzioniHR
             StrSql &= " AND (DIPENDENTE IN ('" & String.Join("','", (From D In Dipendenti Select Utility.ValidateString(D, Utility.MatchType.DefaultString))) & "')"
             ' SQUADRA may list several squads separated by commas. Wrapping it in commas matches
             ' whole codes only, e.g. ',A1,B2,' matches '%,B2,%' but not '%,B,%'.
-            StrSql &= " OR (" & "SQUADRA <> ''" & " AND (" & String.Join(" OR ", (From S In TurniPerSquadra Select "CONCAT(',',SQUADRA,',') LIKE '%," & Utility.ValidateString((If(S, "")).Trim, Utility.MatchType.DefaultString) & ",%'")) & ")" & ")"
+            If TurniPerSquadra.Any Then StrSql &= " OR (" & "SQUADRA <> ''" & " AND (" & String.Join(" OR ", (From S In TurniPerSquadra Select "CONCAT(',',SQUADRA,',') LIKE '%," & Utility.ValidateString((If(S, "")).Trim, Utility.MatchType.DefaultString) & ",%'")) & ")" & ")"
             StrSql &= " )"
 
             ' The loop relies on this order: a later employee row replaces or removes the day that
