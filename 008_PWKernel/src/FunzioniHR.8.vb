@@ -568,12 +568,13 @@ Partial Public Class FunzioniHR
             sSQL &= " DESCRIZIONE='" & Utility.ValidateString(Descrizione, MatchType.Domanda) & "',"
             sSQL &= " DATAINIZIOESPLAV=" & DataInizioEspLavorativa & ","
             sSQL &= " DATAFINEESPLAV=" & DataFineEspLavorativa
-            sSQL &= " WHERE CHIAVE=" & Chiave
+            sSQL &= " WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = ?) AND CHIAVE=" & Chiave
 
 
             Dim myCmd As New Odbc.OdbcCommand(sSQL, DBdata, DBdataTran)
+            myCmd.Parameters.AddWithValue("?", Login.Azienda & "")
 
-            ' Zero affected rows, meaning no row with this CHIAVE, is treated as failure.
+            ' Zero affected rows, meaning no row with this CHIAVE for the current company, is treated as failure.
             If myCmd.ExecuteNonQuery < 1 Then Throw New Exception("er_ModificaDatiEspLavorativa_" & Chiave)
 
             Return True
