@@ -467,7 +467,7 @@ Partial Public Class FunzioniHR
             Dim sSQL As String = ""
 
             ' PWUTENTE, PWDATA and PWPROGRAMMA are rewritten on every edit. CODICECV, DITTA and
-            ' STATO keep their stored values. The row is matched on CHIAVE alone.
+            ' STATO keep their stored values. The row is matched on CHIAVE within the logged-in company.
             sSQL = "UPDATE hr_dipendenti_cv_espuni"
             sSQL &= " SET PWUTENTE=?,"
             sSQL &= " PWDATA=CURRENT_TIMESTAMP,"
@@ -476,7 +476,7 @@ Partial Public Class FunzioniHR
             sSQL &= " DESCRIZIONE=?,"
             sSQL &= " DATAINIZIOESPUNI=?,"
             sSQL &= " DATAFINEESPUNI=?"
-            sSQL &= " WHERE CHIAVE=?"
+            sSQL &= " WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = ?) AND CHIAVE=?"
             Dim myCommand As New OdbcCommand(sSQL, DBdata, DBDataTran)
             myCommand.Parameters.AddWithValue("?", Login.Utente & "")
             myCommand.Parameters.AddWithValue("?", Login.ApplicazioneDelTab & "")
@@ -484,6 +484,7 @@ Partial Public Class FunzioniHR
             myCommand.Parameters.AddWithValue("?", Descrizione & "")
             myCommand.Parameters.AddWithValue("?", DataInzioEspUniversitaria)
             myCommand.Parameters.AddWithValue("?", DataFineEspUniversitaria)
+            myCommand.Parameters.AddWithValue("?", Login.Azienda & "")
             ' Chiave is added last because it fills the final marker, the one in the WHERE clause.
             myCommand.Parameters.AddWithValue("?", Chiave)
 
@@ -680,9 +681,10 @@ Partial Public Class FunzioniHR
 
     Public Function RecuperaAllegato(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Chiave As Integer) As Allegato
 
+        Dim DBRead As OdbcDataReader = Nothing
+
         Try
             Dim sSQL As String = ""
-            Dim DBRead As OdbcDataReader
             Dim ReturnDati As Allegato
 
             sSQL = "SELECT * FROM an_hr_dipendenti_all WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" & Login.Azienda & "') AND CHIAVE=" & Chiave
@@ -704,6 +706,7 @@ Partial Public Class FunzioniHR
             Return ReturnDati
 
         Catch ex As Exception
+            If Not DBRead Is Nothing AndAlso Not DBRead.IsClosed Then DBRead.Close()
             Utility.LogRecord(ex, Login.Utente)
             Return Nothing
         End Try
