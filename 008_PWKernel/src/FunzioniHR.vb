@@ -58,11 +58,16 @@ Partial Public Class FunzioniHR
             arrConditions.Add("CODICE='" & Replace(CodiceElemento, "'", "''") & "'")
             arrConditions.Add("TIPO='" & Replace(TipoElemento, "'", "''") & "'")
 
-            ' A record that is already locked, by any session, is left as it is and reported as
-            ' success. A new lock is written only when none exists.
-            If Utility.IsDBRecordLock(DBdata, DBdataTran, arrConditions, "an_hr_dipendenti", True).isLock = False Then _
+            ' A record already locked by this session is left as it is and reported as success.
+            ' A lock held by another session is reported as failure. A new lock is written only
+            ' when none exists.
+            Dim RecordLock As TelnoVan.TelnoVan.RecordLock = Utility.IsDBRecordLock(DBdata, DBdataTran, arrConditions, "an_hr_dipendenti", True)
+            If RecordLock.isLock = False Then
                 If Utility.DBRecordLock(DBdata, DBdataTran, "an_hr_dipendenti", arrConditions, True, , "HR_GestDipendenti") = False Then _
                     Throw New Exception("er_BloccaRecord")
+            ElseIf RecordLock.UserCode <> Login.SessionID Then
+                Throw New Exception("er_BloccaRecord")
+            End If
 
             BloccaRecord = True
         Catch ex As Exception
@@ -190,7 +195,9 @@ Partial Public Class FunzioniHR
                     If If(ModalitaDaImpostare, "").Trim().ToLower() = "visualizza" Then
                         ' If the release fails, the card stays in edit mode so the mode still
                         ' matches the lock this session holds.
-                        If SbloccaRecord(DBdata, DBdataTran, False, "SessionID") = True Then
+                        arrConditions.Add("USERINUSE='" & Login.SessionID & "'")
+                        arrConditions.Add("PRGINUSE='HR_GestDipendenti'")
+                        If Utility.DBRecordLock(DBdata, DBdataTran, "an_hr_dipendenti", arrConditions, , , "HR_GestDipendenti") = True Then
                             Modalita = TelnoVan.TelnoVan.ModalitaScheda.Visualizza
                         Else
                             Modalita = TelnoVan.TelnoVan.ModalitaScheda.Modifica
