@@ -244,7 +244,7 @@ Public Class FunzioniImportFileTorrator
                 & "?," _
                 & MeseRiferimento & "," _
                 & AnnoRiferimento & "," _
-                & "'" & FunzioniImportFileTorrator.StatoImport.Nuovo & "',"
+                & "'" & CInt(StatoImport) & "',"
             SQLCmd = SQLCmd & TipoFile
             SQLCmd = SQLCmd & ")"
 
