@@ -52,8 +52,8 @@ Partial Public Class FunzioniInvioDocumenti
         End Try
     End Function
     ''' <summary>
-    ''' Returns the dt_arch CODICE of the matching row, or 0 when there is none. An exception also
-    ''' yields 0, so a failed lookup looks like "not created yet" and the caller saves a new
+    ''' Returns the dt_arch CODICE of the matching row, or 0 when there is none. An exception is
+    ''' logged and rethrown, so a failed lookup makes the caller fail instead of saving a new
     ''' document.
     ''' </summary>
     Private Function GeneraComunicazioni_ControllaSeDocumentoComunicazioneGiaCreato(ByRef DBData As Odbc.OdbcConnection, ByRef DBDataTran As Odbc.OdbcTransaction, ByVal TipoDocumento As String, ByVal CodiceComunicazione As Integer, ByVal Intestatario As String, ByVal NumeroDocumento As String) As Integer
@@ -78,7 +78,7 @@ Partial Public Class FunzioniInvioDocumenti
             Return Risultato
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return 0
+            Throw
         End Try
     End Function
 #End Region
@@ -375,7 +375,7 @@ Partial Public Class FunzioniInvioDocumenti
             If Not SbloccaRecord(DBAzienda, DBTran, SbloccaInteroLogin, SessionID) Then
                 Throw New Exception("er_SbloccaRecord_SessionID" & SessionID)
             End If
-            DBTran.Rollback()
+            DBTran.Commit()
             DBAzienda.Close()
             Return True
         Catch ex As Exception
