@@ -198,7 +198,7 @@ Partial Public Class FunzioniInvioDocumenti
                     'operazione di memorizzazione da fare alla fine
                     tpDocConnessiPrecedente = (rwDoc("TIPO") & "").ToString.Trim
                     intestTPrecedente = (rwDoc("ELEINTESTATARIO") & "").ToString.Trim
-                    comunicazioneInvioPrecedente = rwDoc("COMUNICAZIONE")
+                    comunicazioneInvioPrecedente = If(IsDBNull(rwDoc("COMUNICAZIONE")), 0, CInt(rwDoc("COMUNICAZIONE")))
                     modelloMailPrecedente = (rwDoc("MODELLOMAIL") & "").ToString.Trim
                     feedBackPrecedente = (rwDoc("FEEDBACK") & "").ToString.Trim
                     descTipoDocPrec = (rwDoc("DESCTIPODOCUMENTO") & "").ToString.Trim
