@@ -112,7 +112,7 @@ Partial Public Class FunzioniInvioDocumenti
                             NewDestinatario.Add(myEnumLetCont.Current.Item("CODICE"))  'CodiceContatto
                             NewDestinatario.Add(myEnumLetCont.Current.Item("EMAIL")) 'indirizzoMail
 
-                            If myEnumLetCont.Current.Item("DIMENSIONIMASSIMEMAIL") > 0 Then 'NB myEnumLetCont.Current.Item("DIMENSIONIMASSIMEMAIL") è un INTEGER NON un STRING
+                            If (myEnumLetCont.Current.Item("DIMENSIONIMASSIMEMAIL") & "").ToString.Trim <> "" AndAlso myEnumLetCont.Current.Item("DIMENSIONIMASSIMEMAIL") > 0 Then 'NB myEnumLetCont.Current.Item("DIMENSIONIMASSIMEMAIL") è un INTEGER NON un STRING
                                 NewDestinatario.Add(myEnumLetCont.Current.Item("DIMENSIONIMASSIMEMAIL"))  'dimension massima mail per il contatto
                             Else
                                 NewDestinatario.Add(DimMaxMail)  'dimension massima mail per il contatto
@@ -311,7 +311,9 @@ Partial Public Class FunzioniInvioDocumenti
                             End If
 
                             'inserico nell'arraylist dei destinatari
-                            ListaDestinatari.Add(NewDestinatario)
+                            If Not InsericiMailInTransito_CalcolaListaDestinatari_ContrDuplicato(ListaDestinatari, NewDestinatario) Then
+                                ListaDestinatari.Add(NewDestinatario)
+                            End If
                         Loop
                     Else
                         'Non esiste memorizzato nella anagrafica della ditta il contatto (mailmanager) ma potrebbe esistere una mail memorizzata nell'anagrafica clienti/fornitori della ditta 
@@ -543,10 +545,12 @@ Partial Public Class FunzioniInvioDocumenti
             End If
 
             Dim ChiaveMailTransito As Integer = 0
-            ' The key is read back as the highest CHIAVE inside the same transaction, so the row
-            ' just inserted is visible to this read.
-            s = "SELECT MAX(CHIAVE) FROM dt_arch_mailtr"
+            ' The key is read back as the highest CHIAVE for this session and user inside the same
+            ' transaction, so the row just inserted is visible to this read.
+            s = "SELECT MAX(CHIAVE) FROM dt_arch_mailtr WHERE SESSIONID=? AND PWUTENTE=?"
             cmd = New OdbcCommand(s, DBdata, DBdataTran)
+            cmd.Parameters.AddWithValue("@SESSIONID", SessionID & "")
+            cmd.Parameters.AddWithValue("@PWUTENTE", Login.Utente & "")
             Dim MyObj As Object = cmd.ExecuteScalar
             If MyObj IsNot Nothing AndAlso (MyObj Is DBNull.Value) = False Then
                 ' MyObj goes through a string conversion before parsing. A key outside Integer
