@@ -98,11 +98,14 @@ Partial Public Class FunzioniInvioDocumenti
             If Comando.ExecuteNonQuery() <> 1 Then Throw New Exception("er_InsericiMailDaInviare_Documenti_Dati")
 
             Dim Chiave As Integer = 0
-            ' The new key is read back as the highest CHIAVE in dt_arch_mailatr_doc, inside the
-            ' same transaction as the insert. If no value comes back, the method returns 0, and
-            ' callers treat any value of 0 or less as a failure.
+            ' The new key is read back as the highest CHIAVE in dt_arch_mailatr_doc among the rows
+            ' of this mail and document, inside the same transaction as the insert. If no value
+            ' comes back, the method returns 0, and callers treat any value of 0 or less as a failure.
             SQLInsert = "SELECT MAX(CHIAVE) FROM dt_arch_mailatr_doc"
+            SQLInsert &= " WHERE CHIAVEMAIL=? AND CODICEDOC=?"
             Comando = New Odbc.OdbcCommand(SQLInsert, DBdata, DBdataTran)
+            Comando.Parameters.AddWithValue("@CHIAVEMAIL", ChiaveMail)
+            Comando.Parameters.AddWithValue("@CODICEDOC", Documento.Codice)
             Dim SubId As Object = Comando.ExecuteScalar()
             If SubId IsNot Nothing AndAlso SubId IsNot DBNull.Value Then
                 Chiave = Integer.Parse(SubId)
