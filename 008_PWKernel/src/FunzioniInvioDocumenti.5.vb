@@ -138,7 +138,7 @@ Partial Public Class FunzioniInvioDocumenti
                         newMail = False
 
                         Dim ii = AccodaMailXInvio_Dati(DBdata, DBdataTran, rigaDati("CODICEINTESTATARIO"), DestMailInTransito.TipoDestinatario & "", DestMailInTransito.CodiceDestinatario & "", DestMailInTransito.CodiceContattoDest,
-                                                       DestMailInTransito.IndirizzoDestinatario, Login.Utente, IndirizzoInvio, rigaDati("MODELLOMAIL"), rigaDati("COMUNICAZIONE"),
+                                                       DestMailInTransito.IndirizzoDestinatario, Login.Utente, IndirizzoInvio, rigaDati("MODELLOMAIL") & "", If((rigaDati("COMUNICAZIONE") & "").Trim = "", 0, rigaDati("COMUNICAZIONE")),
                                                        DestMailInTransito.DimensioniMassimeMail, iMail, iMailCCN, ConfermaDiLettura, FeedBack, rigaDati("DESCRIZIONETIPODOCUMENTO") & "", dataOraCalcOraInvio)
                         If ii <= 0 Then Throw New Exception("er_AccodaMailXInvio_Dati")
 
