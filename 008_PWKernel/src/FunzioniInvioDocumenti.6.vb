@@ -49,10 +49,10 @@ Partial Public Class FunzioniInvioDocumenti
                         If Not objTmp Is Nothing AndAlso objTmp IsNot DBNull.Value Then
                             nCurrent = nCurrent + Integer.Parse(CStr(objTmp))
                         End If
-                        ' A day is passed over only when its count is strictly above the cap. Each
+                        ' A day is passed over when its count has reached the cap. Each
                         ' skip adds one day and keeps the time of day, so a run of full days is
                         ' walked one query pair per day.
-                        If nCurrent > nMaxDailyMail Then
+                        If nCurrent >= nMaxDailyMail Then
                             DataOraInvio = DataOraInvio.AddDays(1)
                         Else
                             trovata = True
