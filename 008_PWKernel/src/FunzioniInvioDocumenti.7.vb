@@ -96,6 +96,8 @@ Partial Public Class FunzioniInvioDocumenti
                         ado.Fill(dtbAllegati)
                         ' One mail is sent for each document row of this queue row.
                         For Each rwAllegato As DataRow In dtbAllegati.Rows
+                            ElencoDocumentiDaAssociare = New ArrayList
+                            ElencoAllegatiDoppiInvioMail = New ArrayList
                             Dim Documento As FunzioniDocumentale.DocumentProperty = Documentale.ProprietaDocumento(DBdata, TR, rwAllegato("CODICEDOCUMENTO"))
                             If Documento.Codice <= 0 Then Throw New Exception("er_ProprietaDocumento_" & rwAllegato("CODICEDOCUMENTO"))
                             ' Only documents with a blank Stato are recorded as sent, but the
@@ -128,7 +130,7 @@ Partial Public Class FunzioniInvioDocumenti
                                 Dim FI As New IO.FileInfo(NomeDelFile)
                                 ' The image is cached under the GENERIC root as Descrizione.Mime.
                                 ' An existing file with that name is reused and not fetched again.
-                                If Not FI.Exists Then Documentale.RecuperaFileFromDatabase(DBArchivio, TRArc, CInt(Immagine), NomeDelFile)
+                                If Not FI.Exists AndAlso Not Documentale.RecuperaFileFromDatabase(DBArchivio, TRArc, CInt(Immagine), NomeDelFile) Then Throw New Exception("er_RecuperaFileFromDatabase_" & Immagine)
                                 ElencoAllegatiDoppiInvioMail.Add(NomeDelFile)
                             Next
 
@@ -246,10 +248,10 @@ Partial Public Class FunzioniInvioDocumenti
                                     If Not IO.File.Exists(pathorigine) Then Throw New Exception("er_exist_" & Documento.Codice)
                                 Case FunzioniDocumentale.TipoPercorso.Database
                                     Dim file As String = CStr(Documento.File & "").Trim
-                                    If CStr(file & "").Trim = "" Then file = "doc." & Documento.Mime
+                                    If CStr(file & "").Trim = "" Then file = "doc" & Documento.Codice & "." & Documento.Mime
 
                                     ' Database files go into a subfolder named by the current
-                                    ' minute, with doc.Mime as the name when none is stored. A
+                                    ' minute, with doc, the document code and the Mime as the name when none is stored. A
                                     ' file already there is reused rather than fetched again.
                                     pathorigine = Utility.CreatePath(TypePath.RootPath, "GENERIC", "", "", 0, Now.ToString("yyyyMMddHHmm")) & "\" & file
                                     If Not IO.File.Exists(pathorigine) Then
@@ -283,7 +285,7 @@ Partial Public Class FunzioniInvioDocumenti
                                 ' zero. With a maximum of 100000 and documents of 40000, 30000 and
                                 ' 20000 bytes, the totals 63553 and 93553 fit but 113553 does not,
                                 ' so the first two go out together and the third opens a new mail.
-                                If (TotaleDimensioneValidato + Dimensioni) <= rw("DIMENSIONIMASSIMEMAIL") Then
+                                If ElencoDocumentiDaAssociare.Count = 0 OrElse (TotaleDimensioneValidato + Dimensioni) <= rw("DIMENSIONIMASSIMEMAIL") Then
                                     TotaleDimensioneValidato += Dimensioni
                                     ElencoAllegatiDaInviareInMail.Add(pathorigine)
                                     ElencoDocumentiDaAssociare.Add(Documento)
@@ -357,8 +359,8 @@ Partial Public Class FunzioniInvioDocumenti
                     ' to the next row without counting it. Work done through TR and TRArc for that
                     ' row is undone, including its queue removal if it was reached.
                     Utility.LogRecord(ex, Login.Utente)
-                    If TR IsNot Nothing Then TR.Rollback()
-                    If TRArc IsNot Nothing Then TRArc.Rollback()
+                    If TR IsNot Nothing AndAlso TR.Connection IsNot Nothing Then TR.Rollback()
+                    If TRArc IsNot Nothing AndAlso TRArc.Connection IsNot Nothing Then TRArc.Rollback()
                 End Try
             Next
 
@@ -369,8 +371,8 @@ Partial Public Class FunzioniInvioDocumenti
             ' stops the run and returns False, while status rows committed before it stay
             ' committed.
             Utility.LogRecord(ex, Login.Utente)
-            If TR IsNot Nothing Then TR.Rollback()
-            If TRArc IsNot Nothing Then TRArc.Rollback()
+            If TR IsNot Nothing AndAlso TR.Connection IsNot Nothing Then TR.Rollback()
+            If TRArc IsNot Nothing AndAlso TRArc.Connection IsNot Nothing Then TRArc.Rollback()
             Return False
         End Try
     End Function
