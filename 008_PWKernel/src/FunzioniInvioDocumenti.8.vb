@@ -219,11 +219,13 @@ Partial Public Class FunzioniInvioDocumenti
             If If(testomail, "").ToString.Trim.IndexOf("%DV_DAYN+1%") <> -1 Then
                 Dim vd As New FunzioniPagineSito.ValoreDinamico
                 vd.Codice = "DV_DAYN+1"
-                ' On Friday the next day is Monday, three days ahead. Every other weekday, and
-                ' also Saturday and Sunday, gets the following calendar day, so Saturday yields
-                ' Sunday.
+                ' On Friday the next day is Monday, three days ahead, and on Saturday it is
+                ' Monday, two days ahead. Every other day, Sunday included, gets the following
+                ' calendar day.
                 If Date.Now.DayOfWeek = DayOfWeek.Friday Then
                     vd.Valore = Date.Now.AddDays(3).ToString("dd/MM/yyyy")
+                ElseIf Date.Now.DayOfWeek = DayOfWeek.Saturday Then
+                    vd.Valore = Date.Now.AddDays(2).ToString("dd/MM/yyyy")
                 Else
                     vd.Valore = Date.Now.AddDays(1).ToString("dd/MM/yyyy")
                 End If
