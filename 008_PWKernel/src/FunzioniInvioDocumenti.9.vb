@@ -103,6 +103,7 @@ Partial Public Class FunzioniInvioDocumenti
             While DBRead.Read
                 StrutturaRitorno = RiempiStrutturaComunicazione(DBRead)
             End While
+            DBRead.Close()
             Return StrutturaRitorno
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -373,7 +374,7 @@ Partial Public Class FunzioniInvioDocumenti
     End Function
     ''' <summary>
     ''' Overwrites every detail and mail field, but not the recipient lists or the image. The row is
-    ''' matched on CODICE alone, without DITTA. If no row is updated, the method throws and returns
+    ''' matched on the current company's DITTA and CODICE. If no row is updated, the method throws and returns
     ''' False.
     ''' </summary>
     Public Function ModificaComunicazione_Dati(ByRef DBData As OdbcConnection, _
@@ -415,7 +416,8 @@ Partial Public Class FunzioniInvioDocumenti
             ' Every SET clause ends with a comma, so the last one is removed before WHERE is
             ' appended.
             If Sql.EndsWith(",") Then Sql = Sql.Remove(Sql.Length - 1, 1)
-            Sql &= " WHERE CODICE=" & Codice
+            Sql &= " WHERE DITTA='" & Login.Azienda & "'"
+            Sql &= " AND CODICE=" & Codice
 
 
             Dim DBCommand As New OdbcCommand(Sql, DBData, DBDataTran)
