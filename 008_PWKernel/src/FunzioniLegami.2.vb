@@ -115,7 +115,7 @@ Partial Public Class FunzioniLegami
                 CmdSql.Parameters.AddWithValue("?", If(Parametro, ""))
             Next
 
-            Dim DtrCodici As OdbcDataReader = CmdSql.ExecuteReader()
+            Using DtrCodici As OdbcDataReader = CmdSql.ExecuteReader()
             While DtrCodici.Read
                 ' The SQL has already filtered the rows, but with Entrambi the query cannot tell
                 ' which side matched. Each row is tested again here to decide which column to
@@ -190,7 +190,7 @@ Partial Public Class FunzioniLegami
 
                 End Select
             End While
-            DtrCodici.Close()
+            End Using
 
             Return Legami
 
@@ -340,7 +340,7 @@ Partial Public Class FunzioniLegami
             For Each Parametro As String In Parametri
                 CmdSql.Parameters.AddWithValue("?", If(Parametro, ""))
             Next
-            Dim DtrCodici As OdbcDataReader = CmdSql.ExecuteReader()
+            Using DtrCodici As OdbcDataReader = CmdSql.ExecuteReader()
             While DtrCodici.Read
 
                 Select Case Filtro
@@ -413,7 +413,7 @@ Partial Public Class FunzioniLegami
 
                 End Select
             End While
-            DtrCodici.Close()
+            End Using
 
             Return Legami
 
@@ -464,8 +464,8 @@ Partial Public Class FunzioniLegami
                         ' already in it are not expanded again, and this check is what ends the
                         ' walk on cyclic chains, so it depends on how Legame compares for
                         ' equality. A nested failure is logged and returns Nothing at that level,
-                        ' while this loop continues with what has already been gathered.
-                        RecuperaLegamiCompleta(DBdata, DBdataTran, Tabella, LegamehoTrovato.Codice, LegamehoTrovato.Tipo, Relazione, Filtro, CodOri, TipoOri, TipoRestituito, IncludiDocOri, ListaLegamiCompleta)
+                        ' and this level then returns Nothing as well.
+                        If RecuperaLegamiCompleta(DBdata, DBdataTran, Tabella, LegamehoTrovato.Codice, LegamehoTrovato.Tipo, Relazione, Filtro, CodOri, TipoOri, TipoRestituito, IncludiDocOri, ListaLegamiCompleta) Is Nothing Then Return Nothing
                     End If
                 End If
 
