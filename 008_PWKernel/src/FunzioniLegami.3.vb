@@ -119,7 +119,7 @@ Partial Public Class FunzioniLegami
             ' Other offers with the same project number count as revisions, limited to those with
             ' no status and with no company or the login company. Example: offers 10, 11 and 12
             ' share a project and the call is for 11, so 10 and 12 become children.
-            Dim Query As String = "SELECT CHIAVE FROM dt_offven_head WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND NUMEROPROGETTO = (SELECT NUMEROPROGETTO FROM dt_offven_head WHERE CHIAVE = " & ChiaveOfferta & ") ORDER BY CHIAVE"
+            Dim Query As String = "SELECT CHIAVE FROM dt_offven_head WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND NUMEROPROGETTO <> '' AND NUMEROPROGETTO = (SELECT NUMEROPROGETTO FROM dt_offven_head WHERE CHIAVE = " & ChiaveOfferta & ") ORDER BY CHIAVE"
             Dim Comando As New OdbcCommand(Query, DBData, Transazione)
             ' Appending "" turns a missing company into an empty string, which still matches the
             ' DITTA='' branch of the filter.
