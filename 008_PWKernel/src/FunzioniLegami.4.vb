@@ -420,17 +420,19 @@ Partial Public Class FunzioniLegami
             TestataAllestimentoVendita = FunzioniAllestimentiVendita.RecuperaTestataAllestimentoVendita(ChiaveAllestimento)
             ' The delivery note comes from the picking-list header, not from its rows, so at most
             ' one note is linked.
-            ColChiaveDDTVen.Add(TestataAllestimentoVendita.ChiaveDDT)
+            If TestataAllestimentoVendita.ChiaveDDT > 0 Then
+                ColChiaveDDTVen.Add(TestataAllestimentoVendita.ChiaveDDT)
 
-            'recupero le fatture generate dal ddt di vendita
-            RigheDocCicloAttivocollegatoAOrd = FunzioniFattureVendita.RecuperaRigheFatturaVenditaDaChiaveDDT(TestataAllestimentoVendita.ChiaveDDT)
-            If RigheDocCicloAttivocollegatoAOrd Is Nothing Then Throw New Exception("er_RecuperaRigheFatturaVenditaDaChiaveDDT" & "_" & TestataAllestimentoVendita.ChiaveDDT)
-            For Each RigaFatt In RigheDocCicloAttivocollegatoAOrd
-                ' Invoice rows with key zero are skipped, and each invoice is collected once.
-                If RigaFatt.ChiaveFattura <> 0 Then
-                    If Not ColChiaveFatVEn.Contains(RigaFatt.ChiaveFattura) Then ColChiaveFatVEn.Add(RigaFatt.ChiaveFattura)
-                End If
-            Next
+                'recupero le fatture generate dal ddt di vendita
+                RigheDocCicloAttivocollegatoAOrd = FunzioniFattureVendita.RecuperaRigheFatturaVenditaDaChiaveDDT(TestataAllestimentoVendita.ChiaveDDT)
+                If RigheDocCicloAttivocollegatoAOrd Is Nothing Then Throw New Exception("er_RecuperaRigheFatturaVenditaDaChiaveDDT" & "_" & TestataAllestimentoVendita.ChiaveDDT)
+                For Each RigaFatt In RigheDocCicloAttivocollegatoAOrd
+                    ' Invoice rows with key zero are skipped, and each invoice is collected once.
+                    If RigaFatt.ChiaveFattura <> 0 Then
+                        If Not ColChiaveFatVEn.Contains(RigaFatt.ChiaveFattura) Then ColChiaveFatVEn.Add(RigaFatt.ChiaveFattura)
+                    End If
+                Next
+            End If
 
 
             'annullo tutti i legami figlio dell'allestimento
