@@ -324,6 +324,9 @@ Partial Public Class FunzioniLegami
             ' linked again.
             Dim EliminaLegameFigliFattureProforma As Integer = EliminaLegame(DBData, DBTran, "dt_legami", ChiaveFattura, "FATTURAPROFORMA",
                                                                              TipiLegami.Padre)
+            If EliminaLegameFigliFattureProforma < 0 Then
+                Throw New Exception("er_EliminaLegamePadre_" & ChiaveFattura)
+            End If
 
             'Creo legame fatture e offerta
             'Creo legame fatture e ordine
