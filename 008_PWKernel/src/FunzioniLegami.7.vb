@@ -59,7 +59,12 @@ Partial Public Class FunzioniLegami
                 If usaDitta Then comAtpr.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
                 datatAdapterAtpr = New OdbcDataAdapter(comAtpr)
                 dtChiaviAtpr = New DataTable
-                datatAdapterAtpr.Fill(dtChiaviAtpr)
+                Try
+                    datatAdapterAtpr.Fill(dtChiaviAtpr)
+                Finally
+                    datatAdapterAtpr.Dispose()
+                    comAtpr.Dispose()
+                End Try
                 rChiaviAtpr = dtChiaviAtpr.Rows.GetEnumerator
                 While rChiaviAtpr.MoveNext
                     ' Int32.Parse throws on a non-numeric key, which aborts the whole rebuild, not
@@ -184,7 +189,12 @@ Partial Public Class FunzioniLegami
             If usaDitta Then COMMAND_ATPR.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
             Dim DATA_ADAPTER_ATPR As New OdbcDataAdapter(COMMAND_ATPR)
             Dim DT_ATPR As New DataTable
-            DATA_ADAPTER_ATPR.Fill(DT_ATPR)
+            Try
+                DATA_ADAPTER_ATPR.Fill(DT_ATPR)
+            Finally
+                DATA_ADAPTER_ATPR.Dispose()
+                COMMAND_ATPR.Dispose()
+            End Try
             Dim RIGHE_914_ATPR As IEnumerator = DT_ATPR.Rows.GetEnumerator
             While RIGHE_914_ATPR.MoveNext
                 If (RIGHE_914_ATPR.Current("CHIAVEATTIVITAPRATICA") & "").trim <> "" AndAlso Int32.Parse((RIGHE_914_ATPR.Current("CHIAVEATTIVITAPRATICA") & "").trim) > 0 Then
