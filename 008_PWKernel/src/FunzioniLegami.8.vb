@@ -83,6 +83,8 @@ Partial Public Class FunzioniLegami
                             SQLDataAdapter = New OdbcDataAdapter(SQLComm)
                             SQLDataSet = New DataTable
                             SQLDataAdapter.Fill(SQLDataSet)
+                            SQLDataAdapter.Dispose()
+                            SQLComm.Dispose()
 
                             For Each row As Object In SQLDataSet.Rows
                                 ' Blank or non-positive keys are skipped. A non-numeric key makes
