@@ -28,7 +28,7 @@ Partial Public Class FunzioniLegami
                 If enmMovimentiMagazzino.Current("CHIAVEORDINECONTOLAVORO") > 0 Then
                     ' Order keys are gathered in a comma-separated string: rows with keys 7, 9, 7
                     ' give "7,9,", and the trailing comma is removed below to give "7,9".
-                    If IntestazioneOrdineContoLavoro.IndexOf(enmMovimentiMagazzino.Current("CHIAVEORDINECONTOLAVORO") & ",") = -1 Then
+                    If ("," & IntestazioneOrdineContoLavoro).IndexOf("," & enmMovimentiMagazzino.Current("CHIAVEORDINECONTOLAVORO") & ",") = -1 Then
                         IntestazioneOrdineContoLavoro &= enmMovimentiMagazzino.Current("CHIAVEORDINECONTOLAVORO") & ","
                     End If
                 End If
