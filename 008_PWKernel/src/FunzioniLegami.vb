@@ -55,6 +55,8 @@ Partial Public Class FunzioniLegami
             End If
             Utility.LogRecord(ex, Login.Utente)
             Return -1
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
     End Function
 
@@ -143,7 +145,7 @@ Partial Public Class FunzioniLegami
 
             Parametri.Clear()
             SQL = "DELETE FROM " & Tabella
-            SQL &= " WHERE STATO = '' AND DITTA = ?"
+            SQL &= " WHERE (STATO = '' OR STATO IS NULL) AND DITTA = ?"
             Parametri.Add(Login.Azienda)
             If Relazione = TipiLegami.Padre Then
                 SQL &= " AND PADRE " & Compara & " AND TIPOPADRE = ?"
@@ -402,7 +404,7 @@ Partial Public Class FunzioniLegami
                 CommandDB = New OdbcCommand(SQL, DBdata, DBdataTran)
             End If
             AggiungiParametriLegame(CommandDB, Parametri)
-            Dim DBReader As OdbcDataReader = CommandDB.ExecuteReader
+            Using DBReader As OdbcDataReader = CommandDB.ExecuteReader
             While DBReader.Read
                 Dim Record As Legame
                 Record = Nothing
@@ -440,6 +442,7 @@ Partial Public Class FunzioniLegami
                 Result.Add(Record)
             End While
             DBReader.Close()
+            End Using
 
             Return Result
         Catch ex As Exception
