@@ -78,6 +78,7 @@ Public Class FunzioniLingue
                     If (Condition & "").Trim <> "" Then Sql = Sql & " AND " & Condition
                 Next
             End If
+            If UsaDitta Then Sql = Sql & " ORDER BY CASE WHEN DITTA='" & Utility.ValidateString(If(Login.Azienda, ""), MatchType.SqlString) & "' THEN 0 ELSE 1 END"
             Dim DBcmd As Odbc.OdbcCommand = Nothing
             If DBdataTran Is Nothing Then
                 DBcmd = New Odbc.OdbcCommand(Sql, DBdata)
@@ -252,7 +253,7 @@ Public Class FunzioniLingue
             Else
                 DBcmd = New Odbc.OdbcCommand(Sql, DBdata, DBdataTran)
             End If
-            Dim DBRead As Odbc.OdbcDataReader = DBcmd.ExecuteReader()
+            Using DBRead As Odbc.OdbcDataReader = DBcmd.ExecuteReader()
             While DBRead.Read()
                 If UsaDitta Then
                     Valore.Ditta = Login.Azienda
@@ -264,6 +265,7 @@ Public Class FunzioniLingue
                 Valore.Valore = DBRead("VALORE")
             End While
             DBRead.Close()
+            End Using
 
             Return Valore
 
