@@ -514,9 +514,10 @@ Partial Public Class FunzioniListini
             da.Fill(dt)
 
             For Each dr As DataRow In dt.Rows
-                ' Hashtable.Add throws on a repeated key. A product with two matching rows
-                ' therefore makes the whole call log and return Nothing.
-                arrScaglioni.Add(dr("PRODOTTO"), RiempiStrutturaScaglione(DBdata, DBdataTran, dr, RecuperaScontiCategorieProdotti))
+                ' Rows come in ascending quantity, so only the first (lowest) matching tier of
+                ' each product is kept.
+                If Not arrScaglioni.ContainsKey(dr("PRODOTTO")) Then _
+                    arrScaglioni.Add(dr("PRODOTTO"), RiempiStrutturaScaglione(DBdata, DBdataTran, dr, RecuperaScontiCategorieProdotti))
             Next
 
             Return arrScaglioni
