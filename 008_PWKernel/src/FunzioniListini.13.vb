@@ -54,10 +54,6 @@ Partial Public Class FunzioniListini
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return "er_controlloquantitascaglione"
-        Finally
-            If DBData.State <> ConnectionState.Closed Then
-                DBData.Close()
-            End If
         End Try
     End Function
 
@@ -200,10 +196,6 @@ Partial Public Class FunzioniListini
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return "er_ControllaPresenzaScaglione"
-        Finally
-            If DBData.State <> ConnectionState.Closed Then
-                DBData.Close()
-            End If
         End Try
     End Function
 
