@@ -207,7 +207,8 @@ Partial Public Class FunzioniListini
             MySQLCmd.Parameters.AddWithValue("?", Login.ApplicazioneDelTab)
 
             ' Only this row gets the new quantity and rates. The category and validity are then
-            ' copied to every row that still has the old category and validity. This row keeps its
+            ' copied to every row of the same company and price list that still has the old
+            ' category and validity. This row keeps its
             ' old values after the first update, so it always matches the second one too.
             If MySQLCmd.ExecuteNonQuery = 1 Then
                 'Aggiorno la categoria, se presente, di tutte le righe interessate al cambiamento
@@ -218,7 +219,8 @@ Partial Public Class FunzioniListini
                 sSQL += " CATEGORIEPRODOTTO=?,"
                 sSQL += " VALIDITADA=" & ValiditaDa & ","
                 sSQL += " VALIDITAA=" & ValiditaA
-                sSQL += " WHERE CATEGORIEPRODOTTO=?"
+                sSQL += " WHERE CATEGORIEPRODOTTO=? AND DITTA=?"
+                sSQL += " AND CHIAVELISTINO=" & ScaglioneScontiCategorieProdotti.ChiaveListino
                 sSQL += " AND VALIDITADA=" & ScaglioneScontiCategorieProdotti.ValiditaDa
                 sSQL += " AND VALIDITAA=" & ScaglioneScontiCategorieProdotti.ValiditaA
 
@@ -230,6 +232,7 @@ Partial Public Class FunzioniListini
                 ' group.
                 MySQLCmd.Parameters.AddWithValue("?", CategorieProdotto)
                 MySQLCmd.Parameters.AddWithValue("?", ScaglioneScontiCategorieProdotti.CategorieProdotto)
+                MySQLCmd.Parameters.AddWithValue("?", Login.Azienda)
                 ' At least one row must match. Zero raises an exception, so the caller rolls back
                 ' the first update as well.
                 If MySQLCmd.ExecuteNonQuery > 0 Then
