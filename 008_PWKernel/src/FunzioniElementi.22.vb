@@ -147,6 +147,7 @@ Partial Public Class FunzioniElementi
             If Chiave <= 0 Then Throw New Exception("er_InserisciAllegato")
             'COMMIT E CHIUSURA CONNESSIONI
             DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
             DBAzienda.Close()
             DBArchivioTran.Commit()
             DBArchivio.Close()
