@@ -131,6 +131,23 @@ Public Class ServiziAltriTests
         End Try
     End Sub
     <Fact>
+    Public Sub ECommerceClientOrderListLeavesOutLongerClientCodes()
+        ' web customer 987 asks its orders: 98701's order, shipped to 98701's address 98701_1, is not among them
+        Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, CLIENTEFATTURAZIONE, DITTA) VALUES ('E000000987', 'CLIENTE', 'Cliente 987', 'E000000987', '01'), ('E000098701', 'CLIENTE', 'Cliente 98701', 'E000098701', '01')")
+        Sql("INSERT INTO an_enti_indi (CODICE, ELEMENTO, DESCRIZIONE, INDIRIZZO, NAZIONE, CODAS400, NOTA, PRENOTAZIONESPEDIZIONE, PWINDATE, DITTA) VALUES (98701, 'E000098701', 'Casa', 'Via Po', '82', '98701_1', '', '0', '2026-12-14', '01')")
+        Sql("INSERT INTO dt_ordven_head (NUMEROORDINE, DATAORDINE, INTESTATARIO, CLIENTEFATTURAZIONE, INDIRIZZOALTERNATIVO, DITTA) VALUES ('TSAOV2', 20261214, 'E000000987', 'E000000987', '', '01'), ('TSAOV3', 20261214, 'E000098701', 'E000098701', '98701', '01')")
+        Try
+            Dim R = Send("GET", "eCommerce.svc/GetClientOrderList?ClientCode=987", Nothing, CommercioTests.ShopHeaders())
+            Assert.Equal(HttpStatusCode.OK, R.Status)
+            Assert.Contains("TSAOV2", R.Body)
+            Assert.DoesNotContain("TSAOV3", R.Body)
+        Finally
+            Sql("DELETE FROM dt_ordven_head WHERE NUMEROORDINE IN ('TSAOV2', 'TSAOV3')")
+            Sql("DELETE FROM an_enti_indi WHERE CODICE = '98701'")
+            Sql("DELETE FROM an_enti WHERE CODICE IN ('E000000987', 'E000098701')")
+        End Try
+    End Sub
+    <Fact>
     Public Sub PermitCreatedAndApprovedWritesAbsences()
         ' pwnet is the manager (TSAD3) of TSAD4, who works the TSAT shift (08-17, break 12-13) in team TSAQ
         Dim D1 = Date.Today.AddDays(7), D2 = Date.Today.AddDays(8)
