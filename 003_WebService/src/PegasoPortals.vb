@@ -1279,6 +1279,7 @@ Public Class PegasoPortals
 
             ' Salva le informazioni effettuate
             transaction.Commit()
+            transaction = Nothing
 
             ' Crea l'oggetto tickeinf 
             Dim result As New SupportPortal.TicketInfo(tk, Login, Utility, DBDoc, DBSys, lang, True, Nothing)

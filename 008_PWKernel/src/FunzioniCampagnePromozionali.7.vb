@@ -83,6 +83,7 @@ Partial Public Class FunzioniCampagnePromozionali
 
             ' Committo tutte le transazioni
             DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
             DBArchivio.Close()
 
             DBAziendaTran.Commit()

@@ -154,6 +154,7 @@ Partial Public Class FunzioniCampagnePromozionali
 
 
             DBDataArchivioTran.Commit()
+            DBDataArchivioTran = Nothing
             DBDataArchivio.Close()
             DBDataDataTran.Commit()
             DBDataData.Close()

@@ -26,6 +26,7 @@ Partial Public Class FunzioniCicliProduzione
             If Not CopiaCicloDiProduzioneProdotto(DBData, DBDataTran, DBArchivio, DBArchivioTran, CodiceProdottoOrigine, NuovoCodiceProdotto) Then Throw New Exception("er_CopiaCicloDiProduzioneProdotto")
 
             DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
             DBArchivio.Close()
 
             DBDataTran.Commit()

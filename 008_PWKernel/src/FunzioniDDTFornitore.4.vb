@@ -349,6 +349,7 @@ Partial Public Class FunzioniDDTFornitore
             If EliminaDDTFornitore(dbRif, DbTestata, DbTestataTran, DbArchivio, DbArchivioTran, ChiaveDDT) = False Then Throw New Exception("er_EliminaDDTFornitore")
 
             DbTestataTran.Commit()
+            DbTestataTran = Nothing
             DbTestata.Close()
 
             DbArchivioTran.Commit()

@@ -631,6 +631,7 @@ Partial Public Class FunzioniDDTTrasporto
 
             ' The two commits are separate. The company data commits before the archive data.
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBData.Close()
             DBArchivioTran.Commit()
             DBArchivio.Close()

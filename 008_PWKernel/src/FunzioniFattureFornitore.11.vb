@@ -539,6 +539,7 @@ ObjFatFor.Totaleimposte - ObjFatFor.TotaleImpSplit - (ObjFatFor.TotaleImpAcconto
 
             ' Neither transaction is committed unless the inner delete reports success.
             DbDataTran.Commit()
+            DbDataTran = Nothing
             DBdata.Close()
 
             DbDataTranArchivio.Commit()

@@ -379,6 +379,7 @@ Partial Public Class FunzioniFattureProforma
 
             'committo e chiudo
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBdata.Close()
             ' The archive transaction is committed only after the company transaction has been
             ' committed.

@@ -389,6 +389,7 @@ Partial Public Class FunzioniFattureVendita
 
 
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBdata.Close()
 
             DBarchivioTran.Commit()

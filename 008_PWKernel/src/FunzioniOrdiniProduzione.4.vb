@@ -255,6 +255,7 @@ Partial Public Class FunzioniOrdiniProduzione
             ' Company data is committed before the archive, and each connection is closed right
             ' after its own commit.
             DBAziendaT.Commit()
+            DBAziendaT = Nothing
             DBAzienda.Close()
 
             DBAziendaLocal.Close()

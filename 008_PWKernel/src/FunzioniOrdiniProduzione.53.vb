@@ -359,6 +359,7 @@ Partial Public Class FunzioniOrdiniProduzione
                 Throw New Exception("er_SincronizzaOrdiniAS400")
             End If
             DBDataTran.Commit()
+            DBDataTran = Nothing
             DBData.Close()
             DBAS400Tran.Commit()
             DBAS400.Close()

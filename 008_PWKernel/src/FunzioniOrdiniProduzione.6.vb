@@ -485,6 +485,7 @@ Partial Public Class FunzioniOrdiniProduzione
 
             ' The archive transaction is committed before the company one.
             DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
             DBArchivio.Close()
 
             DBAziendaTran.Commit()

@@ -487,6 +487,7 @@ Partial Public Class FunzioniProdotti
                 Throw New Exception("er_ModificaAllegato")
             Else
                 myTranArchivio.Commit()
+                myTranArchivio = Nothing
                 DBarchivio.Close()
                 myTran.Commit()
                 DBdata.Close()

@@ -292,6 +292,7 @@ Partial Public Class FunzioniProdotti
                 Throw New Exception("er_CopiaProdotto_" & Codice)
             End If
             DBazTran.Commit()
+            DBazTran = Nothing
             DBaz.Close()
             DBArchivioTran.Commit()
             DBArchivio.Close()

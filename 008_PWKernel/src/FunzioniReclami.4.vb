@@ -821,6 +821,7 @@ Partial Public Class FunzioniReclami
             ' The two databases are committed one after the other, company first and archive
             ' second. The two commits are not a single atomic step.
             DBdataTran.Commit()
+            DBdataTran = Nothing
             DBdataRead.Close()
             DBdata.Close()
 

@@ -588,6 +588,7 @@ Partial Public Class FunzioniTicket
             ' The archive is committed first, then the company data. These are two separate
             ' commits, not one unit.
             DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
 
             DBArchivio.Close()
 
