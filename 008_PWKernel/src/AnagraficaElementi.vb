@@ -689,7 +689,8 @@ Partial Public Class FunzioniElementi
 			StrSQL = StrSQL & " STATO='A'"   'A=Annullato
 			' The WHERE has no STATO filter, so cancelling a window that is already cancelled
 			' still matches and returns True. If the key matches several rows, all of them change.
-			StrSQL = StrSQL & " WHERE CLIEFATT='" & Utility.ValidateString(CodClieFatt, 4) & "'"
+			StrSQL = StrSQL & " WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')"
+			StrSQL = StrSQL & " AND CLIEFATT='" & Utility.ValidateString(CodClieFatt, 4) & "'"
 			StrSQL = StrSQL & " AND CLIESPED='" & Utility.ValidateString(CodClieSped, 4) & "'"
 			StrSQL = StrSQL & " AND CODICEINDI=" & CodIndirizzo
 			''Preparazione del comando
@@ -757,7 +758,8 @@ Partial Public Class FunzioniElementi
 			StrSQL = StrSQL & " PWDATA=CURRENT_TIMESTAMP,"
 			StrSQL = StrSQL & " PWPROGRAMMA=?,"
 			StrSQL = StrSQL & " STATO=''"      'Vuoto = Attivo
-			StrSQL = StrSQL & " WHERE CLIEFATT='" & Utility.ValidateString(CodClieFatt, 4) & "'"
+			StrSQL = StrSQL & " WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')"
+			StrSQL = StrSQL & " AND CLIEFATT='" & Utility.ValidateString(CodClieFatt, 4) & "'"
 			StrSQL = StrSQL & " AND CLIESPED='" & Utility.ValidateString(CodClieSped, 4) & "'"
 			StrSQL = StrSQL & " AND CODICEINDI=" & CodIndirizzo
 			''Preparazione del comando
@@ -814,6 +816,7 @@ Partial Public Class FunzioniElementi
 		Try
 			'Preparazione della Stringa di Condizioni
 			Dim Condizioni As New Collections.Specialized.StringCollection
+			Condizioni.Add("(DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')")
 			Condizioni.Add("CLIEFATT='" & Utility.ValidateString(CodClieFatt, 4) & "'")
 			Condizioni.Add("CLIESPED='" & Utility.ValidateString(CodClieSped, 4) & "'")
 			Condizioni.Add("CODICEINDI=" & CodIndirizzo)
