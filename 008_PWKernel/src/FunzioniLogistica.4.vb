@@ -224,15 +224,6 @@ Partial Public Class FunzioniLogistica
             Console.WriteLine(ex.Message)
             Return False
 
-        Finally
-
-            ' This closes the connection passed in by the caller, although the caller opened it.
-            If DBdata.State <> ConnectionState.Closed Then
-
-                DBdata.Close()
-
-            End If
-
         End Try
 
     End Function

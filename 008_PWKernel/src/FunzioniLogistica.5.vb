@@ -39,10 +39,6 @@ Partial Public Class FunzioniLogistica
         End Try
 
     End Function
-    ''' <summary>
-    ''' This closes the caller's connection in Finally, even on success, so the connection cannot be
-    ''' reused after this call.
-    ''' </summary>
     Public Function RecuperaRigaCalendarioLineaComm(ByRef DBdata As Odbc.OdbcConnection, ByVal CodiceLinea As String, ByVal Anno As Integer, ByVal Settimana As Integer, ByRef RigaCalendarioLineaCommerciale As RigaCalendarioLineaCommerciale) As Boolean
 
         Try
@@ -53,10 +49,6 @@ Partial Public Class FunzioniLogistica
             Utility.LogRecord(ex, "RecuperaRigaCalendarioLineaComm")
             Console.WriteLine(ex.Message)
             Return False
-        Finally
-            If DBdata.State <> ConnectionState.Closed Then
-                DBdata.Close()
-            End If
         End Try
 
     End Function
