@@ -238,7 +238,7 @@ Partial Public Class FunzioniFattureFornitore
             Dim lstChiaviPremio As ArrayList = FPremio.RecuperaListaPremiDaFattura(DBdata, DBdataTran, ChiaveFattura, FunzioniAnagrafiche.TipoCausale.Acquisto)
             For Each ChiaveP As Integer In lstChiaviPremio
                 'vado ad aggiornare la lista delle chiavi delle fatture collegate al premio
-                FPremio.ModificaListaFattureCollegate(DBdata, DBdataTran, ChiaveP, ChiaveFattura, FunzioniPremi.Modalita.Escludi, FunzioniAnagrafiche.TipoCausale.Acquisto)
+                If Not FPremio.ModificaListaFattureCollegate(DBdata, DBdataTran, ChiaveP, ChiaveFattura, FunzioniPremi.Modalita.Escludi, FunzioniAnagrafiche.TipoCausale.Acquisto) Then Throw New Exception("er_ModificaListaFattureCollegate_" & ChiaveP)
             Next
             Return True
 
