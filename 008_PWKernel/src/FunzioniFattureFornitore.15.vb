@@ -46,7 +46,8 @@ Partial Public Class FunzioniFattureFornitore
             'Recuperiamo la lista dei KRIGA da cancellare
             Dim VaxRet As System.Collections.ArrayList
             VaxRet = Me.RecuperaListaCoGeImposteFat(DBData, DBDataTran, KFattura)
-            ' An empty list or Nothing deletes nothing and still returns True.
+            ' An empty list deletes nothing and returns True. Nothing (the read failed) is an error.
+            If VaxRet Is Nothing Then Throw New Exception("er_RecuperaListaCoGeImposteFat_" & KFattura)
             If VaxRet IsNot Nothing AndAlso VaxRet IsNot DBNull.Value AndAlso VaxRet.Count > 0 Then
                 ' The loop stops at the first row that cannot be deleted; rows already removed are
                 ' not restored by this method.
