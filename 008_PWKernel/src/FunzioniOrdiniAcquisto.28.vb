@@ -244,6 +244,7 @@ Partial Public Class FunzioniOrdiniAcquisto
                     CmdRighe.Parameters.AddWithValue("@PWPROGRAMMA", If(Login.ApplicazioneDelTab, ""))
                     CmdRighe.Parameters.AddWithValue("@CODICEIVA", CodiceIva)
                     Dim Result As Integer = CmdRighe.ExecuteNonQuery()
+                    CmdRighe.Dispose()
                     ' Each row key must update exactly one row.
                     If Result <> 1 Then Throw New Exception("er_RicalcolaEsenzioneIVA_Riga_" & Riga.Chiave)
                 Next

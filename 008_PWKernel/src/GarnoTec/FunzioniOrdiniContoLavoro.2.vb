@@ -393,6 +393,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                     UpdateCMD.Parameters.AddWithValue("PWPROGRAMMA", If(Login.ApplicazioneDelTab, ""))
                     UpdateCMD.Parameters.AddWithValue("CODICEIVA", CodiceIVA)
                     Dim UpdateRows As Integer = UpdateCMD.ExecuteNonQuery()
+                    UpdateCMD.Dispose()
                     ' Exactly one row must match the line key. Zero means the line no longer
                     ' exists under that key, and the whole call fails.
                     If UpdateRows <> 1 Then
