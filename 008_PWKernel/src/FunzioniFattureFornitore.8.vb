@@ -55,6 +55,7 @@ Partial Public Class FunzioniFattureFornitore
             Dim TotaleDaPagareVA2 As Decimal = 0
             Dim SplitPayment As Decimal = 0
             Dim TotaleSplitPayment As Decimal = 0
+            Dim TotaleSplitPaymentSconto As Decimal = 0
             Dim ChiaveContoTotFatt As Integer = 0
             Dim TotImponibili As Decimal = 0
             Dim TotImponibiliVa As Decimal = 0
@@ -72,6 +73,8 @@ Partial Public Class FunzioniFattureFornitore
             Dim HashImpoVa As New Hashtable
             Dim HashImpoSco As New Hashtable
             Dim HashImpoVaSco As New Hashtable
+            Dim HashSplit As New Hashtable
+            Dim HashSplitVa As New Hashtable
             Dim HashAssoggettamento As SortedList = FunzDitta.RecuperaHashAssoggettamentoFiscale(DBAzi)
             Dim AssoggettamentoFiscale As FunzioniAnagrafiche.AssoggettamentoFiscale = Nothing
             Dim CoGeFatture As ArrayList = RecuperaListaCoGeFattura(DBdata, DBdataTran, TestataFatt.Chiave)
@@ -124,6 +127,11 @@ Partial Public Class FunzioniFattureFornitore
                             TotImponibiliVa += TotaleImponibileVa
                         End If
 
+                        If Not HashAssoggettamento.ContainsKey(CoGe.CodIva) Then
+                            Throw New Exception("er_AssoggettamentoFiscale_" & CoGe.CodIva)
+                        End If
+                        AssoggettamentoFiscale = CType(HashAssoggettamento.Item(CoGe.CodIva), FunzioniAnagrafiche.AssoggettamentoFiscale)
+
                         'calcolo split payment
                         Dim SplitPayImp As Decimal
                         Dim SplitPayImpVa As Decimal
@@ -144,7 +152,8 @@ Partial Public Class FunzioniFattureFornitore
                         'aggiornamento totali fattura
                         If CoGe.StornoAcc Then
                             TotImposteSconto += Math.Abs(TotaleImposta)
-                            TotImposteVaSconto += Math.Abs(TotaleImposta / TestataFatt.Cambio)
+                            TotImposteVaSconto += Math.Abs(TotaleImpostaVa)
+                            TotaleSplitPaymentSconto += Math.Abs(SplitPayTot)
                         Else
                             TotImposte += TotaleImposta
                             TotImposteVa += TotaleImpostaVa
@@ -177,6 +186,16 @@ Partial Public Class FunzioniFattureFornitore
                             HashImpoVaSco.Add(CoGe.StornoAcc & "-" & CoGe.CodIva, TotaleImpostaVa)
                         Else
                             HashImpoVaSco(CoGe.StornoAcc & "-" & CoGe.CodIva) += TotaleImpostaVa
+                        End If
+                        If Not HashSplit.ContainsKey(CoGe.StornoAcc & "-" & CoGe.CodIva) Then
+                            HashSplit.Add(CoGe.StornoAcc & "-" & CoGe.CodIva, SplitPayTot)
+                        Else
+                            HashSplit(CoGe.StornoAcc & "-" & CoGe.CodIva) += SplitPayTot
+                        End If
+                        If Not HashSplitVa.ContainsKey(CoGe.StornoAcc & "-" & CoGe.CodIva) Then
+                            HashSplitVa.Add(CoGe.StornoAcc & "-" & CoGe.CodIva, SplitPayTotVa)
+                        Else
+                            HashSplitVa(CoGe.StornoAcc & "-" & CoGe.CodIva) += SplitPayTotVa
                         End If
                     Else
                         'aggiornamento totali fattura
@@ -241,6 +260,8 @@ Partial Public Class FunzioniFattureFornitore
                         End If
                     End If
 
+                    SplitPayTot = CType(If(HashSplit.ContainsKey(IvaDoc), HashSplit(IvaDoc), 0), Decimal)
+                    SplitPayTotVa = CType(If(HashSplitVa.ContainsKey(IvaDoc), HashSplitVa(IvaDoc), 0), Decimal)
                     If calcDatiCOGEFatFor_insertDatiImp(DBdata, DBdataTran, KFattura, TotaleImponibile, TotaleImposta + SplitPayTot,
                                                         CodIva, ContoIvaAcq, TotaleImponibileVa, TotaleImpostaVa + SplitPayTotVa, StornoAcc) <= 0 Then
                         Throw New Exception("er_calcDatiCOGEFatFor_insertDatiImp_" & KFattura)
@@ -266,7 +287,7 @@ Partial Public Class FunzioniFattureFornitore
                 strSQL &= " TOTALEIMPOSTE=" & TotImposte.ToString.Replace(",", ".") & ","
                 strSQL &= " TOTALEIMPSPLIT=" & TotaleSplitPayment.ToString.Replace(",", ".") & ","
                 strSQL &= " TOTALEIMPACCONTO=" & TotImposteSconto.ToString.Replace(",", ".") & ","
-                strSQL &= " TOTALEIMPSPLITACCONTO=" & TotaleSplitPayment.ToString.Replace(",", ".") & ","
+                strSQL &= " TOTALEIMPSPLITACCONTO=" & TotaleSplitPaymentSconto.ToString.Replace(",", ".") & ","
             End If
             strSQL &= " VALORETOTALE=" & Math.Round(TotImponibili, 6).ToString.Replace(",", ".") & ","
             strSQL &= " TOTALEVALAZIENDA=" & Math.Round(TotImponibiliVa, 6).ToString.Replace(",", ".") & ","
