@@ -40,8 +40,7 @@ Partial Public Class FunzioniFattureFornitore
 
     ''' <summary>
     ''' Copies one row into a payment instalment record, reading columns by name. The same rules
-    ''' apply: the enumerator must be on a row, and any failure is logged and returns the type's
-    ''' default value.
+    ''' apply: the enumerator must be on a row, and any failure is logged and passed on.
     ''' </summary>
     Public Function RiempiStrutturaScadFattEleSuppl(RigheDati As IEnumerator) As FunzioniFattureFornitore.ScadFattEleSuppl
         Try
@@ -58,13 +57,13 @@ Partial Public Class FunzioniFattureFornitore
             }
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Function
 
 
     ''' <summary>
-    ''' Copies one row into a VAT summary record. On failure it logs and returns the default value,
-    ''' so a caller cannot tell a failed row from an empty one.
+    ''' Copies one row into a VAT summary record. On failure it logs and passes the exception on.
     ''' </summary>
     Public Function RiempiStrutturaSuddIvaFattEleSuppl(RigheDati As IEnumerator) As FunzioniFattureFornitore.SuddIvaFattEleSuppl
         Try
@@ -83,6 +82,7 @@ Partial Public Class FunzioniFattureFornitore
             }
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Function
 
