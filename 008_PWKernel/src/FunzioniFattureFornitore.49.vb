@@ -354,6 +354,7 @@ Partial Public Class FunzioniFattureFornitore
                         If Allegati.Count > 0 Then
                             Dim url2 As String = ""
                             For Each Allegato As AllegatoNotifica In Allegati
+                                url2 = ""
                                 If Allegato.KDoc > 0 Then
                                     Prop = FunzDoc.ProprietaDocumento(DBData, DBDataTran, Allegato.KDoc)
                                     If Prop.Codice <= 0 Then
