@@ -2,6 +2,7 @@ Imports TelnoVan.TelnoVan
 Imports System.Data.Odbc
 Imports PWKernel.FunzioniDocumentale
 Imports System.IO
+Imports System.Globalization
 
 Partial Public Class FunzioniFattureFornitore
 
@@ -330,15 +331,14 @@ Partial Public Class FunzioniFattureFornitore
                             Case "TipoRitenuta"
                                 DatiRitenuta.TipoRitenuta = (xDTREl.InnerText & "").Trim
                             Case "ImportoRitenuta"
-                                ' The XML uses a dot as the decimal separator. Replacing it with a
-                                ' comma relies on the thread culture using a comma for decimals,
-                                ' so "20.00" becomes "20,00" and parses as 20. One value that
+                                ' The XML uses a dot as the decimal separator, so it is parsed
+                                ' with the invariant culture. One value that
                                 ' cannot be parsed discards the whole list.
-                                If Not Decimal.TryParse((xDTREl.InnerText & "").Trim.Replace(".", ","), DatiRitenuta.ImportoRitenuta) Then
+                                If Not Decimal.TryParse((xDTREl.InnerText & "").Trim, NumberStyles.Number, CultureInfo.InvariantCulture, DatiRitenuta.ImportoRitenuta) Then
                                     Throw New Exception("er_ImportoRitenuta")
                                 End If
                             Case "AliquotaRitenuta"
-                                If Not Decimal.TryParse((xDTREl.InnerText & "").Trim.Replace(".", ","), DatiRitenuta.AliquotaRitenuta) Then
+                                If Not Decimal.TryParse((xDTREl.InnerText & "").Trim, NumberStyles.Number, CultureInfo.InvariantCulture, DatiRitenuta.AliquotaRitenuta) Then
                                     Throw New Exception("er_AliquotaRitenuta")
                                 End If
                             Case "CausalePagamento"
@@ -456,22 +456,22 @@ Partial Public Class FunzioniFattureFornitore
                             Case "TipoCassa"
                                 DatiCassa.TipoCassa = (xDTREl.InnerText & "").Trim
                             Case "AlCassa"
-                                ' This uses the same comma-culture conversion as the withholding
+                                ' This uses the same invariant-culture parsing as the withholding
                                 ' amounts. Any value that cannot be parsed aborts the whole list,
                                 ' and the result is Nothing.
-                                If Not Decimal.TryParse((xDTREl.InnerText & "").Trim.Replace(".", ","), DatiCassa.AlCassa) Then
+                                If Not Decimal.TryParse((xDTREl.InnerText & "").Trim, NumberStyles.Number, CultureInfo.InvariantCulture, DatiCassa.AlCassa) Then
                                     Throw New Exception("er_AlCassa")
                                 End If
                             Case "ImportoContributoCassa"
-                                If Not Decimal.TryParse((xDTREl.InnerText & "").Trim.Replace(".", ","), DatiCassa.ImportoContributoCassa) Then
+                                If Not Decimal.TryParse((xDTREl.InnerText & "").Trim, NumberStyles.Number, CultureInfo.InvariantCulture, DatiCassa.ImportoContributoCassa) Then
                                     Throw New Exception("er_ImportoContributoCassa")
                                 End If
                             Case "ImponibileCassa"
-                                If Not Decimal.TryParse((xDTREl.InnerText & "").Trim.Replace(".", ","), DatiCassa.ImponibileCassa) Then
+                                If Not Decimal.TryParse((xDTREl.InnerText & "").Trim, NumberStyles.Number, CultureInfo.InvariantCulture, DatiCassa.ImponibileCassa) Then
                                     Throw New Exception("er_ImponibileCassa")
                                 End If
                             Case "AliquotaIVA"
-                                If Not Decimal.TryParse((xDTREl.InnerText & "").Trim.Replace(".", ","), DatiCassa.AliquotaIVA) Then
+                                If Not Decimal.TryParse((xDTREl.InnerText & "").Trim, NumberStyles.Number, CultureInfo.InvariantCulture, DatiCassa.AliquotaIVA) Then
                                     Throw New Exception("er_AliquotaIVA")
                                 End If
                             Case "Ritenuta"
