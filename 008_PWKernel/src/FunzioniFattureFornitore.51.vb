@@ -109,6 +109,7 @@ Partial Public Class FunzioniFattureFornitore
                                     trovataCigCup = True
                             End Select
                         Next
+                        If trovataCigCup Then Exit For
                     End If
                 Next
             End If
@@ -128,6 +129,7 @@ Partial Public Class FunzioniFattureFornitore
                                     trovataCigCup = True
                             End Select
                         Next
+                        If trovataCigCup Then Exit For
                     End If
                 Next
             End If
@@ -147,6 +149,7 @@ Partial Public Class FunzioniFattureFornitore
                                     trovataCigCup = True
                             End Select
                         Next
+                        If trovataCigCup Then Exit For
                     End If
                 Next
             End If
@@ -166,6 +169,7 @@ Partial Public Class FunzioniFattureFornitore
                                     trovataCigCup = True
                             End Select
                         Next
+                        If trovataCigCup Then Exit For
                     End If
                 Next
             End If
