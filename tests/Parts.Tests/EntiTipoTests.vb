@@ -20,4 +20,19 @@ Public Class EntiTipoTests
             Sql("DELETE FROM an_enti WHERE CODICE IN ('TSETF', 'TSETZ', 'TSETY')")
         End Try
     End Sub
+
+    <Fact>
+    Public Sub NoticePassWithNullAndBlankSupplier()
+        ' A NULL and a blank supplier on two notices become the same trimmed key: the pass still ends True.
+        Sql("DELETE FROM dt_fattele_suppl WHERE CHIAVE IN (990001, 990002)")
+        Sql("INSERT INTO dt_fattele_suppl (CHIAVE, FORNITORE, DITTA, STATO) VALUES (990001, NULL, '01', ''), (990002, '', '01', '')")
+        Try
+            Using C As New OdbcConnection(TestDb.ConnString)
+                C.Open()
+                Assert.True(New PWKernel.FunzioniFattureFornitore(Login()).AggiornaStatoNotificaConFornitoriPresenti(C, Nothing))
+            End Using
+        Finally
+            Sql("DELETE FROM dt_fattele_suppl WHERE CHIAVE IN (990001, 990002)")
+        End Try
+    End Sub
 End Class
