@@ -349,6 +349,7 @@ Partial Public Class FunzioniDDTVendita
             DBDataTran.Commit()
             DBDataTran = Nothing
             DBArchTran.Commit()
+            DBArchTran = Nothing
             DBData.Close()
             DBArch.Close()
 
@@ -461,6 +462,7 @@ Partial Public Class FunzioniDDTVendita
             DBDataTran.Commit()
             DBDataTran = Nothing
             DBArchTran.Commit()
+            DBArchTran = Nothing
             DBData.Close()
             DBArch.Close()
 

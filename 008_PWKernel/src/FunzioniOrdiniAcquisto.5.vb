@@ -191,6 +191,7 @@ Partial Public Class FunzioniOrdiniAcquisto
             DBDataTran.Commit()
             DBDataTran = Nothing
             DBArchTran.Commit()
+            DBArchTran = Nothing
             DBData.Close()
             DbArchivio.Close()
 
@@ -364,6 +365,7 @@ Partial Public Class FunzioniOrdiniAcquisto
             DBDataTran.Commit()
             DBDataTran = Nothing
             DBArchTran.Commit()
+            DBArchTran = Nothing
             DBData.Close()
             DbArchivio.Close()
 

@@ -184,6 +184,7 @@ Partial Public Class FunzioniPremi
             DBDatatran.Commit()
             DBDatatran = Nothing
             DBArchTran.Commit()
+            DBArchTran = Nothing
             DBdata.Close()
             DBArch.Close()
             esito = True
@@ -364,6 +365,7 @@ Partial Public Class FunzioniPremi
             DBDataTran.Commit()
             DBDataTran = Nothing
             DBArchTran.Commit()
+            DBArchTran = Nothing
             DBData.Close()
             DBArch.Close()
             Return CodiceDocumento
