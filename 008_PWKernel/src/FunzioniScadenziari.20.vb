@@ -77,7 +77,7 @@ Partial Public Class FunzioniScadenziari
 
             ' The file is created here, before any data is checked. A failed run leaves a partly
             ' written file on disk, and only the empty return value marks it as unusable.
-            Writer = New XmlTextWriter(PercorsoFile, System.Text.Encoding.Default)
+            Writer = New XmlTextWriter(PercorsoFile, New System.Text.UTF8Encoding(False))
             Writer.Formatting = Formatting.Indented
 
             ' Written raw because the writer adds no XML declaration of its own without

@@ -93,8 +93,7 @@ Partial Public Class FunzioniScadenziari
             Dim NamespaceDoc As String = "urn:CBI:xsd:CBIBdyCrossBorderPaymentRequest." & Versione
             Dim NamespaceMsg As String = "urn:CBI:xsd:CBICrossBorderPaymentRequestLogMsg." & Versione
 
-            ' Encoding.Default is the system ANSI code page.
-            xmlSct = New XmlTextWriter(NomeFile, System.Text.Encoding.Default)
+            xmlSct = New XmlTextWriter(NomeFile, New System.Text.UTF8Encoding(False))
             xmlSct.Formatting = Formatting.Indented
 
             ' WriteRaw writes the declaration as given. Nothing here checks it against the
