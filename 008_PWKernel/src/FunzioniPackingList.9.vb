@@ -374,7 +374,7 @@ Partial Public Class FunzioniPackingList
                 For Each Nota As FunzioniCommenti.Nota In NoteVendita
                     ' Order notes that also carry RIPORTAALLVEN are not copied here. Only flagged
                     ' order notes without that flag come through this loop.
-                    If Nota.CampiCodice("RIPORTAPKLIST") AndAlso Not Nota.CampiCodice("RIPORTAALLVEN") Then
+                    If Nota.CampiCodice("RIPORTAPKLIST") AndAlso Not CBool(Nota.CampiCodice("RIPORTAALLVEN")) Then
                         If Not InserisciNotaTestataPackingList(DBdata, DBdataTran, Chiave, Nota.pa, Nota.Chiave) Then _
                         Throw New Exception("er_InserisciNotaTestataPackingList_" & Chiave)
 
