@@ -32,4 +32,22 @@ Public Class FatturaScontoPagamentoRigheTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
         End Try
     End Sub
+
+    <Fact>
+    Public Sub RowsDiscountLowersTheCustomerPosting()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Try
+            Dim Kr = CInt(Altri("PreparaRigaDDT"))
+            Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=inseriscirigheintransito&confermatomese=true&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR&chiavirigheddt=" & Kr, L)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFatture, App & "3&azione=trasformarighefatturaintransito&intestatario=CLTSTA&cliefatt=CLTSTA&causale=FA&valuta=EUR", L)
+            Dim Righe = Regex.Match(Html, "<option[^>]*value=""(-?\d+)""[^>]*>Righe</option>").Groups(1).Value
+            Schermo(New GestioneFattureVendita.OperazioniFatture, Clic(Html, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_concod2", "0301"}, {"_RicercaModalitaPagamento_Hidden", "TSTAB"}, {"_TextScontoPagamento", "2"}, {"_DropTipoScontoPagamento", Righe}}), L)
+            Dim K = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatven_head WHERE NUMEROFATTURA='FTA/0301'"))
+            ' The customer owes the rows net of their discount plus the VAT, as the revenue and VAT postings say.
+            Assert.Equal(CDec(Sql("SELECT ROUND(SUM(VATOT - VASCONTOPAG), 2) FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", K)) + CDec(Sql("SELECT TOTALEIMPOSTE FROM dt_fatven_head WHERE CHIAVE=?", K)),
+                         CDec(Sql("SELECT ROUND(IMPORTO, 2) FROM dt_fatven_coge WHERE KFATTURA=? AND CONTROPARTITA='' AND CODIVA=''", K)))
+        Finally
+            Altri("Pulisci")
+        End Try
+    End Sub
 End Class
