@@ -339,7 +339,7 @@ Partial Public Class FunzioniFattureFornitore
                         ListaRighe.Add(RiempiStrutturaRigaFatturaAcconto(Riga, Dati))
                     Case TipoFatturaFornitore.FatturaFornitore
                         If RecuperaNote = True Then
-                            Dati = RecuperaNoteRigaFattura(DBdata, DBdataTran, Riga("CHIAVE"), FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                            Dati = RecuperaNoteRigaFattura(DBdata, DBdataTran, Riga("CHIAVE"), ModalitaRecuperaNote)
                         End If
 
                         ListaRighe.Add(RiempiStrutturaRigaFattura(Riga, Dati))
