@@ -75,7 +75,7 @@ Partial Public Class FunzioniInvioDocumenti
                         If Not objTmp Is Nothing AndAlso objTmp IsNot DBNull.Value Then
                             nCurrent = nCurrent + Integer.Parse(CStr(objTmp))
                         End If
-                        If nCurrent > nMaxDailyMail Then
+                        If nCurrent >= nMaxDailyMail Then
                             DataOraInvio = DataOraInvio.AddDays(1)
                         Else
                             trovata = True
