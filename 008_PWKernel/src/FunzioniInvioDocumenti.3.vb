@@ -643,10 +643,11 @@ Partial Public Class FunzioniInvioDocumenti
             End If
 
             Dim ChiaveEvento As Integer = 0
-            ' As in the header insert, the highest CHIAVE is read inside the caller's transaction,
-            ' so the row just added is visible to this read.
-            s = "SELECT MAX(CHIAVE) FROM dt_arch_mailatr_des"
+            ' As in the header insert, the highest CHIAVE of this mail's recipients is read inside
+            ' the caller's transaction, so the row just added is visible to this read.
+            s = "SELECT MAX(CHIAVE) FROM dt_arch_mailatr_des WHERE CHIAVEMAIL=?"
             cmd = New OdbcCommand(s, DBdata, DBdataTran)
+            cmd.Parameters.AddWithValue("@CHIAVEMAIL", ChiaveMail)
             Dim MyObj As Object = cmd.ExecuteScalar
 
             If MyObj IsNot Nothing AndAlso (MyObj Is DBNull.Value) = False Then
