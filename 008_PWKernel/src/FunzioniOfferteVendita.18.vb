@@ -123,6 +123,7 @@ Partial Public Class FunzioniOfferteVendita
             dbdata.Open()
             dbdataTran = dbdata.BeginTransaction
             Dim Result As Boolean = OrdinaRigheSpostaInAlto(dbdata, dbdataTran, ChiaveRiga)
+            If Not Result Then Throw New Exception("er_OrdinaRigheSpostaInAlto")
             dbdataTran.Commit()
             dbdata.Close()
             Return Result
@@ -191,6 +192,7 @@ Partial Public Class FunzioniOfferteVendita
             dbdata.Open()
             dbdataTran = dbdata.BeginTransaction
             Dim Result As Boolean = OrdinaRigheSpostaInBasso(dbdata, dbdataTran, ChiaveRiga)
+            If Not Result Then Throw New Exception("er_OrdinaRigheSpostaInBasso")
             dbdataTran.Commit()
             dbdata.Close()
             Return Result

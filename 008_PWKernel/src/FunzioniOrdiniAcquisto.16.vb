@@ -153,6 +153,7 @@ Partial Public Class FunzioniOrdiniAcquisto
             DBDataTran = DBData.BeginTransaction()
             Dim status As Boolean
             status = OrdinaRigheSpostaInAlto(DBData, DBDataTran, ChiaveRiga)
+            If Not status Then Throw New Exception("er_OrdinaRigheSpostaInAlto")
             DBDataTran.Commit()
             DBData.Close()
             Return status
@@ -232,6 +233,7 @@ Partial Public Class FunzioniOrdiniAcquisto
             DBDataTran = DBData.BeginTransaction()
             Dim status As Boolean
             status = OrdinaRigheSpostaInBasso(DBData, DBDataTran, ChiaveRiga)
+            If Not status Then Throw New Exception("er_OrdinaRigheSpostaInBasso")
             DBDataTran.Commit()
             DBData.Close()
             Return status

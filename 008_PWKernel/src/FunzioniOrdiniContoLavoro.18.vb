@@ -386,6 +386,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                 DBConnLetture.ConnectionString = Login.DBAziendaString
                 DBConnLetture.Open()
                 Dim result As Boolean = OrdinaRigheSpostaInAlto(DBData, DBDataTran, DBConnLetture, ChiaveRiga)
+                If Not result Then Throw New Exception("er_OrdinaRigheSpostaInAlto")
 
                 DBDataTran.Commit()
                 DBData.Close()
@@ -466,6 +467,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                 DBConnLetture.ConnectionString = Login.DBAziendaString
                 DBConnLetture.Open()
                 Dim result As Boolean = OrdinaRigheSpostaInBasso(DBData, DBDataTran, DBConnLetture, ChiaveRiga)
+                If Not result Then Throw New Exception("er_OrdinaRigheSpostaInBasso")
 
                 DBDataTran.Commit()
                 DBData.Close()

@@ -69,9 +69,10 @@ Partial Public Class FunzioniOrdiniVendita
             DBdata.Open()
             DBdataTran = DBdata.BeginTransaction
 
-            ' The transaction is committed whatever the result. Only an exception raised here,
-            ' outside the inner call, leads to the rollback below.
+            ' The transaction is committed only when the inner call returned True; otherwise the
+            ' rollback below undoes a half-done swap.
             Dim result As Boolean = OrdinaRigheSpostaInBasso(DBdata, DBdataTran, ChiaveRiga)
+            If Not result Then Throw New Exception("er_OrdinaRigheSpostaInBasso")
 
             DBdataTran.Commit()
             DBdata.Close()
