@@ -73,4 +73,23 @@ Public Class ProformaSchedaModificaTests
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE IN ('GESTISCIFATTUREPROFORMA', 'RIGHELIBERE')")
         End Try
     End Sub
+
+    ' A gift row (the window's "omaggio" ticked) at a VAT rate that names no reversal code of its own but a gift rate whose
+    ' reversal code is set: the row is stored, its reversal taken from the gift rate.
+    <Fact>
+    Public Sub GiftRowTakesTheReversalCodeOfItsGiftRate()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'GESTISCIFATTUREPROFORMA', 'true')")
+        Try
+            Altri("PreparaRigaDDT")
+            Sql("INSERT INTO an_assogiva (CODICE, DESCRIZIONE, ALIQUOTA, CODXOMAGGIO, CODXSTOMAGGIO, NATURA, DITTA) VALUES ('G22', 'Iva 22 omaggi', 22, 'GOM', '', '', '01'), ('GOM', 'Omaggio 22', 22, '', 'A22', '', '01')")
+            Dim K = CInt(Altri("NuovaProforma", L, "PFA-0803"))
+            Dim Finestra = FinestraRiga(L, K)
+            Dim Campi As New Dictionary(Of String, String) From {{"RicercaProdotto_Hidden", "ART-DA1"}, {"TextModificaQuantita", "7"}, {"TextModificaPrezzo", "10"}, {"RicercaIva_Hidden", "G22"}}
+            Dim Html = Operazioni(L, Clic(Finestra, {"azione=inseriscirigaliberaproforma&", "confermato=true"}, Campi).Replace("checkomaggio=false", "checkomaggio=true"))
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_fatpro_rows WHERE CHIAVEFATTURA=? AND CODICEARTICOLO='ART-DA1' AND OMAGGIO=1", K)) = 1, Html & Log())
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM an_assogiva WHERE CODICE IN ('G22', 'GOM')") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTUREPROFORMA'")
+        End Try
+    End Sub
 End Class
