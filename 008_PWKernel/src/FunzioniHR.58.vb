@@ -442,10 +442,11 @@ Partial Public Class FunzioniHR
             End If
 
             ' The company and archive databases use separate connections and are committed one
-            ' after the other.
+            ' after the other, the archive first, so company rows never point to an unsaved document.
+            DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
             DBTran.Commit()
             DBTran = Nothing
-            DBArchivioTran.Commit()
             DB.Close()
             DBArchivio.Close()
             Return Risultato
