@@ -134,11 +134,12 @@ Partial Public Class FunzioniHR
             ' is returned.
             If Not InserisciAllegato(DBData, DBdataTran, DBArchivio, DBArchivioTran, CodiceDipendente, DescrizioneAllegato, NumeroDocumento, DataDocumento, TipoDocumento, OriginalUploadedFile, FileTemporaneo, AllegatoDaInviarePerMail, Categoria, Note) Then Throw New Exception("er_InserisciAllegato")
 
-            ' The two commits are separate and run in this order: company database first, then
-            ' archive.
+            ' The two commits are separate and run in this order: archive first, then company
+            ' database, so company rows never point to an unsaved document.
+            DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
             DBdataTran.Commit()
             DBdataTran = Nothing
-            DBArchivioTran.Commit()
 
             DBData.Close()
             DBArchivio.Close()
