@@ -343,7 +343,7 @@ Partial Public Class FunzioniHR
                                         If Not ValInMMPresenteInputDB Then
                                             ValInMM = OraAIG.Subtract(OraDaIG).TotalMinutes
                                         End If
-                                        If InserisciGiustificativo(DBData, DBDataTran, Dipendente, DataGiorno, OraDaIG, OraAIG, Giustif, Nota, ValInMM, Origine, False, StatoApprovazione, UtenteApprovazione, DataApprovazione) <= 0 Then
+                                        If OraDaIG < OraAIG AndAlso InserisciGiustificativo(DBData, DBDataTran, Dipendente, DataGiorno, OraDaIG, OraAIG, Giustif, Nota, ValInMM, Origine, False, StatoApprovazione, UtenteApprovazione, DataApprovazione) <= 0 Then
                                             Throw New Exception("er_InserisciGiustificativo_" & Dipendente & "_" & OraDaIG & "_" & OraAIG)
                                         End If
                                     Else
