@@ -144,4 +144,31 @@ Public Class PegasoMobileTests
             Sql("DELETE FROM pw_accessi_mobile WHERE DEVICE = 't-pm6'")
         End Try
     End Sub
+    <Fact>
+    Public Sub NightPermitApproved()
+        ' pwnet (TPMD3, top of the chain) approves TPMD4's permit from 03:00 to 05:00 on the 22nd, inside the
+        ' 22:00-06:00 night shift that began on the 21st
+        Sql("INSERT INTO an_hr_dipendenti (CODICE, NOME, COGNOME, RESPONSABILE, APPROVAZIONEPERMESSI, DITTA) VALUES ('TPMD3', 'Anna', 'Verdi', '', 1, '01'), ('TPMD4', 'Luca', 'Bianchi', 'TPMD3', 0, '01')")
+        Sql("INSERT INTO an_utenti_leel (CODICEUTENTE, DITTA, TIPOELEMENTO, CODICEELEMENTO) VALUES ('pwnet', '01', 2, 'TPMD3')")
+        Sql("INSERT INTO an_hr_giustif (CODICE, DESCRIZIONE, RICHIESTAAPPROVAZIONE, DITTA) VALUES ('TPMG', 'Permesso', 1, '01')")
+        Sql("INSERT INTO an_hr_dip_coac (CODDIPENDENTE, DITTA) VALUES ('TPMD4', '01')")
+        Sql("INSERT INTO an_turni (CODICE, ORAINIZIOTURNO, ORAFINETURNO, ORAINIZIOPAUSA, ORAFINEPAUSA, ORETEORICHE, DITTA) VALUES ('TPMT', '22:00', '06:00', '00:00', '00:00', 8, '01')")
+        Sql("INSERT INTO an_turni_calend (ANNO, GIORNO, CODICETURNO, DIPENDENTE, DITTA) VALUES (2026, 20261221, 'TPMT', 'TPMD4', '01'), (2026, 20261222, 'TPMT', 'TPMD4', '01')")
+        Sql("INSERT INTO dt_giustif_rich (CHIAVE, DIPENDENTE, DATARICHIESTA, CODGIUSTIF, DATAINIZIO, DATAFINE, NOTA, RESPONSABILE, STATOAPPROVAZIONE, DITTA) VALUES (990902, 'TPMD4', 20261214, 'TPMG', '2026-12-22 03:00:00', '2026-12-22 05:00:00', 'Visita medica', 'TPMD3', 2, '01')")
+        Try
+            Dim R = Send("PUT", "PegasoMobile.svc/HR/permits/990902/approval", "{""approved"":true,""note"":""""}", Mobile("t-pm7"))
+            Assert.Equal(HttpStatusCode.OK, R.Status)
+            Assert.Equal("2026-12-22 03:00:00 2026-12-22 05:00:00", Sql("SELECT GROUP_CONCAT(CONCAT(DATAINIZIO, ' ', DATAFINE)) FROM dt_giustif WHERE DIPENDENTE = 'TPMD4'"))
+        Finally
+            Sql("DELETE FROM dt_giustif WHERE DIPENDENTE = 'TPMD4'")
+            Sql("DELETE FROM dt_giustif_rich WHERE CHIAVE = 990902")
+            Sql("DELETE FROM an_turni_calend WHERE DIPENDENTE = 'TPMD4'")
+            Sql("DELETE FROM an_turni WHERE CODICE = 'TPMT'")
+            Sql("DELETE FROM an_hr_dip_coac WHERE CODDIPENDENTE = 'TPMD4'")
+            Sql("DELETE FROM an_hr_giustif WHERE CODICE = 'TPMG'")
+            Sql("DELETE FROM an_utenti_leel WHERE CODICEUTENTE = 'pwnet' AND CODICEELEMENTO = 'TPMD3'")
+            Sql("DELETE FROM an_hr_dipendenti WHERE CODICE IN ('TPMD3', 'TPMD4')")
+            Sql("DELETE FROM pw_accessi_mobile WHERE DEVICE = 't-pm7'")
+        End Try
+    End Sub
 End Class
