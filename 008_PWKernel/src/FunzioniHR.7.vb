@@ -231,10 +231,11 @@ Partial Public Class FunzioniHR
             If InserisciAllegatoCV(DBdata, DBdataTran, DBArchivio, DBArchivioTran, CodiceDipendente, DescrizioneAllegato, NumeroDocumento, DataDocumento, TipoDocumento, OriginalUploadedFile, FileTemporaneo, AllegatoDaInviarePerMail) = False Then
                 Throw New Exception("er_InserisciAllegato")
             End If
-            DBdataTran.Commit()
-            DBdataTran = Nothing
-            ' The company database is committed before the archive.
+            ' The archive is committed before the company database, so company rows never
+            ' reference a document that was rolled back.
             DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
+            DBdataTran.Commit()
             DBdata.Close()
             DBArchivio.Close()
             Return True
