@@ -250,9 +250,9 @@ Partial Public Class FunzioniHR
             ' Success is any key above 0. A result of 0 is the failure value from the inner
             ' overload.
             If Not ChiaveCertificato > 0 Then Throw New Exception("er_InserisciCertificatoMedico")
-            DBDataTran.Commit()
-            DBDataTran = Nothing
             DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
+            DBDataTran.Commit()
             DBData.Close()
             DBArchivio.Close()
             Return ChiaveCertificato
