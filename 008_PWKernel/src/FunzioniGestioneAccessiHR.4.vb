@@ -669,7 +669,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             DBDataTran = DBData.BeginTransaction()
             Dim Result As Boolean = ModificaAbilitazioniAccesso(DBData, DBDataTran, Codicegruppo, Codicedispositivo, CodiceZona)
 
-            DBDataTran.Commit()
+            If Result Then DBDataTran.Commit() Else DBDataTran.Rollback()
 
             Return Result
         Catch excp As Exception
