@@ -534,6 +534,7 @@ Partial Public Class FunzioniGestioneAccessiHR
         Try
 
             WhereCondition.Add("CODICE='" & Utility.ValidateString(Codice) & "'")
+            WhereCondition.Add("(DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')")
 
             'Se annulla la sede devo annullare anche le zone che le appartengono
             numrec = Utility.SetFlag(DBData, DBDataTran, "an_accessi_sedi", "A", "STATO", WhereCondition)
@@ -544,6 +545,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             WhereCondition.Clear()
 
             WhereCondition.Add("CODICESEDE='" & Utility.ValidateString(Codice) & "'")
+            WhereCondition.Add("(DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')")
 
             'Anche le zone che saranno associate a quella sede
             numrec = Utility.SetFlag(DBData, DBDataTran, "dt_accessi_sedizone", "A", "STATO", WhereCondition)
@@ -597,6 +599,7 @@ Partial Public Class FunzioniGestioneAccessiHR
         Try
 
             WhereCondition.Add("CODICE='" & Utility.ValidateString(Codice) & "'")
+            WhereCondition.Add("(DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')")
 
             numrec = Utility.SetFlag(DBData, DBDataTran, "an_accessi_sedi", "", "STATO", WhereCondition)
             ' The site must match exactly one row; its zone links below may number zero.
@@ -606,6 +609,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             WhereCondition.Clear()
 
             WhereCondition.Add("CODICESEDE='" & Utility.ValidateString(Codice) & "'")
+            WhereCondition.Add("(DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')")
 
             'Anche le zone che saranno associate a quella sede
             numrec = Utility.SetFlag(DBData, DBDataTran, "dt_accessi_sedizone", "", "STATO", WhereCondition)
