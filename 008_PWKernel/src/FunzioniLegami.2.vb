@@ -512,7 +512,7 @@ Partial Public Class FunzioniLegami
             End If
 
             ' Controllo che non ci sia altra offerta con stessa numero progetto al di fuori dell'elenco delle revisioni
-            Dim Sql As String = "SELECT CHIAVE FROM dt_offven_head WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND NUMEROPROGETTO = (SELECT NUMEROPROGETTO FROM dt_offven_head WHERE CHIAVE = " & ChiaveOfferta & ") ORDER BY CHIAVE"
+            Dim Sql As String = "SELECT CHIAVE FROM dt_offven_head WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND NUMEROPROGETTO <> '' AND NUMEROPROGETTO = (SELECT NUMEROPROGETTO FROM dt_offven_head WHERE CHIAVE = " & ChiaveOfferta & ") ORDER BY CHIAVE"
             Dim CmdOffVen As New OdbcCommand(Sql, DBData, DBDataTran)
             CmdOffVen.Parameters.AddWithValue("?", If(Login.Azienda, ""))
             Dim dadOffVen As New OdbcDataAdapter(CmdOffVen)
