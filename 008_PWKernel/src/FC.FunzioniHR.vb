@@ -351,9 +351,11 @@ Partial Public Class FunzioniHR
             Dim Where As New Specialized.StringCollection
             Where.Add("CHIAVE = '" & Chiave & "'")
 
-            ' Deleting zero rows still counts as success. More than one deleted row makes this
-            ' return False, so the rows stay deleted unless the caller rolls back the transaction.
-            If Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_dip_mansioni", Where, True) > 1 Then
+            ' Deleting zero rows still counts as success. More than one deleted row, or the error
+            ' value -1, makes this return False, so the rows stay deleted unless the caller rolls
+            ' back the transaction.
+            Dim Righe As Integer = Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_dip_mansioni", Where, True)
+            If Righe > 1 OrElse Righe < 0 Then
                 Throw New Exception("er_EliminaMansioneDipendente_" & Chiave)
             End If
 

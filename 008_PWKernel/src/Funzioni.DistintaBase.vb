@@ -383,9 +383,10 @@ Partial Public Class FunzioniDistintaBase
 			SQLWhere.Add("PADRE='" & Utility.ValidateString(CodicePadre, MatchType.StringaSQL) & "'")
 			SQLWhere.Add("CODICE='" & Utility.ValidateString(CodiceFiglio, MatchType.StringaSQL) & "'")
 			SQLWhere.Add("LINEAPRODUZIONE='" & Utility.ValidateString(LineaProduzione, MatchType.StringaSQL) & "'")
-			' Only more than one deleted row counts as an error. Zero rows is accepted, so
-			' deleting a setting that does not exist still succeeds.
-			If Utility.DeleteRecord(DBdata, DBdataTran, "dt_distin_psc", SQLWhere, True) > 1 Then _
+			' More than one deleted row, or the error value -1, counts as an error. Zero rows is
+			' accepted, so deleting a setting that does not exist still succeeds.
+			Dim Righe As Integer = Utility.DeleteRecord(DBdata, DBdataTran, "dt_distin_psc", SQLWhere, True)
+			If Righe > 1 OrElse Righe < 0 Then _
 				Throw New Exception("er_DeleteRecord")
 
 			' Comando esplicito

@@ -306,9 +306,10 @@ Partial Public Class FunzioniAttrezzature
             Dim sWhere As New System.Collections.Specialized.StringCollection
             sWhere.Add("CHIAVE=" & Chiave)
 
-            ' Only more than one deleted row is treated as an error. A key that matches no row
-            ' passes, and the linked tickets are still deleted.
-            If Utility.DeleteRecord(DBdata, DBdataTran, "dt_attr_comandaeff", sWhere) > 1 Then
+            ' More than one deleted row, or the error value -1, is treated as an error. A key that
+            ' matches no row passes, and the linked tickets are still deleted.
+            Dim Righe As Integer = Utility.DeleteRecord(DBdata, DBdataTran, "dt_attr_comandaeff", sWhere)
+            If Righe > 1 OrElse Righe < 0 Then
                 Throw New Exception("er_DeleteRecord")
             End If
 

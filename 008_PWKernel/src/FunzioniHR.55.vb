@@ -410,10 +410,11 @@ Partial Public Class FunzioniHR
 
             Dim ArrSql As New System.Collections.Specialized.StringCollection
             ArrSql.Add("CHIAVE = " & Chiave)
-            ' Only more than one affected row counts as failure. A key that matches nothing
-            ' deletes 0 rows and still returns True. No usage check is made here;
+            ' More than one affected row, or the error value -1, counts as failure. A key that
+            ' matches nothing deletes 0 rows and still returns True. No usage check is made here;
             ' AnagraficaCorsoEliminabile is the separate check.
-            If Utility.DeleteRecord(DBData, DBDataTran, "an_hr_corsi", ArrSql, True) > 1 Then
+            Dim Righe As Integer = Utility.DeleteRecord(DBData, DBDataTran, "an_hr_corsi", ArrSql, True)
+            If Righe > 1 OrElse Righe < 0 Then
                 Throw New System.Exception("er_EliminaEnteFormazione_" & Chiave)
             End If
 

@@ -270,9 +270,10 @@ Partial Public Class FunzioniHR
         Try
             Dim Query As New System.Collections.Specialized.StringCollection
             Query.Add("CHIAVE = " & ChiaveAvviso)
-            ' Only a count above 1 is treated as an error. Deleting zero or one row returns True,
-            ' so a key that is already gone still counts as success.
-            If Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_corsi_avv", Query, True) > 1 Then Throw New Exception("er_EliminaAvvisoCorsoDipendente_" & ChiaveAvviso)
+            ' A count above 1, or the error value -1, is treated as an error. Deleting zero or one
+            ' row returns True, so a key that is already gone still counts as success.
+            Dim Righe As Integer = Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_corsi_avv", Query, True)
+            If Righe > 1 OrElse Righe < 0 Then Throw New Exception("er_EliminaAvvisoCorsoDipendente_" & ChiaveAvviso)
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)

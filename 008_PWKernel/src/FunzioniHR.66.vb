@@ -261,9 +261,10 @@ Partial Public Class FunzioniHR
             'Se tutto ok, elimino
             Dim WhereStringCollection As New Specialized.StringCollection
             WhereStringCollection.Add("CHIAVE = " & Chiave)
-            ' Only more than one deleted row counts as failure. A key that matches nothing still
-            ' goes on to the warnings and returns True.
-            If Utility.DeleteRecord(DBData, DBDataTran, "an_hr_vismed", WhereStringCollection, True) > 1 Then Throw New Exception("er_EliminaAnagraficaVisitaMedica_" & Chiave)
+            ' More than one deleted row, or the error value -1, counts as failure. A key that
+            ' matches nothing still goes on to the warnings and returns True.
+            Dim Righe As Integer = Utility.DeleteRecord(DBData, DBDataTran, "an_hr_vismed", WhereStringCollection, True)
+            If Righe > 1 OrElse Righe < 0 Then Throw New Exception("er_EliminaAnagraficaVisitaMedica_" & Chiave)
 
             ' The linked warnings are removed after the type, in the same transaction, so a
             ' failure on any warning rolls back the delete too.

@@ -93,9 +93,10 @@ Partial Public Class FunzioniHR
 
             Dim SCrit As New Collections.Specialized.StringCollection
             SCrit.Add("CHIAVE = " & Chiave)
-            ' Zero deleted rows is accepted here. Only more than one row counts as an error,
-            ' which the owning overload turns into a rollback.
-            If Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_dip_vismed", SCrit, True) > 1 Then
+            ' Zero deleted rows is accepted here. More than one row, or the error value -1,
+            ' counts as an error, which the owning overload turns into a rollback.
+            Dim Righe As Integer = Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_dip_vismed", SCrit, True)
+            If Righe > 1 OrElse Righe < 0 Then
                 Throw New Exception("er_EliminaVisitaMedica_" & Chiave)
             End If
             Dim lstAv As New List(Of AvvisoVisitaMedica)

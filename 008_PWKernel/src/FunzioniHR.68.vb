@@ -346,9 +346,10 @@ Partial Public Class FunzioniHR
             MyKey = New StringCollection
             MyKey.Add("CHIAVE = " & Chiave)
 
-            ' Only a delete count above one counts as a failure. A key that matches no row still
-            ' returns True.
-            If Utility.DeleteRecord(DBData, DBDataTran, "an_hr_medici", MyKey, True) > 1 Then Throw New Exception("er_EliminaMedico_" & Chiave)
+            ' A delete count above one, or the error value -1, counts as a failure. A key that
+            ' matches no row still returns True.
+            Dim Righe As Integer = Utility.DeleteRecord(DBData, DBDataTran, "an_hr_medici", MyKey, True)
+            If Righe > 1 OrElse Righe < 0 Then Throw New Exception("er_EliminaMedico_" & Chiave)
 
             Return True
         Catch ex As Exception

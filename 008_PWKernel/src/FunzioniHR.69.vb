@@ -166,9 +166,10 @@ Partial Public Class FunzioniHR
          'elimino l'avvviso 
          Dim wc As New Specialized.StringCollection
          wc.Add("CHIAVE = " & ChiaveAvviso)
-         ' Only more than one deleted row counts as failure. A key that matches nothing still
-         ' returns True.
-         If Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_vismed_avv", wc, True) > 1 Then Throw New Exception("er_EliminaAvvisoAnagraficaVisita_" & ChiaveAvviso)
+         ' More than one deleted row, or the error value -1, counts as failure. A key that
+         ' matches nothing still returns True.
+         Dim Righe As Integer = Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_vismed_avv", wc, True)
+         If Righe > 1 OrElse Righe < 0 Then Throw New Exception("er_EliminaAvvisoAnagraficaVisita_" & ChiaveAvviso)
 
          Return True
       Catch ex As Exception
@@ -488,9 +489,10 @@ Partial Public Class FunzioniHR
          'elimino l'avviso 
          Dim wc As New Specialized.StringCollection
          wc.Add("CHIAVE = " & ChiaveAvviso)
-         ' Only more than one deleted row counts as failure. A key that matches nothing still
-         ' returns True.
-         If Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_dip_vismed_avv", wc, True) > 1 Then Throw New Exception("er_AvvisoVisitaMedica_" & ChiaveAvviso)
+         ' More than one deleted row, or the error value -1, counts as failure. A key that
+         ' matches nothing still returns True.
+         Dim Righe As Integer = Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_dip_vismed_avv", wc, True)
+         If Righe > 1 OrElse Righe < 0 Then Throw New Exception("er_AvvisoVisitaMedica_" & ChiaveAvviso)
 
          Return True
       Catch ex As Exception

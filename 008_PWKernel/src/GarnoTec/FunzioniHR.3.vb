@@ -251,9 +251,10 @@ Namespace Global.PWKernel
                 sSQLWhere.Add("DIPENDENTE = '" & Utility.ValidateString(Dipendente.Trim & "", TelnoVan.TelnoVan.MatchType.NumericValue) & "'")
                 sSQLWhere.Add("DATA = " & Data.ToString("yyyyMMdd"))
 
-                ' Only a result above one counts as failure. Zero deleted rows still returns True,
-                ' so deleting a day that has no row succeeds.
-                If Utility.DeleteRecord(DBData, DBDataTran, "dt_timbr_listaore", sSQLWhere) > 1 Then
+                ' A result above one, or the error value -1, counts as failure. Zero deleted rows
+                ' still returns True, so deleting a day that has no row succeeds.
+                Dim Righe As Integer = Utility.DeleteRecord(DBData, DBDataTran, "dt_timbr_listaore", sSQLWhere)
+                If Righe > 1 OrElse Righe < 0 Then
                     Throw New Exception("er_EliminaOrariGiorno_" & Dipendente & "_" & Data)
                 End If
 
