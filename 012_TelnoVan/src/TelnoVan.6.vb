@@ -475,6 +475,7 @@ Partial Public Class TelnoVan
             ' 30m". Hours are never split into days.
             Dim hour As Integer = Convert.ToInt32(Math.Truncate(totalHours))
             Dim min As Integer = Convert.ToInt32(Math.Round((totalHours - hour) * 60, 0, MidpointRounding.AwayFromZero))
+            If min = 60 Then hour += 1 : min = 0
 
             ' Anything that rounds to zero returns "-", whatever its sign.
             If hour = 0 AndAlso min = 0 Then Return "-"
