@@ -406,10 +406,10 @@ Partial Public Class FunzioniHR
 
     Public Function CalcolaOreTeoricheTurno(ByVal OraInizioTurno As TimeSpan, ByVal OraFineTurno As TimeSpan, ByVal OraInizioPausa As TimeSpan, ByVal OraFinePausa As TimeSpan) As Double
         Try
-            Dim Durata As Double = (If(OraInizioTurno.Hours > OraFineTurno.Hours, 24 * 60, 0) + OraFineTurno.TotalMinutes) - OraInizioTurno.TotalMinutes
+            Dim Durata As Double = (If(OraInizioTurno > OraFineTurno, 24 * 60, 0) + OraFineTurno.TotalMinutes) - OraInizioTurno.TotalMinutes
 
             If OraInizioPausa <> OraFinePausa Then
-                Durata = Durata - ((If(OraInizioPausa.Hours > OraFinePausa.Hours, 24 * 60, 0) + OraFinePausa.TotalMinutes) - OraInizioPausa.TotalMinutes)
+                Durata = Durata - ((If(OraInizioPausa > OraFinePausa, 24 * 60, 0) + OraFinePausa.TotalMinutes) - OraInizioPausa.TotalMinutes)
             End If
 
             Return Durata / 60
