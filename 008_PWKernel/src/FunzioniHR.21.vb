@@ -85,7 +85,7 @@ Partial Public Class FunzioniHR
                                 End If
                             End If
                             If DataDipendenteA <> Nothing AndAlso DataFine > DataDipendenteA Then
-                                If DataFine.Year = DataDipendenteA.Year AndAlso Utility.WeekOfYear(DataFine) = Utility.WeekOfYear(DataDipendenteA) Then
+                                If DataDipendenteA >= DataRiferimento Then
                                     DataFine = DataDipendenteA
                                 Else
                                     PeriodoValido = False
