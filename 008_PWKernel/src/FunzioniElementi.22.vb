@@ -393,6 +393,8 @@ Partial Public Class FunzioniElementi
             Dim LockRecord As TelnoVan.TelnoVan.RecordLock = Utility.IsDBRecordLock(DBdata, DBdataTran, WhereClause, "an_enti", True)
             If Not LockRecord.isLock Then
                 If Not Utility.DBRecordLock(DBdata, DBdataTran, "an_enti", WhereClause, True, "SessionID", "GestioneElementi", True) Then Throw New Exception("er_BloccaRecord")
+            ElseIf LockRecord.UserCode <> Login.SessionID Then
+                Throw New Exception("er_BloccaRecord")
             End If
             Return True
         Catch ex As Exception

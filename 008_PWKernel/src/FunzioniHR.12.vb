@@ -146,6 +146,8 @@ Partial Public Class FunzioniHR
 
             If Not RecordLock.isLock Then
                 If Not Me.Utility.DBRecordLock(DBdata, DBdataTran, "an_turni", Where, True, "SessionID", "HR_GestDipendenti", True) Then Throw New Exception("er_BloccaRecordTurno")
+            ElseIf RecordLock.UserCode <> Me.Login.SessionID Then
+                Throw New Exception("er_BloccaRecordTurno")
             End If
 
             Return True

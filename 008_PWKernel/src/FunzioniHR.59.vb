@@ -253,12 +253,14 @@ Partial Public Class FunzioniHR
             ' The key is passed as a ready-made "CHIAVE=n" condition on an_hr_corsi_enti.
             Dim IsLock As TelnoVan.TelnoVan.RecordLock = Utility.IsDBRecordLock(DBdata, DBdataTran, KeySent, "an_hr_corsi_enti", True)
 
-            ' When the record already shows as locked, no new lock is taken and the method still
-            ' returns True.
+            ' When the record already shows as locked by this session, no new lock is taken and the
+            ' method still returns True; a lock of another session is a failure.
             If Not IsLock.isLock Then
                 Dim BuonFine As Boolean = Utility.DBRecordLock(DBdata, DBdataTran, "an_hr_corsi_enti", KeySent, True, "SessionID", "GestioneEntiFormazione", True)
 
                 If Not BuonFine Then Throw New Exception("er_BloccaRecord")
+            ElseIf IsLock.UserCode <> Login.SessionID Then
+                Throw New Exception("er_BloccaRecord")
             End If
 
             Return True

@@ -313,13 +313,16 @@ Partial Public Class FunzioniHR
             keypart.Add("CHIAVE=" & ChiaveCategoria)
 
             ' se NON e' bloccato accedo
-            If Not Utility.IsDBRecordLock(DBData, DBDataTran, keypart, "an_hr_corsi_categ", True).isLock Then
+            Dim RecordLock As TelnoVan.TelnoVan.RecordLock = Utility.IsDBRecordLock(DBData, DBDataTran, keypart, "an_hr_corsi_categ", True)
+            If Not RecordLock.isLock Then
                 Dim esito As Boolean
                 ' blocco il record 
                 esito = Utility.DBRecordLock(DBData, DBDataTran, "an_hr_corsi_categ", keypart, True, "SessionID", "GestioneCategorieCorsi", True)
                 ' A failed lock raises here so that the outer overload rolls back its transaction
                 ' and returns False.
                 If Not esito Then Throw New Exception("er_BloccaRecord")
+            ElseIf RecordLock.UserCode <> Login.SessionID Then
+                Throw New Exception("er_BloccaRecord")
             End If
             Return True
         Catch ex As Exception

@@ -68,10 +68,14 @@ Partial Public Class FunzioniHR
 
 
             MyKey.Add("CHIAVE=" & ChiaveMedico)
-            ' A new lock is taken only when the record is not already reported as locked. When a
-            ' lock already exists, the method still returns True without taking a new one.
-            If Not Utility.IsDBRecordLock(DBdata, DBdataTran, MyKey, "an_hr_medici", True).isLock Then
+            ' A new lock is taken only when the record is not already reported as locked. When this
+            ' session already holds it, the method still returns True without taking a new one; a
+            ' lock of another session is a failure.
+            Dim RecordLock As TelnoVan.TelnoVan.RecordLock = Utility.IsDBRecordLock(DBdata, DBdataTran, MyKey, "an_hr_medici", True)
+            If Not RecordLock.isLock Then
                 If Not Utility.DBRecordLock(DBdata, DBdataTran, "an_hr_medici", MyKey, True, "SessionID", "GestioneMedico", True) Then Throw New Exception("er_BloccaRecord")
+            ElseIf RecordLock.UserCode <> Login.SessionID Then
+                Throw New Exception("er_BloccaRecord")
             End If
 
             Return True
