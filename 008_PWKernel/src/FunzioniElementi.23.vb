@@ -68,7 +68,9 @@ Partial Public Class FunzioniElementi
                     If ModalitaDaImpostare.ToLower = "visualizza" Then
                         ' If the release fails, the session still holds the lock, so it keeps
                         ' Update.
-                        If SbloccaRecord(DBdata, DBdataTran, False, "SessionID") = True Then
+                        SQLConditions.Add("USERINUSE='" & Login.SessionID & "'")
+                        SQLConditions.Add("PRGINUSE='GestioneElementi'")
+                        If Utility.DBRecordLock(DBdata, DBdataTran, "an_enti", SQLConditions, False, "SessionID", "GestioneElementi", True) = True Then
                             ModSCheda = ModalitaScheda.ReadOnly
                         Else
                             ModSCheda = ModalitaScheda.Update

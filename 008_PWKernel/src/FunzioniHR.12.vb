@@ -248,7 +248,9 @@ Partial Public Class FunzioniHR
             If RecordLock.isLock Then
                 If RecordLock.UserCode = Login.SessionID Then
                     If (ModalitaDaImpostare & "").Trim.ToLower = "visualizza" Then
-                        If Me.SbloccaRecordTurno(DBdata, DBdataTran, False) Then
+                        Where.Add("USERINUSE='" & Login.SessionID & "'")
+                        Where.Add("PRGINUSE='HR_GestDipendenti'")
+                        If Me.Utility.DBRecordLock(DBdata, DBdataTran, "an_turni", Where, False, "SessionID", "HR_GestDipendenti", True) Then
                             ModalitaRitorno = ModalitaScheda.Visualizza
                         Else
                             ModalitaRitorno = ModalitaScheda.Modifica
