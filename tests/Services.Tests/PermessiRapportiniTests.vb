@@ -38,6 +38,28 @@ Public Class PermessiRapportiniTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PermitOfATopEmployeeWhoIsHisOwnManager()
+        ' pwnet is TSPD5, top of the chain, whose RESPONSABILE is his own code: he approves his own request
+        Dim D1 = Date.Today.AddDays(7), D2 = Date.Today.AddDays(8)
+        Sql("INSERT INTO an_hr_dipendenti (CODICE, NOME, COGNOME, RESPONSABILE, APPROVAZIONEPERMESSI, DITTA) VALUES ('TSPD5', 'Anna', 'Verdi', 'TSPD5', 1, '01')")
+        Sql("INSERT INTO an_utenti_leel (CODICEUTENTE, DITTA, TIPOELEMENTO, CODICEELEMENTO) VALUES ('pwnet', '01', 2, 'TSPD5')")
+        Sql("INSERT INTO an_hr_giustif (CODICE, DESCRIZIONE, RICHIESTAAPPROVAZIONE, TIPOGIUST, DITTA) VALUES ('TSPG', 'Ferie', 1, 2, '01')")
+        Sql("INSERT INTO an_hr_dip_coac (CODDIPENDENTE, SQUADRA, DITTA) VALUES ('TSPD5', 'TSPQ', '01')")
+        Try
+            Dim R = Send("POST", "PegasoMobile.svc/HR/permits", "{""employee"":""TSPD5"",""justificative"":""TSPG"",""startDate"":""" & D1.ToString("yyyy-MM-dd") & """,""endDate"":""" & D2.ToString("yyyy-MM-dd") & """,""note"":""Ferie""}", Mobile("t-pp4"))
+            Assert.Equal(HttpStatusCode.OK, R.Status)
+            Assert.Equal("TSPD5", Sql("SELECT RESPONSABILE FROM dt_giustif_rich WHERE DIPENDENTE = 'TSPD5'"))
+        Finally
+            Sql("DELETE FROM dt_giustif_rich WHERE DIPENDENTE = 'TSPD5'")
+            Sql("DELETE FROM an_hr_dip_coac WHERE CODDIPENDENTE = 'TSPD5'")
+            Sql("DELETE FROM an_hr_giustif WHERE CODICE = 'TSPG'")
+            Sql("DELETE FROM an_utenti_leel WHERE CODICEELEMENTO = 'TSPD5'")
+            Sql("DELETE FROM an_hr_dipendenti WHERE CODICE = 'TSPD5'")
+            Sql("DELETE FROM pw_accessi_mobile WHERE DEVICE = 't-pp4'")
+        End Try
+    End Sub
+
     ' An activity report of customer TSPC1 made by the app (operator TSPD3, pwnet's employee): its key.
     Friend Shared Function Rapportino(H As String()) As Integer
         Sql("INSERT INTO an_enti (CODICE, RAGIONE, RAGIONESOCIALE, TIPO, DITTA) VALUES ('TSPC1', 'Cliente rapportini', 'Cliente rapportini', 'CLIENTE', '01')")
