@@ -381,9 +381,10 @@ Partial Public Class FunzioniHR
 
             Dim Where As New StringCollection
             Where.Add("CHIAVE = " & Chiave)
-            ' The delete aborts only when more than one row goes. Zero deleted rows is not treated
-            ' as an error here.
-            If Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_dip_corsi", Where, True) > 1 Then Throw New Exception("er_EliminaCorsoDipendente_" & Chiave)
+            ' The delete aborts when more than one row goes, or on the error value -1. Zero deleted
+            ' rows is not treated as an error here.
+            Dim Righe As Integer = Utility.DeleteRecord(DBData, DBDataTran, "dt_hr_dip_corsi", Where, True)
+            If Righe > 1 OrElse Righe < 0 Then Throw New Exception("er_EliminaCorsoDipendente_" & Chiave)
 
             ' elimino il relativo record dalla tab delle schedulazione
             ' ed il relativo record dalla tab della schedulazione generale
