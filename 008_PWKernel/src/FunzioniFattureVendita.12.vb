@@ -229,38 +229,36 @@ Partial Public Class FunzioniFattureVendita
                 End If
 
                 If EsenzioneIva > 0 Then
-                    If EsenzioneIva > 0 Then
-                        Dim DiE As FunzioniElementi.DichiarazioneEsenzione
-                        DiE = FunzioniElem.PrelevaDichiarazioneEsenzione(DBdata, DBdataTran, EsenzioneIva)
-                        If DiE.Codice <= 0 Then
-                            Throw New Exception("er_PrelevaDichiarazioneEsenzione_" & OldTestataFattura.EsenzioneIva)
-                        End If
+                    Dim DiE As FunzioniElementi.DichiarazioneEsenzione
+                    DiE = FunzioniElem.PrelevaDichiarazioneEsenzione(DBdata, DBdataTran, EsenzioneIva)
+                    If DiE.Codice <= 0 Then
+                        Throw New Exception("er_PrelevaDichiarazioneEsenzione_" & EsenzioneIva)
+                    End If
 
-                        Dim TotEsenzione As Decimal = 0
-                        Dim ValoreUtilizzato As Decimal = 0
-                        'Recupero Tot esenzione
-                        Dim dtRighe As ArrayList = RecuperaRigheFatturaVenditaConEsenzione(DBdata, DBdataTran, OldTestataFattura.Chiave, DiE.AssoggettamentoFiscale, False, FunzioniCommenti.ModalitaRestituzioneNota.Html)
-                        If dtRighe IsNot Nothing AndAlso dtRighe.Count > 0 Then
-                            For Each RigaFatt As RigaFattura In dtRighe
-                                If Not RigaFatt.Omaggio Then
-                                    ' Each non-gift row is rounded to 2 decimals away from zero
-                                    ' before summing, so 10.005 counts as 10.01. Omaggio rows
-                                    ' never use up the allowance.
-                                    TotEsenzione += Math.Round(RigaFatt.VaTotVa, 2, MidpointRounding.AwayFromZero)
-                                End If
-                            Next
-                        End If
+                    Dim TotEsenzione As Decimal = 0
+                    Dim ValoreUtilizzato As Decimal = 0
+                    'Recupero Tot esenzione
+                    Dim dtRighe As ArrayList = RecuperaRigheFatturaVenditaConEsenzione(DBdata, DBdataTran, OldTestataFattura.Chiave, DiE.AssoggettamentoFiscale, False, FunzioniCommenti.ModalitaRestituzioneNota.Html)
+                    If dtRighe IsNot Nothing AndAlso dtRighe.Count > 0 Then
+                        For Each RigaFatt As RigaFattura In dtRighe
+                            If Not RigaFatt.Omaggio Then
+                                ' Each non-gift row is rounded to 2 decimals away from zero
+                                ' before summing, so 10.005 counts as 10.01. Omaggio rows
+                                ' never use up the allowance.
+                                TotEsenzione += Math.Round(RigaFatt.VaTotVa, 2, MidpointRounding.AwayFromZero)
+                            End If
+                        Next
+                    End If
 
-                        ' The new charge mirrors the reversal: invoices add the exempt total,
-                        ' credit notes subtract it.
-                        If CausaleVend.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.NotaAccredito Then
-                            ValoreUtilizzato = DiE.ValoreUtilizzato - TotEsenzione
-                        Else
-                            ValoreUtilizzato = DiE.ValoreUtilizzato + TotEsenzione
-                        End If
-                        If Not FunzioniElem.ModificaDichiarazioneEsenzione(DBdata, DBdataTran, DiE.Codice, DiE.NumeroEsenzione, DiE.Protocollo, DiE.RilasciatoDa, DiE.AssoggettamentoFiscale, DiE.DataInizio, DiE.DataFine, DiE.Nota, DiE.ValorePlafond, ValoreUtilizzato, DiE.DataRilascio) Then
-                            Throw New Exception("er_ModificaDichiarazioneEsenzione_" & DiE.Codice)
-                        End If
+                    ' The new charge mirrors the reversal: invoices add the exempt total,
+                    ' credit notes subtract it.
+                    If CausaleVend.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.NotaAccredito Then
+                        ValoreUtilizzato = DiE.ValoreUtilizzato - TotEsenzione
+                    Else
+                        ValoreUtilizzato = DiE.ValoreUtilizzato + TotEsenzione
+                    End If
+                    If Not FunzioniElem.ModificaDichiarazioneEsenzione(DBdata, DBdataTran, DiE.Codice, DiE.NumeroEsenzione, DiE.Protocollo, DiE.RilasciatoDa, DiE.AssoggettamentoFiscale, DiE.DataInizio, DiE.DataFine, DiE.Nota, DiE.ValorePlafond, ValoreUtilizzato, DiE.DataRilascio) Then
+                        Throw New Exception("er_ModificaDichiarazioneEsenzione_" & DiE.Codice)
                     End If
                     RicalcoloTotFatt = True
                     AggScadenze = True
