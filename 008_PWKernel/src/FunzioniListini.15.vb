@@ -41,14 +41,15 @@ Partial Public Class FunzioniListini
                 ' carries a value.
                 MyOdbcCommand.Parameters.AddWithValue("@CATEGORIEPRODOTTO", If(Scaglione.CategorieProdotto, ""))
                 ' The query is sorted descending, so the scalar is the highest quantity among the
-                ' other tiers. With no other tier the scalar is Nothing, which converts to 0, so
-                ' any quantity of 0 or more is then rejected.
-                Dim QuantitaMassimaPrecedente As Decimal = CType(MyOdbcCommand.ExecuteScalar(), Decimal)
+                ' other tiers. With no other tier the scalar is Nothing, and any quantity is then
+                ' accepted.
+                Dim RisultatoMassimo As Object = MyOdbcCommand.ExecuteScalar()
+                Dim QuantitaMassimaPrecedente As Decimal = If(RisultatoMassimo Is Nothing OrElse IsDBNull(RisultatoMassimo), Decimal.MinValue, CType(RisultatoMassimo, Decimal))
 
-                ' The new quantity must be strictly below the highest existing one. For example,
-                ' with a highest tier of 100, entering 100 or 120 returns the warning key, while
-                ' 50 passes with an empty string.
-                If QuantitaMassimaPrecedente <= QuantitaScaglione Then
+                ' The new quantity must be strictly above the highest existing one. For example,
+                ' with a highest tier of 100, entering 100 or 50 returns the warning key, while
+                ' 120 passes with an empty string.
+                If QuantitaMassimaPrecedente >= QuantitaScaglione Then
                     Return "at_quantitascaglionenonvalida"
                 End If
             Else
