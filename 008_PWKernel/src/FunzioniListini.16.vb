@@ -330,8 +330,8 @@ Partial Public Class FunzioniListini
                 End If
 
                 ' The alternative row is looked up on the base tier's key and on the total
-                ' discount percentage. When none matches, the commissions are read from the tier
-                ' actually passed in, not from the base tier.
+                ' discount percentage. When none matches, the commissions are read from the base
+                ' tier.
                 Dim PRiga As ProvvigioneRiga = RecuperaProvvigioneAlternativa(DBdata, DBdataTran, ScaglioneBase.Chiave, ScontoTotaleApplicato)
                 If PRiga.Chiave > 0 Then
                     ProvvigioneCapozona = PRiga.ProvvigioneCapozona
@@ -344,9 +344,9 @@ Partial Public Class FunzioniListini
                     Return True
                 Else
                     'Se non ci sono provvigioni alternative mette quelle di scaglione
-                    ProvvigioneCapozona = Listino.ProvvigioneCapozona
-                    ProvvigioneAgente = Listino.ProvvigioneAgente
-                    ProvvigioneNegozio = Listino.ProvvigioneNegozio
+                    ProvvigioneCapozona = ScaglioneBase.ProvvigioneCapozona
+                    ProvvigioneAgente = ScaglioneBase.ProvvigioneAgente
+                    ProvvigioneNegozio = ScaglioneBase.ProvvigioneNegozio
                 End If
             End If
 
