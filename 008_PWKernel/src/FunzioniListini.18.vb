@@ -27,7 +27,7 @@ Partial Public Class FunzioniListini
         Dim SQLquery As String
         Dim SQLparametri As List(Of Object)
         Dim SQLcmd As OdbcCommand
-        Dim SQLReader As OdbcDataReader
+        Dim SQLReader As OdbcDataReader = Nothing
 
         Try
 
@@ -598,6 +598,9 @@ Partial Public Class FunzioniListini
             ' ChiaveListino and listaScaglioni keep whatever value they had when the exception was
             ' raised.
             Utility.LogRecord(ex, Login.Utente)
+            If SQLReader IsNot Nothing AndAlso Not SQLReader.IsClosed Then
+                SQLReader.Close()
+            End If
             Return False
         End Try
     End Function
