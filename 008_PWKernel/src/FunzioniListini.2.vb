@@ -86,6 +86,7 @@ Partial Public Class FunzioniListini
                             MultiWhere.Add("(DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')")
                             MultiWhere.Add("TIPOELEMENTO='" & (TipoElemento & "").Replace("'", "''") & "'")
                             MultiWhere.Add("CODICEELEMENTO='" & Elemento.ClienteFatturazione.Replace("'", "''") & "'")
+                            MultiWhere.Add("PREZZOMINIMOVENDITA=" & CStr(Utility.Convert_BooleanToInt(PrezzoMinimoVendita)))
                             ' Se è valorizzato il codice, ignora il criterio "speciale"
                             If (ForzaCodiceListino & "").Trim <> "" Then
                                 ' Applica sempre la condizione e non considera il criterio "speciale"
@@ -196,6 +197,7 @@ Partial Public Class FunzioniListini
                 MultiWhere.Add("(DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')")
                 MultiWhere.Add("TIPOELEMENTO='" & (TipoElemento & "").Replace("'", "''") & "'")
                 MultiWhere.Add("CODICEELEMENTO=''")
+                MultiWhere.Add("PREZZOMINIMOVENDITA=" & CStr(Utility.Convert_BooleanToInt(PrezzoMinimoVendita)))
                 ' Se è valorizzato il codice, ignora il criterio "speciale"
                 If (ForzaCodiceListino & "").Trim <> "" Then
                     ' Applica sempre la condizione e non considera il criterio "speciale"
