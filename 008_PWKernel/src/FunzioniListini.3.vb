@@ -160,9 +160,9 @@ Partial Public Class FunzioniListini
                      ' midpoint to the even digit, so 10.5 at 0 decimals becomes 10.
                      PrezzoUnitario = Math.Round(PrezzoUnitario + ((PrezzoUnitario / 100) * VariazionePrezzo), PosizioneDecimaleArrotondamento, MidpointRounding.ToEven)
                   Case Arrotondamento.PerDifetto
-                     ' PerDifetto rounds a midpoint away from zero, so 10.5 at 0 decimals becomes
-                     ' 11.
-                     PrezzoUnitario = Math.Round(PrezzoUnitario + ((PrezzoUnitario / 100) * VariazionePrezzo), PosizioneDecimaleArrotondamento, MidpointRounding.AwayFromZero)
+                     ' PerDifetto rounds a midpoint toward zero, so 10.5 at 0 decimals becomes
+                     ' 10.
+                     PrezzoUnitario = ArrotondaMetaVersoZero(PrezzoUnitario + ((PrezzoUnitario / 100) * VariazionePrezzo), PosizioneDecimaleArrotondamento)
                End Select
             Case TipoVariazionePrezzo.Valore
                Select Case ArrotondamentoPrz
@@ -182,6 +182,12 @@ Partial Public Class FunzioniListini
          ' position outside 0 to 28. Callers must test for it before using the price.
          Return Decimal.MinValue
       End Try
+   End Function
+   Private Function ArrotondaMetaVersoZero(ByVal Valore As Decimal, ByVal Decimali As Integer) As Decimal
+      Dim Arrotondato As Decimal = Math.Round(Valore, Decimali, MidpointRounding.AwayFromZero)
+      Dim Unita As New Decimal(1, 0, 0, False, CByte(Decimali))
+      If Math.Abs(Arrotondato - Valore) * 2 = Unita Then Return Math.Round(Valore - (Arrotondato - Valore), Decimali)
+      Return Arrotondato
    End Function
    Public Function ControllaCopiaInListinoEsistente(ByVal ChiaveListino As Integer, _
                                                     ByVal Validita As Integer, _
