@@ -639,7 +639,7 @@ Partial Public Class FunzioniListini
                     RitornoControlla = ControllaSpostaValidita(DBSys, DBdata, DBDataTran, _
                                                                Chiave, _
                                                                Validita, _
-                                                               NuovaValiditaA, _
+                                                               NuovaValiditaDa, _
                                                                NuovaValiditaA, _
                                                                ClasseMerceologica, _
                                                                Marca, _
