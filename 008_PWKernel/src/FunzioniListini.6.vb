@@ -225,6 +225,7 @@ ByRef DBSys As odbc.OdbcConnection, ByRef DBdata As odbc.OdbcConnection, ByRef D
         Dim DBDataTran As Odbc.OdbcTransaction = Nothing
         Try
             DBSys.ConnectionString = Login.DBString
+            DBSys.Open()
             DBData.ConnectionString = Login.DBAziendaString
             DBData.Open()
             DBDataTran = DBData.BeginTransaction
