@@ -89,6 +89,7 @@ Partial Public Class FunzioniListini
                                                       PosizioneDecimaleArrotondamento, ClasseMerceologica, Marca, FamigliaProd, GruppoProd,
                                                       DescProdotto, CodiciProdotti, VarSconto1, VarSconto2, VarSconto3, TipoVarSconto, ChiaveTask, Count)
 
+            If Not ris Then Throw New Exception("er_DuplicaValiditaMassa")
             DBDataTran.Commit()
 
             DBdata.Close()
@@ -123,6 +124,7 @@ Partial Public Class FunzioniListini
                                                       VariazionePrezzo, TipoVariazione,
                                                       Arrotondamento, PosizioneDecimaleArrotondamento, ClasseMerceologica, Marca, FamigliaProd, GruppoProd,
                                                       DescProdotto, CodiciProdotti, VarSconto1, VarSconto2, VarSconto3, TipoVarSconto, ChiaveTask, Count)
+            If Not ris Then Throw New Exception("er_DuplicaValiditaMassa")
             DBDataTran.Commit()
             Return ris
         Catch ex As Exception
@@ -310,7 +312,7 @@ Partial Public Class FunzioniListini
             For Each R As Scaglione In Righe
                 Dim delRow As Boolean = False
                 If (If(ClasseMerceologica, "")).Trim = "" AndAlso (If(Marca, "")).Trim = "" AndAlso (If(Famiglia, "")).Trim = "" AndAlso (If(Gruppo, "")).Trim = "" AndAlso (If(DescProdotto, "")).Trim = "" Then
-                    delRow = If(Validita > 0, True, True)
+                    delRow = If(Validita > 0, R.ValiditaDa <= Validita AndAlso R.ValiditaA >= Validita, True)
                 Else
                     delRow = True
                     ' One product lookup per row. A row whose product is not found (empty Codice)
