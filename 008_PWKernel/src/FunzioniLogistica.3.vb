@@ -196,7 +196,7 @@ Partial Public Class FunzioniLogistica
             ' The two sums are written to the ByRef outputs only if reading the row succeeds. On
             ' any error the outputs keep the values the caller passed in, so callers should preset
             ' them.
-            Dim _Sql As String = "SELECT SUM(QUANTITAMANCANTESUORDINE) AS QUANTITAMANCANTE, SUM(QTAMANCONORD) AS QTAMANCONORD FROM dt_manter"
+            Dim _Sql As String = "SELECT COALESCE(SUM(QUANTITAMANCANTESUORDINE), 0) AS QUANTITAMANCANTE, COALESCE(SUM(QTAMANCONORD), 0) AS QTAMANCONORD FROM dt_manter"
             _Sql &= " WHERE DITTA='" & Login.Azienda & "'"
             _Sql &= " AND CODICEPRODOTTO=?"
             If If(FiltraMagazzinoImpegno, "").Trim <> "" Then
