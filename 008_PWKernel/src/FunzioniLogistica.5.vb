@@ -320,11 +320,13 @@ Partial Public Class FunzioniLogistica
             strSQL &= " VALUTILIZZATOORESETT =" & Math.Round(ValoreImpegnatoOre, 6).ToString.Replace(",", ".")
 
             strSQL &= " WHERE CODICELINEA=? AND ANNO = " & Anno & " AND SETTIMANA = " & Settimana
+            strSQL &= " AND (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO = '')"
 
             Dim cmdDB As New Odbc.OdbcCommand(strSQL, DBdata, DBdataTran)
             cmdDB.Parameters.AddWithValue("@PWUTENTE", "" & Login.Utente)
             cmdDB.Parameters.AddWithValue("@PWPROGRAMMA", "" & Login.ApplicazioneDelTab)
             cmdDB.Parameters.AddWithValue("@CODICELINEA", "" & Utility.ValidateString(CodiceLinea, TelnoVan.TelnoVan.MatchType.MinorUguale))
+            cmdDB.Parameters.AddWithValue("@DITTA", "" & Login.Azienda)
             ' A count other than 1 fails the whole capacity update in
             ' AggiornaCapacitaUtilizzataLineaComm.
             If cmdDB.ExecuteNonQuery <> 1 Then Throw New Exception("er_ModificaTestataCalendarioLineaComm_" & CodiceLinea & "_" & Anno)
