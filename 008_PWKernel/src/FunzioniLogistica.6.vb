@@ -166,17 +166,17 @@ Partial Public Class FunzioniLogistica
             'ricerco le righe del calendario della linea commerciale a partire da quella attuale e senza date di blocco
             Dim pQuery As String = "SELECT * FROM dt_lincom_rows WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Replace(Login.Azienda, "'", "''") & "') AND  (STATO IS NULL OR STATO = '') "
             pQuery &= " AND CODICELINEA = '" & Utility.ValidateString(pProdotto.CodiceLineaCommerciale, TelnoVan.TelnoVan.MatchType.Exact) & "' "
-            ' The search starts from the unshifted reference week.
-            pQuery &= " AND ((ANNO = " & DataComp.Anno & " AND SETTIMANA >= " & DataComp.Settimana & ") OR ANNO > " & DataComp.Anno & ")"
+            ' The search starts from the shifted production week.
+            pQuery &= " AND ((ANNO = " & DataComp2.Anno & " AND SETTIMANA >= " & DataComp2.Settimana & ") OR ANNO > " & DataComp2.Anno & ")"
             ' Weeks are read in chronological order, so the first full match is the earliest week.
             pQuery &= " ORDER BY ANNO, SETTIMANA"
             Dim DataSettimana As Date
             Dim Record As IEnumerator = Utility.GetIEnumerator(DBdata, DBdataTran, pQuery, Nothing)
             While Record.MoveNext
                 ' A week is skipped when it is Bloccato, or Standard and still before the block
-                ' limit. Its year and week are joined as text and parsed, so 2024 and 12 give
-                ' 202412. Riaperto and Sbloccato weeks are always considered.
-                If Record.Current("BLOCCATO") = TipoBlocco.Bloccato OrElse (Record.Current("BLOCCATO") = TipoBlocco.Standard AndAlso DataCompBlocco.ToInt > Integer.Parse(Record.Current("ANNO") & Record.Current("SETTIMANA"))) Then
+                ' limit. Its year and week, padded to two digits, are joined as text and parsed,
+                ' so 2024 and 5 give 202405. Riaperto and Sbloccato weeks are always considered.
+                If Record.Current("BLOCCATO") = TipoBlocco.Bloccato OrElse (Record.Current("BLOCCATO") = TipoBlocco.Standard AndAlso DataCompBlocco.ToInt > Integer.Parse(Record.Current("ANNO") & CInt(Record.Current("SETTIMANA")).ToString("00"))) Then
                     'se bloccata salto
                     Continue While
                 End If
