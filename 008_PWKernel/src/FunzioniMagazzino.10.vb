@@ -51,6 +51,7 @@ Partial Public Class FunzioniMagazzino
             ' 'C', row not balanced, normal row type. Products at level
             ' ComplessoATecnologiaDiGruppo are left out, both as ordered product and as component.
             Sql = Sql & " WHERE dt_ordter_rows.AVANZAMETOBOLLETTAZIONE<>'C' AND dt_ordter_rows.SALDARIGAORDINE<>'true' AND dt_ordter_rows.TIPORIGA=" & OrdineDocumentoGenerico.TipoRigaDocumento.Normale
+            Sql = Sql & " AND dt_ordter_rows.DITTA=?"
             Sql = Sql & " AND dt_ordter_rows.CODICEPRODOTTO NOT IN (SELECT CODICE FROM an_prod WHERE LIVELLOPROD = " & FunzioniProdotti.LivelloProdotto.ComplessoATecnologiaDiGruppo & ")"
             Sql = Sql & " AND dt_ordter_rows_dis.PRODOTTO NOT IN (SELECT CODICE FROM an_prod WHERE LIVELLOPROD = " & FunzioniProdotti.LivelloProdotto.ComplessoATecnologiaDiGruppo & ")"
 
@@ -59,6 +60,7 @@ Partial Public Class FunzioniMagazzino
             Sql = Sql & " GROUP BY dt_ordter_rows_dis.PRODOTTO"
 
             Dim cmdListaProdotti As New OdbcCommand(Sql, DBData, DBDataTran)
+            cmdListaProdotti.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
             If Trim(FiltraProdotto) <> "" Then cmdListaProdotti.Parameters.AddWithValue("@PRODOTTO", FiltraProdotto)
             If Trim(FiltraMagazzino) <> "" Then cmdListaProdotti.Parameters.AddWithValue("@MAGAZZINO", FiltraMagazzino)
             Dim da As New OdbcDataAdapter(cmdListaProdotti)
@@ -89,6 +91,8 @@ Partial Public Class FunzioniMagazzino
                 Sql = Sql & " FROM dt_ordter_rows INNER JOIN dt_ordter_rows_dis"
                 Sql = Sql & " On dt_ordter_rows.CHIAVE=dt_ordter_rows_dis.CHIAVERIGAORDINE"
                 Sql = Sql & " WHERE dt_ordter_rows.AVANZAMETOBOLLETTAZIONE<>'C' AND dt_ordter_rows.SALDARIGAORDINE<>'true' AND dt_ordter_rows.TIPORIGA=" & OrdineDocumentoGenerico.TipoRigaDocumento.Normale
+                Sql = Sql & " AND dt_ordter_rows.DITTA=?"
+                Sql = Sql & " AND dt_ordter_rows.CODICEPRODOTTO NOT IN (SELECT CODICE FROM an_prod WHERE LIVELLOPROD = " & FunzioniProdotti.LivelloProdotto.ComplessoATecnologiaDiGruppo & ")"
                 Sql = Sql & " AND dt_ordter_rows_dis.PRODOTTO=?"
                 If Trim(FiltraMagazzino) <> "" Then Sql = Sql & " AND dt_ordter_rows_dis.MAGAZZINO=?"
                 ' Rows are ordered by supplier and then start date, so each supplier's stock is
@@ -96,6 +100,7 @@ Partial Public Class FunzioniMagazzino
                 Sql = Sql & " ORDER BY CODICEPRODOTTO,CODICEFORNITORE,DATAINIZIO"
 
                 Dim cmdInProd As New OdbcCommand(Sql, DBData, DBDataTran)
+                cmdInProd.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
                 cmdInProd.Parameters.AddWithValue("@PRODOTTO", dr("CODICEPRODOTTO"))
                 If Trim(FiltraMagazzino) <> "" Then cmdInProd.Parameters.AddWithValue("@MAGAZZINO", FiltraMagazzino)
                 Dim dainprod As New OdbcDataAdapter(cmdInProd)
@@ -219,7 +224,7 @@ Partial Public Class FunzioniMagazzino
                     '--------------------------------------------
                     'SCRITTURA DELLA QUANTITA IMPEGNATA
                     For Each elemento As KeyValuePair(Of String, Decimal) In DizQuantitaImpegnataSemilavorato
-                        If elemento.Value > 0 Then
+                        If elemento.Value > 0 AndAlso (Trim(FiltraMagazzino) = "" OrElse elemento.Key = FiltraMagazzino) Then
                             If Not AggiornaGiacenzaProdotto(DBData, DBDataTran, elemento.Key, OldProdotto, elemento.Value, TipologiaGiacenza.ImpegnataPerContoLavoro, False, DataOggi) Then Throw New Exception("er_QUANTITAIMPEGNATAPERCONTOLAVORO " & OldProdotto & " " & elemento.Key)
                         End If
                     Next
