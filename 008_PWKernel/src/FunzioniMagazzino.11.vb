@@ -302,7 +302,7 @@ Partial Public Class FunzioniMagazzino
 
                         dbMagazzini_TotOrdinatoAllestimentoNonChiuso.Add((dbRow("MAGAZZINO") & "").Trim, CDec(dbRow("QUANTITA")))
 
-                        dbArt_Mag_TotOrdinatoAllestimentoNonChiuso.Add(dbRow("CODICEARTICOLO"), dbMagazzini_TotOrdinatoAllestimentoNonChiuso)
+                        dbArt_Mag_TotOrdinatoAllestimentoNonChiuso.Add((dbRow("CODICEARTICOLO") & "").Trim, dbMagazzini_TotOrdinatoAllestimentoNonChiuso)
 
                     End If
                 End If
