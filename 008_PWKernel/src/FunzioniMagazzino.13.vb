@@ -153,9 +153,10 @@ Partial Public Class FunzioniMagazzino
             Dim ComportamentoCausale As FunzioniMagazzino.ComportamentoCausale
             Dim Sql As String
             ' Rows with the current company, a blank company or a NULL company all match.
-            ' ExecuteScalar reads only the first row, and the query sets no order between a
-            ' company row and a shared one.
+            ' ExecuteScalar reads only the first row, and the query puts a company row before a
+            ' shared one.
             Sql = "SELECT CODICE FROM an_causalimaga_default WHERE (DITTA=? OR DITTA='' OR DITTA IS NULL) AND CAUSALE=?"
+            Sql = Sql & " ORDER BY CASE WHEN DITTA IS NULL OR DITTA='' THEN 1 ELSE 0 END"
             Dim CodiceComportamento As Object
             Dim Comando As OdbcCommand = Nothing
             If DBdataTran Is Nothing Then
@@ -227,6 +228,7 @@ Partial Public Class FunzioniMagazzino
             ' The enum is written into the SQL as its number, e.g. "AND CODICE=3". Only DITTA is
             ' passed as a parameter.
             Sql = Sql & " AND CODICE=" & CStr(ComportamentoCausale)
+            Sql = Sql & " ORDER BY CASE WHEN DITTA IS NULL OR DITTA='' THEN 1 ELSE 0 END"
             Dim CodiceComportamento As Object
             Dim Comando As OdbcCommand = Nothing
             If DBdataTran Is Nothing Then
