@@ -238,35 +238,35 @@ Partial Public Class FunzioniMagazzino
                 End If
             End If
 
-            ' The reversal and the new amount both go to the lot passed in as ChiaveLotto, not to
-            ' objRecordMovimento.ChiaveLotto. A key of zero skips every lot balance; any other
+            ' The reversal goes to the stored lot objRecordMovimento.ChiaveLotto and the new amount
+            ' to the lot passed in as ChiaveLotto. A key of zero skips its own side; any other
             ' value, negative included, is processed.
-            If ChiaveLotto <> 0 Then
+            If ChiaveLotto <> 0 OrElse objRecordMovimento.ChiaveLotto <> 0 Then
 
                 Dim objFunzioniControlloQualita As New FunzioniControlloQualita(Login)
 
                 If objInfoCausaleMovimento.AggLottoCollaudo.Trim = "+" Then
-                    If Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, -(objRecordMovimento.Quantita), FunzioniControlloQualita.TipoQuantita.Collaudo) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
-                    If Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, Quantita, FunzioniControlloQualita.TipoQuantita.Collaudo) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
+                    If objRecordMovimento.ChiaveLotto <> 0 AndAlso Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, objRecordMovimento.ChiaveLotto, -(objRecordMovimento.Quantita), FunzioniControlloQualita.TipoQuantita.Collaudo) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
+                    If ChiaveLotto <> 0 AndAlso Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, Quantita, FunzioniControlloQualita.TipoQuantita.Collaudo) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
                 ElseIf objInfoCausaleMovimento.AggLottoCollaudo.Trim = "-" Then
-                    If Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, objRecordMovimento.Quantita, FunzioniControlloQualita.TipoQuantita.Collaudo) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
-                    If Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, -Quantita, FunzioniControlloQualita.TipoQuantita.Collaudo) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
+                    If objRecordMovimento.ChiaveLotto <> 0 AndAlso Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, objRecordMovimento.ChiaveLotto, objRecordMovimento.Quantita, FunzioniControlloQualita.TipoQuantita.Collaudo) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
+                    If ChiaveLotto <> 0 AndAlso Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, -Quantita, FunzioniControlloQualita.TipoQuantita.Collaudo) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
                 End If
 
                 If objInfoCausaleMovimento.AggLottoDisponibile.Trim = "+" Then
-                    If Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, -(objRecordMovimento.Quantita), FunzioniControlloQualita.TipoQuantita.Disponibile) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
-                    If Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, Quantita, FunzioniControlloQualita.TipoQuantita.Disponibile) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
+                    If objRecordMovimento.ChiaveLotto <> 0 AndAlso Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, objRecordMovimento.ChiaveLotto, -(objRecordMovimento.Quantita), FunzioniControlloQualita.TipoQuantita.Disponibile) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
+                    If ChiaveLotto <> 0 AndAlso Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, Quantita, FunzioniControlloQualita.TipoQuantita.Disponibile) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
                 ElseIf objInfoCausaleMovimento.AggLottoDisponibile.Trim = "-" Then
-                    If Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, objRecordMovimento.Quantita, FunzioniControlloQualita.TipoQuantita.Disponibile) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
-                    If Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, -Quantita, FunzioniControlloQualita.TipoQuantita.Disponibile) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
+                    If objRecordMovimento.ChiaveLotto <> 0 AndAlso Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, objRecordMovimento.ChiaveLotto, objRecordMovimento.Quantita, FunzioniControlloQualita.TipoQuantita.Disponibile) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
+                    If ChiaveLotto <> 0 AndAlso Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, -Quantita, FunzioniControlloQualita.TipoQuantita.Disponibile) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
                 End If
 
                 If objInfoCausaleMovimento.AggLottoUtilizzata.Trim = "+" Then
-                    If Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, -(objRecordMovimento.Quantita), FunzioniControlloQualita.TipoQuantita.Utilizzata) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
-                    If Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, Quantita, FunzioniControlloQualita.TipoQuantita.Utilizzata) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
+                    If objRecordMovimento.ChiaveLotto <> 0 AndAlso Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, objRecordMovimento.ChiaveLotto, -(objRecordMovimento.Quantita), FunzioniControlloQualita.TipoQuantita.Utilizzata) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
+                    If ChiaveLotto <> 0 AndAlso Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, Quantita, FunzioniControlloQualita.TipoQuantita.Utilizzata) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
                 ElseIf objInfoCausaleMovimento.AggLottoUtilizzata.Trim = "-" Then
-                    If Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, objRecordMovimento.Quantita, FunzioniControlloQualita.TipoQuantita.Utilizzata) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
-                    If Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, -Quantita, FunzioniControlloQualita.TipoQuantita.Utilizzata) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
+                    If objRecordMovimento.ChiaveLotto <> 0 AndAlso Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, objRecordMovimento.ChiaveLotto, objRecordMovimento.Quantita, FunzioniControlloQualita.TipoQuantita.Utilizzata) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
+                    If ChiaveLotto <> 0 AndAlso Not objFunzioniControlloQualita.ModificaQuantitaGiacenzaLotto(DBdata, DBdataTran, ChiaveLotto, -Quantita, FunzioniControlloQualita.TipoQuantita.Utilizzata) Then Throw New Exception("er_ModificaQuantitaGiacenzaLotto")
                 End If
 
             End If
