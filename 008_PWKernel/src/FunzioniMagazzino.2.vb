@@ -596,7 +596,7 @@ Partial Public Class FunzioniMagazzino
             ' to that warehouse and the check passes without looking further.
             Dim StrSQL As String = "SELECT COUNT(*) FROM an_magazzini WHERE " & Utility.SQL_DittaStato(True, True, "DITTA") & " AND MAGATRANSITO = '" & Utility.ValidateString(Codice) & "'"
             Dim MyCmd = New OdbcCommand(StrSQL, DBData, DBDataTran)
-            If MyCmd.ExecuteScalar > 0 Then Return TelnoVan.TelnoVan.stResult.Ok
+            If If(Codice, "").IsNotEmpty AndAlso MyCmd.ExecuteScalar > 0 Then Return TelnoVan.TelnoVan.stResult.Ok
             ' This counts other warehouses of this company that have the same associated element
             ' type and code and share at least one origin warehouse. Transit warehouses (codes
             ' named in some MAGATRANSITO) are excluded, and so is Codice itself when given, so
