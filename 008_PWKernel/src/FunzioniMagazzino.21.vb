@@ -654,6 +654,8 @@ Partial Public Class FunzioniMagazzino
             If Not DBTran Is Nothing Then DBTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DB.State <> ConnectionState.Closed Then DB.Close()
         End Try
     End Function
 
