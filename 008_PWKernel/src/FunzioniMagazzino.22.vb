@@ -569,7 +569,7 @@ Partial Public Class FunzioniMagazzino
         Try
 
             Dim ArMovimentiCollegati As ArrayList
-            ArMovimentiCollegati = Nothing
+            ArMovimentiCollegati = RecuperaMovimentiMagazzinoDaMovimentoContabile(DBdata, DBdataTran, RiferimentoNumeroMovimentoContabile)
             ' Verifico se movimento contabile collegato movimento di magazzino
             For Each ObjMovMagaMov As MovimentoMagazzino In ArMovimentiCollegati
                 ' Annullo il movimento
