@@ -121,7 +121,7 @@ Partial Public Class FunzioniMagazzino
             Dim StrutturaEnum As IEnumerator(Of DataRow)
             StrutturaEnum = Utility.GetIEnumerator(DBdata, DBdataTran, SQLString)
             ' A Nothing enumerator becomes an exception carrying the SQL text so that it gets
-            ' logged; the caller still only receives Nothing.
+            ' logged; the caller receives a result whose key is -1.
             If StrutturaEnum Is Nothing Then
                 Throw New Exception("er_GetIEnumerator_" & SQLString)
             End If
@@ -134,7 +134,9 @@ Partial Public Class FunzioniMagazzino
             Return Movimento
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return Nothing
+            Dim MovimentoErrore As New MovimentoDisponibilePerPrelievo()
+            MovimentoErrore.ChiaveMovimento = -1
+            Return MovimentoErrore
         End Try
     End Function
 
@@ -576,6 +578,10 @@ Partial Public Class FunzioniMagazzino
             End If
             Utility.LogRecord(ex, Login.Utente)
             Return -1
+        Finally
+            If DBData.State <> ConnectionState.Closed Then
+                DBData.Close()
+            End If
         End Try
     End Function
 #End Region
