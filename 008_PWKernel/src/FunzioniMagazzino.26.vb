@@ -140,6 +140,7 @@ Partial Public Class FunzioniMagazzino
             ' The transaction is Nothing if the failure happened before BeginTransaction, so
             ' there is nothing to roll back.
             If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
+            DBdata.Close()
             Utility.LogRecord(ex, Login.Utente)
             Return -1
         End Try
@@ -270,6 +271,9 @@ Partial Public Class FunzioniMagazzino
             DBdata.Open()
             DBdataTran = DBdata.BeginTransaction
             Dim esito As Boolean = Elimina_SituazioneContabile(DBdata, DBdataTran, ChiaveInventario)
+            If Not esito Then
+                Throw New Exception("er_Elimina_SituazioneContabile")
+            End If
             DBdataTran.Commit()
             DBdata.Close()
             Return esito
@@ -277,6 +281,7 @@ Partial Public Class FunzioniMagazzino
             ' The rollback runs only if BeginTransaction was reached. An error in
             ' ConnectionString or Open leaves DBdataTran as Nothing.
             If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
+            DBdata.Close()
             Utility.LogRecord(ex, Login.Utente)
             Return False
         End Try
@@ -485,6 +490,7 @@ Partial Public Class FunzioniMagazzino
             Return newK
         Catch ex As Exception
             If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
+            DBdata.Close()
             Utility.LogRecord(ex, Login.Utente)
             Return -1
         End Try
