@@ -464,6 +464,8 @@ Partial Public Class FunzioniMagazzino
             If DBDataTran IsNot Nothing Then DBDataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
 
