@@ -349,6 +349,7 @@ Partial Public Class FunzioniMagazzino
             sSql &= " )"
             'lista collegata alla progettazione dell'ordine di produzione
             sSql &= " OR CHIAVIORIGINE in (SELECT CHIAVE FROM dt_ordprz_prog where chiaveordine = " & ChiaveOrdineProduzione & "))"
+            sSql &= " AND (LISTA.STATO IS NULL OR LISTA.STATO='') AND (LISTA.DITTA IS NULL OR LISTA.DITTA='' OR LISTA.DITTA='" & Me.Login.Azienda & "')"
 
             If EscludiChiuse Then
                 sSql &= " AND STATOLISTA <> " & TipoStatoListaMovimentazione.Chiuso
@@ -392,13 +393,15 @@ Partial Public Class FunzioniMagazzino
         Try
             Dim sSql As String = " SELECT COUNT(*) FROM dt_maga_list LISTA"
             ' Lista collegate alla ditinta  (dt_ordprz_dis DISTINTA) dell'ordine di produzione
-            sSql &= " WHERE CHIAVE in ("
+            sSql &= " WHERE (CHIAVE in ("
             sSql &= "    SELECT DMLR.CHIAVELISTA "
             sSql &= "    FROM dt_ordprz_dis As DISTINTA"
             sSql &= "    INNER JOIN dt_maga_list_rows DMLR ON DMLR.TIPOLISTACHIAVIORIGINE = " & TipoListaChiaviOrigine.Produzione & " AND CONCAT(',', LISTACHIAVIRIGHEORIGINE, ',') LIKE CONCAT('%,', DISTINTA.CHIAVE, ',%')"
             sSql &= "    WHERE (DISTINTA.DITTA IS NULL OR DISTINTA.DITTA = '' OR DISTINTA.DITTA  = '" & Me.Login.Azienda & "') AND (DISTINTA.STATO IS NULL OR DISTINTA.STATO = '')"
             sSql &= "    AND DISTINTA.CHIAVEORDINE = " & ChiaveOrdineProduzione
             sSql &= " )"
+            'lista collegata alla progettazione dell'ordine di produzione
+            sSql &= " OR CHIAVIORIGINE in (SELECT CHIAVE FROM dt_ordprz_prog where chiaveordine = " & ChiaveOrdineProduzione & "))"
 
             If EscludiChiuse Then
                 sSql &= " AND STATOLISTA <> " & TipoStatoListaMovimentazione.Chiuso
