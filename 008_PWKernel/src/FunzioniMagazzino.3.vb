@@ -50,6 +50,7 @@ Partial Public Class FunzioniMagazzino
             Return True
         Catch ex As Exception
             If Not DBDataTran Is Nothing Then DBDataTran.Rollback()
+            DBData.Close()
             Utility.LogRecord(ex, Login.Utente)
             Return False
         End Try
@@ -166,6 +167,7 @@ Partial Public Class FunzioniMagazzino
             Return True
         Catch ex As Exception
             If Not DBDataTran Is Nothing Then DBDataTran.Rollback()
+            DBData.Close()
             Utility.LogRecord(ex, Login.Utente)
             Return False
         End Try
@@ -191,7 +193,7 @@ Partial Public Class FunzioniMagazzino
             SQLString &= " DESCRIZIONE='" & Utility.ValidateString(Descrizione) & "',"
             SQLString &= " TIPOMAGAZZINO='" & Utility.ValidateString(TipoMagazzino) & "',"
             SQLString &= " CODICEGRUPPO='" & Utility.ValidateString(CodiceGruppo) & "',"
-            SQLString &= " MAGAZZINODEFAULT='" & Utility.ValidateString(MagazzinoDefault) & "',"
+            SQLString &= " MAGAZZINODEFAULT='" & Utility.ValidateString(MagazzinoDefault.ToString.ToLower) & "',"
             SQLString &= " CODICEELEMENTOASSOCIATO='" & Utility.ValidateString(CodiceElementoAssociato) & "',"
             SQLString &= " TIPOELEMENTOASSOCIATO='" & Utility.ValidateString(TipoElementoAssociato) & "',"
             SQLString &= " FASEPRODUZIONEASSOCIATA='" & Utility.ValidateString(FaseProduzioneAssociata) & "',"
@@ -269,6 +271,7 @@ Partial Public Class FunzioniMagazzino
             Return True
         Catch ex As Exception
             If Not DBDataTran Is Nothing Then DBDataTran.Rollback()
+            DBData.Close()
             Utility.LogRecord(ex, Login.Utente)
             Return False
         End Try
@@ -313,6 +316,7 @@ Partial Public Class FunzioniMagazzino
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             If Not DBDataTran Is Nothing Then DBDataTran.Rollback()
+            DBData.Close()
             Return False
         End Try
     End Function
@@ -420,6 +424,7 @@ Partial Public Class FunzioniMagazzino
             Return True
         Catch ex As Exception
             If Not DBDataTran Is Nothing Then DBDataTran.Rollback()
+            DBData.Close()
             Utility.LogRecord(ex, Login.Utente)
             Return False
         End Try
