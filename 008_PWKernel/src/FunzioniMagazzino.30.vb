@@ -113,6 +113,11 @@ Partial Public Class FunzioniMagazzino
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
+            Try
+                If DBdataTran IsNot Nothing AndAlso DBdataTran.Connection IsNot Nothing Then DBdataTran.Rollback()
+            Catch
+            End Try
+            DBdata.Close()
 
             Return -1
 
@@ -251,6 +256,11 @@ Partial Public Class FunzioniMagazzino
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
+            Try
+                If DBdataTran IsNot Nothing AndAlso DBdataTran.Connection IsNot Nothing Then DBdataTran.Rollback()
+            Catch
+            End Try
+            DBdata.Close()
             Return -1
 
         End Try
@@ -481,6 +491,12 @@ Partial Public Class FunzioniMagazzino
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
+            Try
+                If DBdataTran IsNot Nothing AndAlso DBdataTran.Connection IsNot Nothing Then DBdataTran.Rollback()
+            Catch
+            End Try
+            DBdataRead.Close()
+            DBdata.Close()
 
             Return -1
 
@@ -623,6 +639,11 @@ Partial Public Class FunzioniMagazzino
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
+            Try
+                If DBdataTran IsNot Nothing AndAlso DBdataTran.Connection IsNot Nothing Then DBdataTran.Rollback()
+            Catch
+            End Try
+            DBdata.Close()
 
             Return Nothing
 
