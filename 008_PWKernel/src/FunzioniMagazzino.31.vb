@@ -202,19 +202,21 @@ Partial Public Class FunzioniMagazzino
                     ' description; otherwise order numbers are joined, e.g. "101,102".
                     If KeyValueImpianto.Key = 0 Then
                         'Lista con piu ordini
-                        If CodiceCommesse.Count = 1 Then
-                            CodiceCommessa = (Utility.GetCodeValue(Login.DBAziendaString, "dt_commes", CodiceCommesse(0), "CODICE", "DESCRIZIONE", True, Nothing, "") & "").Trim
-                            CodiceCommessa = CodiceCommesse(0) & If((CodiceCommessa & "").Trim <> "", " - " & CodiceCommessa, "")
-                        ElseIf CodiceCommesse.Count > 1 Then
-                            For Each codice In CodiceCommesse
+                        Dim OrdiniImpianto As List(Of FunzioniOrdiniProduzione.OrdineProduzione) = KVPair.Value.Select(Function(P) P.ChiaveOrdine).Distinct().Select(Function(C) OrdiniProcessati(C)).ToList
+                        Dim CommesseImpianto As List(Of String) = OrdiniImpianto.Select(Function(O) O.CodiceCommessa).Where(Function(C) C <> "").Distinct().ToList
+                        If CommesseImpianto.Count = 1 Then
+                            CodiceCommessa = (Utility.GetCodeValue(Login.DBAziendaString, "dt_commes", CommesseImpianto(0), "CODICE", "DESCRIZIONE", True, Nothing, "") & "").Trim
+                            CodiceCommessa = CommesseImpianto(0) & If((CodiceCommessa & "").Trim <> "", " - " & CodiceCommessa, "")
+                        ElseIf CommesseImpianto.Count > 1 Then
+                            For Each codice In CommesseImpianto
                                 CodiceCommessa &= codice & ","
                             Next
                             If CodiceCommessa.EndsWith(",") Then
                                 CodiceCommessa = CodiceCommessa.Trim(",")
                             End If
                         End If
-                        If OrdiniProcessati.Count = 1 Then
-                            ObjOrdineProduzione = OrdiniProcessati.Values(0)
+                        If OrdiniImpianto.Count = 1 Then
+                            ObjOrdineProduzione = OrdiniImpianto(0)
                             Numeri_Progr = ObjOrdineProduzione.NumeroOrdine
                             CodiceProdotto = ObjOrdineProduzione.CodiceProdotto
                             DescrizioneProdotto = (Utility.GetCodeValue(DBLocal, "an_prod", ObjOrdineProduzione.CodiceProdotto, "CODICE", "DESCRIZIONE", True, Nothing, "", -1) & "").Trim
@@ -224,7 +226,7 @@ Partial Public Class FunzioniMagazzino
                                 DescrizioneProdotto = DescrizioneProdotto.Substring(0, 25)
                             End If
                         Else
-                            For Each ObjOrdineProduzione In OrdiniProcessati.Values
+                            For Each ObjOrdineProduzione In OrdiniImpianto
                                 Numeri_Progr &= ObjOrdineProduzione.NumeroOrdine & ","
                             Next
                             If Numeri_Progr.EndsWith(",") Then
