@@ -165,7 +165,10 @@ Partial Public Class FunzioniMagazzino
             Return ChiaveLista
         Catch ex As Exception
             Me.Utility.LogRecord(ex, Me.Login.Utente)
+            If DBDataTran IsNot Nothing AndAlso DBDataTran.Connection IsNot Nothing Then DBDataTran.Rollback()
             Return -1
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
 
@@ -309,7 +312,10 @@ Partial Public Class FunzioniMagazzino
             Return ChiaveLista
         Catch ex As Exception
             Me.Utility.LogRecord(ex, Me.Login.Utente)
+            If DBDataTran IsNot Nothing AndAlso DBDataTran.Connection IsNot Nothing Then DBDataTran.Rollback()
             Return -1
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
 
     End Function
