@@ -311,6 +311,8 @@ Partial Public Class FunzioniMagazzino
         Catch Err As Exception
             Utility.LogRecord(Err, Login.Utente)
             Return TelnoVan.TelnoVan.stResult.fatal
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
 
     End Function
