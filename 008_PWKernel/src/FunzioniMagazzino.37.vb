@@ -16,7 +16,7 @@ Partial Public Class FunzioniMagazzino
 
             ' A non-blank ChiaviOrigine means the list belongs to an existing sales
             ' preparation.
-            If ObjLista.ChiaviOrigine.Trim <> "" Then
+            If If(ObjLista.ChiaviOrigine, "").Trim <> "" Then
                 'Comportamento per gli allestimenti
                 Dim ObjFuncProd As New FunzioniProdotti(Login)
                 Dim ObjFuncOV As New FunzioniOrdiniVendita(Login)
@@ -35,6 +35,7 @@ Partial Public Class FunzioniMagazzino
                 If HashRigheAV Is Nothing Then
                     Throw New Exception("er_RecuperaHashRigheAllestimentoVendita_" & ObjLista.ChiaviOrigine)
                 End If
+                Dim HashRigheAVIniziali As Hashtable = CType(HashRigheAV.Clone(), Hashtable)
 
                 'elimino eventuali prelievi
                 Dim ChiaveRigaAV As DictionaryEntry
@@ -220,7 +221,7 @@ Partial Public Class FunzioniMagazzino
                         Dim ObjAssoggettamentoFiscale As FunzioniAnagrafiche.AssoggettamentoFiscale = Nothing
                         Dim CodiceValuta As String = ""
 
-                        ObjAssoggettamentoFiscale = ObjFuncList.RecuperaAssoggettamentoIva(dbDataRead, ObjTestataAllestimento.ClienteFatturazione,
+                        ObjAssoggettamentoFiscale = ObjFuncList.RecuperaAssoggettamentoIva(dbDataRead, CodiceClienteFatturazione,
                                                                                                         _Prodotto.Codice, "", 0, False, FunzioniAnagrafiche.TipoCausale.Vendita)
                         CodiceValuta = ObjTestataAllestimento.Valuta
 
@@ -283,8 +284,8 @@ Partial Public Class FunzioniMagazzino
                         ' neither "True" nor "False" makes Boolean.Parse throw.
                         If ParGestioneMagazzino.ContainsKey("ALLVEN_RIPORTANUOVERIGHEINORDINE") AndAlso Boolean.Parse(ParGestioneMagazzino.Item("ALLVEN_RIPORTANUOVERIGHEINORDINE")) Then
                             'recupero la testata dell'ordine dalla prima riga dell'allestimento
-                            For Each ChiaveRigaAV In HashRigheAV
-                                ObjRigaAV = CType(HashRigheAV(ChiaveRigaAV.Key), FunzioniAllestimentiVendita.RigaAllestimento)
+                            For Each ChiaveRigaAV In HashRigheAVIniziali
+                                ObjRigaAV = CType(HashRigheAVIniziali(ChiaveRigaAV.Key), FunzioniAllestimentiVendita.RigaAllestimento)
 
                                 ObjTestataOrdineVendita = ObjFuncOV.RecuperaTestataOrdineVendita(DBdata, DBdataTran, ObjRigaAV.ChiaveOrdine)
                                 If ObjTestataOrdineVendita.Chiave <= 0 Then
