@@ -155,6 +155,7 @@ Partial Public Class FunzioniMagazzino
 
                     'I movimenti li creo per ogni componente. 
                     'Se ho un movimento su una riga ed 15 componenti devo spcchettare la qautità del movimento per ogni singolo componente e generare un nuovo movimento (distribuzione quantità movimento sui componenti).
+                    DizQuantitaPrelievi.Clear()
                     For Each ObjPrelievo In ListaPrelieviListaMov
                         ' Null fields become empty strings, so a missing location still gives a
                         ' stable key such as "M1__M2_".
@@ -172,7 +173,7 @@ Partial Public Class FunzioniMagazzino
                     'Se la riga proviene da una derivazione 
                     If Riga.ListaChiaviRigheOrigine <> "" Then
                         ' Only rows built from BOM lines distribute quantities in this pass. Other
-                        ' rows still add their pick movements to the shared route pool.
+                        ' rows fill only their own route pool.
                         Dim QtaDaPrelevaDistintaTotale As Decimal = 0
                         Dim QtaDaPrelevaDistintaTotaleRimanente As Decimal = 0
 
@@ -328,7 +329,7 @@ Partial Public Class FunzioniMagazzino
 
                                         ' The pool is drained by what this BOM line took.
                                         ' Exhausted routes are removed, so the ContainsKey test
-                                        ' above skips them for the remaining BOM lines and rows.
+                                        ' above skips them for the remaining BOM lines of the row.
                                         DizQuantitaPrelievi.Item(Chiave) = DizQuantitaPrelievi.Item(Chiave) - QtaDaPrelevaDistinta
 
                                         If DizQuantitaPrelievi.Item(Chiave) <= 0 Then
@@ -622,7 +623,7 @@ Partial Public Class FunzioniMagazzino
                                     Else
                                         PrelPerLotto = New FunzioniControlloQualita.Prelievo
                                         PrelPerLotto.TipoDestinazionePrelievo = FunzioniControlloQualita.TipoDestinazionePrelievo.DistintaOrdineProdImpegno
-                                        PrelPerLotto.ChiaveDestinazione = ObjDistinta.Chiave
+                                        PrelPerLotto.ChiaveDestinazione = ChiaveOrigine
                                         PrelPerLotto.ChiaveLottoPrelievo = ObjGiacenzaLotto.Chiave
                                         PrelPerLotto.CodiceProdotto = Riga.CodiceProdotto
                                         PrelPerLotto.Quantita = QuotaIntera
@@ -638,7 +639,7 @@ Partial Public Class FunzioniMagazzino
 
                                     PrelPerLotto = New FunzioniControlloQualita.Prelievo
                                     PrelPerLotto.TipoDestinazionePrelievo = FunzioniControlloQualita.TipoDestinazionePrelievo.DistintaOrdineProdImpegno
-                                    PrelPerLotto.ChiaveDestinazione = ObjDistinta.Chiave
+                                    PrelPerLotto.ChiaveDestinazione = ChiaveOrigine
                                     PrelPerLotto.ChiaveLottoPrelievo = ObjGiacenzaLotto.Chiave
                                     PrelPerLotto.CodiceProdotto = Riga.CodiceProdotto
                                     PrelPerLotto.Quantita = QuotaIntera
@@ -668,14 +669,14 @@ Partial Public Class FunzioniMagazzino
 
                                 ResiduoQuotaIntera3 = ResiduoQuotaIntera3 + 1
 
-                                DizImpegniPrelevati.Item(ObjDistinta.Chiave).Item(ObjGiacenzaLotto.Chiave) = PrelPerLotto
+                                DizImpegniPrelevati.Item(ChiaveOrigine).Item(ObjGiacenzaLotto.Chiave) = PrelPerLotto
 
                             Next
 
                             If ResiduoQuotaIntera2 > 0 Then
                                 Dim PrelLottoRimanente As FunzioniControlloQualita.Prelievo = DizImpegniPrelevati.Item(ChiaveRifImpegno).Item(ObjGiacenzaLotto.Chiave)
                                 PrelLottoRimanente.Quantita = PrelLottoRimanente.Quantita + ResiduoQuotaIntera2
-                                DizImpegniPrelevati.Item(ObjDistinta.Chiave).Item(ObjGiacenzaLotto.Chiave) = PrelLottoRimanente
+                                DizImpegniPrelevati.Item(ChiaveRifImpegno).Item(ObjGiacenzaLotto.Chiave) = PrelLottoRimanente
                             End If
 
                         End If
