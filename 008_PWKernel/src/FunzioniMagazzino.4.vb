@@ -169,6 +169,8 @@ Partial Public Class FunzioniMagazzino
         Catch ex As Exception
             If Not DBDDTT Is Nothing Then DBDDTT.Rollback()
             Utility.LogRecord(ex, Login.Utente) : Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
     End Function
     ''' <summary>
