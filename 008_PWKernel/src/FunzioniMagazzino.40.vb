@@ -156,6 +156,7 @@ Partial Public Class FunzioniMagazzino
             Dim ParamOrdine As FunzioniCommessa.ModalitaCaricoInCommessa = FNCommessa.CalcolaModalitaCaricamentoQtaInCommessa(TipoOrdine.Vendita) 'può essere Vendita o acquisto
             If ParamOrdine = FunzioniCommessa.ModalitaCaricoInCommessa.CaricaResiduo OrElse ParamOrdine = FunzioniCommessa.ModalitaCaricoInCommessa.PrenotaResiduo Then ControlloOrdineDiCarico = True
             Dim QtaPerCommessa As New Generic.Dictionary(Of Integer, Decimal)
+            Dim QtaPrenotataPerCommessa As New Generic.Dictionary(Of Integer, Decimal)
             Dim DettagliDaAggiornare As New Generic.Dictionary(Of Integer, FunzioniCommessa.DettaglioRigaCommessa)
             Dim Prodotti As New Generic.Dictionary(Of String, FunzioniProdotti.Prodotto) 'Codice, Prodotto
             Dim DettaglioRigaCommessa As FunzioniCommessa.DettaglioRigaCommessa = Nothing
@@ -242,6 +243,11 @@ Partial Public Class FunzioniMagazzino
                                 Else
                                     QtaPerCommessa.Add(ChiaveRiga, QtaAggiunta)
                                 End If
+                                If QtaPrenotataPerCommessa.ContainsKey(ChiaveRiga) Then
+                                    QtaPrenotataPerCommessa(ChiaveRiga) += QtaAggiunta
+                                Else
+                                    QtaPrenotataPerCommessa.Add(ChiaveRiga, QtaAggiunta)
+                                End If
                                 DettaglioRigaCommessa.QtaPrenotata -= QtaAggiunta
                                 QtaAll -= QtaAggiunta
                                 DettagliDaAggiornare(ChiaveRiga) = DettaglioRigaCommessa
@@ -290,13 +296,14 @@ Partial Public Class FunzioniMagazzino
                             If Not ChiaveMovimento > 0 Then Throw New Exception("er_InserisciMovimentoMagazzino")
                             'aggiorno il record di MovimentoMag perchè oltre alla qtà carica il DettaglioRigaCommessa anche la qtà InCommessa
                             If Not FNCommessa.AggiornaQuantitaDettaglioRigaCommessa(DBData, DBDataTran, DettaglioRigaCommessa.Chiave, FunzioniCommessa.TipoQuantitaInCommessa.InCommessa, ValueSet.Value) Then Throw New Exception("er_AggiornaQuantitaDettaglioRigaCommessa_" & DettaglioRigaCommessa.Chiave)
-                            ' The same share moves from Prenotata to InCommessa on the detail, so
-                            ' the row's total stays the same.
-                            If Not FNCommessa.AggiornaQuantitaDettaglioRigaCommessa(DBData, DBDataTran, DettaglioRigaCommessa.Chiave, FunzioniCommessa.TipoQuantitaInCommessa.Prenotata, -ValueSet.Value) Then Throw New Exception("er_AggiornaQuantitaDettaglioRigaCommessa_" & DettaglioRigaCommessa.Chiave)
+                            ' The reserved part of the share moves from Prenotata to InCommessa on
+                            ' the detail; redistributed quantity only raises InCommessa.
+                            If QtaPrenotataPerCommessa.ContainsKey(ValueSet.Key) AndAlso Not FNCommessa.AggiornaQuantitaDettaglioRigaCommessa(DBData, DBDataTran, DettaglioRigaCommessa.Chiave, FunzioniCommessa.TipoQuantitaInCommessa.Prenotata, -QtaPrenotataPerCommessa(ValueSet.Key)) Then Throw New Exception("er_AggiornaQuantitaDettaglioRigaCommessa_" & DettaglioRigaCommessa.Chiave)
                         Next
                         ' The shares belong to the current prelievo only. Clearing them stops the
                         ' next prelievo from booking them again.
                         QtaPerCommessa.Clear()
+                        QtaPrenotataPerCommessa.Clear()
                     Else
                         Dim ChiaveMovimento As Integer = InserisciMovimentoMagazzino(DBData, DBDataTran, Prelievo.MagazzinoDestinazione, Prodotto.Codice, CausaleMovimento, RigaListaMov.UM, Prelievo.Quantita, 0, ObjLista.DataMovimenti,
                                                                                      "", "", 0, RigaCommessaAggiuntivi.Chiave, 0, 0, "",
