@@ -94,6 +94,8 @@ Partial Public Class FunzioniMagazzino
                         If QuantitaOriginale > 0 Then
                             PrelieviDaCommesseMap.Add(0, QuantitaOriginale)
                         End If
+                    Else
+                        PrelieviDaCommesseMap.Add(0, Pren.Quantita)
                     End If
 
                     For Each prel As KeyValuePair(Of Integer, Decimal) In PrelieviDaCommesseMap
@@ -205,6 +207,8 @@ Partial Public Class FunzioniMagazzino
             If Not DBDataTran Is Nothing Then DBDataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
     End Function
 
