@@ -435,7 +435,8 @@ Partial Public Class FunzioniMagazzino
             Return ultimoNum
 
         Catch ex As System.Exception
-            ' Failure is signalled by an empty string and is not logged here.
+            ' Failure is signalled by an empty string and is logged here.
+            Me.Utility.LogRecord(ex, Me.Login.Utente)
             Return ""
         End Try
     End Function
