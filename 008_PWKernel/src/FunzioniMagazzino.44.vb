@@ -256,7 +256,14 @@ Partial Public Class FunzioniMagazzino
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            If DBdataTran IsNot Nothing Then
+                DBdataTran.Rollback()
+            End If
             Return -1
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then
+                DBdata.Close()
+            End If
         End Try
 
     End Function
@@ -383,7 +390,7 @@ Partial Public Class FunzioniMagazzino
             If AggiornaDataUltimoAggiornamentoLista Then
                 If Not AggiornaDataAggiornamentoListaMovimentazione(DBdata, DBdataTran, _
                                                                     ChiaveLista, _
-                                                                    DateTime.ParseExact(CStr(Data), "yyyyMMdd", New DateTimeFormatInfo)) Then
+                                                                    DateTime.Now) Then
                     Throw New System.Exception("er_AggiornaDataAggiornamentoListaMovimentazione_" & ChiaveLista)
                 End If
             End If
