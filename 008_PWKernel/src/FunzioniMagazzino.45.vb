@@ -102,9 +102,9 @@ Partial Public Class FunzioniMagazzino
             Dim QtaPrelevata As Decimal
             QtaPrelevata = 0
 
-            ' This total counts every picking of the row whatever its STATO or DITTA. The weight
-            ' total below counts only pickings with an empty STATO.
-            Record = "SELECT SUM(QUANTITA) FROM dt_maga_list_prel WHERE CHIAVERIGALISTA=" & Chiave
+            ' This total counts only pickings of the row with an empty STATO, whatever their DITTA,
+            ' like the weight total below.
+            Record = "SELECT SUM(QUANTITA) FROM dt_maga_list_prel WHERE (STATO IS NULL OR STATO='') AND CHIAVERIGALISTA=" & Chiave
             Dim cmd As New OdbcCommand(Record, DBdata, DBdataTran)
             Dim x = cmd.ExecuteScalar
             ' SUM yields NULL when the row has no pickings, so QtaPrelevata stays 0 and the row
@@ -356,7 +356,7 @@ Partial Public Class FunzioniMagazzino
             ' Each unit's total is converted with the same connection and transaction before being
             ' added.
             While RigheDati.MoveNext
-                PesoTotale += Utility.ConversionePesoProdotti(DBdata, DBdataTran, CStr(RigheDati.Current("UMPESO")), CDec(RigheDati.Current("PESO")))
+                PesoTotale += Utility.ConversionePesoProdotti(DBdata, DBdataTran, Convert.ToString(RigheDati.Current("UMPESO")), CDec(RigheDati.Current("PESO")))
             End While
 
             Return PesoTotale
