@@ -180,7 +180,7 @@ Partial Public Class FunzioniMagazzino
                 '
                 Dim DBDataTran As OdbcTransaction = Nothing
                 '
-                Return RecuperaPrelieviListaMovimentazioneLogistica(DBAzienda, DBDataTran, ChiaveRigaLista, "CHIAVE")
+                Return RecuperaPrelieviListaMovimentazioneLogistica(DBAzienda, DBDataTran, ChiaveRigaLista, OrderBy)
                 '
             End With
             '
@@ -209,7 +209,7 @@ Partial Public Class FunzioniMagazzino
             '
             Dim DBDataTran As OdbcTransaction = Nothing
             '
-            Return RecuperaPrelieviListaMovimentazioneLogistica(DBdata, DBDataTran, ChiaveRigaLista, "CHIAVE")
+            Return RecuperaPrelieviListaMovimentazioneLogistica(DBdata, DBDataTran, ChiaveRigaLista, OrderBy)
             '
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -615,6 +615,7 @@ Partial Public Class FunzioniMagazzino
         Try
             'recupero tutte le piccole righe di prelievo assegnate per una riga di movimentazione
             Dim ListaPrel As ArrayList = Me.RecuperaPrelieviListaMovimentazione(DBdata, DBdataTran, ChiaveRiga)
+            If ListaPrel Is Nothing Then Throw New Exception("er_RecuperaPrelieviListaMovimentazione_" & ChiaveRiga)
             If Not ListaPrel Is Nothing Then
                 '
                 For Each Prel As PrelievoListaMovimentazione In ListaPrel
