@@ -105,7 +105,11 @@ Partial Public Class FunzioniMagazzino
                             DataUltimaMovimentazioneIngresso = ObjGiacenzaOrigine.DataUltimaMovimentazioneIngresso
                         Else
                             If ObjGiacenzaDestinazione.Quantita <= Decimal.Zero Then
-                                DataUltimaMovimentazioneIngresso = ObjGiacenzaOrigine.DataUltimaMovimentazioneIngresso
+                                If Utility.IsDate(ObjGiacenzaOrigine.DataUltimaMovimentazioneIngresso) = True Then
+                                    DataUltimaMovimentazioneIngresso = ObjGiacenzaOrigine.DataUltimaMovimentazioneIngresso
+                                Else
+                                    DataUltimaMovimentazioneIngresso = Data
+                                End If
                             Else
                                 If Utility.IsDate(ObjGiacenzaOrigine.DataUltimaMovimentazioneIngresso) = False Then ObjGiacenzaOrigine.DataUltimaMovimentazioneIngresso = Data
                                 If Utility.IsDate(ObjGiacenzaDestinazione.DataUltimaMovimentazioneIngresso) = False Then ObjGiacenzaDestinazione.DataUltimaMovimentazioneIngresso = Data
