@@ -6,7 +6,7 @@ Partial Public Class FunzioniMagazzino
 
     ''' <summary>
     ''' Links ChiaveMovimento to ChiaveMovimentoCollegato and can align the last-entry date of the
-    ''' first movement's stock record. It runs inside the caller's transaction and returns False
+    ''' stock record on the inbound side. It runs inside the caller's transaction and returns False
     ''' after logging any failure.
     ''' </summary>
     Public Function SettaMovimentoUbicazioneCollegato(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveMovimento As Integer, ByVal ChiaveMovimentoCollegato As Integer, Optional ByVal AggiornaDataIngresso As Boolean = True) As Boolean
@@ -48,7 +48,7 @@ Partial Public Class FunzioniMagazzino
                     If objGiacColl.Quantita - objMovUbiColl.Quantita > 0 OrElse objGiac.DataUltimaMovimentazioneIngresso < objGiacColl.DataUltimaMovimentazioneIngresso Then
                         ' Butto fuori dall'ubicazione la merce tornata a casa, aggiorno però a data movimenatzione ingresso per eventuali situazioni di disponibilità
                         CollCampiRec.Clear()
-                        CollCampiRec.Add("CHIAVE=" & objGiac.Chiave)
+                        CollCampiRec.Add("CHIAVE=" & objGiacColl.Chiave)
                         If Utility.SetFlag(DBdata, DBdataTran, "dt_maga_ubi_gia", objGiac.DataUltimaMovimentazioneIngresso, "DATAULTIMAMOVIMENTAZIONEINGRESSO", CollCampiRec) <> 1 Then Throw New Exception("er_SettaMovimentoUbicazioneCollegato_" & ChiaveMovimento & "_" & ChiaveMovimentoCollegato)
                     End If
                 End If
