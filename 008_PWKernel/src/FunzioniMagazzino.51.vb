@@ -47,7 +47,8 @@ Partial Public Class FunzioniMagazzino
     ''' Looks up the stock row for warehouse, location, product and lot. It does not filter on STATO
     ''' or QUANTITA, so rows with zero or negative stock are still found. AggiornaGiacenzaUbicazione
     ''' relies on this to update such a row instead of inserting a second one. It returns Nothing
-    ''' when no row matches or the query fails.
+    ''' when no row matches, or when the query fails with no transaction given. Inside a
+    ''' transaction a failed query is logged and thrown, so it is not taken for a missing row.
     ''' </summary>
     Public Function RecuperaGiacenzaUbicazione(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal Magazzino As String, ByVal Ubicazione As String, ByVal Prodotto As String, ByVal ChiaveLotto As Integer) As GiacenzaUbicazione
         Try
@@ -85,6 +86,7 @@ Partial Public Class FunzioniMagazzino
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            If Not DBdataTran Is Nothing Then Throw
             RecuperaGiacenzaUbicazione = Nothing
         End Try
     End Function
