@@ -112,9 +112,8 @@ Partial Public Class FunzioniMagazzino
         Try
             Dim Quan As Double = 0
 
-            ' ExecuteScalar reads QUANTITA from the first row returned only. No SUM is taken
-            ' across rows.
-            Dim Strsql As String = "SELECT QUANTITA FROM dt_maga_ubi_gia WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') AND (STATO IS NULL OR STATO='')"
+            ' ExecuteScalar reads the SUM of QUANTITA taken across all matching rows.
+            Dim Strsql As String = "SELECT SUM(QUANTITA) AS QUANTITA FROM dt_maga_ubi_gia WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') AND (STATO IS NULL OR STATO='')"
 
             ' A null, empty or blank filter means any location.
             If (FiltroUbicazione Is Nothing OrElse FiltroUbicazione.Trim = "") = False Then Strsql += " AND UBICAZIONE='" & Utility.ValidateString(FiltroUbicazione.Trim, 4) & "'"
@@ -182,7 +181,7 @@ Partial Public Class FunzioniMagazzino
             Strsql += " AND UBICAZIONE=? AND PRODOTTO=?"
             Strsql += " AND DATA>=" & Data
             Strsql += " AND SEGNO='+'"
-            Strsql += " GROUP BY DITTA,MAGAZZINO,PRODOTTO"
+            Strsql += " GROUP BY PRODOTTO"
 
             Dim DBcommand As Odbc.OdbcCommand = Nothing
             If DBdataTran Is Nothing Then DBcommand = New Odbc.OdbcCommand(Strsql, DBdata) Else DBcommand = New Odbc.OdbcCommand(Strsql, DBdata, DBdataTran)
@@ -200,7 +199,7 @@ Partial Public Class FunzioniMagazzino
             Strsql += " AND UBICAZIONE=? AND PRODOTTO=?"
             Strsql += " AND DATA>=" & Data
             Strsql += " AND SEGNO='-'"
-            Strsql += " GROUP BY DITTA,MAGAZZINO,PRODOTTO"
+            Strsql += " GROUP BY PRODOTTO"
 
             If DBdataTran Is Nothing Then DBcommand = New Odbc.OdbcCommand(Strsql, DBdata) Else DBcommand = New Odbc.OdbcCommand(Strsql, DBdata, DBdataTran)
             DBcommand.Parameters.AddWithValue("@UBICAZIONE", If(Ubicazione, ""))
@@ -319,7 +318,7 @@ Partial Public Class FunzioniMagazzino
         Try
             Dim Quan As Double = 0
 
-            Dim Strsql As String = "SELECT QUANTITA FROM dt_maga_ubi_gia WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') AND (STATO IS NULL OR STATO='')"
+            Dim Strsql As String = "SELECT SUM(QUANTITA) AS QUANTITA FROM dt_maga_ubi_gia WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') AND (STATO IS NULL OR STATO='')"
 
             ' Trim turns Nothing into "", so the location filter is always applied.
             Strsql += " AND UBICAZIONE='" & Utility.ValidateString(Trim(Ubicazione), 4) & "'"
