@@ -487,7 +487,7 @@ Partial Public Class FunzioniMagazzino
 
         Catch ex As Exception
             Utility.LogRecord(ex, Me.Login.Utente)
-            Return False
+            Return Nothing
         Finally
             ' Chiudo il database
             If DBdata.State <> 0 Then DBdata.Close()
@@ -551,7 +551,7 @@ Partial Public Class FunzioniMagazzino
 
         Catch ex As Exception
             Utility.LogRecord(ex, Me.Login.Utente)
-            Return False
+            Return Nothing
         End Try
 
     End Function
