@@ -675,7 +675,7 @@ Partial Public Class FunzioniMagazzino
             strSel = strSel & " AND ( " &
                             ValiditaDa & " >= VALIDITADA AND (" & ValiditaDa & " <= VALIDITAA" & " OR VALIDITAA = 0)" & " OR " &
                             ValiditaA & " >= VALIDITADA AND (" & ValiditaA & " <= VALIDITAA" & " OR VALIDITAA = 0)" & " OR " &
-                            "(" & ValiditaDa & " <= VALIDITADA AND " & ValiditaA & " >= VALIDITAA))"
+                            "(" & ValiditaDa & " <= VALIDITADA AND " & ValiditaA & " >= VALIDITAA AND VALIDITAA <> 0))"
 
             Dim dbCmd As OdbcCommand
             If DBDataTran Is Nothing Then
