@@ -292,7 +292,7 @@ Partial Public Class FunzioniMagazzino
     Public Function RecuperaGiacenzaTotaleProdotto(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Prodotto As String) As Double
         Try
             Dim Result As Double
-            Dim SQLQuery As String = "SELECT COALESCE(SUM(QUANTITA),0) AS QUANTITA FROM dt_maga_gia WHERE DITTA='" & Login.Azienda & "'"
+            Dim SQLQuery As String = "SELECT COALESCE(SUM(QUANTITA),0) AS QUANTITA FROM dt_maga_gia WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')"
             SQLQuery += " AND PRODOTTO='" & Utility.ValidateString(Prodotto, TelnoVan.TelnoVan.MatchType.Integer) & "'"
             Dim Command As OdbcCommand = Nothing
             If DBdataTran Is Nothing Then
@@ -302,6 +302,7 @@ Partial Public Class FunzioniMagazzino
             End If
             Result = 0
             Dim LocalResult As Object = Command.ExecuteScalar
+            Command.Dispose()
             If LocalResult IsNot Nothing AndAlso LocalResult IsNot DBNull.Value Then
                 Result = Double.Parse(LocalResult)
             End If
@@ -394,6 +395,8 @@ Partial Public Class FunzioniMagazzino
             Dim Righe As New OdbcDataAdapter(Command)
             Dim TabellaRiferimento As New DataTable
             Righe.Fill(TabellaRiferimento)
+            Righe.Dispose()
+            Command.Dispose()
             Dim RigheDati As IEnumerator(Of DataRow) = TabellaRiferimento.Rows.GetEnumerator
             Do While RigheDati.MoveNext
                 Result.Add(RiempiStrutturaGiacenzaProdottoAMagazzino(RigheDati))
@@ -490,11 +493,13 @@ Partial Public Class FunzioniMagazzino
             Dim Righe As New OdbcDataAdapter(Command)
             Dim TabellaRiferimento As New DataTable
             Righe.Fill(TabellaRiferimento)
+            Righe.Dispose()
+            Command.Dispose()
             Dim RigheDati As IEnumerator = TabellaRiferimento.Rows.GetEnumerator
             Do While RigheDati.MoveNext
-                If valDisp1 IsNot Nothing AndAlso valDisp1 <> "" Then QtaDisp1 = RigheDati.Current("DISP1")
-                If valDisp2 IsNot Nothing AndAlso valDisp2 <> "" Then QtaDisp2 = RigheDati.Current("DISP2")
-                If valDisp3 IsNot Nothing AndAlso valDisp3 <> "" Then QtaDisp3 = RigheDati.Current("DISP3")
+                If valDisp1 IsNot Nothing AndAlso valDisp1 <> "" Then QtaDisp1 = If(RigheDati.Current("DISP1") Is DBNull.Value, 0D, RigheDati.Current("DISP1"))
+                If valDisp2 IsNot Nothing AndAlso valDisp2 <> "" Then QtaDisp2 = If(RigheDati.Current("DISP2") Is DBNull.Value, 0D, RigheDati.Current("DISP2"))
+                If valDisp3 IsNot Nothing AndAlso valDisp3 <> "" Then QtaDisp3 = If(RigheDati.Current("DISP3") Is DBNull.Value, 0D, RigheDati.Current("DISP3"))
             Loop
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
