@@ -60,7 +60,7 @@ Partial Public Class FunzioniMagazzino
             If If(FiltraProdotto, "").Trim <> "" Then Sql += " AND CODICEARTICOLO=" & AggiungiParametro(Parametri, FiltraProdotto) Else Sql += " AND CODICEARTICOLO<>''"
             If If(FiltraMagazzino, "").Trim <> "" Then Sql += " AND MAGAZZINORIGA=" & AggiungiParametro(Parametri, FiltraMagazzino) Else Sql += " AND MAGAZZINORIGA<>''"
             Sql += " GROUP BY CODICEARTICOLO,MAGAZZINORIGA"
-            Sql += " UNION"
+            Sql += " UNION ALL"
             ' Packaging components of the order lines count as commitments of the component
             ' itself, but only when SCARICOCOMPONENTE is S or V.
             Sql += " SELECT CODICECOMPONENTE AS CODICEPRODOTTO,MAGAZZINO AS MAGAZZINO,COALESCE(SUM(QUANTITAIMBALLI-QUANTITAUTILIZZATA), 0) AS QTAIMPEGNO"
@@ -112,7 +112,7 @@ Partial Public Class FunzioniMagazzino
             ' programme commitments.
             If CausaliVenProgComm.Trim <> "" Then Sql += " AND CAUSALE IN(" & AggiungiParametriLista(Parametri, CausaliVenProgComm) & ")" Else Sql += " AND CAUSALE=''"
             Sql += " GROUP BY CODICEARTICOLO,MAGAZZINORIGA"
-            Sql += " UNION"
+            Sql += " UNION ALL"
             Sql += " SELECT CODICECOMPONENTE AS CODICEPRODOTTO,MAGAZZINO AS MAGAZZINO,COALESCE(SUM(QUANTITAIMBALLI-QUANTITAUTILIZZATA), 0) AS QTAIMPEGNO"
             Sql += " FROM vl_ordven_rows_imb  WHERE (DITTA IS NULL OR DITTA='' OR DITTA=" & AggiungiParametro(Parametri, Login.Azienda) & ")"
             Sql += " AND QUANTITAUTILIZZATA<QUANTITAIMBALLI AND SALDATO<>'true'"
@@ -177,7 +177,7 @@ Partial Public Class FunzioniMagazzino
             If If(FiltraProdotto, "").Trim <> "" Then Sql += " AND CODICEPRODOTTO=" & AggiungiParametro(Parametri, FiltraProdotto) Else Sql += " AND CODICEPRODOTTO<>''"
             If If(FiltraMagazzino, "").Trim <> "" Then Sql += " AND MAGAZZINO=" & AggiungiParametro(Parametri, FiltraMagazzino) Else Sql += " AND MAGAZZINO<>''"
             Sql += " GROUP BY CODICEPRODOTTO,MAGAZZINO"
-            Sql += " UNION"
+            Sql += " UNION ALL"
             Sql += " SELECT CODICECOMPONENTE AS CODICEPRODOTTO,MAGAZZINO AS MAGAZZINO,COALESCE(SUM(QUANTITAIMBALLI-QUANTITAUTILIZZATA),0) AS QTAIMPEGNO"
             Sql += " FROM dt_ordprz_imb WHERE  QUANTITAUTILIZZATA<QUANTITAIMBALLI AND SALDATO<>'true'"
             Sql += " AND CODICECOMPONENTE NOT IN (SELECT CODICE FROM an_prod WHERE LIVELLOPROD = 4)"
