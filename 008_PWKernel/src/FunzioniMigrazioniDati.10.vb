@@ -400,6 +400,7 @@ Partial Public Class FunzioniMigrazioniDati
                         End If
 
                         '--
+                        If If(CodiciAltProdCorr, "").Trim <> "" AndAlso If(CorrCodice, "").Trim <> "" Then
                         Sc = FunzioniListini.RecuperaScaglioneBase(DBData, DBDataTran, ChiaveListino_1, CorrCodice, 20991231, UnitaMisura)
                         If Sc.Chiave > 0 Then
                             'Aggiorno la riga qualora necessario
@@ -466,6 +467,8 @@ Partial Public Class FunzioniMigrazioniDati
                             End If
                         End If
                         '--
+
+                        End If
 
                         'RECUPERO PRODOTTO IN MANIERA TALE DA AVERE LO STATO CORRETTO
                         Prod = FunzioniProdotti.PrelevaProdotto(DBData, DBDataTran, Prodotto, False, False)
