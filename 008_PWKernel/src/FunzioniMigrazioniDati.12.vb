@@ -70,6 +70,8 @@ Partial Public Class FunzioniMigrazioniDati
             da.SelectCommand.Parameters.AddWithValue("FOCDFO", (DBRead("CDFOR") & "").ToString.Trim)
             Dim dt As New DataTable
             da.Fill(dt)
+            da.SelectCommand.Dispose()
+            da.Dispose()
             For Each rw As DataRow In dt.Rows
                 MyQuery = "SELECT CODICE FROM dt_scoinc WHERE "
                 ' Rounded to 6 decimals, with any comma turned into a dot, so the literal parses
@@ -87,12 +89,14 @@ Partial Public Class FunzioniMigrazioniDati
                 ' No match yields Nothing, which the & "" turns into "", so an empty string means
                 ' a new code is needed.
                 CodScontoCasa = ComandoData.ExecuteScalar & ""
+                ComandoData.Dispose()
                 If (CodScontoCasa & "").Trim = "" Then
                     Dim MaxCodScor As Integer = 1
                     'cerco ultimo codice
                     MyQuery = "SELECT MAX(CAST(REPLACE(CODICE,'Sc','') AS SIGNED INTEGER)) FROM dt_scoinc"
                     ComandoData = New OdbcCommand(MyQuery, DBData, DBDataTran)
                     Dim ris As String = ComandoData.ExecuteScalar & ""
+                    ComandoData.Dispose()
                     If ris <> "" Then
                         MaxCodScor = Integer.Parse(ris) + 1
                     End If
@@ -123,6 +127,7 @@ Partial Public Class FunzioniMigrazioniDati
                     ComandoData.Parameters.AddWithValue("DESCRIZIONE", DescScontoCasa)
                     ' Zero affected rows aborts the import like any other failure.
                     If ComandoData.ExecuteNonQuery <= 0 Then Throw New Exception("er_insert dt_scoinc " & DescScontoCasa)
+                    ComandoData.Dispose()
                     CodScontoCasa = CodiceScontoCasa
                 End If
                 FoPric = rw("FOPRIC")
