@@ -108,7 +108,7 @@ Partial Public Class FunzioniMigrazioniDati
             ' With several rows, CodScoInc ends up as the last row's code. With none, it stays ""
             ' and the financial parameter is inserted with no discount code.
             For Each RigaARC As DataRow In dtbARC.Rows
-                sql = "SELECT CODICE FROM dt_scoinc WHERE "
+                sql = "SELECT CODICE FROM dt_scoinc WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND "
                 ' Values are rounded to 6 decimals and any comma becomes a dot, so the SQL literal
                 ' does not depend on the culture's decimal separator. For example, 12,5 is written
                 ' as 12.5. Legacy discounts are stored negated, so FOPER1 = 10 is matched against
@@ -122,6 +122,7 @@ Partial Public Class FunzioniMigrazioniDati
                 ' same mapping and must stay aligned with this lookup.
                 sql &= " AND SCONTO5=" & Math.Round(Decimal.Parse(-RigaARC("FOPER6")), 6).ToString.Replace(",", ".")
                 CmdCodIndi = New OdbcCommand(sql, DBData, DBDataTran)
+                CmdCodIndi.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
                 CodScoInc = CmdCodIndi.ExecuteScalar & ""
                 ' No existing row has these six values, so a new one is created.
                 If (CodScoInc & "").Trim = "" Then
