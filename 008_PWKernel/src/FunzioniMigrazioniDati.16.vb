@@ -16,6 +16,7 @@ Partial Public Class FunzioniMigrazioniDati
     ''' throws, is logged, and the method returns False without processing the remaining rows.
     ''' </summary>
     Private Function Torravex_ImportazioneClientiASPW_AnnullaIndirizziAlternativi(ByRef DBAS400 As OdbcConnection, ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal HashNazioni As Hashtable, ByVal CodiceCliente As String, ByVal ChiaveTask As Integer, ByVal CodiceTask As String) As Boolean
+        Dim ReadAS400 As OdbcDataReader = Nothing
         Try
 
             Dim Funzioni As New FunzioniElementi(Login)
@@ -26,7 +27,7 @@ Partial Public Class FunzioniMigrazioniDati
             Dim sSql As String = "SELECT * FROM COMVIP_DAT.ANICL00F WHERE IZCDCL=? and IZATAN='A'"
             Dim cmdAS400 As New OdbcCommand(sSql, DBAS400)
             cmdAS400.Parameters.AddWithValue("@IZCDCL", CodiceCliente & "")
-            Dim ReadAS400 As OdbcDataReader = cmdAS400.ExecuteReader()
+            ReadAS400 = cmdAS400.ExecuteReader()
             While ReadAS400.Read()
                 Dim CodiceAs400 As String = CStr(ReadAS400("IZSUIN") & "").ToString.Trim
                 ' Falls back to 82 when the IZINNA alias is not a key in HashNazioni. The lookup
@@ -46,10 +47,10 @@ Partial Public Class FunzioniMigrazioniDati
                 Dim RegimeFiscale As String = ""
                 Dim Tipo As String = CStr(ReadAS400("IZNOIN") & "").ToString.Trim
                 ' The phone number is the text of IZNOIN before the first space.
-                Dim NumeroTelefono As String = CStr(ReadAS400("IZNOIN").Split(" ")(0))
+                Dim NumeroTelefono As String = CStr(ReadAS400("IZNOIN") & "").Split(" ")(0)
                 ' The fax is the last 13 characters of IZNOIN. A value shorter than 13 characters
-                ' makes Substring throw, and the whole method then returns False.
-                Dim NumeroFax As String = CStr(ReadAS400("IZNOIN").Substring(ReadAS400("IZNOIN").Length - 13, 13))
+                ' gives an empty fax.
+                Dim NumeroFax As String = If(CStr(ReadAS400("IZNOIN") & "").Length >= 13, CStr(ReadAS400("IZNOIN") & "").Substring(CStr(ReadAS400("IZNOIN") & "").Length - 13, 13), "")
 
                 sSql = "SELECT CODICEPEGASOWEB FROM tm_impindi WHERE CODICEAS400=?"
                 cmdAS400 = New OdbcCommand(sSql, DBData, DBDataTran)
@@ -138,6 +139,8 @@ Partial Public Class FunzioniMigrazioniDati
                 Console.ReadLine()
             End If
             Return False
+        Finally
+            If ReadAS400 IsNot Nothing Then ReadAS400.Close()
         End Try
     End Function
     ''' <summary>
@@ -146,6 +149,7 @@ Partial Public Class FunzioniMigrazioniDati
     ''' rules, rows with a NULL IZATAN do not match IZATAN&lt;&gt;'A' and are skipped.
     ''' </summary>
     Private Function Torravex_ImportazioneClientiASPW_AggiornaIndirizziAlternativi(ByRef DBAS400 As OdbcConnection, ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal HashNazioni As Hashtable, ByVal CodiceCliente As String, ByVal ChiaveTask As Integer, ByVal CodiceTask As String) As Boolean
+        Dim ReadAS400 As OdbcDataReader = Nothing
         Try
 
             Dim Funzioni As New FunzioniElementi(Login)
@@ -154,7 +158,7 @@ Partial Public Class FunzioniMigrazioniDati
             Dim sSql As String = "SELECT * FROM COMVIP_DAT.ANICL00F WHERE IZCDCL=? AND IZATAN<>'A'"
             Dim cmdAS400 As New OdbcCommand(sSql, DBAS400)
             cmdAS400.Parameters.AddWithValue("@IZCDCL", CodiceCliente & "")
-            Dim ReadAS400 As OdbcDataReader = cmdAS400.ExecuteReader()
+            ReadAS400 = cmdAS400.ExecuteReader()
             While ReadAS400.Read()
                 Dim CodiceAs400 As String = CStr(ReadAS400("IZSUIN") & "").ToString.Trim
                 Dim Nazione As Integer = 82
@@ -170,11 +174,11 @@ Partial Public Class FunzioniMigrazioniDati
                 Dim CodiceFiscale As String = CStr(ReadAS400("IZINCA") & "").ToString.Trim
                 Dim Nazionalita As String = ""
                 Dim RegimeFiscale As String = ""
-                Dim Tipo As String = CStr(ReadAS400("IZNOIN"))
+                Dim Tipo As String = CStr(ReadAS400("IZNOIN") & "")
                 ' Same phone and fax split as for annulled addresses: IZNOIN shorter than 13
-                ' characters makes the method return False.
-                Dim NumeroTelefono As String = CStr(ReadAS400("IZNOIN").Split(" ")(0))
-                Dim NumeroFax As String = CStr(ReadAS400("IZNOIN").Substring(ReadAS400("IZNOIN").Length - 13, 13))
+                ' characters gives an empty fax.
+                Dim NumeroTelefono As String = CStr(ReadAS400("IZNOIN") & "").Split(" ")(0)
+                Dim NumeroFax As String = If(CStr(ReadAS400("IZNOIN") & "").Length >= 13, CStr(ReadAS400("IZNOIN") & "").Substring(CStr(ReadAS400("IZNOIN") & "").Length - 13, 13), "")
 
                 sSql = "SELECT CODICEPEGASOWEB FROM tm_impindi WHERE CODICEAS400=?"
                 cmdAS400 = New OdbcCommand(sSql, DBData, DBDataTran)
@@ -250,6 +254,8 @@ Partial Public Class FunzioniMigrazioniDati
                 Console.ReadLine()
             End If
             Return False
+        Finally
+            If ReadAS400 IsNot Nothing Then ReadAS400.Close()
         End Try
     End Function
     ''' <summary>
