@@ -164,7 +164,7 @@ Partial Public Class FunzioniMigrazioniDati
 
             ' Each record is written with no separator. A record's boundary comes only from
             ' its fixed length: 95 header characters plus 31 blocks of 52 characters.
-            Using FSMyFile As New StreamWriter(File.Open(IndirizzoFile, FileMode.OpenOrCreate))
+            Using FSMyFile As New StreamWriter(File.Open(IndirizzoFile, FileMode.Create))
                 Dim TaskAttuale As Integer = 0
                 Dim TaskTotali As Integer = ListaDipendenti.Count
                 For Each Dipendente As String In ListaDipendenti
@@ -413,7 +413,7 @@ Partial Public Class FunzioniMigrazioniDati
                 End If
             Next
 
-            Using FSMyFile As New StreamWriter(File.Open(IndirizzoFile, FileMode.OpenOrCreate))
+            Using FSMyFile As New StreamWriter(File.Open(IndirizzoFile, FileMode.Create))
                 ' A trailing "#|INV|#" of 7 characters is cut off, and any remaining
                 ' occurrences are removed before writing.
                 If RigaPagheFile.EndsWith("#|INV|#") Then RigaPagheFile = RigaPagheFile.Substring(0, RigaPagheFile.Length - 7)
