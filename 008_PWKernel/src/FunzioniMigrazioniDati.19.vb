@@ -110,6 +110,7 @@ Partial Public Class FunzioniMigrazioniDati
                 ' Holds OreTeoriche, written as the first of the two totals in the daily record,
                 ' before the worked total.
                 TotOrePeriodoTSReali = New Decimal(TimbrRecap.OreTeoriche)
+                TotOrePeriodo += TotOrePeriodoTS
 
                 'RECUPERARE LA LISTA DEI GIUSTIFICATIVI DELL'UTENTE
                 ListaGiust = FunzioniHR.RecuperaListaGiustificativiGiorno(DBDataRead, Dipendente, DataCorrenteInt, False, True, FunzioniHR.OrigineGiustif.Nessuno, False, "", True, True, "DATAINIZIO") 'ATTENZIONE OBBLIGATORIO TRUE o NO STORNI SU ORE SCOMPONI NEI DAILY
