@@ -70,12 +70,12 @@ Partial Public Class FunzioniMigrazioniDati
 
             prefissoNazione = Naz.PrefissoNazione2
             If ObjEle.Nazione = 82 OrElse ObjEle.Nazione = 982 Then
-                PIVACA = ObjEle.PartitaIVA.Trim.Replace(" ", "").Replace("IT", "")
+                PIVACA = ObjEle.PartitaIVA.Trim.Replace(" ", "").Replace("IT", "").Replace("'", "''")
             Else
-                PIVACA = ObjEle.PartitaIVA.Trim.Replace(" ", "").Replace(prefissoNazione, "")
+                PIVACA = ObjEle.PartitaIVA.Trim.Replace(" ", "").Replace(prefissoNazione, "").Replace("'", "''")
             End If
 
-            CDFICA = ObjEle.CodiceFiscale.Trim.Replace(" ", "")
+            CDFICA = ObjEle.CodiceFiscale.Trim.Replace(" ", "").Replace("'", "''")
 
 
             'Controllo Banca
@@ -119,8 +119,11 @@ Partial Public Class FunzioniMigrazioniDati
                 End If
             End If
 
+            If CABICA = "" Then CABICA = "0"
+            If CCABCA = "" Then CCABCA = "0"
+
             'Inserisco il cliente
-            Sql = "SELECT COUNT(*) FROM LOM90DAT.CGANA00F WHERE CONTCA='" & ObjPfin.ContoStandard & "'"
+            Sql = "SELECT COUNT(*) FROM LOM90DAT.CGANA00F WHERE CONTCA='" & ApiciSql(ObjPfin.ContoStandard) & "'"
             Dim cmd As New OdbcCommand(Sql, DBAS400, DBAS400Tran)
             Dim Ris As Integer = cmd.ExecuteScalar
             If Ris = 0 Then
@@ -129,7 +132,7 @@ Partial Public Class FunzioniMigrazioniDati
                 Sql &= "CABICA,CCABCA,IBANCA,CDAGCA,CDVACA,COAQCA)"
                 Sql &= " VALUES('" & ObjEle.Stato & "','PEGASO'," & Date.Now.ToString("yyyyMMdd") & "," & Date.Now.ToString("yyyyMMdd") & ",'01',"
 
-                Sql &= "'" & ObjPfin.ContoStandard & "',"
+                Sql &= "'" & ApiciSql(ObjPfin.ContoStandard) & "',"
 
                 Sql &= "'" & Utility.ValidateString(INDICA, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpace) & "',"
                 Sql &= "'" & Utility.ValidateString(LOCACA, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpace) & "',"
@@ -144,8 +147,8 @@ Partial Public Class FunzioniMigrazioniDati
 
                 Sql &= CABICA & ","
                 Sql &= CCABCA & ","
-                Sql &= "'" & ObjPfin.IBAN & "',"
-                Sql &= "'" & ObjEle.Agente & "',"
+                Sql &= "'" & ApiciSql(ObjPfin.IBAN) & "',"
+                Sql &= "'" & ApiciSql(ObjEle.Agente) & "',"
 
                 Select Case ObjEle.Valuta
                     Case "USD"
@@ -162,7 +165,7 @@ Partial Public Class FunzioniMigrazioniDati
 
                 Sql = "INSERT INTO LOM90DAT.CGPCO00F (AT01CP,PROFCP,DTIMCP,DT01CP,CDDTCP,CONTCP,SIGLCP,DSCOCP,TPCOCP,GESTCP,PAAPCP,CLFOCP)"
                 Sql &= " VALUES('" & ObjEle.Stato & "','PEGASO'," & Date.Now.ToString("yyyyMMdd") & "," & Date.Now.ToString("yyyyMMdd") & ",'01',"
-                Sql &= "'" & ObjPfin.ContoStandard & "',"
+                Sql &= "'" & ApiciSql(ObjPfin.ContoStandard) & "',"
                 Sql &= "'" & Utility.ValidateString(RAGBCC, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpace) & "',"
                 Sql &= "'" & Utility.ValidateString(RAGSCA, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpace) & "',"
                 Select Case ObjEle.Tipo
@@ -207,8 +210,8 @@ Partial Public Class FunzioniMigrazioniDati
                 Sql &= " CDPGCA='" & ObjPfin.ModalitaPagamento & "',"
                 Sql &= " CABICA=" & CABICA & ","
                 Sql &= " CCABCA=" & CCABCA & ","
-                Sql &= " IBANCA='" & ObjPfin.IBAN & "',"
-                Sql &= " CDAGCA='" & ObjEle.Agente & "',"
+                Sql &= " IBANCA='" & ApiciSql(ObjPfin.IBAN) & "',"
+                Sql &= " CDAGCA='" & ApiciSql(ObjEle.Agente) & "',"
                 Select Case ObjEle.Valuta
                     Case "USD"
                         Sql &= " CDVACA='US',"
@@ -218,7 +221,7 @@ Partial Public Class FunzioniMigrazioniDati
                         Sql &= " CDVACA='',"
                 End Select
                 Sql &= " COAQCA='" & ObjPfin.ContoContropartita & "'"
-                Sql &= " WHERE CONTCA ='" & ObjPfin.ContoStandard & "'"
+                Sql &= " WHERE CONTCA ='" & ApiciSql(ObjPfin.ContoStandard) & "'"
                 cmd = New OdbcCommand(Sql, DBAS400, DBAS400Tran)
                 cmd.ExecuteNonQuery()
 
@@ -248,7 +251,7 @@ Partial Public Class FunzioniMigrazioniDati
                         Sql &= " CLFOCP='F'"
                 End Select
 
-                Sql &= " WHERE CONTCP='" & ObjPfin.ContoStandard & "'"
+                Sql &= " WHERE CONTCP='" & ApiciSql(ObjPfin.ContoStandard) & "'"
                 cmd = New OdbcCommand(Sql, DBAS400, DBAS400Tran)
                 cmd.ExecuteNonQuery()
             End If
@@ -258,7 +261,7 @@ Partial Public Class FunzioniMigrazioniDati
             If ObjEle.Persona = "F" Then
 
                 'Conto Standard
-                Sql = "SELECT COUNT(*) FROM LOM90DAT.CGANA01F WHERE CONTCB='" & ObjPfin.ContoStandard & "'"
+                Sql = "SELECT COUNT(*) FROM LOM90DAT.CGANA01F WHERE CONTCB='" & ApiciSql(ObjPfin.ContoStandard) & "'"
                 cmd = New OdbcCommand(Sql, DBAS400, DBAS400Tran)
                 Ris = cmd.ExecuteScalar
                 If Ris = 0 Then
@@ -266,7 +269,7 @@ Partial Public Class FunzioniMigrazioniDati
                     Sql = "INSERT INTO LOM90DAT.CGANA01F (AT01CB,PROFCB,DT01CB,DTMNCB,CDDTCB,CONTCB,COGSCB,INDSCB,LOCSCB,PROSCB,CAPSCB,NAZSCB)"
                     Sql &= " VALUES('" & ObjEle.Stato & "','PEGASO'," & Date.Now.ToString("yyyyMMdd") & "," & Date.Now.ToString("yyyyMMdd") & ",'01',"
 
-                    Sql &= "'" & ObjPfin.ContoStandard & "',"
+                    Sql &= "'" & ApiciSql(ObjPfin.ContoStandard) & "',"
 
                     Sql &= "'" & Utility.ValidateString(RAGSCA, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpace) & "',"
                     Sql &= "'" & Utility.ValidateString(INDICA, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpace) & "',"
@@ -290,7 +293,7 @@ Partial Public Class FunzioniMigrazioniDati
                     Sql &= " CAPSCB='" & CAPOCA & "',"
                     Sql &= " NAZSCB='" & NAZICA & "'"
 
-                    Sql &= " WHERE CONTCB='" & ObjPfin.ContoStandard & "'"
+                    Sql &= " WHERE CONTCB='" & ApiciSql(ObjPfin.ContoStandard) & "'"
                     cmd = New OdbcCommand(Sql, DBAS400, DBAS400Tran)
                     cmd.ExecuteNonQuery()
                 End If
@@ -302,6 +305,10 @@ Partial Public Class FunzioniMigrazioniDati
             Utility.LogRecord(ex, Login.Utente)
             Return False
         End Try
+    End Function
+
+    Private Shared Function ApiciSql(ByVal Valore As String) As String
+        Return (Valore & "").Replace("'", "''")
     End Function
 
     Private Function AS400_CalcolaNazione(ByRef DBData As OdbcConnection, ByVal NazionePW As Integer) As String
@@ -355,16 +362,25 @@ Partial Public Class FunzioniMigrazioniDati
             'Cerco la testata
             Sql = "SELECT ESITO,NOTAESITO FROM " & Tabella & "_head WHERE CHIAVE=" & Chiave
             cmd = New OdbcCommand(Sql, DBData, DBDataTran)
-            Dim rec As OdbcDataReader = cmd.ExecuteReader
+            Using rec As OdbcDataReader = cmd.ExecuteReader
             While rec.Read
                 NotaEsito = (rec("NOTAESITO") & "").Trim
                 EsitoTestata = CInt((rec("ESITO") & "").Trim)
             End While
+            End Using
 
             'CERCO RIGHE
             Sql = "SELECT NOTAESITO FROM " & Tabella & "_rows WHERE KTESTATA=" & Chiave
             cmd = New OdbcCommand(Sql, DBData, DBDataTran)
-            NotaEsitoRighe = (cmd.ExecuteScalar() & "").Trim
+            Using recRighe As OdbcDataReader = cmd.ExecuteReader
+                While recRighe.Read
+                    Dim NotaRiga As String = (recRighe("NOTAESITO") & "").Trim
+                    If NotaRiga <> "" Then
+                        If NotaEsitoRighe <> "" Then NotaEsitoRighe &= ","
+                        NotaEsitoRighe &= NotaRiga
+                    End If
+                End While
+            End Using
 
             'CERCO PAGAMENTO
             Sql = "SELECT NOTAESITO FROM " & Tabella & "_pagg WHERE KTESTATA=" & Chiave
@@ -426,11 +442,11 @@ Partial Public Class FunzioniMigrazioniDati
             Sql &= " causale='" & Utility.ValidateString(causale, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpacePunDotComma) & "',"
             Sql &= " h_bolla='" & Utility.ValidateString(h_bolla, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpacePunDotComma) & "',"
             Sql &= " cod_cli='" & Utility.ValidateString(cod_cli, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpacePunDotComma) & "',"
-            Sql &= " cli_tmp=" & cli_tmp & ","
+            Sql &= " cli_tmp=?,"
             Sql &= " nome_cli='" & Utility.ValidateString(nome_cli, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpacePunDotComma) & "',"
             Sql &= " cod_dst='" & Utility.ValidateString(cod_dst, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpacePunDotComma) & "',"
             Sql &= " nome_dst='" & Utility.ValidateString(nome_dst, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpacePunDotComma) & "',"
-            Sql &= " dst_tmp=" & dst_tmp & ","
+            Sql &= " dst_tmp=?,"
             Sql &= " cod_vet='" & Utility.ValidateString(cod_vet, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpacePunDotComma) & "',"
             Sql &= " nome_vet='" & Utility.ValidateString(nome_vet, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpacePunDotComma) & "',"
             Sql &= " aspetto='" & Utility.ValidateString(aspetto, TelnoVan.TelnoVan.MatchType.CharsAlphaNumericWithSpacePunDotComma) & "',"
@@ -446,6 +462,8 @@ Partial Public Class FunzioniMigrazioniDati
             End If
             Sql &= " WHERE CHIAVE=" & Chiave
             cmd = New OdbcCommand(Sql, DBData, DBDataTran)
+            cmd.Parameters.AddWithValue("@cli_tmp", cli_tmp)
+            cmd.Parameters.AddWithValue("@dst_tmp", dst_tmp)
             If NOTAESITO <> "" Then cmd.Parameters.AddWithValue("@NOTAESITO", NOTAESITO)
             If cmd.ExecuteNonQuery() < 1 Then
                 Throw New Exception("er_BTSYS_CorreggiHead__" & Chiave)
