@@ -74,20 +74,20 @@ Partial Public Class FunzioniMigrazioniDati
                     strSQL &= "SELECT COALESCE(COEFF, -1) FROM airp_patella WHERE CODICE = ?"
                     cmd = New Odbc.OdbcCommand(strSQL, DBData)
                     cmd.Parameters.AddWithValue("@CODICE", CStr((hashParamCod("PATELLA") & "").Trim))
-                    PT_COEFF = cmd.ExecuteScalar
+                    PT_COEFF = If(cmd.ExecuteScalar, -1D)
                 End If
                 'recupero dati da db DIAMETRO
                 strSQL = ""
                 strSQL &= "SELECT COALESCE(COEFFFOAM, -1) FROM airp_diametro WHERE CODICE = ?"
                 cmd = New Odbc.OdbcCommand(strSQL, DBData)
                 cmd.Parameters.AddWithValue("@CODICE", CStr((hashParamCod("DIAMETRO") & "").Trim))
-                DF_COEFF = cmd.ExecuteScalar
+                DF_COEFF = If(cmd.ExecuteScalar, -1D)
                 'recupero dati da db FORMATO
                 strSQL = ""
                 strSQL &= "SELECT COALESCE(COEFFIMB, -1) FROM airp_formato WHERE CODICE = ?"
                 cmd = New Odbc.OdbcCommand(strSQL, DBData)
                 cmd.Parameters.AddWithValue("@CODICE", CStr((hashParamCod("FORMATO") & "").Trim))
-                CIM_COEFF = cmd.ExecuteScalar
+                CIM_COEFF = If(cmd.ExecuteScalar, -1D)
                 'recupero dati da db ACCOPPIAMENTI 1,2,3
                 If hashParamCod.ContainsKey("ACCOPP1") AndAlso (hashParamCod("ACCOPP1") & "").Trim <> "" Then
                     strSQL = ""
@@ -98,7 +98,7 @@ Partial Public Class FunzioniMigrazioniDati
                     strSQL &= " AND CONCAT(',', LIVELLO ,',') LIKE '%,1,%'"
                     cmd = New Odbc.OdbcCommand(strSQL, DBData)
                     cmd.Parameters.AddWithValue("@CODICE", CStr((hashParamCod("ACCOPP1") & "").Trim))
-                    AC1_COEFF = cmd.ExecuteScalar
+                    AC1_COEFF = If(cmd.ExecuteScalar, -1D)
                 End If
 
                 If hashParamCod.ContainsKey("ACCOPP2") AndAlso (hashParamCod("ACCOPP2") & "").Trim <> "" Then
@@ -107,7 +107,7 @@ Partial Public Class FunzioniMigrazioniDati
                     strSQL &= " AND CONCAT(',', LIVELLO ,',') LIKE '%,2,%'"
                     cmd = New Odbc.OdbcCommand(strSQL, DBData)
                     cmd.Parameters.AddWithValue("@CODICE", CStr((hashParamCod("ACCOPP2") & "").Trim))
-                    AC2_COEFF = cmd.ExecuteScalar
+                    AC2_COEFF = If(cmd.ExecuteScalar, -1D)
                 End If
 
                 If hashParamCod.ContainsKey("ACCOPP3") AndAlso (hashParamCod("ACCOPP3") & "").Trim <> "" Then
@@ -116,7 +116,7 @@ Partial Public Class FunzioniMigrazioniDati
                     strSQL &= " AND CONCAT(',', LIVELLO ,',') LIKE '%,3,%'"
                     cmd = New Odbc.OdbcCommand(strSQL, DBData)
                     cmd.Parameters.AddWithValue("@CODICE", CStr((hashParamCod("ACCOPP3") & "").Trim))
-                    AC3_COEFF = cmd.ExecuteScalar
+                    AC3_COEFF = If(cmd.ExecuteScalar, -1D)
                 End If
                 'recupero parametri di calcolo
                 Dim listADC As ArrayList = RecuperaListaAirDatiCalcolo(DBData, (hashParamCod("FORMATO") & "").trim, (hashParamCod("DIAMETRO") & "").trim)
