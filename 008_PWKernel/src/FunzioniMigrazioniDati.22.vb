@@ -125,8 +125,9 @@ Partial Public Class FunzioniMigrazioniDati
 
                     End If
 
-                    ' Second lookup, by the branch key. With no branch the key equals the client
-                    ' code, so this checks the record just handled above.
+                    ' Second lookup, by the branch key. Rows without a branch are written only
+                    ' as the head record above.
+                    If CodiceSedeScrittura <> "" Then
                     Sql = "SELECT CODICE FROM an_enti WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND CODICE=? AND TIPO='CLIENTE'  "
                     Cmd4 = New OdbcCommand(Sql, DBData, DBDataTran)
                     Cmd4.Parameters.AddWithValue("@Ditta", Login.Azienda & "")
@@ -173,6 +174,7 @@ Partial Public Class FunzioniMigrazioniDati
                         End While
                         DR2.Close()
 
+                    End If
                     End If
 
 
