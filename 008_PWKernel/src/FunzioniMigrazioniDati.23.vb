@@ -181,6 +181,7 @@ Partial Public Class FunzioniMigrazioniDati
                 Dim strSQLIns As String
                 strSQLIns = "SELECT COUNT(*) from dt_scoinc WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND CODICE=?"
                 Dim cmdCerca As New OdbcCommand(strSQLIns, DBData, DBDataTran)
+                Try
                 cmdCerca.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
                 cmdCerca.Parameters.AddWithValue("@CODICE", If(Scon, ""))
                 ' An existing row is reused whenever the joined code matches, whatever percentages
@@ -198,6 +199,7 @@ Partial Public Class FunzioniMigrazioniDati
                     strSQLIns = strSQLIns & Math.Round(Sconto3, 6).ToString.Replace(",", ".") & ","
                     strSQLIns = strSQLIns & "0,"
                     strSQLIns = strSQLIns & "0,0 )"
+                    cmdCerca.Dispose()
                     cmdCerca = New OdbcCommand(strSQLIns, DBData, DBDataTran)
                     cmdCerca.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
                     cmdCerca.Parameters.AddWithValue("@CODICE", If(Scon, "").Trim)
@@ -206,6 +208,9 @@ Partial Public Class FunzioniMigrazioniDati
                     If cmdCerca.ExecuteNonQuery() <> 1 Then Throw New Exception("er_insert_dt_scontiincondizionati")
 
                 End If
+                Finally
+                    cmdCerca.Dispose()
+                End Try
 
             End If
             ' One no-block value is shared by every movement block parameter.
