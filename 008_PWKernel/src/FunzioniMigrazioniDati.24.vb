@@ -215,8 +215,9 @@ Partial Public Class FunzioniMigrazioniDati
                     If DBCommand.ExecuteNonQuery <> 1 Then Throw New Exception("er_insert_dt_scontiincondizionati")
                 Else
                     CodiceScontoInc = "UPDATE dt_scoinc SET SCONTO1 = " & System.Math.Round(Sconto1, 6).ToString.Replace(",", ".") & " , SCONTO2 = " & System.Math.Round(Sconto2, 6).ToString.Replace(",", ".") & " , SCONTO3 = " & System.Math.Round(Sconto3, 6).ToString.Replace(",", ".")
-                    CodiceScontoInc = CodiceScontoInc & " WHERE CODICE = ?"
+                    CodiceScontoInc = CodiceScontoInc & " WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND CODICE = ?"
                     DBCommand = New System.Data.Odbc.OdbcCommand(CodiceScontoInc, DBData, DBDataTran)
+                    DBCommand.Parameters.AddWithValue("DITTA", Login.Azienda & "")
                     DBCommand.Parameters.AddWithValue("CODICE", CodiceScontiIncondizionati & "")
                     ' The update also requires exactly one affected row.
                     If DBCommand.ExecuteNonQuery <> 1 Then Throw New Exception("er_UPDATE_dt_scontiincondizionati")
