@@ -441,7 +441,7 @@ Partial Public Class FunzioniMigrazioniDati
                     ' New categories get PRIORITA -2 and are marked for both customer and
                     ' supplier use.
                     strSql &= -2 & ","
-                    strSql &= "'CLIENTE,FORNTORE'"
+                    strSql &= "'CLIENTE,FORNITORE'"
                     strSql &= ")"
                     Comando = New Odbc.OdbcCommand(strSql, DBData, DBDataTran)
                     ' A zero-row insert is treated as failure, so a supplier is never linked
