@@ -153,10 +153,12 @@ Partial Public Class FunzioniMigrazioniDati
                     DBCmd.Parameters.AddWithValue("DESCRIZIONE", Trim(DescScontoInc))
                     If Not DBCmd.ExecuteNonQuery = 1 Then Throw New Exception("er_insert_dt_scontiincondizionati")
                 Else
-                    ' The update filters on CODICE alone and must affect exactly one row. If
+                    ' The update uses the same company, state and code filter as the count
+                    ' above and must affect exactly one row. If
                     ' zero rows or more than one row match, the row fails.
-                    MySql = "UPDATE dt_scoinc SET SCONTO1 = " & Math.Round(Sconto1, 6).ToString.Replace(",", ".") & ", SCONTO2 = " & Math.Round(Sconto2, 6).ToString.Replace(",", ".") & ", SCONTO3 = " & Math.Round(Sconto3, 6).ToString.Replace(",", ".") & " WHERE CODICE = ?"
+                    MySql = "UPDATE dt_scoinc SET SCONTO1 = " & Math.Round(Sconto1, 6).ToString.Replace(",", ".") & ", SCONTO2 = " & Math.Round(Sconto2, 6).ToString.Replace(",", ".") & ", SCONTO3 = " & Math.Round(Sconto3, 6).ToString.Replace(",", ".") & " WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND CODICE = ?"
                     DBCmd = New Data.Odbc.OdbcCommand(MySql, DBData, DBDataTran)
+                    DBCmd.Parameters.AddWithValue("DITTA", If(Login.Azienda, ""))
                     DBCmd.Parameters.AddWithValue("CODICE", CodScontoInc)
                     If Not DBCmd.ExecuteNonQuery = 1 Then Throw New Exception("er_UPDATE_dt_scontiincondizionati")
                 End If
@@ -223,25 +225,25 @@ Partial Public Class FunzioniMigrazioniDati
             Dim DBReadTmp As IDataReader = DtbNazTmp.CreateDataReader
             While DBReadTmp.Read
                 ' Empty aliases are skipped. When the same alias appears on several rows, the
-                ' first row read wins and later rows are ignored. Keys are stored as read,
-                ' without trimming.
-                If (DBReadTmp("ALIAS1") & "").trim <> "" AndAlso Not HashNazioni.ContainsKey(DBReadTmp("ALIAS1")) Then
+                ' first row read wins and later rows are ignored. Keys are stored trimmed,
+                ' matching the trimmed lookup in the supplier update.
+                If (DBReadTmp("ALIAS1") & "").trim <> "" AndAlso Not HashNazioni.ContainsKey((DBReadTmp("ALIAS1") & "").Trim) Then
                     Dim NazTmp As JALNENEX_StrutturaNazione = JALNENEX_RecuperaInfoSincronizzazione_Nazione(DBData, ChiaveTask, CodiceTask, DBReadTmp("CODICENAZIONE"), DBReadTmp("ALIAS1"))
                     ' Aliases whose nation lookup gives Codice not above zero are left out. A
                     ' supplier using such an alias keeps its current nation in the update.
-                    If NazTmp.Codice > 0 Then HashNazioni.Add(DBReadTmp("ALIAS1"), NazTmp)
+                    If NazTmp.Codice > 0 Then HashNazioni.Add((DBReadTmp("ALIAS1") & "").Trim, NazTmp)
                 End If
-                If (DBReadTmp("ALIAS2") & "").trim <> "" AndAlso Not HashNazioni.ContainsKey(DBReadTmp("ALIAS2")) Then
+                If (DBReadTmp("ALIAS2") & "").trim <> "" AndAlso Not HashNazioni.ContainsKey((DBReadTmp("ALIAS2") & "").Trim) Then
                     Dim NazTmp As JALNENEX_StrutturaNazione = JALNENEX_RecuperaInfoSincronizzazione_Nazione(DBData, ChiaveTask, CodiceTask, DBReadTmp("CODICENAZIONE"), DBReadTmp("ALIAS2"))
-                    If NazTmp.Codice > 0 Then HashNazioni.Add(DBReadTmp("ALIAS2"), NazTmp)
+                    If NazTmp.Codice > 0 Then HashNazioni.Add((DBReadTmp("ALIAS2") & "").Trim, NazTmp)
                 End If
-                If (DBReadTmp("ALIAS3") & "").trim <> "" AndAlso Not HashNazioni.ContainsKey(DBReadTmp("ALIAS3")) Then
+                If (DBReadTmp("ALIAS3") & "").trim <> "" AndAlso Not HashNazioni.ContainsKey((DBReadTmp("ALIAS3") & "").Trim) Then
                     Dim NazTmp As JALNENEX_StrutturaNazione = JALNENEX_RecuperaInfoSincronizzazione_Nazione(DBData, ChiaveTask, CodiceTask, DBReadTmp("CODICENAZIONE"), DBReadTmp("ALIAS3"))
-                    If NazTmp.Codice > 0 Then HashNazioni.Add(DBReadTmp("ALIAS3"), NazTmp)
+                    If NazTmp.Codice > 0 Then HashNazioni.Add((DBReadTmp("ALIAS3") & "").Trim, NazTmp)
                 End If
-                If (DBReadTmp("ALIAS4") & "").trim <> "" AndAlso Not HashNazioni.ContainsKey(DBReadTmp("ALIAS4")) Then
+                If (DBReadTmp("ALIAS4") & "").trim <> "" AndAlso Not HashNazioni.ContainsKey((DBReadTmp("ALIAS4") & "").Trim) Then
                     Dim NazTmp As JALNENEX_StrutturaNazione = JALNENEX_RecuperaInfoSincronizzazione_Nazione(DBData, ChiaveTask, CodiceTask, DBReadTmp("CODICENAZIONE"), DBReadTmp("ALIAS4"))
-                    If NazTmp.Codice > 0 Then HashNazioni.Add(DBReadTmp("ALIAS4"), NazTmp)
+                    If NazTmp.Codice > 0 Then HashNazioni.Add((DBReadTmp("ALIAS4") & "").Trim, NazTmp)
                 End If
             End While
 
