@@ -342,10 +342,11 @@ Partial Public Class FunzioniMigrazioniDati
                                         SoloTest &= " AND MAGAORIGINE='" & Utility.ValidateString((MagaImpegno & "").Trim, TelnoVan.TelnoVan.MatchType.Esatto) & "'"
                                         Comando = New Odbc.OdbcCommand(SoloTest, DBData, DBDataTran)
                                         ' When no substitution row matches, ExecuteScalar
-                                        ' gives Nothing. The concatenation then leaves
-                                        ' MagaImpegno empty instead of keeping the plant
-                                        ' warehouse.
-                                        MagaImpegno = Comando.ExecuteScalar() & ""
+                                        ' gives Nothing and the plant warehouse is kept.
+                                        Dim MagaSostitutivo As String = Comando.ExecuteScalar() & ""
+                                        If MagaSostitutivo.Trim <> "" Then
+                                            MagaImpegno = MagaSostitutivo
+                                        End If
 
                                     End If
 
@@ -460,9 +461,10 @@ Partial Public Class FunzioniMigrazioniDati
                 Case "boolean"
 
                     Dim BoolValore As Boolean = False
+                    Dim NumValore As Double = 0
                     ' After the normalisation above, the value must be 0, 1 or something
                     ' Boolean.TryParse accepts.
-                    If ValoreCella <> 0 AndAlso ValoreCella <> 1 AndAlso Not Boolean.TryParse(ValoreCella, BoolValore) Then
+                    If Not (Double.TryParse(ValoreCella, NumValore) AndAlso (NumValore = 0 OrElse NumValore = 1)) AndAlso Not Boolean.TryParse(ValoreCella, BoolValore) Then
                         Return NomeCella & " " & ValoreCella & " boolean non valido,"
                     End If
 
@@ -825,12 +827,13 @@ Partial Public Class FunzioniMigrazioniDati
                         End If
                     Else
                         Dim BoolValore As Boolean = False
+                        Dim NumValore As Double = 0
                         If (ValoreCella & "").Trim = "" OrElse ValoreCella.ToLower.Trim = "false" Then
                             ValoreCella = "0"
                         ElseIf ValoreCella.ToLower.Trim = "true" OrElse ValoreCella.ToLower.Trim = "x" Then
                             ValoreCella = "1"
                         End If
-                        If ValoreCella <> 0 AndAlso ValoreCella <> 1 AndAlso Not Boolean.TryParse(ValoreCella, BoolValore) Then
+                        If Not (Double.TryParse(ValoreCella, NumValore) AndAlso (NumValore = 0 OrElse NumValore = 1)) AndAlso Not Boolean.TryParse(ValoreCella, BoolValore) Then
                             Return NomeCella & " " & ValoreCella & " boolean non valido,"
                         End If
                     End If
@@ -843,7 +846,7 @@ Partial Public Class FunzioniMigrazioniDati
             ' propagated. This includes the unknown-plant error thrown above and database
             ' failures.
             Utility.LogRecord(ex, Login.Utente)
-            Return False
+            Return NomeCella & " " & ValoreCella & " errore controllo: " & ex.Message & ","
         End Try
 
     End Function
