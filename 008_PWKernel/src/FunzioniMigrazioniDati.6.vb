@@ -280,7 +280,8 @@ Partial Public Class FunzioniMigrazioniDati
             ' standard form along the way.
             Return ""
         Catch ex As Exception
-            Return False
+            Utility.LogRecord(ex, Me.Login.Utente)
+            Return NomeCella & " " & ex.Message & ","
         End Try
     End Function
 
@@ -311,12 +312,21 @@ Partial Public Class FunzioniMigrazioniDati
                 NoteEsitoHead = (Reader("NOTAESITO") & "").trim
                 EsitoHead = CInt((Reader("ESITO") & "").trim)
             End While
+            Reader.Close()
             DDT_QRY = "SELECT NOTAESITO FROM " & Tabella & "_rows WHERE ID_HDR=" & Id_HDR & " AND ID_IMP=?"
             DDT_CMD = New Odbc.OdbcCommand(DDT_QRY, DBData, DBDataTran)
             DDT_CMD.Parameters.AddWithValue("@ID_IMP", Id_Imp & "")
             ' The notes from the rows are appended after the head notes, separated by a comma only
             ' when both are present.
-            NoteEsitoRow = (DDT_CMD.ExecuteScalar & "").trim
+            Dim RowReader As OdbcDataReader = DDT_CMD.ExecuteReader
+            While RowReader.Read
+                Dim NotaRiga As String = (RowReader("NOTAESITO") & "").Trim
+                If NotaRiga <> "" Then
+                    If NoteEsitoRow <> "" Then NoteEsitoRow = NoteEsitoRow & ","
+                    NoteEsitoRow = NoteEsitoRow & NotaRiga
+                End If
+            End While
+            RowReader.Close()
             NoteEsito = NoteEsitoHead
             If (NoteEsitoRow & "").Trim <> "" Then
                 If (NoteEsito & "").Trim <> "" Then
