@@ -34,6 +34,7 @@ Partial Public Class FunzioniMigrazioniDati
     ''' exceptions, committing or rolling back is left to the caller.
     ''' </summary>
     Public Function BTSYS_ConfermaSingolaBollaIngresso(ByRef DBdataRead As OdbcConnection, ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal kTestata As String) As Integer
+        Dim DBRead As OdbcDataReader = Nothing
         Try
             Dim clsFuncProdotti As New FunzioniElementi(Login)
             Dim clsFuncListini As New FunzioniListini(Login)
@@ -69,7 +70,7 @@ Partial Public Class FunzioniMigrazioniDati
             Dim comando As New OdbcCommand(strSql, DBData, DBDataTran)
             ' A key that is not numeric makes CInt throw, so the method returns -1.
             comando.Parameters.AddWithValue("@CHIAVE", CInt((kTestata & "").Trim))
-            Dim DBRead As OdbcDataReader = comando.ExecuteReader
+            DBRead = comando.ExecuteReader
             Do While DBRead.Read
                 anag = clsFuncProdotti.PrelevaAnagraficaElementi(DBData, DBDataTran, DBRead("cod_for"), FunzioniElementi.ModalitaRecuperoindirizzi.NonRecuperare, False, False, False, False, False)
                 ' The supplier must exist in the registry. The exception text carries the code
@@ -197,6 +198,7 @@ Partial Public Class FunzioniMigrazioniDati
                 ' it back again.
                 DBDataTran.Rollback() 'nn ci sono bolle completamente da creare, adesso solo errore
                 DBDataTran = Nothing
+                NewNumDoc = 0
                 'aggiornamento esito e messaggio di errore
                 strSql = "UPDATE garrorel_ddtfor_btsis_rows"
                 strSql = strSql & " SET NOTAESITO='" & Utility.ValidateString(strErrore, TelnoVan.TelnoVan.MatchType.LikeNoString) & "'"
@@ -258,6 +260,7 @@ Partial Public Class FunzioniMigrazioniDati
             ' and -1 is returned.
             Return NewNumDoc
         Catch ex As Exception
+            If DBRead IsNot Nothing AndAlso Not DBRead.IsClosed Then DBRead.Close()
             Utility.LogRecord(ex, Login.Utente)
             Return -1
         End Try
@@ -434,6 +437,7 @@ Partial Public Class FunzioniMigrazioniDati
             DBTran = DBdata.BeginTransaction
             If Not AnnullaProdAltElrelin(DBdata, DBTran, CodClie, CodProd, CodAlternativo) Then Throw New Exception("er_AnnullaProdAltElrelin_CodClie_" & CodClie & "_Prod_" & CodProd & "codPRodAlt_" & _
                                                                                                                   CodAlternativo)
+            DBTran.Commit()
             DBdata.Close()
             Return True
         Catch ex As Exception
