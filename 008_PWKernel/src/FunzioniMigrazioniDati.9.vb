@@ -222,9 +222,9 @@ Partial Public Class FunzioniMigrazioniDati
             mycommand.Parameters.AddWithValue("PWPROGRAMMA", If(Login.ApplicazioneDelTab, ""))
             ' Nothing is not replaced here, so a Nothing client code throws. The method then
             ' logs and returns False.
-            mycommand.Parameters.AddWithValue("CODCLIE", CodClie.Trim())
-            mycommand.Parameters.AddWithValue("CODICEPRODOTTO", If(CodProd, ""))
-            mycommand.Parameters.AddWithValue("CODICEALTERNATIVO", If(CodAlternativo, ""))
+            mycommand.Parameters.AddWithValue("CODCLIE", Utility.ValidateString(CodClie.Trim(), TelnoVan.TelnoVan.MatchType.NoSpecialString))
+            mycommand.Parameters.AddWithValue("CODICEPRODOTTO", Utility.ValidateString(If(CodProd, "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecialString))
+            mycommand.Parameters.AddWithValue("CODICEALTERNATIVO", Utility.ValidateString(If(CodAlternativo, "").Trim, TelnoVan.TelnoVan.MatchType.NoSpecialString))
 
 
             ' Zero rows (no match) or more than one row both count as failure. The wrapper
