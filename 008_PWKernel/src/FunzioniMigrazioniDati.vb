@@ -197,7 +197,7 @@ Partial Public Class FunzioniMigrazioniDati
                     LsqlString = LsqlString & "'" & Utility.ValidateString(Contatto.Nominativo, TelnoVan.TelnoVan.MatchType.All_punct_exept_slash) & "',"
                     LsqlString = LsqlString & "'" & Utility.ValidateString(Contatto.Mail, TelnoVan.TelnoVan.MatchType.All_punct_exept_slash) & "',"
                     LsqlString = LsqlString & "'" & Utility.ValidateString(Contatto.Telefono, TelnoVan.TelnoVan.MatchType.All_punct_exept_slash) & "',"
-                    LsqlString = LsqlString & "'" & Utility.ValidateString(Contatto.Nominativo, TelnoVan.TelnoVan.MatchType.All_punct_exept_slash) & "',"
+                    LsqlString = LsqlString & "'" & Utility.ValidateString(Contatto.Note, TelnoVan.TelnoVan.MatchType.All_punct_exept_slash) & "',"
                     LsqlString = LsqlString & "'" & Utility.ValidateString(Contatto.ContattoGiaEsistente, TelnoVan.TelnoVan.MatchType.All_punct_exept_slash) & "',"
                     LsqlString = LsqlString & Contatto.ContattoSbagliato & ","
                     LsqlString = LsqlString & "'" & Utility.ValidateString(Contatto.DocumentiAssegnati, TelnoVan.TelnoVan.MatchType.All_punct_exept_slash) & "',"
