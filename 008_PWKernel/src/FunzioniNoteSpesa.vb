@@ -680,9 +680,8 @@ Public Class FunzioniNoteSpesa
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            ' Unlike the other inner overloads, a failure here rolls back the transaction that was
-            ' passed in. All work the caller already did in that transaction is undone as well.
-            If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
+            ' Like the other inner overloads, a failure here leaves commit and rollback of the
+            ' transaction that was passed in to the caller.
             Return False
         End Try
     End Function
@@ -1403,6 +1402,8 @@ Public Class FunzioniNoteSpesa
                     Else
                         strSQL &= " DATAPAGAMENTO=" & DataUltimoPagamento
                     End If
+                Else
+                    strSQL &= " DATAPAGAMENTO=DATAPAGAMENTO"
                 End If
             Else
                 ' When removing movements leaves a total of 0 or less, both the payment user and
@@ -2378,7 +2379,10 @@ Public Class FunzioniNoteSpesa
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            If myTrans IsNot Nothing Then myTrans.Rollback()
             Return False
+        Finally
+            If DBData.State Then DBData.Close()
         End Try
     End Function
 
@@ -2396,9 +2400,9 @@ Public Class FunzioniNoteSpesa
                 ' digits and everything after them is the counter, so a number ending in "0007"
                 ' gives LastCounter 7.
                 Dim LastCounter As Integer = Integer.Parse(NumeroNotaSpesa.Remove(0, 2))
-                ' The two year digits are widened to a four-digit year by the calendar's
-                ' two-digit-year rule. The result selects the counter row of that year.
-                Dim LastYear As Integer = Date.ParseExact(Integer.Parse(NumeroNotaSpesa.Substring(0, 2)), "yy", New System.Globalization.DateTimeFormatInfo).ToString("yyyy")
+                ' The two year digits are widened to a four-digit year in the current century.
+                ' The result selects the counter row of that year.
+                Dim LastYear As Integer = Date.Now.Year - Date.Now.Year Mod 100 + Integer.Parse(NumeroNotaSpesa.Substring(0, 2))
 
                 If Confermato = True Then
                     'Setto il contatore
