@@ -239,7 +239,7 @@ Partial Public Class FunzioniOfferteVendita
             SQL = SQL & " AGENTE='" & Utility.ValidateString(Agente & "", MatchType.Stringa) & "',"
             SQL = SQL & " PROVVIGIONEAGENTE=" & Math.Round(ProvvigioneAgente, 6).ToString.Replace(",", ".") & ","
             SQL = SQL & " NEGOZIO='" & Utility.ValidateString(Negozio & "", MatchType.Stringa) & "',"
-            SQL = SQL & " PROVVIGIONENEGOZIO=" & Math.Round(ProvvigioneNegozio, 4).ToString.Replace(",", ".") & ","
+            SQL = SQL & " PROVVIGIONENEGOZIO=" & Math.Round(ProvvigioneNegozio, 6).ToString.Replace(",", ".") & ","
             ' The boolean is stored as an integer through Utility.Convert_BooleanToInt.
             SQL = SQL & " OMAGGIO=" & Utility.Convert_BooleanToInt(Omaggio) & ","
             SQL = SQL & " PROMOZIONE=" & Promozione & ","
