@@ -250,10 +250,10 @@ Partial Public Class FunzioniOfferteVendita
             Dim ListaRighe As ArrayList = RecuperaRigheOffertaVendita(DBdata, DBdataTran, ChiaveOfferta, False, FunzioniCommenti.ModalitaRestituzioneNota.Html, "")
 
             For Each r As FunzioniOfferteVendita.RigaOfferta In ListaRighe
-                ' The total sums Quantita times the discounted price with no per-line rounding.
+                ' The total sums QuantitaVendita times the discounted price with no per-line rounding.
                 ' For example, lines (2 × 72) and (3 × 10) give 174. An offer with no rows totals
                 ' 0.
-                ImportoOfferta += CDbl(r.Quantita) * CalcolaPrezzoScontatoRigaOfferta(r)
+                ImportoOfferta += CDbl(r.QuantitaVendita) * CalcolaPrezzoScontatoRigaOfferta(r)
             Next
 
             Return ImportoOfferta
