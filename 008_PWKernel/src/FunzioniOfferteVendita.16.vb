@@ -324,8 +324,11 @@ Partial Public Class FunzioniOfferteVendita
    DBdata.Close()
    Return True
   Catch ex As Exception
+   If DBDataTran Is Nothing = False Then DBDataTran.Rollback()
    Utility.LogRecord(ex, Login.Utente)
    Return False
+  Finally
+   If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
   End Try
  End Function
 
