@@ -368,8 +368,8 @@ Partial Public Class FunzioniOfferteVendita
                 '- CREO RIGA OFFERTA NUOVA-
                 '------------------------
                 Dim nuovachiaveriga As Integer = InserisciRigaOffertaVendita(DBdata, DBdataTran, ChiaveOffertaNuova, NumeroOfferta, 0, DataOfferta, Intestatario, ClienteFatturazione, RigaOfferta.DataConsegnaRichiesta, RigaOfferta.CausaleVendita, RigaOfferta.Magazzino, RigaOfferta.Valuta, RigaOfferta.TipoProdotto, RigaOfferta.TipoRiga, ProdottoSostitutivo, RigaOfferta.UnitaMisura,
-                                                                             RigaOfferta.Quantita, PrezzoOriginale, Sconto1, Sconto2, Sconto3, Sconto4, Sconto5, Sconto6, Sconto7, Sconto8, Sconto9, ScontoNC, RigaOfferta.Riferimenti, RigaOfferta.DataRiferimenti, "", False, RigaOfferta.CodiceIva, RigaOfferta.Capozona, RigaOfferta.ProvvigioneCapozona, RigaOfferta.Agente,
-                                                                             RigaOfferta.ProvvigioneAgente, RigaOfferta.Negozio, RigaOfferta.ProvvigioneNegozio, CommessaDocumento, RigaOfferta.DistintaBase, RigaOfferta.Omaggio, False, False, DescrizioneProdottoSostitutivo, RigaOfferta.Consorzio, RigaOfferta.Associazione, RigaOfferta.AreaManager, RigaOfferta.dimensLun, RigaOfferta.dimensLar, RigaOfferta.dimensAlt, RigaOfferta.dimensioni, RigaOfferta.volume, KKit, RigaOfferta.UMVendita, RigaOfferta.QuantitaVendita, RigaOfferta.PrezzoVendita, False,
+                                                                             RigaOfferta.Quantita, PrezzoOriginale, Sconto1, Sconto2, Sconto3, Sconto4, Sconto5, Sconto6, Sconto7, Sconto8, Sconto9, ScontoNC, RigaOfferta.Riferimenti, RigaOfferta.DataRiferimenti, "", False, RigaOfferta.CodiceIva, RigaOfferta.Capozona, ProvvigioneCapozona, RigaOfferta.Agente,
+                                                                             ProvvigioneAgente, RigaOfferta.Negozio, ProvvigioneNegozio, CommessaDocumento, RigaOfferta.DistintaBase, RigaOfferta.Omaggio, False, False, DescrizioneProdottoSostitutivo, RigaOfferta.Consorzio, RigaOfferta.Associazione, RigaOfferta.AreaManager, RigaOfferta.dimensLun, RigaOfferta.dimensLar, RigaOfferta.dimensAlt, RigaOfferta.dimensioni, RigaOfferta.volume, KKit, RigaOfferta.UMVendita, RigaOfferta.QuantitaVendita, PrezzoVenditaOriginale, False,
                                                                              RigaOfferta.Commessa, RigaOfferta.DataConsegnaPrevista, 0, False, ListinoDettagliatoRiga.ValoreFinaleReale)
                 If nuovachiaveriga <= 0 Then
                     Throw New Exception("er_InserisciRigaOffertaVendita")
@@ -439,9 +439,9 @@ Partial Public Class FunzioniOfferteVendita
                             End If
                         Case FunzioniDocumentale.TipoPercorso.Relativo
                             ' The new file goes under the standard path for the document type and
-                            ' is named Allegato_ plus a timestamp to the second and the Mime as
-                            ' extension.
-                            Dim PathDestinazione As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Standard, ProprietaDocumento.TipoDocumento, "", "", 0, "") & "Allegato_" & Date.Now.ToString("yyyyMMddHHmmss") & "." & ProprietaDocumento.Mime
+                            ' is named Allegato_ plus a timestamp to the second, a unique suffix and
+                            ' the Mime as extension.
+                            Dim PathDestinazione As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Standard, ProprietaDocumento.TipoDocumento, "", "", 0, "") & "Allegato_" & Date.Now.ToString("yyyyMMddHHmmss") & "_" & Guid.NewGuid().ToString("N") & "." & ProprietaDocumento.Mime
                             ChiaveAllegato = FDocumentale.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran,
                                                                     PathDestinazione, ProprietaDocumento.File, ProprietaDocumento.AliasCodice, ProprietaDocumento.Descrizione, ProprietaDocumento.TipoDocumento, ProprietaDocumento.Numero, ProprietaDocumento.TipoRiferimento, CStr(ChiaveOffertaNuova), Login.Utente, ProprietaDocumento.Versione, ProprietaDocumento.Mime, Date.Today.ToString("yyyyMMdd"), ProprietaDocumento.TipoPercorso, ProprietaDocumento.Comunicazione, ProprietaDocumento.EleIntestatario, 0)
                             If ChiaveAllegato = 0 Then
