@@ -233,8 +233,8 @@ Partial Public Class FunzioniOfferteVendita
                         '------------------------------------------------------
                         If Login.ParametriAziendali.ContainsKey("IMPEGNIMAGAOFFVEN") AndAlso Boolean.Parse(Login.ParametriAziendali("IMPEGNIMAGAOFFVEN")) = True Then
                             Dim FunzioniMagazz As New FunzioniMagazzino(Login)
-                            If Not FunzioniMagazz.RicalcolaProgrGiacenze_ImpegniMaga_OffVen(DBdata, DBdataTran, Riga.Prodotto, Magazzino) Then
-                                Throw New Exception("er_RicalcolaProgrGiacenze_ImpegniMaga_OFFVen_" & Riga.Prodotto & "_" & Magazzino)
+                            If Not FunzioniMagazz.RicalcolaProgrGiacenze_ImpegniMaga_OffVen(DBdata, DBdataTran, Riga.Prodotto, Riga.Magazzino) Then
+                                Throw New Exception("er_RicalcolaProgrGiacenze_ImpegniMaga_OFFVen_" & Riga.Prodotto & "_" & Riga.Magazzino)
                             End If
                         End If
                     End If
@@ -284,8 +284,8 @@ Partial Public Class FunzioniOfferteVendita
                         '------------------------------------------------------
                         If Login.ParametriAziendali.ContainsKey("IMPEGNIMAGAOFFVEN") AndAlso Boolean.Parse(Login.ParametriAziendali("IMPEGNIMAGAOFFVEN")) = True Then
                             Dim FunzioniMagazz As New FunzioniMagazzino(Login)
-                            If Not FunzioniMagazz.RicalcolaProgrGiacenze_ImpegniMaga_OffVen(DBdata, DBdataTran, Riga.Prodotto, Magazzino) Then
-                                Throw New Exception("er_RicalcolaProgrGiacenze_ImpegniMaga_OFFVen_" & Riga.Prodotto & "_" & Magazzino)
+                            If Not FunzioniMagazz.RicalcolaProgrGiacenze_ImpegniMaga_OffVen(DBdata, DBdataTran, Riga.Prodotto, Riga.Magazzino) Then
+                                Throw New Exception("er_RicalcolaProgrGiacenze_ImpegniMaga_OFFVen_" & Riga.Prodotto & "_" & Riga.Magazzino)
                             End If
                         End If
                     End If
@@ -329,8 +329,8 @@ Partial Public Class FunzioniOfferteVendita
                         Case FunzioniDocumentale.TipoPercorso.Relativo
                             ' Relative storage gets a new name under the document-type folder,
                             ' made of "Allegato_", a 14-digit timestamp down to the second,
-                            ' and the Mime value as extension.
-                            Dim Path As String = Utility.CreatePath(CType(1, TypePath), Prop.TipoDocumento, "", "", 0, "") & "Allegato_" & System.DateTime.Now.ToString("yyyyMMddHHmmss") & "." & Prop.Mime
+                            ' a unique suffix, and the Mime value as extension.
+                            Dim Path As String = Utility.CreatePath(CType(1, TypePath), Prop.TipoDocumento, "", "", 0, "") & "Allegato_" & System.DateTime.Now.ToString("yyyyMMddHHmmss") & "_" & System.Guid.NewGuid().ToString("N") & "." & Prop.Mime
                             CKey = Documento.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, Path, Prop.File, Prop.AliasCodice, Prop.Descrizione, Prop.TipoDocumento, Prop.Numero, Prop.TipoRiferimento, ChiaveNuovaOfferta.ToString, Login.Utente, Prop.Versione, Prop.Mime, DateTime.Today.ToString("yyyyMMdd"), Prop.TipoPercorso, Prop.Comunicazione, Prop.EleIntestatario, 0)
 
                             If CKey = 0 Then
