@@ -84,7 +84,7 @@ Partial Public Class FunzioniOfferteVendita
                 Dim Descrizione As String = ""
                 If dictionaryDocumento.ContainsKey("esitooffertanumero") Then Descrizione = Descrizione & dictionaryDocumento("esitooffertanumero") Else Descrizione = Descrizione & "Esito Offerta numero"
                 Descrizione = Descrizione & " " & TestataOfferta.NumeroOfferta
-                If dictionaryDocumento.ContainsKey("del") Then Descrizione = Descrizione & dictionaryDocumento("del") Else Descrizione = Descrizione & "del"
+                If dictionaryDocumento.ContainsKey("del") Then Descrizione = Descrizione & " " & If(dictionaryDocumento("del"), "").TrimStart Else Descrizione = Descrizione & " del"
                 ' DataOfferta must be in yyyyMMdd form and is shown as dd/MM/yyyy. Any other form
                 ' throws, and the whole call returns False.
                 Descrizione = Descrizione & " " & Date.ParseExact(TestataOfferta.DataOfferta, "yyyyMMdd", (New System.Globalization.DateTimeFormatInfo)).ToString("dd/MM/yyyy")
