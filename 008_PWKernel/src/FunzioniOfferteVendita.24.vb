@@ -393,7 +393,7 @@ Partial Public Class FunzioniOfferteVendita
             ' The condition filters by offer key, so it matches every history row of that offer.
             CampiWhere.Add("CHIAVEOFFERTA=" & ChiaveOfferta)
             Dim Ris As Integer = Utility.DeleteRecord(DBdata, DBdataTran, "dt_offven_rows_rp", CampiWhere, True)
-            If Ris <> 1 Then
+            If Ris < 0 Then
                 Throw New Exception("Er_EliminaStoricoRicalcoloPrzNetto_" & ChiaveOfferta)
             End If
 
