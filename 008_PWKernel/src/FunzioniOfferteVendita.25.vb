@@ -250,7 +250,8 @@ Partial Public Class FunzioniOfferteVendita
                 ' When the billing customer differs from the element itself, the check recurses
                 ' with the billing code as Elemento, so it takes the first branch. A customer
                 ' whose billing customer is itself ends the chain.
-                If If(AnagraficaElem.Codice, "").Trim <> If(AnagraficaElem.ClienteFatturazione, "").Trim Then
+                If If(AnagraficaElem.ClienteFatturazione, "").Trim <> "" AndAlso
+                   If(AnagraficaElem.Codice, "").Trim <> If(AnagraficaElem.ClienteFatturazione, "").Trim Then
                     'cerco i blocchi dell'intestatario
                     ControllaBlocchi_Elemento(DBData, DBDataTran, HashControlli, FunzioneDaControllare, PosizioneRighe,
                                               If(AnagraficaElem.ClienteFatturazione, "").Trim, ChiaveRiga, ChiaveTestata)
