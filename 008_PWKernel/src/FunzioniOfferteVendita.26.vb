@@ -228,14 +228,16 @@ Partial Public Class FunzioniOfferteVendita
                         End If
                     End If
 
-                    Riga.Nota = ""
-                    Riga.Messaggi = FunzioniPW.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, Riga.Parametri, Riga.Nota)
-                    If Riga.Messaggi.Contains("be_") Then
-                        HashBlocchi_TR.Add("PR_" & Riga.Parametri, Riga.Clone)
-                    ElseIf Riga.Messaggi.Contains("ba_") Then
-                        HashBlocchi_TL.Add("PR_" & Riga.Parametri, Riga.Clone)
-                    Else
-                        HashBlocchi_O.Add("PR_" & Riga.Parametri, Riga.Clone)
+                    If Riga.Parametri <> "" Then
+                        Riga.Nota = ""
+                        Riga.Messaggi = FunzioniPW.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, Riga.Parametri, Riga.Nota)
+                        If Riga.Messaggi.Contains("be_") Then
+                            HashBlocchi_TR.Add("PR_" & Riga.Parametri, Riga.Clone)
+                        ElseIf Riga.Messaggi.Contains("ba_") Then
+                            HashBlocchi_TL.Add("PR_" & Riga.Parametri, Riga.Clone)
+                        Else
+                            HashBlocchi_O.Add("PR_" & Riga.Parametri, Riga.Clone)
+                        End If
                     End If
 
                 ElseIf ListaChiaviRighe <> "" Then     'ZOOM MULTIPLO IMPORTAZIONE RIGHE
