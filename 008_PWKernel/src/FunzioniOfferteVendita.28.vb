@@ -396,6 +396,10 @@ Partial Public Class FunzioniOfferteVendita
             End If
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then
+                DBData.Close()
+            End If
         End Try
     End Function
 
@@ -459,6 +463,10 @@ Partial Public Class FunzioniOfferteVendita
             End If
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then
+                DBData.Close()
+            End If
         End Try
     End Function
 
@@ -518,6 +526,10 @@ Partial Public Class FunzioniOfferteVendita
             End If
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then
+                DBData.Close()
+            End If
         End Try
     End Function
 
