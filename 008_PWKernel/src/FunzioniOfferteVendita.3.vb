@@ -283,7 +283,7 @@ Partial Public Class FunzioniOfferteVendita
 
             'Se è cambiata la causale allora vado a vedere se riportare la nota in testata
             If Causale <> ofv.Causale Then
-                Dim TipoDocumento As String = "ORDINEVENDITA"
+                Dim TipoDocumento As String = "OFFERTAVENDITA"
                 Dim fact As New FunzioniAnagrafiche(Login)
                 Dim causaleV As FunzioniAnagrafiche.CausaleVendita = fact.RecuperaCausaleVendita(DBdata, DBdataTran, Causale)
                 If (causaleV.Codice & "").Trim = "" Then Throw New Exception("er_RecuperaCausaleVendita_" & Causale)
