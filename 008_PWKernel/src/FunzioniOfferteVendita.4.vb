@@ -164,7 +164,7 @@ Partial Public Class FunzioniOfferteVendita
                     Case MotivoRifiuto.Prezzo
                         SQLString = SQLString & "MOTIVORIFIUTO='1' "
                 End Select
-                SQLString = SQLString & " WHERE CHIAVEOFFERTA=" & ChiaveOfferta
+                SQLString = SQLString & " WHERE DITTA='" & Login.Azienda & "' AND CHIAVEOFFERTA=" & ChiaveOfferta
 
             Else
 
