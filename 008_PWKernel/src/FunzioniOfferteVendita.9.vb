@@ -192,7 +192,7 @@ Partial Public Class FunzioniOfferteVendita
                     ' makes the whole call return Nothing. A key with no row still adds the
                     ' not-found result, so the list has one entry per valid key, duplicates
                     ' included.
-                    ListaRighe.Add(RecuperaRigaOffertaVenditaInTransito(DBdata, DBdataTran, ChiaveRiga, True, ModalitaRestituzioneNote))
+                    ListaRighe.Add(RecuperaRigaOffertaVenditaInTransito(DBdata, DBdataTran, ChiaveRiga, RecuperaNote, ModalitaRestituzioneNote))
                 End If
             Next
             Return ListaRighe
