@@ -156,7 +156,10 @@ Partial Public Class FunzioniOfferteVendita
         Try
             DBDataTran = DBData.BeginTransaction
 
-            Return RecuperaChiaviRevisioniOfferta(DBData, DBDataTran, Chiave)
+            Dim ListaChiavi = RecuperaChiaviRevisioniOfferta(DBData, DBDataTran, Chiave)
+            DBDataTran.Commit()
+
+            Return ListaChiavi
 
         Catch err As Exception
             Utility.LogRecord(err, Login.Utente)
