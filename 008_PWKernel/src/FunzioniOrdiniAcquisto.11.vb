@@ -453,7 +453,7 @@ Partial Public Class FunzioniOrdiniAcquisto
                         AttivitaOrdine.Quantita = 1
 
                         'togliamo il valore della singola riga
-                        AttivitaOrdine.ValoreInValuta -= (RigaOrdine.Prezzo * RigaOrdine.Quantita)
+                        AttivitaOrdine.ValoreInValuta -= (PrezzoScontatoOld * RigaOrdine.Quantita)
 
                         'Aggiungiamo il valore con la nuova percentuale di sconto
                         AttivitaOrdine.ValoreInValuta += (PrezzoScontatoNew * Quantita)
