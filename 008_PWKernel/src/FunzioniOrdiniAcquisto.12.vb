@@ -130,6 +130,11 @@ Partial Public Class FunzioniOrdiniAcquisto
 
             Return False
 
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then
+                DBdata.Close()
+
+            End If
 
         End Try
     End Function
@@ -219,6 +224,12 @@ Partial Public Class FunzioniOrdiniAcquisto
             Utility.LogRecord(ex, Login.Utente)
 
             Return False
+
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then
+                DBdata.Close()
+
+            End If
 
         End Try
     End Function
