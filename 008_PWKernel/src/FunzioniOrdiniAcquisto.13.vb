@@ -119,7 +119,7 @@ Partial Public Class FunzioniOrdiniAcquisto
                     ' The activity's ChiaveRigaOrdine holds a comma-separated list of line keys.
                     ' With more than one key, the activity is kept and only this line's share is
                     ' taken out. With a single key, the activity is handled in the ElseIf below.
-                    If vAttivitaOrdine.ChiaveRigaOrdine.Split(",").Count > 1 Then
+                    If vAttivitaOrdine.ChiaveRigaOrdine.Split(",").Count > 1 AndAlso Array.IndexOf(vAttivitaOrdine.ChiaveRigaOrdine.Split(","c), CStr(ChiaveRiga)) <> -1 Then
                         'un attività potrebbe essere legata a più righe, in questo caso modifico l'attività.
                         vAttivitaOrdine.Quantita = 1
                         ' The amount subtracted is list price times quantity. For example, a price
@@ -134,15 +134,12 @@ Partial Public Class FunzioniOrdiniAcquisto
                         ' 1 after the conversion.
                         If vAttivitaOrdine.Valuta = Login.ValutaAzienda Then vAttivitaOrdine.Cambio = 1
 
-                        ' The ",key" form is tried first so that a key in the middle or at the end
-                        ' is removed with its leading comma. For example, "12,34,56" without 34
-                        ' gives "12,56". Only a key at the start falls through to "key,", so
-                        ' "34,56" without 34 gives "56".
-                        If vAttivitaOrdine.ChiaveRigaOrdine.IndexOf("," & ChiaveRiga) <> -1 Then
-                            vAttivitaOrdine.ChiaveRigaOrdine = vAttivitaOrdine.ChiaveRigaOrdine.Replace("," & ChiaveRiga, "")
-                        ElseIf vAttivitaOrdine.ChiaveRigaOrdine.IndexOf(ChiaveRiga & ",") <> -1 Then
-                            vAttivitaOrdine.ChiaveRigaOrdine = vAttivitaOrdine.ChiaveRigaOrdine.Replace(ChiaveRiga & ",", "")
-                        End If
+                        ' The key is removed as a whole item of the list, with its comma. For
+                        ' example, "12,34,56" without 34 gives "12,56", and "34,56" without 34
+                        ' gives "56".
+                        Dim ListaChiaviRiga As New List(Of String)(vAttivitaOrdine.ChiaveRigaOrdine.Split(","c))
+                        ListaChiaviRiga.Remove(CStr(ChiaveRiga))
+                        vAttivitaOrdine.ChiaveRigaOrdine = String.Join(",", ListaChiaviRiga.ToArray())
 
                         If Not objFunzioniCespiti.ModificaAttivitaOrdine(DBdata, DBdataTran, _
                             vAttivitaOrdine.Chiave, vAttivitaOrdine.TipoCosto, vAttivitaOrdine.Cespite, _
@@ -152,7 +149,7 @@ Partial Public Class FunzioniOrdiniAcquisto
                             vAttivitaOrdine.Valore, vAttivitaOrdine.Valuta, vAttivitaOrdine.Cambio, vAttivitaOrdine.ValoreInValuta, vAttivitaOrdine.UM, _
                             vAttivitaOrdine.Quantita, vAttivitaOrdine.Analizzato, vAttivitaOrdine.Manuale, visibilitaDitta _
                             ) Then Throw New Exception("Er_ModificaAttivitaOrdine_" & vAttivitaOrdine.Chiave)
-                    ElseIf vAttivitaOrdine.ChiaveRigaOrdine = ChiaveRiga Then
+                    ElseIf vAttivitaOrdine.ChiaveRigaOrdine = CStr(ChiaveRiga) Then
                         If Not objFunzioniCespiti.EliminaAttivitaOrdine(DBdata, DBdataTran, vAttivitaOrdine.Chiave, visibilitaDitta, ParamCespite) Then Throw New Exception("Er_EliminaAttivitaOrdine_" & vAttivitaOrdine.Chiave)
                     End If
 
