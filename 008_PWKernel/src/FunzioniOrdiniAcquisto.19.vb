@@ -43,7 +43,8 @@ Partial Public Class FunzioniOrdiniAcquisto
 
         Try
             ' DatiRiga is read before the update. Later steps therefore use the stored type,
-            ' product, unit, currency and production line, not the UnitaMisura argument.
+            ' product, currency and production line. The requests keep the stored unit, while
+            ' the cost record takes the UnitaMisura argument.
             Dim DatiRiga As RigaOrdineInTransito = RecuperaRigaOrdineAcquistoInTransito(DBdata, DBdataTran, ChiaveRiga, True, FunzioniCommenti.ModalitaRestituzioneNota.Html)
 
             If Not ModificaRigaOrdineAcquistoInTransito_Dati(DBdata, DBdataTran, ChiaveRiga, DatiRiga.TipoRiga, DataConsegnaRichiesta, DataConsegnaConfermata, Quantita, UnitaMisura, _
@@ -177,10 +178,10 @@ Partial Public Class FunzioniOrdiniAcquisto
                     Dim LordoValuta As Decimal = Prezzo
                     Dim Cambio As New Decimal(0)
                     Dim NettoValuta As Decimal = New Decimal(Utility.CambioValuta(DBdata, DBdataTran, Login.ValutaAzienda, DatiRiga.Valuta, CInt(Now.ToString("yyyyMMdd")), LordoValuta, Cambio))
-                    ' Quantita here is the caller's value. For Attrezzature the forcing to 1
-                    ' happens on a ByVal copy inside the update helper, so the cost record
-                    ' receives the quantity passed in while the row stores 1.
-                    Dim UM As String = DatiRiga.UnitaMisura
+                    ' For Attrezzature the row stores quantity 1, so the cost record gets 1 as
+                    ' well. The unit is the one now stored on the row.
+                    If DatiRiga.TipoRiga = TipoRigaCicloAttivo.Attrezzature Then Quantita = 1
+                    Dim UM As String = UnitaMisura
 
                     ' When the line is in company currency, the rate sent on is 1.
                     If DatiRiga.Valuta = Login.ValutaAzienda Then Cambio = 1
