@@ -59,8 +59,11 @@ Partial Public Class FunzioniOrdiniAcquisto
 
             DBdataTran = DBdata.BeginTransaction()
 
+            Dim IndirizzoAltIndirizzo As Integer = 0
+            Integer.TryParse(IndirizzoAltIndirizzoAssociato, IndirizzoAltIndirizzo)
+
             Dim retValue As Integer = CreaTestataOrdineAcquisto(DBdata, DBdataTran, NumeroOrdine, DataOrdine, Fornitore, Causale, Valuta, ModalitaSpedizione, ModalitaConsegna, ModalitaPagamento, _
-                                                     Vettore, Vettore2, IndirizzoPartenza, IndirizzoAltElementoAssociato, IndirizzoAltIndirizzoAssociato, Riferimenti, OpzioneIBAN, Banca, Magazzino, DataConsegnaRichiesta, DataConsegnaConfermata, ContattoRifFornitore, ContattoRifSpedizione, Imballi, Ricorsivo, ContrattoRiferimento, StatoApprovazione, DataDecorrenzaPagamento)
+                                                     Vettore, Vettore2, IndirizzoPartenza, IndirizzoAltElementoAssociato, IndirizzoAltIndirizzo, Riferimenti, OpzioneIBAN, Banca, Magazzino, DataConsegnaRichiesta, DataConsegnaConfermata, ContattoRifFornitore, ContattoRifSpedizione, Imballi, Ricorsivo, ContrattoRiferimento, StatoApprovazione, DataDecorrenzaPagamento)
             If retValue <= 0 Then
                 Throw New Exception("er_CreaTestataOrdineAcquisto")
             End If
