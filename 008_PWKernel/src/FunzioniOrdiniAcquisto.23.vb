@@ -386,7 +386,7 @@ Partial Public Class FunzioniOrdiniAcquisto
                             ' e.g. 0.5 * 20 = 10.
                             Dim QuantitaComponente As Decimal = Componente.CapacitaComponente * QuantitaRigaOrdine
                             If Componente.MultiploArrotondamento > 0 AndAlso QuantitaComponente <> Componente.MultiploArrotondamento Then
-                                QuantitaComponente = Math.Round(QuantitaComponente ^ Componente.MultiploArrotondamento, 6)
+                                QuantitaComponente = Math.Round(Math.Ceiling(QuantitaComponente / Componente.MultiploArrotondamento) * Componente.MultiploArrotondamento, 6)
                             End If
 
                             ' Each component gets its own record, with the same packaging key
