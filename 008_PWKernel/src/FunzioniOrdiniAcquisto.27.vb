@@ -181,16 +181,20 @@ Partial Public Class FunzioniOrdiniAcquisto
       If Prodotto <> "" Then
         DatiBS.Parametri = Prodotto
         DatiBS.Nota = ""
-        ' This branch does not look in the buckets first. A product already present makes Add
-        ' throw, and the catch then replaces all results with the error entry.
-        DatiBS.Messaggi = Funzioni.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare,
-                      DatiBS.Parametri, DatiBS.Nota)
-        If DatiBS.Messaggi.Contains("be_") Then
-          BNonModificabili.Add("PR_" & DatiBS.Parametri, DatiBS.Clone)
-        ElseIf DatiBS.Messaggi.Contains("ba_") Then
-          BModificatoreVal.Add("PR_" & DatiBS.Parametri, DatiBS.Clone)
-        Else ' avviso
-          BAvviso.Add("PR_" & DatiBS.Parametri, DatiBS.Clone)
+        ' A product already present in any bucket is not checked again, which also keeps Add
+        ' from throwing on a duplicate key.
+        If BAvviso.ContainsKey("PR_" & DatiBS.Parametri) = False AndAlso
+         BModificatoreVal.ContainsKey("PR_" & DatiBS.Parametri) = False AndAlso
+         BNonModificabili.ContainsKey("PR_" & DatiBS.Parametri) = False Then
+          DatiBS.Messaggi = Funzioni.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare,
+                        DatiBS.Parametri, DatiBS.Nota)
+          If DatiBS.Messaggi.Contains("be_") Then
+            BNonModificabili.Add("PR_" & DatiBS.Parametri, DatiBS.Clone)
+          ElseIf DatiBS.Messaggi.Contains("ba_") Then
+            BModificatoreVal.Add("PR_" & DatiBS.Parametri, DatiBS.Clone)
+          Else ' avviso
+            BAvviso.Add("PR_" & DatiBS.Parametri, DatiBS.Clone)
+          End If
         End If
       ElseIf ChiaveRiga > 0 Then
 
