@@ -218,7 +218,7 @@ Partial Public Class FunzioniOrdiniAcquisto
                     If rigaOrdine.DataConsegnaConfermata > DataConfermata Then DataConfermata = rigaOrdine.DataConsegnaConfermata
 
                     If (If(rigaOrdine.CodiceCommessa, "")).Trim <> "" Then
-                        If CodiciCommesse.IndexOf(If(rigaOrdine.CodiceCommessa, "")) = -1 Then CodiciCommesse &= rigaOrdine.CodiceCommessa & ","
+                        If ("," & CodiciCommesse).IndexOf("," & If(rigaOrdine.CodiceCommessa, "") & ",") = -1 Then CodiciCommesse &= rigaOrdine.CodiceCommessa & ","
                     End If
 
                     ' Rows in the ConfermatoNonDefinitivo state still add their project code to
@@ -255,7 +255,7 @@ Partial Public Class FunzioniOrdiniAcquisto
                         commesse = If(rigaOrdine.CodiceCommessa, "").Split(","c)
                         For Each commessa As String In commesse
                             If (If(commessa, "")).Trim <> "" Then
-                                If CodiciCommesse.IndexOf(If(commessa, "")) = -1 Then CodiciCommesse &= commessa & ","
+                                If ("," & CodiciCommesse).IndexOf("," & If(commessa, "") & ",") = -1 Then CodiciCommesse &= commessa & ","
                                 Dim totaleCostoCommessa As Double
                                 totaleCostoCommessa = prezzoScontatoRigaDC / If(rigaOrdine.CodiceCommessa, "").Split(","c).Count
                                 If Not StringaCostiPerCommessa.ContainsKey(commessa) Then StringaCostiPerCommessa.Add(commessa, Decimal.Zero)
@@ -327,7 +327,7 @@ Partial Public Class FunzioniOrdiniAcquisto
                 If Boolean.Parse(param("USAAPPROVAZIONEDOC")) Then
                     ' Approval is reset to DAAPPROVARE only when the recalculated total differs
                     ' from the total stored before this update.
-                    If TotaleNettoOrdine <> OrdAcqHead.TotaleOrdine Then
+                    If Math.Round(TotaleNettoOrdine, 6) <> OrdAcqHead.TotaleOrdine Then
                         If Not Me.ModificaStatoApprovazioneOrdine(DBdata, DBdataTran, ChiaveOrdine, StatoApprovazioneDoc.DAAPPROVARE) Then Throw New Exception("er_ModificaStatoApprovazioneOrdine_" & ChiaveOrdine)
                     End If
                 End If
