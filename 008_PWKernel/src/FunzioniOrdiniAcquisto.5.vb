@@ -57,6 +57,8 @@ Partial Public Class FunzioniOrdiniAcquisto
 
                     If RigaOrdine.AvanzamentoFatturazione = AvanzamentoOrdineAcquisto.Completata Then
                         NumeroRigheTotalmenteFatturate = NumeroRigheTotalmenteFatturate + 1
+                    ElseIf RigaOrdine.AvanzamentoFatturazione = AvanzamentoOrdineAcquisto.Parziale Then
+                        NumeroRigheParzialmenteFatturate = NumeroRigheParzialmenteFatturate + 1
                     ElseIf RigaOrdine.AvanzamentoFatturazione = AvanzamentoOrdineAcquisto.NonIniziata Then
                         NumeroRigheNonIniziate = NumeroRigheNonIniziate + 1
                     End If
