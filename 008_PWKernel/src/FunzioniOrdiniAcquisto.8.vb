@@ -48,10 +48,9 @@ Partial Public Class FunzioniOrdiniAcquisto
             Dim Riga As RigaOrdineAcquisto
             Dim Parametri As New List(Of OdbcParameter)
 
-            ' Only lines whose STATO is exactly empty are read here, so NULL STATO is excluded,
-            ' and there is no DITTA filter. The other reads in this class accept NULL and filter
-            ' by company.
-            Query = "SELECT * FROM dt_ordacq_rows WHERE STATO='' AND CHIAVEORDINE=" & ChiaveOrdine
+            ' Lines whose STATO is empty or NULL are read here, and there is no DITTA filter.
+            ' The other reads in this class also filter by company.
+            Query = "SELECT * FROM dt_ordacq_rows WHERE (STATO='' OR STATO IS NULL) AND CHIAVEORDINE=" & ChiaveOrdine
 
             ' Aggiunta filtro tipo riga
             If FiltroTipoRiga <> "" Then
