@@ -564,8 +564,11 @@ Partial Public Class FunzioniOrdiniAcquisto
             DBdata.Close()
             Return RitornoLeggitestata
         Catch ex As Exception
+            If DBdataTran IsNot Nothing AndAlso DBdataTran.Connection IsNot Nothing Then DBdataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
     End Function
 
