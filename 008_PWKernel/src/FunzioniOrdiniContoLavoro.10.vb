@@ -76,13 +76,13 @@ Partial Public Class FunzioniOrdiniContoLavoro
                     Else
                         Dim SwLavoro As Boolean = False
                         Dim SwCyvinor As Boolean = False
-                        ' SwLavoro is set for products whose code starts with "LP" whenever
-                        ' COMMESSE_CYVINOR is present and non-blank, whatever its value.
+                        ' SwLavoro is set for products whose code starts with "LP" only when
+                        ' COMMESSE_CYVINOR is present, non-blank and True.
                         ' Boolean.Parse accepts only True or False, so any other text throws and
                         ' the whole insert returns -1.
                         If Login.ParametriAziendali.ContainsKey("COMMESSE_CYVINOR") AndAlso (Login.ParametriAziendali("COMMESSE_CYVINOR") & "").Trim <> "" Then
                             SwCyvinor = Boolean.Parse((Login.ParametriAziendali("COMMESSE_CYVINOR") & "").Trim)
-                            If Prodotto.StartsWith("LP") Then SwLavoro = True
+                            If SwCyvinor AndAlso Prodotto.StartsWith("LP") Then SwLavoro = True
                         End If
                         ChiaveComponente = fRE.InserisciDettaglioRigaCommessa(DBdata, DBdataTran, CodiceCommessa, ChiaveTestataCommessa, "", Prodotto, Quantita, SwLavoro, False, "")
                     End If
