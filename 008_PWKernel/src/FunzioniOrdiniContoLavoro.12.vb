@@ -103,7 +103,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
             Sql &= "'" & Utility.ValidateString(If(Riferimenti Is Nothing, "", Riferimenti), TelnoVan.TelnoVan.MatchType.NumericOnly) & "',"
             Sql &= DataRiferimenti & ","
 
-            Sql &= "0,"
+            Sql &= DataArrivoEffettivo & ","
 
             'Avanzamento bolettazione
             If AvanzamentoBollettazione = AvanzamentoOrdineContoLavoro.NonIniziata Then
