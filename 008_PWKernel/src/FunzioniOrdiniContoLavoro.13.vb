@@ -39,7 +39,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
             ' Passes the caller's transaction. The single-argument overload below opens its own
             ' connection and commits separately.
             If RigaOrd.PrezzoScontato <> PrezzoScontato Then
-                RicalcolaValutaAziendaRigaOrdine(DBdata, DBdataTran, ChiaveRiga)
+                If Not RicalcolaValutaAziendaRigaOrdine(DBdata, DBdataTran, ChiaveRiga) Then Throw New Exception("er_RicalcolaValutaAziendaRigaOrdine")
             End If
 
             Dim OldPrezzoOrd As Double = CalcolaPrezzoScontatoRigaOrdine(RigaOrd)
@@ -235,7 +235,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
 
                         '           imposto qtà e riporto il prezzo dalla riga di inserimento in ordine
                         AttivitaOrdine.Quantita = 1
-                        AttivitaOrdine.ValoreInValuta -= RigaOrd.Prezzo * RigaOrd.Quantita
+                        AttivitaOrdine.ValoreInValuta -= CDbl(OldPrezzoOrd) * RigaOrd.Quantita
                         AttivitaOrdine.ValoreInValuta += CDbl(NewPrezzoOrd) * Quantita
 
                         ' The exchange rate is forced to 1 when the record is already in the
@@ -434,6 +434,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
             ' Rolls back only if the transaction was actually begun. Opening the connection may
             ' have failed before that.
             If Not TransDBTran Is Nothing Then TransDBTran.Rollback()
+            TransDB.Close()
 
             Utility.LogRecord(ex, Login.Utente)
 
