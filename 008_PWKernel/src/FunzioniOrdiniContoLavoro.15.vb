@@ -181,6 +181,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                     ' from the list. For example, with keys "12,15,20" and ValoreInValuta 500,
                     ' deleting row 15 (price 40, quantity 5) leaves 300 and "12,20".
                     If Costo.ChiaveRigaOrdine.Split(",").Count > 1 Then 'se > 1 vuol dire che è associato a più righe di attività
+                        If Array.IndexOf(Costo.ChiaveRigaOrdine.Split(","c).Select(Function(k) k.Trim()).ToArray(), ChiaveRiga.ToString()) = -1 Then Continue For
                         Costo.Quantita = 1
                         Costo.ValoreInValuta -= RigaOrdine.Prezzo * RigaOrdine.Quantita
                         Costo.Valore = Utility.CambioValuta(DBdata, DBdataTran, Login.ValutaAzienda, Costo.Valuta, RigaOrdine.DataOrdine, Costo.ValoreInValuta, Costo.Cambio)
@@ -189,14 +190,12 @@ Partial Public Class FunzioniOrdiniContoLavoro
                         If Costo.Valuta = Login.ValutaAzienda Then
                             Costo.Cambio = 1
                         End If
-                        ' The ",key" form is tried first so a middle or last key takes its
-                        ' leading comma with it. A first key is only matched by "key,", so
-                        ' deleting 12 from "12,15,20" gives "15,20".
-                        If Costo.ChiaveRigaOrdine.IndexOf("," & ChiaveRiga) <> -1 Then
-                            Costo.ChiaveRigaOrdine = Costo.ChiaveRigaOrdine.Replace("," & ChiaveRiga, "")
-                        ElseIf Costo.ChiaveRigaOrdine.IndexOf(ChiaveRiga & ",") <> -1 Then
-                            Costo.ChiaveRigaOrdine = Costo.ChiaveRigaOrdine.Replace(ChiaveRiga & ",", "")
-                        End If
+                        ' The list is split on commas, every key equal to this row's key is
+                        ' removed, and the rest are joined again, so deleting 12 from
+                        ' "12,15,20" gives "15,20".
+                        Dim ListaChiaviRiga As New Generic.List(Of String)(Costo.ChiaveRigaOrdine.Split(","c))
+                        ListaChiaviRiga.RemoveAll(Function(k) k.Trim() = ChiaveRiga.ToString())
+                        Costo.ChiaveRigaOrdine = String.Join(",", ListaChiaviRiga)
                         If FunzioniCosti.ModificaAttivitaOrdine(DBdata, DBdataTran, Costo.Chiave, Costo.TipoCosto, Costo.Cespite, Costo.ChiavePratica, Costo.ChiaveAttivitaPratica, Costo.NumeroPratica, Costo.DataPratica, Costo.OggettoPratica, Costo.TipoCostoPratica, Costo.ChiaveOrdine, Costo.ChiaveRigaOrdine, Costo.NumeroOrdine, Costo.DataOrdine, Costo.Fornitore, Costo.Valore, Costo.Valuta, Costo.Cambio, Costo.ValoreInValuta, Costo.UM, Costo.Quantita, Costo.Analizzato, Costo.Manuale, UsaDitta) = False Then
                             Throw New Exception("Er_ModificaAttivitaOrdine_" & Costo.Chiave)
                         End If
