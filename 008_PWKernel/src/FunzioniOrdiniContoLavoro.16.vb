@@ -547,6 +547,8 @@ Partial Public Class FunzioniOrdiniContoLavoro
             If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
 
     End Function
