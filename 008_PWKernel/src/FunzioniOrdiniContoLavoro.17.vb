@@ -81,7 +81,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                     ' Recupero.
                     If Not objDistintaRigaOrdTer.Recupero Then
 
-                        If Not myFunzioniMagazzino.AggiornaGiacenzaProdotto(dbData, dbDataTran, objDistintaRigaOrdTer.Magazzino, objDistintaRigaOrdTer.Prodotto, -QtaConf * objDistintaRigaOrdTer.Coefficiente - objDistintaRigaOrdTer.QuantitaInviata, FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerContoLavoro, False, 0) Then Throw New Exception("er_AggiornaGiacenzaProdotto")
+                        If Not myFunzioniMagazzino.AggiornaGiacenzaProdotto(dbData, dbDataTran, objDistintaRigaOrdTer.Magazzino, objDistintaRigaOrdTer.Prodotto, -QtaConf * objDistintaRigaOrdTer.Coefficiente + objDistintaRigaOrdTer.QuantitaInviata, FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerContoLavoro, False, 0) Then Throw New Exception("er_AggiornaGiacenzaProdotto")
 
                     End If
 
