@@ -259,8 +259,11 @@ Partial Public Class FunzioniOrdiniContoLavoro
             Return True
 
         Catch ex As Exception
+            If Not DBdataTran Is Nothing Then DBdataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
 
     End Function
