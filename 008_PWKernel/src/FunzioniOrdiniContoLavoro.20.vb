@@ -177,7 +177,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
 
                                 If Not InserisciComponenteDistintaRigaOrdineContoLav_Dati(DBdata, DBdataTran, ChiaveOrdine, ChiaveRigaOrdine, objItem.CodiceProdotto, objItem.Sequenza, objItem.Coefficiente, objProdotto.UnitaMisura _
                                                                                       , QtàComponente, 0, 0, 0, "", 0, objItem.Magazzino, LineaProduzione, DataConsegna, objItem.Recupero, (objMagazzinoEsterno.Codice & "").Trim) Then Throw New Exception("er_InserisciComponenteDistintaRigaOrdineContoLavoro_Dati")
-                                If Not objFunzioniMagazzino.AggiornaGiacenzaProdotto(DBdata, DBdataTran, objItem.Magazzino, objItem.CodiceProdotto, objItem.Quantita, FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerContoLavoro, False, 0) Then Throw New Exception("er_AggiornaGiacenzaProdotto")
+                                If Not objFunzioniMagazzino.AggiornaGiacenzaProdotto(DBdata, DBdataTran, objItem.Magazzino, objItem.CodiceProdotto, QtàComponente, FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerContoLavoro, False, 0) Then Throw New Exception("er_AggiornaGiacenzaProdotto")
                             End If
                         Next
                     End If
