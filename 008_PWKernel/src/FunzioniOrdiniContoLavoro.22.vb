@@ -455,9 +455,12 @@ Partial Public Class FunzioniOrdiniContoLavoro
 
             If Not NumeroRecordInseriti > 0 Then Throw New Exception("er_InserisciTestataDistintaPrelievo")
 
-            ' The new key is read back as the highest CHIAVE, on the same connection and
-            ' transaction as the insert.
-            cmdInsert = New Odbc.OdbcCommand("SELECT MAX(CHIAVE) FROM dt_ordter_ddp", DBdata, DBdataTran)
+            ' The new key is read back as the highest CHIAVE among headers with the same user,
+            ' company, supplier and date, on the same connection and transaction as the insert.
+            cmdInsert = New Odbc.OdbcCommand("SELECT MAX(CHIAVE) FROM dt_ordter_ddp WHERE PWUTENTE=? AND DITTA=? AND FORNITORE=? AND DATA=" & Data, DBdata, DBdataTran)
+            cmdInsert.Parameters.AddWithValue("@PWUTENTE", If(Login.Utente, ""))
+            cmdInsert.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
+            cmdInsert.Parameters.AddWithValue("@FORNITORE", If(Fornitore, ""))
 
             ' On any failure the method returns -1. The caller must treat a key not above zero as
             ' failure, as the wrapper above does.
