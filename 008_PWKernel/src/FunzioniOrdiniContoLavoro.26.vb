@@ -140,7 +140,10 @@ Partial Public Class FunzioniOrdiniContoLavoro
                     ' When the row is already in the company currency, the stored rate is forced
                     ' to 1 whatever CambioValuta left in TassoDiCambio.
                     If RigaOrdine.Valuta = Login.ValutaAzienda Then TassoDiCambio = 1
-                    If Not FCespiti.ModificaAttivitaOrdine(DBdata, DBdataTran, Attivita.Chiave, Attivita.TipoCosto, Attivita.Cespite, Attivita.ChiavePratica, Attivita.ChiaveAttivitaPratica, Attivita.NumeroPratica, Attivita.DataPratica, Attivita.OggettoPratica, Attivita.TipoCostoPratica, -1, ChiaveRiga, "", 0, "", PrezzoValutaAzienda, RigaOrdine.Valuta, TassoDiCambio, ValorePrezzo, UnitaMisuraRighe, Quantita, Attivita.Analizzato, Attivita.Manuale, UsaDitta) Then
+                    ' Labour rows are stored with quantity 1, so the activity uses the same quantity.
+                    Dim QuantitaAttivita As Double = Quantita
+                    If RigaOrdine.TipoRiga = TipoRigaCicloAttivo.MDO Then QuantitaAttivita = 1
+                    If Not FCespiti.ModificaAttivitaOrdine(DBdata, DBdataTran, Attivita.Chiave, Attivita.TipoCosto, Attivita.Cespite, Attivita.ChiavePratica, Attivita.ChiaveAttivitaPratica, Attivita.NumeroPratica, Attivita.DataPratica, Attivita.OggettoPratica, Attivita.TipoCostoPratica, -1, ChiaveRiga, "", 0, "", PrezzoValutaAzienda, RigaOrdine.Valuta, TassoDiCambio, ValorePrezzo, UnitaMisuraRighe, QuantitaAttivita, Attivita.Analizzato, Attivita.Manuale, UsaDitta) Then
                         Throw New Exception("Er_ModificaAttivitaOrdine_" & Attivita.Chiave)
                     End If
                 End If
@@ -397,15 +400,17 @@ Partial Public Class FunzioniOrdiniContoLavoro
             Dim objDbReader As OdbcDataReader
             objDbReader = sqlComm.ExecuteReader
 
-            While objDbReader.Read
-                ' The first failing row stops the loop and returns False. Rows already deleted
-                ' stay in the caller's transaction.
-                If Not EliminaRigaOrdineContoLavoroInTransito(DBdata, DBdataTran, objDbReader.Item("CHIAVE")) Then
-                    Throw New Exception("er_EliminaRigaOrdineContoLavoroInTransito_" & objDbReader.Item("CHIAVE"))
-                End If
-            End While
-
-            objDbReader.Close()
+            Try
+                While objDbReader.Read
+                    ' The first failing row stops the loop and returns False. Rows already deleted
+                    ' stay in the caller's transaction.
+                    If Not EliminaRigaOrdineContoLavoroInTransito(DBdata, DBdataTran, objDbReader.Item("CHIAVE")) Then
+                        Throw New Exception("er_EliminaRigaOrdineContoLavoroInTransito_" & objDbReader.Item("CHIAVE"))
+                    End If
+                End While
+            Finally
+                objDbReader.Close()
+            End Try
 
             Return True
 
@@ -470,7 +475,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
             If prezzo <> 0 Then
                 ' Discounts are applied in cascade on the already reduced price, not summed. For
                 ' example, price 100 with Sconto1=10 and Sconto2=5 gives 100 → 90 → 85.5, not 85.
-                ' Sconto1 through Sconto8 are applied in order, and a zero discount leaves the
+                ' Sconto1 through Sconto9 are applied in order, and a zero discount leaves the
                 ' price unchanged.
                 If RigaOrdine.Sconto1 <> 0 Then prezzo -= prezzo * RigaOrdine.Sconto1 / 100
                 If RigaOrdine.Sconto2 <> 0 Then prezzo -= prezzo * RigaOrdine.Sconto2 / 100
@@ -480,6 +485,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                 If RigaOrdine.Sconto6 <> 0 Then prezzo -= prezzo * RigaOrdine.Sconto6 / 100
                 If RigaOrdine.Sconto7 <> 0 Then prezzo -= prezzo * RigaOrdine.Sconto7 / 100
                 If RigaOrdine.Sconto8 <> 0 Then prezzo -= prezzo * RigaOrdine.Sconto8 / 100
+                If RigaOrdine.Sconto9 <> 0 Then prezzo -= prezzo * RigaOrdine.Sconto9 / 100
             End If
 
             Return prezzo
