@@ -336,7 +336,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
               End If
               Dim Dizionario As Dictionary(Of String, String) = Utility.GetDictionary(CodLinguaAttivita, Login.RootPath & "\PWNET\Applications\GestioneTicket\Dictionary", "application")
 
-              Dim ObjFunzioniTicket As New FunzioniTicket(Login, Nothing)
+              Dim ObjFunzioniTicket As New FunzioniTicket(Login, UsaDittaTicket)
               Dim ObjTicket As FunzioniTicket.Ticket
               ObjTicket = ObjFunzioniTicket.RecuperaTicket(DBdata, DBdataTran, ObjPratica.ChiaveTicket)
               If ObjTicket.Chiave <= 0 Then Throw New Exception("Er_RecuperaTicket_" & ObjPratica.ChiaveTicket)
