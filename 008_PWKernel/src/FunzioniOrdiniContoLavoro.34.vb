@@ -147,14 +147,16 @@ Partial Public Class FunzioniOrdiniContoLavoro
             If Prodotto <> "" Then
 
                 RisultatoBlock.Parametri = Prodotto
-                RisultatoBlock.Nota = ""
-                RisultatoBlock.Messaggi = objPWUtFunzioni.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, RisultatoBlock.Parametri, RisultatoBlock.Nota)
-                If RisultatoBlock.Messaggi.Contains("be_") Then
-                    HashControlliErrore.Add("PR_" & RisultatoBlock.Parametri, RisultatoBlock.Clone)
-                ElseIf RisultatoBlock.Messaggi.Contains("ba_") Then
-                    HashControlliWarning.Add("PR_" & RisultatoBlock.Parametri, RisultatoBlock.Clone)
-                Else
-                    HashControlliVariabile.Add("PR_" & RisultatoBlock.Parametri, RisultatoBlock.Clone) ''le informazioni ritornate 
+                If Not HashControlliVariabile.ContainsKey("PR_" & Prodotto) AndAlso Not HashControlliWarning.ContainsKey("PR_" & Prodotto) AndAlso Not HashControlliErrore.ContainsKey("PR_" & Prodotto) Then
+                    RisultatoBlock.Nota = ""
+                    RisultatoBlock.Messaggi = objPWUtFunzioni.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, RisultatoBlock.Parametri, RisultatoBlock.Nota)
+                    If RisultatoBlock.Messaggi.Contains("be_") Then
+                        HashControlliErrore.Add("PR_" & RisultatoBlock.Parametri, RisultatoBlock.Clone)
+                    ElseIf RisultatoBlock.Messaggi.Contains("ba_") Then
+                        HashControlliWarning.Add("PR_" & RisultatoBlock.Parametri, RisultatoBlock.Clone)
+                    Else
+                        HashControlliVariabile.Add("PR_" & RisultatoBlock.Parametri, RisultatoBlock.Clone) ''le informazioni ritornate 
+                    End If
                 End If
 
             ElseIf ChiaveRiga > 0 Then
@@ -498,10 +500,10 @@ Partial Public Class FunzioniOrdiniContoLavoro
                 Exit For
             Next
 
-            ' Any non-negative EsenzioneIVA, including one already set, is overwritten with the
-            ' first available declaration. Only a negative value keeps the header as it is. Every
+            ' Only an EsenzioneIVA of zero (none chosen yet) is set to the first available
+            ' declaration. A value already set, or a negative one, keeps the header as it is. Every
             ' other header field is passed back as loaded, so only the exemption changes.
-            If ChiaveEsenzione > 0 AndAlso Ordine.EsenzioneIVA >= 0 Then
+            If ChiaveEsenzione > 0 AndAlso Ordine.EsenzioneIVA = 0 Then
                 'Se ancora non è stata scelta una esenzione iva e se non ho già chiesto di mantenere questo stato
                 If Not ModificaTestataOrdineContoLavoro(DBdata, DBdataTran, Ordine.Chiave, Ordine.NumeroOrdine, Ordine.DataOrdine, Ordine.Causale, Ordine.ModalitaConsegna, Ordine.ModalitaSpedizione, Ordine.ModalitaPagamento, Ordine.Vettore, Ordine.Vettore2, Ordine.IndirizzoPartenza, Ordine.IndirizzoAltElementoAssociato, Ordine.IndirizzoAltIndirizzoAssociato, Ordine.FaseLavorazione, Ordine.Valuta, Ordine.Banca, Ordine.DataConsegnaRichiesta, Ordine.DataConsegnaConfermata, Ordine.ContattoRifFornitore, Ordine.ContattoRiFSpedizione, Ordine.Imballi, ChiaveEsenzione, Ordine.Riferimenti, Ordine.ContrattoRiferimento, Ordine.DataDecorrenzaPagamento) Then Throw New Exception("er_ModificaTestataOrdineContoLavoro_" & Ordine.Chiave)
             Else
