@@ -155,7 +155,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                     If ObjRiga.DataConsegnaRichiesta > DataDiConsegnaRichiesta Then DataDiConsegnaRichiesta = ObjRiga.DataConsegnaRichiesta
                     If ObjRiga.DataConsegnaConfermata > DataDiConsegnaConfermata Then DataDiConsegnaConfermata = ObjRiga.DataConsegnaConfermata
                     'Metto il codice commessa nei riferimenti
-                    If (ObjRiga.CodiceCommessa & "").Trim <> "" AndAlso riferimenti.IndexOf(ObjRiga.CodiceCommessa & "") = -1 Then
+                    If (ObjRiga.CodiceCommessa & "").Trim <> "" AndAlso ("," & riferimenti).IndexOf("," & ObjRiga.CodiceCommessa & ",") = -1 Then
                         riferimenti &= ObjRiga.CodiceCommessa & ","
                     End If
                     'Aggiorno il totale
@@ -184,11 +184,11 @@ Partial Public Class FunzioniOrdiniContoLavoro
                         For Each codCentroCosto As String In (ObjRiga.CodiceCommessa & "").Split(",")
                             If (codCentroCosto & "").Trim <> "" Then
                                 'Metto il codice commessa nei riferimenti
-                                If riferimenti.IndexOf(codCentroCosto & "") = -1 Then
+                                If ("," & riferimenti).IndexOf("," & codCentroCosto & ",") = -1 Then
                                     riferimenti &= codCentroCosto & ","
                                 End If
                                 'smisto il totale
-                                Dim importoAcentroCosto As Double = (PrezzoTotaleRigaOrdine / (ObjRiga.CodiceCommessa & "").Split(",").Count)
+                                Dim importoAcentroCosto As Double = (PrezzoTotaleRigaOrdine / (ObjRiga.CodiceCommessa & "").Split(",").Count(Function(c) (c & "").Trim <> ""))
                                 If TotaleCostiPerCommessaOrdinato.ContainsKey(codCentroCosto) Then
                                     TotaleCostiPerCommessaOrdinato(codCentroCosto) = TotaleCostiPerCommessaOrdinato(codCentroCosto) + importoAcentroCosto
                                 Else
@@ -264,9 +264,9 @@ Partial Public Class FunzioniOrdiniContoLavoro
             'SE ATTIVO IL PARAMATRO USAAPPROVAZIONE DOC E IL SINGOLO ORDINE HA FATTO RIFERIMENTO A UNA STIMA, RISPETTO ALLA SITUAZIONE ORIGINARIA (CONFERMATA), LO STATO DI APPROVAZIONE DEVIENE ATTESA.
             If If(mParameters.ContainsKey("USAAPPROVAZIONEDOC") AndAlso (mParameters("USAAPPROVAZIONEDOC") & "").Trim <> "", Boolean.Parse(mParameters("USAAPPROVAZIONEDOC")), False) Then
                 ' mTestata was read before the UPDATE, so this compares the new total with the
-                ' stored one. Any difference, even a tiny floating-point one, sets approval back
-                ' to waiting.
-                If TotaleOrdine <> mTestata.TotaleOrdine Then
+                ' stored one, rounded to 6 decimals as it is saved. Any difference sets approval
+                ' back to waiting.
+                If Math.Round(TotaleOrdine, 6) <> mTestata.TotaleOrdine Then
                     If Not ModificaStatoApprovazioneOrdine(DBdata, DBdataTran, ChiaveOrdine, TelnoVan.TelnoVan.StatoApprovazioneDoc.ApprovazioneInAttesa) Then Throw New Exception("er_ModificaStatoApprovazioneOrdine_" & ChiaveOrdine)
                 End If
             End If
