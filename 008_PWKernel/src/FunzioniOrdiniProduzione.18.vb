@@ -220,6 +220,7 @@ Partial Public Class FunzioniOrdiniProduzione
             Dim ChiaveRecordInseritoOK As Integer = InserisciProgrammaProduzione(DBdata2, DBdata, DBdataTran, ChiaveOrdine, ChiaveFase, CodiceProdotto, UM,
                                                                                  Quantita, Impianto, LineaProduzione, Reparto, DataInizio, DataFine, Turno,
                                                                                  NumeroOperai, NumeroMacchine, Avanzamento, OperazioneEsterna, StatoProgramma, AggFase, AggOrdine, RicalcolaCaricoProd, Efficienza)
+            If ChiaveRecordInseritoOK <= 0 Then Throw New Exception("er_InserisciProgrammaProduzione")
             ' Commit happens only after every step has succeeded. Any failure throws, rolls back
             ' in the catch and returns -1.
             DBdataTran.Commit()
