@@ -261,7 +261,7 @@ Partial Public Class FunzioniOrdiniProduzione
                     If ProgProdVdr.Quantita = 0 AndAlso (If(ImpiantoProduzionePrg.Codice, "")).Trim <> "" AndAlso ImpiantoProduzionePrg.TolleranzaQuantitaVersamento > 0 AndAlso QuantitaProdotta > (QuantitaVersata + QuantitaNonRecuperata) Then
                         StatoProgramma = StatoOrdineProduzione.InProduzione
                     Else
-                        If QuantitaProdotta = QuantitaVersata + QuantitaNonRecuperata AndAlso QuantitaVersata >= ProgProdVdr.Quantita Then
+                        If QuantitaProdotta = QuantitaVersata + QuantitaNonRecuperata AndAlso QuantitaVersata + QuantitaNonRecuperata >= ProgProdVdr.Quantita Then
                             StatoProgramma = StatoOrdineProduzione.FinitoConfermato
                         Else
                             StatoProgramma = StatoOrdineProduzione.InProduzione
