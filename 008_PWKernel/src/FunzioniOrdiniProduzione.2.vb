@@ -175,11 +175,12 @@ Partial Public Class FunzioniOrdiniProduzione
                 " (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')"
             Dim ChiaviProgramma As New System.Collections.Generic.List(Of Integer)
             ' Blank entries are skipped. A non-numeric entry makes Integer.Parse throw, and the
-            ' method then returns Nothing. A blank or empty KProgramma leaves the IN list with no
-            ' values.
+            ' method then returns Nothing. A blank or empty KProgramma returns an empty list
+            ' without running the query.
             For Each ValoreChiave As String In (KProgramma & "").Split(","c)
                 If ValoreChiave.Trim <> "" Then ChiaviProgramma.Add(Integer.Parse(ValoreChiave.Trim))
             Next
+            If ChiaviProgramma.Count = 0 Then Return Result
             ' Adds one "?" per key. The final "))" closes both this IN list and the subquery
             ' opened before it.
             SQLString &= " AND CHIAVE IN (" & String.Join(",", ChiaviProgramma.ConvertAll(Function(c) "?")) & "))"
