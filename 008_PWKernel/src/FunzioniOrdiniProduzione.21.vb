@@ -75,7 +75,7 @@ Partial Public Class FunzioniOrdiniProduzione
             Dim CodiceProdotto = If(RigaOrdineProduzione.CodiceProdotto, "").Trim
 
             'verifico che le linee produzione siano le stesse
-            If Not If(ImpiantoProduzione.LineaProduzione, "").Trim.TrimStart(",").Split(",").Contains(RigaOrdineProduzione.LineaProduzione) Then
+            If Not If(If(ImpiantoProduzione.LineaProduzione, "").Trim = "", LineaProduzione, If(ImpiantoProduzione.LineaProduzione, "").Trim).TrimStart(",").Split(",").Contains(RigaOrdineProduzione.LineaProduzione) Then
                 ' An order row on a line the work centre does not run is discarded. The empty row
                 ' then makes the code below create a new order row.
                 RigaOrdineProduzione = New OrdineProduzione
@@ -100,7 +100,7 @@ Partial Public Class FunzioniOrdiniProduzione
                     If Login.ParametriAziendali.ContainsKey("COMMESSE_CYVINOR") AndAlso (Login.ParametriAziendali("COMMESSE_CYVINOR") & "").Trim <> "" AndAlso
                         Boolean.Parse(Login.ParametriAziendali("COMMESSE_CYVINOR")) Then
                         'Se la commessa è di tipo CYVINOR bisogna verificare se inserire nel lavorativo un semilavorato di fittizio, che avrà nel consuntivo tutte le rilevazioni
-                        If If(CodiceCommessa, "").Trim <> "ARCHIVIO" OrElse If(CodiceCommessa, "").Trim <> "VARIE" Then
+                        If If(CodiceCommessa, "").Trim <> "ARCHIVIO" AndAlso If(CodiceCommessa, "").Trim <> "VARIE" Then
                             ' The product code is the job code with an "LP" prefix. For example,
                             ' job "C123" becomes product "LPC123".
                             CodiceProdotto = "LP" & CodiceCommessa
