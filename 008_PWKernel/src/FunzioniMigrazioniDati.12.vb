@@ -73,7 +73,7 @@ Partial Public Class FunzioniMigrazioniDati
             da.SelectCommand.Dispose()
             da.Dispose()
             For Each rw As DataRow In dt.Rows
-                MyQuery = "SELECT CODICE FROM dt_scoinc WHERE "
+                MyQuery = "SELECT CODICE FROM dt_scoinc WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND "
                 ' Rounded to 6 decimals, with any comma turned into a dot, so the literal parses
                 ' whatever the culture's decimal separator is (12,5 becomes 12.5). Discounts are
                 ' negated before matching: FOPER1 = -10 is looked up as SCONTO1 = 10.
@@ -86,6 +86,7 @@ Partial Public Class FunzioniMigrazioniDati
                 ' so keep all three in step if the mapping changes.
                 MyQuery = MyQuery & " AND SCONTO5=" & Math.Round(Decimal.Parse(-rw("FOPER6")), 6).ToString.Replace(",", ".")
                 ComandoData = New OdbcCommand(MyQuery, DBData, DBDataTran)
+                ComandoData.Parameters.AddWithValue("DITTA", Login.Azienda)
                 ' No match yields Nothing, which the & "" turns into "", so an empty string means
                 ' a new code is needed.
                 CodScontoCasa = ComandoData.ExecuteScalar & ""
