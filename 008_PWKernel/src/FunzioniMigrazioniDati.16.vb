@@ -364,36 +364,36 @@ Partial Public Class FunzioniMigrazioniDati
                 ' Each row can carry up to four aliases. Blank aliases are skipped.
                 If CStr(dr("ALIAS1") & "").trim() <> "" Then
                     ' The first alias seen wins: a later row with the same alias is ignored. Keys
-                    ' are the raw column values, not trimmed.
-                    If Not HashNazioni.ContainsKey(dr("ALIAS1")) Then
+                    ' are stored trimmed, as the lookups trim them.
+                    If Not HashNazioni.ContainsKey(CStr(dr("ALIAS1") & "").Trim) Then
                         Dim Nazione As ELRELIN_StrutturaNazione = Torravex_RecuperaInfoSincronizzazione_Nazioni(DBData, dr("CODICENAZIONE"), dr("ALIAS1"), ChiaveTask, CodiceTask)
                         ' Only nations found in an_nazioni_posit with a positive code are added.
                         If Nazione.Codice > 0 Then
-                            HashNazioni.Add(dr("ALIAS1"), Nazione)
+                            HashNazioni.Add(CStr(dr("ALIAS1") & "").Trim, Nazione)
                         End If
                     End If
                 End If
                 If CStr(dr("ALIAS2") & "").trim() <> "" Then
-                    If Not HashNazioni.ContainsKey(dr("ALIAS2")) Then
+                    If Not HashNazioni.ContainsKey(CStr(dr("ALIAS2") & "").Trim) Then
                         Dim Nazione As ELRELIN_StrutturaNazione = Torravex_RecuperaInfoSincronizzazione_Nazioni(DBData, dr("CODICENAZIONE"), dr("ALIAS2"), ChiaveTask, CodiceTask)
                         If Nazione.Codice > 0 Then
-                            HashNazioni.Add(dr("ALIAS2"), Nazione)
+                            HashNazioni.Add(CStr(dr("ALIAS2") & "").Trim, Nazione)
                         End If
                     End If
                 End If
                 If CStr(dr("ALIAS3") & "").trim() <> "" Then
-                    If Not HashNazioni.ContainsKey(dr("ALIAS3")) Then
+                    If Not HashNazioni.ContainsKey(CStr(dr("ALIAS3") & "").Trim) Then
                         Dim Nazione As ELRELIN_StrutturaNazione = Torravex_RecuperaInfoSincronizzazione_Nazioni(DBData, dr("CODICENAZIONE"), dr("ALIAS3"), ChiaveTask, CodiceTask)
                         If Nazione.Codice > 0 Then
-                            HashNazioni.Add(dr("ALIAS3"), Nazione)
+                            HashNazioni.Add(CStr(dr("ALIAS3") & "").Trim, Nazione)
                         End If
                     End If
                 End If
                 If CStr(dr("ALIAS4") & "").trim() <> "" Then
-                    If Not HashNazioni.ContainsKey(dr("ALIAS4")) Then
+                    If Not HashNazioni.ContainsKey(CStr(dr("ALIAS4") & "").Trim) Then
                         Dim Nazione As ELRELIN_StrutturaNazione = Torravex_RecuperaInfoSincronizzazione_Nazioni(DBData, dr("CODICENAZIONE"), dr("ALIAS4"), ChiaveTask, CodiceTask)
                         If Nazione.Codice > 0 Then
-                            HashNazioni.Add(dr("ALIAS4"), Nazione)
+                            HashNazioni.Add(CStr(dr("ALIAS4") & "").Trim, Nazione)
                         End If
                     End If
                 End If
