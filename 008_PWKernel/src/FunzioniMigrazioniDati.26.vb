@@ -53,7 +53,7 @@ Partial Public Class FunzioniMigrazioniDati
                     MySql = MySql & "'" & Utility.ValidateString(CodCategoria, MatchType.StringaSQL) & "',"
                     MySql = MySql & "'" & Utility.ValidateString((DBRead("Macrocategoria") & "").trim, MatchType.StringaSQL) & "',"
                     MySql = MySql & CStr(-2) & ","
-                    MySql &= "'CLIENTE,FORNTORE'"
+                    MySql &= "'CLIENTE,FORNITORE'"
                     MySql &= ")"
                     DBCmd = New Data.Odbc.OdbcCommand(MySql, DBData, DBDataTran)
                     DBCmd.Parameters.AddWithValue("DITTA", If(Login.Azienda, ""))
