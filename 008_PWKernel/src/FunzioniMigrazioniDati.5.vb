@@ -816,12 +816,13 @@ Partial Public Class FunzioniMigrazioniDati
                             End If
                         Else
                             Dim BoolValore As Boolean = False
+                            Dim NumValore As Double = 0
                             If (ValoreCella & "").Trim = "" OrElse ValoreCella.ToLower.Trim = "false" Then
                                 ValoreCella = "0"
                             ElseIf ValoreCella.ToLower.Trim = "true" OrElse ValoreCella.ToLower.Trim = "x" Then
                                 ValoreCella = "1"
                             End If
-                            If ValoreCella <> 0 AndAlso ValoreCella <> 1 AndAlso Not Boolean.TryParse(ValoreCella, BoolValore) Then
+                            If Not (Double.TryParse(ValoreCella, NumValore) AndAlso (NumValore = 0 OrElse NumValore = 1)) AndAlso Not Boolean.TryParse(ValoreCella, BoolValore) Then
                                 Return NomeCella & " " & ValoreCella & " boolean non valido,"
                             End If
                         End If
