@@ -378,6 +378,8 @@ Partial Public Class FunzioniOrdiniAcquisto
             If Transazione IsNot Nothing Then Transazione.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If Connessione.State <> ConnectionState.Closed Then Connessione.Close()
         End Try
     End Function
 
