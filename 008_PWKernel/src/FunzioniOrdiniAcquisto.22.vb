@@ -209,10 +209,12 @@ Partial Public Class FunzioniOrdiniAcquisto
                 Throw New Exception("er_InserisciAllegato")
             End If
 
-            ' The company database commits first, then the archive.
+            ' The archive commits first, then the company database. A committed transaction is
+            ' cleared so the Catch does not roll it back.
+            DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
             DBTran.Commit()
             DBTran = Nothing
-            DBArchivioTran.Commit()
 
             DBData.Close()
             DBArchivio.Close()
