@@ -122,10 +122,10 @@ Partial Public Class FunzioniOrdiniAcquisto
                     If vAttivitaOrdine.ChiaveRigaOrdine.Split(",").Count > 1 AndAlso Array.IndexOf(vAttivitaOrdine.ChiaveRigaOrdine.Split(","c), CStr(ChiaveRiga)) <> -1 Then
                         'un attività potrebbe essere legata a più righe, in questo caso modifico l'attività.
                         vAttivitaOrdine.Quantita = 1
-                        ' The amount subtracted is list price times quantity. For example, a price
-                        ' of 10 and a quantity of 3 lower ValoreInValuta by 30. The discounted
-                        ' amount from CalcolaPrezzoScontatoRigaOrdine is not used here.
-                        vAttivitaOrdine.ValoreInValuta -= RigaOrdine.Prezzo * RigaOrdine.Quantita 'l'ho sommate prima, adesso a quelle già presenti tolgo queste
+                        ' The amount subtracted is the discounted price times quantity, the share
+                        ' the line added. For example, a discounted price of 10 and a quantity
+                        ' of 3 lower ValoreInValuta by 30.
+                        vAttivitaOrdine.ValoreInValuta -= CalcolaPrezzoScontatoRigaOrdine(RigaOrdine) * RigaOrdine.Quantita 'l'ho sommate prima, adesso a quelle già presenti tolgo queste
                         ' Valore is recomputed from the reduced currency amount at the order date,
                         ' so both figures stay consistent.
                         vAttivitaOrdine.Valore = Utility.CambioValuta(DBdata, DBdataTran, Login.ValutaAzienda, vAttivitaOrdine.Valuta, RigaOrdine.DataOrdine, vAttivitaOrdine.ValoreInValuta, vAttivitaOrdine.Cambio)
