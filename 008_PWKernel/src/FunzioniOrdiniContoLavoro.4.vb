@@ -498,7 +498,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
             QRY = QRY & " PWUTENTE='" & Login.Utente & "',"
             QRY = QRY & " PWPROGRAMMA='" & Login.ApplicazioneDelTab & "',"
             QRY = QRY & " CHIAVIDDTTRASPORTOCOLLEGATE='" & ListaChiaviDDTTrasportoCollegate & "'"
-            QRY = QRY & " WHERE CHIAVEORDINE=" & ChiaveOrdine
+            QRY = QRY & " WHERE CHIAVE=" & ChiaveOrdine
             Dim CMD As New OdbcCommand(QRY, DBdata, DBdataTran)
             If CMD.ExecuteNonQuery() <> 1 Then Throw New Exception("er_AggiornaRiferimentiDDTTrasportoCollegateSuTestataOrdine")
             '*
