@@ -55,12 +55,13 @@ Partial Public Class FunzioniOrdiniContoLavoro
                         Riga.TipoRiga = TipoRigaCicloAttivo.RigaCostoMaterialeDiTerziOrdineFornitore Then
                     TotaleEvaducto += Riga.ValoreFatturato
 
-                    ' Accessory and third-party material rows have no Parziale case, so a partial
-                    ' one adds to the total but to none of the counters and does not move the
-                    ' order state.
+                    ' Accessory and third-party material rows are counted like work rows, so a
+                    ' partial one moves the order state.
                     Select Case Riga.AvanzamentoFatturazione
                         Case AvanzamentoOrdineContoLavoro.Completata
                             RigheFatturateCompleta += 1
+                        Case AvanzamentoOrdineContoLavoro.Parziale
+                            RigheFatturateParzial += 1
                         Case AvanzamentoOrdineContoLavoro.NonIniziata
                             RigheDaFatturare += 1
                     End Select
