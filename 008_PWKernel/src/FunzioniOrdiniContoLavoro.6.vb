@@ -73,12 +73,11 @@ Partial Public Class FunzioniOrdiniContoLavoro
                                 If commesseCoinvolte.ContainsKey(CodCommessa) Then
                                     ' A row with several jobs splits its invoiced value equally,
                                     ' e.g. 90 over "A,B,C" gives 30 to each job. The divisor
-                                    ' counts every piece of the split, empty ones included, so
-                                    ' "A,,B" gives each of A and B a third and the middle third
-                                    ' goes to no job.
-                                    commesseCoinvolte(CodCommessa) += (Riga.ValoreFatturato / SplittedCommesse.Count)
+                                    ' counts only the non-empty pieces, so "A,,B" gives each of
+                                    ' A and B a half.
+                                    commesseCoinvolte(CodCommessa) += (Riga.ValoreFatturato / SplittedCommesse.Count(Function(c) c <> ""))
                                 Else
-                                    commesseCoinvolte.Add(CodCommessa, (Riga.ValoreFatturato / SplittedCommesse.Count))
+                                    commesseCoinvolte.Add(CodCommessa, (Riga.ValoreFatturato / SplittedCommesse.Count(Function(c) c <> "")))
                                 End If
                             End If
                         Next
