@@ -150,12 +150,13 @@ Partial Public Class FunzioniOrdiniContoLavoro
                 Throw New Exception("er_InserisciAllegato")
             End If
 
-            ' The company database is committed before the archive. Any failure before the commits
+            ' The archive database is committed before the company. Any failure before the commits
             ' rolls back both transactions, so a failed insert leaves no attachment row and no
             ' saved file.
+            DBArchivioTran.Commit()
+            DBArchivioTran = Nothing
             DBTran.Commit()
             DBTran = Nothing
-            DBArchivioTran.Commit()
 
             DBdata.Close()
             DBArchivio.Close()
