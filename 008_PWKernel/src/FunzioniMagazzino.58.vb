@@ -512,7 +512,7 @@ Partial Public Class FunzioniMagazzino
 
         Catch ex As Exception
             Utility.LogRecord(ex, Me.Login.Utente)
-            Return False
+            Return Nothing
         End Try
 
     End Function
