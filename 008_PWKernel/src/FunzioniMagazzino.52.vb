@@ -256,7 +256,7 @@ Partial Public Class FunzioniMagazzino
             ' the same date, CHIAVE 49 counts and CHIAVE 50 does not.
             Strsql += " AND (DATA<" & Data & " OR (DATA=" & Data & " AND CHIAVE<" & ChiaveMov & "))"
             Strsql += " AND SEGNO='+'"
-            Strsql += " GROUP BY DITTA,MAGAZZINO,PRODOTTO"
+            Strsql += " GROUP BY PRODOTTO"
 
             Dim DBcommand As Odbc.OdbcCommand = Nothing
             If DBdataTran Is Nothing Then DBcommand = New Odbc.OdbcCommand(Strsql, DBdata) Else DBcommand = New Odbc.OdbcCommand(Strsql, DBdata, DBdataTran)
@@ -269,7 +269,7 @@ Partial Public Class FunzioniMagazzino
             Strsql += " WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') AND (STATO IS NULL OR STATO='') AND MAGAZZINO=? AND PRODOTTO=?"
             Strsql += " AND (DATA<" & Data & " OR (DATA=" & Data & " AND CHIAVE<" & ChiaveMov & "))"
             Strsql += " AND SEGNO='-'"
-            Strsql += " GROUP BY DITTA,MAGAZZINO,PRODOTTO"
+            Strsql += " GROUP BY PRODOTTO"
 
             If DBdataTran Is Nothing Then DBcommand = New Odbc.OdbcCommand(Strsql, DBdata) Else DBcommand = New Odbc.OdbcCommand(Strsql, DBdata, DBdataTran)
             DBcommand.Parameters.AddWithValue("@MAGAZZINO", If(Magazzino, ""))
