@@ -461,6 +461,8 @@ Partial Public Class FunzioniOfferteVendita
             If Not dbdataTran Is Nothing Then dbdataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If dbdata.State <> ConnectionState.Closed Then dbdata.Close()
         End Try
     End Function
     ''' <summary>
