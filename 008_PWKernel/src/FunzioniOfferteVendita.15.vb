@@ -75,8 +75,7 @@ Partial Public Class FunzioniOfferteVendita
             strSQL = strSQL & " AGENTE='" & Utility.ValidateString(If(Agente, ""), MatchType.TipoStringaSQL) & "',"
             strSQL = strSQL & " PROVVIGIONEAGENTE=" & Math.Round(ProvvigioneAgente, 6).ToString.Replace(",", ".") & ","
             strSQL = strSQL & " NEGOZIO='" & Utility.ValidateString(If(Negozio, ""), MatchType.TipoStringaSQL) & "',"
-            ' Only this commission is rounded to 4 places, so 2.123456 is written as 2.1235.
-            strSQL = strSQL & " PROVVIGIONENEGOZIO=" & Math.Round(ProvvigioneNegozio, 4).ToString.Replace(",", ".") & ","
+            strSQL = strSQL & " PROVVIGIONENEGOZIO=" & Math.Round(ProvvigioneNegozio, 6).ToString.Replace(",", ".") & ","
             ' These flags are stored as integers through Convert_BooleanToInt, while the note
             ' flags are stored as 'true'/'false' text.
             strSQL = strSQL & " OMAGGIO=" & Utility.Convert_BooleanToInt(Omaggio) & ","
