@@ -223,9 +223,9 @@ Partial Public Class FunzioniOrdiniProduzione
                             ' A returned key of 0 means the document was not saved.
                             If copiaAllegato = 0 Then Throw New Exception("er_copiaallegato")
                         Case FunzioniDocumentale.TipoPercorso.Relativo
-                            ' The new name depends only on the document type path and the current
-                            ' second.
-                            Dim NuovoNomeFile As String = Utility.CreatePath(TypePath.AbsoluteDocumento, DocumentoOriginle.TipoDocumento, "", "", 0, "") & "Allegato_" & DateTime.Now.ToString("yyyyMMddHHmmss") & "." & DocumentoOriginle.Mime
+                            ' The new name depends on the document type path, the current second
+                            ' and a unique suffix.
+                            Dim NuovoNomeFile As String = Utility.CreatePath(TypePath.AbsoluteDocumento, DocumentoOriginle.TipoDocumento, "", "", 0, "") & "Allegato_" & DateTime.Now.ToString("yyyyMMddHHmmss") & "_" & Guid.NewGuid().ToString("N") & "." & DocumentoOriginle.Mime
                             copiaAllegato = FunzioniDocumentale.SalvaFile(DBAzienda, DBAziendaT, DBArchivio, DBArchivioT, NuovoNomeFile, DocumentoOriginle.File, DocumentoOriginle.AliasCodice, DocumentoOriginle.Descrizione, DocumentoOriginle.TipoDocumento, DocumentoOriginle.Numero, "ORDINEPRODUZIONE", ChiaveOrdine, Login.Utente, 0, DocumentoOriginle.Mime, CInt(DateTime.Today.ToString("yyyyMMdd")), DocumentoOriginle.TipoPercorso, DocumentoOriginle.Comunicazione, DocumentoOriginle.EleIntestatario, 0)
                             If copiaAllegato = 0 Then Throw New Exception("er_copiaallegato")
                         ' The stored content is first extracted to a timestamped file under the

@@ -227,9 +227,9 @@ Partial Public Class FunzioniReclami
                             If KDocumento = 0 Then Throw New Exception("er_copiaallegato")
 
                         Case TipoPercorso.Relativo
-                            ' The new file name is a timestamp to the second, with the Mime value
-                            ' used as the extension.
-                            Dim NuovoFile As String = Utility.CreatePath(1, DocProp.TipoDocumento, "", "", 0, "") & "Allegato_" & Date.Now.ToString("yyyyMMddHHmmss") & "." & DocProp.Mime
+                            ' The new file name is a timestamp to the second and a unique suffix,
+                            ' with the Mime value used as the extension.
+                            Dim NuovoFile As String = Utility.CreatePath(1, DocProp.TipoDocumento, "", "", 0, "") & "Allegato_" & Date.Now.ToString("yyyyMMddHHmmss") & "_" & Guid.NewGuid().ToString("N") & "." & DocProp.Mime
                             KDocumento = FunzDocumentale.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, NuovoFile, DocProp.File, DocProp.AliasCodice, DocProp.Descrizione, DocProp.TipoDocumento, DocProp.Numero, DocProp.TipoRiferimento, ChiaveFiglio, Login.Utente, DocProp.Versione, DocProp.Mime, CInt(Date.Today.ToString("yyyyMMdd")), DocProp.TipoPercorso, DocProp.Comunicazione, DocProp.EleIntestatario, 0)
                             If KDocumento = 0 Then Throw New Exception("er_copiaallegato")
 
