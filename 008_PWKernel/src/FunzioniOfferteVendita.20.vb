@@ -277,11 +277,11 @@ Partial Public Class FunzioniOfferteVendita
                 '---------------------------------------
                 If Login.ParametriAziendali.ContainsKey("IMPEGNIMAGAOFFVEN") AndAlso Boolean.Parse(Login.ParametriAziendali.Item("IMPEGNIMAGAOFFVEN")) AndAlso RigaOfferta.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.ProdottoInMagazzino Then
                     Dim ClsMagazzino As New FunzioniMagazzino(Login)
-                    ' Commitments are recalculated per product for the header's Magazzino after
+                    ' Commitments are recalculated per product for the row's Magazzino after
                     ' each row is written, so the figure includes every row copied so far. A
                     ' product that appears on several rows is recalculated once per row.
-                    If Not ClsMagazzino.RicalcolaProgrGiacenze_ImpegniMaga_OffVen(DBdata, DBdataTran, ProdottoSostitutivo, Magazzino) Then
-                        Throw New Exception("er_RicalcolaProgrGiacenze_ImpegniMaga_OFFVen_" & ProdottoSostitutivo & "_" & Magazzino)
+                    If Not ClsMagazzino.RicalcolaProgrGiacenze_ImpegniMaga_OffVen(DBdata, DBdataTran, ProdottoSostitutivo, RigaOfferta.Magazzino) Then
+                        Throw New Exception("er_RicalcolaProgrGiacenze_ImpegniMaga_OFFVen_" & ProdottoSostitutivo & "_" & RigaOfferta.Magazzino)
                     End If
                 End If
                 ''''''''''''''''''
@@ -404,8 +404,8 @@ Partial Public Class FunzioniOfferteVendita
                 '---------------------------------------
                 If Login.ParametriAziendali.ContainsKey("IMPEGNIMAGAOFFVEN") AndAlso Boolean.Parse(Login.ParametriAziendali.Item("IMPEGNIMAGAOFFVEN")) AndAlso RigaOfferta.TipoRiga = TelnoVan.TelnoVan.TipoRigaCicloAttivo.ProdottoInMagazzino Then
                     Dim ClsMagazzino As New FunzioniMagazzino(Login)
-                    If Not ClsMagazzino.RicalcolaProgrGiacenze_ImpegniMaga_OffVen(DBdata, DBdataTran, ProdottoSostitutivo, Magazzino) Then
-                        Throw New Exception("er_RicalcolaProgrGiacenze_ImpegniMaga_OFFVen_" & ProdottoSostitutivo & "_" & Magazzino)
+                    If Not ClsMagazzino.RicalcolaProgrGiacenze_ImpegniMaga_OffVen(DBdata, DBdataTran, ProdottoSostitutivo, RigaOfferta.Magazzino) Then
+                        Throw New Exception("er_RicalcolaProgrGiacenze_ImpegniMaga_OFFVen_" & ProdottoSostitutivo & "_" & RigaOfferta.Magazzino)
                     End If
                 End If
                 ''''''''''''''''''
