@@ -241,8 +241,8 @@ Partial Public Class FunzioniOfferteVendita
             Dim Riga As Object
             For Each Riga In dt.Rows
 
-                ' Each key is read again through the single-row read, which also loads its notes.
-                ListaRighe.Add(RecuperaRigaOffertaVenditaInTransito(DBdata, DBdataTran, Riga("CHIAVE"), True, ModalitaRestituzioneNote))
+                ' Each key is read again through the single-row read, which loads its notes when asked.
+                ListaRighe.Add(RecuperaRigaOffertaVenditaInTransito(DBdata, DBdataTran, Riga("CHIAVE"), RecuperaNote, ModalitaRestituzioneNote))
 
             Next
 
@@ -290,7 +290,7 @@ Partial Public Class FunzioniOfferteVendita
             Dim Riga As Object
             For Each Riga In dt.Rows
 
-                ListaRighe.Add(RecuperaRigaOffertaVenditaInTransito(DBdata, DBdataTran, Riga("CHIAVE"), True, ModalitaRestituzioneNote))
+                ListaRighe.Add(RecuperaRigaOffertaVenditaInTransito(DBdata, DBdataTran, Riga("CHIAVE"), RecuperaNote, ModalitaRestituzioneNote))
 
             Next
 
