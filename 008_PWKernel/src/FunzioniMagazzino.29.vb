@@ -402,6 +402,7 @@ Partial Public Class FunzioniMagazzino
             sSql &= " )"
             'lista collegata alla progettazione dell'ordine di produzione
             sSql &= " OR CHIAVIORIGINE in (SELECT CHIAVE FROM dt_ordprz_prog where chiaveordine = " & ChiaveOrdineProduzione & "))"
+            sSql &= " AND (LISTA.STATO IS NULL OR LISTA.STATO='') AND (LISTA.DITTA IS NULL OR LISTA.DITTA='' OR LISTA.DITTA='" & Me.Login.Azienda & "')"
 
             If EscludiChiuse Then
                 sSql &= " AND STATOLISTA <> " & TipoStatoListaMovimentazione.Chiuso
