@@ -173,6 +173,7 @@ Partial Public Class FunzioniMagazzino
             ' 3 picked commits 5.
             Sql += " SELECT CODICEPRODOTTO,MAGAZZINO,COALESCE(SUM(QUANTITA-QUANTITAPRELEVATA), 0) AS QTAIMPEGNO"
             Sql += " FROM dt_ordprz_dis WHERE QUANTITAPRELEVATA<QUANTITA AND SALDARIGADISTINTA<>'true'"
+            Sql += " AND (DITTA IS NULL OR DITTA='' OR DITTA=" & AggiungiParametro(Parametri, Login.Azienda) & ")"
             Sql += " AND CODICEPRODOTTO NOT IN (SELECT CODICE FROM an_prod WHERE LIVELLOPROD = 4)"
             If If(FiltraProdotto, "").Trim <> "" Then Sql += " AND CODICEPRODOTTO=" & AggiungiParametro(Parametri, FiltraProdotto) Else Sql += " AND CODICEPRODOTTO<>''"
             If If(FiltraMagazzino, "").Trim <> "" Then Sql += " AND MAGAZZINO=" & AggiungiParametro(Parametri, FiltraMagazzino) Else Sql += " AND MAGAZZINO<>''"
@@ -180,6 +181,7 @@ Partial Public Class FunzioniMagazzino
             Sql += " UNION ALL"
             Sql += " SELECT CODICECOMPONENTE AS CODICEPRODOTTO,MAGAZZINO AS MAGAZZINO,COALESCE(SUM(QUANTITAIMBALLI-QUANTITAUTILIZZATA),0) AS QTAIMPEGNO"
             Sql += " FROM dt_ordprz_imb WHERE  QUANTITAUTILIZZATA<QUANTITAIMBALLI AND SALDATO<>'true'"
+            Sql += " AND (DITTA IS NULL OR DITTA='' OR DITTA=" & AggiungiParametro(Parametri, Login.Azienda) & ")"
             Sql += " AND CODICECOMPONENTE NOT IN (SELECT CODICE FROM an_prod WHERE LIVELLOPROD = 4)"
             If If(FiltraProdotto, "").Trim <> "" Then Sql += " AND CODICECOMPONENTE=" & AggiungiParametro(Parametri, FiltraProdotto) Else Sql += " AND CODICECOMPONENTE<>''"
             If If(FiltraMagazzino, "").Trim <> "" Then Sql += " AND MAGAZZINO=" & AggiungiParametro(Parametri, FiltraMagazzino) Else Sql += " AND MAGAZZINO<>''"
