@@ -673,19 +673,30 @@ Partial Public Class FunzioniLogistica
                 ' data and is rolled back with it.
                 CalendarioProduzioneGiorno = FunzioniCalendarioProduzione.RecuperaGiornoCalendarioProduzioneDaData(DBData,
                                                                                                                     DBDataTran,
-                                                                                                                    DataInizio.ToInt(),
+                                                                                                                    DataInizio.AddDays(-1).ToInt(),
                                                                                                                     "")
                 ' A key of zero or less is treated as a date missing from the production calendar.
                 ' The build then fails, and the public wrapper rolls back the header and every row
                 ' already written.
                 If CalendarioProduzioneGiorno.Chiave <= 0 Then
-                    Throw New Exception("er_RecuperaGiornoCalendarioProduzioneDaData_" & DataInizio.ToInt())
+                    Throw New Exception("er_RecuperaGiornoCalendarioProduzioneDaData_" & DataInizio.AddDays(-1).ToInt())
                 End If
                 ' Any positive number of hours counts as one whole working day. The amount of
                 ' hours does not scale the weekly value.
                 If CalendarioProduzioneGiorno.OreLavorative > 0 Then NGiornateLavor = NGiornateLavor + 1
 
             Loop Until AnnoSettimana.Anno > Anno
+            ' The last week has no following week change inside the loop, so its row is written here.
+            If InserisciRigaCalendarioLineaComm(DBData,
+                                                DBDataTran,
+                                                CodiceLinea,
+                                                Anno,
+                                                Settimana,
+                                                TipoCalcolo,
+                                                PezziRiepilogoGG * NGiornateLavor,
+                                                OreRiepilogoGG * NGiornateLavor) = False Then
+                Throw New Exception("er_InserisciRigaCalendarioLineaComm_" & CodiceLinea & "_" & Anno & "_" & Settimana)
+            End If
             Return True
 
         Catch ex As Exception
@@ -818,10 +829,10 @@ Partial Public Class FunzioniLogistica
                     End If
                     CalendarioProduzioneGiorno = FunzioniCalendarioProduzione.RecuperaGiornoCalendarioProduzioneDaData(DBData,
                                                                                                                         DBDataTran,
-                                                                                                                        DataInizio.ToInt(),
+                                                                                                                        DataInizio.AddDays(-1).ToInt(),
                                                                                                                         "")
                     If CalendarioProduzioneGiorno.Chiave <= 0 Then
-                        Throw New Exception("er_RecuperaGiornoCalendarioProduzioneDaData_" & DataInizio.ToInt())
+                        Throw New Exception("er_RecuperaGiornoCalendarioProduzioneDaData_" & DataInizio.AddDays(-1).ToInt())
                     End If
                     If CalendarioProduzioneGiorno.OreLavorative > 0 Then NGiornateLavor = NGiornateLavor + 1
 
