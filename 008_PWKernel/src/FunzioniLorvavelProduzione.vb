@@ -95,7 +95,7 @@ Public Class FunzioniLorvavelProduzione
 
     Public Function InserisciEtichetta(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ChiaveOrdine As String, Peso As Decimal, ByRef ChiavePesata As Integer) As Integer
         Try
-            Dim SQLString As String = "SELECT IDPESATA FROM airp_idpesata"
+            Dim SQLString As String = "SELECT IDPESATA FROM airp_idpesata FOR UPDATE"
             Dim DBCMD As New OdbcCommand(SQLString, DBdata, DBdataTran)
             Dim PrgIDPesata As String = DBCMD.ExecuteScalar()
             Dim ActualLetter As String = PrgIDPesata.Substring(0, 1)
@@ -208,8 +208,10 @@ Public Class FunzioniLorvavelProduzione
             DBCMD.Parameters.AddWithValue("@CHIAVEORDINE", If(ChiaveOrdine, ""))
             If DBCMD.ExecuteNonQuery() <> 1 Then Throw New Exception("er_InserisciEtichetta")
 
-            SQLString = "SELECT MAX(CHIAVE) FROM airp_label"
+            SQLString = "SELECT MAX(CHIAVE) FROM airp_label WHERE IDPESATA=? AND CHIAVEORDINE=?"
             DBCMD = New OdbcCommand(SQLString, DBdata, DBdataTran)
+            DBCMD.Parameters.AddWithValue("@IDPESATA", NewPrg)
+            DBCMD.Parameters.AddWithValue("@CHIAVEORDINE", If(ChiaveOrdine, ""))
             ChiavePesata = DBCMD.ExecuteScalar()
 
             SQLString = "UPDATE airp_idpesata SET IDPESATA='" & NewPrg & "'"
@@ -239,9 +241,7 @@ Public Class FunzioniLorvavelProduzione
             DBCMD.Parameters.AddWithValue("@CHIAVE", If(ChiaveOrdine, ""))
             If DBCMD.ExecuteNonQuery() <> 1 Then Throw New Exception("er_UPDATE")
 
-            SQLString = "SELECT MAX(CHIAVE) FROM airp_label"
-            DBCMD = New OdbcCommand(SQLString, DBdata, DBdataTran)
-            Return DBCMD.ExecuteScalar()
+            Return ChiavePesata
         Catch Ex As Exception
             Utility.LogRecord(Ex, Login.Utente)
             Return -1
@@ -346,7 +346,7 @@ Public Class FunzioniLorvavelProduzione
             For Each DBRow As DataRow In DBDataTable.Rows
                 SQLString = "INSERT INTO PESAT00W (PSGRUW,PSNRPW,PSORAW,PSRGAW,PSORCW,PSRGCW,PSPESW,PSPENW,PSPEZW,PSSTAW,PSCCOW,PSDCOW,PSTARW,PSQTVW,PSQALW,PSARTW,PSLINW,PSTURW,PSGMOW,PSDATW,PSTAAW,PSTATW,PSTETW,PSNSCW,PSMAPW,PSOMSW)"
                 SQLString &= "VALUES"
-                SQLString &= "( 0 , 0 , '" & PrgCommessa & "' , 0 , " & NumOrdCliente & " , " & RigaOrdCliente & "  , " & Decimal.Parse(DBRow("PESO")).ToString("N2").Replace(".", "").Replace(",", ".") & " , 0 , 1 , '' , '' , '" & DBRow("IDPESATA") & "' , 0 ,  1 , 1 , '' , '' , '' , '' , " & Date.Now.ToString("yyyyMMdd") & " , 0 , 0 , '' , 0 , '' , 0 )"
+                SQLString &= "( 0 , 0 , '" & PrgCommessa & "' , 0 , " & NumOrdCliente & " , " & RigaOrdCliente & "  , " & Convert.ToDecimal(DBRow("PESO")).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture) & " , 0 , 1 , '' , '' , '" & DBRow("IDPESATA") & "' , 0 ,  1 , 1 , '' , '' , '' , '' , " & Date.Now.ToString("yyyyMMdd") & " , 0 , 0 , '' , 0 , '' , 0 )"
                 DBCMD = New OdbcCommand(SQLString, DBAs400)
                 If DBCMD.ExecuteNonQuery() <= 0 Then Throw New Exception("er_as400")
             Next
