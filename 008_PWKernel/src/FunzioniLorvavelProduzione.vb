@@ -282,7 +282,7 @@ Public Class FunzioniLorvavelProduzione
             DBCMD.Parameters.AddWithValue("@AC3", If(AC3, ""))
             If DBCMD.ExecuteNonQuery() <> 1 Then Throw New Exception("er_InserisciEtichetta")
 
-            SQLString = "SELECT MAX(CHIAVE) FROM airp_label"
+            SQLString = "SELECT LAST_INSERT_ID()"
             DBCMD = New OdbcCommand(SQLString, DBdata, DBdataTran)
             Dim NewChiaveRecord As Object = DBCMD.ExecuteScalar()
             Return NewChiaveRecord
