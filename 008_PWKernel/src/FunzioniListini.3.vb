@@ -172,7 +172,7 @@ Partial Public Class FunzioniListini
                      ' price unchanged and unrounded.
                      PrezzoUnitario = Math.Round(PrezzoUnitario + VariazionePrezzo, PosizioneDecimaleArrotondamento, MidpointRounding.ToEven)
                   Case Arrotondamento.PerDifetto
-                     PrezzoUnitario = Math.Round(PrezzoUnitario + VariazionePrezzo, PosizioneDecimaleArrotondamento, MidpointRounding.AwayFromZero)
+                     PrezzoUnitario = ArrotondaMetaVersoZero(PrezzoUnitario + VariazionePrezzo, PosizioneDecimaleArrotondamento)
                End Select
          End Select
          Return PrezzoUnitario
