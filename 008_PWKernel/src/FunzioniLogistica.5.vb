@@ -204,14 +204,15 @@ Partial Public Class FunzioniLogistica
             strSQL &= " VALMAXORESETT =" & Math.Round(ValoreMaxSettimanaleOre, 6).ToString.Replace(",", ".")
 
             strSQL &= " WHERE CODICELINEA=? AND ANNO = " & Anno & " AND SETTIMANA = " & Settimana
+            strSQL &= " AND (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO = '')"
 
             Dim cmdDB As New Odbc.OdbcCommand(strSQL, DBdata, DBdataTran)
             cmdDB.Parameters.AddWithValue("@PWUTENTE", "" & Login.Utente)
             cmdDB.Parameters.AddWithValue("@PWPROGRAMMA", "" & Login.ApplicazioneDelTab)
             cmdDB.Parameters.AddWithValue("@CODICELINEA", "" & Utility.ValidateString(CodiceLinea, TelnoVan.TelnoVan.MatchType.MinorUguale))
-            ' The WHERE filters only CODICELINEA, ANNO and SETTIMANA, not DITTA or STATO. A
-            ' missing week, or the same week stored for more than one DITTA, makes the count
-            ' differ from 1. That fails the call, and the wrapper rolls back.
+            cmdDB.Parameters.AddWithValue("@DITTA", "" & Login.Azienda)
+            ' A missing week makes the count differ from 1. That fails the call, and the wrapper
+            ' rolls back.
             If cmdDB.ExecuteNonQuery <> 1 Then Throw New Exception("er_ModificaTestataCalendarioLineaComm_" & CodiceLinea & "_" & Anno & "_" & Settimana)
             Return True
 
@@ -262,11 +263,13 @@ Partial Public Class FunzioniLogistica
             strSQL &= " BLOCCATO=" & CType(Bloccato, Integer)
 
             strSQL &= " WHERE CODICELINEA=? AND ANNO = " & Anno & " AND SETTIMANA = " & Settimana
+            strSQL &= " AND (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO = '')"
 
             Dim cmdDB As New Odbc.OdbcCommand(strSQL, DBdata, DBdataTran)
             cmdDB.Parameters.AddWithValue("@PWUTENTE", "" & Login.Utente)
             cmdDB.Parameters.AddWithValue("@PWPROGRAMMA", "" & Login.ApplicazioneDelTab)
             cmdDB.Parameters.AddWithValue("@CODICELINEA", "" & Utility.ValidateString(CodiceLinea, TelnoVan.TelnoVan.MatchType.MinorUguale))
+            cmdDB.Parameters.AddWithValue("@DITTA", "" & Login.Azienda)
             ' The same one-row rule as at 200 applies, so blocking a week that does not exist
             ' fails.
             If cmdDB.ExecuteNonQuery <> 1 Then Throw New Exception("er_ImpostaBloccoSettimana_" & CodiceLinea & "_" & Anno & "_" & Settimana)
