@@ -36,6 +36,27 @@ Public Class OreCommessaInserimentoTests
         Assert.Equal(2D, CDec(Sql("SELECT SUM(TOTALEORE) FROM dt_ordprz_ril WHERE CODICECOMMESSA = 'TOCI' AND CENTRODILAVORO = 'PRESSA1'")))
     End Sub
 
+    ' PRESSA1 with no line list, so its order rows go on the default line 001: hours entered twice on the job go on one order row.
+    <Fact>
+    Public Sub HoursEnteredTwiceOnAPlantWithNoLineShareOneOrderRow()
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneOrdiniProduzione', 'INSERISCIMULTILAVORAZIONI', 'true')")
+        Sql("UPDATE an_prz_impianti SET LINEAPRODUZIONE = '' WHERE CODICE = 'PRESSA1'")
+        Sql("INSERT INTO an_prz_linee (CODICE, DESCRIZIONE, DITTA) VALUES ('001', 'Linea predefinita', '01')")
+        Try
+            For Volta = 1 To 2
+                Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOreCommessa, Pagina13)
+                Dim Q = Clic(Html, "ButtonConferma", "", New Dictionary(Of String, String) From {{"RicercaCommessa_Hidden", "TOCI"}, {"RicercaImp1_Hidden", "PRESSA1"},
+                    {"SelData1_Giorno", Today.Day.ToString}, {"SelData1_Mese", Today.Month.ToString}, {"SelData1_Anno", Today.Year.ToString}, {"TextOre1", "2"}})
+                Html = Schermo(New GestioneOrdiniProduzione.OperazioniOreCommessa, Q, Nothing, True)
+                Assert.True(Html.Contains("ok_inseriscilavorazione"), Q & vbLf & Right(Html, 400) & Log())
+            Next
+            Assert.Equal(4D, CDec(Sql("SELECT SUM(TOTALEORE) FROM dt_ordprz_ril WHERE CODICECOMMESSA = 'TOCI' AND CENTRODILAVORO = 'PRESSA1'")))
+            Assert.Equal(1L, CLng(Sql("SELECT COUNT(*) FROM dt_ordprz WHERE CODICECOMMESSA = 'TOCI'")))
+        Finally
+            Sql("DELETE FROM an_prz_linee WHERE CODICE = '001'")
+        End Try
+    End Sub
+
     ' An employee of a machining department whose default plant is PRESSA1, chosen in the window of machining hours by a user who
     ' manages every employee (GESTISCITUTTIDIPENDENTI): the window comes back with his entry.
     <Fact>
