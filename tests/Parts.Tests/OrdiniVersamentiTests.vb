@@ -126,6 +126,15 @@ Public Class OrdiniVersamentiTests
         Assert.Equal(0D, Giacenza("QUANTITAINLAVORAZIONE"))
     End Sub
 
+    ' The press's programme of 100 records 100 with one defect of 5 and declares 95 and the 5 as not recovered: every piece
+    ' is accounted for, so the programme is finished.
+    <Fact>
+    Public Sub ProgrammeDeclaredWithItsNotRecoveredPiecesIsFinished()
+        Dim K = Ordine("990029"), F = Fase(K, "FSTK")
+        Dim Html = Versa(K, Rilevazione(K, F, 100, 5), 95, 5)
+        Assert.True(CStr(Sql("SELECT STATOPROGRAMMA FROM dt_ordprz_prog WHERE CHIAVEFASE=?", F)) = "F", Right(Html, 600) & Log())
+    End Sub
+
     <Fact>
     Public Sub DeletingADepositRestoresTheStock()
         Dim K = Ordine("990026")
