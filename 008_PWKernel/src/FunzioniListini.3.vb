@@ -183,7 +183,7 @@ Partial Public Class FunzioniListini
          Return Decimal.MinValue
       End Try
    End Function
-   Private Function ArrotondaMetaVersoZero(ByVal Valore As Decimal, ByVal Decimali As Integer) As Decimal
+   Friend Shared Function ArrotondaMetaVersoZero(ByVal Valore As Decimal, ByVal Decimali As Integer) As Decimal
       Dim Arrotondato As Decimal = Math.Round(Valore, Decimali, MidpointRounding.AwayFromZero)
       Dim Unita As New Decimal(1, 0, 0, False, CByte(Decimali))
       If Math.Abs(Arrotondato - Valore) * 2 = Unita Then Return Math.Round(Valore - (Arrotondato - Valore), Decimali)

@@ -208,21 +208,21 @@ Partial Public Class FunzioniTariffeVettori
                     ' With any other rounding mode, or any other change type, no change is applied
                     ' and the row is written with its original VALORE.
                     If Arrotondamento = Arrotondamento.Classico Then
-                        ' Classico rounds half to even and PerDifetto rounds half away from zero.
-                        ' For example, 2.345 at two decimals gives 2.34 here and 2.35 in the
+                        ' Classico rounds half to even and PerDifetto rounds half toward zero.
+                        ' For example, 2.355 at two decimals gives 2.36 here and 2.35 in the
                         ' PerDifetto branch. With VALORE 120 and a change of 10 percent, the
                         ' result is 120 + 1.2 * 10 = 132.
                         nuovoprezzo = Math.Round(r("VALORE") + ((r("VALORE") / 100) * VariazionePrezzo), PosizioneDecimaleArrotondamento, MidpointRounding.ToEven)
                     ElseIf Arrotondamento = Arrotondamento.PerDifetto Then
                         ' PosizioneDecimaleArrotondamento must be within the range Math.Round
                         ' accepts, or the exception is logged and the copy returns False.
-                        nuovoprezzo = Math.Round(r("VALORE") + ((r("VALORE") / 100) * VariazionePrezzo), PosizioneDecimaleArrotondamento, MidpointRounding.AwayFromZero)
+                        nuovoprezzo = FunzioniListini.ArrotondaMetaVersoZero(r("VALORE") + ((r("VALORE") / 100) * VariazionePrezzo), PosizioneDecimaleArrotondamento)
                     End If
                 ElseIf TipoVariazionePrezzo = FunzioniListini.TipoVariazionePrezzo.Valore Then
                     If Arrotondamento = Arrotondamento.Classico Then
                         nuovoprezzo = Math.Round(r("VALORE") + VariazionePrezzo, PosizioneDecimaleArrotondamento, MidpointRounding.ToEven)
                     ElseIf Arrotondamento = Arrotondamento.PerDifetto Then
-                        nuovoprezzo = Math.Round(r("VALORE") + VariazionePrezzo, PosizioneDecimaleArrotondamento, MidpointRounding.AwayFromZero)
+                        nuovoprezzo = FunzioniListini.ArrotondaMetaVersoZero(r("VALORE") + VariazionePrezzo, PosizioneDecimaleArrotondamento)
                     End If
                 End If
 
@@ -307,13 +307,13 @@ Partial Public Class FunzioniTariffeVettori
                     If Arrotondamento = Arrotondamento.Classico Then
                         nuovoprezzo = Math.Round(r("VALORE") + ((r("VALORE") / 100) * VariazionePrezzo), PosizioneDecimaleArrotondamento, MidpointRounding.ToEven)
                     ElseIf Arrotondamento = Arrotondamento.PerDifetto Then
-                        nuovoprezzo = Math.Round(r("VALORE") + ((r("VALORE") / 100) * VariazionePrezzo), PosizioneDecimaleArrotondamento, MidpointRounding.AwayFromZero)
+                        nuovoprezzo = FunzioniListini.ArrotondaMetaVersoZero(r("VALORE") + ((r("VALORE") / 100) * VariazionePrezzo), PosizioneDecimaleArrotondamento)
                     End If
                 ElseIf TipoVariazionePrezzo = FunzioniListini.TipoVariazionePrezzo.Valore Then
                     If Arrotondamento = Arrotondamento.Classico Then
                         nuovoprezzo = Math.Round(r("VALORE") + VariazionePrezzo, PosizioneDecimaleArrotondamento, MidpointRounding.ToEven)
                     ElseIf Arrotondamento = Arrotondamento.PerDifetto Then
-                        nuovoprezzo = Math.Round(r("VALORE") + VariazionePrezzo, PosizioneDecimaleArrotondamento, MidpointRounding.AwayFromZero)
+                        nuovoprezzo = FunzioniListini.ArrotondaMetaVersoZero(r("VALORE") + VariazionePrezzo, PosizioneDecimaleArrotondamento)
                     End If
                 End If
                 If Not CreaRigaTariffaVettore(DBdata, DBdataTran, chiave, CType(r("TIPODESTINAZIONE"), TipoDestinazione), CType(r("CODDESTINAZIONE"), String), CType(r("VALIDITADA"), Integer), CType(r("VALIDITAA"), Integer), CType(r("TIPOCONTROLLO"), TipoControllo), CType(r("NUMEROSCAGLIONE"), Integer), CType(r("QTADA"), Decimal), nuovoprezzo, CType(r("TIPOVALORE"), TipoValore), CType(r("PREFERITO"), Boolean)) Then Throw New Exception("er_InserisciRiga_Dati")

@@ -296,20 +296,20 @@ Partial Public Class FunzioniTariffeVettori
                 If TipoVariazione = PWKernel.FunzioniListini.TipoVariazionePrezzo.Percentuale Then
                     If Arrotondamento = PWKernel.FunzioniTariffeVettori.Arrotondamento.Classico Then
                         ' Classico rounds a midpoint to the even digit and PerDifetto rounds it
-                        ' away from zero. With 2 decimals, 10.125 becomes 10.12 under Classico and
+                        ' toward zero. With 2 decimals, 10.135 becomes 10.14 under Classico and
                         ' 10.13 under PerDifetto. In percent mode, VALORE 80 with VariazionePrezzo
                         ' 12.5 gives 80 + 80 / 100 * 12.5 = 90, and a negative percentage lowers
                         ' the price. A decimal count outside the range Math.Round accepts throws,
                         ' and the call then ends with False.
                         ValoreCalcolato = Math.Round(Riga("VALORE") + (Riga("VALORE") / 100 * VariazionePrezzo), PosizioneDecimaleArrotondamento, MidpointRounding.ToEven)
                     ElseIf Arrotondamento = PWKernel.FunzioniTariffeVettori.Arrotondamento.PerDifetto Then
-                        ValoreCalcolato = Math.Round(Riga("VALORE") + (Riga("VALORE") / 100 * VariazionePrezzo), PosizioneDecimaleArrotondamento, MidpointRounding.AwayFromZero)
+                        ValoreCalcolato = FunzioniListini.ArrotondaMetaVersoZero(Riga("VALORE") + (Riga("VALORE") / 100 * VariazionePrezzo), PosizioneDecimaleArrotondamento)
                     End If
                 ElseIf TipoVariazione = PWKernel.FunzioniListini.TipoVariazionePrezzo.Valore Then
                     If Arrotondamento = PWKernel.FunzioniTariffeVettori.Arrotondamento.Classico Then
                         ValoreCalcolato = Math.Round(Riga("VALORE") + VariazionePrezzo, PosizioneDecimaleArrotondamento, MidpointRounding.ToEven)
                     ElseIf Arrotondamento = PWKernel.FunzioniTariffeVettori.Arrotondamento.PerDifetto Then
-                        ValoreCalcolato = Math.Round(Riga("VALORE") + VariazionePrezzo, PosizioneDecimaleArrotondamento, MidpointRounding.AwayFromZero)
+                        ValoreCalcolato = FunzioniListini.ArrotondaMetaVersoZero(Riga("VALORE") + VariazionePrezzo, PosizioneDecimaleArrotondamento)
                     End If
                 End If
 

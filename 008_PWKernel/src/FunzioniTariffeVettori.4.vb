@@ -337,10 +337,10 @@ Partial Public Class FunzioniTariffeVettori
                         ' VariazionePrezzo lowers the price.
                         Risultato = Math.Round(Iteratore.Current("VALORE") + ((Iteratore.Current("VALORE") / 100) * VariazionePrezzo), PosizioneDecimaleArrotondamento, MidpointRounding.ToEven)
                     ElseIf Arrotondamento = Arrotondamento.PerDifetto Then
-                        ' PerDifetto rounds midpoints away from zero, so the same 13.65 becomes
-                        ' 13.7 here. For values that are not on a midpoint, both branches give the
-                        ' same result.
-                        Risultato = Math.Round(Iteratore.Current("VALORE") + ((Iteratore.Current("VALORE") / 100) * VariazionePrezzo), PosizioneDecimaleArrotondamento, MidpointRounding.AwayFromZero)
+                        ' PerDifetto rounds midpoints toward zero, so 13.65 also becomes 13.6 here,
+                        ' while 13.75 becomes 13.7 where ToEven gives 13.8. For values that are not
+                        ' on a midpoint, both branches give the same result.
+                        Risultato = FunzioniListini.ArrotondaMetaVersoZero(Iteratore.Current("VALORE") + ((Iteratore.Current("VALORE") / 100) * VariazionePrezzo), PosizioneDecimaleArrotondamento)
                     End If
                 ElseIf TipoVariazione = FunzioniListini.TipoVariazionePrezzo.Valore Then
                     If Arrotondamento = Arrotondamento.Classico Then
@@ -348,7 +348,7 @@ Partial Public Class FunzioniTariffeVettori
                         ' decimal position makes Math.Round throw, and the method returns False.
                         Risultato = Math.Round(Iteratore.Current("VALORE") + (VariazionePrezzo), PosizioneDecimaleArrotondamento, MidpointRounding.ToEven)
                     ElseIf Arrotondamento = Arrotondamento.PerDifetto Then
-                        Risultato = Math.Round(Iteratore.Current("VALORE") + (VariazionePrezzo), PosizioneDecimaleArrotondamento, MidpointRounding.AwayFromZero)
+                        Risultato = FunzioniListini.ArrotondaMetaVersoZero(Iteratore.Current("VALORE") + (VariazionePrezzo), PosizioneDecimaleArrotondamento)
                     End If
                 End If
                 ' The new row keeps the source row's destination, control type, bracket number,
