@@ -175,10 +175,8 @@ Partial Public Class FunzioniCespiti
 
                 ' Everything after the two-digit year prefix is the counter. "240007" gives 7.
                 NumeroPrativaInt = Integer.Parse(NumeroPratica.Remove(0, 2))
-                ' The two-digit prefix is parsed as a "yy" year, so the calendar's two-digit-year
-                ' rule picks the century; "24" gives 2024. Parsing to Integer and padding back
-                ' also turns a one-digit prefix into a valid "yy" value.
-                AnnoPratica = CInt(System.DateTime.ParseExact(CStr(Integer.Parse(NumeroPratica.Substring(0, 2))).PadLeft(2, "0"c), "yy", New System.Globalization.DateTimeFormatInfo()).ToString("yyyy"))
+                ' The two-digit prefix is read as a year of the current century; "24" gives 2024.
+                AnnoPratica = Date.Now.Year - Date.Now.Year Mod 100 + Integer.Parse(NumeroPratica.Substring(0, 2))
 
                 If Confermato = True Then
 

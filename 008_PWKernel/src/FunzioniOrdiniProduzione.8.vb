@@ -244,10 +244,9 @@ Partial Public Class FunzioniOrdiniProduzione
                 If (NumeroOrdineProduzione & "").Trim <> "" Then
                     ' "160003" drops its first two characters and yields 3.
                     Dim NONumerico As Integer = Integer.Parse(NumeroOrdineProduzione.Remove(0, 2))
-                    ' The two-digit prefix is read as a year through the invariant culture's
-                    ' Gregorian two-digit-year window, so "16" becomes 2016. It must give the same
-                    ' ANNO that the number was generated with.
-                    Dim AnnoContatore As Integer = Date.ParseExact(Integer.Parse(NumeroOrdineProduzione.Substring(0, 2)), "yy", New System.Globalization.DateTimeFormatInfo).ToString("yyyy")
+                    ' The two-digit prefix is read as a year of the current century, so "16"
+                    ' becomes 2016. It must give the same ANNO that the number was generated with.
+                    Dim AnnoContatore As Integer = Date.Now.Year - Date.Now.Year Mod 100 + Integer.Parse(NumeroOrdineProduzione.Substring(0, 2))
                     If Confermato Then
                         ' The year is an Integer, so only digits are concatenated into the query.
                         Dim sqlQuery = "SELECT NUMERO FROM pw_contatori WHERE DITTA=? AND CODICE='ORDINEPRODUZIONE' AND ANNO=" & AnnoContatore

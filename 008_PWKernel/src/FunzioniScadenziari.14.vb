@@ -24,7 +24,7 @@ Partial Public Class FunzioniScadenziari
         ' Example: "E24015" loses the "E" to give "24015". The first two digits, "24", become year
         ' 2024 and the rest, "015", becomes counter 15.
         Dim ContatoreEffetti As Integer = Integer.Parse(NumeroEffetti.Remove(0, 2))
-        Dim AnnoRif As Integer = DateTime.ParseExact(Int32.Parse(NumeroEffetti.Substring(0, 2)), "yy", New System.Globalization.DateTimeFormatInfo()).ToString("yyyy")
+        Dim AnnoRif As Integer = Date.Now.Year - Date.Now.Year Mod 100 + Int32.Parse(NumeroEffetti.Substring(0, 2))
         If Confermato Then
           Dim SQL As String = "SELECT NUMERO FROM pw_contatori WHERE DITTA=? AND CODICE='EFFETTIRIBA' AND ANNO=?"
           Dim CmdSql As New OdbcCommand(SQL, DBdata, DBdataTran)

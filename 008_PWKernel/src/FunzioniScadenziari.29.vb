@@ -385,10 +385,9 @@ Partial Public Class FunzioniScadenziari
                 Dim NumeroSenzaAnno As Integer = Integer.Parse(NumeroAnt.Remove(0, 2))
 
                 Dim Anno2cifre As Integer = Integer.Parse(NumeroAnt.Substring(0, 2))
-                ' The two-digit year becomes four digits through the calendar's two-digit-year
-                ' window, so 24 gives 2024. It must land on the same year that built the
-                ' number.
-                Anno = System.DateTime.ParseExact(Anno2cifre, "yy", New System.Globalization.DateTimeFormatInfo).ToString("yyyy")
+                ' The two-digit year becomes a year of the current century, so 24 gives 2024.
+                ' It must land on the same year that built the number.
+                Anno = Date.Now.Year - Date.Now.Year Mod 100 + Anno2cifre
 
                 'OVE ANNO E NUMERO COSTITUISCONO LA CHIAVE PER L'AGGIORNAMENTO DI DT_CONTATORI
                 'BISOGNA RECUPERALRE DALLO STR NUMERO DOCUMENTO

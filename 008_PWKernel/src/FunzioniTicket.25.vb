@@ -38,10 +38,9 @@ Partial Public Class FunzioniTicket
             ' The ticket number is a two-digit year followed by the counter: "2400157" gives 157.
             ' A number shorter than two characters or not numeric throws and ends in False.
             Dim NumeroTicketIntero As Integer = Integer.Parse(NumeroTicket.Remove(0, 2))
-            ' The first two digits are read as a "yy" year and widened to four digits by the
-            ' format info's calendar: "24" becomes 2024. Counters are kept per year, so this picks
-            ' the row for ANNO 2024.
-            Dim AnnoContatore As Integer = CInt(Date.ParseExact(CStr(Integer.Parse(NumeroTicket.Substring(0, 2))), "yy", New System.Globalization.DateTimeFormatInfo).ToString("yyyy"))
+            ' The first two digits are read as a year of the current century: "24" becomes 2024.
+            ' Counters are kept per year, so this picks the row for ANNO 2024.
+            Dim AnnoContatore As Integer = Date.Now.Year - Date.Now.Year Mod 100 + Integer.Parse(NumeroTicket.Substring(0, 2))
 
             If Confermato Then
 
