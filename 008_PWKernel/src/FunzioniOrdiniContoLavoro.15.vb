@@ -176,14 +176,14 @@ Partial Public Class FunzioniOrdiniContoLavoro
                 For Each Costo As FunzioniCespiti.AttivitaOrdine In ListaCosti
                     ' A cost entry whose ChiaveRigaOrdine lists several comma-separated row
                     ' keys is shared with other rows, so it is reduced rather than deleted.
-                    ' This line's Prezzo * Quantita comes off ValoreInValuta, Valore is
+                    ' This line's discounted price * Quantita comes off ValoreInValuta, Valore is
                     ' converted again into the company currency, and this row's key is dropped
                     ' from the list. For example, with keys "12,15,20" and ValoreInValuta 500,
-                    ' deleting row 15 (price 40, quantity 5) leaves 300 and "12,20".
+                    ' deleting row 15 (discounted price 40, quantity 5) leaves 300 and "12,20".
                     If Costo.ChiaveRigaOrdine.Split(",").Count > 1 Then 'se > 1 vuol dire che è associato a più righe di attività
                         If Array.IndexOf(Costo.ChiaveRigaOrdine.Split(","c).Select(Function(k) k.Trim()).ToArray(), ChiaveRiga.ToString()) = -1 Then Continue For
                         Costo.Quantita = 1
-                        Costo.ValoreInValuta -= RigaOrdine.Prezzo * RigaOrdine.Quantita
+                        Costo.ValoreInValuta -= CalcolaPrezzoScontatoRigaOrdine(RigaOrdine) * RigaOrdine.Quantita
                         Costo.Valore = Utility.CambioValuta(DBdata, DBdataTran, Login.ValutaAzienda, Costo.Valuta, RigaOrdine.DataOrdine, Costo.ValoreInValuta, Costo.Cambio)
                         ' The currency conversion is done before Cambio is forced to 1. When
                         ' the entry is in the company currency, only the stored rate is reset.
