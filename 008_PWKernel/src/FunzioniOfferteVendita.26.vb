@@ -66,7 +66,8 @@ Partial Public Class FunzioniOfferteVendita
                     Throw New Exception("er_PrelevaAnagraficaElementi_" & If(Riga.Parametri, "").Trim)
                 Else
                     'controllo se il cliente è una anagrafica accessoria in questo caso non ha l'anagrafica finanziaria compilata quindi here we go
-                    If If(DatiElemento.Codice, "").Trim <> If(DatiElemento.ClienteFatturazione, "").Trim Then
+                    If If(DatiElemento.ClienteFatturazione, "").Trim <> "" AndAlso
+                       If(DatiElemento.Codice, "").Trim <> If(DatiElemento.ClienteFatturazione, "").Trim Then
                         ' The billing customer holds the financial data, so the check
                         ' continues on it. If it cannot be found, the whole check ends in the
                         ' error result.
