@@ -616,15 +616,12 @@ Partial Public Class FunzioniMagazzino
             'recupero tutte le piccole righe di prelievo assegnate per una riga di movimentazione
             Dim ListaPrel As ArrayList = Me.RecuperaPrelieviListaMovimentazione(DBdata, DBdataTran, ChiaveRiga)
             If ListaPrel Is Nothing Then Throw New Exception("er_RecuperaPrelieviListaMovimentazione_" & ChiaveRiga)
-            If Not ListaPrel Is Nothing Then
+            '
+            For Each Prel As PrelievoListaMovimentazione In ListaPrel
+                'elimino ogni piccola riga di prelievo assegnato
+                If Not EliminaPrelievoListaMovimentazione(DBdata, DBdataTran, Prel, AggiornaQuantitaCompletataRiga) Then Throw New Exception("er_EliminaPrelievoListaMovimentazione_" & Prel.Chiave)
                 '
-                For Each Prel As PrelievoListaMovimentazione In ListaPrel
-                    'elimino ogni piccola riga di prelievo assegnato
-                    If Not EliminaPrelievoListaMovimentazione(DBdata, DBdataTran, Prel, AggiornaQuantitaCompletataRiga) Then Throw New Exception("er_EliminaPrelievoListaMovimentazione_" & Prel.Chiave)
-                    '
-                Next
-                '
-            End If
+            Next
             '
             Return True
             '
