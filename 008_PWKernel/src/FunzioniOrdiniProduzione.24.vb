@@ -50,7 +50,7 @@ Partial Public Class FunzioniOrdiniProduzione
                     If Richiesta.Chiave <= 0 Then Throw New Exception("er_RecuperaRichiesta_" & Curr_RichiestaRigaOrdineLegame.ChiaveRichiesta)
                     ' Only requests tied to a job-order detail line affect the movement price.
                     ' Other requests are skipped.
-                    If Richiesta.ChiaveDettaglioRigaCommessa > 0 Then
+                    If Richiesta.ChiaveDettaglioRigaCommessa > 0 AndAlso Rilevazione.Quantita <> 0 Then
                         'se il componente è legato all'ordine di acquisto per fornire componenti e c'è un prezzo totale di componente allora modifico il prezzo del
                         'movimento di magazzino relativo al componente e quindi al lavoro
                         Dim PrezzoTotaleRilevazioni As Double = CalcolaPrezzoTotaleRilevazioniSuComponente(DBdata, DBdataTran, Richiesta.CodiceCommessa, Richiesta.ChiaveDettaglioRigaCommessa)
