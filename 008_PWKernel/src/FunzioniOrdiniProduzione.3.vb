@@ -345,14 +345,15 @@ Partial Public Class FunzioniOrdiniProduzione
                                         filtroPreparato &= " AND CLIENTE=?"
                                         filtroPreparato &= " AND PRODOTTO=?"
                                         filtroPreparato &= " AND VALIDITADA<=? AND VALIDITAA>=?"
-                                        Dim scrimpmaga As New OdbcCommand(filtroPreparato, DBdata, DBdataTran)
-                                        scrimpmaga.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
-                                        scrimpmaga.Parameters.AddWithValue("@CLIENTE", (commessa.CodiceElemento & "").Trim)
-                                        scrimpmaga.Parameters.AddWithValue("@PRODOTTO", (infoelem.Codice & "").Trim)
-                                        scrimpmaga.Parameters.AddWithValue("@VALIDITADA", DataInizioProdPrevista)
-                                        scrimpmaga.Parameters.AddWithValue("@VALIDITAA", DataInizioProdPrevista)
-                                        'Ottengo Info Componente
-                                        infoOrigineModelloCliente = scrimpmaga.ExecuteScalar() & ""
+                                        Using scrimpmaga As New OdbcCommand(filtroPreparato, DBdata, DBdataTran)
+                                            scrimpmaga.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
+                                            scrimpmaga.Parameters.AddWithValue("@CLIENTE", (commessa.CodiceElemento & "").Trim)
+                                            scrimpmaga.Parameters.AddWithValue("@PRODOTTO", (infoelem.Codice & "").Trim)
+                                            scrimpmaga.Parameters.AddWithValue("@VALIDITADA", DataInizioProdPrevista)
+                                            scrimpmaga.Parameters.AddWithValue("@VALIDITAA", DataInizioProdPrevista)
+                                            'Ottengo Info Componente
+                                            infoOrigineModelloCliente = scrimpmaga.ExecuteScalar() & ""
+                                        End Using
                                     End If
                                 End If
                             End If
@@ -480,14 +481,15 @@ Partial Public Class FunzioniOrdiniProduzione
                                         filtroPreparato &= " AND CLIENTE=?"
                                         filtroPreparato &= " AND PRODOTTO=?"
                                         filtroPreparato &= " AND VALIDITADA<=? AND VALIDITAA>=?"
-                                        Dim scrimpmaga As New OdbcCommand(filtroPreparato, DBdata, DBdataTran)
-                                        scrimpmaga.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
-                                        scrimpmaga.Parameters.AddWithValue("@CLIENTE", (commessa.CodiceElemento & "").Trim)
-                                        scrimpmaga.Parameters.AddWithValue("@PRODOTTO", (infoelem.Codice & "").Trim)
-                                        scrimpmaga.Parameters.AddWithValue("@VALIDITADA", DataInizioProdPrevista)
-                                        scrimpmaga.Parameters.AddWithValue("@VALIDITAA", DataInizioProdPrevista)
-                                        'Ottengo Info Componente
-                                        infoOrigineModelloCliente = scrimpmaga.ExecuteScalar() & ""
+                                        Using scrimpmaga As New OdbcCommand(filtroPreparato, DBdata, DBdataTran)
+                                            scrimpmaga.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
+                                            scrimpmaga.Parameters.AddWithValue("@CLIENTE", (commessa.CodiceElemento & "").Trim)
+                                            scrimpmaga.Parameters.AddWithValue("@PRODOTTO", (infoelem.Codice & "").Trim)
+                                            scrimpmaga.Parameters.AddWithValue("@VALIDITADA", DataInizioProdPrevista)
+                                            scrimpmaga.Parameters.AddWithValue("@VALIDITAA", DataInizioProdPrevista)
+                                            'Ottengo Info Componente
+                                            infoOrigineModelloCliente = scrimpmaga.ExecuteScalar() & ""
+                                        End Using
                                     End If
                                 End If
                             End If
@@ -549,8 +551,7 @@ Partial Public Class FunzioniOrdiniProduzione
                 Dim tempoteo As Decimal = 0
                 Dim InfoAnagraficaFasediProduzione As New FunzioniAnagrafiche.AnagraficaFasediProduzione
                 ' A line with an operation type and an operation phase replaces the whole product
-                ' cycle with that one phase. InfoAnagraficaFasediProduzione is still empty at this
-                ' point, so the program name passed is empty.
+                ' cycle with that one phase, inserted with that phase's program name.
                 If lineaProduzione.OperazioneLinea <> FunzioniAnagrafiche.TipoOperazione.Nessuna AndAlso (lineaProduzione.FaseOperazione & "").Trim <> "" Then
                     Dim infofase As FunzioniAnagrafiche.AnagraficaFasediProduzione = FunAnagrafiche.RecuperaAnagraficaFasediProduzione(DBdataRead, lineaProduzione.FaseOperazione)
                     If infofase.Codice Is Nothing OrElse infofase.Codice.Trim() = "" Then
@@ -564,7 +565,7 @@ Partial Public Class FunzioniOrdiniProduzione
                              CodiceProdotto, prodotto.UnitaMisura, Quantita, CodiceCommessa, ChiaveComponente, _
                              "", infofase.Impianto, infofase.CodiceAttrezzo, 0, 0, False, lineaProduzione.Codice, Reparto, _
                              DataInizioProdPrevista, DataFineProdPrevista, magazzinoprelievo, infofase.MagazzinoVersamento, infofase.SoggettaRilevazione, _
-                             0, 0, 0, 0, (InfoAnagraficaFasediProduzione.NomePrgPrz & "").Trim)
+                             0, 0, 0, 0, (infofase.NomePrgPrz & "").Trim)
                     If ris <= 0 Then
                         Throw New Exception("er_InserisciFaseDiProduzione")
                     End If
@@ -705,8 +706,7 @@ Partial Public Class FunzioniOrdiniProduzione
                                     If (infociclo.FaseProduzione & "").Trim <> "" Then
                                         ' When a cycle phase has no phase code, the value loaded
                                         ' for an earlier phase is kept. Its program name then
-                                        ' carries over to this phase, and to the storage phase
-                                        ' added below.
+                                        ' carries over to this phase.
                                         InfoAnagraficaFasediProduzione = FunAnagrafiche.RecuperaAnagraficaFasediProduzione(DBdataRead, infociclo.FaseProduzione.Trim)
                                         If (InfoAnagraficaFasediProduzione.Codice Is Nothing OrElse InfoAnagraficaFasediProduzione.Codice.Trim() = "") Then
                                             Throw New Exception("er_RecuperaAnagraficaFasediProduzione_" + infociclo.FaseProduzione.Trim())
@@ -784,7 +784,7 @@ Partial Public Class FunzioniOrdiniProduzione
                             Dim ris As Integer = InserisciFaseDiProduzione(DBdata, DBdataTran, CodiceOrdine, _
                                             FaseStoccaggio, CodiceProdotto, prodotto.UnitaMisura, Quantita, CodiceCommessa, ChiaveComponente, _
                                             "", impiante, infotit.CodiceAttrezzo, 0, 0, False, CodiceLineaProduzione, Reparto, _
-                                            DataInizioProdPrevista, DataFineProdPrevista, marcastampigia, Magazzino, infotit.SoggettaRilevazione, 0, 0, 0, 0, (InfoAnagraficaFasediProduzione.NomePrgPrz & "").Trim)
+                                            DataInizioProdPrevista, DataFineProdPrevista, marcastampigia, Magazzino, infotit.SoggettaRilevazione, 0, 0, 0, 0, (infotit.NomePrgPrz & "").Trim)
                             If ris <= 0 Then
                                 Throw New Exception("er_InserisciFaseDiProduzione")
                             End If
