@@ -294,7 +294,8 @@ Partial Public Class FunzioniOrdiniProduzione
 			' Only the outstanding part of a line is reserved. Old 50 with 20 picked releases 30,
 			' new 80 reserves 60, a net change of +30. The release and the new reservation run in
 			' the caller's transaction, so a failure in either rolls back the UPDATE too.
-			If Distinta.Quantita <> Quantita Then
+			' Recovery lines reserve no stock, so their reservation is left untouched.
+			If Distinta.Quantita <> Quantita AndAlso Not Distinta.Recupero Then
 				Dim FunzioniMagazzino As FunzioniMagazzino = New FunzioniMagazzino(Login)
 
 				Dim QtaProdottoOrdine As Decimal = Distinta.Quantita - Distinta.QuantitaPrelevata
