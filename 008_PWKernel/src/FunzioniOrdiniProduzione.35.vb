@@ -78,10 +78,10 @@ Partial Public Class FunzioniOrdiniProduzione
                 ' returns its old quantity to the customer-order reservation. Spedizione to
                 ' Spedizione leaves the customer reservation as it is.
                 If ComponenteImbOrigine.ScaricoComponente = FunzioniAnagrafiche.ModalitaScaricoComponenteGruppoImballi.Versamento Then
-                    If Not MngMag.AggiornaGiacenzaProdotto(DBdata, DBdataTran, Magazzino, ComponenteImbOrigine.CodiceComponente, Decimal.Negate(ComponenteImbOrigine.QuantitaImballi), FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerProduzione, False, 0) Then Throw New Exception("er_AggiornaGiacenzaProdotto")
+                    If Not MngMag.AggiornaGiacenzaProdotto(DBdata, DBdataTran, ComponenteImbOrigine.Magazzino, ComponenteImbOrigine.CodiceComponente, Decimal.Negate(ComponenteImbOrigine.QuantitaImballi), FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerProduzione, False, 0) Then Throw New Exception("er_AggiornaGiacenzaProdotto")
                 ElseIf ComponenteImbOrigine.ScaricoComponente = FunzioniAnagrafiche.ModalitaScaricoComponenteGruppoImballi.Spedizione AndAlso _
                        ScaricoComponente = FunzioniAnagrafiche.ModalitaScaricoComponenteGruppoImballi.Versamento Then
-                    If Not MngMag.AggiornaGiacenzaProdotto(DBdata, DBdataTran, Magazzino, ComponenteImbOrigine.CodiceComponente, Decimal.Negate(ComponenteImbOrigine.QuantitaImballi), FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerOrdineCliente, False, 0) Then Throw New Exception("er_AggiornaGiacenzaProdotto")
+                    If Not MngMag.AggiornaGiacenzaProdotto(DBdata, DBdataTran, ComponenteImbOrigine.Magazzino, ComponenteImbOrigine.CodiceComponente, Decimal.Negate(ComponenteImbOrigine.QuantitaImballi), FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerOrdineCliente, False, 0) Then Throw New Exception("er_AggiornaGiacenzaProdotto")
                 End If
 
                 ' Only the new Versamento mode reserves stock for production, and it reserves the
