@@ -591,6 +591,7 @@ Partial Public Class FunzioniOrdiniProduzione
                 SQLCommand &= " WHERE CHIAVEPROGRAMMA=" & ProgrammaOrigine.Chiave
                 SQLCommand &= " AND DATAORAFINE IS NOT NULL"
                 SQLCommand &= " GROUP BY " & Utility.SQL_DateTimeToDate("DATAORAINIZIO") & "," & Utility.SQL_DateTimeToDate("DATAORAFINE")
+                SQLCommand &= " ORDER BY " & Utility.SQL_DateTimeToDate("DATAORAINIZIO") & "," & Utility.SQL_DateTimeToDate("DATAORAFINE")
                 Dim CMD As New OdbcCommand(SQLCommand, DBdata, DBdataTran)
                 Dim DBTable As New OdbcDataAdapter(CMD)
                 Dim ProductionTable As New DataTable
@@ -655,7 +656,7 @@ Partial Public Class FunzioniOrdiniProduzione
                         SQLCommand &= " AND DATA>='" & DataUltimaQuantita & "'"
                         SQLCommand &= " ORDER BY DATA"
                         CMD = New OdbcCommand(SQLCommand, DBdata, DBdataTran)
-                        CMD.Parameters.AddWithValue("@IMPIANTO", ProgrammaOrigine.Impianto & "")
+                        CMD.Parameters.AddWithValue("@IMPIANTO", NewImpianto & "")
                         DBTable = New OdbcDataAdapter(CMD)
                         Dim CalendartTable As New DataTable
                         DBTable.Fill(CalendartTable)
@@ -671,7 +672,7 @@ Partial Public Class FunzioniOrdiniProduzione
                             ' placed there. TempoUltimaQuantita holds the hours of the
                             ' measured group read last.
                             If DataUltimaQuantita = CalendarRow.Item("DATA") Then OreLavorative -= TempoUltimaQuantita
-                            If OreLavorative > 0 Then
+                            If OreLavorative > 0 AndAlso TempoUnitario > 0 Then
                                 Dim TempoProgrammatoUnitario As Decimal = 0
                                 If TempoUnitario > OreLavorative Then
                                     TempoProgrammatoUnitario = OreLavorative
@@ -694,7 +695,7 @@ Partial Public Class FunzioniOrdiniProduzione
                                     QtaDaProgrammare = 0
                                 End If
 
-                                NewChiaveCaricoProgr = InserisciCaricoProduzione(DBdata, DBdataTran, TipoRigaCaricoProduzione.OrdineProduzioneProgrammato, CalendarRow.Item("DATA"), ProgrammaOrigine.ChiaveOrdine, ProgrammaOrigine.ChiaveFase, ProgrammaOrigine.Chiave, ProgrammaOrigine.CodiceProdotto, ProgrammaOrigine.UM, QtaProgrammataUnitario, TempoProgrammatoUnitario, ProgrammaOrigine.Impianto, ProgrammaOrigine.LineaProduzione, ProgrammaOrigine.Reparto)
+                                NewChiaveCaricoProgr = InserisciCaricoProduzione(DBdata, DBdataTran, TipoRigaCaricoProduzione.OrdineProduzioneProgrammato, CalendarRow.Item("DATA"), ProgrammaOrigine.ChiaveOrdine, ProgrammaOrigine.ChiaveFase, ProgrammaOrigine.Chiave, ProgrammaOrigine.CodiceProdotto, ProgrammaOrigine.UM, QtaProgrammataUnitario, TempoProgrammatoUnitario, NewImpianto, ProgrammaOrigine.LineaProduzione, ProgrammaOrigine.Reparto)
                                 If NewChiaveCaricoProgr <= 0 Then
                                     Throw New Exception("er_InserisciCaricoProduzione")
                                 End If
