@@ -468,20 +468,22 @@ Partial Public Class FunzioniOrdiniProduzione
             Dim CmdSql As OdbcCommand
             Dim Result As Integer
 
-            ' Neither DELETE has a WHERE clause, so the existing simulation rows for every DITTA
-            ' are removed, not only the current company's.
-            Sql = "DELETE FROM dt_ordprz_simu"
+            ' Both DELETEs filter on DITTA, so only the current company's existing simulation rows
+            ' are removed.
+            Sql = "DELETE FROM dt_ordprz_simu WHERE DITTA=?"
             CmdSql = New OdbcCommand(Sql, DBdata, DBdataTran)
+            CmdSql.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
             Result = CmdSql.ExecuteNonQuery
 
-            Sql = "DELETE FROM dt_ordprz_simu_gg"
+            Sql = "DELETE FROM dt_ordprz_simu_gg WHERE DITTA=?"
             CmdSql = New OdbcCommand(Sql, DBdata, DBdataTran)
+            CmdSql.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
             Result = CmdSql.ExecuteNonQuery
 
             Dim NewChiave As Integer = 1
 
-            ' The table was just emptied in this transaction, so MAX returns NULL and NewChiave
-            ' stays 1.
+            ' Rows of other companies may remain, so the new key follows their maximum. When the
+            ' table is empty MAX returns NULL and NewChiave stays 1.
             Sql = "SELECT MAX(CHIAVE) FROM dt_ordprz_simu"
             CmdSql = New OdbcCommand(Sql, DBdata, DBdataTran)
             Dim IDrec = CmdSql.ExecuteScalar
