@@ -232,6 +232,7 @@ Partial Public Class FunzioniOrdiniProduzione
 				If UltimoProgrammaInserito.Chiave > 0 Then
 					Dim ufficiale As Decimal = UltimoProgrammaInserito.Quantita + aEn.Current.Item("QUANTITA")
 					If ModificaProgrammaProduzione(dbDataRead, DBdata, DBdataTran, UltimoProgrammaInserito.Chiave, ufficiale, UltimoProgrammaInserito.DataInizio, Date.ParseExact(aEn.Current.Item("DATA"), "yyyyMMdd", New System.Globalization.DateTimeFormatInfo), UltimoProgrammaInserito.NumeroOperai, UltimoProgrammaInserito.StatoProgramma, True, True, False, UltimoProgrammaInserito.Impianto, UltimoProgrammaInserito.Efficienza) = False Then Throw New Exception("er_ModificaProgrammaProduzione")
+					UltimoProgrammaInserito.Quantita = ufficiale
 					Dim Chiave As Integer = InserisciCaricoProduzione(DBdata, DBdataTran, TipoRigaCaricoProduzione.OrdineProduzioneProgrammato, aEn.Current.Item("DATA"), aEn.Current.Item("CHIAVEORDINE"), aEn.Current.Item("CHIAVEFASE"), UltimoProgrammaInserito.Chiave, aEn.Current.Item("CODICEPRODOTTO"), aEn.Current.Item("UM"), aEn.Current.Item("QUANTITA"), aEn.Current.Item("TEMPOTOTALE"), aEn.Current.Item("IMPIANTO"), aEn.Current.Item("LINEAPRODUZIONE"), aEn.Current.Item("REPARTO"))
 					If Chiave <= 0 Then Throw New Exception("er_InserisciCaricoProduzione")
 					If EliminaCaricoProduzioneSimulato(DBdata, DBdataTran, aEn.Current.Item("CHIAVE")) = False Then Throw New Exception("er_EliminaCaricoProduzioneSimulato")
@@ -249,6 +250,10 @@ Partial Public Class FunzioniOrdiniProduzione
 					If EliminaCaricoProduzioneSimulato(DBdata, DBdataTran, aEn.Current.Item("CHIAVE")) = False Then Throw New Exception("er_EliminaCaricoProduzioneSimulato")
 				End If
 			End While
+			If UltimoProgrammaInserito.ChiaveFase > 0 Then
+				If AggiornaAvanzamentoFaseDiProduzione(DBdata, DBdataTran, UltimoProgrammaInserito.ChiaveFase) = False Then Throw New Exception("er_AggiornaAvanzamentoFaseDiProduzione_UltimoProgrammaInserito")
+				If AggiornaAvanzamentoOrdineProduzione(dbDataRead, DBdata, DBdataTran, UltimoProgrammaInserito.ChiaveOrdine, False) = False Then Throw New Exception("er_AggiornaAvanzamentoOrdineProduzione_UltimoProgrammaInserito")
+			End If
 
 			'modifica le fase
 			strSQL = "SELECT DISTINCT CHIAVEFASE FROM dt_ordprz_simu_gg WHERE DITTA=?"
