@@ -473,9 +473,9 @@ Partial Public Class FunzioniOrdiniProduzione
 
     Try
       Dim Campi As New System.Collections.Specialized.StringCollection
-      Campi.Add("DATA=" & Data)
-      ' The plant name has its apostrophes doubled. DATA is matched for equality, so only rows on
-      ' that exact day are removed, not later ones.
+      Campi.Add("DATA>=" & Data)
+      ' The plant name has its apostrophes doubled. DATA is matched from the given day onward, so
+      ' rows on that day and on later ones are removed.
       Campi.Add("IMPIANTO='" & Replace(ImpiantoProd, "'", "''") & "'")
       ' Only a negative count is an error; deleting zero rows still counts as success.
       If Utility.DeleteRecord(DBdata, DBdataTran, "dt_ordprz_simu_gg", Campi, True) < 0 Then
