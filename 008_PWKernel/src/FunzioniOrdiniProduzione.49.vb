@@ -111,14 +111,14 @@ Partial Public Class FunzioniOrdiniProduzione
                 ' Data is the yyyyMMdd integer, converted to a string for parsing. An impossible
                 ' date throws and the method returns False.
                 DataNuova = Date.ParseExact(Data, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
-                If RiproporCaricoProduzioneSimulato(Carico.Chiave, False, DataNuova) = False Then
+                If RiproporCaricoProduzioneSimulato(DBdata, DBdataTran, Carico.Chiave, False, DataNuova) = False Then
                     Throw New Exception("er_RiproporCaricoProduzioneSimulato")
                 End If
             ElseIf Carico.TipoRiga = TipoRigaCaricoProduzione.OridineProduzionePrevisione AndAlso Carico.Data = Carico.DataInizioFase Then
                 Dim DataNuova As Date
 
                 DataNuova = Date.ParseExact(Data, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
-                If RiproporCaricoProduzioneSimulato(Carico.Chiave, False, DataNuova) = False Then
+                If RiproporCaricoProduzioneSimulato(DBdata, DBdataTran, Carico.Chiave, False, DataNuova) = False Then
                     Throw New Exception("er_RiproporCaricoProduzioneSimulato")
                 End If
             Else
@@ -214,7 +214,7 @@ Partial Public Class FunzioniOrdiniProduzione
                     Criteri.Add("CHIAVE" & "=" & CaricoOrigine.Chiave)
                 End If
 
-                Righe = Utility.SetFlag(Login.DBAziendaString, "dt_ordprz_simu_gg", "OP", "TIPORIGA", Criteri)
+                Righe = Utility.SetFlag(DBdata, DBdataTran, "dt_ordprz_simu_gg", "OP", "TIPORIGA", Criteri)
 
                 ' A whole-phase change must touch at least one row; a single change must touch
                 ' exactly one.
@@ -239,7 +239,7 @@ Partial Public Class FunzioniOrdiniProduzione
                     Criteri.Add("CHIAVE" & "=" & CaricoOrigine.Chiave)
                 End If
 
-                Righe = Utility.SetFlag(Login.DBAziendaString, "dt_ordprz_simu_gg", "OL", "TIPORIGA", Criteri)
+                Righe = Utility.SetFlag(DBdata, DBdataTran, "dt_ordprz_simu_gg", "OL", "TIPORIGA", Criteri)
 
                 If ProgrammaInteraFase = True Then
                     If Righe <= 0 Then
@@ -323,7 +323,7 @@ Partial Public Class FunzioniOrdiniProduzione
                     Criteri.Add("CHIAVE" & "=" & CaricoOrigine.Chiave)
                 End If
 
-                Righe = Utility.SetFlag(Login.DBAziendaString, "dt_ordprz_simu_gg", Impianto, "IMPIANTO", Criteri)
+                Righe = Utility.SetFlag(DBdata, DBdataTran, "dt_ordprz_simu_gg", Impianto, "IMPIANTO", Criteri)
 
                 If ProgrammaInteraFase = True Then
                     If Righe <= 0 Then
@@ -346,7 +346,7 @@ Partial Public Class FunzioniOrdiniProduzione
                 End If
 
 
-                Righe = Utility.SetFlag(Login.DBAziendaString, "dt_ordprz_simu_gg", Impianto, "IMPIANTO", Criteri)
+                Righe = Utility.SetFlag(DBdata, DBdataTran, "dt_ordprz_simu_gg", Impianto, "IMPIANTO", Criteri)
 
                 If ProgrammaInteraFase = True Then
                     If Righe <= 0 Then
