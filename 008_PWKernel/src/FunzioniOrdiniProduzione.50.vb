@@ -228,6 +228,8 @@ Partial Public Class FunzioniOrdiniProduzione
 
             For Each ObjFaseOrdProd In ListaFasiCommessa
                 If ObjFaseOrdProd.Chiave = objFaseVersamento.Chiave Then
+                    ' Only the deposit phase's own recorded units divide the cost.
+                    QtaTotaleVersamento = 0
 
                     Dim RilevazioniFase As List(Of RilevazioneOre) = RecuperaRilevazioniDaChiaveFase(dbDataRead, ObjFaseOrdProd.Chiave)
 
