@@ -3,50 +3,50 @@ Partial Public Class FunzioniOrdiniProduzione
 #Region "Metodi Specifici Melrotro"
     ''' <summary>
     ''' Maps the current row of the enumerator onto one order; the caller must already have called
-    ''' MoveNext. Every column is cast directly, so a DBNull or an unconvertible value in any field
+    ''' MoveNext. A DBNull is read as an empty string or as zero; an unconvertible value in any field
     ''' but PDERR throws. That exception is logged here and Nothing is returned, so list callers can
     ''' hold Nothing elements and single-order callers cannot tell a bad row from a missing one.
     ''' </summary>
     Private Function RiempiStrutturaOrdineProduzioneMELROTRO(ByVal RigheDati As IEnumerator(Of DataRow)) As OrdineProduzioneMELROTRO
         Try
             Dim ordineMELROTRO As New OrdineProduzioneMELROTRO
-            ordineMELROTRO.Chiave = CType(RigheDati.Current("PDPRG"), Integer)
-            ordineMELROTRO.Reparto = CType(RigheDati.Current("PDFAM"), String)
-            ordineMELROTRO.Prodotto = CType(RigheDati.Current("PDPAR"), String)
-            ordineMELROTRO.DescProd = CType(RigheDati.Current("PDDEP"), String)
-            ordineMELROTRO.NumeroOrdine = CType(RigheDati.Current("PDNOC"), Integer)
-            ordineMELROTRO.NumeroRiga = CType(RigheDati.Current("PDROC"), Integer)
-            ordineMELROTRO.DataOrdineClie = CType(RigheDati.Current("PDDOC"), Integer)
-            ordineMELROTRO.DataConsegnaRich = CType(RigheDati.Current("PDCOC"), Integer)
-            ordineMELROTRO.CodiceOrdine = CType(RigheDati.Current("PDORP"), String)
-            ordineMELROTRO.Lotto = CType(RigheDati.Current("PDLOT"), String)
-            ordineMELROTRO.CodiceCommessa = CType(RigheDati.Current("PDCOM"), String)
-            ordineMELROTRO.CodCliente = CType(RigheDati.Current("PDCLI"), String)
-            ordineMELROTRO.RagioneSocialeClie = CType(RigheDati.Current("PDRAS"), String)
-            ordineMELROTRO.DataOrdineProd = CType(RigheDati.Current("PDDOP"), Integer)
-            ordineMELROTRO.LineaProd = CType(RigheDati.Current("PDLNP"), String)
-            ordineMELROTRO.SeqDiProduzione = CType(RigheDati.Current("PDSEQ"), Integer)
-            ordineMELROTRO.DataProduzione = CType(RigheDati.Current("PDDTP"), Integer)
-            ordineMELROTRO.ConfermaDef = CType(RigheDati.Current("PDDEF"), String)
-            ordineMELROTRO.QtaOrdine = CType(RigheDati.Current("PDORD"), Decimal)
-            ordineMELROTRO.QtaConsegnata = CType(RigheDati.Current("PDENT"), Decimal)
-            ordineMELROTRO.Disponibilità = CType(RigheDati.Current("PDDSP"), Integer)
-            ordineMELROTRO.Scorta = CType(RigheDati.Current("PDSCO"), Integer)
-            ordineMELROTRO.DscImballo = CType(RigheDati.Current("PDIMD"), String)
-            ordineMELROTRO.NrImballi = CType(RigheDati.Current("PDIMN"), Integer)
-            ordineMELROTRO.CapacImballi = CType(RigheDati.Current("PDIMC"), Integer)
-            ordineMELROTRO.Nota1 = CType(RigheDati.Current("PDNT1"), String)
-            ordineMELROTRO.Nota2 = CType(RigheDati.Current("PDNT2"), String)
-            ordineMELROTRO.Nota3 = CType(RigheDati.Current("PDNT3"), String)
-            ordineMELROTRO.Nota4 = CType(RigheDati.Current("PDNT4"), String)
-            ordineMELROTRO.Nota5 = CType(RigheDati.Current("PDNT5"), String)
-            ordineMELROTRO.ValiditaDB = CType(RigheDati.Current("PDVDB"), String)
-            ordineMELROTRO.ProdRaffinato = CType(RigheDati.Current("PDRAFF"), String)
-            ordineMELROTRO.SchieraAllergeni = CType(RigheDati.Current("PDALG"), String)
-            ordineMELROTRO.SchieraIncompatibilita = CType(RigheDati.Current("PDINC"), String)
-            ordineMELROTRO.SchieraImpConsentiti = CType(RigheDati.Current("PDIMI"), String)
-            ordineMELROTRO.SchieraImpEsclusi = CType(RigheDati.Current("PDIME"), String)
-            ordineMELROTRO.RigaValida = CType(RigheDati.Current("PDVAL"), String)
+            ordineMELROTRO.Chiave = CType(NonNullo(RigheDati.Current("PDPRG")), Integer)
+            ordineMELROTRO.Reparto = CType(RigheDati.Current("PDFAM") & "", String)
+            ordineMELROTRO.Prodotto = CType(RigheDati.Current("PDPAR") & "", String)
+            ordineMELROTRO.DescProd = CType(RigheDati.Current("PDDEP") & "", String)
+            ordineMELROTRO.NumeroOrdine = CType(NonNullo(RigheDati.Current("PDNOC")), Integer)
+            ordineMELROTRO.NumeroRiga = CType(NonNullo(RigheDati.Current("PDROC")), Integer)
+            ordineMELROTRO.DataOrdineClie = CType(NonNullo(RigheDati.Current("PDDOC")), Integer)
+            ordineMELROTRO.DataConsegnaRich = CType(NonNullo(RigheDati.Current("PDCOC")), Integer)
+            ordineMELROTRO.CodiceOrdine = CType(RigheDati.Current("PDORP") & "", String)
+            ordineMELROTRO.Lotto = CType(RigheDati.Current("PDLOT") & "", String)
+            ordineMELROTRO.CodiceCommessa = CType(RigheDati.Current("PDCOM") & "", String)
+            ordineMELROTRO.CodCliente = CType(RigheDati.Current("PDCLI") & "", String)
+            ordineMELROTRO.RagioneSocialeClie = CType(RigheDati.Current("PDRAS") & "", String)
+            ordineMELROTRO.DataOrdineProd = CType(NonNullo(RigheDati.Current("PDDOP")), Integer)
+            ordineMELROTRO.LineaProd = CType(RigheDati.Current("PDLNP") & "", String)
+            ordineMELROTRO.SeqDiProduzione = CType(NonNullo(RigheDati.Current("PDSEQ")), Integer)
+            ordineMELROTRO.DataProduzione = CType(NonNullo(RigheDati.Current("PDDTP")), Integer)
+            ordineMELROTRO.ConfermaDef = CType(RigheDati.Current("PDDEF") & "", String)
+            ordineMELROTRO.QtaOrdine = CType(NonNullo(RigheDati.Current("PDORD")), Decimal)
+            ordineMELROTRO.QtaConsegnata = CType(NonNullo(RigheDati.Current("PDENT")), Decimal)
+            ordineMELROTRO.Disponibilità = CType(NonNullo(RigheDati.Current("PDDSP")), Integer)
+            ordineMELROTRO.Scorta = CType(NonNullo(RigheDati.Current("PDSCO")), Integer)
+            ordineMELROTRO.DscImballo = CType(RigheDati.Current("PDIMD") & "", String)
+            ordineMELROTRO.NrImballi = CType(NonNullo(RigheDati.Current("PDIMN")), Integer)
+            ordineMELROTRO.CapacImballi = CType(NonNullo(RigheDati.Current("PDIMC")), Integer)
+            ordineMELROTRO.Nota1 = CType(RigheDati.Current("PDNT1") & "", String)
+            ordineMELROTRO.Nota2 = CType(RigheDati.Current("PDNT2") & "", String)
+            ordineMELROTRO.Nota3 = CType(RigheDati.Current("PDNT3") & "", String)
+            ordineMELROTRO.Nota4 = CType(RigheDati.Current("PDNT4") & "", String)
+            ordineMELROTRO.Nota5 = CType(RigheDati.Current("PDNT5") & "", String)
+            ordineMELROTRO.ValiditaDB = CType(RigheDati.Current("PDVDB") & "", String)
+            ordineMELROTRO.ProdRaffinato = CType(RigheDati.Current("PDRAFF") & "", String)
+            ordineMELROTRO.SchieraAllergeni = CType(RigheDati.Current("PDALG") & "", String)
+            ordineMELROTRO.SchieraIncompatibilita = CType(RigheDati.Current("PDINC") & "", String)
+            ordineMELROTRO.SchieraImpConsentiti = CType(RigheDati.Current("PDIMI") & "", String)
+            ordineMELROTRO.SchieraImpEsclusi = CType(RigheDati.Current("PDIME") & "", String)
+            ordineMELROTRO.RigaValida = CType(RigheDati.Current("PDVAL") & "", String)
             ' Appending "" turns DBNull into an empty string, so a null or blank PDERR becomes
             ' NoErrore instead of failing the Integer cast.
             If (RigheDati.Current("PDERR") & "").trim <> "" Then
@@ -54,21 +54,26 @@ Partial Public Class FunzioniOrdiniProduzione
             Else
                 ordineMELROTRO.FlagErrore = FlagErrore.NoErrore
             End If
-            ordineMELROTRO.DescErrore = CType(RigheDati.Current("PDERD"), String)
-            ordineMELROTRO.DataModifica = CType(RigheDati.Current("PDDATM"), Integer)
-            ordineMELROTRO.OraModifica = CType(RigheDati.Current("PDTIMM"), Integer)
-            ordineMELROTRO.FlagModificato = CType(RigheDati.Current("PDFLGM"), String)
-            ordineMELROTRO.TollTipColonnaSospesi = CType(RigheDati.Current("PDTOL1"), String)
-            ordineMELROTRO.TooltipCalendario = CType(RigheDati.Current("PDTOL2"), String)
+            ordineMELROTRO.DescErrore = CType(RigheDati.Current("PDERD") & "", String)
+            ordineMELROTRO.DataModifica = CType(NonNullo(RigheDati.Current("PDDATM")), Integer)
+            ordineMELROTRO.OraModifica = CType(NonNullo(RigheDati.Current("PDTIMM")), Integer)
+            ordineMELROTRO.FlagModificato = CType(RigheDati.Current("PDFLGM") & "", String)
+            ordineMELROTRO.TollTipColonnaSospesi = CType(RigheDati.Current("PDTOL1") & "", String)
+            ordineMELROTRO.TooltipCalendario = CType(RigheDati.Current("PDTOL2") & "", String)
 
-            ordineMELROTRO.QtaXLotto = CType(RigheDati.Current("PDQTL"), Integer)
-            ordineMELROTRO.PresenzaInterm = CType(RigheDati.Current("PDINTM"), String)
-            ordineMELROTRO.SequenzaGenerazione = CType(RigheDati.Current("PDSQF"), Integer)
+            ordineMELROTRO.QtaXLotto = CType(NonNullo(RigheDati.Current("PDQTL")), Integer)
+            ordineMELROTRO.PresenzaInterm = CType(RigheDati.Current("PDINTM") & "", String)
+            ordineMELROTRO.SequenzaGenerazione = CType(NonNullo(RigheDati.Current("PDSQF")), Integer)
             Return ordineMELROTRO
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return Nothing
         End Try
+    End Function
+
+    Private Function NonNullo(ByVal Valore As Object) As Object
+        If IsDBNull(Valore) Then Return Nothing
+        Return Valore
     End Function
 
     ''' <summary>
