@@ -244,6 +244,8 @@ Partial Public Class FunzioniOrdiniProduzione
 								End If
 
 								DettagliRigaCommessaValidi.Add(RigaDistOrdine.ChiaveDettaglioRigaCommessa, DettaglioRigaCommessa)
+							Else
+								DettaglioRigaCommessa = DettagliRigaCommessaValidi(RigaDistOrdine.ChiaveDettaglioRigaCommessa)
 							End If
 
 							' Quantity on the job order detail not yet covered once this row's
@@ -321,6 +323,7 @@ Partial Public Class FunzioniOrdiniProduzione
 
 								If RigaDistOrdine.ChiaveDettaglioRigaCommessa > 0 Then
 									ProdottoPrelievo.ListaChiaviDettagliCommessa &= "," & RigaDistOrdine.ChiaveDettaglioRigaCommessa
+									ProdottoPrelievo.ListaChiaviDettagliCommessa = ProdottoPrelievo.ListaChiaviDettagliCommessa.TrimStart(",")
 								End If
 
 								ProdottoPrelievo.ListaChiaviDistinte = ProdottoPrelievo.ListaChiaviDistinte.TrimStart(",")
