@@ -270,13 +270,13 @@ Partial Public Class FunzioniOrdiniProduzione
             Dim Efficienza As Decimal = 0
 
             Dim StrSql As String = "SELECT * FROM dt_prz_impianti_eff WHERE IMPIANTO = '" & Utility.ValidateString(Impianto) & "'"
-            ' The comparison is strict, so a rating that starts on Data itself is not applied; the
-            ' latest earlier one is. An invalid Data adds no date filter and returns the most
+            ' The comparison includes Data, so a rating that starts on Data itself is applied. An
+            ' invalid Data adds no date filter and returns the most
             ' recent rating.
-            If Data.IsValidDate Then StrSql &= " AND VALIDITADA < " & Data.ToIntStr
+            If Data.IsValidDate Then StrSql &= " AND VALIDITADA <= " & Data.ToIntStr
             StrSql &= " ORDER BY VALIDITADA DESC "
             ' The query is limited to the first row, which with the descending order is the rating
-            ' in force before Data.
+            ' in force on Data.
             StrSql &= Utility.SQL_Paginate(0, 1)
 
             Dim DBCommand As OdbcCommand = New OdbcCommand(StrSql, DBdata, DBdataTran)
@@ -293,7 +293,7 @@ Partial Public Class FunzioniOrdiniProduzione
             End While
             DBRead.Close()
 
-            ' Zero means no rating precedes Data. A failure also gives zero, because Nothing
+            ' Zero means no rating starts on or before Data. A failure also gives zero, because Nothing
             ' converts to 0 for Decimal.
             Return Efficienza
         Catch ex As Exception
