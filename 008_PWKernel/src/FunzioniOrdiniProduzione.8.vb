@@ -165,8 +165,11 @@ Partial Public Class FunzioniOrdiniProduzione
             DBdata.Close()
             Return numOrdProd
         Catch ex As Exception
+            If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return Nothing
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
     End Function
     ''' <summary>
@@ -226,8 +229,11 @@ Partial Public Class FunzioniOrdiniProduzione
             DBdata.Close()
             Return True
         Catch ex As Exception
+            If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
     End Function
     ''' <summary>
