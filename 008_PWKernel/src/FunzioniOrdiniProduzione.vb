@@ -254,14 +254,14 @@ Partial Public Class FunzioniOrdiniProduzione
                 Next
                 If ChiaveOrdine <= 0 Then Return Risultato
             End If
-            ' This runs even when an order key was already found above. A job order with no lines
-            ' therefore still throws here, and Nothing is returned.
+            ' The main product is read only without a component key, because the order key found
+            ' above already selects the order.
             Dim ClsCommessa As New FunzioniCommessa(Me.Login)
             Dim CodiceProdPrincipale As String = ""
             ' The branch runs only when COMMESSE_CYVINOR exists, is not blank and parses as True.
             ' Text other than True or False makes Boolean.Parse throw, so the method logs and
             ' returns Nothing.
-            If Me.Login.ParametriAziendali.ContainsKey("COMMESSE_CYVINOR") AndAlso (Me.Login.ParametriAziendali("COMMESSE_CYVINOR") & "").Trim <> "" AndAlso Boolean.Parse(Me.Login.ParametriAziendali("COMMESSE_CYVINOR")) Then
+            If ChiaveComponente <= 0 AndAlso Me.Login.ParametriAziendali.ContainsKey("COMMESSE_CYVINOR") AndAlso (Me.Login.ParametriAziendali("COMMESSE_CYVINOR") & "").Trim <> "" AndAlso Boolean.Parse(Me.Login.ParametriAziendali("COMMESSE_CYVINOR")) Then
                 If (CodiceCommessa <> "ARCHIVIO" AndAlso CodiceCommessa <> "VARIE") Then
                     Dim ArrayRighe As ArrayList = ClsCommessa.RecuperaRigheCommessa(DBdata, DBdataTran, CodiceCommessa, False)
                     ' The first job-order line supplies the main product. A missing or empty line
@@ -273,7 +273,7 @@ Partial Public Class FunzioniOrdiniProduzione
                     ' built from the job-order code. For example, VARIE gives LPVARIE.
                     CodiceProdPrincipale = "LP" & CodiceCommessa
                 End If
-            Else
+            ElseIf ChiaveComponente <= 0 Then
                 Dim ArrayRighe As ArrayList = ClsCommessa.RecuperaRigheCommessa(DBdata, DBdataTran, CodiceCommessa, False)
                 If ArrayRighe Is Nothing OrElse ArrayRighe.Count = 0 Then Throw New System.Exception("er_RecuperaRigheCommessa_" & CodiceCommessa)
                 CodiceProdPrincipale = (ArrayRighe.Item(0).CodiceProdotto & "").Trim
