@@ -95,7 +95,7 @@ Partial Public Class FunzioniOrdiniVendita
     Public Function RecuperaNumeroProdottiInTransito_DaSessionID(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal SessionID As String) As Decimal
         Try
             Dim Totale As Decimal = 0
-            Dim Righe As ArrayList = RecuperaRigheOrdineVenditeInTransito_DaSessionID(DBdata, DBdataTran, Login.IDLogin, "")
+            Dim Righe As ArrayList = RecuperaRigheOrdineVenditeInTransito_DaSessionID(DBdata, DBdataTran, SessionID, "")
             For Each Riga As RigaOrdineInTransito In Righe
                 Totale += Riga.Quantita
             Next
@@ -218,7 +218,7 @@ Partial Public Class FunzioniOrdiniVendita
             Next
             ' With no usable keys, no query is run and an empty list is returned.
             If Filtro <> "" Then
-                Dim ValoriFiltro As String() = Filtro.Split(",")
+                Dim ValoriFiltro As String() = Filtro.TrimEnd(","c).Split(",")
                 ' One placeholder is generated per element of ValoriFiltro, and each element
                 ' is bound in the same order below. DISTINCT makes each matching line load
                 ' once even if several keys select it.
@@ -254,7 +254,7 @@ Partial Public Class FunzioniOrdiniVendita
                 If Chiave <> "" AndAlso Chiave <> "null" Then Filtro &= Chiave & ","
             Next
             If Filtro <> "" Then
-                Dim ValoriFiltro As String() = Filtro.Split(",")
+                Dim ValoriFiltro As String() = Filtro.TrimEnd(","c).Split(",")
                 ' Same as the bill-of-materials lookup, but the keys are matched against
                 ' PROMOZIONE.
                 Dim Sql As String = "SELECT DISTINCT CHIAVE FROM dt_ordven_tran where PROMOZIONE IN (" & String.Join(",", Enumerable.Repeat("?", ValoriFiltro.Length)) & ")"
