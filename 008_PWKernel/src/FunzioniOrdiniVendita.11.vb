@@ -73,7 +73,7 @@ Partial Public Class FunzioniOrdiniVendita
             Else
                 'Inserimento ex-novo
                 'Se è attivo il raggruppamento coupon e quindi l'articolo selezionato appartiene ad un collezioni associata ad un coupon lo inserisco sulla stessa riga del carrello, senza mettermi a controllare se l'articolo è già stato inserito o meno:#059339:12 verificato almeno 2 volte
-                Dim _listaTempRigheCarrello As ArrayList = RecuperaRigheOrdineVenditeInTransito_DaSessionID(DBdata, DBdataTran, Login.IDLogin, "")
+                Dim _listaTempRigheCarrello As ArrayList = RecuperaRigheOrdineVenditeInTransito_DaSessionID(DBdata, DBdataTran, SessionID, "")
                 ' Only the first cart row returned is read for a coupon. If the cart is empty or
                 ' that row has no coupon, the new row is priced from the tier.
                 Dim CodiceCouponDaApplicare As Integer = 0
@@ -348,7 +348,7 @@ Partial Public Class FunzioniOrdiniVendita
                              "", 0, 0, 0, DescAliquotaIva.Codice, _
                              "", 0, "", 0, "", 0, _
                              CInt(Promozione), "", 0, "", "", False, Prodotto.Descrizione, Prodotto.UnitaMisura, _
-                             Gadget.Quantita * Quantita, PrezzoListinoCliente, 0, ChiaveListino, PrezzoListinoCliente) <= 0 Then Throw New Exception("er_InserisciRigaOrdineInTransito_Dati")
+                             Gadget.Quantita * Quantita, PrezzoListinoCliente, 0, ChiaveListino, 0) <= 0 Then Throw New Exception("er_InserisciRigaOrdineInTransito_Dati")
                 Next
             End If
             ' True is returned only after every row of the bundle has been written.
