@@ -75,7 +75,7 @@ Partial Public Class FunzioniOrdiniVendita
                                                                        ScaglionePrecedente.ScontoIncondizionato1, ScaglionePrecedente.ScontoIncondizionato2, ScaglionePrecedente.ScontoIncondizionato3, 0,
                                                                        rigaInternaTransito.CodiceIva, "", 0, provvigioneCapoZona, ProvvigioneCapoZonaIstruzioneVendita, provvigioneAgente, ProvvigioneAgenteIstruzioneVendita,
                                                                        provvigioneNegozio, ProvvigioneNegozioIstruzioneVendita, rigaInternaTransito.Coupon, rigaInternaTransito.Commessa, rigaInternaTransito.GruppoImballi, False,
-                                                                       rigaInternaTransito.DescrizioneProdotto, rigaInternaTransito.Promozione, rigaInternaTransito.UnitaMisura, rigaInternaTransito.Quantita, ScaglionePrecedente.PrezzoUnitario, rigaInternaTransito.ChiaveListino, 0) Then
+                                                                       rigaInternaTransito.DescrizioneProdotto, rigaInternaTransito.Promozione, rigaInternaTransito.UMVendita, rigaInternaTransito.QuantitaVendita, ScaglionePrecedente.PrezzoUnitario, rigaInternaTransito.ChiaveListino, 0) Then
                                 Throw New Exception("impossibile modificare riga in transito")
                             End If
                         End If
