@@ -606,8 +606,8 @@ Partial Public Class FunzioniOrdiniVendita
         Dim fn_Prodotto As New FunzioniProdotti(Login)
         Dim fn_Elementi As New FunzioniElementi(Login)
         Dim fn_Logistica As New FunzioniLogistica(Login)
-        ' fn_OffVen is created only when ChiaveRigaOfferta is above zero and otherwise stays
-        ' Nothing. The referenza lookup below is guarded by the same test.
+        ' fn_OffVen is created when ChiaveRigaOfferta is above zero, or later when the offer
+        ' progress update needs it. The referenza lookup below is guarded by the first test.
         Dim fn_OffVen As FunzioniOfferteVendita = Nothing
 
         Try
@@ -934,6 +934,7 @@ Partial Public Class FunzioniOrdiniVendita
                 ' AggiornaTestataOrdine is set) and the logistics capacity follow, last of all.
                 If ChiaveOfferta > 0 Then
                     'AGGIORNO L'AVANZAMENTO OFFERTA VENDITA
+                    If fn_OffVen Is Nothing Then fn_OffVen = New FunzioniOfferteVendita(Login)
                     If Not fn_OffVen.AggiornaEsitoOffertaVendita(DBdata, DBdataTran, ChiaveOfferta) Then Throw New Exception("er_AggiornaEsitoOffertaVendita_" & ChiaveOfferta)
                 End If
             End If
