@@ -525,8 +525,8 @@ Partial Public Class FunzioniOrdiniVendita
       Dim Righe As IEnumerator = Utility.GetIEnumerator(DBdata, DBDataTran, SQL, Nothing)
       While Righe.MoveNext
         ' One entry is made per link row, in the order returned. A key that COALESCE turned into 0
-        ' is passed on as is, and duplicate keys are not merged.
-        Collection.Add(RecuperaRigaOrdineVendita(DBdata, DBDataTran, Righe.Current("CHIAVE"), RecuperaNote, FunzioniCommenti.ModalitaRestituzioneNota.Html))
+        ' is skipped, and duplicate keys are not merged.
+        If CInt(Righe.Current("CHIAVE")) > 0 Then Collection.Add(RecuperaRigaOrdineVendita(DBdata, DBDataTran, Righe.Current("CHIAVE"), RecuperaNote, FunzioniCommenti.ModalitaRestituzioneNota.Html))
       End While
       Return Collection
     Catch ex As Exception
