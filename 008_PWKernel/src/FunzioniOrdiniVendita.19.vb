@@ -99,9 +99,9 @@ Partial Public Class FunzioniOrdiniVendita
             Dim Totale As Decimal = 0
             Dim ArrRigheOrdine As ArrayList = RecuperaRigheOrdineVendita(DBdata, DBdataTran, ChiaveOrdine, "", False, FunzioniCommenti.ModalitaRestituzioneNota.Html, "", "", "", "", 0, 0)
             For Each RigaOrdine As RigaOrdine In ArrRigheOrdine
-                ' Each line adds Quantita × discounted sale price without rounding, e.g. 3 ×
+                ' Each line adds QuantitaVendita × discounted sale price without rounding, e.g. 3 ×
                 ' 12.50 = 37.50; gift lines add 0. An empty order and a failure both give 0.
-                Totale += RigaOrdine.Quantita * Me.CalcolaPrezzoScontatoRigaOrdine(RigaOrdine)
+                Totale += RigaOrdine.QuantitaVendita * Me.CalcolaPrezzoScontatoRigaOrdine(RigaOrdine)
             Next
             Return Totale
         Catch ex As Exception
