@@ -203,7 +203,7 @@ Partial Public Class FunzioniOrdiniVendita
             Dim Valori As New List(Of Object)
             Dim strCommand As String = "SELECT * FROM dt_ordven_head WHERE (DITTA IS NULL OR DITTA = '' OR DITTA=?) AND (STATO IS NULL OR STATO = '')"
             Valori.Add(Login.Azienda)
-            strCommand &= " AND INTESTATARIO = ?"
+            strCommand &= " AND (INTESTATARIO = ?"
             Valori.Add(CodiceClientePW)
             Dim ListaIndirizziInStringa As String = ""
 
@@ -222,6 +222,7 @@ Partial Public Class FunzioniOrdiniVendita
 
                 strCommand &= " OR INDIRIZZOALTERNATIVO IN (" & ListaIndirizziInStringa & ")"
             End If
+            strCommand &= ")"
 
             Dim IeTmp As IEnumerator(Of DataRow) = EseguiSelectTestateOrdini(DBData, DBDataTran, strCommand, Valori.ToArray())
             If IeTmp Is Nothing Then Throw New Exception("er_GetIEnumerator_" & strCommand)
@@ -329,6 +330,7 @@ Partial Public Class FunzioniOrdiniVendita
                 Return (cmdTmp.ExecuteScalar & "").Trim = ""
 
             End If
+            Return True
         Catch ex As Exception
             Utility.LogRecord(ex,Login.Utente)
             Return False
