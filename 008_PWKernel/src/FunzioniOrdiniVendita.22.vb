@@ -403,7 +403,7 @@ Partial Public Class FunzioniOrdiniVendita
     ''' <param name="ChiaveRigaOrdine">chiave riga ordine</param>
     Public Function RicalcolaGruppoImballiRigaOrdine(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ChiaveRigaOrdine As Integer) As Boolean
         ' Picks the first packaging rule for the line's product and customer whose mode is
-        ' PerNonDefinito, PerVenditaProduz or PerAll and whose group code is non-blank, then
+        ' PerNonDefinito, PerVendita, PerVenditaProduz or PerAll and whose group code is non-blank, then
         ' inserts that group for the full line quantity.
         Try
             Dim objFunzioniProdotti As New FunzioniProdotti(Login)
@@ -433,7 +433,7 @@ Partial Public Class FunzioniOrdiniVendita
             For Each objP In objListaImballi
                 ' If() maps a Nothing group code to "" before Trim, so rules without a group are
                 ' skipped rather than throwing.
-                If (objP.ModalitaUtilizzo = FunzioniProdotti.ModalitaUtilizzoImballo.PerNonDefinito OrElse objP.ModalitaUtilizzo = FunzioniProdotti.ModalitaUtilizzoImballo.PerVenditaProduz OrElse objP.ModalitaUtilizzo = FunzioniProdotti.ModalitaUtilizzoImballo.PerAll) AndAlso If(objP.GruppoImballo, "").Trim <> "" Then
+                If (objP.ModalitaUtilizzo = FunzioniProdotti.ModalitaUtilizzoImballo.PerNonDefinito OrElse objP.ModalitaUtilizzo = FunzioniProdotti.ModalitaUtilizzoImballo.PerVendita OrElse objP.ModalitaUtilizzo = FunzioniProdotti.ModalitaUtilizzoImballo.PerVenditaProduz OrElse objP.ModalitaUtilizzo = FunzioniProdotti.ModalitaUtilizzoImballo.PerAll) AndAlso If(objP.GruppoImballo, "").Trim <> "" Then
                     ' trovato gruppo imballi by rule prodotto/cliente/ragruppamento
                     If (Not InserisciGruppoImballiRigaOrdine(DBdata, DBdataTran, objRigaOrdine, objP.GruppoImballo, QtaGruppoImballi, 0, objP.ModalitaUtilizzo, objCausaleVen)) Then Throw New Exception("er_InserisciGruppoImballiRigaOrdine")
                     Calcolato = True
