@@ -114,11 +114,11 @@ Partial Public Class FunzioniOrdiniVendita
                     ' causale to ImpegnataPerOrdineCliente. The decrement and the increment must
                     ' hit the same bucket or the commitment drifts.
                     If objCausaleVen.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.ProgrammaVendite Then
-                        If Not myFunzioniMagazzino.AggiornaGiacenzaProdotto(DBdata, DBdataTran, Magazzino, ComponenteImbOrigine.CodiceComponente, Decimal.Negate(ComponenteImbOrigine.QuantitaImballi), FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerProgOrdClie, False, 0) Then
+                        If Not myFunzioniMagazzino.AggiornaGiacenzaProdotto(DBdata, DBdataTran, ComponenteImbOrigine.Magazzino, ComponenteImbOrigine.CodiceComponente, Decimal.Negate(ComponenteImbOrigine.QuantitaImballi), FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerProgOrdClie, False, 0) Then
                             Throw New Exception("er_AggiornaGiacenzaProdotto")
                         End If
                     Else
-                        If Not myFunzioniMagazzino.AggiornaGiacenzaProdotto(DBdata, DBdataTran, Magazzino, ComponenteImbOrigine.CodiceComponente, Decimal.Negate(ComponenteImbOrigine.QuantitaImballi), FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerOrdineCliente, False, 0) Then
+                        If Not myFunzioniMagazzino.AggiornaGiacenzaProdotto(DBdata, DBdataTran, ComponenteImbOrigine.Magazzino, ComponenteImbOrigine.CodiceComponente, Decimal.Negate(ComponenteImbOrigine.QuantitaImballi), FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerOrdineCliente, False, 0) Then
                             Throw New Exception("er_AggiornaGiacenzaProdotto")
                         End If
                     End If
@@ -405,7 +405,7 @@ Partial Public Class FunzioniOrdiniVendita
                         Throw New Exception("er_AggiornaGiacenzaProdotto")
                     End If
                 Else
-                    If Not myFunzioniMagazzino.AggiornaGiacenzaProdotto(DBdata, DBdataTran, objComponenteImbOrigine.Magazzino, objComponenteImbOrigine.CodiceComponente, Decimal.Negate(objComponenteImbOrigine.QuantitaImballi), FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerProduzione, False, 0) Then
+                    If Not myFunzioniMagazzino.AggiornaGiacenzaProdotto(DBdata, DBdataTran, objComponenteImbOrigine.Magazzino, objComponenteImbOrigine.CodiceComponente, Decimal.Negate(objComponenteImbOrigine.QuantitaImballi), FunzioniMagazzino.TipologiaGiacenza.ImpegnataPerOrdineCliente, False, 0) Then
                         Throw New Exception("er_AggiornaGiacenzaProdotto")
                     End If
                 End If
