@@ -115,8 +115,8 @@ Partial Public Class FunzioniOrdiniVendita
                                 ' A sibling row is closed when fully invoiced, or when still short
                                 ' but flagged SALDATO='true'. It is open only when short and
                                 ' SALDATO='false'.
-                                commandText1 = commandText1 & " SUM(case when (((QUANTITA-QUANTITAFATTURAZIONE)>0 AND SALDATO='true' )or (QUANTITA-QUANTITAFATTURAZIONE)<=0) then 1 else 0 end   ) as CHIUSE,"
-                                commandText1 = commandText1 & " SUM(case when ((QUANTITA-QUANTITAFATTURAZIONE)>0 AND SALDATO='false') then 1 else 0 end   ) as APERTE"
+                                commandText1 = commandText1 & " COALESCE(SUM(case when (((QUANTITA-QUANTITAFATTURAZIONE)>0 AND SALDATO='true' )or (QUANTITA-QUANTITAFATTURAZIONE)<=0) then 1 else 0 end   ),0) as CHIUSE,"
+                                commandText1 = commandText1 & " COALESCE(SUM(case when ((QUANTITA-QUANTITAFATTURAZIONE)>0 AND SALDATO='false') then 1 else 0 end   ),0) as APERTE"
                                 commandText1 = commandText1 & " from dt_ordven_rows WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') AND (STATO IS NULL OR STATO='')"
                                 commandText1 = commandText1 & " AND CHIAVE<>" & oRigaOrdVen_Ori.Chiave & " AND CHIAVEORDINE=" & oRigaOrdVen_Ori.ChiaveOrdine
                                 commandText1 = commandText1 & " AND TIPORIGA IN (" & TipoRigaCicloAttivo.Merce & "," & TipoRigaCicloAttivo.SpeseAccessorie & ")"
@@ -465,7 +465,7 @@ Partial Public Class FunzioniOrdiniVendita
             If ModalitaPagamento <> "" Then
                 ' ODBC parameters are positional, so the order of parametri must match the order
                 ' of the ? markers in the text.
-                commandText = commandText & " AND MODALITAPAGAMENTO>=?"
+                commandText = commandText & " AND MODALITAPAGAMENTO=?"
                 parametri.Add(ModalitaPagamento)
             End If
             ' Concatenating "" turns Nothing into an empty string before Trim.
