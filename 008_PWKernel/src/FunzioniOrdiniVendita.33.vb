@@ -87,7 +87,7 @@ Partial Public Class FunzioniOrdiniVendita
             'aggiorno la riga di transito con i valori della promozione
             If Not ModificaRigaOrdineVenditaInTransito(DBdata, DBdataTran, DatiRiga.Chiave, DatiRiga.Prodotto, DatiRiga.DataConsegnaRichiesta, DatiRiga.DataConsegnaConfermata, DatiRiga.UnitaMisura, DatiRiga.Quantita,
                                                              Prezzo, Sconto1, Sconto2, Sconto3, Sconto4, Sconto5, Sconto6, Sconto7, Sconto8, Sconto9, ScontoNC, DatiRiga.CodiceIva, DatiRiga.Riferimenti, DatiRiga.DataRiferimenti, Capozona, ProvvigioneCapozona, Agente, ProvvigioneAgente, Negozio, ProvvigioneNegozio, 0, "", "", DatiRiga.Omaggio, DatiRiga.DescrizioneProdotto,
-                                                             DatiDettaglioCampagna.Chiave, DatiRiga.UnitaMisura, DatiRiga.Quantita, Prezzo, DatiRiga.ChiaveListino, DatiRiga.PrezzoNettoListino) Then Throw New Exception("er_ModificaRigaOrdineVenditaInTransito_" & DatiRiga.Chiave)
+                                                             DatiDettaglioCampagna.Chiave, DatiRiga.UMVendita, DatiRiga.QuantitaVendita, PrezzoVendita, DatiRiga.ChiaveListino, DatiRiga.PrezzoNettoListino) Then Throw New Exception("er_ModificaRigaOrdineVenditaInTransito_" & DatiRiga.Chiave)
 
             'recupero il listino del cliente
             Dim ListinoCliente As String = ""
