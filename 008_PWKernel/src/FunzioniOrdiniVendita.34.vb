@@ -179,7 +179,7 @@ Partial Public Class FunzioniOrdiniVendita
                                               Riga.DataConsegnaConfermata, 0, 0, Testata.Causale, Testata.Magazzino, Testata.Valuta, ObjProdotto.TipoProdotto, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Articolo, AppoDett.CodiceProdotto,
                                               UM, QtaOrdinata, PrzUniLst, Sconto1, Sconto2, Sconto3, Sconto4, Sconto5, Sconto6, Sconto7, Sconto8,
                                               Sconto9, Sconto10, "", 0, Note, True, AssoggettamentoIva, "",
-                                              Capozona, ProvvCapozona, Agente, ProvvAgente, Negozio, ProvvNegozio, DettaglioPromozione.Chiave, "", 0, "", True, SalvaDistinta, True, AbilitaApprovigionamento, "", False, DettaglioPromozione.Imballi, 0, 0, DescProdotto, ClienteFatt.Consorzio, ClienteFatt.Associazione, ObjCliente.AreaManager, 0, MegaConsorzio, Riga.UMVendita, Riga.QuantitaVendita, Riga.PrezzoVendita, True, 0, True, PrzUniLst, 0) <= 0 Then Throw New Exception("er_InserisciRigaOrdineVendita")
+                                              Capozona, ProvvCapozona, Agente, ProvvAgente, Negozio, ProvvNegozio, DettaglioPromozione.Chiave, "", 0, "", True, SalvaDistinta, True, AbilitaApprovigionamento, "", False, DettaglioPromozione.Imballi, 0, 0, DescProdotto, ClienteFatt.Consorzio, ClienteFatt.Associazione, ObjCliente.AreaManager, 0, MegaConsorzio, UM, QtaOrdinata, PrzUniLst, True, 0, True, PrzUniLst, 0) <= 0 Then Throw New Exception("er_InserisciRigaOrdineVendita")
             Next
 
             Return True
