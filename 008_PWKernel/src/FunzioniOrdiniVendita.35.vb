@@ -158,7 +158,7 @@ Partial Public Class FunzioniOrdiniVendita
 
                     ' Stock commitments are recalculated after each product line insert so the new
                     ' quantity is counted.
-                    If Not FunzioniMagazzino.RicalcolaProgrGiacenze_ImpegniMaga_OrdVen(DBdata, DBdataTran, RigaOrdVen.Prodotto, RigaOrdVen.Magazzino) Then Throw New Exception("er_RicalcolaProgrGiacenze_ImpegniMaga_OrdVen_" & RigaOrdVen.Prodotto & "_" & RigaOrdVen.Magazzino)
+                    If Not FunzioniMagazzino.RicalcolaProgrGiacenze_ImpegniMaga_OrdVen(DBdata, DBdataTran, RigaOrdVen.Prodotto, Magazzino) Then Throw New Exception("er_RicalcolaProgrGiacenze_ImpegniMaga_OrdVen_" & RigaOrdVen.Prodotto & "_" & Magazzino)
                 End If
             Next
             ' Header totals are updated only after all lines are in place.
