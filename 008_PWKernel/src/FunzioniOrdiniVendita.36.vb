@@ -94,7 +94,7 @@ Partial Public Class FunzioniOrdiniVendita
                         Exit For
                     End If
 
-                    If QuantitaDaLeggere < 0 Then Exit For
+                    If QuantitaDaLeggere <= 0 Then Exit For
                 Next
             End If
         Else
