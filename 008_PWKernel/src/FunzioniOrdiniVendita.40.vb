@@ -109,7 +109,7 @@ Partial Public Class FunzioniOrdiniVendita
                     ' This nested form behaves like the early returns elsewhere: the credit check
                     ' runs only if no Fido or Generici block was found.
                     If Result(TipoBloccoMov.Fido).Count = 0 AndAlso Result(TipoBloccoMov.Generici).Count = 0 Then
-                        Call Me.ControllaBlocchi_ElementoFidoTR(DBData, DBDataTran, Result, FunzioniPegasoWeb.BloccoMov_Funzione.OrdVen, PosizioneRiga.Transito, Elemento, 0, 0, 0, True)
+                        Call Me.ControllaBlocchi_ElementoFidoTR(DBData, DBDataTran, Result, FunzioniPegasoWeb.BloccoMov_Funzione.OrdVen, PosizioneRiga.Transito, Elemento, 0, 0, ValoreDaAggiungere, True)
                     End If
 
                 Case "copiaordine"
