@@ -204,8 +204,8 @@ Partial Public Class FunzioniOrdiniVendita
                 If (Elt.Codice Is Nothing OrElse Elt.Codice.Trim = "") = True Then Throw New Exception("er_PrelevaAnagraficaElementi_" & Result.Parametri.Trim)
 
                 ' Recurses with the invoiced customer as Elemento. The chain is followed until a
-                ' customer's ClienteFatturazione equals its own code.
-                If Elt.Codice.Trim <> Trim(Elt.ClienteFatturazione) Then
+                ' customer's ClienteFatturazione is empty, equals its own code or was already checked.
+                If Elt.Codice.Trim <> Trim(Elt.ClienteFatturazione) AndAlso Trim(Elt.ClienteFatturazione) <> "" AndAlso Not NewBlkHash.ContainsKey("EL_" & Trim(Elt.ClienteFatturazione)) AndAlso Not NewWarHash.ContainsKey("EL_" & Trim(Elt.ClienteFatturazione)) AndAlso Not NewBloHash.ContainsKey("EL_" & Trim(Elt.ClienteFatturazione)) Then
                     ControllaBlocchi_Elemento(DBData, DBDataTran, HashControlli, FunzioneDaControllare, PosizioneRighe, Trim(Elt.ClienteFatturazione), ChiaveRiga, ChiaveTestata)
                 End If
             End If
@@ -288,8 +288,9 @@ Partial Public Class FunzioniOrdiniVendita
                 If Elt.Codice.Trim <> Trim(Elt.ClienteFatturazione) Then
                     ' From here on, Elt is the invoiced customer. Exposure and limit are measured
                     ' on it, not on the ordering customer.
-                    Elt = FunzElementi.PrelevaAnagraficaElementi(DBData, DBDataTran, Trim(Elt.ClienteFatturazione), FunzioniElementi.ModalitaRecuperoindirizzi.NonRecuperare, False, True, False, False, False)
-                    If (Elt.Codice Is Nothing OrElse Elt.Codice.Trim = "") = True Then Throw New Exception("er_PrelevaAnagraficaElementi_" & Trim(Elt.ClienteFatturazione))
+                    Dim CodiceFatturazione As String = Trim(Elt.ClienteFatturazione)
+                    Elt = FunzElementi.PrelevaAnagraficaElementi(DBData, DBDataTran, CodiceFatturazione, FunzioniElementi.ModalitaRecuperoindirizzi.NonRecuperare, False, True, False, False, False)
+                    If (Elt.Codice Is Nothing OrElse Elt.Codice.Trim = "") = True Then Throw New Exception("er_PrelevaAnagraficaElementi_" & CodiceFatturazione)
                 End If
 
                 'Controlla se i fidi sono bloccati
