@@ -89,15 +89,17 @@ Partial Public Class FunzioniOrdiniVendita
 
                     End If
 
-                    Blocco.Nota = ""
-                    Blocco.Messaggi = Funzioni.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, Blocco.Parametri, Blocco.Nota)
+                    If Blocco.Parametri <> "" Then
+                        Blocco.Nota = ""
+                        Blocco.Messaggi = Funzioni.ControllaBloccoMov(DBData, DBDataTran, FunzioniPegasoWeb.BloccoMov_Soggetto.Prodotto, FunzioneDaControllare, Blocco.Parametri, Blocco.Nota)
 
-                    If Blocco.Messaggi.Contains("be_") Then
-                        HashBloccoErrore.Add("PR_" & Blocco.Parametri, Blocco.Clone)
-                    ElseIf Blocco.Messaggi.Contains("ba_") Then
-                        HashBloccoAttenzione.Add("PR_" & Blocco.Parametri, Blocco.Clone)
-                    Else
-                        HashBloccoForzaAttenzione.Add("PR_" & Blocco.Parametri, Blocco.Clone)
+                        If Blocco.Messaggi.Contains("be_") Then
+                            HashBloccoErrore.Add("PR_" & Blocco.Parametri, Blocco.Clone)
+                        ElseIf Blocco.Messaggi.Contains("ba_") Then
+                            HashBloccoAttenzione.Add("PR_" & Blocco.Parametri, Blocco.Clone)
+                        Else
+                            HashBloccoForzaAttenzione.Add("PR_" & Blocco.Parametri, Blocco.Clone)
+                        End If
                     End If
 
                 Else
