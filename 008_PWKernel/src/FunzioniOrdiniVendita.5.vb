@@ -374,8 +374,8 @@ Partial Public Class FunzioniOrdiniVendita
                 If intDataConfermata = 0 Or intDataConfermata = objOrdVenHead.DataConsegnaConfermata Then
                     intDataConfermata = DataConsegnaConfermata
                 End If
-                ' Uses the holder stored before this edit, not the new Intestatario.
-                CalcolaDataSpedDataXAppr(DBdata, DBdataTran, intDataSped, intDataXAppr, intDataConfermata, intDataRichiesta, objOrdVenHead.IntestatarioOriginale, intGIORNIANTICIPODEFAULT)
+                ' Uses the new Intestatario, which the rows now carry.
+                CalcolaDataSpedDataXAppr(DBdata, DBdataTran, intDataSped, intDataXAppr, intDataConfermata, intDataRichiesta, Intestatario, intGIORNIANTICIPODEFAULT)
 
                 SQLStr = "UPDATE dt_ordven_rows"
                 SQLStr = SQLStr & " SET PWDATA=CURRENT_TIMESTAMP,"
