@@ -302,7 +302,7 @@ Partial Public Class FunzioniOrdiniVendita
                                     UMProdotto = objFunzioniProdotti.RecuperaUMProdottoDaProdUM(dbDataRead, Prodotto.Codice, Prodotto.UnitaMisura, False, 0)
                                     'Se ha prodotto full ed UM valorizzata esco
                                     'Questo vuol dire che sto cercando nella tabella degli pseudonimi solo di programma vendite
-                                    If (UMProdotto.UM & "").Trim Then Throw New Exception("er_RecuperaUMProdottoDaProdUM_" & Prodotto.Codice & "_" & Prodotto.UnitaMisura)
+                                    If (UMProdotto.UM & "").Trim = "" Then Throw New Exception("er_RecuperaUMProdottoDaProdUM_" & Prodotto.Codice & "_" & Prodotto.UnitaMisura)
                                 End If
                                 ' Qta2 is the quantity in the second unit. For example,
                                 ' QuantitaRiga 4 with Valore 12 gives 48 in Um2. Without
