@@ -40,16 +40,19 @@ Partial Public Class FunzioniPackingList
                     If CBool(Lettore.Item("RIPORTAPKLIST")) Then IfAggiungere = True
                     If IfAggiungere Then
                         Testo = Utility.ValidateString(Lettore.Item("NOTA") & "", TelnoVan.TelnoVan.MatchType.ValidaTestoFatture)
-                        ' The insert runs for every returned row. Only the exclusion list below
-                        ' keeps each key once.
-                        If InserisciNotaTestataPackingList(DBData, DBDataTran, ChiavePkList, Testo, CInt(Lettore.Item("KNOTAORIGINE")), False) = False Then Throw New Exception("er_InserisciNotaTestataPackingList")
+                        ' The insert runs only for keys not yet in the exclusion list below, so
+                        ' each key is inserted once. A note with no origin key (0) is a note of its
+                        ' own and is always inserted.
                         ' The list is wrapped in commas before the search so that key 12 does not
                         ' match inside 112. For example ",5,112," does not contain ",12,".
-                        If Not ("," & EscludiNote).ToString.Contains("," & Lettore.Item("KNOTAORIGINE") & ",") Then
+                        If CInt(Lettore.Item("KNOTAORIGINE")) = 0 OrElse Not ("," & EscludiNote).ToString.Contains("," & Lettore.Item("KNOTAORIGINE") & ",") Then
+                            If InserisciNotaTestataPackingList(DBData, DBDataTran, ChiavePkList, Testo, CInt(Lettore.Item("KNOTAORIGINE")), False) = False Then Throw New Exception("er_InserisciNotaTestataPackingList")
                             EscludiNote &= Lettore.Item("KNOTAORIGINE") & ","  'Aggiungo le note che ho trovato in questi DDT alla lista delle note da non includere
                         End If
                     End If
                 End While
+                Lettore.Close()
+                Comando.Dispose()
             End If
             ' The trailing comma is dropped so the list can go straight inside NOT IN (...).
             If EscludiNote.Length > 0 AndAlso EscludiNote.EndsWith(",") Then EscludiNote = EscludiNote.TrimEnd({","c})
@@ -74,8 +77,8 @@ Partial Public Class FunzioniPackingList
                     If CBool(Lettore.Item("RIPORTAPKLIST")) Then IfAggiungere = True
                     If IfAggiungere Then
                         Testo = Utility.ValidateString(Lettore.Item("NOTA") & "", TelnoVan.TelnoVan.MatchType.ValidaTestoFatture)
-                        If InserisciNotaTestataPackingList(DBData, DBDataTran, ChiavePkList, Testo, CInt(Lettore.Item("KNOTAORIGINE")), False) = False Then Throw New Exception("er_InserisciNotaTestataPackingList")
-                        If Not ("," & EscludiNote).ToString.Contains("," & Lettore.Item("KNOTAORIGINE") & ",") Then
+                        If CInt(Lettore.Item("KNOTAORIGINE")) = 0 OrElse Not ("," & EscludiNote & ",").ToString.Contains("," & Lettore.Item("KNOTAORIGINE") & ",") Then
+                            If InserisciNotaTestataPackingList(DBData, DBDataTran, ChiavePkList, Testo, CInt(Lettore.Item("KNOTAORIGINE")), False) = False Then Throw New Exception("er_InserisciNotaTestataPackingList")
                             ' The trailing comma was trimmed after the picking-order loop, so a
                             ' separator is put back before the next key is appended.
                             If EscludiNote <> "" AndAlso Not EscludiNote.EndsWith(",") Then EscludiNote &= ","
@@ -83,6 +86,8 @@ Partial Public Class FunzioniPackingList
                         End If
                     End If
                 End While
+                Lettore.Close()
+                Comando.Dispose()
             End If
             If EscludiNote.Length > 0 AndAlso EscludiNote.EndsWith(",") Then EscludiNote = EscludiNote.TrimEnd({","c})
 
