@@ -255,7 +255,7 @@ Partial Public Class FunzioniPackingList
                 SQLString += " NUMEROCOLLI=" & NumColli & ","
             Else
                 SQLString += " COLLISFUSI=" & NumColli & ","
-                SQLString += " COLLI=" & TotaleColli & ","
+                SQLString += " COLLI=" & Math.Round(TotaleColli, 6).ToString.Replace(",", ".") & ","
             End If
 
             ' An unset Date (Nothing, i.e. Date.MinValue) is stored as NULL, not as a year-1
