@@ -309,6 +309,8 @@ Partial Public Class FunzioniPackingList
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
     ''' <summary>
