@@ -622,14 +622,14 @@ Partial Public Class FunzioniPackingList
       If Dbc.ExecuteNonQuery <> 1 Then Throw New Exception("er_ModificaIndiConsRigaPackingList")
 
       'Aggiornamento righe legate allo stesso imballo
+      If RigaPL.NumImballoDa <> 0 OrElse RigaPL.NumImballoA <> 0 Then
       Sql = "UPDATE dt_pklist_rows"
       Sql &= " SET PWDATA=CURRENT_TIMESTAMP,"
       Sql &= " PWUTENTE='" & Login.Utente & "',"
       Sql &= " PWPROGRAMMA='" & Login.ApplicazioneDelTab & "',"
       Sql &= " CODINDICONS=" & CodIndiCons
-      ' The match uses the box numbers read before the update. If the row has 0 and 0, every other
-      ' row of the same list with 0 and 0 also gets the new address. Unlike the box-data copy,
-      ' there is no check for a missing box number here.
+      ' The match uses the box numbers read before the update. As with the box-data copy, a row
+      ' with 0 and 0 has no box, so no other row gets the new address.
       Sql &= " WHERE CHIAVEPACKINGLIST=" & RigaPL.ChiavePackingList
       Sql &= " AND CHIAVE<>" & ChiaveRiga
       Sql &= " AND NUMIMBALLODA=" & RigaPL.NumImballoDa
@@ -638,6 +638,7 @@ Partial Public Class FunzioniPackingList
       ' Zero affected rows is expected when no other row shares the box. Only a negative count
       ' aborts.
       If Dbc.ExecuteNonQuery < 0 Then Throw New Exception("er_ModificaIndiConsRigaPackingList_ImballiComuni")
+      End If
 
       Return True
     Catch Exc As Exception
