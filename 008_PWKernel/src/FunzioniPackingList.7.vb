@@ -308,6 +308,15 @@ Partial Public Class FunzioniPackingList
                             End If
                         Next
                     End If
+                Else
+                    ' No group at all: the quantity is split in proportion to the package
+                    ' counts, as for the other row types, and the second row takes the rest.
+                    QtaPrimoImballo = Math.Truncate(RigaOrigine.QuantitaAssociata / (RigaOrigine.NumImballoA - RigaOrigine.NumImballoDa + 1) * NumImballi1)
+                    QtaSecondoImballo = RigaOrigine.QuantitaAssociata - QtaPrimoImballo
+                    PesoNettoPrimoImballo = QtaPrimoImballo * UMPesoMonoImballoSecondoProdotto
+                    PesoLordoPrimoImballo = PesoNettoPrimoImballo
+                    PesoNettoSecondoImballo = QtaSecondoImballo * UMPesoMonoImballoSecondoProdotto
+                    PesoLordoSecondoImballo = PesoNettoSecondoImballo
                 End If
 
                 ' Both new rows copy every other attribute of the original, including
