@@ -51,6 +51,7 @@ Partial Public Class FunzioniPegasoWeb
                             Risultato.Username = DatiUtente.UserName
                             Risultato.Utente = DatiUtente.Codice
                             Risultato.Password = ""
+                            DBsysTran.Commit()
                             Return EsitoLogin.UtenteBloccato
                         End If
                     End If
@@ -172,6 +173,7 @@ Partial Public Class FunzioniPegasoWeb
                 End If
 
                 DBsysTran.Commit()
+                DBsysTran = Nothing
 
                 '*** Controlla se carica o meno i magazzini non abilitati
                 If If(Login.DBAziendaString, "").Trim <> "" Then
@@ -205,7 +207,7 @@ Partial Public Class FunzioniPegasoWeb
         '*** Carica Informazioni Azienda
         Dim cmdStr As String
         Dim myCMD As OdbcCommand
-        Dim rdAz As OdbcDataReader
+        Dim rdAz As OdbcDataReader = Nothing
 
         Try
             Risultato = Login
@@ -251,6 +253,7 @@ Partial Public Class FunzioniPegasoWeb
 
         Catch ex As Exception
             Me.Utility.LogRecord(ex, "PWNET")
+            If rdAz IsNot Nothing AndAlso Not rdAz.IsClosed Then rdAz.Close()
             Return EsitoLogin.Errore
         End Try
     End Function
@@ -261,7 +264,7 @@ Partial Public Class FunzioniPegasoWeb
         '*** Carica Informazioni Accesso
         Dim cmdStr As String
         Dim myCMD As OdbcCommand
-        Dim rdAcc As OdbcDataReader
+        Dim rdAcc As OdbcDataReader = Nothing
 
         Try
             Risultato = Login
@@ -298,6 +301,7 @@ Partial Public Class FunzioniPegasoWeb
 
         Catch ex As Exception
             Me.Utility.LogRecord(ex, "PWNET")
+            If rdAcc IsNot Nothing AndAlso Not rdAcc.IsClosed Then rdAcc.Close()
             Return EsitoLogin.Errore
         End Try
     End Function
@@ -314,9 +318,9 @@ Partial Public Class FunzioniPegasoWeb
                 Me.GetLogin_LoadAccesso(DBsys, Risultato, Login)
             Else
                 For Each myGruppo As Object In lstGruppi
-                    Login.UserGroupsList &= myGruppo.key & ","
+                    Risultato.UserGroupsList &= myGruppo.key & ","
                 Next
-                Login.UserGroupsList = Login.UserGroupsList.TrimEnd(",")
+                Risultato.UserGroupsList = If(Risultato.UserGroupsList, "").TrimEnd(",")
             End If
         Catch ex As Exception
             Me.Utility.LogRecord(ex, "PWNET")
