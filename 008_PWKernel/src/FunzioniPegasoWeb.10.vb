@@ -16,7 +16,7 @@ Partial Public Class FunzioniPegasoWeb
             Dim campiWhere As Specialized.StringCollection = New Specialized.StringCollection()
             campiWhere.Add("GRUPPO=''")
             campiWhere.Add("UTENTE=''")
-            campiWhere.Add("AZIENDA='" + Azienda + "'")
+            campiWhere.Add("AZIENDA='" + Utility.ValidateString(Azienda & "", TelnoVan.TelnoVan.MatchType.Sql) + "'")
             ' & "" turns a Nothing result into "" so Trim cannot fail.
             If (Utility.GetCodeValue(Login.DBString, "pw_accessi_mod", Applicazione, "PROGRAMMA", "DISTINCT PROGRAMMA", False, campiWhere, "") & "").trim = Applicazione Then
                 Return "all"
