@@ -171,8 +171,10 @@ Partial Public Class FunzioniPegasoWeb
             DBSys.Open()
             DBSysTran = DBSys.BeginTransaction()
 
+            Dim GruppoAttuale As StrutturaGruppoAzienda = RecuperaGruppoAzienda(DBSys, DBSysTran, CodiceGruppo)
             Dim ret As Boolean = ModificaGruppoAziende(DBSys, DBSysTran, CodiceGruppo, NumeroSessioni,
-                                    DescrizioneGruppo, PasswordGruppo, PassComplex, GGScadPass, NumTentativiLogin, TipologiaLogin.DefaultGruppoAziende)
+                                    DescrizioneGruppo, PasswordGruppo, PassComplex, GGScadPass, NumTentativiLogin, CType(GruppoAttuale.DefLoginAbilitati, TipologiaLogin))
+            If Not ret Then Throw (New Exception("Impossibile modificare gruppo aziende"))
 
             'committ della connessione
             DBSysTran.Commit()
