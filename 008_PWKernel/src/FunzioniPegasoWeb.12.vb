@@ -472,8 +472,8 @@ Partial Public Class FunzioniPegasoWeb
             myCommand = New OdbcCommand(sqlstring, DBsys, DBsysTran)
             myCommand.Parameters.AddWithValue("@PWUTENTE", Login.Utente & "")
             myCommand.Parameters.AddWithValue("@PWPROGRAMMA", Login.ApplicazioneDelTab & "")
-            ' The row is stored under the codiceAzienda argument, while the default reset below
-            ' and EliminaBancaAzienda work on Login.Azienda.
+            ' The row is stored under the codiceAzienda argument, which the default reset below
+            ' also uses, while EliminaBancaAzienda works on Login.Azienda.
             myCommand.Parameters.AddWithValue("@CODICEAZIENDA", codiceAzienda & "")
             myCommand.Parameters.AddWithValue("@CODICEBANCA", codiceBanca & "")
             myCommand.Parameters.AddWithValue("@IBAN", iban & "")
@@ -533,7 +533,7 @@ Partial Public Class FunzioniPegasoWeb
                 myCommand.Parameters.AddWithValue("@PWUTENTE", Login.Utente & "")
                 myCommand.Parameters.AddWithValue("@PWPROGRAMMA", Login.ApplicazioneDelTab & "")
                 myCommand.Parameters.AddWithValue("@CODICEBANCA", codiceBanca & "")
-                myCommand.Parameters.AddWithValue("@CODICEAZIENDA", Login.Azienda & "")
+                myCommand.Parameters.AddWithValue("@CODICEAZIENDA", codiceAzienda & "")
                 ' Zero rows updated is accepted, since the new bank may be the company's only one.
                 ' Only a negative count is treated as an error.
                 If myCommand.ExecuteNonQuery < 0 Then Throw New Exception("Er_Modify_Predefinito")
