@@ -52,14 +52,14 @@ Partial Public Class FunzioniPegasoWeb
             Dim sottoposti As ArrayList = RecuperaListaUtentiSottopostiDaResponsabile(DBsys, Nothing, CodiceUtenteResponsabile)
             ' When the manager has no direct reports this loop does not run and the result stays
             ' an empty list. Every pass fills the same string starting from
-            ' CodiceUtenteResponsabile, so codes can repeat; the Contains check below keeps one
-            ' copy of each.
+            ' CodiceUtenteResponsabile; codes already in it are skipped, and the Contains check
+            ' below keeps one copy of each.
             For Each s As Object In sottoposti
                 RecuperaElencoSottopostiDaResponsabile(DBsys, CodiceUtenteResponsabile, StrElencoCodiciUtente)
             Next
 
             If (StrElencoCodiciUtente & "").Trim <> "" Then
-                ' Example: "B,D,C,B,D,C," becomes "B,D,C,B,D,C", splits into six codes and yields
+                ' Example: "B,D,C," becomes "B,D,C", splits into three codes and yields
                 ' [B, D, C].
                 StrElencoCodiciUtente = StrElencoCodiciUtente.TrimEnd(",")
 
@@ -92,10 +92,12 @@ Partial Public Class FunzioniPegasoWeb
 
             Dim sottoposti As ArrayList = RecuperaListaUtentiSottopostiDaResponsabile(DBsys, Nothing, CodiceUtenteResponsabile)
             For Each s As String In sottoposti
+                If ("," & StrElencoCodiciUtente).Contains("," & s & ",") Then Continue For
                 ' Each code is appended before its own subordinates are visited. Example: A
                 ' manages B and C, and B manages D; starting from A this gives "B,D,C,".
                 StrElencoCodiciUtente += s & ","
-                ' Recursion ends only at a user with no subordinates. The query leaves out a user
+                ' Recursion ends at a user with no subordinates or one already in the string, so
+                ' a loop in the hierarchy is visited once. The query leaves out a user
                 ' whose RESPONSABILE equals their own CODICE, so self-reference alone does not
                 ' recurse.
                 RecuperaElencoSottopostiDaResponsabile(DBsys, s, StrElencoCodiciUtente)
@@ -103,9 +105,10 @@ Partial Public Class FunzioniPegasoWeb
 
 
         Catch Ex As Exception
-            ' The error is only logged. Codes appended before the failure stay in the string, so
-            ' the caller builds its list from a partial tree rather than getting Nothing.
+            ' The error is logged and rethrown, so the caller returns Nothing rather than a list
+            ' built from a partial tree.
             Utility.LogRecord(Ex, Login.Utente)
+            Throw
 
         End Try
     End Sub
@@ -709,7 +712,7 @@ Partial Public Class FunzioniPegasoWeb
             If Not SaltaCancella Then
                 ' Runs in the same transaction as the insert, so when the caller rolls back the
                 ' removed links come back.
-                EliminaLegamiElemento(DBsys, DBsysTran, Ditta, CodiceElemento)
+                If Not EliminaLegamiElemento(DBsys, DBsysTran, Ditta, CodiceElemento) Then Throw New Exception("er_EliminaLegamiElemento")
             End If
 
             '--- Inserimento record
