@@ -166,6 +166,7 @@ Partial Public Class FunzioniPegasoWeb
             ChiaveOrdine = CInt(RS("CHIAVEORDINE"))
             ChiaveRigaOrdine = CInt(RS("CHIAVERIGAORDINE"))
           End If
+          RS.Close()
 
         Else
 
