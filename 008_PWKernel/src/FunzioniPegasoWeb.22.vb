@@ -24,6 +24,7 @@ Partial Public Class FunzioniPegasoWeb
             For Each condizione As String In WhereConditions
                 SQL += " AND " + condizione
             Next
+            SQL += " ORDER BY PROGRAMMA"
             Dim oCmd As New Odbc.OdbcCommand(SQL, DBsys)
             Dim DBRead As Odbc.OdbcDataReader = oCmd.ExecuteReader
             Dim Applicazione As StrutturaApplicazione = Nothing
