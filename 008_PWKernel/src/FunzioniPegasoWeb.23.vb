@@ -25,7 +25,8 @@ Partial Public Class FunzioniPegasoWeb
             Dim fieldCmn As String = "SELECT * FROM an_backgroundtask WHERE " _
                                     & "(DITTA=? " _
                                     & "OR DITTA='' OR DITTA IS NULL)" _
-                                    & " AND CODICE=?;"
+                                    & " AND CODICE=?" _
+                                    & " ORDER BY COALESCE(DITTA,'');"
             Dim ListCMD As odbcCommand
             ' ADO.NET requires a command to be enlisted in a transaction that is open on its
             ' connection, so the transaction is passed whenever the caller has one.
@@ -43,8 +44,8 @@ Partial Public Class FunzioniPegasoWeb
 
             Dim UDSet As New DataTable
             UCMD.Fill(UDSet)
-            ' Each matching row overwrites the previous one. When both a firm row and a shared row
-            ' exist, the result comes from whichever row the driver returns last. With no rows the
+            ' Each matching row overwrites the previous one. Rows are ordered so that a firm row
+            ' comes after the shared rows and wins. With no rows the
             ' method returns the initial value.
             For Each row In UDSet.Rows
                 itemJob.Codice = row("CODICE")
@@ -264,11 +265,14 @@ Partial Public Class FunzioniPegasoWeb
             ' Both the outer query and the subquery keep only rows in state jobsState.Fine. VB
             ' writes the enum into the SQL as its numeric value, so the text depends on the enum's
             ' numbering.
+            If ParametriLike <> "" Then
+                fieldCmn = fieldCmn & " AND PARAMETRI LIKE ?"
+            End If
             fieldCmn = fieldCmn & " AND STATOJOB=" & jobsState.Fine
             ' The subquery finds the latest FINE for this job and firm. Rows whose FINE is NULL
-            ' never equal that maximum. The LIKE filter sits only inside the subquery, so it
-            ' decides which end time counts. The outer query then matches any finished row of the
-            ' same job and firm ending at that exact time.
+            ' never equal that maximum. The LIKE filter sits in the subquery, where it decides
+            ' which end time counts, and in the outer query, which then matches only finished
+            ' rows of the same job and firm that pass the filter and end at that exact time.
             fieldCmn = fieldCmn & " AND FINE = " _
                               & "(SELECT MAX(FINE) FROM pw_jobmonitor" _
                                     & " WHERE (DITTA=?" _
@@ -285,10 +289,13 @@ Partial Public Class FunzioniPegasoWeb
                 ListCMD = New odbcCommand(fieldCmn, DBsys, DBsysTran)
             End If
             ' ODBC parameters are positional, and the names given here are ignored. The order must
-            ' follow the placeholders: outer DITTA, outer CODICEJOB, subquery DITTA, subquery
-            ' CODICEJOB, then PARAMETRI when present.
+            ' follow the placeholders: outer DITTA, outer CODICEJOB, outer PARAMETRI when present,
+            ' subquery DITTA, subquery CODICEJOB, then subquery PARAMETRI when present.
             ListCMD.Parameters.AddWithValue("DITTA", Login.Azienda & "")
             ListCMD.Parameters.AddWithValue("CODICEJOB", codiceJob & "")
+            If ParametriLike <> "" Then
+                ListCMD.Parameters.AddWithValue("PARAMETRI", "%" & ParametriLike & "%")
+            End If
             ListCMD.Parameters.AddWithValue("DITTAMAX", Login.Azienda & "")
             ListCMD.Parameters.AddWithValue("CODICEJOBMAX", codiceJob & "")
             If ParametriLike <> "" Then
