@@ -30,7 +30,7 @@ Partial Public Class FunzioniPegasoWeb
       strSQL &= tipoJob & ","
       strSQL &= "'" & Utility.ValidateString(utenteImmissione & "", MatchType.SQL) & "',"
       ' A fixed 24-hour format keeps the literal independent of the thread culture.
-      strSQL &= "'" & DataOraImmissione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+      strSQL &= "'" & DataOraImmissione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
       strSQL &= "'" & Utility.ValidateString(SessionID & "", MatchType.SQL) & "',"
       strSQL &= "'" & Utility.ValidateString(Parametri & "", MatchType.SQL) & "',"
       strSQL &= "'" & Utility.ValidateString(codaJob & "", MatchType.SQL) & "',"
