@@ -260,7 +260,7 @@ Partial Public Class FunzioniPegasoWeb
             cmd.Parameters.AddWithValue("@PARAMETRI", Utility.ValidateString(Parametri & "", MatchType.NoSymbol) & "")
             cmd.Parameters.AddWithValue("@CODAJOB", Utility.ValidateString(codaJob & "", MatchType.NoSymbol) & "")
             cmd.Parameters.AddWithValue("@CREDENTIALUSER", Utility.ValidateString(credentialUser & "", MatchType.NoSymbol) & "")
-            cmd.Parameters.AddWithValue("@CREDENTIALPWD", Utility.ValidateString(credentialPwd & "", MatchType.NoSymbol) & "")
+            cmd.Parameters.AddWithValue("@CREDENTIALPWD", credentialPwd & "")
             cmd.Parameters.AddWithValue("@RIPETI", Utility.ValidateString(Ripeti & "", MatchType.NoSymbol) & "")
             If cmd.ExecuteNonQuery <> 1 Then
                 Throw New Exception("er_insert_pw_jobscheduler")
@@ -268,8 +268,11 @@ Partial Public Class FunzioniPegasoWeb
 
             'Eseguo la query, per ritornare la chiave
             Dim kSequenza As Integer = 0
-            strQuery = "SELECT MAX(CHIAVE) FROM pw_jobscheduler"
+            strQuery = "SELECT MAX(CHIAVE) FROM pw_jobscheduler WHERE SESSIONID=? AND CODICEJOB=? AND UTENTEIMMISSIONE=?"
             cmd = New OdbcCommand(strQuery, DBsys, DBsysTran)
+            cmd.Parameters.AddWithValue("@SESSIONID", Utility.ValidateString(SessionID & "", MatchType.NoSymbol) & "")
+            cmd.Parameters.AddWithValue("@CODICEJOB", Utility.ValidateString(codiceJob & "", MatchType.NoSymbol) & "")
+            cmd.Parameters.AddWithValue("@UTENTEIMMISSIONE", Utility.ValidateString(utenteImmissione & "", MatchType.NoSymbol) & "")
 
             Dim ret As Object = cmd.ExecuteScalar
 
@@ -370,7 +373,7 @@ Partial Public Class FunzioniPegasoWeb
             cmd.Parameters.AddWithValue("@PARAMETRI", Utility.ValidateString(Parametri & "", MatchType.NoSymbol) & "")
             cmd.Parameters.AddWithValue("@CODAJOB", Utility.ValidateString(codaJob & "", MatchType.NoSymbol) & "")
             cmd.Parameters.AddWithValue("@CREDENTIALUSER", Utility.ValidateString(credentialUser & "", MatchType.NoSymbol) & "")
-            cmd.Parameters.AddWithValue("@CREDENTIALPWD", Utility.ValidateString(credentialPwd & "", MatchType.NoSymbol) & "")
+            cmd.Parameters.AddWithValue("@CREDENTIALPWD", credentialPwd & "")
             cmd.Parameters.AddWithValue("@RIPETI", Utility.ValidateString(Ripeti & "", MatchType.NoSymbol) & "")
 
             If cmd.ExecuteNonQuery <> 1 Then
