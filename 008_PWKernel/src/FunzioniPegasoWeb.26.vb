@@ -25,6 +25,7 @@ Partial Public Class FunzioniPegasoWeb
             kJob = InserisciJobMonitor(DBsys, DBsysTran, codiceJob, tipoJob, utenteImmissione, DataOraImmissione, SessionID, Parametri, codaJob, kJobSched, credentialUser, credentialPwd, Hide, oraMinAvvio, oraMaxAvvio)
             If kJob <= 0 Then Throw New Exception("er_InserisciJobMonitor")
             DBsysTran.Commit()
+            DBsysTran = Nothing
 
             ' Outside the allowed window the job is only queued. The key is still returned,
             ' because the queued row is a valid result.
@@ -288,11 +289,11 @@ Partial Public Class FunzioniPegasoWeb
                 Dim tdata As Date = Date.Now
 
                 ' A start time later than the end time means the window crosses midnight, e.g.
-                ' 22.00 to 06.00. The fixed 17:00 split decides which bound applies: at 23:00 the
-                ' check is now >= 22:00 (true), at 05:00 it is now <= 06:00 (true), and at 18:00
-                ' or 10:00 it is false.
+                ' 22.00 to 06.00. A time at or after the start is inside; otherwise it must be at or
+                ' before the end: at 23:00 the check is now >= 22:00 (true), at 05:00 it is
+                ' now <= 06:00 (true), and at 18:00 or 10:00 it is false.
                 If TorarioMin > TorarioMax Then
-                    If tdata.TimeOfDay > New TimeSpan(16, 59, 59) Then
+                    If tdata.TimeOfDay >= TorarioMin Then
                         If tdata.TimeOfDay >= TorarioMin Then
                             ret = True
                         Else
