@@ -172,6 +172,7 @@ Partial Public Class FunzioniPegasoWeb
             Query += " AND CHIAVE = " & ChiaveConto
 
             MyAdapter = New OdbcDataAdapter(Query, DBdata)
+            MyAdapter.SelectCommand.Transaction = DBdataTran
             ' Appending "" turns a Nothing company into an empty string, so the parameter is never
             ' null.
             MyAdapter.SelectCommand.Parameters.AddWithValue("DITTA", Login.Azienda & "")
