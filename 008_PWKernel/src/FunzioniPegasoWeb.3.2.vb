@@ -109,7 +109,7 @@ Partial Public Class FunzioniPegasoWeb
                 ' Confronta con la quantita disponibile dell arrivo
                 QtaMovimento = ArrivoCollegatoOE.UsaQuantita(QtaMovimento, Impegno.ChiaveRigaRif)
 
-                If QtaMovimento = 0 AndAlso ModCalcolo <> ModalitaCalcolo.DisponibilitaSuOrdine Then
+                If QtaMovimento = 0 Then
                   Select Case ModCalcolo
                     Case ModalitaCalcolo.DataDisponibilita
                       ' Only the first arrival that completes the coverage sets the date.
@@ -149,7 +149,7 @@ Partial Public Class FunzioniPegasoWeb
 
               QtaMovimento = ArrivoOggi.UsaQuantita(QtaMovimento, Impegno.ChiaveRigaRif)
 
-              If QtaMovimento = 0 AndAlso ModCalcolo <> ModalitaCalcolo.DisponibilitaSuOrdine Then
+              If QtaMovimento = 0 Then
 
                 Select Case ModCalcolo
                   Case ModalitaCalcolo.DataDisponibilita
