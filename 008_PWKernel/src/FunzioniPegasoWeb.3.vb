@@ -479,7 +479,7 @@ Partial Public Class FunzioniPegasoWeb
 
             reader.Close()
             ' The reader must be closed first because this call runs on the same connection.
-            NuovoLogin.ParametriAziendali = CreaHashParametriAziendali(DBSys, DBSysTran, Login.Azienda)
+            NuovoLogin.ParametriAziendali = CreaHashParametriAziendali(DBSys, DBSysTran, NuovoLogin.Azienda)
 
             ' carica i dati dell'utente 'system'
             SQLString = "SELECT * FROM an_utenti WHERE CODICE = 'system'"
