@@ -50,7 +50,7 @@ Partial Public Class FunzioniPegasoWeb
             Dim ContabilitaAnalitica As Boolean = False
             ' Analytic accounting is read here, but the branches below fill cost centre and cost
             ' item whatever its value.
-            If Login.ParametriAziendali.ContainsKey("CONTABILITAANALITICA") AndAlso Login.ParametriAziendali("CONTABILITAANALITICA") Then
+            If Login.ParametriAziendali.ContainsKey("CONTABILITAANALITICA") AndAlso (Login.ParametriAziendali("CONTABILITAANALITICA") & "").Trim <> "" AndAlso Login.ParametriAziendali("CONTABILITAANALITICA") Then
                 ContabilitaAnalitica = Boolean.Parse(Login.ParametriAziendali("CONTABILITAANALITICA"))
             End If
             'Correzione su tipo riga se omaggio o sconto pagamento
