@@ -38,7 +38,7 @@ Partial Public Class FunzioniPegasoWeb
             ' Rows with an empty or null DITTA are shared by every company, and rows with a
             ' non-empty STATO are always left out.
             Dim SQL As String = "SELECT VALORE FROM pw_confcoge WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='')"
-            SQL &= " AND CODICE=?"
+            SQL &= " AND CODICE=? ORDER BY CASE WHEN DITTA IS NULL OR DITTA='' THEN 1 ELSE 0 END"
             Dim CREC2 As Odbc.OdbcCommand = Nothing
             If DBDataTran IsNot Nothing Then
                 CREC2 = New Odbc.OdbcCommand(SQL, DBData, DBDataTran)
@@ -91,6 +91,7 @@ Partial Public Class FunzioniPegasoWeb
         Try
             Dim Hash As New Hashtable
             Dim SQL As String = "SELECT CODICE,VALORE FROM pw_confcoge WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='')"
+            SQL &= " ORDER BY CASE WHEN DITTA IS NULL OR DITTA='' THEN 0 ELSE 1 END"
             Dim CREC2 As Odbc.OdbcCommand = Nothing
             If DBDataTran IsNot Nothing Then
                 CREC2 = New Odbc.OdbcCommand(SQL, DBData, DBDataTran)
@@ -98,14 +99,15 @@ Partial Public Class FunzioniPegasoWeb
                 CREC2 = New Odbc.OdbcCommand(SQL, DBData)
             End If
             CREC2.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
-            Dim REC3 As Odbc.OdbcDataReader = CREC2.ExecuteReader
+            Using REC3 As Odbc.OdbcDataReader = CREC2.ExecuteReader
             Dim Lettera As String = ""
             Do While REC3.Read
-                ' Keys are trimmed codes. If a code appears on both a shared row and a company
-                ' row, Add throws, the error is logged, and the whole call returns Nothing.
-                Hash.Add((REC3("CODICE") & "").trim, (REC3("VALORE") & "").trim)
+                ' Keys are trimmed codes. Shared rows are read first, so a company row for the
+                ' same code replaces the shared value.
+                Hash((REC3("CODICE") & "").trim) = (REC3("VALORE") & "").trim
             Loop
             REC3.Close()
+            End Using
 
             ' When no rows match, this returns an empty Hashtable. Nothing means the call failed.
             Return Hash
