@@ -213,7 +213,7 @@ Partial Public Class FunzioniPegasoWeb
                         End If
                     ElseIf (DRricalcolo("FILTROCATEGPROD") & "").trim <> "" OrElse (DRricalcolo("ALERTPRODMAGA") & "").trim <> "" Then
                         'lettura prodotto
-                        StrSql = "SELECT COUNT(*)  from an_prod WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='')"
+                        StrSql = "SELECT COUNT(*)  from an_prod WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND CODICE=?"
                         If (DRricalcolo("FILTROCATEGPROD") & "").trim <> "" Then
                             StrSql &= " AND (" & (DRricalcolo("FILTROCATEGPROD") & "").trim & ")"
                         End If
@@ -227,6 +227,7 @@ Partial Public Class FunzioniPegasoWeb
                             cmdVar = New OdbcCommand(StrSql, DBdata, DBdataTran)
                         End If
                         cmdVar.Parameters.AddWithValue("@DITTA", Me.Login.Azienda & "")
+                        cmdVar.Parameters.AddWithValue("@CODICE", Prodotto & "")
                         If (DRricalcolo("ALERTPRODMAGA") & "").trim <> "" Then
                             cmdVar.Parameters.AddWithValue("@DITTAALERT", Me.Login.Azienda & "")
                         End If
@@ -299,6 +300,7 @@ Partial Public Class FunzioniPegasoWeb
                         Dim ReaderDatiRif As OdbcDataReader = CmdRicalcolo.ExecuteReader
 
                         Dim ListaMovDispoDatiRif As New CalcoloDisponibilita.ListaMovimentiDisponibilita(qtaMeno)
+                        Try
                         While ReaderDatiRif.Read
                             Dim TipoRiferimento As String = ReaderDatiRif("TIPORIFERIMENTO")
                             Dim DataRif As Integer = ReaderDatiRif("DATA")
@@ -317,7 +319,9 @@ Partial Public Class FunzioniPegasoWeb
                             End If
                             ListaMovDispoDatiRif.Add(Login, DBdata, DBdataTran, DataRif, TipoRiferimento, CHIAVETESTATARIFERIMENTO, chiaverigarif, Qta, False)
                         End While
-                        ReaderDatiRif.Close()
+                        Finally
+                            ReaderDatiRif.Close()
+                        End Try
                         ' Debug.WriteLine runs only in builds with DEBUG defined.
                         Debug.WriteLine(" === Prima === ")
                         Debug.WriteLine(ListaMovDispoDatiRif.ToString)
@@ -401,6 +405,7 @@ Partial Public Class FunzioniPegasoWeb
                             CmdRicalcolo.Parameters.AddWithValue("@PRODOTTO" & k, Prodotto & "")
                         Next
                         Dim ReaderDatiRif As OdbcDataReader = CmdRicalcolo.ExecuteReader
+                        Try
                         While ReaderDatiRif.Read
                             ' Three running balances are kept. qtaDisp counts every movement.
                             ' qtaDispEsclScorta leaves out S rows. qtaDispQtaMinImp also leaves
@@ -521,7 +526,9 @@ Partial Public Class FunzioniPegasoWeb
                                 End If
                             End If
                         End While
-                        ReaderDatiRif.Close()
+                        Finally
+                            ReaderDatiRif.Close()
+                        End Try
                         ' The same test runs again on the balance where the scan stopped, either
                         ' at the early stop or after the last row. When it holds, working days are
                         ' counted from the first-available date instead of the insertion date.
