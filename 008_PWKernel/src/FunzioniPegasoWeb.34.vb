@@ -188,6 +188,7 @@ Partial Public Class FunzioniPegasoWeb
     Public Function RecuperaListaCampiAbilitati(ByRef DBSys As Odbc.OdbcConnection, ByRef DBSysTran As Odbc.OdbcTransaction, ByVal TabellaCampo As String, ByVal Enabled As EnabledFor) As ArrayList
         Try
             Dim StrSql As String = "SELECT CAMPO FROM an_tabelle_field WHERE (STATO IS NULL OR STATO = '')"
+            StrSql &= " AND NOMETABELLA = ?"
             ' Each EnabledFor value maps to its flag column compared with 1. Any other value adds
             ' no flag filter and returns every active field.
             Select Case Enabled
@@ -206,6 +207,7 @@ Partial Public Class FunzioniPegasoWeb
             Else
                 Comando = New Odbc.OdbcCommand(StrSql, DBSys, DBSysTran)
             End If
+            Comando.Parameters.AddWithValue("@NOMETABELLA", If(TabellaCampo, "").Trim())
             Dim Adapter As New Odbc.OdbcDataAdapter(Comando)
             Dim Dati As New DataTable()
             Adapter.Fill(Dati)
