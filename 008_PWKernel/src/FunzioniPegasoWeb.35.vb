@@ -156,9 +156,9 @@ Partial Public Class FunzioniPegasoWeb
                             End If
                         Next
 
-                        ' Holds only the keys queried in this pass, and the next pass removes only
-                        ' these keys.
-                        comparisonList = New HashSet(Of String)(KeysOrdiniAltreRichieste)
+                        ' Holds every key queried so far, and the next pass removes all of these
+                        ' keys.
+                        comparisonList.UnionWith(KeysOrdiniAltreRichieste)
                     End If
 
                 Loop While KeysOrdiniAltreRichieste IsNot Nothing AndAlso KeysOrdiniAltreRichieste.Count > 0
