@@ -678,7 +678,7 @@ Partial Public Class FunzioniPegasoWeb
             If Not FunzioniCespiti.SbloccaRecordPratica(False, UsaDitta, Sessione.SessionID) Then
               Throw New Exception("er_SbloccaRecordPratica_" + (Sessione.SessionID))
             End If
-            If Not FunzioniCespiti.SbloccaContatore(True, UsaDitta, "SessionID") Then
+            If Not FunzioniCespiti.SbloccaContatore(False, UsaDitta, Sessione.SessionID) Then
               Throw New Exception("er_SbloccaContatore")
             End If
           ElseIf ProvenienzaChiusura = TelnoVan.TelnoVan.ProvenienzaChiusura.ChiusuraNormale Then
@@ -703,10 +703,10 @@ Partial Public Class FunzioniPegasoWeb
             If Not FunzioniTicket.SbloccaRecordTicket(False, Sessione.SessionID) Then
               Throw New Exception("er_SbloccaRecordTicket_" + (Sessione.SessionID))
             End If
-            If Not FunzioniTicket.SbloccaContatore(True, "SessionID") Then
+            If Not FunzioniTicket.SbloccaContatore(False, Sessione.SessionID) Then
               Throw New Exception("er_SbloccaContatore")
             End If
-            If Not FunzioniTicket.SbloccaContatoreModello(True, "SessionID") Then
+            If Not FunzioniTicket.SbloccaContatoreModello(False, Sessione.SessionID) Then
               Throw New Exception("er_SbloccaContatoreModello")
             End If
           ElseIf ProvenienzaChiusura = TelnoVan.TelnoVan.ProvenienzaChiusura.ChiusuraNormale Then
@@ -729,7 +729,7 @@ Partial Public Class FunzioniPegasoWeb
             If Not FunzioniNoteSpesa.SbloccaRecordNoteSpesa(False, Sessione.SessionID) Then
               Throw New Exception("er_SbloccaRecordNoteSpesa_" + (Sessione.SessionID))
             End If
-            If Not FunzioniNoteSpesa.SbloccaContatore(True, "SessionID") Then
+            If Not FunzioniNoteSpesa.SbloccaContatore(False, Sessione.SessionID) Then
               Throw New Exception("er_SbloccaContatore")
             End If
           ElseIf ProvenienzaChiusura = TelnoVan.TelnoVan.ProvenienzaChiusura.ChiusuraNormale Then
@@ -800,13 +800,13 @@ Partial Public Class FunzioniPegasoWeb
             If Not funzioni.SbloccaRecordopportunita(False, Sessione.SessionID) Then
               Throw New Exception("er_SbloccaRecordCampionatura_" + (Sessione.SessionID))
             End If
-            If Not funzioni.SbloccaContatoreNumeroOpportunita(True, "SessionID") Then
+            If Not funzioni.SbloccaContatoreNumeroOpportunita(False, Sessione.SessionID) Then
               Throw New Exception("er_SbloccaContatoreNumeroOpportunita")
             End If
             If Not funzioni.SbloccaRecordRichiesta(False, Sessione.SessionID) Then
               Throw New Exception("er_SbloccaRecordRichiesta_" + (Sessione.SessionID))
             End If
-            If Not funzioni.SbloccaContatoreNumeroRichiesta(True, "SessionID") Then
+            If Not funzioni.SbloccaContatoreNumeroRichiesta(False, Sessione.SessionID) Then
               Throw New Exception("er_SbloccaContatoreNumeroRichiesta")
             End If
             If Not funzioni.SbloccaRecordModello(False, Sessione.SessionID) Then
@@ -853,7 +853,7 @@ Partial Public Class FunzioniPegasoWeb
             If Not FunzioniReclami.SbloccaRecordReclamo(False, Sessione.SessionID) Then
               Throw New Exception("er_SbloccaRecordReclamo_" + Sessione.SessionID)
             End If
-            If Not FunzioniReclami.SbloccaContatore(True, "SessionID") Then
+            If Not FunzioniReclami.SbloccaContatore(False, Sessione.SessionID) Then
               Throw New Exception("er_SbloccaContatore")
             End If
           ElseIf ProvenienzaChiusura = TelnoVan.TelnoVan.ProvenienzaChiusura.ChiusuraNormale Then
