@@ -123,7 +123,7 @@ Partial Public Class FunzioniPegasoWeb
                     End If
                 End If
 
-                If calcoladoc = False AndAlso (OldCausCont & "").Trim <> "" AndAlso (OldCausCont & "").Trim <> (ObJCausaleCont.Codice & "").Trim Then
+                If calcoladoc = False AndAlso (OldCausCont & "").Trim <> (ObJCausaleCont.Codice & "").Trim Then
                     Dim codCausCont1 As String = ""
 
                     If (OldCausCont & "").Trim = "" Then
@@ -264,7 +264,7 @@ Partial Public Class FunzioniPegasoWeb
                     End If
                 End If
 
-                If calcoladoc = False AndAlso (OldCausCont & "").Trim <> "" AndAlso OldCausCont <> codCausCont2 Then
+                If calcoladoc = False AndAlso (OldCausCont & "").Trim <> (ObJCausaleCont.Codice & "").Trim Then
                     Dim codCausCont1 As String = ""
 
                     If (OldCausCont & "").Trim = "" Then
