@@ -156,7 +156,6 @@ Partial Public Class FunzioniPegasoWeb
                                 tbx.CssClass = "InputRed"
                                 tbx.Width = Unit.Pixel(x.lunghezza * 10)
                                 tbx.MaxLength = x.lunghezza
-                                tbx.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'number');")
                                 ' A fixed-length string takes exactly lunghezza characters when
                                 ' that many remain. Otherwise, or when it is not fixed-length, it
                                 ' takes everything left. If pos is already past the end, Substring
