@@ -77,7 +77,7 @@ Partial Public Class FunzioniPegasoWeb
                     For Each Module_name In ListModule
                         If Module_name = "" Then
                         Else
-                            AuthorizationModule = Utility.ControlloAutorizzazioneModulo(Application, Module_name)
+                            AuthorizationModule = AuthorizationModule AndAlso Utility.ControlloAutorizzazioneModulo(Application, Module_name)
                         End If
                     Next
                 End If
@@ -220,7 +220,7 @@ Partial Public Class FunzioniPegasoWeb
 
         Catch ex As Exception
             Utility.LogRecord(ex, "PWNET")
-            Return EsitoLogin.Normale
+            Return EsitoLogin.Errore
         End Try
 
     End Function
@@ -328,7 +328,10 @@ Partial Public Class FunzioniPegasoWeb
                 Comando = New OdbcCommand(Stringa, cnLogin)
                 Comando.Parameters.AddWithValue("CODICE", Login.Azienda & "")
                 Tabella = Comando.ExecuteReader
-                Tabella.Read()
+                If Tabella.Read() = False Then
+                    Tabella.Close()
+                    Return Risultato
+                End If
                 Risultato.DBAziendaString = Utility.DecryptData(Tabella("DB"))
                 Risultato.DBGlobalString = Utility.DecryptData(Tabella("GLOBAL"))
                 Risultato.DBAzienda2String = Utility.DecryptData(Tabella("DB2"))
@@ -365,10 +368,11 @@ Partial Public Class FunzioniPegasoWeb
                     GetLogin_LoadAccesso(cnLogin, Risultato, Login)
 
                 Else
+                    Risultato.UserGroupsList = ""
                     For Each AviableGroup As Object In AvailableGroups
-                        Login.UserGroupsList &= AviableGroup.key & ","
+                        Risultato.UserGroupsList &= AviableGroup.key & ","
                     Next
-                    Login.UserGroupsList = Login.UserGroupsList.TrimEnd(",")
+                    Risultato.UserGroupsList = Risultato.UserGroupsList.TrimEnd(",")
                 End If
 
                 If Login.Gruppo.IsNotEmpty Then
