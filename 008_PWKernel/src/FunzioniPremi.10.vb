@@ -46,7 +46,9 @@ Partial Public Class FunzioniPremi
         Try
             DBData.ConnectionString = Login.DBAziendaString
             DBData.Open()
-            EliminaRisultatiPremio(DBData, ChiavePremio)
+            If Not EliminaRisultatiPremio(DBData, ChiavePremio) Then
+                Throw New Exception("er_EliminaRisultatiPremio_" & ChiavePremio)
+            End If
             DBData.Close()
             Return True
 
@@ -128,7 +130,9 @@ Partial Public Class FunzioniPremi
         Try
             DBData.ConnectionString = Login.DBAziendaString
             DBData.Open()
-            EliminaRisultatiSuddivisi(DBData, ChiavePremio)
+            If Not EliminaRisultatiSuddivisi(DBData, ChiavePremio) Then
+                Throw New Exception("er_EliminaRisultatiSuddivisi_" & ChiavePremio)
+            End If
             DBData.Close()
             Return True
 
@@ -511,9 +515,9 @@ Partial Public Class FunzioniPremi
                                                         Throw New Exception("er_PrelevaAnagraficaElementi_" & ObjConsorzio.ClienteFatturazione)
                                                     End If
                                                     EntityClieFattAsCharged.Add(ObjConsorzio.ClienteFatturazione, ObjClieFatt)
-
-                                                    CreaConsorzio = True
                                                 End If
+
+                                                CreaConsorzio = True
 
                                             End If
                                         Case FunzioniElementi.FattCentralizzata.NonCentralizzata
