@@ -7,8 +7,8 @@ Partial Public Class FunzioniPremi
 
     ''' <summary>
     ''' Rewrites the rebate's filters so that the KFATT filter holds the updated invoice key list.
-    ''' Includi adds the keys in listaChiavi. Escludi keeps the stored keys whose text does not
-    ''' occur in listaChiavi. Returns False on any failure.
+    ''' Includi adds the keys in listaChiavi. Escludi keeps the stored keys that are not listed
+    ''' in listaChiavi. Returns False on any failure.
     ''' </summary>
     Public Function ModificaListaFatture(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal kPremio As Integer, ByVal listaChiavi As String, ByVal Modalita As Modalita) As Boolean
         Try
@@ -42,8 +42,15 @@ Partial Public Class FunzioniPremi
                             listaKFattString &= kFatt & ","
                         Next
                     Case Modalita.Escludi
+                        Dim chiaviEscluse As New List(Of String)
+                        For Each keyFatt In listaChiavi.Split(",")
+                            Dim chiaveEsclusa As Long
+                            If Long.TryParse(keyFatt.Trim, chiaveEsclusa) Then
+                                chiaviEscluse.Add(chiaveEsclusa.ToString(System.Globalization.CultureInfo.InvariantCulture))
+                            End If
+                        Next
                         For Each kFatt As Object In listaKFatt
-                            If listaChiavi.IndexOf(kFatt) = -1 Then
+                            If Not chiaviEscluse.Contains((kFatt & "").Trim) Then
                                 listaKFattString &= kFatt & ","
                             End If
                         Next
