@@ -150,7 +150,7 @@ Partial Public Class FunzioniPremi
                             ImponibilePremio.vaScontoPag += Math.Round(ObjRiga.VaScontoPag, 2, MidpointRounding.AwayFromZero)
                         End If
                         'Concatenazione cliente di spedizione in testata
-                        If ImponibilePremio.RifClieSped.IndexOf(ObjRiga.ClienteSpedizione) = -1 Then
+                        If ("," & ImponibilePremio.RifClieSped).IndexOf("," & ObjRiga.ClienteSpedizione & ",") = -1 Then
                             ImponibilePremio.RifClieSped &= ObjRiga.ClienteSpedizione & ","
                         End If
                     Else
