@@ -420,11 +420,12 @@ Partial Public Class FunzioniPremi
         If StringExtensions.IsNotEmpty(StrFiltroInclusivo) Then QueryDinamica &= StrFiltroInclusivo
         ' The command must carry the caller's transaction, because ADO.NET rejects a command on a
         ' connection that has a pending transaction otherwise.
-        Dim Comando As New OdbcCommand(QueryDinamica, DBData, DBDataTran)
+        Using Comando As New OdbcCommand(QueryDinamica, DBData, DBDataTran)
         Dim ValoreRestituito As Object = Comando.ExecuteScalar()
         If ValoreRestituito IsNot Nothing AndAlso ValoreRestituito IsNot DBNull.Value Then
             TotaleImponibile = ValoreRestituito
         End If
+        End Using
 
         Return TotaleImponibile
 
