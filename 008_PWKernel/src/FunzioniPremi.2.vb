@@ -55,7 +55,7 @@ Partial Public Class FunzioniPremi
                     End If
                 Else
                     Condizioni = New StringCollection From {"CHIAVE=" & D.Chiave}
-                    If Me.Utility.DeleteRecord(DBdata, DBdataTran, "dt_premi_all", Condizioni, True) <> 0 Then
+                    If Me.Utility.DeleteRecord(DBdata, DBdataTran, "dt_premi_all", Condizioni, True) <> 1 Then
                         Throw New Exception("er_delete_dt_premi_all_" & D.Chiave)
                     End If
                 End If
