@@ -362,6 +362,9 @@ Partial Public Class FunzioniPremi
             ' The inner overload returns 0 on success and -1 on error, not a document code.
             ' That value is returned to the caller as it stands.
             CodiceDocumento = ArchiviaDocPremio(DBData, DBDataTran, DBArch, DBArchTran, KPremio, IndirizzoTemp, InserisciAllegato, InserisciInTransitoInvioMail, OriginalUploaded)
+            If CodiceDocumento < 0 Then
+                Throw New Exception("er_ArchiviaDocPremio_" & KPremio)
+            End If
             DBDataTran.Commit()
             DBDataTran = Nothing
             DBArchTran.Commit()
