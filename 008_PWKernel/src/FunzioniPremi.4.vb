@@ -946,9 +946,8 @@ Partial Public Class FunzioniPremi
 
             Dim file As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.PathRelative, "TPRE", "PREMIO", KPremio, 0, "") & NomeFile
             ' The temporary name carries a timestamp with one-second resolution ("Temp" plus 12
-            ' digits). Two inserts in the same second therefore produce the same name, and
-            ' StreamWriter overwrites the existing file.
-            Dim TempFilePath As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.PathComplete, "GENERIC", "", "", 0, "") & "Temp" & Date.Now.ToString("yyMMddHHmmss") & ".txt"
+            ' digits) followed by a unique identifier, so two inserts never share the same name.
+            Dim TempFilePath As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.PathComplete, "GENERIC", "", "", 0, "") & "Temp" & Date.Now.ToString("yyMMddHHmmss") & "_" & Guid.NewGuid().ToString("N") & ".txt"
 
 
             ' The Using block closes the temporary file before SalvaFile is handed its path.
@@ -1149,7 +1148,7 @@ Partial Public Class FunzioniPremi
                 PercorsoCompleto = Me.Login.RootPath & "\" & FileAllegato.File
             End If
 
-            ' When the file is missing, nothing is written and the function still returns True.
+            ' When the file is missing, nothing is written and the function returns False.
             ' The database is never changed here; the transaction only covers the two reads.
             If File.Exists(PercorsoCompleto) Then
                 ' StreamWriter opened on an existing path replaces its whole content instead of
@@ -1158,6 +1157,8 @@ Partial Public Class FunzioniPremi
                     sw.Write(System.Web.HttpUtility.UrlDecode(TestoDocumento))
                 End Using
 
+            Else
+                Throw New Exception("er_ProprietaDocumento_" & DirectCast(TestoPremio, PWKernel.FunzioniPremi.TestoPremio).CodiceDocumento)
             End If
 
             Return True
