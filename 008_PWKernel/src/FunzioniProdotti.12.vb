@@ -33,7 +33,7 @@ Partial Public Class FunzioniProdotti
             Dim wc As New Specialized.StringCollection
             wc.Add("DITTA='" & Login.Azienda & "'")
             wc.Add("CHIAVE=" & ChiaveAllegato)
-            If Utility.SetFlag(Login.DBAziendaString, "an_prod_all", Descrizione, "DESCRIZIONE", wc) <> 1 Then Throw New Exception("er_ModificaAllegato")
+            If Utility.SetFlag(DBdata, DBdataTran, "an_prod_all", Descrizione, "DESCRIZIONE", wc) <> 1 Then Throw New Exception("er_ModificaAllegato")
 
             'Salvo descrizione in lingua
             If MultiLingua Then
@@ -187,7 +187,7 @@ Partial Public Class FunzioniProdotti
             Return CodiceDocumento
 
         Catch ex As Exception
-            Return 0
+            Throw
         End Try
     End Function
 
