@@ -371,7 +371,7 @@ Partial Public Class FunzioniProdotti
             ' Here zero removed links counts as failure, so removing an optional that is not
             ' linked makes the wrapper roll back. EliminaProdottoCorrelato and
             ' EliminaListaOptional both accept zero.
-            Dim Risultato As Boolean = LegamiClass.EliminaLegame(DBdata, DBdataTran, "an_prod_opt", CodiceLegamePadreF, "PRODOTTO", FunzioniLegami.TipiLegami.Padre, CodiceLegameFiglioF, "PRODOTTO", FunzioniLegami.FiltroLegame.Uguaglianza, False) <> 0
+            Dim Risultato As Boolean = LegamiClass.EliminaLegame(DBdata, DBdataTran, "an_prod_opt", CodiceLegamePadreF, "PRODOTTO", FunzioniLegami.TipiLegami.Padre, CodiceLegameFiglioF, "PRODOTTO", FunzioniLegami.FiltroLegame.Uguaglianza, False) > 0
             If Not Risultato Then
                 Throw New Exception("er_EliminaLegame")
             End If
