@@ -120,12 +120,13 @@ Partial Public Class FunzioniProdotti
             strSQL &= " AND CODICEPRODOTTO='" & Utility.ValidateString(Prodotto, MatchType.Sql) & "'"
             strSQL &= " AND CODICEELEMENTO='" & Utility.ValidateString(CodiceElemento, MatchType.Sql) & "'"
             strSQL &= " AND TIPOREFERENZA=" & TipoReferenza
-            ' The overlap test only asks whether either end of the new period falls inside an
-            ' existing period, bounds included. With a row valid 100..200, a new 150..300 matches
+            ' The overlap test asks whether either end of the new period falls inside an existing
+            ' period, or the new period encloses one, bounds included. With a row valid 100..200, a new 150..300 matches
             ' because 150 lies inside it. A new 200..300 also matches, since VALIDITAA is
             ' inclusive.
             strSQL &= " AND ( (VALIDITADA<=" & ValiditaDa & " AND VALIDITAA>=" & ValiditaDa & ")"
-            strSQL &= " OR (VALIDITADA<=" & ValiditaA & " AND VALIDITAA>=" & ValiditaA & ") )"
+            strSQL &= " OR (VALIDITADA<=" & ValiditaA & " AND VALIDITAA>=" & ValiditaA & ")"
+            strSQL &= " OR (VALIDITADA>=" & ValiditaDa & " AND VALIDITAA<=" & ValiditaA & ") )"
             ' On an update, excluding the row's own key keeps it from clashing with its own
             ' current period.
             If KReferenza > 0 Then strSQL &= " AND CHIAVE <>" & KReferenza
