@@ -185,9 +185,9 @@ Partial Public Class FunzioniProdotti
                 For Each row In Tabella.Rows
                     ValoreRighe &= row("VALORE") & ","
                 Next
-                ' TrimEnd removes every trailing comma, so "S,M,," becomes "S,M". Empty values
-                ' at the end of the row list are dropped, unlike the column list.
-                If ValoreRighe.EndsWith(",") Then ValoreRighe = ValoreRighe.TrimEnd(","c)
+                ' This removes only the last comma, so an empty last value survives, as in the
+                ' column list.
+                If ValoreRighe.EndsWith(",") Then ValoreRighe = ValoreRighe.Substring(0, ValoreRighe.Length - 1)
                 result.ElencoValoriRighe = ValoreRighe
 
             Else
