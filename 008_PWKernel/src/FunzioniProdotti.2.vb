@@ -257,9 +257,11 @@ Partial Public Class FunzioniProdotti
                 If (Val & "").Trim = "" Then
                     ' The company country is looked up again here, even on the entity path. A
                     ' failure throws, so the base description is not used.
-                    objNazione = ObjFunzioni.RecuperaNazione(DBData, DBDataTran, Login.NazioneAzienda)
-                    If objNazione.Codice <= 0 Then Throw New Exception("er_recuperaNazione_" & Login.NazioneAzienda)
-                    strLingResp = objNazione.CodiceLingua
+                    If Login.NazioneAzienda <> "" Then
+                        objNazione = ObjFunzioni.RecuperaNazione(DBData, DBDataTran, Login.NazioneAzienda)
+                        If objNazione.Codice <= 0 Then Throw New Exception("er_recuperaNazione_" & Login.NazioneAzienda)
+                        strLingResp = objNazione.CodiceLingua
+                    End If
                     ' EN is tried only when the company language differs from the entity language.
                     ' When they are equal, the base Descrizione is used directly.
                     If strLingResp <> LinguaEntita Then
