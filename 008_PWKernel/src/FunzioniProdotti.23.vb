@@ -26,7 +26,7 @@ Partial Public Class FunzioniProdotti
             Dim Valori As New Generic.List(Of Object)
             ' A row with DITTA null or blank belongs to every company, so it matches alongside
             ' the current company's own rows.
-            Sql = "SELECT * FROM an_prod_app WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = ?)"
+            Sql = "SELECT * FROM an_prod_app WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = ?) AND (STATO IS NULL OR STATO = '')"
             ' Appending "" turns Nothing into an empty string, so the parameter always binds a
             ' string value.
             Valori.Add(Login.Azienda & "")
@@ -357,8 +357,8 @@ Partial Public Class FunzioniProdotti
                 Throw New Exception("er_InserisciApprovigionamento")
             End If
 
-            ' A new default source clears PREDEFINITO on every other row of the same product,
-            ' so only one default remains. CHIAVE<> keeps the new row out of the reset.
+            ' A new default source clears PREDEFINITO on every other row of the same product
+            ' visible to the company, so only one default remains. CHIAVE<> keeps the new row out of the reset.
             If Predefinito = True Then
 
                 StrSQL = "UPDATE an_prod_app"
@@ -367,6 +367,7 @@ Partial Public Class FunzioniProdotti
                 StrSQL &= " PWPROGRAMMA=?,"
                 StrSQL &= " PREDEFINITO='false'"
                 StrSQL &= " WHERE CODICEPRODOTTO=?"
+                StrSQL &= " AND (DITTA IS NULL OR DITTA='' OR DITTA=?)"
                 StrSQL &= " AND CHIAVE<>" & Chiave
                 If DBdataTran Is Nothing Then
                     cmd = New OdbcCommand(StrSQL, DBdata)
@@ -376,6 +377,7 @@ Partial Public Class FunzioniProdotti
                 cmd.Parameters.AddWithValue("?", Login.Utente & "")
                 cmd.Parameters.AddWithValue("?", Login.ApplicazioneDelTab & "")
                 cmd.Parameters.AddWithValue("?", CodiceProdotto & "")
+                cmd.Parameters.AddWithValue("?", Login.Azienda & "")
                 ' The affected count is not checked, because zero rows is normal when the
                 ' product had no other sources.
                 cmd.ExecuteNonQuery()
