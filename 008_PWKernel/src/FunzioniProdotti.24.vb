@@ -68,9 +68,9 @@ Partial Public Class FunzioniProdotti
 			' mode is asked for.
 			selectStr = selectStr & " OR MODALITAUTILIZZO='A')"
 
-			' When True, only rows with no element or with the given element are returned.
-			' When False, rows for every element are returned.
-			If IgnoraControlloElemento = True Then
+			' When False, only rows with no element or with the given element are returned.
+			' When True, rows for every element are returned.
+			If IgnoraControlloElemento = False Then
 				selectStr = selectStr & " AND (" & _
 				"CODICEELEMENTO IS NULL OR CODICEELEMENTO=''"
 				' With an empty CodiceElemento, only rows without an element pass the filter.
