@@ -131,6 +131,7 @@ Partial Public Class FunzioniProdotti
             ' Dates are compared as plain integers.
             If objProd.DataObsolescenza <> 0 AndAlso Data >= objProd.DataObsolescenza Then
                 If (objProd.ProdottoSostitutivo & "").Trim <> "" Then
+                    If CatenaSostitutiviCiclica(DBdata, DBdataTran, Codice, Data) Then Throw New Exception("er_RecuperaProdottoSostitutivo_Ciclo_" & Codice)
                     Return RecuperaProdottoSostitutivo(DBdata, DBdataTran, objProd.ProdottoSostitutivo, Data)
                 Else
                     ' An obsolete product with no replacement yields "". This is the same value
@@ -144,6 +145,23 @@ Partial Public Class FunzioniProdotti
             Utility.LogRecord(ex, Login.Utente)
             Return ""
         End Try
+    End Function
+
+    ''' <summary>
+    ''' True when the replacement chain starting at Codice, followed while obsolete at Data,
+    ''' returns to a code already met.
+    ''' </summary>
+    Private Function CatenaSostitutiviCiclica(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal Codice As String, ByVal Data As Integer) As Boolean
+        Dim visitati As New HashSet(Of String)
+        Dim corrente As String = Codice & ""
+        Do While visitati.Add(corrente)
+            Dim objProd As Prodotto = PrelevaProdotto(DBdata, DBdataTran, corrente, False, False)
+            If (objProd.Codice & "").Trim = "" Then Return False
+            If objProd.DataObsolescenza = 0 OrElse Data < objProd.DataObsolescenza Then Return False
+            corrente = objProd.ProdottoSostitutivo & ""
+            If corrente.Trim = "" Then Return False
+        Loop
+        Return True
     End Function
 
 #End Region
@@ -724,15 +742,15 @@ Partial Public Class FunzioniProdotti
 
             strsql &= "'" & Utility.ValidateString(ImballoAdr & "", TelnoVan.TelnoVan.MatchType.StringaLibera) & "',"
 
-            strsql &= Math.Round(PezziConf, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            strsql &= Math.Round(PezziConf, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
 
-            strsql &= Math.Round(PezziPallet, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            strsql &= Math.Round(PezziPallet, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
 
             strsql &= "'" & Utility.ValidateString((Scomparto & "").Trim, TelnoVan.TelnoVan.MatchType.StringaLibera) & "',"
 
-            strsql &= Math.Round(AreaIngombro, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            strsql &= Math.Round(AreaIngombro, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
 
-            strsql &= Math.Round(VolumeIngombro, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            strsql &= Math.Round(VolumeIngombro, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
 
             strsql &= "'" & Utility.ValidateString(CategConai & "", TelnoVan.TelnoVan.MatchType.StringaLibera) & "',"
 
