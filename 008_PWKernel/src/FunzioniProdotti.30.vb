@@ -117,9 +117,10 @@ Partial Public Class FunzioniProdotti
       Dim rs As String = cmm.ExecuteScalar & ""
       If rs <> "" Then CheyInUse = Int32.Parse(rs) + 1
 
-      ' If the model lookup fails this is Nothing, and every column gets the default value from
-      ' the Else branch.
+      ' If the model lookup fails this is Nothing and the insert is stopped. A model with no rows
+      ' gives an empty table, and every column gets the default value from the Else branch.
       Dim hshElements As Hashtable = RecuperaSpecificheTecniche_DaProdotto(DBdata, DBdataTran, CodiceModello)
+      If hshElements Is Nothing Then Throw New Exception("er_RecuperaSpecificheTecniche_DaProdotto")
 
       '----------------------------------------------------------
       ' Preparo la query di inserimento 
@@ -225,6 +226,7 @@ Partial Public Class FunzioniProdotti
       ' The inner overload has no declared return type, so its result is converted to Boolean
       ' here.
       Dim retval As Boolean = CBool(OrdinaSpecificheSpostaInAlto(DBdata, DBdataTran, ChiaveSpecifica))
+      If Not retval Then Throw New Exception("er_OrdinaSpecificheSpostaInAlto")
       DBdataTran.Commit()
       DBdata.Close()
       Return retval
@@ -250,6 +252,7 @@ Partial Public Class FunzioniProdotti
       'recupero  la chiave della riga precedente
       Dim ChiaveRigaPrecedente As Integer = 0
       sql = "SELECT CHIAVE FROM an_prod_spetec WHERE CODICEPRODOTTO='" & Utility.ValidateString(Objcurrent.CodiceProdotto, MatchType.UCase) & "'"
+      sql = sql & " AND DITTA='" & Replace(Login.Azienda, "'", "''") & "'"
       ' With the descending order, the first row returned is the one just before the current row.
       sql = sql & " AND ORDINAMENTO<" & Objcurrent.Ordinamento
       sql = sql & " ORDER BY ORDINAMENTO DESC"
