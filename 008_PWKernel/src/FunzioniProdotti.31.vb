@@ -494,10 +494,9 @@ Partial Public Class FunzioniProdotti
             SQLQuery += " SEGNOCD='" & Utility.ValidateString(SegnoCD, MatchType.NoSymbol) & "',"
             SQLQuery += " SEGNODE='" & Utility.ValidateString(SegnoDE, MatchType.NoSymbol) & "',"
             SQLQuery += " SEGNOEF='" & Utility.ValidateString(SegnoEF, MatchType.NoSymbol) & "'"
-            ' The row is matched on product code only. If the same code exists under more than one
-            ' DITTA, more than one row is affected, the count check below throws and the method
-            ' returns False.
-            SQLQuery += " WHERE CODICEPRODOTTO='" & Replace(CodiceProdotto, "'", "''") & "'"
+            ' The row is matched on company and product code, so only the current DITTA's row is
+            ' affected.
+            SQLQuery += " WHERE DITTA='" & Replace(Login.Azienda, "'", "''") & "' AND CODICEPRODOTTO='" & Replace(CodiceProdotto, "'", "''") & "'"
 
             Cmd = New OdbcCommand(SQLQuery, DBdata, DBdataTran)
             Contatore = Cmd.ExecuteNonQuery()
@@ -614,11 +613,11 @@ Partial Public Class FunzioniProdotti
 
         Try
             'costruzione stringa di lettura per vedere se OK
-            SQLQuery = "SELECT count(CODICEPRODOTTO) FROM velvoro_prod_formul WHERE CODICEPRODOTTO='" & Replace(CodiceProdotto, "'", "''") & "' "
+            SQLQuery = "SELECT count(CODICEPRODOTTO) FROM velvoro_prod_formul WHERE DITTA='" & Replace(Login.Azienda, "'", "''") & "' AND CODICEPRODOTTO='" & Replace(CodiceProdotto, "'", "''") & "' "
 
             Cmd = New OdbcCommand(SQLQuery, DBdata, DBdataTran)
-            ' The count is compared late-bound against zero. Any existing row with this code,
-            ' whatever its DITTA, leads to the update path. Only a count of zero leads to the
+            ' The count is compared late-bound against zero. Any existing row with this code
+            ' under the current DITTA leads to the update path. Only a count of zero leads to the
             ' insert.
             If Cmd.ExecuteScalar > 0 Then
                 If Not Me.ModificaFormulaVelvoro(DBdata, DBdataTran, CodiceProdotto, ValoreA1, ValoreA2, ValoreA3, ValoreB1, ValoreB2, ValoreB3, ValoreC1, ValoreC2, ValoreC3, ValoreD1, ValoreD2, ValoreD3, ValoreE1, ValoreE2, ValoreE3, ValoreF1, ValoreF2, ValoreF3, SegnoA, SegnoAB, SegnoBC, SegnoCD, SegnoDE, SegnoEF) Then
