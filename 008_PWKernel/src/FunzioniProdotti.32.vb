@@ -470,7 +470,7 @@ Partial Public Class FunzioniProdotti
             StringaSql += " DATAULTIMOORD=" & CStr(DataUltimoOrd) & ","
             ' AGGIORNARE is recomputed on every update from the editions passed in, so an edit can
             ' raise or clear the flag.
-            If EdizioneAttuale.Trim <> EdizioneConsegnata Then StringaSql += "AGGIORNARE=1" Else StringaSql += "AGGIORNARE=0"
+            If EdizioneAttuale.Trim <> EdizioneConsegnata.Trim Then StringaSql += "AGGIORNARE=1" Else StringaSql += "AGGIORNARE=0"
 
             StringaSql += " WHERE CHIAVE=" & CStr(Chiave)
 
