@@ -8,7 +8,7 @@ Partial Public Class FunzioniProdotti
     ''' <summary>
     ''' Copies the row the enumerator is positioned on into a BloccoMovProdotto, so the caller must
     ''' already have called MoveNext. Columns are read by name, so a missing column or a value that
-    ''' will not convert throws; the error is logged and Nothing is returned.
+    ''' will not convert throws; the error is logged and passed on to the caller.
     ''' </summary>
     Private Function RiempiStrutturaBloccoMovProdotto(ByVal RigheDati As IEnumerator(Of DataRow)) As BloccoMovProdotto
 
@@ -39,7 +39,7 @@ Partial Public Class FunzioniProdotti
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
-            RiempiStrutturaBloccoMovProdotto = Nothing
+            Throw
         End Try
 
     End Function
@@ -87,8 +87,8 @@ Partial Public Class FunzioniProdotti
     End Function
 
     ''' <summary>
-    ''' Returns Nothing only on failure. If no row matches, it returns a new, empty
-    ''' BloccoMovProdotto, so callers can tell "no block stored" apart from an error.
+    ''' A failure is logged and passed on to the caller. If no row matches, it returns a new,
+    ''' empty BloccoMovProdotto, so callers can tell "no block stored" apart from an error.
     ''' </summary>
     Public Function RecuperaBloccoMovProdotto(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal CodiceProdotto As String) As BloccoMovProdotto
         Try
@@ -114,7 +114,7 @@ Partial Public Class FunzioniProdotti
         Catch ex As Exception
 
             Utility.LogRecord(ex, Login.Utente)
-            RecuperaBloccoMovProdotto = Nothing
+            Throw
         End Try
 
     End Function
