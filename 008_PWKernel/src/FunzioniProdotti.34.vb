@@ -127,7 +127,7 @@ Partial Public Class FunzioniProdotti
             Dim sqlstring As String = "SELECT * FROM " & tableName
             sqlstring &= " WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') AND (STATO IS NULL OR STATO='')"
             sqlstring &= " AND PRODOTTO='" & Utility.ValidateString(If(CodiceProdotto, ""), TelnoVan.TelnoVan.MatchType.STRING_EQUALS) & "'"
-            sqlstring &= " AND MAGAZZINO='" & Utility.ValidateString(If(Magazzino, "").Trim, TelnoVan.TelnoVan.MatchType.STRING_EQUALS) & "'"
+            If Magazzino IsNot Nothing Then sqlstring &= " AND MAGAZZINO='" & Utility.ValidateString(If(Magazzino, "").Trim, TelnoVan.TelnoVan.MatchType.STRING_EQUALS) & "'"
             sqlstring &= " AND LINEAPRZ='" & Utility.ValidateString(If(LineaPrz, "").Trim, TelnoVan.TelnoVan.MatchType.STRING_EQUALS) & "'"
             sqlstring &= " AND VALIDITADA<=" & validita
             sqlstring &= " ORDER BY VALIDITAA DESC,VALIDITADA DESC"
@@ -145,7 +145,7 @@ Partial Public Class FunzioniProdotti
                 record = RecuperaLastCostoStandard(DBdata, DBdataTran, tableName, CodiceProdotto, "01", validita, "", True)
             ElseIf CercaSuAltriMaga AndAlso If(Magazzino, "").Trim <> "" AndAlso If(record.Prodotto, "").Trim = "" Then
                 'cerco anche senza filtro su magazzino
-                record = RecuperaLastCostoStandard(DBdata, DBdataTran, tableName, CodiceProdotto, "", validita, "", False)
+                record = RecuperaLastCostoStandard(DBdata, DBdataTran, tableName, CodiceProdotto, Nothing, validita, "", False)
             End If
             Return record
         Catch ex As Exception
