@@ -383,7 +383,7 @@ Optional ByVal OldValiditaDa As Integer = -1, Optional ByVal OldValiditaA As Int
             ' warehouse is checked. Pass the old bounds when editing so the existing record is
             ' filtered out before the comparison.
             If OldValiditaDa >= 0 AndAlso Not OldValiditaDa < 0 Then
-                strSQL &= " AND (VALIDITADA<>" & OldValiditaDa & " AND VALIDITAA<>" & OldValiditaA & ")"
+                strSQL &= " AND NOT (VALIDITADA=" & OldValiditaDa & " AND VALIDITAA=" & OldValiditaA & ")"
             End If
 
             Dim cmdSelect As Odbc.OdbcCommand = Nothing
