@@ -414,9 +414,9 @@ Partial Public Class FunzioniProdotti
             StrSql &= Conai & ","
             StrSql &= Tipo & ","
             ' The value is rounded to 6 decimals away from zero, then written with a dot as the
-            ' decimal separator. This text is built for a culture that uses a comma for decimals:
-            ' 1234,5678905 becomes 1234,567891 and then "1234.567891".
-            StrSql &= Math.Round(Valore, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            ' decimal separator whatever the culture of the process:
+            ' 1234,5678905 becomes "1234.567891".
+            StrSql &= Math.Round(Valore, 6, MidpointRounding.AwayFromZero).ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
             StrSql &= Aggiunta & ","
             StrSql &= Maggiorare & ","
             StrSql &= TipoCost
