@@ -53,11 +53,10 @@ Partial Public Class FunzioniProdotti
             Sql &= " RAE = " & Rae & ","
             Sql &= " CONAI = " & Conai & ","
             Sql &= " TIPOVAL = " & Tipo & ","
-            ' Rounds to 6 decimals away from zero and builds the SQL literal by hand, so it
-            ' assumes the current culture writes a comma as the decimal mark. For example,
-            ' 2.1234565 becomes 2.123457, prints as "2,123457" and is sent as 2.123457. Any dot in
-            ' the text is removed before the comma is turned into the decimal point.
-            Sql &= " VALORE = " & Math.Round(Valore, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            ' Rounds to 6 decimals away from zero and builds the SQL literal by hand with the
+            ' invariant culture, so the decimal mark is always a dot whatever the current culture.
+            ' For example, 2.1234565 becomes 2.123457 and is sent as 2.123457.
+            Sql &= " VALORE = " & Math.Round(Valore, 6, MidpointRounding.AwayFromZero).ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
             Sql &= " AGGIUNTA = " & Aggiunta & ","
             Sql &= " MAGGIORARE = " & Maggiorare & ","
             Sql &= " TIPOCOSTO = " & TipoCost
