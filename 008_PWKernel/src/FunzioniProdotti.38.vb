@@ -121,7 +121,7 @@ Partial Public Class FunzioniProdotti
                             Next
                         Else
                             For Each DescrizioneNuova As DescrizioneProdotto In ObjProd.DescrizioniBreviInLingua
-                                For Each DescrizioneCorrente As DescrizioneProdotto In ProdottoDellaGriglia.DescrizioniInLingua
+                                For Each DescrizioneCorrente As DescrizioneProdotto In ProdottoDellaGriglia.DescrizioniBreviInLingua
                                     For Each DescrizioneConfrontoFinale As DescrizioneProdotto In ArrayValoriEliminati
                                         If DescrizioneConfrontoFinale.Lingua = DescrizioneCorrente.Lingua Then
                                             If (DescrizioneConfrontoFinale.Valore.Trim <> DescrizioneCorrente.Valore) Then
@@ -553,10 +553,10 @@ Partial Public Class FunzioniProdotti
                 Throw New Exception("er_GetIEnumerator_" & strQuery)
             Else
                 Do While IEnumerator.MoveNext
-                    ' Hashtable.Add throws on a repeated key. A code that appears both as shared
-                    ' and as company-specific makes the whole list come back as Nothing. An
+                    ' A code that appears both as shared and as company-specific keeps the row
+                    ' read last, as in RecuperaFamiglia. An
                     ' entry's value is Nothing if that row failed to convert.
-                    RetValue.Add(IEnumerator.Current.Item("CODICE"), RiempiStrutturaFamiglia(IEnumerator))
+                    RetValue(IEnumerator.Current.Item("CODICE")) = RiempiStrutturaFamiglia(IEnumerator)
                 Loop
             End If
 
