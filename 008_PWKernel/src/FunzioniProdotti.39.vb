@@ -218,7 +218,7 @@ Partial Public Class FunzioniProdotti
             strSQL += " ORIPREFEU=" & CStr(OriPrefEu)
 
             'where
-            strSQL += " WHERE CODICE=?"
+            strSQL += " WHERE CODICE=? AND (DITTA IS NULL OR DITTA='' OR DITTA=?)"
 
             Dim CMD As New OdbcCommand(strSQL, DBdata, DBdataTran)
             CMD.Parameters.AddWithValue("@PWUTENTE", Login.Utente & "")
@@ -233,9 +233,10 @@ Partial Public Class FunzioniProdotti
             CMD.Parameters.AddWithValue("@VOCEDIRICAVO", VoceDiRicavo & "")
             CMD.Parameters.AddWithValue("@SCOMPARTO", Scomparto & "")
             CMD.Parameters.AddWithValue("@MADEIN", MadeIn & "")
-            ' CODICE is added last because its ? is the one in the WHERE clause, after all the
-            ' SET placeholders.
+            ' CODICE and DITTA are added last because their ? marks are the ones in the WHERE
+            ' clause, after all the SET placeholders.
             CMD.Parameters.AddWithValue("@CODICE", Codice & "")
+            CMD.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
             ' Exactly one row must be affected. Zero rows (unknown code) or several rows both
             ' end in the Catch. That logs the error and returns False without rolling back, so
             ' the caller owns the rollback.
@@ -408,11 +409,12 @@ Partial Public Class FunzioniProdotti
             Else
                 Do While RIGHE.MoveNext
                     aritem = RiempiStrutturaClasseMerceologica(RIGHE)
-                    ' Hashtable.Add throws on a duplicate key. If a code exists both as a
-                    ' shared row (empty or null DITTA) and as a row for the current company,
-                    ' the whole list comes back as Nothing. An entry can also be Nothing if
-                    ' its row could not be read.
-                    ListaClassiMerceotemp.Add(RIGHE.Current.Item("CODICE"), aritem)
+                    ' If a code exists both as a shared row (empty or null DITTA) and as a
+                    ' row for the current company, the company row is kept. An entry can
+                    ' also be Nothing if its row could not be read.
+                    If Not ListaClassiMerceotemp.ContainsKey(RIGHE.Current.Item("CODICE")) OrElse Convert.ToString(RIGHE.Current.Item("DITTA")) = Login.Azienda & "" Then
+                        ListaClassiMerceotemp(RIGHE.Current.Item("CODICE")) = aritem
+                    End If
                 Loop
             End If
             Return ListaClassiMerceotemp
