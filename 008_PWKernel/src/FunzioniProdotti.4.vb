@@ -198,13 +198,13 @@ Partial Public Class FunzioniProdotti
             Mycmd &= " USAADR=" & UsaAdr & ","
             Mycmd &= " CATEADR=?,"
             Mycmd &= " IMBALLOADR=?,"
-            ' This expects the current culture to write decimals after a comma. In that case
+            ' A decimal comma from the current culture is swapped for a dot, so
             ' 12,5 becomes 12.5.
-            Mycmd &= " PEZZICONF=" & Math.Round(PezziConf, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
-            Mycmd &= " PEZZIPALLET=" & Math.Round(PezziPallet, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            Mycmd &= " PEZZICONF=" & Math.Round(PezziConf, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
+            Mycmd &= " PEZZIPALLET=" & Math.Round(PezziPallet, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
             Mycmd &= " SCOMPARTO=?,"
-            Mycmd &= " AREAINGOMBRO=" & Math.Round(AreaIngombro, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
-            Mycmd &= " VOLUMEINGOMBRO=" & Math.Round(VolumeIngombro, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            Mycmd &= " AREAINGOMBRO=" & Math.Round(AreaIngombro, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
+            Mycmd &= " VOLUMEINGOMBRO=" & Math.Round(VolumeIngombro, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
             Mycmd &= " CATEGCONAI = ?,"
             Mycmd &= " CENTRODICOSTO = ?,"
             Mycmd &= " ORIPREFEU=" & OriPrefEu & ","
@@ -507,28 +507,24 @@ Partial Public Class FunzioniProdotti
                 For Each myProdottoFiglio As Prodotto In myEditionIdel
                     If myProdottoFiglio.Codice <> myProdottoPadre.Codice Then
                         ValoriEditionFiglio.Add(myProdottoFiglio.Codice & "")
-                    Else
-                        ValoriEditionFiglio.Add("")
+                        CodEditionFiglio &= "?,"
                     End If
-                    CodEditionFiglio &= "?,"
                 Next
                 If CodEditionFiglio.EndsWith(",") = True Then
                     CodEditionFiglio = CodEditionFiglio.TrimEnd(","c)
                 End If
-                ' An empty product list leaves no placeholders, so the update is skipped
+                ' A list without variants leaves no placeholders, so the update is skipped
                 ' instead of sending "IN ()".
                 If (CodEditionFiglio.Trim <> "") Then
-                    ' The parent's slot holds an empty string instead of its code, so the
-                    ' number of ? marks matches the product list. With three products the list
-                    ' reads "?,?,?".
+                    ' The parent is left out, so the number of ? marks matches the variant
+                    ' list. With three variants the list reads "?,?,?".
                     Mycmd = "UPDATE an_prod SET DIPENDEDAGRIGLIA = 'false' WHERE CODICE IN (" & CodEditionFiglio & ")"
                     Cmd = New OdbcCommand(Mycmd, DBdata, DBdataTran)
                     For Each ValoreFiglio As String In ValoriEditionFiglio
                         Cmd.Parameters.AddWithValue("@CODICE", ValoreFiglio)
                     Next
-                    ' At least one row must change. If the list holds only the parent, only
-                    ' the empty code is matched, zero rows are updated, and the whole save
-                    ' fails.
+                    ' At least one row must change, since every code in the list is a
+                    ' variant.
                     If Cmd.ExecuteNonQuery <= 0 Then
                         Throw New Exception("er_modificaprodotto")
                     End If
