@@ -135,7 +135,8 @@ Partial Public Class FunzioniProdotti
             UpdateProdotto &= " TARIFFADOGANALE=?,"
             UpdateProdotto &= " MACROSTGR=?,"
             UpdateProdotto &= " CODONU=?"
-            UpdateProdotto &= " WHERE CODICE=?"
+            UpdateProdotto &= " WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?)"
+            UpdateProdotto &= " AND CODICE=?"
 
             Dim ComandoUpdate As New Odbc.OdbcCommand(UpdateProdotto, DBdata, DBdataTran)
             ComandoUpdate.Parameters.AddWithValue("?", Login.Utente)
@@ -146,6 +147,7 @@ Partial Public Class FunzioniProdotti
             ComandoUpdate.Parameters.AddWithValue("?", Utility.ValidateString(If(TariffaDoganale, ""), TelnoVan.TelnoVan.MatchType.StringaNumerica))
             ComandoUpdate.Parameters.AddWithValue("?", Utility.ValidateString(If(CodMacroSottoGruppo, ""), TelnoVan.TelnoVan.MatchType.StringaNumerica))
             ComandoUpdate.Parameters.AddWithValue("?", Utility.ValidateString(If(CodONU, ""), TelnoVan.TelnoVan.MatchType.StringaNumerica))
+            ComandoUpdate.Parameters.AddWithValue("?", Login.Azienda)
             ComandoUpdate.Parameters.AddWithValue("?", Utility.ValidateString(Codice, TelnoVan.TelnoVan.MatchType.StringaNumerica))
 
             If Not ComandoUpdate.ExecuteNonQuery > 0 Then Throw New Exception("ER_ModificaSottoGruppo_" & Codice)
