@@ -241,10 +241,15 @@ Partial Public Class FunzioniProdotti
             ' Zero rows updated is accepted, because a first rename has nothing to re-point.
             If Command.ExecuteNonQuery < 0 Then Throw New Exception("er_InserisciStoricoProdotto_updateUltimo")
 
-            ' The returned key is the highest CHIAVE in the whole table, read in the same
-            ' transaction right after the insert. The table cannot be empty at this point, so the
-            ' value is never NULL.
-            Command = New OdbcCommand("SELECT MAX(CHIAVE) FROM an_prod_sto", DBdata, DBdataTran)
+            ' The returned key is the highest CHIAVE among rows carrying the values just inserted,
+            ' read in the same transaction right after the insert. That row exists at this point,
+            ' so the value is never NULL.
+            Command = New OdbcCommand("SELECT MAX(CHIAVE) FROM an_prod_sto WHERE DITTA=? AND UTENTE=? AND DATA=? AND ORIGINE=? AND NUOVO=?", DBdata, DBdataTran)
+            Command.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
+            Command.Parameters.AddWithValue("@UTENTE", If(Login.Utente, ""))
+            Command.Parameters.AddWithValue("@DATA", Data)
+            Command.Parameters.AddWithValue("@ORIGINE", If(Origine, ""))
+            Command.Parameters.AddWithValue("@NUOVO", If(Nuovo, ""))
             Dim C As Integer = CInt(Command.ExecuteScalar())
 
             Return C
