@@ -91,10 +91,10 @@ Partial Public Class FunzioniProdotti
             If ListaParamProd.ContainsKey("CALCDATILORVAVEL") AndAlso (ListaParamProd("CALCDATILORVAVEL") & "").Trim <> "" AndAlso _
                 Boolean.Parse((ListaParamProd("CALCDATILORVAVEL") & "").Trim) Then
 
-                ' The membership test is a plain substring search of the list text. A blank type
-                ' never qualifies.
+                ' The type qualifies only when it appears in the list text as a whole code, not
+                ' bounded by letters or digits. A blank type never qualifies.
                 If ListaParamProd.ContainsKey("TIPICALCDATILORVAVEL") AndAlso (TipoProdotto & "").Trim <> "" AndAlso _
-                    (ListaParamProd("TIPICALCDATILORVAVEL") & "").Trim.IndexOf(TipoProdotto) <> -1 Then
+                    TipoInLista((ListaParamProd("TIPICALCDATILORVAVEL") & "").Trim, TipoProdotto) Then
 
                     ' recupera la configurazione dei parametri aggiuntivi
                     ConfigParProd = FunzioniPA.RecuperaListaConfigurazioneParametriAggDiTabella("an_prod_pa", True)
@@ -240,6 +240,17 @@ Partial Public Class FunzioniProdotti
 
         End Try
 
+    End Function
+
+    Private Function TipoInLista(ByVal Lista As String, ByVal Tipo As String) As Boolean
+        Dim Pos As Integer = Lista.IndexOf(Tipo, StringComparison.Ordinal)
+        While Pos <> -1
+            Dim Fine As Integer = Pos + Tipo.Length
+            If (Pos = 0 OrElse Not Char.IsLetterOrDigit(Lista(Pos - 1))) AndAlso _
+               (Fine = Lista.Length OrElse Not Char.IsLetterOrDigit(Lista(Fine))) Then Return True
+            Pos = Lista.IndexOf(Tipo, Pos + 1, StringComparison.Ordinal)
+        End While
+        Return False
     End Function
 
     ''' <summary>
