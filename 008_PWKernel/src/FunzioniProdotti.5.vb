@@ -25,11 +25,10 @@ Partial Public Class FunzioniProdotti
             Tmp &= " DIMENSIONILUN=" & Math.Round(Lunghezza, 6).ToString.Replace(",", ".") & ","
             Tmp &= " DIMENSIONILAR=" & Math.Round(Larghezza, 6).ToString.Replace(",", ".") & ","
             Tmp &= " DIMENSIONIALT=" & Math.Round(Altezza, 6).ToString.Replace(",", ".") & ","
-            ' Unlike the other numeric fields, these two use away-from-zero midpoint rounding and
-            ' strip "." before the comma swap.
-            Tmp &= " AREAINGOMBRO=" & Math.Round(AreaIngombro, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            ' Unlike the other numeric fields, these two use away-from-zero midpoint rounding.
+            Tmp &= " AREAINGOMBRO=" & Math.Round(AreaIngombro, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
             Tmp &= " VOLUME=" & Math.Round(Volume, 6).ToString.Replace(",", ".") & ","
-            Tmp &= " VOLUMEINGOMBRO=" & Math.Round(VolumeIngombro, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            Tmp &= " VOLUMEINGOMBRO=" & Math.Round(VolumeIngombro, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
             Tmp &= " PESO=" & Math.Round(Peso, 6).ToString.Replace(",", ".") & ","
             Tmp &= " PESOCONAI=" & Math.Round(PesoConai, 6).ToString.Replace(",", ".")
             Tmp &= " WHERE CODICE='" & Utility.ValidateString(Codice, TelnoVan.TelnoVan.MatchType.SQL) & "'"
@@ -494,6 +493,7 @@ Partial Public Class FunzioniProdotti
                 End If
             End If
 
+            If IfEliminaParametriAggiuntivi Then
             ' Eliminazione generica dei Parametri Aggiuntivi
             PWFunzioniParAggiuntivi = New FunzioniParametriAggiuntivi(Login)
             ' Additional parameters are removed in two steps, through the generic routine and
@@ -502,6 +502,7 @@ Partial Public Class FunzioniProdotti
 
             ' Eliminazione specifica della prima tabella non modificabile
             If Not EliminaParametriAggiuntivi(DBdata, DBdataTran, Codice) Then Throw New Exception("er_EliminaParametriAggiuntivi_" & Codice)
+            End If
 
             ' Units of measure are removed on every delete.
             If Not EliminaUMProdottoDaCodProd(DBdata, DBdataTran, Codice) Then Throw New Exception("er_EliminaUMProdottoDaCodProd_" & Codice)
