@@ -175,7 +175,7 @@ Partial Public Class FunzioniProdotti
                 cmd.Parameters.AddWithValue("@p1", "%" & OldCodice & ",%")
                 cmd.Parameters.AddWithValue("@p2", "%," & OldCodice & "%")
                 cmd.Parameters.AddWithValue("@p3", OldCodice)
-                Dim myRiga As Odbc.OdbcDataReader = cmd.ExecuteReader()
+                Using myRiga As Odbc.OdbcDataReader = cmd.ExecuteReader()
                 Do While myRiga.Read
                     ' Rewriting each matched row is left to aggCespitiSuPratica, which receives
                     ' the key, both codes and useDitta. A False result aborts the whole rename.
@@ -183,6 +183,7 @@ Partial Public Class FunzioniProdotti
                         Throw New Exception("er_aggCespitiSuPratica_OLD_" + OldCodice + "_NEW_" + NewCodice)
                     End If
                 Loop
+                End Using
             End If
 
             'aggiorno la logistica
