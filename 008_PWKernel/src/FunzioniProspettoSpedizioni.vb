@@ -821,8 +821,9 @@ Public Class FunzioniProspettoSpedizioni
             '---- Recupero gli id degli ordini già inseriti, quelli devono essere INCLUSI nel risultato 
             '---- Il controllo di fido viene fatto però lo stesso, così il magazziniere può capire dove è
             '--- forzata la lista con gli ordini già inseriti
-            Dim StringaSql As String = "DELETE FROM tm_prospe_liprel"
+            Dim StringaSql As String = "DELETE FROM tm_prospe_liprel WHERE SESSIONID=?"
             Dim DBCommand As OdbcCommand = New OdbcCommand(StringaSql, DBdata, DBdataTran)
+            DBCommand.Parameters.AddWithValue("SESSIONID", Login.SessionID)
             DBCommand.ExecuteNonQuery()
 
             ' DISTINCT is needed because IncludiOrdine inserts one row per call, so the same order
@@ -1009,7 +1010,7 @@ Public Class FunzioniProspettoSpedizioni
                                         End If
 
                                         '--- aggiorno la  giacenza
-                                        If OrdiniDaInserire.Contains(datareaderOrdine("CHIAVEORDINE")) = False AndAlso HashCliente.ContainsKey(datareaderOrdine("CHIAVE")) = False AndAlso EsistonoOrdini = False Then
+                                        If OrdiniDaInserire.Contains(datareaderOrdine("CHIAVEORDINE")) = False AndAlso HashCliente.ContainsKey(datareaderOrdine("CAUSALE")) = False AndAlso EsistonoOrdini = False Then
                                             ' Only lines that are neither included by hand nor
                                             ' assigned to this operator use up stock and add to
                                             ' the CAUSALE running total. Forced lines appear in
@@ -1047,8 +1048,9 @@ Public Class FunzioniProspettoSpedizioni
             Dim datareaderEnum As IEnumerator = HashOrdiniDaExcludereCliente.GetEnumerator
             While datareaderEnum.MoveNext
 
-                StringaSql = "UPDATE tm_prospe_liprel SET INCLUSIONE='false' WHERE CHIAVEORDINE=" & datareaderEnum.Current.value
+                StringaSql = "UPDATE tm_prospe_liprel SET INCLUSIONE='false' WHERE SESSIONID=? AND CHIAVEORDINE=" & datareaderEnum.Current.value
                 DBCommand = New OdbcCommand(StringaSql, DBdata, DBdataTran)
+                DBCommand.Parameters.AddWithValue("SESSIONID", Login.SessionID)
                 DBCommand.ExecuteNonQuery()
             End While
 
