@@ -351,7 +351,7 @@ Public Class FunzioniProvvigioni
             DBData.Open()
             DBDataTran = DBData.BeginTransaction()
 
-            If Not InserisciLiquidazioneProvvigioni(DBData, DBDataTran, ChiaveFattura, DataLiquidazione, ValoreLiquidazione, Commento, Elemento, TipoElemento, ChiaveOrdine, PercProvvigione) Then Throw New Exception("er_InserisciLiquidazioneProvvigioni")
+            If Not InserisciLiquidazioneProvvigioni(DBData, DBDataTran, ChiaveFattura, DataLiquidazione, ValoreLiquidazione, Commento, TipoElemento, Elemento, ChiaveOrdine, PercProvvigione) Then Throw New Exception("er_InserisciLiquidazioneProvvigioni")
 
             DBDataTran.Commit()
             DBData.Close()
