@@ -294,7 +294,7 @@ Partial Public Class FunzioniRapportini
             ' DATA is compared as text by prefix, so year plus month such as 2023 and 07 match
             ' every day of that month stored as yyyyMMdd.
             SQLStm += " AND CAST(DATA as char) like ?"
-            Parametri.Add(Anno & Mese & "%")
+            Parametri.Add(If((Anno & "").Trim <> "" AndAlso (Mese & "").Trim <> "", Anno & Mese, "") & "%")
             ' With year or month empty, the pattern above is just "%" and matches every date, so
             ' this branch does the actual filtering on the previous month. In January,
             ' AddMonths(-1) rolls back to December of the prior year, giving the prior year
