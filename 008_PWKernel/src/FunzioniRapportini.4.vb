@@ -137,9 +137,9 @@ Partial Public Class FunzioniRapportini
             ' ends in -1.
             If Comando.ExecuteNonQuery <> 1 Then Throw New Exception
 
-            ' The new key is read as MAX(CHIAVE) on the same connection and transaction, so it
-            ' sees the row inserted just above before the commit.
-            Comando = New OdbcCommand("SELECT MAX(CHIAVE) FROM an_rapportini_conf", DBdata, DBdataTran)
+            ' The new key is the one this connection generated for the insert just above, so rows
+            ' added by other users at the same time are not read.
+            Comando = New OdbcCommand("SELECT LAST_INSERT_ID()", DBdata, DBdataTran)
             Dim Chiave As Integer = Comando.ExecuteScalar
             Return Chiave
 
