@@ -285,6 +285,7 @@ Partial Public Class FunzioniRapportini
                     Dim CodiceDocumento As Integer = 0
                     For Fl As Integer = 0 To ArrayAllegati.Count - 1
                         CodiceDocumento = 0
+                        InputFile = ""
                         AllegatoRapportino = CType(ArrayAllegati(Fl), AllegatoRapportino)
                         If AllegatoRapportino.CodiceDocumento > 0 Then
                             CodiceDocumento = AllegatoRapportino.CodiceDocumento
@@ -395,7 +396,7 @@ Partial Public Class FunzioniRapportini
                     Exit Select
                 Case FunzioniDocumentale.TipoPercorso.Database
                     Dim TmpFile As String = Doc.File
-                    Dim pathTemporaneo As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temporaneo, "GENERIC", "", "", 0, "") + TmpFile
+                    Dim pathTemporaneo As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Temporaneo, "GENERIC", "", "", 0, "") & "\" & TmpFile
                     If File.Exists(pathTemporaneo) Then
                         ' A leftover copy is deleted so the extraction writes a fresh file.
                         File.Delete(pathTemporaneo)
