@@ -89,7 +89,7 @@ Partial Public Class FunzioniReclami
                 Dim StrSQL As String = "INSERT INTO dt_reclami_note_accessi (INUSE,USERINUSE,PRGINUSE,PWDATA,PWUTENTE,PWPROGRAMMA,STATO,DITTA,"
                 StrSQL &= " CHIAVERECLAMO,KCONV,UTENTE,DATAULTMOD,DITTAORIGINE)"
                 StrSQL &= " VALUES(0,'" & Login.SessionID & "','',"
-                StrSQL &= "CURRENT_TIMESTAMP,'" & Login.Utente & "','" & Login.ApplicazioneDelTab & "',"
+                StrSQL &= "CURRENT_TIMESTAMP,'" & Utility.ValidateString(Login.Utente, TelnoVan.TelnoVan.MatchType.strComparisonMatch) & "','" & Login.ApplicazioneDelTab & "',"
                 StrSQL &= "'',"
                 ' DITTA is written empty unless UsaDittaNuovo is set, while DITTAORIGINE always
                 ' gets the current company.
