@@ -370,6 +370,7 @@ Partial Public Class FunzioniReclami
             DBdataTran = DBdata.BeginTransaction()
 
             Dim KCommento As Integer = InserisciCommento(DBdata, DBdataTran, KReclamo, Commento, TipoNota, KTestataConversazione)
+            If KCommento <= 0 Then Throw New Exception("er_InserisciCommento")
 
             DBdataTran.Commit()
             DBdata.Close()
