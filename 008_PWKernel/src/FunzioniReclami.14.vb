@@ -124,14 +124,19 @@ Partial Public Class FunzioniReclami
             Else
                 Dim Segnalazione As Integer = 1
 
-                ' The new report number is read back as the highest NUMEROSEGNALAZIONE in the
-                ' table, inside the caller's transaction when one is given.
+                ' The new report number is read back as the highest NUMEROSEGNALAZIONE among the
+                ' rows of this company, user and date, inside the caller's transaction when one
+                ' is given.
                 SQLInsert = "SELECT MAX(NUMEROSEGNALAZIONE) FROM dt_reclami_segn "
+                SQLInsert &= " WHERE DITTAORIGINE=? AND PWUTENTE=? AND DATASEGNALAZIONE=?"
                 If DBdataTran Is Nothing Then
                     DBCmd = New OdbcCommand(SQLInsert, DBdata)
                 Else
                     DBCmd = New OdbcCommand(SQLInsert, DBdata, DBdataTran)
                 End If
+                DBCmd.Parameters.AddWithValue("DITTAORIGINE", Login.Azienda & "")
+                DBCmd.Parameters.AddWithValue("PWUTENTE", Login.Utente & "")
+                DBCmd.Parameters.AddWithValue("DATASEGNALAZIONE", DataSegnalazione)
 
                 ' Concatenating with "" turns a null or DBNull result into "", so an empty
                 ' table leaves Segnalazione at 1 instead of failing in Integer.Parse.
