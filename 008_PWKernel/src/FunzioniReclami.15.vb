@@ -248,11 +248,8 @@ Partial Public Class FunzioniReclami
             ' Exactly one row must be written. Any other count throws, so the caller gets -1 and
             ' its transaction is rolled back.
             If objcommand.ExecuteNonQuery <> 1 Then Throw New Exception()
-            ' Read inside the same transaction as the insert, so the maximum includes the row just
-            ' added, and that value is returned as its key.
-            objcommand = New OdbcCommand("SELECT MAX(CHIAVE) FROM an_reclami_tipo", DBdata, DBdataTran)
-            chiave = objcommand.ExecuteScalar
-            Return chiave
+            ' The key written by the insert above is returned as the new key.
+            Return chiave + 1
         Catch ex As Exception
             Me.Utility.LogRecord(ex, Login.Utente)
             Return -1
