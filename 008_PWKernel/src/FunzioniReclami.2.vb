@@ -285,10 +285,9 @@ Partial Public Class FunzioniReclami
         Try
             Return RecuperaQtaReclamataDaDDTVen(DBdata, Nothing, ChiaveDDTVen, ChiaveOrdine, CodiceProdotto, KReclamo)
         Catch ex As Exception
-            Utility.LogRecord(ex, Login.Utente)
-            ' Nothing converted to Decimal is 0, so a failed lookup returns the same value as no
-            ' claimed quantity. The error is only written to the log.
-            Return Nothing
+            ' The overload below has already logged the error, so it is passed on to the caller
+            ' instead of being returned as no claimed quantity.
+            Throw
         End Try
     End Function
     ''' <summary>
@@ -323,8 +322,8 @@ Partial Public Class FunzioniReclami
             Return QtaReclmaata
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            ' As in the wrapper, an error yields 0 rather than an exception.
-            Return Nothing
+            ' The error is passed on, so callers cannot mistake it for no claimed quantity.
+            Throw
         End Try
     End Function
     Public Function RecuperaQtaReclamataDaFatVen(ByRef DBdata As OdbcConnection, ByVal KFattOri As Integer, ByVal ChiaveOrdine As Integer, ByVal CodiceProdotto As String, ByVal KReclamo As Integer) As Decimal
