@@ -46,6 +46,7 @@ Partial Public Class FunzioniReclami
             If DBdataTran IsNot Nothing Then
                 DBdataTran.Rollback()
             End If
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
             Return False
         End Try
 
@@ -111,6 +112,7 @@ Partial Public Class FunzioniReclami
             If DBdataTran IsNot Nothing Then
                 DBdataTran.Rollback()
             End If
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
             Return False
         End Try
 
@@ -218,6 +220,7 @@ Partial Public Class FunzioniReclami
             If DBdataTran IsNot Nothing Then
                 DBdataTran.Rollback()
             End If
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
             Return False
         End Try
 
@@ -369,6 +372,7 @@ Partial Public Class FunzioniReclami
             If DBdataTran IsNot Nothing Then
                 DBdataTran.Rollback()
             End If
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
             Return False
         End Try
     End Function
