@@ -164,6 +164,7 @@ Partial Public Class FunzioniReclami
                     QtaRicevuta = 0
                     CollRicevuti = 0
                     DtaRicevuta = 0
+                    TipoNotifica = ""
 
                     ' Only link rows with an empty or NULL STATO count toward the received
                     ' totals. Because of GROUP BY, a complaint with no such rows returns no
@@ -337,9 +338,9 @@ Partial Public Class FunzioniReclami
                 Return True
             End If
 
-            ' No WHERE clause: every complaint in dt_reclami gets DATARIC recomputed, not only
-            ' those linked to this delivery note. A complaint with no linked rows gets 0.
+            ' Only complaints linked to this delivery note get DATARIC recomputed.
             SQLQuery = "UPDATE dt_reclami SET DATARIC = (SELECT COALESCE(MAX(DATARIC), 0) FROM dt_reclami_ddtfor WHERE dt_reclami_ddtfor.CHIAVERECLAMO = dt_reclami.CHIAVE)"
+            SQLQuery &= " WHERE CHIAVE IN (SELECT CHIAVERECLAMO FROM dt_reclami_ddtfor WHERE CHIAVEDDT = " & TestataDDTFor.Chiave & ")"
 
             DBCmd = New OdbcCommand(SQLQuery, DBData, DBDataTran)
             DBCmd.ExecuteNonQuery()
