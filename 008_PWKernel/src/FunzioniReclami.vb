@@ -155,10 +155,10 @@ Partial Public Class FunzioniReclami
             End With
             Return ReclamoLett
         Catch ex As Exception
-            ' Any mapping failure is logged and gives Nothing, so callers cannot tell a bad row
-            ' from a missing one.
+            ' Any mapping failure is logged and then passed on to the caller, so a bad row is
+            ' never returned as an empty record.
             Me.Utility.LogRecord(ex, Me.Login.Utente)
-            Return Nothing
+            Throw
         End Try
     End Function
 
@@ -445,8 +445,8 @@ Partial Public Class FunzioniReclami
 
             Dim righe As IEnumerator = dsdati.Rows.GetEnumerator()
             While righe.MoveNext()
-                ' An element can be Nothing when RiempiStrutturaReclamo fails on that row. The
-                ' list still grows by one, so its count equals the number of rows read.
+                ' When RiempiStrutturaReclamo fails on a row, the error reaches the Catch below
+                ' and the whole list is Nothing, so its count equals the number of rows read.
                 RecuperaListaReclamiDaKPadre.Add(RiempiStrutturaReclamo(CType(righe, IEnumerator(Of DataRow))))
             End While
         Catch ex As Exception
