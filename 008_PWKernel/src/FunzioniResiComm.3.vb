@@ -396,7 +396,8 @@ Partial Public Class FunzioniResiComm
             End If
             Utility.LogRecord(ex, Login.Utente)
             Return False
-
+        Finally
+            If CnAzienda.State <> ConnectionState.Closed Then CnAzienda.Close()
         End Try
     End Function
     Public Function SettaFlagInviatoDocRitiroVettore(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Kreso As Integer, ByVal NewStato As Boolean) As Boolean
@@ -447,9 +448,9 @@ Partial Public Class FunzioniResiComm
             ' Concatenating with "" turns a missing row or a NULL column into "". An unknown
             ' Chiave then makes the update below touch no rows, so the call returns False.
             DDT = Cmd.ExecuteScalar & ""
-            ' The key is looked for as text within the stored list. When it is already present,
+            ' The key is looked for among the entries of the stored list. When it is already present,
             ' nothing is written, MAGARICE keeps its old value, and the call still returns True.
-            If DDT.Contains(ChiaveDDT) = False Then
+            If Array.IndexOf(DDT.Split(","c), ChiaveDDT.ToString) < 0 Then
                 ' CHIAVEDDT holds a comma-separated list of delivery note keys. An empty value, or
                 ' a single entry equal to 0, counts as no note linked, so the new key replaces it
                 ' instead of being appended: "" or "0" with key 15 gives "15", and "12" gives
@@ -537,17 +538,21 @@ Partial Public Class FunzioniResiComm
             strSQL = strSQL & " PWDATA=CURRENT_TIMESTAMP,"
             strSQL = strSQL & " PWUTENTE=?,"
             strSQL = strSQL & " PWPROGRAMMA=?,"
-            ' This removes ",key" from the list, e.g. "12,15" with key 15 becomes "12". Only an
-            ' entry preceded by a comma is matched, and the WHERE clause limits the update to such
-            ' rows.
-            strSQL = strSQL & " CHIAVEDDT= REPLACE(CHIAVEDDT,'," & ChiaveDDT & "','') "
+            ' This removes the key from the list, e.g. "12,15" with key 15 becomes "12". Only an
+            ' entry equal to the key is matched.
+            Dim CmdLettura As New OdbcCommand("SELECT CHIAVEDDT FROM dt_resi_head WHERE CHIAVE=?", DBdata, DBdataTran)
+            CmdLettura.Parameters.AddWithValue("@CHIAVE", Chiave)
+            Dim Elenco As New Collections.Generic.List(Of String)(CStr(CmdLettura.ExecuteScalar & "").Split(","c))
+            ' If the key is not in the list, the call fails here, before the delivery note itself
+            ' is deleted.
+            If Elenco.Remove(ChiaveDDT.ToString) = False Then Throw New Exception()
+            strSQL = strSQL & " CHIAVEDDT=? "
             strSQL = strSQL & " WHERE CHIAVE=" & Chiave
-            strSQL = strSQL & " AND CHIAVEDDT LIKE '%," & ChiaveDDT & "%'"
             Dim Cmd As New OdbcCommand(strSQL, DBdata, DBdataTran)
             Cmd.Parameters.AddWithValue("@PWUTENTE", Login.Utente & "")
             Cmd.Parameters.AddWithValue("@PWPROGRAMMA", Login.ApplicazioneDelTab & "")
-            ' If the key is not found after a comma, no row is updated and the call fails here,
-            ' before the delivery note itself is deleted.
+            Cmd.Parameters.AddWithValue("@CHIAVEDDT", String.Join(",", Elenco.ToArray))
+            ' Exactly one header row must be updated.
             If Cmd.ExecuteNonQuery <> 1 Then Throw New Exception()
 
             Dim f As New FunzioniDDTVendita(Login)
