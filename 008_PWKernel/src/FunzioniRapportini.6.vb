@@ -118,7 +118,9 @@ Partial Public Class FunzioniRapportini
             ' OPERATORE, so the specific setup wins when both exist.
             Dim StrSql As String = "SELECT * FROM an_rapportini_conf WHERE (OPERATORE LIKE ? OR OPERATORE='') ORDER BY OPERATORE DESC"
             Dim commRecordsetA = New OdbcCommand(StrSql, DBData, DBDataTran)
-            commRecordsetA.Parameters.AddWithValue("@Operatore", "%" & Operatore & "%")
+            ' OPERATORE holds a comma-delimited list of operator codes, as RecuperaConfRappOperatore
+            ' reads it, so the code is matched whole between commas.
+            commRecordsetA.Parameters.AddWithValue("@Operatore", "%," & Operatore & ",%")
             ' Data is an integer in yyyyMMdd form. A value that does not parse throws, and the
             ' method returns "".
             Dim TempDate As Date = Date.ParseExact(Data, "yyyyMMdd", New Globalization.DateTimeFormatInfo)
@@ -129,7 +131,7 @@ Partial Public Class FunzioniRapportini
             Prodotto = ""
             Dim i As System.Collections.IEnumerator = RecordProdotto.GetEnumerator
             ' At most one specific row plus the generic one is expected. Zero rows, or more than
-            ' two (an empty Operatore makes LIKE '%%' match every operator), raise an error, and
+            ' two (several rows naming the same operator), raise an error, and
             ' the method returns "".
             If DTable.Rows.Count > 2 OrElse DTable.Rows.Count = 0 Then Throw New Exception("er_recuperaprodottonumerooperatori")
             ' Only the first row is read. With the ordering above, a generic row is used only when
