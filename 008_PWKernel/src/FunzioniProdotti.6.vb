@@ -59,6 +59,7 @@ Partial Public Class FunzioniProdotti
 
                     End If
                 Else 'è una parte del codice 
+                    ElementoCodice = ""
                     If ListaPartiCodice.ContainsKey(ConfigPartiCodice.ordine) Then 'metto l'if per asp.net perchè in windows forms se mancano dei campi il dictionary torna vuoto
                         'campo compilato
                         If ListaPartiCodice(ConfigPartiCodice.ordine).IsEmpty() Then
