@@ -518,15 +518,13 @@ Partial Public Class FunzioniElementi
             Sql &= " AND NAZIONE = " & Nazione
             Sql &= " AND LOCESTEU = " & LocEstEu
             Sql &= " AND PESOVOL = " & PesoVol
-            ' The decimal is formatted with the current culture and then rewritten for SQL. Every
-            ' "." is dropped as a thousands separator and "," becomes the decimal point, so 1234.5
-            ' shown as "1.234,5" ends up as "1234.5". This relies on a culture that writes "," for
-            ' decimals and "." for grouping. The match on PESODA is exact after rounding to 6
-            ' places.
-            Sql &= " AND PESODA = " & Math.Round(Peso, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".")
+            ' The decimal is formatted with the current culture and then rewritten for SQL: a
+            ' decimal "," becomes the decimal point, so 1234.5 shown as "1234,5" ends up as
+            ' "1234.5". The match on PESODA is exact after rounding to 6 places.
+            Sql &= " AND PESODA = " & Math.Round(Peso, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
             ' The volume goes through the same conversion as the weight, so it must equal VOLUMEDA
             ' exactly to 6 decimal places.
-            Sql &= " AND VOLUMEDA = " & Math.Round(Volume, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".")
+            Sql &= " AND VOLUMEDA = " & Math.Round(Volume, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
 
             Dim cmd As Odbc.OdbcCommand = Nothing
 

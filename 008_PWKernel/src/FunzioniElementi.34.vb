@@ -110,27 +110,26 @@ Partial Public Class FunzioniElementi
             Case FunzioniElementi.PesoVolume.NonImpostato
                Select Case Decimal.Compare(Peso, Volume)
                   Case Is > 0
-                     ' The text is built for a culture whose decimal separator is a comma. Any dot
-                     ' is dropped and the comma becomes the SQL dot. For example, 12,3456789
+                     ' A decimal comma of the current culture becomes the SQL dot. For example, 12,3456789
                      ' rounds to 12,345679 and is written as 12.345679.
-                     Sql &= " AND PESODA <= " & Math.Round(Peso, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".")
+                     Sql &= " AND PESODA <= " & Math.Round(Peso, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                   Case Is < 0
-                     Sql &= " AND VOLUMEDA <= " & Math.Round(Volume, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".")
+                     Sql &= " AND VOLUMEDA <= " & Math.Round(Volume, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
                   Case 0
-                     Sql &= " AND (PESODA <= " & Math.Round(Peso, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & " OR VOLUMEDA <= " & Math.Round(Volume, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ")"
+                     Sql &= " AND (PESODA <= " & Math.Round(Peso, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & " OR VOLUMEDA <= " & Math.Round(Volume, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ")"
                End Select
 
             Case FunzioniElementi.PesoVolume.Peso
                ' Weight mode accepts rules whose PESOVOL is 0 or 1 and checks only the weight
                ' threshold.
                Sql &= " AND (PESOVOL = " & 0 & " OR PESOVOL = " & 1 & ")"
-               Sql &= " AND PESODA <= " & Math.Round(Peso, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".")
+               Sql &= " AND PESODA <= " & Math.Round(Peso, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
 
             Case FunzioniElementi.PesoVolume.Volume
                ' Volume mode accepts rules whose PESOVOL is 0 or 2 and checks only the volume
                ' threshold.
                Sql &= " AND (PESOVOL = " & 0 & " OR PESOVOL = " & 2 & ")"
-               Sql &= " AND VOLUMEDA <= " & Math.Round(Volume, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".")
+               Sql &= " AND VOLUMEDA <= " & Math.Round(Volume, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
          End Select
 
          ' FieldOrder is always empty here, so the order is LOCESTEU DESC then ORDINE ASC.
@@ -401,8 +400,8 @@ Partial Public Class FunzioniElementi
          Sql &= CInt(LocEstEu) & ","
          ' Same comma-to-dot conversion as in the search, so stored thresholds compare with the
          ' same precision of 6 decimals.
-         Sql &= Math.Round(Peso, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
-         Sql &= Math.Round(Volume, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+         Sql &= Math.Round(Peso, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
+         Sql &= Math.Round(Volume, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
          Sql &= CInt(PesoVol)
          Sql &= ")"
 
@@ -492,8 +491,8 @@ Partial Public Class FunzioniElementi
          Sql &= " CAUSALE = ?,"
          Sql &= " NAZIONE = " & Nazione & ","
          Sql &= " LOCESTEU = " & CInt(LocEstEu) & ","
-         Sql &= " PESODA = " & Math.Round(Peso, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
-         Sql &= " VOLUMEDA = " & Math.Round(Volume, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+         Sql &= " PESODA = " & Math.Round(Peso, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
+         Sql &= " VOLUMEDA = " & Math.Round(Volume, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
          Sql &= " PESOVOL = " & CInt(PesoVol)
 
          Sql &= " WHERE CHIAVE = " & Chiave

@@ -189,12 +189,12 @@ Partial Public Class FunzioniFattureFornitore
             Query &= ObjRiga.DataOrdNS & ","
             Query &= "'" & Utility.ValidateString(If(ObjRiga.NumOrdLoro, "").Trim(), TelnoVan.TelnoVan.MatchType.Tutto) & "',"
             Query &= ObjRiga.DataOrdLoro & ","
-            ' The text form assumes a culture whose decimal separator is a comma. For
-            ' 1234.5678905, rounding away from zero to 6 places gives 1234.567891, which prints as
-            ' "1234,567891" and becomes the SQL literal 1234.567891 after the two replacements.
-            Query &= Math.Round(ObjRiga.Quantita, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
-            Query &= Math.Round(ObjRiga.Prezzo, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
-            Query &= Math.Round(ObjRiga.Iva, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            ' A decimal comma of the current culture becomes a dot. For 1234.5678905, rounding
+            ' away from zero to 6 places gives 1234.567891, which may print as "1234,567891" and
+            ' becomes the SQL literal 1234.567891 after the replacement.
+            Query &= Math.Round(ObjRiga.Quantita, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
+            Query &= Math.Round(ObjRiga.Prezzo, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
+            Query &= Math.Round(ObjRiga.Iva, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
             Query &= "'" & Utility.ValidateString(If(ObjRiga.Natura, "").Trim(), TelnoVan.TelnoVan.MatchType.Tutto) & "',"
             Query &= "'" & Utility.ValidateString(If(ObjRiga.CodIvaPW, "").Trim(), TelnoVan.TelnoVan.MatchType.Tutto) & "',"
             ' Each new line starts with REGISTRATA at 0. AggiornaRegistrazioneRigheFattEle is what
@@ -359,7 +359,7 @@ Partial Public Class FunzioniFattureFornitore
             Query &= " (SELECT COALESCE(MAX(CHIAVE)+1,1) FROM tm_fattele_suppl_scad AS NEWK),"
             Query &= KNotif & ","
             Query &= "'" & Utility.ValidateString(If(TipoPag, "").Trim(), TelnoVan.TelnoVan.MatchType.Tutto) & "',"
-            Query &= Math.Round(Importo, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            Query &= Math.Round(Importo, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
             Query &= DataScad & ","
             Query &= "'" & Utility.ValidateString(If(TipoRata, "").Trim(), TelnoVan.TelnoVan.MatchType.Tutto) & "',"
             Query &= Ordine & ","
@@ -415,12 +415,12 @@ Partial Public Class FunzioniFattureFornitore
             Query &= " (0, '', '', CURRENT_TIMESTAMP, '" & Login.Utente & "', '" & Login.ApplicazioneDelTab & "', '" & Login.Azienda & "', '',"
             Query &= " (SELECT COALESCE(MAX(CHIAVE)+1,1) FROM tm_fattele_suppl_iva AS NEWK),"
             Query &= ObjSuddIva.KNotif & ","
-            Query &= Math.Round(ObjSuddIva.Aliquota, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            Query &= Math.Round(ObjSuddIva.Aliquota, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
             Query &= "'" & Utility.ValidateString(If(ObjSuddIva.Natura, "").Trim(), TelnoVan.TelnoVan.MatchType.Tutto) & "',"
-            Query &= Math.Round(ObjSuddIva.SpeseAccessorie, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
-            Query &= Math.Round(ObjSuddIva.Arrotondamento, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
-            Query &= Math.Round(ObjSuddIva.Imponibile, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
-            Query &= Math.Round(ObjSuddIva.Imposta, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            Query &= Math.Round(ObjSuddIva.SpeseAccessorie, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
+            Query &= Math.Round(ObjSuddIva.Arrotondamento, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
+            Query &= Math.Round(ObjSuddIva.Imponibile, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
+            Query &= Math.Round(ObjSuddIva.Imposta, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
             Query &= "'" & Utility.ValidateString(If(ObjSuddIva.Esigibilita, "").Trim(), TelnoVan.TelnoVan.MatchType.Tutto) & "',"
             Query &= "'" & Utility.ValidateString(If(ObjSuddIva.RifNormativo, "").Trim(), TelnoVan.TelnoVan.MatchType.Tutto) & "',"
             Query &= "'" & Utility.ValidateString(If(ObjSuddIva.CodIvaPW, "").Trim(), TelnoVan.TelnoVan.MatchType.Tutto) & "'"

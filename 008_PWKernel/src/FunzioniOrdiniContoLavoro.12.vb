@@ -87,18 +87,18 @@ Partial Public Class FunzioniOrdiniContoLavoro
             Sql &= "'" & Utility.ValidateString(Prodotto, TelnoVan.TelnoVan.MatchType.NumericOnly) & "',"
             Sql &= "'" & Utility.ValidateString(Magazzino, TelnoVan.TelnoVan.MatchType.NumericOnly) & "',"
             Sql &= "'" & Utility.ValidateString(UnitaMisura, TelnoVan.TelnoVan.MatchType.NumericOnly) & "',"
-            Sql &= Math.Round(Quantita, 6).ToString.Replace(".", "").Replace(",", ".") & ","
+            Sql &= Math.Round(Quantita, 6).ToString.Replace(",", ".") & ","
             Sql &= "'" & Utility.ValidateString(Valuta, TelnoVan.TelnoVan.MatchType.NumericOnly) & "',"
-            Sql &= Math.Round(Prezzo, 6).ToString.Replace(".", "").Replace(",", ".") & ","
-            Sql &= Math.Round(Sconto1, 6).ToString.Replace(".", "").Replace(",", ".") & ","
-            Sql &= Math.Round(Sconto2, 6).ToString.Replace(".", "").Replace(",", ".") & ","
-            Sql &= Math.Round(Sconto3, 6).ToString.Replace(".", "").Replace(",", ".") & ","
-            Sql &= Math.Round(Sconto4, 6).ToString.Replace(".", "").Replace(",", ".") & ","
-            Sql &= Math.Round(Sconto5, 6).ToString.Replace(".", "").Replace(",", ".") & ","
-            Sql &= Math.Round(Sconto6, 6).ToString.Replace(".", "").Replace(",", ".") & ","
-            Sql &= Math.Round(Sconto7, 6).ToString.Replace(".", "").Replace(",", ".") & ","
-            Sql &= Math.Round(Sconto8, 6).ToString.Replace(".", "").Replace(",", ".") & ","
-            Sql &= Math.Round(Sconto9, 6).ToString.Replace(".", "").Replace(",", ".") & ","
+            Sql &= Math.Round(Prezzo, 6).ToString.Replace(",", ".") & ","
+            Sql &= Math.Round(Sconto1, 6).ToString.Replace(",", ".") & ","
+            Sql &= Math.Round(Sconto2, 6).ToString.Replace(",", ".") & ","
+            Sql &= Math.Round(Sconto3, 6).ToString.Replace(",", ".") & ","
+            Sql &= Math.Round(Sconto4, 6).ToString.Replace(",", ".") & ","
+            Sql &= Math.Round(Sconto5, 6).ToString.Replace(",", ".") & ","
+            Sql &= Math.Round(Sconto6, 6).ToString.Replace(",", ".") & ","
+            Sql &= Math.Round(Sconto7, 6).ToString.Replace(",", ".") & ","
+            Sql &= Math.Round(Sconto8, 6).ToString.Replace(",", ".") & ","
+            Sql &= Math.Round(Sconto9, 6).ToString.Replace(",", ".") & ","
             Sql &= ConfermaPrz & ","
             Sql &= "'" & Utility.ValidateString(If(Riferimenti Is Nothing, "", Riferimenti), TelnoVan.TelnoVan.MatchType.NumericOnly) & "',"
             Sql &= DataRiferimenti & ","
@@ -115,8 +115,8 @@ Partial Public Class FunzioniOrdiniContoLavoro
             End If
 
 
-            Sql &= Math.Round(ValoreBollettato, 6).ToString.Replace(".", "").Replace(",", ".") & ","
-            Sql &= Math.Round(QuantitaRicevuta, 6).ToString.Replace(".", "").Replace(",", ".") & ","
+            Sql &= Math.Round(ValoreBollettato, 6).ToString.Replace(",", ".") & ","
+            Sql &= Math.Round(QuantitaRicevuta, 6).ToString.Replace(",", ".") & ","
 
             'Avanzamento fatturazione
             If AvanzamentoFatturazione = AvanzamentoOrdineContoLavoro.NonIniziata Then
@@ -127,8 +127,8 @@ Partial Public Class FunzioniOrdiniContoLavoro
                 Sql &= "'C',"
             End If
 
-            Sql &= Math.Round(ValoreFatturato, 6).ToString.Replace(".", "").Replace(",", ".") & ","
-            Sql &= Math.Round(QuantitaEvasa, 6).ToString.Replace(".", "").Replace(",", ".") & ","
+            Sql &= Math.Round(ValoreFatturato, 6).ToString.Replace(",", ".") & ","
+            Sql &= Math.Round(QuantitaEvasa, 6).ToString.Replace(",", ".") & ","
 
             Sql &= "'" & Utility.ValidateString(If(CodiceCommessa Is Nothing, "", CodiceCommessa), TelnoVan.TelnoVan.MatchType.NumericOnly) & "',"
             Sql &= "'" & CreaComponenteInCommessa.ToString.ToLower & "',"
@@ -159,7 +159,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
             Sql &= "'" & Utility.ValidateString(CodiceIVA, TelnoVan.TelnoVan.MatchType.NumericOnly) & "',0,"
             Sql &= 0 & ",0,0,"
             Sql &= "'" & Utility.ValidateString(CentroDiCosto, TelnoVan.TelnoVan.MatchType.NumericOnly) & "',"
-            Sql &= Math.Round(TempoPrevisto, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            Sql &= Math.Round(TempoPrevisto, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
             Sql &= Math.Round(PrezzoScontato, 6).ToString().Replace(",", ".") & ","
             Sql &= Math.Round(PrezzoScontatoVa, 6).ToString().Replace(",", ".")
 

@@ -374,7 +374,7 @@ Public Class FunzioniRoyalty
             SQL = "INSERT INTO dt_royalt_liq(STATO,DITTA,INUSE,USERINUSE,PRGINUSE,PWUTENTE,PWPROGRAMMA,CHIAVE,CHIAVEFATTURA,VALORELIQUIDATO,DATAPAGAMENTO,COMMENTO,CHIAVEROYALTY) VALUES"
             ' The payout is recorded first, with the full requested amount, whatever part of it
             ' the loop below manages to assign.
-            SQL = SQL & "('','" & Login.Azienda & "',0,'','','',''," & NewChiave & ",'" & ChiaveFattura & "','" & ValoreLiquidazione.ToString().Replace(".", "").Replace(",", ".") & "','" & DataLiquidazione & "','" & Utility.ValidateString(Commento, TelnoVan.TelnoVan.MatchType.Sql) & "',?)"
+            SQL = SQL & "('','" & Login.Azienda & "',0,'','','',''," & NewChiave & ",'" & ChiaveFattura & "','" & ValoreLiquidazione.ToString().Replace(",", ".") & "','" & DataLiquidazione & "','" & Utility.ValidateString(Commento, TelnoVan.TelnoVan.MatchType.Sql) & "',?)"
 
             MyOdbcCommand = New OdbcCommand(SQL, DBdata, DBdataTran)
             MyOdbcCommand.Parameters.AddWithValue("@CHIAVEROYALTY", ChiaveRoyalty & "")
@@ -408,9 +408,8 @@ Public Class FunzioniRoyalty
                             ValoreLiquidato = TableEnum.Current("ROYALTY") - TableEnum.Current("LIQUIDATO")
                         End If
                         ValoreCalcolatoPerLiquidazione -= ValoreLiquidato
-                        ' The dots are dropped and the comma becomes the SQL decimal point, so the
-                        ' text relies on a comma decimal separator: 1234,50 becomes 1234.50.
-                        SQL = "UPDATE dt_royalt_mat SET LIQUIDATO = LIQUIDATO + " & ValoreLiquidato.ToString.Replace(".", "").Replace(",", ".") & " WHERE CHIAVE=" & TableEnum.Current("CHIAVE")
+                        ' A decimal comma becomes the SQL decimal point: 1234,50 becomes 1234.50.
+                        SQL = "UPDATE dt_royalt_mat SET LIQUIDATO = LIQUIDATO + " & ValoreLiquidato.ToString.Replace(",", ".") & " WHERE CHIAVE=" & TableEnum.Current("CHIAVE")
                         MyOdbcCommand = New OdbcCommand(SQL, DBdata, DBdataTran)
                         If Not MyOdbcCommand.ExecuteNonQuery > 0 Then Throw New Exception("er_dt_royaltymaturate")
                     End If
@@ -507,7 +506,7 @@ Public Class FunzioniRoyalty
                             ImportoLiquidato = TableEnum.Current("LIQUIDATO")
                         End If
                         ValoreCalcolatoPerLiquidazione -= ImportoLiquidato
-                        SQL = "UPDATE dt_royalt_mat SET LIQUIDATO = LIQUIDATO - " & ImportoLiquidato.ToString.Replace(".", "").Replace(",", ".") & " WHERE CHIAVE=" & TableEnum.Current("CHIAVE")
+                        SQL = "UPDATE dt_royalt_mat SET LIQUIDATO = LIQUIDATO - " & ImportoLiquidato.ToString.Replace(",", ".") & " WHERE CHIAVE=" & TableEnum.Current("CHIAVE")
                         MyOdbcCommand = New OdbcCommand(SQL, DBdata, DBdataTran)
                         If Not MyOdbcCommand.ExecuteNonQuery > 0 Then Throw New Exception("er_dt_provvigioni")
                     End If

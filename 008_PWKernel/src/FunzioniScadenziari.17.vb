@@ -465,10 +465,9 @@ Partial Public Class FunzioniScadenziari
             sSql &= Data & ","
             sSql &= "'SEPA " & iIdSepa & " del " & Date.Now.ToString("dd/MM/yyyy HH:mm") & "',"
             sSql &= "?,"
-            ' The total becomes a SQL literal by text replacement, which relies on the current
-            ' culture writing the decimal part after a comma. For example, 1234,56 has its dots
-            ' removed and its comma turned into a dot, giving 1234.56.
-            sSql &= Math.Round(TotaleDistinta, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ","
+            ' The total becomes a SQL literal by text replacement: a decimal comma of the current
+            ' culture is turned into a dot, so 1234,56 gives 1234.56.
+            sSql &= Math.Round(TotaleDistinta, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
             ' ESITO starts empty, while KDOC and PAGATO start at 0. KDOC is set once the XML
             ' document has been saved.
             sSql &= "''" & ","

@@ -322,10 +322,9 @@ Partial Public Class FunzioniStatistiche
             sSQL &= "'" & Utility.ValidateString(If(ClieFat, "").Trim, TelnoVan.TelnoVan.MatchType.Stringa) & "',"
             sSQL &= "'" & Utility.ValidateString(If(ClieSped, "").Trim, TelnoVan.TelnoVan.MatchType.Stringa) & "',"
             sSQL &= "'" & Utility.ValidateString(If(ClieRett, "").Trim, TelnoVan.TelnoVan.MatchType.Stringa) & "',"
-            ' Rounds to 6 decimals with halves away from zero, so 2.0000005 becomes 2.000001. Any
-            ' '.' is then removed and ',' becomes '.'. The literal is right only where the current
-            ' culture writes decimals with a comma: "12,5" becomes 12.5.
-            sSQL &= Math.Round(ValDif, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".") & ")"
+            ' Rounds to 6 decimals with halves away from zero, so 2.0000005 becomes 2.000001. A
+            ' decimal ',' of the current culture then becomes '.': "12,5" becomes 12.5.
+            sSQL &= Math.Round(ValDif, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ")"
 
             Dim dbCommand As OdbcCommand = New OdbcCommand(sSQL, DBData, DBDataTran)
             If dbCommand.ExecuteNonQuery <> 1 Then Throw New Exception("er_InserisciRettificaFatturato_" & Anno & "_" & Mese & "_" & ClieFat & "_" & ClieSped & "_" & ClieRett & "_" & ValDif)
@@ -371,7 +370,7 @@ Partial Public Class FunzioniStatistiche
             sSQL &= " CLIERETT = '" & Utility.ValidateString(If(ClieRett, "").Trim, TelnoVan.TelnoVan.MatchType.Stringa) & "',"
             ' Same rounding and separator handling as the insert, so both paths store the same
             ' value for the same input.
-            sSQL &= " VALDIF = " & Math.Round(ValDif, 6, MidpointRounding.AwayFromZero).ToString.Replace(".", "").Replace(",", ".")
+            sSQL &= " VALDIF = " & Math.Round(ValDif, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".")
             sSQL &= " WHERE CHIAVE = " & Chiave
 
             Dim dbCommand As OdbcCommand = New OdbcCommand(sSQL, DBData, DBDataTran)
