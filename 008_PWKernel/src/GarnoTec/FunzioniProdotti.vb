@@ -84,6 +84,7 @@ Partial Public Class FunzioniProdotti
         ' The clearing is scoped by the product code read from the stored record, not by any
         ' argument.
         SQLString &= " WHERE CODICEPRODOTTO='" & Utility.ValidateString(If(Approvvigionamento.CodiceProdotto, ""), TelnoVan.TelnoVan.MatchType.NoMatch) & "'"
+        SQLString &= " AND (DITTA IS NULL OR DITTA='' OR DITTA='" & Utility.ValidateString(If(Login.Azienda, ""), TelnoVan.TelnoVan.MatchType.NoMatch) & "')"
         SQLString &= " AND CHIAVE<>" & Chiave
 
         CMD = New Odbc.OdbcCommand(SQLString, DBdata, DBdataTran)
@@ -221,6 +222,7 @@ Partial Public Class FunzioniProdotti
       ' The clearing is scoped by the caller's product code, which is not checked against the
       ' record's product. The caller must pass the product that owns the key.
       SelectCondition.Add("CODICEPRODOTTO = '" & Utility.ValidateString(If(CodiceProdotto, ""), TelnoVan.TelnoVan.MatchType.NoMatch) & "'")
+      SelectCondition.Add("(DITTA IS NULL OR DITTA='' OR DITTA='" & Utility.ValidateString(If(Login.Azienda, ""), TelnoVan.TelnoVan.MatchType.NoMatch) & "')")
       SelectCondition.Add("CHIAVE<>" & ChiaveApprovvigionamento)
       ' The row count is ignored, since zero rows is valid when the product has a single supply
       ' record.
