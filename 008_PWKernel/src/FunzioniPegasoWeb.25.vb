@@ -236,7 +236,7 @@ Partial Public Class FunzioniPegasoWeb
             strQuery &= "?,"
             strQuery &= tipoJob & ","
             strQuery &= "?,"
-            strQuery &= "'" & DataOraImmissione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            strQuery &= "'" & DataOraImmissione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             strQuery &= "?,"
             strQuery &= "?,"
             strQuery &= "?,"
@@ -247,7 +247,7 @@ Partial Public Class FunzioniPegasoWeb
             strQuery &= Math.Round(oraInizio, 6).ToString.Replace(",", ".") & ","
             strQuery &= Math.Round(oraFine, 6).ToString.Replace(",", ".") & ","
             strQuery &= Ricorsivo & ","
-            strQuery &= "'" & nextStart.ToString("yyyy-MM-dd HH:mm:ss") & "')"
+            strQuery &= "'" & nextStart.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
 
 
             Dim cmd As New OdbcCommand(strQuery, DBsys, DBsysTran)
@@ -364,7 +364,7 @@ Partial Public Class FunzioniPegasoWeb
             strQuery &= " ORAINIZIO=" & Math.Round(oraInizio, 6).ToString.Replace(",", ".") & ","
             strQuery &= " ORAFINE=" & Math.Round(oraFine, 6).ToString.Replace(",", ".") & ","
             strQuery &= " RICORSIVO='" & Utility.ValidateString(Ricorsivo & "", MatchType.NoSymbol) & "',"
-            strQuery &= " NEXTSTART='" & nextStart.ToString("yyyy-MM-dd HH:mm:ss") & "'"
+            strQuery &= " NEXTSTART='" & nextStart.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             strQuery &= " WHERE CHIAVE=" & Chiave
             Dim cmd As New OdbcCommand(strQuery, DBsys, DBsysTran)
             cmd.Parameters.AddWithValue("@PWUTENTE", Login.Utente & "")

@@ -127,7 +127,7 @@ Partial Public Class FunzioniPegasoWeb
             SQLStringa = SQLStringa & " VALUES('',"
             SQLStringa = SQLStringa & "'" & IDLogin & "',"
             SQLStringa = SQLStringa & newID & ","
-            SQLStringa = SQLStringa & "'" & adesso.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            SQLStringa = SQLStringa & "'" & adesso.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             SQLStringa = SQLStringa & "?,"
             SQLStringa = SQLStringa & "?,"
             SQLStringa = SQLStringa & "?,"
