@@ -554,6 +554,7 @@ Partial Public Class FunzioniHR
 
             Dim ListaDipendenti As ArrayList = RecuperaListaDipendentiSottopostiDaResponsabile(DBData, DBDataTran, CodiceUtenteResponsabile, False)
             For Each CodiceUtente As String In ListaDipendenti
+                If ("," & StrElencoCodiciUtente).Contains("," & CodiceUtente & ",") Then Continue For
                 ' Codes are appended depth-first, each before its own reports. Example: M has A
                 ' (who manages B) and C, which gives "A,B,C,".
                 StrElencoCodiciUtente = StrElencoCodiciUtente & CodiceUtente & ","
