@@ -116,6 +116,24 @@ Public Class OrdiniJobsTests
         Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_prog WHERE CHIAVEFASE=? AND IMPIANTO='PRESSA1'", F)) > 0, Msg(Html) & Log())
     End Sub
 
+    ' A phase with no forecast times and nothing recorded, released on a press that works the next days: no day gets a programmed
+    ' load of nothing.
+    <Fact>
+    Public Sub ReleaseWithoutForecastTimesWritesNoEmptyLoads()
+        For I = 0 To 2
+            Sql("INSERT INTO dt_calendar_prz (DATA, IMPIANTO, ORELAVORATIVE, TIPOGIORNO, PWPROGRAMMA, DITTA) VALUES (?, 'PRESSA1', 8, 'L', 'CARICOVUOTO', '01')", CInt(Today.AddDays(I).ToString("yyyyMMdd")))
+        Next
+        Try
+            Dim K = Crea("990017")
+            Dim F = AggiungiFase(K)
+            Dim Html = Rilascia(K, F, "PRESSA1")
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_prog WHERE CHIAVEFASE=?", F)) > 0, Msg(Html) & Log())
+            Assert.Equal(0, CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_prog_gg WHERE CHIAVEFASE=? AND TIPORIGA='OP' AND QUANTITA=0", F)))
+        Finally
+            Sql("DELETE FROM dt_calendar_prz WHERE PWPROGRAMMA='CARICOVUOTO'")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ReleasedProgramShowsInTheMachineQueue()
         Sql("INSERT IGNORE INTO an_prz_impianti (CODICE, DESCRIZIONE, ABILITAMES, DITTA) VALUES ('PRESSAMES', 'Pressa MES prova', 1, '01')")
