@@ -330,8 +330,7 @@ Partial Public Class FunzioniReclami
         Try
             Return RecuperaQtaReclamataDaFatVen(DBdata, Nothing, KFattOri, ChiaveOrdine, CodiceProdotto, KReclamo)
         Catch ex As Exception
-            Utility.LogRecord(ex, Login.Utente)
-            Return Nothing
+            Throw
         End Try
     End Function
     ''' <summary>
@@ -360,7 +359,7 @@ Partial Public Class FunzioniReclami
             Return QtaReclmaata
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return Nothing
+            Throw
         End Try
     End Function
     Public Function RecuperaListaReclamiAperti(ByVal FiltraTipologie As String) As ArrayList
