@@ -241,10 +241,12 @@ Partial Public Class FunzioniReclami
                             EsitoCopiaAllegato = FunzDocumentale.RecuperaFileFromDatabase(DBArchivio, DBArchivioTran, DocProp.Codice, NuovoFile)
                             If Not EsitoCopiaAllegato Then Throw New Exception("er_RecuperaFileFromDatabase")
 
-                            KDocumento = FunzDocumentale.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocProp.File, NuovoFile, DocProp.AliasCodice, DocProp.Descrizione, DocProp.TipoDocumento, DocProp.Numero, DocProp.TipoRiferimento, ChiaveFiglio, Login.Utente, DocProp.Versione, DocProp.Mime, CInt(Date.Today.ToString("yyyyMMdd")), DocProp.TipoPercorso, DocProp.Comunicazione, DocProp.EleIntestatario, 0)
-                            If KDocumento = 0 Then Throw New Exception("er_copiaallegato")
-
-                            IO.File.Delete(NuovoFile)
+                            Try
+                                KDocumento = FunzDocumentale.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, DocProp.File, NuovoFile, DocProp.AliasCodice, DocProp.Descrizione, DocProp.TipoDocumento, DocProp.Numero, DocProp.TipoRiferimento, ChiaveFiglio, Login.Utente, DocProp.Versione, DocProp.Mime, CInt(Date.Today.ToString("yyyyMMdd")), DocProp.TipoPercorso, DocProp.Comunicazione, DocProp.EleIntestatario, 0)
+                                If KDocumento = 0 Then Throw New Exception("er_copiaallegato")
+                            Finally
+                                IO.File.Delete(NuovoFile)
+                            End Try
                         Case TipoPercorso.PWArchivio
 
                             ' An empty result means the file could not be fetched from the
@@ -252,10 +254,12 @@ Partial Public Class FunzioniReclami
                             Dim csvFile As String = If(FunzDocumentale.RecuperaFileFromPWArchivio(DocProp), "")
                             If (csvFile).Trim() = "" Then Throw New Exception("er_RecuperaFileFromPWArchivio_" & DocProp.Codice)
 
-                            KDocumento = FunzDocumentale.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, "", csvFile, DocProp.AliasCodice, DocProp.Descrizione, DocProp.TipoDocumento, DocProp.Numero, DocProp.TipoRiferimento, ChiaveFiglio, Login.Utente, DocProp.Versione, DocProp.Mime, CInt(Date.Today.ToString("yyyyMMdd")), DocProp.TipoPercorso, DocProp.Comunicazione, DocProp.EleIntestatario, 0)
-                            If KDocumento = 0 Then Throw New Exception("er_copiaallegato")
-
-                            IO.File.Delete(csvFile)
+                            Try
+                                KDocumento = FunzDocumentale.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, "", csvFile, DocProp.AliasCodice, DocProp.Descrizione, DocProp.TipoDocumento, DocProp.Numero, DocProp.TipoRiferimento, ChiaveFiglio, Login.Utente, DocProp.Versione, DocProp.Mime, CInt(Date.Today.ToString("yyyyMMdd")), DocProp.TipoPercorso, DocProp.Comunicazione, DocProp.EleIntestatario, 0)
+                                If KDocumento = 0 Then Throw New Exception("er_copiaallegato")
+                            Finally
+                                IO.File.Delete(csvFile)
+                            End Try
 
                     End Select
 
