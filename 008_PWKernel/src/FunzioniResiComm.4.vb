@@ -5,7 +5,7 @@ Partial Public Class FunzioniResiComm
 
 
     ''' <summary>
-    ''' Detaches delivery note ChiaveDDT from the return whose CHIAVEDDT text contains it, inside
+    ''' Detaches delivery note ChiaveDDT from the return whose CHIAVEDDT list holds it, inside
     ''' the caller's transaction. It returns True when no return references the note.
     ''' </summary>
     Public Function SlegaDDT(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal ChiaveDDT As Integer) As Boolean
@@ -15,8 +15,8 @@ Partial Public Class FunzioniResiComm
             Dim Query As String
 
 
-            ' CHIAVEDDT is text, and the key is searched as a substring anywhere in it.
-            Query = "SELECT COUNT(*) FROM dt_resi_head WHERE CHIAVEDDT LIKE '%" & ChiaveDDT & "%'"
+            ' CHIAVEDDT is a comma-separated list, and the key is searched as one of its entries.
+            Query = "SELECT COUNT(*) FROM dt_resi_head WHERE CONCAT(',', CHIAVEDDT, ',') LIKE '%," & ChiaveDDT & ",%'"
             Comando = New Odbc.OdbcCommand(Query, DBdata, DBdataTran)
             Risultato = Comando.ExecuteScalar
             ' Counting first means a note with no linked return is a success with no write.
@@ -28,10 +28,10 @@ Partial Public Class FunzioniResiComm
                 Query += " PWUTENTE=?,"
                 Query += " PWPROGRAMMA=?,"
                 Query += " STATORESO=1,"
-                ' REPLACE strips the key's text from the column and leaves the rest of the value
-                ' in place.
-                Query += " CHIAVEDDT=REPLACE(CHIAVEDDT,'" & ChiaveDDT & "','') "
-                Query += " WHERE CHIAVEDDT LIKE '%" & ChiaveDDT & "%'"
+                ' REPLACE strips the key's entry from the list and leaves the other entries in
+                ' place.
+                Query += " CHIAVEDDT=TRIM(BOTH ',' FROM REPLACE(CONCAT(',', CHIAVEDDT, ','),'," & ChiaveDDT & ",',',')) "
+                Query += " WHERE CONCAT(',', CHIAVEDDT, ',') LIKE '%," & ChiaveDDT & ",%'"
                 Comando = New Odbc.OdbcCommand(Query, DBdata, DBdataTran)
                 Comando.Parameters.AddWithValue("PWUTENTE", Login.Utente & "")
                 Comando.Parameters.AddWithValue("PWPROGRAMMA", Login.ApplicazioneDelTab & "")
@@ -58,7 +58,7 @@ Partial Public Class FunzioniResiComm
             Dim Comando As Odbc.OdbcCommand
             Dim Query As String
 
-            Query = "SELECT COUNT(*) FROM dt_resi_head WHERE KFATTURACOLL LIKE '%" & ChiaveNC & "%'"
+            Query = "SELECT COUNT(*) FROM dt_resi_head WHERE CONCAT(',', KFATTURACOLL, ',') LIKE '%," & ChiaveNC & ",%'"
             Comando = New Odbc.OdbcCommand(Query, DBdata, DBdataTran)
             Risultato = Comando.ExecuteScalar
             If Risultato > 0 Then
@@ -68,8 +68,8 @@ Partial Public Class FunzioniResiComm
                 Query += " PWDATA=CURRENT_TIMESTAMP,"
                 Query += " PWUTENTE=?,"
                 Query += " PWPROGRAMMA=?,"
-                Query += " KFATTURACOLL=REPLACE(KFATTURACOLL,'" & ChiaveNC & "','') "
-                Query += " WHERE KFATTURACOLL LIKE '%" & ChiaveNC & "%'"
+                Query += " KFATTURACOLL=TRIM(BOTH ',' FROM REPLACE(CONCAT(',', KFATTURACOLL, ','),'," & ChiaveNC & ",',',')) "
+                Query += " WHERE CONCAT(',', KFATTURACOLL, ',') LIKE '%," & ChiaveNC & ",%'"
                 Comando = New Odbc.OdbcCommand(Query, DBdata, DBdataTran)
                 Comando.Parameters.AddWithValue("PWUTENTE", Login.Utente & "")
                 Comando.Parameters.AddWithValue("PWPROGRAMMA", Login.ApplicazioneDelTab & "")
