@@ -138,7 +138,7 @@ Partial Public Class FunzioniPremi
 
             If Testo.Chiave > 0 Then
                 'Esiste già un testo attuale. Salvo una copia e sovrascrivo
-                Dim NomeFileSalva As String = Utility.CreatePath(TypePath.PathLocale, "GENERIC", "", "", 0, "") & "Testo_" & Now.ToString("yyMMddHHmmss") & ".txt"
+                Dim NomeFileSalva As String = Utility.CreatePath(TypePath.PathLocale, "GENERIC", "", "", 0, "") & "Testo_" & Now.ToString("yyMMddHHmmss") & "_" & Guid.NewGuid().ToString("N") & ".txt"
                 If IO.File.Exists(NomeFile) Then IO.File.Copy(NomeFile, NomeFileSalva, True)
                 ' The current text's document is replaced by the backup copy, passed as an
                 ' absolute path. A result of zero or less is treated as failure.
