@@ -20,6 +20,23 @@ Public Class OrdiniFinestreTests
         End Try
     End Sub
 
+    ' A supplier DDT returning one complaint's goods (movements of 15 March 2024): refreshing its references dates that
+    ' complaint's return, while a complaint it does not return keeps its own return date.
+    <Fact>
+    Public Sub DeliveryNoteReferencesDateOnlyItsComplaints()
+        Sql("INSERT INTO dt_ddtfor_head (CHIAVE, NUMERODDT, DATADDT, DATAMOVIMENTI, DITTA) VALUES (99007, 'DF007', 20240314, 20240315, '01')")
+        Sql("INSERT INTO dt_reclami (NUMERORECLAMO, QUANTITARECLAMO, DATARIC, DITTA) VALUES ('RS007A', 5, 0, '01'), ('RS007B', 5, 20240101, '01')")
+        Dim R = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_reclami WHERE NUMERORECLAMO='RS007A'"))
+        Sql("INSERT INTO dt_reclami_ddtfor (CHIAVERECLAMO, CHIAVEDDT, QTA, DITTA) VALUES (?, 99007, 5, '01')", R)
+        Try
+            Assert.True(New PWKernel.FunzioniReclami(Login).AggiornaRiferimentiDDTRientro(99007), Log())
+            Assert.Equal(20240315, CInt(Sql("SELECT DATARIC FROM dt_reclami WHERE CHIAVE=?", R)))
+            Assert.Equal(20240101, CInt(Sql("SELECT DATARIC FROM dt_reclami WHERE NUMERORECLAMO='RS007B'")))
+        Finally
+            Sql("DELETE FROM dt_reclami_ddtfor WHERE CHIAVEDDT=99007") : Sql("DELETE FROM dt_reclami WHERE NUMERORECLAMO IN ('RS007A', 'RS007B')") : Sql("DELETE FROM dt_ddtfor_head WHERE CHIAVE=99007")
+        End Try
+    End Sub
+
     ' The plant's calendar parameters for the year (7 working hours every weekday, from 6:30): page 8's production day window,
     ' opened from a day of the month, proposes them for that day.
     <Fact>
