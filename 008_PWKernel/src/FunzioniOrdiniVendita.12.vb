@@ -60,7 +60,7 @@ Partial Public Class FunzioniOrdiniVendita
                                                                        rigaInternaTransito.Sconto3, rigaInternaTransito.Sconto4, rigaInternaTransito.Sconto5, rigaInternaTransito.Sconto6, rigaInternaTransito.Sconto7, rigaInternaTransito.Sconto8, rigaInternaTransito.Sconto9,
                                                                        0, rigaInternaTransito.CodiceIva, "", 0, "", 0, "", 0, rigaInternaTransito.Negozio, rigaInternaTransito.ProvvigioneNegozio,
                                                                        rigaInternaTransito.Coupon, rigaInternaTransito.Commessa, rigaInternaTransito.GruppoImballi, False, rigaInternaTransito.DescrizioneProdotto,
-                                                                       rigaInternaTransito.Promozione, rigaInternaTransito.UnitaMisura, rigaInternaTransito.Quantita, ScaglionePrecedente.PrezzoUnitario, rigaInternaTransito.ChiaveListino, 0) Then
+                                                                       rigaInternaTransito.Promozione, rigaInternaTransito.UMVendita, rigaInternaTransito.QuantitaVendita, ScaglionePrecedente.PrezzoUnitario, rigaInternaTransito.ChiaveListino, 0) Then
                                 Throw New Exception("impossibile modificare riga in transito")
                             End If
                         Else
