@@ -373,6 +373,8 @@ Partial Public Class FunzioniOrdiniVendita
             If Not DbDataTran Is Nothing Then DbDataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If Dbdata.State <> ConnectionState.Closed Then Dbdata.Close()
         End Try
     End Function
 
