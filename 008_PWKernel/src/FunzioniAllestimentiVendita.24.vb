@@ -237,8 +237,9 @@ Partial Public Class FunzioniAllestimentiVendita
                 Else
                     ' When the billing customer differs from the customer, it is checked with the
                     ' same rules and gets its own "EL_" entry. A customer that is its own billing
-                    ' customer ends the recursion.
-                    If (AnagraficaCliente.Codice & "").Trim <> (AnagraficaCliente.ClienteFatturazione & "").Trim Then
+                    ' customer, has none or was already checked ends the recursion.
+                    Dim Fatt As String = (AnagraficaCliente.ClienteFatturazione & "").Trim
+                    If (AnagraficaCliente.Codice & "").Trim <> Fatt AndAlso Fatt <> "" AndAlso Not HashControlliPlafond.ContainsKey("EL_" & Fatt) AndAlso Not HashControlliFido.ContainsKey("EL_" & Fatt) AndAlso Not HashControlliPlafondBloccante.ContainsKey("EL_" & Fatt) Then
                         Me.ControllaBlocchi_Elemento(DBData, DBDataTran, HashControlli, FunzioneDaControllare, PosizioneRighe, (AnagraficaCliente.ClienteFatturazione & "").Trim, ChiaveRiga, ChiaveTestata)
                     End If
                 End If
