@@ -148,6 +148,23 @@ Public Class ServiziAltriTests
         End Try
     End Sub
     <Fact>
+    Public Sub ECommerceClientOrderListLeavesOutOtherCompaniesOrders()
+        ' web customer 986's address 986_1 is named by an order of company 02: company 01's list leaves it out
+        Sql("INSERT INTO an_enti (CODICE, TIPO, RAGIONE, CLIENTEFATTURAZIONE, DITTA) VALUES ('E000000986', 'CLIENTE', 'Cliente 986', 'E000000986', '01')")
+        Sql("INSERT INTO an_enti_indi (CODICE, ELEMENTO, DESCRIZIONE, INDIRIZZO, NAZIONE, CODAS400, NOTA, PRENOTAZIONESPEDIZIONE, PWINDATE, DITTA) VALUES (98601, 'E000000986', 'Casa', 'Via Po', '82', '986_1', '', '0', '2026-12-14', '01')")
+        Sql("INSERT INTO dt_ordven_head (NUMEROORDINE, DATAORDINE, INTESTATARIO, CLIENTEFATTURAZIONE, INDIRIZZOALTERNATIVO, DITTA) VALUES ('TSAOV4', 20261214, 'E000000986', 'E000000986', '98601', '01'), ('TSAOV5', 20261214, 'E000000986', 'E000000986', '98601', '02')")
+        Try
+            Dim R = Send("GET", "eCommerce.svc/GetClientOrderList?ClientCode=986", Nothing, CommercioTests.ShopHeaders())
+            Assert.Equal(HttpStatusCode.OK, R.Status)
+            Assert.Contains("TSAOV4", R.Body)
+            Assert.DoesNotContain("TSAOV5", R.Body)
+        Finally
+            Sql("DELETE FROM dt_ordven_head WHERE NUMEROORDINE IN ('TSAOV4', 'TSAOV5')")
+            Sql("DELETE FROM an_enti_indi WHERE CODICE = '98601'")
+            Sql("DELETE FROM an_enti WHERE CODICE = 'E000000986'")
+        End Try
+    End Sub
+    <Fact>
     Public Sub PermitCreatedAndApprovedWritesAbsences()
         ' pwnet is the manager (TSAD3) of TSAD4, who works the TSAT shift (08-17, break 12-13) in team TSAQ
         Dim D1 = Date.Today.AddDays(7), D2 = Date.Today.AddDays(8)
