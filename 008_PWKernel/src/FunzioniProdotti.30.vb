@@ -296,6 +296,7 @@ Partial Public Class FunzioniProdotti
       DBdata.Open()
       DBdataTran = DBdata.BeginTransaction
       Dim retval As Boolean = CBool(OrdinaSpecificheSpostaInBasso(DBdata, DBdataTran, ChiaveSpecifica))
+      If Not retval Then Throw New Exception("er_OrdinaSpecificheSpostaInBasso")
       DBdataTran.Commit()
       DBdata.Close()
       Return retval
