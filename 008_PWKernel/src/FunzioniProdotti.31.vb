@@ -32,6 +32,7 @@ Partial Public Class FunzioniProdotti
 
             'cerco se c'è specifica successiva
             StringaSql2 = "SELECT CHIAVE FROM an_prod_spetec WHERE CODICEPRODOTTO='" & Utility.ValidateString(currRow.CodiceProdotto, MatchType.NoSymbol) & "'"
+            StringaSql2 = StringaSql2 & " AND DITTA='" & Replace(Login.Azienda, "'", "''") & "'"
             StringaSql2 = StringaSql2 & " AND ORDINAMENTO>" & currRow.Ordinamento
             ' ExecuteScalar returns only the first column of the first row. Ascending order makes
             ' that the row with the smallest ordering above the current one, so the move is one
