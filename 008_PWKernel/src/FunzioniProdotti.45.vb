@@ -277,7 +277,7 @@ Partial Public Class FunzioniProdotti
             If ListaParamProd.ContainsKey("CALCDATIELMETO") AndAlso (ListaParamProd("CALCDATIELMETO") & "").Trim <> "" AndAlso _
                 Boolean.Parse((ListaParamProd("CALCDATIELMETO") & "").Trim) Then
                 If ListaParamProd.ContainsKey("TIPICALCDATIELMETO") AndAlso (TipoProdotto & "").Trim <> "" AndAlso _
-                    (ListaParamProd("TIPICALCDATIELMETO") & "").Trim.IndexOf(TipoProdotto) <> -1 Then
+                    TipoInLista((ListaParamProd("TIPICALCDATIELMETO") & "").Trim, TipoProdotto) Then
 
                     ' recupera la configurazione dei parametri aggiuntivi
                     ConfigParProd = FunzioniPA.RecuperaListaConfigurazioneParametriAggDiTabella("an_prod_pa", True)
