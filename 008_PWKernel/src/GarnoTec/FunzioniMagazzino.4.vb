@@ -374,10 +374,9 @@ Partial Public Class FunzioniMagazzino
     Public Function Modifica_RigaInventario(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal ChiaveRiga As Integer, ByVal Quantita As Decimal, ByVal CodiceMagazzino As String, ByVal Ubicazione As String, ByVal ChiaveTestataLotto As Integer, ByVal ChiaveGiacenzaLotto As Integer, ByVal Etichetta As Integer, ByVal CodiceProdotto As String) As Boolean
         Try
             Dim Query As String = "UPDATE dt_invent_rows SET "
-            ' Format "N" gives two decimals with group separators in the current culture. With dot
-            ' grouping and a comma decimal, 1234.5678 becomes "1.234,57", then "1234,57", then
-            ' "1234.57" in the SQL. This step depends on that culture.
-            Query &= "QUANTITA=" & Quantita.ToString("N").Replace(".", "").Replace(",", ".") & ","
+            ' Format "F" with the invariant culture gives two decimals and a dot, whatever the
+            ' current culture: 1234.5678 becomes "1234.57" in the SQL.
+            Query &= "QUANTITA=" & Quantita.ToString("F", System.Globalization.CultureInfo.InvariantCulture) & ","
             Query &= "CODICEPRODOTTO=?,"
             Query &= "CODICEMAGAZZINO=?,"
             Query &= "UBICAZIONE=?,"
