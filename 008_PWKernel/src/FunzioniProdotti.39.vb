@@ -590,8 +590,11 @@ Partial Public Class FunzioniProdotti
                 Throw New Exception("er_GetIEnumerator_" & StrSQL)
             Else
                 Do While RIGHE.MoveNext
-                    ' Mette struttura dentro alla collezione.
-                    ListaSottogruppi.Add(RIGHE.Current.Item("CODICE"), RiempiStrutturaSottoGruppo(RIGHE))
+                    ' Mette struttura dentro alla collezione. A code that exists both as a shared
+                    ' row and as a row of the current company keeps the company row.
+                    If Not ListaSottogruppi.ContainsKey(RIGHE.Current.Item("CODICE")) OrElse Convert.ToString(RIGHE.Current.Item("DITTA")) = Login.Azienda & "" Then
+                        ListaSottogruppi(RIGHE.Current.Item("CODICE")) = RiempiStrutturaSottoGruppo(RIGHE)
+                    End If
                 Loop
             End If
             Return ListaSottogruppi
