@@ -481,9 +481,11 @@ Partial Public Class FunzioniProdotti
             If RigheDati Is Nothing Then Throw New Exception("er_GetIEnumerator_" & Where)
 
             While RigheDati.MoveNext()
-                ' Dictionary.Add throws on a repeated key. If a code exists both as a shared row
-                ' and as a company row, the whole list comes back as Nothing.
-                OutPut.Add(RigheDati.Current("CODICE"), RiempiStrutturaGruppo(RigheDati))
+                ' If a code exists both as a shared row and as a company row, the company row
+                ' is kept.
+                If Not OutPut.ContainsKey(RigheDati.Current("CODICE")) OrElse Convert.ToString(RigheDati.Current("DITTA")) = Login.Azienda & "" Then
+                    OutPut(RigheDati.Current("CODICE")) = RiempiStrutturaGruppo(RigheDati)
+                End If
             End While
 
             Return OutPut
