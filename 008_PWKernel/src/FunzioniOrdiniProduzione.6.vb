@@ -483,13 +483,14 @@ Partial Public Class FunzioniOrdiniProduzione
 
             If EliminaOrdineProduzione(DBAziendaRead, DBAzienda, DBAziendaTran, DBArchivio, DBArchivioTran, ChiaveOrdine) = False Then Throw New Exception("er_EliminaOrdineProduzione")
 
-            ' The archive transaction is committed before the company one.
+            ' The company transaction is committed before the archive one.
+            DBAziendaTran.Commit()
+            DBAziendaTran = Nothing
+            DBAzienda.Close()
+
             DBArchivioTran.Commit()
             DBArchivioTran = Nothing
             DBArchivio.Close()
-
-            DBAziendaTran.Commit()
-            DBAzienda.Close()
 
             DBAziendaRead.Close()
 
