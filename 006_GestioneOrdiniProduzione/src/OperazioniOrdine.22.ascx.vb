@@ -76,11 +76,11 @@ Partial Public Class OperazioniOrdine
                         If Not Disponibilita Then
                             Throw New Exception("er_eliminaordineproduzione")
                         End If
-                        ' The two transactions commit one after the other, archive first, not as
+                        ' The two transactions commit one after the other, company first, not as
                         ' one atomic unit.
-                        trz.Commit()
-                        trz = Nothing
                         tr.Commit()
+                        tr = Nothing
+                        trz.Commit()
                         ' Clearing both references keeps the handlers from rolling back
                         ' transactions that are already committed.
                         trz = Nothing

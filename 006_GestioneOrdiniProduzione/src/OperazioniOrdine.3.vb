@@ -491,14 +491,13 @@ Partial Public Class OperazioniOrdine
                 VaiSchedaOrdine("")
             End If
 
-            ' The archive transaction is committed before the main one. Once this line has
-            ' run, a later failure rolls back only Transazione in the catch; the archive
-            ' changes stay.
+            ' The main transaction is committed before the archive one.
+            Transazione.Commit()
+            Transazione = Nothing
+            Connessione.Close()
+
             TransazioneArchivio.Commit()
             ConnessioneArchivio.Close()
-
-            Transazione.Commit()
-            Connessione.Close()
             ConnessioneTemp.Close()
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
