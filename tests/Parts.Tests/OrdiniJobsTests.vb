@@ -169,6 +169,16 @@ Public Class OrdiniJobsTests
         Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_maga_mov WHERE PRODOTTO='CMP-OJ1' AND MAGAZZINO='TRANSITO'")) > 0, Msg(Html) & Log())
     End Sub
 
+    ' A recovery component reserves no stock, neither when added nor when the order's quantity changes.
+    <Fact>
+    Public Sub RecoveryComponentReservesNothingWhenTheOrderChanges()
+        Dim K = Crea("990017")
+        Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "aggiungicomponentedistintaordine&confermato=true&chiaveordine=" & K & "&componente=CMP-OJ1&coefficiente=2&magazzino=MAGT1&fase=&recupero=true")
+        Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "modificaordine&confermato=true&chiaveordine=" & K & "&magazzino=MAGT1&quantita=55&lineaproduzione=LTST&dataconsegnarichiesta=20240420")
+        Assert.True(CDec(Sql("SELECT QUANTITA FROM dt_ordprz_dis WHERE CHIAVEORDINE=? AND CODICEPRODOTTO='CMP-OJ1'", K)) = 110D, Msg(Html) & Log())
+        Assert.Equal(0D, CDec(Sql("SELECT COALESCE(SUM(QUANTITAIMPEGNATAPERPRODUZIONE), 0) FROM dt_maga_gia WHERE PRODOTTO='CMP-OJ1'")))
+    End Sub
+
     <Fact>
     Public Sub PlanningSimulationCopiesTheDailyLoads()
         Dim K = Crea("990013")
