@@ -200,7 +200,7 @@ Partial Public Class PegasoMobile
             If obj.signature IsNot Nothing Then
                 Dim NowDateTime As Date = Now
                 Dim SqlQueryFirma As String = "UPDATE dt_rapportini_head SET  " &
-                                              "FIRMATO = 1, FIRMATARIO = ?, DATAFIRMA = '" & NowDateTime.ToString("yyyy-MM-dd HH:mm:ss") & "' WHERE CHIAVE = " & obj.key
+                                              "FIRMATO = 1, FIRMATARIO = ?, DATAFIRMA = '" & NowDateTime.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' WHERE CHIAVE = " & obj.key
                 Dim cmdUpdateFirma As New OdbcCommand(SqlQueryFirma, DBData, DBDataTran)
                 cmdUpdateFirma.Parameters.AddWithValue("FIRMATARIO", Utility.ValidateString(obj.signature.Signatory, TelnoVan.TelnoVan.MatchType.TestoNormale))
                 Dim intDaVersione = cmdUpdateFirma.ExecuteNonQuery()

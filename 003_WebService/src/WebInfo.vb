@@ -54,8 +54,8 @@ Public Structure Notifica
         user = ObjNotifica.UtenteNotifica
         ' In the custom format ":" is the current culture's time separator, and no time zone
         ' is written.
-        creationDateTime = ObjNotifica.DataCreazione.ToString("yyyy-MM-dd HH:mm:ss")
-        dateTime = ObjNotifica.DataOraNotifica.ToString("yyyy-MM-dd HH:mm:ss")
+        creationDateTime = ObjNotifica.DataCreazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
+        dateTime = ObjNotifica.DataOraNotifica.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         application = ObjNotifica.ProgrammaOrigine
         Me.color = "#1c164d"
         ' The default color stays when the origin program has no entry in HashColori or maps

@@ -29,7 +29,7 @@ Partial Public Class OperazioniOrdine
             SQL &= " FROM dt_ordprz_ril"
             ' Strict less-than leaves out the source run and any run ending at the same moment.
             ' The fixed format keeps the date literal independent of the server culture.
-            SQL &= " WHERE DATAORAFINE<'" & objRilevOrigine.DataOraFine.ToString("yyyy-MM-dd HH:mm:ss") & "'"
+            SQL &= " WHERE DATAORAFINE<'" & objRilevOrigine.DataOraFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
             SQL &= " AND CHIAVEPROGRAMMA=" & objRilevOrigine.ChiaveProgramma
             SQL &= " GROUP BY CHIAVEPROGRAMMA"

@@ -439,10 +439,10 @@ Public Class ReportXlsRilevazioniProduzione
             Dim myDateTime As Date = Date.ParseExact(DataInizio.ToString, "yyyyMMdd", myDateTimeFormat)
             ' The start bound is midnight of DataInizio and the end bound is 23:59:59 of DataFine,
             ' so both days are included in full.
-            Dim myDateTimeString As String = myDateTime.ToString("yyyy-MM-dd 00:00:00")
+            Dim myDateTimeString As String = myDateTime.ToString("yyyy-MM-dd 00:00:00", System.Globalization.CultureInfo.InvariantCulture)
             SQLString += " WHERE dt_ordprz_ril.DATAORAINIZIO>='" & myDateTimeString & "' "
             myDateTime = Date.ParseExact(DataFine.ToString, "yyyyMMdd", myDateTimeFormat)
-            myDateTimeString = myDateTime.ToString("yyyy-MM-dd 23:59:59")
+            myDateTimeString = myDateTime.ToString("yyyy-MM-dd 23:59:59", System.Globalization.CultureInfo.InvariantCulture)
             ' A recording must start and end inside the range. One that starts inside but ends
             ' after DataFine is left out.
             SQLString += " AND dt_ordprz_ril.DATAORAFINE<='" & myDateTimeString & "' "

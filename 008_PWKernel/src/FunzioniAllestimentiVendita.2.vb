@@ -670,7 +670,7 @@ Partial Public Class FunzioniAllestimentiVendita
             Else
                 ' HH writes the hour in 24-hour form, so an afternoon shipment at 15:30 is stored
                 ' as 15:30:00.
-                sSQL &= "'" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss") & "',"             ' DataOraSpedizione
+                sSQL &= "'" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"             ' DataOraSpedizione
             End If
             sSQL &= "'" & Utility.ValidateString(DettagliRitiro, TelnoVan.TelnoVan.MatchType.LIKECaseSens) & "'," 'dettagli ritiro
             sSQL &= "'" & Utility.ValidateString(AspettoBeni1, TelnoVan.TelnoVan.MatchType.LIKECaseSens) & "'," 'aspetto1

@@ -69,7 +69,7 @@ Partial Public Class FunzioniAllestimentiVendita
             If DataOraSpedizione = #12:00:00 AM# Then
                 Sql = Sql & " DATAORASPEDIZIONE= NULL,"
             Else
-                Sql = Sql & " DATAORASPEDIZIONE='" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+                Sql = Sql & " DATAORASPEDIZIONE='" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             End If
             Sql = Sql & " DETTAGLIRITIRO='" & Utility.ValidateString(DettagliRitiro & "", 4) & "',"
             Sql = Sql & " ASPETTOESTERIOREDEIBENI1='" & Utility.ValidateString(AspettoBeni1 & "", 4) & "',"

@@ -107,7 +107,7 @@ Partial Public Class FunzioniAllestimentiVendita
             ValoriVar.Add("DATASCADENZA", DataScadenza)
             ' The creation time comes from the local clock, formatted with a 24-hour hour and
             ' seconds.
-            ValoriVar.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+            ValoriVar.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             ValoriVar.Add("KNOTAORIGINE", kNotaOrigine)
             ValoriVar.Add("RIPORTADDTVEN", Utility.Convert_BooleanToInt(RiportaDDTVen))
             ValoriVar.Add("RIPORTAPKLIST", Utility.Convert_BooleanToInt(RiportaPkList))

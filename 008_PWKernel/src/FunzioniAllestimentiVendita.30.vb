@@ -150,7 +150,7 @@ Partial Public Class FunzioniAllestimentiVendita
             ' CHIAVEDDT, ETICHETTE, CHIAVEFATTURA, MAILDDT and MAILFAT start at 0, which is the
             ' state the receive queue filters look for. A Nothing JSON is stored as an empty
             ' string, and any other JSON is trimmed first.
-            SQLString &= " (0, '', '', CURRENT_TIMESTAMP, ?, ?, ?, '', " & ChiaveAll & ", 0, 0, 0, '" & DataRic.ToString("yyyy-MM-dd HH:mm:ss") & "', '" & Utility.ValidateString(If(JSON, "").Trim, MatchType.SqlString) & "',0,0);"
+            SQLString &= " (0, '', '', CURRENT_TIMESTAMP, ?, ?, ?, '', " & ChiaveAll & ", 0, 0, 0, '" & DataRic.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Utility.ValidateString(If(JSON, "").Trim, MatchType.SqlString) & "',0,0);"
 
             Dim DBRS As New OdbcCommand(SQLString, DBData, DBDataTran)
             ' ODBC binds the ? markers by position and ignores parameter names, so these additions

@@ -200,7 +200,7 @@ Partial Public Class FunzioniAttrezzature
             stringaSQL = stringaSQL & "'" & Utility.ValidateString(Nota & "", TelnoVan.TelnoVan.MatchType.ALFANUM_NULL) & "',"
             ' Writes the creation time as year-month-day with a 24-hour clock. The same format is
             ' used on update.
-            stringaSQL = stringaSQL & "'" & DataOraCreazione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            stringaSQL = stringaSQL & "'" & DataOraCreazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             stringaSQL = stringaSQL & "'" & Utility.ValidateString(DipendenteCreazione & "", TelnoVan.TelnoVan.MatchType.ALFANUM_NULL) & "')"
             cmd = New OdbcCommand(stringaSQL, DBdata, DBdataTran)
             ' Exactly one row must be inserted. Any other count is treated as failure.
@@ -266,7 +266,7 @@ Partial Public Class FunzioniAttrezzature
             stringaSQL = stringaSQL & " VALORETEXT='" & Utility.ValidateString(ValoreText & "", TelnoVan.TelnoVan.MatchType.ALFANUM_NULL) & "',"
             stringaSQL = stringaSQL & " ESITO=" & CInt(Esito) & ","
             stringaSQL = stringaSQL & " NOTA='" & Utility.ValidateString(Nota & "", TelnoVan.TelnoVan.MatchType.ALFANUM_NULL) & "',"
-            stringaSQL = stringaSQL & " DATAORACREAZIONE='" & DataOraCreazione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            stringaSQL = stringaSQL & " DATAORACREAZIONE='" & DataOraCreazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             stringaSQL = stringaSQL & " DIPENDENTECREAZIONE='" & Utility.ValidateString(DipendenteCreazione & "", TelnoVan.TelnoVan.MatchType.ALFANUM_NULL) & "'"
             stringaSQL = stringaSQL & " WHERE CHIAVE=" & Chiave
             Dim cmd As New OdbcCommand(stringaSQL, DBdata, DBdataTran)

@@ -578,7 +578,7 @@ Partial Public Class FunzioniAttrezzature
       campi.Add("RIPORTASUREPORT", RiportaSuReport.ToString.ToLower)
       ' l'utente loggato
       campi.Add("PWINUSER", Login.Utente)
-      campi.Add("PWINDATE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+      campi.Add("PWINDATE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
 
       ' The column names in the table must match the dt_attr_coman_note fields. Returns the new
       ' note key, or 0 on failure.

@@ -301,7 +301,7 @@ Partial Public Class FunzioniCalendario
       hParametriAggiuntivi.Add("UTENTE", Login.Utente) 'Inserisce l'utente autore del commento
       ' DATAORA is stored as local-time text. The yyyy-MM-dd HH:mm:ss format makes text order
       ' match time order, which the DATAORA sort of the note list relies on.
-      hParametriAggiuntivi.Add("DATAORA", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+      hParametriAggiuntivi.Add("DATAORA", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
       ' Only a positive return value from InserisciNuovoCommento counts as success.
       If (oFunzioniCommenti.InserisciNuovoCommento(DBdata, DBdataTran, "dt_calendar_even_note", hParametriAggiuntivi, Nota, True, "", False, "", False) > 0) <> True Then Throw New Exception("er_InserisciNuovoCommento")
 

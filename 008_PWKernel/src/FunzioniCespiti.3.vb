@@ -401,7 +401,7 @@ Partial Public Class FunzioniCespiti
             ' DATAIMMISSIONE comes from the application's clock as text to the minute.
             ' DATAASSEGNAZIONE on the next lines is a yyyyMMdd number, and DATACHIUSURA is 0.
             StrSql = StrSql _
-                & "'','" & DateTime.Now.ToString("yyyy-MM-dd HH:mm") & "',?,"
+                & "'','" & DateTime.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "',?,"
             ValoriParametri.Add(Login.Utente & "")
             StrSql = StrSql _
                 & "'" & Utility.ValidateString((If(NuovaRichiesta.Oggetto, "")), TelnoVan.TelnoVan.MatchType.Text) & "',"

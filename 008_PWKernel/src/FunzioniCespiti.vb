@@ -279,7 +279,7 @@ Partial Public Class FunzioniCespiti
             End If
             ' DATAIMMISSIONE is text from the application machine's clock, precise to the minute.
             ' PWDATA instead comes from the database's CURRENT_TIMESTAMP, so the two may differ.
-            SQL &= "'','" & Date.Now.ToString("yyyy-MM-dd HH:mm") & "',?,"
+            SQL &= "'','" & Date.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "',?,"
             Parametri.Add(Login.Utente)
             SQL &= "?,"
             Parametri.Add(If(Oggetto, ""))
@@ -370,7 +370,7 @@ Partial Public Class FunzioniCespiti
             Else
                 SQL &= "'',"
             End If
-            SQL &= "'','" & Date.Now.ToString("yyyy-MM-dd HH:mm") & "',?,"
+            SQL &= "'','" & Date.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "',?,"
             ' Unlike the plain insert, the entering user comes from the caller rather than from
             ' the login.
             Parametri.Add(UtenteImmissione)

@@ -515,9 +515,9 @@ Partial Public Class FunzioniCommessa
             strSQL += "?,"
             ' Dates are written as "yyyy-MM-dd HH:mm:ss" text, for example Date.MinValue becomes
             ' "0001-01-01 00:00:00".
-            strSQL += "'" & dataRicCosti.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            strSQL += "'" & dataRicCosti.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             strSQL += "'" & Utility.ValidateString(If(paraRicCosti, ""), MatchType.SQL) & "',"
-            strSQL += "'" & dataRichElab.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            strSQL += "'" & dataRichElab.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             strSQL += "'" & Utility.ValidateString(If(userRichElab, ""), MatchType.SQL) & "',"
             strSQL += CInt(statoElab) & ","
             strSQL += "'" & Utility.ValidateString(If(risultato, ""), MatchType.SQL) & "')"
@@ -539,9 +539,9 @@ Partial Public Class FunzioniCommessa
             strSQL += " SET PWDATA=CURRENT_TIMESTAMP,"
             strSQL += " PWUTENTE='" & Login.Utente & "',"
             strSQL += " PWPROGRAMMA='" & Login.ApplicazioneDelTab & "',"
-            strSQL += " DATARICCOSTI='" & dataRicCosti.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            strSQL += " DATARICCOSTI='" & dataRicCosti.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             strSQL += " PARARICCOSTI='" & Utility.ValidateString(If(paraRicCosti, ""), MatchType.SQL) & "',"
-            strSQL += " DATARICHELAB='" & dataRichElab.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            strSQL += " DATARICHELAB='" & dataRichElab.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             strSQL += " USERRICHELAB='" & Utility.ValidateString(If(userRichElab, ""), MatchType.SQL) & "',"
             strSQL += " STATOELAB=" & CInt(statoElab) & ","
             strSQL += " RISULTATO='" & Utility.ValidateString(If(risultato, ""), MatchType.SQL) & "'"

@@ -97,7 +97,7 @@ Partial Public Class FunzioniCommessa
             Valori.Add("UTENTECREAZIONE", Login.Utente)
             ' Creation time is stored as text in 24-hour form with seconds, e.g. a time of 2:05:09
             ' p.m. is written as 14:05:09.
-            Valori.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+            Valori.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
 
             ' The returned value is the key of the new note. Zero or a negative number means the
             ' insert did not happen.

@@ -78,7 +78,7 @@ Partial Public Class FunzioniControlloQualita
             ' A new sample starts with an empty outcome until its measurements are evaluated.
             SQLString &= "''," 'esito iniziale
             SQLString &= "'" & Utility.ValidateString(Nota & "", MatchType.FreeText) & "',"
-            SQLString &= "'" & DataOraCreazione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            SQLString &= "'" & DataOraCreazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             SQLString &= "'" & Utility.ValidateString(DipendenteCreazione & "", MatchType.FreeText) & "',"
             ' ToString uses the current culture, which may write a decimal comma; swapping it for
             ' a dot gives a numeric literal SQL can read. For example, 1,23456789 is rounded and

@@ -128,7 +128,7 @@ Partial Public Class FunzioniControlloQualita
             End Select
             SQLQuery &= "'" & Utility.ValidateString(Nota & "", TelnoVan.TelnoVan.MatchType.Generico) & "',"
             ' This is a culture-independent timestamp literal.
-            SQLQuery &= "'" & DataOraCreazione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            SQLQuery &= "'" & DataOraCreazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             SQLQuery &= "'" & Utility.ValidateString(DipendenteCreazione & "", TelnoVan.TelnoVan.MatchType.Generico) & "',"
             SQLQuery &= ChiaveTestataLottoOrigine & ","
             SQLQuery &= Math.Round(QuantitaCampione, 6).ToString.Replace(",", ".") & ")"
@@ -233,7 +233,7 @@ Partial Public Class FunzioniControlloQualita
                     SQLQuery &= " ESITO='NF',"
             End Select
             SQLQuery &= " NOTA='" & Utility.ValidateString(Nota & "", TelnoVan.TelnoVan.MatchType.Generico) & "',"
-            SQLQuery &= " DATAORACREAZIONE='" & DataOraCreazione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            SQLQuery &= " DATAORACREAZIONE='" & DataOraCreazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             SQLQuery &= " DIPENDENTECREAZIONE='" & Utility.ValidateString(DipendenteCreazione & "", TelnoVan.TelnoVan.MatchType.Generico) & "',"
             SQLQuery &= " CHIAVETESTATALOTTOORIGINE=" & ChiaveTestataLottoOrigine & ","
             SQLQuery &= " QUANTITACAMPIONE=" & Math.Round(QuantitaCampione, 6).ToString.Replace(",", ".")

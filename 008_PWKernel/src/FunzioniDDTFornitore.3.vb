@@ -336,7 +336,7 @@ Partial Public Class FunzioniDDTFornitore
             Sql = Sql & "'" & Utility.ValidateString(MagazzinoDestinazione, TelnoVan.TelnoVan.MatchType.SoloCaratteriAlfanumericiConSegni) & "',"
             ' DATACREAZIONE is taken from the application's clock, while PWDATA uses the
             ' database's CURRENT_TIMESTAMP. The two can differ.
-            Sql = Sql & "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            Sql = Sql & "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             Sql = Sql & "0,"
             Sql = Sql & "'',"
             Sql = Sql & "'false',"

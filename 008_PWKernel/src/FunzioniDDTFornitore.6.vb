@@ -504,7 +504,7 @@ Partial Public Class FunzioniDDTFornitore
             CommentHash.Add("DATASCADENZA", DataScadenza)
             ' The creation time uses the application machine's local clock in yyyy-MM-dd HH:mm:ss.
             ' PWDATA, by contrast, comes from the database server.
-            CommentHash.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+            CommentHash.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
 
             ' A returned key of 0 or less counts as failure and is turned into an exception.
             If GestioneCommenti.InserisciNuovoCommento(DBdata, DBdataTran, "dt_ddtfor_head_note", CommentHash, Nota, True, "", False, "", False) <= 0 Then Throw New Exception("er_InserisciNuovoCommento")

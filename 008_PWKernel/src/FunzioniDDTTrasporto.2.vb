@@ -160,7 +160,7 @@ Partial Public Class FunzioniDDTTrasporto
             If DataOraSpedizione = CDate(Nothing) Then
                 Insert = Insert & "NULL,"
             Else
-                Insert = Insert & "'" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+                Insert = Insert & "'" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             End If
             Insert = Insert & "'" & Utility.ValidateString(ModalitaConsegna, MatchType.AllInText) & "',"
             Insert = Insert & "'" & Utility.ValidateString(ModalitaSpedizione, MatchType.AllInText) & "',"
@@ -189,7 +189,7 @@ Partial Public Class FunzioniDDTTrasporto
             Insert = Insert & ContattoRifSpedizione & ","
             Insert = Insert & Math.Round(TotaleVolume, 6).ToString.Replace(",", ".") & ","
             Insert = Insert & "'" & Login.Utente & "',"
-            Insert = Insert & "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            Insert = Insert & "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             Insert = Insert & "0,"
             Insert = Insert & "0)"
             Cmd = New OdbcCommand(Insert, DBdata, DBdataTran)

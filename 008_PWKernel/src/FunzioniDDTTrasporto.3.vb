@@ -87,7 +87,7 @@ Partial Public Class FunzioniDDTTrasporto
             If DataOraSpedizione = Nothing Then
                 aSQLString = aSQLString & " DATAORASPEDIZIONE= NULL,"
             Else
-                aSQLString = aSQLString & " DATAORASPEDIZIONE='" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+                aSQLString = aSQLString & " DATAORASPEDIZIONE='" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             End If
             aSQLString = aSQLString & " NUMEROPALLET=" & NumeroPallet & ","
             aSQLString = aSQLString & " PESOPALLET=" & Math.Round(PesoPallet, 6).ToString.Replace(",", ".") & ","

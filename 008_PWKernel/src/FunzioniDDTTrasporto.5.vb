@@ -85,7 +85,7 @@ Partial Public Class FunzioniDDTTrasporto
             CampiAddizionali.Add("ARGOMENTONOTA", ArgomentoNota)
             CampiAddizionali.Add("UTENTECREAZIONE", Me.Login.Utente)
             CampiAddizionali.Add("DATASCADENZA", DataScadenza)
-            CampiAddizionali.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+            CampiAddizionali.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
 
             ' A result of zero or less from InserisciNuovoCommento is treated as a failed insert.
             If f.InserisciNuovoCommento(DBdata, DBdataTran, "dt_ddttra_head_note", CampiAddizionali, Nota, True, "", False, "", False) <= 0 Then

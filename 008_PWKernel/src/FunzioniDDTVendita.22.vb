@@ -532,7 +532,7 @@ Partial Public Class FunzioniDDTVendita
 			Dati.Add("DATASCADENZA", DataScadenza)
 			' The creation date is the local time of the machine running this code, written as
 			' text; the update queries instead stamp PWDATA with the database's CURRENT_TIMESTAMP.
-			Dati.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+			Dati.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
 			Dati.Add("KNOTAORIGINE", kNotaOrigine)
 			Dati.Add("RIPORTAPKLIST", Utility.Convert_BooleanToInt(RiportaPkList))
 			Dati.Add("RIPORTAFATVEN", Utility.Convert_BooleanToInt(RiportaFatVen))

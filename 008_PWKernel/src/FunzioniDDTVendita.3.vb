@@ -92,7 +92,7 @@ Partial Public Class FunzioniDDTVendita
                         "'" & Utility.ValidateString(ModalitaSpedizione) & "',"
             ' A Date compared with Nothing tests for the default value, so an unset shipping date
             ' is stored as NULL rather than as year 1.
-            If DataOraSpedizione = Nothing Then Sql = Sql + "NULL," Else Sql = Sql + "'" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            If DataOraSpedizione = Nothing Then Sql = Sql + "NULL," Else Sql = Sql + "'" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             Sql = Sql + "'" & Utility.ValidateString(Vettore) & "'," & _
                         "'" & Utility.ValidateString(Vettore2) & "'," & _
                         0 & "," & _
@@ -117,7 +117,7 @@ Partial Public Class FunzioniDDTVendita
             Sql = Sql + DataDDT.ToString.Substring(0, 4) + ","
             Sql = Sql + "?," & 0 & ","
 
-            If DataConsegnaReale = Nothing Then Sql = Sql + "NULL," Else Sql = Sql + "'" & DataConsegnaReale.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            If DataConsegnaReale = Nothing Then Sql = Sql + "NULL," Else Sql = Sql + "'" & DataConsegnaReale.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
 
             Sql = Sql & Math.Round(TotaleVolumeTeorico, 6).ToString.Replace(",", ".") & ","
 

@@ -408,7 +408,7 @@ Partial Public Class FunzioniDDTVendita
             SQLstring &= " PWPROGRAMMA='" & Login.ApplicazioneDelTab & "',"
             SQLstring &= " INVIATO=1,"
             ' The send time is stored as local-time text to the minute; seconds are dropped.
-            SQLstring &= " DATAORAINVIO='" & DateTime.Now.ToString("yyyy-MM-dd HH:mm") & "',"
+            SQLstring &= " DATAORAINVIO='" & DateTime.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "',"
             SQLstring &= " UTENTEINVIO='" & Login.Utente & "'"
             SQLstring &= " WHERE CHIAVE=" & Integer.Parse(ChiaveRiga)
             Dim Comando As OdbcCommand = Nothing

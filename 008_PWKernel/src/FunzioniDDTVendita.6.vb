@@ -56,7 +56,7 @@ Partial Public Class FunzioniDDTVendita
             If DataOraSpedizione = System.DateTime.MinValue Then
                 Istruzione &= " DATAORASPEDIZIONE=NULL,"
             Else
-                Istruzione &= " DATAORASPEDIZIONE='" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+                Istruzione &= " DATAORASPEDIZIONE='" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             End If
             Istruzione &= " VETTORE=?,"
             Istruzione &= " VETTORE2=?,"
@@ -87,7 +87,7 @@ Partial Public Class FunzioniDDTVendita
             If DataConsegnaReale = System.DateTime.MinValue Then
                 Istruzione &= " DATACONSEGNAREALE=NULL"
             Else
-                Istruzione &= " DATACONSEGNAREALE='" & DataConsegnaReale.ToString("yyyy-MM-dd HH:mm:ss") & "'"
+                Istruzione &= " DATACONSEGNAREALE='" & DataConsegnaReale.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
             Istruzione &= " WHERE CHIAVE=" & ChiaveDDT
             Dim Comando As Odbc.OdbcCommand = New Odbc.OdbcCommand(Istruzione, DBdata, DBdataTran)

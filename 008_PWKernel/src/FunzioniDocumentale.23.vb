@@ -98,10 +98,10 @@ Partial Public Class FunzioniDocumentale
                 Result = Result & " AND DESCRIZIONE LIKE '%" & TestoSQL((Filtri.DescrizioneDoc & "").Trim) & "%'"
             End If
             If dataRegda > 0 Then
-                Result = Result & " AND DATAORASALVATAGGIO>='" & DateTime.ParseExact(CStr(dataRegda), "yyyyMMdd", New DateTimeFormatInfo).ToString("yyyy-MM-dd 00:00:00") & "'"
+                Result = Result & " AND DATAORASALVATAGGIO>='" & DateTime.ParseExact(CStr(dataRegda), "yyyyMMdd", New DateTimeFormatInfo).ToString("yyyy-MM-dd 00:00:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
             If Utility.IsDate((Filtri.DataRegistrazioneA & "").Trim) Then
-                Result = Result & " AND DATAORASALVATAGGIO<='" & DateTime.ParseExact(Filtri.DataRegistrazioneA, "yyyyMMdd", New DateTimeFormatInfo).ToString("yyyy-MM-dd 23:59:59") & "'"
+                Result = Result & " AND DATAORASALVATAGGIO<='" & DateTime.ParseExact(Filtri.DataRegistrazioneA, "yyyyMMdd", New DateTimeFormatInfo).ToString("yyyy-MM-dd 23:59:59", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
             If Utility.IsDate((Filtri.DataDocumentoDa & "").Trim) Then
                 Result = Result & " AND DATA>= " & (Filtri.DataDocumentoDa & "").Trim

@@ -45,7 +45,7 @@ Partial Public Class FunzioniDocumentale
             mySQL = mySQL & "?,"
             Parametri.Add(NumeroDocumento & "")
             mySQL = mySQL & DataDocumento.ToString & ","
-            mySQL = mySQL & "'" & DataSalvataggio.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            mySQL = mySQL & "'" & DataSalvataggio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             Select Case TipoPercorso
                 Case FunzioniDocumentale.TipoPercorso.Assoluto
                     mySQL = mySQL & "'" & "ASSOLUTO" & "',"
@@ -385,7 +385,7 @@ Partial Public Class FunzioniDocumentale
             Dim Parametri As New List(Of String)
             ' This assignment is always present, so the SET list is never empty when its last
             ' character is cut.
-            queryStr = queryStr & " DATAORASALVATAGGIO='" & DataSalvataggio.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            queryStr = queryStr & " DATAORASALVATAGGIO='" & DataSalvataggio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             If UtenteProprietario IsNot Nothing Then
                 queryStr = queryStr & " UTENTEPROPRIETARIO=?,"
                 Parametri.Add(UtenteProprietario & "")

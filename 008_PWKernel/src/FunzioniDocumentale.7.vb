@@ -226,7 +226,7 @@ Partial Public Class FunzioniDocumentale
             ' this marker and must stay the only "?" in the text.
             Sql = Sql & " USERAPPROVAZIONE = ?,"
             ' Only whole seconds are kept; fractions of a second in DataApprovazione are dropped.
-            Sql = Sql & " DATAAPPROVAZIONE = '" & DataApprovazione.ToString("yyyy-MM-dd HH:mm:ss") & "'"
+            Sql = Sql & " DATAAPPROVAZIONE = '" & DataApprovazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             Sql = Sql & " WHERE CODICE = " & CodiceDoc
             OdbcCmd = New OdbcCommand(Sql, DBData, DBDataTran)
             ' Nothing becomes an empty string and surrounding blanks are trimmed before storage.

@@ -547,7 +547,7 @@ Partial Public Class FunzioniElementi
             STRSql += " INVIATO=1,"
             ' The send time comes from the local clock, formatted as yyyy-MM-dd HH:mm, so seconds
             ' are dropped.
-            STRSql += " DATAORAINVIO='" & DateTime.Now.ToString("yyyy-MM-dd HH:mm") & "',"
+            STRSql += " DATAORAINVIO='" & DateTime.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "',"
             STRSql += " UTENTEINVIO=?"
             ' ChiaveRiga must parse as an Integer. Otherwise Integer.Parse throws, the catch rolls
             ' the transaction back and the method returns False.

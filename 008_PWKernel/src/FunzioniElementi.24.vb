@@ -257,7 +257,7 @@ Partial Public Class FunzioniElementi
                     CampiValore.Add("UTENTECREAZIONE", Login.Utente)
                     CampiValore.Add("DATASCADENZA", DataScadenza)
                     ' The creation time is stored as local time text in yyyy-MM-dd HH:mm:ss form.
-                    CampiValore.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+                    CampiValore.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
                     ' TipoNota is stored as its underlying integer.
                     CampiValore.Add("TIPONOTA", Integer.Parse(TipoNota))
 
@@ -280,7 +280,7 @@ Partial Public Class FunzioniElementi
                 CampiValore.Add("ARGOMENTONOTA", ArgomentoNota)
                 CampiValore.Add("UTENTECREAZIONE", Login.Utente)
                 CampiValore.Add("DATASCADENZA", DataScadenza)
-                CampiValore.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+                CampiValore.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
                 CampiValore.Add("TIPONOTA", Integer.Parse(TipoNota))
 
                 If FunzioniN.InserisciNuovoCommento(DBdata, DBdataTran, "an_enti_note", CampiValore, Nota, True, "", False, "", False) <= 0 Then Throw New Exception("er_InserisciNuovoCommento")
@@ -358,7 +358,7 @@ Partial Public Class FunzioniElementi
             CampiValore.Add("ARGOMENTONOTA", ArgomentoNota)
             CampiValore.Add("UTENTECREAZIONE", Login.Utente)
             CampiValore.Add("DATASCADENZA", DataScadenza)
-            CampiValore.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+            CampiValore.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             CampiValore.Add("TIPONOTA", Integer.Parse(TipoNota))
 
             If FunzioniN.InserisciNuovoCommento(DBdata, DBdataTran, "an_enti_note", CampiValore, Nota, True, "", False, "", False) <= 0 Then Throw New Exception("er_InserisciNuovoCommento")
@@ -458,7 +458,7 @@ Partial Public Class FunzioniElementi
                         CampiValore.Add("ARGOMENTONOTA", ArgomentoNota)
                         CampiValore.Add("UTENTECREAZIONE", Login.Utente)
                         CampiValore.Add("DATASCADENZA", DataScadenza)
-                        CampiValore.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+                        CampiValore.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
                         CampiValore.Add("TIPONOTA", NotaOrigine.CampiCodice("TIPONOTA"))
 
                         If funzioniN.InserisciNuovoCommento(DBdata, DBdataTran, "an_enti_note", CampiValore, LinguaItem.Valore, True, "", False, "", False) <= 0 Then Throw New Exception("er_InserisciNuovoCommento")

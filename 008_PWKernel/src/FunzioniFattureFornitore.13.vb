@@ -297,7 +297,7 @@ Partial Public Class FunzioniFattureFornitore
             Campi.Add("DATASCADENZA", DataScadenza)
             ' The creation time uses this machine's local clock in 24-hour form, so nine past
             ' three in the afternoon is stored as 15:09:00.
-            Campi.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+            Campi.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
 
             'Inserisco la nota
             If Note.InserisciNuovoCommento(DBdata, DBdataTran, "dt_fatfor_head_note", Campi, Nota, True, "", False, "", False) <= 0 Then Throw New Exception("er_InserisciNuovoCommento")

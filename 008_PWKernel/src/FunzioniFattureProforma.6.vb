@@ -540,7 +540,7 @@ Partial Public Class FunzioniFattureProforma
             DatiNota.Add("UTENTECREAZIONE", Login.Utente)
             DatiNota.Add("DATASCADENZA", DataScadenza)
             ' The creation time is local server time, stored as text in yyyy-MM-dd HH:mm:ss.
-            DatiNota.Add("DATACREAZIONE", Date.Now().ToString("yyyy-MM-dd HH:mm:ss"))
+            DatiNota.Add("DATACREAZIONE", Date.Now().ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             If FunzioniCommenti.InserisciNuovoCommento(DBdata, DBdataTran, "dt_fatpro_head_note", DatiNota, Nota, True, "", False,
                                                     UtenteScrittura, False) <= 0 Then
                 Throw New Exception("er_InserisciNuovoCommento")

@@ -197,7 +197,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             Sql = "SELECT * FROM dt_accessi_regospiti WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND CODICEOSPITE = ?"
             ' The time part of DataIngresso is ignored. An entry at 14:30 searches from 00:00:00
             ' to 23:59:59 of that same day, so any entry on that calendar day matches.
-            Sql = Sql & " AND DATAINGRESSO >= '" & DataIngresso.ToString("yyyy-MM-dd 00:00:00") & "' AND  DATAINGRESSO <= '" & DataIngresso.ToString("yyyy-MM-dd 23:59:59") & "'"
+            Sql = Sql & " AND DATAINGRESSO >= '" & DataIngresso.ToString("yyyy-MM-dd 00:00:00", System.Globalization.CultureInfo.InvariantCulture) & "' AND  DATAINGRESSO <= '" & DataIngresso.ToString("yyyy-MM-dd 23:59:59", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
             Dim cmd As OdbcCommand = Nothing
             If DBdataTran Is Nothing Then
@@ -302,10 +302,10 @@ Partial Public Class FunzioniGestioneAccessiHR
             Sql = Sql & "'" & Utility.ValidateString(CodiceOspite, MatchType.Stringa) & "',"
             Sql = Sql & "'" & Utility.ValidateString(CodiceDispositivoIngresso, MatchType.Stringa) & "',"
             Sql = Sql & "'" & Utility.ValidateString(CodiceDispositivoUscita, MatchType.Stringa) & "',"
-            Sql = Sql & "'" & DataIngresso.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            Sql = Sql & "'" & DataIngresso.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             ' A DataUscita left at its default value is stored as NULL, meaning the visitor has
             ' not exited yet. Any other value is written with seconds precision.
-            Sql = Sql & If(DataUscita = Nothing, "NULL", "'" & DataUscita.ToString("yyyy-MM-dd HH:mm:ss") & "'") & ","
+            Sql = Sql & If(DataUscita = Nothing, "NULL", "'" & DataUscita.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'") & ","
             Sql = Sql & "'" & Utility.ValidateString(CodiceSede, MatchType.Stringa) & "'"
             Sql = Sql & ")"
 
@@ -399,11 +399,11 @@ Partial Public Class FunzioniGestioneAccessiHR
             Sql = Sql & " CODICEOSPITE = '" & Utility.ValidateString(CodiceOspite, MatchType.Stringa) & "',"
             Sql = Sql & " CODICEDISPOSITIVOINGRESSO = '" & Utility.ValidateString(CodiceDispositivoIngresso, MatchType.Stringa) & "',"
             Sql = Sql & " CODICEDISPOSITIVOUSCITA = '" & Utility.ValidateString(CodiceDispositivoUscita, MatchType.Stringa) & "',"
-            Sql = Sql & " DATAINGRESSO = '" & DataIngresso.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            Sql = Sql & " DATAINGRESSO = '" & DataIngresso.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             ' As in the insert, a default DataUscita clears the exit to NULL. Every column is
             ' overwritten, so callers must pass the current values for fields they do not mean to
             ' change.
-            Sql = Sql & " DATAUSCITA = " & If(DataUscita = Nothing, "NULL", "'" & DataUscita.ToString("yyyy-MM-dd HH:mm:ss") & "'") & ","
+            Sql = Sql & " DATAUSCITA = " & If(DataUscita = Nothing, "NULL", "'" & DataUscita.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'") & ","
             Sql = Sql & " CODICESEDE = '" & Utility.ValidateString(CodiceSede, MatchType.Stringa) & "'"
             Sql = Sql & " WHERE CHIAVE = " & Chiave
 

@@ -65,8 +65,8 @@ Partial Public Class FunzioniGestioneAccessiHR
             AggiungiParametro(DbCommand, Ospite)
             ' Dates are sent as "yyyy-MM-dd HH:mm:ss" strings, so fractions of a second are
             ' dropped. The lookup by DATAORA formats its value the same way to get an exact match.
-            AggiungiParametro(DbCommand, DataOra.ToString("yyyy-MM-dd HH:mm:ss"))
-            AggiungiParametro(DbCommand, DataOraTimbr.ToString("yyyy-MM-dd HH:mm:ss"))
+            AggiungiParametro(DbCommand, DataOra.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
+            AggiungiParametro(DbCommand, DataOraTimbr.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             AggiungiParametro(DbCommand, Badge)
             AggiungiParametro(DbCommand, UUID)
             AggiungiParametro(DbCommand, Gruppo)
@@ -236,8 +236,8 @@ Partial Public Class FunzioniGestioneAccessiHR
             AggiungiParametro(DbCommand, Login.Utente)
             AggiungiParametro(DbCommand, Login.ApplicazioneDelTab)
             AggiungiParametro(DbCommand, Ospite)
-            AggiungiParametro(DbCommand, DataOra.ToString("yyyy-MM-dd HH:mm:ss"))
-            AggiungiParametro(DbCommand, DataOraTimbr.ToString("yyyy-MM-dd HH:mm:ss"))
+            AggiungiParametro(DbCommand, DataOra.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
+            AggiungiParametro(DbCommand, DataOraTimbr.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             AggiungiParametro(DbCommand, Badge)
             AggiungiParametro(DbCommand, UUID)
             AggiungiParametro(DbCommand, Gruppo)
@@ -397,7 +397,7 @@ Partial Public Class FunzioniGestioneAccessiHR
                 ODBCCommand = New OdbcCommand(sSQL, DBdata, DBdataTran)
             End If
             AggiungiParametro(ODBCCommand, Login.Azienda)
-            AggiungiParametro(ODBCCommand, Data.ToString("yyyy-MM-dd HH:mm:ss"))
+            AggiungiParametro(ODBCCommand, Data.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             AggiungiParametro(ODBCCommand, Ospite)
             AggiungiParametro(ODBCCommand, CInt(TipoTimbratura))
             Dim da As OdbcDataAdapter
@@ -500,8 +500,8 @@ Partial Public Class FunzioniGestioneAccessiHR
             ' Only eight markers are bound here, in column order: session, user, program, company,
             ' DATAORA, DATAORATIMBR, BADGE, TIPOTIMBRATURA.
             AggiungiParametro(DbCommand, Login.Azienda)
-            AggiungiParametro(DbCommand, DataOra.ToString("yyyy-MM-dd HH:mm:ss"))
-            AggiungiParametro(DbCommand, DataOraTimbr.ToString("yyyy-MM-dd HH:mm:ss"))
+            AggiungiParametro(DbCommand, DataOra.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
+            AggiungiParametro(DbCommand, DataOraTimbr.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             AggiungiParametro(DbCommand, Badge)
             AggiungiParametro(DbCommand, CInt(TipoTimbratura))
             If DbCommand.ExecuteNonQuery <> 1 Then Throw New Exception("er_InserisciAnagraficaOspite")

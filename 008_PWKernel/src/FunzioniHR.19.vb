@@ -76,7 +76,7 @@ Partial Public Class FunzioniHR
                         "(DITTA IS NULL OR DITTA = '' OR DITTA = '" & Login.Azienda & "')" & _
                         " AND (STATO IS NULL OR STATO = '')"
             ' Exact match to the second. A record with any other seconds value is not found.
-            strSQL = strSQL & " AND DATAORA = '" & Data.ToString("yyyy-MM-dd HH:mm:ss") & "'"
+            strSQL = strSQL & " AND DATAORA = '" & Data.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             strSQL = strSQL & " AND DIPENDENTE = '" & Utility.ValidateString((Dipendente & "").Trim, MatchType.Stringa) & "'"
             Dim Enum1 As IEnumerator(Of DataRow) = Utility.GetIEnumerator(DBData, DBDataTran, strSQL)
             If IsNothing(Enum1) Then
@@ -199,8 +199,8 @@ Partial Public Class FunzioniHR
             ' With no shift code, the window is the whole calendar day, from D 00:00 inclusive to
             ' D+1 00:00 exclusive.
             If (ObjTurno.Codice & "").Trim = "" Then
-                strSQL = strSQL & " AND DATAORA >= '" & Data.ToString("yyyy-MM-dd 00:00:00") & "'" & _
-                        " AND DATAORA < '" & Data.AddDays(+1).ToString("yyyy-MM-dd 00:00:00") & "'"
+                strSQL = strSQL & " AND DATAORA >= '" & Data.ToString("yyyy-MM-dd 00:00:00", System.Globalization.CultureInfo.InvariantCulture) & "'" & _
+                        " AND DATAORA < '" & Data.AddDays(+1).ToString("yyyy-MM-dd 00:00:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
             Else
                 Dim DataOraIniTurno = New DateTime(Data.Year, Data.Month, Data.Day, ObjTurno.OraInizioTurno.Hours, ObjTurno.OraInizioTurno.Minutes, ObjTurno.OraInizioTurno.Seconds)
                 ' Start of the search window: shift start on the given date, moved back 7 hours.
@@ -219,8 +219,8 @@ Partial Public Class FunzioniHR
                 DataOraFinTurno = DataOraFinTurno.AddHours(+7)
 
                 ' Both bounds are inclusive here, unlike the calendar-day case above.
-                strSQL = strSQL & " AND DATAORA >= '" & DataOraIniTurno.ToString("yyyy-MM-dd HH:mm:ss") & "'" & _
-                        " AND DATAORA <= '" & DataOraFinTurno.ToString("yyyy-MM-dd HH:mm:ss") & "'"
+                strSQL = strSQL & " AND DATAORA >= '" & DataOraIniTurno.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'" & _
+                        " AND DATAORA <= '" & DataOraFinTurno.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
             strSQL = strSQL & " AND DIPENDENTE = '" & Utility.ValidateString((Dipendente & "").Trim, MatchType.Stringa) & "'"
             strSQL = strSQL & " ORDER BY DATAORA ASC"
@@ -345,8 +345,8 @@ Partial Public Class FunzioniHR
             ' On an empty table it starts at 1.
             strSQL = strSQL & "(SELECT COALESCE(MAX(CHIAVE)+1,1) FROM dt_timbr AS NEWK),"
             strSQL = strSQL & "'" & Utility.ValidateString((Dipendente & "").Trim, MatchType.Stringa) & "',"
-            strSQL = strSQL & "'" & Utility.ValidateString((DataOra.ToString("yyyy-MM-dd HH:mm:ss") & "").Trim, MatchType.Stringa) & "',"
-            strSQL = strSQL & "'" & Utility.ValidateString((DataOraTimbr.ToString("yyyy-MM-dd HH:mm:ss") & "").Trim, MatchType.Stringa) & "',"
+            strSQL = strSQL & "'" & Utility.ValidateString((DataOra.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "").Trim, MatchType.Stringa) & "',"
+            strSQL = strSQL & "'" & Utility.ValidateString((DataOraTimbr.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "").Trim, MatchType.Stringa) & "',"
             strSQL = strSQL & CInt(TipoTimbr) & ","
             strSQL = strSQL & CInt(Manuale) & ","
             strSQL = strSQL & "'" & Utility.ValidateString((Badge & "").Trim, MatchType.Stringa) & "',"
@@ -414,11 +414,11 @@ Partial Public Class FunzioniHR
         Try
             Dim strSQL = "UPDATE dt_timbr SET PWDATA = CURRENT_TIMESTAMP, PWUTENTE = '" & Login.Utente & "', PWPROGRAMMA = '" & Login.ApplicazioneDelTab & "',"
             strSQL = strSQL & " DIPENDENTE = '" & Utility.ValidateString((Dipendente & "").Trim, MatchType.Stringa) & "',"
-            strSQL = strSQL & " DATAORA = '" & Utility.ValidateString((DataOra.ToString("yyyy-MM-dd HH:mm:ss") & "").Trim, MatchType.Stringa) & "',"
+            strSQL = strSQL & " DATAORA = '" & Utility.ValidateString((DataOra.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "").Trim, MatchType.Stringa) & "',"
             ' Only manual records have their original clock time overwritten. For the others
             ' DATAORATIMBR keeps the time the terminal recorded.
             If IsManuale Then
-                strSQL = strSQL & " DATAORATIMBR = '" & Utility.ValidateString((DataOra.ToString("yyyy-MM-dd HH:mm:ss") & "").Trim, MatchType.Stringa) & "',"
+                strSQL = strSQL & " DATAORATIMBR = '" & Utility.ValidateString((DataOra.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "").Trim, MatchType.Stringa) & "',"
             End If
             strSQL = strSQL & " TIPOTIMBR = " & CInt(TipoTimbr) & ","
             strSQL = strSQL & " OSSERVAZIONI = '" & Utility.ValidateString((Osservazioni & "").Trim, MatchType.Testo) & "'"

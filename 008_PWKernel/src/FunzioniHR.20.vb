@@ -264,9 +264,9 @@ Partial Public Class FunzioniHR
       sqlInsert = sqlInsert & "(SELECT COALESCE(MAX(CHIAVE)+1,1) FROM dt_timbr_nodip AS NEWK),"
 
       ' Dates go into the SQL text to the second. Milliseconds are dropped.
-      sqlInsert = sqlInsert & "'" & Utility.ValidateString((DataOra.ToString("yyyy-MM-dd HH:mm:ss") & "").Trim, TelnoVan.TelnoVan.MatchType.TestoLibero) & "',"
+      sqlInsert = sqlInsert & "'" & Utility.ValidateString((DataOra.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "").Trim, TelnoVan.TelnoVan.MatchType.TestoLibero) & "',"
 
-      sqlInsert = sqlInsert & "'" & Utility.ValidateString((DataOraTimbr.ToString("yyyy-MM-dd HH:mm:ss") & "").Trim, TelnoVan.TelnoVan.MatchType.TestoLibero) & "',"
+      sqlInsert = sqlInsert & "'" & Utility.ValidateString((DataOraTimbr.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "").Trim, TelnoVan.TelnoVan.MatchType.TestoLibero) & "',"
 
       sqlInsert = sqlInsert & (TipoTimbr) & ","
 

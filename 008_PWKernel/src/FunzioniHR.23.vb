@@ -290,8 +290,8 @@ Partial Public Class FunzioniHR
             ' Matching is exact to the second against the formatted text. Fractional seconds in
             ' DataInizio or DataFine are dropped by the format, and the stored value must equal
             ' the string.
-            sSQL &= " AND DATAINIZIO = '" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss") & "'"
-            sSQL &= " AND DATAFINE = '" & DataFine.ToString("yyyy-MM-dd HH:mm:ss") & "'"
+            sSQL &= " AND DATAINIZIO = '" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
+            sSQL &= " AND DATAFINE = '" & DataFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
             Dim TimbrEffEnum As IEnumerator(Of DataRow) = Utility.GetIEnumerator(DBData, DBDataTran, sSQL)
 
@@ -356,8 +356,8 @@ Partial Public Class FunzioniHR
             ' This is a containment test. A record is returned only if it starts at or after
             ' DataInizio and ends at or before DataFine, so a record crossing either bound is
             ' excluded.
-            sSQL &= " AND DATAINIZIO >= '" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss") & "'"
-            sSQL &= " AND DATAFINE <= '" & DataFine.ToString("yyyy-MM-dd HH:mm:ss") & "'"
+            sSQL &= " AND DATAINIZIO >= '" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
+            sSQL &= " AND DATAFINE <= '" & DataFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
             ' Callers receive the records in start-time order.
             sSQL &= " ORDER BY DATAINIZIO ASC"

@@ -145,11 +145,11 @@ Partial Public Class FunzioniHR
             sSQL += Data & ","
             ' Dates use a fixed 24-hour format with year first, so the text does not depend on the
             ' server culture.
-            sSQL += "'" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            sSQL += "'" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             ' Enum values are concatenated as their numeric values, so the stored codes follow the
             ' enum numbering.
             sSQL += TipoDataInizio & ","
-            sSQL += "'" & DataFine.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            sSQL += "'" & DataFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             sSQL += TipoDataFine & ","
             ' Hours are rounded to 6 decimals away from zero, for example 1.2345675 becomes
             ' 1.234568. The comma is then swapped for a dot because ToString follows the current
@@ -307,8 +307,8 @@ Partial Public Class FunzioniHR
             ' aggiorno
             Dim sSQL As String
             sSQL = "UPDATE dt_timbr_eff SET PWDATA = CURRENT_TIMESTAMP, PWUTENTE = '" & Me.Login.Utente & "', PWPROGRAMMA = '" & Me.Login.ApplicazioneDelTab & "',"
-            sSQL &= " DATAINIZIO= '" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss") & "',"
-            sSQL &= " DATAFINE= '" & DataFine.ToString("yyyy-MM-dd HH:mm:ss") & "'"
+            sSQL &= " DATAINIZIO= '" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
+            sSQL &= " DATAFINE= '" & DataFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             sSQL &= " WHERE CHIAVE = " & Chiave
             Dim DBACom As New OdbcCommand(sSQL, DBData, DBDataTran)
             ' A key that matches no row counts as a failure, like any count other than 1.

@@ -200,8 +200,8 @@ Partial Public Class FunzioniHR
 			cmd &= ChiaveRich & ","
 			cmd &= "'" & Utility.ValidateString((Dipendente & "").Trim, TelnoVan.TelnoVan.MatchType.Stringa) & "',"
 			cmd &= "'" & Utility.ValidateString((Squadra & "").Trim, TelnoVan.TelnoVan.MatchType.Stringa) & "',"
-			cmd &= "'" & DataOraInizio.ToString("yyyy-MM-dd HH:mm:ss") & "',"
-			cmd &= "'" & DataOraFine.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+			cmd &= "'" & DataOraInizio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
+			cmd &= "'" & DataOraFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
 			cmd &= Applicazione & ","
 			cmd &= KGiustif
 			cmd &= ");"

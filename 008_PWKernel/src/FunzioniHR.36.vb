@@ -513,8 +513,8 @@ Partial Public Class FunzioniHR
 
             ' The match is exact to the second, unlike RecuperaGiustifDaDipendenteDate, which
             ' drops the seconds.
-            lSQL = lSQL & " AND DATAINIZIO = '" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss") & "'"
-            lSQL = lSQL & " AND DATAFINE = '" & DataFine.ToString("yyyy-MM-dd HH:mm:ss") & "'"
+            lSQL = lSQL & " AND DATAINIZIO = '" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
+            lSQL = lSQL & " AND DATAFINE = '" & DataFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
 
             Dim oDBCommand As OdbcCommand = Nothing
             If DBDataTran Is Nothing Then
@@ -599,8 +599,8 @@ Partial Public Class FunzioniHR
             ' Seconds are forced to 00, so the match works at minute precision. For example,
             ' 08:30:45 is sent as 08:30:00, and a stored row with non-zero seconds will not match
             ' an exact test.
-            Dim DataInizioString As String = DataInizio.ToString("yyyy-MM-dd HH:mm:00")
-            Dim DataFineString As String = DataFine.ToString("yyyy-MM-dd HH:mm:00")
+            Dim DataInizioString As String = DataInizio.ToString("yyyy-MM-dd HH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
+            Dim DataFineString As String = DataFine.ToString("yyyy-MM-dd HH:mm:00", System.Globalization.CultureInfo.InvariantCulture)
 
             ' The flags are checked in order: CheckFerie wins over CheckFestiv, which wins over
             ' CheckGiustif. With all three False, the clocking table is searched.

@@ -56,8 +56,8 @@ Partial Public Class FunzioniHR
             ' same order as PWUTENTE, PWPROGRAMMA. The parameter names are not used for matching.
             Query = " UPDATE dt_giustif_rich SET PWDATA = CURRENT_TIMESTAMP, PWUTENTE = ?, PWPROGRAMMA = ?,"
             Query &= " CODGIUSTIF = '" & Utility.ValidateString((Giustificativo & "").Trim, MatchType.StrictWRQuotes) & "',"
-            Query &= " DATAINIZIO = '" & DataOraInizio.ToString("yyyy-MM-dd HH:mm:ss") & "',"
-            Query &= " DATAFINE = '" & DataOraFine.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            Query &= " DATAINIZIO = '" & DataOraInizio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
+            Query &= " DATAFINE = '" & DataOraFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             Query &= " GIORNATAINTERA = " & CStr(Utility.Convert_BooleanToInt(GiornataIntera)) & ","
             Query &= " NOTA = '" & Utility.ValidateString((Nota & "").Trim, MatchType.StrictWRQuotes) & "'"
             Query &= " WHERE CHIAVE = " & Chiave

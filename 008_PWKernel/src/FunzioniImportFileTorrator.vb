@@ -239,7 +239,7 @@ Public Class FunzioniImportFileTorrator
             SQLCmd = SQLCmd & " VALUES(0," _
                 & "'','',CURRENT_TIMESTAMP,?,?,'',?," _
                 & "?," _
-                & "'" & DateTime.Now.ToString("yyyy-MM-dd HH:mm") & "'," _
+                & "'" & DateTime.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "'," _
                 & "?," _
                 & "?," _
                 & MeseRiferimento & "," _

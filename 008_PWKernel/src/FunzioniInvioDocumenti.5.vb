@@ -228,7 +228,7 @@ Partial Public Class FunzioniInvioDocumenti
             wrkDatiCmd.Parameters.AddWithValue("@CONFERMALETTURA", ConfermaDiLettura.ToString.ToLower)
             wrkDatiCmd.Parameters.AddWithValue("@FEEDBACK", FeedBack.ToString.ToLower)
             wrkDatiCmd.Parameters.AddWithValue("@DESCRIZIONETIPODOCUMENTO", DescrizioneTipoDocumento & "")
-            wrkDatiCmd.Parameters.AddWithValue("@DATAORAINVIO", DataOraInvio.ToString("yyy-MM-dd HH:mm:ss"))
+            wrkDatiCmd.Parameters.AddWithValue("@DATAORAINVIO", DataOraInvio.ToString("yyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             ' Exactly one inserted row is required; any other count is an error.
             If wrkDatiCmd.ExecuteNonQuery <> 1 Then Throw New Exception("er_InsericiMailDaInviare_Dati")
 

@@ -368,7 +368,7 @@ Partial Public Class FunzioniInvioDocumenti
                 SqlIns &= "'MAIL',"
                 ' The timestamp is local time, taken for each document, so rows from one send can
                 ' differ by a second.
-                SqlIns &= "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+                SqlIns &= "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
                 SqlIns &= "'',"
                 SqlIns &= "'" & Me.Utility.ValidateString(If(Intestatario, ""), TelnoVan.TelnoVan.MatchType.Sql) & "',"
                 SqlIns &= "'" & Me.Utility.ValidateString(If(IndirizzoInvio, ""), TelnoVan.TelnoVan.MatchType.Sql) & "',"

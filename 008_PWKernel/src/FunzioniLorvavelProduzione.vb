@@ -201,7 +201,7 @@ Public Class FunzioniLorvavelProduzione
             SQLString &= "CURRENT_TIMESTAMP,'" & Login.Utente & "','" & Login.ApplicazioneDelTab & "',"
             SQLString &= "'" & Login.Azienda & "','',"
             SQLString &= "?,'" & NewPrg & "',"
-            SQLString &= ProgressivoInterno & ",'" & Peso.ToString.Replace(",", ".") & "','','" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            SQLString &= ProgressivoInterno & ",'" & Peso.ToString.Replace(",", ".") & "','','" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             SQLString &= "'','','','','','',0,'','','','','','','','','',false)"
 
             DBCMD = New OdbcCommand(SQLString, DBdata, DBdataTran)
@@ -257,7 +257,7 @@ Public Class FunzioniLorvavelProduzione
             SQLString &= "CURRENT_TIMESTAMP,'" & Login.Utente & "','" & Login.ApplicazioneDelTab & "',"
             SQLString &= "'" & Login.Azienda & "','',"
             SQLString &= "0,?,"
-            SQLString &= "1,'" & Peso.ToString.Replace(",", ".") & "','','" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            SQLString &= "1,'" & Peso.ToString.Replace(",", ".") & "','','" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             SQLString &= "?,?,?,"
             SQLString &= "'" & Utility.ValidateString(Cliente, MatchType.Testo) & "',"
             SQLString &= "'" & Utility.ValidateString(Note, MatchType.Testo) & "',"

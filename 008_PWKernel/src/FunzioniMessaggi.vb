@@ -310,8 +310,8 @@ Public Class FunzioniMessaggi
             Sql &= "'" & Utility.ValidateString(Domanda, TelnoVan.TelnoVan.MatchType.JustStrongPunctuationString) & "',"
             ' Creation and last-update times come from the client clock, while PWDATA comes from
             ' the database's CURRENT_TIMESTAMP, so the two can differ.
-            Sql &= "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',"
-            Sql &= "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            Sql &= "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
+            Sql &= "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             Sql &= "'" & Login.Utente & "',"
             Sql &= "?,"
             ' Flags are written as lowercase "true"/"false" text, which Boolean.Parse reads back

@@ -2725,7 +2725,7 @@ Public Class FunzioniNoteSpesa
             ValoriDiSistema.Add("UTENTECREAZIONE", Login.Utente)
             ValoriDiSistema.Add("DATASCADENZA", DataScadenza)
             ' The creation time is stored as text in the "yyyy-MM-dd HH:mm:ss" pattern.
-            ValoriDiSistema.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+            ValoriDiSistema.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             Dim LastKey As Integer = myNote.InserisciNuovoCommento(DBdata, DBdataTran, _
                                                                    "dt_notespesa_note", ValoriDiSistema, Commento, True, "", False, "", False)
             ' A key of 0 or less from InserisciNuovoCommento means nothing was inserted.

@@ -701,7 +701,7 @@ Partial Public Class FunzioniOfferteVendita
             CampiValue.Add("UTENTECREAZIONE", Login.Utente)
             CampiValue.Add("DATASCADENZA", DataScadenza)
             ' The creation time uses the server's local clock in the form yyyy-MM-dd HH:mm:ss.
-            CampiValue.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+            CampiValue.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
 
             Dim Chiave As Integer = FCommenti.InserisciNuovoCommento(DBdata, DBdataTran, "dt_offven_head_note", CampiValue, Nota, True, "", False, "", False)
             ' A key of zero or less means the note was not written.

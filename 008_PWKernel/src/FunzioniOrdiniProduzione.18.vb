@@ -332,8 +332,8 @@ Partial Public Class FunzioniOrdiniProduzione
             OdbcSQL &= "'" & Utility.ValidateString(Impianto) & "',"
             OdbcSQL &= "'" & Utility.ValidateString(LineaProduzione) & "',"
             OdbcSQL &= "'" & Utility.ValidateString(Reparto) & "',"
-            OdbcSQL &= "'" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss") & "',"
-            OdbcSQL &= "'" & DataFine.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            OdbcSQL &= "'" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
+            OdbcSQL &= "'" & DataFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             OdbcSQL &= "'" & Utility.ValidateString(Turno) & "',"
             ' Workers and machines are stored with 2 decimals; 3.456 is written as 3.46.
             OdbcSQL &= Math.Round(NumeroOperai, 2).ToString.Replace(",", ".") & ","
@@ -453,8 +453,8 @@ Partial Public Class FunzioniOrdiniProduzione
             sql &= " PWPROGRAMMA='" & Login.ApplicazioneDelTab & "',"
             sql &= " QUANTITA=" & Math.Round(Quantita, 6).ToString.Replace(",", ".") & ","
             sql &= " NUMEROOPERAI=" & Math.Round(NumeroOperai, 2).ToString.Replace(",", ".") & ","
-            sql &= " DATAINIZIO='" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss") & "',"
-            sql &= " DATAFINE='" & DataFine.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            sql &= " DATAINIZIO='" & DataInizio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
+            sql &= " DATAFINE='" & DataFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             sql &= " IMPIANTO='" & Utility.ValidateString(Impianto) & "',"
             ' Keep this mapping in step with the one in InserisciProgrammaProduzione_Dati.
             Select Case StatoProgramma

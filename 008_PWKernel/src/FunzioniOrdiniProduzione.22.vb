@@ -177,13 +177,13 @@ Partial Public Class FunzioniOrdiniProduzione
 			strSQL += ChiaveFase & ","
 			strSQL += ChiaveProgramma & ","
 			strSQL += "'" & Utility.ValidateString(CodiceProdotto, TelnoVan.TelnoVan.MatchType.Int) & "',"
-			strSQL += "'" & DataOraInizio.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+			strSQL += "'" & DataOraInizio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
 
 			'Se la data fine non è valorizzata (01/01/0001) memorizzo null, altrimenti il valore di DataOraFine
 			If DataOraFine.Year = 1 AndAlso DataOraFine.Month = 1 AndAlso DataOraFine.Day = 1 Then
 				strSQL += "null,"
 			Else
-				strSQL += "'" & DataOraFine.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+				strSQL += "'" & DataOraFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
 			End If
 
 			strSQL += "'" & Utility.ValidateString(CodiceDipendente, TelnoVan.TelnoVan.MatchType.Int) & "',"

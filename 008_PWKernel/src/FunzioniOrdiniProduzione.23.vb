@@ -21,7 +21,7 @@ Partial Public Class FunzioniOrdiniProduzione
             ' Only records with an empty status belong to the current company or have no company
             ' set. They must start on or after midnight of DataRicalcolo, because the time part is
             ' dropped. Quotes in the company code are doubled because it is inlined into the SQL.
-            Dim Comando As String = "SELECT * FROM dt_ordprz_ril WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" & If(Login.Azienda, "").Replace("'", "''") & "') AND (STATO IS NULL OR STATO = '') AND DATAORAINIZIO >= '" & DataRicalcolo.ToString("yyyy-MM-dd 00:00:00") & "'"
+            Dim Comando As String = "SELECT * FROM dt_ordprz_ril WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" & If(Login.Azienda, "").Replace("'", "''") & "') AND (STATO IS NULL OR STATO = '') AND DATAORAINIZIO >= '" & DataRicalcolo.ToString("yyyy-MM-dd 00:00:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
             Dim MyIEnum As IEnumerator(Of DataRow) = Utility.GetIEnumerator(DBData, DBDataTran, Comando, Nothing)
             If MyIEnum Is Nothing Then
                 Throw New Exception("er_GetIEnumerator " & Comando)
@@ -278,12 +278,12 @@ Partial Public Class FunzioniOrdiniProduzione
             comm = comm & " SET PWDATA=CURRENT_TIMESTAMP,"
             comm = comm & " PWUTENTE=?,"
             comm = comm & " PWPROGRAMMA=?,"
-            comm = comm & " DATAORAINIZIO='" & DataOraInizio.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            comm = comm & " DATAORAINIZIO='" & DataOraInizio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             'Aggiunta gestione data fine default, non accetta 0000-00-00 00:00:00 ma accetta null
             If DataOraFine.Year = 1 AndAlso DataOraFine.Month = 1 AndAlso DataOraFine.Day = 1 Then
                 comm = comm & " DATAORAFINE=null,"
             Else
-                comm = comm & " DATAORAFINE='" & DataOraFine.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+                comm = comm & " DATAORAFINE='" & DataOraFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             End If
             comm = comm & " TOTALEORE=" & Round(TotaleOre, 6).ToString.Replace(",", ".") & ","
             comm = comm & " VALORETOTALE=" & Round(ValoreTotale, 6).ToString.Replace(",", ".") & ","

@@ -518,9 +518,9 @@ Partial Public Class FunzioniOrdiniProduzione
             ' Both dates are stored as text without fractional seconds. In a custom format ":" is
             ' the current culture's time separator, so the text follows that culture's time
             ' separator.
-            NuovoCommentoCampi.Add("DATACREAZIONE", DataCreazione.ToString("yyyy-MM-dd HH:mm:ss"))
+            NuovoCommentoCampi.Add("DATACREAZIONE", DataCreazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             NuovoCommentoCampi.Add("UTENTEMODIFICA", UtenteModifica)
-            NuovoCommentoCampi.Add("DATAMODIFICA", DataModifica.ToString("yyyy-MM-dd HH:mm:ss"))
+            NuovoCommentoCampi.Add("DATAMODIFICA", DataModifica.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
 
             ' The helper returns the new note key, and a value of zero or less is treated as a
             ' failed insert.
@@ -597,7 +597,7 @@ Partial Public Class FunzioniOrdiniProduzione
             ' are doubled.
             CampiUltModifica.Add("UTENTEMODIFICA='" & Replace(UtenteModifica, "'", "''") & "'")
             ' Same text format as the insert, so created and modified dates compare consistently.
-            CampiUltModifica.Add("DATAMODIFICA='" & DataModifica.ToString("yyyy-MM-dd HH:mm:ss") & "'")
+            CampiUltModifica.Add("DATAMODIFICA='" & DataModifica.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'")
 
             If FunzioniCommenti.ModificaCommento(DBdata,
                                                  DBdataTran,

@@ -472,9 +472,9 @@ Partial Public Class FunzioniOrdiniProduzione
             campi.Add("UTENTECREAZIONE", UtenteCreazione)
             ' Dates go in as text in the yyyy-MM-dd HH:mm:ss form. HH is the 24-hour hour, so no
             ' AM/PM marker is written.
-            campi.Add("DATACREAZIONE", DataCreazione.ToString("yyyy-MM-dd HH:mm:ss"))
+            campi.Add("DATACREAZIONE", DataCreazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             campi.Add("UTENTEMODIFICA", UtenteModifica)
-            campi.Add("DATAMODIFICA", DataModifica.ToString("yyyy-MM-dd HH:mm:ss"))
+            campi.Add("DATAMODIFICA", DataModifica.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             Dim ret As Integer = FunzioniCommenti.InserisciNuovoCommento(DBdata, DBdataTran, "dt_ordprz_prstme_note", campi, Nota, True, "", False, "", False)
             ' A key of 0 or less means the insert failed, and the caller receives 0.
             If ret <= 0 Then Throw New Exception("er_InserisciNuovoCommento")
@@ -538,7 +538,7 @@ Partial Public Class FunzioniOrdiniProduzione
             CampiAggiuntivi.Add("UTENTEMODIFICA='" & Utility.ValidateString(UtenteModifica & "", MatchType.TuttaStringa) & "'")
             ' The modification user and date are passed as extra SET fragments alongside the new
             ' text. The user is validated, and & "" turns Nothing into an empty string.
-            CampiAggiuntivi.Add("DATAMODIFICA='" & DataModifica.ToString("yyyy-MM-dd HH:mm:ss") & "'")
+            CampiAggiuntivi.Add("DATAMODIFICA='" & DataModifica.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'")
 
             If FunzioniCommenti.ModificaCommento(DBdata, DBdataTran, "dt_ordprz_prstme_note", CStr(ChiaveNota), Nota, CampiAggiuntivi, False, True) = False Then Throw New Exception("er_ModificaCommento")
 

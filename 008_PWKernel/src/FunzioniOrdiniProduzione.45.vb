@@ -222,7 +222,7 @@ Partial Public Class FunzioniOrdiniProduzione
             Sql += "?,"
             ' The timestamp is written as a literal to the second, so fractions of a second are
             ' dropped.
-            Sql += "'" & DataOra.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            Sql += "'" & DataOra.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             Sql += Componente & ","
             Sql += "?,"
             Sql += "?)"
@@ -497,9 +497,9 @@ Partial Public Class FunzioniOrdiniProduzione
             Sql += NewChiave & ","
             ' Generation time and production update time both start as the current time. They come
             ' from two calls to Date.Now, so they can differ slightly.
-            Sql += "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            Sql += "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             Sql += "?,"
-            Sql += "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            Sql += "'" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             Sql += "?)"
             ' The five "?" markers are bound by position in the order PWUTENTE, PWPROGRAMMA,
             ' DITTA, UTENTEGENERAZIONE, UTENTEAGGPRODUZ.

@@ -130,7 +130,7 @@ Partial Public Class FunzioniOrdiniProduzione
             SQLString = SQLString & " SET PWDATA=CURRENT_TIMESTAMP,"
             SQLString = SQLString & " PWUTENTE=?,"
             SQLString = SQLString & " PWPROGRAMMA=?,"
-            SQLString = SQLString & " DATAORAAGGPRODUZ='" & Now.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            SQLString = SQLString & " DATAORAAGGPRODUZ='" & Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             SQLString = SQLString & " UTENTEAGGPRODUZ=?"
             ' If no dt_ordprz_simu row has this CHIAVE, nothing is updated and the function still
             ' returns True.

@@ -183,10 +183,10 @@ Partial Public Class FunzioniOrdiniProduzione
             ' bound is inclusive from midnight and the upper bound exclusive from midnight, so a
             ' range from day 1 to day 3 covers days 1 and 2.
             If FiltroDataDa <> Nothing Then
-                SQL &= " AND ril.DATAORAINIZIO >= '" & FiltroDataDa.ToString("yyyy-MM-dd 00:00:00") & "'"
+                SQL &= " AND ril.DATAORAINIZIO >= '" & FiltroDataDa.ToString("yyyy-MM-dd 00:00:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
             If FiltroDataA <> Nothing Then
-                SQL &= " AND ril.DATAORAINIZIO < '" & FiltroDataA.ToString("yyyy-MM-dd 00:00:00") & "'"
+                SQL &= " AND ril.DATAORAINIZIO < '" & FiltroDataA.ToString("yyyy-MM-dd 00:00:00", System.Globalization.CultureInfo.InvariantCulture) & "'"
             End If
 
             dtrODP = Utility.GetIEnumerator(DBDataRead, SQL, Nothing)

@@ -278,7 +278,7 @@ Partial Public Class FunzioniOrdiniVendita
             If DataOraSpedizione = Nothing Then
                 TestoSQL &= "NULL,"
             Else
-                TestoSQL &= "'" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+                TestoSQL &= "'" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             End If
             TestoSQL &= "'" & Utility.ValidateString(AspettoBeni1) & "',"
             TestoSQL &= "'" & Utility.ValidateString(AspettoBeni2) & "',"

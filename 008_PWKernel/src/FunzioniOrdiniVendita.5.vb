@@ -263,7 +263,7 @@ Partial Public Class FunzioniOrdiniVendita
             If DataOraSpedizione = DateTime.MinValue Then
                 SQLStr = SQLStr & "DATAORASPEDIZIONE=NULL,"
             Else
-                SQLStr = SQLStr & "DATAORASPEDIZIONE='" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+                SQLStr = SQLStr & "DATAORASPEDIZIONE='" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             End If
             SQLStr = SQLStr & " ASPETTOESTERIOREDEIBENI1='" & Utility.ValidateString(AspettoBeni1 & "", TelnoVan.TelnoVan.MatchType.Common) & "',"
             SQLStr = SQLStr & " ASPETTOESTERIOREDEIBENI2='" & Utility.ValidateString(AspettoBeni2 & "", TelnoVan.TelnoVan.MatchType.Common) & "',"

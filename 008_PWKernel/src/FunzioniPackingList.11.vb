@@ -265,7 +265,7 @@ Partial Public Class FunzioniPackingList
             Else
                 ' HH is the 24-hour clock. The fixed pattern keeps the literal independent of the
                 ' current culture.
-                SQLString += " DATAORASPEDIZIONE='" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+                SQLString += " DATAORASPEDIZIONE='" & DataOraSpedizione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             End If
 
             SQLString += " PESONETTO=" & Math.Round(PesoNetto, 6).ToString.Replace(",", ".") & ","
@@ -275,7 +275,7 @@ Partial Public Class FunzioniPackingList
             ' Only the sales DDT header gets DATACONSEGNAREALE. For the other types
             ' DataOraConsReale is ignored.
             If TipoDoc = DocPesiVolumiPallet.DDTVendita Then
-                SQLString += ", DATACONSEGNAREALE= " & If(DataOraConsReale = Nothing, "NULL", "'" & DataOraConsReale.ToString("yyyy-MM-dd HH:mm:ss") & "'")
+                SQLString += ", DATACONSEGNAREALE= " & If(DataOraConsReale = Nothing, "NULL", "'" & DataOraConsReale.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'")
             End If
 
             SQLString += " WHERE CHIAVE=" & ChiaveDoc

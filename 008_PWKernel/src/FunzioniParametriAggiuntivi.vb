@@ -1036,7 +1036,7 @@ Public Class FunzioniParametriAggiuntivi
 
                             ' per ora gestiamo solo questi tipi di formato, tutti gli altri devono essere esplicitamente convertiti in DateTime prima dell'inforzione.
                             x = DateTime.ParseExact(Parametro.Valore, "yyyyMMddHHmm", New System.Globalization.DateTimeFormatInfo())
-                            DataTime = x.ToString("yyyy-MM-dd HH:mm:ss")
+                            DataTime = x.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
 
                             StrSql += "'" & DataTime & "'"
                         Else

@@ -166,7 +166,7 @@ Partial Public Class FunzioniPremi
             NewHashNota.Add("UTENTECREAZIONE", Login.Utente)
             ' The creation date is stored as text in 24-hour, zero-padded, year-first form built
             ' from local time, so it sorts correctly as a string.
-            NewHashNota.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+            NewHashNota.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
 
             ' HashNota refers to the same Hashtable as NewHashNota, not to a copy.
             HashNota = NewHashNota

@@ -548,7 +548,7 @@ Partial Public Class FunzioniPremi
             sqlString &= "'" & Utility.ValidateString(Titolo & "", MatchType.Stringa) & "',"
             sqlString &= "'" & Utility.ValidateString(Descrizione & "", MatchType.Stringa) & "',"
             ' The date is written as text with a 24-hour clock, e.g. 2:05 PM becomes 14:05:00.
-            sqlString &= "'" & Avviso1.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            sqlString &= "'" & Avviso1.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             sqlString &= "'" & Utility.ValidateString(Categoria & "", MatchType.Stringa) & "',"
             sqlString &= "'" & Utility.ValidateString(UtentiCoinvolti & "", MatchType.Stringa) & "',"
             ' The SendMail choice is stored as its integer value. Flags are converted by

@@ -29,7 +29,7 @@ Partial Public Class FunzioniPremi
             strSQL &= " DESCRIZIONE='" & Utility.ValidateString(Descrizione & "", TelnoVan.TelnoVan.MatchType.Carattere) & "',"
             ' Written with a fixed pattern to whole seconds, so any milliseconds in Avviso1 are
             ' dropped.
-            strSQL &= " AVVISO1='" & Avviso1.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            strSQL &= " AVVISO1='" & Avviso1.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
 
             strSQL &= " CATEGORIA='" & Utility.ValidateString(Categoria & "", TelnoVan.TelnoVan.MatchType.Carattere) & "',"
             strSQL &= " UTENTICOINVOLTI='" & Utility.ValidateString(UtentiCoinvolti & "", TelnoVan.TelnoVan.MatchType.Carattere) & "',"

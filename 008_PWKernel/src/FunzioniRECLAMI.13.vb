@@ -219,7 +219,7 @@ Partial Public Class FunzioniReclami
             ' DATAORAINVIO is built from the local clock of this process at minute precision, so
             ' seconds are dropped. PWDATA uses the database server's CURRENT_TIMESTAMP instead, so
             ' the two columns can differ.
-            TmpSQL &= "'" & DateTime.Now.ToString("yyyy-MM-dd HH:mm") & "'," & Tipologia & ",'" & Login.Utente & "',"
+            TmpSQL &= "'" & DateTime.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "'," & Tipologia & ",'" & Login.Utente & "',"
             TmpSQL &= "'" & Utility.ValidateString(CC & "", MatchType.SimpleText) & "','" & Login.Azienda & "')"
 
             Dim DbCommand As New Odbc.OdbcCommand(TmpSQL, DBdata, DBdataTran)

@@ -394,7 +394,7 @@ Partial Public Class FunzioniReclami
             Dim CampiChiave As New Hashtable From {
                     {"CHIAVERECLAMO", KReclamo},
                     {"UTENTECREAZIONE", Login.Utente},
-                    {"DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss")},
+                    {"DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)},
                     {"DITTAORIGINE", Login.Azienda},
                     {"TIPONOTA", Integer.Parse(CStr(TipoNota))},
                     {"KTESTATA", KTestataConversazione}

@@ -169,7 +169,7 @@ Partial Public Class FunzioniResiComm
             strSQL = strSQL & " VETTORE='" & Utility.ValidateString(VettoreRitiro, MatchType.Syntax) & "',"
             strSQL = strSQL & " CONTATTORITIRO=" & ContattoRitiro & ","
             ' The fixed format yields the same text whatever the current culture.
-            strSQL = strSQL & " DATAORARITIRO='" & DataOraRitiro.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            strSQL = strSQL & " DATAORARITIRO='" & DataOraRitiro.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
 
             strSQL = strSQL & " DESCNATURAMERCE='" & Utility.ValidateString(DescNaturaMerce, MatchType.Syntax) & "',"
             ' Decimals are rounded to 6 places and written with a dot as separator, as in the

@@ -428,7 +428,7 @@ Partial Public Class FunzioniResiComm
             ' The creation time is taken from the local clock as text, unlike PWDATA on
             ' attachments, which comes from CURRENT_TIMESTAMP. In a .NET custom format, ':' is the
             ' current culture's time separator.
-            ParNota.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
+            ParNota.Add("DATACREAZIONE", Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             ' A result of zero or less counts as failure.
             If ObjCommenti.InserisciNuovoCommento(DBdata, DBdataTran, "dt_resi_head_note", ParNota, Commento, True, "", False, "", False) <= 0 Then
                 Throw New Exception("er_InserisciNuovoCommento")

@@ -150,7 +150,7 @@ Partial Public Class FunzioniResiComm
       strSQL += "'" & Utility.ValidateString(If(CorpoMail, ""), TelnoVan.TelnoVan.MatchType.TextBoxMemo) & "',"
       strSQL += "'" & Utility.ValidateString(If(Destinatario, ""), TelnoVan.TelnoVan.MatchType.TextBoxMemo) & "',"
       ' The send time is local time to the minute; seconds are dropped.
-      strSQL += "'" & Date.Now.ToString("yyyy-MM-dd HH:mm") & "'," & Tipologia & ",'" & Me.Login.Utente & "',"
+      strSQL += "'" & Date.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "'," & Tipologia & ",'" & Me.Login.Utente & "',"
       strSQL += "'" & Utility.ValidateString(If(CC, ""), TelnoVan.TelnoVan.MatchType.TextBoxMemo) & "')"
       If DBdataTran Is Nothing Then
         DbCommand = New System.Data.Odbc.OdbcCommand(strSQL, DBdata)
@@ -607,7 +607,7 @@ Partial Public Class FunzioniResiComm
       ' Setting INVIATO to 1 closes the list, so AggiungiDocRitiro no longer extends it and a new
       ' one is needed for the carrier.
       strSQL &= " INVIATO=1,"
-      strSQL &= " DATAORAINVIO='" & Date.Now.ToString("yyyy-MM-dd HH:mm") & "',"
+      strSQL &= " DATAORAINVIO='" & Date.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "',"
       strSQL &= " UTENTEINVIO='" & Me.Login.Utente & "'"
       strSQL &= " WHERE CHIAVE=" & Integer.Parse(ChiaveRiga)
       Dim DbCommand As System.Data.Odbc.OdbcCommand = Nothing

@@ -98,7 +98,7 @@ Partial Public Class FunzioniTicket
                 ' The assignment date, and the started/closed flags, are written only when the
                 ' assignee actually changes.
                 If Not (DettTicket.UtenteAssegnato = Utente) Then
-                    Sql = Sql & " ,DATAASSEGNAZIONE='" & Date.Now.ToString("yyyy-MM-dd HH:mm") & "'"
+                    Sql = Sql & " ,DATAASSEGNAZIONE='" & Date.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "'"
                     If StatoTicket.StatoBase = StatoBaseTicket.InCorso Then
                         Sql = Sql & " ,GIAINIZIATO=1"
                     ElseIf StatoTicket.StatoBase = StatoBaseTicket.Chiuso Then
@@ -114,7 +114,7 @@ Partial Public Class FunzioniTicket
                 Sql = Sql & " ,GRUPPOASSEGNATO=?"
                 Comm.Parameters.AddWithValue("?", Trim(Gruppo))
                 If Not (DettTicket.GruppoAssegnato = Trim(Gruppo)) Then
-                    Sql = Sql & " ,DATAASSEGNAZIONE='" & Date.Now.ToString("yyyy-MM-dd HH:mm") & "'"
+                    Sql = Sql & " ,DATAASSEGNAZIONE='" & Date.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "'"
                     Sql = Sql & " ,STATOTICKET=?"
                     Comm.Parameters.AddWithValue("?", StatoTicket.Codice)
                     If StatoTicket.StatoBase = StatoBaseTicket.InCorso Then

@@ -90,7 +90,7 @@ Partial Public Class FunzioniTicket
             Query = Query & " PWUTENTE=?,"
             Query = Query & " PWPROGRAMMA=?,"
             Query = Query & " UTENTECHIUSURA=?,"
-            Query = Query & " DATACHIUSURA='" & Data.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            Query = Query & " DATACHIUSURA='" & Data.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             Query = Query & " UTENTICOINVOLTI=?,"
             Query = Query & " STATOTICKET=?,"
             ' InCorso sets only GIAINIZIATO and Chiuso sets both flags. Other base states leave

@@ -689,7 +689,7 @@ Partial Public Class FunzioniTicket
             SQLString &= "''," &
                     ChiaveTicket & "," &
                     "?," &
-                    "'" & Data.ToString("yyyy-MM-dd HH:mm:ss") & "'," &
+                    "'" & Data.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'," &
                     "'" & CInt(Tipo) & "'," &
                     "'" & Utility.ValidateString(System.Uri.UnescapeDataString(Nota & "").Trim, CType(4, TelnoVan.TelnoVan.MatchType)) & "'," &
                     "?," &

@@ -111,7 +111,7 @@ Partial Public Class FunzioniTicket
             strSQL += "'" & (Tipo & "").Replace("'", "''") & "',"
             strSQL += "'" & Utility.ValidateString(Oggetto & "", TelnoVan.TelnoVan.MatchType.SoloSpecialChar) & "',"
             strSQL += "'" & Utility.ValidateString((System.Uri.UnescapeDataString(Descrizione)), TelnoVan.TelnoVan.MatchType.SoloSpecialChar) & "',"
-            strSQL += "'" & DateTime.Now.ToString("yyyy-MM-dd HH:mm") & "',"
+            strSQL += "'" & DateTime.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "',"
             strSQL += "'" & Login.Utente & "',"
             strSQL += "NULL,"
             strSQL += "'',"

@@ -333,7 +333,7 @@ Partial Public Class FunzioniTicket
             strSQLInsert &= "?,"
             ' The entry date is stored as local-time text to the minute, while PWDATA is
             ' stamped by the database.
-            ComInsert.Parameters.AddWithValue("?", Date.Now.ToString("yyyy-MM-dd HH:mm"))
+            ComInsert.Parameters.AddWithValue("?", Date.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture))
             strSQLInsert &= "?,"
             ComInsert.Parameters.AddWithValue("?", Login.Utente)
             ' UTENTEASSEGNATO through ESITO start with no assignee, no assignment date, no

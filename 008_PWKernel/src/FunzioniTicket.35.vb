@@ -375,7 +375,7 @@ Partial Public Class FunzioniTicket
 
             sSQL &= " STATOTICKET='" & StatoTicket.Codice & "',"
             sSQL &= " UTENTICOINVOLTI=?,"
-            sSQL &= " DATAASSEGNAZIONE='" & Date.Now.ToString("yyyy-MM-dd HH:mm") & "'"
+            sSQL &= " DATAASSEGNAZIONE='" & Date.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "'"
             sSQL &= " WHERE CHIAVE=?"
             If UsaDittaNuovo Then
                 sSQL &= " AND (DITTA IS NULL OR DITTA = '' OR DITTA='" & Login.Azienda & "')"

@@ -107,7 +107,7 @@ Partial Public Class FunzioniTicket
             SQLString &= "?,"
             ' The creation time uses the local clock at minute precision as text. PWDATA uses the
             ' database clock instead.
-            SQLString &= "'" & Date.Now.ToString("yyyy-MM-dd HH:mm") & "',"
+            SQLString &= "'" & Date.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "',"
             SQLString &= "'" & Login.Utente & "',"
             SQLString &= "NULL,"
             SQLString &= "'',"

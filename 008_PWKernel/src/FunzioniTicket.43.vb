@@ -93,7 +93,7 @@ Partial Public Class FunzioniTicket
             SQL = SQL & "?,"
             ' Literal format with 24-hour time and seconds precision; milliseconds are
             ' dropped.
-            SQL = SQL & "'" & Data.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            SQL = SQL & "'" & Data.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             SQL = SQL & "'" & Tipo & "',"
             ' Nothing becomes "", and the note is URL-decoded and trimmed before validation.
             ' Example: "a%20b " is stored as "a b".

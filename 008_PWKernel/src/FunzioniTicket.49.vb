@@ -149,8 +149,8 @@ Partial Public Class FunzioniTicket
             strDttOre += "'" & Utility.ValidateString(Utente, MatchType.AGZ) & "',"
             ' Dates that fail IsValidDate are stored as NULL. Seconds are always dropped, so
             ' 14:37:52 is stored as 14:37:00.
-            strDttOre += If(DataInizio.IsValidDate(), DataInizio.ToString("\'yyyy-MM-dd HH:mm:00\'"), "NULL") & ","
-            strDttOre += If(DataFine.IsValidDate(), DataFine.ToString("\'yyyy-MM-dd HH:mm:00\'"), "NULL") & ","
+            strDttOre += If(DataInizio.IsValidDate(), DataInizio.ToString("\'yyyy-MM-dd HH:mm:00\'", System.Globalization.CultureInfo.InvariantCulture), "NULL") & ","
+            strDttOre += If(DataFine.IsValidDate(), DataFine.ToString("\'yyyy-MM-dd HH:mm:00\'", System.Globalization.CultureInfo.InvariantCulture), "NULL") & ","
             strDttOre += MinutiTotali & ","
             strDttOre += "'" & Utility.ValidateString(Provenienza, MatchType.AGZ) & "',"
             strDttOre += CType(ChiaveOrigine, Integer) & ","
@@ -234,8 +234,8 @@ Partial Public Class FunzioniTicket
             strDttOre += " PWUTENTE=?,"
             strDttOre += " PWPROGRAMMA=?,"
             strDttOre += " UTENTE = '" & Utility.ValidateString(Utente, MatchType.AGZ) & "',"
-            strDttOre += " DATAINIZIO = " & If(DataInizio.IsValidDate(), DataInizio.ToString("\'yyyy-MM-dd HH:mm:00\'"), "NULL") & ","
-            strDttOre += " DATAFINE = " & If(DataFine.IsValidDate(), DataFine.ToString("\'yyyy-MM-dd HH:mm:00\'"), "NULL") & ","
+            strDttOre += " DATAINIZIO = " & If(DataInizio.IsValidDate(), DataInizio.ToString("\'yyyy-MM-dd HH:mm:00\'", System.Globalization.CultureInfo.InvariantCulture), "NULL") & ","
+            strDttOre += " DATAFINE = " & If(DataFine.IsValidDate(), DataFine.ToString("\'yyyy-MM-dd HH:mm:00\'", System.Globalization.CultureInfo.InvariantCulture), "NULL") & ","
             strDttOre += " MINUTITOTALI = " & MinutiTotali & ","
             strDttOre += " NOTA = '" & Utility.ValidateString(If(Nota, ""), MatchType.Strict Or MatchType.Spazio) & "'"
             strDttOre += " WHERE CHIAVE=" & ChiaveDettaglio

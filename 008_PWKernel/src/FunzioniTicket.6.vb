@@ -148,7 +148,7 @@ Partial Public Class FunzioniTicket
                 Parametri.Add(Me.Login.Utente)
                 ' The closing date is stored to the minute, taken from the application clock
                 ' rather than the database clock.
-                SQLString &= ", DATACHIUSURA='" & Date.Now.ToString("yyyy-MM-dd HH:mm") & "'"
+                SQLString &= ", DATACHIUSURA='" & Date.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 Azione = AutoAzioneOrigineTicket.Chiusura
             Else
                 SQLString &= ", AVANZAMENTO=" & Avanzamento
@@ -286,7 +286,7 @@ Partial Public Class FunzioniTicket
                 SQLString &= ", AVANZAMENTO= 100"
                 SQLString &= ", UTENTECHIUSURA=?"
                 Parametri.Add(Me.Login.Utente)
-                SQLString &= ", DATACHIUSURA='" & Data.ToString("yyyy-MM-dd HH:mm") & "'"
+                SQLString &= ", DATACHIUSURA='" & Data.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "'"
             Else
                 SQLString &= ", AVANZAMENTO=" & Avanzamento
             End If

@@ -90,7 +90,7 @@ Partial Public Class FunzioniTicket
             Parametri.Add(New Odbc.OdbcParameter("UTENTICOINVOLTI", String.Join(",", NuovaListaUtentiCoinvolti)))
             ' This is the last column in the list, so the optional DATAINIZIOGEST clause must
             ' supply its own leading comma.
-            Sql &= " DATAASSEGNAZIONE='" & Date.Now.ToString("yyyy-MM-dd HH:mm") & "'"
+            Sql &= " DATAASSEGNAZIONE='" & Date.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "'"
             If AttivaDatainizioGest AndAlso StatoTicket.StatoBase = StatoBaseTicket.InCorso Then
                 ' The start date is written only once, the first time the ticket enters InCorso,
                 ' as a number in yyyyMMdd form.

@@ -1405,7 +1405,7 @@ Public Class FunzioniWidget
 			Dim NewValoreY As String = ValoreY
 			Dim tempDate As Date = Nothing
 			If Date.TryParse((ValoreY & "").Trim, tempDate) Then
-				NewValoreY = tempDate.ToString("yyyy-MM-dd HH:mm:ss")
+				NewValoreY = tempDate.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
 			End If
 			If Having_Aggiungi Then
 				SQL &= " " & (Having & "").Trim & " AND " & CampoY & " = '" & Utility.ValidateString(NewValoreY, TelnoVan.TelnoVan.MatchType.Completo) & "'"

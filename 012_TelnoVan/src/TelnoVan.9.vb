@@ -426,7 +426,7 @@ Partial Public Class TelnoVan
         Try
             Select Case Login.DBType
                 Case DBType.MySQL
-                    Return "'" & dt.ToString("yyyy-MM-dd HH:mm:ss") & "'"
+                    Return "'" & dt.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 Case DBType.SQLServer
                     ' The unseparated yyyyMMdd form is read by SQL Server the same way under any
                     ' language or DATEFORMAT setting. In a .NET custom format ":" is the culture's
@@ -434,7 +434,7 @@ Partial Public Class TelnoVan
                     ' Milliseconds are dropped in every branch.
                     Return "'" & dt.ToString("yyyyMMdd HH:mm:ss").Replace(".", ":") & "'"
                 Case DBType.Oracle
-                    Return "TO_DATE('" & dt.ToString("yyyy-MM-dd HH:mm:ss") & "','YYYY-MM-DD HH24:MI:SS')"
+                    Return "TO_DATE('" & dt.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "','YYYY-MM-DD HH24:MI:SS')"
                 ' A DBType without a branch gets an empty string.
                 Case Else
                     Return ""

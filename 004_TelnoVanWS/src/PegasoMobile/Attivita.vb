@@ -20,7 +20,7 @@ Public Structure Attivita
         ' The user is Nothing, serialized as null, when the code is empty or missing from
         ' DizUtenti.
         user = If(ObjAttivita.Utente <> "" AndAlso DizUtenti.ContainsKey(ObjAttivita.Utente), New Utente(DizUtenti(ObjAttivita.Utente)), Nothing)
-        [date] = ObjAttivita.Data.ToString("yyyy-MM-dd HH:mm:ss")
+        [date] = ObjAttivita.Data.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         note = ObjAttivita.Nota
         ' The enum's numeric value goes on the wire, so renumbering TipoAttivita changes what
         ' the client receives.

@@ -22,8 +22,8 @@ Namespace PegasoMobile
     Public Sub New(ByVal ObjNotifica As PWKernel.FunzioniPegasoWeb.Notifica, ByVal HashColori As Dictionary(Of String, String))
         key = ObjNotifica.Chiave
         user = ObjNotifica.UtenteNotifica
-        creationDateTime = ObjNotifica.DataCreazione.ToString("yyyy-MM-dd HH:mm:ss")
-        dateTime = ObjNotifica.DataOraNotifica.ToString("yyyy-MM-dd HH:mm:ss")
+        creationDateTime = ObjNotifica.DataCreazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
+        dateTime = ObjNotifica.DataOraNotifica.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         application = ObjNotifica.ProgrammaOrigine
         ' Fallback colour, used when the source program has no entry in HashColori or maps to an
         ' empty string.
@@ -160,7 +160,7 @@ End Structure
         End If
         state = New Stato(ObjTicket.StatoTicket)
         creationUser = If(ObjTicket.UtenteImmissione = "" OrElse Not DizUtenti.ContainsKey(ObjTicket.UtenteImmissione), Nothing, New Utente(DizUtenti(ObjTicket.UtenteImmissione)))
-        creationDate = ObjTicket.DataImmissione.ToString("yyyy-MM-dd HH:mm:ss")
+        creationDate = ObjTicket.DataImmissione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         expectedStart = ObjTicket.DataInizioPrevista
         expectedEnd = ObjTicket.DataFinePrevista
         actualStart = ObjTicket.DataInzioGestione

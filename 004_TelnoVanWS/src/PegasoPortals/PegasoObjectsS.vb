@@ -105,8 +105,8 @@ Namespace PegasoPortals
             user = ObjNotifica.UtenteNotifica
             ' Both timestamps use the same 24-hour sortable pattern as the other date strings in
             ' these contracts.
-            creationDateTime = ObjNotifica.DataCreazione.ToString("yyyy-MM-dd HH:mm:ss")
-            dateTime = ObjNotifica.DataOraNotifica.ToString("yyyy-MM-dd HH:mm:ss")
+            creationDateTime = ObjNotifica.DataCreazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
+            dateTime = ObjNotifica.DataOraNotifica.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
             application = ObjNotifica.ProgrammaOrigine
             color = "#1c164d"
             ' The default colour stays when the program has no entry or its entry is empty.
@@ -279,7 +279,7 @@ Namespace PegasoPortals
             End If
             state = New Stato(ObjTicket.StatoTicket)
             creationUser = If(ObjTicket.UtenteImmissione = "" OrElse Not DizUtenti.ContainsKey(ObjTicket.UtenteImmissione), Nothing, New Utente(DizUtenti(ObjTicket.UtenteImmissione)))
-            creationDate = ObjTicket.DataImmissione.ToString("yyyy-MM-dd HH:mm:ss")
+            creationDate = ObjTicket.DataImmissione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
             expectedStart = ObjTicket.DataInizioPrevista
             expectedEnd = ObjTicket.DataFinePrevista
             actualStart = ObjTicket.DataInzioGestione
@@ -406,7 +406,7 @@ Namespace PegasoPortals
                        )
 
             user = If(ObjAttivita.Utente = "" OrElse Not DizUtenti.ContainsKey(ObjAttivita.Utente), Nothing, New Utente(DizUtenti(ObjAttivita.Utente)))
-            Me.date = ObjAttivita.Data.ToString("yyyy-MM-dd HH:mm:ss")
+            Me.date = ObjAttivita.Data.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
             note = ObjAttivita.Nota
             type = ObjAttivita.Tipo
             ' Any positive attachment key counts as an attachment. Zero or a negative key means

@@ -281,7 +281,7 @@ Partial Public Class FunzioniCespiti
             End If
             ' STATO is inserted empty, and DATAIMMISSIONE is the local clock as text formatted
             ' yyyy-MM-dd HH:mm.
-            StrSQL = StrSQL & "'','" & DateTime.Now.ToString("yyyy-MM-dd HH:mm") & "',?,"
+            StrSQL = StrSQL & "'','" & DateTime.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture) & "',?,"
             Valori.Add(Login.Utente)
             StrSQL = StrSQL & "?,"
             Valori.Add(If(Oggetto, ""))

@@ -84,7 +84,7 @@ Partial Public Class FunzioniDocumentale
 			StrSQL &= "'" & Utility.ValidateString(If(ErrorCode, ""), MatchType.SQL) & "',"
 			StrSQL &= "'" & Utility.ValidateString(If(ErrorDescription, ""), MatchType.SQL) & "',"
 			StrSQL &= CInt(HttpStatus) & ","
-			StrSQL &= "'" & DataOraInvio.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+			StrSQL &= "'" & DataOraInvio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
 			StrSQL &= "0, NULL)"
 			Dim DbCommand As New OdbcCommand(StrSQL, DBData, DBDataTran)
 			If DbCommand.ExecuteNonQuery() <> 1 Then Throw New Exception("er_InserisciArchiviazioneSostitutivaDocumento_" & CodiceDocumento)
@@ -162,7 +162,7 @@ Partial Public Class FunzioniDocumentale
 		Try
 			Dim StrSQL As String = "UPDATE dt_arch_archsost SET PWDATA = CURRENT_TIMESTAMP, PWUTENTE = '" & Login.Utente & "', PWPROGRAMMA = '" & Login.ApplicazioneDelTab & "',"
 			StrSQL &= " ARCHIVIATO = " & Utility.Convert_BooleanToInt(Archiviato) & ","
-			StrSQL &= " DATAORAARCHIVIO= '" & DataOraArchiviazione.ToString("yyyy-MM-dd HH:mm:ss") & "'"
+			StrSQL &= " DATAORAARCHIVIO= '" & DataOraArchiviazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
 			StrSQL &= " WHERE CHIAVE = " & Chiave
 			Dim DbCommand As New OdbcCommand(StrSQL, DBData, DBDataTran)
 			' Exactly one row must change, so an unknown key returns False.

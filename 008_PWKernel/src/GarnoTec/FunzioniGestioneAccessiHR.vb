@@ -61,7 +61,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             sSQL += " CHIAVETICKET = '" & ChiaveTicket & "',"
             sSQL += " STATOAPPROVAZIONE = '" & Utility.ValidateString(StatoApprovazione, TelnoVan.TelnoVan.MatchType.TestoNormale) & "',"
 
-            sSQL += " DATAAPPROVAZIONE = " & If(DataApprovazione <> New DateTime, "'" & DataApprovazione.ToString("yyyy-MM-dd HH:mm:ss") & "'", "NULL") & ","
+            sSQL += " DATAAPPROVAZIONE = " & If(DataApprovazione <> New DateTime, "'" & DataApprovazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'", "NULL") & ","
 
             sSQL += " UTENTEAPPROVAZIONE = '" & Utility.ValidateString(UtentApprovazione, TelnoVan.TelnoVan.MatchType.TestoNormale) & "',"
             sSQL += " CODICEBADGE = '" & Utility.ValidateString(CodiceBadge, TelnoVan.TelnoVan.MatchType.TestoNormale) & "',"
@@ -159,7 +159,7 @@ Partial Public Class FunzioniGestioneAccessiHR
             sSQL += " PWPROGRAMMA='" & Login.ApplicazioneDelTab & "',"
 
             sSQL += " STATOAPPROVAZIONE = '" & StatoApprovazione & "',"
-            sSQL += " DATAAPPROVAZIONE = '" & DataApprovazione.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            sSQL += " DATAAPPROVAZIONE = '" & DataApprovazione.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
 
             sSQL += " UTENTEAPPROVAZIONE = '" & Utility.ValidateString(UtenteApprovazione, TelnoVan.TelnoVan.MatchType.TestoNormale) & "',"
             sSQL += " CODICEBADGE = '" & Utility.ValidateString(CodiceBadge, TelnoVan.TelnoVan.MatchType.TestoNormale) & "'"

@@ -277,13 +277,13 @@ Partial Public Class FunzioniOrdiniProduzione
             Sql &= ChiaveOrdine & ","
             Sql &= ChiaveFase & ","
             Sql &= ChiaveRilevazione & ","
-            Sql &= "'" & DataOraInizio.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            Sql &= "'" & DataOraInizio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             ' Year 1, month 1, day 1 is the open-pause sentinel produced when reading. Such a
             ' pause is stored with a null end rather than as a real date.
             If DataOraFine.Year = 1 AndAlso DataOraFine.Month = 1 AndAlso DataOraFine.Day = 1 Then
                 Sql &= "null,"
             Else
-                Sql &= "'" & DataOraFine.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+                Sql &= "'" & DataOraFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
             End If
             ' The value is rounded to 6 decimals and any comma is turned into a dot, so the
             ' literal is valid SQL under a culture that writes decimals with a comma. Example:
@@ -388,8 +388,8 @@ Partial Public Class FunzioniOrdiniProduzione
             Sql &= " SET PWDATA=CURRENT_TIMESTAMP,"
             Sql &= " PWUTENTE='" & Login.Utente & "',"
             Sql &= " PWPROGRAMMA='" & Login.ApplicazioneDelTab & "',"
-            Sql &= " DATAORAINIZIO='" & DataOraInizio.ToString("yyyy-MM-dd HH:mm:ss") & "',"
-            Sql &= " DATAORAFINE='" & DataOraFine.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+            Sql &= " DATAORAINIZIO='" & DataOraInizio.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
+            Sql &= " DATAORAFINE='" & DataOraFine.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
 
             Sql &= " TOTALEORE=" & Math.Round(TotaleOre, 6).ToString().Replace(",", ".") & ","
             ' ODBC binds ? placeholders by position, so the name given to the parameter below is

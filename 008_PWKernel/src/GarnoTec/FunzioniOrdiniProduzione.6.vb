@@ -277,7 +277,7 @@ Namespace Global.PWKernel
 
                     ' A quoted text timestamp with a 24-hour clock, also from the local clock,
                     ' unlike PWDATA which uses the server's CURRENT_TIMESTAMP.
-                    SQLQuery += " DATAORABENESTAREAVVIO='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & "',"
+                    SQLQuery += " DATAORABENESTAREAVVIO='" & Date.Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "',"
                     SQLQuery += " DIPENDENTEBENESTAREAVVIO=?,"
                     Valori.Add(Login.ElementoCollegato & "")
 
