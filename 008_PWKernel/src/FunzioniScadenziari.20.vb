@@ -212,9 +212,9 @@ Partial Public Class FunzioniScadenziari
             Writer.WriteRaw(CountRuota)
             Writer.WriteEndElement()
             Writer.WriteStartElement("CtrlSum")
-            ' Relies on the current culture using "." for grouping and "," for decimals, e.g.
-            ' 1234.5 → "1.234,50" → "1234,50" → "1234.50".
-            Writer.WriteRaw(Decimal.Parse(TotaleTransazioni).ToString("N2").Replace(".", "").Replace(",", "."))
+            ' Two decimals and a decimal point, whatever the current culture, e.g. 1234.5 →
+            ' "1234.50".
+            Writer.WriteRaw(Decimal.Parse(TotaleTransazioni).ToString("F2", System.Globalization.CultureInfo.InvariantCulture))
             Writer.WriteEndElement()
 
             Writer.WriteStartElement("InitgPty")
@@ -532,7 +532,7 @@ Partial Public Class FunzioniScadenziari
                 Writer.WriteStartElement("Amt")
                 Writer.WriteStartElement("InstdAmt")
                 Writer.WriteAttributeString("Ccy", "EUR")
-                Writer.WriteRaw(Decimal.Parse(ImportoTransazionePag).ToString("N2").Replace(".", "").Replace(",", "."))
+                Writer.WriteRaw(Decimal.Parse(ImportoTransazionePag).ToString("F2", System.Globalization.CultureInfo.InvariantCulture))
                 Writer.WriteEndElement()
                 Writer.WriteEndElement()
                 ' Payees whose country code is not 82 also get a BIC and a regulatory reporting
@@ -597,7 +597,7 @@ Partial Public Class FunzioniScadenziari
                     Writer.WriteEndElement()
                     Writer.WriteStartElement("Amt")
                     Writer.WriteAttributeString("Ccy", "EUR")
-                    Writer.WriteRaw(Decimal.Parse(ImportoTransazionePag).ToString("N2").Replace(".", "").Replace(",", "."))
+                    Writer.WriteRaw(Decimal.Parse(ImportoTransazionePag).ToString("F2", System.Globalization.CultureInfo.InvariantCulture))
                     Writer.WriteEndElement()
                     Writer.WriteStartElement("Inf")
                     Writer.WriteRaw("".PadLeft(35, " "))

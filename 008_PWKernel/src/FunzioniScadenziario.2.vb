@@ -246,11 +246,9 @@ Partial Public Class FunzioniScadenziari
             xmlSct.WriteEndElement()
 
             xmlSct.WriteStartElement("CtrlSum")
-            ' Assumes the current culture groups thousands with "." and uses "," for decimals, as
-            ' the Italian one does. With that culture, 1234.5 gives "1.234,50", then "1234,50",
-            ' then "1234.50". Under a culture with the opposite separators the result changes. The
-            ' same conversion is used for InstdAmt and the reporting amount.
-            xmlSct.WriteRaw(Decimal.Parse(TotaleTransazioni).ToString("N2").Replace(".", "").Replace(",", "."))
+            ' Two decimals and a decimal point, whatever the current culture: 1234.5 gives
+            ' "1234.50". The same conversion is used for InstdAmt and the reporting amount.
+            xmlSct.WriteRaw(Decimal.Parse(TotaleTransazioni).ToString("F2", System.Globalization.CultureInfo.InvariantCulture))
             xmlSct.WriteEndElement()
 
 
@@ -626,7 +624,7 @@ Partial Public Class FunzioniScadenziari
                 ' The currency comes from the row. In grouped modes VALUTA is a grouping column,
                 ' so each transaction has one currency.
                 xmlSct.WriteAttributeString("Ccy", RdrScad("VALUTA") & "")
-                xmlSct.WriteRaw(Decimal.Parse(TotaleRibaBanco).ToString("N2").Replace(".", "").Replace(",", "."))
+                xmlSct.WriteRaw(Decimal.Parse(TotaleRibaBanco).ToString("F2", System.Globalization.CultureInfo.InvariantCulture))
                 xmlSct.WriteEndElement() 'FINE CONTENUTO TAG "InstdAmt'
                 xmlSct.WriteEndElement() 'FINE CONTENUTO TAG "Amt'
 
@@ -769,7 +767,7 @@ Partial Public Class FunzioniScadenziari
 
                     xmlSct.WriteStartElement("Amt")
                     xmlSct.WriteAttributeString("Ccy", RdrScad("VALUTA") & "")
-                    xmlSct.WriteRaw(Decimal.Parse(TotaleRibaBanco).ToString("N2").Replace(".", "").Replace(",", "."))
+                    xmlSct.WriteRaw(Decimal.Parse(TotaleRibaBanco).ToString("F2", System.Globalization.CultureInfo.InvariantCulture))
                     xmlSct.WriteEndElement() 'FINE Amt'
 
                     xmlSct.WriteStartElement("Inf")

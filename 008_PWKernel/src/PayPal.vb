@@ -63,10 +63,9 @@ Public Class PayPal
                     Parametri = Parametri & "&L_PAYMENTREQUEST_0_NAME" & i & "=" & CodificaValore(elemento.DecrizioneCorta)
                     Parametri = Parametri & "&L_PAYMENTREQUEST_0_NUMBER" & i & "=" & CodificaValore(elemento.Codice)
                     Parametri = Parametri & "&L_PAYMENTREQUEST_0_DESC" & i & "=" & CodificaValore(elemento.DescrizioneLunga)
-                    ' Amounts are formatted with the current culture and then reshaped. This
-                    ' relies on "." being the group separator and "," the decimal one, e.g. 1234.5
-                    ' gives "1.234,50" and then "1234.50".
-                    Parametri = Parametri & "&L_PAYMENTREQUEST_0_AMT" & i & "=" & elemento.PrezzoUnitario.ToString("N").Replace(".", "").Replace(",", ".")
+                    ' Amounts are written with two decimals and a decimal point, whatever the
+                    ' current culture, e.g. 1234.5 gives "1234.50".
+                    Parametri = Parametri & "&L_PAYMENTREQUEST_0_AMT" & i & "=" & elemento.PrezzoUnitario.ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
                     Parametri = Parametri & "&L_PAYMENTREQUEST_0_QTY" & i & "=" & elemento.Quantita.ToString
 
                     i += 1
@@ -75,15 +74,15 @@ Public Class PayPal
                     TotaleProdotto = TotaleProdotto + New Decimal(elemento.Quantita) * Math.Round(elemento.PrezzoUnitario, 2)
                 Next
 
-                Parametri = Parametri & "&PAYMENTREQUEST_0_ITEMAMT=" & TotaleProdotto.ToString("N").Replace(".", "").Replace(",", ".")
-                Parametri = Parametri & "&PAYMENTREQUEST_0_TAXAMT=" & Iva.ToString("N").Replace(".", "").Replace(",", ".")
-                Parametri = Parametri & "&PAYMENTREQUEST_0_SHIPPINGAMT=" & Spedizione.ToString("N").Replace(".", "").Replace(",", ".")
+                Parametri = Parametri & "&PAYMENTREQUEST_0_ITEMAMT=" & TotaleProdotto.ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
+                Parametri = Parametri & "&PAYMENTREQUEST_0_TAXAMT=" & Iva.ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
+                Parametri = Parametri & "&PAYMENTREQUEST_0_SHIPPINGAMT=" & Spedizione.ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
 
                 ' AMT must equal ITEMAMT + TAXAMT + SHIPPINGAMT, each taken to two decimals, e.g.
                 ' 19.98 + 4.40 + 5.00 = 29.38.
                 TotaleProdotto = Math.Round(TotaleProdotto, 2)
                 TotaleProdotto = TotaleProdotto + (Math.Round(Iva, 2) + Math.Round(Spedizione, 2))
-                Parametri = Parametri & "&PAYMENTREQUEST_0_AMT=" & TotaleProdotto.ToString("N").Replace(".", "").Replace(",", ".")
+                Parametri = Parametri & "&PAYMENTREQUEST_0_AMT=" & TotaleProdotto.ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
                 Parametri = Parametri & "&LOGOIMG=" & CodificaValore(Logo)
                 ' Address, payment, shipping type and user travel as one comma-joined string.
                 ' GetExpressCheckoutDetails hands it back, so a field containing a comma shifts
@@ -191,20 +190,20 @@ Public Class PayPal
                 Parametri = Parametri & "&L_PAYMENTREQUEST_0_NAME" & i & "=" & CodificaValore(elemento.DecrizioneCorta)
                 Parametri = Parametri & "&L_PAYMENTREQUEST_0_NUMBER" & i & "=" & CodificaValore(elemento.Codice)
                 Parametri = Parametri & "&L_PAYMENTREQUEST_0_DESC" & i & "=" & CodificaValore(elemento.DescrizioneLunga)
-                Parametri = Parametri & "&L_PAYMENTREQUEST_0_AMT" & i & "=" & elemento.PrezzoUnitario.ToString("N").Replace(".", "").Replace(",", ".")
+                Parametri = Parametri & "&L_PAYMENTREQUEST_0_AMT" & i & "=" & elemento.PrezzoUnitario.ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
                 Parametri = Parametri & "&L_PAYMENTREQUEST_0_QTY" & i & "=" & elemento.Quantita.ToString
 
                 i += 1
                 TotaleProdotto = TotaleProdotto + New Decimal(elemento.Quantita) * elemento.PrezzoUnitario
             Next
 
-            Parametri = Parametri & "&PAYMENTREQUEST_0_ITEMAMT=" & TotaleProdotto.ToString("N").Replace(".", "").Replace(",", ".")
-            Parametri = Parametri & "&PAYMENTREQUEST_0_TAXAMT=" & Iva.ToString("N").Replace(".", "").Replace(",", ".")
-            Parametri = Parametri & "&PAYMENTREQUEST_0_SHIPPINGAMT=" & Spedizione.ToString("N").Replace(".", "").Replace(",", ".")
+            Parametri = Parametri & "&PAYMENTREQUEST_0_ITEMAMT=" & TotaleProdotto.ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
+            Parametri = Parametri & "&PAYMENTREQUEST_0_TAXAMT=" & Iva.ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
+            Parametri = Parametri & "&PAYMENTREQUEST_0_SHIPPINGAMT=" & Spedizione.ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
 
             TotaleProdotto = Math.Round(TotaleProdotto, 2)
             TotaleProdotto = TotaleProdotto + (Math.Round(Iva, 2) + Math.Round(Spedizione, 2))
-            Parametri = Parametri & "&PAYMENTREQUEST_0_AMT=" & TotaleProdotto.ToString("N").Replace(".", "").Replace(",", ".")
+            Parametri = Parametri & "&PAYMENTREQUEST_0_AMT=" & TotaleProdotto.ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
             Parametri = Parametri & "&LOGOIMG=" & CodificaValore(Logo)
             Parametri = Parametri & "&PAYMENTREQUEST_0_CUSTOM=" & CodificaValore(Indirizzo & "," & Pagamento & "," & TipoSpedizione &
             "," & Utente)
