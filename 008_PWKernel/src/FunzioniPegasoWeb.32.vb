@@ -66,7 +66,7 @@ Partial Public Class FunzioniPegasoWeb
                                 StrSql &= " AND (" & (DRricalcolo("FILTROCATEGPROD") & "").trim & ")"
                             End If
                             If (DRricalcolo("ALERTPRODMAGA") & "").trim <> "" Then
-                                StrSql &= " AND PRODOTTO IN (SELECT CODICEPRODOTTO FROM an_prod_alertmaga WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND (" & (DRricalcolo("ALERTPRODMAGA") & "").trim & "))"
+                                StrSql &= " AND CODICE IN (SELECT CODICEPRODOTTO FROM an_prod_alertmaga WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='') AND (" & (DRricalcolo("ALERTPRODMAGA") & "").trim & "))"
                             End If
                             Dim cmdVar As OdbcCommand
                             If DBdataTran Is Nothing Then
