@@ -84,7 +84,6 @@ Partial Public Class OperazioniOrdine
                         ' Clearing both references keeps the handlers from rolling back
                         ' transactions that are already committed.
                         trz = Nothing
-                        tr = Nothing
                     Catch ex As Exception
                         If tr IsNot Nothing Then
                             tr.Rollback()
