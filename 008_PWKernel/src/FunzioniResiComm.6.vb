@@ -239,8 +239,11 @@ Partial Public Class FunzioniResiComm
       DBData.Close()
       Return True
     Catch ex As Exception
+      If DBTrans IsNot Nothing Then DBTrans.Rollback()
       Utility.LogRecord(ex, Me.Login.Utente)
       Return False
+    Finally
+      If DBData.State Then DBData.Close()
     End Try
   End Function
 
@@ -488,9 +491,9 @@ Partial Public Class FunzioniResiComm
       strSQL &= " DITTA='" & Me.Login.Azienda & "',"
       If Not String.IsNullOrEmpty(If(NumeroDoc, "").Trim) Then
         If Not String.IsNullOrEmpty(If(Listadoc, "").Trim) Then
-          ' Contains is a substring test: with "100,205" adding "300" gives "100,205,300", but
-          ' "12" is not appended when "112" is already listed.
-          If Not Listadoc.Contains(NumeroDoc) Then
+          ' The number is compared with each comma-separated entry: with "100,205" adding "300"
+          ' gives "100,205,300", and "12" is appended even when "112" is already listed.
+          If Array.IndexOf(Listadoc.Split(","c), NumeroDoc) < 0 Then
             strSQL &= " LISTADOC='" & Utility.ValidateString(Listadoc & "," & NumeroDoc, TelnoVan.TelnoVan.MatchType.TextBoxMemo) & "',"
           End If
         Else
