@@ -745,7 +745,7 @@ Partial Public Class FunzioniRichieste
                         Throw New Exception("er_ModificaNotaRichiesta")
                     End If
                 Else
-                    If Not ModificaNotaRichiesta(DBData, DBDataTran, Chiave, Nota) Then
+                    If Not InserisciNotaRichiesta(DBData, DBDataTran, Chiave, Nota) Then
                         Throw New Exception("er_InserisciNotaRigaDDT")
                     End If
                 End If
