@@ -270,7 +270,7 @@ Partial Public Class FunzioniRichieste
             If RichiestaOrigine.QuantitaInOrdineInTransito + QuantitaDaSommare > 0 Then
                 StatoAvanzamento = FunzioniRichieste.AvanzamentoOrdine.RigheInTransito
             Else
-                If RichiestaOrigine.Quantita = RichiestaOrigine.QuantitaInOrdine Then
+                If RichiestaOrigine.Quantita <= RichiestaOrigine.QuantitaInOrdine Then
                     StatoAvanzamento = FunzioniRichieste.AvanzamentoOrdine.Completata
                 ElseIf RichiestaOrigine.QuantitaInOrdine = 0 Then
                     StatoAvanzamento = FunzioniRichieste.AvanzamentoOrdine.NonIniziata
