@@ -411,7 +411,7 @@ Uscita:
 
     ''' <summary>
     ''' Reads the row at the enumerator's current position. The caller must already have called
-    ''' MoveNext and got True. Any failed conversion is logged and the function returns Nothing.
+    ''' MoveNext and got True. Any failed conversion is logged and thrown on to the caller.
     ''' </summary>
     Private Function RiempiStrutturaRichiestaRigaOrdineLegame(ByVal RigheDati As IEnumerator) As RichiestaRigaOrdineLegame
 
@@ -448,8 +448,7 @@ Uscita:
 
         Catch Err As Exception
             Utility.LogRecord(Err, Login.Utente)
-            RiempiStrutturaRichiestaRigaOrdineLegame = Nothing
-            GoTo Uscita
+            Throw
         End Try
 
 Uscita:
