@@ -620,6 +620,7 @@ Partial Public Class FunzioniRichieste
                 ' Outstanding quantity is ordered minus in preparation minus already on delivery
                 ' notes, for example 10 - 2 - 3 = 5.
                 Dim QuantitaAncoraDaSoddisfare_CalcolatoPerRigaOrdine As Decimal = RigaOrdineVendita.Quantita - RigaOrdineVendita.QuantitaAllestimento - RigaOrdineVendita.QuantitaBollettazione
+                If QuantitaAncoraDaSoddisfare_CalcolatoPerRigaOrdine < 0 Then QuantitaAncoraDaSoddisfare_CalcolatoPerRigaOrdine = 0
 
                 ' Each sales line gets the smaller of the remaining total and its outstanding
                 ' quantity. With a total of 10 and outstanding 4, 3 and 8, the lines get 4, 3 and
