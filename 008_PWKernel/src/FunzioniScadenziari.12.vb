@@ -101,11 +101,11 @@ Partial Public Class FunzioniScadenziari
             Next
 
             ' The new reminder level is one above the highest current level of the listed due
-            ' dates. Levels {0,2,1} give 3; if all are 0 the header level stays 0.
+            ' dates. Levels {0,2,1} give 3; if all are 0 the header level is 1.
             If MaxLiv > 0 Then
                 MaxLiv = MaxLiv + 1
             Else
-                MaxLiv = 0
+                MaxLiv = 1
             End If
 
             'CONTROLLO L'ESISTENZA DEL TIPO DI DOCUMENTO SOL_ + IL LIVELLO DEL SOLLECITO
