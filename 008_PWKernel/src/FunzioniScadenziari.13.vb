@@ -112,7 +112,7 @@ Partial Public Class FunzioniScadenziari
 
                 ' Each error message ends with ",", so the last one is trimmed off before the line
                 ' is appended.
-                If If(Stringa, "").Trim.EndsWith(",") Then Stringa = Stringa.Trim.TrimEnd(",")
+                If If(Stringa, "").TrimEnd.EndsWith(",") Then Stringa = Stringa.TrimEnd.TrimEnd(",")
                 RitornaElencoScadenze &= Stringa
                 If Errore Then
                     If ToolTip = False Then
@@ -189,7 +189,7 @@ Partial Public Class FunzioniScadenziari
                 Dim FunzioniDocumentale As New FunzioniDocumentale(Login)
                 ' The folder year comes from Data (yyyyMMdd). The file name uses the current
                 ' clock, not Data.
-                Dim File As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.RIBA, "RIBA", "", "", Date.ParseExact(Data, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).Year, "") & "RIBA_" & Date.Now.ToString("yyyyMMdd_hhmmss") & ".txt"
+                Dim File As String = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.RIBA, "RIBA", "", "", Date.ParseExact(Data, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo).Year, "") & "RIBA_" & Date.Now.ToString("yyyyMMdd_HHmmss") & ".txt"
 
                 KDocumentoRiBa = FunzioniDocumentale.SalvaFile(DBdata, DBdataTran, DBArchivio, DBArchivioTran, File, IndirizzoDocumento, 0, "Distinta RIBA del " & Data, "RIBA", KDistintaRIBA, "RIBA", KDistintaRIBA, "", 0, "txt", Data, FunzioniDocumentale.TipoPercorso.Relativo, 0, "", 0)
                 If KDocumentoRiBa <= 0 Then Throw New Exception("er_SalvaFile")
