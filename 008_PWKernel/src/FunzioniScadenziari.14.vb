@@ -409,6 +409,7 @@ Partial Public Class FunzioniScadenziari
       End If
       Return True
     Catch ex As Exception
+      Utility.LogRecord(ex, Login.Utente)
       Return False
     End Try
   End Function
@@ -460,7 +461,7 @@ Partial Public Class FunzioniScadenziari
       ' If no bill was updated, the whole removal fails.
       If CmdSql.ExecuteNonQuery <= 0 Then Throw New Exception("er_EliminaDistintaRibaDaEffetti")
       CmdSql = New OdbcCommand("", DBdata, DBdataTran)
-      SQL = "SELECT CHIAVEFATTURA,TIPOSCADENZIARIO FROM  dt_scad WHERE CHIAVE IN (" & ParametriElencoEffetti(CmdSql, ElencoEffetti) & ")"
+      SQL = "SELECT CHIAVEFATTURA,TIPOSCADENZIARIO FROM  dt_scad WHERE CHIAVEEFFETTO IN (" & ParametriElencoEffetti(CmdSql, ElencoEffetti) & ")"
       CmdSql.CommandText = SQL
       Da = New OdbcDataAdapter(CmdSql)
       Dt = New DataTable
@@ -493,6 +494,7 @@ Partial Public Class FunzioniScadenziari
       Next
       Return True
     Catch ex As Exception
+      Utility.LogRecord(ex, Login.Utente)
       Return False
     End Try
   End Function
