@@ -119,9 +119,8 @@ Partial Public Class FunzioniScadenziari
             Sql = "UPDATE dt_scad SET PAGAMENTO='Z',CHIAVEDISTINTA=0,DATADISTINTA=0" _
                   & " WHERE CHIAVEDISTINTA = " & regContRiba.Chiave
             CmdRead = New OdbcCommand(Sql, DBdata, DBdataTran)
-            ' If no bill was linked, nothing is updated and the whole deletion fails and is rolled
-            ' back.
-            If CmdRead.ExecuteNonQuery <= 0 Then
+            ' If no bill was linked, nothing is updated and the deletion goes on.
+            If CmdRead.ExecuteNonQuery < 0 Then
                 Throw New Exception("er_EliminaDistintaRiba")
             End If
 
@@ -248,6 +247,9 @@ Partial Public Class FunzioniScadenziari
         'UN FILE PER SCADENZA
         'RECORD DI TESTA IB (IMPRESA BENEFICIARIA)
         'RECORD EF  TOTALIZZATORE FILE NR RECORD,IMPORTO COMPLESSIVO EFFETTI PRESENTATI
+        Dim nomeFile As String = ""
+        Dim ScriptOut As System.IO.FileStream = Nothing
+        Dim output As StreamWriter = Nothing
         Try
 
             Dim FunzioniFattureVendita As New FunzioniFattureVendita(Login)
@@ -257,15 +259,11 @@ Partial Public Class FunzioniScadenziari
             '
             ' Creo il file che conterra' La distinta
             '
-            Dim nomeFile As String
-
             '=========================================================================================================
-            Dim ScriptOut As System.IO.FileStream
-            Dim output As StreamWriter
 
-            ' Names are unique only to the second, and FileMode.Create overwrites an existing file
-            ' with the same name.
-            nomeFile = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Tmp_Generiche, "GENERIC", "", "", 0, "") & "Temp_RIBA_" & Now.ToString("yyyyMMdd_hhmmss") & ".txt"
+            ' Names carry the time and a unique suffix, and FileMode.Create overwrites an existing
+            ' file with the same name.
+            nomeFile = Utility.CreatePath(TelnoVan.TelnoVan.TypePath.Tmp_Generiche, "GENERIC", "", "", 0, "") & "Temp_RIBA_" & Now.ToString("yyyyMMdd_HHmmss") & "_" & Guid.NewGuid().ToString("N") & ".txt"
 
             'Apre lo stream, se non esiste lo crea
             ScriptOut = New FileStream(nomeFile, System.IO.FileMode.Create, System.IO.FileAccess.Write)
@@ -513,6 +511,11 @@ Partial Public Class FunzioniScadenziari
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            If Not output Is Nothing Then output.Close()
+            If Not ScriptOut Is Nothing Then
+                ScriptOut.Close()
+                If File.Exists(nomeFile) Then File.Delete(nomeFile)
+            End If
             Return ""
         End Try
     End Function
