@@ -208,7 +208,12 @@ Partial Public Class FunzioniScadenziari
                 End If
 
                 'Compongo la descrizione delle fatture collegate
-                ListaFatt += "Ft. " & oScadenza.NumeroFattura & " del " & Date.ParseExact(oScadenza.DataFattura, "yyyyMMdd", Nothing).ToString("dd/MM/yyyy") & ","
+                Dim DataFt As Date
+                If Date.TryParseExact(oScadenza.DataFattura & "", "yyyyMMdd", Nothing, Globalization.DateTimeStyles.None, DataFt) Then
+                    ListaFatt += "Ft. " & oScadenza.NumeroFattura & " del " & DataFt.ToString("dd/MM/yyyy") & ","
+                Else
+                    ListaFatt += "Ft. " & oScadenza.NumeroFattura & ","
+                End If
 
             Next
             ' Drops the trailing comma left by the loop.
