@@ -488,7 +488,7 @@ Partial Public Class FunzioniScadenziari
             SQLString &= " AND INTESTATARIO = '" & Utility.ValidateString(If(Intestatario, "").Trim, TelnoVan.TelnoVan.MatchType.StringaMatchSQL) & "'"
             'le chiavi devono essere un elenco di numeri separati da virgola
             If Not Regex.IsMatch(If(ChiaviScad, ""), "^[0-9\s,\-]*$") Then Throw New Exception("er_ChiaviScadNonValide")
-            SQLString &= " AND CHIAVE NOT IN(" & ChiaviScad & ")"
+            If Not String.IsNullOrWhiteSpace(ChiaviScad) Then SQLString &= " AND CHIAVE NOT IN(" & ChiaviScad & ")"
 
             SQLCommand = Nothing
             If DBDataTran Is Nothing Then
