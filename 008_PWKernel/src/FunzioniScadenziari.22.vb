@@ -338,7 +338,7 @@ Partial Public Class FunzioniScadenziari
 
             ' Any failure, including a failed connection, gives stResult.Errore rather than either
             ' of the other two results.
-            If Cmd.ExecuteScalar > 0 Then Return TelnoVan.TelnoVan.stResult.Ok Else Return TelnoVan.TelnoVan.stResult.ValoreDuplicato
+            If Cmd.ExecuteScalar > 0 Then Return TelnoVan.TelnoVan.stResult.ValoreDuplicato Else Return TelnoVan.TelnoVan.stResult.Ok
         Catch Err As Exception
             Utility.LogRecord(Err, Login.Utente)
             Return TelnoVan.TelnoVan.stResult.Errore
