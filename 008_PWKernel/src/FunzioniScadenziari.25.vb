@@ -80,10 +80,9 @@ Partial Public Class FunzioniScadenziari
             st_sql &= " CONFDEFAULT = 0"
             st_sql &= " WHERE TIPOSCADENZIARIO = " & CInt(TipoScadenziario) & " AND CONFDEFAULT = 1"
             Dim DBCommand As New OdbcCommand(st_sql, DBData, DBDataTran)
-            ' Exactly one row of this TipoScadenziario must be the current default. With none or
-            ' several, the count is not 1, the call fails and the wrapper rolls back, so no new
-            ' default is set.
-            If DBCommand.ExecuteNonQuery() <> 1 Then Throw New Exception("er_ImpostaDefaultConfigurazioneAging 0")
+            ' Clears any current default of this TipoScadenziario. Finding none or several rows
+            ' is accepted, so a new default can be set either way.
+            If DBCommand.ExecuteNonQuery() < 0 Then Throw New Exception("er_ImpostaDefaultConfigurazioneAging 0")
 
             ' Runs after the clearing step, so picking the row that is already the default still
             ' ends with that row set to 1 and no other default for the type.
