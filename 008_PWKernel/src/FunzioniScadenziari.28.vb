@@ -218,7 +218,7 @@ Partial Public Class FunzioniScadenziari
                         ' Every due row of the group is paid on the same header, including rows
                         ' whose advance did not add to the total.
                         If Not PagaScadenza(DBdata, DBdataTran, DBDataRead, Scadenza.Chiave, True, 0, KScritt, CInt(Date.Now.ToString("yyyyMMdd")), DataReg, KeyBancaAz, ImportoAppUsato, False, "") Then
-                            Throw New Exception("er_pagaScadenza_" & Scad.Chiave)
+                            Throw New Exception("er_pagaScadenza_" & Scadenza.Chiave)
                         End If
                     Next
 
@@ -227,7 +227,7 @@ Partial Public Class FunzioniScadenziari
                         If ScadSelezionate.Count > 0 Then
                             If Not FunzContab.PegasoWeb_InserisciRegPagAntBon(DBSys, DBdata, DBdataTran, DBDataRead, DataReg, KScritt, ScadSelezionate, _
                                                                               Bancaz, ValutaRagAB, ImportoAppUsato, TotImpSenzaRagAntBon) Then
-                                Throw New Exception("er_PegasoWeb_InserisciRegPagAntBon_" & AntBon.Chiave)
+                                Throw New Exception("er_PegasoWeb_InserisciRegPagAntBon_" & elem.Key)
                             End If
                         End If
                     End If
