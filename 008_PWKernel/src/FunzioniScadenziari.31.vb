@@ -809,6 +809,7 @@ Partial Public Class FunzioniScadenziari
             Dim ScadenzaOriginale As Scadenza = Nothing
             Dim nScad As Integer = 0
             Dim DizionarioScad As New Dictionary(Of Integer, Scadenza)
+            Dim ContatoriScad As New Dictionary(Of Integer, Integer)
 
             'Composizione della nuova lista di scadenze
             Dim ListaScadCreate As String = ""
@@ -818,8 +819,8 @@ Partial Public Class FunzioniScadenziari
             For Each Suddivisione As SuddivisionePiano In ListaSuddivisioni
                 ' Each original installment is read once and cached. nScad numbers the new
                 ' installments: it restarts at 1 for an original seen for the first time and
-                ' otherwise adds one to the last value. Splits A,A,B,B get 1,2,1,2. Splits A,B,A
-                ' get 1,1,2.
+                ' otherwise adds one to the last value given to that original. Splits A,A,B,B get
+                ' 1,2,1,2. Splits A,B,A get 1,1,2.
                 If Not DizionarioScad.ContainsKey(Suddivisione.KScadOri) Then
                     ScadenzaOriginale = PrelevaScadenza(DBdata, DBdataTran, Suddivisione.KScadOri)
                     ' A key of zero or less means the original installment was not found.
@@ -830,8 +831,9 @@ Partial Public Class FunzioniScadenziari
                     nScad = 1
                 Else
                     ScadenzaOriginale = DizionarioScad.Item(Suddivisione.KScadOri)
-                    nScad += 1
+                    nScad = ContatoriScad.Item(Suddivisione.KScadOri) + 1
                 End If
+                ContatoriScad.Item(Suddivisione.KScadOri) = nScad
                 'genera le rate
                 PrgScad = InserisciRigaScadenziario_Dati(DBdata, DBdataTran, ScadenzaOriginale.ChiaveFattura, TipologiaPagamentoNewScad, ScadenzaOriginale.Valuta, Suddivisione.Importo, Suddivisione.DataScad, ScadenzaOriginale.TipoRata, ScadenzaOriginale.Intestatario, ScadenzaOriginale.NumeroFattura, ScadenzaOriginale.DataFattura, nScad, ScadenzaOriginale.Causale, ScadenzaOriginale.Segno, "", ScadenzaOriginale.BancaAppoggio, ScadenzaOriginale.BancaCliente, ScadenzaOriginale.CausaleContabile, ScadenzaOriginale.TipoScadenziario, ScadenzaOriginale.Cambio, ScadenzaOriginale.BancaAppForz, ScadenzaOriginale.Chiave, ScadenzaOriginale.StatoApprovazione, ScadenzaOriginale.DataScadenza)
                 ' A key of zero or less means the new installment was not created, and the whole
@@ -926,9 +928,15 @@ Partial Public Class FunzioniScadenziari
         Try
             'Recupero della lista delle chiavi delle scadenze originali
             Dim ListaChiaviScadOri As String = RecuperaChiaviScadenzeOriDaKpianoRientro(DBdata, DBdataTran, KPiano)
+            If ListaChiaviScadOri Is Nothing Then
+                Throw New Exception("er_RecuperaChiaviScadenzeOri_" & KPiano)
+            End If
             ' The installments created by the plan are found through their KPIANORIENTRO. They are
             ' deleted first, and the originals are restored afterwards.
             Dim ListaScadRientro As List(Of Scadenza) = RecuperaListaScadenzeDaKpianoRientro(DBdata, DBdataTran, KPiano)
+            If ListaScadRientro Is Nothing Then
+                Throw New Exception("er_RecuperaListaScadenzePiano_" & KPiano)
+            End If
             If ListaScadRientro IsNot Nothing AndAlso ListaScadRientro.Count > 0 Then
                 For Each Sc In ListaScadRientro
                     If Not EliminaScadenze(DBdata, DBdataTran, Sc.Chiave, Sc.TipoScadenziario, False) Then
