@@ -437,6 +437,10 @@ Partial Public Class FunzioniScadenziari
                 DBdataTran.Rollback()
             End If
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then
+                DBdata.Close()
+            End If
         End Try
     End Function
     Public Function LegaScadenzaAKRegContabile(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal KScad As Integer, ByVal KRegCont As Integer) As Boolean
