@@ -10,6 +10,8 @@ Partial Public Class FunzioniScadenziari
     Public Function CalcolaEffettiDaScadenze(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByRef ListaEffetti As ArrayList, ChiaviScadenze As String,
                                              ByVal DataEffetti As Integer, ByVal PortafoglioRIBA As String, ByVal RaggruppaEffetti As FunzioniScadenziari.ModalitaRaggruppamentoScad) As Boolean
 
+        Dim DRscadenze As Odbc.OdbcDataReader = Nothing
+        Dim DRchiaviScadenze As Odbc.OdbcDataReader = Nothing
         Try
             ' A new list replaces whatever the caller passed in, so any earlier content is
             ' dropped.
@@ -53,7 +55,7 @@ Partial Public Class FunzioniScadenziari
                 End If
             End If
             LeggiDatiScad.CommandText = SQLString
-            Dim DRscadenze As Odbc.OdbcDataReader = LeggiDatiScad.ExecuteReader
+            DRscadenze = LeggiDatiScad.ExecuteReader
             While DRscadenze.Read
                 Effetto = New FunzioniScadenziari.Effetto
                 Effetto.Cliente = DRscadenze("INTESTATARIO")
@@ -104,7 +106,7 @@ Partial Public Class FunzioniScadenziari
                         LeggiDatiScad.Parameters.AddWithValue("@DataScadenza", DRscadenze("DATASCADENZA"))
                     End If
                     LeggiDatiScad.CommandText = SQLString
-                    Dim DRchiaviScadenze As Odbc.OdbcDataReader = LeggiDatiScad.ExecuteReader
+                    DRchiaviScadenze = LeggiDatiScad.ExecuteReader
                     While DRchiaviScadenze.Read
                         ' The keys are collected as "k1,k2,...", the same comma list that
                         ' AggiungiParametriChiavi splits when the deadlines are later linked.
@@ -129,6 +131,9 @@ Partial Public Class FunzioniScadenziari
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If Not DRchiaviScadenze Is Nothing AndAlso Not DRchiaviScadenze.IsClosed Then DRchiaviScadenze.Close()
+            If Not DRscadenze Is Nothing AndAlso Not DRscadenze.IsClosed Then DRscadenze.Close()
         End Try
     End Function
     ''' <summary>
@@ -553,6 +558,8 @@ Partial Public Class FunzioniScadenziari
                 DBDataTran.Rollback()
             End If
             Return False
+        Finally
+            If Not DBData.State = ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
 
