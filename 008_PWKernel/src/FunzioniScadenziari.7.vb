@@ -138,9 +138,8 @@ Partial Public Class FunzioniScadenziari
             SQL &= " PWUTENTE='" & Login.Utente & "',"
             SQL &= " PWPROGRAMMA='" & Login.ApplicazioneDelTab & "',"
             SQL &= " CHIAVESCADENZA=" & ChiaveScadenza & ","
-            ' Math.Round on Decimal uses banker's rounding here. 10.456 becomes 10.46, but 10.445
-            ' becomes 10.44.
-            SQL &= " VALOREPAGATO=" & Math.Round(ValorePagato, 2).ToString.Replace(",", ".") & ","
+            ' Math.Round on Decimal uses banker's rounding here, to 6 decimals as on insert.
+            SQL &= " VALOREPAGATO=" & Math.Round(ValorePagato, 6).ToString.Replace(",", ".") & ","
             SQL &= " DATAPAGAMENTO=" & DataPagamento & ","
             SQL &= " LEGAMESCADENZA='" & Utility.ValidateString(LegameScadenza, MatchType.ComunSubject) & "',"
             SQL &= " CHIAVEPAGAMENTO=" & ChiavePagamento
@@ -311,6 +310,8 @@ Partial Public Class FunzioniScadenziari
             Utility.LogRecord(objException, Login.Utente)
             If DBDataTran IsNot Nothing Then DBDataTran.Rollback()
             Return False
+        Finally
+            If DBDataAzienda.State <> ConnectionState.Closed Then DBDataAzienda.Close()
         End Try
     End Function
 
