@@ -135,7 +135,8 @@ Partial Public Class FunzioniScadenziari
 
             'riempio la query
             Dim StrSql As String = "SELECT * FROM dt_scad " _
-                                & "WHERE CHIAVE='" & Utility.ValidateString(If(ChiaveScadenza, ""), MatchType.Left) & "'"
+                                & "WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) " _
+                                & "AND CHIAVE='" & Utility.ValidateString(If(ChiaveScadenza, ""), MatchType.Left) & "'"
 
             'connessione al database
             Dim DbCommand As OdbcCommand = Nothing
@@ -146,6 +147,7 @@ Partial Public Class FunzioniScadenziari
             Else
                 DbCommand = New OdbcCommand(StrSql, DBdata, DBdataTran)
             End If
+            DbCommand.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
             Dim DbAdapter As New OdbcDataAdapter(DbCommand)
 
             'Carica il DataTable
