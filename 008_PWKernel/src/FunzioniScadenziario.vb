@@ -162,9 +162,9 @@ Partial Public Class FunzioniScadenziari
                         Next
                     Next
 
-                    ' Unlike the single-effetto path, this posting depends only on AZIONEPAGA and
-                    ' the account checks, not on MODCONTABILITA.
-                    If ParametriGestScadenziari.ContainsKey("AZIONEPAGA") AndAlso (If(ParametriGestScadenziari("AZIONEPAGA"), "")).Trim <> "" Then
+                    ' As in the single-effetto path, this posting depends on MODCONTABILITA,
+                    ' AZIONEPAGA and the account checks.
+                    If ModContabilita = FunzioniContabilita.SoftwareContabilita.PegasoWeb AndAlso ParametriGestScadenziari.ContainsKey("AZIONEPAGA") AndAlso (If(ParametriGestScadenziari("AZIONEPAGA"), "")).Trim <> "" Then
                         If (If(ParametriGestScadenziari("AZIONEPAGA"), "")).Trim = 4 OrElse (If(ParametriGestScadenziari("AZIONEPAGA"), "")).Trim = 5 OrElse (If(ParametriGestScadenziari("AZIONEPAGA"), "")).Trim = 8 OrElse (If(ParametriGestScadenziari("AZIONEPAGA"), "")).Trim = 9 Then
                             If ObjDistinta.AnticipoRiba AndAlso ObjBancaApp.ContoAccreditoRibaAnticipi = ObjBancaApp.ContoRibaAnticipi Then EseguiInsInContab = False
                             If Not ObjDistinta.AnticipoRiba AndAlso ObjBancaApp.ContoAccreditoRiba = ObjBancaApp.ContoRiba Then EseguiInsInContab = False
