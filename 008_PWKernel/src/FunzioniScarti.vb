@@ -113,7 +113,8 @@ Public Class FunzioniScarti
             Dim ActScarti As New AzioneScarti
             Dim SQLString As String = "SELECT * FROM an_prz_actscarti" _
                                     & " WHERE (DITTA='' OR DITTA='" & Login.Azienda & "')" _
-                                    & " AND CODICE=?"
+                                    & " AND CODICE=?" _
+                                    & " ORDER BY DITTA"
 
             Dim cmd As OdbcCommand = Nothing
             ' When a transaction is open on the connection the command must carry it, or ADO.NET
@@ -133,7 +134,7 @@ Public Class FunzioniScarti
             'Legge solo una riga
             While riga.MoveNext
                 ' If both a shared row and a company row carry the code, the last row returned
-                ' wins, and no ORDER BY fixes which one that is.
+                ' wins; ORDER BY DITTA puts the company row last, so it prevails.
                 ActScarti = RiempiStrutturaAzioneScarti(riga)
             End While
 
@@ -271,9 +272,9 @@ Public Class FunzioniScarti
 
     End Function
     ''' <summary>
-    ''' Updates the action matched by CODICE alone and stamps PWDATA, PWUTENTE and PWPROGRAMMA. If
-    ''' the code exists under more than one company, the affected count is not 1 and the method
-    ''' returns False. The rows already changed stay in the transaction until the caller rolls back.
+    ''' Updates the action matched by CODICE and DITTA, preferring the current company's row over the
+    ''' shared one, and stamps PWDATA, PWUTENTE and PWPROGRAMMA. If the affected count is not 1 the
+    ''' method returns False. The rows already changed stay in the transaction until the caller rolls back.
     ''' </summary>
     Public Function ModificaAzioneScarti(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Codice As String, ByVal Descrizione As String, ByVal NonScaricareMagaOri As Boolean, ByVal NonCaricareMagaDest As Boolean, ByVal MagazzinoDestinazione As String, ByVal CausaleCaricoMagazzino As String, ByVal Note As String) As Boolean
 
@@ -290,9 +291,10 @@ Public Class FunzioniScarti
             SQLString &= " MAGAZZINODESTINAZIONE='" & Utility.ValidateString(MagazzinoDestinazione, TelnoVan.TelnoVan.MatchType.StringaSQL) & "',"
             SQLString &= " CAUSALECARICOMAGAZZINO='" & Utility.ValidateString(CausaleCaricoMagazzino, TelnoVan.TelnoVan.MatchType.StringaSQL) & "',"
             SQLString &= " NOTE='" & Utility.ValidateString(Note & "", TelnoVan.TelnoVan.MatchType.StringaSQL) & "'"
-            SQLString &= " WHERE CODICE=?"
+            SQLString &= " WHERE DITTA=? AND CODICE=?"
 
             Dim DBCommand As OdbcCommand = New OdbcCommand(SQLString, DBdata, DBdataTran)
+            DBCommand.Parameters.AddWithValue("DITTA", DittaAzioneScarti(DBdata, DBdataTran, Codice))
             DBCommand.Parameters.AddWithValue("CODICE", Codice & "")
             Dim RecordAggiornati As Integer = DBCommand.ExecuteNonQuery()
             If RecordAggiornati <> 1 Then Throw New Exception("er_ModificaAnalisiLaboratorio")
@@ -306,6 +308,18 @@ Public Class FunzioniScarti
 
         End Try
 
+    End Function
+
+    ''' <summary>
+    ''' Returns the current company when it has its own row for the code, otherwise the empty
+    ''' DITTA of the shared rows.
+    ''' </summary>
+    Private Function DittaAzioneScarti(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Codice As String) As String
+        Dim cmd As New OdbcCommand("SELECT COUNT(*) FROM an_prz_actscarti WHERE DITTA=? AND CODICE=?", DBdata, DBdataTran)
+        cmd.Parameters.AddWithValue("DITTA", Login.Azienda & "")
+        cmd.Parameters.AddWithValue("CODICE", Codice & "")
+        If CInt(cmd.ExecuteScalar()) > 0 Then Return Login.Azienda
+        Return ""
     End Function
 
     Public Function EliminaAzioneScarti(ByVal Codice As String) As Boolean
@@ -346,7 +360,8 @@ Public Class FunzioniScarti
 
     End Function
     ''' <summary>
-    ''' The row to remove is identified by CODICE alone, and DeleteRecord must report exactly one
+    ''' The row to remove is identified by CODICE and DITTA, preferring the current company's row
+    ''' over the shared one, and DeleteRecord must report exactly one
     ''' row or the method returns False.
     ''' </summary>
     Public Function EliminaAzioneScarti(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Codice As String) As Boolean
@@ -356,6 +371,7 @@ Public Class FunzioniScarti
             'Parte non effettuata chiave primaria composta
             Dim CondizioneWhere As New System.Collections.Specialized.StringCollection
 
+            CondizioneWhere.Add("DITTA='" & DittaAzioneScarti(DBdata, DBdataTran, Codice) & "'")
             CondizioneWhere.Add("CODICE='" & Utility.ValidateString(Codice & "", TelnoVan.TelnoVan.MatchType.StringaSQL) & "'")
 
             Dim RecordAggiornati As Integer = Utility.DeleteRecord(DBdata, DBdataTran, "an_prz_actscarti", CondizioneWhere, True)
@@ -594,8 +610,8 @@ Public Class FunzioniScarti
     ''' Compares the bills of materials of the production orders behind each pending scrap movement
     ''' of the product. The first order with components becomes the reference. An order counts 1 as
     ''' soon as one of its components has no match on product code and exact coefficient in the
-    ''' reference. Example: orders A, A, B with B different give 2, because the first A is counted
-    ''' while the reference is still empty. Components of the reference absent from an order add
+    ''' reference. Example: orders A, A, B with B different give 1, because the first A only becomes
+    ''' the reference. Components of the reference absent from an order add
     ''' nothing, and an order with no components is never counted.
     ''' </summary>
     Public Function ControllaDifferenzeListaComponentiScarti(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal CodiceProdotto As String) As Integer
@@ -667,9 +683,10 @@ Public Class FunzioniScarti
                         If ListaComponentiRiferimento.Count = 0 Then
                             ' Clone makes a shallow copy of the ArrayList.
                             ListaComponentiRiferimento = ListaComponentiTemporanei.Clone
+                        Else
+                            'Segno la distinta come errata (basta vedere una riga per capire)
+                            Differenze += 1
                         End If
-                        'Segno la distinta come errata (basta vedere una riga per capire)
-                        Differenze += 1
                         Exit For
                     End If
                 Next
