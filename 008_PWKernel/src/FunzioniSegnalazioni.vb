@@ -370,7 +370,7 @@ Public Class FunzioniSegnalazioni
                 ' Each account entry is a list whose first item becomes the recipient user and
                 ' whose second becomes the recipient group. Company, creator and program always
                 ' come from the current login, not from the entry.
-                ok = InserisciSegnalazione(Argomento, Messaggio, Link, Nota, Accesso(0), Accesso(1), Login.Azienda, Login.Utente, Login.ApplicazioneDelTab, ChiaveCollegamento, ParametroCollegamento)
+                ok = InserisciSegnalazione(DBsys, DBsysTran, Argomento, Messaggio, Link, Nota, Accesso(0), Accesso(1), Login.Azienda, Login.Utente, Login.ApplicazioneDelTab, ChiaveCollegamento, ParametroCollegamento)
                 ' The first failed insert stops the loop, so the accounts after it get no
                 ' notification, and the method returns False.
                 If ok = False Then Throw New Exception("er_InserisciSegnalazione")
