@@ -101,8 +101,8 @@ Partial Public Class FunzioniStampe
 
             Dim TestataIndirizzo As New FunzioniElementi.AnagraficaIndirizzo
             ' An alternative address on the note takes precedence over the customer's first
-            ' address. With neither, the empty structure is used and the address tags carry its
-            ' default fields.
+            ' address. With neither, or when the alternative is not found, the check below reports
+            ' the missing address as a failure.
             If Testata.IndirizzoAlternativo <> "" Then
                 TestataIndirizzo = FunzioniElementi.PrelevaAnagraficaIndirizzo(DBData, Testata.IndirizzoAlternativo)
             Else
@@ -110,7 +110,7 @@ Partial Public Class FunzioniStampe
                     TestataIndirizzo = TestataAnagr.Indirizzi(0)
                 End If
             End If
-            If (TestataAnagr.Codice & "").Trim = "" Then
+            If TestataIndirizzo.Codice <= 0 Then
                 Throw New Exception("er_Indirizzo_" & Testata.Chiave)
             End If
 
