@@ -14,14 +14,17 @@ Partial Public Class FunzioniStampe
         For Each az As String In Aziendali
           If Trim(az) <> "" Then
             Dim cmd1 As String = "SELECT COUNT(*) FROM an_stampanti WHERE DITTA='" & Login.Azienda & "'"
-            cmd1 = cmd1 & " AND AZIENDALE LIKE ?"
+            cmd1 = cmd1 & " AND (AZIENDALE=? OR AZIENDALE LIKE ? OR AZIENDALE LIKE ? OR AZIENDALE LIKE ?)"
             ' The row being edited is left out when its key is given, so re-saving a format
             ' against its own value is not reported as a conflict.
             If ChiaveDaNonControllare <> "" Then cmd1 = cmd1 & " AND CHIAVE<>?"
             Dim cmdCheck As New Odbc.OdbcCommand(cmd1, DBdata)
-            ' The LIKE pattern matches the entry anywhere inside AZIENDALE, so "A1" also counts as
-            ' present in a row holding "A10".
-            cmdCheck.Parameters.AddWithValue("@AZIENDALE", "%" & az & "%")
+            ' The entry is matched as a whole item of the comma-separated AZIENDALE list, so "A1" does
+            ' not count as present in a row holding "A10".
+            cmdCheck.Parameters.AddWithValue("@AZIENDALE", az)
+            cmdCheck.Parameters.AddWithValue("@AZIENDALE_INIZIO", az & ",%")
+            cmdCheck.Parameters.AddWithValue("@AZIENDALE_FINE", "%," & az)
+            cmdCheck.Parameters.AddWithValue("@AZIENDALE_MEZZO", "%," & az & ",%")
             If ChiaveDaNonControllare <> "" Then cmdCheck.Parameters.AddWithValue("@CHIAVE", ChiaveDaNonControllare)
             If cmdCheck.ExecuteScalar > 0 Then Return False
           End If
