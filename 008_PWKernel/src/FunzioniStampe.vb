@@ -246,7 +246,13 @@ Partial Public Class FunzioniStampe
             Return True
         Catch ex As Exception
             Me.Utility.LogRecord(ex)
+            Try
+                If DBdataTran IsNot Nothing AndAlso DBdata.State <> ConnectionState.Closed Then DBdataTran.Rollback()
+            Catch
+            End Try
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
     End Function
 
@@ -257,19 +263,23 @@ Partial Public Class FunzioniStampe
             Dim FileGhostScript As String = ""
             Dim RK As Microsoft.Win32.RegistryKey
             RK = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\ExampleVendor\PWService", False)
-            FileGhostScript = RK.GetValue("GHOSTSCRIPTPATH")
+            If RK IsNot Nothing Then
+                FileGhostScript = RK.GetValue("GHOSTSCRIPTPATH")
+                RK.Close()
+            End If
 
 
             If FileGhostScript <> "" Then
                 For Each Doc As DocumentoDaStampare In DocumentiDaStampare
                     If If(Doc.PercorsoDocumento, "") <> "" AndAlso If(Doc.Stampante, "") <> "" Then
-                        Dim p = New System.Diagnostics.Process
+                        Using p As New System.Diagnostics.Process
 
                         p.StartInfo.Arguments = "/t " & Chr(34) & Doc.PercorsoDocumento & Chr(34) & Chr(32) & Chr(34) + Doc.Stampante + Chr(34)
                         p.StartInfo.FileName = FileGhostScript
                         p.StartInfo.UseShellExecute = True
                         p.StartInfo.LoadUserProfile = True
                         p.Start()
+                        End Using
 
                         'cancella il record dalla tabella dei documenti stampati
                         If Not Me.EliminaDocumentoDaStampare(DBdata, DBdataTran, Doc.Chiave) Then Throw New Exception("er_EliminaDocumentoDaStampare")
@@ -437,7 +447,7 @@ Partial Public Class FunzioniStampe
                     ParametriSql.AddRange(Tipologie)
                 End If
                 'filtro su coda di stampa
-                If FiltroCoda.Trim <> "" Then
+                If If(FiltroCoda, "").Trim <> "" Then
                     Dim Code() As String = If(FiltroCoda, "").Trim.Split(","c)
                     Sql = Sql & " AND CODASTAMPA IN (" & String.Join(",", Enumerable.Repeat("?", Code.Length)) & ")"
                     ParametriSql.AddRange(Code)
@@ -463,7 +473,7 @@ Partial Public Class FunzioniStampe
                     ParametriSql.AddRange(Tipologie)
                 End If
                 'filtro su coda di stampa
-                If FiltroCoda.Trim <> "" Then
+                If If(FiltroCoda, "").Trim <> "" Then
                     Dim Code() As String = If(FiltroCoda, "").Trim.Split(","c)
                     Sql = Sql & " AND CODASTAMPA IN (" & String.Join(",", Enumerable.Repeat("?", Code.Length)) & ")"
                     ParametriSql.AddRange(Code)
@@ -473,7 +483,7 @@ Partial Public Class FunzioniStampe
                     Sql = Sql & " AND PWUTENTE=?"
                     ParametriSql.Add(codUtente)
                 End If
-                Sql = Sql & "ORDER BY CHIAVE"
+                Sql = Sql & " ORDER BY CHIAVE"
             End If
 
             Dim DBCommand As Odbc.OdbcCommand = New Odbc.OdbcCommand(Sql, DBdata)
