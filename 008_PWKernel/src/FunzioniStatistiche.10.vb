@@ -47,9 +47,9 @@ Partial Public Class FunzioniStatistiche
                 filtro = New StringCollection()
                 filtro.Add("KIMPORT=" & KImport)
             End If
-            ' Deleting zero rows counts as a failure here, and the wrapper then rolls back.
-            ' EliminaConfColMargini fails only on a negative count.
-            If Not Utility.DeleteRecord(DBData, DBDataTran, "tm_rettfatt", filtro, True) > 0 Then Throw New Exception("er_EliminaRettificaFatturatoTemp_" & KImport)
+            ' Only a negative count is a failure, as in EliminaConfColMargini, so deleting zero
+            ' rows still returns True.
+            If Utility.DeleteRecord(DBData, DBDataTran, "tm_rettfatt", filtro, True) < 0 Then Throw New Exception("er_EliminaRettificaFatturatoTemp_" & KImport)
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -101,6 +101,7 @@ Partial Public Class FunzioniStatistiche
                 p.Mese = dbDataReader1("MESE")
                 Exit While
             End While
+            dbDataReader1.Close()
             ' A zero year means no fiscal calendar row covered the date, so the calendar year and
             ' month of the date are used instead.
             If p.Anno = 0 Then
