@@ -30,7 +30,7 @@ Partial Public Class FunzioniStatistiche
                 ' DATA is stored as a yyyyMMdd integer, so yyyyMM00..yyyyMM99 covers every day of
                 ' the reference month. Any half-month row already present this month ends the call
                 ' with True, so a half-month snapshot is taken at most once per month.
-                SQL = "SELECT COUNT(*) FROM st_storico " & Utility.SQL_DittaStato(True, True) & " " & _
+                SQL = "SELECT COUNT(*) FROM st_storico WHERE " & Utility.SQL_DittaStato(True, True) & " " & _
                     "AND PROGRAMMA = '" & Utility.ValidateString(Programma) & "' " & _
                     "AND DATA BETWEEN " & DataRiferimento.ToString("yyyyMM00") & " AND " & DataRiferimento.ToString("yyyyMM99") & " " & _
                     "AND TABELLA LIKE '" & TabellaBase & "_%_" & suffisso & "'"
@@ -44,7 +44,7 @@ Partial Public Class FunzioniStatistiche
                 ' The oldest slot (_DaMantenere) is dropped together with its st_storico row
                 ' before anything moves, so that renaming _(DaMantenere-1) into it cannot collide
                 ' with an existing table.
-                SQL = "DELETE FROM st_storico " & Utility.SQL_DittaStato(True, True) & " " & _
+                SQL = "DELETE FROM st_storico WHERE " & Utility.SQL_DittaStato(True, True) & " " & _
                     "AND PROGRAMMA = '" & Utility.ValidateString(Programma) & "' " & _
                     "AND TABELLA = '" & TabellaBase & "_" & DaMantenere & suffisso & "'"
                 odbOdbcCommand = New OdbcCommand(SQL, DBData, DBDataTran)
@@ -96,8 +96,8 @@ Partial Public Class FunzioniStatistiche
                     Dim dateStorico = odbOdbcCommand.ExecuteScalar
 
                     ' With no history row for the source, a new row is dated the day before
-                    ' DataRiferimento. Otherwise the existing row is relabelled, so its date
-                    ' travels with the table. For the daily pass at i = 0 this moves the
+                    ' DataRiferimento. Otherwise the destination gets its own row with the same
+                    ' date, and the source keeps its row. For the daily pass at i = 0 this moves the
                     ' base-table row written by the previous run onto _1.
                     If dateStorico Is Nothing OrElse dateStorico Is System.DBNull.Value Then
                         ' cerco storico in una data forzata
@@ -106,9 +106,8 @@ Partial Public Class FunzioniStatistiche
                         If Not InserisciInStorico(DBData, DBDataTran, Programma, dateStorico, DestinazioneTabella) Then _
                             Throw New Exception("er_InserisciInStorico " & Programma & " " & dateStorico & " " & DestinazioneTabella)
                     Else
-                        SQL = "UPDATE st_storico SET TABELLA = '" & DestinazioneTabella & "' WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" & Login.Azienda & "') AND PROGRAMMA = '" & Utility.ValidateString(Programma) & "' AND TABELLA = '" & OrigineTabella & "'"
-                        odbOdbcCommand = New OdbcCommand(SQL, DBData, DBDataTran)
-                        odbOdbcCommand.ExecuteNonQuery()
+                        If Not InserisciInStorico(DBData, DBDataTran, Programma, dateStorico, DestinazioneTabella) Then _
+                            Throw New Exception("er_InserisciInStorico " & Programma & " " & dateStorico & " " & DestinazioneTabella)
 
                     End If
                 Else
@@ -118,7 +117,7 @@ Partial Public Class FunzioniStatistiche
                     odbOdbcCommand = New OdbcCommand(SQL, DBData, DBDataTran)
                     Dim dataStorico = odbOdbcCommand.ExecuteScalar
 
-                    ' Same handling as the month branch. A new row dated the day before, or the
+                    ' A new row dated the day before, as in the month branch, or the
                     ' existing row relabelled to the destination.
                     If dataStorico Is Nothing OrElse dataStorico Is System.DBNull.Value Then
                         ' cerco storico in una data forzata
