@@ -59,22 +59,22 @@ Partial Public Class FunzioniStatistiche
                 Select Case ItemRiga("ANNO")
                     Case AnnoCorrente
                         ' This is a per-unit figure: PREZZO 1000 over QUANTITA 40 gives 25.
-                        StatVend.AnnoCorrente.PrezzoMedio = ItemRiga("PREZZO") / ItemRiga("QUANTITA")
-                        StatVend.AnnoCorrente.CostoMedio = ItemRiga("COSTO") / ItemRiga("QUANTITA")
+                        StatVend.AnnoCorrente.PrezzoMedio = If(ItemRiga("QUANTITA") = 0, 0, ItemRiga("PREZZO") / ItemRiga("QUANTITA"))
+                        StatVend.AnnoCorrente.CostoMedio = If(ItemRiga("QUANTITA") = 0, 0, ItemRiga("COSTO") / ItemRiga("QUANTITA"))
                         StatVend.AnnoCorrente.Margine = TelnoVan.TelnoVan.ValueMargin(ItemRiga("PREZZO"), ItemRiga("COSTO"))
                         ' A zero cost yields 0 instead of a division; PREZZO 1000 over COSTO 800
                         ' gives 1.25.
                         StatVend.AnnoCorrente.Moltiplicatore = If(ItemRiga("COSTO") = 0, 0, ItemRiga("PREZZO") / ItemRiga("COSTO"))
                         StatVend.AnnoCorrente.Ricarico = TelnoVan.TelnoVan.ValueMarkUp(ItemRiga("PREZZO"), ItemRiga("COSTO"))
                     Case AnnoCorrente - 1
-                        StatVend.AnnoMeno1.PrezzoMedio = ItemRiga("PREZZO") / ItemRiga("QUANTITA")
-                        StatVend.AnnoMeno1.CostoMedio = ItemRiga("COSTO") / ItemRiga("QUANTITA")
+                        StatVend.AnnoMeno1.PrezzoMedio = If(ItemRiga("QUANTITA") = 0, 0, ItemRiga("PREZZO") / ItemRiga("QUANTITA"))
+                        StatVend.AnnoMeno1.CostoMedio = If(ItemRiga("QUANTITA") = 0, 0, ItemRiga("COSTO") / ItemRiga("QUANTITA"))
                         StatVend.AnnoMeno1.Margine = TelnoVan.TelnoVan.ValueMargin(ItemRiga("PREZZO"), ItemRiga("COSTO"))
                         StatVend.AnnoMeno1.Moltiplicatore = If(ItemRiga("COSTO") = 0, 0, ItemRiga("PREZZO") / ItemRiga("COSTO"))
                         StatVend.AnnoMeno1.Ricarico = TelnoVan.TelnoVan.ValueMarkUp(ItemRiga("PREZZO"), ItemRiga("COSTO"))
                     Case AnnoCorrente - 2
-                        StatVend.AnnoMeno2.PrezzoMedio = ItemRiga("PREZZO") / ItemRiga("QUANTITA")
-                        StatVend.AnnoMeno2.CostoMedio = ItemRiga("COSTO") / ItemRiga("QUANTITA")
+                        StatVend.AnnoMeno2.PrezzoMedio = If(ItemRiga("QUANTITA") = 0, 0, ItemRiga("PREZZO") / ItemRiga("QUANTITA"))
+                        StatVend.AnnoMeno2.CostoMedio = If(ItemRiga("QUANTITA") = 0, 0, ItemRiga("COSTO") / ItemRiga("QUANTITA"))
                         StatVend.AnnoMeno2.Margine = TelnoVan.TelnoVan.ValueMargin(ItemRiga("PREZZO"), ItemRiga("COSTO"))
                         StatVend.AnnoMeno2.Moltiplicatore = If(ItemRiga("COSTO") = 0, 0, ItemRiga("PREZZO") / ItemRiga("COSTO"))
                         StatVend.AnnoMeno2.Ricarico = TelnoVan.TelnoVan.ValueMarkUp(ItemRiga("PREZZO"), ItemRiga("COSTO"))
@@ -174,8 +174,8 @@ Partial Public Class FunzioniStatistiche
             Return sql
         Catch ex As Exception
             Utility.LogRecord(ex, Me.Login.Utente)
-            ' Returns the text "errore" instead of SQL, and the caller runs it as a query.
-            Return "errore"
+            ' Passes the error on to the caller instead of returning SQL.
+            Throw
         End Try
     End Function
 #End Region
