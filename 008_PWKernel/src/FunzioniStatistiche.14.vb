@@ -114,7 +114,10 @@ Partial Public Class FunzioniStatistiche
             Dim sql As String = GeneraSQL_Top20(True, AnalisiCliente, Prodotto, Cliente, HashValTabella, NonFiltrareDitta)
             ' Appending "" turns a DBNull or Nothing result into "". TryParse then fails and
             ' leaves ImportoTotale at 0.
-            Dim ImportoTotale As Decimal = 0 : Decimal.TryParse(New OdbcCommand(sql, DBData).ExecuteScalar & "", ImportoTotale)
+            Dim ImportoTotale As Decimal = 0
+            Using CmdTotale As New OdbcCommand(sql, DBData)
+                Decimal.TryParse(CmdTotale.ExecuteScalar & "", ImportoTotale)
+            End Using
             ' A zero or negative total gives an empty list, not Nothing. This also keeps the
             ' percentage division below from dividing by zero or flipping signs.
             If ImportoTotale <= 0 Then Return ListaRighe
@@ -264,7 +267,10 @@ Partial Public Class FunzioniStatistiche
             Dim ListaRighe As New List(Of RigaTop20)
 
             Dim sql As String = GeneraSQL_Top20_PerListaElementi(True, Prodotto, ClienteRif, ListaElementi, HashValTabella, NonFiltrareDitta)
-            Dim ImportoTotale As Decimal = 0 : Decimal.TryParse(New OdbcCommand(sql, DBData).ExecuteScalar & "", ImportoTotale)
+            Dim ImportoTotale As Decimal = 0
+            Using CmdTotale As New OdbcCommand(sql, DBData)
+                Decimal.TryParse(CmdTotale.ExecuteScalar & "", ImportoTotale)
+            End Using
             ' A zero or negative total gives an empty list and avoids dividing by zero in the
             ' share below.
             If ImportoTotale <= 0 Then Return ListaRighe
