@@ -76,10 +76,10 @@ Partial Public Class FunzioniStatistiche
                 End If
                 SQL &= ")"
                 If Prodotto <> "" Then
-                    SQL &= " AND CODICEARTICOLO = '" & Prodotto & "'"
+                    SQL &= " AND CODICEARTICOLO = '" & Prodotto.Replace("'", "''") & "'"
                 End If
                 If IsNotEmpty(Cliente.Codice) Then
-                    SQL &= " AND " & ClausWhereCliente & " = '" & Cliente.Codice & "'"
+                    SQL &= " AND " & ClausWhereCliente & " = '" & Cliente.Codice.Replace("'", "''") & "'"
                 End If
 
                 SQL &= " AND " & ClausWhereProdotto & If(CalcolaAltro, " NOT", "") & " IN ('" & String.Join("','", FiltroAgg) & "')"
@@ -105,10 +105,10 @@ Partial Public Class FunzioniStatistiche
                 End If
                 SQL &= ")"
                 If Prodotto <> "" Then
-                    SQL &= " AND CODICEARTICOLO = '" & Prodotto & "'"
+                    SQL &= " AND CODICEARTICOLO = '" & Prodotto.Replace("'", "''") & "'"
                 End If
                 If IsNotEmpty(Cliente.Codice) Then
-                    SQL &= " AND " & ClausWhereCliente & " = '" & Cliente.Codice & "'"
+                    SQL &= " AND " & ClausWhereCliente & " = '" & Cliente.Codice.Replace("'", "''") & "'"
                 End If
 
                 'N.B. 17/02/2021: escludere le righe descrittive (già fatto nella WHERE della vista).
