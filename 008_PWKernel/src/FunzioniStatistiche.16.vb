@@ -157,6 +157,7 @@ Partial Public Class FunzioniStatistiche
                 ' True builds the condition for price rows and False the one for cost rows. Both
                 ' are used with the same year filter.
                 Dim CheckStato As Func(Of Boolean, String) = Function(VerificaCommit) Riga.GetSQLString_Cond(VerificaCommit)
+                Dim FiltroRif As String = " AND " & HashValTabella("FAMIGLIA") & " = '" & Utility.ValidateSQL(Prodotto.Famiglia) & "' AND " & HashValTabella(SoggFattProp) & " IN (" & listaCodClienti.ToSqList(Login) & ")"
 
                 StrSql = "SELECT"
                 StrSql &= "   CODICE AS CODICE,"
@@ -170,7 +171,7 @@ Partial Public Class FunzioniStatistiche
                 StrSql &= " 	FROM " & TabellaRifMisure & "_l2y"
                 ' " AND" is appended right after the condition, so GetSQLString_Cond must return
                 ' text that already opens a WHERE clause.
-                StrSql &= " 	" & CheckStato.Invoke(True) & " AND " & HashValTabella("ANNO") & " = " & AnnoCorr
+                StrSql &= " 	" & CheckStato.Invoke(True) & " AND " & HashValTabella("ANNO") & " = " & AnnoCorr & FiltroRif
                 StrSql &= "  )"
                 StrSql &= " UNION ALL"
                 StrSql &= " 	(SELECT"
@@ -178,7 +179,7 @@ Partial Public Class FunzioniStatistiche
                 StrSql &= "     0 AS VALOREPREZZO,"
                 StrSql &= " 		" & SommaNetto_Commit1 & " AS VALORECOSTO"
                 StrSql &= " 	FROM " & TabellaRifMisure & "_l2y"
-                StrSql &= " 	" & CheckStato.Invoke(False) & " AND " & HashValTabella("ANNO") & " = " & AnnoCorr
+                StrSql &= " 	" & CheckStato.Invoke(False) & " AND " & HashValTabella("ANNO") & " = " & AnnoCorr & FiltroRif
                 StrSql &= "  )"
 
                 ' Previous-year rows are only needed when the current year does not already cover
@@ -191,7 +192,7 @@ Partial Public Class FunzioniStatistiche
                     StrSql &= " 		" & SommaNetto_Commit2 & " AS VALOREPREZZO,"
                     StrSql &= "     0 AS VALORECOSTO"
                     StrSql &= " 	FROM " & TabellaRifMisure & "_l2y"
-                    StrSql &= " 	" & CheckStato.Invoke(True) & " AND " & HashValTabella("ANNO") & " = " & (AnnoCorr - 1)
+                    StrSql &= " 	" & CheckStato.Invoke(True) & " AND " & HashValTabella("ANNO") & " = " & (AnnoCorr - 1) & FiltroRif
                     StrSql &= "  )"
                     StrSql &= " UNION ALL"
                     StrSql &= " 	(SELECT"
@@ -199,7 +200,7 @@ Partial Public Class FunzioniStatistiche
                     StrSql &= "     0 AS VALOREPREZZO,"
                     StrSql &= " 		" & SommaNetto_Commit2 & " AS VALORECOSTO"
                     StrSql &= " 	FROM " & TabellaRifMisure & "_l2y"
-                    StrSql &= " 	" & CheckStato.Invoke(False) & " AND " & HashValTabella("ANNO") & " = " & (AnnoCorr - 1)
+                    StrSql &= " 	" & CheckStato.Invoke(False) & " AND " & HashValTabella("ANNO") & " = " & (AnnoCorr - 1) & FiltroRif
                     StrSql &= "  )"
                 End If
                 StrSql &= " ) AS t"
