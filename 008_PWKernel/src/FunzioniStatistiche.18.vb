@@ -52,8 +52,10 @@ Partial Public Class FunzioniStatistiche
             ' DTLASTIN on or after DataLimiteDa2.
             sqlCalcoloProdottiDistinti = String.Format("SELECT COUNT(DISTINCT PRODOTTO) FROM st_maga WHERE FAMIGLIA = '{0}' AND DTLASTIN >= {1}",
                                                        Utility.ValidateSQL(AnalisiFamiglia.Codice), DataLimiteDa2.ToIntStr)
-            Dim commandProdottiDistinti As New OdbcCommand(sqlCalcoloProdottiDistinti, DBData)
-            Dim countProdottiDistinti As Object = commandProdottiDistinti.ExecuteScalar()
+            Dim countProdottiDistinti As Object
+            Using commandProdottiDistinti As New OdbcCommand(sqlCalcoloProdottiDistinti, DBData)
+                countProdottiDistinti = commandProdottiDistinti.ExecuteScalar()
+            End Using
             ' A null or DBNull count leaves TotaleArticoliFamiglia unchanged.
             If countProdottiDistinti IsNot Nothing AndAlso countProdottiDistinti IsNot DBNull.Value Then
                 AnalisiFamiglia.TotaleArticoliFamiglia = CInt(countProdottiDistinti)
