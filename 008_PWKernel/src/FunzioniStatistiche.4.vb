@@ -251,6 +251,7 @@ Partial Public Class FunzioniStatistiche
     ''' row, all months zero, or an error.
     ''' </summary>
     Public Function RecuperaLastCostoUnitario(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, Data As Integer, Magazzino As String, Prodotto As String, UM As String, sottraiMese As Boolean) As Decimal
+        Dim rs As Odbc.OdbcDataReader = Nothing
         Try
             Dim Costo As Decimal
             Costo = 0.0
@@ -285,7 +286,7 @@ Partial Public Class FunzioniStatistiche
             Else
                 cmd = New Odbc.OdbcCommand(strsql, DBdata, DBdataTran)
             End If
-            Dim rs As Odbc.OdbcDataReader = cmd.ExecuteReader
+            rs = cmd.ExecuteReader
             While rs.Read
                 If rs("ANNO") = AnnoDiPartenza Then
                     For i As Integer = 12 To 1 Step -1
@@ -319,6 +320,7 @@ Partial Public Class FunzioniStatistiche
             rs.Close()
             Return Costo
         Catch ex As Exception
+            If rs IsNot Nothing AndAlso Not rs.IsClosed Then rs.Close()
             Utility.LogRecord(ex, Login.Utente)
             Utility.LogRecord("er_RecuperaCostoUnitario", "er_CU_" & Data & "_" & Magazzino & "_" & Prodotto & "_" & UM, TelnoVan.TelnoVan.LogLevel.Errore, "PWNET")
             Return 0.0
