@@ -181,6 +181,9 @@ Partial Public Class FunzioniStatistiche
 
             Dim resp As Boolean
             resp = EliminaRicercaDaChiave(myConn, myTrans, Chiave)
+            If resp = False Then
+                Throw New Exception("er_EliminaRicercaDaChiave_" & Chiave)
+            End If
 
             myTrans.Commit()
             myConn.Close()
@@ -239,6 +242,9 @@ Partial Public Class FunzioniStatistiche
 
             Dim resp As Boolean
             resp = EliminaRicerche(myConn, myTrans, Sessione, Applicazione, EliminaSalvate)
+            If resp = False Then
+                Throw New Exception("er_EliminaRicerche SESSIONE:" & Sessione & " APPLICAZIONE:" & Applicazione)
+            End If
 
             myTrans.Commit()
             myConn.Close()
