@@ -192,7 +192,7 @@ Partial Public Class FunzioniStatistiche
             Return Where0
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return ""
+            Throw
         End Try
     End Function
 
