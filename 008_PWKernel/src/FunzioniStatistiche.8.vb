@@ -139,8 +139,7 @@ Partial Public Class FunzioniStatistiche
             End If
             AggiungiParametri(DBCommand, ParametriCriteri)
 
-            Dim Reader As OdbcDataReader
-            Reader = DBCommand.ExecuteReader
+            Using Reader As OdbcDataReader = DBCommand.ExecuteReader
 
             Dim lvl1 As String = Nothing
             Dim countOrdPAg As Integer = 0
@@ -188,14 +187,16 @@ Partial Public Class FunzioniStatistiche
                 End If
                 AggiungiParametri(DBCommand, New ArrayList From {NumeroRicerca, Tab2, Tab1})
 
-                ' The exception stops the loop. The Catch below only logs it, so the caller gets a
-                ' normal return and the updates made so far stay in its transaction.
+                ' The exception stops the loop. The Catch below logs it and raises it again, so the
+                ' caller can roll back the updates made so far in its transaction.
                 If DBCommand.ExecuteNonQuery < 1 Then
                     Throw New Exception("Er_UpdateOrdinamento")
                 End If
             End While
+            End Using
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 
@@ -222,9 +223,8 @@ Partial Public Class FunzioniStatistiche
             DBData.ConnectionString = Login.DBAziendaString
             DBData.Open()
             DBDataTran = DBData.BeginTransaction
-            ' The inner overload catches and logs its own errors and returns normally. So the
-            ' commit runs after an inner failure too, and the rollback is reached only when
-            ' opening, beginning or committing fails.
+            ' The inner overload logs its own errors and raises them again. So an inner failure
+            ' skips the commit and reaches the rollback.
             OrdinamentoAvanzato(DBData, DBDataTran, NumeroRicerca, _
                                 HashParametri, Tab1, Tab2, NumeroDettagli, HashOrdinamenti, CurrLivello, PaginaLvlPrinc, OrdineAttuale, ListaDettagliLivelli, DettXPag)
             DBDataTran.Commit()
@@ -398,8 +398,7 @@ Partial Public Class FunzioniStatistiche
             End If
             AggiungiParametri(DBCommand, ParametriCriteri)
 
-            Dim Reader As OdbcDataReader
-            Reader = DBCommand.ExecuteReader
+            Using Reader As OdbcDataReader = DBCommand.ExecuteReader
 
             Dim lvl1 As String = Nothing
             Dim countOrdPAg As Integer = 0
@@ -432,8 +431,8 @@ Partial Public Class FunzioniStatistiche
                     ListaDettagliLivelli = CType(ArrayListaDettagliLivelli.Clone, ArrayList)
                     ListaDettagliLivelli.Add(" AND DETTAGLIO" & CurrLivello & "='" & Reader("DETTAGLIO" & CurrLivello).ToString.Replace("'", "''") & "'")
                     ' OrdineAttuale is passed ByRef, so numbering continues across the whole tree
-                    ' in depth-first order. A child failure is logged inside the child, and this
-                    ' level goes on with its next row.
+                    ' in depth-first order. A child failure is logged inside the child and raised
+                    ' again, which stops this level too.
                     OrdinamentoAvanzato(DBData, DBDataTran, NumeroRicerca, _
                                         HashParametri, Tab1, Tab2, NumeroDettagli, HashOrdinamenti, CurrLivello + 1, currPage, OrdineAttuale, ListaDettagliLivelli, DettXPag)
                 Else
@@ -462,10 +461,12 @@ Partial Public Class FunzioniStatistiche
                     OrdineAttuale = OrdineAttuale + 1
                 End If
             End While
+            End Using
 
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
 
 
