@@ -11,7 +11,7 @@ Partial Public Class FunzioniTariffeVettori
         Dim dbDati As New OdbcConnection
         Dim dbDati2 As New OdbcConnection
         Try
-            dbDati.ConnectionString = Login.DBAziendaString
+            dbDati.ConnectionString = Login.DBString
             dbDati.Open()
             dbDati2.ConnectionString = Login.DBAziendaString
             dbDati2.Open()
@@ -106,7 +106,7 @@ Partial Public Class FunzioniTariffeVettori
 
             For Each Riga As DataRow In DbTable.Rows
                 'controllo che le date siano coerenti
-                If Riga("VALIDITADA") > NuovaValiditaA Then
+                If NuovaValiditaDa <= 0 AndAlso Riga("VALIDITADA") > NuovaValiditaA Then
                     ' The existing start is tested because a move with NuovaValiditaDa of zero
                     ' keeps it. A row starting at 500 cannot be given an end of 400, and the first
                     ' such row ends the check.
@@ -328,7 +328,7 @@ Partial Public Class FunzioniTariffeVettori
                 ' Decimal.ToString follows the current culture, so a decimal comma is swapped for
                 ' a dot to make a valid SQL literal: 13,58 becomes 13.58.
                 SQLQuery &= " VALORE=" & Decimal.Parse(ValoreCalcolato).ToString.Replace(",", ".")
-                SQLQuery &= " WHERE DITTA=?"
+                SQLQuery &= " WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?)"
                 SQLQuery &= " AND CHIAVE=?"
                 Dbcommand = New OdbcCommand(SQLQuery, DBdata, DBdataTran)
                 Dbcommand.Parameters.AddWithValue("PWUTENTE", Login.Utente & "")
