@@ -232,6 +232,7 @@ Partial Public Class FunzioniTariffeVettori
         Dim DBDataTran As OdbcTransaction = Nothing
         Try
             DBSys.ConnectionString = Login.DBString
+            DBSys.Open()
             DBData.ConnectionString = Login.DBAziendaString
             DBData.Open()
             DBDataTran = DBData.BeginTransaction()
