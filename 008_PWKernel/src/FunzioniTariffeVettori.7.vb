@@ -178,7 +178,7 @@ Partial Public Class FunzioniTariffeVettori
             Dim CodMart As String = ""
             Dim QtaTot As Decimal = 0
             Dim VolumeTot As Decimal = 0
-            Dim sqlMaggiorQta As String = "SELECT MAGAZZINO,COALESCE(SUM(QUANTITA), 0) AS QTATOT,SUM(VOLUMETEO) AS VOLUMETEO FROM vl_fatven_rows_pesteo "
+            Dim sqlMaggiorQta As String = "SELECT MAGAZZINO,COALESCE(SUM(QUANTITA), 0) AS QTATOT,COALESCE(SUM(VOLUMETEO), 0) AS VOLUMETEO FROM vl_fatven_rows_pesteo "
             sqlMaggiorQta = sqlMaggiorQta & " WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" & If(Login.Azienda, "").Replace("'", "''") & "') AND (STATO IS NULL OR STATO = '')"
             sqlMaggiorQta = sqlMaggiorQta & " AND CHIAVEFATTURA = " & ObjFatVen.Chiave
             sqlMaggiorQta = sqlMaggiorQta & " AND TIPORIGA IN(" & 1 & ", " & 5 & ")"
@@ -427,9 +427,9 @@ Partial Public Class FunzioniTariffeVettori
                         Case TipoValore.Coefficiente
                             ValoreCalcolato = QtaControllo * RigaTariffaTmp.Valore
                     End Select
-                    ' For PesoVolumetrico the loop does not Exit For. Every later matching
-                    ' destination recomputes the derived weight and replaces
-                    ' RigheTariffaControlliCalcolaDestinazioniPeso, so the last match wins.
+                    ' For PesoVolumetrico the first valid destination also stops the search,
+                    ' after computing the derived weight and filling
+                    ' RigheTariffaControlliCalcolaDestinazioniPeso.
                     ' Example: volume 2 × coefficient 250 = 500, plus PesoPallet 20 = 520. The
                     ' forcing is applied to 520, and the weight bands are then looked up with the
                     ' result.
@@ -440,6 +440,7 @@ Partial Public Class FunzioniTariffeVettori
                         If NewPesoLordoTotperPesoVolv = Decimal.MinValue Then Throw New Exception("er_ApplicaForzatura Peso")
                         RigheTariffaControlliCalcolaDestinazioniPeso = CalcolaScaglioniValiditiAl(dbDataRead, ObjTarif.Chiave, dataSped, TipoControllo.Peso, NewPesoLordoTotperPesoVolv, DestinazioniDaControllo)
                         If RigheTariffaControlliCalcolaDestinazioniPeso Is Nothing Then Throw New Exception("er_CalcolaScaglioniValiditiAl_PESO_X_PESOVOLUMETRICO_" & ObjTarif.Chiave & "_" & dataSped)
+                        Exit For
                     Else
                         'reimposto valore ritorno valore più alto
                         ValoreTariffa = Math.Max(ValoreTariffa, ValoreCalcolato)
