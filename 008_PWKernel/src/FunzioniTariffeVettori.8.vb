@@ -173,10 +173,13 @@ Partial Public Class FunzioniTariffeVettori
             Dim WhereCond As New System.Collections.Specialized.StringCollection
             WhereCond.Add("CHIAVE=" & ChiaveListino)
 
-            If Not Utility.IsDBRecordLock(DBdata, DBdataTran, WhereCond, "dt_tarifvett_head", True).isLock Then
+            Dim StatoLock As TelnoVan.TelnoVan.RecordLock = Utility.IsDBRecordLock(DBdata, DBdataTran, WhereCond, "dt_tarifvett_head", True)
+            If Not StatoLock.isLock Then
                 If Not Utility.DBRecordLock(DBdata, DBdataTran, "dt_tarifvett_head", WhereCond, True, "SessionID", "GestioneTariffeVettori", True) Then
                     Throw New Exception("er_BloccaRecord")
                 End If
+            ElseIf StatoLock.UserCode <> Login.SessionID Then
+                Throw New Exception("er_BloccaRecord")
             End If
             Return True
         Catch ex As Exception
