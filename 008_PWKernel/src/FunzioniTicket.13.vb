@@ -110,8 +110,9 @@ Partial Public Class FunzioniTicket
             ' transaction.
             Dim DitteLink As List(Of Dipendenza) = (From R As DataRow In Utility.GetIEnumerable(DBdata, DBdataTran, SQL) Select RiempiStrutturaDipendenza(R)).ToList
             For Each Lnk As Dipendenza In DitteLink
-                ' Both ends of every link must be in CopieTicket. A link to a ticket outside the
-                ' copied set raises KeyNotFoundException, which reaches the Catch and returns -1.
+                ' Only links with both ends in CopieTicket are remapped. A link to a ticket outside
+                ' the copied set is not copied.
+                If Not CopieTicket.ContainsKey(Lnk.ChiaveTicket) OrElse Not CopieTicket.ContainsKey(Lnk.ChiaveTicketDipendente) Then Continue For
                 Dim CodErr As String = InserisciDipendenza(DBdata, DBdataTran, CopieTicket(Lnk.ChiaveTicket), CopieTicket(Lnk.ChiaveTicketDipendente), Lnk.Tipo, Lnk.NonBloccante, Lnk.GeneraNotifica)
                 If CodErr <> "" Then Throw New Exception(CodErr)
             Next
@@ -161,7 +162,7 @@ Partial Public Class FunzioniTicket
                     If TicketSource.PercorsoSharepoint.IsEmpty Then PathGTSource = FunzioniMicrosoft.RecuperaPercorsoDaConfApp(DBSys, DBSysTran, DBdata, DBdataTran, Login, "GestioneTicket", TicketSource.Chiave, False) Else PathGTSource = New FunzioniMicrosoft.DocumentPath(TicketSource.PercorsoSharepoint)
                     '-- Devo prendere il percorso del padre clonato
                     PathGTDest = FunzioniMicrosoft.RecuperaPercorsoDaConfApp(DBSys, DBSysTran, DBdata, DBdataTran, Login, "GestioneTicket", TicketDest.Chiave, False)
-                    Dim PercorsoPadre As String = PathGTDest.ToString
+                    Dim PercorsoPadre As String = If(PathGTDest IsNot Nothing, PathGTDest.ToString, "")
                     ' A task is kept only when its new folder lies inside a copied destination
                     ' folder without being one of them.
                     If PathGTSource IsNot Nothing AndAlso PathGTSource.Path.IsNotEmpty AndAlso PathGTDest IsNot Nothing AndAlso PathGTDest.Path.IsNotEmpty AndAlso
