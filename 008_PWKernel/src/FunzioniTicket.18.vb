@@ -189,9 +189,9 @@ Partial Public Class FunzioniTicket
             'Elimino l'allegato
             Dim LstWhere As New StringCollection
             LstWhere.Add("CHIAVE=" & Chiave)
-            If UsaDittaNuovo Then LstWhere.Add("(DITTA='" & Login.Azienda & "' OR DITTA='')")
+            If UsaDittaNuovo Then LstWhere.Add("(DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "')")
             ' Nothing deleted counts as failure. This filter matches the current company or an
-            ' empty DITTA.
+            ' empty or NULL DITTA.
             If Utility.DeleteRecord(DBdata, DBdataTran, "dt_ticket_all", LstWhere, True) <= 0 Then
                 Throw New Exception("er_delete_dt_ticket_all_" & Chiave)
             End If
