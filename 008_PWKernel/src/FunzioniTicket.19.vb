@@ -112,6 +112,7 @@ Partial Public Class FunzioniTicket
 					End If
 					For i As Integer = 0 To CountAll - 1
 						CodiceDocumento = 0
+						PathAllegato = ""
 						If ListaAllegati.Count > 0 Then
 							WrkAllegato = ListaAllegati(i)
 							If WrkAllegato.CodiceDocumento > 0 Then
@@ -146,7 +147,7 @@ Partial Public Class FunzioniTicket
 									' Repeated file names get a counter before the extension, so
 									' no zip entry overwrites another: the second "a.pdf" becomes
 									' "a(1).pdf" and the third "a(2).pdf".
-									NomeFileFinale = NomeFile.Replace(Estensione, "") & "(" & hash(NomeFile) & ")" & Estensione
+									NomeFileFinale = NomeFile.Substring(0, NomeFile.Length - Estensione.Length) & "(" & hash(NomeFile) & ")" & Estensione
 									hash(NomeFile) += 1
 								Else
 									NomeFileFinale = NomeFile
