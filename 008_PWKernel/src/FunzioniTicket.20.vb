@@ -729,9 +729,18 @@ Partial Public Class FunzioniTicket
             If DBcmddata.ExecuteNonQuery <> 1 Then Throw New Exception("er_INSERT_dt_ticket_att")
 
             'Recupero della chiave per la ricerca
-            DBcmddata = New OdbcCommand("SELECT MAX(CHIAVE) FROM dt_ticket_att", DBdata, DBdataTran)
+            DBcmddata = New OdbcCommand("SELECT MAX(CHIAVE) FROM dt_ticket_att WHERE CHIAVETICKET=? AND DATA=? AND TIPO=?" &
+                                        " AND CHIAVEATTIVITAPADRE=? AND UTENTE=? AND PWUTENTE=? AND DITTAORIGINE=?", DBdata, DBdataTran)
+            DBcmddata.Parameters.AddWithValue("@CHIAVETICKET", ChiaveTicket)
+            DBcmddata.Parameters.AddWithValue("@DATA", Data.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
+            DBcmddata.Parameters.AddWithValue("@TIPO", CInt(Tipo))
+            DBcmddata.Parameters.AddWithValue("@CHIAVEATTIVITAPADRE", ChiaveAttivitaPadre)
+            DBcmddata.Parameters.AddWithValue("@UTENTE", Utente & "")
+            DBcmddata.Parameters.AddWithValue("@PWUTENTE", Login.Utente & "")
+            DBcmddata.Parameters.AddWithValue("@DITTAORIGINE", Login.Azienda & "")
             ' This is read on the caller's connection and transaction so the uncommitted row is
-            ' visible. The highest CHIAVE is taken as the new activity's key.
+            ' visible. The highest CHIAVE among rows matching the inserted values is taken as the
+            ' new activity's key.
             OutputParam = CInt(DBcmddata.ExecuteScalar)
 
             ' A Ticket without a positive Chiave is loaded from the database through the same
