@@ -627,7 +627,7 @@ Partial Public Class FunzioniTicket
 
         Try
             ' Recupero il dettaglio
-            Dim Dettaglio As Dettaglio = RecuperaDettaglio(DBdata, DBdataTran, "dt_ticket_dett", Chiave)
+            Dim Dettaglio As Dettaglio = RecuperaDettaglio(DBdata, DBdataTran, Tabella, Chiave)
             ' RecuperaDettaglio returns an empty Dettaglio when no row matches for the company, so
             ' a Chiave of zero or less means not found.
             If Dettaglio.Chiave <= 0 Then
