@@ -469,14 +469,14 @@ Partial Public Class FunzioniTicket
             CmdSql.Parameters.AddWithValue("LINGUA", If(Lingua, ""))
             CmdSql.Parameters.AddWithValue("TITOLO", If(Titolo, ""))
             ' Descrizione is percent-decoded before storage, e.g. "a%20b" is stored as "a b". A
-            ' Nothing Descrizione makes UnescapeDataString throw, so the method returns -1.
-            CmdSql.Parameters.AddWithValue("DESCRIZIONE", If(UnescapeDataString(Descrizione), ""))
+            ' Nothing Descrizione is stored as an empty string.
+            CmdSql.Parameters.AddWithValue("DESCRIZIONE", UnescapeDataString(If(Descrizione, "")))
             RetValue = CmdSql.ExecuteNonQuery
             ' Exactly one affected row is accepted. Any other count becomes -1 for the caller.
             If RetValue <> 1 Then
                 Throw New Exception("er_insert_" & TabellaDettagli & "_desc")
             End If
-            CmdSql = New OdbcCommand("SELECT MAX(CHIAVE) FROM " & TabellaDettagli, DBdata, DBdataTran)
+            CmdSql = New OdbcCommand("SELECT MAX(CHIAVE) FROM " & TabellaDettagli & "_desc", DBdata, DBdataTran)
             Chiave = CmdSql.ExecuteScalar
             Return Chiave
 
