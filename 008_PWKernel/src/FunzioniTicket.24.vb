@@ -589,6 +589,10 @@ Partial Public Class FunzioniTicket
             Utility.LogRecord(ex, Login.Utente)
             If DBDataTran IsNot Nothing Then DBDataTran.Rollback()
             Return Nothing
+        Finally
+            If DBData.State <> ConnectionState.Closed Then
+                DBData.Close()
+            End If
         End Try
     End Function
 
