@@ -245,8 +245,8 @@ Partial Public Class FunzioniTicket
             Dim Impostazione As New ImpostazioneTicket
 
             While Rec.MoveNext()
-                utenti.Add(Rec.Current("UTENTE"))
-                gruppi.Add(Rec.Current("GRUPPO"))
+                If Rec.Current("UTENTE").ToString().Trim() <> "" Then utenti.Add(Rec.Current("UTENTE"))
+                If Rec.Current("GRUPPO").ToString().Trim() <> "" Then gruppi.Add(Rec.Current("GRUPPO"))
             End While
 
             ' Groups found on the rules are expanded to their members. The result is the users
