@@ -408,9 +408,9 @@ Partial Public Class FunzioniTicket
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            ' On failure this returns NONTROVATO rather than ERRORE, so a failed count looks the
-            ' same as having no children.
-            Return TelnoVan.TelnoVan.stResult.NONTROVATO
+            ' On failure this returns ERRORE, so a failed count is kept apart from having no
+            ' children.
+            Return TelnoVan.TelnoVan.stResult.ERRORE
         End Try
     End Function
 
