@@ -52,8 +52,8 @@ Partial Public Class FunzioniTicket
     End Function
 
     ''' <summary>
-    ''' Errors here are only logged, not rethrown. Rows added before the failure stay in
-    ''' ListaTicket, so the public overload still returns a partial tree.
+    ''' Errors here are logged and rethrown, so the public overload returns Nothing instead
+    ''' of a partial tree.
     ''' </summary>
     Private Sub RecuperaAlberoTaskSchedulazioneDaChiaveTicket(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByRef ListaTicket As ArrayList, ByVal ChiaveTicketPadre As Integer, ByVal SoloAperti As Boolean, Optional ByVal RecuperaObsoleti As Boolean = False)
         Try
@@ -88,6 +88,7 @@ Partial Public Class FunzioniTicket
 
         Catch ex As Exception
             Utility.LogRecord(ex, Me.Login.Utente)
+            Throw
         End Try
 
     End Sub
