@@ -171,7 +171,12 @@ Partial Public Class FunzioniTicket
                 Throw New Exception()
             End If
 
-            DBCmd = New OdbcCommand("SELECT MAX(CHIAVE) FROM dt_ticket", DBdata, DBdataTran)
+            DBCmd = New OdbcCommand("SELECT MAX(CHIAVE) FROM dt_ticket WHERE NUMERO=? AND ARGOMENTO=? AND TIPO=? AND DITTAORIGINE=? AND UTENTEIMMISSIONE=?", DBdata, DBdataTran)
+            DBCmd.Parameters.AddWithValue("?", SottoscortaRisultato & "")
+            DBCmd.Parameters.AddWithValue("?", Argomento & "")
+            DBCmd.Parameters.AddWithValue("?", Tipo & "")
+            DBCmd.Parameters.AddWithValue("?", Login.Azienda & "")
+            DBCmd.Parameters.AddWithValue("?", Login.Utente & "")
             Chiave = DBCmd.ExecuteScalar
 
             Dim TicketInserito As Ticket = RecuperaTicket(DBdata, DBdataTran, Chiave)
@@ -208,7 +213,7 @@ Partial Public Class FunzioniTicket
                     If ModificaTicket(DBdata, DBdataTran, TicketPadre.Chiave, TicketPadre.Priorita, TicketPadre.Argomento, TicketPadre.Tipo, TicketPadre.Oggetto, TicketPadre.Descrizione,
                                             TicketPadre.GruppoAssegnato, TicketPadre.Impianto, TicketPadre.CodiceElemento, TicketPadre.CodiceProdotto, TicketPadre.ChiaveLotto, TicketPadre.Reparto, TicketPadre.DataAzCorPrev, TicketPadre.DataAzPrevAtt,
                                             TicketPadre.ChiaveContrManuten, TicketPadre.ContrManutenEffettuato, TicketPadre.TicketOrigine, TicketPadre.Approvato, Integer.Parse(DataFinePadre.ToString("yyyyMMdd")), Integer.Parse(DataInizioPadre.ToString("yyyyMMdd")),
-                                            TicketPadre.ListaGGLavorativiConfAlert, Ricorsivo, OreTeorichePadre, TicketPadre.OreEffettive, TicketPadre.OreTeoricheDerivate, TicketPadre.OreEffettiveDerivate, TicketPadre.Milestone, TicketPadre.ConteggioOreManuale, TicketPadre.TipoAvanzamento,
+                                            TicketPadre.ListaGGLavorativiConfAlert, TicketPadre.Ricorsivo, OreTeorichePadre, TicketPadre.OreEffettive, TicketPadre.OreTeoricheDerivate, TicketPadre.OreEffettiveDerivate, TicketPadre.Milestone, TicketPadre.ConteggioOreManuale, TicketPadre.TipoAvanzamento,
                                             TicketInserito.Chiave) <= 0 Then Throw New Exception("er_ModificaTicket_" & TicketPadre.Chiave)
                 End If
             End If
