@@ -45,6 +45,8 @@ Partial Public Class FunzioniTicket
             Utility.LogRecord(ex, Login.Utente)
             If DBDataTran IsNot Nothing Then DBDataTran.Rollback()
             Return False
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
     End Function
 
@@ -317,7 +319,7 @@ Partial Public Class FunzioniTicket
 
             If Not AggiornaPercentualeAvanzamentoTicket(DBData, DBDataTran, Chiave, Avanzamento) Then Throw New Exception("er_AggiornaPercentualeAvanzamentoTicket_" & Chiave)
 
-            DBDataTran.Rollback() : DBData.Close()
+            DBDataTran.Commit() : DBData.Close()
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
@@ -354,7 +356,7 @@ Partial Public Class FunzioniTicket
 
             If Not RicalcolaAvanzamentiAlberoTicket(DBData, DBDataTran, Chiave) Then Throw New Exception("er_RicalcolaAvanzamentiAlberoTicket_" & Chiave)
 
-            DBDataTran.Rollback() : DBData.Close()
+            DBDataTran.Commit() : DBData.Close()
             Return True
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
