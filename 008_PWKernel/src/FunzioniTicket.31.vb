@@ -82,7 +82,7 @@ Partial Public Class FunzioniTicket
             Ritorno.Nome = RigheDati.Current("NOME")
             Ritorno.Ordine = RigheDati.Current("ORDINE")
             ' Any non-empty STATO marks the parameter as annulled, whatever its value.
-            Ritorno.Annullato = (RigheDati.Current("STATO") <> "")
+            Ritorno.Annullato = (RigheDati.Current("STATO").ToString <> "")
             Ritorno.Chiave = RigheDati.Current("CHIAVE")
             Ritorno.ChiaveModello = RigheDati.Current("CHIAVEMODELLO")
             Ritorno.Obbligatorio = RigheDati.Current("OBBLIGATORIO")
