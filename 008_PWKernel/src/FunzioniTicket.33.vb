@@ -274,9 +274,10 @@ Partial Public Class FunzioniTicket
             End While
 
         Catch ex As Exception
-            ' A failure in a subtree is logged and swallowed. The caller keeps whatever was added
-            ' before it and cannot tell the list is partial.
+            ' A failure in a subtree is logged and passed up, so the public callers return Nothing
+            ' instead of a partial list.
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
     End Sub
 #End Region
