@@ -445,11 +445,11 @@ Partial Public Class FunzioniTicket
 
 
                     ' This overload takes the end date before the start date, hence DataEndNew
-                    ' then DataStartNew. All other fields except Ricorsivo come from the
-                    ' parent row, so mainly dates and hours change.
+                    ' then DataStartNew. All other fields come from the parent row, so
+                    ' mainly dates and hours change.
                     If ModificaModelloTicket(DBdata, DBdataTran, CStr(modelloGrandPadre.Chiave), modelloGrandPadre.Priorita, modelloGrandPadre.Argomento, modelloGrandPadre.Tipo, modelloGrandPadre.Oggetto, modelloGrandPadre.Descrizione,
                                                      modelloGrandPadre.GruppoAssegnato, modelloGrandPadre.Impianto, modelloGrandPadre.CodiceElemento, modelloGrandPadre.CodiceProdotto, modelloGrandPadre.Reparto, modelloGrandPadre.DataAzCorPrev,
-                                                modelloGrandPadre.DataAzPrevAtt, modelloGrandPadre.TicketOrigine, modelloGrandPadre.Approvato, DataEndNew, DataStartNew, modelloGrandPadre.ListaGGLavorativiConfAlert, Ricorsivo, orePrevVal, modelloGrandPadre.Condiviso, modelloGrandPadre.Milestone, modelloGrandPadre.TipoAvanzamento, modelloGrandPadre.ConteggioOreManuale, modelloGrandPadre.DescrizioneModello, modelloGrandPadre.UtentiCondivisi, modelloGrandPadre.ChiaveTicketPerSottoTask) <= 0 Then
+                                                modelloGrandPadre.DataAzPrevAtt, modelloGrandPadre.TicketOrigine, modelloGrandPadre.Approvato, DataEndNew, DataStartNew, modelloGrandPadre.ListaGGLavorativiConfAlert, modelloGrandPadre.Ricorsivo, orePrevVal, modelloGrandPadre.Condiviso, modelloGrandPadre.Milestone, modelloGrandPadre.TipoAvanzamento, modelloGrandPadre.ConteggioOreManuale, modelloGrandPadre.DescrizioneModello, modelloGrandPadre.UtentiCondivisi, modelloGrandPadre.ChiaveTicketPerSottoTask) <= 0 Then
                         ' A result of 0 or less means the update failed. Throwing makes this
                         ' method return -1, so the caller rolls the whole insert back.
                         Throw New Exception("er_ModificaModelloTicket_" & modelloGrandPadre.Chiave)
