@@ -158,7 +158,7 @@ Partial Public Class FunzioniTicket
                         If ModificaModelloTicket(DBdata, DBdataTran, OrdineOrigine.Chiave, OrdineOrigine.Priorita, OrdineOrigine.Argomento, OrdineOrigine.Tipo, OrdineOrigine.Oggetto, OrdineOrigine.Descrizione,
                                                OrdineOrigine.GruppoAssegnato, OrdineOrigine.Impianto, OrdineOrigine.CodiceElemento, OrdineOrigine.CodiceProdotto,
                                                OrdineOrigine.Reparto, OrdineOrigine.DataAzCorPrev, OrdineOrigine.DataAzPrevAtt, OrdineOrigine.TicketOrigine, OrdineOrigine.Approvato, Datefineprevate, DateiniziPrevate,
-                                               OrdineOrigine.ListaGGLavorativiConfAlert, Ricorsivo, OreTeoriche:=OreTeoricheOrigine,
+                                               OrdineOrigine.ListaGGLavorativiConfAlert, OrdineOrigine.Ricorsivo, OreTeoriche:=OreTeoricheOrigine,
                                                Condiviso:=OrdineOrigine.Condiviso, Milestone:=OrdineOrigine.Milestone, TipoAvanzamento:=OrdineOrigine.TipoAvanzamento,
                                                ConteggioOreManuale:=OrdineOrigine.ConteggioOreManuale, DescrizioneModello:=OrdineOrigine.DescrizioneModello, UtentiCondivisi:=OrdineOrigine.UtentiCondivisi,
                                                ChiaveTicketPerSottoTask:=OrdineOrigine.ChiaveTicketPerSottoTask) <= 0 Then
@@ -401,7 +401,7 @@ Partial Public Class FunzioniTicket
                 Dim ListaFigli As List(Of TicketSave) = RecuperaAlberoTaskDerivatiDaModelloProject(DBdata, DBdataTran, Chiave, True, False)
                 For Each MieiFigli As TicketSave In ListaFigli
                     Dim CoinvoltiFiglio As String() = MieiFigli.UtentiCoinvolti.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
-                    Dim ListaCoinvolti As List(Of String) = ListaNuoviUtentiCoinvolti.Union(NewCoinvolti).Except(DaEliminare).ToList
+                    Dim ListaCoinvolti As List(Of String) = CoinvoltiFiglio.Union(NewCoinvolti).Except(DaEliminare).ToList
 
                     If MieiFigli.UtenteAssegnato.IsNotEmpty AndAlso ListaCoinvolti.Contains(MieiFigli.UtenteAssegnato) = False Then
                         ListaCoinvolti.Add(MieiFigli.UtenteAssegnato)
