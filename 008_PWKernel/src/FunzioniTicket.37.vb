@@ -126,9 +126,9 @@ Partial Public Class FunzioniTicket
                 If UtentiCoinvolti.Trim = "" Then UtentiCoinvolti = TicketNew.UtenteImmissione
             End If
 
-            ' When UtenteAssegnato is empty, Contains("") is true, so no trailing comma is
-            ' appended.
-            If Not UtentiCoinvolti.Contains(UtenteAssegnato) Then
+            ' When UtenteAssegnato is empty, nothing is appended, so no trailing comma is
+            ' added.
+            If UtenteAssegnato <> "" AndAlso Not UtentiCoinvolti.Split(","c).Select(Function(u) u.Trim).Contains(UtenteAssegnato) Then
                 UtentiCoinvolti = UtentiCoinvolti & "," & UtenteAssegnato
             End If
 
