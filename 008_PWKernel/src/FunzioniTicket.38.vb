@@ -94,8 +94,8 @@ Partial Public Class FunzioniTicket
                 Dim CODPA As String = New OdbcCommand(SQL, DBData, DBDataTran).ExecuteScalar() & ""
                 If String.IsNullOrWhiteSpace(CODPA) Then
                     ' The new field name is the parameter name followed by a 14-digit timestamp,
-                    ' from year down to second.
-                    Dim MIAOP As String = ParAgg.Nome & Date.Now.ToString("yyyyMMddHHmmss")
+                    ' from year down to second, and the number of lists already mapped in this call.
+                    Dim MIAOP As String = ParAgg.Nome & Date.Now.ToString("yyyyMMddHHmmss") & NomiListeCustom.Count.ToString()
                     SQL = "INSERT INTO dt_ticket_pa (INUSE,USERINUSE,PRGINUSE,PWDATA,PWUTENTE,PWPROGRAMMA,DITTA,STATO,NOMETABELLA,CAMPO,TIPO,VALOREAGG,LUNGHEZZA,OBBLIGATORIO,VALOREDEFAULT,LISTAVALORI,DBRIF,TABRIF,CODRIF,DESCRIF,CONDIZIONI,ORDINE,USASTAT,OPZIONI,PERCDIMENSIONICELLAVIDEO,USAFILTRO,SEPARATORESEELENCO,SOLALETTURA,LINK) VALUES"
                     SQL &= " (0,'','',CURRENT_TIMESTAMP,'','','','','',?,'c','-1','',1,'',?,'','','','','',0,0,'',0,0,'',0,'');"
                     Dim CmdIns As New OdbcCommand(SQL, DBData, DBDataTran)
