@@ -56,6 +56,7 @@ Partial Public Class FunzioniTicket
                 If ListaAllegati.Count > 0 Then
                     Dim PercorsoFile As String = ""
                     For Each Allegato As AllegatoTicket In ListaAllegati
+                        PercorsoFile = ""
                         If Allegato.CodiceDocumento > 0 Then
                             Documento = Documentale.ProprietaDocumento(DBData, Allegato.CodiceDocumento)
                             ' A missing document record aborts the whole archive rather than
