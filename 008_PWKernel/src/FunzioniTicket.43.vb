@@ -173,7 +173,7 @@ Partial Public Class FunzioniTicket
             SQL = SQL & " PWDATA=CURRENT_TIMESTAMP,"
             SQL = SQL & " PWUTENTE='" & Login.Utente & "',"
             SQL = SQL & " PWPROGRAMMA='" & Login.ApplicazioneDelTab & "',"
-            SQL = SQL & " NOTA='" & Utility.ValidateString(Uri.UnescapeDataString(Nota), TelnoVan.TelnoVan.MatchType.Intero) & "',"
+            SQL = SQL & " NOTA='" & Utility.ValidateString(Uri.UnescapeDataString(If(Nota, "")), TelnoVan.TelnoVan.MatchType.Intero) & "',"
             SQL = SQL & " TIPO='" & Tipo & "',"
             SQL = SQL & " UTENTEASSEGNATOORIGINE=?,"
             SQL = SQL & " UTENTEASSEGNATO=?,"
@@ -464,7 +464,7 @@ Partial Public Class FunzioniTicket
             ' language and an empty forced language. This happens only if both languages are
             ' non-blank and differ. The retry passes "", so the condition cannot hold again
             ' and recursion stops at one level.
-            If modDefault.Chiave = 0 AndAlso (Not LinguaForzata Is Nothing AndAlso LinguaForzata.Trim <> "") AndAlso (Not Lingua Is Nothing AndAlso Lingua.Trim <> "") AndAlso LinguaForzata.Trim <> Lingua.Trim Then modDefault = RecuperaModelloNotificaDaParametriTicket(DBData, DBDataTran, Argomento, Tipologia, Lingua, "", TipoAtt)
+            If modDefault.Chiave = 0 AndAlso (Not LinguaForzata Is Nothing AndAlso LinguaForzata.Trim <> "") AndAlso (Not Lingua Is Nothing AndAlso Lingua.Trim <> "") AndAlso LinguaForzata.Trim <> Lingua.Trim Then modDefault = RecuperaModelloNotificaDaParametriTicket(DBData, DBDataTran, Argomento, Tipologia, Lingua, "", TipoAtt, TipoAlertMemo)
 
             Return modDefault
         Catch ex As Exception
