@@ -67,10 +67,10 @@ Partial Public Class FunzioniTicket
                         Corpo &= If(DizionarioLingue.ContainsKey("oggettodel" & TipoCommessaText), DizionarioLingue("oggettodel" & TipoCommessaText), "oggettodel" & TipoCommessaText) & " " & System.Net.WebUtility.HtmlEncode(ObjTicket.Oggetto) & "<br/><br/>"
                         Corpo &= If(DizionarioLingue.ContainsKey("descrizionedel" & TipoCommessaText), DizionarioLingue("descrizionedel" & TipoCommessaText), "descrizionedel" & TipoCommessaText) & " " & Utility.ValidateString(ObjTicket.Descrizione, MatchType.KeepHTML)
                     Case TipoAttivita.NotificaInizioDipendenza
-                        Oggetto &= If(DizionarioLingue.ContainsKey("avviso" & TipoCommessaText & "numero"), DizionarioLingue("avviso" & TipoCommessaText & "numero"), "avviso" & TipoCommessaText & "numero") & " " & ObjTicket.Numero & " - " & ObjTicket.Oggetto
+                        Oggetto = If(DizionarioLingue.ContainsKey("avviso" & TipoCommessaText & "numero"), DizionarioLingue("avviso" & TipoCommessaText & "numero"), "avviso" & TipoCommessaText & "numero") & " " & ObjTicket.Numero & " - " & ObjTicket.Oggetto
                         Corpo = If(DizionarioLingue.ContainsKey("msgpossibileiniziare"), DizionarioLingue("msgpossibileiniziare"), "msgpossibileiniziare") & " " & If(DizionarioLingue.ContainsKey(TipoCommessaText), DizionarioLingue(TipoCommessaText), TipoCommessaText)
                     Case TipoAttivita.NotificaFineDipendenza
-                        Oggetto &= If(DizionarioLingue.ContainsKey("avviso" & TipoCommessaText & "numero"), DizionarioLingue("avviso" & TipoCommessaText & "numero"), "avviso" & TipoCommessaText & "numero") & " " & ObjTicket.Numero & " - " & ObjTicket.Oggetto
+                        Oggetto = If(DizionarioLingue.ContainsKey("avviso" & TipoCommessaText & "numero"), DizionarioLingue("avviso" & TipoCommessaText & "numero"), "avviso" & TipoCommessaText & "numero") & " " & ObjTicket.Numero & " - " & ObjTicket.Oggetto
                         Corpo = If(DizionarioLingue.ContainsKey("msgpossibilechiudere"), DizionarioLingue("msgpossibilechiudere"), "msgpossibilechiudere") & " " & If(DizionarioLingue.ContainsKey(TipoCommessaText), DizionarioLingue(TipoCommessaText), TipoCommessaText)
                     Case TipoAttivita.Expired, TipoAttivita.Memo
                         ' Both are reset because a template may have filled one of them before
@@ -335,6 +335,8 @@ Partial Public Class FunzioniTicket
             ' after the normal return.
             If ConnAziendaClose AndAlso DBDataRead.State <> ConnectionState.Closed Then DBDataRead.Close()
             If ConnSysClose AndAlso DBSysRead.State <> ConnectionState.Closed Then DBSysRead.Close()
+            If ConnAziendaClose Then DBDataRead = Nothing
+            If ConnSysClose Then DBSysRead = Nothing
         End Try
     End Function
 #End Region
