@@ -51,7 +51,7 @@ Partial Public Class FunzioniTicket
             End If
 
             Dim utentiCoinvolti As String = DatiTicket.UtentiCoinvolti
-            If (Not utentiCoinvolti.Contains(Login.Utente)) Then utentiCoinvolti += "," & Login.Utente
+            If (Array.IndexOf(utentiCoinvolti.Split(","c), Login.Utente) < 0) Then utentiCoinvolti += "," & Login.Utente
 
             'Se non attivo il conteggio ore manuale mantengo il conteggio ore calcolato
             If Not ConteggioOreManuale AndAlso DatiTicket.ConteggioOreManuale Then
@@ -131,7 +131,7 @@ Partial Public Class FunzioniTicket
                 DatiTicket.Argomento <> Argomento OrElse
                 DatiTicket.Tipo <> Tipo OrElse
                 DatiTicket.Oggetto <> Oggetto OrElse
-                DatiTicket.Descrizione <> Descrizione OrElse
+                DatiTicket.Descrizione <> Uri.UnescapeDataString(Descrizione) OrElse
                 DatiTicket.UtentiCoinvolti <> utentiCoinvolti OrElse
                 DatiTicket.GruppoAssegnato <> GruppoAssegnato OrElse
                 DatiTicket.DataAzCorPrev <> DataAzCorprev OrElse
@@ -262,7 +262,7 @@ Partial Public Class FunzioniTicket
                             Integer.Parse(DataFinePrevistaPadre.ToString("yyyyMMdd")),
                             Integer.Parse(DataInizioPrevistaPadre.ToString("yyyyMMdd")),
                             TicketPadre.ListaGGLavorativiConfAlert,
-                            Ricorsivo, TicketPadre.OreTeoriche, TicketPadre.OreEffettive, TicketPadre.OreTeoricheDerivate, TicketPadre.OreEffettiveDerivate, TicketPadre.Milestone, TicketPadre.ConteggioOreManuale, TicketPadre.TipoAvanzamento, Chiave
+                            TicketPadre.Ricorsivo, TicketPadre.OreTeoriche, TicketPadre.OreEffettive, TicketPadre.OreTeoricheDerivate, TicketPadre.OreEffettiveDerivate, TicketPadre.Milestone, TicketPadre.ConteggioOreManuale, TicketPadre.TipoAvanzamento, Chiave
                             ) <= 0 Then
 
                             Throw New Exception("er_ModificaTicket_" & TicketPadre.Chiave)
