@@ -317,6 +317,7 @@ Partial Public Class FunzioniTicket
             listConfNumDoc = conf.recuperaConfCodici(DBData, DBDataTran, CodContatoreTicket, "", Nothing)
             Return listConfNumDoc
         Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
             Return Nothing
         End Try
     End Function
@@ -403,6 +404,7 @@ Partial Public Class FunzioniTicket
 
         Catch ex As Exception
             ' Every failure, including a missing additional parameter, returns Nothing.
+            Utility.LogRecord(ex, Login.Utente)
             Return Nothing
         End Try
     End Function
