@@ -252,7 +252,7 @@ Partial Public Class FunzioniTicket
         End Enum
 
         Public Overrides Function Equals(obj As Object) As Boolean
-            If (obj.GetType IsNot GetType(TicketInFi)) Then Return False
+            If obj Is Nothing OrElse (obj.GetType IsNot GetType(TicketInFi)) Then Return False
             Return Equals(CType(obj, TicketInFi))
         End Function
         Public Overloads Function Equals(ByVal O As TicketInFi) As Boolean
@@ -537,8 +537,8 @@ Partial Public Class FunzioniTicket
 
         Private Shared Sub FillSubTypes()
             Try
-                _SubTypes = New Dictionary(Of String, Type)()
-                _SubCodeTypes = New Dictionary(Of Type, String)()
+                Dim nuoviTipi As New Dictionary(Of String, Type)()
+                Dim nuoviCodici As New Dictionary(Of Type, String)()
 
                 ' Every subclass in this assembly, direct or indirect, must declare its own public
                 ' Shared TypeCode. GetProperty without FlattenHierarchy does not return the
@@ -553,13 +553,16 @@ Partial Public Class FunzioniTicket
                     ' Parse call fails. Parse cuts at the first "-", so a code must also be
                     ' non-empty and contain no "-". A Nothing code is not accepted as a dictionary
                     ' key either.
-                    If _SubTypes.ContainsKey(code) Then
-                        Throw New Data.InvalidConstraintException($"Code '{code}' is already being used by '{_SubTypes(code).FullName}'.")
+                    If nuoviTipi.ContainsKey(code) Then
+                        Throw New Data.InvalidConstraintException($"Code '{code}' is already being used by '{nuoviTipi(code).FullName}'.")
                     Else
-                        _SubTypes.Add(code, t)
-                        _SubCodeTypes.Add(t, code)
+                        nuoviTipi.Add(code, t)
+                        nuoviCodici.Add(t, code)
                     End If
                 Next
+                ' The maps are published only once they are complete.
+                _SubCodeTypes = nuoviCodici
+                _SubTypes = nuoviTipi
             Catch ex As Exception
                 ' Both maps are reset together so that neither stays half filled. The next access
                 ' rebuilds them and throws again while the conflict remains.
