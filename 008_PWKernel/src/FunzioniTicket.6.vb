@@ -183,7 +183,9 @@ Partial Public Class FunzioniTicket
                         Throw New Exception("er_Recuperaticket_" & Chiave)
                     End If
                     If TicketPadre.StatoTicket.StatoBase = StatoBaseTicket.Chiuso Then
-                        CambiaStatoTicket(DBdata, DBdataTran, TicketPadre.Chiave, Me(TicketPadre.Argomento, TicketPadre.Tipo).Riaperto, TicketPadre.Avanzamento, TicketPadre.TipoAvanzamento, Nothing, False, Nothing, Nothing)
+                        If CambiaStatoTicket(DBdata, DBdataTran, TicketPadre.Chiave, Me(TicketPadre.Argomento, TicketPadre.Tipo).Riaperto, TicketPadre.Avanzamento, TicketPadre.TipoAvanzamento, Nothing, False, Nothing, Nothing) <= 0 Then
+                            Throw New Exception("er_CambiaStatoTicket_" & TicketPadre.Chiave)
+                        End If
                     End If
                 End If
             End If
@@ -201,7 +203,7 @@ Partial Public Class FunzioniTicket
             End If
 
             'Inserisco il record nella tabella delle attività
-            If InserisciAttivitaTicket(DBdata, DBdataTran, Chiave, Me.Login.Utente, Date.Now, Nota, TipoAttivita.CambioStato, "", "", "", TicketDaModificre.StatoTicket, Stato, Avanzamento, Nothing, Nothing, TipoRiferimentoAttivita.Nessuno, 0, 0, 0, TicketDaModificre.Priorita, TicketDaModificre.Priorita, approvazioneProject.inAttesa, Nothing) <= 0 Then
+            If InserisciAttivitaTicket(DBdata, DBdataTran, Chiave, Me.Login.Utente, Date.Now, Nota, TipoAttivita, "", "", "", TicketDaModificre.StatoTicket, Stato, Avanzamento, Nothing, Nothing, TipoRiferimentoAttivita.Nessuno, 0, 0, 0, TicketDaModificre.Priorita, TicketDaModificre.Priorita, approvazioneProject.inAttesa, Nothing) <= 0 Then
                 Throw New Exception("er_InserisciAttivitaTicket_CAMBIOSTATO_" & Chiave)
             End If
 
@@ -303,7 +305,7 @@ Partial Public Class FunzioniTicket
                 Throw New Exception("er_UPDATE dt_ticket " & Chiave)
             End If
 
-            If InserisciAttivitaTicket(DBdata, DBdataTran, CInt(Chiave), Me.Login.Utente, Data, Nota, TipoAttivita.CambioStato, "", "", "", TicketDaModificre.StatoTicket, Stato, Avanzamento, Nothing, Nothing, TipoRiferimentoAttivita.Nessuno, 0, 0, 0, TicketDaModificre.Priorita, TicketDaModificre.Priorita, approvazioneProject.inAttesa, Nothing) <= 0 Then
+            If InserisciAttivitaTicket(DBdata, DBdataTran, CInt(Chiave), Me.Login.Utente, Data, Nota, TipoAttivita, "", "", "", TicketDaModificre.StatoTicket, Stato, Avanzamento, Nothing, Nothing, TipoRiferimentoAttivita.Nessuno, 0, 0, 0, TicketDaModificre.Priorita, TicketDaModificre.Priorita, approvazioneProject.inAttesa, Nothing) <= 0 Then
                 Throw New Exception("er_InserisciAttivitaTicket_CAMBIOSTATO_" & Chiave)
             End If
 
