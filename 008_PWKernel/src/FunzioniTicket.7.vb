@@ -59,8 +59,8 @@ Partial Public Class FunzioniTicket
             ' abandoned.
             If If(Tipologia.Codice, "").Trim = "" Then Throw New Exception("er_RecuperaTipologia_" & tck.Tipo)
 
-            Dim Utenti As String = tck.UtentiCoinvolti
-            If Not Utenti.Contains(Login.Utente) Then
+            Dim Utenti As String = If(tck.UtentiCoinvolti, "")
+            If Not Utenti.Split(","c).Any(Function(u) u.Trim = Login.Utente) Then
                 Utenti = Utenti & "," & Login.Utente
             End If
             If If(Utenti, "").StartsWith(",") Then Utenti = If(Utenti, "").TrimStart(","c)
@@ -429,10 +429,11 @@ Partial Public Class FunzioniTicket
                             ' The practice belongs to another company and is handled on that
                             ' company's database within its own transaction.
                             If att.DittaOrigine <> Login.Azienda Then
+                              Try
                                 DBDataAS = New OdbcConnection
                                 DBDataTranAS = Nothing
-                                Dim Ditta As FunzioniPegasoWeb.StrutturaAzienda = FunzioniPW.RecuperaAzienda(tck.DittaOrigine)
-                                If Ditta.Codice = "" Then Throw New Exception("er_RecuperaAzienda_" & tck.DittaOrigine)
+                                Dim Ditta As FunzioniPegasoWeb.StrutturaAzienda = FunzioniPW.RecuperaAzienda(att.DittaOrigine)
+                                If Ditta.Codice = "" Then Throw New Exception("er_RecuperaAzienda_" & att.DittaOrigine)
 
                                 LoginAS = Nothing
                                 LoginAS = Utility.CaricaLoginEseguibili(Ditta.Codice, New Hashtable, "")
@@ -631,6 +632,14 @@ Partial Public Class FunzioniTicket
                                 ' independent of DBDataTran.
                                 DBDataTranAS.Commit()
                                 DBDataAS.Close()
+                              Catch ex As Exception
+                                If DBDataTranAS IsNot Nothing AndAlso DBDataTranAS.Connection IsNot Nothing Then DBDataTranAS.Rollback()
+                                Throw
+                              Finally
+                                If DBDataAS IsNot Nothing AndAlso DBDataAS.State <> ConnectionState.Closed Then
+                                    DBDataAS.Close()
+                                End If
+                              End Try
                             Else
                                 Dim FunzConti As New FunzioniAnagraficheCoge(Login)
                                 Dim FunzProdotti As New FunzioniProdotti(Login)
@@ -792,9 +801,9 @@ Partial Public Class FunzioniTicket
             'se il ticket non è più in attesa lo chiudo
             '-------------------------------------------------------------------------
             If Approvato <> approvazioneProject.inAttesa Then
-                Dim stato As StatoPrj = If(Approvato = approvazioneProject.NonApprovvato, Me(tckpadre.Argomento, tckpadre.Tipo).ChiusoEsitoNeg, Nothing)
+                Dim stato As StatoPrj = If(Approvato = approvazioneProject.NonApprovvato, Me(tck.Argomento, tck.Tipo).ChiusoEsitoNeg, Nothing)
 
-                Dim ChiudiRes As String = ChiudiTicket(DBData, DBDataTran, tck.Chiave, Me(tckpadre.Argomento, tckpadre.Tipo).Chiuso, Esito.Risolto, Nothing, stato)
+                Dim ChiudiRes As String = ChiudiTicket(DBData, DBDataTran, tck.Chiave, Me(tck.Argomento, tck.Tipo).Chiuso, Esito.Risolto, Nothing, stato)
                 ' ChiudiTicket reports failure as a non-blank string, not False.
                 If ChiudiRes.Trim <> "" Then
                     Throw New Exception("er_ChiudiTicket_" & tck.Chiave)
