@@ -195,12 +195,11 @@ Partial Public Class FunzioniTicket
                         End If
 
                         ' With a fixed length the number is zero-padded to LUNGHEZZA, so 42 with
-                        ' length 6 gives "000042". Otherwise the plain number is appended
-                        ' directly.
+                        ' length 6 gives "000042". Otherwise the plain number is used.
                         If (rwC("LUNGHEZZAFISSA") & "").trim <> "" AndAlso Boolean.Parse(rwC("LUNGHEZZAFISSA") & "") Then
                             CodAlfa = Numero.ToString.PadLeft(rwC("LUNGHEZZA"), "0")
                         Else
-                            StrCodice &= Numero
+                            CodAlfa = Numero.ToString
                         End If
 
                     ' NM rows add no text of their own.
@@ -359,7 +358,7 @@ Partial Public Class FunzioniTicket
 
             Dim UtentiCoinvolti As String = rwT.UtentiCoinvolti
             ' The current user is appended with a leading comma, so "u1,u2" becomes "u1,u2,u3".
-            If Not UtentiCoinvolti.Contains(Login.Utente) Then UtentiCoinvolti &= "," & Login.Utente
+            If Array.IndexOf(UtentiCoinvolti.Split(","c), Login.Utente) < 0 Then UtentiCoinvolti &= "," & Login.Utente
 
             Dim SQL As String = "UPDATE dt_ticket SET"
             SQL &= " PWDATA=CURRENT_TIMESTAMP,"
