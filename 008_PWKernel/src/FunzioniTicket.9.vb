@@ -404,7 +404,7 @@ Partial Public Class FunzioniTicket
             DbSys.ConnectionString = Me.Login.DBString
             DbSys.Open()
 
-            If Not Me.AssegnaECoinvolgiSuTicket(DBdata, DBdataTran, DbSys, Chiave, Utente, Gruppo, NuoviUtentiCoinvolti, StatoTicket, ForzaSuFigli, UtentiEscludinotifiche, Nota, ListaParametri, Nothing) Then Throw New Exception("er_AssegnaECoinvolgiSuTicket_" & Chiave)
+            If Not Me.AssegnaECoinvolgiSuTicket(DBdata, DBdataTran, DbSys, Chiave, Utente, Gruppo, NuoviUtentiCoinvolti, StatoTicket, ForzaSuFigli, UtentiEscludinotifiche, Nota, ListaParametri, Language) Then Throw New Exception("er_AssegnaECoinvolgiSuTicket_" & Chiave)
             DbSys.Close()
             DBdataTran.Commit()
             DBdata.Close()
