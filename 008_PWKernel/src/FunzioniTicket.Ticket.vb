@@ -89,6 +89,7 @@ Partial Public Class FunzioniTicket
                     Testo = Testo & If(Language.ContainsKey(TipoTicket), Language(TipoTicket), TipoTicket) & " "
                     Testo = Testo & If(Language.ContainsKey("numero"), Language("numero"), "numero") & " {NUMERO}.<br/><br/>"
                     Testo = Testo & If(Language.ContainsKey("oggettodel" & TipoTicket), Language("oggettodel" & TipoTicket), "oggettodel" & TipoTicket) & " " & ObjTicket.Oggetto & "<br/><br/>"
+                    Messaggio = Testo
             End Select
 
             If MostraDate Then Messaggio = Messaggio & " " & If(Language.ContainsKey("msgindataalle"), Language("msgindataalle"), "msgindataalle")
