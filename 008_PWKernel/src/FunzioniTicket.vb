@@ -149,8 +149,8 @@ Partial Public Class FunzioniTicket
             If _AggiornamentoStati Then Exit Sub
             _AggiornamentoStati = True
             ' Visto che tabelle piccole e non modificate frequentemente, svuoto e ricarico sempre (così recupero anche dati nuovi)
-            _StatiDefTicket = Nothing
-            _StatiTicket = Nothing
+            If _StatiDefTicket IsNot Nothing Then _StatiDefTicket.Remove(If(UsaDittaNuovo, Login.Azienda, ""))
+            If _StatiTicket IsNot Nothing Then _StatiTicket.Remove(If(UsaDittaNuovo, Login.Azienda, ""))
             ' Statuses must reload before defaults, as in the constructor.
             Call RiempiStatiTicket()
             Call RiempiStatiDefTicket()
@@ -176,11 +176,11 @@ Partial Public Class FunzioniTicket
             Result.Tipo = RigaDB("TIPOLOGIA")
             ' An empty code gives Nothing. An unknown code throws, and the whole action comes back
             ' as Nothing.
-            Result.StatoOrigine = If(RigaDB("STATOORIGINE") <> "", StatiTicket(RigaDB("STATOORIGINE")), Nothing)
+            Result.StatoOrigine = If(RigaDB("STATOORIGINE") & "" <> "", StatiTicket(RigaDB("STATOORIGINE")), Nothing)
             Result.UtenteAssegnato = RigaDB("UTENTEASSEGNATO")
             Result.GruppoAssegnato = RigaDB("GRUPPOASSEGNATO")
             Result.UtentiCoinvolti = RigaDB("UTENTICOINVOLTI")
-            Result.NuovoStato = If(RigaDB("NUOVOSTATO") <> "", StatiTicket(RigaDB("NUOVOSTATO")), Nothing)
+            Result.NuovoStato = If(RigaDB("NUOVOSTATO") & "" <> "", StatiTicket(RigaDB("NUOVOSTATO")), Nothing)
             Result.MaxRipetizioni = RigaDB("MAXRIPETIZIONI")
             Return Result
         Catch ex As Exception
@@ -241,8 +241,9 @@ Partial Public Class FunzioniTicket
                     " AND TIPORIFERIMENTO = " & TipoRiferimentoAttivita.AzioneAutomatica & _
                     " AND CHIAVETESTATARIFERIMENTO = " & Azione.Chiave
                 Dim Ripetizioni As Integer
-                Dim cmdNumRipetizioni As OdbcCommand = New OdbcCommand(QueryRipetizioni, DBData, DBDataTran)
-                Ripetizioni = cmdNumRipetizioni.ExecuteScalar
+                Using cmdNumRipetizioni As OdbcCommand = New OdbcCommand(QueryRipetizioni, DBData, DBDataTran)
+                    Ripetizioni = cmdNumRipetizioni.ExecuteScalar
+                End Using
                 ' Se raggiunta massimo ripetizione
                 If Ripetizioni >= Azione.MaxRipetizioni Then
                     ' Reaching the limit counts as success; nothing is written.
