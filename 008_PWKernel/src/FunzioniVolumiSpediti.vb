@@ -101,6 +101,7 @@ Public Class FunzioniVolumiSpediti
             Dim ComandoSql As New OdbcCommand(StrSql, DBdata)
             Dim Volume As Double
             Dim ReadFile As OdbcDataReader = ComandoSql.ExecuteReader
+            Try
             While ReadFile.Read
                 Dim valori(ReadFile.FieldCount - 1) As Object
                 ReadFile.GetValues(valori)
@@ -114,7 +115,10 @@ Public Class FunzioniVolumiSpediti
                     If c = 2 Then
                         Volume = Valore
                     ElseIf c = 3 Then
-                        Dim Media As Decimal = Valore / Volume
+                        Dim Media As Decimal = 0
+                        If Volume <> 0 Then
+                            Media = Valore / Volume
+                        End If
                         Elementi.Add(Media)
                     End If
                     c += 1
@@ -122,7 +126,9 @@ Public Class FunzioniVolumiSpediti
                 ResultVettore.Add(Elementi)
 
             End While
-            ReadFile.Close()
+            Finally
+                ReadFile.Close()
+            End Try
             Return ResultVettore
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
