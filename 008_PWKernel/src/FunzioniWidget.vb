@@ -285,9 +285,9 @@ Public Class FunzioniWidget
 			'QUERY PER RECUPERARE LA CHIAVE DELLA CONFIGURAZIONE DA USARE
 			Dim SQL As String = "SELECT DISTINCT DITTA, GRUPPO, UTENTE FROM pw_widget_conf WHERE "
 			SQL &= "KWIDGET = " & KWidget & " AND "
-			SQL &= "DITTA = '" & Utility.ValidateString(Login.Azienda, TelnoVan.TelnoVan.MatchType.Completo) & "' AND "
-			SQL &= "GRUPPO = '" & Utility.ValidateString(Login.Gruppo, TelnoVan.TelnoVan.MatchType.Completo) & "' AND "
-			SQL &= "UTENTE = '" & Utility.ValidateString(Login.Utente, TelnoVan.TelnoVan.MatchType.Completo) & "' "
+			SQL &= "(DITTA = '' OR DITTA = '" & Utility.ValidateString(Login.Azienda, TelnoVan.TelnoVan.MatchType.Completo) & "') AND "
+			SQL &= "(GRUPPO = '' OR GRUPPO = '" & Utility.ValidateString(Login.Gruppo, TelnoVan.TelnoVan.MatchType.Completo) & "') AND "
+			SQL &= "(UTENTE = '' OR UTENTE = '" & Utility.ValidateString(Login.Utente, TelnoVan.TelnoVan.MatchType.Completo) & "') "
 			SQL &= "ORDER BY UTENTE DESC, GRUPPO DESC,  DITTA DESC "
 
 			Dim Comando As System.Data.Odbc.OdbcCommand = Nothing
@@ -762,7 +762,7 @@ Public Class FunzioniWidget
 			objTemp.TabRif = RigheDati.Current("TABRIF")
 			objTemp.CodRif = RigheDati.Current("CODRIF")
 			objTemp.DescRif = RigheDati.Current("DESCRIF")
-			objTemp.DescRif = RigheDati.Current("DESCRIF")
+			objTemp.Condizioni = RigheDati.Current("CONDIZIONI")
 
 			objTemp.ListaAggregate = New Collections.ArrayList
 			Dim StrAggr As String = RigheDati.Current("AGGREGATE")
@@ -1012,7 +1012,7 @@ Public Class FunzioniWidget
 			SQL &= " AND (GRUPPO = '' OR GRUPPO = '" & Login.Gruppo & "')"
 			SQL &= " AND (UTENTE = '' OR UTENTE = '" & Login.Utente & "')"
 			SQL &= " AND KWIDGET = " & KWidget
-			SQL &= " AND CAMPO = '" & Utility.ValidateString((Campo & "").Trim, TelnoVan.TelnoVan.MatchType.Completo) & "'"
+			SQL &= " AND CODFILTRO = '" & Utility.ValidateString((Campo & "").Trim, TelnoVan.TelnoVan.MatchType.Completo) & "'"
 			SQL &= " AND TIPO = " & CInt(TipoConf.Filtro)
 			SQL &= " ORDER BY DITTA DESC, GRUPPO DESC, UTENTE DESC"
 
@@ -1344,6 +1344,9 @@ Public Class FunzioniWidget
 								Condizione = RecuperaValoreCampoPerSQL_Filtro_HAVING(elem)
 								If (Condizione & "").Trim = "" Then Throw New Exception("er_RecuperaValoreCampoPerSQL_Filtro_HAVING_" & elem.CodFiltro)
 
+								'controllo se ho già messo un AND
+								If Having_Aggiungi Then Having &= " AND"
+
 								Having &= " " & (Condizione & "").Trim
 								Having_Aggiungi = True
 							End If
@@ -1492,7 +1495,7 @@ Public Class FunzioniWidget
 			If Not fromWidgValues OrElse listaConf Is Nothing Then
 				SQL &= " WHERE (DITTA IS NULL OR DITTA = '' OR DITTA = '" & Login.Azienda & "') AND (STATO IS NULL OR STATO = '')"
 			End If
-			If Not (SQL & "").Trim.Contains(" WHERE ") Then
+			If Not fromWidgValues OrElse listaConf Is Nothing Then
 				SQL &= " AND NOT TB." & CampoSQL & " IS NULL"
 			Else
 				SQL &= " WHERE NOT TB." & CampoSQL & " IS NULL"
@@ -1640,7 +1643,7 @@ Public Class FunzioniWidget
 			Dim strTemp As String = ""
 
 			If conf.Aggregata <> FunzioniAggregate.[Nothing] AndAlso ((conf.TipoAggr & "").Trim <> "") Then
-				strTemp = (RecuperaValoreCampoPerSQL(conf) & "").Trim & " " & (conf.TipoAggr & "").Trim & " " & (conf.ValoreAggr & "").Trim.Replace(",", ".")
+				strTemp = (RecuperaValoreCampoPerSQL(conf) & "").Replace(" AS AGGR", "").Trim & " " & (conf.TipoAggr & "").Trim & " " & (conf.ValoreAggr & "").Trim.Replace(",", ".")
 			End If
 
 			'aggiungo eventuali valori "#|OGGI|#" con il giorno corrente
