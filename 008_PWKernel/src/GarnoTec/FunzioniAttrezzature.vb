@@ -346,7 +346,7 @@ Partial Public Class FunzioniAttrezzature
     Try
       DBdata.ConnectionString = Login.DBAziendaString
       DBdata.Open()
-      DBdataTran = DBdata.BeginTransaction
+      DBdataTran = DBdata.BeginTransaction(IsolationLevel.Serializable)
 
       If InserisciAnalisiPianoControlloAttrezzatura(DBdata, DBdataTran, ChiavePianoControllo, CodiceProdotto, Codice, Descrizione, TipoAnalisi, TipoRilevazione, TipoConfronto, UM, NumeroDecimali, ValoriPredefiniti, Laboratorio, Strumento, LivelloAnalisi, Note, ValoreBase, TolleranzaNegativa, TolleranzaPositiva) = False Then Throw New Exception("er_InserisciAnalisiPianoControlloAttrezzatura")
 
