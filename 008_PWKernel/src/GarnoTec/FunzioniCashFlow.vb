@@ -333,7 +333,7 @@ Partial Public Class FunzioniCashflow
             Dim Lista As New ArrayList()
             While Righe.MoveNext()
                 ' Each row is added as returned, including a Nothing result.
-                Lista.Add(RiempiStrutturaGruppo(Righe))
+                Lista.Add(RiempiStrutturaParametro(Righe))
             End While
             Return Lista
         Catch ex As Exception
