@@ -144,11 +144,11 @@ Partial Public Class FunzioniCashflow
 
                     ' Verifichiamo l'intersezione
                     Dim EstremoSuperioreIntervalloIntorno As Integer = PrecedenteFine
-                    ' The +1 makes touching ranges merge, so (100,200) and (201,300) become
-                    ' (100,300), while a start of 202 stays separate. The +1 is skipped at
+                    ' The end is exclusive, so only touching ranges merge: (100,200) and (200,300)
+                    ' become (100,300), while a start of 201 stays separate. The +1 is skipped at
                     ' Integer.MaxValue, where it would overflow.
                     If EstremoSuperioreIntervalloIntorno < Integer.MaxValue Then EstremoSuperioreIntervalloIntorno = EstremoSuperioreIntervalloIntorno + 1
-                    If CorrenteInizio > EstremoSuperioreIntervalloIntorno Then
+                    If CorrenteInizio >= EstremoSuperioreIntervalloIntorno Then
                         ' Gli intervalli non si intersecano
                         IntervalliOttimizzatiUniti.Add(IntervalloCorrente)
                     Else
