@@ -375,8 +375,11 @@ Partial Public Class FunzioniCespiti
 
             'ottengo il chiave assegnata al nuovo record appena inserito.
             DtSql = "SELECT MAX(CHIAVE) FROM an_prod_cesp_cost "
+            ' Limited to rows carrying the values just written, so rows of other users are not taken.
+            DtSql = DtSql & " WHERE PWUTENTE=? AND TIPOCOSTO='" & CInt(TipoCosto) & "' AND CESPITE=?"
+            DtSql = DtSql & " AND CHIAVEPRATICA=" & ChiavePratica & " AND CHIAVEATTIVITAPRATICA=" & ChiaveAttivitaPratica & " AND CHIAVEFATTURA=" & ChiaveFattura
             If UsaDitta Then
-                DtSql = DtSql & " WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) "
+                DtSql = DtSql & " AND (DITTA IS NULL OR DITTA='' OR DITTA=?) "
             End If
             If DBdataTran Is Nothing Then
                 DtCmd = New OdbcCommand(DtSql, DBdata)
@@ -384,6 +387,8 @@ Partial Public Class FunzioniCespiti
                 DtCmd = New OdbcCommand(DtSql, DBdata, DBdataTran)
             End If
             ' The key is read on the same connection and transaction that made the insert.
+            DtCmd.Parameters.AddWithValue("@PWUTENTE", If(Login.Utente, ""))
+            DtCmd.Parameters.AddWithValue("@CESPITE", If(Cespite, ""))
             If UsaDitta Then DtCmd.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
             Dim ChiaveCosto As Integer = CInt(DtCmd.ExecuteScalar())
 
