@@ -51,7 +51,7 @@ Partial Public Class FunzioniContabilita
             ' SezReg is a comma list. Spaces and single quotes are stripped and empty items
             ' dropped, so "'1', 2" gives {"1", "2"}.
             Dim SezRegValori As String() = If(SezReg, "").Split(","c).Select(Function(Valore) Valore.Trim().Trim("'"c)).Where(Function(Valore) Valore <> "").ToArray()
-            If If(SezReg, "").Trim <> "" Then DBCmd &= " AND SEZREG IN(" & String.Join(",", SezRegValori.Select(Function(Valore) "?")) & ")"
+            If SezRegValori.Length > 0 Then DBCmd &= " AND SEZREG IN(" & String.Join(",", SezRegValori.Select(Function(Valore) "?")) & ")"
             DBCmd &= " GROUP BY CODCONTO,ANNO"
             DBCmd &= " ORDER BY CODCONTO,ANNO ASC"
             ' The caller owns the connection and transaction. Neither is closed or committed here.
@@ -64,7 +64,7 @@ Partial Public Class FunzioniContabilita
             Next
             ' This test must match the one that added the SEZREG placeholders, or the parameter
             ' count will not match.
-            If If(SezReg, "").Trim <> "" Then
+            If SezRegValori.Length > 0 Then
                 For Each ValoreSez As String In SezRegValori
                     DBComm.Parameters.AddWithValue("@SEZREG", ValoreSez)
                 Next
