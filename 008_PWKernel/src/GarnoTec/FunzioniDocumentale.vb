@@ -257,8 +257,9 @@ Partial Public Class FunzioniDocumentale
 			End If
 
 		Catch ex As Exception
-			' On error the strings may be partly built, and the caller receives no signal.
+			' On error the exception is logged and passed on to the caller.
 			Utility.LogRecord(ex, login.Utente)
+			Throw
 		End Try
 	End Sub
 
