@@ -13,12 +13,12 @@ Partial Public Class FunzioniFattureFornitore
         ' ArrayList of distinct "paymentmode;CIG_CUP" strings. All three queries add to the same
         ' map, so a supplier found in several sources gets one merged entry. Any failure is logged
         ' and yields Nothing, not a partial map.
+        Dim DBComm As Odbc.OdbcCommand = Nothing
+        Dim DBRead As Odbc.OdbcDataReader = Nothing
         Try
             Dim Ordini As New FunzioniOrdiniVendita(Login)
             Dim Ddt As New FunzioniDDTVendita(Login)
             Dim objAnagrafiche As New FunzioniAnagrafiche(Login)
-            Dim DBComm As Odbc.OdbcCommand = Nothing
-            Dim DBRead As Odbc.OdbcDataReader = Nothing
             Dim Righe As New SortedList
 
             Dim CausaliDistinte As String = ""
@@ -211,6 +211,7 @@ Partial Public Class FunzioniFattureFornitore
         Catch ex As Exception
             'scrivo il log
             Utility.LogRecord(ex, Login.Utente)
+            If DBRead IsNot Nothing AndAlso DBRead.IsClosed = False Then DBRead.Close()
             Return Nothing
         End Try
     End Function
