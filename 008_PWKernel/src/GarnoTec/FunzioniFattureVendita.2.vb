@@ -156,7 +156,7 @@ Partial Public Class FunzioniFattureVendita
 
     Try
 
-      Dim ModPagamento As String = ""
+      Dim ModPagamento As String = Nothing
       Dim FunzioniDDTv As New FunzioniDDTVendita(Login)
 
       For Each oRigaInTransito As RigaFatturaInTransito In RecuperaRigheFattureVenditaInTransito(DBData, CodiceIntestatario, Causale, False, FunzioniCommenti.ModalitaRestituzioneNota.Html, "")
@@ -169,7 +169,7 @@ Partial Public Class FunzioniFattureVendita
           ' skipping the line.
           If oTestataDDTVendita.Chiave <= 0 Then Throw New Exception("er_RecuperaTestataOrdineVendita")
 
-          If ModPagamento = "" Then ModPagamento = oTestataDDTVendita.ModalitaPagamento
+          If ModPagamento Is Nothing Then ModPagamento = If(oTestataDDTVendita.ModalitaPagamento, "")
 
           If ModPagamento <> oTestataDDTVendita.ModalitaPagamento Then
 
