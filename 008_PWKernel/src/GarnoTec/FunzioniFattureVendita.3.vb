@@ -27,12 +27,12 @@ Partial Public Class FunzioniFattureVendita
         Return String.Join(",", Segnaposti)
     End Function
     Public Function InserisciNoteTestataVenditaDaElemento(ByRef DBData As OdbcConnection, ByRef DBDataTran As OdbcTransaction, ByVal ChiaveFattura As Integer, ByVal Elemento As String, ByVal StrChiaviDDTVen As String, ByVal StrChiaviOrdVen As String) As Boolean
+		Dim Cmd As OdbcCommand = Nothing
+		Dim Dr As OdbcDataReader = Nothing
 		Try
 			Dim FunzioniElementi As New FunzioniElementi(Login)
 			Dim dictConfigurazione As Dictionary(Of String, String) = Utility.GetParameters("GestioneFattureVendita", "", True)
 			Dim Sql As String = ""
-			Dim Cmd As OdbcCommand = Nothing
-			Dim Dr As OdbcDataReader = Nothing
 			Dim OldKeyNoteList As String = ""
 			If StrChiaviOrdVen <> "" Then
 				Sql = "SELECT DISTINCT KNOTAORIGINE,NOTA,POSIZIONE,TIPONOTA,RIPORTAFATVEN,CHIAVEORDINE FROM dt_ordven_head_note WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='')"
@@ -63,6 +63,8 @@ Partial Public Class FunzioniFattureVendita
 						End If
 					End If
 				Loop
+				Dr.Close()
+				Cmd.Dispose()
 			End If
 			If StrChiaviDDTVen <> "" Then
 				Sql = "SELECT DISTINCT KNOTAORIGINE,NOTA,POSIZIONE,TIPONOTA,RIPORTAFATVEN,CHIAVEDDT FROM dt_ddtven_head_note WHERE (DITTA IS NULL OR DITTA='' OR DITTA=?) AND (STATO IS NULL OR STATO='')"
@@ -122,7 +124,7 @@ Partial Public Class FunzioniFattureVendita
 					If Nota.CampiCodice("TIPIDOCUMENTO").indexof("FATTURAVENDITA") <> -1 AndAlso _
 					Nota.CampiCodice("TIPIDOCUMENTO").indexof("ORDINEVENDITA") = -1 AndAlso _
 					Nota.CampiCodice("TIPIDOCUMENTO").indexof("ALLESTIMENTOVENDITA") = -1 AndAlso _
-					Nota.CampiCodice("TIPIDOCUMENTO").indexof("DDTVENDITA ") = -1 Then
+					Nota.CampiCodice("TIPIDOCUMENTO").indexof("DDTVENDITA") = -1 Then
 						Dim tipoton As TipoNota = TipoNota.RiportataDaElemento
 						If Not InserisciNotaTestataFatturaVendita(DBData, DBDataTran, ChiaveFattura, Nota.pa, "FONDO", True, (Nota.CampiCodice("ARGOMENTONOTA") & "").trim, Nota.CampiCodice("DATASCADENZA"), Nota.CampiCodice("TIPONOTA"), Nota.Chiave, Login.Utente) Then
 							Throw New Exception("er_InserisciNotaTestataFatturaVendita_Normale")
@@ -136,6 +138,9 @@ Partial Public Class FunzioniFattureVendita
 			' caller rolls back its transaction.
 			Utility.LogRecord(ex, Login.Utente)
 			Return False
+		Finally
+			If Dr IsNot Nothing Then Dr.Close()
+			If Cmd IsNot Nothing Then Cmd.Dispose()
 		End Try
 	End Function
 End Class
