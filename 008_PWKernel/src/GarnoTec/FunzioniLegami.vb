@@ -29,6 +29,7 @@ Partial Public Class FunzioniLegami
             Dim objFunzioniTicket As New FunzioniTicket(Me.Login, USADITTA)
             Dim objFunzioniDocumentale As New FunzioniDocumentale(Me.Login)
             Dim listaTicketDaLegare As New ArrayList
+            Dim ticketCaricati As New Dictionary(Of Integer, FunzioniTicket.Ticket)
             Dim objTicket As New FunzioniTicket.Ticket
             Dim StringWhereIn As String = ""
             Dim Sql As String = ""
@@ -80,6 +81,7 @@ Partial Public Class FunzioniLegami
                                 ' A ticket can match several rows, so each key is added once.
                                 If listaTicketDaLegare.Contains(objTicket.Chiave) = False Then
                                     listaTicketDaLegare.Add(objTicket.Chiave)
+                                    ticketCaricati(objTicket.Chiave) = objTicket
                                 End If
                             End If
                         End If
@@ -106,7 +108,7 @@ Partial Public Class FunzioniLegami
             dbRow = dbTable.Rows.GetEnumerator
             While dbRow.MoveNext
                 If dbRow.Current("CHIAVEDDT") > 0 Then
-                    If StringWhereIn.IndexOf(dbRow.Current("CHIAVEDDT") & ",") = -1 Then
+                    If ("," & StringWhereIn).IndexOf("," & dbRow.Current("CHIAVEDDT") & ",") = -1 Then
                         StringWhereIn = StringWhereIn & dbRow.Current("CHIAVEDDT") & ","
                     End If
                 End If
@@ -148,6 +150,7 @@ Partial Public Class FunzioniLegami
             Next
 
             For Each ChiaveTicket As Integer In listaTicketDaLegare
+                objTicket = ticketCaricati(ChiaveTicket)
                 Dim lista As ArrayList = objFunzioniDocumentale.RecuperaDocumentiDaRiferimenti(dbData, dbTransaction, objTicket.Chiave, "TICKET", "", "", "")
                 If lista IsNot Nothing Then
                     If lista.Count = 0 Then
