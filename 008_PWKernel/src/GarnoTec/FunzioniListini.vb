@@ -463,18 +463,26 @@ Partial Public Class FunzioniListini
         Try
             ' When editing, a missing tier is an error. Keeping the tier's own discount unchanged
             ' is always accepted without looking at the other tiers.
+            Dim ScaglioneProv As Integer = 0
             If ChiaveProvvigione > 0 Then
                 Dim Prov As ProvvigioneRiga = RecuperaProvvigioneAlternativa(DBdata, ChiaveProvvigione)
                 If Prov.Chiave <= 0 Then Throw New Exception("er_RecuperaProvvigioneAlternativa")
                 If Prov.Sconto = Sconto Then Return True '-- Può essere identico
+                ScaglioneProv = Prov.NumeroScaglione
+                Dim cmdSucc As OdbcCommand = New OdbcCommand("SELECT MIN(SCONTO) FROM dt_listin_rows_prov WHERE CHIAVERIGA=? AND NUMEROSCAGLIONE>?", DBdata)
+                cmdSucc.Parameters.AddWithValue("@CHIAVERIGA", ChiaveRiga)
+                cmdSucc.Parameters.AddWithValue("@NUMEROSCAGLIONE", ScaglioneProv)
+                Dim scontoSucc As Object = cmdSucc.ExecuteScalar
+                If scontoSucc IsNot Nothing AndAlso Not IsDBNull(scontoSucc) AndAlso CDec(scontoSucc) <= Sconto Then Return False
             End If
 
             ' ExecuteScalar reads only the first row, which is the discount of the
-            ' highest-numbered tier, leaving out the tier being edited. A new discount must be
+            ' highest-numbered tier, or when editing the highest tier below the edited one. A new discount must be
             ' strictly greater than it, so tiers grow in discount as their number grows. Example:
             ' last tier at 10 rejects 10 and accepts 12.
             Dim Query As String = "SELECT SCONTO FROM dt_listin_rows_prov WHERE CHIAVERIGA=" & ChiaveRiga
             If ChiaveProvvigione <> 0 Then Query &= " AND CHIAVE<>" & ChiaveProvvigione
+            If ChiaveProvvigione > 0 Then Query &= " AND NUMEROSCAGLIONE<" & ScaglioneProv
             Query &= " ORDER BY NUMEROSCAGLIONE DESC"
 
             Dim cmd As OdbcCommand = New OdbcCommand(Query, DBdata)
@@ -529,8 +537,8 @@ Partial Public Class FunzioniListini
             '-- Controlla sovvrapposizione validita
             Dim Query As String = "SELECT COUNT(*) FROM dt_scoxcatpr WHERE CHIAVELISTINO=" & ChiaveListino
             Query &= " AND CATEGORIEPRODOTTO=?"
-            Query &= " AND ( (VALIDITADA<=" & ValiditaDa & " AND VALIDITAA>=" & ValiditaDa & ")"
-            Query &= " OR (VALIDITADA<=" & ValiditaA & " AND VALIDITAA>=" & ValiditaA & ") )"
+            Query &= " AND ( (VALIDITADA<=" & ValiditaA & " AND VALIDITAA>=" & ValiditaDa & ")"
+            Query &= " )"
 
             ' When a row is being edited, an extra condition based on the stored row's list is
             ' added.
