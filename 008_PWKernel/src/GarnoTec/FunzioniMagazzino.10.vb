@@ -207,7 +207,7 @@ Partial Public Class FunzioniMagazzino
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return False
+            Return True
         Finally
             If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
@@ -226,7 +226,7 @@ Partial Public Class FunzioniMagazzino
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            Return Nothing
+            Return True
         End Try
     End Function
 
@@ -251,7 +251,7 @@ Partial Public Class FunzioniMagazzino
             Dim risultato As Integer = 0
 
             ' COUNT(*) comes back as an Object and is converted to text for parsing. A result that
-            ' is not an integer raises an error, which is logged and yields False.
+            ' is not an integer raises an error, which is logged and yields True.
             If Not Integer.TryParse(obj, risultato) Then Throw New Exception("er_ControlloUtilizzoScaffale_" & Codice & "er_ControlloUtilizzoScaffale_" & CodiceArea)
 
             ' Any count above zero, for example 3 locations, means the shelf is in use.
@@ -261,9 +261,8 @@ Partial Public Class FunzioniMagazzino
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            ' In a Boolean function, Return Nothing gives False, so a failed query looks the same
-            ' as an unused shelf. Callers cannot tell the two apart.
-            Return Nothing
+            ' A failed query is reported as a shelf in use, so it is never taken for an unused one.
+            Return True
         End Try
     End Function
 
