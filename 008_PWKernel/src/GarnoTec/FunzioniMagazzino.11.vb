@@ -382,7 +382,7 @@ Namespace Global.PWKernel
                 ' product in this warehouse. Hashtable order is not defined, so when several keys
                 ' hold stock, which location is picked is not fixed.
                 If ProdottoApp.Chiave = 0 Then
-                    Dim Giacenze As Hashtable = RecuperaGiacenzeProdottoUbicazione(DBdata, Prodotto, Magazzino, 0, 0, "", TelnoVan.TelnoVan.BooleanFilter.SoloVeri, True, ParametriControlloProdotto.Tracciabilita, "")
+                    Dim Giacenze As Hashtable = RecuperaGiacenzeProdottoUbicazione(DBdata, DBdataTran, Prodotto, Magazzino, 0, 0, "", TelnoVan.TelnoVan.BooleanFilter.SoloVeri, True, ParametriControlloProdotto.Tracciabilita, "")
                     For Each o As Object In Giacenze
                         Dim ArrayGiacenze As ArrayList = CType(Giacenze.Item(o.key), ArrayList)
                         For Each Giacenza As FunzioniMagazzino.GiacenzaUbicazione In ArrayGiacenze
