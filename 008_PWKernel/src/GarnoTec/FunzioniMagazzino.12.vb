@@ -156,10 +156,13 @@ Partial Public Class FunzioniMagazzino
             Dim Command As New OdbcCommand(CommandSQL, DBdata, DBdataTran)
             Dim result = Command.ExecuteNonQuery()
             If result <> 1 Then Throw New Exception("er_insert_dt_maga_sco")
-            ' The new key is read as the highest CHIAVE, inside the same transaction as the
-            ' insert.
-            CommandSQL = "SELECT MAX(CHIAVE) FROM dt_maga_sco"
+            ' The new key is read as the highest CHIAVE written by this user, program and company,
+            ' inside the same transaction as the insert.
+            CommandSQL = "SELECT MAX(CHIAVE) FROM dt_maga_sco WHERE PWUTENTE=? AND PWPROGRAMMA=? AND DITTA=?"
             Command = New OdbcCommand(CommandSQL, DBdata, DBdataTran)
+            Command.Parameters.AddWithValue("@PWUTENTE", Login.Utente & "")
+            Command.Parameters.AddWithValue("@PWPROGRAMMA", Login.ApplicazioneDelTab & "")
+            Command.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
             Dim ValChiave As String
             ValChiave = Command.ExecuteScalar & ""
             ' An empty result leaves the key at 0, which the next check rejects.
