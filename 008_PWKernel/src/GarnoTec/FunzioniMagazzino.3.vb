@@ -78,6 +78,8 @@ Partial Public Class FunzioniMagazzino
             If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
     End Function
 
@@ -299,6 +301,8 @@ Partial Public Class FunzioniMagazzino
             If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
     End Function
 
@@ -333,6 +337,8 @@ Partial Public Class FunzioniMagazzino
             If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBdata.State <> ConnectionState.Closed Then DBdata.Close()
         End Try
     End Function
 
