@@ -593,6 +593,8 @@ Namespace Global.PWKernel
                 Utility.LogRecord(ex, Login.Utente)
                 If DBdataTran IsNot Nothing Then DBdataTran.Rollback()
                 Return -1
+            Finally
+                If Not DBdata.State = ConnectionState.Closed Then DBdata.Close()
             End Try
         End Function
 
