@@ -139,7 +139,10 @@ Partial Public Class FunzioniMagazzino
             Return ChiaveLista
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            If DBTran IsNot Nothing Then DBTran.Rollback()
             Return -1
+        Finally
+            If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try
 
 
@@ -223,7 +226,11 @@ Partial Public Class FunzioniMagazzino
             SqlQuery += "(STATO IS NULL OR STATO='') AND (DITTA IS NULL OR DITTA='' OR DITTA=?)"
             ' The keys are written into the query text, but only values that parsed as Long reach
             ' it.
-            SqlQuery += " AND CHIAVE IN (" & String.Join(",", ListaChiaviNumeriche) & ")"
+            If ListaChiaviNumeriche.Count = 0 Then
+                SqlQuery += " AND 1=0"
+            Else
+                SqlQuery += " AND CHIAVE IN (" & String.Join(",", ListaChiaviNumeriche) & ")"
+            End If
             SqlQuery += " ORDER BY PRODOTTO"
 
             Dim Cmd As OdbcCommand = Nothing
