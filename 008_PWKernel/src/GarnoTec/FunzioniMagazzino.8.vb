@@ -253,9 +253,9 @@ Partial Public Class FunzioniMagazzino
                                     Throw New Exception("er_RecuperaConfigurazioneListaDefault_" & CodiceListaConfiguarzione)
                                 End If
 
-                                ' The cache key is the code returned by the lookup, not the
-                                ' requested code.
-                                TableConfListe.Add(ConfListaMov.Codice, ConfListaMov)
+                                ' The cache key is the requested code, so later lookups of the
+                                ' same code find it.
+                                TableConfListe.Add(CodiceListaConfiguarzione, ConfListaMov)
 
                             End If
 
@@ -313,7 +313,7 @@ Partial Public Class FunzioniMagazzino
                             If QtaDaSpostare <= 0 Then Exit For
                         Else
                             ' Stock without a location is used only when no areas are configured.
-                            ' The full row quantity is inserted as a new row without merging into
+                            ' The remaining quantity is inserted as a new row without merging into
                             ' an existing one.
                             If ListaAree.Count = 0 Then
 
@@ -338,11 +338,14 @@ Partial Public Class FunzioniMagazzino
                                     TablePgoListe.Add(ConfDeriv.Codice, ChiaveLista)
                                 End If
 
-                                Dim InserRiga As Integer = InserisciRigaListaMovimentazione(DBData, DBDataTran, ChiaveLista, Prod.Codice, Prod.UnitaMisura, Rm.Quantita, ConfDeriv.TipoLista,
+                                Dim InserRiga As Integer = InserisciRigaListaMovimentazione(DBData, DBDataTran, ChiaveLista, Prod.Codice, Prod.UnitaMisura, QtaDaSpostare, ConfDeriv.TipoLista,
                                                                           0, "", 0, 0, True, ConfDeriv.UbicazioneOrigine, ConfDeriv.UbicazioneDestinazione, ObjListaOri.MagazzinoOrigine, TipoListaChiaviOrigine.Nessuna)
-                                If ChiaveLista <= 0 Then
+                                If InserRiga <= 0 Then
                                     Throw New Exception("er_InserisciRigaListaMovimentazione_" & ConfDeriv.Codice & "_" & Rm.CodiceProdotto)
                                 End If
+
+                                QtaDaSpostare = 0
+                                Exit For
 
                             End If
 
