@@ -277,9 +277,11 @@ Namespace Global.PWKernel
                                                                       ByRef DBdataTran As System.Data.Odbc.OdbcTransaction, _
                                                                       ByVal ChiaveControlloQ As Integer) As System.Collections.ArrayList
             Try
-                ' This query filters only on CHIAVECONTROLLOQ. Unlike the other lookups in this
-                ' class, it returns rows of every DITTA and every STATO.
+                ' Like the other lookups in this class, this query returns only active rows of
+                ' the current DITTA that carry this CHIAVECONTROLLOQ.
                 Dim strSQL As String = "SELECT * FROM dt_maga_mov WHERE " & _
+                                        "DITTA='" & Login.Azienda & "' AND " & _
+                                        "STATO='' AND " & _
                                         "CHIAVECONTROLLOQ=" & ChiaveControlloQ
                 Dim Ie As IEnumerator(Of DataRow) = Utility.GetIEnumerator(DBdata, DBdataTran, strSQL)
                 If Ie Is Nothing Then Throw New Exception("er_GetIEnumerator " & strSQL)
