@@ -148,7 +148,9 @@ Partial Public Class FunzioniOrdiniContoLavoro
             'LANCIO LA QUERY DI CREAZIONE
             Dim _risultato As Boolean = InserisciImballoAutoRigaOrdine(cn, tn, ChiaveRigaOrdine, ForzaQuantitaGruppoImballi)
 
-            ' This commits whatever the inner call wrote, whatever its result.
+            ' A False result is turned into an exception so that the Catch rolls back the
+            ' transaction.
+            If Not _risultato Then Throw New Exception("er_InserisciImballoAutoRigaOrdine")
             tn.Commit()
             cn.Close()
 
@@ -217,7 +219,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
                         ' Computed once per group, so the header row and all its component rows
                         ' share the same CHIAVEIMBALLO. An empty result (NULL & "") means no rows
                         ' yet, and the key starts at 1.
-                        Dim sSQL As String = "SELECT MAX(CHIAVEIMBALLO) FROM dt_ordprz_imb"
+                        Dim sSQL As String = "SELECT MAX(CHIAVEIMBALLO) FROM dt_ordter_rows_imb"
                         Dim cmdMax As New Odbc.OdbcCommand(sSQL, DBdata, DBdataTran)
                         Dim _tmp As String = cmdMax.ExecuteScalar & ""
                         If _tmp.Trim <> "" Then _chiaveImballo = Integer.Parse(_tmp) + 1
@@ -350,7 +352,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
             Dim _chiaveImballo As Integer = 1
             ' Computed once per group, so the header row and all its component rows share the same
             ' CHIAVEIMBALLO. An empty result means no rows yet, and the key starts at 1.
-            Dim sSQL As String = "SELECT MAX(CHIAVEIMBALLO) FROM dt_ordprz_imb"
+            Dim sSQL As String = "SELECT MAX(CHIAVEIMBALLO) FROM dt_ordter_rows_imb"
             Dim cmdMax As New Odbc.OdbcCommand(sSQL, DBdata, DBdataTran)
             Dim _tmp As String = cmdMax.ExecuteScalar & ""
             If _tmp.Trim <> "" Then _chiaveImballo = Integer.Parse(_tmp) + 1
