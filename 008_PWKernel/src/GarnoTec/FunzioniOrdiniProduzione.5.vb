@@ -12,6 +12,8 @@ Partial Public Class FunzioniOrdiniProduzione
 
     Public Function InserisciVersamentoManualeProduzione(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ListaParametri As Dictionary(Of String, String), ByVal KOrdine As Integer, ByVal CodiceProdotto As String, ByVal CodiceImpianto As String, ByVal LineaProduzione As String, ByVal DataOraInizioOrigine As Date, ByVal DataOraFineOrigine As Date, ByVal QuantitaTotDaDistribuire As Decimal, ByVal QuantitaTotScartiDaDistribuire As Decimal, ByVal QuantitaTotControllatiDaDistribuire As Decimal, ByVal ListaPauseOrigine As ArrayList, ByVal NumeroDipendenti As Decimal, ByVal Dipendenti As String, ByVal NumeroMacchine As Decimal, ByVal DifettiOrigineDaInserire As ArrayList, ByRef ErroriConfermaVersamenti As String, ByVal Peso As Decimal) As Boolean
         Dim DbTemp As New OdbcConnection
+        Dim DbVelvoro As New OdbcConnection
+        Dim DBTranVelvoro As OdbcTransaction = Nothing
         Try
             ' Lookups use a separate connection on the company string, which is closed in Finally
             ' whatever the outcome.
@@ -20,8 +22,6 @@ Partial Public Class FunzioniOrdiniProduzione
             Dim FunzionalitaAnagrafiche As New FunzioniAnagrafiche(Login)
             Dim SQLString As String = ""
             Dim InserimentoIndex As Integer = 0
-            Dim DbVelvoro As New OdbcConnection
-            Dim DBTranVelvoro As OdbcTransaction = Nothing
             If ListaParametri.ContainsKey("MODALITAELCO") AndAlso Boolean.Parse(ListaParametri("MODALITAELCO")) Then
                 DbVelvoro.ConnectionString = Login.DBAzienda2String
                 DbVelvoro.Open()
@@ -408,6 +408,10 @@ Partial Public Class FunzioniOrdiniProduzione
         Finally
             If DbTemp.State <> ConnectionState.Closed Then
                 DbTemp.Close()
+            End If
+            If DbVelvoro.State <> ConnectionState.Closed Then
+                ' Closing the connection rolls back a transaction that was not committed.
+                DbVelvoro.Close()
             End If
         End Try
     End Function
