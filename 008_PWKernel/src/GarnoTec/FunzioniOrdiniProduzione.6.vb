@@ -107,9 +107,12 @@ Namespace Global.PWKernel
                 End If
                 Comando.Parameters.Add("?", OdbcType.VarChar).Value = Login.Azienda & ""
                 Comando.Parameters.Add("?", OdbcType.VarChar).Value = If(ChiaveOrdine, "")
-                Dim DataA As OdbcDataAdapter = New OdbcDataAdapter(Comando)
                 Dim DS As DataTable = New DataTable
-                DataA.Fill(DS)
+                Using Comando
+                    Using DataA As OdbcDataAdapter = New OdbcDataAdapter(Comando)
+                        DataA.Fill(DS)
+                    End Using
+                End Using
                 ' Same rule as the key lookup: the last matching row wins, no match gives an empty
                 ' instance, and only an error returns Nothing.
                 For Each myrow As DataRow In DS.Rows
