@@ -57,7 +57,7 @@ Partial Public Class FunzioniOrdiniVendita
             If ObjRiga.Quantita = 0 Then
                 Comando &= " AVANZAMENTOALLESTIMENTO='N',"
                 Comando &= " AVANZAMENTOBOLLETTAZIONE='N'"
-            ElseIf QuantitaImpegnata = 0 Then
+            ElseIf QuantitaImpegnata <= 0 Then
                 Comando &= " AVANZAMENTOALLESTIMENTO='C',"
                 Comando &= " AVANZAMENTOBOLLETTAZIONE='C'"
             ElseIf ObjRiga.QuantitaBollettazione = 0 Then
@@ -468,6 +468,11 @@ Partial Public Class FunzioniOrdiniVendita
             End If
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBazienda.State <> ConnectionState.Closed Then
+                ' chiudo la connessione al database
+                DBazienda.Close()
+            End If
         End Try
     End Function
 
@@ -539,6 +544,11 @@ Partial Public Class FunzioniOrdiniVendita
             End If
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBazienda.State <> ConnectionState.Closed Then
+                ' chiudo la connessione al database
+                DBazienda.Close()
+            End If
         End Try
     End Function
 
@@ -597,6 +607,11 @@ Partial Public Class FunzioniOrdiniVendita
             End If
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBazienda.State <> ConnectionState.Closed Then
+                ' chiudo la connessione al database
+                DBazienda.Close()
+            End If
         End Try
     End Function
 
