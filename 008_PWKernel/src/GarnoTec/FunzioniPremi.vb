@@ -99,7 +99,7 @@ Partial Public Class FunzioniPremi
             Sql += "'" & Utility.ValidateString(Causale, MatchType.FrenchQuoted) & "',"
             Sql += "'" & Utility.ValidateString(Giustificazione, MatchType.FrenchQuoted) & "',"
             Sql += "'" & Utility.ValidateString(NumeroFattura, MatchType.FrenchQuoted) & "',"
-            Sql += DataFattura & ","
+            Sql += "'" & Utility.ValidateString(DataFattura, MatchType.FrenchQuoted) & "',"
             Sql += AnnoConsegna & ","
             Sql += Math.Round(ImportoNetto, 6, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") & ","
             Sql += MeseDa & ","
