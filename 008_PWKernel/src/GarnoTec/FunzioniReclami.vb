@@ -243,10 +243,11 @@ Partial Public Class FunzioniReclami
                             Dim RigheDati As IEnumerator(Of DataRow) = DataTable.Rows.GetEnumerator()
                             While RigheDati.MoveNext
                                 ' The first row is the most recent year not after the claim year.
-                                ' In it, the scan runs from the claim month back to January. Each
+                                ' In the claim year's row, the scan runs from the claim month back to January. Each
                                 ' older row is then scanned from December back. With a claim dated
                                 ' 20240315, the order is VALORE03, 02, 01 of 2024, then VALORE12
                                 ' down to 01 of 2023, and so on.
+                                If CInt(RigheDati.Current("ANNO")) < CInt(ObjReclamo.DataReclamo.ToString.Substring(0, 4)) Then AnnoMese = 12
                                 For Cont As Integer = AnnoMese To 1 Step -1
                                     Dim Valore As Object = RigheDati.Current("VALORE" & Cont.ToString("00"))
                                     If Valore <> 0 Then
@@ -273,6 +274,7 @@ Partial Public Class FunzioniReclami
                     ' loaded.
                     Dim ComponentiReclamo As ArrayList = RecuperaComponentiReclamo(DBdata, DBdataTran, ObjReclamo.Chiave)
                     If ComponentiReclamo IsNot Nothing AndAlso ComponentiReclamo.Count > 0 Then
+                        ObjCostiReclamo.CostoMateriePrime = 0
                         For Each ComponenteReclamo As ComponenteReclamo In ComponentiReclamo
                             Select Case If(CostiDaParam.Item("TABCOSTI"), "").Trim
                                 Case "magazzino"
@@ -292,6 +294,7 @@ Partial Public Class FunzioniReclami
                                     DataSet.Fill(DataTable)
                                     Dim RigheDati As IEnumerator(Of DataRow) = DataTable.Rows.GetEnumerator()
                                     While RigheDati.MoveNext
+                                        If CInt(RigheDati.Current("ANNO")) < CInt(ObjReclamo.DataReclamo.ToString.Substring(0, 4)) Then AnnoMese = 12
                                         For Cont As Integer = AnnoMese To 1 Step -1
                                             Dim Valore As Object = RigheDati.Current("VALORE" & Cont.ToString("00"))
                                             If Valore <> 0 Then
