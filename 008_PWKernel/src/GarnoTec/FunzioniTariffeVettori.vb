@@ -253,6 +253,7 @@ Partial Public Class FunzioniTariffeVettori
             ' False.
             Dim riga As RigaTariffaVettore = CType(RecuperaScaglioni(DBData, DBDataTran, ChiaveRiga)(0), RigaTariffaVettore)
             Dim query As String = "SELECT MAX(NUMEROSCAGLIONE) FROM dt_tarifvett_rows WHERE (DITTA IS NULL OR DITTA=? OR DITTA='') "
+            query += " AND CHIAVETARIFFA=" & riga.ChiaveTariffa
             query += " AND TIPODESTINAZIONE=" & riga.TipoDestinazione & " AND CODDESTINAZIONE=?"
             query += " AND VALIDITADA=" & riga.validitaDa & " AND VALIDITAA=" & riga.ValiditaA
             query += " AND TIPOCONTROLLO = " & riga.TipoControllo
@@ -445,10 +446,10 @@ Partial Public Class FunzioniTariffeVettori
                 cmd = New OdbcCommand(Qry, DBdata, DBDataTran)
             End If
             cmd.Parameters.AddWithValue("@CODDESTINAZIONE", ((riga.CodDestinazione) & "").Trim)
-            Dim QtaInDB As Decimal = CDec(cmd.ExecuteScalar)
+            Dim QtaInDB As Object = cmd.ExecuteScalar
             ' Only rows with this exact starting quantity are selected, so a match means another
             ' band in the group already starts there.
-            If QtaInDB = QuantitaScaglione Then
+            If QtaInDB IsNot Nothing AndAlso Not IsDBNull(QtaInDB) AndAlso CDec(QtaInDB) = QuantitaScaglione Then
                 'Esiste già uno scaglione con questa quantità
                 Return "at_quantitascaglionenonvalida"
             Else
