@@ -278,6 +278,7 @@ Partial Public Class FunzioniTicket
             Return -1
         Finally
             If LocalDBGen.State <> ConnectionState.Closed Then LocalDBGen.Close()
+            If LocalDBAzienda.State <> ConnectionState.Closed Then LocalDBAzienda.Close()
         End Try
     End Function
 
