@@ -313,7 +313,7 @@ Partial Public Class FunzioniTicket
             DBdataTran = DBdata.BeginTransaction
 
             Dim Res As String = InserisciDipendenza(DBdata, DBdataTran, ChiaveTicket, ChiaveTicketDipendente, Tipo, NonBloccante, GeneraNotifica)
-            If Res <> "er_InserisciDipendenza" Then Return Res
+            If Res <> "" Then Return Res
 
             DBdataTran.Commit()
             DBdata.Close()
@@ -352,7 +352,7 @@ Partial Public Class FunzioniTicket
             DBdataTran = DBdata.BeginTransaction
 
             Dim Res As String = InserisciDipendenzaModello(DBdata, DBdataTran, ChiaveModello, ChiaveModelloDipendente, Tipo, NonBloccante, GeneraNotifica)
-            If Res <> "er_InserisciDipendenza" Then Return Res
+            If Res <> "" Then Return Res
 
             DBdataTran.Commit()
             DBdata.Close()
