@@ -91,7 +91,7 @@ Partial Public Class FunzioniTicket
             ' Doubling single quotes keeps a quote inside Codice from ending the SQL literal.
             CondWhere.Add("CODICE='" & Replace(Codice, "'", "''") & "'")
             If UsaDittaNuovo Then
-                CondWhere.Add("(DITTA='" & Login.Azienda & "' OR DITTA='')")
+                CondWhere.Add("(DITTA IS NULL OR DITTA='" & Login.Azienda & "' OR DITTA='')")
             End If
             ' Exactly one deleted row counts as success. Any other count throws, and the caller
             ' rolls back.
