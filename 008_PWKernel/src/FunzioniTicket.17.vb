@@ -280,7 +280,7 @@ Partial Public Class FunzioniTicket
             ' ''Funzioni normali
             Dim SQLString As String = "SELECT * FROM dt_ticket_all WHERE CHIAVE=" & Chiave
             If UsaDittaNuovo Then
-                SQLString &= " AND (DITTA=? OR DITTA='')"
+                SQLString &= " AND (DITTA IS NULL OR DITTA='' OR DITTA=?)"
             End If
             Dim command As New OdbcCommand(SQLString, DBdata, DBdataTran)
             If UsaDittaNuovo Then command.Parameters.AddWithValue("?", Login.Azienda)
