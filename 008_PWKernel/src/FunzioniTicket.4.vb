@@ -184,7 +184,12 @@ Partial Public Class FunzioniTicket
                 Throw New Exception
             End If
 
-            SQLCommand = New OdbcCommand("SELECT MAX(CHIAVE) FROM dt_ticket", DBdata, DBdataTran)
+            SQLCommand = New OdbcCommand("SELECT MAX(CHIAVE) FROM dt_ticket WHERE NUMERO=? AND ARGOMENTO=? AND TIPO=? AND DITTAORIGINE=? AND UTENTEIMMISSIONE=?", DBdata, DBdataTran)
+            SQLCommand.Parameters.AddWithValue("@Numero", If(Numero, ""))
+            SQLCommand.Parameters.AddWithValue("@Argomento", If(Argomento, ""))
+            SQLCommand.Parameters.AddWithValue("@Tipo", If(Tipo, ""))
+            SQLCommand.Parameters.AddWithValue("@DittaOrigine", Login.Azienda & "")
+            SQLCommand.Parameters.AddWithValue("@UtenteImmissione", Login.Utente & "")
             Dim KTicket As Integer = SQLCommand.ExecuteScalar
             ' The ticket is read back so the later steps work from the stored values and not from
             ' the arguments.
