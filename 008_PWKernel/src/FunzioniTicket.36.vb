@@ -189,8 +189,6 @@ Partial Public Class FunzioniTicket
                 ' Saved as local-time text with minute precision, for example 2024-03-05 14:07 for
                 ' five past two in the afternoon.
                 Parametri.Add(Date.Now.ToString("yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture))
-                SQL &= ", UTENTICOINVOLTI=?"
-                Parametri.Add(UtentiCoinvoltiAttuali & "")
             End If
             SQL &= " WHERE CHIAVE=?"
             Parametri.Add(Chiave)
