@@ -252,9 +252,8 @@ Partial Public Class FunzioniTicket
 
             'carico gli utenti coinvolti così come sono per scriverli nella tabella delle attività a scopi storici
             Dim UtentiCoinvolti As String = TicketDaModificre.UtentiCoinvolti
-            ' Contains is a substring test on the comma-separated list, so a user code that
-            ' appears inside another listed code is not appended.
-            If Not UtentiCoinvolti.Contains(Me.Login.Utente) Then UtentiCoinvolti += "," & Me.Login.Utente
+            ' The user is looked up as a whole code in the comma-separated list.
+            If Array.IndexOf(UtentiCoinvolti.Split(","c), Me.Login.Utente) < 0 Then UtentiCoinvolti += "," & Me.Login.Utente
             If Not StatiTicket.ContainsKey(Stato.Codice) Then Throw New Exception("er_StatoTicket_" & Stato.Codice)
             Dim TipoAttivita As TipoAttivita = TipoAttivita.CambioStato
             'cominciamo l'aggiornamento
