@@ -57,7 +57,7 @@ Partial Public Class FunzioniTicket
             If ticket.Chiave <= 0 Then Throw New Exception("er_RecuperaTicket_" & Chiave)
 
             Dim UtentiCoinvolti As String = ticket.UtentiCoinvolti
-            If Not UtentiCoinvolti.Contains(Login.Utente) Then
+            If Array.IndexOf(UtentiCoinvolti.Split(","c), Login.Utente) < 0 Then
                 UtentiCoinvolti &= "," & Login.Utente
             End If
 
