@@ -208,9 +208,8 @@ Partial Public Class FunzioniTicket
             ' default of "", the creator is always appended, and because the match is on
             ' substrings, a code contained in a longer code counts as present.
             If Not ListaUtentiCoinvolti.Contains(NuovoTicket.UtenteImmissione) Then UtentiCoinvolti &= "," & NuovoTicket.UtenteImmissione
-            ' When nobody is assigned, UtenteAssegna is "" and Contains("") is true, so nothing is
-            ' appended.
-            If Not UtentiCoinvolti.Contains(UtenteAssegna) Then UtentiCoinvolti &= "," & UtenteAssegna
+            ' When nobody is assigned, UtenteAssegna is "" and nothing is appended.
+            If UtenteAssegna <> "" AndAlso Not UtentiCoinvolti.Split(","c).Select(Function(u) u.Trim).Contains(UtenteAssegna) Then UtentiCoinvolti &= "," & UtenteAssegna
             ' Removes the leading comma left when the list started empty.
             UtentiCoinvolti = UtentiCoinvolti.Trim(",")
 
