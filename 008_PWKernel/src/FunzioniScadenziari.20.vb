@@ -20,8 +20,9 @@ Partial Public Class FunzioniScadenziari
                                             Banca As String, Data As Integer, ListaScad As String, ByRef TotaleTransazioni As Decimal, _
                                             ByRef Errore As String, ByRef ParametroErrore As String, _
                                             ModRagg As ModalitaRaggruppamentoScad) As String
-        ' Declared outside the Try so Finally can close it whichever step fails.
+        ' Declared outside the Try so Finally can close them whichever step fails.
         Dim Writer As XmlTextWriter = Nothing
+        Dim rec As Odbc.OdbcDataReader = Nothing
 
         Try
 
@@ -49,6 +50,7 @@ Partial Public Class FunzioniScadenziari
             Dim ColleNazione As New Hashtable
             ' Seeded with the company country, so payees in the same country need no extra lookup.
             ColleNazione.Add(AziendaRecord.Nazione, Nazione)
+            Dim NazioneAzienda As FunzioniAnagrafiche.Nazione = Nazione
 
             Dim TestataFatt As New FunzioniFattureFornitore.TestataFatturaFornitore
             Dim AnagraficaIntestatario As New FunzioniElementi.AnagraficaElementi
@@ -128,7 +130,7 @@ Partial Public Class FunzioniScadenziari
             For i As Integer = 0 To ValoriScad.Count - 1
                 mycommand.Parameters.AddWithValue("@CHIAVE" & i, ValoriScad(i))
             Next
-            Dim rec As Odbc.OdbcDataReader = mycommand.ExecuteReader()
+            rec = mycommand.ExecuteReader()
             ' First pass: validate and total every payment before any transaction is written,
             ' because NbOfTxs and CtrlSum in GrpHdr come before the transactions. It must select
             ' the same rows as the second pass, or the header will not match the body.
@@ -250,7 +252,7 @@ Partial Public Class FunzioniScadenziari
                 Writer.WriteStartElement("Id")
                 If (AziendaRecord.PartitaIva & "").Trim <> "" Then
                     ' Left-padded with zeros to 11 characters, e.g. "1234567890" → "01234567890".
-                    Writer.WriteRaw((AziendaRecord.PartitaIva & "").Trim.ToUpper.Replace((Nazione.PrefissoNazione2 & "").Trim, "").PadLeft(11, "0"))
+                    Writer.WriteRaw((AziendaRecord.PartitaIva & "").Trim.ToUpper.Replace((NazioneAzienda.PrefissoNazione2 & "").Trim, "").PadLeft(11, "0"))
                 ElseIf (AziendaRecord.CodiceFiscale & "").Trim <> "" Then
                     Writer.WriteRaw((AziendaRecord.CodiceFiscale & "").Trim.ToUpper)
                 Else
@@ -378,7 +380,7 @@ Partial Public Class FunzioniScadenziari
             Writer.WriteStartElement("Othr")
             Writer.WriteStartElement("Id")
             If (AziendaRecord.PartitaIva & "").Trim <> "" Then
-                Writer.WriteRaw((AziendaRecord.PartitaIva & "").Trim.ToUpper.Replace((Nazione.PrefissoNazione2 & "").Trim, "").PadLeft(11, "0"))
+                Writer.WriteRaw((AziendaRecord.PartitaIva & "").Trim.ToUpper.Replace((NazioneAzienda.PrefissoNazione2 & "").Trim, "").PadLeft(11, "0"))
             ElseIf (AziendaRecord.CodiceFiscale & "").Trim <> "" Then
                 Writer.WriteRaw((AziendaRecord.CodiceFiscale & "").Trim.ToUpper)
             Else
@@ -611,9 +613,9 @@ Partial Public Class FunzioniScadenziari
                 ' Remittance text longer than 140 characters is cut. Empty text gives an empty
                 ' Ustrd.
                 If ((Causale & "").Trim.Length > 140) Then
-                    Writer.WriteRaw((Causale & "").Trim.Substring(0, 140))
+                    Writer.WriteString((Causale & "").Trim.Substring(0, 140))
                 Else
-                    Writer.WriteRaw((Causale & "").Trim)
+                    Writer.WriteString((Causale & "").Trim)
                 End If
                 Writer.WriteEndElement()
                 Writer.WriteEndElement()
@@ -639,6 +641,7 @@ Partial Public Class FunzioniScadenziari
         Finally
             ' Closes only if still open. On success the writer is already closed.
             If Writer IsNot Nothing AndAlso Writer.WriteState <> WriteState.Closed Then Writer.Close()
+            If rec IsNot Nothing AndAlso Not rec.IsClosed Then rec.Close()
         End Try
     End Function
 
