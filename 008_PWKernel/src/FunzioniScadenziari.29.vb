@@ -24,6 +24,8 @@ Partial Public Class FunzioniScadenziari
             Utility.LogRecord(ex, Login.Utente)
             If DBAziendaTran IsNot Nothing Then DBAziendaTran.Rollback()
             Return False
+        Finally
+            If DBAzienda.State <> ConnectionState.Closed Then DBAzienda.Close()
         End Try
     End Function
     ''' <summary>
