@@ -37,6 +37,7 @@ Partial Public Class FunzioniScadenziari
                                                             ModRagg As ModalitaRaggruppamentoScad) As String
         Dim NomeFile As String
         Dim xmlSct As XmlTextWriter = Nothing
+        Dim RdrScad As OdbcDataReader = Nothing
         Try
 
             Dim FunAnag As New FunzioniAnagrafiche(Login)
@@ -50,6 +51,7 @@ Partial Public Class FunzioniScadenziari
 
             Dim AziNazione As FunzioniAnagrafiche.Nazione = FunAnag.RecuperaNazione(DBDataRead, Azi.Nazione)
             If AziNazione.Codice <= 0 Then Throw New Exception("er_RecuperaNazione_" & Azi.Nazione)
+            Dim PrefissoNazioneAzienda As String = Trim(AziNazione.PrefissoNazione2)
             Dim AziIntestazione As FunzioniPegasoWeb.IntestazioneAzienda = FunPW.RecuperaIntestazioneAzienda(DBSys, Login.Azienda)
             If Trim(AziIntestazione.Codice) = "" Then Throw New Exception("er_RecuperaIntestazioneAzienda_" & Login.Azienda)
 
@@ -157,7 +159,7 @@ Partial Public Class FunzioniScadenziari
             For i As Integer = 0 To ChiaviScad.Count - 1
                 CmdScad.Parameters.AddWithValue("@CHIAVE" & i, ChiaviScad(i))
             Next
-            Dim RdrScad As OdbcDataReader = CmdScad.ExecuteReader
+            RdrScad = CmdScad.ExecuteReader
 
             Do While RdrScad.Read
                 'PRELEVO ANAGRAFICA
@@ -287,10 +289,10 @@ Partial Public Class FunzioniScadenziari
             Else
                 xmlSct.WriteStartElement("Id")
                 If Trim(Azi.PartitaIva) <> "" Then
-                    ' Removes the two-letter prefix of AziNazione wherever it appears, then
+                    ' Removes the two-letter prefix of the company's nation wherever it appears, then
                     ' left-pads with zeros to 11 characters. With prefix "IT", "IT1234567890"
                     ' becomes "01234567890".
-                    xmlSct.WriteRaw(Trim(Azi.PartitaIva).ToUpper.Replace(Trim(AziNazione.PrefissoNazione2), "").PadLeft(11, "0"))
+                    xmlSct.WriteRaw(Trim(Azi.PartitaIva).ToUpper.Replace(PrefissoNazioneAzienda, "").PadLeft(11, "0"))
                 ElseIf Trim(Azi.CodiceFiscale) <> "" Then
                     xmlSct.WriteRaw(Trim(Azi.CodiceFiscale).ToUpper)
                 Else
@@ -443,7 +445,7 @@ Partial Public Class FunzioniScadenziari
             xmlSct.WriteStartElement("Id")
             ' Same identifier rule as the InitgPty fallback, but written even when a CUC exists.
             If Trim(Azi.PartitaIva) <> "" Then
-                xmlSct.WriteRaw(Trim(Azi.PartitaIva).ToUpper.Replace(Trim(AziNazione.PrefissoNazione2), "").PadLeft(11, "0"))
+                xmlSct.WriteRaw(Trim(Azi.PartitaIva).ToUpper.Replace(PrefissoNazioneAzienda, "").PadLeft(11, "0"))
             ElseIf Trim(Azi.CodiceFiscale) <> "" Then
                 xmlSct.WriteRaw(Trim(Azi.CodiceFiscale).ToUpper)
             Else
@@ -721,7 +723,7 @@ Partial Public Class FunzioniScadenziari
                     ' Cut at 35 characters, then trimmed again so the cut does not leave a
                     ' trailing space.
                     If DescLocalita.Length > 35 Then DescLocalita = DescLocalita.Substring(0, 35).Trim
-                    xmlSct.WriteRaw(DescLocalita)
+                    xmlSct.WriteString(DescLocalita)
                     xmlSct.WriteEndElement()
 
                     xmlSct.WriteStartElement("Ctry")
@@ -785,9 +787,9 @@ Partial Public Class FunzioniScadenziari
 
                 '--DESCRIZIONE FATTURE
                 If Trim(Descrizione).Length > 140 Then
-                    xmlSct.WriteRaw(Trim(Descrizione).Substring(0, 140))
+                    xmlSct.WriteString(Trim(Descrizione).Substring(0, 140))
                 Else
-                    xmlSct.WriteRaw(Trim(Descrizione))
+                    xmlSct.WriteString(Trim(Descrizione))
                 End If
 
                 xmlSct.WriteEndElement()
@@ -827,6 +829,7 @@ Partial Public Class FunzioniScadenziari
                 ' Closes the writer on the failure paths. After a success it is already closed.
                 If xmlSct.WriteState <> WriteState.Closed Then xmlSct.Close()
             End If
+            If RdrScad IsNot Nothing AndAlso Not RdrScad.IsClosed Then RdrScad.Close()
         End Try
     End Function
 
