@@ -49,6 +49,7 @@ Partial Public Class FunzioniScadenziari
 
             Return False
         Catch ex As Exception
+            Utility.LogRecord(ex, Login.Utente)
             Return False
         End Try
     End Function
