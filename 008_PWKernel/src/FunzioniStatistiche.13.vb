@@ -169,8 +169,8 @@ Partial Public Class FunzioniStatistiche
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            ' On any failure, the literal "errore" is returned in place of SQL text.
-            Return "errore"
+            ' Passes the error on to the caller instead of returning SQL.
+            Throw
         End Try
     End Function
 

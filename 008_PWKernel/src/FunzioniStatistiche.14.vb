@@ -87,8 +87,8 @@ Partial Public Class FunzioniStatistiche
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
 
-            ' On failure the literal "errore" is returned in place of SQL, never Nothing.
-            GeneraSQL_Top20 = "errore"
+            ' Passes the error on to the caller instead of returning SQL.
+            Throw
         End Try
 
     End Function
@@ -387,7 +387,7 @@ Partial Public Class FunzioniStatistiche
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
 
-            GeneraSQL_Top20_PerListaElementi = "errore"
+            Throw
         End Try
 
     End Function

@@ -234,8 +234,8 @@ Partial Public Class FunzioniStatistiche
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
+            Throw
         End Try
-        Return "errore"
     End Function
 #End Region
 
