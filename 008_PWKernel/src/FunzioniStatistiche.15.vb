@@ -82,7 +82,7 @@ Partial Public Class FunzioniStatistiche
                     SQL &= " AND " & ClausWhereCliente & " = '" & Cliente.Codice.Replace("'", "''") & "'"
                 End If
 
-                SQL &= " AND " & ClausWhereProdotto & If(CalcolaAltro, " NOT", "") & " IN ('" & String.Join("','", FiltroAgg) & "')"
+                SQL &= " AND " & ClausWhereProdotto & If(CalcolaAltro, " NOT", "") & " IN (" & FiltroAgg.ToSqList(Login) & ")"
                 If Not CalcolaAltro Then
                     SQL &= " 	GROUP BY " & ClausWhereProdotto
                 End If
@@ -112,7 +112,7 @@ Partial Public Class FunzioniStatistiche
                 End If
 
                 'N.B. 17/02/2021: escludere le righe descrittive (già fatto nella WHERE della vista).
-                SQL &= " AND " & ClausWhereProdotto & If(CalcolaAltro, " NOT", "") & " IN ('" & String.Join("','", FiltroAgg) & "')"
+                SQL &= " AND " & ClausWhereProdotto & If(CalcolaAltro, " NOT", "") & " IN (" & FiltroAgg.ToSqList(Login) & ")"
                 SQL &= " 		AND AVANZAMENTOFATTURAZIONE <> 'C'"
 
                 If Not CalcolaAltro Then
