@@ -211,7 +211,9 @@ Partial Public Class FunzioniStatistiche
             ' A NULL or unparsable total leaves ImpTotale at 0. The check below then returns an
             ' empty list with no "altro" row, and it also prevents the division by zero when the
             ' percentages are computed.
-            Decimal.TryParse(New OdbcCommand(QueryStr, DBData).ExecuteScalar & "", ImpTotale)
+            Using CmdTotale As New OdbcCommand(QueryStr, DBData)
+                Decimal.TryParse(CmdTotale.ExecuteScalar & "", ImpTotale)
+            End Using
             If ImpTotale <= 0 Then Return listaTop20
 
             '************************
