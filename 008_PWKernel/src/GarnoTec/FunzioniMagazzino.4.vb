@@ -191,6 +191,8 @@ Partial Public Class FunzioniMagazzino
             If Not DBDatiTran Is Nothing Then DBDatiTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return -1
+        Finally
+            If DBDati.State <> ConnectionState.Closed Then DBDati.Close()
         End Try
     End Function
 
@@ -282,6 +284,7 @@ Partial Public Class FunzioniMagazzino
             DBDatiTranArchivio = DBDatiArchivio.BeginTransaction()
 
             Dim Ritorno As Boolean = Elimina_RigaInventario(DBDati, DBDatiTranAziende, DBDatiArchivio, DBDatiTranArchivio, ChiaveRiga)
+            If Not Ritorno Then Throw New Exception("er_Elimina_RigaInventario_" & ChiaveRiga)
 
 
             DBDatiTranAziende.Commit()
@@ -362,6 +365,7 @@ Partial Public Class FunzioniMagazzino
             DBDati.Open()
             DBDatiTran = DBDati.BeginTransaction
             Dim Ris As Boolean = Modifica_RigaInventario(DBDati, DBDatiTran, ChiaveRiga, Quantita, CodiceMagazzino, Ubicazione, ChiaveTestataLotto, ChiaveGiacenzaLotto, Etichetta, CodiceProdotto)
+            If Not Ris Then Throw New Exception("er_Modifica_RigaInventario_" & ChiaveRiga)
             DBDatiTran.Commit()
             DBDati.Close()
             Return Ris
@@ -369,14 +373,16 @@ Partial Public Class FunzioniMagazzino
             If Not DBDatiTran Is Nothing Then DBDatiTran.Rollback()
             Utility.LogRecord(ex, Login.Utente)
             Return False
+        Finally
+            If DBDati.State <> ConnectionState.Closed Then DBDati.Close()
         End Try
     End Function
     Public Function Modifica_RigaInventario(ByRef DBdata As Odbc.OdbcConnection, ByRef DBdataTran As Odbc.OdbcTransaction, ByVal ChiaveRiga As Integer, ByVal Quantita As Decimal, ByVal CodiceMagazzino As String, ByVal Ubicazione As String, ByVal ChiaveTestataLotto As Integer, ByVal ChiaveGiacenzaLotto As Integer, ByVal Etichetta As Integer, ByVal CodiceProdotto As String) As Boolean
         Try
             Dim Query As String = "UPDATE dt_invent_rows SET "
-            ' Format "F" with the invariant culture gives two decimals and a dot, whatever the
-            ' current culture: 1234.5678 becomes "1234.57" in the SQL.
-            Query &= "QUANTITA=" & Quantita.ToString("F", System.Globalization.CultureInfo.InvariantCulture) & ","
+            ' Format "F6" with the invariant culture gives six decimals, as on insert, and a dot,
+            ' whatever the current culture: 1234.5678 becomes "1234.567800" in the SQL.
+            Query &= "QUANTITA=" & Quantita.ToString("F6", System.Globalization.CultureInfo.InvariantCulture) & ","
             Query &= "CODICEPRODOTTO=?,"
             Query &= "CODICEMAGAZZINO=?,"
             Query &= "UBICAZIONE=?,"
