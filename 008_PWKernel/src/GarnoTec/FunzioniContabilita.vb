@@ -169,6 +169,7 @@ Partial Public Class FunzioniContabilita
                 End If
 
                 Dim Note As String = "Fattura N. " & TestataFattura.Numero
+                Dim ImponibileFornitore As Decimal = ImponibileEuro
                 ' The last argument is the month taken from a yyyyMMdd date, e.g. 20240315 gives
                 ' 3. Data must therefore have eight digits, or this throws.
                 If Not WinLine_InsertTranReg(DBDest, DBDestTran, "TRANS_REG_FOR", Causale, DataDocumento, ConfermaFatt, Conto, ImponibileEuro, CausaleMov, NumeroRegistrazione, ProgrImposta, CodImposta, ImportoImposta, TestataFattura.Numero, TestataFattura.Numero, Cambio, ImponibileVal, Nothing, DareAvere, CausaleMov, Note, Integer.Parse(TestataFattura.Data.ToString.Substring(4, 2))) Then
@@ -176,6 +177,7 @@ Partial Public Class FunzioniContabilita
                 End If
 
                 Dim ImponibileEuroTot As Decimal = 0
+                Dim ImponibileConvTot As Decimal = 0
                 Dim Variazione As Decimal = 0
                 If Not Hash Is Nothing Then
                     Dim NumeroRigheCTIva As Integer = 0
@@ -248,17 +250,29 @@ Partial Public Class FunzioniContabilita
                             If CodImposta = "" Then Throw New Exception("er_CodiceImposta_CONTOSTANDARD_" & contoS)
 
                             ImportoImposta = importoIvaCalc
+                            Dim ImportoRiga As Decimal = ImponibileEuro + Variazione
+                            Dim ImportoCo As Decimal = importo + Variazione
+                            If Login.ValutaAzienda <> TestataFattura.Valuta Then
+                                Dim cambioVal As Decimal = 0
+                                ImponibileVal = ImportoRiga
+                                ImportoRiga = Utility.CambioValuta(DbdataRead, Login.ValutaAzienda, TestataFattura.Valuta, TestataFattura.Data, ImponibileVal, cambioVal)
+                                If cambioVal = 0 Then Throw New Exception("er_CambioUtilizzato")
+                                If NumeroRigheCTIva = Hash.Count AndAlso contatoreIva = HashInt.Count Then ImportoRiga = ImponibileFornitore - ImponibileConvTot
+                                ImponibileConvTot += ImportoRiga
+                                ImportoImposta = Utility.CambioValuta(DbdataRead, Login.ValutaAzienda, TestataFattura.Valuta, TestataFattura.Data, importoIvaCalc, cambioVal)
+                                ImportoCo = ImportoRiga - ImportoImposta
+                            End If
 
                             ' Adding Variazione here and on the cost-centre row makes the posted
                             ' rows add up exactly to the supplier row's gross amount.
-                            If Not WinLine_InsertTranReg(DBDest, DBDestTran, "TRANS_REG_FOR", Causale, DataDocumento, ConfermaFatt, Conto, ImponibileEuro + Variazione, CausaleMov, NumeroRegistrazione, ProgrImposta, CodImposta, ImportoImposta, TestataFattura.Numero, TestataFattura.Numero, Cambio, ImponibileVal, Nothing, "B", CausaleMov, "", Integer.Parse(TestataFattura.Data.ToString.Substring(4, 2))) Then
+                            If Not WinLine_InsertTranReg(DBDest, DBDestTran, "TRANS_REG_FOR", Causale, DataDocumento, ConfermaFatt, Conto, ImportoRiga, CausaleMov, NumeroRegistrazione, ProgrImposta, CodImposta, ImportoImposta, TestataFattura.Numero, TestataFattura.Numero, Cambio, ImponibileVal, Nothing, "B", CausaleMov, "", Integer.Parse(TestataFattura.Data.ToString.Substring(4, 2))) Then
                                 Throw New Exception("er_InsertTranMesoReg")
                             End If
 
                             Conto = ContoFornitore
 
                             'scrivere le righe che compongono il calcolo delle imposte
-                            If Not WinLine_InsertTranReg_Co(DBDest, DBDestTran, "TRANS_REG_FOR_CO", CentroCostoHash, VoceCosto, importo + Variazione, CStr(CausaleMov), Conto, NumeroRegistrazione, Nothing, TestataFattura.Data) Then
+                            If Not WinLine_InsertTranReg_Co(DBDest, DBDestTran, "TRANS_REG_FOR_CO", CentroCostoHash, VoceCosto, ImportoCo, CStr(CausaleMov), Conto, NumeroRegistrazione, Nothing, TestataFattura.Data) Then
                                 Throw New Exception("er_InsertTranMesoReg")
                             End If
                         Next
