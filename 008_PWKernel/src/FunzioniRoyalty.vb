@@ -272,17 +272,19 @@ Public Class FunzioniRoyalty
             Dim PreImponibile As Decimal = 0
             Dim PreImponibilePagato As Decimal = 0
             Dim PreLiquidato As Decimal = 0
+            Dim Trovato As Boolean = False
             Dim MyOdbcDataReader As OdbcDataReader = MyOdbcCommand.ExecuteReader()
             ' If several lines match, the values of the last one read are used.
             While MyOdbcDataReader.Read
                 PreImponibile = MyOdbcDataReader("IMPONIBILE")
                 PreImponibilePagato = MyOdbcDataReader("IMPONIBILEPAGATO")
                 PreLiquidato = MyOdbcDataReader("LIQUIDATO")
+                Trovato = True
             End While
             MyOdbcDataReader.Close()
-            ' Only a matching line with a nonzero IMPONIBILE is removed. If its IMPONIBILE is 0,
-            ' it stays, and its paid base and paid amount are still carried into the new line.
-            If Not PreImponibile = 0 Then
+            ' Any matching line is removed, whatever its amounts, and its amounts are carried
+            ' into the new line.
+            If Trovato Then
                 SQL = "DELETE FROM dt_royalt_mat WHERE " _
                     & " CHIAVEROYALTY=" & ChiaveRoyalty & " AND" _
                     & " CHIAVEFATTURA=" & ChiaveFattura & " AND" _
