@@ -93,6 +93,7 @@ Partial Public Class FunzioniTariffeVettori
         Dim DBConn As New OdbcConnection, DBData As New OdbcConnection, Trans As OdbcTransaction = Nothing
         Try
             DBConn.ConnectionString = Login.DBString
+            DBConn.Open()
             DBData.ConnectionString = Login.DBAziendaString
             DBData.Open()
             Trans = DBData.BeginTransaction
