@@ -297,8 +297,9 @@ Partial Public Class FunzioniTicket
             ' Dependencies are selected if either end belongs to the copied tree.
             Dim DipendenzeVecchio = Utility.GetIEnumerable(DBdata, DBdataTran, SQL).Select(Function(R) RiempiStrutturaDipendenza(R)).ToList
             For Each DipVecchio In DipendenzeVecchio
-                ' Both ends must be in DictionaryConvert. Otherwise the lookup throws
-                ' KeyNotFoundException and the copy returns -1.
+                ' Only links with both ends in DictionaryConvert are remapped. A link to a ticket
+                ' outside the copied tree is not copied.
+                If Not DictionaryConvert.ContainsKey(DipVecchio.ChiaveTicket) OrElse Not DictionaryConvert.ContainsKey(DipVecchio.ChiaveTicketDipendente) Then Continue For
                 Dim Messaggio = InserisciDipendenzaModello(DBdata, DBdataTran,
                                                         DictionaryConvert(DipVecchio.ChiaveTicket), DictionaryConvert(DipVecchio.ChiaveTicketDipendente),
                                                         DipVecchio.Tipo, DipVecchio.NonBloccante, DipVecchio.GeneraNotifica)
