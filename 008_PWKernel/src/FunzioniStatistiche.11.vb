@@ -95,21 +95,14 @@ Partial Public Class FunzioniStatistiche
                     odbOdbcCommand = New OdbcCommand(SQL, DBData, DBDataTran)
                     Dim dateStorico = odbOdbcCommand.ExecuteScalar
 
-                    ' With no history row for the source, a new row is dated the day before
-                    ' DataRiferimento. Otherwise the destination gets its own row with the same
-                    ' date, and the source keeps its row. For the daily pass at i = 0 this moves the
-                    ' base-table row written by the previous run onto _1.
+                    ' The destination gets its own row, and the source keeps its row. It carries
+                    ' the source's date, or the day before DataRiferimento when the source has none.
                     If dateStorico Is Nothing OrElse dateStorico Is System.DBNull.Value Then
                         ' cerco storico in una data forzata
                         dateStorico = DataRiferimento.AddDays(-1).ToInt
-
-                        If Not InserisciInStorico(DBData, DBDataTran, Programma, dateStorico, DestinazioneTabella) Then _
-                            Throw New Exception("er_InserisciInStorico " & Programma & " " & dateStorico & " " & DestinazioneTabella)
-                    Else
-                        If Not InserisciInStorico(DBData, DBDataTran, Programma, dateStorico, DestinazioneTabella) Then _
-                            Throw New Exception("er_InserisciInStorico " & Programma & " " & dateStorico & " " & DestinazioneTabella)
-
                     End If
+                    If Not InserisciInStorico(DBData, DBDataTran, Programma, dateStorico, DestinazioneTabella) Then _
+                        Throw New Exception("er_InserisciInStorico " & Programma & " " & dateStorico & " " & DestinazioneTabella)
                 Else
                     ' i giorni e le meta mesi sono memorizzati con un data normale yyyyMMdd
 
@@ -117,8 +110,9 @@ Partial Public Class FunzioniStatistiche
                     odbOdbcCommand = New OdbcCommand(SQL, DBData, DBDataTran)
                     Dim dataStorico = odbOdbcCommand.ExecuteScalar
 
-                    ' A new row dated the day before, as in the month branch, or the
-                    ' existing row relabelled to the destination.
+                    ' A new row dated the day before, or the existing row relabelled to the
+                    ' destination. For the daily pass at i = 0 this moves the base-table row
+                    ' written by the previous run onto _1.
                     If dataStorico Is Nothing OrElse dataStorico Is System.DBNull.Value Then
                         ' cerco storico in una data forzata
                         dataStorico = DataRiferimento.AddDays(-1).ToInt
