@@ -113,7 +113,7 @@ Public Class ReportXlsTestateProforma
                 If (Current.Item(config.Campo) & "").Trim <> "" AndAlso _
                     (Current.Item(config.Campo) & "").Trim <> "0" Then
                     Dim dichEsen As PWKernel.FunzioniElementi.DichiarazioneEsenzione = funzElem.PrelevaDichiarazioneEsenzione(DBData, Integer.Parse(Current.Item(config.Campo)))
-                    If dichEsen.Codice = CInt(-1) Then 'BUG #5754
+                    If dichEsen.Codice = -1 Then
                         Throw New Exception("er_PrelevaDichiarazioneEsenzione_" & Current.Item(config.Campo))
                     ElseIf dichEsen.Codice > 0 Then
                         Dim DescrEsen As String

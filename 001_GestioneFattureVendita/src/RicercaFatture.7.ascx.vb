@@ -213,7 +213,7 @@ Partial Public Class RicercaFatture
                 hr.Cells.Add(C2)
 
                 ' Aggiunto per visualizzazione intestatario fattura
-                ' Aggiunto per visualizzazione cliente fatturazione (da richiesta n. 541 campagna 2016-003 migliorie)
+                ' Aggiunto per visualizzazione cliente fatturazione
                 ' Aggiunto sempre, non solo se presente in parametro la possibilità di visualizzare il destinatario al quale è stata emessa la fattura.
                 Dim ColonneIntestatario As Integer = 22
                 Dim ColonneAltro As Integer = 14

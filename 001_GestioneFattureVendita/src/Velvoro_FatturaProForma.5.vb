@@ -66,7 +66,7 @@ Partial Public Class Velvoro_FatturaProForma
             PDF_Body_Dati_RigaVuota(CellRigheDoc)
 
             '---------------------------------------------------------------------------------
-            'ripetizione dati richiesta 2113
+            'ripetizione dati
             PDF_Body_Dati_RigheDoc_Dati(DBData, CellRigheDoc, ObjFatPro, ElencoRigheFatturaPro, TelnoVan.TelnoVan.TipoRigaCicloAttivo.Testo, Cliente, ElencoIva)
 
             '---------------------------------------------------------------------------------

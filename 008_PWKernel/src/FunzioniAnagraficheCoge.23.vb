@@ -51,7 +51,7 @@ Partial Public Class FunzioniAnagraficheCoge
                 ' level 0 rows where it is empty.
                 If PianoRicl = 0 Then
                     strsql &= " AND PIANO=0"
-                    'Issue 3432: aggiunte apici dopo CONTORIEPILOGOA... anche per PianoRicl2 e 3 (mancavano ed i dati non venivano stampati nei pdf)
+                    'aggiunte apici dopo CONTORIEPILOGOA... anche per PianoRicl2 e 3 (mancavano ed i dati non venivano stampati nei pdf)
                     strsql &= " AND ((LIVELLORICL=" & LivelloRiclassificato & " AND CONTORIEPILOGOA" & LivelloRiclassificato & "<>'')" & " OR (LIVELLORICL=0" & " AND CONTORIEPILOGOA" & LivelloRiclassificato & "=''))"
                 Else
                     strsql &= " AND PIANO=?"
@@ -238,7 +238,7 @@ Partial Public Class FunzioniAnagraficheCoge
                     ' on PIANO, including PIANO=0.
                     strsql &= " AND PIANO=" & PianoRicl
                     If PianoRicl = 0 Then
-                        'Issue 3432: aggiunte apici dopo CONTORIEPILOGOA... anche per PianoRicl2 e 3 (mancavano ed i dati non venivano stampati nei pdf)
+                        'aggiunte apici dopo CONTORIEPILOGOA... anche per PianoRicl2 e 3 (mancavano ed i dati non venivano stampati nei pdf)
                         strsql &= " AND ((LIVELLORICL=" & LivelloRiclassificato & " AND CONTORIEPILOGOA" & LivelloRiclassificato & "<>'')" & " OR (LIVELLORICL=0" & " AND CONTORIEPILOGOA" & LivelloRiclassificato & "=''))"
                     Else
                         strsql &= " AND LIVELLORICL=" & LivelloRiclassificato

@@ -302,7 +302,7 @@ Partial Public Class FunzioniAnagraficheCoge
                     BudgetTempRiga.Tipo = BudgetTemp.Tipo
                     BudgetTempRiga.CentroDiCosto = BudgetTemp.CentroDiCosto
                     BudgetTempRiga.VoceDiCosto = BudgetTemp.VoceDiCosto
-                    BudgetTempRiga.UtenteCreazione = BudgetTemp.UtenteCreazione '(Bug 2904 Mantis) campo valorizzato con codice utente di chi ha fatto prima modifica 
+                    BudgetTempRiga.UtenteCreazione = BudgetTemp.UtenteCreazione 'campo valorizzato con codice utente di chi ha fatto prima modifica 
                     BudgetTempRiga.TipoValoriz = BudgetTemp.TipoValoriz
                     PrimoGiro = False
                 End If

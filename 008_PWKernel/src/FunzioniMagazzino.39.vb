@@ -151,7 +151,7 @@ Partial Public Class FunzioniMagazzino
                     End If
 
 
-                    '20190201 - Errore qtamancante - 3002: Issue 3800 - Inizio
+                    '20190201 - Errore qtamancante - 3002 - Inizio
 
                     'I movimenti li creo per ogni componente. 
                     'Se ho un movimento su una riga ed 15 componenti devo spcchettare la qautità del movimento per ogni singolo componente e generare un nuovo movimento (distribuzione quantità movimento sui componenti).

@@ -251,7 +251,7 @@ Partial Public Class FunzioniOrdiniProduzione
                     TempoRichiesto += (FaseCicloProduzione.TempoManodopera / FaseCicloProduzione.QuantitaBase) * QuantitaApprovvigionamento
                     TempoRichiesto -= (FaseCicloProduzione.TempoSovrapposizione / FaseCicloProduzione.QuantitaBase) * QuantitaApprovvigionamento
 
-                    'TICKET 14000 - gestione orario di lavoro in giornte libere
+                    'gestione orario di lavoro in giornte libere
                     DaImputare = TempoRichiesto
                     ' Set only when the work centre's own calendar returns at least one working
                     ' day. Otherwise the phase falls back to the standard calendar below.
@@ -436,7 +436,7 @@ Partial Public Class FunzioniOrdiniProduzione
                     TempoRichiesto += (FaseCicloProduzione.TempoManodopera / FaseCicloProduzione.QuantitaBase) * QuantitaApprovvigionamento
                     TempoRichiesto -= (FaseCicloProduzione.TempoSovrapposizione / FaseCicloProduzione.QuantitaBase) * QuantitaApprovvigionamento
 
-                    'TICKET 14000 - gestione orario di lavoro in giornte libere
+                    'gestione orario di lavoro in giornte libere
                     DaImputare = TempoRichiesto
                     Dim ImputatoSuCalendario As Boolean = False
                     If Trim(FaseCicloProduzione.CentroDiLavoro) <> "" Then
