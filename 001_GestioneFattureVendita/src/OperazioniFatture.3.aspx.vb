@@ -636,11 +636,11 @@ Partial Class OperazioniFatture
                     DropModificaModCalcolo.CssClass = "InputWhite"
 
                     'Aggiunge il primo valore alla lista
-                    ListItemModificaModPrezzo = New WebControls.ListItem(If(Language.ContainsKey("percsuqta"), Language("percsuqta"), "percsuqta"), CInt(0))
+                    ListItemModificaModPrezzo = New WebControls.ListItem(If(Language.ContainsKey("percsuqta"), Language("percsuqta"), "percsuqta"), 0)
                     DropModificaModCalcolo.Items.Add(ListItemModificaModPrezzo)
 
                     'Aggiunge il secondo valore alla lista
-                    ListItemModificaModPrezzo = New WebControls.ListItem(If(Language.ContainsKey("percsuval"), Language("percsuval"), "percsuval"), CInt(1))
+                    ListItemModificaModPrezzo = New WebControls.ListItem(If(Language.ContainsKey("percsuval"), Language("percsuval"), "percsuval"), 1)
                     DropModificaModCalcolo.Items.Add(ListItemModificaModPrezzo)
 
                     'Seleziona la modalità di default oppure quella inserita dall'utente
@@ -650,7 +650,7 @@ Partial Class OperazioniFatture
                         DropModificaModCalcolo.SelectedValue = Request("modcalcolo")
                     Else
                         'Per default prende percsuval
-                        DropModificaModCalcolo.SelectedValue = CInt(1)
+                        DropModificaModCalcolo.SelectedValue = 1
                     End If
 
                     ' Aggiungo la lista
@@ -680,11 +680,11 @@ Partial Class OperazioniFatture
                     DropModificaModApplica.CssClass = "InputWhite"
 
                     'Aggiunge il primo valore alla lista
-                    ListItemModificaModPrezzo = New WebControls.ListItem(If(Language.ContainsKey("aggiungivalori"), Language("aggiungivalori"), "aggiungivalori"), CInt(0))
+                    ListItemModificaModPrezzo = New WebControls.ListItem(If(Language.ContainsKey("aggiungivalori"), Language("aggiungivalori"), "aggiungivalori"), 0)
                     DropModificaModApplica.Items.Add(ListItemModificaModPrezzo)
 
                     'Aggiunge il secondo valore alla lista
-                    ListItemModificaModPrezzo = New WebControls.ListItem(If(Language.ContainsKey("sostituiscivalori"), Language("sostituiscivalori"), "sostituiscivalori"), CInt(1))
+                    ListItemModificaModPrezzo = New WebControls.ListItem(If(Language.ContainsKey("sostituiscivalori"), Language("sostituiscivalori"), "sostituiscivalori"), 1)
                     DropModificaModApplica.Items.Add(ListItemModificaModPrezzo)
 
                     'Seleziona la modalità di default oppure quella inserita dall'utente
@@ -694,7 +694,7 @@ Partial Class OperazioniFatture
                         DropModificaModApplica.SelectedValue = Request("modapplica")
                     Else
                         'Per default prende sostituiscivalori
-                        DropModificaModApplica.SelectedValue = CInt(1)
+                        DropModificaModApplica.SelectedValue = 1
                     End If
 
                     ' Aggiungo la lista

@@ -1052,7 +1052,7 @@ Public Class RicercaRigheFatturaProforma
                     Dim RigaOrdine As FunzioniOrdiniVendita.RigaOrdine = FunzioniOrdiniVendita.RecuperaRigaOrdineVendita(DBData, CInt(RigheDati.Current("CHIAVERIGAORDINE")), False, Nothing)
                     ' A missing order row throws. The catch in this function then returns Nothing,
                     ' so one unresolved link blanks the whole body, not just that row.
-                    If RigaOrdine.Chiave <= CInt(0) Then
+                    If RigaOrdine.Chiave <= 0 Then
                         Throw New Exception("er_RecuperaRigaOrdineVendita_" & RigheDati.Current("CHIAVERIGAORDINE"))
                     End If
                     Cella.Text = "N° " & CStr(RigaOrdine.NumeroOrdine)

@@ -626,7 +626,7 @@ Partial Public Class PegasoMobile
             End Select
             'After this point, there where changes to the image.
             'We need to remove the orientation tag !!!
-            img.RemovePropertyItem(CInt(274))
+            img.RemovePropertyItem(274)
         End If
     End Sub
 

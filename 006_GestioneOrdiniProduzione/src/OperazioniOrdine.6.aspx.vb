@@ -525,7 +525,7 @@ Partial Public Class OperazioniOrdine
             ' the partial changes. The error window is added after the preview.
             If transaction IsNot Nothing Then transaction.Rollback()
             GeneraWindowAnteprimaListaPrelievo()
-            Me.Controls.Add(New WebWindow.PWWindow(Login, Language, ListaFunzioni, CStr("er_CreaListaDaProgrammiProd"), Request, "", "", "", "", "", ""))
+            Me.Controls.Add(New WebWindow.PWWindow(Login, Language, ListaFunzioni, "er_CreaListaDaProgrammiProd", Request, "", "", "", "", "", ""))
         Finally
             If DBData.State <> ConnectionState.Closed Then DBData.Close()
         End Try

@@ -456,9 +456,9 @@ Partial Public Class FunzioniAnagrafiche
             ' gives "LOCAEST=Cee OR LOCAEST=2 OR LOCAEST=0".
             SelectCmd &= " AND (LOCAEST=" & CInt(localeEst)
             If ((localeEst <> LocaEst.Locale) AndAlso (CInt(localeEst) <> 0)) Then
-                SelectCmd &= " OR LOCAEST=" & CInt(2)
+                SelectCmd &= " OR LOCAEST=" & 2
             End If
-            SelectCmd &= " OR LOCAEST=" & CInt(0) & ")"
+            SelectCmd &= " OR LOCAEST=" & 0 & ")"
 
             ' Only the first row is read. Filled values sort ahead of empty strings in descending
             ' order, so a row set for the nation beats one set for the customer, then for the

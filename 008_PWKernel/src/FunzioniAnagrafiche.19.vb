@@ -446,7 +446,7 @@ Partial Public Class FunzioniAnagrafiche
 
             SQLQuery = SQLQuery & " AND TIPOCAUSALE='" & ConvertiTipoCausale_DaEnumeratore_ACodice(cicloAttPass, CStr(TipoCausale)) & "'"
 
-            SQLQuery = SQLQuery & " AND (FATTELE IS NULL OR FATTELE=" & CInt(-1)
+            SQLQuery = SQLQuery & " AND (FATTELE IS NULL OR FATTELE=" & -1
             If FattEle <> FunzioniAnagraficheCoge.StatoPresenzaFattEle.NonImpostato Then
                 SQLQuery = SQLQuery & " OR FATTELE=" & CInt(FattEle)
             End If

@@ -747,7 +747,7 @@ Partial Public Class FunzioniOrdiniAcquisto
             SqlString = SqlString & "0,0,0," & DataConsegnaManufacturing & ","
             SqlString = SqlString & "'" & Utility.ValidateString(DescProdotto, MatchType.Generico) & "',"
             SqlString = SqlString & "'" & Utility.ValidateString(CodiceIVA, MatchType.Generico) & "',"
-            SqlString = SqlString & CInt(0) & ",0,"
+            SqlString = SqlString & 0 & ",0,"
             SqlString = SqlString & "'" & Utility.ValidateString(CentroDiCosto, MatchType.Generico) & "',"
             ' KKit is stored as passed, and ETICHETTESTAMPATE always starts at 0.
             SqlString = SqlString & KKit & ",0,"
