@@ -1,3 +1,3 @@
-' Base class named by FunzioniOfferteVendita.CopiaOfferta.vb (Inherits ClsFunzioni); defined nowhere else, and the class uses none of its members.
+' Base class of FunzioniOfferteVendita (Inherits ClsFunzioni in FunzioniOfferteVendita.CopiaOfferta.vb), which uses none of its members.
 Public MustInherit Class ClsFunzioni
 End Class

@@ -1,4 +1,4 @@
-' Missing pieces of the typed DataSet Allestimenti, in the shape TypedDataSetGenerator writes: only what its other pieces call.
+' Members of the typed DataSet Allestimenti that its other pieces call, in the shape TypedDataSetGenerator writes.
 Partial Public Class Allestimenti
     Inherits Global.System.Data.DataSet
     Private tableAllVen As AllVenDataTable

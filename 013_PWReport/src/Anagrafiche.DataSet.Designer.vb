@@ -1,4 +1,4 @@
-' Missing pieces of the typed DataSet Anagrafiche, in the shape TypedDataSetGenerator writes: only what its other pieces call.
+' Members of the typed DataSet Anagrafiche that its other pieces call, in the shape TypedDataSetGenerator writes.
 Partial Public Class Anagrafiche
     Inherits Global.System.Data.DataSet
     Private tableEntita As EntitaDataTable

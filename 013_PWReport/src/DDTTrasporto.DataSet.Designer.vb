@@ -1,4 +1,4 @@
-' Missing pieces of the typed DataSet DDTTrasporto, in the shape TypedDataSetGenerator writes: only what its other pieces call.
+' Members of the typed DataSet DDTTrasporto that its other pieces call, in the shape TypedDataSetGenerator writes.
 Partial Public Class DDTTrasporto
     Inherits Global.System.Data.DataSet
     Private table_DDTTrasporto As _DDTTrasportoDataTable

@@ -1,4 +1,4 @@
-' Missing pieces of the typed DataSet DistintaOrdPrz, in the shape TypedDataSetGenerator writes: only what its other pieces call.
+' Members of the typed DataSet DistintaOrdPrz that its other pieces call, in the shape TypedDataSetGenerator writes.
 Partial Public Class DistintaOrdPrz
     Inherits Global.System.Data.DataSet
     Private tableImballi As ImballiDataTable

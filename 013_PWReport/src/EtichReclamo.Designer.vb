@@ -1,4 +1,4 @@
-' Typed DataSet EtichReclamo (TypedDataSetGenerator shape), missing from the sources: only what Stampe.StampaEtichettaReso
+' Typed DataSet EtichReclamo (TypedDataSetGenerator shape) with the members that Stampe.StampaEtichettaReso
 ' and PWReport's complaint label call. One row per label copy: quantity, QR image (Base64) and serial (progressive number).
 Partial Public Class EtichReclamo
     Inherits Global.System.Data.DataSet

@@ -1,4 +1,4 @@
-' Typed DataSet EtichReclamoGruppoOrdine (TypedDataSetGenerator shape), missing from the sources: only what DBTableBuilder
+' Typed DataSet EtichReclamoGruppoOrdine (TypedDataSetGenerator shape) with the members that DBTableBuilder
 ' calls. The Prodotti table takes its columns from the EtichReclamoGruppoOrdine procedure when DBTableBuilder fills it.
 Partial Public Class EtichReclamoGruppoOrdine
     Inherits Global.System.Data.DataSet

@@ -1,4 +1,4 @@
-' Missing pieces of the typed DataSet FattureProforma, in the shape TypedDataSetGenerator writes: only what its other pieces call.
+' Members of the typed DataSet FattureProforma that its other pieces call, in the shape TypedDataSetGenerator writes.
 Partial Public Class FattureProforma
     Inherits Global.System.Data.DataSet
     Private tableDati As DatiDataTable

@@ -1,4 +1,4 @@
-' Missing pieces of the typed DataSet OffertaVendita, in the shape TypedDataSetGenerator writes: only what its other pieces call.
+' Members of the typed DataSet OffertaVendita that its other pieces call, in the shape TypedDataSetGenerator writes.
 Partial Public Class OffertaVendita
     Inherits Global.System.Data.DataSet
     Public Delegate Sub OfferteVenditaRowChangeEventHandler(ByVal sender As Object, ByVal e As OfferteVenditaRowChangeEvent)

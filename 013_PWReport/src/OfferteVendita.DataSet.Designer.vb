@@ -1,4 +1,4 @@
-' Missing pieces of the typed DataSet OfferteVendita, in the shape TypedDataSetGenerator writes: only what its other pieces call.
+' Members of the typed DataSet OfferteVendita that its other pieces call, in the shape TypedDataSetGenerator writes.
 Partial Public Class OfferteVendita
     Inherits Global.System.Data.DataSet
     Private tableOfferteVendita As OfferteVenditaDataTable

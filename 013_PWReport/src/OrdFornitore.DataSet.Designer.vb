@@ -1,4 +1,4 @@
-' Missing pieces of the typed DataSet OrdFornitore, in the shape TypedDataSetGenerator writes: only what its other pieces call.
+' Members of the typed DataSet OrdFornitore that its other pieces call, in the shape TypedDataSetGenerator writes.
 Partial Public Class OrdFornitore
     Inherits Global.System.Data.DataSet
     Private tableDati As DatiDataTable

@@ -1,4 +1,4 @@
-' Missing pieces of the typed DataSet OrdiniVendita, in the shape TypedDataSetGenerator writes: only what its other pieces call.
+' Members of the typed DataSet OrdiniVendita that its other pieces call, in the shape TypedDataSetGenerator writes.
 Partial Public Class OrdiniVendita
     Inherits Global.System.Data.DataSet
     Private tableOrdiniVendita As OrdiniVenditaDataTable
