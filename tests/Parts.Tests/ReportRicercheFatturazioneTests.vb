@@ -1,7 +1,7 @@
-' Jobs of 006 and 001 over data that had no table, view or column: the pallet IDs of the pallet labels (dt_label_pallet), the
+' Jobs of 006 and 001 over reports, searches and invoicing data: the pallet IDs of the pallet labels (dt_label_pallet), the
 ' component groups of the production line report (dt_ordprz_detreport), the invoice and pro-forma rows searches (vl_fatven,
 ' vl_fatpro), expense rows of a pro-forma (an_vocidispesa, dt_fatpro_rows.UM), the mass invoicing list (vl_enti_pfin).
-Public Class DatiMancantiTests
+Public Class ReportRicercheFatturazioneTests
     Implements IDisposable
     Private Const Op = "app=GestioneOrdiniProduzione&page=2&azione="
     Private ReadOnly Base As New OrdiniJobsTests
