@@ -1,3 +1,3 @@
-' Base class of FunzioniOfferteVendita (Inherits ClsFunzioni in FunzioniOfferteVendita.CopiaOfferta.vb), which uses none of its members.
+' Empty base class of FunzioniOfferteVendita (Inherits ClsFunzioni in FunzioniOfferteVendita.CopiaOfferta.vb).
 Public MustInherit Class ClsFunzioni
 End Class

@@ -1,6 +1,6 @@
 Partial Public Class FunzioniAllestimentiVendita
 
-    'Tipi riga (TIPORIGA) delle righe ordine/allestimento che entrano in bollettazione: gli stessi di RecuperaRigheOrdinePerAllestimentoNiU (.16).
+    'Tipi riga (TIPORIGA) delle righe ordine/allestimento che entrano in bollettazione: gli stessi di RecuperaRigheOrdinePerAllestimentoNiU.
     Public Class RigaDocumento
         Public Enum TipoRiga
             Normale = TipoRigaCicloAttivo.RigaProdotto

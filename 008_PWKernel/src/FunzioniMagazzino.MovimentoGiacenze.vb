@@ -1,7 +1,7 @@
 Partial Public Class FunzioniMagazzino
 
     ' Short form of InserisciMovimentoMagazzino: only warehouse, product, reason, unit and quantity are
-    ' required; the rest is named by the callers (order of origin, job detail, list row, accounting refs).
+    ' required; the rest are optional (order of origin, job detail, list row, accounting refs).
     Public Function InserisciMovimentoMagazzino(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Magazzino As String, ByVal Prodotto As String, ByVal Causale As CausaliMovimentoMagazzino,
                                                 ByVal UnitaMisura As String, ByVal Quantita As Double, Optional ByVal Prezzo As Double = 0, Optional ByVal DataMovimentiMag As Integer = 0,
                                                 Optional ByVal TipoElemento As String = "", Optional ByVal CodiceElemento As String = "", Optional ByVal RiferimentoNumeroMovimentoContabile As Integer = 0,

@@ -1,4 +1,4 @@
-''' <summary>The row-filling functions, for the callers that hand them one DataRow or the rows' plain enumerator.</summary>
+''' <summary>Overloads of the row-filling functions that take one DataRow or the rows' plain enumerator.</summary>
 Friend Module RigheDaDataRow
     ''' <summary>An enumerator standing on Riga, as the filling functions read it with Current.</summary>
     Friend Function RigaCorrente(ByVal Riga As DataRow) As IEnumerator(Of DataRow)
