@@ -18,7 +18,7 @@ Partial Public Class TelnoVan
 		Public Utente, Username, Password, NomeUtente, CognomeUtente, DescrizioneUtente, EMail, Stampante, UtenteZetaFax, CultureInfo As String
 		Public Azienda, AliasAzienda, GruppoAzienda, ValutaAzienda, NazioneAzienda, NAZIONE, IVAAzienda, Gruppo, UserGroupsList As String
 		Public DBAzienda2String, DBArchivioString, DBGlobalString As String
-		' properties: callers also read them as DBString() and DBAziendaString()
+		' properties, so they can also be read as DBString() and DBAziendaString()
 		Public Property DBString As String
 		Public Property DBAziendaString As String
 		Public DBType As DBType
@@ -1455,7 +1455,7 @@ Partial Public Class TelnoVan
 	End Enum
 
 	Public Enum ModalitaScheda
-		' Visualizza 0 and Modifica 1, as the callers compare the values (a release to Visualizza "<> 0" fails, ModalitaScheda = 1 edits)
+		' Visualizza is 0 and Modifica 1: a switch to Visualizza is checked with "<> 0", and ModalitaScheda = 1 means editing
 		Visualizza = 0
 		Modifica = 1
 		Visualizzazione = Visualizza
