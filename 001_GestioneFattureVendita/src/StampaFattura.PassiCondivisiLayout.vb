@@ -4,7 +4,7 @@ Imports PWKernel.FunzioniFattureVendita
 Imports PWKernel.FunzioniElementi
 
 ' The EvneLin, MellaliaTec and JalvevioSistemi layouts share one line table (columns 50/5/10/10/10/10/5),
-' so their missing steps run the sibling step of the same shape.
+' so each step here runs the same-shaped step of a sibling layout.
 Partial Public Class StampaFattura
 
     Private Sub DorvaVia_GeneraDocumentoPDF(ByRef DBData As OdbcConnection, ByRef DBSys As OdbcConnection, ByRef Report As Siberix.Report.Report, ByVal TestataFattura As TestataFatturaVendita)

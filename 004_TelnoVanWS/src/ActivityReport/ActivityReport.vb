@@ -150,8 +150,8 @@ Public Class ActivityReport
         End Get
         Set(value As ULong?)
             If value.HasValue Then
-                ' A missing value clears duration2, which tells the client the second interval
-                ' is absent.
+                ' Microseconds back to milliseconds, as for duration1; a missing value clears
+                ' duration2, which tells the client the second interval is absent.
                 duration2 = TimeSpan.FromMilliseconds(value.Value / 1000.0)
             Else
                 duration2 = Nothing
