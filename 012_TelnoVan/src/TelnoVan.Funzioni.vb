@@ -181,10 +181,10 @@ Partial Public Class TelnoVan
 
 	Public Function RecuperaAnagraficaParametri(ByRef DB As OdbcConnection, ByVal Programma As String) As ArrayList
 		Try
-			Dim Cmd As New OdbcDataAdapter("SELECT * FROM an_app_param WHERE PROGRAMMA=?;", DB)
-			Cmd.SelectCommand.Parameters.AddWithValue("@PROGRAMMA", Programma & "")
+			Dim Adattatore As New OdbcDataAdapter("SELECT * FROM an_app_param WHERE PROGRAMMA=?;", DB)
+			Adattatore.SelectCommand.Parameters.AddWithValue("@PROGRAMMA", Programma & "")
 			Dim Tabella As New DataTable
-			Cmd.Fill(Tabella)
+			Adattatore.Fill(Tabella)
 			Dim RigheDati As IEnumerator = Tabella.Rows.GetEnumerator()
 			Dim Out As New ArrayList
 			While RigheDati.MoveNext()
