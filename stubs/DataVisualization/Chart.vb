@@ -1,5 +1,5 @@
 ' Stand-in for the ASP.NET chart control (System.Web.UI.DataVisualization.Charting, assembly System.Web.DataVisualization),
-' which Mono lacks. It keeps the series, points, areas and border the code sets; no chart renderer is rebuilt: SaveImage
+' which Mono lacks. It keeps the series, points, areas and border the code sets and draws no chart: SaveImage
 ' writes a plain PNG of the chart's size (32 bpp, white, with its border line), which the scrap reports put in their PDF.
 Namespace System.Web.UI.DataVisualization.Charting
 
