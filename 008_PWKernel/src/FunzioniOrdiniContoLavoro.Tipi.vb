@@ -6,7 +6,7 @@ Partial Public Class FunzioniOrdiniContoLavoro
         Dim DataOrdine As Integer
     End Structure
 
-    ' The readers loop over DataRows: one row, seen through an enumerator standing on it.
+    ' Fills the structure from one DataRow through the IEnumerator overload, plus the order's number and date when the row has them.
     Private Function RiempiStrutturaDistinteRigaOrdineContoLavoro(ByVal Riga As DataRow) As DistintaRigaOrdineContoLavoro
         Dim E As IEnumerator = New DataRow() {Riga}.GetEnumerator
         E.MoveNext()
