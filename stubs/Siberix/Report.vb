@@ -146,7 +146,7 @@ Namespace Siberix.Report
             MyBase.New(value)
         End Sub
     End Class
-    ''' <summary>Kept as given; the simple flow takes no height from it.</summary>
+    ''' <summary>A height as a percentage; the PDF flow takes no height from it.</summary>
     Public Class RelativeHeight
         Inherits HeightValue
         Public Sub New(percent As Double)
@@ -282,7 +282,7 @@ Namespace Siberix.Report
 
     Public Class Report
         Friend ReadOnly Sections As New List(Of Section.ISection)
-        ''' <summary>For callers that, importing Siberix.Report, write Report.Alignment.X and Report.TextAlignment.X.</summary>
+        ''' <summary>Lets Report.Alignment.X and Report.TextAlignment.X name the alignments where Siberix.Report is imported.</summary>
         Public Shared ReadOnly Property Alignment As Alignment
         Public Shared ReadOnly Property TextAlignment As New TextAlignment
         Public Function AddSection() As Section.ISection
@@ -381,7 +381,7 @@ Namespace Siberix.Report.Table
     End Class
 
     ''' <summary>The table's header and footer rows stand in a module: where Siberix.Report.Section is imported too, a bare
-    ''' IHeader/IFooter then means the section's, as the callers use them; Siberix.Report.Table.IHeader still names these.</summary>
+    ''' IHeader/IFooter then means the section's; Siberix.Report.Table.IHeader still names these.</summary>
     Public Module TableRows
         Public Class IHeader
             Inherits IRow
