@@ -1,7 +1,7 @@
 Partial Public Class FunzioniHR
 
     Partial Public Structure Giustificativo
-        ''' <summary>The justification code (column GIUSTIFICATIVO), as the callers name it.</summary>
+        ''' <summary>The justification code (column GIUSTIFICATIVO): another name for CodiceGiustificativo.</summary>
         Public Property Giustificativo As String
             Get
                 Return CodiceGiustificativo

@@ -39,7 +39,7 @@ Public Structure Attivita
         End If
         newState = Nothing
         ' A new state is sent only for activity types listed in
-        ' PegasoMobile.TipiAttivitaCambioStato, and only when the ticket state has a code.
+        ' TipiAttivitaCambioStato, and only when the ticket state has a code.
         If ObjAttivita.StatoTicket.Codice <> "" AndAlso TipiAttivitaCambioStato.Contains(ObjAttivita.Tipo) Then
             newState = New Stato(ObjAttivita.StatoTicket)
         End If
