@@ -93,11 +93,10 @@ Partial Public Class OperazioniFatture
             Bottone.Attributes.Add("class", "ButtonBlue")
             Bottone.Attributes.Add("onclick", "DeActivateActionKeyList('windowstampafatture');DeActivateFunctionKeyList('toolwindowstampafatture');AjaxExecute('" & Url & "','" & Js(Request("container2")) & "','POST','windowstampafatture');")
             RigaStampaFatture(Tabella, "", Bottone)
-            CType(Window, Control).Controls.Add(Tabella)
+            Window.Controls.Add(Tabella)
             Me.Controls.Add(Window)
             Me.Controls.Add(New ControlliGrafici.KeyboardManager(Login, New ControlliGrafici.KeyboardManager.KeyboardButtonsListAction, "windowstampafatture"))
-            Dim Div As New HtmlGenericControl("DIV") With {.ID = "Container4"}
-            Me.Controls.Add(Div)
+            Me.Controls.Add(New HtmlGenericControl("DIV") With {.ID = "Container4"})
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
         End Try
@@ -199,7 +198,7 @@ Partial Public Class OperazioniFatture
             Riga = New TableRow
             Riga.Cells.Add(New TableCell With {.CssClass = "BlueCell", .Text = Testo("residuo") & " : " & TestataFattura.Totale.ToString("N2")})
             Tabella.Rows.Add(Riga)
-            CType(Window, Control).Controls.Add(Tabella)
+            Window.Controls.Add(Tabella)
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
         End Try
