@@ -29,16 +29,16 @@ Partial Public Class FunzioniCampagnePromozionali
                           .Capozona = "", .Agente = "", .Negozio = "", .Promozione = Det.Chiave, .Descrizione = Camp.Descrizione})
             End If
             'Indice 0 = prodotto promozionato, poi gli omaggi.
-            Dim Codici As New List(Of String)({Det.CodiceProdotto}), Quantita2 As New List(Of Decimal)({Quantita})
+            Dim Codici As New List(Of String)({Det.CodiceProdotto}), QuantitaRighe As New List(Of Decimal)({Quantita})
             For Each G As GadgetInOmaggioDettaglioCampagna In Det.ListaGadgetInOmaggio
-                Codici.Add(G.CodiceProdotto) : Quantita2.Add(G.Quantita)
+                Codici.Add(G.CodiceProdotto) : QuantitaRighe.Add(G.Quantita)
             Next
             For i As Integer = 0 To Codici.Count - 1
                 Dim Omaggio As Boolean = i > 0
                 Dim P As FunzioniProdotti.Prodotto = FProd.PrelevaProdotto(DBdata, DBdataTran, Codici(i), False, False)
                 If P.Codice = "" Then Throw New Exception("ER_PrelevaProdotto_" & Codici(i))
                 Dim R As New RigaPromozione With {.TipoProdotto = P.TipoProdotto, .TipoRiga = TipoRigaCicloAttivo.Abbinata, .Prodotto = Codici(i), .UM = If(P.UnitaMisura = "", UMNumerica, P.UnitaMisura),
-                                                 .Quantita = Quantita2(i), .Sconti = New Decimal(9) {}, .Nota = "", .Promozione = Det.Chiave, .Omaggio = Omaggio}
+                                                 .Quantita = QuantitaRighe(i), .Sconti = New Decimal(9) {}, .Nota = "", .Promozione = Det.Chiave, .Omaggio = Omaggio}
                 R.CodiceIva = FList.RecuperaAssoggettamentoIva(DBdata, DBdataTran, CodiceCliente, Codici(i), "", 0, Omaggio, FunzioniAnagrafiche.TipoCausale.Vendita).Codice
                 Dim Scag As FunzioniListini.Scaglione = Nothing
                 If Codici(i) <> "" Then Scag = FList.RecuperaScaglioneValiditaAl(DBdata, DBdataTran, P, DataValidita, Decimal.One, Login.ValutaAzienda, Ana.Tipo, TipoOrdine.Vendita, Ana.Codice,

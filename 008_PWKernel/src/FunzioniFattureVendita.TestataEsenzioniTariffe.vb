@@ -46,8 +46,8 @@ Partial Public Class FunzioniFattureVendita
             If Not EliminaRateoRiscontroDaKFatt(DBdata, DBdataTran, ChiaveFattura) Then Throw New Exception("er_EliminaRateoRiscontroDaKFatt_" & ChiaveFattura)
             If Not EliminaRigheEsenzioneDaChiaveFattura(DBdata, DBdataTran, ChiaveFattura) Then Throw New Exception("er_EliminaRigheEsenzioneDaChiaveFattura_" & ChiaveFattura)
             If Not calcDatiCOGEFatVen_DeleteDati(DBdata, DBdataTran, ChiaveFattura) Then Throw New Exception("er_calcDatiCOGEFatVen_DeleteDati_" & ChiaveFattura)
-            For Each T As String In {"DELETE FROM dt_fatven_coan WHERE KFATTURA=?", "DELETE FROM dt_fatven_acco WHERE CHIAVEFATTURA=?", "DELETE FROM dt_fatven_indi WHERE CHIAVEFATTURA=?"}
-                FvCmd(DBdata, DBdataTran, T, ChiaveFattura).ExecuteNonQuery()
+            For Each Sql As String In {"DELETE FROM dt_fatven_coan WHERE KFATTURA=?", "DELETE FROM dt_fatven_acco WHERE CHIAVEFATTURA=?", "DELETE FROM dt_fatven_indi WHERE CHIAVEFATTURA=?"}
+                FvCmd(DBdata, DBdataTran, Sql, ChiaveFattura).ExecuteNonQuery()
             Next
             If FvCmd(DBdata, DBdataTran, "DELETE FROM dt_fatven_head WHERE CHIAVE=?", ChiaveFattura).ExecuteNonQuery <> 1 Then Throw New Exception("er_DELETE_dt_fatven_head_" & ChiaveFattura)
             Return True

@@ -37,15 +37,15 @@ Partial Public Class FunzioniOrdiniVendita
     Public Function CalcolaReferenzeRigaTransito(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal CodiceProdotto As String, ByVal ChiaveRigaOrdine As Integer, ByVal CodiceElemento As String,
                                                  ByVal DataValidita As Integer, ByVal InserisciNote As Boolean) As Boolean
         Try
-            Dim Prodotto As New FunzioniProdotti(Login)
+            Dim FunProd As New FunzioniProdotti(Login)
             Dim AnagraficaElemento As FunzioniElementi.AnagraficaElementi = New FunzioniElementi(Login).PrelevaAnagraficaElementi(DBdata, DBdataTran, CodiceElemento, FunzioniElementi.ModalitaRecuperoindirizzi.NonRecuperare, False, False, False, False, False)
             If If(AnagraficaElemento.Codice, "").Trim = "" Then Throw New Exception("er_PrelevaAnagraficaElementi_" & CodiceElemento)
-            For Each Referenza As FunzioniProdotti.ReferenzaProdotto In Prodotto.CalcolaReferenza(DBdata, DBdataTran, CodiceProdotto, AnagraficaElemento, FunzioniProdotti.TipoReferenza.Cliente, DataValidita)
+            For Each Referenza As FunzioniProdotti.ReferenzaProdotto In FunProd.CalcolaReferenza(DBdata, DBdataTran, CodiceProdotto, AnagraficaElemento, FunzioniProdotti.TipoReferenza.Cliente, DataValidita)
                 If Not InserisciReferenzaRigaTransito(DBdata, DBdataTran, ChiaveRigaOrdine, Referenza.CodiceReferenzaProdotto, Referenza.DescrizioneReferenzaProdotto, Referenza.Etichette, Referenza.DescrizioneAggiuntiva) Then
                     Throw New Exception("Er_CalcolaReferenzeRiga_" & ChiaveRigaOrdine)
                 End If
                 If InserisciNote Then
-                    Dim Note As ArrayList = Prodotto.RecuperaListaNoteReferenza(DBdata, DBdataTran, Referenza.Chiave)
+                    Dim Note As ArrayList = FunProd.RecuperaListaNoteReferenza(DBdata, DBdataTran, Referenza.Chiave)
                     If Note Is Nothing Then Throw New Exception("er_RecuperaListaNoteReferenza_" & Referenza.Chiave)
                     For Each Nota As FunzioniProdotti.NoteReferenzaProdotto In Note
                         Dim Si = TelnoVan.TelnoVan.TipoRiportoNota.Si
