@@ -36,7 +36,7 @@ Partial Public Class FunzioniControlloQualita
         End Try
     End Function
 
-    ' Outcome of the pick-completion check as some callers name it.
+    ' Outcome of the pick-completion check: OK when every pick is complete.
     Public Enum EsitoControlloPartite
         OK = ResultContrComplPrelievi.PrelieviCompletati
     End Enum

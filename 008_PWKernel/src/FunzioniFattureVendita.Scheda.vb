@@ -134,7 +134,7 @@ End Class
 
 Partial Public Class FunzioniFattureVendita
 
-    ' Rows keys of a comma list, as "?" placeholders (non-numeric entries dropped).
+    ' Sets SetSql (its values in Valori) on the invoice rows of a comma list of keys, stamping date and user.
     Private Function FvAggiornaRighe(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal ListaChiaviRighe As String, ByVal SetSql As String, ByVal ParamArray Valori() As Object) As Boolean
         Try
             Dim V As New List(Of Object) From {Login.Utente & ""}

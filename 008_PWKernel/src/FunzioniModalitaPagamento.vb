@@ -273,7 +273,7 @@ Partial Public Class FunzioniModalitaPagamento
 #End Region
 
 #Region " Inserimento e modifica "
-    ' Flag and Valore: passed by the callers (always False and 0); their meaning is not known, they are not stored.
+    ' Flag and Valore are not stored.
     Public Function InserisciModalitaPagamento(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByVal Codice As String, ByVal Descrizione As String, ByVal TipoRate As TipoRate, ByVal TipologiaPagamento As String, ByVal Rate As Integer, ByVal Intervallo As Integer, ByVal ScadFineMese As Boolean, ByVal ScadGiornoScad As Integer, ByVal Sconto As Decimal, ByVal DivisioneIva As DistribuzioneIva, ByVal Flag As Boolean, ByVal PartenzaCalcoloRate As Integer, ByVal Valore As Integer, ByVal AliasCoGe As String, ByVal tipoSconto As tipoScontoPag,
                                                ByVal MeseDaSost1 As String, ByVal GgDaSost1 As String, ByVal MeseSost1 As String, ByVal GgSost1 As String, ByVal MeseDaSost2 As String, ByVal GgDaSost2 As String, ByVal MeseSost2 As String, ByVal GgSost2 As String, ByVal MeseDaSost3 As String, ByVal GgDaSost3 As String, ByVal MeseSost3 As String, ByVal GgSost3 As String,
                                                ByVal CodTrasm As String, ByVal PartenzaCalcoloRateMonth As Integer, ByVal IntervalloMonth As Integer, Optional ByVal DataXCalcScad As DataXCalcScad = FunzioniModalitaPagamento.DataXCalcScad.DataFattura, Optional ByVal BancaAppoggio As String = "", Optional ByVal PagaAutoScad As Boolean = False, Optional ByVal DataXCalcAutoPag As Integer = 0, Optional ByVal ModalitaCalcDataScad As ModalitaCalcDataScad = FunzioniModalitaPagamento.ModalitaCalcDataScad.DefModPag) As Boolean

@@ -109,7 +109,7 @@ End Class
 
 Partial Public Class FunzioniOrdiniVendita
 
-    'Tipi riga (TIPORIGA) delle righe articolo usati per filtrare le righe ordine (FunzioniDDTVendita.NotificheNegativiEvasioniParziali.vb, notifica evasioni parziali).
+    'Tipi riga (TIPORIGA) delle righe articolo, per filtrare le righe ordine nella notifica delle evasioni parziali.
     Public Enum TipoRiga
         Codice = TipoRigaCicloAttivo.Prodotto
         CicloAttivo = TipoRigaCicloAttivo.RigaProdotto
@@ -119,12 +119,12 @@ End Class
 
 Partial Public Class FunzioniOrdiniVendita
 
-    'Tipo di registrazione passato ai listini come TipoOrdine (FunzioniMagazzino.ConfermaListaAllVen.vb).
+    'Tipo di registrazione passato ai listini come TipoOrdine.
     Public Enum TipoRegistrazione
         Ordine = TipoOrdine.Vendita
     End Enum
 
-    'Tipi riga ordine usati come filtro TIPORIGA (FunzioniFattureVendita.NotaAccreditoDaReclamo.vb: righe di spesa).
+    'Tipi riga ordine usati come filtro TIPORIGA: righe di spesa.
     Public Enum TipoRigaOrdine
         RigaSpese = TipoRigaCicloAttivo.SpeseAccessorie
     End Enum

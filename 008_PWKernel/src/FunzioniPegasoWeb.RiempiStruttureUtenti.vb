@@ -34,7 +34,7 @@ Partial Public Class FunzioniPegasoWeb
             .ScontoPagamento = CInt(If(ValoreCampo(Reader, "SCONTOPAG"), 0)) <> 0, .Causale = ValoreCampo(Reader, "CAUSALE") & ""}
     End Function
 
-    ''' <summary>The user structure of one row, for callers that walk the rows with For Each.</summary>
+    ''' <summary>The user structure of one user row.</summary>
     Public Function RiempiStrutturaUtente(ByVal Riga As DataRow) As StrutturaUtente
         Dim Righe As IEnumerator = New DataRow() {Riga}.GetEnumerator()
         Righe.MoveNext()

@@ -1,3 +1,3 @@
-''' <summary>Base class ReportFileVettori names (Inherits Utility): its Login, Utility and Language stand in ReportFileVettori itself.</summary>
+''' <summary>Base class of ReportFileVettori, which declares its own Login, Utility and Language.</summary>
 Public MustInherit Class Utility
 End Class
