@@ -15,7 +15,7 @@ Namespace FileManager
         Private Content As Byte()
         Private Owner As String = ""
 
-        ''' <summary>The login (TelnoVan StrutturaLogin) is taken as the caller gives it; the key comes from the document's owner.</summary>
+        ''' <summary>The login (TelnoVan StrutturaLogin) is not used; the key comes from the document's owner.</summary>
         Public Sub New(login As Object)
         End Sub
 
