@@ -17,8 +17,8 @@ var j = typeof jQuery == 'function' ? jQuery : function (s) {
   if (e) { e.keyup = function (f) { e.addEventListener('keyup', f); return e; }; e.trigger = function (n) { e.dispatchEvent(new Event(n)); return e; }; }
   return e;
 };
-// the toolbar plugin 015's ToolBar calls on a button with options (.toolbar({content, event, hideOnClick})): its options' box,
-// hidden at first, opens below the button on the event and closes on a choice
+// toolbar plugin on a button (.toolbar({content, event, hideOnClick})): its options' box, hidden at first, opens below
+// the button on the event and closes on a choice
 if (j.fn && !j.fn.toolbar) j.fn.toolbar = function (o) {
   return this.each(function () {
     var b = this, m = j(o.content);
@@ -185,7 +185,7 @@ function CalcolaValoreRiga(pr, s1, s2, s3, s4, s5, s6, s7, s8, s9, snc, cell, d,
 function CheckboxAsRadio(el, tid) { var t = $(tid); if (!t || !el.checked) return; var c = t.querySelectorAll('input[type=checkbox]'); for (var i = 0; i < c.length; i++) if (c[i] != el && c[i].id != el.id) c[i].checked = false; }
 // 020 date selector <ctl>_<id> enabled (on) or not
 function EnableDisableSelData(ctl, id, on) { ['_Giorno', '_Mese', '_Anno', '_BtnClear', '_BtnCurrDate', '_Picker'].forEach(function (p) { if ($(ctl + '_' + id + p)) $(ctl + '_' + id + p).disabled = !on; }); }
-// 006 windows
+// the window with that id destroyed
 function DestroyWindow(id) { if ($(id) && $(id).win) $(id).win.destroy(); }
 // quantity / capacity into cell
 function CalcolaRapporto(cap, q, cell, d) { var n = NumeroTesto($(q).value); if ($(cell) && n) $(cell).innerHTML = TestoNumero(NumeroTesto(cap) / n, d); }
