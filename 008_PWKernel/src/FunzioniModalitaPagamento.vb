@@ -194,13 +194,13 @@ Partial Public Class FunzioniModalitaPagamento
                 Dim RestoTot As Decimal = Totale, RestoIva As Decimal = Imposte
                 For i As Integer = 0 To ModPag.ListaRate.Count - 1
                     Dim R As RataModalitaPagamento = ModPag.ListaRate(i)
-                    Dim T As Decimal = If(i = ModPag.ListaRate.Count - 1, RestoTot, Math.Round(Totale * R.Percentuale / 100, 2))
-                    Dim Iv As Decimal = If(i = ModPag.ListaRate.Count - 1, RestoIva, Math.Round(Imposte * R.Percentuale / 100, 2))
-                    RestoTot -= T : RestoIva -= Iv
-                    Dim Sub1 As ModalitaPagamento = RecuperaModalitaPagamento(DBdata, R.CodModPagRata, False)
-                    If (Sub1.Codice & "") = "" Then Throw New Exception("er_RecuperaModalitaPagamento_" & R.CodModPagRata)
-                    Sub1.TipoRate = TipoRate.Fisse
-                    Lista.AddRange(CalcoloScadenze(DBdata, DataDoc, Sub1, T, Iv, ParFin))
+                    Dim TotRata As Decimal = If(i = ModPag.ListaRate.Count - 1, RestoTot, Math.Round(Totale * R.Percentuale / 100, 2))
+                    Dim IvaRata As Decimal = If(i = ModPag.ListaRate.Count - 1, RestoIva, Math.Round(Imposte * R.Percentuale / 100, 2))
+                    RestoTot -= TotRata : RestoIva -= IvaRata
+                    Dim ModPagRata As ModalitaPagamento = RecuperaModalitaPagamento(DBdata, R.CodModPagRata, False)
+                    If (ModPagRata.Codice & "") = "" Then Throw New Exception("er_RecuperaModalitaPagamento_" & R.CodModPagRata)
+                    ModPagRata.TipoRate = TipoRate.Fisse
+                    Lista.AddRange(CalcoloScadenze(DBdata, DataDoc, ModPagRata, TotRata, IvaRata, ParFin))
                 Next
             Else
                 Dim N As Integer = Math.Max(1, ModPag.Rate)
