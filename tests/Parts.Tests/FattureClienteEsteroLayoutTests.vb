@@ -1,6 +1,6 @@
 ' 001 invoice and pro-forma layouts (MODALITASTAMPA) that read their titles from the English dictionary for a foreign customer, from
-' the preview: each prints the document's number and customer with every section's title (a title with no English word threw, and the
-' layout left out its header, row titles or due dates).
+' the preview: each prints the document's number and customer with every section's title (header, row titles and due dates), each
+' title found in the dictionary.
 Public Class FattureClienteEsteroLayoutTests
     Private Const App = "app=GestioneFattureVendita&page="
 

@@ -76,8 +76,7 @@ Public Class LayoutFattureTests
         End Try
     End Sub
 
-    ' A customer with no stored address: the layouts of StampaFattura print the header's number and customer and the product row
-    ' (the header read the first address of an empty list and stopped there).
+    ' A customer with no stored address: the layouts of StampaFattura print the header's number and customer and the product row.
     <Fact>
     Public Sub CustomerWithoutAddressPrintsTheHeader()
         Dim L = CType(Altri("LoginAltri"), StrutturaLogin)

@@ -84,7 +84,7 @@ Public Class OrdiniVersamentiTests
         Assert.True(Html.Contains("Inserisci parametri nuovo componente"), Right(Html, 600) & Log())
     End Sub
 
-    ' The picking window and its confirmation book the transit load with the the seed's transfer-to-production causale (30, CARTRASFPROD),
+    ' The picking window and its confirmation book the transit load with the seed's transfer-to-production causale (30, CARTRASFPROD),
     ' as a production order's movement (TIPOORDINE P, which the window's list of pickings filters on).
     <Fact>
     Public Sub PickingBooksTheTransferCausale()

@@ -1,4 +1,4 @@
-' Screens that stopped on the shipped schema and seed: a job-hours row added on 006 page 13, Play on a MES plant with no
+' Screens that run on the shipped schema and seed: a job-hours row added on 006 page 13, Play on a MES plant with no
 ' order flagged for manual play (page 10's Play button and its confirm), the invoice rows exported by 001 page 7's Excel button.
 Public Class OreCommessaMesEsportazioneTests
     Private Const Prod = "app=GestioneOrdiniProduzione&page="

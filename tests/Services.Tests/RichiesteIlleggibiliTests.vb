@@ -1,5 +1,5 @@
 ' Requests the services' WCF host cannot read, and faults that carry their status, over HTTP: each is answered and the site
-' goes on answering (on Mono's own fault path they ended the site's process or lost their status)
+' goes on answering.
 Public Class RichiesteIlleggibiliTests
     Private Shared Sub SitoAttivo()
         Assert.Equal(HttpStatusCode.OK, Send("GET", "HomePage.aspx", Nothing).Status)
