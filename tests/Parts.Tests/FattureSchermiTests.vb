@@ -192,10 +192,10 @@ Public Class FattureSchermiTests
         Try
             Dim L = LoginU() : Prepara()
             Proforma(L, "PFU-0301", 20240316) : Proforma(L, "PFU-0302", 20240320)
-            Dim Date2 = "&findcliefatt=CLTSTU&cercadatafatturada=20240310&cercadatafatturaa=20240325"
-            Dim Lista = Schermo(New GestioneFattureVendita.RicercaRigheFatturaProforma, App & "11&azione=caricatabella" & Date2, L)
+            Dim Filtri = "&findcliefatt=CLTSTU&cercadatafatturada=20240310&cercadatafatturaa=20240325"
+            Dim Lista = Schermo(New GestioneFattureVendita.RicercaRigheFatturaProforma, App & "11&azione=caricatabella" & Filtri, L)
             Assert.True(Lista.Contains("PFU-0301") AndAlso Lista.Contains("PFU-0302"), Lista & Log())
-            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=generaxlsrigheproforma&report=ricercarighe" & Date2, L)
+            Dim Html = Schermo(New GestioneFattureVendita.OperazioniFattureProforma, App & "10&azione=generaxlsrigheproforma&report=ricercarighe" & Filtri, L)
             Dim F = Directory.GetFiles(Host.Root, "RigheProforma.xlsx", SearchOption.AllDirectories).FirstOrDefault
             Assert.True(F IsNot Nothing, Html & Log())
             Using X As New OfficeOpenXml.ExcelPackage(New FileInfo(F))
