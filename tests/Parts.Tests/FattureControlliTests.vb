@@ -1,4 +1,4 @@
-' 001 checks of reported faults: a staged delivery note row once invoiced is marked as invoiced; a job-order detail row is read with its values.
+' 001 checks: a staged delivery note row once invoiced is marked as invoiced; a job-order detail row is read with its values.
 Public Class FattureControlliTests
     Private Const App = "app=GestioneFattureVendita&page="
 

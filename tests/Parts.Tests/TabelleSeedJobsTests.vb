@@ -1,4 +1,4 @@
-' Jobs that stood on a table, a column type or a seeded setting: the 006 order search list's toolbar, the 006 barcode
+' Jobs that rest on a table, a column type or a seeded setting: the 006 order search list's toolbar, the 006 barcode
 ' picking window, the 001 pro-forma header window and notes tab, the 001 invoice description row of a customer without VAT code.
 Public Class TabelleSeedJobsTests
     Private Const App = "app=GestioneFattureVendita&page="

@@ -1,4 +1,4 @@
-' Services that stood on a table, a column default or a seeded setting, over HTTP on the started site: a portal access
+' Services that rest on a table, a column default or a seeded setting, over HTTP on the started site: a portal access
 ' request naming a customer, a serial number of a lot stored with the schema's defaults, a profiled customer from the web shop.
 Public Class TabelleSeedServiziTests
 

@@ -1,4 +1,4 @@
-' Services that stopped on the shipped schema and seed, over HTTP: users listed, a guest's badge registered, a new picking list
+' Services on the shipped schema and seed, over HTTP: users listed, a guest's badge registered, a new picking list
 ' numbered by the seeded counter, the dashboard's permissions with their kinds, a project shown to its approver. Each test removes its data.
 Public Class UtentiBadgePrelieviPermessiTests
     Private ReadOnly H As String() = {"Authorization", Basic("warehouse", "warehouse-pw"), "Company", "01", "UserCode", "pwnet", "Language", "IT"}
