@@ -23,8 +23,8 @@ Public Class CalendarioRimandoNotificaTests
         Try
             Dim L = Login() : L.Utente = U
             Dim Avvio = Schermo(New Scrivania With {.Accesso = L}, "")
-            Dim C1 = Text.RegularExpressions.Regex.Match(Avvio, "container1=(\w+)&container2=(\w+)")
-            Dim H = HttpUtility.HtmlDecode(Schermo(New Scrivania With {.Accesso = L}, "app=pwnetdesktop&container1=" & C1.Groups(1).Value & "&container2=" & C1.Groups(2).Value & "&azione=infonotifica&provenienza=windowinfo&combochiaveprog=" & K & "-CALTEST"))
+            Dim Contenitori = Text.RegularExpressions.Regex.Match(Avvio, "container1=(\w+)&container2=(\w+)")
+            Dim H = HttpUtility.HtmlDecode(Schermo(New Scrivania With {.Accesso = L}, "app=pwnetdesktop&container1=" & Contenitori.Groups(1).Value & "&container2=" & Contenitori.Groups(2).Value & "&azione=infonotifica&provenienza=windowinfo&combochiaveprog=" & K & "-CALTEST"))
             Dim Calendario = Text.RegularExpressions.Regex.Match(H, "PosizioneContainerDataPicker\('\w+_DataRimando','(\w+)'")
             Assert.True(Calendario.Success, H)
             Assert.Contains("id=""" & Calendario.Groups(1).Value & """", Avvio)

@@ -16,8 +16,8 @@ Public Class EtichetteChiusuraSchedaTests
             Dim Finestra = Schermo(New GestioneEtichette.OperazioniEtichette, Clic(Tab, {"azione=generaetichetteperrigadocumento&"}), Nothing, True)
             Dim Ritorno = Chiudi(Finestra, "windownuovaetichettaperrigadocumento")
             Assert.True(Ritorno.StartsWith("app=GestioneFattureVendita&page=6&") AndAlso Ritorno.Contains("&chiavefattura=" & KF & "&"), Ritorno)
-            Dim Carta = Scheda(Clic(Schermo(New GestioneFattureVendita.SchedaFattura, Ritorno), {"azione=caricatabella&"}))
-            Assert.True(Carta.Contains("TST-C14"), Ritorno & vbLf & Carta & Log())
+            Dim SchedaRicaricata = Scheda(Clic(Schermo(New GestioneFattureVendita.SchedaFattura, Ritorno), {"azione=caricatabella&"}))
+            Assert.True(SchedaRicaricata.Contains("TST-C14"), Ritorno & vbLf & SchedaRicaricata & Log())
         Finally
             Sql("DELETE FROM pw_accessi_mod WHERE PROGRAMMA='GestioneFattureVendita' AND MODULO='GESTIONEETICHETTE'")
             Sql("DELETE FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", KF) : Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", KF)
