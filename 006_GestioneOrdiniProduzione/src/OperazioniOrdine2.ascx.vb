@@ -114,9 +114,9 @@ Partial Public Class OperazioniOrdine
 
             Dim TestoTooLTip As String = ""
 
-            Dim Url As String = "app=" & Request("app")
-            Url &= "&page=" & Request("page")
-            Url &= "&azione=" & Request("azione")
+            Dim Url As String = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
+            Url &= "&page=" & HttpUtility.JavaScriptStringEncode(Request("page"))
+            Url &= "&azione=" & HttpUtility.JavaScriptStringEncode(Request("azione"))
             Url &= "&cercaimpianto='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaImpianto_Hidden').value)+'"
             Url &= "&cercasettimana='+encodeURIComponent($('" & Me.ClientID & "_TextCercaSettimana').value)+'"
             Url &= "&cercagiorno='+ PadLeftNumber($('" & Me.ClientID & "_SelDataCercaGirno_Anno').value, 4) + PadLeftNumber($('" & Me.ClientID & "_SelDataCercaGirno_Mese').value, 2) + PadLeftNumber($('" & Me.ClientID & "_SelDataCercaGirno_Giorno').value, 2) +'"
@@ -126,14 +126,14 @@ Partial Public Class OperazioniOrdine
             Else
                 TestoTooLTip = "ricaricaprog"
             End If
-            ToolBar.AddButton("DeActivateActionKeyList('windowvisualizzacaricoprod');DeActivateFunctionKeyList('toolwindowvisualizzacaricoprod');AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windowvisualizzacaricoprod');", _
+            ToolBar.AddButton("DeActivateActionKeyList('windowvisualizzacaricoprod');DeActivateFunctionKeyList('toolwindowvisualizzacaricoprod');AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowvisualizzacaricoprod');", _
                               "ButtonRefresh", _
                               TestoTooLTip, _
                               ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, _
                               Nothing)
 
-            Url = "app=" & Request("app")
-            Url &= "&page=" & Request("page")
+            Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
+            Url &= "&page=" & HttpUtility.JavaScriptStringEncode(Request("page"))
             Url &= "&azione=stampacaricoprod"
             Url &= "&cercaimpianto='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaImpianto_Hidden').value)+'"
             Url &= "&cercasettimana='+encodeURIComponent($('" & Me.ClientID & "_TextCercaSettimana').value)+'"
@@ -144,10 +144,10 @@ Partial Public Class OperazioniOrdine
             Else
                 TestoTooLTip = "generapdf"
             End If
-            ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container3") & "','POST');", "ButtonFilePdf", TestoTooLTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container3")) & "','POST');", "ButtonFilePdf", TestoTooLTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
 
-            Url = "app=" & Request("app")
-            Url &= "&page=" & Request("page")
+            Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
+            Url &= "&page=" & HttpUtility.JavaScriptStringEncode(Request("page"))
             Url &= "&azione=stampacaricoprodxls"
             Url &= "&cercaimpianto='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaImpianto_Hidden').value)+'"
             Url &= "&cercasettimana='+encodeURIComponent($('" & Me.ClientID & "_TextCercaSettimana').value)+'"
@@ -158,7 +158,7 @@ Partial Public Class OperazioniOrdine
             Else
                 TestoTooLTip = "generaxls"
             End If
-            ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container3") & "','POST');", "ButtonFileXls", TestoTooLTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
+            ToolBar.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container3")) & "','POST');", "ButtonFileXls", TestoTooLTip, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
 
 
             Window.Controls.Add(ToolBar)
@@ -208,9 +208,9 @@ Partial Public Class OperazioniOrdine
 
     Private Function GeneraWindowVisualizzaCaricoProd_Tabella_Intestazione_Filtri(ByVal SettimanaSel As Integer, ByVal GiornoSel As Date, ByVal ImpiantiSel As List(Of String)) As Table
         Try
-            Dim UrlApp As String = "app=" & Request("app")
-            UrlApp &= "&page=" & Request("page")
-            UrlApp &= "&azione=" & Request("azione")
+            Dim UrlApp As String = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
+            UrlApp &= "&page=" & HttpUtility.JavaScriptStringEncode(Request("page"))
+            UrlApp &= "&azione=" & HttpUtility.JavaScriptStringEncode(Request("azione"))
             UrlApp &= "&cercaimpianto='+encodeURIComponent($('" & Me.ClientID & "_RicercaCercaImpianto_Hidden').value)+'"
             UrlApp &= "&cercasettimana='+encodeURIComponent($('" & Me.ClientID & "_TextCercaSettimana').value)+'"
             UrlApp &= "&cercagiorno='+ PadLeftNumber($('" & Me.ClientID & "_SelDataCercaGirno_Anno').value, 4) + PadLeftNumber($('" & Me.ClientID & "_SelDataCercaGirno_Mese').value, 2) + PadLeftNumber($('" & Me.ClientID & "_SelDataCercaGirno_Giorno').value, 2) +'"
@@ -269,7 +269,7 @@ Partial Public Class OperazioniOrdine
             ButtonCerca.ID = "ButtonCercaCarico"
 
             ButtonCerca.Attributes.Add("class", "ButtonSearch")
-            ButtonCerca.Attributes.Add("onclick", "DeActivateActionKeyList('windowvisualizzacaricoprod');DeActivateFunctionKeyList('toolwindowvisualizzacaricoprod');AjaxExecute('" & UrlApp & "','" & Request("container2") & "','POST','windowvisualizzacaricoprod');")
+            ButtonCerca.Attributes.Add("onclick", "DeActivateActionKeyList('windowvisualizzacaricoprod');DeActivateFunctionKeyList('toolwindowvisualizzacaricoprod');AjaxExecute('" & UrlApp & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowvisualizzacaricoprod');")
             Cella.Controls.Add(ButtonCerca)
             Riga.Cells.Add(Cella)
             TableFiltriInterniIntestazione.Rows.Add(Riga)
@@ -327,7 +327,7 @@ Partial Public Class OperazioniOrdine
                     CampoImpianti.Filter = "CODICE=''"
                 End If
             End If
-            CampoImpianti.OnChangeValue = "DeActivateActionKeyList('windowvisualizzacaricoprod');DeActivateFunctionKeyList('toolwindowvisualizzacaricoprod');AjaxExecute('" & UrlApp & "','" & Request("container2") & "','POST','windowvisualizzacaricoprod');"
+            CampoImpianti.OnChangeValue = "DeActivateActionKeyList('windowvisualizzacaricoprod');DeActivateFunctionKeyList('toolwindowvisualizzacaricoprod');AjaxExecute('" & UrlApp & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windowvisualizzacaricoprod');"
             Cella.Controls.Add(CampoImpianti)
 
             Riga.Cells.Add(Cella)
