@@ -39,9 +39,8 @@ Partial Class SchedaOrdine
             ' three is ever added.
             If Me.ModalitaScheda = TelnoVan.TelnoVan.ModalitaScheda.Visualizza Then
                 ' The edit button requires either the all-lines right or the order's production
-                ' line in the authorized-lines value. That value is a String, so Contains matches
-                ' the line code anywhere in the text.
-                If (Me.ListaFunzioni.ContainsKey("LINEEAUTORIZZATETUTTE") AndAlso Boolean.Parse(Me.ListaFunzioni("LINEEAUTORIZZATETUTTE"))) OrElse (Me.ListaFunzioni.ContainsKey("LINEEAUTORIZZATE") AndAlso Me.ListaFunzioni("LINEEAUTORIZZATE").Contains(Ordine.LineaProduzione)) Then
+                ' line among the comma-separated codes of the authorized-lines value.
+                If (Me.ListaFunzioni.ContainsKey("LINEEAUTORIZZATETUTTE") AndAlso Boolean.Parse(Me.ListaFunzioni("LINEEAUTORIZZATETUTTE"))) OrElse (Me.ListaFunzioni.ContainsKey("LINEEAUTORIZZATE") AndAlso Me.ListaFunzioni("LINEEAUTORIZZATE").Split(","c).Contains(Ordine.LineaProduzione)) Then
                     ' Editing is offered when the record is unlocked or when the lock belongs to
                     ' this session. The lock owner is compared with Login.SessionID, not with the
                     ' user name.

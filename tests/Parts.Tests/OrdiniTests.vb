@@ -40,6 +40,20 @@ Public Class OrdiniTests
         End Try
     End Sub
 
+    ' A user whose authorized lines are LTST2 and LTST3: the card of an order of line LTST offers no edit button.
+    <Fact>
+    Public Sub CardOffersNoEditOnALineNotAuthorized()
+        Dim K = NuovoOrdine("OPT-005")
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'pwnet', 'GestioneOrdiniProduzione', 'LINEEAUTORIZZATETUTTE', 'false'), ('01', 'AMMINISTRAZIONE', 'pwnet', 'GestioneOrdiniProduzione', 'LINEEAUTORIZZATE', 'LTST2,LTST3')")
+        Try
+            Dim Scheda = Schermo(New GestioneOrdiniProduzione.SchedaOrdine, App & "6&azione=caricatabella&container1=C1&container2=C2&container3=C3&chiaveordine=" & K)
+            Assert.True(Scheda.Contains("toolschedaordine") AndAlso Clic(Scheda, {"azione=passamodalitamodifica&"}) = "", Scheda & Log())
+        Finally
+            Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND UTENTE='pwnet' AND FUNZIONE IN ('LINEEAUTORIZZATETUTTE', 'LINEEAUTORIZZATE')")
+            Sql("DELETE FROM dt_ordprz WHERE CHIAVE=?", K)
+        End Try
+    End Sub
+
     ' An order with one phase and its program on the press: order, phase and program keys.
     Private Shared Function OrdineInProduzione(Numero As String) As Integer()
         Dim K = NuovoOrdine(Numero)
