@@ -405,6 +405,15 @@ Public Class ReportXlsTestateFattura
             If ListaFunzioni.ContainsKey("VISUALIZZASOLOAUTORIZZATI") AndAlso Boolean.Parse((ListaFunzioni("VISUALIZZASOLOAUTORIZZATI") & "").Trim()) Then
                 If Login.ElementoCollegato <> "" Then
                     Dim ListaAuth As String = RicercaElementi.RecuperaElementiAutorizzati(DBData, Login.ElementoCollegato)
+                    Dim SegnapostiAuth As New List(Of String)
+                    For Each ElementoAuth As String In ListaAuth.Split(","c)
+                        SegnapostiAuth.Add("?")
+                        ComandoData.Parameters.AddWithValue("?", ElementoAuth)
+                    Next
+                    Sql &= " AND INTESTATARIO IN (" & String.Join(",", SegnapostiAuth) & ")"
+                Else
+                    'visualizzazione riservata senza elemento collegato: non esporto nulla
+                    Sql &= " AND INTESTATARIO =''"
                 End If
             End If
 

@@ -88,4 +88,30 @@ Public Class StampeTests
             Sql("DELETE FROM dt_fatven_head WHERE CHIAVE=?", KF)
         End Try
     End Sub
+
+    ' A user who sees only the elements authorized to him (linked to customer CLTST1) exports that customer's invoices, not another's.
+    <Fact>
+    Public Sub ExcelExportOfARestrictedUserListsOnlyItsCustomersInvoices()
+        Dim K1 = FattureTests.NuovaFattura("TST-X02"), K2 = FattureTests.NuovaFattura("TST-X03")
+        Sql("UPDATE dt_fatven_head SET INTESTATARIO='CLTST7', CLIENTEFATTURAZIONE='CLTST7' WHERE CHIAVE=?", K2)
+        Sql("INSERT IGNORE INTO an_enti (CODICE, RAGIONE, RAGIONESOCIALE, TIPO, CLIENTEFATTURAZIONE, DITTA) VALUES ('CLTST1', 'Officine Prova Srl', 'Officine Prova Srl', 'CLIENTE', 'CLTST1', '01')")
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'VISUALIZZASOLOAUTORIZZATI', 'true')")
+        Sql("INSERT INTO pw_report_xls (CHIAVELINGUA, NOMEREPORT, CAMPO, DESCRIZIONE, TIPO, ORDINE, AUTORIZZAZIONI) VALUES (990, 'testatefattven', '', 'Fatture', '', 0, ''), (991, 'testatefattven', 'NUMEROFATTURA', 'Numero', 'testo', 1, 'GestioneFattureVendita,VISUALIZZASOLOAUTORIZZATI'), (992, 'testatefattven', 'INTESTATARIO', 'Cliente', 'testo', 2, '')")
+        Sql("INSERT INTO pw_report_xls_desc (CODICE, LINGUA, VALORE) VALUES (990, 'IT', 'ElencoFatture')")
+        Try
+            Dim L = Login()
+            L.ElementoCollegato = "CLTST1"
+            Dim Vuoto As New Dictionary(Of String, String)
+            Dim F = New GestioneFattureVendita.ReportXlsTestateFattura(L, Vuoto, Vuoto, Vuoto, Vuoto).GeneraXls("NUMEROFATTURA", "crescente", "TST-X0", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "")
+            Assert.True(File.Exists(F), Log())
+            Using X As New OfficeOpenXml.ExcelPackage(New FileInfo(F))
+                Dim S = X.Workbook.Worksheets("ElencoFatture")
+                Assert.Equal("TST-X02", S.Cells(2, 1).Text) : Assert.Equal("CLTST1", S.Cells(2, 2).Text) : Assert.Equal("", S.Cells(3, 1).Text)
+            End Using
+        Finally
+            Sql("DELETE FROM pw_report_xls WHERE NOMEREPORT='testatefattven' AND CHIAVELINGUA BETWEEN 990 AND 992") : Sql("DELETE FROM pw_report_xls_desc WHERE CODICE=990")
+            Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='VISUALIZZASOLOAUTORIZZATI'") : Sql("DELETE FROM an_enti WHERE CODICE='CLTST1'")
+            Sql("DELETE FROM dt_fatven_head WHERE CHIAVE IN (?, ?)", K1, K2)
+        End Try
+    End Sub
 End Class
