@@ -40,40 +40,40 @@ Partial Public Class RicercaFatture
                     Titolo = "selezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
+                TB.AddButton("CheckboxSelection(true,'" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
                 If Language.ContainsKey("deselezionatutti") Then
                     Titolo = Language("deselezionatutti")
                 Else
                     Titolo = "deselezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
+                TB.AddButton("CheckboxSelection(false,'" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
                 If ListaTipiDocAutorizzati.IndexOf("FATTURAVENDITA") <> -1 Then
                     If (Request("sezione") & "").Trim <> "prefatture" Then
-                        Url = "app=" & Request("app")
-                        Url &= "&page=" & Request("page")
+                        Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
+                        Url &= "&page=" & HttpUtility.JavaScriptStringEncode(Request("page"))
                         Url &= "&azione=inviamail"
                         GeneraUrl(Url)
 
-                        Url &= "&chiavifatture='+ encodeURIComponent(CheckedDataToString('" & Request("container1") & "','chiavifatture')) + '"
+                        Url &= "&chiavifatture='+ encodeURIComponent(CheckedDataToString('" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','chiavifatture')) + '"
                         If Language.ContainsKey("inviadocumentiselezionati") Then
                             Titolo = Language("inviadocumentiselezionati")
                         Else
                             Titolo = "inviadocumentiselezionati"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST');", "ButtonSendMail", Titolo)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonSendMail", Titolo)
                     End If
                 End If
 
-                Url = "app=" & Request("app")
+                Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                 Url &= "&page=3"
 
                 Url &= "&azione=stampafattureinblocco"
                 GeneraUrl(Url)
                 Url &= "&tipo=docselezionati"
 
-                Url &= "&chiavifatture='+ encodeURIComponent(CheckedDataToString('" & Request("container1") & "','chiavifatture')) + '"
+                Url &= "&chiavifatture='+ encodeURIComponent(CheckedDataToString('" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','chiavifatture')) + '"
                 Dim IntRaux As Integer = FunzioniStampe.VerificaPresenzaConfigurazione(Tipologia.regolefatturazione, Login.Utente)
                 If IntRaux > 0 Then
                     If Login.ParametriAziendali.ContainsKey("MODALITASTAMPA") AndAlso (Login.ParametriAziendali("MODALITASTAMPA") & "").trim = "GALDANEX" Then
@@ -89,11 +89,11 @@ Partial Public Class RicercaFatture
                     Titolo = "stampaselezionate"
                 End If
 
-                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonFilePdf", Titolo)
+                TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonFilePdf", Titolo)
 
 
                 If GestFatturaBool = True Then
-                    Url = "app=" & Request("app")
+                    Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                     Url &= "&page=3"
                     Url &= "&azione=stampafattureinblocco"
                     GeneraUrl(Url)
@@ -104,10 +104,10 @@ Partial Public Class RicercaFatture
                         Titolo = "stampafatture"
                     End If
 
-                    TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonFilePdf", Titolo)
+                    TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonFilePdf", Titolo)
 
 
-                    Url = "app=" & Request("app")
+                    Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                     Url &= "&page=3"
                     Url &= "&azione=stampafattureinblocco"
                     Url &= "&tipo=elenco"
@@ -119,7 +119,7 @@ Partial Public Class RicercaFatture
                         Titolo = "stampaelencofatture"
                     End If
 
-                    TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonFilePdf", Titolo)
+                    TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonFilePdf", Titolo)
                 End If
             ElseIf (ModVisualizza & "").Trim = "emettiscadenze" Then
                 If Language.ContainsKey("selezionatutti") Then
@@ -128,26 +128,26 @@ Partial Public Class RicercaFatture
                     Titolo = "selezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
+                TB.AddButton("CheckboxSelection(true,'" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
                 If Language.ContainsKey("deselezionatutti") Then
                     Titolo = Language("deselezionatutti")
                 Else
                     Titolo = "deselezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
-                Url = "app=" & Request("app")
+                TB.AddButton("CheckboxSelection(false,'" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
+                Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                 Url &= "&page=3"
                 Url &= "&azione=emettiscadenzemultiple"
                 GeneraUrl(Url)
-                Url &= "&chiavifatture='+ encodeURIComponent(CheckedDataToString('" & Request("container1") & "','chiavifatture')) +'"
+                Url &= "&chiavifatture='+ encodeURIComponent(CheckedDataToString('" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','chiavifatture')) +'"
                 If Language.ContainsKey("emettiscadenze") Then
                     Titolo = Language("emettiscadenze")
                 Else
                     Titolo = "emettiscadenze"
                 End If
 
-                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container1") & "','POST');", "ButtonUpload", Titolo)
+                TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','POST');", "ButtonUpload", Titolo)
             ElseIf (ModVisualizza & "").Trim = "contabilita" Then
                 If Language.ContainsKey("selezionatutti") Then
                     Titolo = Language("selezionatutti")
@@ -155,28 +155,28 @@ Partial Public Class RicercaFatture
                     Titolo = "selezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
+                TB.AddButton("CheckboxSelection(true,'" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
                 If Language.ContainsKey("deselezionatutti") Then
                     Titolo = Language("deselezionatutti")
                 Else
                     Titolo = "deselezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
-                Url = "app=" & Request("app")
+                TB.AddButton("CheckboxSelection(false,'" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
+                Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                 Url &= "&page=3"
                 Url &= "&azione=transfercontabilita"
                 GeneraUrl(Url)
 
-                Url &= "&listachiavifatt='+ encodeURIComponent(CheckedDataToString('" & Request("container1") & "','chiavifatture')) +'"
+                Url &= "&listachiavifatt='+ encodeURIComponent(CheckedDataToString('" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','chiavifatture')) +'"
                 If Language.ContainsKey("transfercontabilita") Then
                     Titolo = Language("transfercontabilita")
                 Else
                     Titolo = "transfercontabilita"
                 End If
 
-                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST');", "ButtonRelease", Titolo)
-                Url = "app=" & Request("app")
+                TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonRelease", Titolo)
+                Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                 Url &= "&page=3"
                 Url &= "&azione=transfercontabilitadaa"
                 GeneraUrl(Url, True, True, True, True, False)
@@ -187,7 +187,7 @@ Partial Public Class RicercaFatture
                     Titolo = "transfercontabilitadaa"
                 End If
 
-                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonRelease", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9Key)
+                TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonRelease", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9Key)
             ElseIf (ModVisualizza & "").Trim = "fatturazioneelettronica" Then
                 If Language.ContainsKey("selezionatutti") Then
                     Titolo = Language("selezionatutti")
@@ -195,28 +195,28 @@ Partial Public Class RicercaFatture
                     Titolo = "selezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
+                TB.AddButton("CheckboxSelection(true,'" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
                 If Language.ContainsKey("deselezionatutti") Then
                     Titolo = Language("deselezionatutti")
                 Else
                     Titolo = "deselezionatutti"
                 End If
 
-                TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key)
-                Url = "app=" & Request("app")
+                TB.AddButton("CheckboxSelection(false,'" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key)
+                Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                 Url &= "&page=3"
                 Url &= "&azione=fattelettronica"
                 GeneraUrl(Url)
 
-                Url &= "&listachiavifatt='+ encodeURIComponent(CheckedDataToString('" & Request("container1") & "','chiavifatture')) +'"
+                Url &= "&listachiavifatt='+ encodeURIComponent(CheckedDataToString('" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','chiavifatture')) +'"
                 If Language.ContainsKey("fattelettronica") Then
                     Titolo = Language("fattelettronica")
                 Else
                     Titolo = "fattelettronica"
                 End If
 
-                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST');", "ButtonRelease", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key)
-                Url = "app=" & Request("app")
+                TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonRelease", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key)
+                Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                 Url &= "&page=3"
                 Url &= "&azione=fattelettronicadaa"
                 GeneraUrl(Url, True, True, True, True, False)
@@ -227,9 +227,9 @@ Partial Public Class RicercaFatture
                     Titolo = "fattelettronicadaa"
                 End If
 
-                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonRelease", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key)
+                TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonRelease", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key)
 
-                Url = "app=" & Request("app")
+                Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                 Url &= "&page=3"
                 Url &= "&azione=codainvio"
                 GeneraUrl(Url)
@@ -243,8 +243,8 @@ Partial Public Class RicercaFatture
                     Titolo = "<font class='RedCell'>" & Titolo & "</font>"
                     ButtonError = "ButtonRedAsteriskBlink"
                 End If
-                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", ButtonError, Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
-                Url = "app=" & Request("app")
+                TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", ButtonError, Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
+                Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                 Url &= "&page=3"
                 Url &= "&azione=generazip"
                 GeneraUrl(Url, True, True, True, True, False)
@@ -253,7 +253,7 @@ Partial Public Class RicercaFatture
                 Else
                     Titolo = "generazip"
                 End If
-                TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonFileZip", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
+                TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonFileZip", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
 
             End If
 
@@ -262,7 +262,7 @@ Partial Public Class RicercaFatture
 
                 If ((ModVisualizza & "").Trim = "normale" OrElse (ModVisualizza & "").Trim = "") Then
                     If GestFatturaBool = True Then
-                        Url = "app=" & Request("app")
+                        Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                         Url &= "&page=3"
                         Url &= "&azione=nuoverighefatturaintransito"
                         GeneraUrl(Url, True, True, True, True, False)
@@ -273,9 +273,9 @@ Partial Public Class RicercaFatture
                             Titolo = "nuovaprefattura"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonOffer", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonOffer", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
 
-                        Url = "app=" & Request("app")
+                        Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                         Url &= "&page=3"
                         Url &= "&azione=fatturazionecentralizzata"
                         Url &= "&prefattura=true"
@@ -288,8 +288,8 @@ Partial Public Class RicercaFatture
                             Titolo = "prefatturazionecentralizzata"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonOffer", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key)
-                        Url = "app=" & Request("app")
+                        TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonOffer", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key)
+                        Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                         Url &= "&page=3"
                         Url &= "&azione=fatturazionedimassa"
                         Url &= "&prefattura=true"
@@ -322,9 +322,9 @@ Partial Public Class RicercaFatture
                             Titolo = "prefatturazionedimassa"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonOffer", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonOffer", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key)
 
-                        Url = "app=" & Request("app")
+                        Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                         Url &= "&page=3"
                         Url &= "&azione=eliminafatture"
                         Url &= "&prefattura=true"
@@ -336,7 +336,7 @@ Partial Public Class RicercaFatture
                             Titolo = "eliminafatture"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None)
                     End If
 
                     If ListaParametri.ContainsKey("GESTISCIFATTURE") AndAlso (Boolean.Parse(ListaParametri("GESTISCIFATTURE") & "") AndAlso ListaFunzioni.ContainsKey("GESTISCIFATTURE")) Then
@@ -351,14 +351,14 @@ Partial Public Class RicercaFatture
                             Titolo = "selezionatutti"
                         End If
 
-                        TB.AddButton("CheckboxSelection(true,'" & Request("container1") & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
+                        TB.AddButton("CheckboxSelection(true,'" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "');", "ButtonCheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
                         If Language.ContainsKey("deselezionatutti") Then
                             Titolo = Language("deselezionatutti")
                         Else
                             Titolo = "deselezionatutti"
                         End If
 
-                        TB.AddButton("CheckboxSelection(false,'" & Request("container1") & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
+                        TB.AddButton("CheckboxSelection(false,'" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "');", "ButtonUncheck", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key)
                         Dim ChildButtonLista As ArrayList = New ArrayList
                         Dim b As ControlliGrafici.ToolBar.OpzioniToolItem
 
@@ -374,14 +374,14 @@ Partial Public Class RicercaFatture
 
                         b.Icona = "Conferma"
 
-                        Url = "app=" & Request("app")
+                        Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                         Url &= "&page=3"
                         Url &= "&azione=confermaprefatture"
                         GeneraUrl(Url)
 
 
-                        Url &= "&listachiavifatt='+ encodeURIComponent(CheckedDataToString('" & Request("container1") & "','chiavifatture')) +'"
-                        b.JavaScripts = "AjaxExecute('" & Url & "','" & Request("container2") & "','POST');"
+                        Url &= "&listachiavifatt='+ encodeURIComponent(CheckedDataToString('" & HttpUtility.JavaScriptStringEncode(Request("container1")) & "','chiavifatture')) +'"
+                        b.JavaScripts = "AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
                         ChildButtonLista.Add(b)
                         b = New ControlliGrafici.ToolBar.OpzioniToolItem
                         If Language.ContainsKey("confermaprefatturedaa") Then
@@ -392,13 +392,13 @@ Partial Public Class RicercaFatture
 
                         b.Icona = "Conferma"
 
-                        Url = "app=" & Request("app")
+                        Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                         Url &= "&page=3"
                         Url &= "&azione=confermaprefatturedaa"
                         GeneraUrl(Url)
 
 
-                        b.JavaScripts = "AjaxExecute('" & Url & "','" & Request("container2") & "','POST');"
+                        b.JavaScripts = "AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
                         ChildButtonLista.Add(b)
 
                         If Language.ContainsKey("confermaprefatture") Then
@@ -412,7 +412,7 @@ Partial Public Class RicercaFatture
             Else
                 If ((ModVisualizza & "").Trim = "normale" OrElse (ModVisualizza & "").Trim = "") Then
                     If GestFatturaBool = True Then 'Non è in visione nuova prefatture
-                        Url = "app=" & Request("app")
+                        Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                         Url &= "&page=3"
                         Url &= "&azione=nuoverighefatturaintransito"
                         GeneraUrl(Url, True, True, True, True, False)
@@ -423,9 +423,9 @@ Partial Public Class RicercaFatture
                             Titolo = "nuovafattura"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key)
 
-                        Url = "app=" & Request("app")
+                        Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                         Url &= "&page=3"
                         Url &= "&azione=fatturazionecentralizzata"
                         GeneraUrl(Url, True, True, True, True, False)
@@ -437,8 +437,8 @@ Partial Public Class RicercaFatture
                             Titolo = "fatturazionecentralizzata"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key)
-                        Url = "app=" & Request("app")
+                        TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F3Key)
+                        Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                         Url &= "&page=3"
                         Url &= "&azione=fatturazionedimassa"
                         If ListaParametri.ContainsKey("PERIODOFATTURAZIONE") AndAlso (ListaParametri("PERIODOFATTURAZIONE") & "").Trim = "15GIORNI" Then
@@ -469,10 +469,10 @@ Partial Public Class RicercaFatture
                             Titolo = "fatturazionedimassa"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key)
                         If ListaParametri.ContainsKey("FATTMASSASINGOLA") AndAlso Boolean.Parse(ListaParametri("FATTMASSASINGOLA")) Then
 
-                            Url = "app=" & Request("app")
+                            Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                             Url &= "&page=3"
                             Url &= "&azione=fatturazionedimassa"
                             Url &= "&modfatt=singola"
@@ -504,10 +504,10 @@ Partial Public Class RicercaFatture
                                 Titolo = "fatturazionedimassaspeciale"
                             End If
 
-                            TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key)
+                            TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonAdd", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key)
                         End If
 
-                        Url = "app=" & Request("app")
+                        Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
                         Url &= "&page=3"
                         Url &= "&azione=eliminafatture"
                         GeneraUrl(Url, True, True, True, True, False)
@@ -518,14 +518,14 @@ Partial Public Class RicercaFatture
                             Titolo = "eliminafatture"
                         End If
 
-                        TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST')", "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
+                        TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST')", "ButtonDelete", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key)
                     End If
 
                 End If
 
             End If
 
-            Url = "app=" & Request("app")
+            Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
             Url &= "&page=3"
             Url &= "&azione=exportxlstestata"
             GeneraUrl(Url, True, True, False, True, True)
@@ -534,14 +534,14 @@ Partial Public Class RicercaFatture
             Else
                 Titolo = "stampareport"
             End If
-            TB.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST');", "ButtonFileXls", Titolo)
+            TB.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');", "ButtonFileXls", Titolo)
             If Language.ContainsKey("tornaadesktop") Then
                 Titolo = Language("tornaadesktop")
             Else
                 Titolo = "tornaadesktop"
             End If
 
-            TB.AddButton("window.location.href = 'default.aspx?app=" & Request("app") & "&page=1';", "ButtonDesktop", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F12Key)
+            TB.AddButton("window.location.href = 'default.aspx?app=" & HttpUtility.JavaScriptStringEncode(Request("app")) & "&page=1';", "ButtonDesktop", Titolo, ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F12Key)
             StampaTabella_ToolBar_Caption(TB)
             Me.Controls.Add(TB)
         Catch ex As Exception
