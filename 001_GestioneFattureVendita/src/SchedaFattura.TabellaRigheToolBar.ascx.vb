@@ -105,8 +105,8 @@ Partial Public Class SchedaFattura
 
             If Me.ModalitaScheda = ModalitaScheda.ModificaQuantita OrElse (Request("azione") & "") = "impostaesenzconai" Then
                 If (Request("azione") & "") = "ordinarighefattura" Then
-                    UrlAjax = "app=" & Request("app")
-                    UrlAjax &= "&page=" & Request("page")
+                    UrlAjax = "app=" & TestoJs(Request("app"))
+                    UrlAjax &= "&page=" & TestoJs(Request("page"))
                     UrlAjax &= "&azione=caricatabellarighe"
                     GeneraUrl(UrlAjax, True, True, False, True)
                     ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonMoveRow", Language.Translate("confermaordinarighefattura", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F4Key, Nothing)
@@ -114,7 +114,7 @@ Partial Public Class SchedaFattura
                     ToolBar.AddButton("CheckboxSelection(true,'" & Me.ClientID & "_TabellaRighe','" & Request("azione") & "','EQU');", "ButtonCheck", Language.Translate("selezionatutte", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
                     ToolBar.AddButton("CheckboxSelection(false,'" & Me.ClientID & "_TabellaRighe','" & Request("azione") & "','EQU');", "ButtonUncheck", Language.Translate("deselezionatutte", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
-                    UrlAjax = "app=" & Request("app")
+                    UrlAjax = "app=" & TestoJs(Request("app"))
                     UrlAjax &= "&page=3"
                     UrlAjax &= "&azione=" & Request("azione")
                     UrlAjax &= "&confermato=true"
@@ -123,8 +123,8 @@ Partial Public Class SchedaFattura
                     GeneraUrl(UrlAjax, True, True, True, True)
                     ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & TestoJs(Request("container2")) & "','POST')", "ButtonAccept", Language.Translate("conferma", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
-                    UrlAjax = "app=" & Request("app")
-                    UrlAjax &= "&page=" & Request("page")
+                    UrlAjax = "app=" & TestoJs(Request("app"))
+                    UrlAjax &= "&page=" & TestoJs(Request("page"))
                     UrlAjax &= "&azione=caricatabellarighe"
                     GeneraUrl(UrlAjax, True, True, True, True)
                     ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonCancel", Language.Translate("annulla", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, Nothing)
@@ -139,7 +139,7 @@ Partial Public Class SchedaFattura
                         ToolBar.AddButton("CheckboxSelection(true,'" & Me.ClientID & "_TabellaRighe');", "ButtonCheck", Language.Translate("selezionatutti", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F7Key, Nothing)
                         ToolBar.AddButton("CheckboxSelection(false,'" & Me.ClientID & "_TabellaRighe');", "ButtonUncheck", Language.Translate("deselezionatutti", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F8Key, Nothing)
 
-                        UrlAjax = "app=" & Request("app")
+                        UrlAjax = "app=" & TestoJs(Request("app"))
                         UrlAjax &= "&page=3"
                         UrlAjax &= "&azione=settaritenuta"
                         UrlAjax &= "&chiavifatt='+ encodeURIComponent(CheckedDataToString('" & Me.ClientID & "_TabellaRighe','righeritenuta')) +'"
@@ -147,7 +147,7 @@ Partial Public Class SchedaFattura
                         ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & TestoJs(Request("container2")) & "','POST')", "ButtonAccept", Language.Translate("settaritenuta", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F9Key, Nothing)
 
                     Else
-                        UrlAjax = "app=" & Request("app")
+                        UrlAjax = "app=" & TestoJs(Request("app"))
                         UrlAjax &= "&page=3"
                         UrlAjax &= "&azione=inseriscirigalibera"
                         If Causale.TipoCausale = FunzioniAnagrafiche.TipoCausaleVendita.SoloMerce Then
@@ -173,7 +173,7 @@ Partial Public Class SchedaFattura
 
 
                         If trovatoRigaDaProporzionare Then
-                            UrlAjax = "app=" & Request("app")
+                            UrlAjax = "app=" & TestoJs(Request("app"))
                             UrlAjax &= "&page=3"
                             UrlAjax &= "&azione=riproporzionaspese"
                             GeneraUrl(UrlAjax, True, True, True, True)
@@ -184,7 +184,7 @@ Partial Public Class SchedaFattura
                         'Fatto x errore cache per regime prof `7/7/2011` codice (9471+1734)
                         If Utility.GetUserModules(Login.Azienda, Login.Gruppo, Login.Utente, "GestioneCampagnePromozionali", True, False).Keys.Count > 0 Then
 
-                            UrlAjax = "AjaxExecute('app=" & Request("app")
+                            UrlAjax = "AjaxExecute('app=" & TestoJs(Request("app"))
                             UrlAjax &= "&page=3"
                             UrlAjax &= "&azione=inseriscipromozione"
                             GeneraUrl(UrlAjax, True, True, True, True)
@@ -192,7 +192,7 @@ Partial Public Class SchedaFattura
                             ToolBar.AddButton(UrlAjax, "ButtonAdd", Language.Translate("inseriscipromozione", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F6Key, Nothing)
 
                             If FunzioniCampagnePromozionali.ControllaPossibilitaPromozioni(DBData, PWKernel.FunzioniCampagnePromozionali.TipoDocumento.FatturaVenditaDettaglio, TestataFatturaVendita.Chiave, "", "", "", 0) Then
-                                UrlAjax = "app=" & Request("app")
+                                UrlAjax = "app=" & TestoJs(Request("app"))
                                 UrlAjax &= "&page=3"
                                 UrlAjax &= "&azione=applicapromozione"
                                 GeneraUrl(UrlAjax, True, True, True, True)
@@ -203,7 +203,7 @@ Partial Public Class SchedaFattura
                         ToolVoci.Descrizione = Language.Translate("modificaprezziprodotto", "")
                         ToolVoci.Icona = "Refresh"
 
-                        UrlAjax = "app=" & Request("app")
+                        UrlAjax = "app=" & TestoJs(Request("app"))
                         UrlAjax &= "&page=3"
                         UrlAjax &= "&azione=modificaprezziprodotto"
                         GeneraUrl(UrlAjax, True, True, True, True)
@@ -214,7 +214,7 @@ Partial Public Class SchedaFattura
                         ToolVoci.Descrizione = Language.Translate("ricalcolaprezzilistino", "")
                         ToolVoci.Icona = "Refresh"
 
-                        UrlAjax = "app=" & Request("app")
+                        UrlAjax = "app=" & TestoJs(Request("app"))
                         UrlAjax &= "&page=3"
                         UrlAjax &= "&azione=ricalcolaprezzilistino"
                         GeneraUrl(UrlAjax, True, True, True, True)
@@ -230,8 +230,8 @@ Partial Public Class SchedaFattura
                         ToolVoci.Descrizione = Language.Translate("impostaesenzconai", "")
                         ToolVoci.Icona = "ButtonCONAIExemption"
 
-                        UrlAjax = "app=" & Request("app")
-                        UrlAjax &= "&page=" & Request("page")
+                        UrlAjax = "app=" & TestoJs(Request("app"))
+                        UrlAjax &= "&page=" & TestoJs(Request("page"))
                         UrlAjax &= "&azione=impostaesenzconai"
                         GeneraUrl(UrlAjax, True, True, True, True)
                         ToolVoci.JavaScripts = "AjaxExecute('" & UrlAjax & "','" & Me.ClientID & "_ContainerTableDati','POST');"
@@ -247,7 +247,7 @@ Partial Public Class SchedaFattura
                     ToolVoci.Descrizione = Language.Translate("gestiscicontabilita", "")
                     ToolVoci.Icona = "Modify"
 
-                    UrlAjax = "app=" & Request("app")
+                    UrlAjax = "app=" & TestoJs(Request("app"))
                     UrlAjax &= "&page=3"
                     UrlAjax &= "&azione=gestiscicontabilita"
                     GeneraUrl(UrlAjax, True, True, True, True)
@@ -259,7 +259,7 @@ Partial Public Class SchedaFattura
                         ToolVoci.Descrizione = Language.Translate("gestiscicontabilitaanalitica", "")
                         ToolVoci.Icona = "Modify"
 
-                        UrlAjax = "app=" & Request("app")
+                        UrlAjax = "app=" & TestoJs(Request("app"))
                         UrlAjax &= "&page=3"
                         UrlAjax &= "&azione=gestiscicontabilitaanalitica"
                         GeneraUrl(UrlAjax, True, True, True, True)
@@ -273,7 +273,7 @@ Partial Public Class SchedaFattura
                     ToolVoci.Descrizione = Language.Translate("gestiscicommesse", "")
                     ToolVoci.Icona = "Progetto"
 
-                    UrlAjax = "app=" & Request("app")
+                    UrlAjax = "app=" & TestoJs(Request("app"))
                     UrlAjax &= "&page=3"
                     UrlAjax &= "&azione=gestionecommesse"
                     GeneraUrl(UrlAjax, True, True, True, True)
@@ -286,8 +286,8 @@ Partial Public Class SchedaFattura
                     ToolBar.AddButton("", "ButtonPlugin", Language.Translate("funzioni", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.None, ListaToolVoci)
                 End If
 
-                UrlAjax = "app=" & Request("app")
-                UrlAjax &= "&page=" & Request("page")
+                UrlAjax = "app=" & TestoJs(Request("app"))
+                UrlAjax &= "&page=" & TestoJs(Request("page"))
                 UrlAjax &= "&azione=ordinarighefattura"
                 GeneraUrl(UrlAjax, True, True, False, True)
                 ToolBar.AddButton("AjaxExecute('" & UrlAjax & "','" & Me.ClientID & "_ContainerTableDati','POST');", "ButtonMoveRow", Language.Translate("ordinarighefattura", ""), ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F5Key, Nothing)
@@ -363,10 +363,10 @@ Partial Public Class SchedaFattura
                     DropDown.SelectedValue = "classica"
                 End If
             End If
-            JsAjax = "app=" & Request("app")
-            JsAjax &= "&page=" & Request("page")
+            JsAjax = "app=" & TestoJs(Request("app"))
+            JsAjax &= "&page=" & TestoJs(Request("page"))
             JsAjax &= "&azione=caricatabellarighe"
-            JsAjax &= "&tab=" & Request("tab")
+            JsAjax &= "&tab=" & TestoJs(Request("tab"))
 
             JsAjax &= "&modalitavisualizza='+ $('" & Me.ClientID & "_DropModalita').value +'"
             JsAjax &= "&findtiporiga='+ $('" & Me.ClientID & "_DropFindTipoRiga').value +'"
