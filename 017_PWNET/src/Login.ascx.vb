@@ -720,7 +720,7 @@ Public Class Login
                     ComplessitaPassword = StrutturaGruppoAzienda.PassComplex
                 End If
             End If
-            If CType(Request("pwdscore") & "", String).Trim = "" OrElse (Integer.Parse(CType(Request("pwdscore") & "", String).Trim) < ComplessitaPassword) Then
+            If CType(Request("pwdscore") & "", String).Trim = "" OrElse (Integer.Parse(CType(Request("pwdscore") & "", String).Trim) < ComplessitaPassword) OrElse TelnoVan.TelnoVan.CalcPwdComplexity(Request("newpassword") & "") < ComplessitaPassword Then
                 Return "at_complessita"
             End If
 
