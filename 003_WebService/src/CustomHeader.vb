@@ -17,8 +17,8 @@ Partial Public Class WSUtility
     End Class
 
     ''' <summary>
-    ''' Selects which fixed Basic credential pair CheckAuthentication compares against. A member
-    ''' with no entry in AuthCred makes the check return False.
+    ''' Selects which Basic credential pair (appSettings WSAUTH_ and the member's name) CheckAuthentication
+    ''' compares against. A member with no entry in AuthCred makes the check return False.
     ''' </summary>
     Public Enum AuthSchema
         Warehouse

@@ -17,19 +17,19 @@ Partial Public Class WSUtility
 
     ''' <summary>
     ''' This is filled per instance, so the Shared CheckAuthentication builds a new WSUtility on
-    ''' every call to read it.
+    ''' every call to read it. Each schema's pair comes from appSettings WSAUTH_(SCHEMA) =
+    ''' "user:password", as TelnoVanWS.AuthCred reads its own; a schema without it gets no entry.
     ''' </summary>
     Private ReadOnly AuthCred As Dictionary(Of AuthSchema, Credentials)
 
     Sub New()
-        AuthCred = New Dictionary(Of AuthSchema, Credentials) From {
-            {AuthSchema.Warehouse, New Credentials("Warehouse", "<WAREHOUSE_PASSWORD>")},
-            {AuthSchema.Mobile, New Credentials("PegasoAPK", "<MOBILE_PASSWORD>")},
-            {AuthSchema.Verify, New Credentials("Verifier", "<VERIFIER_PASSWORD>")},
-            {AuthSchema.Approve, New Credentials("Approver", "<APPROVER_PASSWORD>")},
-            {AuthSchema.MktPlatform, New Credentials("MktPlatform", "<MKTPLATFORM_PASSWORD>")},
-            {AuthSchema.PrjApproval, New Credentials("prjapproval", "<PRJAPPROVAL_PASSWORD>")}
-        }
+        AuthCred = New Dictionary(Of AuthSchema, Credentials)
+        For Each Schema As AuthSchema In [Enum].GetValues(GetType(AuthSchema))
+            Dim Pair As String = "" & ConfigurationManager.AppSettings("WSAUTH_" & Schema.ToString.ToUpperInvariant)
+            If Pair.IndexOf(":"c) > 0 Then
+                AuthCred.Add(Schema, New Credentials(Pair.Substring(0, Pair.IndexOf(":"c)), Pair.Substring(Pair.IndexOf(":"c) + 1)))
+            End If
+        Next
     End Sub
 
     ''' <summary>
