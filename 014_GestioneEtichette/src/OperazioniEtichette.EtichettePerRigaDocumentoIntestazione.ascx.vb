@@ -118,15 +118,15 @@ Partial Class OperazioniEtichette
                 InputButton.Attributes.Add("class", "ButtonAdd")
 
                 Dim Url As String
-                Url = "app=" & Request("app")
-                Url &= "&page=" & Request("page")
-                Url &= "&azione=" & Request("azione")
+                Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
+                Url &= "&page=" & HttpUtility.JavaScriptStringEncode(Request("page"))
+                Url &= "&azione=" & HttpUtility.JavaScriptStringEncode(Request("azione"))
                 Url &= "&azione2=aggiungitab"
                 Url &= "&tabattuale='+ $('" & Me.ClientID & "_" & "DropTipoEtichetta" & "').value +'"
 
                 GeneraUrl_EtichettePerRigaDocumento(Url, False, True)
 
-                InputButton.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)")
+                InputButton.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windownuovaetichettaperrigadocumento',false)")
 
                 Cella.Controls.Add(InputButton)
 
@@ -155,45 +155,45 @@ Partial Class OperazioniEtichette
             If (Request("modalita") = "normale" OrElse Request("modalita") = "") Then
 
                 Dim Url As String
-                Url = "app=" & Request("app")
-                Url &= "&page=" & Request("page")
-                Url &= "&azione=" & Request("azione")
+                Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
+                Url &= "&page=" & HttpUtility.JavaScriptStringEncode(Request("page"))
+                Url &= "&azione=" & HttpUtility.JavaScriptStringEncode(Request("azione"))
                 Url &= "&modalita=stampa"
 
                 GeneraUrl_EtichettePerRigaDocumento(Url, True, False)
 
-                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("passaastampa"), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("passaastampa"), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
             ElseIf Request("modalita") = "stampa" Then
                 Dim Url As String
-                Url = "app=" & Request("app")
-                Url &= "&page=" & Request("page")
-                Url &= "&azione=" & Request("azione")
+                Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
+                Url &= "&page=" & HttpUtility.JavaScriptStringEncode(Request("page"))
+                Url &= "&azione=" & HttpUtility.JavaScriptStringEncode(Request("azione"))
                 Url &= "&modalita=normale"
 
                 GeneraUrl_EtichettePerRigaDocumento(Url, True, False)
 
-                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonDesktop", Language("passaanormale"), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonDesktop", Language("passaanormale"), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
-                Url = "app=" & Request("app")
-                Url &= "&page=" & Request("page")
-                Url &= "&azione=" & Request("azione")
+                Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
+                Url &= "&page=" & HttpUtility.JavaScriptStringEncode(Request("page"))
+                Url &= "&azione=" & HttpUtility.JavaScriptStringEncode(Request("azione"))
                 Url &= "&azione2=stampatutto"
 
                 GeneraUrl_EtichettePerRigaDocumento(Url, True, True)
 
-                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("stampatutto"), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("stampatutto"), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
 
 
-                Url = "app=" & Request("app")
-                Url &= "&page=" & Request("page")
-                Url &= "&azione=" & Request("azione")
+                Url = "app=" & HttpUtility.JavaScriptStringEncode(Request("app"))
+                Url &= "&page=" & HttpUtility.JavaScriptStringEncode(Request("page"))
+                Url &= "&azione=" & HttpUtility.JavaScriptStringEncode(Request("azione"))
                 Url &= "&azione2=stampaselezionati"
-                Url &= "&etichette='+ encodeURIComponent(CheckedDataToString('" & Request("container2") & "','chiavietichette')) + '"
+                Url &= "&etichette='+ encodeURIComponent(CheckedDataToString('" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','chiavietichette')) + '"
 
                 GeneraUrl_EtichettePerRigaDocumento(Url, True, True)
 
-                ToolBar.AddButton("AjaxExecute('" & Url & "','" & Request("container2") & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("stampaselezionati"), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
+                ToolBar.AddButton("AjaxExecute('" & Url & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST','windownuovaetichettaperrigadocumento',false)", "ButtonPrinter", Language("stampaselezionati"), KeyboardManager.KeyboardButtonsFunction.None, Nothing)
             End If
 
 
