@@ -105,7 +105,7 @@ Public Class OperazioniRicercaAvanzataCodice
                     hgb.InnerHtml = "$('" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("idpadre")) & "_Hidden').value='" & System.Web.HttpUtility.JavaScriptStringEncode(Database) & "';"
                     hgb.InnerHtml = hgb.InnerHtml & "$('" & System.Web.HttpUtility.JavaScriptStringEncode(Request.Item("idpadre")) & "_Stato').className='ButtonTick';"
                     If (Request.Item("funzione") & "") <> "" Then
-                        hgb.InnerHtml = hgb.InnerHtml & Request.Item("funzione")
+                        hgb.InnerHtml = hgb.InnerHtml & Utility.SessionDecryptData(Session.SessionID, Request.Item("funzione"))
                     End If
                     Me.Controls.Add(hgb)
                 Else

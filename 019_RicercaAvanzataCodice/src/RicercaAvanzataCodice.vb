@@ -142,6 +142,10 @@ Public Class RicercaAvanzataCodice
             ' per cell. With no rows the loop never runs, so this width is unused.
             Dim Larghezza As Double = 96 / (NumeroValue * 2)
             Dim Riga1 As DataRow
+            ' With the check on, the change event travels to the check, which runs it once the code
+            ' is found: it goes sealed to this session, so the check runs only what this control
+            ' gave. Without the check the page runs it as it stands.
+            Dim Evento As String = If(ControllaCodice, Utility.SessionCryptData(Page.Session.SessionID, EventoCambioValore), Utility.ValidateString(EventoCambioValore, TelnoVan.TelnoVan.MatchType.All))
 
             For Each Riga1 In Tabellina.Rows
                 Cella = New System.Web.UI.WebControls.TableCell()
@@ -166,7 +170,7 @@ Public Class RicercaAvanzataCodice
                     ' Arguments are group, segment count, control client ID, order, input
                     ' client ID, change event, length, pad character and check flag.
                     Testbox.Attributes.Add("onchange", _
-                          "AggiornaHiddenRicercaAvanzataCodice('" & CodiceGruppo & "'," & NumeroValue & ",'" & ClientID & "'," & Riga1("ORDINE") & ",'" & ClientID & "_Text" & Riga1("ORDINE") & "','" & Utility.ValidateString(EventoCambioValore, TelnoVan.TelnoVan.MatchType.All) & "'," & Riga1("LUNGHEZZA") & ",' ','" & ControllaCodice.ToString.ToLower & "')")
+                          "AggiornaHiddenRicercaAvanzataCodice('" & CodiceGruppo & "'," & NumeroValue & ",'" & ClientID & "'," & Riga1("ORDINE") & ",'" & ClientID & "_Text" & Riga1("ORDINE") & "','" & Evento & "'," & Riga1("LUNGHEZZA") & ",' ','" & ControllaCodice.ToString.ToLower & "')")
 
                     If Evidenzia Then
                         Testbox.CssClass = "InputRed"
@@ -186,7 +190,7 @@ Public Class RicercaAvanzataCodice
                     ' The only difference from the "S" branch is the pad character '0' instead
                     ' of ' '.
                     Testbox.Attributes.Add("onchange", _
-                  "AggiornaHiddenRicercaAvanzataCodice('" & CodiceGruppo & "'," & NumeroValue & ",'" & ClientID & "'," & Riga1("ORDINE") & ",'" & ClientID & "_Text" & Riga1("ORDINE") & "','" & Utility.ValidateString(EventoCambioValore, TelnoVan.TelnoVan.MatchType.All) & "'," & Riga1("LUNGHEZZA") & ",'0','" & ControllaCodice.ToString.ToLower & "')")
+                  "AggiornaHiddenRicercaAvanzataCodice('" & CodiceGruppo & "'," & NumeroValue & ",'" & ClientID & "'," & Riga1("ORDINE") & ",'" & ClientID & "_Text" & Riga1("ORDINE") & "','" & Evento & "'," & Riga1("LUNGHEZZA") & ",'0','" & ControllaCodice.ToString.ToLower & "')")
 
                     If Evidenzia Then
                         Testbox.CssClass = "InputRed"
@@ -237,7 +241,7 @@ Public Class RicercaAvanzataCodice
 
                     ' The popup reports changes through its own hidden field,
                     ' ClientID_RicercaN_Hidden, rather than a text box.
-                    PlaceHolderPopUp.OnChangeValue = "AggiornaHiddenRicercaAvanzataCodice('" & CodiceGruppo & "'," & NumeroValue & ",'" & ClientID & "'," & Riga1("ORDINE") & ",'" & ClientID & "_Ricerca" & Riga1("ORDINE") & "_Hidden','" & Utility.ValidateString(EventoCambioValore, TelnoVan.TelnoVan.MatchType.All) & "'," & Riga1("LUNGHEZZA") & ",' ','" & ControllaCodice.ToString.ToLower & "')"
+                    PlaceHolderPopUp.OnChangeValue = "AggiornaHiddenRicercaAvanzataCodice('" & CodiceGruppo & "'," & NumeroValue & ",'" & ClientID & "'," & Riga1("ORDINE") & ",'" & ClientID & "_Ricerca" & Riga1("ORDINE") & "_Hidden','" & Evento & "'," & Riga1("LUNGHEZZA") & ",' ','" & ControllaCodice.ToString.ToLower & "')"
                     If Valore.Trim <> "" Then
                         PlaceHolderPopUp.Value = Valore.Substring(0, Riga1("LUNGHEZZA")).Trim()
                     End If
@@ -273,7 +277,7 @@ Public Class RicercaAvanzataCodice
 
                     dropdown.Width = Unit.Percentage(90)
                     dropdown.Attributes.Add("onchange", _
-              "AggiornaHiddenRicercaAvanzataCodice('" & CodiceGruppo & "'," & NumeroValue & ",'" & ClientID & "'," & Riga1("ORDINE") & ",'" & ClientID & "_Drop" & Riga1("ORDINE") & "','" & Utility.ValidateString(EventoCambioValore, TelnoVan.TelnoVan.MatchType.All) & "'," & Riga1("LUNGHEZZA") & ",' ','" & ControllaCodice.ToString.ToLower & "')")
+              "AggiornaHiddenRicercaAvanzataCodice('" & CodiceGruppo & "'," & NumeroValue & ",'" & ClientID & "'," & Riga1("ORDINE") & ",'" & ClientID & "_Drop" & Riga1("ORDINE") & "','" & Evento & "'," & Riga1("LUNGHEZZA") & ",' ','" & ControllaCodice.ToString.ToLower & "')")
 
                     If Valore.Trim <> "" Then
                         ' The trimmed slice must match an item exactly. A value not in the
