@@ -82,8 +82,6 @@ Public Class FileUpload
             ParamUrl = ParamUrl & "&savepathname=" & Utility.CryptData(SavePath)
 
             ParamUrl = ParamUrl & "&pwfactory=" & Login.Azienda
-            ParamUrl = ParamUrl & "&loginid=" & Login.IDLogin
-            ParamUrl = ParamUrl & "&sessionid=" & Login.SessionID
 
             ParamUrl += "&mobile=" + Mobile.ToString().ToLower()
 

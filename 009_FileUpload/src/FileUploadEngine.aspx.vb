@@ -38,11 +38,11 @@ Public Class FileUploadEngine
                 End If
 
                 Dim PathStorage As String = Utility.CreatePath(TypePath.Temp, "GENERIC", "", "", 0, "") & FromSavePathName
-                Dim RequestSessionID As String = If(Request("sessionid"), "")
-                If RequestSessionID.IndexOfAny(IO.Path.GetInvalidFileNameChars()) >= 0 OrElse RequestSessionID.StartsWith(".") Then
+                Dim LoginSessionID As String = If(Login.SessionID, "")
+                If LoginSessionID.IndexOfAny(IO.Path.GetInvalidFileNameChars()) >= 0 OrElse LoginSessionID.StartsWith(".") Then
                     Throw New ArgumentException("sessionid")
                 End If
-                PathStorage = PathStorage.Replace(Session.SessionID, RequestSessionID)
+                PathStorage = PathStorage.Replace(Session.SessionID, LoginSessionID)
                 Dim NomeFileSTR As String = ""
 
                 If Request.Files.Count = 1 AndAlso Not Request.Files.Item("file") Is Nothing Then
@@ -62,8 +62,9 @@ Public Class FileUploadEngine
 
         Try
             Login = New StrutturaLogin()
-            Login.IDLogin = Request("loginid")
-            Login.SessionID = Request("sessionid")
+            ' The login and its tab's key are the ones this browser session holds: the address does not carry them.
+            Login.IDLogin = TryCast(Session("PWLOGIN"), StrutturaLogin)?.IDLogin
+            Login.SessionID = TryCast(Session("PWLOGIN"), StrutturaLogin)?.SessionID
             Login.Azienda = Request("pwfactory")
 
             If Not System.Configuration.ConfigurationManager.AppSettings("DBTYPE") Is Nothing AndAlso Not System.Configuration.ConfigurationManager.AppSettings("DBTYPE") Is DBNull.Value Then

@@ -211,7 +211,7 @@ Public Class FileUploadTests
         Dim Src = HttpUtility.HtmlDecode(Regex.Match(Html, "src=""([^""]*)""").Groups(1).Value)
         Assert.StartsWith("http://127.0.0.1/Applications/Ordini/applications/fileupload/fileuploadengine.aspx?id=Win_Up&width=100&savepathname=", Src)
         Assert.Equal("doc\a.pdf", New TelnoVan.TelnoVan(Host.Accesso()).DecryptData(Regex.Match(Src, "savepathname=([^&]*)").Groups(1).Value))
-        Assert.EndsWith("&pwfactory=01&loginid=L1&sessionid=S1&mobile=false&acceptedFiles=pdf%2Cjpg", Src)
+        Assert.EndsWith("&pwfactory=01&mobile=false&acceptedFiles=pdf%2Cjpg", Src)
         Assert.Matches("id=""Win_Up_EVENTOUPLOAD""[^>]*OnClick=""Fatto\(\);""|OnClick=""Fatto\(\);""[^>]*id=""Win_Up_EVENTOUPLOAD""", Html)
     End Sub
 
@@ -234,7 +234,7 @@ Public Class FileUploadTests
         Dim Ditta = "T" & Guid.NewGuid.ToString("N").Substring(0, 8), B = "----wc" & Guid.NewGuid.ToString("N")
         Dim Nome = New TelnoVan.TelnoVan(Host.Accesso()).CryptData("caricato.txt")
         Dim Corpo = Text.Encoding.UTF8.GetBytes("--" & B & vbCrLf & "Content-Disposition: form-data; name=""file""; filename=""a.txt""" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & "contenuto" & vbCrLf & "--" & B & "--" & vbCrLf)
-        Dim P = Host.Pagina(Of Motore)("Applications/FileUpload/FileUploadEngine.aspx", "id=Up&pwfactory=" & Ditta & "&sessionid=S1&savepathname=" & HttpUtility.UrlEncode(Nome), Corpo, "multipart/form-data; boundary=" & B)
+        Dim P = Host.Pagina(Of Motore)("Applications/FileUpload/FileUploadEngine.aspx", "id=Up&pwfactory=" & Ditta & "&savepathname=" & HttpUtility.UrlEncode(Nome), Corpo, "multipart/form-data; boundary=" & B)
         P.Carica()
         Dim Cartella = New TelnoVan.TelnoVan(New StrutturaLogin With {.Azienda = Ditta}).CreatePath(TypePath.Temp, "GENERIC")
         Try
