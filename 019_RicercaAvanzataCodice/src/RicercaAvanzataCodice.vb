@@ -144,8 +144,8 @@ Public Class RicercaAvanzataCodice
             Dim Riga1 As DataRow
             ' With the check on, the change event travels to the check, which runs it once the code
             ' is found: it goes sealed to this session, so the check runs only what this control
-            ' gave. Without the check the page runs it as it stands.
-            Dim Evento As String = If(ControllaCodice, Utility.SessionCryptData(Page.Session.SessionID, EventoCambioValore), Utility.ValidateString(EventoCambioValore, TelnoVan.TelnoVan.MatchType.All))
+            ' gave. Without the check the page runs it as the handler's string holds it.
+            Dim Evento As String = If(ControllaCodice, Utility.SessionCryptData(Page.Session.SessionID, EventoCambioValore), HttpUtility.JavaScriptStringEncode(EventoCambioValore))
 
             For Each Riga1 In Tabellina.Rows
                 Cella = New System.Web.UI.WebControls.TableCell()

@@ -78,6 +78,29 @@ Public Class WebPartsTests
         End Try
     End Sub
 
+    ' The code editor's change event, one with a quoted argument: without the check the fields' handler holds it whole; with the check
+    ' the check runs it once the composed code is found.
+    <Fact>
+    Public Sub CodeEditorRunsItsChangeEvent()
+        Sql("CREATE TABLE IF NOT EXISTS t_codici_prova (CODICE VARCHAR(20), DITTA VARCHAR(10), STATO VARCHAR(1) DEFAULT '')")
+        Sql("INSERT INTO t_codici_prova VALUES ('ABC07','01','')")
+        Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, TIPO, LUNGHEZZA, TABELLA, `DATABASE`, RICERCACODICE) VALUES ('01','TSTCOD','',0,'','0','t_codici_prova','PWDB','CODICE'), ('01','TSTCOD','P1',1,'S','3','','',''), ('01','TSTCOD','P2',2,'N','2','','','')")
+        Try
+            For Each Controlla In {False, True}
+                Dim Campo As New RicercaAvanzataCodice.RicercaAvanzataCodice(Login(), "Cod", "TSTCOD", Nothing) With {.OnChangeValue = "Aggiorna('Cod');", .AbilitaControllaCodice = Controlla}
+                Dim Html = HttpUtility.HtmlDecode(Schermo(Campo, "app=Ordini"))
+                Dim Evento = Regex.Unescape(Regex.Match(Html, "AggiornaHiddenRicercaAvanzataCodice\('TSTCOD',2,'Cod',1,'Cod_Text1','((?:[^'\\]|\\.)*)'").Groups(1).Value)
+                If Controlla Then
+                    Assert.Contains("ButtonTick';Aggiorna('Cod');", Schermo(New RicercaAvanzataCodice.OperazioniRicercaAvanzataCodice, "app=RicercaAvanzataCodice&codicegruppo=TSTCOD&idpadre=Cod&parte1=ABC&parte2=7&funzione=" & HttpUtility.UrlEncode(Evento)))
+                Else
+                    Assert.Equal("Aggiorna('Cod');", Evento)
+                End If
+            Next
+        Finally
+            Sql("DELETE FROM pw_confcodici WHERE GRUPPO='TSTCOD'") : Sql("DROP TABLE t_codici_prova")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub DocumentBlockRendersAnAttachment()
         Host.Pagina(Of Host.Sito)()
