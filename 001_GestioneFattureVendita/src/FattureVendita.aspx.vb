@@ -327,11 +327,12 @@ Partial Public Class OperazioniFatture
                 Else
                     Dim SottoConto As String = ""
                     Dim Valore As String = ""
-                    ' Priority is header value, then this row's posted value, then the value
-                    ' stored on the line. Every action posts the header fields, so a non-empty
-                    ' header value overrides all rows on every postback, not only on bulk apply.
-                    ' For example, header "CC1", row posted "CC2" and stored "CC3" shows "CC1".
-                    If (Request("sitcontostd") & "").Trim <> "" Then
+                    ' Priority is header value (on bulk apply only), then this row's posted value,
+                    ' then the value stored on the line. Every action posts the header fields, so
+                    ' only the bulk-apply flag lets a non-empty header value override all rows.
+                    ' For example, header "CC1", row posted "CC2" and stored "CC3" shows "CC1" on
+                    ' bulk apply and "CC2" on any other postback.
+                    If (Request("applicamodconta") & "").Trim = "true" AndAlso (Request("sitcontostd") & "").Trim <> "" Then
                         Valore = (Request("sitcontostd") & "").Trim
                     ElseIf (Request("sitcontostd_" & Riga.Chiave) & "").Trim <> "" Then
                         Valore = (Request("sitcontostd_" & Riga.Chiave) & "").Trim
@@ -351,7 +352,7 @@ Partial Public Class OperazioniFatture
                 ValueField.CodeField = "CODICE"
                 ValueField.DescriptionField = "DESCRIZIONE"
                 ValueField.Width = Unit.Percentage(90)
-                If (Request("sitcontostd") & "").Trim <> "" Then
+                If (Request("applicamodconta") & "").Trim = "true" AndAlso (Request("sitcontostd") & "").Trim <> "" Then
                     ValueField.Value = (Request("sitcontostd") & "").Trim
                 ElseIf (Request("sitcontostd_" & Riga.Chiave) & "").Trim <> "" Then
                     ValueField.Value = (Request("sitcontostd_" & Riga.Chiave) & "").Trim
@@ -376,7 +377,7 @@ Partial Public Class OperazioniFatture
                 ValueField.CodeField = "CODICE"
                 ValueField.DescriptionField = "DESCRIZIONE"
                 ValueField.Width = Unit.Percentage(90)
-                If (Request("sistcentrodicosto") & "").Trim <> "" Then
+                If (Request("applicamodconta") & "").Trim = "true" AndAlso (Request("sistcentrodicosto") & "").Trim <> "" Then
                     ValueField.Value = (Request("sistcentrodicosto") & "").Trim
                 ElseIf (Request("sistccost_" & Riga.Chiave) & "").Trim <> "" Then
                     ValueField.Value = (Request("sistccost_" & Riga.Chiave) & "").Trim
@@ -396,7 +397,7 @@ Partial Public Class OperazioniFatture
                 ValueField.CodeField = "CODICE"
                 ValueField.DescriptionField = "DESCRIZIONE"
                 ValueField.Width = Unit.Percentage(90)
-                If (Request("sistvocedicosto") & "").Trim <> "" Then
+                If (Request("applicamodconta") & "").Trim = "true" AndAlso (Request("sistvocedicosto") & "").Trim <> "" Then
                     ValueField.Value = (Request("sistvocedicosto") & "").Trim
                 ElseIf (Request("sistvcost_" & Riga.Chiave) & "").Trim <> "" Then
                     ValueField.Value = (Request("sistvcost_" & Riga.Chiave) & "").Trim

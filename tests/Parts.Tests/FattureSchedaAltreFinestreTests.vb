@@ -1,5 +1,6 @@
 ' 001 invoice card's tabs and windows through their buttons (the onclick the screen renders, run by Jint): the attachments tab's edit and
-' delete, the rows tab's order rows, a row's packaging window, the linked-documents tab and the accruals window's save.
+' delete, the rows tab's order rows, a row's packaging window, the linked-documents tab, the accruals window's save and the rows'
+' accounts window.
 Partial Public Class FattureFinestreTests
     ' The card of K (in edit mode) on its tab Tab, as its tab bar loads it and the tab's table script fills it.
     Private Shared Function SchedaTab(L As StrutturaLogin, K As Integer, Tab As String) As String
@@ -167,6 +168,28 @@ Partial Public Class FattureFinestreTests
             Dim Aggiunta = Passo(L, Finestra, "ButtonConferma", "confermato=true", New Dictionary(Of String, String) From {{"_TextModificaPrezzo", "15"}})
             Assert.True(CStr(Sql("SELECT CONCAT(TIPORIGA, '/', CONTOPRODOTTO, '/', FORMAT(VATOT, 2)) FROM dt_fatven_rows WHERE CHIAVEFATTURA=? AND CODICEARTICOLO='TRW'", K)) = "2/CTWS/15.00", Finestra & vbLf & Aggiunta & Log())
         Finally
+            PulisciScheda()
+        End Try
+    End Sub
+
+    ' The rows' accounts window (standard account enabled): the header's account applied to every row by its bulk-edit button, then
+    ' one row given its own account and its account list refreshed; Conferma saves the row's own account.
+    <Fact>
+    Public Sub AccountsWindowKeepsARowsOwnAccountAfterTheBulkApply()
+        Try
+            Dim L = Prepara(), K = Fattura(L, "0067")
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'ABILITACONTOSTANDARD', 'true')")
+            Sql("INSERT INTO an_contige (CODICE, DESCRIZIONE, TIPOCONTO, SEZCONTO, DITTA) VALUES ('CTW1', 'Conto finestre uno', 1, 0, '01'), ('CTW2', 'Conto finestre due', 1, 0, '01')")
+            Dim Kr = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_fatven_rows WHERE CHIAVEFATTURA=?", K))
+            Dim Html = Invia(L, App & "3&azione=gestiscicontabilita&chiavefattura=" & K & "&container2=C2")
+            Html = Passo(L, Html, "ButtonTableEdit", "applicamodconta=true", New Dictionary(Of String, String) From {{"_GestContoStandard_Hidden", "CTW1"}}, True)
+            Assert.Contains("sitcontostd_" & Kr & "=CTW1&", Clic(Html, "ButtonConferma", "confermato=true"))
+            Html = Passo(L, Html, "ButtonRefresh", "reftabconto_" & Kr & "=", New Dictionary(Of String, String) From {{"_GestContoStandard_" & Kr & "_Hidden", "CTW2"}}, True)
+            Dim Post = Clic(Html, "ButtonConferma", "confermato=true")
+            Dim Dopo = Invia(L, Post, True)
+            Assert.True(CStr(Sql("SELECT CONTOPRODOTTO FROM dt_fatven_rows WHERE CHIAVE=?", Kr)) = "CTW2", Post & vbLf & Dopo & Log())
+        Finally
+            Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='ABILITACONTOSTANDARD'") : Sql("DELETE FROM an_contige WHERE CODICE IN ('CTW1', 'CTW2')")
             PulisciScheda()
         End Try
     End Sub
