@@ -2351,6 +2351,7 @@ Partial Public Class AreaTransitoRigheFattura
                 'Peso
                 MyCell = New TableCell
                 MyCell.Width = Unit.Percentage(6)
+                Prodotto = FunzioniProdotti.PrelevaProdotto(DBdata, RigaOrdine.Prodotto)
                 Dim valore As Decimal = Utility.ConversionePesoProdotti(DBdata, Prodotto.UnitaMisuraPeso, Prodotto.Peso)
                 MyCell.Text = Decimal.Multiply((RigaOrdine.Quantita - RigaOrdine.QuantitaAllestimento - RigaOrdine.QuantitaBollettazione), valore).ToString("N" & NumeroDecimaliQuantita) + " " + "KG"
                 MyCell.HorizontalAlign = HorizontalAlign.Right
