@@ -866,7 +866,7 @@ Partial Public Class AreaTransitoRigheFattura
             Dim MyUrl As String = "app=" & ParametroScript("app")
             MyUrl += "&page=3"
             MyUrl += "&azione=informazionirecordlock"
-            MyUrl += "&usercode=" & RecordLock.UserCode
+            MyUrl += "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, RecordLock.UserCode & ""))
             MyUrl += "&provenienza=areatransito"
             GeneraUrl(MyUrl, True, True)
             MyScript.InnerHtml = "AjaxExecute('" & MyUrl & "','" & ParametroScript("container2") & "','POST');"

@@ -787,7 +787,7 @@ Public Class IngressoAreaTransitoRigheFattura
                     Url = "app=" & ParametroUrl(Request("app"))
                     Url += "&page=3"
                     Url += "&azione=informazionirecordlock"
-                    Url += "&usercode=" & ParametroUrl(UserCode)
+                    Url += "&usercode=" & ParametroUrl(Utility.SessionCryptData(Session.SessionID, UserCode))
                     MyIcone.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & ParametroScript(Request("container3")) & "','POST');")
 
 

@@ -598,7 +598,7 @@ Partial Public Class OperazioniFatture
                 Case "sbloccacontatorefattura"
                     SbloccaContatoreFattura()
                 Case "informazionirecordlock"
-                    GeneraWindowInformazioniRecordLock(Request("usercode"))
+                    GeneraWindowInformazioniRecordLock(Utility.SessionDecryptData(Session.SessionID, Request("usercode")))
                 ' "false" returns to the transit area, and no value opens the deletion dialog.
                 Case "eliminarighefatturaintransito"
                     If Request("confermato") & "" = "true" Then

@@ -184,9 +184,9 @@ Partial Public Class OperazioniFattureProforma
                     ' The card's outcome message (ok_, er_ key) after an action.
                     Me.Controls.Add(New PWWindow(Login, Language, ListaFunzioni, Request.Item("informazioni") & "", Request, "", "", "", "", "", ""))
                 Case "informazionirecordlock"
-                    ' The "usercode" value is passed straight from the request without being
-                    ' trimmed or checked.
-                    GeneraWindowInformazioniRecordLock(Request("usercode"))
+                    ' The "usercode" value is the lock owner's session id as the link sealed it to this
+                    ' browser session; the window opens it.
+                    GeneraWindowInformazioniRecordLock(Utility.SessionDecryptData(Session.SessionID, Request("usercode")))
                 Case "creafatturaproforma"
                     If (Request.Item("confermato") & "") = "true" Then
                         ' This branch follows the same order as the copy branch: header

@@ -92,7 +92,7 @@ Partial Public Class RicercaFatture
                     Dim UrlPerDiv As String = "app=" & Request("app")
                     UrlPerDiv = UrlPerDiv & "&page=3"
                     UrlPerDiv = UrlPerDiv & "&azione=informazionirecordlock"
-                    UrlPerDiv = UrlPerDiv & "&usercode=" & Riga.Item("USERINUSE") & ""
+                    UrlPerDiv = UrlPerDiv & "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, Riga.Item("USERINUSE") & ""))
                     Bottone.Attributes.Add("onclick", "AjaxExecute('" + System.Web.HttpUtility.JavaScriptStringEncode(UrlPerDiv) + "','" + System.Web.HttpUtility.JavaScriptStringEncode(Request("container3") & "") + "','POST');")
                     If Language.ContainsKey("elementoinusodaaltroutente") = True Then
                         Bottone.Attributes.Add("title", Language("elementoinusodaaltroutente"))

@@ -1049,7 +1049,7 @@ Public Class RicercaFattureProforma
                     UrlLock = "app=" & ParametroScript("app")
                     UrlLock &= "&page=3"
                     UrlLock &= "&azione=informazionirecordlock"
-                    UrlLock &= "&usercode=" & Dr.Current.Item("USERINUSE") & ""
+                    UrlLock &= "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, Dr.Current.Item("USERINUSE") & ""))
                     ButtonLock.Attributes.Add("onclick", "AjaxExecute('" & UrlLock & "','" & ParametroScript("container3") & "','POST');")
                     If Language.ContainsKey("elementoinusodaaltroutente") Then
                         ButtonLock.Attributes.Add("title", Language("elementoinusodaaltroutente"))

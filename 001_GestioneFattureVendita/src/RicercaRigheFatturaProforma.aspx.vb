@@ -924,7 +924,7 @@ Public Class RicercaRigheFatturaProforma
                     Dim Url As String = "app=" & CodificaJs(Request("app"))
                     Url &= "&page=10"
                     Url &= "&azione=informazionirecordlock"
-                    Url &= "&usercode=" & RigheDati.Current("USERINUSE") & ""
+                    Url &= "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, RigheDati.Current("USERINUSE") & ""))
                     ButtonLock.Attributes.Add("onclick", "AjaxExecute('" & Url & "','" & CodificaJs(Request("container3")) & "','POST');")
                     If Language.ContainsKey("elementoinusodaaltroutente") Then ButtonLock.Attributes.Add("title", Language("elementoinusodaaltroutente")) Else ButtonLock.Attributes.Add("title", "elementoinusodaaltroutente")
                     Cella.Controls.Add(ButtonLock)

@@ -200,9 +200,9 @@ Partial Class SchedaFattura
                             Informazioni = "app=" & Request("app")
                             Informazioni &= "&page=3"
                             Informazioni &= "&azione=informazionirecordlock"
-                            ' The lock owner's code is passed so the info action can report who
+                            ' The lock owner's code is passed, sealed to this session, so the info action can report who
                             ' holds the record.
-                            Informazioni &= "&usercode=" & RecordLock.UserCode
+                            Informazioni &= "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, RecordLock.UserCode & ""))
 
                             GeneraUrl(Informazioni, True, True, True)
 
@@ -343,7 +343,7 @@ Partial Class SchedaFattura
                             Informazioni = "app=" & Request("app")
                             Informazioni &= "&page=3"
                             Informazioni &= "&azione=informazionirecordlock"
-                            Informazioni &= "&usercode=" & RecordLock.UserCode
+                            Informazioni &= "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, RecordLock.UserCode & ""))
 
                             GeneraUrl(Informazioni, True, True, True)
 

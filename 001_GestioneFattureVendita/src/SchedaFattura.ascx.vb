@@ -358,8 +358,8 @@ Partial Public Class SchedaFattura
             Url = "app=" & ValoreUrl("app")
             Url &= "&page=3"
             Url &= "&azione=informazionirecordlock"
-            ' A Nothing user code is sent as an empty value.
-            Url &= "&usercode=" & Uri.EscapeDataString(If(UserInuse, ""))
+            ' The lock owner's session id goes sealed to this browser session (a Nothing one as empty).
+            Url &= "&usercode=" & Uri.EscapeDataString(Utility.SessionCryptData(Session.SessionID, If(UserInuse, "")))
             ajaxRecLock.InnerHtml = "AjaxExecute('" & Url & "','" & ValoreScript("container3") & "','POST');"
             Me.Controls.Add(ajaxRecLock)
         Catch ex As Exception

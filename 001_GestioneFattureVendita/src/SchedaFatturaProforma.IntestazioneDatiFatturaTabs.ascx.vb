@@ -571,7 +571,7 @@ Partial Public Class SchedaFatturaProforma
             Dim parametri As String = "app=" & CodificaJs(Me.Request("app"))
             parametri &= "&page=10"
             parametri &= "&azione=informazionirecordlock"
-            parametri &= "&usercode=" & CodificaJs(UserInuse)
+            parametri &= "&usercode=" & CodificaJs(HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, UserInuse & "")))
             Script.InnerHtml = "AjaxExecute('" & parametri & "','" & CodificaJs(Me.Request("container3")) & "','POST');"
             Me.Controls.Add(Script)
 

@@ -297,7 +297,7 @@ Partial Public Class SchedaFatturaProforma
                         Url = "app=" & Request("app")
                         Url &= "&page=10"
                         Url &= "&azione=informazionirecordlock"
-                        Url &= "&usercode=" & RecordLock.UserCode
+                        Url &= "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, RecordLock.UserCode & ""))
                         GeneraUrl(Url, True, True, True)
                         If Language.ContainsKey("elementoinuso") Then
                             Titolo = Language("elementoinuso")

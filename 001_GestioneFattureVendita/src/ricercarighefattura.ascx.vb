@@ -1572,7 +1572,7 @@ Public Class RicercaRigheFattura
                     strEvent = "app=" & Request("app")
                     strEvent &= "&page=" & 3
                     strEvent &= "&azione=informazionirecordlock"
-                    strEvent &= "&usercode=" & RigheDati.Current("USERINUSE") & ""
+                    strEvent &= "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, RigheDati.Current("USERINUSE") & ""))
                     Icon.Attributes.Add("onclick", "AjaxExecute('" & strEvent & "','" & Request("container3") & "','POST');")
                     If Language.ContainsKey("elementoinusodaaltroutente") Then
                         Icon.Attributes.Add("title", Language("elementoinusodaaltroutente"))

@@ -572,9 +572,9 @@ Partial Class OperazioniOrdine
                     ' window as its message.
                     Me.Controls.Add(New WebWindow.PWWindow(Login, Language, ListaFunzioni, Request("informazioni"), Request))
                 Case "informazionirecordlock"
-                    GeneraWindowInformazioniRecordLock(Request("usercode"))
+                    GeneraWindowInformazioniRecordLock(Utility.SessionDecryptData(Session.SessionID, Request("usercode")))
                 Case "informazionirecordlocksincronizza"
-                    GeneraWindowInformazioniRecordLockSincronizza(Request("usercode"))
+                    GeneraWindowInformazioniRecordLockSincronizza(Utility.SessionDecryptData(Session.SessionID, Request("usercode")))
                 Case "confermaordineproduzione"
                     ConfermaOrdineProduzione()
                 Case "inserisciordine"

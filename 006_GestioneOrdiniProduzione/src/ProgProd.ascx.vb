@@ -75,7 +75,7 @@ Partial Public Class Melrotro_ProgProd
                     url = "app=" & HttpUtility.UrlEncode(Request.Item("app"))
                     url &= "&page=2"
                     url &= "&azione=informazionirecordlocksincronizza"
-                    url &= "&usercode=" & (UsernameCorrentementeInUso & "").Trim
+                    url &= "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, (UsernameCorrentementeInUso & "").Trim))
                     GeneraUrl(url, True, True, True)
                     If Language.ContainsKey("attenzione") Then
                         Testo = Language.Item("attenzione")
@@ -100,7 +100,7 @@ Partial Public Class Melrotro_ProgProd
                     url = "app=" & HttpUtility.UrlEncode(Request.Item("app"))
                     url &= "&page=2"
                     url &= "&azione=informazionirecordlock"
-                    url &= "&usercode=" & UsernameInUso
+                    url &= "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, UsernameInUso))
                     GeneraUrl(url, True, True, True)
                     If Language.ContainsKey("elementoinuso") Then
                         Testo = Language.Item("elementoinuso")

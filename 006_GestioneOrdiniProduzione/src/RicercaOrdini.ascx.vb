@@ -1981,7 +1981,7 @@ Public Class RicercaOrdini
                         Dim ScriptAzione_Lock As String = "app=" & JsEncode(Request("app"))
                         ScriptAzione_Lock &= "&page=2"
                         ScriptAzione_Lock &= "&azione=informazionirecordlock"
-                        ScriptAzione_Lock &= "&usercode=" & JsEncode(RigheDati.Current("USERINUSE") & "")
+                        ScriptAzione_Lock &= "&usercode=" & JsEncode(HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, RigheDati.Current("USERINUSE") & "")))
                         LockButton.Attributes.Add("onclick", "AjaxExecute('" & ScriptAzione_Lock & "','" & JsEncode(Request("container3")) & "','POST');")
                         If Language.ContainsKey("elementoinusodaaltroutente") Then
                             LockButton.Attributes.Add("title", (Language("elementoinusodaaltroutente")))

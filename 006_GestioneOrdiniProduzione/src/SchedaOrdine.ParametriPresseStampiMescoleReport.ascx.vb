@@ -333,7 +333,7 @@ Partial Public Class SchedaOrdine
             Dim UrlPostBack As String = "app=" & Request("app")
             UrlPostBack &= "&page=2"
             UrlPostBack &= "&azione=informazionirecordlock"
-            UrlPostBack &= "&usercode=" & UserInuse
+            UrlPostBack &= "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, UserInuse & ""))
             ScriptClient.InnerHtml = "AjaxExecute('" & UrlPostBack & "','" & Request("container3") & "','POST');"
             Me.Controls.Add(ScriptClient)
         Catch ex As Exception

@@ -59,7 +59,7 @@ Partial Class SchedaOrdine
                         Url = "app=" & ParametroScript("app")
                         Url += "&page=2"
                         Url += "&azione=informazionirecordlock"
-                        Url += "&usercode=" & RecordLock.UserCode
+                        Url += "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, RecordLock.UserCode & ""))
                         GeneraUrl(Url, True, True, True, False)
                         If Language.ContainsKey("elementoinuso") Then Titolo = Language("elementoinuso") Else Titolo = "elementoinuso"
                         ToolBar.AddButton("AjaxExecute('" & Url & "','" & ParametroScript("container2") & "','POST');", "ButtonError", "<font class='RedCell'>" + Titolo + "</font>", ControlliGrafici.KeyboardManager.KeyboardButtonsFunction.F2Key, Nothing)

@@ -390,7 +390,7 @@ Partial Public Class SchedulazioneProduzione
       Dim parametri As String = "app=" & Request("app")
       parametri &= "&page=2"
       parametri &= "&azione=informazionirecordlock"
-      parametri &= "&usercode=" & RecordLock.UserCode
+      parametri &= "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, RecordLock.UserCode & ""))
       GeneraUrl(parametri, False, False)
       Script.InnerHtml = "AjaxExecute('" & HttpUtility.JavaScriptStringEncode(parametri) & "','" & HttpUtility.JavaScriptStringEncode(Request("container2")) & "','POST');"
       Me.Controls.Add(Script)

@@ -123,7 +123,7 @@ Partial Public Class SchedulazioneProduzione
                             appoggio = "app=" & HttpUtility.UrlEncode(Request("app"))
                             appoggio += "&page=2"
                             appoggio += "&azione=informazionirecordlock"
-                            appoggio += "&usercode=" & HttpUtility.UrlEncode(RecordLock.UserCode)
+                            appoggio += "&usercode=" & HttpUtility.UrlEncode(Utility.SessionCryptData(Session.SessionID, RecordLock.UserCode & ""))
 
                             GeneraUrl(appoggio, True, False)
 

@@ -23,7 +23,9 @@ Public Class OrdiniElementoInUsoTests
         Altra.IDLogin = "L2" : Altra.SessionID = "L2_0"
         Schermo(New GestioneOrdiniProduzione.SchedaOrdine, Clic(Schermo(New GestioneOrdiniProduzione.SchedaOrdine, Carica, Altra), {"azione=passamodalitamodifica&"}), Altra)
         Dim Html = Schermo(New GestioneOrdiniProduzione.SchedaOrdine, Carica)
-        Dim Avviso = HttpUtility.HtmlDecode(Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Clic(Html, {"azione=informazionirecordlock&", "usercode=L2_0&"})))
+        ' The page holds no key of the other session: the button carries it sealed to this browser session.
+        Assert.DoesNotContain("L2_0", Html)
+        Dim Avviso = HttpUtility.HtmlDecode(Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Clic(Html, {"azione=informazionirecordlock&", "usercode="})))
         Assert.True(Avviso.Contains("Elemento in uso dall'utente Utente PWNET per motivi di sicurezza"), Html & Avviso & Log())
     End Sub
 End Class
