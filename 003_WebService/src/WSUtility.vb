@@ -26,9 +26,8 @@ Partial Public Class WSUtility
         AuthCred = New Dictionary(Of AuthSchema, Credentials)
         For Each Schema As AuthSchema In [Enum].GetValues(GetType(AuthSchema))
             Dim Pair As String = "" & ConfigurationManager.AppSettings("WSAUTH_" & Schema.ToString.ToUpperInvariant)
-            If Pair.IndexOf(":"c) > 0 Then
-                AuthCred.Add(Schema, New Credentials(Pair.Substring(0, Pair.IndexOf(":"c)), Pair.Substring(Pair.IndexOf(":"c) + 1)))
-            End If
+            Dim i As Integer = Pair.IndexOf(":"c)
+            If i > 0 Then AuthCred.Add(Schema, New Credentials(Pair.Substring(0, i), Pair.Substring(i + 1)))
         Next
     End Sub
 
