@@ -125,6 +125,7 @@ Partial Public Class FunzioniAnagraficheCoge
             DBDataTran = DBData.BeginTransaction
 
             Dim Risposta As Boolean = SaldaRata(DBData, DBDataTran, Chiave, DataPag, TotalePag, DaSaldaFinanziamento, ModificaSaldo)
+            If Not Risposta Then Throw New Exception("er_SaldaRata_" & Chiave)
 
             DBDataTran.Commit()
             DBData.Close()
@@ -218,6 +219,7 @@ Partial Public Class FunzioniAnagraficheCoge
             DBDataTran = DBData.BeginTransaction
 
             Dim Risposta As Boolean = RiapriRata(DBData, DBDataTran, Chiave, DaSaldaFinanziamento)
+            If Not Risposta Then Throw New Exception("er_RiapriRata_" & Chiave)
 
             DBDataTran.Commit()
             DBData.Close()
@@ -288,6 +290,7 @@ Partial Public Class FunzioniAnagraficheCoge
             DBDataTran = DBData.BeginTransaction
 
             Dim Risposta As Boolean = AccodaRata(DBData, DBDataTran, ChiaveRigaOrigine)
+            If Not Risposta Then Throw New Exception("er_AccodaRata_" & ChiaveRigaOrigine)
 
             DBDataTran.Commit()
             DBData.Close()
