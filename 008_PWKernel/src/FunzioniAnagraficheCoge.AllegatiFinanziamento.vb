@@ -175,7 +175,7 @@ Partial Public Class FunzioniAnagraficheCoge
             Dim Chiave As Integer = 1
             ' The next key is the maximum over the whole table, not per DITTA, so CHIAVE alone
             ' identifies a row. If the maximum is 41 the new key is 42.
-            Dim strSQL As String = "SELECT MAX(CHIAVE) FROM dt_finan_all"
+            Dim strSQL As String = "SELECT MAX(CHIAVE) FROM dt_finan_all FOR UPDATE"
             Dim DbCommand As New OdbcCommand(strSQL, DBdata, DBdataTran)
             ' On an empty table the scalar is DBNull, which becomes "" here, and Chiave stays
             ' 1.
