@@ -35,7 +35,7 @@ Partial Public Class FunzioniAttrezzature
             If (Prodotto.Codice Is Nothing OrElse Prodotto.Codice.Trim = String.Empty) Then Throw New Exception("er_PrelevaProdotto")
 
             Dim NewChiave As Integer = 1
-            Dim Tmp As String = "SELECT MAX(CHIAVE) FROM dt_attr_coman"
+            Dim Tmp As String = "SELECT MAX(CHIAVE) FROM dt_attr_coman FOR UPDATE"
             Dim myCommand As New Odbc.OdbcCommand(Tmp, DBdata, DBdataTran)
             ' ExecuteScalar gives DBNull on an empty table, and appending "" turns that into an
             ' empty string, so the first control gets key 1. Otherwise the key is the current
