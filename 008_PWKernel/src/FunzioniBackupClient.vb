@@ -215,7 +215,7 @@ Public Class FunzioniBackupClient
             Dim Chiave As Integer = 1
             Dim CampoChiave As String
 
-            Stringa = "SELECT MAX(CHIAVE) FROM pw_backupclient"
+            Stringa = "SELECT MAX(CHIAVE) FROM pw_backupclient FOR UPDATE"
             Cmd = New OdbcCommand(Stringa, DB, DBTran)
             CampoChiave = Cmd.ExecuteScalar & ""
             ' With no rows MAX returns NULL, which becomes "" here, so numbering starts at 1;
