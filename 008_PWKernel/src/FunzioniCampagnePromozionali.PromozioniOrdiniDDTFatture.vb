@@ -107,9 +107,11 @@ Partial Public Class FunzioniCampagnePromozionali
 
             Dim RigheOrdine As ArrayList = F.RecuperaRigheOrdineVendita(DBdata, ChiaveOrdine, "", False, FunzioniCommenti.ModalitaRestituzioneNota.TextBox, 1)
 
-            ' Every line of the saved order is evaluated, including lines that already carry a
-            ' promotion, unlike the in-transit order path.
+            ' Lines that already carry a promotion are skipped, as on the in-transit order path.
             For Each Riga As FunzioniOrdiniVendita.RigaOrdine In RigheOrdine
+                If Riga.Promozione <> 0 Then
+                    Continue For
+                End If
                 ' Each line type is different, so quantity and product are passed separately next
                 ' to the line. A failing line throws a named exception that the Catch logs before
                 ' returning False. The tables are never cleared here, so whatever earlier lines
