@@ -82,12 +82,12 @@ Partial Public Class Melrotro_ProgProd
                 '*** Valore 
                 cell = New TableCell
                 cell.Width = Unit.Percentage(25)
-                If Utility.IsDate(ObjOrdProd.DataOrdineProd) = True Then
+                If Utility.IsDate(ObjOrdProd.DataOrdineClie) = True Then
                     ' Utility.IsDate decides whether parsing is tried. If it accepts a string that
                     ' is not exactly in yyyyMMdd form, ParseExact throws, the catch below takes
                     ' over, and the whole table is never added to the window. The shown date
                     ' follows the current culture's short date pattern.
-                    cell.Text &= DateTime.ParseExact(ObjOrdProd.DataOrdineProd, "yyyyMMdd",
+                    cell.Text &= DateTime.ParseExact(ObjOrdProd.DataOrdineClie, "yyyyMMdd",
                                    New System.Globalization.DateTimeFormatInfo()).ToShortDateString
                 Else
                     cell.Text = ""

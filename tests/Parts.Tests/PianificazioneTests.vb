@@ -27,4 +27,12 @@ Public Class PianificazioneTests
         Dim Q = Clic(Html & "<a id=""Trascina"" onclick=""" & HttpUtility.HtmlAttributeEncode(Script) & """></a>", "Trascina")
         Assert.True(Q.Contains("&PTST29_Data20240402=29002-0&PTST29_Data20240403=29001-0&"), Q)
     End Sub
+
+    ' A programme's information window: the customer order's date shows that date (PDDOC), the production order's its own (PDDOP).
+    <Fact>
+    Public Sub InfoWindowShowsTheCustomerOrderDate()
+        Sql("INSERT INTO pdpro00f (PDPRG, PDSQF, PDFAM, PDPAR, PDDEP, PDNOC, PDDOC, PDDOP, PDCOC, PDORD, DITTA, STATO) VALUES (29003, 0, 'RTST29', 'PRD-OP1', 'Supporto motore', 4731, 20240310, 20240320, 20240405, 10, '01', '')")
+        Dim Html = Schermo(New GestioneOrdiniProduzione.Melrotro_ProgProd, "app=GestioneOrdiniProduzione&page=9&azione=infoordine&chiavecarico=29003-0&container1=c1&container2=c2&container3=c3")
+        Assert.True(Html.Contains(New Date(2024, 3, 10).ToShortDateString) AndAlso Html.Contains(New Date(2024, 3, 20).ToShortDateString), Html)
+    End Sub
 End Class
