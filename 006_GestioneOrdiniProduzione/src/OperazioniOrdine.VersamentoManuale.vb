@@ -76,7 +76,7 @@ Partial Public Class OperazioniOrdine
             'controllo le nuove difettosita
             Dim numeronuovedif As Integer = 0
             If If(Request("numeronuovedif"), "").Trim <> "" Then numeronuovedif = Integer.Parse(If(Request("numeronuovedif"), ""))
-            If If(Request("confermato"), "").Trim = "aggiungipausa" Then
+            If If(Request("confermato"), "").Trim = "aggiungidifettosita" Then
                 numeronuovedif += 1
             ElseIf If(Request("confermato"), "").Trim = "eliminadifettositanuo" Then
                 numeronuovedif -= 1
@@ -185,7 +185,7 @@ Partial Public Class OperazioniOrdine
             'RECUPERO NUOVE DIFETTOSITA
             Dim numeronuovedif As Integer = 0
             If If(Request("numeronuovedif"), "").Trim <> "" Then numeronuovedif = Integer.Parse(If(Request("numeronuovedif"), ""))
-            If If(Request("confermato"), "").Trim = "aggiungipausa" Then
+            If If(Request("confermato"), "").Trim = "aggiungidifettosita" Then
                 numeronuovedif += 1
             ElseIf If(Request("confermato"), "").Trim = "eliminadifettositanuo" Then
                 numeronuovedif -= 1
