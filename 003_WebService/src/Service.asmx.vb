@@ -543,17 +543,17 @@ Partial Public Class Warehouse
 
                                 TestataLotto = FunzioniControlloQualita.RecuperaTestataLottoDaLottoEsterno(DB, PickingListRow.ProductCode, PWKernel.FunzioniControlloQualita.TipoLotto.Padre, PickingListRow_Withdrawal.LotNumber.Trim(), PickingList.Entity)
                                 If Not TestataLotto.Chiave > 0 Then
-                                    TestataLotto = FunzioniControlloQualita.RecuperaTestataLottoDaLottoEsterno(DB, PickingListRow.ProductCode, PWKernel.FunzioniControlloQualita.TipoLotto.Fittizio, PickingListRow_Withdrawal.LotNumber.Trim(), PickingList.Entity)
+                                    TestataLotto = FunzioniControlloQualita.RecuperaTestataLottoDaLottoEsterno(DBData, DBDataTran, PickingListRow.ProductCode, PWKernel.FunzioniControlloQualita.TipoLotto.Fittizio, PickingListRow_Withdrawal.LotNumber.Trim(), PickingList.Entity)
                                     If Not TestataLotto.Chiave > 0 Then
                                         ' A new fictitious header starts on the main warehouse
                                         ' with today's date, no expiry, and the withdrawal's
                                         ' quantity.
-                                        IdTestataLotto = FunzioniControlloQualita.InserisciTestataLotto(PWKernel.FunzioniControlloQualita.TipoLotto.Fittizio, "", "", Prodotto.Codice, MagazzinoPrincipale, CInt(DateTime.Now.ToString("yyyyMMdd")), 0, PickingListRow_Withdrawal.Quantity, PWKernel.FunzioniControlloQualita.TipoRiferimentoOrigineLotto.Nessuno, 0, 0, "")
+                                        IdTestataLotto = FunzioniControlloQualita.InserisciTestataLotto(DBData, DBDataTran, PWKernel.FunzioniControlloQualita.TipoLotto.Fittizio, "", "", Prodotto.Codice, MagazzinoPrincipale, CInt(DateTime.Now.ToString("yyyyMMdd")), 0, PickingListRow_Withdrawal.Quantity, PWKernel.FunzioniControlloQualita.TipoRiferimentoOrigineLotto.Nessuno, 0, 0, "")
                                         If Not IdTestataLotto > 0 Then
                                             PickingList.ErrorType = ErrorTypeList.Integration
                                             Throw New Exception($"er_InserisciTestataLotto_Fittizio_{Prodotto.Codice}")
                                         End If
-                                        TestataLotto = FunzioniControlloQualita.RecuperaTestataLotto(DB, IdTestataLotto)
+                                        TestataLotto = FunzioniControlloQualita.RecuperaTestataLotto(DBData, DBDataTran, IdTestataLotto)
                                         If Not TestataLotto.Chiave > 0 Then
                                             PickingList.ErrorType = ErrorTypeList.Integration
                                             Throw New Exception($"er_InserisciTestataLotto_Fittizio_{Prodotto.Codice}")

@@ -51,4 +51,16 @@ Public Class PrelievoPalmareLottoMagazzinoTests
         Assert.Equal("TPLML1=TPLML1,TPLML2=TPLML2", CStr(Sql("SELECT GROUP_CONCAT(h.LOTTOINTERNO, '=', g.LOTTOINTERNO ORDER BY p.CHIAVE) FROM dt_maga_list_prel p JOIN dt_lotti_head h ON h.CHIAVE = p.CHIAVETESTATALOTTO " &
             "JOIN dt_lotti_giac g ON g.CHIAVE = p.CHIAVELOTTO JOIN dt_maga_list_rows r ON r.CHIAVE = p.CHIAVERIGALISTA JOIN dt_maga_list l ON l.CHIAVE = r.CHIAVELISTA WHERE l.CODICELISTACONF = 'TPLMC'")))
     End Sub
+
+    ' Warehouse.svc: a withdrawal under the dummy lot number ("000000") followed by a row of a product not on file: the list is refused,
+    ' and the dummy lot made for the first withdrawal goes with it
+    <Fact>
+    Public Sub RefusedListLeavesNoDummyLot()
+        Dati()
+        Dim Riga = Lista.Substring(Lista.IndexOf("{""Key"":0,""ProductCode"""), Lista.Length - Lista.IndexOf("{""Key"":0,""ProductCode""") - 2)
+        Dim Due = Lista.Replace(Riga, Riga.Replace("TPLML1", "000000") & "," & Riga.Replace("TPLMP", "TPLMZ"))
+        Dim R = Send("POST", "Warehouse.svc/SendPickingList", Due, "Authorization", Basic("warehouse", "warehouse-pw"), "Company", "01", "UserCode", "pwnet", "Language", "IT")
+        Assert.NotEqual("0", JsonValue(R.Body, "ErrorType"))
+        Assert.Equal(0, CInt(Sql("SELECT COUNT(*) FROM dt_lotti_head WHERE CODICEPRODOTTO = 'TPLMP' AND TIPOLOTTO = 'X'")))
+    End Sub
 End Class
