@@ -480,11 +480,17 @@ Partial Public Class PegasoMobile
 
             SqlQuery = SqlQuery & SqlQueryAppo
             Dim last_elem As Integer = 0
-            ' Keyset paging: only rows with CHIAVE below the key from pw-last-id are returned. A
-            ' missing, non-numeric, zero or negative header gives the first page.
+            ' Keyset paging: only rows that come after the row with the key from pw-last-id in the
+            ' order below are returned (CHIAVE below it, or for Consumed and Approved approval date
+            ' and CHIAVE below its own). A missing, non-numeric, zero or negative header gives the
+            ' first page.
             Integer.TryParse(If(GetDataFromHeaders(ctx, "pw-last-id"), ""), last_elem)
             If last_elem > 0 Then
-                SqlQuery &= $" AND CHIAVE < {last_elem}"
+                If Type = HumanResources.PermitInfoType.Consumed OrElse Type = HumanResources.PermitInfoType.Approved Then
+                    SqlQuery &= $" AND (DATAAPPROVAZIONE, CHIAVE) < (SELECT DATAAPPROVAZIONE, CHIAVE FROM dt_giustif_rich WHERE CHIAVE = {last_elem})"
+                Else
+                    SqlQuery &= $" AND CHIAVE < {last_elem}"
+                End If
             End If
 
 
@@ -506,7 +512,7 @@ Partial Public Class PegasoMobile
                 max_element = 100
             End If
 
-            ' The offset is always 0, because paging moves through the CHIAVE filter, not through
+            ' The offset is always 0, because paging moves through the pw-last-id filter, not through
             ' the offset.
             SqlQuery &= Utility.SQL_Paginate(0, max_element)
 

@@ -143,4 +143,37 @@ Public Class ServiziAppPalmareTests
             Sql("DELETE FROM pw_accessi_mobile WHERE DEVICE = 't-sw3'")
         End Try
     End Sub
+
+    ' The employee's closed requests (type 2) come last approved first, a page of one at a time (pw-max-elements) after the key the
+    ' previous page ended on (pw-last-id): the pages hold every request once, also when a later request was approved before an earlier one.
+    <Fact>
+    Public Sub ClosedPermitsPageByApprovalDate()
+        Sql("INSERT INTO an_hr_dipendenti (CODICE, NOME, COGNOME, RESPONSABILE, APPROVAZIONEPERMESSI, DITTA) VALUES ('TSWD1', 'Anna', 'Capo', '', 1, '01')")
+        Sql("INSERT INTO an_utenti_leel (CODICEUTENTE, DITTA, TIPOELEMENTO, CODICEELEMENTO) VALUES ('pwnet', '01', 2, 'TSWD1')")
+        Sql("INSERT INTO an_hr_giustif (CODICE, DESCRIZIONE, RICHIESTAAPPROVAZIONE, DITTA) VALUES ('TSWG', 'Permesso', 1, '01')")
+        Sql("INSERT INTO dt_giustif_rich (CHIAVE, DIPENDENTE, DATARICHIESTA, CODGIUSTIF, DATAINIZIO, DATAFINE, NOTA, RESPONSABILE, STATOAPPROVAZIONE, DATAAPPROVAZIONE, USERAPPROVAZIONE, DITTA) VALUES " &
+            "(991961, 'TSWD1', 20261201, 'TSWG', '2026-12-21 08:00:00', '2026-12-21 12:00:00', 'Prima', '', 4, '2026-12-10 09:00:00', 'pwnet', '01'), " &
+            "(991962, 'TSWD1', 20261202, 'TSWG', '2026-12-22 08:00:00', '2026-12-22 12:00:00', 'Seconda', '', 3, '2026-12-03 09:00:00', 'pwnet', '01'), " &
+            "(991963, 'TSWD1', 20261203, 'TSWG', '2026-12-23 08:00:00', '2026-12-23 12:00:00', 'Terza', '', 4, '2026-12-05 09:00:00', 'pwnet', '01')")
+        Try
+            Dim Token = MobileToken("t-sw4")
+            Dim Chiavi As New List(Of String)
+            Dim Ultima = ""
+            For Pagina = 1 To 5
+                Dim R = Send("GET", "PegasoMobile.svc/HR/permits?query=&type=2", Nothing, "Authorization", "Bearer " & Token, "pw-device", "t-sw4", "pw-user", "pwnet", "pw-max-elements", "1", "pw-last-id", Ultima)
+                Assert.True(R.Status = HttpStatusCode.OK, R.Body)
+                Dim Pag = Text.RegularExpressions.Regex.Matches(R.Body, """key"":(\d+)").Cast(Of Text.RegularExpressions.Match)().Select(Function(M) M.Groups(1).Value).ToList()
+                If Pag.Count = 0 Then Exit For
+                Chiavi.AddRange(Pag)
+                Ultima = Pag.Last()
+            Next
+            Assert.Equal({"991961", "991963", "991962"}, Chiavi)
+        Finally
+            Sql("DELETE FROM dt_giustif_rich WHERE CHIAVE IN (991961, 991962, 991963)")
+            Sql("DELETE FROM an_hr_giustif WHERE CODICE = 'TSWG'")
+            Sql("DELETE FROM an_utenti_leel WHERE CODICEUTENTE = 'pwnet' AND CODICEELEMENTO = 'TSWD1'")
+            Sql("DELETE FROM an_hr_dipendenti WHERE CODICE = 'TSWD1'")
+            Sql("DELETE FROM pw_accessi_mobile WHERE DEVICE = 't-sw4'")
+        End Try
+    End Sub
 End Class
