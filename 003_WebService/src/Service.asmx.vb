@@ -166,7 +166,7 @@ Partial Public Class Warehouse
                                 ' lot for the list's Entity.
                                 TestataLotto = FunzioniControlloQualita.RecuperaTestataLottoDaLottoInterno(DB, PickingListRow_Withdrawal.LotNumber.Trim(), Prodotto.Codice)
                                 If Not TestataLotto.Chiave > 0 Then
-                                    TestataLotto = FunzioniControlloQualita.RecuperaTestataLottoDaLottoEsterno(DB, PickingListRow.ProductCode, PWKernel.FunzioniControlloQualita.TipoLotto.Padre, PickingListRow_Withdrawal.LotNumber.Trim(), PickingList.Entity)
+                                    TestataLotto = FunzioniControlloQualita.RecuperaTestataLottoDaLottoEsterno(DBData, DBDataTran, PickingListRow.ProductCode, PWKernel.FunzioniControlloQualita.TipoLotto.Padre, PickingListRow_Withdrawal.LotNumber.Trim(), PickingList.Entity)
 
                                     ' With MODALITASECOM enabled, an unknown external lot is
                                     ' created from the lot and expiry dates sent with the
