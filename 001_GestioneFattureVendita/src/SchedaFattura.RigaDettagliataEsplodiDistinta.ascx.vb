@@ -87,7 +87,7 @@ Partial Public Class SchedaFattura
             ' Nothing is turned into an empty string before validation, so the link always carries
             ' a codice value.
             LinkVisProd &= "&codice=" & Utility.ValidateString(If(CodiceProdotto, ""), TelnoVan.TelnoVan.MatchType.NoSpecial)
-            LinkVisProd &= "&codice=visualizza"
+            LinkVisProd &= "&modalitascheda=visualizza"
 
             Cell.Attributes.Add("ondblclick", Utility.CreaScriptCambioTab("default.aspx?" & LinkVisProd, ""))
 

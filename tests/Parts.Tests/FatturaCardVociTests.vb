@@ -1,5 +1,6 @@
 ' 001 invoice card entries that hang on stored values: a product row's menu offers its reprice, references and weights entries
-' (the row kind 1 the program stores), and the e-invoice menu's "XML semplificato" writes the XML of a new invoice (state Nessuno).
+' (the row kind 1 the program stores), and the e-invoice menu's "XML semplificato" writes the XML of a new invoice (state Nessuno);
+' with product photos shown, a double click on a row's photo opens the product's card in view mode.
 Public Class FatturaCardVociTests
     Private Const App = "app=GestioneFattureVendita&page="
 
@@ -63,6 +64,28 @@ Public Class FatturaCardVociTests
             Assert.True(Clic(Html, {"azione=inseriscirigalibera"}) <> "", Html & Log())
         Finally
             Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE='GESTISCIFATTURE'")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ProductPhotoOpensTheProductCardInViewMode()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        ' The site's picture for a product with no photo of its own, a 1 x 1 PNG.
+        Dim Segnaposto = Path.Combine(L.RootPath, "Images", "Templates", "ProdottiNonDisponibili.png")
+        Try
+            Dim K = FatturaInModifica(L, "FTA/2837")
+            Directory.CreateDirectory(Path.GetDirectoryName(Segnaposto))
+            File.WriteAllBytes(Segnaposto, Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAIAAACQd1PeAAAADElEQVR4nGP4z8AAAAMBAQDJ/pLvAAAAAElFTkSuQmCC"))
+            Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'VISUALIZZAFOTOPRODOTTO', 'true')")
+            Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellarighe&chiavefattura=" & K & "&container2=C2", L)
+            Dim Script = HttpUtility.HtmlDecode(Regex.Match(Html, "ondblclick=""([^""]*GestioneProdotti[^""]*)""[^>]*>\s*<img").Groups(1).Value)
+            Assert.True(Script <> "", Html & Log())
+            Dim Url = HttpUtility.ParseQueryString(Clic("<a id=""Tab"" onclick=""" & HttpUtility.HtmlAttributeEncode("var top = window; " & Script) & """></a>", "Tab"))("url")
+            Dim Query = HttpUtility.ParseQueryString(Url.Substring(Url.IndexOf("?"c) + 1))
+            Assert.True(Query("codice") = "ART-DA1" AndAlso Query("modalitascheda") = "visualizza", Url)
+        Finally
+            Altri("Pulisci") : Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneFattureVendita' AND FUNZIONE IN ('GESTISCIFATTURE', 'VISUALIZZAFOTOPRODOTTO')")
+            If File.Exists(Segnaposto) Then File.Delete(Segnaposto)
         End Try
     End Sub
 End Class
