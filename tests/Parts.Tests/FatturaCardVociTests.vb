@@ -70,12 +70,12 @@ Public Class FatturaCardVociTests
     <Fact>
     Public Sub ProductPhotoOpensTheProductCardInViewMode()
         Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
-        ' The site's picture for a product with no photo of its own, a 1 x 1 PNG.
+        ' The site's picture for a product with no photo of its own, laid under the host's root as start.sh lays it.
         Dim Segnaposto = Path.Combine(L.RootPath, "Images", "Templates", "ProdottiNonDisponibili.png")
         Try
             Dim K = FatturaInModifica(L, "FTA/2837")
             Directory.CreateDirectory(Path.GetDirectoryName(Segnaposto))
-            File.WriteAllBytes(Segnaposto, Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAIAAACQd1PeAAAADElEQVR4nGP4z8AAAAMBAQDJ/pLvAAAAAElFTkSuQmCC"))
+            File.Copy(Path.Combine(Repo, "017_PWNET", "src", "Images", "Templates", "ProdottiNonDisponibili.png"), Segnaposto, True)
             Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneFattureVendita', 'VISUALIZZAFOTOPRODOTTO', 'true')")
             Dim Html = Schermo(New GestioneFattureVendita.SchedaFattura, App & "6&azione=caricatabellarighe&chiavefattura=" & K & "&container2=C2", L)
             Dim Script = HttpUtility.HtmlDecode(Regex.Match(Html, "ondblclick=""([^""]*GestioneProdotti[^""]*)""[^>]*>\s*<img").Groups(1).Value)
