@@ -2274,6 +2274,13 @@ Public Class WarehousePicking
                         Dim PesoPrelievo As String = strTargetWh.Split(";"c)(8)
                         Integer.TryParse(strTargetWh.Split(";"c)(9), PalletsPrelievo)
                         Integer.TryParse(strTargetWh.Split(";"c)(10), ColliPrelievo)
+
+                        'Inserisce il prelievo raggruppato nella riga
+                        If Me.FunzioniMagazzino.InserisciPrelievoListaMovimentazione(DBData, DBDataTran, IDListaMovimentazione, currRow.Key, Date.Now.ToString("yyyyMMdd"), valore, False, TestataLottoPrelievo, GiacenzaLottoPrelievo, strCodMagOrigine, strCodMagDestinazione,
+                                                                                     UbicazioneOriginePrelievo, UbicazioneDestinazionePrelievo, False, OrigineRiga.Picking, SerialLabelNumber, UMPesoPrelievo, PesoPrelievo, PalletsPrelievo, ColliPrelievo) <= 0 Then
+                            PickingList.ErrorType = ErrorTypeList.GenericError
+                            Throw New Exception("er_InserisciPrelievoListaMovimentazione_" & currRow.Key)
+                        End If
                     End While
 
                     'Aggiorna il campo QUANTITACOMPLETATA

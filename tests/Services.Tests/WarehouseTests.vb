@@ -138,4 +138,24 @@ Public Class WarehouseTests
         Assert.Equal(2D, CDec(Sql("SELECT QUANTITACOMPLETATA FROM dt_maga_list_rows WHERE CHIAVELISTA = ? AND CODICEPRODOTTO = 'TSWH1'", K)))
         Assert.Equal("TSWHU2", CStr(Sql("SELECT p.UBICAZIONEDESTINAZIONE FROM dt_maga_list_prel p JOIN dt_maga_list_rows r ON r.CHIAVE = p.CHIAVERIGALISTA WHERE r.CHIAVELISTA = ?", K)))
     End Sub
+
+    <Fact>
+    Public Sub HandheldSendsPickingListInSecondaryMode()
+        ' the company's MODALITASECOM: the withdrawals of a row are grouped and stored as well
+        Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, VALORI, CONDIZIONE) VALUES ('01', 'LISTEMAGAZZINO', 'TSWHC', 1, 'Liste dei test', 'SN', 'TSWHC', '')")
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, UTENTE, PROGRAMMA, GRUPPOFUNZIONI, FUNZIONE, VALORE) VALUES ('01', '', '', 'GestioneMagazzino', '', 'MODALITASECOM', 'True')")
+        Try
+            Dim Prelievo = "{""WDate"":""20261214"",""Quantity"":2,""OriginSite"":""TSWHU1"",""DestinationSite"":""TSWHU2"",""LotNumber"":"""",""SerialLabelNumber"":"""",""SerialCodeNumber"":"""",""UMWeight"":"""",""PalletCode"":"""",""BoxCode"":""""}"
+            Dim Lista = "{""Key"":0,""Description"":""Lista dal lettore"",""Type"":0,""OriginWarehouse"":""TSWHM"",""DestinationWarehouse"":""TSWHM"",""User"":""pwnet"",""Entity"":"""",""ConfigurationCode"":""TSWHC"",""OriginSiteDefault"":"""",""DestinationSiteDefault"":""""," &
+                """RowsList"":[{""Key"":0,""ProductCode"":""TSWH1"",""UnitOfMeasure"":""NR"",""Quantity"":4,""CompletedQuantity"":4,""OriginWarehouse"":""TSWHM"",""DestinationWarehouse"":""TSWHM""," &
+                """WithdrawalsList"":[" & Prelievo & "," & Prelievo & "]}]}"
+            Dim R = Send("POST", "WarehousePicking.svc/SendPickingList", Lista, "Authorization", Basic("warehouse", "warehouse-pw"), "Company", "01")
+            Assert.Equal("0", JsonValue(R.Body, "ErrorType"))
+            Dim K = CInt(Sql("SELECT CHIAVE FROM dt_maga_list WHERE CODICELISTACONF = 'TSWHC'"))
+            Assert.Equal(4D, CDec(Sql("SELECT SUM(p.QUANTITA) FROM dt_maga_list_prel p JOIN dt_maga_list_rows r ON r.CHIAVE = p.CHIAVERIGALISTA WHERE r.CHIAVELISTA = ?", K)))
+            Assert.Equal(1, CInt(Sql("SELECT COUNT(*) FROM dt_maga_list_prel p JOIN dt_maga_list_rows r ON r.CHIAVE = p.CHIAVERIGALISTA WHERE r.CHIAVELISTA = ? AND p.UBICAZIONEDESTINAZIONE = 'TSWHU2'", K)))
+        Finally
+            Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA = 'GestioneMagazzino' AND FUNZIONE = 'MODALITASECOM'")
+        End Try
+    End Sub
 End Class
