@@ -501,7 +501,7 @@ Public Class eCommerceService
             Dim ObjVettEntita As PWKernel.FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementiDaRagioneSociale(DBData, DBDataTran, RagioneVettore, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.MioIndirizzo, False, False, False, False, "", False)
             If Not String.Concat(ObjVettEntita.Codice, "").Trim = "" Then
                 If Not FunzioniElementi.ModificaElemento(DBData, DBDataTran, ObjVettEntita.Codice, ObjVettEntita.Tipo, RagioneVettore, ObjVettEntita.PartitaIVA, ObjVettEntita.ClienteFatturazione, ObjVettEntita.Persona, ObjVettEntita.Lingua, ObjVettEntita.Nazione, ObjVettEntita.Zona, ObjVettEntita.Valuta, ObjVettEntita.CategoriaAppartenenza, ObjVettEntita.Sigla) Then Throw New Exception("er_ModificaElemento_" & ObjVettEntita.Codice)
-                Return ""
+                Return ObjVettEntita.Codice
             Else
                 Return ""
             End If

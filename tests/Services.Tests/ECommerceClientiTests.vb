@@ -55,7 +55,7 @@ Public Class ECommerceClientiTests
     End Sub
 
     <Fact>
-    Public Sub InvoiceOfNewItalianCustomerWrittenWithItsRows()
+    Public Sub InvoiceOfNewItalianCustomerWrittenWithItsRowsAndCarrier()
         ' the installation's code structure of the web customers (R and five digits), the product and the goods' warehouse SR
         Sql("INSERT INTO pw_confcodici (DITTA, GRUPPO, CODICE, ORDINE, DESCRIZIONE, TIPO, LUNGHEZZA, VALORI, TABELLA, DATABASE, RICERCACODICE, RICERCADESCRIZIONE, CONDIZIONE, STATO, ELEMENTI, LUNGHEZZAFISSA, SIGLA) VALUES " &
             "('01', 'ELEMENTO', 'ECOMMERCE', 1, 'Numero', 'NM', 5, '', '', '', '', '', '', '', '', '', '')")
@@ -68,22 +68,24 @@ Public Class ECommerceClientiTests
         Sql("INSERT INTO pw_caustpdoc (CICLO, CODCAUSALE, FATVEN, FATPRO, DITTA) VALUES (0, 'SV', 'FTW', '', '01')")
         Sql("INSERT INTO an_assogiva (CODICE, DESCRIZIONE, ALIQUOTA, CODXOMAGGIO, NATURA, DITTA) VALUES ('001', 'Iva 22', 22, '', '', '01')")
         Sql("INSERT INTO an_modpag (CODICE, DESCRIZIONE, CODTRASM, DITTA) VALUES ('TSIBB', 'Bonifico web', 'MP05', '01')")
+        Sql("INSERT INTO an_enti (CODICE, RAGIONE, RAGIONESOCIALE, TIPO, CLIENTEFATTURAZIONE, NAZIONE, DITTA) VALUES ('TSECV', 'Corriere web', 'Corriere web', 'VETTORE', '', 82, '01')")
         Dim Cliente = "{""Code"":4401,""BusinessName"":""Mario Verdi"",""Type"":4,""PersonType"":2,""VATCode"":"""",""RecipientCode"":""0000000"",""PecEmail"":"""",""FiscalCode"":""RSSMRA80A01H501U"",""Nation"":""IT""," &
             """Address"":{""Code"":1,""Address"":""Via Po"",""CivicNumber"":""1"",""City"":""Torino"",""Province"":""TO"",""ZipCode"":""10100"",""Nation"":""IT"",""Phone"":"""",""Email"":""m@example.com"",""Fax"":"""",""WebSite"":"""",""Mobile"":""""}}"
-        Dim Fattura = "{""Company"":1,""Number"":""771"",""Date"":20261214,""Causal"":1,""Nominee"":" & Cliente & ",""InvoicingClient"":" & Cliente & ",""Value"":""EUR"",""GoodsOrigin"":""IT"",""PaymentTerm"":""TSIBB""," &
+        Dim Fattura = "{""Company"":1,""Number"":""771"",""Date"":20261214,""Causal"":1,""Nominee"":" & Cliente & ",""InvoicingClient"":" & Cliente & ",""Value"":""EUR"",""GoodsOrigin"":""IT"",""PaymentTerm"":""TSIBB"",""Carrier"":""Corriere web""," &
             """Rows"":[{""ProductCode"":""TSECI1"",""ProductDesc"":""Casco"",""RowType"":1,""UnitOfMeasure"":""PZ"",""Quantity"":2,""Price"":50,""VATCode"":""22""}]}"
         Try
             Assert.Equal("true", Send("POST", "eCommerceService.svc/SendInvoice", Fattura).Body)
             Dim K = Sql("SELECT CHIAVE FROM dt_fatven_head WHERE NUMEROFATTURA = 'R2600771'")
             Assert.Equal("Mario Verdi", Sql("SELECT e.RAGIONE FROM dt_fatven_head f JOIN an_enti e ON e.CODICE = f.INTESTATARIO WHERE f.CHIAVE = ?", K))
             Assert.Equal(2D, CDec(Sql("SELECT QUANTITA FROM dt_fatven_rows WHERE CHIAVEFATTURA = ? AND CODICEARTICOLO = 'TSECI1'", K)))
+            Assert.Equal("TSECV", Sql("SELECT VETTORE FROM dt_fatven_head WHERE CHIAVE = ?", K)) ' the carrier the invoice names, found by its name
         Finally
             Sql("DELETE FROM dt_fatven_rows WHERE CHIAVEFATTURA IN (SELECT CHIAVE FROM dt_fatven_head WHERE NUMEROFATTURA = 'R2600771')")
             Sql("DELETE FROM dt_fatven_head WHERE NUMEROFATTURA = 'R2600771'")
             Sql("DELETE FROM an_enti_indi WHERE ELEMENTO IN (SELECT CODICE FROM an_enti WHERE RAGIONE = 'Mario Verdi')")
             Sql("DELETE FROM an_enti_pfin WHERE ELEMENTO IN (SELECT CODICE FROM an_enti WHERE RAGIONE = 'Mario Verdi')")
             Sql("DELETE FROM an_enti_blk WHERE ELEMENTO IN (SELECT CODICE FROM an_enti WHERE RAGIONE = 'Mario Verdi')")
-            Sql("DELETE FROM an_enti WHERE RAGIONE = 'Mario Verdi'")
+            Sql("DELETE FROM an_enti WHERE RAGIONE = 'Mario Verdi' OR CODICE = 'TSECV'")
             Sql("DELETE FROM pw_confcodici WHERE GRUPPO = 'ELEMENTO' AND CODICE = 'ECOMMERCE'")
             Sql("DELETE FROM an_prod WHERE CODICE = 'TSECI1'")
             Sql("DELETE FROM an_magazzini WHERE CODICE = 'SR'")
