@@ -510,14 +510,14 @@ Partial Public Class Warehouse
                         ' With Inclusione a site found in the list is rejected. With Esclusione a
                         ' site missing from the list is rejected.
                         If ParametriLista.UtilizzoUbiOri = PWKernel.FunzioniMagazzino.UtilizzoListaUbicazione.Inclusione Then
-                            ' String.Contains matches substrings, so site "A1" is also found in a
-                            ' list holding "A10".
-                            If ParametriLista.ListaUbiOrigine.Contains(Ubicazione.Codice) Then
+                            ' The list holds codes separated by commas; a site matches a whole
+                            ' code only, so site "A1" is not found in a list holding "A10".
+                            If ParametriLista.ListaUbiOrigine.Split(","c).Select(Function(u) u.Trim).Contains(Ubicazione.Codice) Then
                                 Return False
                             End If
                         Else
                             If ParametriLista.UtilizzoUbiOri = PWKernel.FunzioniMagazzino.UtilizzoListaUbicazione.Esclusione Then
-                                If Not ParametriLista.ListaUbiOrigine.Contains(Ubicazione.Codice) Then
+                                If Not ParametriLista.ListaUbiOrigine.Split(","c).Select(Function(u) u.Trim).Contains(Ubicazione.Codice) Then
                                     Return False
                                 End If
                             End If
@@ -527,12 +527,12 @@ Partial Public Class Warehouse
                 Case Else
                     If ParametriLista.ListaUbiDestinazione?.Trim <> "" Then
                         If ParametriLista.UtilizzoUbiDest = PWKernel.FunzioniMagazzino.UtilizzoListaUbicazione.Inclusione Then
-                            If ParametriLista.ListaUbiDestinazione.Contains(Ubicazione.Codice) Then
+                            If ParametriLista.ListaUbiDestinazione.Split(","c).Select(Function(u) u.Trim).Contains(Ubicazione.Codice) Then
                                 Return False
                             End If
                         Else
                             If ParametriLista.UtilizzoUbiDest = PWKernel.FunzioniMagazzino.UtilizzoListaUbicazione.Esclusione Then
-                                If Not ParametriLista.ListaUbiDestinazione.Contains(Ubicazione.Codice) Then
+                                If Not ParametriLista.ListaUbiDestinazione.Split(","c).Select(Function(u) u.Trim).Contains(Ubicazione.Codice) Then
                                     Return False
                                 End If
                             End If

@@ -391,8 +391,8 @@ Partial Public Class Warehouse
                                     If oItem.Quantita > 0 Then
                                         If oItem.Magazzino = oRow.MagazzinoOrigine Then
                                             If oConfig.UtilizzoUbiOri = FunzioniMagazzino.UtilizzoListaUbicazione.Nessuno _
-                                            OrElse (oConfig.UtilizzoUbiOri = FunzioniMagazzino.UtilizzoListaUbicazione.Escludi AndAlso Not oConfig.ListaUbiOrigine.Contains(oItem.Ubicazione)) _
-                                            OrElse (oConfig.UtilizzoUbiOri = FunzioniMagazzino.UtilizzoListaUbicazione.Includi AndAlso oConfig.ListaUbiOrigine.Contains(oItem.Ubicazione)) Then
+                                            OrElse (oConfig.UtilizzoUbiOri = FunzioniMagazzino.UtilizzoListaUbicazione.Escludi AndAlso Not oConfig.ListaUbiOrigine.Split(","c).Select(Function(u) u.Trim).Contains(oItem.Ubicazione)) _
+                                            OrElse (oConfig.UtilizzoUbiOri = FunzioniMagazzino.UtilizzoListaUbicazione.Includi AndAlso oConfig.ListaUbiOrigine.Split(","c).Select(Function(u) u.Trim).Contains(oItem.Ubicazione)) Then
 
                                                 Dim oStock As New PickingList_Row_Stock
                                                 With oStock
@@ -443,8 +443,8 @@ Partial Public Class Warehouse
                                     If oItemWM.Quantita > 0 Then
                                         If oItemWM.Magazzino = oRow.MagazzinoOrigine Then
                                             If oConfig.UtilizzoUbiOri = FunzioniMagazzino.UtilizzoListaUbicazione.Nessuno _
-                  OrElse (oConfig.UtilizzoUbiOri = FunzioniMagazzino.UtilizzoListaUbicazione.Escludi AndAlso Not oConfig.ListaUbiOrigine.Contains(oItemWM.Ubicazione)) _
-                  OrElse (oConfig.UtilizzoUbiOri = FunzioniMagazzino.UtilizzoListaUbicazione.Includi AndAlso oConfig.ListaUbiOrigine.Contains(oItemWM.Ubicazione)) Then
+                  OrElse (oConfig.UtilizzoUbiOri = FunzioniMagazzino.UtilizzoListaUbicazione.Escludi AndAlso Not oConfig.ListaUbiOrigine.Split(","c).Select(Function(u) u.Trim).Contains(oItemWM.Ubicazione)) _
+                  OrElse (oConfig.UtilizzoUbiOri = FunzioniMagazzino.UtilizzoListaUbicazione.Includi AndAlso oConfig.ListaUbiOrigine.Split(","c).Select(Function(u) u.Trim).Contains(oItemWM.Ubicazione)) Then
 
                                                 Dim oStockWM As New PickingList_Row_Stock
                                                 With oStockWM

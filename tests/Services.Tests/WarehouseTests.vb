@@ -80,6 +80,9 @@ Public Class WarehouseTests
         Assert.Equal("TSWH1", JsonValue(D.Body, "ProductCode"))
         Assert.Contains("""Quantity"":7.000000,""Site"":""TSWHU1""", D.Body)
         Assert.Contains("""DestinationSite"":""TSWHU2""", D.Body)
+        ' a configuration that offers only the listed origin locations (UTILIZZOUBIORI 1): TSWHU10 is listed, TSWHU1 is not
+        Sql("UPDATE dt_maga_list_preset SET UTILIZZOUBIORI = 1, LISTAUBIORIGINE = 'TSWHU10' WHERE CODICE = 'TSWHC'")
+        Assert.DoesNotContain("""Site"":""TSWHU1""", Send("GET", "Warehouse.svc/GetPickingListDetails?ListKey=" & K, Nothing, H).Body)
         Assert.Equal("[]", Send("GET", "Warehouse.svc/GetOpenLists?Type=0&Code=TSWHC", Nothing, H).Body) ' complete: closed
         Assert.Equal("true", Send("POST", "Warehouse.svc/LockPickingList?ListKey=" & K & "&EmployeeCode=pwnet", Nothing, H).Body)
         Dim O = Send("GET", "Warehouse.svc/GetOpenLists?Type=0&Code=TSWHC", Nothing, H)
@@ -157,5 +160,13 @@ Public Class WarehouseTests
         Finally
             Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA = 'GestioneMagazzino' AND FUNZIONE = 'MODALITASECOM'")
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub SiteCheckMatchesWholeCodesOfTheList()
+        ' UTILIZZOUBIDEST 0: a location missing from the list is refused; TSWHU1 is not listed, TSWHU10 is
+        Sql("UPDATE dt_maga_list_preset SET UTILIZZOUBIDEST = 0, LISTAUBIDESTINAZIONE = 'TSWHU10,TSWHU2' WHERE CODICE = 'TSWHC'")
+        Assert.Equal("false", Send("GET", "Warehouse.svc/CheckSiteCode?ConfigurationCode=TSWHC&SiteCode=TSWHU1", Nothing, H).Body)
+        Assert.Equal("true", Send("GET", "Warehouse.svc/CheckSiteCode?ConfigurationCode=TSWHC&SiteCode=TSWHU2", Nothing, H).Body)
     End Sub
 End Class
