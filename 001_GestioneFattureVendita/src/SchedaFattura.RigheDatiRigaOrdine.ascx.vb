@@ -323,6 +323,7 @@ Partial Public Class SchedaFattura
 
           tc = New TableCell
           tc.Width = Unit.Percentage(6)
+          Prodotto = FunzioniProdotti.PrelevaProdotto(DBData, RigaOrdine.Prodotto)
           Dim FattoreConversionePeso As Decimal = Utility.ConversionePesoProdotti(DBData, Prodotto.UnitaMisuraPeso, Prodotto.Peso)
           ' The remaining quantity is Quantita minus QuantitaAllestimento minus
           ' QuantitaBollettazione. For example, 10 - 2 - 3 = 5, which is multiplied by the weight

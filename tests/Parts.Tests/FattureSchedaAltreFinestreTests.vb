@@ -59,6 +59,22 @@ Partial Public Class FattureFinestreTests
         End Try
     End Sub
 
+    ' An open order's row of 2 x ART-DW1, a product of 0.5 KG each, offered on the rows tab shows its weight: 1 KG.
+    <Fact>
+    Public Sub RowsTabShowsAnOpenOrderRowsWeight()
+        Try
+            Dim L = Prepara(), K = Fattura(L, "0068")
+            Sql("UPDATE an_prod SET PESO=0.5, UMPESO='KG' WHERE CODICE='ART-DW1'")
+            Sql("INSERT INTO dt_ordven_head (NUMEROORDINE, DATAORDINE, INTESTATARIO, CLIENTEFATTURAZIONE, CAUSALE, MODALITAPAGAMENTO, VALUTA, AVANZAMENTOFATTURAZIONE, DITTA) VALUES ('ORW/1', 20240301, 'CLTSTW', 'CLTSTW', 'FW', 'TSTWB', 'EUR', 'N', '01')")
+            Sql("INSERT INTO dt_ordven_rows (CHIAVEORDINE, NUMEROORDINE, DATAORDINE, CODICEARTICOLO, DESCRIZIONEARTICOLO, UM, UMVEN, QUANTITA, QTAVEN, PREZZO, PRZVEN, CAMBIO, VALUTA, CAUSALE, CODICEIVA, SALDATO, TIPORIGA, MAGAZZINO, DITTA) VALUES (?, 'ORW/1', 20240301, 'ART-DW1', 'Vite ordine finestre', 'PZ', 'PZ', 2, 2, 10, 10, 1, 'EUR', 'FW', 'W22', 'false', 1, 'MAGW1', '01')", CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordven_head WHERE NUMEROORDINE='ORW/1'")))
+            Dim Html = SchedaTab(L, K, "righe")
+            Assert.True(Html.Contains("Vite ordine finestre") AndAlso Regex.IsMatch(Html, ">1[.,]00 KG<"), Html & Log())
+        Finally
+            Sql("DELETE FROM dt_ordven_rows WHERE NUMEROORDINE='ORW/1'")
+            PulisciScheda()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub PackagingWindowSavesAPackagingGroupOfTheRow()
         Try
