@@ -73,7 +73,7 @@ Public Class WELDAREL_FatturaVendita
             End If
 
             'Dati Intestatario
-            Dim Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(DBData, TestataFattura.IntestatarioOriginale, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.NessunIndirizzo, False, True, False, False, False)
+            Dim Intestatario As PWKernel.FunzioniElementi.AnagraficaElementi = FunzioniElementi.PrelevaAnagraficaElementi(DBData, TestataFattura.IntestatarioOriginale, PWKernel.FunzioniElementi.ModalitaRecuperoindirizzi.Predefinita, False, True, False, False, False)
             ' A customer without a code is treated as not found, and the message carries the
             ' customer code.
             If If(Intestatario.Codice, "").Trim = "" Then

@@ -97,6 +97,28 @@ Public Class LayoutFattureTests
         End Try
     End Sub
 
+    ' WELDAREL's Siberix layout (the print dispatch now takes its RDLC report; reached here by its type name) prints the customer's
+    ' default address and VAT number in the header.
+    <Fact>
+    Public Sub WeldarelSiberixLayoutPrintsTheCustomersAddress()
+        Dim L = CType(Altri("LoginAltri"), StrutturaLogin)
+        Sql("INSERT INTO an_registriiva (CODICE, DESCRIZIONE, DITTA) VALUES ('VA', 'Vendite altri lavori', '01')")
+        Try
+            Dim K = CInt(Altri("FatturaDaTransito", L, CInt(Altri("PreparaRigaDDT")), "FTA-0407", ""))
+            Dim T = GetType(GestioneFattureVendita.OperazioniFatture).Assembly.GetType("GestioneFattureVendita.WELDAREL_FatturaVendita")
+            Dim Percorso = CStr(T.GetMethod("GeneraStampa").Invoke(Activator.CreateInstance(T, L, L.RootPath & "\PWNET\Applications\GestioneFattureVendita\Dictionary"), New Object() {K}))
+            Dim F = New TelnoVan.TelnoVan(L).DecryptData(Percorso)
+            Dim Testo = ""
+            Using D = UglyToad.PdfPig.PdfDocument.Open(F)
+                Testo = String.Join(" ", D.GetPages().Select(Function(p) p.Text))
+            End Using
+            Assert.True(Testo.Contains("FTA-0407") AndAlso Testo.Contains("Via Milano") AndAlso Testo.Contains("01234567897"), Testo & Log())
+        Finally
+            Altri("Pulisci")
+            Sql("DELETE FROM an_registriiva WHERE CODICE='VA' AND DESCRIZIONE='Vendite altri lavori'")
+        End Try
+    End Sub
+
     ' PELSAVIASPAGNA, an invoice of 60 delivery note rows: the footer at each page break is its own, in Spanish, not another layout's.
     <Fact>
     Public Sub PelsaviaSpagnaPageBreakFooterIsItsOwn()
