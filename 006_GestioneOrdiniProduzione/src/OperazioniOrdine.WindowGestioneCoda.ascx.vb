@@ -107,7 +107,7 @@ Partial Public Class OperazioniOrdine
             End If
 
             'commit transaction
-            TrnPw.Commit() : CnPW.Close()
+            TrnPw.Commit() : TrnPw = Nothing : CnPW.Close()
 
             ' The job is launched only after the commit, so the new mode is already saved when
             ' it starts. A failure from here on does not undo the mode change.
@@ -132,8 +132,8 @@ Partial Public Class OperazioniOrdine
 
         Catch ex As Exception
             Utility.LogRecord(ex, Login.Utente)
-            ' TrnPw is still Nothing when the failure happens before BeginTransaction, for
-            ' example while opening a connection.
+            ' TrnPw is Nothing when the failure happens before BeginTransaction, for example
+            ' while opening a connection, or after the commit, while launching the job.
             If Not TrnPw Is Nothing Then TrnPw.Rollback()
             Select Case Request("newmodoper").Trim.ToLower
                 Case "play"
