@@ -233,24 +233,24 @@ Partial Public Class OperazioniOrdine
                 End If
                 QtaSumProgProduzionePrec += Decimal.Parse(Request("quantita" & c))
                 If ListaParametri.ContainsKey("USAOREPERPROGRAMMAZIONE") AndAlso Boolean.Parse((ListaParametri.Item("USAOREPERPROGRAMMAZIONE") & "").Trim) Then
-                    ' New rows reuse the programme-row field names for hours and minutes, told
-                    ' apart only by the numeric suffix.
-                    If (Request("oreinizioprodprog" & c) & "").Trim = "" Then
+                    ' New rows have hour and minute fields of their own (oreinizioprod1, ...), apart
+                    ' from the programme rows' ones, which end with the programme's key.
+                    If (Request("oreinizioprod" & c) & "").Trim = "" Then
                         Return "at_oreinizio_vuote"
                     End If
-                    If (Request("minutiinizioprodprog" & c) & "").Trim = "" Then
+                    If (Request("minutiinizioprod" & c) & "").Trim = "" Then
                         Return "at_minutiinizio_vuote"
                     End If
-                    Dim Data1 As Date = Date.ParseExact((Request("datainizioprod" & c) & (Request("oreinizioprodprog" & c) & "").PadLeft(2, "0"c) & (Request("minutiinizioprodprog" & c) & "").PadLeft(2, "0"c)).Trim, "yyyyMMddHHmm", New System.Globalization.DateTimeFormatInfo())
+                    Dim Data1 As Date = Date.ParseExact((Request("datainizioprod" & c) & (Request("oreinizioprod" & c) & "").PadLeft(2, "0"c) & (Request("minutiinizioprod" & c) & "").PadLeft(2, "0"c)).Trim, "yyyyMMddHHmm", New System.Globalization.DateTimeFormatInfo())
                     Dim Data2 As Date = Data1
                     If Not ListaParametri.ContainsKey("PROGRAMMAPRODSINGOLAGIORNATA") OrElse Not Boolean.Parse(ListaParametri.Item("PROGRAMMAPRODSINGOLAGIORNATA")) Then
-                        If (Request("orefineprodprog" & c) & "").Trim = "" Then
+                        If (Request("orefineprod" & c) & "").Trim = "" Then
                             Return "at_orefine_vuote"
                         End If
-                        If (Request("minutifineprodprog" & c) & "").Trim = "" Then
+                        If (Request("minutifineprod" & c) & "").Trim = "" Then
                             Return "at_minutifine_vuote"
                         End If
-                        Data2 = Date.ParseExact((Request("datafineprod" & c) & (Request("orefineprodprog" & c) & "").PadLeft(2, "0"c) & (Request("minutifineprodprog" & c) & "").PadLeft(2, "0"c)).Trim, "yyyyMMddHHmm", New System.Globalization.DateTimeFormatInfo())
+                        Data2 = Date.ParseExact((Request("datafineprod" & c) & (Request("orefineprod" & c) & "").PadLeft(2, "0"c) & (Request("minutifineprod" & c) & "").PadLeft(2, "0"c)).Trim, "yyyyMMddHHmm", New System.Globalization.DateTimeFormatInfo())
                     End If
                     If Data1 > Data2 Then
                         Return "at_date_nonvalide"

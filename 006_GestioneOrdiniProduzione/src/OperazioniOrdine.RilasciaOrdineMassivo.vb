@@ -146,11 +146,11 @@ Partial Public Class OperazioniOrdine
                 Dim DataInizioProgramma As Date = Date.MinValue
                 Dim DataFineProgramma As Date = Date.MinValue
                 If ListaParametri.ContainsKey("USAOREPERPROGRAMMAZIONE") AndAlso Boolean.Parse((ListaParametri("USAOREPERPROGRAMMAZIONE") & "").Trim) Then
-                    DataInizioProgramma = Date.ParseExact((Request("datainizioprod" & NumeroProgramma) & (Request("oreinizioprodprog" & NumeroProgramma) & "").PadLeft(2, "0") & (Request("minutiinizioprodprog" & NumeroProgramma) & "").PadLeft(2, "0")).Trim(), "yyyyMMddHHmm", New Globalization.DateTimeFormatInfo)
+                    DataInizioProgramma = Date.ParseExact((Request("datainizioprod" & NumeroProgramma) & (Request("oreinizioprod" & NumeroProgramma) & "").PadLeft(2, "0") & (Request("minutiinizioprod" & NumeroProgramma) & "").PadLeft(2, "0")).Trim(), "yyyyMMddHHmm", New Globalization.DateTimeFormatInfo)
                     DataFineProgramma = DataInizioProgramma
 
                     If Not ListaParametri.ContainsKey("PROGRAMMAPRODSINGOLAGIORNATA") OrElse Not Boolean.Parse(ListaParametri("PROGRAMMAPRODSINGOLAGIORNATA")) Then
-                        DataFineProgramma = Date.ParseExact((Request("datafineprod" & NumeroProgramma) & (Request("orefineprodprog" & NumeroProgramma) & "").PadLeft(2, "0") & (Request("minutifineprodprog" & NumeroProgramma) & "").PadLeft(2, "0")).Trim(), "yyyyMMddHHmm", New Globalization.DateTimeFormatInfo)
+                        DataFineProgramma = Date.ParseExact((Request("datafineprod" & NumeroProgramma) & (Request("orefineprod" & NumeroProgramma) & "").PadLeft(2, "0") & (Request("minutifineprod" & NumeroProgramma) & "").PadLeft(2, "0")).Trim(), "yyyyMMddHHmm", New Globalization.DateTimeFormatInfo)
                     End If
                 Else
                     DataInizioProgramma = Date.ParseExact((Request("datainizioprod" & NumeroProgramma) & "").Trim(), "yyyyMMdd", New Globalization.DateTimeFormatInfo)

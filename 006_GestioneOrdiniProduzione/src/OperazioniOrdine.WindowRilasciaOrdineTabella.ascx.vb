@@ -521,17 +521,17 @@ Partial Public Class OperazioniOrdine
         CellHeaderProgramma.Controls.Add(SelDot)
         RowProgramma.Cells.Add(CellHeaderProgramma)
         If ListaParametri.ContainsKey("USAOREPERPROGRAMMAZIONE") AndAlso Boolean.Parse((ListaParametri("USAOREPERPROGRAMMAZIONE") & "").Trim) Then
-          Url &= "&oreinizioprodprog" & Contatore & "='+ encodeURIComponent($('" & ClientID & "_TextOreInizio" & Contatore & "').value)+'"
-          Url &= "&minutiinizioprodprog" & Contatore & "='+ encodeURIComponent($('" & ClientID & "_TextMinutiInizio" & Contatore & "').value)+'"
+          Url &= "&oreinizioprod" & Contatore & "='+ encodeURIComponent($('" & ClientID & "_TextOreInizioProd" & Contatore & "').value)+'"
+          Url &= "&minutiinizioprod" & Contatore & "='+ encodeURIComponent($('" & ClientID & "_TextMinutiInizioProd" & Contatore & "').value)+'"
           CellHeaderProgramma = New WebControls.TableCell
           CellHeaderProgramma.Width = WebControls.Unit.Percentage(2)
           txt = New WebControls.TextBox
-          txt.ID = "TextOreInizio" & Contatore
+          txt.ID = "TextOreInizioProd" & Contatore
           txt.CssClass = "InputRedRight"
           txt.Width = WebControls.Unit.Percentage(80)
           txt.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'hour');")
           ' Entry-row hours and minutes have no stored fallback and stay blank until posted.
-          If (Request("oreinizioprodprog" & Contatore) & "").Trim <> "" Then txt.Text = Request("oreinizioprodprog" & Contatore)
+          If (Request("oreinizioprod" & Contatore) & "").Trim <> "" Then txt.Text = Request("oreinizioprod" & Contatore)
           CellHeaderProgramma.Controls.Add(txt)
           RowProgramma.Cells.Add(CellHeaderProgramma)
           CellHeaderProgramma = New WebControls.TableCell
@@ -543,11 +543,11 @@ Partial Public Class OperazioniOrdine
           CellHeaderProgramma.Width = WebControls.Unit.Percentage(2)
           CellHeaderProgramma.HorizontalAlign = WebControls.HorizontalAlign.Left
           txt = New WebControls.TextBox
-          txt.ID = "TextMinutiInizio" & Contatore
+          txt.ID = "TextMinutiInizioProd" & Contatore
           txt.CssClass = "InputRedRight"
           txt.Width = WebControls.Unit.Percentage(80)
           txt.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'minute');")
-          If (Request("minutiinizioprodprog" & Contatore) & "").Trim <> "" Then txt.Text = Request("minutiinizioprodprog" & Contatore)
+          If (Request("minutiinizioprod" & Contatore) & "").Trim <> "" Then txt.Text = Request("minutiinizioprod" & Contatore)
           CellHeaderProgramma.Controls.Add(txt)
           RowProgramma.Cells.Add(CellHeaderProgramma)
         End If
@@ -585,16 +585,16 @@ Partial Public Class OperazioniOrdine
           RowProgramma.Cells.Add(CellHeaderProgramma)
         End If
         If ListaParametri.ContainsKey("USAOREPERPROGRAMMAZIONE") AndAlso Boolean.Parse((ListaParametri("USAOREPERPROGRAMMAZIONE") & "").Trim) Then
-          Url &= "&orefineprodprog" & Contatore & "='+ encodeURIComponent($('" & ClientID & "_TextOreFine" & Contatore & "').value)+'"
-          Url &= "&minutifineprodprog" & Contatore & "='+ encodeURIComponent($('" & ClientID & "_TextMinutiFine" & Contatore & "').value)+'"
+          Url &= "&orefineprod" & Contatore & "='+ encodeURIComponent($('" & ClientID & "_TextOreFineProd" & Contatore & "').value)+'"
+          Url &= "&minutifineprod" & Contatore & "='+ encodeURIComponent($('" & ClientID & "_TextMinutiFineProd" & Contatore & "').value)+'"
           CellHeaderProgramma = New WebControls.TableCell
           CellHeaderProgramma.Width = WebControls.Unit.Percentage(2)
           txt = New WebControls.TextBox
-          txt.ID = "TextOreFine" & Contatore
+          txt.ID = "TextOreFineProd" & Contatore
           txt.CssClass = "InputRedRight"
           txt.Width = WebControls.Unit.Percentage(80)
           txt.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'hour');")
-          If (Request("orefineprodprog" & Contatore) & "").Trim <> "" Then txt.Text = Request("orefineprodprog" & Contatore)
+          If (Request("orefineprod" & Contatore) & "").Trim <> "" Then txt.Text = Request("orefineprod" & Contatore)
           CellHeaderProgramma.Controls.Add(txt)
           RowProgramma.Cells.Add(CellHeaderProgramma)
           CellHeaderProgramma = New WebControls.TableCell
@@ -605,11 +605,11 @@ Partial Public Class OperazioniOrdine
           CellHeaderProgramma = New WebControls.TableCell
           CellHeaderProgramma.Width = WebControls.Unit.Percentage(2)
           txt = New WebControls.TextBox
-          txt.ID = "TextMinutiFine" & Contatore
+          txt.ID = "TextMinutiFineProd" & Contatore
           txt.CssClass = "InputRedRight"
           txt.Width = WebControls.Unit.Percentage(80)
           txt.Attributes.Add("onkeyup", "CheckTextBoxValue(this,'minute');")
-          If (Request("minutifineprodprog" & Contatore) & "").Trim <> "" Then txt.Text = Request("minutifineprodprog" & Contatore)
+          If (Request("minutifineprod" & Contatore) & "").Trim <> "" Then txt.Text = Request("minutifineprod" & Contatore)
           CellHeaderProgramma.Controls.Add(txt)
           RowProgramma.Cells.Add(CellHeaderProgramma)
         End If

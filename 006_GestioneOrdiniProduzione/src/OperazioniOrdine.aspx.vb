@@ -115,14 +115,14 @@ Partial Public Class OperazioniOrdine
                 Dim oDataInizioCompleta As DateTime = Date.MinValue
                 Dim oDataFineCompleta As DateTime = Date.MinValue
                 If ListaParametri.ContainsKey("USAOREPERPROGRAMMAZIONE") AndAlso Boolean.Parse((ListaParametri("USAOREPERPROGRAMMAZIONE") & "").Trim) = True Then
-                    oDataInizioCompleta = DateTime.ParseExact((Request("datainizioprod" & i) & (Request("oreinizioprodprog" & i) & "").PadLeft(2, "0") & (Request("minutiinizioprodprog" & i) & "").PadLeft(2, "0")).Trim, "yyyyMMddHHmm", New System.Globalization.DateTimeFormatInfo)
+                    oDataInizioCompleta = DateTime.ParseExact((Request("datainizioprod" & i) & (Request("oreinizioprod" & i) & "").PadLeft(2, "0") & (Request("minutiinizioprod" & i) & "").PadLeft(2, "0")).Trim, "yyyyMMddHHmm", New System.Globalization.DateTimeFormatInfo)
                     oDataFineCompleta = oDataInizioCompleta
                     If Not ListaParametri.ContainsKey("PROGRAMMAPRODSINGOLAGIORNATA") OrElse Boolean.Parse(ListaParametri("PROGRAMMAPRODSINGOLAGIORNATA")) = False Then
-                        oDataFineCompleta = DateTime.ParseExact((Request("datafineprod" & i) & (Request("orefineprodprog" & i) & "").PadLeft(2, "0") & (Request("minutifineprodprog" & i) & "").PadLeft(2, "0")).Trim, "yyyyMMddHHmm", New System.Globalization.DateTimeFormatInfo)
+                        oDataFineCompleta = DateTime.ParseExact((Request("datafineprod" & i) & (Request("orefineprod" & i) & "").PadLeft(2, "0") & (Request("minutifineprod" & i) & "").PadLeft(2, "0")).Trim, "yyyyMMddHHmm", New System.Globalization.DateTimeFormatInfo)
                     Else
                         ' In single-day mode the end keeps the start date, and only its hours and
                         ' minutes come from the end fields.
-                        oDataFineCompleta = DateTime.ParseExact((Request("datainizioprod" & i) & (Request("orefineprodprog" & i) & "").PadLeft(2, "0") & (Request("minutifineprodprog" & i) & "").PadLeft(2, "0")).Trim, "yyyyMMddHHmm", New System.Globalization.DateTimeFormatInfo)
+                        oDataFineCompleta = DateTime.ParseExact((Request("datainizioprod" & i) & (Request("orefineprod" & i) & "").PadLeft(2, "0") & (Request("minutifineprod" & i) & "").PadLeft(2, "0")).Trim, "yyyyMMddHHmm", New System.Globalization.DateTimeFormatInfo)
                     End If
                 Else
                     oDataInizioCompleta = DateTime.ParseExact((Request("datainizioprod" & i) & "").Trim, "yyyyMMdd", New System.Globalization.DateTimeFormatInfo)

@@ -134,6 +134,32 @@ Public Class OrdiniJobsTests
         End Try
     End Sub
 
+    ' Hours in the plan (USAOREPERPROGRAMMAZIONE): the phase's first programme (key 1 on a new table) is released again with a new
+    ' row, entry row 1, that starts at 10:00: the existing programme keeps its start and the new one starts at 10:00.
+    <Fact>
+    Public Sub NewReleaseRowKeepsItsOwnHours()
+        Dim K = Crea("990018"), F = AggiungiFase(K)
+        Sql("ALTER TABLE dt_ordprz_prog AUTO_INCREMENT = 1")
+        Rilascia(K, F, "PRESSA1")
+        Dim P = CInt(Sql("SELECT MAX(CHIAVE) FROM dt_ordprz_prog WHERE CHIAVEFASE=?", F))
+        Dim Inizio = CDate(Sql("SELECT DATAINIZIO FROM dt_ordprz_prog WHERE CHIAVE=?", P))
+        Sql("INSERT INTO pw_accessi_fun (AZIENDA, GRUPPO, PROGRAMMA, FUNZIONE, VALORE) VALUES ('01', 'AMMINISTRAZIONE', 'GestioneOrdiniProduzione', 'USAOREPERPROGRAMMAZIONE', 'true')")
+        Try
+            Dim Finestra = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Op & "rilasciaordine&chiaveordine=" & K & "&chiavefase=" & F & "&numeroimpianti=" & P & "&container2=c2")
+            Dim Domani = Today.AddDays(1)
+            Dim Valori As New Dictionary(Of String, String) From {{"RicercaImpianto" & P & "_Hidden", "PRESSA1"}, {"RicercaTurno" & P & "_Hidden", "TTST"}, {"TextQuantita" & P, "10"}, {"TextNumPersone" & P, "1"},
+                {"SelDataInizioProd" & P & "_Anno", CStr(Today.Year)}, {"SelDataInizioProd" & P & "_Mese", CStr(Today.Month)}, {"SelDataInizioProd" & P & "_Giorno", CStr(Today.Day)},
+                {"SelDataFineProd" & P & "_Anno", CStr(Domani.Year)}, {"SelDataFineProd" & P & "_Mese", CStr(Domani.Month)}, {"SelDataFineProd" & P & "_Giorno", CStr(Domani.Day)},
+                {"TextOreInizioProd" & P, "10"}, {"TextMinutiInizioProd" & P, "00"}, {"TextOreFineProd" & P, "12"}, {"TextMinutiFineProd" & P, "00"}}
+            Dim Html = Schermo(New GestioneOrdiniProduzione.OperazioniOrdine, Clic(Finestra, "ButtonConferma", "", Valori), Nothing, True)
+            Assert.True(CInt(Sql("SELECT COUNT(*) FROM dt_ordprz_prog WHERE CHIAVEFASE=? AND CHIAVE<>?", F, P)) = 1, Msg(Html) & Log())
+            Assert.Equal(Inizio, CDate(Sql("SELECT DATAINIZIO FROM dt_ordprz_prog WHERE CHIAVE=?", P)))
+            Assert.Equal(Today.AddHours(10), CDate(Sql("SELECT DATAINIZIO FROM dt_ordprz_prog WHERE CHIAVEFASE=? AND CHIAVE<>?", F, P)))
+        Finally
+            Sql("DELETE FROM pw_accessi_fun WHERE PROGRAMMA='GestioneOrdiniProduzione' AND FUNZIONE='USAOREPERPROGRAMMAZIONE'")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ReleasedProgramShowsInTheMachineQueue()
         Sql("INSERT IGNORE INTO an_prz_impianti (CODICE, DESCRIZIONE, ABILITAMES, DITTA) VALUES ('PRESSAMES', 'Pressa MES prova', 1, '01')")
