@@ -332,10 +332,10 @@ Partial Public Class AssegnaParametriMacchine
                         cella.Width = Unit.Percentage(40)
                         'nuova tabella tecnica
                         Dim db As String = ""
-                        ' Both database names resolve to the company database string. Any other
+                        ' PWGLOBAL names the global database, PWAZIENDA the company one. Any other
                         ' value leaves db empty.
                         If (Specifica.DataBase = "PWGLOBAL") Then
-                            db = Login.DBAziendaString
+                            db = Login.DBGlobalString
                         ElseIf (Specifica.DataBase = "PWAZIENDA") Then
                             db = Login.DBAziendaString
                         End If

@@ -355,7 +355,7 @@ Partial Public Class SchedaOrdine : Inherits System.Web.UI.UserControl
                             ' A DataBase value other than the two listed leaves DB empty.
                             Dim DB As String = ""
                             If st.DataBase = "PWGLOBAL" Then
-                                DB = Login.DBAziendaString
+                                DB = Login.DBGlobalString
                             ElseIf st.DataBase = "PWAZIENDA" Then
                                 DB = Login.DBAziendaString
                             End If

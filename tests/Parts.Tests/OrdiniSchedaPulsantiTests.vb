@@ -2,7 +2,7 @@
 ' GeneraUrl fragments run in the browser), so the windows' own buttons run and do their job: the header toolbar's order edit,
 ' references, product description and descriptions' realignment; the notes tab's new note, its edit and delete; the
 ' presses-moulds-compounds tab's press of a new combination, combination delete, notes, alert level, default parameters, and its
-' parameters' edit and delete. The windows that reload the card or the list do it with their GeneraUrl fragments run: the deposits,
+' parameters' edit, delete and a new one's lookup of values. The windows that reload the card or the list do it with their GeneraUrl fragments run: the deposits,
 ' additional quantities, forced deposit, order (new, copy, line change), recording, release and barcode picking windows.
 Public Class OrdiniSchedaPulsantiTests
     Implements IDisposable
@@ -295,5 +295,24 @@ Public Class OrdiniSchedaPulsantiTests
         Html = Scheda(Clic(Html & "<a id=""Scelta"" onclick=""" & HttpUtility.HtmlAttributeEncode(Accetta) & """></a>", "Scelta", "", Scelta))
         Html = Scheda(Clic(Html, {"azione2=inserisciparametro&"}, Scelta))
         Assert.True(CInt(Sql(Conta, Ordine("990093"))) = 1, Proposte & Html & Log())
+    End Sub
+
+    ' A new parameter of lookup type whose values are in the global database (DB PWGLOBAL): its values' search opens that database.
+    <Fact>
+    Public Sub PressesTabLooksUpAGlobalParameterInTheGlobalDatabase()
+        Sql("INSERT INTO an_spetec (CODICE, DESCRIZIONE, TIPO, DB, TABELLA, COLONNACODICE, COLONNADESCRIZIONE, VALORIPREDEFINITI, CONDIZIONETABELLA, DESCRIZIONELUNGA, CONDIZIONEEREDITATO, DITTA) VALUES ('PGLOB', 'Turno di stampaggio', 4, 'PWGLOBAL', 'an_prz_turni', 'CODICE', 'DESCRIZIONE', '', '', '', '', '01')")
+        Try
+            Dim Html = Presse("990019")
+            Dim L = Login()
+            L.DBGlobalString = TestDb.ConnString.Replace("Database=", "DATABASE=")
+            Dim Ricerca = Regex.Replace(Regex.Match(HttpUtility.HtmlDecode(Html), "AutoCompleteText\('[^']*RicercaParametro','[^']*','(.*?)',500").Groups(1).Value, "'\+encodeURIComponent\('([^']*)'\)\+'", "$1")
+            Dim Proposte = HttpUtility.HtmlDecode(Schermo(New PopUpRicerca.PopupGenerico, "app=PopupRicerca&page=1&azione=autocomplete&valtext=PGLOB" & Ricerca))
+            Dim Accetta = Regex.Match(Proposte, "(\$\('[^']*RicercaParametro_Text'\)\.value=[^""]*)""").Groups(1).Value
+            Html = Schermo(New GestioneOrdiniProduzione.SchedaOrdine, Clic(Html & "<a id=""Scelta"" onclick=""" & HttpUtility.HtmlAttributeEncode(Accetta) & """></a>", "Scelta", "", New Dictionary(Of String, String) From {{"_RicercaParametro_Hidden", "PGLOB"}}), L)
+            Dim Cerca = HttpUtility.ParseQueryString(Clic(Html, "RicercaValori_ButtonSearch"))
+            Assert.Equal(L.DBGlobalString, New TelnoVan.TelnoVan(L).DecryptData(Cerca("dbconn")))
+        Finally
+            Sql("DELETE FROM an_spetec WHERE CODICE='PGLOB'")
+        End Try
     End Sub
 End Class

@@ -81,4 +81,20 @@ Public Class ParametriMacchineTests
         Html = Schermo(New GestioneOrdiniProduzione.AssegnaParametriMacchine, Q & "&confermato=true&attivasegnalazione=true&numeroesitinegativi=3")
         Assert.True(CInt(Sql("SELECT NUMEROESITINEGATIVI FROM dt_ordprz_prstme WHERE CHIAVE=?", KO)) = 3 AndAlso Html.Contains("page=6"), Right(Html, 300) & Log())
     End Sub
+
+    ' A parameter of lookup type whose values are in the global database (DB PWGLOBAL), picked in a combination's parameters
+    ' window: its values' search opens that database.
+    <Fact>
+    Public Sub GlobalParameterIsLookedUpInTheGlobalDatabase()
+        Sql("INSERT INTO an_spetec (CODICE, DESCRIZIONE, TIPO, DB, TABELLA, COLONNACODICE, COLONNADESCRIZIONE, VALORIPREDEFINITI, CONDIZIONETABELLA, DESCRIZIONELUNGA, CONDIZIONEEREDITATO, DITTA) VALUES ('PGLOB', 'Turno di stampaggio', 4, 'PWGLOBAL', 'an_prz_turni', 'CODICE', 'DESCRIZIONE', '', '', '', '', '01')")
+        Try
+            Dim L = Login()
+            L.DBGlobalString = TestDb.ConnString.Replace("Database=", "DATABASE=")
+            Dim Finestra = Schermo(New GestioneOrdiniProduzione.AssegnaParametriMacchine, Pm & "gestioneabbinamento_parametri&chiavecombinazione=" & Combinazione() & "&parametro=PGLOB&container2=c2", L)
+            Dim Cerca = HttpUtility.ParseQueryString(Clic(Finestra, "RicercaValori_ButtonSearch"))
+            Assert.Equal(L.DBGlobalString, New TelnoVan.TelnoVan(L).DecryptData(Cerca("dbconn")))
+        Finally
+            Sql("DELETE FROM an_spetec WHERE CODICE='PGLOB'")
+        End Try
+    End Sub
 End Class
