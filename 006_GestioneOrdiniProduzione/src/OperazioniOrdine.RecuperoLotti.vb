@@ -119,6 +119,7 @@ Partial Public Class OperazioniOrdine
             Script &= "&page=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("page"))
             Script &= "&azione=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("azione"))
             Script &= "&chiaveordine=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("chiaveordine"))
+            Script &= "&chiaverilevazione=" & System.Web.HttpUtility.JavaScriptStringEncode(Request("chiaverilevazione"))
             ' The quotes break out of that single-quoted string, so the lot key is read from the
             ' hidden field at change time, not at render time.
             Script &= "&testatalotto='+ encodeURIComponent($('" & Me.ClientID & "_RicercaLotto_Hidden').value)+'"

@@ -583,8 +583,8 @@ Partial Public Class OperazioniOrdine
             Dim OrdineProduzione As PWKernel.FunzioniOrdiniProduzione.OrdineProduzione = FunzioniOrdiniProduzione.RecuperaRigaOrdineProduzione(Request("chiaveordine"), False, PWKernel.FunzioniCommenti.ModalitaRestituzioneNota.Testo)
             ' An order key of zero or less means the order row was not found.
             If OrdineProduzione.Chiave <= 0 Then Throw New Exception("er_RecuperaRigaOrdineProduzione_" & Request("chiaveordine"))
-            Dim Rilevazione As PWKernel.FunzioniOrdiniProduzione.RilevazioneOre = FunzioniOrdiniProduzione.RecuperaRilevazioneOre(Connessione, Request(""))
-            If Rilevazione.Chiave <= 0 Then Throw New Exception("er_RecuperaRilevazioneOre_" & Request(""))
+            Dim Rilevazione As PWKernel.FunzioniOrdiniProduzione.RilevazioneOre = FunzioniOrdiniProduzione.RecuperaRilevazioneOre(Connessione, Request("chiaverilevazione"))
+            If Rilevazione.Chiave <= 0 Then Throw New Exception("er_RecuperaRilevazioneOre_" & Request("chiaverilevazione"))
             Dim TableComponentiDistinta As New ControlliGrafici.ScrollTable(Login, Me.ClientID, "scrollrecuperilotto", 350, True, 780, False, False)
             Window.Controls.Add(TableComponentiDistinta)
             TableComponentiDistinta.Header = GeneraWindowRecuperoLotti_Tabella_Header()

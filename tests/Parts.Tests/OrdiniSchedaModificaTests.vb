@@ -3,7 +3,8 @@
 ' materials' toolbar offers adding a component, whose window's Conferma adds it, then picking and deleting components, and its
 ' picking window opens on the order's quantity and picks; the
 ' recording window's defect search proposes a defect, which its Conferma records and the card names; a deposit deleted
-' from the recording's deposits window gives back the pieces in process and the card it reloads opens on its details.
+' from the recording's deposits window gives back the pieces in process and the card it reloads opens on its details; the
+' recording's lot-recovery window shows its table.
 Public Class OrdiniSchedaModificaTests
     Implements IDisposable
     Private Const App = "app=GestioneOrdiniProduzione&page="
@@ -132,5 +133,13 @@ Public Class OrdiniSchedaModificaTests
         Finally
             Sql("DELETE FROM dt_ordprz_dif WHERE CODICEDIFETTOSITA IN ('DBAVA', 'DRIGA')") : Sql("DELETE FROM an_prz_difetti WHERE CODICE IN ('DBAVA', 'DRIGA')")
         End Try
+    End Sub
+
+    ' The lot-recovery window of an order's recording shows its table: the order's lot search.
+    <Fact>
+    Public Sub LotRecoveryWindowShowsItsTable()
+        Dim KR = OrdineRilevato("990020"), K = KR(0), R = KR(1)
+        Dim Html = Operazioni(App & "2&azione=selezionalottirecupero&chiaveordine=" & K & "&chiaverilevazione=" & R & "&container2=C2")
+        Assert.True(Html.Contains("Indicare i lotti da recuperare") AndAlso Html.Contains("RicercaLotto"), Html & Log())
     End Sub
 End Class
