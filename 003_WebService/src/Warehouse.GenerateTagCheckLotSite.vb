@@ -507,17 +507,17 @@ Partial Public Class Warehouse
                      PWKernel.FunzioniMagazzino.TipoListaMovimentazione.ProduzioneContoVisione, PWKernel.FunzioniMagazzino.TipoListaMovimentazione.LottoControlloQualita
                     ' An empty list accepts every existing site.
                     If ParametriLista.ListaUbiOrigine?.Trim <> "" Then
-                        ' With Inclusione a site found in the list is rejected. With Esclusione a
-                        ' site missing from the list is rejected.
+                        ' With Inclusione a site missing from the list is rejected. With Esclusione a
+                        ' site found in the list is rejected, as the picking list's stock offers them.
                         If ParametriLista.UtilizzoUbiOri = PWKernel.FunzioniMagazzino.UtilizzoListaUbicazione.Inclusione Then
                             ' The list holds codes separated by commas; a site matches a whole
                             ' code only, so site "A1" is not found in a list holding "A10".
-                            If ParametriLista.ListaUbiOrigine.Split(","c).Select(Function(u) u.Trim).Contains(Ubicazione.Codice) Then
+                            If Not ParametriLista.ListaUbiOrigine.Split(","c).Select(Function(u) u.Trim).Contains(Ubicazione.Codice) Then
                                 Return False
                             End If
                         Else
                             If ParametriLista.UtilizzoUbiOri = PWKernel.FunzioniMagazzino.UtilizzoListaUbicazione.Esclusione Then
-                                If Not ParametriLista.ListaUbiOrigine.Split(","c).Select(Function(u) u.Trim).Contains(Ubicazione.Codice) Then
+                                If ParametriLista.ListaUbiOrigine.Split(","c).Select(Function(u) u.Trim).Contains(Ubicazione.Codice) Then
                                     Return False
                                 End If
                             End If
@@ -527,12 +527,12 @@ Partial Public Class Warehouse
                 Case Else
                     If ParametriLista.ListaUbiDestinazione?.Trim <> "" Then
                         If ParametriLista.UtilizzoUbiDest = PWKernel.FunzioniMagazzino.UtilizzoListaUbicazione.Inclusione Then
-                            If ParametriLista.ListaUbiDestinazione.Split(","c).Select(Function(u) u.Trim).Contains(Ubicazione.Codice) Then
+                            If Not ParametriLista.ListaUbiDestinazione.Split(","c).Select(Function(u) u.Trim).Contains(Ubicazione.Codice) Then
                                 Return False
                             End If
                         Else
                             If ParametriLista.UtilizzoUbiDest = PWKernel.FunzioniMagazzino.UtilizzoListaUbicazione.Esclusione Then
-                                If Not ParametriLista.ListaUbiDestinazione.Split(","c).Select(Function(u) u.Trim).Contains(Ubicazione.Codice) Then
+                                If ParametriLista.ListaUbiDestinazione.Split(","c).Select(Function(u) u.Trim).Contains(Ubicazione.Codice) Then
                                     Return False
                                 End If
                             End If

@@ -164,9 +164,9 @@ Public Class WarehouseTests
 
     <Fact>
     Public Sub SiteCheckMatchesWholeCodesOfTheList()
-        ' UTILIZZOUBIDEST 0: a location missing from the list is refused; TSWHU1 is not listed, TSWHU10 is
+        ' UTILIZZOUBIDEST 0 (Escludi): a listed location is refused, as the picking list's stock leaves it out; TSWHU1 is not listed, TSWHU10 is
         Sql("UPDATE dt_maga_list_preset SET UTILIZZOUBIDEST = 0, LISTAUBIDESTINAZIONE = 'TSWHU10,TSWHU2' WHERE CODICE = 'TSWHC'")
-        Assert.Equal("false", Send("GET", "Warehouse.svc/CheckSiteCode?ConfigurationCode=TSWHC&SiteCode=TSWHU1", Nothing, H).Body)
-        Assert.Equal("true", Send("GET", "Warehouse.svc/CheckSiteCode?ConfigurationCode=TSWHC&SiteCode=TSWHU2", Nothing, H).Body)
+        Assert.Equal("true", Send("GET", "Warehouse.svc/CheckSiteCode?ConfigurationCode=TSWHC&SiteCode=TSWHU1", Nothing, H).Body)
+        Assert.Equal("false", Send("GET", "Warehouse.svc/CheckSiteCode?ConfigurationCode=TSWHC&SiteCode=TSWHU2", Nothing, H).Body)
     End Sub
 End Class
