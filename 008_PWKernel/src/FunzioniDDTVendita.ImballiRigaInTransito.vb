@@ -386,10 +386,11 @@ Partial Public Class FunzioniDDTVendita
             End If
 
             ' CHIAVEIMBALLO is shared by the group row and all its component rows, which is how
-            ' they are recognised as one group. It is MAX+1 over the whole table, read inside the
-            ' caller's transaction, and stays 1 when the table is empty.
+            ' they are recognised as one group. It is MAX+1 over the whole table, read FOR UPDATE
+            ' inside the caller's transaction (a group inserted at the same time waits for this
+            ' one and takes the next key), and stays 1 when the table is empty.
             Dim ChiaveImballoRigaDDT As Integer = 1
-            Dim Sql As String = "SELECT MAX(CHIAVEIMBALLO) FROM dt_ddtven_tran_imb"
+            Dim Sql As String = "SELECT MAX(CHIAVEIMBALLO) FROM dt_ddtven_tran_imb FOR UPDATE"
             Dim DBCommand As New OdbcCommand(Sql, DBdata, DBdataTran)
             ' On an empty table MAX returns DBNull, and appending "" turns it into an empty
             ' string, so the key stays at 1 instead of failing in Integer.Parse.
@@ -496,7 +497,7 @@ Partial Public Class FunzioniDDTVendita
                                                             ByVal TipoComponente As FunzioniAnagrafiche.TipoComponenteGruppoImballi) As Integer
         Try
             'Leggo la chiave della riga
-            Dim Sql As String = "SELECT COALESCE(MAX(CHIAVE)+1,1) FROM dt_ddtven_tran_imb"
+            Dim Sql As String = "SELECT COALESCE(MAX(CHIAVE)+1,1) FROM dt_ddtven_tran_imb FOR UPDATE"
             Dim DBCommand As New OdbcCommand(Sql, DBdata, DBdataTran)
             Dim NewChiave As Integer = DBCommand.ExecuteScalar
 
