@@ -434,10 +434,11 @@ Partial Public Class FunzioniDDTVendita
                                                             ByVal PrezzoVendita As Decimal) As Integer
         Try
             Dim SQLstring As String
-            ' The new key is one above the highest key in dt_ddtven_tran, read inside the caller's
-            ' transaction. On an empty table COALESCE gives 1. With keys 1..41 present, the new
+            ' The new key is one above the highest key in dt_ddtven_tran, read FOR UPDATE inside the
+            ' caller's transaction, so a row inserted at the same time waits for this one and takes
+            ' the next key. On an empty table COALESCE gives 1. With keys 1..41 present, the new
             ' row gets 42.
-            SQLstring = "SELECT COALESCE(MAX(CHIAVE)+1,1) FROM dt_ddtven_tran"
+            SQLstring = "SELECT COALESCE(MAX(CHIAVE)+1,1) FROM dt_ddtven_tran FOR UPDATE"
             '--------------------------
             Dim OdbcComm2 As New OdbcCommand(SQLstring, DBdata, DBdataTran)
             Dim ChiaveDDT As Integer = CType(OdbcComm2.ExecuteScalar, Integer)
