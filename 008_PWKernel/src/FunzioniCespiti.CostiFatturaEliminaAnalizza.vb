@@ -287,11 +287,10 @@ Partial Public Class FunzioniCespiti
                 If Not AnnullaRaggruppamentoCostiFattura(DBdata, DBdataTran, CostoFattura.ChiaveRaggruppamento, UsaDitta, ListaParametriCespiti) Then
                     Throw New Exception("er_AnnullaRaggruppamentoCostiFattura_" & CostoFattura.ChiaveRaggruppamento)
                 End If
-            Else
-                ' elimino gli ammortamenti del costoFattura corrente
-                If Not EliminaAmmortamentiDaCostoFattura(DBdata, DBdataTran, CostoFattura.Chiave, UsaDitta, ListaParametriCespiti) Then
-                    Throw New Exception("er_EliminaAmmortamentiDaCostoFattura_" & CostoFattura.Chiave)
-                End If
+            End If
+            ' elimino gli ammortamenti del costoFattura corrente, anche quelli ricreati dall'annullamento del raggruppamento
+            If Not EliminaAmmortamentiDaCostoFattura(DBdata, DBdataTran, CostoFattura.Chiave, UsaDitta, ListaParametriCespiti) Then
+                Throw New Exception("er_EliminaAmmortamentiDaCostoFattura_" & CostoFattura.Chiave)
             End If
             ' elimino il costofattura
             Dim stlColWhere As New Specialized.StringCollection
