@@ -260,9 +260,8 @@ Partial Public Class FunzioniContabilita
                         ' yyyyMMdd or the invoice fails.
                         Dim diff As Integer = (Datascadenza - datafattura2).Days
                         Dim Clienteintestatario As String = TestataFattura.ClienteFatturazione
-                        ' Every stored installment row carries the full gross invoice value, not
-                        ' its own share.
-                        Dim valorescad As Decimal = TestataFattura.Totale + ImportoAssoggettamentiIva
+                        ' Every stored installment row carries its own stored amount.
+                        Dim valorescad As Decimal = Scadenza.Importo
 
                         ' The installment number is appended to the invoice number inside
                         ' WinLine_InsertTranReg_Ft, so NumeroRata must advance once per row.
