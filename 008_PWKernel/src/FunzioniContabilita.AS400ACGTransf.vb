@@ -511,7 +511,8 @@ Partial Public Class FunzioniContabilita
     Private Function AS400_ACG_TransfFor_ann(ByRef DBAS400 As OdbcConnection, ByRef DBAS400Tran As OdbcTransaction, _
                                        ByVal LibreriaContabilita As String, _
                                        ByVal NumFatturaOnlyNum As String, _
-                                       ByVal CodConto As String) As Boolean
+                                       ByVal CodConto As String, _
+                                       ByVal AnnoFattura As Integer) As Boolean
         Try
 
             Dim strValore As String = ""
@@ -520,18 +521,20 @@ Partial Public Class FunzioniContabilita
             'se la riga è già presente la segno come annullata
             strSQL = "SELECT NUREG FROM "
             If LibreriaContabilita <> "" Then strSQL = strSQL & LibreriaContabilita & "."
-            ' Rows are found by invoice number and account, and each match marks its whole
-            ' registration (every NUREG line) as cancelled. A non-numeric invoice number throws
-            ' and returns False.
-            strSQL = strSQL & "GVCO200F WHERE NURIF= " & Long.Parse(NumFatturaOnlyNum) & " AND CONTO=?"
+            ' Rows are found by invoice number, account and invoice year, and each match marks its
+            ' whole registration (every NUREG line of that year) as cancelled. A non-numeric
+            ' invoice number throws and returns False.
+            strSQL = strSQL & "GVCO200F WHERE NURIF= " & Long.Parse(NumFatturaOnlyNum) & " AND CONTO=? AND AARIF=?"
             Dim comandoSQL As New OdbcCommand(strSQL, DBAS400, DBAS400Tran)
             comandoSQL.Parameters.AddWithValue("?", If(CodConto, ""))
+            comandoSQL.Parameters.AddWithValue("?", AnnoFattura)
             Using Record As OdbcDataReader = comandoSQL.ExecuteReader()
             While (Record.Read())
                 strSQL = "UPDATE "
                 If LibreriaContabilita <> "" Then strSQL = strSQL & LibreriaContabilita & "."
-                strSQL = strSQL & "GVCO200F SET ATG15='B' WHERE NUREG=" & Record("NUREG")
+                strSQL = strSQL & "GVCO200F SET ATG15='B' WHERE NUREG=" & Record("NUREG") & " AND AARIF=?"
                 comandoSQL = New OdbcCommand(strSQL, DBAS400, DBAS400Tran)
+                comandoSQL.Parameters.AddWithValue("?", AnnoFattura)
                 comandoSQL.ExecuteNonQuery()
             End While
             End Using

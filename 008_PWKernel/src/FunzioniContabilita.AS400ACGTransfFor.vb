@@ -163,10 +163,10 @@ Partial Public Class FunzioniContabilita
                         ' the last 6 characters of the cleaned invoice number. For example, a
                         ' cleaned value of "AB1234567" becomes "234567".
                         If NumFatProt.Trim.Length > 6 Then NumFatProt = NumFatProt.Substring(NumFatProt.Length - 6, 6)
-                        ' Deleting earlier postings for this number and supplier account must come
-                        ' before the inserts. A re-sent invoice then replaces its old entries
-                        ' instead of adding a second copy.
-                        If Not Me.AS400_ACG_TransfFor_ann(DBDest, TLock2, libName, NumFatProt, anagrafica.AttributiFinanziari.ContoStandard.Trim) Then Throw New Exception("er_AS400_ACG_TransfFor_ann")
+                        ' Deleting earlier postings for this number and supplier account in the
+                        ' invoice's year must come before the inserts. A re-sent invoice then
+                        ' replaces its old entries instead of adding a second copy.
+                        If Not Me.AS400_ACG_TransfFor_ann(DBDest, TLock2, libName, NumFatProt, anagrafica.AttributiFinanziari.ContoStandard.Trim, CInt(objFattura.Data.ToString.Substring(0, 4))) Then Throw New Exception("er_AS400_ACG_TransfFor_ann")
 
                         '------------------------------------------ RECUPERO GVCO200 ------------------------------------------
                         Dim NumRegGVCO As Integer = 0
