@@ -183,7 +183,7 @@ Partial Public Class FunzioniContabilita
                             If aBI <> "" OrElse aCAB <> "" Then aDescBanca = ""
 
                             'se ho già trasferito annullo prima il movimento di dare in AS400
-                            If Not AS400_ACG_Transf_ann(DBDest, TranDest, LibreriaAS400, If(objFattura.NumeroFattura, "").Trim) Then
+                            If Not AS400_ACG_Transf_ann(DBDest, TranDest, LibreriaAS400, If(objFattura.NumeroFattura, "").Trim, CInt(objFattura.DataFattura.ToString.Substring(0, 4))) Then
                                 Throw New Exception("er_AS400_ACG_Transf_ann")
                             End If
 

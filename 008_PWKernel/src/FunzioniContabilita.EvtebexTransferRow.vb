@@ -531,13 +531,14 @@ Partial Public Class FunzioniContabilita
     End Function
 
     ''' <summary>
-    ''' Marks every ledger row whose NURIF equals the invoice number. Returns True even when no row
-    ''' matches.
+    ''' Marks every ledger row whose NURIF equals the invoice number in the invoice's year (AARIF).
+    ''' Returns True even when no row matches.
     ''' </summary>
     Private Function AS400_ACG_Transf_ann(ByRef DBAS400 As Odbc.OdbcConnection,
                                             ByRef DBAS400Tran As OdbcTransaction,
                                             ByVal LibreriaContabilita As String,
-                                            ByVal NumeroFattura As String
+                                            ByVal NumeroFattura As String,
+                                            ByVal AnnoFattura As Integer
         ) As Boolean
         Try
 
@@ -548,7 +549,7 @@ Partial Public Class FunzioniContabilita
                 Comando += LibreriaContabilita & "."
             End If
             Comando += "GVCO200F "
-            Comando += "SET ATG15='B' WHERE NURIF=?"
+            Comando += "SET ATG15='B' WHERE NURIF=? AND AARIF=?"
 
             Dim cmd As OdbcCommand
             cmd = New OdbcCommand(Comando, DBAS400, DBAS400Tran)
@@ -556,6 +557,7 @@ Partial Public Class FunzioniContabilita
             ' with the invariant culture: "123" binds, while "24/123" throws and the method
             ' returns False.
             cmd.Parameters.Add("NURIF", OdbcType.Decimal).Value = Decimal.Parse(NumeroFattura, System.Globalization.CultureInfo.InvariantCulture)
+            cmd.Parameters.Add("AARIF", OdbcType.Int).Value = AnnoFattura
 
             cmd.ExecuteNonQuery()
 
