@@ -464,7 +464,7 @@ Partial Public Class FunzioniDDTVendita
 
             Dim tran As Odbc.OdbcTransaction = Nothing
 
-            lista = RecuperaChiaviDDTNonEvaseCompletamenteNiU(DBAvanzamento, tran, DBAvanzamento_Prog, ClieFatt, FiltroCausali, ModalitaPagamento, FatturazioneSingola, DataDocDa, DataDocA, FiltroIntestatario, FiltroModSped, FiltroModCons, NumeroDDt, DataSpedDa, DataSpedA, FiltroScPag, FiltroBancaApp, FiltroBancaClie, Nothing)
+            lista = RecuperaChiaviDDTNonEvaseCompletamenteNiU(DBAvanzamento, tran, DBAvanzamento_Prog, ClieFatt, FiltroCausali, ModalitaPagamento, FatturazioneSingola, DataDocDa, DataDocA, FiltroIntestatario, FiltroModSped, FiltroModCons, NumeroDDt, DataSpedDa, DataSpedA, ApplicaFiltroSconto, FiltroScPag, FiltroBancaApp, FiltroBancaClie)
 
             DBAvanzamento.Close()
             DBAvanzamento_Prog.Close()
