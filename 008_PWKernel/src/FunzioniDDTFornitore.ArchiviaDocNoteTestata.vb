@@ -293,7 +293,7 @@ Partial Public Class FunzioniDDTFornitore
             If InsertAllegato = True Then
                 ' When an attachment was uploaded, a row links the saved document to the DDT
                 ' header.
-                Dim ChiaveAllegato As Integer = InserisciRigaAllegato(DBdata, DBdataTran, DatiDDT.Chiave, CodiceDocumento, Descrizione, "DDTFORNTIORE")
+                Dim ChiaveAllegato As Integer = InserisciRigaAllegato(DBdata, DBdataTran, DatiDDT.Chiave, CodiceDocumento, Descrizione, "DDTFORNITORE")
                 If ChiaveAllegato <= 0 Then Throw New Exception("er_InserisciRigaAllegato")
             End If
 
