@@ -135,17 +135,11 @@ Partial Public Class FunzioniDocumentale
             '----------------------------------------------------------------------------
 
             '----------------------------------- CODICE
-            mySQL = "SELECT MAX(CODICE) FROM dt_arch WHERE PWUTENTE=? AND DITTA=? AND TIPO=? AND NUMERO=? AND TIPORIFERIMENTO=? AND RIFERIMENTO=?"
-            ' The new row's key is taken as the highest CODICE read inside the same
-            ' transaction among this user's rows with the same document and reference. It
-            ' becomes the return value, CODICEVERSIONEATT and the archive file name.
+            mySQL = "SELECT LAST_INSERT_ID()"
+            ' The new row's key is the CODICE this connection generated for the insert just
+            ' above, so a row that another session adds meanwhile is not read. It becomes the
+            ' return value, CODICEVERSIONEATT and the archive file name.
             dbCommand = New OdbcCommand(mySQL, dbData, dbDataTran)
-            dbCommand.Parameters.AddWithValue("@PWUTENTE", Login.Utente & "")
-            dbCommand.Parameters.AddWithValue("@DITTA", Login.Azienda & "")
-            dbCommand.Parameters.AddWithValue("@TIPO", TipoDocumento & "")
-            dbCommand.Parameters.AddWithValue("@NUMERO", NumeroDocumento & "")
-            dbCommand.Parameters.AddWithValue("@TIPORIFERIMENTO", TipoRiferimento & "")
-            dbCommand.Parameters.AddWithValue("@RIFERIMENTO", CodiceRiferimento & "")
             Dim cod As Object = dbCommand.ExecuteScalar
             If Not IsNothing(cod) AndAlso cod IsNot DBNull.Value Then FunctionReturnValue = Integer.Parse(cod)
             If FunctionReturnValue <= 0 Then Throw New Exception("er_Codice")
