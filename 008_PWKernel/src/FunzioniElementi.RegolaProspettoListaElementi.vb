@@ -492,9 +492,9 @@ Partial Public Class FunzioniElementi
                 Throw New Exception("er_inseriscilistadi")
             End If
 
-            ' The new list's key is read as the highest CHIAVE in the table, inside the same
-            ' transaction as the INSERT.
-            sSQL = "SELECT MAX(CHIAVE) FROM dt_entilist"
+            ' The new list's key is the CHIAVE this connection generated for the INSERT, so a
+            ' list that another user adds meanwhile is not read.
+            sSQL = "SELECT LAST_INSERT_ID()"
             DTCmd = New System.Data.Odbc.OdbcCommand(sSQL, DBdata, DBdataTran)
 
             ' An empty result cannot convert to Integer and throws, which ends in the catch and a
