@@ -247,13 +247,14 @@ Partial Public Class FunzioniFattureFornitore
                             CostoFattura.Cambio = 1
                         End If
 
-                        ' The ",key" form covers a key in a later position. The "key," form covers
-                        ' a key in first position. Replace removes every occurrence of the matched
-                        ' text.
-                        If CostoFattura.ChiaveRigaFattura.IndexOf("," & RigaOrigine.Chiave) <> -1 Then
-                            CostoFattura.ChiaveRigaFattura = CostoFattura.ChiaveRigaFattura.Replace("," & RigaOrigine.Chiave, "")
-                        ElseIf CostoFattura.ChiaveRigaFattura.IndexOf(RigaOrigine.Chiave & ",") <> -1 Then
-                            CostoFattura.ChiaveRigaFattura = CostoFattura.ChiaveRigaFattura.Replace(RigaOrigine.Chiave & ",", "")
+                        ' The ",key," form on the list with a comma after it covers a key in a later
+                        ' position; on the list with a comma before it, a key in first position.
+                        ' Only a whole key matches: deleting row 15 turns "12,15,150" into "12,150"
+                        ' and "15,115" into "115".
+                        If (CostoFattura.ChiaveRigaFattura & ",").IndexOf("," & RigaOrigine.Chiave & ",") <> -1 Then
+                            CostoFattura.ChiaveRigaFattura = (CostoFattura.ChiaveRigaFattura & ",").Replace("," & RigaOrigine.Chiave & ",", ",").TrimEnd(","c)
+                        ElseIf ("," & CostoFattura.ChiaveRigaFattura).IndexOf("," & RigaOrigine.Chiave & ",") <> -1 Then
+                            CostoFattura.ChiaveRigaFattura = ("," & CostoFattura.ChiaveRigaFattura).Replace("," & RigaOrigine.Chiave & ",", ",").TrimStart(","c)
                         End If
 
                         ' The capitalised flag is read from the cost's own case file for each
