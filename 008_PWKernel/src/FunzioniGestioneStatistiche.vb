@@ -83,7 +83,7 @@ Public Class FunzioniGestioneStatistiche
             Dim Chiave As Integer
             ' The key is the current maximum plus one. An empty table returns DBNull, which
             ' gives 1. For example, a maximum of 99 gives 100.
-            sTmp = "SELECT MAX(CHIAVE) FROM  dt_transitostatistiche"
+            sTmp = "SELECT MAX(CHIAVE) FROM  dt_transitostatistiche FOR UPDATE"
             DbCom = New OdbcCommand(sTmp, DBdata, DBdataTran)
             Dim MyResults As Object
             MyResults = DbCom.ExecuteScalar()
