@@ -176,7 +176,7 @@ Partial Public Class FunzioniHR
 
                                 modificheGiustificativi.Add(New InfoAggiornaGiustificativo() With {.Chiave = giustificativo.Chiave, .Modifica = True, .OldDataInizio = giustificativo.DataInizio, .OldDataFine = giustificativo.DataFine, .OldGiustificativo = giustificativo.fi, .OldValidita = giustificativo.ValiditaMM, .NewDataInizio = inizioTimbr, .NewDataFine = fineTimbr, .NewGiustificativo = codiceGiustificativo, .NewValidita = minutiNuovoGiustificativo})
                             Else ' elimino il giustificativo
-                                If modificheGiustificativi.Where(Function(i) i.Elimina = True).Count = 0 Then modificheGiustificativi.Add(New InfoAggiornaGiustificativo() With {.Chiave = giustificativo.Chiave, .Elimina = True, .OldDataInizio = giustificativo.DataInizio, .OldDataFine = giustificativo.DataFine, .OldGiustificativo = giustificativo.fi, .OldValidita = giustificativo.ValiditaMM})
+                                If modificheGiustificativi.Where(Function(i) i.Chiave = giustificativo.Chiave AndAlso i.Elimina = True).Count = 0 Then modificheGiustificativi.Add(New InfoAggiornaGiustificativo() With {.Chiave = giustificativo.Chiave, .Elimina = True, .OldDataInizio = giustificativo.DataInizio, .OldDataFine = giustificativo.DataFine, .OldGiustificativo = giustificativo.fi, .OldValidita = giustificativo.ValiditaMM})
                             End If
                         Else
                             ' Slices after the first become new records with origin RegoleArr,
