@@ -284,7 +284,7 @@ Partial Public Class FunzioniInvioDocumenti
             Dim ChiaveInviomail As Integer = 1
             ' The send key is MAX(CHIAVEINVIO) + 1 for the current company, read inside the
             ' caller's transaction. For example, a max of 41 gives 42, and an empty table gives 1.
-            Dim sqlc As String = "SELECT MAX(CHIAVEINVIO) FROM dt_arch_docinv WHERE DITTA=?"
+            Dim sqlc As String = "SELECT MAX(CHIAVEINVIO) FROM dt_arch_docinv WHERE DITTA=? FOR UPDATE"
             Dim comm As New Odbc.OdbcCommand(sqlc, DBdata, DBdataTran)
             comm.Parameters.AddWithValue("@DITTA", Me.Login.Azienda)
             Dim MaxChiaveInOk As Object = comm.ExecuteScalar
