@@ -47,7 +47,7 @@ Partial Public Class FunzioniMagazzino
             '----------------------------------------------------------------------------------------------------------------------------------------
             'Di seguito si recupera la CHIAVE FATTURA ("Chiave Dettaglio") dal primo movimento di magazzino disponibile nell'array MovimentiMagazzinoSessione
             '----------------------------------------------------------------------------------------------------------------------------------------
-            Dim ArMovimentiMagazzinoDaAssociare As ArrayList = Nothing
+            Dim ArMovimentiMagazzinoDaAssociare As ArrayList = RecuperaMovimentiMagazzinoDaMovimentoContabile(DBdata, DBdataTran, RiferimentoNumeroMovimentoContabile)
 
             ' ho bisogno di una copia
             Dim ArMovimentiMagazzinoDaAggiornare As New ArrayList
