@@ -243,15 +243,15 @@ Partial Public Class FunzioniMagazzino
 
     ''' <summary>
     ''' Stock just before a given movement. Movements are ordered by (DATA, CHIAVE), and the sum
-    ''' covers loads minus unloads strictly before that point. It filters on MAGAZZINO with the
-    ''' value passed as Magazzino.
+    ''' covers loads minus unloads strictly before that point. It filters on UBICAZIONE with the
+    ''' value passed as Ubicazione.
     ''' </summary>
-    Public Function CalcolaGiacenzaUbicazionePerProgressivoDaMov(ByRef DBdata As System.Data.Odbc.OdbcConnection, ByRef DBdataTran As System.Data.Odbc.OdbcTransaction, ByVal Magazzino As String, ByVal Prodotto As String, ByVal Data As Integer, ByVal ChiaveMov As Integer) As Double
+    Public Function CalcolaGiacenzaUbicazionePerProgressivoDaMov(ByRef DBdata As System.Data.Odbc.OdbcConnection, ByRef DBdataTran As System.Data.Odbc.OdbcTransaction, ByVal Ubicazione As String, ByVal Prodotto As String, ByVal Data As Integer, ByVal ChiaveMov As Integer) As Double
         Try
             Dim Quan As Double = 0
 
             Dim Strsql As String = "SELECT SUM(QUANTITA) AS QUANTITA FROM dt_maga_ubi_mov "
-            Strsql += " WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') AND (STATO IS NULL OR STATO='') AND MAGAZZINO=? AND PRODOTTO=?"
+            Strsql += " WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') AND (STATO IS NULL OR STATO='') AND UBICAZIONE=? AND PRODOTTO=?"
             ' The strict < on CHIAVE leaves the movement itself out. Example: with ChiaveMov 50 on
             ' the same date, CHIAVE 49 counts and CHIAVE 50 does not.
             Strsql += " AND (DATA<" & Data & " OR (DATA=" & Data & " AND CHIAVE<" & ChiaveMov & "))"
@@ -260,19 +260,19 @@ Partial Public Class FunzioniMagazzino
 
             Dim DBcommand As Odbc.OdbcCommand = Nothing
             If DBdataTran Is Nothing Then DBcommand = New Odbc.OdbcCommand(Strsql, DBdata) Else DBcommand = New Odbc.OdbcCommand(Strsql, DBdata, DBdataTran)
-            DBcommand.Parameters.AddWithValue("@MAGAZZINO", If(Magazzino, ""))
+            DBcommand.Parameters.AddWithValue("@UBICAZIONE", If(Ubicazione, ""))
             DBcommand.Parameters.AddWithValue("@PRODOTTO", If(Prodotto, ""))
             Dim q As Double = DBcommand.ExecuteScalar
             Quan += q
 
             Strsql = "SELECT SUM(QUANTITA) AS QUANTITA FROM dt_maga_ubi_mov "
-            Strsql += " WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') AND (STATO IS NULL OR STATO='') AND MAGAZZINO=? AND PRODOTTO=?"
+            Strsql += " WHERE (DITTA IS NULL OR DITTA='' OR DITTA='" & Login.Azienda & "') AND (STATO IS NULL OR STATO='') AND UBICAZIONE=? AND PRODOTTO=?"
             Strsql += " AND (DATA<" & Data & " OR (DATA=" & Data & " AND CHIAVE<" & ChiaveMov & "))"
             Strsql += " AND SEGNO='-'"
             Strsql += " GROUP BY PRODOTTO"
 
             If DBdataTran Is Nothing Then DBcommand = New Odbc.OdbcCommand(Strsql, DBdata) Else DBcommand = New Odbc.OdbcCommand(Strsql, DBdata, DBdataTran)
-            DBcommand.Parameters.AddWithValue("@MAGAZZINO", If(Magazzino, ""))
+            DBcommand.Parameters.AddWithValue("@UBICAZIONE", If(Ubicazione, ""))
             DBcommand.Parameters.AddWithValue("@PRODOTTO", If(Prodotto, ""))
             q = DBcommand.ExecuteScalar
             Quan -= q
