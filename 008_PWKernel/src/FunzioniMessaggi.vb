@@ -294,7 +294,7 @@ Public Class FunzioniMessaggi
             ' Keys come from MAX(CHIAVE)+1 over all companies, so an empty table gives 1 and a
             ' highest key of 41 gives 42. Because the numbering is shared by every company, a key
             ' alone identifies one header.
-            Dim Sql As String = "SELECT MAX(CHIAVE) FROM dt_conver_head"
+            Dim Sql As String = "SELECT MAX(CHIAVE) FROM dt_conver_head FOR UPDATE"
             Dim MyCommand As New Odbc.OdbcCommand(Sql, DBdata, DBdataTran)
             Dim MaxChiave As String = MyCommand.ExecuteScalar() & ""
             If MaxChiave <> "" Then Chiave = Integer.Parse(MaxChiave) + 1
@@ -580,7 +580,7 @@ Public Class FunzioniMessaggi
             Dim Chiave As Integer = 1
             ' The new key is MAX(CHIAVE)+1 over the whole table, for all companies, read inside
             ' the caller's transaction. An empty table gives 1; a highest key of 41 gives 42.
-            Dim Sql As String = "SELECT MAX(CHIAVE) FROM dt_conver_dett"
+            Dim Sql As String = "SELECT MAX(CHIAVE) FROM dt_conver_dett FOR UPDATE"
             Dim MyCommand As New Odbc.OdbcCommand(Sql, DBdata, DBdataTran)
             Dim MaxChiave As String = MyCommand.ExecuteScalar() & ""
             If MaxChiave <> "" Then Chiave = Integer.Parse(MaxChiave) + 1
