@@ -520,20 +520,19 @@ Partial Public Class FunzioniMigrazioniDati
             Dim Cod_ScontoFin As String = ""
             Dim Des_ScontoFin As String = "Sc. "
             If Sconto1 > 0 Then
-                ' The discount code joins the whole parts of each positive discount in order,
-                ' and the description lists them. For example, 10, 5 and 2.5 give code "1052"
-                ' and "Sc. 10% 5% 2%". Zero or negative values are left out of both, and the
-                ' stored SCONTO columns still keep the full values.
-                Cod_ScontoFin = Cod_ScontoFin & Decimal.Truncate(Sconto1)
-                Des_ScontoFin = Des_ScontoFin & Decimal.Truncate(Sconto1) & "%"
+                ' The discount code joins each positive discount in order with "+", and the
+                ' description lists them. For example, 10, 5 and 2.5 give code "10+5+2.5" and
+                ' "Sc. 10% 5% 2.5%". Zero or negative values are left out of both.
+                Cod_ScontoFin = Cod_ScontoFin & Sconto1.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture)
+                Des_ScontoFin = Des_ScontoFin & Sconto1.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture) & "%"
             End If
             If Sconto2 > 0 Then
-                Cod_ScontoFin = Cod_ScontoFin & Decimal.Truncate(Sconto2)
-                Des_ScontoFin = Des_ScontoFin & " " & Decimal.Truncate(Sconto2) & "%"
+                Cod_ScontoFin = Cod_ScontoFin & If(Cod_ScontoFin = "", "", "+") & Sconto2.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture)
+                Des_ScontoFin = Des_ScontoFin & " " & Sconto2.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture) & "%"
             End If
             If Sconto3 > 0 Then
-                Cod_ScontoFin = Cod_ScontoFin & Decimal.Truncate(Sconto3)
-                Des_ScontoFin = Des_ScontoFin & " " & Decimal.Truncate(Sconto3) & "%"
+                Cod_ScontoFin = Cod_ScontoFin & If(Cod_ScontoFin = "", "", "+") & Sconto3.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture)
+                Des_ScontoFin = Des_ScontoFin & " " & Sconto3.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture) & "%"
             End If
 
             'Se catenazione sconti

@@ -156,24 +156,24 @@ Partial Public Class FunzioniMigrazioniDati
             Dim Sconto2 As Decimal = CDec(DBRead("Sconto2"))
             Dim Sconto3 As Decimal = CDec(DBRead("Sconto3"))
 
-            ' The discount code is the truncated whole percentages joined with no separator, e.g.
-            ' 10, 5, 0 gives "105" and the description "Sc. 10% 5%". Fractional parts are dropped
-            ' from code and description but kept in the SCONTO columns.
+            ' The discount code is the positive percentages joined by "+", e.g. 10, 5, 0 gives
+            ' "10+5" and the description "Sc. 10% 5%", and 10.5, 5, 0 gives "10.5+5", so each
+            ' code stands for one set of percentages.
             Dim Scon As String = ""
             Dim Desc As String = "Sc. "
             If Sconto1 > 0 Then
-                Scon += CStr(Decimal.Truncate(Sconto1))
-                Desc = Desc & CStr(Decimal.Truncate(Sconto1)) & "%"
+                Scon += Sconto1.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture)
+                Desc = Desc & Sconto1.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture) & "%"
             End If
 
             If Sconto2 > 0 Then
-                Scon += CStr(Decimal.Truncate(Sconto2))
-                Desc = Desc & " " & CStr(Decimal.Truncate(Sconto2)) & "%"
+                Scon += If(Scon = "", "", "+") & Sconto2.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture)
+                Desc = Desc & " " & Sconto2.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture) & "%"
             End If
 
             If Sconto3 > 0 Then
-                Scon += CStr(Decimal.Truncate(Sconto3))
-                Desc = Desc & " " & CStr(Decimal.Truncate(Sconto3)) & "%"
+                Scon += If(Scon = "", "", "+") & Sconto3.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture)
+                Desc = Desc & " " & Sconto3.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture) & "%"
             End If
 
             If Sconto1 > 0 OrElse Sconto2 > 0 OrElse Sconto3 > 0 Then
@@ -184,9 +184,9 @@ Partial Public Class FunzioniMigrazioniDati
                 Try
                 cmdCerca.Parameters.AddWithValue("@DITTA", If(Login.Azienda, ""))
                 cmdCerca.Parameters.AddWithValue("@CODICE", If(Scon, ""))
-                ' An existing row is reused whenever the joined code matches, whatever percentages
-                ' that row holds. The search covers rows of this company, rows with no company,
-                ' and only rows with empty or null STATO.
+                ' An existing row is reused whenever the joined code matches. The search covers
+                ' rows of this company, rows with no company, and only rows with empty or null
+                ' STATO.
                 If cmdCerca.ExecuteScalar() <= 0 Then
 
                     strSQLIns = "INSERT INTO dt_scoinc (STATO,DITTA,INUSE,USERINUSE,PRGINUSE,PWUTENTE,PWPROGRAMMA,CODICE,DESCRIZIONE,SCONTO1,SCONTO2,SCONTO3,SCONTO4,SCONTO5,PERCRICARICO) VALUES "

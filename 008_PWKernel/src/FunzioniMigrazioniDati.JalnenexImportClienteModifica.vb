@@ -174,19 +174,19 @@ Partial Public Class FunzioniMigrazioniDati
             Dim DescrizioneScontiIncondizionati As String = "Sc. "
 
             If Sconto1 > 0 Then
-                ' The code joins the truncated non-zero discounts, and the description lists them
-                ' as percentages. Example: 10.5, 5 and 0 give code "105" and description "Sc. 10%
-                ' 5%".
-                CodiceScontiIncondizionati = CodiceScontiIncondizionati & System.Decimal.Truncate(Sconto1)
-                DescrizioneScontiIncondizionati = DescrizioneScontiIncondizionati & System.Decimal.Truncate(Sconto1) & "%"
+                ' The code joins the positive discounts with "+", and the description lists them
+                ' as percentages. Example: 10.5, 5 and 0 give code "10.5+5" and description "Sc.
+                ' 10.5% 5%".
+                CodiceScontiIncondizionati = CodiceScontiIncondizionati & Sconto1.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture)
+                DescrizioneScontiIncondizionati = DescrizioneScontiIncondizionati & Sconto1.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture) & "%"
             End If
             If Sconto2 > 0 Then
-                CodiceScontiIncondizionati = CodiceScontiIncondizionati & System.Decimal.Truncate(Sconto2)
-                DescrizioneScontiIncondizionati = DescrizioneScontiIncondizionati & " " & System.Decimal.Truncate(Sconto2) & "%"
+                CodiceScontiIncondizionati = CodiceScontiIncondizionati & If(CodiceScontiIncondizionati = "", "", "+") & Sconto2.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture)
+                DescrizioneScontiIncondizionati = DescrizioneScontiIncondizionati & " " & Sconto2.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture) & "%"
             End If
             If Sconto3 > 0 Then
-                CodiceScontiIncondizionati = CodiceScontiIncondizionati & System.Decimal.Truncate(Sconto3)
-                DescrizioneScontiIncondizionati = DescrizioneScontiIncondizionati & " " & System.Decimal.Truncate(Sconto3) & "%"
+                CodiceScontiIncondizionati = CodiceScontiIncondizionati & If(CodiceScontiIncondizionati = "", "", "+") & Sconto3.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture)
+                DescrizioneScontiIncondizionati = DescrizioneScontiIncondizionati & " " & Sconto3.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture) & "%"
             End If
 
             If Sconto1 > 0 OrElse Sconto2 > 0 OrElse Sconto3 > 0 Then

@@ -112,22 +112,22 @@ Partial Public Class FunzioniMigrazioniDati
             Dim Sconto1 As Decimal = CDec(DBRead("Sconto1"))
             Dim Sconto2 As Decimal = CDec(DBRead("Sconto2"))
             Dim Sconto3 As Decimal = CDec(DBRead("Sconto3"))
-            ' The code concatenates the integer parts of the positive discounts, and the
-            ' description lists them. For example, 10, 5.5 and 0 give code "105" and
-            ' description "Sc. 10% 5%". With no positive discount, CodScontoInc stays empty.
+            ' The code joins the positive discounts with "+", and the description lists them.
+            ' For example, 10, 5.5 and 0 give code "10+5.5" and description "Sc. 10% 5.5%".
+            ' With no positive discount, CodScontoInc stays empty.
             Dim CodScontoInc As String = ""
             Dim DescScontoInc As String = "Sc. "
             If Sconto1 > 0 Then
-                CodScontoInc &= CStr(Decimal.Truncate(Sconto1))
-                DescScontoInc = DescScontoInc & CStr(Decimal.Truncate(Sconto1)) & "%"
+                CodScontoInc &= Sconto1.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture)
+                DescScontoInc = DescScontoInc & Sconto1.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture) & "%"
             End If
             If Sconto2 > 0 Then
-                CodScontoInc &= CStr(Decimal.Truncate(Sconto2))
-                DescScontoInc = DescScontoInc & " " & CStr(Decimal.Truncate(Sconto2)) & "%"
+                CodScontoInc &= If(CodScontoInc = "", "", "+") & Sconto2.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture)
+                DescScontoInc = DescScontoInc & " " & Sconto2.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture) & "%"
             End If
             If Sconto3 > 0 Then
-                CodScontoInc &= CStr(Decimal.Truncate(Sconto3))
-                DescScontoInc = DescScontoInc & " " & CStr(Decimal.Truncate(Sconto3)) & "%"
+                CodScontoInc &= If(CodScontoInc = "", "", "+") & Sconto3.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture)
+                DescScontoInc = DescScontoInc & " " & Sconto3.ToString("0.######", System.Globalization.CultureInfo.InvariantCulture) & "%"
             End If
             ' Nothing is written to dt_scoinc when no discount is above zero. The empty code
             ' is still passed to the financial parameters.
