@@ -29,6 +29,21 @@ Partial Public Class FunzioniOrdiniAcquisto
             Dim ChiaveRigaOrdine As Integer = InserisciRigaOrdineAcquisto(DBdata, DBdataTran, ChiaveOrdine, DatiTestataOrdine.NumeroOrdine, DatiTestataOrdine.DataOrdine, DatiTestataOrdine.Fornitore, DatiTestataOrdine.Causale, DataConsegnaRichiesta, DataConsegnaConfermata, DateTime.Now.ToString("yyyyMMdd"), Prodotto, Magazzino, UnitaMisura, Quantita, DatiTestataOrdine.Valuta, Prezzo, Sconto1, Sconto2, Sconto3, Sconto4, Sconto5, Sconto6, Sconto7, Sconto8, Sconto9, ConfermaPrz, Riferimenti, DataRiferimenti, CodiceCommessa, CreaComponenteInCommessa, VoceDiCosto, LineaProduzione, Nota, TipoNota, RiportaNotaSuOrdine, AggiornaTestataOrdine, AbilitaInsAutoNoteDettagliProdotto, ControllaSeSommareRigheOrdine, InserisciNoteAutomatiche, 0, 0, DescProdotto, TipoRiga, CodiceIVA, CentroDiCosto, Kkit)
             If ChiaveRigaOrdine <= 0 Then Throw New Exception("er_InserisciRigaOrdineAcquisto")
 
+            ' When asked, a product with no list price in force today for this supplier gets a new
+            ' price list row, as ModificaRigaOrdineAcquistoEdEventualeModificaListino does: in the
+            ' first list of the order's currency, from today with no end, at the row's price and
+            ' first three discounts.
+            If AggiungiListino Then
+                Dim FunzListini As New FunzioniListini(Login)
+                Dim DataListino As Integer = CInt(Date.Now.ToString("yyyyMMdd"))
+                If Not FunzListini.RecuperaScaglioneValiditaAl(DBdata, DBdataTran, Prodotto, DataListino, Quantita, DatiTestataOrdine.Valuta, "FORNITORE", TelnoVan.TelnoVan.TipoOrdine.Acquisto, DatiTestataOrdine.Fornitore, "", False, Magazzino, UnitaMisura, 0).Chiave > 0 Then
+                    Dim CmdListino As New OdbcCommand("SELECT CHIAVE FROM dt_listin_head WHERE VALUTA=?", DBdata, DBdataTran)
+                    CmdListino.Parameters.AddWithValue("@VALUTA", DatiTestataOrdine.Valuta)
+                    Dim ChiaveListino As Integer = CInt(CmdListino.ExecuteScalar)
+                    If ChiaveListino > 0 AndAlso Not FunzListini.InserisciRiga(DBdata, DBdataTran, ChiaveListino, Prodotto, DataListino, 99999999, Prezzo, Sconto1, Sconto2, Sconto3, 0, 0, 0, "Creato Automaticamente", False, "", False, UnitaMisura) Then Throw New Exception("er_InserisciRiga")
+                End If
+            End If
+
             'inserimento automatico del componente in commessa
             If (AbilitaInsAutoAnticipiInCommessa OrElse AbilitaInsAutoAggiuntiviInCommessa OrElse AbilitaInsAutoComponentiInCommessa) AndAlso (CodiceCommessa & "").Trim <> "" AndAlso CreaComponenteInCommessa <> TipoCreaComponenteInCommessa.NonCreare Then
 
