@@ -279,7 +279,7 @@ Partial Public Class FunzioniListini
 
             Dim ULKeyRow As String
 
-            sSql = "SELECT MAX(CHIAVE) FROM dt_listin_rows"
+            sSql = "SELECT MAX(CHIAVE) FROM dt_listin_rows FOR UPDATE"
             DBCmd = New OdbcCommand(sSql, DBdata, DBdataTran)
             ULKeyRow = DBCmd.ExecuteScalar & ""
             If ULKeyRow <> "" Then Ris = (Int32.Parse(ULKeyRow)) + 1
