@@ -338,10 +338,6 @@ Partial Public Class FunzioniLogistica
             ' A key that is not found yields Chiave 0, and a lookup error yields Nothing, which
             ' also throws on this line. Both cases end as False.
             If TestataListaRichiamo.Chiave <= 0 Then Throw New Exception("er_RecuperaTestataListaRichiamo_" & ChiaveLista)
-            ' A confirmed list is left as it is and not recomputed.
-            If TestataListaRichiamo.StatoAvanzamento = FunzioniMagazzino.AvanzPrelievo.ListaConfermata Then
-                Return True
-            End If
             Dim Liste As List(Of FunzioniMagazzino.ListaMovimentazione) = RecuperaListeCollegate(DBData, DBDataTran, ChiaveLista)
             ' Nothing means the lookup failed, which is different from an empty list.
             If Liste Is Nothing Then Throw New Exception("er_RecuperaListeCollegate_" & ChiaveLista)
