@@ -318,6 +318,7 @@ Public Class FunzioniLorvavelProduzione
     End Function
 
     Public Function InviaAS400(ByRef DBdata As OdbcConnection, ByRef DBdataTran As OdbcTransaction, ByRef DBAs400 As OdbcConnection, ByVal ChiaveOrdine As String) As Boolean
+        Dim DBAs400Tran As OdbcTransaction = Nothing
         Try
             Dim NumeroArticolo As String = ""
             Dim PrgCommessa As String = ""
@@ -343,11 +344,12 @@ Public Class FunzioniLorvavelProduzione
             DBDataAdapter = New OdbcDataAdapter(DBCMD)
             DBDataTable = New DataTable
             DBDataAdapter.Fill(DBDataTable)
+            DBAs400Tran = DBAs400.BeginTransaction()
             For Each DBRow As DataRow In DBDataTable.Rows
                 SQLString = "INSERT INTO PESAT00W (PSGRUW,PSNRPW,PSORAW,PSRGAW,PSORCW,PSRGCW,PSPESW,PSPENW,PSPEZW,PSSTAW,PSCCOW,PSDCOW,PSTARW,PSQTVW,PSQALW,PSARTW,PSLINW,PSTURW,PSGMOW,PSDATW,PSTAAW,PSTATW,PSTETW,PSNSCW,PSMAPW,PSOMSW)"
                 SQLString &= "VALUES"
                 SQLString &= "( 0 , 0 , '" & PrgCommessa & "' , 0 , " & NumOrdCliente & " , " & RigaOrdCliente & "  , " & Convert.ToDecimal(DBRow("PESO")).ToString("0.00", System.Globalization.CultureInfo.InvariantCulture) & " , 0 , 1 , '' , '' , '" & DBRow("IDPESATA") & "' , 0 ,  1 , 1 , '' , '' , '' , '' , " & Date.Now.ToString("yyyyMMdd") & " , 0 , 0 , '' , 0 , '' , 0 )"
-                DBCMD = New OdbcCommand(SQLString, DBAs400)
+                DBCMD = New OdbcCommand(SQLString, DBAs400, DBAs400Tran)
                 If DBCMD.ExecuteNonQuery() <= 0 Then Throw New Exception("er_as400")
             Next
 
@@ -355,8 +357,10 @@ Public Class FunzioniLorvavelProduzione
             DBCMD = New OdbcCommand(SQLString, DBdata, DBdataTran)
             DBCMD.Parameters.AddWithValue("@CHIAVEORDINE", If(ChiaveOrdine, ""))
             If DBCMD.ExecuteNonQuery <= 0 Then Throw New Exception("er_conferma")
+            DBAs400Tran.Commit()
             Return True
         Catch Ex As Exception
+            If DBAs400Tran IsNot Nothing Then DBAs400Tran.Rollback()
             Utility.LogRecord(Ex, Login.Utente)
             Return False
         End Try
