@@ -240,7 +240,7 @@ Partial Public Class FunzioniMagazzino
             'Elimino i movimenti magazzino in sospeso relativi alla sessione
             If Not EliminaMovimentiMagazzinoInSospeso(DBdata, DBdataTran) Then Throw New Exception("er_EliminaMovimentiMagazzinoInSospeso")
 
-            Dim AM_MovimentiMagazzinoInSospeso As ArrayList = Nothing
+            Dim AM_MovimentiMagazzinoInSospeso As ArrayList = RecuperaMovimentiMagazzinoDaMovimentoContabile(DBdata, DBdataTran, RiferimentoNumeroMovimentoContabile)
             For Each MovimentoMagazzino As FunzioniMagazzino.MovimentoMagazzino In AM_MovimentiMagazzinoInSospeso
                 If Not InserisciRigaMovimentoMagazzinoInSospeso(DBdata, _
                                                                   DBdataTran, _
