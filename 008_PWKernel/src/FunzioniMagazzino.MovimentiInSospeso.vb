@@ -433,7 +433,7 @@ Partial Public Class FunzioniMagazzino
             ' The key is one past the largest CHIAVE in the whole table, across all companies and
             ' sessions. For example, a maximum of 41 gives 42, and an empty table gives 1.
             Dim Chiave As Integer = 1
-            Dim QUERY_Str = "SELECT MAX(CHIAVE) FROM dt_maga_movs"
+            Dim QUERY_Str = "SELECT MAX(CHIAVE) FROM dt_maga_movs FOR UPDATE"
             Dim CMD As New OdbcCommand(QUERY_Str, DBdata, DBdataTran)
             Dim LastKey As String = CMD.ExecuteScalar() & ""
             If LastKey <> "" Then Chiave = Integer.Parse(LastKey) + 1
