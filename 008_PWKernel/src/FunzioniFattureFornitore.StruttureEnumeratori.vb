@@ -410,17 +410,16 @@ Partial Public Class FunzioniFattureFornitore
         End Function
 
         ''' <summary>
-        ''' Every string field must be set before this call, because Trim on Nothing throws. Notes
-        ''' alone may be Nothing.
+        ''' A string field or Notes left Nothing stays Nothing.
         ''' </summary>
         Protected Friend Sub Trim()
-            ProductCode = ProductCode.Trim()
-            ProductDesc = ProductDesc.Trim()
-            UnitOfMeasure = UnitOfMeasure.Trim()
-            VATCode = VATCode.Trim()
-            CostCenter = CostCenter.Trim()
-            CostCenterDescription = CostCenterDescription.Trim()
-            CostItem = CostItem.Trim()
+            ProductCode = ProductCode?.Trim()
+            ProductDesc = ProductDesc?.Trim()
+            UnitOfMeasure = UnitOfMeasure?.Trim()
+            VATCode = VATCode?.Trim()
+            CostCenter = CostCenter?.Trim()
+            CostCenterDescription = CostCenterDescription?.Trim()
+            CostItem = CostItem?.Trim()
             ' Each note is trimmed in place and the same objects go into a new list. ToList forces
             ' the lazy Select to run. Without it, no note would be trimmed until the sequence was
             ' enumerated.
@@ -445,10 +444,10 @@ Partial Public Class FunzioniFattureFornitore
         End Function
 
         ''' <summary>
-        ''' Note must not be Nothing here, or Trim throws.
+        ''' A Note left Nothing stays Nothing.
         ''' </summary>
         Protected Friend Sub Trim()
-            Note = Note.Trim()
+            Note = Note?.Trim()
         End Sub
     End Class
 

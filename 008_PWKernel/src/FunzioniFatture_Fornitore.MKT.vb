@@ -271,15 +271,15 @@ Partial Public Class FunzioniFattureFornitore
         ''' Returns the same row objects, trimmed in place.
         ''' </summary>
         Private Sub Trim()
-            DocumentID = DocumentID.Trim()
-            Number = Number.Trim()
-            Causal = Causal.Trim()
-            Currency = Currency.Trim()
-            ActivityName = ActivityName.Trim()
-            Document = Document.Trim()
-            Supplier.Trim()
-            Bank.Trim()
-            Rows = Rows.Select(Function(r)
+            DocumentID = DocumentID?.Trim()
+            Number = Number?.Trim()
+            Causal = Causal?.Trim()
+            Currency = Currency?.Trim()
+            ActivityName = ActivityName?.Trim()
+            Document = Document?.Trim()
+            Supplier?.Trim()
+            Bank?.Trim()
+            Rows = Rows?.Select(Function(r)
                                    r.Trim()
                                    Return r
                                End Function).ToList()
@@ -291,9 +291,9 @@ Partial Public Class FunzioniFattureFornitore
         ''' ExecuteScalar are not caught here.
         ''' </summary>
         Public Sub Validate(ByVal Login As StrutturaLogin, ByRef DBData As OdbcConnection, ByVal Utility As TelnoVan.TelnoVan, ByRef errors As List(Of String), ByRef warnings As List(Of String), ByVal HashNazioni As Dictionary(Of String, FunzioniAnagrafiche.Nazione), ByVal ConfMKT As MKTConfigs)
-            ' Trimming happens in place and before any null check. Every string field, Supplier,
-            ' Supplier.Address, Bank and Rows must be non-null, or String.Trim throws before the
-            ' "cannot be null" errors below are reached.
+            ' Trimming happens in place and before any null check. A field, Supplier,
+            ' Supplier.Address, Bank or Rows left Nothing stays Nothing, so the "not set" and
+            ' "cannot be null" errors below report it.
             Trim()
             If String.IsNullOrEmpty(DocumentID) Then errors.Add("Document ID not set")
 
@@ -418,7 +418,7 @@ Partial Public Class FunzioniFattureFornitore
                         Dim objNazione As New FunzioniAnagrafiche.Nazione
                         ' The province lookup is keyed on the supplier's Nation, not on
                         ' Address.Nation, and only runs when that nation maps to code 82.
-                        If HashNazioni.TryGetValue([Supplier].Nation, objNazione) AndAlso objNazione.Codice = 82 Then
+                        If HashNazioni.TryGetValue([Supplier].Nation & "", objNazione) AndAlso objNazione.Codice = 82 Then
                             'Se nazione italiana
                             Dim QueryStr As String = "SELECT COUNT(*) FROM an_province WHERE CODICE = '" & Utility.ValidateString(Supplier.Address.Province & "", TelnoVan.TelnoVan.MatchType.Inizio) & "'"
                             Dim Comando As OdbcCommand = New OdbcCommand(QueryStr, DBData)
@@ -535,13 +535,13 @@ Partial Public Class FunzioniFattureFornitore
         End Function
 
         Protected Friend Sub Trim()
-            BusinessName = BusinessName.Trim()
-            VATCode = VATCode.Trim()
-            FiscalCode = FiscalCode.Trim()
-            PersonType = PersonType.Trim()
-            Nation = Nation.Trim()
-            Currency = Currency.Trim()
-            Address.Trim()
+            BusinessName = BusinessName?.Trim()
+            VATCode = VATCode?.Trim()
+            FiscalCode = FiscalCode?.Trim()
+            PersonType = PersonType?.Trim()
+            Nation = Nation?.Trim()
+            Currency = Currency?.Trim()
+            Address?.Trim()
         End Sub
 
     End Class
@@ -567,12 +567,12 @@ Partial Public Class FunzioniFattureFornitore
         End Function
 
         Protected Friend Sub Trim()
-            Address = Address.Trim()
-            Number = Number.Trim()
-            City = City.Trim()
-            Province = Province.Trim()
-            Nation = Nation.Trim()
-            Zip = Zip.Trim()
+            Address = Address?.Trim()
+            Number = Number?.Trim()
+            City = City?.Trim()
+            Province = Province?.Trim()
+            Nation = Nation?.Trim()
+            Zip = Zip?.Trim()
         End Sub
 
     End Class
@@ -593,9 +593,9 @@ Partial Public Class FunzioniFattureFornitore
         End Function
 
         Protected Friend Sub Trim()
-            BankName = BankName.Trim()
-            IBAN = IBAN.Trim()
-            SwiftCode = SwiftCode.Trim()
+            BankName = BankName?.Trim()
+            IBAN = IBAN?.Trim()
+            SwiftCode = SwiftCode?.Trim()
         End Sub
 
     End Class
