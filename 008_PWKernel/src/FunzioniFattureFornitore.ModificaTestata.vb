@@ -166,7 +166,7 @@ Partial Public Class FunzioniFattureFornitore
                 ForzareModificaImposteStatisticiIVA = True
                 If Not RicalcolaEsenzioneIVA(DBDataRead, DBdata, DBdataTran, ChiaveFattura, EsenzioneIva) Then Throw New Exception("er_RicalcolaEsenzioneIVA_" & ChiaveFattura)
 
-                Dim CausaleFatturaFornitore As New FunzioniAnagrafiche.CausaleAcquisto
+                Dim CausaleFatturaFornitore As FunzioniAnagrafiche.CausaleAcquisto = New FunzioniAnagrafiche(Login).RecuperaCausaleAcquisto(DBdata, DBdataTran, TestataFatturaFornitore.Causale)
                 If TestataFatturaFornitore.EsenzioneIva > 0 Then
                     'Ripristino il plafond della dichiarazione di esenzione della fattura da modificare 
                     Dim DichiarazioneEsenzione As FunzioniElementi.DichiarazioneEsenzione = FunzioniElementi.PrelevaDichiarazioneEsenzione(DBdata, DBdataTran, TestataFatturaFornitore.EsenzioneIva)
