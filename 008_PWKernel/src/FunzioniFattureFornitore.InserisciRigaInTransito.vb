@@ -410,7 +410,7 @@ Partial Public Class FunzioniFattureFornitore
             ' ------------------------------------------------------------------------------------------------------------------------------------
             Dim ChiaveRiga As Integer = 1
             ' --- Reperisco l'ultima chiave utilizzata
-            Dim SQLMovRag As String = "SELECT MAX(CHIAVE) FROM dt_fatfor_tran"
+            Dim SQLMovRag As String = "SELECT MAX(CHIAVE) FROM dt_fatfor_tran FOR UPDATE"
             Dim cmdRowTmpri As New Odbc.OdbcCommand(SQLMovRag, DBdata, DBdataTran)
             Dim vs As String = cmdRowTmpri.ExecuteScalar & ""
             ' The new key is MAX(CHIAVE) + 1, read inside the caller's transaction. For example, a
