@@ -17,7 +17,7 @@ Partial Public Class FunzioniFattureProforma
             ' One ChiaveImballo, MAX + 1, is shared by the group row and all its components. It is
             ' read inside the transaction. On an empty table the scalar is DBNull and becomes "",
             ' so the key stays 1.
-            Dim SQLString As String = "SELECT MAX(CHIAVEIMBALLO) FROM dt_fatpro_rows_imb"
+            Dim SQLString As String = "SELECT MAX(CHIAVEIMBALLO) FROM dt_fatpro_rows_imb FOR UPDATE"
             Dim DBCommand As New Odbc.OdbcCommand(SQLString, DBdata, DBdataTran)
             Dim TmpReader As String = DBCommand.ExecuteScalar & ""
             If TmpReader.Trim <> "" Then ChiaveImballo = Integer.Parse(TmpReader) + 1
