@@ -258,7 +258,7 @@ Partial Public Class FunzioniFattureProforma
             If Not Login.validLicense Then Throw New Exception("er_validLicense")
 
             Dim ChiaveTestata As Integer = 1
-            Dim SQLString As String = "SELECT MAX(CHIAVE) FROM dt_fatpro_head"
+            Dim SQLString As String = "SELECT MAX(CHIAVE) FROM dt_fatpro_head FOR UPDATE"
             Dim SqlCom As New OdbcCommand(SQLString, DBdata, DBdataTran)
             Dim Kmax As String = SqlCom.ExecuteScalar & ""
             ' The new key is the highest existing CHIAVE plus one, so a maximum of 41 gives 42. An
